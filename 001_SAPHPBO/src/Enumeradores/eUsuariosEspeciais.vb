@@ -1,0 +1,12 @@
+Namespace Enumeradores
+Public Enum eUsuariosEspeciais As Integer
+    SAPHAdmin = -1
+    SAPHMovel = -2
+    SOSDaldaren = -3
+    SAPHUSAPI = -4
+
+    IntegracaoterceirizadasInicio = -100
+    IntegracaoterceirizadasFim = -199
+
+End Enum
+End Namespace

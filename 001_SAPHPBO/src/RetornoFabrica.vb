@@ -1,0 +1,20 @@
+Public Class RetornoFabrica
+
+    Public retorno As eRetornoFabrica
+    Public msg As String
+
+    Public Sub New()
+
+    End Sub
+
+    Public Sub New(retorno As eRetornoFabrica)
+        Me.retorno = retorno
+    End Sub
+
+End Class
+
+Public Enum eRetornoFabrica As Integer
+    Gravou = 1
+    Falha = 2
+    Cancelado = 3
+End Enum

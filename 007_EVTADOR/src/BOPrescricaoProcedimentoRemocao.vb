@@ -1,0 +1,96 @@
+Imports System.Data.SqlClient
+Imports System.Data.OleDb
+
+''' <summary>
+''' Deletion-log record for a prescribed procedure, keyed by CodPrescricaoProcedimento. All
+''' reads and writes go through DBPrescricaoProcedimentoRemocao.
+''' </summary>
+Public Class BOPrescricaoProcedimentoRemocao
+    '==============================================================================
+    'Atributos estruturais para o banco de dados...
+    '==============================================================================
+    Protected Friend _CodPrescricaoProcedimento As Nullable(Of Int32)
+    Protected Friend _Datahora As Nullable(Of Datetime)
+    Protected Friend _Tstamp As Nullable(Of Int32)
+    '==============================================================================
+    'Construtores...
+    '==============================================================================
+    Public Sub New()
+
+    End Sub
+    '==============================================================================
+    'Propriedades públicas...
+    '==============================================================================
+    Public Property CodPrescricaoProcedimento() As Nullable(Of Int32)
+        Get
+            Return _CodPrescricaoProcedimento
+        End Get
+        Set(ByVal Value As Nullable(Of Int32))
+            _CodPrescricaoProcedimento = Value
+        End Set
+    End Property
+    Public Property Datahora() As Nullable(Of Datetime)
+        Get
+            Return _Datahora
+        End Get
+        Set(ByVal Value As Nullable(Of Datetime))
+            _Datahora = Value
+        End Set
+    End Property
+    Public Property Tstamp() As Nullable(Of Int32)
+        Get
+            Return _Tstamp
+        End Get
+        Set(ByVal Value As Nullable(Of Int32))
+            _Tstamp = Value
+        End Set
+    End Property
+    '==============================================================================
+    'Métodos públicos...
+    '==============================================================================
+    Protected Sub ZeraObjeto()
+        ' Clears every field back to no value. It is Protected, so only this class or a
+        ' subclass can reset a record.
+        _CodPrescricaoProcedimento = Nothing
+        _Datahora = Nothing
+        _Tstamp = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' Fills this instance from the data layer and returns the Boolean the data layer reports.
+    ''' </summary>
+    Public Function Carrega(ByVal CodPrescricaoProcedimento As Int32, Optional ByVal Opcoes As BOOpcoes = Nothing) As Boolean
+        Return DBPrescricaoProcedimentoRemocao.Carrega(Me, CodPrescricaoProcedimento, Opcoes)
+    End Function
+
+    ''' <summary>
+    ''' MaxReg is passed through unchanged. Any row limit it implies is applied by the data
+    ''' layer.
+    ''' </summary>
+    Public Shared Function CarregaArray(ByVal Filtro As FiltroPrescricaoProcedimentoRemocao, Optional ByVal Opcoes As BOOpcoes = Nothing, Optional ByVal MaxReg As Integer = 0) As BOPrescricaoProcedimentoRemocao()
+        Return DBPrescricaoProcedimentoRemocao.CarregaArray(Filtro, Opcoes, MaxReg)
+    End Function
+
+    Public Shared Function CarregaDT(ByVal Filtro As FiltroPrescricaoProcedimentoRemocao, Optional ByVal Opcoes As BOOpcoes = Nothing, Optional ByVal MaxReg As Integer = 0) As DataTable
+        Return DBPrescricaoProcedimentoRemocao.CarregaDT(Filtro, Opcoes, MaxReg)
+    End Function
+
+    Public Sub Salva(Optional ByVal Opcoes As BOOpcoes = Nothing)
+        ' Only the key is required. Datahora and Tstamp may still be empty when saving.
+        If Not _CodPrescricaoProcedimento.HasValue Then Throw New ApplicationException("Cod Prescricao Procedimento: Campo obrigatório não preenchido.")
+        DBPrescricaoProcedimentoRemocao.Salva(Me, Opcoes)
+    End Sub
+    Public Sub Remove(Optional ByVal Opcoes As BOOpcoes = Nothing)
+        ' A record with no key is treated as never saved, so there is nothing to remove.
+        If Not _CodPrescricaoProcedimento.HasValue Then Throw New ApplicationException("Este registro ainda não foi salvo no banco de dados para poder ser removido.")
+        DBPrescricaoProcedimentoRemocao.Remove(Me, Opcoes)
+    End Sub
+
+    Public Shared Sub RemoveAll(ByVal Filtro As FiltroPrescricaoProcedimentoRemocao, Optional ByVal Opcoes As BOOpcoes = Nothing)
+        ' At least one of Datahora, DatahoraI or DatahoraF must be set, so a call with no date
+        ' cannot clear the whole log at once. A Filtro of Nothing fails on this line before
+        ' the data layer is reached.
+        If (Not Filtro.Datahora.HasValue) AndAlso (Not Filtro.DatahoraI.HasValue) AndAlso (Not Filtro.DatahoraF.HasValue) Then Throw New ApplicationException("Data hora é um filtro obrigatório.")
+        DBPrescricaoProcedimentoRemocao.RemoveAll(Filtro, Opcoes)
+    End Sub
+End Class

@@ -1,0 +1,76 @@
+Imports System.Data.SqlClient
+Imports System.Text
+Imports TeldeRex
+
+Public Class DBObrigatoriedadeAvaliacaoTipo
+
+    ''' <summary>
+    ''' Returns the patient's decisions that meet any of three tests: DECISAO 1, TIPO_DECISAO 2 on
+    ''' an incident with TIPO_CONDUTA 2, or an event with EVENTO 7.
+    ''' </summary>
+    Friend Shared Function VerificaEstadoDaEquipeComPaciente(codPaciente As Integer, Optional Trans As Object = Nothing, Optional UseDB As eDatabases = eDatabases.Producao) As DataTable
+        Dim objConn As SqlConnection = Nothing
+        Dim str As StringBuilder
+        Dim roleException As ApplicationException = Nothing
+        Dim dt As New DataTable
+
+        ' Without a transaction a connection is opened here and released below. With one, its
+        ' connection is used and left open for the caller.
+        If Trans Is Nothing Then
+            Try
+                objConn = DBControl.GetDBConnection(UseDB)
+            Catch ex As Exception
+                Throw New ApplicationException("Pacientes: Erro durante a conexão com o banco de dados. ", ex)
+            End Try
+        Else
+            objConn = DirectCast(Trans.Connection, SqlConnection)
+        End If
+
+        Try
+            Dim objCmd As New SqlCommand
+            Try
+                str = New StringBuilder
+
+                str.Append("SELECT   D.COD_EQUIPE, D.COD_PACIENTE, il.NOME, EV.EVENTO  FROM DECISOES D ")
+                ' The TIPO_CONDUTA test in the ON clause leaves IL columns null for other
+                ' incidents, so the WHERE branch on IL.TIPO_CONDUTA only matches those incidents.
+                str.Append("LEFT JOIN INCIDENTES_LOCAIS IL on  D.COD_INCIDENTE_LOCAL = IL.COD_INCIDENTE_LOCAL And IL.TIPO_CONDUTA = 2  ")
+                ' The inner join keeps only decisions that have an event for the same team. A
+                ' decision without one never appears, even when DECISAO is 1.
+                str.Append("INNER JOIN EVENTOS EV ON D.COD_DECISAO = EV.COD_DECISAO AND D.COD_EQUIPE = EV.COD_EQUIPE ")
+
+                str.Append("WHERE D.COD_PACIENTE = @CodPaciente AND (D.DECISAO = 1 OR  (D.TIPO_DECISAO = 2 AND IL.TIPO_CONDUTA = 2) OR EV.EVENTO = 7) ")
+                objCmd.Parameters.AddWithValue("@CodPaciente", codPaciente)
+
+                objCmd.CommandText = str.ToString
+                objCmd.Connection = objConn
+                If Trans IsNot Nothing Then
+                    objCmd.Transaction = DirectCast(Trans, SqlTransaction)
+                End If
+                dt = New DataTable
+                Dim da As New SqlDataAdapter(objCmd)
+
+                da.Fill(dt)
+                Dim recordcount As Integer = dt.Rows.Count
+                da.Dispose()
+            Finally
+                If objCmd IsNot Nothing Then
+                    objCmd.Dispose()
+                End If
+            End Try
+        Catch ex As Exception
+            ' The error is held until the connection is released and only then rethrown, so a
+            ' failed query still releases its own connection.
+            roleException = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabACESSOSSingular")), ex)
+        End Try
+        If Trans Is Nothing Then
+            DBControl.ReleaseDBConnection(objConn)
+        End If
+        If roleException IsNot Nothing Then
+            Throw roleException
+        End If
+
+        Return dt
+    End Function
+
+End Class

@@ -1,0 +1,12 @@
+''' <summary>
+''' Every field is nullable, so each criterion can be left as Nothing independently of the others.
+''' </summary>
+Public Class FiltroProcedimentoTipoRemocao
+    Public CodProcedimentoTipo As Integer?
+    Public CodProcedimentoTipoI As Integer?
+    Public CodProcedimentoTipoF As Integer?
+    Public Datahora As DateTime?
+    Public DatahoraI As DateTime?
+    Public DatahoraF As DateTime?
+    Public Timestamp As Integer?
+End Class

@@ -1,0 +1,8 @@
+''' <summary>
+''' Normal = 0 is the default for any unassigned variable of this type.
+''' </summary>
+Public Enum eIncidenteLocais
+    Normal = 0
+    CancelaMissao = 1
+    SolicitaApoioAMissao = 2
+End Enum

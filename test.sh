@@ -5,7 +5,10 @@ set -u
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
 dotnet build EVTADOR.sln -c Release -v:q -nologo || { echo "0 passed, 1 failed"; exit 1; }
-if [ -f stubs/start.sh ]; then . stubs/start.sh || { echo "0 passed, 1 failed"; exit 1; }; fi
+if [ -f stubs/start.sh ]; then
+  trap '. stubs/stop.sh' EXIT
+  . stubs/start.sh || { echo "0 passed, 1 failed"; exit 1; }
+fi
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
 passed=0; failed=0
 for dll in tests/*/bin/Release/net48/*.Tests.dll; do

@@ -1,0 +1,20 @@
+# Starts the stand-ins of stubs/ in the background (sourced by test.sh; also usable alone:
+# `. stubs/start.sh`). Each one listens on 127.0.0.1 only; `stubs/stop.sh` ends them.
+STUBS_DIR="$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)"
+mkdir -p "$STUBS_DIR/.run"
+
+# $1 name, $2 port, $3... command
+stub_start() {
+  local nome=$1 porta=$2; shift 2
+  if (exec 3<>"/dev/tcp/127.0.0.1/$porta") 2>/dev/null; then return 0; fi
+  "$@" >"$STUBS_DIR/.run/$nome.log" 2>&1 &
+  echo $! >"$STUBS_DIR/.run/$nome.pid"
+  for _ in $(seq 1 100); do
+    if (exec 3<>"/dev/tcp/127.0.0.1/$porta") 2>/dev/null; then return 0; fi
+    sleep 0.2
+  done
+  echo "stand-in $nome did not start:"; cat "$STUBS_DIR/.run/$nome.log"; return 1
+}
+
+dotnet build "$STUBS_DIR/Http/HttpStandIn.csproj" -c Release -v:q -nologo >/dev/null || return 1
+stub_start http 5080 dotnet "$STUBS_DIR/Http/bin/Release/net10.0/HttpStandIn.dll" 5080 || return 1

@@ -16,5 +16,7 @@ stub_start() {
   echo "stand-in $nome did not start:"; cat "$STUBS_DIR/.run/$nome.log"; return 1
 }
 
+# Ports: STUB_HTTP_PORT (default 5080); tests read the same variables.
+export STUB_HTTP_PORT=${STUB_HTTP_PORT:-5080}
 dotnet build "$STUBS_DIR/Http/HttpStandIn.csproj" -c Release -v:q -nologo >/dev/null || return 1
-stub_start http 5080 dotnet "$STUBS_DIR/Http/bin/Release/net10.0/HttpStandIn.dll" 5080 || return 1
+stub_start http "$STUB_HTTP_PORT" dotnet "$STUBS_DIR/Http/bin/Release/net10.0/HttpStandIn.dll" "$STUB_HTTP_PORT" || return 1

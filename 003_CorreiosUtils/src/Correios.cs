@@ -138,7 +138,7 @@ namespace Correios.Utils.IDServerConfig
             // Each value is URL-encoded so an '&' or '=' inside the secret or scope cannot split
             // the form body into extra fields.
             request.AddParameter("application/x-www-form-urlencoded",
-                $"grant_type=client_credentials&client_id={HttpUtility.UrlEncode(this.CredenciaisCliente.ClientId)}&client_secret={HttpUtility.UrlEncode(this.CredenciaisCliente.ClientSecret)}&clientScope={HttpUtility.UrlEncode(this.CredenciaisCliente.ClientScope)}",
+                $"grant_type=client_credentials&client_id={HttpUtility.UrlEncode(this.CredenciaisCliente.ClientId)}&client_secret={HttpUtility.UrlEncode(this.CredenciaisCliente.ClientSecret)}&scope={HttpUtility.UrlEncode(this.CredenciaisCliente.ClientScope)}",
                 ParameterType.RequestBody);
             var response = client.Execute(request);
             if (!response.IsSuccessful)
@@ -410,8 +410,11 @@ namespace Correios.Operacoes
                 if (item.GetValue(opcoes) != null)
                 {
                     // UrlEncode turns spaces into '+', so Nome = "Vila Nova" becomes
-                    // "Nome=Vila+Nova". A bool is written as "True" or "False".
-                    sb.Append("&" + HttpUtility.UrlEncode(item.Name) + "=" + HttpUtility.UrlEncode(item.GetValue(opcoes).ToString(), Encoding.UTF8));
+                    // "Nome=Vila+Nova". A bool is written as "True" or "False". An array gives one
+                    // pair per element: Ids = { 1, 2 } becomes "Ids=1&Ids=2".
+                    var valores = item.GetValue(opcoes) is Array lista ? lista.Cast<object>() : new[] { item.GetValue(opcoes) };
+                    foreach (var valor in valores)
+                        sb.Append("&" + HttpUtility.UrlEncode(item.Name) + "=" + HttpUtility.UrlEncode(valor.ToString(), Encoding.UTF8));
                 }
             }
             if (sb.Length > 0)

@@ -128,7 +128,7 @@ namespace GtLocAPIClient.Utils.IDServerConfig
                 $"grant_type=client_credentials" +
                 $"&client_id={HttpUtility.UrlEncode(this.CredenciaisCliente.ClientId)}" +
                 $"&client_secret={HttpUtility.UrlEncode(this.CredenciaisCliente.ClientSecret)}" +
-                $"&clientScope={HttpUtility.UrlEncode(this.CredenciaisCliente.ClientScope)}", ParameterType.RequestBody);
+                $"&scope={HttpUtility.UrlEncode(this.CredenciaisCliente.ClientScope)}", ParameterType.RequestBody);
 
             RestResponse response = client.Execute(request);
 

@@ -1,4 +1,6 @@
+using System.Collections.Specialized;
 using System.IO;
+using System.Linq;
 using TeldeRex;
 using Xunit;
 
@@ -19,5 +21,20 @@ public class MLTests
         Assert.Equal("Gravar", ML.Valor("Salvar"));
         Assert.Equal("Sair", ML.Valor("Sair"));
         Assert.Equal("[X]", ML.Valor("X"));
+    }
+
+    [Theory]
+    [InlineData("pt.xml")]
+    [InlineData("pt.resources")]
+    public void SalvaArquivo_CarregaArquivo_DevolveAMesmaTabela(string nome)
+    {
+        string arquivo = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() + nome);
+        var tabela = new StringDictionary { { "Salvar", "Salvar" }, { "WAjuda", "Ajuda <F1> & \"dicas\"" } };
+
+        ML.SalvaArquivo(arquivo, tabela);
+        var lida = ML.CarregaArquivo(arquivo);
+
+        Assert.Equal(tabela.Keys.Cast<string>().OrderBy(k => k).Select(k => k + "=" + tabela[k]),
+                     lida.Keys.Cast<string>().OrderBy(k => k).Select(k => k + "=" + lida[k]));
     }
 }

@@ -62,10 +62,6 @@ namespace RedeAssistencial.Modelo.Encaminhamento.V1
         /// </summary>
         public uint xmin { get; set; }
 
-        /// <summary>
-        /// NecessitaCiencia and VagaZero are not among the copied fields, so the target keeps its
-        /// own values for both.
-        /// </summary>
         public void CopiaPropriedades(Encaminhamento origem)
         {
             this.Id = origem.Id;
@@ -87,6 +83,8 @@ namespace RedeAssistencial.Modelo.Encaminhamento.V1
             this.IdadeAnos = origem.IdadeAnos;
             this.IdadeMeses = origem.IdadeMeses;
             this.Motivo = origem.Motivo;
+            this.NecessitaCiencia = origem.NecessitaCiencia;
+            this.VagaZero = origem.VagaZero;
             this.CienciaEncaminhamento = origem.CienciaEncaminhamento;
             this.xmin = origem.xmin;
         }

@@ -140,8 +140,8 @@ Public Class BeneficiariosIntegracao
         End Try
     End Function
 
-    Private Shared Function CriarOpcoesPesquisa(matricula As String, nome As String, telefone As String, cpf As String, maxRegistros As Integer) As DaldarenSensedia.Modelo.V1.OpcoesPesquisaBeneficiario
-        Dim opcoes As New DaldarenSensedia.Modelo.V1.OpcoesPesquisaBeneficiario With {
+    Private Shared Function CriarOpcoesPesquisa(matricula As String, nome As String, telefone As String, cpf As String, maxRegistros As Integer) As Global.DaldarenSensedia.Modelo.V1.OpcoesPesquisaBeneficiario
+        Dim opcoes As New Global.DaldarenSensedia.Modelo.V1.OpcoesPesquisaBeneficiario With {
             .carteira = matricula,
             .nome = nome,
             .telefone = telefone,

@@ -1,5 +1,5 @@
-Imports UnimedSensedia.Modelo.V1
-Imports UnimedSensedia.Operacoes.V1
+Imports DaldarenSensedia.Modelo.V1
+Imports DaldarenSensedia.Operacoes.V1
 
 ''' <summary>
 ''' Wrapper para integração com APIs Sensedia.
@@ -40,7 +40,7 @@ Public Class SensediaIntegracao
             ' the field stays Nothing, so the next access tries again.
             If _operacoesSensedia Is Nothing Then
                 Try
-                    _operacoesSensedia = UnimedSensedia.SensediaManager.CriaOperacoesSensedia()
+                    _operacoesSensedia = DaldarenSensedia.SensediaManager.CriaOperacoesSensedia()
                 Catch appEx As ApplicationException
                     ' Re-lançamos a ApplicationException original sem processamento adicional
                     Throw appEx

@@ -1,6 +1,535 @@
 Imports System.CodeDom.Compiler
 Imports System.Xml.Serialization
 
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_atendimentoOdonto
+    <XmlEnum("1")>
+    Item1
+    <XmlEnum("2")>
+    Item2
+    <XmlEnum("3")>
+    Item3
+    <XmlEnum("4")>
+    Item4
+    <XmlEnum("5")>
+    Item5
+End Enum
+
+''' <summary>
+''' Only the code that the export writes, 0000.00 (not informed); the schema's other CBO-S
+''' codes are left out, since nothing sets them.
+''' </summary>
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_CBOS
+    <XmlEnum("0000.00")>
+    Item000000
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_condicaoClinica
+    H
+    E
+    A
+    C
+    R
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_conselhoProfissional
+    CRAS
+    COREN
+    CRF
+    CREFITO
+    CRM
+    CRN
+    CRO
+    CRP
+    OUT
+    CRFA
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_dente
+    <XmlEnum("11")>
+    Item11
+    <XmlEnum("12")>
+    Item12
+    <XmlEnum("13")>
+    Item13
+    <XmlEnum("14")>
+    Item14
+    <XmlEnum("15")>
+    Item15
+    <XmlEnum("16")>
+    Item16
+    <XmlEnum("17")>
+    Item17
+    <XmlEnum("18")>
+    Item18
+    <XmlEnum("19")>
+    Item19
+    <XmlEnum("21")>
+    Item21
+    <XmlEnum("22")>
+    Item22
+    <XmlEnum("23")>
+    Item23
+    <XmlEnum("24")>
+    Item24
+    <XmlEnum("25")>
+    Item25
+    <XmlEnum("26")>
+    Item26
+    <XmlEnum("27")>
+    Item27
+    <XmlEnum("28")>
+    Item28
+    <XmlEnum("29")>
+    Item29
+    <XmlEnum("31")>
+    Item31
+    <XmlEnum("32")>
+    Item32
+    <XmlEnum("33")>
+    Item33
+    <XmlEnum("34")>
+    Item34
+    <XmlEnum("35")>
+    Item35
+    <XmlEnum("36")>
+    Item36
+    <XmlEnum("37")>
+    Item37
+    <XmlEnum("38")>
+    Item38
+    <XmlEnum("39")>
+    Item39
+    <XmlEnum("41")>
+    Item41
+    <XmlEnum("42")>
+    Item42
+    <XmlEnum("43")>
+    Item43
+    <XmlEnum("44")>
+    Item44
+    <XmlEnum("45")>
+    Item45
+    <XmlEnum("46")>
+    Item46
+    <XmlEnum("47")>
+    Item47
+    <XmlEnum("48")>
+    Item48
+    <XmlEnum("49")>
+    Item49
+    <XmlEnum("51")>
+    Item51
+    <XmlEnum("52")>
+    Item52
+    <XmlEnum("53")>
+    Item53
+    <XmlEnum("54")>
+    Item54
+    <XmlEnum("55")>
+    Item55
+    <XmlEnum("59")>
+    Item59
+    <XmlEnum("61")>
+    Item61
+    <XmlEnum("62")>
+    Item62
+    <XmlEnum("63")>
+    Item63
+    <XmlEnum("64")>
+    Item64
+    <XmlEnum("65")>
+    Item65
+    <XmlEnum("69")>
+    Item69
+    <XmlEnum("71")>
+    Item71
+    <XmlEnum("72")>
+    Item72
+    <XmlEnum("73")>
+    Item73
+    <XmlEnum("74")>
+    Item74
+    <XmlEnum("75")>
+    Item75
+    <XmlEnum("79")>
+    Item79
+    <XmlEnum("81")>
+    Item81
+    <XmlEnum("82")>
+    Item82
+    <XmlEnum("83")>
+    Item83
+    <XmlEnum("84")>
+    Item84
+    <XmlEnum("85")>
+    Item85
+    <XmlEnum("89")>
+    Item89
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_eletivaEmergencia
+    E
+    U
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_formaPagamento
+    <XmlEnum("1")>
+    Item1
+    <XmlEnum("2")>
+    Item2
+    <XmlEnum("3")>
+    Item3
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_indicadorAcidente
+    <XmlEnum("0")>
+    Item0
+    <XmlEnum("1")>
+    Item1
+    <XmlEnum("2")>
+    Item2
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_motivoSaida
+    <XmlEnum("11")>
+    Item11
+    <XmlEnum("12")>
+    Item12
+    <XmlEnum("13")>
+    Item13
+    <XmlEnum("14")>
+    Item14
+    <XmlEnum("15")>
+    Item15
+    <XmlEnum("16")>
+    Item16
+    <XmlEnum("17")>
+    Item17
+    <XmlEnum("18")>
+    Item18
+    <XmlEnum("21")>
+    Item21
+    <XmlEnum("22")>
+    Item22
+    <XmlEnum("23")>
+    Item23
+    <XmlEnum("24")>
+    Item24
+    <XmlEnum("25")>
+    Item25
+    <XmlEnum("26")>
+    Item26
+    <XmlEnum("27")>
+    Item27
+    <XmlEnum("28")>
+    Item28
+    <XmlEnum("31")>
+    Item31
+    <XmlEnum("41")>
+    Item41
+    <XmlEnum("42")>
+    Item42
+    <XmlEnum("43")>
+    Item43
+    <XmlEnum("51")>
+    Item51
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_obitoMulher
+    <XmlEnum("1")>
+    Item1
+    <XmlEnum("2")>
+    Item2
+    <XmlEnum("3")>
+    Item3
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_outrasDespesas
+    <XmlEnum("1")>
+    Item1
+    <XmlEnum("2")>
+    Item2
+    <XmlEnum("3")>
+    Item3
+    <XmlEnum("4")>
+    Item4
+    <XmlEnum("5")>
+    Item5
+    <XmlEnum("6")>
+    Item6
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_posicaoProfissao
+    <XmlEnum("00")>
+    Item00
+    <XmlEnum("01")>
+    Item01
+    <XmlEnum("02")>
+    Item02
+    <XmlEnum("03")>
+    Item03
+    <XmlEnum("04")>
+    Item04
+    <XmlEnum("05")>
+    Item05
+    <XmlEnum("06")>
+    Item06
+    <XmlEnum("07")>
+    Item07
+    <XmlEnum("08")>
+    Item08
+    <XmlEnum("09")>
+    Item09
+    <XmlEnum("10")>
+    Item10
+    <XmlEnum("11")>
+    Item11
+    <XmlEnum("12")>
+    Item12
+    <XmlEnum("13")>
+    Item13
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_regimeInternacao
+    <XmlEnum("1")>
+    Item1
+    <XmlEnum("2")>
+    Item2
+    <XmlEnum("3")>
+    Item3
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_statusCancelamento
+    <XmlEnum("1")>
+    Item1
+    <XmlEnum("2")>
+    Item2
+    <XmlEnum("3")>
+    Item3
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_statusComunicacaoBeneficiario
+    P
+    B
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_statusProtocolo
+    <XmlEnum("1")>
+    Item1
+    <XmlEnum("2")>
+    Item2
+    <XmlEnum("3")>
+    Item3
+    <XmlEnum("4")>
+    Item4
+    <XmlEnum("5")>
+    Item5
+    <XmlEnum("6")>
+    Item6
+    <XmlEnum("7")>
+    Item7
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_statusSolicitacao
+    <XmlEnum("1")>
+    Item1
+    <XmlEnum("2")>
+    Item2
+    <XmlEnum("3")>
+    Item3
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_tabela
+    <XmlEnum("05")>
+    Item05
+    <XmlEnum("12")>
+    Item12
+    <XmlEnum("13")>
+    Item13
+    <XmlEnum("14")>
+    Item14
+    <XmlEnum("15")>
+    Item15
+    <XmlEnum("16")>
+    Item16
+    <XmlEnum("17")>
+    Item17
+    <XmlEnum("18")>
+    Item18
+    <XmlEnum("19")>
+    Item19
+    <XmlEnum("20")>
+    Item20
+    <XmlEnum("21")>
+    Item21
+    <XmlEnum("89")>
+    Item89
+    <XmlEnum("90")>
+    Item90
+    <XmlEnum("95")>
+    Item95
+    <XmlEnum("96")>
+    Item96
+    <XmlEnum("97")>
+    Item97
+    <XmlEnum("98")>
+    Item98
+    <XmlEnum("99")>
+    Item99
+    <XmlEnum("00")>
+    Item00
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_tecnicaUtilizada
+    V
+    C
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_tipoAcomodacao
+    <XmlEnum("1")>
+    Item1
+    <XmlEnum("2")>
+    Item2
+    <XmlEnum("3")>
+    Item3
+    <XmlEnum("4")>
+    Item4
+    <XmlEnum("5")>
+    Item5
+    <XmlEnum("6")>
+    Item6
+    <XmlEnum("7")>
+    Item7
+    <XmlEnum("8")>
+    Item8
+    <XmlEnum("11")>
+    Item11
+    <XmlEnum("12")>
+    Item12
+    <XmlEnum("13")>
+    Item13
+    <XmlEnum("14")>
+    Item14
+    <XmlEnum("15")>
+    Item15
+    <XmlEnum("21")>
+    Item21
+    <XmlEnum("22")>
+    Item22
+    <XmlEnum("23")>
+    Item23
+    <XmlEnum("31")>
+    Item31
+    <XmlEnum("32")>
+    Item32
+    <XmlEnum("33")>
+    Item33
+    <XmlEnum("34")>
+    Item34
+    <XmlEnum("35")>
+    Item35
+    <XmlEnum("41")>
+    Item41
+    <XmlEnum("42")>
+    Item42
+    <XmlEnum("43")>
+    Item43
+    <XmlEnum("51")>
+    Item51
+    <XmlEnum("52")>
+    Item52
+    <XmlEnum("53")>
+    Item53
+    <XmlEnum("54")>
+    Item54
+    <XmlEnum("55")>
+    Item55
+    <XmlEnum("61")>
+    Item61
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_tipoAtendimento
+    <XmlEnum("01")>
+    Item01
+    <XmlEnum("02")>
+    Item02
+    <XmlEnum("03")>
+    Item03
+    <XmlEnum("04")>
+    Item04
+    <XmlEnum("05")>
+    Item05
+    <XmlEnum("06")>
+    Item06
+    <XmlEnum("07")>
+    Item07
+    <XmlEnum("08")>
+    Item08
+    <XmlEnum("09")>
+    Item09
+    <XmlEnum("10")>
+    Item10
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_tipoConsulta
+    <XmlEnum("1")>
+    Item1
+    <XmlEnum("2")>
+    Item2
+    <XmlEnum("3")>
+    Item3
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_tipoDemonstrativo
+    <XmlEnum("1")>
+    Item1
+    <XmlEnum("2")>
+    Item2
+    <XmlEnum("3")>
+    Item3
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_tipoDoenca
+    A
+    C
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_tipoEvento
+    I
+    A
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_tipoFaturamento
+    T
+    P
+End Enum
+
 ''' <summary>
 ''' XmlSerializer writes the XmlEnum text, not the member name, so Item1 appears as "1" in the
 ''' TISS XML.
@@ -489,6 +1018,37 @@ Public Enum st_tipoTransacao
     PROTOCOLO_RECEBIMENTO_ANEXO
     COMUNICACAO_BENEFICIARIO
     RECIBO_COMUNICACAO
+End Enum
+
+<Serializable(), GeneratedCode("xsd", "4.0.30319.17929"), XmlType([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Public Enum st_UF
+    RS
+    SC
+    PR
+    SP
+    MG
+    RJ
+    ES
+    MS
+    MT
+    GO
+    [TO]
+    PA
+    AM
+    RO
+    RR
+    AC
+    DF
+    BA
+    SE
+    CE
+    PI
+    PB
+    RN
+    AL
+    MA
+    PE
+    AP
 End Enum
 
 ''' <summary>

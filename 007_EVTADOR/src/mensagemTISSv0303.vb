@@ -510,6 +510,45 @@ End Class
  System.Diagnostics.DebuggerStepThroughAttribute(), _
  System.ComponentModel.DesignerCategoryAttribute("code"), _
  System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")> _
+Partial Public Class ct_identificacaoPrestadorExecutante
+
+    ''' <summary>
+    ''' All the alternatives are String, so ItemElementName, not the value, names the element: set
+    ''' the two together.
+    ''' </summary>
+    Private itemField As String
+
+    Private itemElementNameField As ItemChoiceType
+
+    <System.Xml.Serialization.XmlElementAttribute("CNPJ", GetType(String)), _
+     System.Xml.Serialization.XmlElementAttribute("CPF", GetType(String)), _
+     System.Xml.Serialization.XmlElementAttribute("codigoPrestadorNaOperadora", GetType(String)), _
+     System.Xml.Serialization.XmlChoiceIdentifierAttribute("ItemElementName")> _
+    Public Property Item() As String
+        Get
+            Return Me.itemField
+        End Get
+        Set(value As String)
+            Me.itemField = value
+        End Set
+    End Property
+
+    <System.Xml.Serialization.XmlIgnoreAttribute()> _
+    Public Property ItemElementName() As ItemChoiceType
+        Get
+            Return Me.itemElementNameField
+        End Get
+        Set(value As ItemChoiceType)
+            Me.itemElementNameField = value
+        End Set
+    End Property
+End Class
+
+<System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "4.0.30319.17929"), _
+ System.SerializableAttribute(), _
+ System.Diagnostics.DebuggerStepThroughAttribute(), _
+ System.ComponentModel.DesignerCategoryAttribute("code"), _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")> _
 Partial Public Class ct_endereco
 
     ''' <summary>
@@ -665,6 +704,44 @@ Partial Public Class ct_cabecalhoGuia
         End Get
         Set(value As String)
             Me.numeroGuiaOperadoraField = value
+        End Set
+    End Property
+End Class
+
+<System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "4.0.30319.17929"), _
+ System.SerializableAttribute(), _
+ System.Diagnostics.DebuggerStepThroughAttribute(), _
+ System.ComponentModel.DesignerCategoryAttribute("code"), _
+ System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=True, [Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")> _
+Partial Public Class ct_cabecalhoGuiaIdentificacaoFontePagadora
+
+    ''' <summary>
+    ''' All the alternatives are String, so ItemElementName, not the value, names the element: set
+    ''' the two together.
+    ''' </summary>
+    Private itemField As String
+
+    Private itemElementNameField As ItemChoiceType4
+
+    <System.Xml.Serialization.XmlElementAttribute("cnpjFontePagadora", GetType(String)), _
+     System.Xml.Serialization.XmlElementAttribute("registroANS", GetType(String)), _
+     System.Xml.Serialization.XmlChoiceIdentifierAttribute("ItemElementName")> _
+    Public Property Item() As String
+        Get
+            Return Me.itemField
+        End Get
+        Set(value As String)
+            Me.itemField = value
+        End Set
+    End Property
+
+    <System.Xml.Serialization.XmlIgnoreAttribute()> _
+    Public Property ItemElementName() As ItemChoiceType4
+        Get
+            Return Me.itemElementNameField
+        End Get
+        Set(value As ItemChoiceType4)
+            Me.itemElementNameField = value
         End Set
     End Property
 End Class
@@ -837,6 +914,36 @@ End Class
  System.Diagnostics.DebuggerStepThroughAttribute(), _
  System.ComponentModel.DesignerCategoryAttribute("code"), _
  System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")> _
+Partial Public Class ct_solicitante
+
+    Private contratadoField As ct_contratadoSolicitante
+
+    Private profissionalField As ct_identificacaoProfissional
+
+    Public Property contratado() As ct_contratadoSolicitante
+        Get
+            Return Me.contratadoField
+        End Get
+        Set(value As ct_contratadoSolicitante)
+            Me.contratadoField = value
+        End Set
+    End Property
+
+    Public Property profissional() As ct_identificacaoProfissional
+        Get
+            Return Me.profissionalField
+        End Get
+        Set(value As ct_identificacaoProfissional)
+            Me.profissionalField = value
+        End Set
+    End Property
+End Class
+
+<System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "4.0.30319.17929"), _
+ System.SerializableAttribute(), _
+ System.Diagnostics.DebuggerStepThroughAttribute(), _
+ System.ComponentModel.DesignerCategoryAttribute("code"), _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")> _
 Partial Public Class ct_identificacaoPrestador
 
     ''' <summary>
@@ -916,6 +1023,62 @@ Partial Public Class ct_conselhoProfissional
         End Get
         Set(value As st_UF)
             Me.ufConselhoField = value
+        End Set
+    End Property
+End Class
+
+<System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "4.0.30319.17929"), _
+ System.SerializableAttribute(), _
+ System.Diagnostics.DebuggerStepThroughAttribute(), _
+ System.ComponentModel.DesignerCategoryAttribute("code"), _
+ System.Xml.Serialization.XmlTypeAttribute([Namespace]:="http://www.ans.gov.br/padroes/tiss/schemas")> _
+Partial Public Class ct_identificacaoProfissional
+
+    Private nomeProfissionalField As String
+
+    Private conselhoProfissionalField As ct_conselhoProfissional
+
+    ''' <summary>
+    ''' Written only when cbosSpecified is True.
+    ''' </summary>
+    Private cbosField As st_CBOS
+
+    Private cbosFieldSpecified As Boolean
+
+    Public Property nomeProfissional() As String
+        Get
+            Return Me.nomeProfissionalField
+        End Get
+        Set(value As String)
+            Me.nomeProfissionalField = value
+        End Set
+    End Property
+
+    Public Property conselhoProfissional() As ct_conselhoProfissional
+        Get
+            Return Me.conselhoProfissionalField
+        End Get
+        Set(value As ct_conselhoProfissional)
+            Me.conselhoProfissionalField = value
+        End Set
+    End Property
+
+    Public Property cbos() As st_CBOS
+        Get
+            Return Me.cbosField
+        End Get
+        Set(value As st_CBOS)
+            Me.cbosField = value
+        End Set
+    End Property
+
+    <System.Xml.Serialization.XmlIgnoreAttribute()> _
+    Public Property cbosSpecified() As Boolean
+        Get
+            Return Me.cbosFieldSpecified
+        End Get
+        Set(value As Boolean)
+            Me.cbosFieldSpecified = value
         End Set
     End Property
 End Class

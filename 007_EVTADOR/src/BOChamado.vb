@@ -1772,9 +1772,9 @@ Public Class BOChamado
                         Chamado.CodAppLigacaoCompletada = appLigacao.CodAPPLigacaoCompletada
                         Chamado.Identificador = appLigacao.Identificador
                         Chamado.Salva(trans)
-                    ElseIf TypeOf dados.DadosApp Is EVTADOR.SOSUnimed.BOSOSLigacaoCompletada Then
-                        Dim SosLigacao As EVTADOR.SOSUnimed.BOSOSLigacaoCompletada = CType(dados.DadosApp, EVTADOR.SOSUnimed.BOSOSLigacaoCompletada)
-                        Dim Chamado As New EVTADOR.SOSUnimed.BOSOSChamado
+                    ElseIf TypeOf dados.DadosApp Is EVTADOR.SOSDaldaren.BOSOSLigacaoCompletada Then
+                        Dim SosLigacao As EVTADOR.SOSDaldaren.BOSOSLigacaoCompletada = CType(dados.DadosApp, EVTADOR.SOSDaldaren.BOSOSLigacaoCompletada)
+                        Dim Chamado As New EVTADOR.SOSDaldaren.BOSOSChamado
                         Chamado.CodChamado = dados.Chamado.CodChamado
                         Chamado.CodSosLigacaoCompletada = SosLigacao.CodSosLigacaoCompletada
                         Chamado.Identificador = SosLigacao.Identificador

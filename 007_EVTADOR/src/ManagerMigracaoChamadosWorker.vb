@@ -2,7 +2,7 @@ Imports EVTADOR.APP192
 Imports EVTADOR.Torvilia.ControleEncaminhamento
 Imports EVTADOR.PCR
 Imports EVTADOR.SAPHUS
-Imports EVTADOR.SOSUnimed
+Imports EVTADOR.SOSDaldaren
 Imports SAPHPBO.Enumeradores
 Imports TeldeRex
 
@@ -656,7 +656,7 @@ Public Class ManagerMigracaoChamadosWorker
 
 	Private Shared Sub DW_SalvaSOSUnimed(ByVal Trans As Object)
 		' Same module check as the load in Prod_Carrega_DemaisDados.
-		If BOSOSUnimed.ModuloSOSInstalado Then
+		If BOSOSDaldaren.ModuloSOSInstalado Then
 
 			If lstSOSLigacoesCompletadas IsNot Nothing AndAlso lstSOSLigacoesCompletadas.Count > 0 _
 				Then DW_Salva_SOSLigacoesCompletadas(Trans)
@@ -953,7 +953,7 @@ Public Class ManagerMigracaoChamadosWorker
 		lstAppLigacoesCompletadas = BOAPPLigacaoCompletada.CarregaArray(New FiltroAppLigacaoCompletada With {.CodChamado = oChamado.CodChamado}, 0, Nothing).ToList
 		lstAppChamados = BOAPPChamado.CarregaArray(New FiltroAPPChamado With {.CodChamado = oChamado.CodChamado}, 0, eDatabases.Producao, Nothing).ToList
 
-		If BOSOSUnimed.ModuloSOSInstalado Then
+		If BOSOSDaldaren.ModuloSOSInstalado Then
 			lstSOSLigacoesCompletadas = BOSOSLigacaoCompletada.CarregaArray(New FiltroSOSLigacaoCompletada With {.CodChamado = oChamado.CodChamado}, 0, eDatabases.Producao, Nothing).ToList
 			lstSOSChamados = BOSOSChamado.CarregaArray(New FiltroSOSChamado With {.CodChamado = oChamado.CodChamado}, 0, eDatabases.Producao, Nothing).ToList
 			lstSOSSatisfacaoRespostas = BOSOSSatisfacaoResposta.CarregaArray(New FiltroSOSSatisfacaoResposta With {.CodChamado = oChamado.CodChamado}, 0, eDatabases.Producao, Nothing).ToList
@@ -1147,7 +1147,7 @@ Public Class ManagerMigracaoChamadosWorker
 		If lstAppLigacoesCompletadas IsNot Nothing AndAlso lstAppLigacoesCompletadas.Count > 0 _
 			Then lstAppLigacoesCompletadas.ForEach(Sub(l) l.Remove(_TransProd))
 
-		If BOSOSUnimed.ModuloSOSInstalado Then
+		If BOSOSDaldaren.ModuloSOSInstalado Then
 			If lstSOSSatisfacaoRespostasItens IsNot Nothing AndAlso lstSOSSatisfacaoRespostasItens.Count > 0 Then lstSOSSatisfacaoRespostasItens.ForEach(Sub(l) l.Remove(_TransProd))
 			If lstSOSSatisfacaoRespostas IsNot Nothing AndAlso lstSOSSatisfacaoRespostas.Count > 0 Then lstSOSSatisfacaoRespostas.ForEach(Sub(l) l.Remove(_TransProd))
 			If lstSOSChamados IsNot Nothing AndAlso lstSOSChamados.Count > 0 Then lstSOSChamados.ForEach(Sub(l) l.Remove(_TransProd))

@@ -14,6 +14,7 @@ Public Class RetornoFabrica
 End Class
 
 Public Enum eRetornoFabrica As Integer
+    Indefinido = 0
     Gravou = 1
     Falha = 2
     Cancelado = 3

@@ -306,7 +306,7 @@ Public Class BOAvaliacao
                 Throw New ApplicationException("Tipo de avaliação não informado!")
             End If
 
-            Dim blnIdPaciente As Boolean? = If(avaliacao.Tipo Is Nothing, New Boolean?, avaliacao.Tipo <> eAvaliacaoTipo.Identificação)
+            Dim blnIdPaciente As Boolean? = If(avaliacao.Tipo Is Nothing, New Boolean?, avaliacao.Tipo <> Enumeradores.BoletimAPH.eAvaliacaoTipo.Identificacao)
 
             ' Patient data is accepted only with the Identificação type.
             If (If(paciente Is Nothing, False, blnIdPaciente)) Then
@@ -341,7 +341,7 @@ Public Class BOAvaliacao
             ' Evolução_Pós_Visita may repeat for a patient. Every other type is limited to one per
             ' patient, and one loaded row (nMaxReg 1) is enough to prove a duplicate. The check
             ' runs inside the transaction.
-            If (If(avaliacao.Tipo Is Nothing, New Boolean?, avaliacao.Tipo <> eAvaliacaoTipo.Evolução_Pós_Visita)) Then
+            If (If(avaliacao.Tipo Is Nothing, New Boolean?, avaliacao.Tipo <> Enumeradores.BoletimAPH.eAvaliacaoTipo.SinaisVitais)) Then
                 If CarregaArray(New FiltroAvaliacao With {.CodPaciente = avaliacao.CodPaciente, .Tipo = avaliacao.Tipo}, 1, trans, eDatabases.Producao).Length > 0 Then
                     Throw New ApplicationException("Já existe uma avaliação deste tipo para este paciente!")
                 End If
@@ -403,7 +403,7 @@ Public Class BOAvaliacao
 
     Private Shared Sub ValidaSinaisVitais(avaliacao As BOAvaliacao, questoes As List(Of BOQuestao), respostas As List(Of BOAvaliacaoItem))
         ' Blood-pressure check runs only for Evolução_Pós_Visita.
-        If avaliacao.Tipo = eAvaliacaoTipo.Evolução_Pós_Visita Then
+        If avaliacao.Tipo = Enumeradores.BoletimAPH.eAvaliacaoTipo.SinaisVitais Then
             Dim itemPas As BOAvaliacaoItem = respostas.Where(Function(x) x.CodQuestao = -2).FirstOrDefault
             Dim itemPad As BOAvaliacaoItem = respostas.Where(Function(x) x.CodQuestao = -1).FirstOrDefault
 

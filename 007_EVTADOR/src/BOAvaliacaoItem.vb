@@ -267,8 +267,8 @@ Public Class BOAvaliacaoItem
     If Not (Questao Is Nothing) Then
       ' If the comparison yields Nothing, the If below treats it as False and the item takes the
       ' typed-value branch.
-      Dim bQuestaoFechadaUnica As Boolean? = (Questao.Tipo = SAPHPBO.Enumeradores.Avaliacoes.eQuestaoTipo.FechadaUnica)
-      Dim bQuestaoInt As Boolean? = (Questao.Tipo = SAPHPBO.Enumeradores.Avaliacoes.eQuestaoTipo.Inteiro)
+      Dim bQuestaoFechadaUnica As Boolean? = (Questao.Tipo = SAPHPBO.Enumeradores.BoletimAPH.eQuestaoTipo.Bit)
+      Dim bQuestaoInt As Boolean? = (Questao.Tipo = SAPHPBO.Enumeradores.BoletimAPH.eQuestaoTipo.Inteiro)
       
       ' For these two types ValorInt is read as yes or no: 0 gives "Não", and any other value, for
       ' example 5 or -1, gives "Sim".

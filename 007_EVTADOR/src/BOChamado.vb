@@ -1243,21 +1243,21 @@ Public Class BOChamado
                                                                         .CodEquipe = codEquipe, .Evento = SAPHPBO.Enumeradores.eEventos.Alocar_Equipe}).Count
         If eventos = 0 Then Return retorno
         Dim aprovados As List(Of BOAvaliacao) = BOAvaliacao.CarregaArray(New FiltroAvaliacao With {.CodPaciente = _equipe.Evento.Decisao.CodPaciente}).ToList
-        If Not aprovados.Exists(Function(x) x.Tipo.GetValueOrDefault(0) = SAPHPBO.Enumeradores.eAvaliacoes.Identificacao) Then
+        If Not aprovados.Exists(Function(x) x.Tipo.GetValueOrDefault(0) = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.Identificacao) Then
             retorno = String.Format("{0} {1} {2}", retorno, vbCrLf, "Identificação")
         End If
-        If Not aprovados.Exists(Function(x) x.Tipo.GetValueOrDefault(0) = SAPHPBO.Enumeradores.eAvaliacoes.SinaisVitais) Then
+        If Not aprovados.Exists(Function(x) x.Tipo.GetValueOrDefault(0) = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.SinaisVitais) Then
             retorno = String.Format("{0} {1} {2}", retorno, vbCrLf, "Sinais Vitais")
         End If
         ' Initial assessment is required only for Socorro and SocorroMultiplo calls.
         Select Case CType(_equipe.Evento.Decisao.Paciente.Chamado.Motivo.GetValueOrDefault(0), eMotivo)
             Case eMotivo.Socorro, eMotivo.SocorroMultiplo
-                If Not aprovados.Exists(Function(x) x.Tipo.GetValueOrDefault(0) = SAPHPBO.Enumeradores.eAvaliacoes.AvaliacaoInicial) Then
+                If Not aprovados.Exists(Function(x) x.Tipo.GetValueOrDefault(0) = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.Inicial) Then
                     retorno = String.Format("{0} {1} {2}", retorno, vbCrLf, "Avaliação Inicial")
                 End If
         End Select
         Dim decisaoCirurgica As Integer = BODecisao.CarregaArray(New FiltroDecisao With {.CodPaciente = _equipe.Evento.Decisao.CodPaciente,
-                                                .TipoDecisao = SAPHPBO.Enumeradores.eTipoDecisao.Remocao, .Decisao = SAPHPBO.Enumeradores.eDecisoes.Cirurgica}).Count
+                                                .TipoDecisao = eTipoDecisao.Remocao, .Decisao = SAPHPBO.Enumeradores.eDecisoes.Cirurgica}).Count
         ' Printing and the responsibility term are not required once the patient has a surgical
         ' removal decision. The term is required only while at least one active term exists, so a
         ' single row is enough to decide.
@@ -1396,7 +1396,7 @@ Public Class BOChamado
 
                 If dados.Decisao.CodEquipe.HasValue Then
                     Dim parametro As New BOParametroEquipe
-                    If parametro.CarregaAK1(SAPHPBO.Enumeradores.eParametrosEquipe.EquipeUtlizaoTimeOutRegulacao, dados.Decisao.CodEquipe) Then
+                    If parametro.CarregaAK1(BOParametroEquipe.eParametrosEquipe.EquipeUtlizaoTimeOutRegulacao, dados.Decisao.CodEquipe) Then
                         If parametro.ValorBit Then
                             Return eSituacaoChamado.NoLocal
                         End If
@@ -1492,7 +1492,7 @@ Public Class BOChamado
                     ' The patient's first situation follows the decision. It is RegulEquipe when
                     ' the decision names a team, and Recepcao when there is no decision or no
                     ' team. A Nothing from the null-conditional counts as false.
-                    dados.Paciente.Situacao = If(dados.Decisao?.CodEquipe.HasValue, SAPHPBO.Enumeradores.eSituacaoPaciente.RegulEquipe, SAPHPBO.Enumeradores.eSituacaoPaciente.Recepcao)
+                    dados.Paciente.Situacao = If(dados.Decisao?.CodEquipe.HasValue, eSituacaoPaciente.Atendimento, eSituacaoPaciente.Aberto)
                     dados.Paciente.Salva(trans)
                 End If
             Catch ex As Exception
@@ -1511,7 +1511,7 @@ Public Class BOChamado
                 If dados.SinaisVitais IsNot Nothing Then
                     Dim avaliacao As New BOAvaliacao
                     avaliacao.CodUsuario = dados.Chamado.CodUsuario
-                    avaliacao.Tipo = SAPHPBO.Enumeradores.eAvaliacoes.SinaisVitais
+                    avaliacao.Tipo = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.SinaisVitais
                     avaliacao.CodPaciente = dados.Paciente.CodPaciente
                     dados.SinaisVitais.ForEach(Sub(x) x.CodAvaliacaoItem = Nothing)
                     Dim avaliacoes As List(Of EVTADOR.BOQuestao) = BOQuestao.CarregaArray(New EVTADOR.FiltroQuestao With {
@@ -1830,7 +1830,7 @@ Public Class BOChamado
                     ' stored situation will disagree with the events created.
                     If dados.Decisao.CodUsuario = -2 Then
                         Dim paramentro As New BOParametroEquipe
-                        If paramentro.CarregaAK1(SAPHPBO.Enumeradores.eParametrosEquipe.EquipeUtlizaoTimeOutRegulacao, oEquipe.CodEquipe) Then
+                        If paramentro.CarregaAK1(BOParametroEquipe.eParametrosEquipe.EquipeUtlizaoTimeOutRegulacao, oEquipe.CodEquipe) Then
                             If paramentro.ValorBit Then
                                 fde.Cria(dados.Chamado, oEquipe, dados.Decisao.CodUsuario, eOrigem, SAPHPBO.Enumeradores.eEventos.Alocar_Equipe, "", "", "", Date.MinValue, False, 0, 0, Nothing, trans, Nothing)
                             End If

@@ -361,9 +361,9 @@ Public Class BOConta
             oLogOperacaoCM = New BOLogOperacao
             oLogOperacaoCM.Operacao = oLogInfo.Operacao
             oLogOperacaoCM.Pk = CodConta
-            oLogOperacaoCM.Objeto = eLogObjetos.Conta
+            oLogOperacaoCM.Objeto = eObjeto.ApropriacaoConta
             oLogOperacaoCM.PkReferencia = CodApropriacao
-            oLogOperacaoCM.ObjetoReferencia = eLogObjetos.Apropriacao
+            oLogOperacaoCM.ObjetoReferencia = eObjeto.Apropriacao
             oLogOperacaoCM.CodUsuario = oLogInfo.CodUsuario
 
             ' A baseline without CodConta came from a record that had not been saved, so it gets a

@@ -187,7 +187,7 @@ Public Class BOContaApropriacao
             ' Unlike the account log, this entry has no reference object, because the period is
             ' the top-level record.
             oLogOperacaoCM.Pk = CodApropriacao
-            oLogOperacaoCM.Objeto = eLogObjetos.Apropriacao
+            oLogOperacaoCM.Objeto = eObjeto.Apropriacao
             oLogOperacaoCM.CodUsuario = oLogInfo.CodUsuario
 
             ' A baseline without CodApropriacao came from an unsaved record, so the log is full.

@@ -1524,7 +1524,7 @@ Public Class BODecisao
             .AtivarSaphPCR = False
             .CodLocal = _paciente.Chamado.CodOrigem
             .CodPaciente = _paciente.CodPaciente
-            .Decisao = eDecisao.DecisaoNaoAtribuida
+            .Decisao = eDecisoes.NaoAtribuida
             .TipoDecisao = eTipoDecisao.Primeira
             .Descricao = String.Empty
             .CodUsuario = CodUsuario
@@ -1830,7 +1830,7 @@ Public Class BODecisao
         ' identity or timings, and the caller must set them again before Salva.
         With oDecisao
             .CodDecisao = Nothing
-            .Decisao = eDecisao.DecisaoNaoAtribuida
+            .Decisao = eDecisoes.NaoAtribuida
             .CodUsuario = Nothing
             .CodIncidente = Nothing
             .CodIncidenteLocal = Nothing

@@ -334,8 +334,8 @@ Public Class BOEndereco
         ' address is refused if another address holds the billing type, so re-saving the current
         ' billing address passes. Example: the client has billing address 12; saving address 12
         ' passes, while saving address 15 or a new one throws.
-        If _TipoEndereco = eTipoEndereco.Cobranca Then
-            Dim lEnderecos As List(Of BOEndereco) = CarregaArray(New FiltroEndereco With {.CodCliente = _CodCliente, .TipoEndereco = eTipoEndereco.Cobranca}).ToList
+        If _TipoEndereco = eTiposEnderecos.Cobranca Then
+            Dim lEnderecos As List(Of BOEndereco) = CarregaArray(New FiltroEndereco With {.CodCliente = _CodCliente, .TipoEndereco = eTiposEnderecos.Cobranca}).ToList
             If lEnderecos IsNot Nothing AndAlso lEnderecos.Count > 0 Then
                 ' An exception raised inside the lambda leaves ForEach at the first conflicting
                 ' address, so DBEndereco.Salva is never reached.
@@ -516,7 +516,7 @@ Public Class BOEndereco
 
         ' A missing type defaults to Padrao only when the address passes every check.
         If Not Me.TipoEndereco.HasValue Then
-            Me.TipoEndereco = eTipoEndereco.Padrao
+            Me.TipoEndereco = eTiposEnderecos.Principal
         End If
 
         Return True

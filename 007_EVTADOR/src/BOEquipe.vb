@@ -562,13 +562,13 @@ Imports TeldeRex
        ''' </summary>
        Public ReadOnly Property Rastreadores As Enumeradores.eRastreadores
            Get
-               Dim rState As Enumeradores.eRastreadores = Enumeradores.eRastreadores.NaoTem
+               Dim rState As Enumeradores.eRastreadores = Enumeradores.eRastreadores.Nenhum
                Dim TemGPS As Boolean = If(String.IsNullOrWhiteSpace(Me.GPSId), False, True)
                Dim TemAVL As Boolean = If(Me.CodVeiculo.HasValue, If(String.IsNullOrWhiteSpace(Me.Veiculo.GPSId), False, True), False)
-               If Not TemGPS And Not TemAVL Then rState = Enumeradores.eRastreadores.NaoTem
-               If Not TemGPS And TemAVL Then rState = Enumeradores.eRastreadores.TemAVL
-               If TemGPS And Not TemAVL Then rState = Enumeradores.eRastreadores.TemGPS
-               If TemGPS And TemAVL Then rState = Enumeradores.eRastreadores.TemGPSeAVL
+               If Not TemGPS And Not TemAVL Then rState = Enumeradores.eRastreadores.Nenhum
+               If Not TemGPS And TemAVL Then rState = Enumeradores.eRastreadores.Veiculo
+               If TemGPS And Not TemAVL Then rState = Enumeradores.eRastreadores.Dispositivo
+               If TemGPS And TemAVL Then rState = Enumeradores.eRastreadores.Ambos
                Return rState
            End Get
        End Property

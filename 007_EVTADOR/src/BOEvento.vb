@@ -517,7 +517,7 @@ Public Class BOEvento
 
         f.CodChamado = oChamado.CodChamado
         f.CodEquipe = oDecisao.CodEquipe
-        f.SituacaoDiferente = eSituacaoDecisao.Cancelado
+        f.SituacaoDiferente = eSituacaoPaciente.Cancelado
 
         Dim lPacienteChamado() As BOPaciente = BOPaciente.CarregaArray(f, 0, Trans, eDatabases.Producao)
         For Each p As BOPaciente In lPacienteChamado
@@ -525,16 +525,16 @@ Public Class BOEvento
             ' And binds before Or. The branch runs for Evento or ReguladoLocal calls, and for
             ' MudancaDestino calls, in each case only when the patient was not regulated locally.
             ' Such a call goes back to SOLICITADO instead of closing.
-            If (oChamado.Motivo.Value = eMotivoChamado.Evento Or oChamado.Motivo.Value = eMotivoChamado.ReguladoLocal) AndAlso Not BODecisao.ReguladoLocalmente(oChamado.CodChamado, p.CodPaciente, Trans) Or oChamado.Motivo.Value = eMotivoChamado.MudancaDestino AndAlso Not BODecisao.ReguladoLocalmente(oChamado.CodChamado, p.CodPaciente, Trans) Then
+            If (oChamado.Motivo.Value = eMotivo.OutrosEventos Or oChamado.Motivo.Value = eMotivo.ReguladoLocal) AndAlso Not BODecisao.ReguladoLocalmente(oChamado.CodChamado, p.CodPaciente, Trans) Or oChamado.Motivo.Value = eMotivo.MudancaDestino AndAlso Not BODecisao.ReguladoLocalmente(oChamado.CodChamado, p.CodPaciente, Trans) Then
 
-                oChamado.Situacao = eSituacaoChamado.SOLICITADO
+                oChamado.Situacao = eSituacaoChamado.Aguardando
                 oChamado.Salva(Trans)
 
                 Dim oAndamento2 As New BOAndamento
                 oAndamento2.CarregaAK1(oChamado.CodChamado, Trans)
                 oAndamento2.Situacao = oChamado.Situacao
                 'No chamado de prestação de serviços a situação é Retornando mas no relatório é mostrado cancelado.
-                If oChamado.Motivo.Value = eMotivoChamado.MudancaDestino Then
+                If oChamado.Motivo.Value = eMotivo.MudancaDestino Then
                     Dim oLocal As New BOLocal
                     If oLocal.Carrega(oChamado.CodOrigem.Value, Trans, Nothing) Then
                         If oLocal.Retornar.HasValue Then
@@ -558,7 +558,7 @@ Public Class BOEvento
                 ' Another team with an unfinished mission on this patient keeps the call ACAMINHO
                 ' and stops the closing.
                 If evento.CodEquipe <> Me.CodEquipe.Value AndAlso evento.CodEquipe <> oEquipeUltima AndAlso Not MissaoFinalizada(lEventosDoPaciente, evento.CodEquipe) Then
-                    oChamado.Situacao = eSituacaoChamado.ACAMINHO
+                    oChamado.Situacao = eSituacaoChamado.Missao
                     oChamado.Salva(Trans)
                     Exit Sub 'não faz mais nada
                 End If
@@ -566,10 +566,10 @@ Public Class BOEvento
             Next
 
             'Verifica se o chamado ainda está em Cortesia. Caso esteja, outras equipes podem estar envolvidas.
-            If oChamado.Motivo.HasValue AndAlso oChamado.Motivo.Value = eMotivoChamado.MudancaDestino Then
+            If oChamado.Motivo.HasValue AndAlso oChamado.Motivo.Value = eMotivo.MudancaDestino Then
                 Dim oLocal As New BOLocal
                 If oLocal.Carrega(oChamado.CodOrigem.Value, Trans, Nothing) Then
-                    If oLocal.Retornar.HasValue AndAlso (oLocal.Retornar.Value = elocalRetorno.Retornar Or oLocal.Retornar.Value = elocalRetorno.RetornarSomenteOpcional) Then
+                    If oLocal.Retornar.HasValue AndAlso (oLocal.Retornar.Value = elocalRetorno.Solicitado Or oLocal.Retornar.Value = elocalRetorno.Previsto) Then
                         Exit Sub
                     End If
                 End If
@@ -604,7 +604,7 @@ Public Class BOEvento
                 ' Picks the event with the greatest Datahora. On a tie the earlier element wins
                 ' because of >=. Every event of the team must have a Datahora.
                 Dim ultimoEvento As BOEvento = lEventos.Aggregate(Function(f, g) IIf(f.Datahora.Value >= g.Datahora.Value, f, g))
-                Return ultimoEvento.Evento = eEventos.Retornando OrElse (ultimoEvento.Evento = eEventos.Ocorrencia AndAlso ultimoEvento.SituacaoEquipe <> eSituacaoEquipe.Disponivel)
+                Return ultimoEvento.Evento = eEventos.Retornando OrElse (ultimoEvento.Evento = eEventos.Ocorrencia AndAlso ultimoEvento.SituacaoEquipe <> eSituacaoEquipe.Operacional)
             Else
                 Return False
             End If
@@ -963,7 +963,7 @@ Public Class BOEvento
         Dim local As New BOLocal
         local.Carrega(chamado.CodOrigem.Value, Nothing, Nothing)
 
-        If local.Retornar.HasValue AndAlso local.Retornar.Value <> elocalRetorno.NaoRetornar Then
+        If local.Retornar.HasValue AndAlso local.Retornar.Value <> elocalRetorno.SemRetorno Then
 
             Dim codEventos As List(Of Integer) = BOParametro.CacheListaCodEventos(eParametros.Atendimento_ExibeMsnNãoationarViaASeguimentoChamado, Nothing)
             If Not codEventos Is Nothing AndAlso codEventos.Count > 0 Then
@@ -991,11 +991,11 @@ Public Class BOEvento
         Select Case evento
             Case eEventos.Deslocar, eEventos.Cancelado
                 Return System.Drawing.Color.Red
-            Case eEventos.Comunicado, eEventos.Partida, eEventos.Compareceu, eEventos.Transportando, eEventos.Devolvendo, eEventos.Ciente, eEventos.RemoverPaciente
+            Case eEventos.Comunicado, eEventos.Deslocando, eEventos.NoLocal, eEventos.Removendo, eEventos.NoDestino, eEventos.Ciente, eEventos.RemoverPaciente
                 Return System.Drawing.Color.Blue
-            Case eEventos.Retornando, eEventos.EmRota, eEventos.InicializacaoEquipe, eEventos.RegistrarIntegrantes
+            Case eEventos.Retornando, eEventos.EmRota, eEventos.InicializacaoEquipe, eEventos.InformarIntegrantes
                 Return System.Drawing.Color.Green
-            Case eEventos.Selecao
+            Case eEventos.Selecionado
                 Return System.Drawing.Color.Orange
             Case eEventos.Ocorrencia, eEventos.Advertencia, eEventos.Alarme, eEventos.Aviso
                 Return System.Drawing.Color.Black
@@ -1136,7 +1136,7 @@ Public Class BOEvento
             Me.oTrans = oTrans
 
             Me.OrigemEvento = OrigemEvento
-            NovoEvento = eEventos.Selecao
+            NovoEvento = eEventos.Selecionado
 
             If Notifiers IsNot Nothing Then Me.Notifiers = Notifiers
 
@@ -1364,7 +1364,7 @@ Public Class BOEvento
 
                 NotificaEventos()
 
-                rf.retorno = eRetornoFabrica.OK
+                rf.retorno = eRetornoFabrica.Gravou
                 Return True
             Catch ex As Exception
                 Try
@@ -1464,7 +1464,7 @@ Public Class BOEvento
                 If oLocal.CodChamado.HasValue Then
                     oChamado = New BOChamado
                     oChamado.Carrega(oLocal.CodChamado.Value, oTrans, Nothing)
-                    If oChamado.Motivo = eMotivoChamado.MudancaDestino Then
+                    If oChamado.Motivo = eMotivo.MudancaDestino Then
 
                         Dim BOPrestarServico As Boolean = False
                         ' For MudancaDestino calls the event's local switches. Compareceu,
@@ -1474,7 +1474,7 @@ Public Class BOEvento
                         Select Case NovoEvento
                             Case eEventos.Comunicado
                                 BOPrestarServico = (oDecisao.TipoDecisao = eTipoDecisao.BO_Aprovado)
-                            Case eEventos.Compareceu, eEventos.Transportando, eEventos.Devolvendo, eEventos.Indisponivel, eEventos.RemoverPaciente
+                            Case eEventos.NoLocal, eEventos.Removendo, eEventos.NoDestino, eEventos.Indisponivel, eEventos.RemoverPaciente
                                 BOPrestarServico = False
                             Case Else
                                 BOPrestarServico = True
@@ -1497,10 +1497,10 @@ Public Class BOEvento
 
             ' Transport events need a call destination. Without one the event is refused before
             ' this factory writes anything.
-            If (NovoEvento = eEventos.Devolvendo Or NovoEvento = eEventos.Transportando) AndAlso Not oChamado Is Nothing Then
+            If (NovoEvento = eEventos.NoDestino Or NovoEvento = eEventos.Removendo) AndAlso Not oChamado Is Nothing Then
                 If Not oChamado.CodDestino.HasValue Then
                     Dim msg = ML.Valor("fabricadeeventos.msg.002")
-                    rf.retorno = eRetornoFabrica.ERROR
+                    rf.retorno = eRetornoFabrica.Falha
                     rf.msg = msg
                     Throw New ApplicationException(msg)
                 End If
@@ -1544,7 +1544,7 @@ Public Class BOEvento
             End If
             oEvento.CodEquipe = oEquipe.CodEquipe
             If EquipeFA Then
-                oEvento.SituacaoEquipe = eSituacaoEquipe.Ambulancia
+                oEvento.SituacaoEquipe = eSituacaoEquipe.ForaDeAcao
             Else
                 oEvento.SituacaoEquipe = oEquipe.Situacao
             End If
@@ -1557,7 +1557,7 @@ Public Class BOEvento
             Else
                 If DataHoraExt > DataHoraBanco.AddDays(1) Then
                     Dim msg As String = ML.Valor("frmControleTrafego.msg.005")
-                    rf.retorno = eRetornoFabrica.ERROR
+                    rf.retorno = eRetornoFabrica.Falha
                     rf.msg = msg
                     Throw New ApplicationException(msg)
                 End If
@@ -1584,7 +1584,7 @@ Public Class BOEvento
                         Dim errorMsg As String = String.Format("{0} - data smart: {1}  - data servidor: {2}", ML.Valor("fabricadeeventos.msg.001"), DataHoraExt.ToString, DataHoraBanco.ToString)
                         Dim erro As New ApplicationException(errorMsg)
                         BOUtil.EventMsg(erro, EventLogEntryType.Error, BOUtil.eEventID.SAPHMovelService_DataSmartPhoneMaiorQueDataServidor)
-                        rf.retorno = eRetornoFabrica.ERROR
+                        rf.retorno = eRetornoFabrica.Falha
                         rf.msg = errorMsg
                         Throw erro
                     End If
@@ -1601,7 +1601,7 @@ Public Class BOEvento
             ' Members are registered here, before validation, so the resulting message can become
             ' the description. A later failure undoes the registration only through the rollback.
             ' oEventoAnterior must exist for this call.
-            If NovoEvento = eEventos.RegistrarIntegrantes Then
+            If NovoEvento = eEventos.InformarIntegrantes Then
                 msgRegistroIntegrantes = oEventoAnterior.RegistrarIntegrantes(oEvento.CodEquipe, Descricao, iCodUsuario, oTrans)
             End If
 
@@ -1616,7 +1616,7 @@ Public Class BOEvento
             ' flag is set and the event is in the panel list. For mission events this applies only
             ' to calls whose motive is in MotivosComPontoDeParada; for other events it always
             ' applies.
-            If oParametroEquip.CarregaAK1(eParametroEquipe.MonitoramentoEventosMissaoRelevante, oEvento.CodEquipe, Nothing) Then
+            If oParametroEquip.CarregaAK1(BOParametroEquipe.eParametrosEquipe.MonitoramentoEventosMissaoRelevante, oEvento.CodEquipe, Nothing) Then
                 If oParametroEquip.ValorBit Then
 
                     If codEventosPainelDeControle IsNot Nothing AndAlso codEventosPainelDeControle.Count > 0 Then
@@ -1625,14 +1625,14 @@ Public Class BOEvento
                             If BOEventos.EhEventoDeMissao(NovoEvento) Then
                                 If MotivosPontoDeParada.Any(Function(a) a = oChamado.Motivo) AndAlso String.IsNullOrEmpty(sOdometro) Then
                                     Dim erro As String = ML.Valor("frmControleTrafego.msg.009") ' msg.009=Obrigatório registrar odômetro!
-                                    rf.retorno = eRetornoFabrica.ERROR
+                                    rf.retorno = eRetornoFabrica.Falha
                                     rf.msg = erro
                                     Throw New ApplicationException(erro)
                                 End If
                             Else
                                 If String.IsNullOrEmpty(sOdometro) Then
                                     Dim erro As String = ML.Valor("frmControleTrafego.msg.009") ' msg.009=Obrigatório registrar odômetro!
-                                    rf.retorno = eRetornoFabrica.ERROR
+                                    rf.retorno = eRetornoFabrica.Falha
                                     rf.msg = erro
                                     Throw New ApplicationException(erro)
                                 End If
@@ -1680,7 +1680,7 @@ Public Class BOEvento
                             End If
                         End If
                         If erro Then
-                            rf.retorno = eRetornoFabrica.ERROR
+                            rf.retorno = eRetornoFabrica.Falha
                             rf.msg = msgErro
                             Throw New ApplicationException(msgErro)
                         Else
@@ -1710,8 +1710,8 @@ Public Class BOEvento
                 ' While a regulator holds the team, only these events are allowed: Deslocar,
                 ' Selecao, a plain Ocorrencia (no FA, no team change), or EmRota from the control
                 ' panel. The EmRota test is grouped by And before the Or chain.
-                If Not (NovoEvento = eEventos.Deslocar Or NovoEvento = eEventos.Selecao Or (NovoEvento = eEventos.Ocorrencia And Not EquipeFA And Not NovaEquipe.HasValue) Or NovoEvento = eEventos.EmRota And OrigemEvento = eOrigensEventos.PainelControle) Then
-                    rf.retorno = eRetornoFabrica.ERROR
+                If Not (NovoEvento = eEventos.Deslocar Or NovoEvento = eEventos.Selecionado Or (NovoEvento = eEventos.Ocorrencia And Not EquipeFA And Not NovaEquipe.HasValue) Or NovoEvento = eEventos.EmRota And OrigemEvento = eOrigensEventos.PainelControle) Then
+                    rf.retorno = eRetornoFabrica.Falha
                     rf.msg = "Não é possível criar um Evento porque a Equipe está selecionada por um Médico Regulador."
                     Throw New ApplicationException(rf.msg)
                 ElseIf NovoEvento = eEventos.Deslocar Then
@@ -1721,7 +1721,7 @@ Public Class BOEvento
                     ' check.
                     If oEventoSel.Carrega(oEquipe.CodEventoSelecao.Value, oTrans, Nothing) Then
                         If oEventoSel.CodUsuario.GetValueOrDefault(0) <> iCodUsuario Then
-                            rf.retorno = eRetornoFabrica.ERROR
+                            rf.retorno = eRetornoFabrica.Falha
                             rf.msg = "Esta equipe está reservada para outro Médico Regulador"
                             Throw New ApplicationException(rf.msg)
                         End If
@@ -1730,7 +1730,7 @@ Public Class BOEvento
             ElseIf NovoEvento = eEventos.Deslocar And Chamador <> eChamador.InternoTrocaDeEquipe Then
                 ' Deslocar needs a current selection, except when it is generated internally by a
                 ' team change.
-                rf.retorno = eRetornoFabrica.ERROR
+                rf.retorno = eRetornoFabrica.Falha
                 rf.msg = "A equipe não está mais selecionada ou foi utilizada recentemente para outro chamado."
                 Throw New ApplicationException(rf.msg)
             End If
@@ -1743,7 +1743,7 @@ Public Class BOEvento
                         ' A mission event needs the team's current event to carry a decision.
                         If oEventoAnterior.CodDecisao Is Nothing Then
                             Dim msg As String = String.Format("Não é possível criar um evento vinculado a um chamado com a Equipe fora de Missão. Equipe: {0} Descrição: {1}", oEquipe.CodEquipe, oEventoAnterior.Descricao)
-                            rf.retorno = eRetornoFabrica.ERROR
+                            rf.retorno = eRetornoFabrica.Falha
                             rf.msg = msg
                             Throw New ApplicationException(msg)
                         End If
@@ -1759,7 +1759,7 @@ Public Class BOEvento
                                 End If
                             End If
                             Dim msg As String = String.Format("Não é possível criar Eventos Fora de Missão com a Equipe Em Missão para a Equipe: {0}-{1}", oEquipe.CodEquipe, oEventoAnterior.Descricao)
-                            rf.retorno = eRetornoFabrica.ERROR
+                            rf.retorno = eRetornoFabrica.Falha
                             rf.msg = msg
                             Throw New ApplicationException(msg)
                         Else
@@ -1770,7 +1770,7 @@ Public Class BOEvento
                 ElseIf BOEventos.EhEventoDeMissao(NovoEvento) Then
                     'Não pode criar evento de campo para equipe fora de missão
                     Dim msg As String = String.Format("Não é possível criar um evento vinculado a um chamado com a Equipe fora de Missão. Equipe: {0} Descrição: {1}", oEquipe.CodEquipe, oEventoAnterior.Descricao)
-                    rf.retorno = eRetornoFabrica.ERROR
+                    rf.retorno = eRetornoFabrica.Falha
                     rf.msg = msg
                     Throw New ApplicationException(msg)
                 End If
@@ -1790,7 +1790,7 @@ Public Class BOEvento
                             End If
 
                             Dim msg As String = String.Format("Não é possível criar o Evento {0} no chamado {1} enviado pelo Dispositivo. oAndamento Equipe está em atendimento do chamado {2} na Central. Equipe: {3}-{4}", NovoEvento, CodChamadoDevice.Number.Value, oEventoAnterior.Decisao.Local.CodChamado.Value, oEquipe.CodEquipe, Descricao)
-                            rf.retorno = eRetornoFabrica.ERROR
+                            rf.retorno = eRetornoFabrica.Falha
                             rf.msg = msg
                             Throw New ApplicationException(msg)
                         End If
@@ -1814,7 +1814,7 @@ Public Class BOEvento
 
                         'Cria uma ocorrencia pelo smartphone
                         Dim msg As String = String.Format("Não é possível criar o Evento '{0}' no chamado '{1}' enviado pelo Dispositivo. Este chamado já foi concluído. Equipe: '{3}'-'{4}'", NovoEvento, nummerChamado, codChamado, oEquipe.CodEquipe, Descricao)
-                        rf.retorno = eRetornoFabrica.ERROR
+                        rf.retorno = eRetornoFabrica.Falha
                         rf.msg = msg
                         Throw New ApplicationException("BOEvento.CriaNovoEvento: " & msg)
                     End If
@@ -1839,7 +1839,7 @@ Public Class BOEvento
                             If BOMisc.Mudou(p.CodChamado, oChamado?.CodChamado) Then
                                 Dim msg As String = String.Format("A equipe {0} não está mais alocada a este chamado ({1}) e não pode receber eventos. Chamado atual da equipe: {2}", oEquipe?.Nome, oChamado?.CodChamado, p.CodChamado)
 
-                                rf.retorno = eRetornoFabrica.ERROR
+                                rf.retorno = eRetornoFabrica.Falha
                                 rf.msg = msg
                                 Throw New ApplicationException(msg)
                             End If
@@ -1854,7 +1854,7 @@ Public Class BOEvento
         ''' and then the decision points here. oUsuarioLogado must be set.
         ''' </summary>
         Private Sub TrataLiberaEquipe()
-            If NovoEvento = eEventos.Selecao Then
+            If NovoEvento = eEventos.Selecionado Then
                 If Not oDecisao Is Nothing Then
                     'libera a equipe (troca de equipe)
                     BOEquipe.LiberaEquipe(oDecisao.CodEquipe, oUsuarioLogado.CodUsuario, oTrans)
@@ -1921,8 +1921,8 @@ Public Class BOEvento
             'Redimensiona a descrição padrão e resolve pontos individuais
             If NovoEvento = eEventos.RemoverPaciente Then
                 Descricao = oLocal.ToString(oTrans)
-            ElseIf NovoEvento = eEventos.Partida Then
-                If oChamado.Motivo = eMotivoChamado.MudancaDestino Then
+            ElseIf NovoEvento = eEventos.Deslocando Then
+                If oChamado.Motivo = eMotivo.MudancaDestino Then
                     Descricao = oLocal.ToString(oTrans)
                 ElseIf oChamado.CodOrigem.HasValue Then
                     Dim origem As New BOLocal
@@ -1930,8 +1930,8 @@ Public Class BOEvento
                         Descricao = origem.ToString(oTrans)
                     End If
                 End If
-            ElseIf NovoEvento = eEventos.Compareceu Then
-                If oChamado.Motivo <> eMotivoChamado.MudancaDestino Then
+            ElseIf NovoEvento = eEventos.NoLocal Then
+                If oChamado.Motivo <> eMotivo.MudancaDestino Then
                     Descricao = oLocal.ToString(oTrans)
                 ElseIf oChamado.CodOrigem.HasValue Then
                     Dim origem As New BOLocal
@@ -1939,13 +1939,13 @@ Public Class BOEvento
                         Descricao = origem.ToString(oTrans)
                     End If
                 End If
-            ElseIf NovoEvento = eEventos.RegistrarIntegrantes Then
+            ElseIf NovoEvento = eEventos.InformarIntegrantes Then
                 Descricao = msgRegistroIntegrantes
             ElseIf NovoEvento = eEventos.Comunicado And Chamador = eChamador.CriaNovoEvento Then
-                If oDecisao.Decisao = eDecisoes.Removido Then
-                    Descricao = String.Format("{0}", BODecisoes.Valor2Texto(eDecisoes.Removido))
+                If oDecisao.Decisao = eDecisoes.RemocaoNecessariaEPossivel Then
+                    Descricao = String.Format("{0}", BODecisoes.Valor2Texto(eDecisoes.RemocaoNecessariaEPossivel))
                 Else
-                    If oChamado.Motivo = eMotivoChamado.MudancaDestino AndAlso oDecisao.Decisao.Value = eDecisoes.Atender Then
+                    If oChamado.Motivo = eMotivo.MudancaDestino AndAlso oDecisao.Decisao.Value = eDecisoes.Atender Then
                         ' oEventoUltimo was set by TrataDecisaoCore for a Comunicado, to the
                         ' Deslocar it looked up. This is why TrataDescricao runs after the time
                         ' steps.
@@ -1958,8 +1958,8 @@ Public Class BOEvento
                         Descricao = oLocal.ToString(oTrans)
                     End If
                 End If
-            ElseIf NovoEvento = eEventos.Transportando Or NovoEvento = eEventos.Devolvendo Then
-                If oChamado.Motivo.Value = eMotivoChamado.MudancaDestino Then
+            ElseIf NovoEvento = eEventos.Removendo Or NovoEvento = eEventos.NoDestino Then
+                If oChamado.Motivo.Value = eMotivo.MudancaDestino Then
                     Descricao = oChamado.Destino.ToString(oTrans)
                 Else
                     Descricao = oLocal.ToString(oTrans)
@@ -1981,7 +1981,7 @@ Public Class BOEvento
                         Descricao = String.Format("BASE {0} - {1},{2}", oBase.Nome, oBase.Endereco, oBase.Numeral)
                     End If
                 End If
-            ElseIf NovoEvento = eEventos.Selecao Then
+            ElseIf NovoEvento = eEventos.Selecionado Then
                 Descricao = String.Format(ML.Valor("Wn.DescricaoEventoSelecionado"), oUsuarioLogado.Pessoa.Nome)
             ElseIf NovoEvento = eEventos.Ocorrencia Then
 
@@ -2018,7 +2018,7 @@ Public Class BOEvento
                     If oDecisao.Decisao.Value = eDecisoes.Atender Or oDecisao.Decisao.Value = eDecisoes.BO_Cancelado And bApoioMissao Then
                         Descricao = String.Format("{0}: {1}", BOCodigoAcionamento.Valor2Texto(CType(oDecisao.CodigoAcionamento.Value, eCodigoAcionamento)), oLocal.ToString(oTrans))
                     Else
-                        Descricao = String.Format("{0}", BODecisoes.Valor2Texto(eDecisoes.Removido))
+                        Descricao = String.Format("{0}", BODecisoes.Valor2Texto(eDecisoes.RemocaoNecessariaEPossivel))
                     End If
                 End If
             ElseIf NovoEvento = eEventos.Deslocar And Chamador = eChamador.InternoTrocaDeEquipe Then
@@ -2028,7 +2028,7 @@ Public Class BOEvento
                 If oLocal.CodHospital.HasValue OrElse oDecisao.Decisao.Value = eDecisoes.Atender Or oDecisao.Decisao.Value = eDecisoes.BO_Cancelado And bApoioMissao Then
                     Descricao = String.Format("{0}: {1}", BOCodigoAcionamento.Valor2Texto(CType(oDecisao.CodigoAcionamento.Value, eCodigoAcionamento)), oLocal.ToString(oTrans))
                 Else
-                    Descricao = String.Format("{0}", BODecisoes.Valor2Texto(eDecisoes.Removido))
+                    Descricao = String.Format("{0}", BODecisoes.Valor2Texto(eDecisoes.RemocaoNecessariaEPossivel))
                 End If
             Else
                 If NovoEvento = eEventos.InicializacaoEquipe AndAlso Not oEventoAnterior Is Nothing Then
@@ -2045,7 +2045,7 @@ Public Class BOEvento
         ''' and reloads it, so the next step starts from the stored row.
         ''' </summary>
         Private Sub TrataDecisaoTempoResposta()
-            Dim temp As Single? = TrataDecisaoCore(eEventos.Compareceu, eEventos.Deslocar)
+            Dim temp As Single? = TrataDecisaoCore(eEventos.NoLocal, eEventos.Deslocar)
             If temp.HasValue Then
                 oDecisao.TempoResposta = temp
                 oDecisao.Salva(oTrans)
@@ -2058,14 +2058,14 @@ Public Class BOEvento
         ''' two can apply to a given event.
         ''' </summary>
         Private Sub TrataDecisaoTempoDeslocamento()
-            Dim temp As Single? = TrataDecisaoCore(eEventos.Compareceu, eEventos.Partida)
+            Dim temp As Single? = TrataDecisaoCore(eEventos.NoLocal, eEventos.Deslocando)
             If temp.HasValue Then
                 oDecisao.TempoDeslocamento = temp
                 oDecisao.Salva(oTrans)
                 oDecisao.Carrega(oDecisao.CodDecisao.Value, oTrans, Nothing)
             End If
 
-            temp = TrataDecisaoCore(eEventos.Devolvendo, eEventos.Transportando)
+            temp = TrataDecisaoCore(eEventos.NoDestino, eEventos.Removendo)
             If temp.HasValue Then
                 oDecisao.TempoDeslocamento = temp
                 oDecisao.Salva(oTrans)
@@ -2092,7 +2092,7 @@ Public Class BOEvento
         ''' Departure time is measured from Comunicado to Partida.
         ''' </summary>
         Private Sub TrataDecisaoTempoPartida()
-            Dim temp As Single? = TrataDecisaoCore(eEventos.Partida, eEventos.Comunicado)
+            Dim temp As Single? = TrataDecisaoCore(eEventos.Deslocando, eEventos.Comunicado)
             If temp.HasValue Then
                 oDecisao.TempoPartida = temp
                 oDecisao.Salva(oTrans)
@@ -2105,10 +2105,10 @@ Public Class BOEvento
         ''' patient with no transport it runs from Compareceu to Retornando.
         ''' </summary>
         Private Sub TrataDecisaoTempoAtendimentoLocal()
-            Dim temp As Single? = TrataDecisaoCore(eEventos.Transportando, eEventos.Compareceu, True)
+            Dim temp As Single? = TrataDecisaoCore(eEventos.Removendo, eEventos.NoLocal, True)
             If temp Is Nothing AndAlso Not oDecisao Is Nothing Then
-                If oDecisao.Decisao.GetValueOrDefault(0) = eDecisoes.Removido Then
-                    temp = TrataDecisaoCore(eEventos.Retornando, eEventos.Compareceu, True)
+                If oDecisao.Decisao.GetValueOrDefault(0) = eDecisoes.RemocaoNecessariaEPossivel Then
+                    temp = TrataDecisaoCore(eEventos.Retornando, eEventos.NoLocal, True)
                 End If
             End If
             If temp.HasValue Then
@@ -2185,7 +2185,7 @@ Public Class BOEvento
                 Else
                     oEquipe.MissionID = oEquipe.MissionID.Value + 1
                     If oEquipe.CodEvento.HasValue Then
-                        If oChamado.Motivo.Value = eMotivoChamado.Agendamento Then
+                        If oChamado.Motivo.Value = eMotivo.Agendamento Then
                             oEventoAnterior.AvaliaAgendamento(oEventoAnterior.Decisao.Local, oTrans)
                         End If
                     End If
@@ -2203,10 +2203,10 @@ Public Class BOEvento
             'muda o status do chamado conforme o evento
             If Chamador = eChamador.CriaNovoEvento AndAlso Not oChamado Is Nothing Then
                 Select Case NovoEvento
-                    Case eEventos.Compareceu
-                        oChamado.Situacao = eSituacaoChamado.EMATENDIMENTO
-                    Case eEventos.Comunicado, eEventos.Partida, eEventos.Transportando, eEventos.Devolvendo, eEventos.Cortesia, eEventos.RemoverPaciente
-                        oChamado.Situacao = eSituacaoChamado.ACAMINHO
+                    Case eEventos.NoLocal
+                        oChamado.Situacao = eSituacaoChamado.NoLocal
+                    Case eEventos.Comunicado, eEventos.Deslocando, eEventos.Removendo, eEventos.NoDestino, eEventos.Cortesia, eEventos.RemoverPaciente
+                        oChamado.Situacao = eSituacaoChamado.Missao
                 End Select
 
                 oChamado.Salva(oTrans)
@@ -2249,7 +2249,7 @@ Public Class BOEvento
             'Tem que fazer após chegada
             Try
                 ' Geofence and automation arrivals are excluded.
-                If NovoEvento = eEventos.Compareceu AndAlso _
+                If NovoEvento = eEventos.NoLocal AndAlso _
                         OrigemEvento <> eOrigensEventos.CercaEletronica AndAlso _
                         OrigemEvento <> eOrigensEventos.Automacao Then
                     Dim oParam As New BOParametro
@@ -2306,7 +2306,7 @@ Public Class BOEvento
         ''' selection. Any other event clears the selection, except a plain Ocorrencia.
         ''' </summary>
         Private Sub AtualizaEquipe()
-            If NovoEvento = eEventos.Selecao Then
+            If NovoEvento = eEventos.Selecionado Then
                 oEquipe.CodEventoSelecao = NewCodEvento
             Else
                 If Not (NovoEvento = eEventos.Ocorrencia And Not EquipeFA And Not NovaEquipe.HasValue) Then
@@ -2330,11 +2330,11 @@ Public Class BOEvento
             ' Any event other than Ocorrencia makes the team Disponivel, unless it is Regulador.
             ' FA always ends as Ambulancia.
             If oEvento.Evento.Value <> eEventos.Ocorrencia And oEquipe.Situacao.Value <> eSituacaoEquipe.Regulador Then
-                oEquipe.Situacao = eSituacaoEquipe.Disponivel
+                oEquipe.Situacao = eSituacaoEquipe.Operacional
             End If
 
             If EquipeFA Then
-                oEquipe.Situacao = eSituacaoEquipe.Ambulancia
+                oEquipe.Situacao = eSituacaoEquipe.ForaDeAcao
             End If
 
             oEquipe.DescricaoEvento = BOEventos.EscreveEquipesDescricaoEvento(oEvento.Datahora.Value, oEvento.Evento.Value, oEvento.Descricao, oEquipe.DescricaoEvento)
@@ -2355,23 +2355,23 @@ Public Class BOEvento
                 'carrega a nova equipe, cancela e cria evento de deslocamento    
                 oEquipeNova = New BOEquipe
                 oEquipeNova.Carrega(NovaEquipe.Value, oTrans)
-                If oEquipeNova.Situacao.GetValueOrDefault(eSituacaoEquipe.Ambulancia) <> eSituacaoEquipe.Disponivel Then
+                If oEquipeNova.Situacao.GetValueOrDefault(eSituacaoEquipe.ForaDeAcao) <> eSituacaoEquipe.Operacional Then
                     Dim erro As String = ML.Valor("wErroTrocaEquipeNaoOperacional")
-                    rf.msg = String.Format(erro, oEquipeNova.Nome, BOSituacaoEquipe.Valor2Texto(CType(oEquipeNova.Situacao.GetValueOrDefault(eSituacaoEquipe.Ambulancia), eSituacaoEquipe)), vbNewLine, oEquipe.Nome, Descricao)
+                    rf.msg = String.Format(erro, oEquipeNova.Nome, BOSituacaoEquipe.Valor2Texto(CType(oEquipeNova.Situacao.GetValueOrDefault(eSituacaoEquipe.ForaDeAcao), eSituacaoEquipe)), vbNewLine, oEquipe.Nome, Descricao)
 
-                    rf.retorno = eRetornoFabrica.ERROR
+                    rf.retorno = eRetornoFabrica.Falha
                     Throw New ApplicationException(rf.msg)
 
                 ElseIf BOEventos.EhEventoDeMissao(oEquipeNova.Evento.Evento.Value) Then
                     Dim erro As String = ML.Valor("wErroTrocaEquipeMissao")
                     rf.msg = String.Format(erro, oEquipeNova.Nome, BOEventos.Valor2Texto(oEquipeNova.Evento.Evento.Value), vbNewLine, oEquipe.Nome, Descricao)
 
-                    rf.retorno = eRetornoFabrica.ERROR
+                    rf.retorno = eRetornoFabrica.Falha
                     Throw New ApplicationException(rf.msg)
 
                 ElseIf Not oEquipeNova.EventoSelecao.Evento Is Nothing Then
                     rf.msg = String.Format(ML.Valor("wErroTrocaEquipeSelecionado"), oEquipeNova.Nome, vbNewLine, oEquipe.Nome, Descricao)
-                    rf.retorno = eRetornoFabrica.ERROR
+                    rf.retorno = eRetornoFabrica.Falha
                     Throw New ApplicationException(rf.msg)
                 Else
                     Dim ofabrica As New FabricaDeEventos
@@ -2455,14 +2455,14 @@ Public Class BOEvento
                     ' Comunicado follows automatically in two cases. One is when
                     ' ComunicarTodaOcorrenciaParaPainel is on, which is checked only for
                     ' PopulaClasse or InternoTrocaDeEquipe. The other is when the decision's
-                    ' CodUsuario equals eGrupoUsuarios.SelecionadoCentral.
-                    If paraOPainel OrElse oDecisao.CodUsuario = eGrupoUsuarios.SelecionadoCentral Then
+                    ' CodUsuario equals eUsuariosEspeciais.SelecionadoCentral.
+                    If paraOPainel OrElse oDecisao.CodUsuario = eUsuariosEspeciais.SelecionadoCentral Then
                         Dim ofabrica As New FabricaDeEventos
                         ofabrica.CriaComunicado(Solicitante, oEquipe, Nothing, iCodUsuario, OrigemEvento, Nothing, bApoioMissao, Descricao, Chamador, oTrans, Notifiers)
                     End If
-                Case eEventos.Compareceu
+                Case eEventos.NoLocal
                     If Not oChamado Is Nothing Then
-                        If oChamado.Motivo.Value = eMotivoChamado.MudancaDestino Then
+                        If oChamado.Motivo.Value = eMotivo.MudancaDestino Then
                             ' RemoverPaciente is stamped 100 ms after arrival so that it sorts
                             ' after the Compareceu that created it.
                             Dim ofabrica As New FabricaDeEventos
@@ -2488,7 +2488,7 @@ Public Class BOEvento
             ' entry must parse as an integer. A bulletin is queued only when the decision has a
             ' destination hospital with e-mail addresses.
             If BOEventos.EventosEnvioBoletim().Contains(NovoEvento) Then
-                Dim valor As String = BOParametro.ExtraiValorString(eParametros.EventoEnvioBoletim_Email, Nothing, Nothing)
+                Dim valor As String = BOParametro.ExtraiValorString(eParametros.BoletimAPHEventosEnvioEmail, Nothing, Nothing)
                 If Not String.IsNullOrWhiteSpace(valor) Then
                     Dim emails As List(Of String) = valor.Split(","c).ToList
                     If emails.ConvertAll(Of Integer)(Function(x) Integer.Parse(x)).Contains(NovoEvento) Then
@@ -2503,7 +2503,7 @@ Public Class BOEvento
                                 oBoletimEnvio.Erros = 0
                                 oBoletimEnvio.HorarioRegistro = oEvento.DatahoraBanco
                                 oBoletimEnvio.Horario = oEvento.DatahoraBanco
-                                oBoletimEnvio.Situacao = eSituacaoBoletimEnvio.ParaEnviar
+                                oBoletimEnvio.Situacao = eBoletimSituacaoEnvio.AguardandoEnvio
                                 oBoletimEnvio.Salva(oTrans)
                             End If
                         End If

@@ -39,8 +39,8 @@ Public Class BOEventos
     End Property
     Public Shared ReadOnly Property EhEventoForaDeMissao(ByVal Evento As SAPHPBO.Enumeradores.eEventos) As Boolean
         Get
-            Return (Evento = Enumeradores.eEventos.Abastecimento) Or (Evento = Enumeradores.eEventos.AbastecimentoFim) Or (Evento = Enumeradores.eEventos.ChagadaNaBase) Or _
-                   (Evento = Enumeradores.eEventos.Disponível) Or (Evento = Enumeradores.eEventos.FimManutencao) Or (Evento = Enumeradores.eEventos.Higienizacao) Or _
+            Return (Evento = Enumeradores.eEventos.Abastecimento) Or (Evento = Enumeradores.eEventos.AbastecimentoFim) Or (Evento = Enumeradores.eEventos.ChegadaNaBase) Or _
+                   (Evento = Enumeradores.eEventos.Disponivel) Or (Evento = Enumeradores.eEventos.FimManutencao) Or (Evento = Enumeradores.eEventos.Higienizacao) Or _
                    (Evento = Enumeradores.eEventos.HigienizacaoFim) Or (Evento = Enumeradores.eEventos.InformarIntegrantes) Or (Evento = Enumeradores.eEventos.InformarIntegrantesErro) Or _
                    (Evento = Enumeradores.eEventos.Manutencao) Or (Evento = Enumeradores.eEventos.SolicitaAbastecimento) Or (Evento = Enumeradores.eEventos.SolicitaHigienizacao) Or _
                    (Evento = Enumeradores.eEventos.SolicitaManutencao)
@@ -110,7 +110,7 @@ Public Class BOEventos
                 Return ML.Valor("eEventos_NoDestino")
             Case Enumeradores.eEventos.Retornando
                 Return ML.Valor("eEventos_Retornando")
-            Case Enumeradores.eEventos.Disponível
+            Case Enumeradores.eEventos.Disponivel
                 Return ML.Valor("eEventos_Disponível")
             Case Enumeradores.eEventos.Ocorrencia
                 Return ML.Valor("eEventos_Ocorrencia")
@@ -124,7 +124,7 @@ Public Class BOEventos
                 Return ML.Valor("eEventos_Selecionado")
             Case Enumeradores.eEventos.Cancelado
                 Return ML.Valor("eEventos_Cancelado")
-            Case Enumeradores.eEventos.ChagadaNaBase
+            Case Enumeradores.eEventos.ChegadaNaBase
                 Return ML.Valor("eEventos_ChagadaNaBase")
             Case Enumeradores.eEventos.HigienizacaoFim
                 Return ML.Valor("eEventos_HigienizacaoFim")
@@ -154,7 +154,7 @@ Public Class BOEventos
                 Return ML.Valor("eEventos_ChegadaOrigem")
             Case Enumeradores.eEventos.OcorrenciaEmFA
                 Return ML.Valor("eEventos_OcorrenciaEmFA")
-            Case Enumeradores.eEventos.EquipeInativa
+            Case Enumeradores.eEventos.SituacaoEquipeInativa
                 Return ML.Valor("eEventos_EquipeInativa")
             Case Enumeradores.eEventos.RemoverPacienteTransporte
                 Return ML.Valor("eEventos_RemoverPacienteTransporte")
@@ -176,14 +176,14 @@ Public Class BOEventos
             Case ML.Valor("eEventos_Removendo") : Return Enumeradores.eEventos.Removendo
             Case ML.Valor("eEventos_NoDestino") : Return Enumeradores.eEventos.NoDestino
             Case ML.Valor("eEventos_Retornando") : Return Enumeradores.eEventos.Retornando
-            Case ML.Valor("eEventos_Disponível") : Return Enumeradores.eEventos.Disponível
+            Case ML.Valor("eEventos_Disponível") : Return Enumeradores.eEventos.Disponivel
             Case ML.Valor("eEventos_Ocorrencia") : Return Enumeradores.eEventos.Ocorrencia
             Case ML.Valor("eEventos_Higienizacao") : Return Enumeradores.eEventos.Higienizacao
             Case ML.Valor("eEventos_Manutencao") : Return Enumeradores.eEventos.Manutencao
             Case ML.Valor("eEventos_Abastecimento") : Return Enumeradores.eEventos.Abastecimento
             Case ML.Valor("eEventos_Selecionado") : Return Enumeradores.eEventos.Selecionado
             Case ML.Valor("eEventos_Cancelado") : Return Enumeradores.eEventos.Cancelado
-            Case ML.Valor("eEventos_ChagadaNaBase") : Return Enumeradores.eEventos.ChagadaNaBase
+            Case ML.Valor("eEventos_ChagadaNaBase") : Return Enumeradores.eEventos.ChegadaNaBase
             Case ML.Valor("eEventos_HigienizacaoFim") : Return Enumeradores.eEventos.HigienizacaoFim
             Case ML.Valor("eEventos_AbastecimentoFim") : Return Enumeradores.eEventos.AbastecimentoFim
             Case ML.Valor("eEventos_Ciente") : Return Enumeradores.eEventos.Ciente
@@ -198,7 +198,7 @@ Public Class BOEventos
             Case ML.Valor("eEventos_RetornandoOrigem") : Return Enumeradores.eEventos.RetornandoOrigem
             Case ML.Valor("eEventos_ChegadaOrigem") : Return Enumeradores.eEventos.ChegadaOrigem
             Case ML.Valor("eEventos_OcorrenciaEmFA") : Return Enumeradores.eEventos.OcorrenciaEmFA
-            Case ML.Valor("eEventos_EquipeInativa") : Return Enumeradores.eEventos.EquipeInativa
+            Case ML.Valor("eEventos_EquipeInativa") : Return Enumeradores.eEventos.SituacaoEquipeInativa
             Case ML.Valor("eEventos_RemoverPacienteTransporte") : Return SAPHPBO.Enumeradores.eEventos.RemoverPacienteTransporte
         End Select
     End Function
@@ -263,7 +263,7 @@ Public Class BOEventos
                 Case Enumeradores.eEventos.Comunicado, Enumeradores.eEventos.Deslocando, Enumeradores.eEventos.NoLocal, Enumeradores.eEventos.Removendo _
                     , Enumeradores.eEventos.NoDestino, Enumeradores.eEventos.Ciente, Enumeradores.eEventos.RemoverPacienteTransporte
                     Return Color.Blue
-                Case Enumeradores.eEventos.Retornando, Enumeradores.eEventos.Disponível, Enumeradores.eEventos.ChagadaNaBase, Enumeradores.eEventos.InformarIntegrantes
+                Case Enumeradores.eEventos.Retornando, Enumeradores.eEventos.Disponivel, Enumeradores.eEventos.ChegadaNaBase, Enumeradores.eEventos.InformarIntegrantes
                     Return Color.Green
                 Case Enumeradores.eEventos.Ocorrencia, Enumeradores.eEventos.Higienizacao, Enumeradores.eEventos.Manutencao, Enumeradores.eEventos.Abastecimento
                     Return Color.Black
@@ -288,7 +288,7 @@ Public Class BOEventos
             If modoSelecao Then
                 Select Case evento
                     ' RGB (220, 255, 220) is a pale green that keeps the text readable.
-                    Case Enumeradores.eEventos.Retornando, Enumeradores.eEventos.Disponível, Enumeradores.eEventos.ChagadaNaBase, Enumeradores.eEventos.InformarIntegrantes : Return Color.FromArgb(220, 255, 220)
+                    Case Enumeradores.eEventos.Retornando, Enumeradores.eEventos.Disponivel, Enumeradores.eEventos.ChegadaNaBase, Enumeradores.eEventos.InformarIntegrantes : Return Color.FromArgb(220, 255, 220)
                     Case Else : Return Color.White
                 End Select
             Else
@@ -309,7 +309,7 @@ Public Class BOEventos
             ' this Select and end up Regular.
             If modoSelecao Then
                 Select Case evento
-                    Case Enumeradores.eEventos.Retornando, Enumeradores.eEventos.Disponível, Enumeradores.eEventos.ChagadaNaBase, Enumeradores.eEventos.InformarIntegrantes : Return Drawing.FontStyle.Bold
+                    Case Enumeradores.eEventos.Retornando, Enumeradores.eEventos.Disponivel, Enumeradores.eEventos.ChegadaNaBase, Enumeradores.eEventos.InformarIntegrantes : Return Drawing.FontStyle.Bold
                 End Select
             Else
                 Select Case evento
@@ -317,7 +317,7 @@ Public Class BOEventos
                     Case Enumeradores.eEventos.Comunicado, Enumeradores.eEventos.Deslocando, Enumeradores.eEventos.NoLocal, Enumeradores.eEventos.Removendo _
                     , Enumeradores.eEventos.NoDestino, Enumeradores.eEventos.Ciente, Enumeradores.eEventos.RemoverPacienteTransporte
                         Return Drawing.FontStyle.Bold
-                    Case Enumeradores.eEventos.Retornando, Enumeradores.eEventos.Disponível, Enumeradores.eEventos.ChagadaNaBase, Enumeradores.eEventos.InformarIntegrantes
+                    Case Enumeradores.eEventos.Retornando, Enumeradores.eEventos.Disponivel, Enumeradores.eEventos.ChegadaNaBase, Enumeradores.eEventos.InformarIntegrantes
                         Return Drawing.FontStyle.Regular
                     Case Enumeradores.eEventos.Selecionado : Return Drawing.FontStyle.Bold
                     ' Cancelado is the only italic style, which keeps it distinct from the red

@@ -960,11 +960,11 @@ Public Class BOLocal
             ' A hospital with GPS data counts as plotted with Centroide quality. Without it the
             ' quality is cleared and the situation set to NaoPlotado.
             If Not InfoGPS Is Nothing Then
-                GPSSituacao = eGPSSituacao.Plotado
-                GpsQualidade = eGPSQualidade.Centroide
+                GPSSituacao = eGPSSituacao.AtualizadoCadastro
+                GpsQualidade = eGPSQualidade.Cadastro
             Else
                 GpsQualidade = Nothing
-                GPSSituacao = eGPSSituacao.NaoPlotado
+                GPSSituacao = eGPSSituacao.NãoAtualizado
             End If
         End If
 
@@ -1007,7 +1007,7 @@ Public Class BOLocal
                 ' the situation is not NaoPlotado. Longitude must then have a value too. In every
                 ' other case InfoGPS is cleared, so a stale marker never survives a failed
                 ' geocode.
-                If String.IsNullOrWhiteSpace(geocode.Erro) And geocode.Latitude.HasValue AndAlso GPSSituacao <> eGPSSituacao.NaoPlotado Then
+                If String.IsNullOrWhiteSpace(geocode.Erro) And geocode.Latitude.HasValue AndAlso GPSSituacao <> eGPSSituacao.NãoAtualizado Then
                     .SetInfoGPS(New BOInfoGPS)
                     .InfoGPS.Marcador = New BOGPSCoordenada(geocode.Latitude.Value, geocode.Longitude.Value)
                     .InfoGPS.raio = Geocoder.Raio(geocode.Qualidade)
@@ -1191,7 +1191,7 @@ Public Class BOLocal
             Dim objAnd As New BOAndamento()
             If objAnd.CarregaAK1(CodChamado, Trans) Then
                 'Se retornar agendamento e Datahora prevista < hora atual, ignora data para nao exibir ultima datahora Prevista
-                If (Me.Retornar = BOLocalEnumRetorno.Agendamento AndAlso Me.DatahoraPrevista.Value < BOMisc.DataHoraAtual()) Then
+                If (Me.Retornar = elocalRetorno.Previsto AndAlso Me.DatahoraPrevista.Value < BOMisc.DataHoraAtual()) Then
                     ' When Retornar is Agendamento, DatahoraPrevista must have a value because
                     ' .Value is read. A past forecast is replaced by the current time, so the
                     ' andamento never shows a forecast already gone.
@@ -1202,7 +1202,7 @@ Public Class BOLocal
 
                 ' Chamado loads through its own Carrega with no transaction argument. It reflects
                 ' the row as read there, not changes made earlier in this transaction.
-                If Not Chamado Is Nothing AndAlso Chamado.Situacao = eChamadoSituacao.Finalizado Then
+                If Not Chamado Is Nothing AndAlso Chamado.Situacao = eSituacaoChamado.Encerrado Then
                     objAnd.SituacaoStr = BOLocalEnumRetorno.Valor2Texto(Me.Retornar)
                 End If
                 objAnd.EquipeReservada = Me.EquipesReservadas
@@ -1211,7 +1211,7 @@ Public Class BOLocal
             End If
 
             '2. atualiza situação do chamado
-            If Me.Retornar = 4 AndAlso Not Chamado Is Nothing AndAlso Chamado.Situacao = eChamadoSituacao.Finalizado Then
+            If Me.Retornar = 4 AndAlso Not Chamado Is Nothing AndAlso Chamado.Situacao = eSituacaoChamado.Encerrado Then
 
 
                 '2.3. Verifica decisao Normal antes do fecha chamado
@@ -1233,9 +1233,9 @@ Public Class BOLocal
                     If oCham.Carrega(Chamado.CodChamado.Value, Trans) Then
                         ' The chamado is reloaded inside the transaction, so the observation is
                         ' written only if EncerraChamado actually left it Fechado.
-                        If oCham.Situacao = eChamadoSituacao.Fechado Then
+                        If oCham.Situacao = eSituacaoChamado.Encerrado Then
                             Dim BOObs As New BOObservacao With {.CodChamado = Chamado.CodChamado.Value, .CodUsuario = CodUsuarioLogado, .Datahora = BOMisc.DataHoraAtual(), _
-                                                                .Obs = TeldeRex.ML.Valor("frmChObservacoes.msg.004"), .TipoObservacao = eObservacaoTipo.LO}
+                                                                .Obs = TeldeRex.ML.Valor("frmChObservacoes.msg.004"), .TipoObservacao = eTipoObservacao.Sistema}
                             BOObs.Salva(Trans)
                         End If
                     End If

@@ -37,18 +37,18 @@ Public Class BOObrigatoriedadeAvaliacaoTipo
         'Remove todos os itens da lista
         oList.Items.Clear()
         'Adiciona os itens na lista
-        oList.Items.Add(New ListItem(ML.Valor("eObrigatoriedadeAvaliacaoTipo_Ignorar"), eAvaliacaoTipo.eAvaliacaoTipo_Ignorar))
-        oList.Items.Add(New ListItem(ML.Valor("eObrigatoriedadeAvaliacaoTipo_Avisar"), eAvaliacaoTipo.eAvaliacaoTipo_Avisar))
-        oList.Items.Add(New ListItem(ML.Valor("eObrigatoriedadeAvaliacaoTipo_Obrigar"), eAvaliacaoTipo.eAvaliacaoTipo_Obrigar))
+        oList.Items.Add(New ListItem(ML.Valor("eObrigatoriedadeAvaliacaoTipo_Ignorar"), eObrigatoriedadeAvaliacaoTipo.Ignorar))
+        oList.Items.Add(New ListItem(ML.Valor("eObrigatoriedadeAvaliacaoTipo_Avisar"), eObrigatoriedadeAvaliacaoTipo.Avisar))
+        oList.Items.Add(New ListItem(ML.Valor("eObrigatoriedadeAvaliacaoTipo_Obrigar"), eObrigatoriedadeAvaliacaoTipo.Obrigar))
     End Sub
 
     Public Shared Function Valor2Texto(Valor As eAvaliacaoTipo) As String
         Select Case Valor
-            Case eAvaliacaoTipo.eAvaliacaoTipo_Ignorar
+            Case eObrigatoriedadeAvaliacaoTipo.Ignorar
                 Return ML.Valor("eObrigatoriedadeAvaliacaoTipo_Ignorar")
-            Case eAvaliacaoTipo.eAvaliacaoTipo_Avisar
+            Case eObrigatoriedadeAvaliacaoTipo.Avisar
                 Return ML.Valor("eObrigatoriedadeAvaliacaoTipo_Avisar")
-            Case eAvaliacaoTipo.eAvaliacaoTipo_Obrigar
+            Case eObrigatoriedadeAvaliacaoTipo.Obrigar
                 Return ML.Valor("eObrigatoriedadeAvaliacaoTipo_Obrigar")
             ' Unknown values give an empty string instead of throwing.
             Case Else

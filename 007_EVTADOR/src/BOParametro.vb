@@ -375,22 +375,22 @@ Public Class BOParametro
         ' ValorDate and ValorText. A whitespace-only ValorString counts as filled here, but a
         ' whitespace-only ValorText counts as empty. Other TipoValor values get no column
         ' check.
-        If (Me.TipoValor.Value = eTipoValor.Bit) And (ValorDate.HasValue Or ValorInt.HasValue Or ValorString <> String.Empty Or ValorImage IsNot Nothing Or Not (String.IsNullOrWhiteSpace(Me.ValorText))) Then
+        If (Me.TipoValor.Value = eTiposValorParametro.Bit) And (ValorDate.HasValue Or ValorInt.HasValue Or ValorString <> String.Empty Or ValorImage IsNot Nothing Or Not (String.IsNullOrWhiteSpace(Me.ValorText))) Then
             Throw New ApplicationException("EP: Tipo de Parâmetro Bit contém valores em colunas de outros tipos.")
         End If
-        If (Me.TipoValor.Value = eTipoValor.Data) And (ValorBit.HasValue Or ValorInt.HasValue Or ValorString <> String.Empty Or ValorImage IsNot Nothing Or Not (String.IsNullOrWhiteSpace(Me.ValorText))) Then
+        If (Me.TipoValor.Value = eTiposValorParametro.Data) And (ValorBit.HasValue Or ValorInt.HasValue Or ValorString <> String.Empty Or ValorImage IsNot Nothing Or Not (String.IsNullOrWhiteSpace(Me.ValorText))) Then
             Throw New ApplicationException("EP: Tipo de Parâmetro Data contém valores em colunas de outros tipos.")
         End If
-        If (Me.TipoValor.Value = eTipoValor.Inteiro) And (ValorDate.HasValue Or ValorBit.HasValue Or ValorString <> String.Empty Or ValorImage IsNot Nothing Or Not (String.IsNullOrWhiteSpace(Me.ValorText))) Then
+        If (Me.TipoValor.Value = eTiposValorParametro.Inteiro) And (ValorDate.HasValue Or ValorBit.HasValue Or ValorString <> String.Empty Or ValorImage IsNot Nothing Or Not (String.IsNullOrWhiteSpace(Me.ValorText))) Then
             Throw New ApplicationException("EP: Tipo de Parâmetro Inteiro contém valores em colunas de outros tipos.")
         End If
-        If (Me.TipoValor.Value = eTipoValor.Texto) And (ValorBit.HasValue Or ValorDate.HasValue Or ValorInt.HasValue Or ValorImage IsNot Nothing Or Not (String.IsNullOrWhiteSpace(Me.ValorText))) Then
+        If (Me.TipoValor.Value = eTiposValorParametro.Texto) And (ValorBit.HasValue Or ValorDate.HasValue Or ValorInt.HasValue Or ValorImage IsNot Nothing Or Not (String.IsNullOrWhiteSpace(Me.ValorText))) Then
             Throw New ApplicationException("EP: Tipo de Parâmetro Texto contém valores em colunas de outros tipos.")
         End If
-        If (Me.TipoValor.Value = eTipoValor.TextoLongo) And (ValorBit.HasValue Or ValorDate.HasValue Or ValorInt.HasValue Or ValorImage IsNot Nothing Or Not (String.IsNullOrWhiteSpace(Me.ValorString))) Then
+        If (Me.TipoValor.Value = eTiposValorParametro.TextoLongo) And (ValorBit.HasValue Or ValorDate.HasValue Or ValorInt.HasValue Or ValorImage IsNot Nothing Or Not (String.IsNullOrWhiteSpace(Me.ValorString))) Then
             Throw New ApplicationException("EP: Tipo de Parâmetro Texto Longo contém valores em colunas de outros tipos.")
         End If
-        If (Me.TipoValor.Value = eTipoValor.Arquivo) And (ValorBit.HasValue Or ValorDate.HasValue Or Not (String.IsNullOrWhiteSpace(Me.ValorText))) Then
+        If (Me.TipoValor.Value = eTiposValorParametro.Arquivo) And (ValorBit.HasValue Or ValorDate.HasValue Or Not (String.IsNullOrWhiteSpace(Me.ValorText))) Then
             Throw New ApplicationException("EP: Tipo de Parâmetro Arquivo contém valores em colunas de outros tipos.")
         End If
 
@@ -398,7 +398,7 @@ Public Class BOParametro
         ValidaValueParametros()
 
         'Valida habilitação de parametros tipo 128 e tipo 129
-        If TipoParametro = eParametros.Parametro128 AndAlso ValorBit Then
+        If TipoParametro = eParametros.EquipeConsistirTipoVeiculo AndAlso ValorBit Then
             ' This runs only when the parameter is being switched on (ValorBit True). A
             ' non-empty message blocks the save before any transaction is opened.
             Dim Msg As String = EVTADOR.Parametros.Parametro128.AvaliaHabilitarParametro()
@@ -406,7 +406,7 @@ Public Class BOParametro
                 Throw New ApplicationException(Msg)
             End If
         End If
-        If TipoParametro = eParametros.Parametro129 AndAlso ValorBit Then
+        If TipoParametro = eParametros.EquipeConsistirCidadeVeiculo AndAlso ValorBit Then
             Dim Msg As String = EVTADOR.Parametros.Parametro129.AvaliaHabilitarParametro()
             If Not (String.IsNullOrWhiteSpace(Msg)) Then
                 Throw New ApplicationException(Msg)
@@ -575,7 +575,7 @@ Public Class BOParametro
 
         ' A type mismatch returns Nothing here, while the Cache versions throw on the same
         ' mismatch.
-        If OB.CarregaAK1(par, CodCentral, Trans) AndAlso (OB.TipoValor = eTipoValor.Bit) Then
+        If OB.CarregaAK1(par, CodCentral, Trans) AndAlso (OB.TipoValor = eTiposValorParametro.Bit) Then
 
             Return OB.ValorBit
 
@@ -592,7 +592,7 @@ Public Class BOParametro
                                        Optional ByVal CodCentral As Integer? = Nothing,
                                        Optional ByVal Trans As Object = Nothing) As Date?
         Dim OB As New BOParametro
-        If OB.CarregaAK1(par, CodCentral, Trans) AndAlso (OB.TipoValor = eTipoValor.Data) Then
+        If OB.CarregaAK1(par, CodCentral, Trans) AndAlso (OB.TipoValor = eTiposValorParametro.Data) Then
             Return OB.ValorDate
         Else
             Return Nothing
@@ -651,7 +651,7 @@ Public Class BOParametro
 
         Dim Parm As BOParametro = BOParametro.CacheParametro(Tipo, CodCentral)
         If Parm IsNot Nothing Then
-            If Parm.TipoValor <> eTipoValor.Bit Then
+            If Parm.TipoValor <> eTiposValorParametro.Bit Then
                 Throw New ApplicationException(String.Format("O parametro tipo {0} não é bit.", Tipo.ToString()))
             End If
             Return Parm.ValorBit
@@ -681,7 +681,7 @@ Public Class BOParametro
         If Parm IsNot Nothing Then
             ' Only Texto, TextoLongo, Procurador and ListaCodigos are accepted as string
             ' types.
-            If Parm.TipoValor <> eTipoValor.Texto AndAlso Parm.TipoValor <> eTipoValor.TextoLongo AndAlso Parm.TipoValor <> eTipoValor.Procurador AndAlso Parm.TipoValor <> eTipoValor.ListaCodigos Then
+            If Parm.TipoValor <> eTiposValorParametro.Texto AndAlso Parm.TipoValor <> eTiposValorParametro.TextoLongo AndAlso Parm.TipoValor <> eTiposValorParametro.Procurador AndAlso Parm.TipoValor <> eTiposValorParametro.ListaCodigos Then
                 Throw New ApplicationException(String.Format("O parametro tipo {0} não é string.", Tipo.ToString()))
             End If
             Return Parm.ValorString
@@ -695,7 +695,7 @@ Public Class BOParametro
 
         Dim Parm As BOParametro = BOParametro.CacheParametro(Tipo, CodCentral)
         If Parm IsNot Nothing Then
-            If Parm.TipoValor <> eTipoValor.Data Then
+            If Parm.TipoValor <> eTiposValorParametro.Data Then
                 Throw New ApplicationException(String.Format("O parametro tipo {0} não é data.", Tipo.ToString()))
             End If
             Return Parm.ValorDate
@@ -709,7 +709,7 @@ Public Class BOParametro
 
         Dim Parm As BOParametro = BOParametro.CacheParametro(Tipo, CodCentral)
         If Parm IsNot Nothing Then
-            If Parm.TipoValor <> eTipoValor.CanetaPincel Then
+            If Parm.TipoValor <> eTiposValorParametro.MapaCanetaPincel Then
                 Throw New ApplicationException(String.Format("O parametro tipo {0} não é caneta/pincel.", Tipo.ToString()))
             End If
             ' A blank ValorString gives Nothing, the same as a missing parameter.

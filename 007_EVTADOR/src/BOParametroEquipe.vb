@@ -39,6 +39,10 @@ Public Class BOParametroEquipe
         SAPHMovelACCodCliente = 29
         SAPHMovelACEquipeNoLocal = 30
         SAPHMovelACMotivo = 31
+        Multissocorro = 32
+        MonitoramentoEventosMissaoRelevante = 33
+        MoestraDecisaoEquipe = 34
+        EquipeUtlizaoTimeOutRegulacao = 35
 
         CercaEventoDeslocando = 40
         CercaEventoNoLocal = 41

@@ -394,7 +394,7 @@ Public Class BOQuestao
 
         ' _Tipo is known to be set here because of the required-field checks above.
         Select Case _Tipo
-            Case eQuestaoTipo.RespostaMultipla
+            Case eQuestaoTipo.BitDetalhado
                 ' A multiple-answer question needs at least one of the Não/Sim titles.
                 If String.IsNullOrEmpty(_NaoTitulo) AndAlso String.IsNullOrEmpty(_SimTitulo) Then Throw New System.ApplicationException("Pelo menos um título deve ser preenchido para este tipo de questão.")
 
@@ -480,7 +480,7 @@ Public Class BOQuestao
                         Throw New System.ApplicationException(String.Format("O campo {0} é de preenchimento obrigatório.", Nome))
                     End If
                 End If
-            Case eQuestaoTipo.String, eQuestaoTipo.Relator
+            Case eQuestaoTipo.Texto, eQuestaoTipo.TextoLongo
                 If String.IsNullOrWhiteSpace(item.ValorTexto) Then
                     If Obrigatorio.GetValueOrDefault(False) Then
                         Throw New System.ApplicationException(String.Format("O campo {0} é de preenchimento obrigatório.", Nome))
@@ -503,7 +503,7 @@ Public Class BOQuestao
                     End If
 
                 End If
-            Case eQuestaoTipo.Checkbox
+            Case eQuestaoTipo.Bit
                 ' A checkbox answer must be 0 or 1 when present.
                 If item.ValorInt IsNot Nothing Then
                     If 0 > item.ValorInt Then
@@ -520,7 +520,7 @@ Public Class BOQuestao
             ' No null check in this branch: with ValorInt Nothing every comparison yields Nothing,
             ' which If treats as False, so a missing answer passes and Obrigatorio is never
             ' consulted.
-            Case eQuestaoTipo.RespostaMultipla
+            Case eQuestaoTipo.BitDetalhado
                 If 0 > item.ValorInt Then
                     Throw New System.ApplicationException(String.Format("O menor valor aceito para o campo {0} é 0.", Nome))
                 End If

@@ -41,7 +41,7 @@ Public Class BOReports
         ' Each item pairs a title that starts with the report code with that same code as its
         ' value, for example "101-Ligações Recebidas Por Classificação" with 101. The title must
         ' equal a Case in Texto2Valor character for character, because that is how a chosen title
-        ' becomes an eDecisoes value. Items appear in the order they are added.
+        ' becomes an eReports value. Items appear in the order they are added.
         oList.Items.Add(New SyleNia.ListItem("101-Ligações Recebidas Por Classificação", 101))
         oList.Items.Add(New SyleNia.ListItem("102-Ligações Recebidas Por Hora e Ramal", 102))
         oList.Items.Add(New SyleNia.ListItem("103-Ligações Recebidas Por Hora Perfil Tarm", 103))
@@ -198,7 +198,7 @@ Public Class BOReports
     ''' <param name="Valor"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Shared Function Valor2Texto(ByVal Valor As SAPHPBO.Enumeradores.eDecisoes) As String
+    Public Shared Function Valor2Texto(ByVal Valor As eReports) As String
         ' Any value without a Case below returns String.Empty rather than raising an error, so an
         ' empty result is the only sign that the value has no title.
         Dim ret As String = String.Empty
@@ -206,89 +206,89 @@ Public Class BOReports
         ' The titles here must stay identical to those in the CarregaLista methods and in
         ' Texto2Valor. A title changed in only one place stops converting back to the same report.
         Select Case Valor
-            Case eDecisoes.dcLigacoesRecebidasClassificacao
+            Case eReports.LIGACOES_Recebidas_Por_Classificacao
                 ret = "101-Ligações Recebidas Por Classificação"
-            Case eDecisoes.dcLigacoesRecebidasHoraRamal
+            Case eReports.LIGACOES_Recebidas_Por_Hora_Ramal
                 ret = "102-Ligações Recebidas Por Hora e Ramal"
-            Case eDecisoes.dcLigacoesRecebidasPerfilTarm
+            Case eReports.LIGACOES_Recebidas_Por_Hora_Perfil_Tarm
                 ret = "103-Ligações Recebidas Por Hora Perfil Tarm"
-            Case eDecisoes.dcLigacoesRecebidasTempoMedioTarm
+            Case eReports.LIGACOES_Tempo_Medio_Tarm
                 ret = "104-Ligações Recebidas Tempo Médio Tarm"
-            Case eDecisoes.dcLigacoesRecebidasTempoMedioMR
+            Case eReports.LIGACOES_Tempo_Medio_MR
                 ret = "105-Ligações Recebidas Tempo Médio MR "
-            Case eDecisoes.dctempoEspera
+            Case eReports.LIGACOES_Tempo_Espera_Fila_Regulacao
                 ret = "106-Ligações Recebidas Tempo Espera Fila Regulação"
-            Case eDecisoes.dcLigacoesRecebidasMRHora
+            Case eReports.LIGACOES_Recebidas_Por_Hora_Perfil_MR
                 ret = "107-Ligações Recebidas Por Hora Perfil MR"
-            Case eDecisoes.dcTempoMedioEsperaLigacoesPorHoraTarm
+            Case eReports.LIGACOES_Recebidas_Tempo_Medio_Hora_Tarm
                 ret = "108-Ligações recebidas - tempo médio espera por hora perfil TARM"
-            Case eDecisoes.dcRegulacoesPorTipoDecisao
+            Case eReports.SOCORRO_TIPO_DECISAO
                 ret = "210-Regulações Socorro por Tipo de Decisão"
-            Case eDecisoes.dcRegulacoesPorObservacao
+            Case eReports.REGULACOES_OBSERVACOES_CLASSIFICADAS
                 ret = "221-Regulações por Observações Classificadas"
-            Case eDecisoes.dcRegulacoesTranporte
+            Case eReports.TRANSPORTE_TIPO_DECISAO
                 ret = "410-Regulações Transporte por Tipo de Decisão"
-            Case eDecisoes.rMissoesPorIncidenteLocal
+            Case eReports.SOCORRO_INCIDENTE_LOCAL
                 ret = "211-Missões Socorro por Incidente Local"
-            Case eDecisoes.rMissoesPorDemandada
+            Case eReports.SOCORRO_MISSOES_DEMANDADAS
                 ret = "212-Missões Socorro Demandadas"
-            Case eDecisoes.rMissoesPorApoio
+            Case eReports.SOCORRO_MISSOES_EM_APOIO
                 ret = "213-Missões Socorro Demandadas em Apoio"
-            Case eDecisoes.rMissoesPorDemandadaEApoio
+            Case eReports.SOCORRO_MISSOES_DEMANDADAS_E_APOIO
                 ret = "225-Missões Socorro Demandadas e em Apoio"
-            Case eDecisoes.rAPHsPorTipoAfeccao
+            Case eReports.SOCORRO_CAUSA_TS_E_AFECCAO
                 ret = "215-APH's Socorro por Tipo e Afecção"
-            Case eDecisoes.rAPHsPorTipoAfeccaoSexo
+            Case eReports.SOCORRO_CAUSA_TS_E_AFECCAO_SEXO
                 ret = "216-APH's Socorro por Tipo, Afecção e Sexo"
-            Case eDecisoes.rAPHsPorTipoAfeccaoFaixaEtaria
+            Case eReports.SOCORRO_CAUSA_IDADE
                 ret = "217-APH's Socorro por Tipo, Afecção e Faixa Etária"
-            Case eDecisoes.rAPHsPorGravidade
+            Case eReports.SOCORRO_GRAVIDADE
                 ret = "218-APH's Socorro por Gravidade"
-            Case eDecisoes.rAPHsPorDecisaoDestino
+            Case eReports.SOCORRO_DECISAO_DESTINO_PACIENTES
                 ret = "219-APH's Socorro por Decisão de Destino"
-            Case eDecisoes.rAPHsPorDestino
+            Case eReports.SOCORRO_DESTINO_PACIENTES
                 ret = "220-APH's Socorro por Destino"
-            Case eDecisoes.rAPHsPorTipoCliente
+            Case eReports.SOCORRO_POR_TIPO_CLIENTE
                 ret = "223-APH's por Tipo de Cliente"
-            Case eDecisoes.rTodasRegulacoes
+            Case eReports.SOCORRO_TODAS_REGULACOES
                 ret = "224-Todas as Regulações"
-            Case eDecisoes.rSocorroPorDecisaoEHora
+            Case eReports.SOCORRO_TIPO_DECISAO_HORA
                 ret = "226-Regulações Socorro por Tipo de Decisão e Hora"
-            Case eDecisoes.rMediaAcionamento
+            Case eReports.MISSOES_TEMPO_MEDIO_ACIONAMENTO
                 ret = "510-Tempo Médio Acionamento"
-            Case eDecisoes.rMediaPartida
+            Case eReports.MISSOES_TEMPO_MEDIO_PARTIDA
                 ret = "511-Tempo Médio Partida"
-            Case eDecisoes.rMediaLocal
+            Case eReports.MISSOES_TEMPO_MEDIO_CHEGADA_LOCAL
                 ret = "512-Tempo Médio Chegada no Local"
-            Case eDecisoes.rMediaDeslocamentoPorFaixa
+            Case eReports.MISSOES_TEMPO_MEDIO_NO_DESTINO
                 ret = "513-Chegada no Local por Faixa"
-            Case eDecisoes.rMediaTempoTotalMissao
+            Case eReports.MISSOES_TEMPO_MEDIO_TOTAL_MISSAO_SOCORRO
                 ret = "514-Tempo Médio Total da Missão"
-            Case eDecisoes.rMissoesPorIncidenteLocalTransporte
+            Case eReports.TRANSPORTE_INCIDENTE_LOCAL
                 ret = "411-Missões Transporte por Incidente Local"
-            Case eDecisoes.rAPHsPorTipoTransporte
+            Case eReports.TRANSPORTE_TIPO_TRANSPORTE
                 ret = "412-APH's Transporte por Tipo"
-            Case eDecisoes.rAPHsPorMotivoTransporte
+            Case eReports.TRANSPORTE_MOTIVO_TRANSPORTE
                 ret = "413-APH's Transporte por Motivo"
-            Case eDecisoes.rAPHsPorCausaAfeccaoTransporte
+            Case eReports.TRANSPORTE_CAUSA_TS_E_AFECCAO
                 ret = "415-APH's Transporte por Causa e Afecção"
-            Case eDecisoes.rMissoesPorDemandadaTransporte
+            Case eReports.TRANSPORTE_MISSOES_DEMANDADAS
                 ret = "416-Missões Transporte Demandadas"
-            Case eDecisoes.rMissoesPorDestinoTransporte
+            Case eReports.TRANSPORTE_MISSOES_PORDESTINO
                 ret = "417-Missões Transporte por Destino"
-            Case eDecisoes.rMissoesPorTipoClienteTransporte
+            Case eReports.TRANSPORTE_POR_TIPO_CLIENTE
                 ret = "418-Missões Transporte por Tipo de Cliente"
-            Case eDecisoes.rMediaTempoTotalMissaoTransporte
+            Case eReports.MISSOES_TEMPO_MEDIO_TOTAL_MISSAO_TRANSPORTE
                 ret = "515-Tempo Médio Total da Missão"
-            Case eDecisoes.rMediaResposta
+            Case eReports.MISSOES_TEMPO_MEDIO_RESPOSTA
                 ret = "516-Tempo Médio Resposta"
-            Case eDecisoes.rBPASCNES
+            Case eReports.RELATORIO_SCNES
                 ret = "600-BPA SCNES"
-            Case eDecisoes.rProducaoMedicosReguladores
+            Case eReports.PRODUCAO_MR
                 ret = "601-Produção Médicos Reguladores"
-            Case eDecisoes.rChamadosSAPHUS
+            Case eReports.CHAMADOS_SAPH_US
                 ret = "602-Chamados SAPH US"
-            Case eDecisoes.rMapasEpidemiologicos
+            Case eReports.MAPA_EPIDEMIOLOGICO
                 ret = "901-Mapa Epidemiológico"
         End Select
         Return ret
@@ -301,10 +301,10 @@ Public Class BOReports
     ''' <param name="Valor"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Shared Function Texto2Valor(ByVal Valor As String) As Enumeradores.eDecisoes
+    Public Shared Function Texto2Valor(ByVal Valor As String) As eReports
         ' ret is never assigned for text that matches no Case, so it keeps the zero value of
-        ' eDecisoes. Callers cannot tell that apart from a real member whose value is zero.
-        Dim ret As eDecisoes
+        ' eReports. Callers cannot tell that apart from a real member whose value is zero.
+        Dim ret As eReports
 
         ' The whole string is compared. Any other spelling, spacing or accent falls through, and
         ' so does letter case unless the project sets Option Compare Text. For example,
@@ -312,93 +312,93 @@ Public Class BOReports
         ' ExecutaRelatorio then sends to CarregaDTReport210.
         Select Case Valor
             Case "101-Ligações Recebidas Por Classificação"
-                ret = eDecisoes.dcLigacoesRecebidasClassificacao
+                ret = eReports.LIGACOES_Recebidas_Por_Classificacao
             Case "102-Ligações Recebidas Por Hora e Ramal"
-                ret = eDecisoes.dcLigacoesRecebidasHoraRamal
+                ret = eReports.LIGACOES_Recebidas_Por_Hora_Ramal
             Case "103-Ligações Recebidas Por Hora Perfil Tarm"
-                ret = eDecisoes.dcLigacoesRecebidasPerfilTarm
+                ret = eReports.LIGACOES_Recebidas_Por_Hora_Perfil_Tarm
             Case "104-Ligações Recebidas Tempo Médio Tarm"
-                ret = eDecisoes.dcLigacoesRecebidasTempoMedioTarm
+                ret = eReports.LIGACOES_Tempo_Medio_Tarm
             ' The trailing space after "MR" is part of the key, matching the list texts for 105.
             ' Trimming it here or there alone breaks the conversion.
             Case "105-Ligações Recebidas Tempo Médio MR "
-                ret = eDecisoes.dcLigacoesRecebidasTempoMedioMR
+                ret = eReports.LIGACOES_Tempo_Medio_MR
             Case "106-Ligações Recebidas Tempo Espera Fila Regulação"
-                ret = eDecisoes.dctempoEspera
+                ret = eReports.LIGACOES_Tempo_Espera_Fila_Regulacao
             Case "107-Ligações Recebidas Por Hora Perfil MR"
-                ret = eDecisoes.dcLigacoesRecebidasMRHora
+                ret = eReports.LIGACOES_Recebidas_Por_Hora_Perfil_MR
             Case "108-Ligações recebidas - tempo médio espera por hora perfil TARM"
-                ret = eDecisoes.dcTempoMedioEsperaLigacoesPorHoraTarm
+                ret = eReports.LIGACOES_Recebidas_Tempo_Medio_Hora_Tarm
             Case "210-Regulações Socorro por Tipo de Decisão"
-                ret = eDecisoes.dcRegulacoesPorTipoDecisao
+                ret = eReports.SOCORRO_TIPO_DECISAO
             Case "221-Regulações por Observações Classificadas"
-                ret = eDecisoes.dcRegulacoesPorObservacao
+                ret = eReports.REGULACOES_OBSERVACOES_CLASSIFICADAS
             Case "410-Regulações Transporte por Tipo de Decisão"
-                ret = eDecisoes.dcRegulacoesTranporte
+                ret = eReports.TRANSPORTE_TIPO_DECISAO
             Case "211-Missões Socorro por Incidente Local"
-                ret = eDecisoes.rMissoesPorIncidenteLocal
+                ret = eReports.SOCORRO_INCIDENTE_LOCAL
             Case "212-Missões Socorro Demandadas"
-                ret = eDecisoes.rMissoesPorDemandada
+                ret = eReports.SOCORRO_MISSOES_DEMANDADAS
             Case "213-Missões Socorro Demandadas em Apoio"
-                ret = eDecisoes.rMissoesPorApoio
+                ret = eReports.SOCORRO_MISSOES_EM_APOIO
             Case "225-Missões Socorro Demandadas e em Apoio"
-                ret = eDecisoes.rMissoesPorDemandadaEApoio
+                ret = eReports.SOCORRO_MISSOES_DEMANDADAS_E_APOIO
             Case "215-APH's Socorro por Tipo e Afecção"
-                ret = eDecisoes.rAPHsPorTipoAfeccao
+                ret = eReports.SOCORRO_CAUSA_TS_E_AFECCAO
             Case "216-APH's Socorro por Tipo, Afecção e Sexo"
-                ret = eDecisoes.rAPHsPorTipoAfeccaoSexo
+                ret = eReports.SOCORRO_CAUSA_TS_E_AFECCAO_SEXO
             Case "217-APH's Socorro por Tipo, Afecção e Faixa Etária"
-                ret = eDecisoes.rAPHsPorTipoAfeccaoFaixaEtaria
+                ret = eReports.SOCORRO_CAUSA_IDADE
             Case "218-APH's Socorro por Gravidade"
-                ret = eDecisoes.rAPHsPorGravidade
+                ret = eReports.SOCORRO_GRAVIDADE
             Case "219-APH's Socorro por Decisão de Destino"
-                ret = eDecisoes.rAPHsPorDecisaoDestino
+                ret = eReports.SOCORRO_DECISAO_DESTINO_PACIENTES
             Case "220-APH's Socorro por Destino"
-                ret = eDecisoes.rAPHsPorDestino
+                ret = eReports.SOCORRO_DESTINO_PACIENTES
             Case "222-APH's Socorro por Origem"
-                ret = eDecisoes.rAPHsPorOrigem
+                ret = eReports.SOCORRO_ORIGEM_PACIENTES
             Case "223-APH's por Tipo de Cliente"
-                ret = eDecisoes.rAPHsPorTipoCliente
+                ret = eReports.SOCORRO_POR_TIPO_CLIENTE
             Case "224-Todas as Regulações"
-                ret = eDecisoes.rTodasRegulacoes
+                ret = eReports.SOCORRO_TODAS_REGULACOES
             Case "226-Regulações Socorro por Tipo de Decisão e Hora"
-                ret = eDecisoes.rSocorroPorDecisaoEHora
+                ret = eReports.SOCORRO_TIPO_DECISAO_HORA
             Case "510-Tempo Médio Acionamento"
-                ret = eDecisoes.rMediaAcionamento
+                ret = eReports.MISSOES_TEMPO_MEDIO_ACIONAMENTO
             Case "511-Tempo Médio Partida"
-                ret = eDecisoes.rMediaPartida
+                ret = eReports.MISSOES_TEMPO_MEDIO_PARTIDA
             Case "512-Tempo Médio Chegada no Local"
-                ret = eDecisoes.rMediaLocal
+                ret = eReports.MISSOES_TEMPO_MEDIO_CHEGADA_LOCAL
             Case "513-Chegada no Local por Faixa"
-                ret = eDecisoes.rMediaDeslocamentoPorFaixa
+                ret = eReports.MISSOES_TEMPO_MEDIO_NO_DESTINO
             Case "514-Tempo Médio Total da Missão"
-                ret = eDecisoes.rMediaTempoTotalMissao
+                ret = eReports.MISSOES_TEMPO_MEDIO_TOTAL_MISSAO_SOCORRO
             Case "411-Missões Transporte por Incidente Local"
-                ret = eDecisoes.rMissoesPorIncidenteLocalTransporte
+                ret = eReports.TRANSPORTE_INCIDENTE_LOCAL
             Case "412-APH's Transporte por Tipo"
-                ret = eDecisoes.rAPHsPorTipoTransporte
+                ret = eReports.TRANSPORTE_TIPO_TRANSPORTE
             Case "413-APH's Transporte por Motivo"
-                ret = eDecisoes.rAPHsPorMotivoTransporte
+                ret = eReports.TRANSPORTE_MOTIVO_TRANSPORTE
             Case "415-APH's Transporte por Causa e Afecção"
-                ret = eDecisoes.rAPHsPorCausaAfeccaoTransporte
+                ret = eReports.TRANSPORTE_CAUSA_TS_E_AFECCAO
             Case "416-Missões Transporte Demandadas"
-                ret = eDecisoes.rMissoesPorDemandadaTransporte
+                ret = eReports.TRANSPORTE_MISSOES_DEMANDADAS
             Case "417-Missões Transporte por Destino"
-                ret = eDecisoes.rMissoesPorDestinoTransporte
+                ret = eReports.TRANSPORTE_MISSOES_PORDESTINO
             Case "418-Missões Transporte por Tipo de Cliente"
-                ret = eDecisoes.rMissoesPorTipoClienteTransporte
+                ret = eReports.TRANSPORTE_POR_TIPO_CLIENTE
             Case "515-Tempo Médio Total da Missão"
-                ret = eDecisoes.rMediaTempoTotalMissaoTransporte
+                ret = eReports.MISSOES_TEMPO_MEDIO_TOTAL_MISSAO_TRANSPORTE
             Case "516-Tempo Médio Resposta"
-                ret = eDecisoes.rMediaResposta
+                ret = eReports.MISSOES_TEMPO_MEDIO_RESPOSTA
             Case "600-BPA SCNES"
-                ret = eDecisoes.rBPASCNES
+                ret = eReports.RELATORIO_SCNES
             Case "601-Produção Médicos Reguladores"
-                ret = eDecisoes.rProducaoMedicosReguladores
+                ret = eReports.PRODUCAO_MR
             Case "602-Chamados SAPH US"
-                ret = eDecisoes.rChamadosSAPHUS
+                ret = eReports.CHAMADOS_SAPH_US
             Case "901-Mapa Epidemiológico"
-                ret = eDecisoes.rMapasEpidemiologicos
+                ret = eReports.MAPA_EPIDEMIOLOGICO
         End Select
         Return ret
 
@@ -425,86 +425,86 @@ Public Class BOReports
         ' unchanged. oRelatorio must not be Nothing, or reading Tipo throws
         ' NullReferenceException.
         Select Case oRelatorio.Tipo
-            Case eDecisoes.dcLigacoesRecebidasClassificacao
+            Case eReports.LIGACOES_Recebidas_Por_Classificacao
                 oDados = DBReports.CarregaDTReport101(Filtro, oRelatorio)
-            Case eDecisoes.dcLigacoesRecebidasHoraRamal
+            Case eReports.LIGACOES_Recebidas_Por_Hora_Ramal
                 oDados = DBReports.CarregaDTReport102(Filtro, oRelatorio)
-            Case eDecisoes.dcLigacoesRecebidasPerfilTarm
+            Case eReports.LIGACOES_Recebidas_Por_Hora_Perfil_Tarm
                 oDados = DBReports.CarregaDTReport103(Filtro, oRelatorio)
-            Case eDecisoes.dcLigacoesRecebidasTempoMedioTarm
+            Case eReports.LIGACOES_Tempo_Medio_Tarm
                 oDados = DBReports.CarregaDTReport104(Filtro, oRelatorio)
-            Case eDecisoes.dcLigacoesRecebidasTempoMedioMR
+            Case eReports.LIGACOES_Tempo_Medio_MR
                 oDados = DBReports.CarregaDTReport105(Filtro, oRelatorio)
-            Case eDecisoes.dctempoEspera
+            Case eReports.LIGACOES_Tempo_Espera_Fila_Regulacao
                 oDados = DBReports.CarregaDTReport106(Filtro, oRelatorio)
-            Case eDecisoes.dcLigacoesRecebidasMRHora
+            Case eReports.LIGACOES_Recebidas_Por_Hora_Perfil_MR
                 oDados = DBReports.CarregaDTReport107(Filtro, oRelatorio)
-            Case eDecisoes.dcTempoMedioEsperaLigacoesPorHoraTarm
+            Case eReports.LIGACOES_Recebidas_Tempo_Medio_Hora_Tarm
                 oDados = DBReports.CarregaDTReport108(Filtro, oRelatorio)
-            Case eDecisoes.dcRegulacoesPorTipoDecisao
+            Case eReports.SOCORRO_TIPO_DECISAO
                 oDados = DBReports.CarregaDTReport210(Filtro, oRelatorio)
-            Case eDecisoes.rMissoesPorIncidenteLocal
+            Case eReports.SOCORRO_INCIDENTE_LOCAL
                 oDados = DBReports.CarregaDTReport211(Filtro, oRelatorio)
-            Case eDecisoes.rMissoesPorDemandada
+            Case eReports.SOCORRO_MISSOES_DEMANDADAS
                 oDados = DBReports.CarregaDTReport212(Filtro, oRelatorio)
-            Case eDecisoes.rMissoesPorApoio
+            Case eReports.SOCORRO_MISSOES_EM_APOIO
                 oDados = DBReports.CarregaDTReport213(Filtro, oRelatorio)
-            Case eDecisoes.rAPHsPorTipoAfeccao
+            Case eReports.SOCORRO_CAUSA_TS_E_AFECCAO
                 oDados = DBReports.CarregaDTReport215(Filtro, oRelatorio)
-            Case eDecisoes.rAPHsPorTipoAfeccaoSexo
+            Case eReports.SOCORRO_CAUSA_TS_E_AFECCAO_SEXO
                 oDados = DBReports.CarregaDTReport216(Filtro, oRelatorio)
-            Case eDecisoes.rAPHsPorTipoAfeccaoFaixaEtaria
+            Case eReports.SOCORRO_CAUSA_IDADE
                 oDados = DBReports.CarregaDTReport217(Filtro, oRelatorio)
-            Case eDecisoes.rAPHsPorGravidade
+            Case eReports.SOCORRO_GRAVIDADE
                 oDados = DBReports.CarregaDTReport218(Filtro, oRelatorio)
-            Case eDecisoes.rAPHsPorDecisaoDestino
+            Case eReports.SOCORRO_DECISAO_DESTINO_PACIENTES
                 oDados = DBReports.CarregaDTReport219(Filtro, oRelatorio)
-            Case eDecisoes.rAPHsPorDestino
+            Case eReports.SOCORRO_DESTINO_PACIENTES
                 oDados = DBReports.CarregaDTReport220(Filtro, oRelatorio)
-            Case eDecisoes.dcRegulacoesPorObservacao
+            Case eReports.REGULACOES_OBSERVACOES_CLASSIFICADAS
                 oDados = DBReports.CarregaDTReport221(Filtro, oRelatorio)
-            Case eDecisoes.rAPHsPorOrigem
+            Case eReports.SOCORRO_ORIGEM_PACIENTES
                 oDados = DBReports.CarregaDTReport222(Filtro, oRelatorio)
-            Case eDecisoes.rAPHsPorTipoCliente
+            Case eReports.SOCORRO_POR_TIPO_CLIENTE
                 oDados = DBReports.CarregaDTReport223(Filtro, oRelatorio)
             ' This case is written as the number 227, not as an enum member, so it is compared
-            ' with Tipo's underlying value. Renumbering eDecisoes will not move this case along
+            ' with Tipo's underlying value. Renumbering eReports will not move this case along
             ' with it.
             Case 227
                 oDados = DBReports.CarregaDTReport227(Filtro, oRelatorio)
-            Case eDecisoes.rMediaAcionamento
+            Case eReports.MISSOES_TEMPO_MEDIO_ACIONAMENTO
                 oDados = DBReports.CarregaDTReport510(Filtro, oRelatorio)
-            Case eDecisoes.rMediaPartida
+            Case eReports.MISSOES_TEMPO_MEDIO_PARTIDA
                 oDados = DBReports.CarregaDTReport511(Filtro, oRelatorio)
-            Case eDecisoes.rMediaLocal
+            Case eReports.MISSOES_TEMPO_MEDIO_CHEGADA_LOCAL
                 oDados = DBReports.CarregaDTReport512(Filtro, oRelatorio)
-            Case eDecisoes.rMediaDeslocamentoPorFaixa
+            Case eReports.MISSOES_TEMPO_MEDIO_NO_DESTINO
                 oDados = DBReports.CarregaDTReport513(Filtro, oRelatorio)
-            Case eDecisoes.rMediaTempoTotalMissao
+            Case eReports.MISSOES_TEMPO_MEDIO_TOTAL_MISSAO_SOCORRO
                 oDados = DBReports.CarregaDTReport514(Filtro, oRelatorio)
-            Case eDecisoes.rMediaTempoTotalMissaoTransporte
+            Case eReports.MISSOES_TEMPO_MEDIO_TOTAL_MISSAO_TRANSPORTE
                 oDados = DBReports.CarregaDTReport515(Filtro, oRelatorio)
-            Case eDecisoes.rMediaResposta
+            Case eReports.MISSOES_TEMPO_MEDIO_RESPOSTA
                 oDados = DBReports.CarregaDTReport516(Filtro, oRelatorio)
-            Case eDecisoes.dcRegulacoesTranporte
+            Case eReports.TRANSPORTE_TIPO_DECISAO
                 oDados = DBReports.CarregaDTReport410(Filtro, oRelatorio)
-            Case eDecisoes.rMissoesPorIncidenteLocalTransporte
+            Case eReports.TRANSPORTE_INCIDENTE_LOCAL
                 oDados = DBReports.CarregaDTReport411(Filtro, oRelatorio)
-            Case eDecisoes.rAPHsPorTipoTransporte
+            Case eReports.TRANSPORTE_TIPO_TRANSPORTE
                 oDados = DBReports.CarregaDTReport412(Filtro, oRelatorio)
-            Case eDecisoes.rAPHsPorMotivoTransporte
+            Case eReports.TRANSPORTE_MOTIVO_TRANSPORTE
                 oDados = DBReports.CarregaDTReport413(Filtro, oRelatorio)
-            Case eDecisoes.rAPHsPorCausaAfeccaoTransporte
+            Case eReports.TRANSPORTE_CAUSA_TS_E_AFECCAO
                 oDados = DBReports.CarregaDTReport415(Filtro, oRelatorio)
-            Case eDecisoes.rMissoesPorDemandadaTransporte
+            Case eReports.TRANSPORTE_MISSOES_DEMANDADAS
                 oDados = DBReports.CarregaDTReport416(Filtro, oRelatorio)
-            Case eDecisoes.rMissoesPorDestinoTransporte
+            Case eReports.TRANSPORTE_MISSOES_PORDESTINO
                 oDados = DBReports.CarregaDTReport417(Filtro, oRelatorio)
-            Case eDecisoes.rMissoesPorTipoClienteTransporte
+            Case eReports.TRANSPORTE_POR_TIPO_CLIENTE
                 oDados = DBReports.CarregaDTReport418(Filtro, oRelatorio)
-            Case eDecisoes.rBPASCNES
+            Case eReports.RELATORIO_SCNES
                 oDados = DBReports.CarregaDTReport600(Filtro, oRelatorio)
-            Case eDecisoes.rProducaoMedicosReguladores
+            Case eReports.PRODUCAO_MR
                 oDados = DBReports.CarregaDTReport601(Filtro, oRelatorio)
         End Select
         Return oDados

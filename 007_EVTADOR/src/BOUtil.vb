@@ -18,6 +18,7 @@ Public Class BOUtil
         Indefinido = 0
 
         RegistroDecisao = 9000
+        LogGravarExcecao = 9100
 
         AppService_WCFGetIPClientError = 10010
         APPService_EnviarMidia = 10011
@@ -675,9 +676,9 @@ Public Class BOUtil
 
         ' A connection is set only when both the string and the password are non-blank. Otherwise
         ' the DBControl fields keep whatever they held before.
-        If oParametroDW.CarregaAK1(eParametros.DataWareHouseString, Nothing, Nothing) Then
+        If oParametroDW.CarregaAK1(eParametros.DBConnDW, Nothing, Nothing) Then
             If Not String.IsNullOrWhiteSpace(oParametroDW.ValorString) Then
-                If oParametroDWPw.CarregaAK1(eParametros.DataWareHousePassword, Nothing, Nothing) Then
+                If oParametroDWPw.CarregaAK1(eParametros.DBPasswordDW, Nothing, Nothing) Then
                     If Not String.IsNullOrWhiteSpace(oParametroDWPw.ValorString) Then
                         DBControl.ConnectionStringDW = oParametroDW.ValorString
                         DBControl.PasswordDW = BOSeguranca.Decodifica(oParametroDWPw.ValorString)
@@ -694,9 +695,9 @@ Public Class BOUtil
         Dim oParametroGPS As New BOParametro
         Dim oParametroGPSPw As New BOParametro
 
-        If oParametroGPS.CarregaAK1(eParametros.GPSString, Nothing, Nothing) Then
+        If oParametroGPS.CarregaAK1(eParametros.DBConnGPS, Nothing, Nothing) Then
             If Not String.IsNullOrWhiteSpace(oParametroGPS.ValorString) Then
-                If oParametroGPSPw.CarregaAK1(eParametros.GPSPassword, Nothing, Nothing) Then
+                If oParametroGPSPw.CarregaAK1(eParametros.DBPasswordGPS, Nothing, Nothing) Then
                     If Not String.IsNullOrWhiteSpace(oParametroGPSPw.ValorString) Then
                         DBControl.ConnectionStringGPS = oParametroGPS.ValorString
                         DBControl.PasswordGPS = BOSeguranca.Decodifica(oParametroGPSPw.ValorString)
@@ -713,10 +714,10 @@ Public Class BOUtil
         Dim oParametroATI As New BOParametro
         Dim oParametroATIPw As New BOParametro
 
-        If oParametroATI.CarregaAK1(eParametros.ATIString, Nothing, Nothing) Then
+        If oParametroATI.CarregaAK1(eParametros.DBConnATI, Nothing, Nothing) Then
             If Not String.IsNullOrWhiteSpace(oParametroATI.ValorString) Then
 
-                If oParametroATIPw.CarregaAK1(eParametros.ATIPassword, Nothing, Nothing) Then
+                If oParametroATIPw.CarregaAK1(eParametros.DBPasswordATI, Nothing, Nothing) Then
                     If Not String.IsNullOrWhiteSpace(oParametroATIPw.ValorString) Then
 
                         DBControl.ConnectionStringATI = oParametroATI.ValorString
@@ -737,10 +738,10 @@ Public Class BOUtil
         Dim oParametroTEL As New BOParametro
         Dim oParametroTELPw As New BOParametro
 
-        If oParametroTEL.CarregaAK1(eParametros.TELString, Nothing, Nothing) Then
+        If oParametroTEL.CarregaAK1(eParametros.DBConnTEL, Nothing, Nothing) Then
             If Not String.IsNullOrWhiteSpace(oParametroTEL.ValorString) Then
 
-                If oParametroTELPw.CarregaAK1(eParametros.TELPassword, Nothing, Nothing) Then
+                If oParametroTELPw.CarregaAK1(eParametros.DBPasswordTEL, Nothing, Nothing) Then
                     If Not String.IsNullOrWhiteSpace(oParametroTELPw.ValorString) Then
 
                         DBControl.ConnectionStringTEL = oParametroTEL.ValorString
@@ -756,10 +757,10 @@ Public Class BOUtil
         Dim oParametroBEN As New BOParametro
         Dim oParametroBENPw As New BOParametro
 
-        If oParametroBEN.CarregaAK1(eParametros.BeneficiariosOracleConnectionString, Nothing, Nothing) Then
+        If oParametroBEN.CarregaAK1(eParametros.DBConnBeneficiarioOracle, Nothing, Nothing) Then
             If Not String.IsNullOrWhiteSpace(oParametroBEN.ValorString) Then
 
-                If oParametroBENPw.CarregaAK1(eParametros.BeneficiariosOraclePassword, Nothing, Nothing) Then
+                If oParametroBENPw.CarregaAK1(eParametros.DBPasswordBenecificiarioOracle, Nothing, Nothing) Then
                     If Not String.IsNullOrWhiteSpace(oParametroBENPw.ValorString) Then
 
                         DBControlOLEDB.ConnectionString = oParametroBEN.ValorString
@@ -777,10 +778,10 @@ Public Class BOUtil
         Dim oParametroMAT As New BOParametro
         Dim oParametroMATPw As New BOParametro
 
-        If oParametroMAT.CarregaAK1(eParametros.MATString, Nothing, Nothing) Then
+        If oParametroMAT.CarregaAK1(eParametros.DBConnMAT, Nothing, Nothing) Then
             If Not String.IsNullOrWhiteSpace(oParametroMAT.ValorString) Then
 
-                If oParametroMATPw.CarregaAK1(eParametros.MATPassword, Nothing, Nothing) Then
+                If oParametroMATPw.CarregaAK1(eParametros.DBPasswordMAT, Nothing, Nothing) Then
                     If Not String.IsNullOrWhiteSpace(oParametroMATPw.ValorString) Then
 
                         DBControl.ConnectionStringMAT = oParametroMAT.ValorString
@@ -796,10 +797,10 @@ Public Class BOUtil
         Dim oParametroCHK As New BOParametro
         Dim oParametroCHKPw As New BOParametro
 
-        If oParametroCHK.CarregaAK1(eParametros.CHKString, Nothing, Nothing) Then
+        If oParametroCHK.CarregaAK1(eParametros.DBConnCHK, Nothing, Nothing) Then
             If Not String.IsNullOrWhiteSpace(oParametroCHK.ValorString) Then
 
-                If oParametroCHKPw.CarregaAK1(eParametros.CHKPassword, Nothing, Nothing) Then
+                If oParametroCHKPw.CarregaAK1(eParametros.DBPasswordCHK, Nothing, Nothing) Then
                     If Not String.IsNullOrWhiteSpace(oParametroCHKPw.ValorString) Then
 
                         DBControl.ConnectionStringCHK = oParametroCHK.ValorString

@@ -321,7 +321,7 @@ Public Class BeneficiariosIntegracao
             .Sexo = "M",
             .FiliacaoMae = "Mãe Simulada Teste",
             .Bandeiras = "1100000000",
-            .CodTipoCl = eTiposClientes.Principal
+            .CodTipoCl = eTipoCliente.Associado
         }
         detalhesCliente1.Enderecos.Add(New BOEndereco With {
             .BairroStr = "Petrópolis",
@@ -335,7 +335,7 @@ Public Class BeneficiariosIntegracao
         detalhesCliente1.Telefones.Add(New BOTelefone With {
             .DDD = "51",
             .Numero = "999990001",
-            .TipoTelefone = eTiposTelefones.SMS
+            .TipoTelefone = eTiposTelefones.Movel
         })
         listaClientes.Add(detalhesCliente1)
 
@@ -348,7 +348,7 @@ Public Class BeneficiariosIntegracao
             .Sexo = "F",
             .FiliacaoMae = "Ana Simulada Teste",
             .Bandeiras = "1100000000",
-            .CodTipoCl = eTiposClientes.Principal
+            .CodTipoCl = eTipoCliente.Associado
         }
         detalhesCliente2.Enderecos.Add(New BOEndereco With {
             .BairroStr = "Centro",
@@ -367,7 +367,7 @@ Public Class BeneficiariosIntegracao
         detalhesCliente2.Telefones.Add(New BOTelefone With {
             .DDD = "51",
             .Numero = "999990002",
-            .TipoTelefone = eTiposTelefones.SMS
+            .TipoTelefone = eTiposTelefones.Movel
         })
         listaClientes.Add(detalhesCliente2)
 
@@ -380,7 +380,7 @@ Public Class BeneficiariosIntegracao
             .Sexo = "M",
             .FiliacaoMae = "Lucia Simulada Teste",
             .Bandeiras = "1100000000",
-            .CodTipoCl = eTiposClientes.Principal
+            .CodTipoCl = eTipoCliente.Associado
         }
         detalhesCliente3.Enderecos.Add(New BOEndereco With {
             .BairroStr = "Boa Vista",
@@ -394,7 +394,7 @@ Public Class BeneficiariosIntegracao
         detalhesCliente3.Telefones.Add(New BOTelefone With {
             .DDD = "51",
             .Numero = "999990003",
-            .TipoTelefone = eTiposTelefones.SMS
+            .TipoTelefone = eTiposTelefones.Movel
         })
         listaClientes.Add(detalhesCliente3)
 
@@ -407,7 +407,7 @@ Public Class BeneficiariosIntegracao
             .Sexo = "F",
             .FiliacaoMae = "Carmen Simulada Teste",
             .Bandeiras = "1100000000",
-            .CodTipoCl = eTiposClientes.Principal
+            .CodTipoCl = eTipoCliente.Associado
         }
         detalhesCliente4.Enderecos.Add(New BOEndereco With {
             .BairroStr = "Jardim América",

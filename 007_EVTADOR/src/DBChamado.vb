@@ -1305,7 +1305,7 @@ Public Class DBChamado
                     sb.AppendFormat(" AND ((P.MOTIVO IN ({0}) )", ListaInteiros(Filtro.MotivosAndamento))
                 End If
                 'Adiciona ao filtro, todos os registros com FollowUp nâo Agendados que vâo retornar a Codificação na Triagem, e nâo estão com Resolução definida.
-                sb.AppendFormat("  OR (SELECT CLASSIFICACAO FROM LIGACOES WHERE COD_LIGACAO = (SELECT MAX(COD_LIGACAO) FROM LIGACOES WHERE COD_CHAMADO=P.COD_CHAMADO)) = {0} ", CInt(eTpoeProximaLigacao.Triagem))
+                sb.AppendFormat("  OR (SELECT CLASSIFICACAO FROM LIGACOES WHERE COD_LIGACAO = (SELECT MAX(COD_LIGACAO) FROM LIGACOES WHERE COD_CHAMADO=P.COD_CHAMADO)) = {0} ", CInt(eClassificacaoLigacao.Triagem))
                 sb.AppendFormat("      AND P.MOTIVO IN ({0}) ) ", ListaInteiros(Filtro.MotivosAndamento))
                 ' The incremental mode is complete at this point, and nothing below applies to it.
                 Exit Sub
@@ -1322,10 +1322,10 @@ Public Class DBChamado
                         sb.Append(" AND ")
                     End If
                     'Assim sâ resta obter registros Não Concluidos, ou Resolvidos.
-                    sb.AppendFormat("     (P.SITUACAO<>{0} AND P.SITUACAO<>{1}) ", CInt(eSituacaoChamado.Concluido), CInt(eSituacaoChamado.Transferido))
+                    sb.AppendFormat("     (P.SITUACAO<>{0} AND P.SITUACAO<>{1}) ", CInt(eSituacaoChamado.Encerrado), CInt(eSituacaoChamado.Transferido))
                     sb.AppendFormat(" AND ((P.MOTIVO IN ({0}) )", ListaInteiros(Filtro.MotivosAndamento))
                     'Adiciona ao filtro, todos os registros com FollowUp nâo Agendados que vâo retornar a Codificação na Triagem, e nâo estão com Resolução definida.
-                    sb.AppendFormat("  OR (SELECT CLASSIFICACAO FROM LIGACOES WHERE COD_LIGACAO = (SELECT MAX(COD_LIGACAO) FROM LIGACOES WHERE COD_CHAMADO=P.COD_CHAMADO)) = {0} ", CInt(eTpoeProximaLigacao.Triagem))
+                    sb.AppendFormat("  OR (SELECT CLASSIFICACAO FROM LIGACOES WHERE COD_LIGACAO = (SELECT MAX(COD_LIGACAO) FROM LIGACOES WHERE COD_CHAMADO=P.COD_CHAMADO)) = {0} ", CInt(eClassificacaoLigacao.Triagem))
                     sb.AppendFormat("      AND P.MOTIVO IN ({0}) ) ", ListaInteiros(Filtro.MotivosAndamento))
                 End If
             End If
@@ -1375,7 +1375,7 @@ Public Class DBChamado
                 ' situation filter, so a call concluded or transferred since the last load comes
                 ' back too.
                 sb.AppendFormat(" CAST(P.[TSTAMP] AS INT) > {0} ", Filtro.Timestamp.Value)
-                sb.AppendFormat(" AND (P.MOTIVO={0} OR P.MOTIVO={1})", CInt(eMotivos.Agendado), CInt(eMotivos.IgnorarAgendamento))
+                sb.AppendFormat(" AND (P.MOTIVO={0} OR P.MOTIVO={1})", CInt(eMotivo.Agendamento), CInt(eMotivo.IgnorarAgendamento))
             ElseIf Not (Filtro.ExibirAgendados Is Nothing) AndAlso Filtro.ExibirAgendados.Value Then
                 If Not bWhere Then
                     sb.Append(" WHERE ")
@@ -1384,8 +1384,8 @@ Public Class DBChamado
                     sb.Append(" AND ")
                 End If
                 ' Lists every open scheduled call, however far off its planned time is.
-                sb.AppendFormat(" (P.SITUACAO<>{0} AND P.SITUACAO<>{1})", CInt(eSituacaoChamado.Concluido), CInt(eSituacaoChamado.Transferido))
-                sb.AppendFormat(" AND (P.MOTIVO={0} OR P.MOTIVO={1})", CInt(eMotivos.Agendado), CInt(eMotivos.IgnorarAgendamento))
+                sb.AppendFormat(" (P.SITUACAO<>{0} AND P.SITUACAO<>{1})", CInt(eSituacaoChamado.Encerrado), CInt(eSituacaoChamado.Transferido))
+                sb.AppendFormat(" AND (P.MOTIVO={0} OR P.MOTIVO={1})", CInt(eMotivo.Agendamento), CInt(eMotivo.IgnorarAgendamento))
             Else
                 ''''''''' Primeira carga do Formulário, Sem valor para P.TSTAMP '''''''''''
                 If Not bWhere Then
@@ -1394,11 +1394,11 @@ Public Class DBChamado
                 Else
                     sb.Append(" AND ")
                 End If
-                sb.AppendFormat(" (P.SITUACAO<>{0} AND P.SITUACAO<>{1})", CInt(eSituacaoChamado.Concluido), CInt(eSituacaoChamado.Transferido))
+                sb.AppendFormat(" (P.SITUACAO<>{0} AND P.SITUACAO<>{1})", CInt(eSituacaoChamado.Encerrado), CInt(eSituacaoChamado.Transferido))
                 ' Default mode. It lists open scheduled calls that have no planned time, or whose
                 ' planned time minus APRESENTAR minutes has passed. For example, planned for 14:00
                 ' with APRESENTAR 30, a call appears from 13:30.
-                sb.AppendFormat(" AND (P.MOTIVO={0} OR P.MOTIVO={1})", CInt(eMotivos.Agendado), CInt(eMotivos.IgnorarAgendamento))
+                sb.AppendFormat(" AND (P.MOTIVO={0} OR P.MOTIVO={1})", CInt(eMotivo.Agendamento), CInt(eMotivo.IgnorarAgendamento))
                 'mostra apenas os chamados ja proximos da data agendada
                 sb.Append(" AND (L.DATAHORA_PREVISTA IS NULL OR DATEADD(MINUTE,L.APRESENTAR *(-1),L.DATAHORA_PREVISTA) <= Getdate()) ")
             End If

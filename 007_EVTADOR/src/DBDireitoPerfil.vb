@@ -756,7 +756,7 @@ Public Class DBDireitoPerfil
             If bAlterouAcesso Then
                 ' A null TipoDireito is compared as 0. The logout call receives myTrans and runs
                 ' before Commit, so an exception there rolls back every link change.
-                If boPerfil.TipoDireito.GetValueOrDefault(0) = Usuario.eTipoDireito.PMWEB Then
+                If boPerfil.TipoDireito.GetValueOrDefault(0) = eTipoDireito.Gestao Then
                     SAPHGestao.DBSAPHGestaoAcesso.DeslogaTodosDispositivosPerfil(CodPerfil.Value, myTrans)
                 End If
             End If

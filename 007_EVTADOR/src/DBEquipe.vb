@@ -2625,9 +2625,9 @@ Public Class DBEquipe
                 ' and in inverted form in EmMissaoPacienteMesmoSeDisponivel. A change to one must
                 ' be made to all four.
                 sb.AppendFormat(" IN (SELECT COD_EVENTO FROM EVENTOS WHERE ( EVENTO <> {0} AND ( EVENTO <> {1} OR SITUACAO_EQUIPE <> {2})) AND COD_DECISAO IS NOT NULL) ", _
-                                EVTADOR.Eventos.SEQ_INI_TAREFA.ToString, _
-                                EVTADOR.Eventos.SEQ_FIM_TAREFA.ToString, _
-                                CInt(eSituacaoEquipe.Disponivel).ToString)
+                                CInt(SAPHPBO.Enumeradores.eEventos.Retornando).ToString, _
+                                CInt(SAPHPBO.Enumeradores.eEventos.Ocorrencia).ToString, _
+                                CInt(eSituacaoEquipe.Operacional).ToString)
 
             End If
 
@@ -2640,9 +2640,9 @@ Public Class DBEquipe
                 End If
 
                 sb.AppendFormat(" P.COD_EVENTO IN (SELECT COD_EVENTO FROM EVENTOS WHERE ( EVENTO <> {0} AND ( EVENTO <> {1} OR SITUACAO_EQUIPE <> {2})) AND COD_DECISAO IN (  ", _
-               EVTADOR.Eventos.SEQ_INI_TAREFA.ToString, _
-               EVTADOR.Eventos.SEQ_FIM_TAREFA.ToString, _
-               CInt(eSituacaoEquipe.Disponivel).ToString)
+               CInt(SAPHPBO.Enumeradores.eEventos.Retornando).ToString, _
+               CInt(SAPHPBO.Enumeradores.eEventos.Ocorrencia).ToString, _
+               CInt(eSituacaoEquipe.Operacional).ToString)
 
                 ' Matches crews whose current event belongs to a decision for any patient of the
                 ' call.
@@ -2661,9 +2661,9 @@ Public Class DBEquipe
                 End If
 
                 sb.AppendFormat(" P.COD_EVENTO IN (SELECT COD_EVENTO FROM EVENTOS WHERE ( EVENTO <> {0} AND ( EVENTO <> {1} OR SITUACAO_EQUIPE <> {2})) AND COD_DECISAO IN (  ", _
-               EVTADOR.Eventos.SEQ_INI_TAREFA.ToString, _
-               EVTADOR.Eventos.SEQ_FIM_TAREFA.ToString, _
-               CInt(eSituacaoEquipe.Disponivel).ToString)
+               CInt(SAPHPBO.Enumeradores.eEventos.Retornando).ToString, _
+               CInt(SAPHPBO.Enumeradores.eEventos.Ocorrencia).ToString, _
+               CInt(eSituacaoEquipe.Operacional).ToString)
 
                 sb.Append(" SELECT COD_DECISAO FROM DECISOES WHERE COD_PACIENTE = @EmMissaoPaciente)) ")
 
@@ -2699,9 +2699,9 @@ Public Class DBEquipe
                 sb.AppendLine(" 		AND X.COD_EQUIPE = D.COD_EQUIPE")
                 sb.AppendLine(" 		AND	X.DATAHORA >= D.DATAHORA) ")
                 sb.AppendLine(String.Format("                 AND ( E.EVENTO = {0} Or ( E.EVENTO = {1} AND E.SITUACAO_EQUIPE = {2}))) ", _
-               EVTADOR.Eventos.SEQ_INI_TAREFA, _
-               EVTADOR.Eventos.SEQ_FIM_TAREFA, _
-               CInt(eSituacaoEquipe.Disponivel)))
+               CInt(SAPHPBO.Enumeradores.eEventos.Retornando), _
+               CInt(SAPHPBO.Enumeradores.eEventos.Ocorrencia), _
+               CInt(eSituacaoEquipe.Operacional)))
                 sb.AppendLine("     AND D.COD_PACIENTE = @EmMissaoPacienteMesmoSeDisponivel )")
 
                 oCmd.Parameters.AddWithValue("@EmMissaoPacienteMesmoSeDisponivel", Filtro.EmMissaoPacienteMesmoSeDisponivel.Value)

@@ -524,10 +524,10 @@ Public Class DBEscala
         ' HorarioFinal minus HorarioInicio, also 12 hours. When TipoTurno is Nothing, the nullable
         ' comparison yields Nothing, which If treats as False, so the stored DURACAO is kept.
         Try
-            If CType(obj.Turno.TipoTurno, Integer?) = BOTurno.enumTipoTurno.TurnoContinuo Then
+            If CType(obj.Turno.TipoTurno, Integer?) = BOTurno.enumTipoTurno.Turno_Horas_Corridos Then
                 obj.Duracao = TimeSpan.FromHours(obj.Turno.DuracaoTurno)
             End If
-            If CType(obj.Turno.TipoTurno, Integer?) = BOTurno.enumTipoTurno.TurnoHorario Then
+            If CType(obj.Turno.TipoTurno, Integer?) = BOTurno.enumTipoTurno.Turno_Horario_Dia Then
                 obj.Duracao = obj.Turno.TurnoHorario.HorarioFinal - obj.Turno.TurnoHorario.HorarioInicio
             End If
         Catch ex As Exception

@@ -482,7 +482,7 @@ Public Class DBFaturamento
           _oObservacao.CodChamado = obj.CodChamado.Value
           _oObservacao.CodUsuario = obj.CodUsuario.Value
           _oObservacao.Datahora = BOMisc.DataHoraAtual(Nothing, Nothing)
-          _oObservacao.TipoObservacao = eTipoDaObservacao.Automatica
+          _oObservacao.TipoObservacao = eTipoObservacao.Sistema
           _oObservacao.Obs = _text
           _oObservacao.Salva(Opcoes.Trans)
         End If

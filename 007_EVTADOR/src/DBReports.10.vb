@@ -37,7 +37,7 @@ Partial Public Class DBReports
                 cmd.CommandTimeout = conn.ConnectionTimeout
 
                 'Monta o cSql
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TotalDados Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     cSql.Append(" SELECT  CODIGO as ""Código"", ")
                     cSql.Append(" CASE WHEN CODIGO = 1 THEN 'Ileso' WHEN CODIGO = 2 THEN 'Pequena' WHEN CODIGO = 3 THEN 'Media' WHEN CODIGO = 4 THEN 'Severa'  ")
                     cSql.Append(" WHEN CODIGO = 5 THEN 'Indeterminada' WHEN CODIGO =6 THEN 'Morte' ELSE 'sem registro' END AS ""Descrição"", ")
@@ -57,7 +57,7 @@ Partial Public Class DBReports
                 End If
 
                 'Monta o cSql
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TotalDados Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     ' Null severities become 0 here, and the outer CASE shows 0, like any code
                     ' outside 1 to 6, as 'sem registro'. GROUP BY D.GRAVIDADE puts all nulls in
                     ' one group, so code 0 appears at most once.
@@ -68,7 +68,7 @@ Partial Public Class DBReports
                     cSql.Append(" , P.IDADE as ""Idade"" ")
                     cSql.Append(" , P.MESES as ""Meses"" ")
 
-                    If (oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TiposSocorro) Then
+                    If (oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro) Then
 
                         ' This is the parent type's description: the row whose COD_TS is the
                         ' COD_PAI of D.COD_TS. A type without a parent, or a null D.COD_TS, yields
@@ -120,7 +120,7 @@ Partial Public Class DBReports
                 cSql.Append(" INNER JOIN DECISOES D WITH (NOLOCK) ON D.COD_PACIENTE = P.COD_PACIENTE ")
                 cSql.Append(" INNER JOIN EQUIPES E WITH (NOLOCK) ON E.COD_EQUIPE = D.COD_EQUIPE  ")
 
-                If (oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TiposSocorro) Then
+                If (oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro) Then
                     cSql.Append(" LEFT OUTER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS.COD_TS = D.COD_TS ")
                 Else
                     cSql.Append(" LEFT OUTER JOIN CID10 WITH (NOLOCK) ON CID10.COD_CID10 = D.COD_CID10 ")
@@ -146,7 +146,7 @@ Partial Public Class DBReports
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, cSql, cmd, bAdicionouWhere)
 
                 'Monta o cSql
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TotalDados Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     ' This closes the derived table opened by "FROM (" in the first TotalDados
                     ' block, so the two must change together. ORDER BY 3 then sorts the outer
                     ' result by its third column, Valor, largest count first.
@@ -226,7 +226,7 @@ Partial Public Class DBReports
                 cmd.CommandTimeout = conn.ConnectionTimeout
 
                 'Monta o cSql
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TotalDados Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     cSql.Append(" SELECT  D.DECISAO AS ""Código"" ")
                 Else
                     cSql.Append(" SELECT  TOP 1000000 ")
@@ -256,7 +256,7 @@ Partial Public Class DBReports
                 cSql.Append(" END AS ""Descrição""  ")
 
                 'Monta o cSql
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TotalDados Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     cSql.Append(" ,COUNT(*) AS ""Valor""	")
                 Else
                     cSql.Append(" , E.NOME AS ""Equipe""  ")
@@ -296,7 +296,7 @@ Partial Public Class DBReports
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, cSql, cmd, bAdicionouWhere)
 
                 'Monta o cSql
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TotalDados Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     cSql.Append(" GROUP BY D.DECISAO	")
                     ' ORDER BY 3 is positional and the third column is Valor. Inserting a column
                     ' before it changes the sort key.
@@ -367,7 +367,7 @@ Partial Public Class DBReports
                 cmd.CommandTimeout = conn.ConnectionTimeout
 
                 'Monta o cSql
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TotalDados Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     ' A null destination shows as code 0 with 'Não Registrado'. A destination code
                     ' with no HOSPITAIS row keeps its code but gets the same label.
                     cSql.Append(" SELECT  ISNULL(D.COD_HOSPITAL_DESTINO, 0) AS ""Código"" ")
@@ -393,7 +393,7 @@ Partial Public Class DBReports
                     cSql.Append("  	else '' ")
                     cSql.Append("  end as ""Gravidade"" ")
 
-                    If (oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TiposSocorro) Then
+                    If (oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro) Then
 
                         cSql.Append(", ISNULL( (SELECT TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) LEFT OUTER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS1.COD_TS = TS.COD_PAI WHERE TS.COD_TS = D.COD_TS), 'Não Registrado') AS ""Descrição Tipo Socorro"" ")
                         cSql.Append(", ISNULL( (SELECT TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) WHERE TS1.COD_TS = D.COD_TS), 'Não Registrado') AS ""Atendimento"" ")
@@ -473,7 +473,7 @@ Partial Public Class DBReports
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, cSql, cmd, bAdicionouWhere)
 
                 'Monta o cSql
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TotalDados Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     ' H.NOME is grouped because it is selected. Grouping still yields one row per
                     ' destination code, since the code joins to a single hospital name. ORDER BY 3
                     ' is Valor, largest count first.

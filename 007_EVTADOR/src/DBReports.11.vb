@@ -33,7 +33,7 @@ Partial Public Class DBReports
                 ' The command timeout reuses the connection's timeout value, in seconds.
                 Cmd.CommandTimeout = oDBConn.ConnectionTimeout
                 oSQL = New StringBuilder
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Resumo Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     oSQL.Append(" SELECT CLCH.COD_CLASSIFICACAO  AS ""Código"", CL.NOME AS ""Descrição"", ")
                     oSQL.Append(" COUNT(*) AS ""Valor"" ")
                 Else
@@ -88,7 +88,7 @@ Partial Public Class DBReports
                 ' written yet.
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, oSQL, Cmd, bFiltro)
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Resumo Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     oSQL.Append(" GROUP BY CLCH.COD_CLASSIFICACAO, CL.NOME ")
                     ' Column 3 is "Valor", so the largest counts come first. Reordering the SELECT
                     ' columns changes this sort.
@@ -151,7 +151,7 @@ Partial Public Class DBReports
 
                 oSQL = New StringBuilder
                 Cmd.CommandTimeout = oDBConn.ConnectionTimeout
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Resumo Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     ' An origin without a hospital groups under NULL, which is shown as code 0.
                     oSQL.Append(" SELECT  ISNULL(h2.COD_HOSPITAL, 0) AS ""Código"", ")
                 Else
@@ -175,7 +175,7 @@ Partial Public Class DBReports
                 ' Used by both modes. In the summary it is the second column, so ORDER BY 3 points
                 ' at "Valor".
                 oSQL.Append("  ISNULL(H2.NOME, 'Não Registrado')  AS ""Descrição"",  ")
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Resumo Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     oSQL.Append(" COUNT(*) AS ""Valor""	")
                 Else
                     'INCLUSÕES4
@@ -240,7 +240,7 @@ Partial Public Class DBReports
                 bFiltro = True
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, oSQL, Cmd, bFiltro)
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Resumo Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     oSQL.Append(" GROUP BY h2.COD_HOSPITAL, H2.NOME	")
                     oSQL.Append(" ORDER BY 3 DESC	")
                 Else
@@ -291,7 +291,7 @@ Partial Public Class DBReports
             Using Cmd As New SqlClient.SqlCommand
                 oSQL = New StringBuilder
                 Cmd.CommandTimeout = oDBConn.ConnectionTimeout
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Resumo Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     oSQL.Append(" SELECT  CODIGO as ""Código"", ")
                     ' Codes that are null or 0 map to 'sem registro'. The inner ISNULL already
                     ' turns a missing type into 0.
@@ -388,7 +388,7 @@ Partial Public Class DBReports
 
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, oSQL, Cmd, bFiltro)
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Resumo Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     ' Closes derived table X from the SELECT. Filters must be appended before this
                     ' point so they apply to the inner rows.
                     oSQL.Append(" GROUP BY TC.COD_TIPO_CL) AS X	")

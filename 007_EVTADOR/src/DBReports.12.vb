@@ -52,7 +52,7 @@ Partial Public Class DBReports
                 '##########################################################################
                 oStringBuilder = New StringBuilder
                 '##########################################################################
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TipoDadosConsulta_Grafico Then  '######{GRAFICO}
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then  '######{GRAFICO}
 
                     ' CONVERT style 108 gives hh:mi:ss, and VARCHAR(2) cuts that down to the hour,
                     ' so the SUBSTRING up to 5 still yields two characters. For example, 14:37:05
@@ -100,7 +100,7 @@ Partial Public Class DBReports
                 ' GROUP BY entry.
                 oStringBuilder.Append("   ,'Todas as Regulações'	AS ""Descrição"" 	")
                 '############################
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TipoDadosConsulta_Grafico Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     oStringBuilder.Append(" ,COUNT(*) AS ""Valor"" ")
                 Else '---(LISTAGEM)
                     ' TOP 1 keeps the subquery scalar when a bairro belongs to several regions.
@@ -144,7 +144,7 @@ Partial Public Class DBReports
                 ' pass True after appending theirs.
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, oStringBuilder, oSQLCommand, bFiltrosEstaoImplemetados)
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TipoDadosConsulta_Grafico Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     ' Must repeat the SELECT expression for "Codigo" exactly, or SQL Server
                     ' rejects the column as not grouped. There is no ORDER BY, so the order of the
                     ' hour rows is not fixed.
@@ -220,7 +220,7 @@ Partial Public Class DBReports
                 oStringBuilder = New StringBuilder
                 oSQLCommand.CommandTimeout = oSQLConnection.ConnectionTimeout
                 '##########################################################################
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TipoDadosConsulta_Grafico Then  '######{GRAFICO}
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then  '######{GRAFICO}
 
                     If Filtro.ExibicaoTipoEquipe = eTipoDadosConsultaSaphReportsExibicaoTipoEquipe.ConsultaNomeTipoEquipe Then
                         ' Exactly one of these three branches has to match, since the SELECT
@@ -228,7 +228,7 @@ Partial Public Class DBReports
                         ' below, and the column it uses for Descrição must be grouped in the
                         ' matching GROUP BY further down.
                         oStringBuilder.Append(" SELECT SUBSTRING (CONVERT (VARCHAR (2), D.DATAHORA, 108), 1, 5) AS ""Código"", TE.NOME AS ""Descrição"",  ")
-                    ElseIf Filtro.ExibicaoTipoEquipe = eTipoDadosConsultaSaphReportsExibicaoTipoEquipe.SemConsultaTipoEquipe Then
+                    ElseIf Filtro.ExibicaoTipoEquipe = eTipoDadosConsultaSaphReportsExibicaoTipoEquipe.ConsultaTodasEquipes Then
                         oStringBuilder.Append(" SELECT SUBSTRING (CONVERT (VARCHAR (2), D.DATAHORA, 108), 1, 5) AS ""Código"", 'Todas as Equipes' AS ""Descrição"",   ")
                     ElseIf Filtro.ExibicaoTipoEquipe = eTipoDadosConsultaSaphReportsExibicaoTipoEquipe.ConsultaNomeEquipe Then
                         oStringBuilder.Append(" SELECT SUBSTRING (CONVERT (VARCHAR (2), D.DATAHORA, 108), 1, 5) AS ""Código"", E.NOME AS ""Descrição"",   ")
@@ -317,12 +317,12 @@ Partial Public Class DBReports
 
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, oStringBuilder, oSQLCommand, bFiltrosEstaoImplemetados)
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TipoDadosConsulta_Grafico Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     If Filtro.ExibicaoTipoEquipe = eTipoDadosConsultaSaphReportsExibicaoTipoEquipe.ConsultaNomeTipoEquipe Then
                         ' Each GROUP BY must match the SELECT branch chosen above: TE.NOME or
                         ' E.NOME has to be grouped whenever it is selected.
                         oStringBuilder.Append(" GROUP BY SUBSTRING (CONVERT (VARCHAR (2), D.DATAHORA, 108), 1, 5), TE.NOME   	")
-                    ElseIf Filtro.ExibicaoTipoEquipe = eTipoDadosConsultaSaphReportsExibicaoTipoEquipe.SemConsultaTipoEquipe Then
+                    ElseIf Filtro.ExibicaoTipoEquipe = eTipoDadosConsultaSaphReportsExibicaoTipoEquipe.ConsultaTodasEquipes Then
                         oStringBuilder.Append(" GROUP BY SUBSTRING (CONVERT (VARCHAR (2), D.DATAHORA, 108), 1, 5)   	")
                     ElseIf Filtro.ExibicaoTipoEquipe = eTipoDadosConsultaSaphReportsExibicaoTipoEquipe.ConsultaNomeEquipe Then
                         oStringBuilder.Append(" GROUP BY SUBSTRING (CONVERT (VARCHAR (2), D.DATAHORA, 108), 1, 5), E.NOME   	")
@@ -405,7 +405,7 @@ Partial Public Class DBReports
 
                 oStringBuilder = New StringBuilder
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TipoDadosConsulta_Grafico Then  '######{GRAFICO}
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then  '######{GRAFICO}
 
                     oStringBuilder.Append(" SELECT D.DECISAO AS ""Código"" ")
 
@@ -436,7 +436,7 @@ Partial Public Class DBReports
                 oStringBuilder.Append(" ELSE 'Decisão Não Definida' ")
                 oStringBuilder.Append(" END AS ""Descrição"", ")
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TipoDadosConsulta_Grafico Then  '######{GRAFICO}
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then  '######{GRAFICO}
 
                     oStringBuilder.Append(" COUNT(*) AS ""Valor"" ")
 
@@ -481,7 +481,7 @@ Partial Public Class DBReports
 
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, oStringBuilder, oSQLCommand, bFiltrosEstaoImplemetados)
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TipoDadosConsulta_Grafico Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     oStringBuilder.Append(" GROUP BY D.DECISAO ")
                 Else '---(LISTAGEM)
                     ' The merged listing is ordered by call start within each query, not overall,
@@ -529,7 +529,7 @@ Partial Public Class DBReports
 
                 oStringBuilder = New StringBuilder
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TipoDadosConsulta_Grafico Then  '######{GRAFICO}
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then  '######{GRAFICO}
 
                     oStringBuilder.Append(" SELECT D.DECISAO AS ""Código"" ")
 
@@ -563,7 +563,7 @@ Partial Public Class DBReports
                 oStringBuilder.Append(" ELSE 'Decisão Não Definida'  ")
                 oStringBuilder.Append(" END AS ""Descrição"", ")
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TipoDadosConsulta_Grafico Then  '######{GRAFICO}
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then  '######{GRAFICO}
 
                     oStringBuilder.Append(" COUNT(*) AS ""Valor"" ")
 
@@ -599,7 +599,7 @@ Partial Public Class DBReports
                 bFiltrosEstaoImplemetados = True
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, oStringBuilder, oSQLCommand, bFiltrosEstaoImplemetados)
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.TipoDadosConsulta_Grafico Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     oStringBuilder.Append(" GROUP BY D.DECISAO  ")
                     ' Column 3 is "Valor", so the highest counts come first. This orders only the
                     ' second query's rows, which Fill appends after the first query's rows.

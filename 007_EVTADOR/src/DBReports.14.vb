@@ -38,7 +38,7 @@ Partial Public Class DBReports
         ' The command timeout is set to the connection's timeout value, in seconds.
         cmd.CommandTimeout = DBConex.ConnectionTimeout
 
-        If Filtro.TipoDadosConsulta = eTipoDadosConsult.Sintetico Then
+        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
           sSQL.Append(" SELECT IL.COD_INCIDENTE_LOCAL AS ""Código"", IL.NOME AS ""Descrição"", ")
           sSQL.Append(" COUNT(*) AS ""Valor"" ")
         Else
@@ -108,7 +108,7 @@ Partial Public Class DBReports
         ' SQL is malformed.
         MontaFiltrosSAPHReports(Filtro, oRelatorio, sSQL, cmd, bTemFiltro)
 
-        If Filtro.TipoDadosConsulta = eTipoDadosConsult.Sintetico Then
+        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
           sSQL.Append(" GROUP BY IL.COD_INCIDENTE_LOCAL, IL.NOME 	")
           ' Column 3 is "Valor", so the groups with the highest counts come first.
           sSQL.Append("  ORDER BY 3 DESC	")
@@ -166,7 +166,7 @@ Partial Public Class DBReports
         sSQL = New System.Text.StringBuilder
         cmd.CommandTimeout = DBConex.ConnectionTimeout
 
-        If Filtro.TipoDadosConsulta = eTipoDadosConsult.Sintetico Then
+        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
           ' Decisions without a transport type form one group with a NULL code and the description
           ' 'Não Registrado'.
           sSQL.Append(" SELECT  TT.COD_TPTRAN AS ""Código"",  ISNULL( (TT.NOME ), 'Não Registrado') AS ""Descrição"",  ")
@@ -228,7 +228,7 @@ Partial Public Class DBReports
         ' Filters must be appended before GROUP BY or ORDER BY.
         MontaFiltrosSAPHReports(Filtro, oRelatorio, sSQL, cmd, bTemFiltro)
 
-        If Filtro.TipoDadosConsulta = eTipoDadosConsult.Sintetico Then
+        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
           sSQL.Append(" GROUP BY TT.COD_TPTRAN, TT.NOME 	")
           ' Column 3 is "Valor", so the most frequent transport types come first.
           sSQL.Append("  ORDER BY 3 DESC	")
@@ -286,7 +286,7 @@ Partial Public Class DBReports
         sSQL = New System.Text.StringBuilder
         cmd.CommandTimeout = DBConex.ConnectionTimeout
 
-        If Filtro.TipoDadosConsulta = eTipoDadosConsult.Sintetico Then
+        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
           ' Decisions without a transport reason are grouped under code 0 with the description
           ' 'Não Registrado', so the code column is never NULL.
           sSQL.Append(" SELECT ISNULL(MT.COD_MOTRAN, 0) AS ""Código"",   ISNULL(MT.NOME, 'Não Registrado') AS ""Descrição"",   ")
@@ -344,7 +344,7 @@ Partial Public Class DBReports
         ' told so before it appends to it.
         bTemFiltro = True
         MontaFiltrosSAPHReports(Filtro, oRelatorio, sSQL, cmd, bTemFiltro)
-        If Filtro.TipoDadosConsulta = eTipoDadosConsult.Sintetico Then
+        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
           ' The GROUP BY columns must match the non-aggregated SELECT columns. ISNULL on the code
           ' does not change the grouping.
           sSQL.Append(" GROUP BY MT.COD_MOTRAN, MT.NOME 	")

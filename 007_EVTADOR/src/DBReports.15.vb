@@ -33,7 +33,7 @@ Partial Public Class DBReports
                 xSql = New Text.StringBuilder
                 sqlCmdClassificacao.CommandTimeout = dbConClassificacao.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Quantidades Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     xSql.Append(" SELECT   ")
                 Else
                     ' Detail listings are capped at one million rows. The count query returns one
@@ -52,7 +52,7 @@ Partial Public Class DBReports
                     xSql.Append(" ISNULL((SELECT CODIGO + ' - ' + DESCRICAO FROM CID10 WITH (NOLOCK) WHERE CID10.COD_CID10 = D.COD_CID10), 'Não Registrado') AS ""Descrição"", ")
                 End If
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Quantidades Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     xSql.Append(" COUNT(*) AS ""Valor""	")
                 Else
                     xSql.Append(" convert(varchar,ch.HORA_INICIO,103) as ""Data Início"" ")
@@ -118,7 +118,7 @@ Partial Public Class DBReports
                 ' BY and ORDER BY added below.
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, xSql, sqlCmdClassificacao, bTemFiltro)
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Quantidades Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
                         xSql.Append(" GROUP BY TS.COD_PAI	")
                         ' Ordinal 3 is "Valor" (after Código and Descrição), so the largest groups
@@ -187,7 +187,7 @@ Partial Public Class DBReports
                 ' the query 150 s.
                 sqlCmdClassificacao.CommandTimeout = dbConClassificacao.ConnectionTimeout * 10
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Quantidades Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     xSql.Append(" SELECT   ")
                 Else
                     xSql.Append(" SELECT  TOP 1000000 ")
@@ -206,18 +206,18 @@ Partial Public Class DBReports
                 Else
                     If Filtro.TipoSocorroFilho IsNot Nothing AndAlso Filtro.TipoSocorroFilho Then
                         'Se quiser trazer os filtrados
-                        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Quantidades Then
+                        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                             xSql.Append(" CID.COD_CID10 AS ""Código"", ")
                         End If
                         xSql.Append(" CID.DESCRICAO AS ""Descrição"", ")
                     Else
-                        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Quantidades Then
+                        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                             xSql.Append(" CID.COD AS ""Código"", ")
                         End If
                         xSql.Append(" CID.DESCRICAO AS ""Descrição"", ")
                     End If
                 End If
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Quantidades Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     xSql.Append(" COUNT(*) AS ""Valor""	")
                 Else
                     xSql.Append(" convert(varchar,ch.HORA_INICIO,103) as ""Data Início"" ")
@@ -291,7 +291,7 @@ Partial Public Class DBReports
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, xSql, sqlCmdClassificacao, bTemFiltro)
 
                 If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
-                    If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Quantidades Then
+                    If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                         If Filtro.TipoSocorroFilho IsNot Nothing AndAlso Filtro.TipoSocorroFilho Then
                             ' Groups per child type. Ordinal 3 below is "Valor", so the largest
                             ' counts come first.
@@ -308,7 +308,7 @@ Partial Public Class DBReports
                     End If
                 Else
                     If Filtro.TipoSocorroFilho IsNot Nothing AndAlso Filtro.TipoSocorroFilho Then
-                        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Quantidades Then
+                        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                             ' Ordinal 3 is "Valor" after Código and Descrição, so the largest
                             ' codes come first.
                             xSql.Append(" GROUP BY CID.COD_CID10, CID.DESCRICAO ")
@@ -317,7 +317,7 @@ Partial Public Class DBReports
                             xSql.Append(" ORDER BY CH.HORA_INICIO	")
                         End If
                     Else
-                        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Quantidades Then
+                        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                             xSql.Append(" GROUP BY CID.COD, CID.DESCRICAO ")
                             xSql.Append(" ORDER BY 3 DESC ")
                         Else

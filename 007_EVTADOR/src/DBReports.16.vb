@@ -45,7 +45,7 @@ Partial Public Class DBReports
                 Cmd.CommandTimeout = DbCon.ConnectionTimeout
 
 
-                If Filtro.TipoDadosConsulta = eTipoFiltro.Todos Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
 
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         SB.Append(" SELECT TE.COD_TIPO_EQUIPE AS ""Código"", TE.NOME AS ""Descrição"",  ")
@@ -180,7 +180,7 @@ Partial Public Class DBReports
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, SB, Cmd, existeClausulaWhere)
 
 
-                If Filtro.TipoDadosConsulta = eTipoFiltro.Todos Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
 
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         SB.Append(" GROUP BY TE.COD_TIPO_EQUIPE, TE.NOME   	")
@@ -255,7 +255,7 @@ Partial Public Class DBReports
                 ' ConnectionTimeout is 15.
                 Cmd.CommandTimeout = 10 * DbCon.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = eTipoFiltro.Todos Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
 
                     ' Destinations without a hospital group together under code 0 and "Não
                     ' Registrado", because GROUP BY keeps null HD values as one group.
@@ -352,7 +352,7 @@ Partial Public Class DBReports
 
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, SB, Cmd, existeClausulaWhere)
 
-                If Filtro.TipoDadosConsulta = eTipoFiltro.Todos Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     SB.Append(" GROUP BY HD.COD_HOSPITAL, HD.NOME	")
 
                     ' Ordinal 3 is the "Valor" count.

@@ -33,7 +33,7 @@ Partial Public Class DBReports
                 ' The command timeout reuses the connection's timeout value, in seconds.
                 cmd.CommandTimeout = oCn.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = TipoDadosConsultaReport.Tabela Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     'Montagem da Query para o Report
                     Sql.Append(" SELECT  CODIGO as ""Código"", ")
 
@@ -145,7 +145,7 @@ Partial Public Class DBReports
                 ' base WHERE and before GROUP BY, ORDER BY and the CommandText assignment.
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, Sql, cmd, possuiClientePrivado)
 
-                If Filtro.TipoDadosConsulta = TipoDadosConsultaReport.Tabela Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     If Filtro.TipoClienteCod Is Nothing OrElse Filtro.TipoClienteCod <= 0 Then
                         ' Closes the derived table opened after "Valor" FROM, so the filters
                         ' restrict the inner rows before they are counted.
@@ -214,7 +214,7 @@ Partial Public Class DBReports
                 'se for decisão, nao agrupa
                 cmd.CommandTimeout = oCn.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = TipoDadosConsultaReport.Tabela Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
 
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         Sql.Append(" SELECT  TE.COD_TIPO_EQUIPE AS ""Código"", TE.NOME AS ""Descrição"",  ")
@@ -264,7 +264,7 @@ Partial Public Class DBReports
 
                 'se for tabela, agrupa por cod_equipe e nome
 
-                If Filtro.TipoDadosConsulta = TipoDadosConsultaReport.Tabela Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         Sql.Append("GROUP BY TE.COD_TIPO_EQUIPE, TE.NOME	")
                         ' Column 2 is the team type name, so this branch sorts by name descending,
@@ -328,7 +328,7 @@ Partial Public Class DBReports
                 'se for decisão, nao agrupa
                 cmd.CommandTimeout = oCn.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = TipoDadosConsultaReport.Tabela Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
 
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         Sql.Append(" SELECT  TE.COD_TIPO_EQUIPE AS ""Código"", TE.NOME AS ""Descrição"",  ")
@@ -368,7 +368,7 @@ Partial Public Class DBReports
 
                 'se for tabela, agrupa por cod_equipe e nome
 
-                If Filtro.TipoDadosConsulta = TipoDadosConsultaReport.Tabela Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         Sql.Append("GROUP BY TE.COD_TIPO_EQUIPE, TE.NOME ")
                         ' Column 2 is the team type name, so this branch sorts by name descending,
@@ -430,7 +430,7 @@ Partial Public Class DBReports
                 'se for decisão, nao agrupa
                 cmd.CommandTimeout = oCn.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = TipoDadosConsultaReport.Tabela Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
 
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         Sql.Append(" SELECT  TE.COD_TIPO_EQUIPE AS ""Código"", TE.NOME AS ""Descrição"",  ")
@@ -470,7 +470,7 @@ Partial Public Class DBReports
 
                 'se for tabela, agrupa por cod_equipe e nome
 
-                If Filtro.TipoDadosConsulta = TipoDadosConsultaReport.Tabela Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         Sql.Append(" GROUP BY TE.COD_TIPO_EQUIPE, TE.NOME ")
                         ' Column 2 is the team type name, so this branch sorts by name descending,
@@ -545,7 +545,7 @@ Partial Public Class DBReports
                 'se for decisão, nao agrupa
                 cmd.CommandTimeout = oCn.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = TipoDadosConsultaReport.Tabela Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     ' FX_TEMPO has to be a string for this concatenation; a NULL NOME or band
                     ' makes the whole description NULL.
                     Sql.Append(" SELECT  CODIGO AS ""Código"", NOME + ' ( ' + FX_TEMPO + ' ) ' AS ""Descrição"",   ")
@@ -594,7 +594,7 @@ Partial Public Class DBReports
 
                 'se for tabela, agrupa por cod_equipe e nome
 
-                If Filtro.TipoDadosConsulta = TipoDadosConsultaReport.Tabela Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     ' Closes the derived table after the filters, so they restrict the rows before
                     ' the bands are averaged.
                     Sql.Append(" ) AS X	")

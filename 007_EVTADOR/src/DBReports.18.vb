@@ -34,7 +34,7 @@ Partial Public Class DBReports
                 ' The query timeout reuses the connection's timeout setting.
                 cmd.CommandTimeout = Conn.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = Relatorio.TipoDadosRelatorio.Totalizado Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
 
                     SQL.Append(" SELECT CODIGO as ""Código"", TIPO_EQUIPE AS ""Descrição"",  ")
                     ' DATEDIFF yields INT, so this is integer division and ROUND has nothing left
@@ -73,7 +73,7 @@ Partial Public Class DBReports
                 ' and the closing of the derived table.
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, SQL, cmd, PrimeiroFiltro)
 
-                If Filtro.TipoDadosConsulta = Relatorio.TipoDadosRelatorio.Totalizado Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
 
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         ' Grouping on both times means SUM in the team-type branch only merges
@@ -145,7 +145,7 @@ Partial Public Class DBReports
                 SQL = New Text.StringBuilder
                 cmd.CommandTimeout = Conn.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = Relatorio.TipoDadosRelatorio.Totalizado Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
 
                     SQL.Append(" SELECT CODIGO as ""Código"", TIPO_EQUIPE AS ""Descrição"",  ")
                     SQL.Append("  CAST(  ROUND(   (SUM(TOTAL) / COUNT(CODIGO))  , 0) AS INT) AS Valor ")
@@ -303,7 +303,7 @@ Partial Public Class DBReports
 
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, SQL, cmd, PrimeiroFiltro)
 
-                If Filtro.TipoDadosConsulta = Relatorio.TipoDadosRelatorio.Totalizado Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
 
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         SQL.Append("         GROUP BY TE.COD_TIPO_EQUIPE, TE.NOME, CH.COD_CHAMADO, D1.DATAHORA, EV2.DATAHORA ")

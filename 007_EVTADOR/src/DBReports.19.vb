@@ -31,7 +31,7 @@ Partial Public Class DBReports
                 ' The connection timeout, in seconds, is reused as the command timeout.
                 cmd.CommandTimeout = conn.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = FiltroReports.EnumTipoDadosConsulta.DadosBucarDB Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         texto.Append(" SELECT  TE.COD_TIPO_EQUIPE AS ""Código"", TE.NOME AS ""Descrição"",  ")
                         texto.Append("  CAST( ROUND(   ")
@@ -143,7 +143,7 @@ Partial Public Class DBReports
                 joinWithHistorico = True
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, texto, cmd, joinWithHistorico)
 
-                If Filtro.TipoDadosConsulta = FiltroReports.EnumTipoDadosConsulta.DadosBucarDB Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         texto.Append("GROUP BY TE.COD_TIPO_EQUIPE, TE.NOME	")
                         ' Column 2 is the description, so rows are sorted by name in descending

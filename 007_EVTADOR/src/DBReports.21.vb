@@ -179,11 +179,11 @@ Partial Public Class DBReports
                 ' At most 1,000,000 rows are returned.
                 sql.Append(" SELECT  TOP 1000000 ")
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsulta.dtQuantitativo Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
 
                     sql.Append(" count(*) total  ")
 
-                    If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.rOperadoras Then
+                    If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
 
                         sql.Append(" ,tsp.DESCRICAO  ")
 
@@ -199,7 +199,7 @@ Partial Public Class DBReports
                     sql.Append(" ,D.COD_DECISAO, D.TIPO_DECISAO, D.DECISAO   ")
 
 
-                    If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.rOperadoras Then
+                    If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
 
                         sql.Append(" ,tsp.DESCRICAO  ")
 
@@ -211,7 +211,7 @@ Partial Public Class DBReports
 
                     sql.Append(" ,E.COD_EQUIPE, E.NOME AS EQUIPE ")
 
-                    If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.rOperadoras Then
+                    If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
 
                         sql.Append(" ,ISNULL( (SELECT TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) WHERE TS1.COD_TS = TS.COD_PAI), 'Não Registrado') AS TIPO_SOCORRO ")
                         sql.Append(" ,ISNULL( (SELECT TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) WHERE TS1.COD_TS = TS.COD_TS), 'Não Registrado') AS SUBTIPO_SOCORRO ")
@@ -234,7 +234,7 @@ Partial Public Class DBReports
                 sql.Append("             (SELECT MAX(COD_DECISAO)  FROM DECISOES WITH (NOLOCK) WHERE COD_PACIENTE = P.COD_PACIENTE AND TIPO_DECISAO = 2 ) ")
                 sql.Append(" INNER JOIN EQUIPES E WITH (NOLOCK) ON E.COD_EQUIPE = D.COD_EQUIPE ")
 
-                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.rOperadoras Then
+                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
 
                     sql.Append(" INNER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS.COD_TS = D.COD_TS ")
                     ' The inner join on the parent type drops decisions whose type has no parent.
@@ -258,11 +258,11 @@ Partial Public Class DBReports
                 sql.Append(" AND L.INFO_GPS IS NOT NULL ")
 
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsulta.dtQuantitativo Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     ' Every non-aggregated column in the quantitative SELECT must be listed here.
                     sql.Append(" GROUP BY L.INFO_GPS ")
 
-                    If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.rOperadoras Then
+                    If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
 
                         sql.Append(" ,tsp.DESCRICAO  ")
 
@@ -319,7 +319,7 @@ Partial Public Class DBReports
 
                 cm.CommandTimeout = cnn.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsulta.dtQuantitativo Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     ' Style 120 starts with the year and month, and varchar(7) keeps only that
                     ' part.
                     sql.AppendLine("	select convert(varchar(7),ch.HORA_INICIO, 120)  AS 'Mês', h.nome as 'Unidade de saúde',count(*) as 'Quantidade'	")
@@ -337,7 +337,7 @@ Partial Public Class DBReports
                 bFlagHaviaFiltros = False
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, sql, cm, bFlagHaviaFiltros)
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsulta.dtQuantitativo Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     sql.AppendLine("	group by convert(varchar(7),ch.HORA_INICIO, 120), h.nome ")
                 Else
                     sql.AppendLine("	group by Convert(date,ch.hora_inicio,101), h.nome ")

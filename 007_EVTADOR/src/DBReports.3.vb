@@ -184,8 +184,8 @@ Partial Public Class DBReports
 
             ' The list used depends on oRelatorio.TipoSocorroCID. A CID10 list is ignored on a
             ' TiposSocorro report, and the parent/child lists are ignored on a CID10 report.
-            If (oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.CID10 AndAlso Not String.IsNullOrEmpty(Filtro.FiltroCID10)) OrElse
-                    (oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TiposSocorro AndAlso (Not String.IsNullOrEmpty(Filtro.FiltroTipoSocorroPai) Or Not String.IsNullOrEmpty(Filtro.FiltroTipoSocorroFilho))) Then
+            If (oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.CID AndAlso Not String.IsNullOrEmpty(Filtro.FiltroCID10)) OrElse
+                    (oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro AndAlso (Not String.IsNullOrEmpty(Filtro.FiltroTipoSocorroPai) Or Not String.IsNullOrEmpty(Filtro.FiltroTipoSocorroFilho))) Then
 
 
                 'Filtra por Tipo de Socorro CID
@@ -204,7 +204,7 @@ Partial Public Class DBReports
                         aliasTabela = " D "
                     End If
 
-                    If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TiposSocorro Then
+                    If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
 
                         ' When both parent and child lists are set, the two conditions are ANDed.
                         ' COD_TS must be under a chosen parent and also be one of the chosen
@@ -499,7 +499,7 @@ Partial Public Class DBReports
 
             ' This matches the code, its children and its grandchildren, like the CID10 list
             ' filter. The value is written into the SQL as a number.
-            If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.CID10 AndAlso Filtro.SubFiltroCodCID10.HasValue Then
+            If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.CID AndAlso Filtro.SubFiltroCodCID10.HasValue Then
                 sb.Append(DBUtil.WhereAnd(bWhere))
                 sb.AppendLine("		D.COD_CID10 in (")
                 sb.AppendLine("			SELECT COD_CID10 FROM CID10 WITH (NOLOCK)")

@@ -53,7 +53,7 @@ Partial Public Class DBReports
 
         ' This branch must match the one in ClausulaFrom. The TS alias is joined only for SAMU,
         ' and the CID10 alias only for other clients.
-        If oParametro.RelatorioSelecionado.TipoSocorroCID = Relatorio.TipoClientesRelatorio.SAMU Then
+        If oParametro.RelatorioSelecionado.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
             Str.Append("   ,ISNULL((SELECT TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WHERE TS1.COD_TS = TS.COD_PAI), 'Não Registrado') AS 'TS Presumido' ")
             Str.Append("   ,ISNULL((SELECT REPLACE(REPLACE(TS1.DESCRICAO, CHAR(10), ''), CHAR(13), '') FROM TIPOS_SOCORRO TS1 WHERE TS1.COD_TS = TS.COD_TS), 'Não Registrado') AS 'Afecção Presumida' ")
         Else
@@ -166,7 +166,7 @@ Partial Public Class DBReports
         ' team type has no row. A patient with several DECISAO 1 decisions appears once per
         ' decision.
         sqlFrom.Append(" INNER JOIN DECISOES D1 WITH (NOLOCK) ON D1.COD_PACIENTE = P.COD_PACIENTE AND D1.DECISAO = 1 ")
-        If oParametro.RelatorioSelecionado.TipoSocorroCID = Relatorio.TipoClientesRelatorio.SAMU Then
+        If oParametro.RelatorioSelecionado.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
             sqlFrom.Append(" LEFT OUTER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS.COD_TS = D1.COD_TS ")
         Else
             sqlFrom.Append(" LEFT OUTER JOIN CID10 WITH (NOLOCK) ON CID10.COD_CID10 = D1.COD_CID10 ")
@@ -230,7 +230,7 @@ Partial Public Class DBReports
 
                 ' Totalized mode returns one row per classification with a count. Otherwise it
                 ' returns one row per call with Valor fixed at 1.
-                If Filtro.TipoDadosConsulta = FiltroReports.TipoDadosReports.DadosTotalizados Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     SQL.Append(" SELECT CODIGO as ""Código"", ")
                 Else
                     SQL.Append(" SELECT TOP 1000000 ")
@@ -268,7 +268,7 @@ Partial Public Class DBReports
                 SQL.Append(" Valor ")
                 SQL.Append(" FROM ( ")
 
-                If Filtro.TipoDadosConsulta = FiltroReports.TipoDadosReports.DadosTotalizados Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     SQL.Append("         SELECT LI.CLASSIFICACAO AS CODIGO,  ")
                     SQL.Append("         COUNT(*) AS VALOR	")
                 Else
@@ -283,7 +283,7 @@ Partial Public Class DBReports
                 SQL.Append("              LI.CLASSIFICACAO = 7 OR LI.CLASSIFICACAO = 8 OR LI.CLASSIFICACAO = 9 OR LI.CLASSIFICACAO = 15) ")
 
                 Call MontaFiltrosSAPHReports(Filtro, oRelatorio, SQL, oCmd, bJaTemInnerClassif)
-                If Filtro.TipoDadosConsulta = FiltroReports.TipoDadosReports.DadosTotalizados Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     SQL.Append("         GROUP BY LI.CLASSIFICACAO ) AS X	")
                     ' In the totalized shape the columns are Código, Classificação and Valor, so
                     ' this puts the most frequent classification first.
@@ -342,7 +342,7 @@ Partial Public Class DBReports
                 oCmd.CommandTimeout = oCon.ConnectionTimeout
                 ' Totalized mode averages calls per hour and extension over NumeroDias. Detail
                 ' mode lists each call with its user and role.
-                If Filtro.TipoDadosConsulta = FiltroReports.TipoDadosReports.DadosTotalizados Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     SQL.Append(" SELECT HORA AS ""Código"",  RAMAL AS ""Descrição"",  ")
                     ' The ".0" forces decimal division, so the value is an average per day rounded
                     ' to one place. Example: 45 calls over 30 days gives 1.5. A NumeroDias of 0
@@ -388,7 +388,7 @@ Partial Public Class DBReports
 
                 ' In totalized mode the FROM and WHERE below become the derived table X. In detail
                 ' mode they belong directly to the outer SELECT.
-                If Filtro.TipoDadosConsulta = FiltroReports.TipoDadosReports.DadosTotalizados Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     SQL.Append(" FROM ( ")
                     SQL.Append("     SELECT  LI.RAMAL AS RAMAL,  ")
                     ' Style 108 gives hh:mi:ss, and VARCHAR(2) keeps only the hour. Example:
@@ -409,7 +409,7 @@ Partial Public Class DBReports
                 bJaTemInnerClassif = True
 
                 Call MontaFiltrosSAPHReports(Filtro, oRelatorio, SQL, oCmd, bJaTemInnerClassif)
-                If Filtro.TipoDadosConsulta = FiltroReports.TipoDadosReports.DadosTotalizados Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     ' The derived table is closed only after the filters are appended, so they
                     ' apply inside X before grouping.
                     SQL.Append(" ) AS X GROUP BY HORA, RAMAL")

@@ -33,7 +33,7 @@ Partial Public Class DBReports
                 ' without limit.
                 cmTotalRegistros.CommandTimeout = cnPrincipal.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Sintetico Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
 
                     ' SUM and COUNT are cast to DECIMAL so the division keeps its fraction before
                     ' ROUND. Waits of 10 and 11 give 21/2 = 10.5, which rounds to 11. The wait cap
@@ -123,7 +123,7 @@ Partial Public Class DBReports
                 ' derived table is closed or GROUP BY / ORDER BY is written.
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, strComando, cmTotalRegistros, bolExisteCondicao)
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Sintetico Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     ' This closes the derived table opened in the summary branch, so the FROM and
                     ' WHERE lines above sit inside it. FUNCAO is always 2 because of the filter,
                     ' so there is one group per hour.
@@ -184,7 +184,7 @@ Partial Public Class DBReports
                 cmTotalRegistros.CommandTimeout = cnPrincipal.ConnectionTimeout
                 strComando = New StringBuilder
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Sintetico Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     strComando.Append(" SELECT D.DECISAO AS ""Código"" ")
                 Else
 
@@ -242,7 +242,7 @@ Partial Public Class DBReports
                 strComando.Append(" ELSE 'Decisão Não Definida' ")
                 strComando.Append(" END AS ""Descrição"", ")
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Sintetico Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     strComando.Append(" COUNT(*) AS ""Valor"" ")
                 Else
                     strComando.Append(" PE.NOME AS Regulador, ")
@@ -290,7 +290,7 @@ Partial Public Class DBReports
                 bolExisteCondicao = True
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, strComando, cmTotalRegistros, bolExisteCondicao)
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Sintetico Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     strComando.Append(" GROUP BY D.DECISAO ")
                 Else
                     strComando.Append(" ORDER BY CH.HORA_INICIO ")
@@ -317,7 +317,7 @@ Partial Public Class DBReports
                 cmTotalRegistros.CommandTimeout = cnPrincipal.ConnectionTimeout
                 strComando = New StringBuilder
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Sintetico Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     strComando.Append(" SELECT D.DECISAO AS ""Código"" ")
                 Else
 
@@ -374,7 +374,7 @@ Partial Public Class DBReports
                 strComando.Append(" ELSE 'Decisão Não Definida'  ")
                 strComando.Append(" END AS ""Descrição"", ")
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Sintetico Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     strComando.Append(" COUNT(*) AS ""Valor"" ")
                 Else
                     strComando.Append(" PE.NOME AS Regulador, ")
@@ -418,7 +418,7 @@ Partial Public Class DBReports
                 bolExisteCondicao = True
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, strComando, cmTotalRegistros, bolExisteCondicao)
 
-                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Sintetico Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     strComando.Append(" GROUP BY D.DECISAO  ")
                     ' Column 3 is Valor, so later-decision counts come out largest first. This
                     ' ordering applies to this part only.

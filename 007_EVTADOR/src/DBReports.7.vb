@@ -38,7 +38,7 @@ Partial Public Class DBReports
                 ' means the query may run without limit.
                 oDBCommand.CommandTimeout = con.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = FiltroReports.TipoDadosConsultaSAPH.Quantitativos Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     sbSQL.Append(" SELECT IL.COD_INCIDENTE_LOCAL AS ""Código"", IL.NOME AS 'Descrição', ")
                     sbSQL.Append(" COUNT(*) AS Valor ")
                 Else
@@ -105,7 +105,7 @@ Partial Public Class DBReports
                 bHouveFiltro = True
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, sbSQL, oDBCommand, bHouveFiltro)
 
-                If Filtro.TipoDadosConsulta = FiltroReports.TipoDadosConsultaSAPH.Quantitativos Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     sbSQL.Append(" GROUP BY IL.COD_INCIDENTE_LOCAL, IL.NOME ")
                     ' ORDER BY 3 points at the third column, COUNT(*) "Valor", so the largest
                     ' counts come first. Adding a column before Valor changes what is sorted.
@@ -168,7 +168,7 @@ Partial Public Class DBReports
 
                 oDBCommand.CommandTimeout = con.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = FiltroReports.TipoDadosConsultaSAPH.Quantitativos Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     ' The grouping below must follow the same branch, or the SELECT columns will
                     ' not match the GROUP BY.
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
@@ -240,7 +240,7 @@ Partial Public Class DBReports
 
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, sbSQL, oDBCommand, bHouveFiltro)
 
-                If Filtro.TipoDadosConsulta = FiltroReports.TipoDadosConsultaSAPH.Quantitativos Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         sbSQL.Append(" GROUP BY TE.COD_TIPO_EQUIPE, TE.NOME   " & vbTab)
                         sbSQL.Append("  ORDER BY 3 DESC" & vbTab)
@@ -304,7 +304,7 @@ Partial Public Class DBReports
 
                 oDBCommand.CommandTimeout = con.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = FiltroReports.TipoDadosConsultaSAPH.Quantitativos Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         sbSQL.Append(" SELECT TE.COD_TIPO_EQUIPE AS ""Código"", TE.NOME AS ""Descrição"",  ")
 
@@ -376,7 +376,7 @@ Partial Public Class DBReports
                 bHouveFiltro = True
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, sbSQL, oDBCommand, bHouveFiltro)
 
-                If Filtro.TipoDadosConsulta = FiltroReports.TipoDadosConsultaSAPH.Quantitativos Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         sbSQL.Append(" GROUP BY TE.COD_TIPO_EQUIPE, TE.NOME ")
                         sbSQL.Append(" ORDER BY 3 DESC ")

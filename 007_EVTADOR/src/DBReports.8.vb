@@ -56,7 +56,7 @@ Partial Public Class DBReports
                     sSQL.Append(" , P.MESES as ""Meses"",  ")
                 End If
 
-                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.Padrao Then
+                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
                     If Filtro.TipoDadosConsulta = 0 Then
                         ' This is the parent type of the decision's emergency type, or 0 when it
                         ' has none.
@@ -116,7 +116,7 @@ Partial Public Class DBReports
                 sSQL.Append(" INNER JOIN DECISOES D WITH (NOLOCK) ON D.COD_PACIENTE = P.COD_PACIENTE AND D.COD_DECISAO IN ")
                 sSQL.Append("             (SELECT MAX(COD_DECISAO)  FROM DECISOES WITH (NOLOCK) WHERE COD_PACIENTE = P.COD_PACIENTE AND TIPO_DECISAO = 2 ) ")
                 sSQL.Append(" INNER JOIN EQUIPES E WITH (NOLOCK) ON E.COD_EQUIPE = D.COD_EQUIPE  ")
-                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.Padrao Then
+                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
                     sSQL.Append(" INNER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS.COD_TS = D.COD_TS ")
                 Else
                     sSQL.Append(" INNER JOIN CID10 WITH (NOLOCK) ON CID10.COD_CID10 = D.COD_CID10 ")
@@ -139,7 +139,7 @@ Partial Public Class DBReports
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, sSQL, myCommand, lBLPrimeiroCampoNaClausula)
 
 
-                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.Padrao Then
+                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
                     If Filtro.TipoDadosConsulta = 0 Then
                         sSQL.Append(" GROUP BY TS.COD_PAI	")
                         ' Ordinal 3 is the "Valor" count column, giving the largest groups first.
@@ -223,7 +223,7 @@ Partial Public Class DBReports
                     sSQL.Append(" , P.MESES as ""Meses"",  ")
                 End If
 
-                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.Padrao Then
+                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
                     ' TipoSocorroFilho is nullable. Nothing behaves like False, so results are
                     ' grouped by parent type.
                     If Filtro.TipoSocorroFilho IsNot Nothing AndAlso Filtro.TipoSocorroFilho Then
@@ -293,7 +293,7 @@ Partial Public Class DBReports
                 sSQL.Append(" INNER JOIN DECISOES D WITH (NOLOCK) ON D.COD_PACIENTE = P.COD_PACIENTE AND D.COD_DECISAO IN ")
                 sSQL.Append("             (SELECT MAX(COD_DECISAO)  FROM DECISOES WITH (NOLOCK) WHERE COD_PACIENTE = P.COD_PACIENTE AND TIPO_DECISAO = 2 ) ")
                 sSQL.Append(" INNER JOIN EQUIPES E WITH (NOLOCK) ON E.COD_EQUIPE = D.COD_EQUIPE  ")
-                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.Padrao Then
+                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
                     sSQL.Append(" INNER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS.COD_TS = D.COD_TS ")
                 Else
                     ' For diagnosis reports in count mode without child grouping, each CID10 code
@@ -337,7 +337,7 @@ Partial Public Class DBReports
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, sSQL, myCommand, lBLPrimeiroCampoNaClausula)
 
 
-                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.Padrao Then
+                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
                     If Filtro.TipoDadosConsulta = 0 Then
                         If Filtro.TipoSocorroFilho IsNot Nothing AndAlso Filtro.TipoSocorroFilho Then
                             sSQL.Append(" GROUP BY TS.COD_TS, TS.DESCRICAO	")

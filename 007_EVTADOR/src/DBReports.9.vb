@@ -58,7 +58,7 @@ Partial Public Class DBReports
                     SqlBuilder.Append("   END AS Sexo,  ")
                 End If
 
-                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.ApenasTipoSocorro Then
+                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
 
                     If Filtro.TipoSocorroFilho = True Then
                         If (Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados) Then
@@ -138,7 +138,7 @@ Partial Public Class DBReports
                 SqlBuilder.Append("             (SELECT MAX(COD_DECISAO)  FROM DECISOES WITH (NOLOCK) WHERE COD_PACIENTE = P.COD_PACIENTE AND TIPO_DECISAO = 2 ) ")
                 SqlBuilder.Append(" INNER JOIN EQUIPES E WITH (NOLOCK) ON E.COD_EQUIPE = D.COD_EQUIPE  ")
 
-                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.ApenasTipoSocorro Then
+                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
                     SqlBuilder.Append(" INNER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS.COD_TS = D.COD_TS ")
                 Else
 
@@ -187,7 +187,7 @@ Partial Public Class DBReports
                 ' written, so whatever it appends lands among the conditions.
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, SqlBuilder, oCmd, blnFilterWhereApplied)
 
-                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.ApenasTipoSocorro Then
+                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
 
                     If (Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados) Then
                         If Filtro.TipoSocorroFilho Then
@@ -323,7 +323,7 @@ Partial Public Class DBReports
                 ' leading comma. In both modes, the text PreparaFaixasEtarias appends must
                 ' therefore end with a comma.
                 If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
-                    If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.ApenasTipoSocorro Then
+                    If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
                         If Filtro.TipoSocorroFilho Then
                             SqlBuilder.Append(" TS.COD_TS AS CODIGO,  ")
                             SqlBuilder.Append(" ISNULL( (SELECT TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) WHERE TS1.COD_TS = TS.COD_TS), 'Não Registrado') AS TS ")
@@ -353,7 +353,7 @@ Partial Public Class DBReports
 
 
                 If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.DadosOrigem Then
-                    If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.ApenasTipoSocorro Then
+                    If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
                         ' "Descrição Tipo Socorro" holds the parent type's description and
                         ' "Atendimento" holds the type's own.
                         SqlBuilder.Append(" ISNULL( (SELECT TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) LEFT OUTER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS1.COD_TS = TS.COD_PAI WHERE TS.COD_TS = D.COD_TS), 'Não Registrado') AS ""Descrição Tipo Socorro"", ")
@@ -392,7 +392,7 @@ Partial Public Class DBReports
                 SqlBuilder.Append(" INNER JOIN DECISOES D WITH (NOLOCK) ON D.COD_PACIENTE = P.COD_PACIENTE ")
                 SqlBuilder.Append(" INNER JOIN EQUIPES E WITH (NOLOCK) ON E.COD_EQUIPE = D.COD_EQUIPE  ")
 
-                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.ApenasTipoSocorro Then
+                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
                     ' Unlike CarregaDTReport216, this is a LEFT JOIN, so decisions with no
                     ' assistance type are still counted, under 'Não Registrado'.
                     SqlBuilder.Append(" LEFT OUTER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS.COD_TS = D.COD_TS ")

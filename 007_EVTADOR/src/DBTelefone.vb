@@ -232,7 +232,7 @@ Public Class DBTelefone
                     Str.Append("    , '' AS NOMEEQUIPE ")
                     ' The enum is written into the SQL text as its integer value. ORIGEMTEL
                     ' carries the source of each row to the caller.
-                    Str.Append(String.Format("    , {0} AS ORIGEMTEL ", Integer.Parse(CInt(EVTADOR.BOTelefone.eOrigemTelefone.Hospital))))
+                    Str.Append(String.Format("    , {0} AS ORIGEMTEL ", Integer.Parse(CInt(EVTADOR.BOTelefone.TipoNumero.Hospitais))))
                     Str.Append(" from hospitais h ")
                     Str.Append(" LEFT OUTER join bairros b on h.cod_bairro = b.cod_bairro  ")
                     Str.Append(" LEFT OUTER join cidades c on b.cod_cidade = c.cod_cidade  ")
@@ -273,7 +273,7 @@ Public Class DBTelefone
                     Str.Append(" SA.nome AS NOME, ")
                     Str.Append(" ISNULL(SA.telefone, '') AS TELEFONE ")
                     Str.Append("    , SA.nome as nomeequipe ")
-                    Str.Append(String.Format("    , {0} AS ORIGEMTEL ", Integer.Parse(CInt(EVTADOR.BOTelefone.eOrigemTelefone.ServicoDeApoio))))
+                    Str.Append(String.Format("    , {0} AS ORIGEMTEL ", Integer.Parse(CInt(EVTADOR.BOTelefone.TipoNumero.Servicos))))
                     Str.Append(" from SERVICOS_APOIO SA ")
                     Str.Append(" LEFT OUTER join bairros b on SA.cod_bairro = b.cod_bairro  ")
                     Str.Append(" LEFT OUTER join cidades c on b.cod_cidade = c.cod_cidade  ")
@@ -305,7 +305,7 @@ Public Class DBTelefone
                     Str.Append(" A.nome AS NOME, ")
                     Str.Append(" ISNULL(A.telefone, '') AS TELEFONE ")
                     Str.Append("    , A.nome as nomeequipe ")
-                    Str.Append(String.Format("    , {0} AS ORIGEMTEL ", Integer.Parse(CInt(EVTADOR.BOTelefone.eOrigemTelefone.Ambulancia))))
+                    Str.Append(String.Format("    , {0} AS ORIGEMTEL ", Integer.Parse(CInt(EVTADOR.BOTelefone.TipoNumero.Ambulancias))))
                     Str.Append(" from AMBULANCIAS A ")
                     Str.Append(" LEFT OUTER join cidades c on A.cod_cidade = c.cod_cidade  ")
                     Str.Append(" LEFT OUTER join estados e on e.cod_estado = c.cod_estado  ")
@@ -341,7 +341,7 @@ Public Class DBTelefone
                     Str.Append(" EQ.nome AS NOME, ")
                     Str.Append(" ISNULL(EQ.CELLPHONE, '') AS TELEFONE ")
                     Str.Append("    , EQ.nome as nomeequipe ")
-                    Str.Append(String.Format("    , {0} AS ORIGEMTEL ", Integer.Parse(CInt(EVTADOR.BOTelefone.eOrigemTelefone.Equipe))))
+                    Str.Append(String.Format("    , {0} AS ORIGEMTEL ", Integer.Parse(CInt(EVTADOR.BOTelefone.TipoNumero.Equipes))))
                     Str.Append(" from EQUIPES EQ ")
                     Str.Append(" LEFT OUTER JOIN BASES ON BASES.COD_BASE = EQ.COD_BASE ")
                     Str.Append(" LEFT OUTER join bairros b on BASES.cod_bairro = b.cod_bairro  ")
@@ -428,7 +428,7 @@ Public Class DBTelefone
                     Str.Append(" eq.nome +  ' - ' + PE.nome + '(' + F.NOME_CURTO + ')'  as NOME , ")
                     Str.Append(" pe.telefone  AS TELEFONE ")
                     Str.Append("    , EQ.nome as nomeequipe ")
-                    Str.Append(String.Format("    , {0} AS ORIGEMTEL ", Integer.Parse(CInt(EVTADOR.BOTelefone.eOrigemTelefone.Integrante))))
+                    Str.Append(String.Format("    , {0} AS ORIGEMTEL ", Integer.Parse(CInt(EVTADOR.BOTelefone.TipoNumero.Pessoas))))
                     Str.Append(" from equipes eq ")
                     ' Only members whose integrantes row has configuracao '*' are listed. A member
                     ' with both telefone and celular appears twice, once per number.
@@ -466,7 +466,7 @@ Public Class DBTelefone
                     Str.Append(" eq.nome +  ' - ' + PE.nome + '(' + F.NOME_CURTO + ')'  as NOME , ")
                     Str.Append(" pe.celular  AS TELEFONE ")
                     Str.Append("    , EQ.nome as nomeequipe ")
-                    Str.Append(String.Format("    , {0} AS ORIGEMTEL ", Integer.Parse(CInt(EVTADOR.BOTelefone.eOrigemTelefone.Integrante))))
+                    Str.Append(String.Format("    , {0} AS ORIGEMTEL ", Integer.Parse(CInt(EVTADOR.BOTelefone.TipoNumero.Pessoas))))
                     Str.Append(" from equipes eq ")
                     Str.Append(" INNER join integrantes i on i.COD_equipe = eq.COD_equipe  and i.configuracao = '*' ")
                     Str.Append(" INNER join PESSOAS PE on i.COD_pessoa = PE.COD_pessoa ")
@@ -509,7 +509,7 @@ Public Class DBTelefone
                     Str.Append("    , PS.nome as nomeequipe ")
                     ' People reuse the Integrante origin value, so ORIGEMTEL alone does not
                     ' separate people from team members. TIPO ('PESSOA' or 'INTEGRANTE') does.
-                    Str.Append(String.Format("    , {0} AS ORIGEMTEL ", Integer.Parse(CInt(EVTADOR.BOTelefone.eOrigemTelefone.Integrante))))
+                    Str.Append(String.Format("    , {0} AS ORIGEMTEL ", Integer.Parse(CInt(EVTADOR.BOTelefone.TipoNumero.Pessoas))))
                     Str.Append(" from PESSOAS PS ")
                     Str.Append(" LEFT OUTER join bairros b on PS.cod_bairro = b.cod_bairro  ")
                     Str.Append(" LEFT OUTER join cidades c on B.cod_cidade = c.cod_cidade  ")
@@ -536,7 +536,7 @@ Public Class DBTelefone
                     Str.Append(" PS.nome AS NOME, ")
                     Str.Append(" PS.CELULAR AS TELEFONE  ")
                     Str.Append("    , PS.nome as nomeequipe ")
-                    Str.Append(String.Format("    , {0} AS ORIGEMTEL ", Integer.Parse(CInt(EVTADOR.BOTelefone.eOrigemTelefone.Integrante))))
+                    Str.Append(String.Format("    , {0} AS ORIGEMTEL ", Integer.Parse(CInt(EVTADOR.BOTelefone.TipoNumero.Pessoas))))
                     Str.Append(" from PESSOAS PS ")
                     Str.Append(" LEFT OUTER join bairros b on PS.cod_bairro = b.cod_bairro  ")
                     Str.Append(" LEFT OUTER join cidades c on B.cod_cidade = c.cod_cidade  ")

@@ -120,6 +120,7 @@ Public Enum eRelacaoChamados
     Filho = 7
     Avos = 8
     Cunhado = 9
+    Proprio = 10
 End Enum
 
 Public Enum eSaphMovelSistema
@@ -142,6 +143,10 @@ Public Enum eSituacaoChamado As Byte
     NoLocal = 7
     FaltandoSegunda = 8
     ApoioRegulacao = 9
+    Cancelado = 10
+    Transferido = 11
+    Desativado = 12
+    AltaHospitalar = 13
 End Enum
 
 ''' <summary>
@@ -152,6 +157,10 @@ Public Enum eSituacaoPaciente As Byte
     Aberto = 1
     Atendimento = 2
     Finalizado = 3
+    EncerradoSemRegulacao = 4
+    Liberado = 5
+    Obito = 6
+    Cancelado = 7
 End Enum
 
 
@@ -194,6 +203,7 @@ Public Enum eTiposEnderecos
     Filial = 8
     Outros = 9
     Cobranca = 10
+    Principal = 11
 End Enum
 
 ''' <summary>
@@ -209,6 +219,7 @@ Public Enum eTiposTelefones
     Contato = 4
     Recados = 5
     Publico = 6
+    Principal = 7
 End Enum
 
 ''' <summary>
@@ -279,6 +290,7 @@ Public Enum eSituacaoEquipe
     Operacional = 1
     ForaDeAcao = 2
     Inativa = 3
+    Regulador = 4
 End Enum
 
 Public Enum eTipoCliente
@@ -287,6 +299,7 @@ Public Enum eTipoCliente
     Particular = 2
     AreaProtegida = 3
     NaoIdentificado = 4
+    Paciente = 5
 End Enum
 
 ''' <summary>
@@ -310,15 +323,31 @@ Public Enum eSituacaoHospitais
     ForaDeAcao = 2
 End Enum
 
+''' <summary>
+''' Previsao is 3, the number eTipoDecisaoSaphReports gives Transporte: the transport forecast
+''' decisions are the ones the reports count as transport.
+''' </summary>
 Public Enum eTipoDecisao
     Nenhuma = 0
     Primeira = 1
     Segunda = 2
+    Previsao = 3
+    TipoSocorro = 4
+    Solicitar = 5
+    Acionar = 6
+    Remocao = 7
+    Decisora = 8
+    Finalizadora = 9
+    Interrupcao = 10
+    BO_Aprovado = 11
+    Conjunta = 12
+    Equipe = 13
+    TriagemUsoRecursoRegulação = 14
 End Enum
 
 ''' <summary>
 ''' Nenhuma, Primeira and Segunda carry the same numbers as in eTipoDecisao, so a value from that
-''' enum converts here unchanged. Transporte (3) has no counterpart in eTipoDecisao.
+''' enum converts here unchanged. Transporte (3) is eTipoDecisao.Previsao.
 ''' </summary>
 Public Enum eTipoDecisaoSaphReports
     Nenhuma = 0
@@ -362,7 +391,53 @@ Public Enum eTipoDadosConsultaSaphReports
 
     Dados = 0
     DadosOrigem = 1
+    SubTabBaseLogsDistinct = 2
 
+End Enum
+
+''' <summary>
+''' Report codes that Relatorio.Tipo holds for the time and call reports of DBReports.3; they
+''' sit in a block of their own, apart from the eReports codes.
+''' </summary>
+Public Enum eTipoRelatorio
+    RelatorioChamados = 700
+    RelatorioClientesAtendidos = 701
+    RelatorioTempoRecepcao = 702
+    RelatorioTempoRecepcaoAtendimento = 703
+    RelatorioTempoMedioAtendimento = 704
+    RelatorioTempoEsperaChamada = 705
+    RelatorioTempoEsperaLocalFTT = 706
+    RelatorioTemposPadraoAmbulanciasSOS_Equipe = 707
+    RelatorioTemposPadraoAmbulanciasSOS_FTT = 708
+    RelatorioTemposPadraoAmbulanciasNaoSOS_Equipe = 709
+    RelatorioTemposPadraoAmbulanciasNaoSOS_FTT = 710
+    RelatorioTemposDistanciaEntreEquipesAmbulanciasSOS = 711
+    RelatorioTemposDistanciaEntreEquipesAmbulanciasNSOS = 712
+End Enum
+
+''' <summary>
+''' The time-band reports of PreparaFaixasTempos, by their eReports code: 510 to 512 are the
+''' activation, departure and arrival reports, 513 the arrival-by-band report and 514 the total
+''' mission time.
+''' </summary>
+Public Enum eTipoRelatorioEstatistica
+    PorTempoAcionamento = 510
+    PorTempoPartida = 511
+    PorTempoChegada = 512
+    PorTempoResposta = 513
+    PorTempoExecucao = 514
+End Enum
+
+Public Enum eSimNao
+    NAO = 0
+    SIM = 1
+End Enum
+
+''' <summary>
+''' Ordem of a patient within its call; the requester is the first.
+''' </summary>
+Public Enum eTipoOrdem
+    Solicitante = 0
 End Enum
 
 Public Enum eSentido
@@ -1193,6 +1268,8 @@ Public Enum eParametros
     SOSUnimedGravidadeExibida = 2011
     SOSUnimedDocumentoTermo = 2015
     SOSUnimedFCMCredencial = 2016
+    SOS_Paciente_Particular_requisitar_ok_para_utilizacao_dos_dados_pelo_sos = 2017
+    SOS_Paciente_Particular_tipo_cliente_que_abre_contract = 2018
 
     ''' <summary>
     ''' SOS Gestao.
@@ -1277,6 +1354,48 @@ Public Enum eParametros
     SAPHGtLocApiURI = 4107
     SAPHGtLocApiLogHabilitado = 4108
     SAPHGtLocApiIntervaloProcessamentoLog = 4109
+
+    ''''''''''''''''''''''''''''''''''''''''''''''''''
+    ' GRUPO: DIVERSOS
+    ' DESCRICAO: PROXY, TELEFONIA, EVENTOS, DECISAO, GEOCODER E SERVICOS
+    ' INICIO: 5000
+    ' FIM: 5099
+    ' NOTAS:
+    ''''''''''''''''''''''''''''''''''''''''''''''''''
+    Proxy = 5000
+    ProxyUser = 5001
+    ProxyPassword = 5002
+    ProxyDomain = 5003
+    TelefoniaProvedor = 5004
+    CDOPApuraConsumoMateriais = 5005
+    CDOPApuraConsumoMateriaisEncerramento = 5006
+    CODTIPOCLICLIENTE = 5007
+    IACBloqueio = 5008
+    Protocolo_Decisoes_Segunda_Decisao = 5009
+    DiferencaMaximaMinutosEventosSmartphone = 5010
+    CodEventosPontoDeParadaPainelDeControle = 5011
+    MotivosComPontoDeParada = 5012
+    AtivarGPS = 5013
+    ComunicarTodaOcorrenciaParaPainel = 5014
+    SaphMovel_AcessoEventoDeRecebimento = 5015
+    Atendimento_ExibeMsnNãoationarViaASeguimentoChamado = 5016
+    ParToleranciaIntegrante = 5017
+    IdConsultaHospSOS2 = 5018
+    IdAreaProcedimentoCobertura = 5019
+    CodigoGrupoEventoDropEstendido = 5020
+    TempoEncaminhamentoMobile = 5021
+    GeocoderLimiteGeocodefarmV3 = 5022
+    GeocoderLimiteDeUsoPorDia = 5023
+    ServicoUsaCliente = 5024
+    ObtemInfoCliente = 5025
+    PacienteExistenteTransporte = 5026
+    PacienteExistenteSocorro = 5027
+    BoletimSalvaComoPendente = 5028
+    RegraDiversos = 5029
+    BaseDespachoRegiao = 5030
+    EquipeEspecializadaServico = 5031
+    EquipeGeralServico = 5032
+    MotivoIntermunicipal = 5033
 End Enum
 
 ''' <summary>
@@ -1312,7 +1431,7 @@ Public Enum eQuestionario_Tipo
 End Enum
 
 ''' <summary>
-''' No members exist for 5, 8 or 9. The values are grouped roughly in tens by area: the 30s for
+''' No member exists for 5. The values are grouped roughly in tens by area: the 30s for
 ''' decision, the 40s for reception, the 50s for calls, the 60s for prescription and the 70s for the
 ''' APH bulletin.
 ''' </summary>
@@ -1323,6 +1442,8 @@ Public Enum eTiposValorParametro
     Data = 4
     TextoLongo = 6
     Arquivo = 7
+    Procurador = 8
+    ListaCodigos = 9
     QuestionarioRegulacao = 10
     ListaEventos = 11
     ScriptSQL = 12

@@ -108,6 +108,7 @@ Public Enum eClassificacaoLigacao
     Conferencia = 26
     Voluntario = 27
     Consulta = 28
+    Triagem = 29
 End Enum
 
 Public Enum eCodigoAcionamento

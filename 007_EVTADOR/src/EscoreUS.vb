@@ -89,16 +89,16 @@ Public Class EscoreUS
             dr("COD_USUARIO") = avaliacao.CodAvaliacao
             dr("DATAHORA") = avaliacao.Datahora
 
-            dr("ETP") = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.ESCORE_ETP)
-            dr("ETR") = RespostaDecimal(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.ESCORE_ETR)
-            dr("FC") = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SINAL_VITAL_FC)
-            dr("FR") = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SINAL_VITAL_FR)
-            dr("GLASGOW") = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.ESCORE_GLASGOW)
-            dr("HGT") = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SINAL_VITAL_HGT)
-            dr("PA_DIAS") = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SINAL_VITAL_PA_DIAS)
-            dr("PA_SIST") = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SINAL_VITAL_PA_SIST)
-            dr("SAT_O2") = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SINAL_VITAL_SAT_O2)
-            dr("TAX") = RespostaDecimal(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SINAL_VITAL_TAX)
+            dr("ETP") = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.ETP_EscoreTraumaPadronizado)
+            dr("ETR") = RespostaDecimal(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.ETR)
+            dr("FC") = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.FC_FrequenciaCardiaca)
+            dr("FR") = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.FR_FrequenciaRespiratoria)
+            dr("GLASGOW") = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.Glasgow)
+            dr("HGT") = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.HGT_Hemoglicoteste)
+            dr("PA_DIAS") = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.PAD_PressaoArterialDiastolica)
+            dr("PA_SIST") = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.PAS_PressaoArterialSistolica)
+            dr("SAT_O2") = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SAT_SaturacaoOximetria)
+            dr("TAX") = RespostaDecimal(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.TAX_TemperaturaAxilar)
             ' Score rows get an empty description rather than DBNull, which is how they differ
             ' from description rows.
             dr("DESCRICAO") = String.Empty
@@ -115,7 +115,7 @@ Public Class EscoreUS
 
             ' CarregaAK1 returns False when the assessment has no description answer, and then no
             ' row is added.
-            If item.CarregaAK1(avaliacao.CodAvaliacao, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.EXAME_PA_DESCRICAO, Nothing) Then
+            If item.CarregaAK1(avaliacao.CodAvaliacao, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.Observacao, Nothing) Then
                 Dim dr As DataRow = dt.NewRow
 
                 dr("COD_PACIENTE") = CodPaciente
@@ -160,17 +160,17 @@ Public Class EscoreUS
             escore.CodUsuario = avaliacao.CodAvaliacao
             escore.Datahora = avaliacao.Datahora
 
-            escore.Etp = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.ESCORE_ETP, False)
-            valor = RespostaDecimal(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.ESCORE_ETR, False)
+            escore.Etp = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.ETP_EscoreTraumaPadronizado, False)
+            valor = RespostaDecimal(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.ETR, False)
             If valor.HasValue Then escore.Etr = valor.Value
-            escore.Fc = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SINAL_VITAL_FC, False)
-            escore.Fr = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SINAL_VITAL_FR, False)
-            escore.Glasgow = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.ESCORE_GLASGOW, False)
-            escore.Hgt = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SINAL_VITAL_HGT, False)
-            escore.PaDias = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SINAL_VITAL_PA_DIAS, False)
-            escore.PaSist = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SINAL_VITAL_PA_SIST, False)
-            escore.SatO2 = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SINAL_VITAL_SAT_O2, False)
-            valor = RespostaDecimal(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SINAL_VITAL_TAX, False)
+            escore.Fc = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.FC_FrequenciaCardiaca, False)
+            escore.Fr = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.FR_FrequenciaRespiratoria, False)
+            escore.Glasgow = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.Glasgow, False)
+            escore.Hgt = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.HGT_Hemoglicoteste, False)
+            escore.PaDias = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.PAD_PressaoArterialDiastolica, False)
+            escore.PaSist = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.PAS_PressaoArterialSistolica, False)
+            escore.SatO2 = RespostaInt(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SAT_SaturacaoOximetria, False)
+            valor = RespostaDecimal(items, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.TAX_TemperaturaAxilar, False)
             ' The decimal is narrowed to Single. For example, 36.5 becomes 36.5F, and digits
             ' beyond Single precision are lost.
             If valor.HasValue Then escore.Tax = Convert.ToSingle(valor.Value)
@@ -186,7 +186,7 @@ Public Class EscoreUS
                                                            .CodPaciente = CodPaciente}, Nothing, Nothing, eDatabases.Producao).OrderByDescending(Function(x) x.Datahora.Value)
             Dim item As BOAvaliacaoItem = New BOAvaliacaoItem
 
-            If item.CarregaAK1(avaliacao.CodAvaliacao, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.EXAME_PA_DESCRICAO, Nothing) Then
+            If item.CarregaAK1(avaliacao.CodAvaliacao, SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.Observacao, Nothing) Then
                 Dim escore As EscoreUS
 
                 escore = New EscoreUS()

@@ -17,12 +17,12 @@ Public Class GeradorChamadoEquipe
             Dim pp As New BOParametroEquipe
 
             ' Verificar se equipe está liberada para abertura de chamados
-            If Not pp.CarregaAK1(eParametroEquipe.PermiteAberturaChamados, eqp.CodEquipe) OrElse Not pp.ValorBit.GetValueOrDefault(False) Then
+            If Not pp.CarregaAK1(BOParametroEquipe.eParametrosEquipe.SAPHMovelACAbrirChamado, eqp.CodEquipe) OrElse Not pp.ValorBit.GetValueOrDefault(False) Then
                 Throw New ApplicationException("Equipe não está parametrizada para abertura de chamados.")
             End If
 
             ' Verificar se equipe encontra-se operacional
-            If eqp.Situacao <> eTipoEquipePosterior.Operacional Then Throw New ApplicationException("Equipe não se encontra operacional.")
+            If eqp.Situacao <> eSituacaoEquipe.Operacional Then Throw New ApplicationException("Equipe não se encontra operacional.")
 
             ' Verificar se equipe está disponível
             If eqp.CodEvento IsNot Nothing AndAlso BOEventos.EhEventoDeMissao(eqp.Evento.Evento) Then Throw New ApplicationException("Equipe não está disponível.")
@@ -36,7 +36,7 @@ Public Class GeradorChamadoEquipe
             If pp2.CarregaAK1(eParametros.ServicoUsaCliente) AndAlso pp2.ValorBit.GetValueOrDefault(False) Then
                 ' pp is reloaded here with the Cliente parameter, replacing the
                 ' PermiteAberturaChamados values it held.
-                If Not pp.CarregaAK1(eParametroEquipe.Cliente, eqp.CodEquipe) OrElse String.IsNullOrWhiteSpace(pp.ValorString) Then Throw New ApplicationException($"Código do cliente não foi informado na parametrização desta equipe. Entre em contato com o administrador do sistema({pp.Nome}).")
+                If Not pp.CarregaAK1(BOParametroEquipe.eParametrosEquipe.SAPHMovelACCodCliente, eqp.CodEquipe) OrElse String.IsNullOrWhiteSpace(pp.ValorString) Then Throw New ApplicationException($"Código do cliente não foi informado na parametrização desta equipe. Entre em contato com o administrador do sistema({pp.Nome}).")
                 cliente = New BOCliente
                 If Not cliente.CarregaAK1(pp.ValorString) Then Throw New ApplicationException($"Código do cliente não foi encontrado no cadastro de clientes. Entre em contato com o administrador do sistema({pp.Nome}).")
             End If
@@ -73,7 +73,7 @@ Public Class GeradorChamadoEquipe
 
         ' Capturando solicitante
         Dim ppSol As New BOParametroEquipe
-        ppSol.CarregaAK1(eParametroEquipe.Solicitante, equipe.CodEquipe)
+        ppSol.CarregaAK1(BOParametroEquipe.eParametrosEquipe.SAPHMovelACTipoSolicitante, equipe.CodEquipe)
         ' Solicitante must be set and must load an active requester.
         If ppSol.ValorInt Is Nothing Then Throw New ApplicationException($"Problemas na configuração. Entre em contato com o administrador do sistema({ppSol.Nome}).")
 
@@ -83,12 +83,12 @@ Public Class GeradorChamadoEquipe
 
         ' Capturando descrição
         Dim ppDesc As New BOParametroEquipe
-        ppDesc.CarregaAK1(eParametroEquipe.Descricao, equipe.CodEquipe)
+        ppDesc.CarregaAK1(BOParametroEquipe.eParametrosEquipe.SAPHMovelACQueixa, equipe.CodEquipe)
         If String.IsNullOrWhiteSpace(ppDesc.ValorString) Then Throw New ApplicationException($"Problemas na configuração. Entre em contato com o administrador do sistema({ppDesc.Nome}).")
 
         ' Capturando gravidade
         Dim ppGrav As New BOParametroEquipe
-        ppGrav.CarregaAK1(eParametroEquipe.Gravidade, equipe.CodEquipe)
+        ppGrav.CarregaAK1(BOParametroEquipe.eParametrosEquipe.SAPHMovelACGravidade, equipe.CodEquipe)
         ' Gravidade is accepted only from 1 to 6 inclusive.
         If ppGrav.ValorInt Is Nothing OrElse ppGrav.ValorInt < 1 OrElse ppGrav.ValorInt > 6 Then Throw New ApplicationException($"Problemas na configuração. Entre em contato com o administrador do sistema({ppGrav.Nome}).")
 
@@ -96,7 +96,7 @@ Public Class GeradorChamadoEquipe
         Dim ppMS As New BOParametroEquipe
         ' Motivo stays Socorro unless the Multissocorro parameter loads and is true.
         Dim motivo As eMotivo = eMotivo.Socorro
-        If ppMS.CarregaAK1(eParametroEquipe.Multissocorro, equipe.CodEquipe) AndAlso ppMS.ValorBit.GetValueOrDefault(False) Then
+        If ppMS.CarregaAK1(BOParametroEquipe.eParametrosEquipe.Multissocorro, equipe.CodEquipe) AndAlso ppMS.ValorBit.GetValueOrDefault(False) Then
             motivo = eMotivo.SocorroMultiplo
         End If
 
@@ -107,11 +107,11 @@ Public Class GeradorChamadoEquipe
         bo.Motivo = motivo
         ' Motivo and MotivoRegistrado start equal at opening.
         bo.MotivoRegistrado = motivo
-        bo.Situacao = eSituacaoChamado.EmSocorro
+        bo.Situacao = eSituacaoChamado.Missao
         ' The call is filed under the team's CodServicoApoio.
         bo.CodServico = equipe.CodServicoApoio
         bo.CodUsuario = -2
-        bo.Relacao = eRelacao.Proprio
+        bo.Relacao = eRelacaoChamados.Proprio
         ' Informações de Abertura do Chamado
         bo.Descricao = ppDesc.ValorString
         bo.Gravidade = ppGrav.ValorInt
@@ -154,8 +154,8 @@ Public Class GeradorChamadoEquipe
             ' both are left as Nothing.
             .SetInfoGPS(equipe.Base.InfoGPS)
             If .InfoGPS IsNot Nothing Then
-                .GpsQualidade = eQualidadeGPS.Desconhecido
-                .GPSSituacao = eSituacaoGPS.Externo
+                .GpsQualidade = eGPSQualidade.Desconhecido
+                .GPSSituacao = eGPSSituacao.AtualizadoCadastro
             Else
                 .GPSSituacao = Nothing
                 .GpsQualidade = Nothing
@@ -179,12 +179,12 @@ Public Class GeradorChamadoEquipe
 
         ' Capturando descrição
         Dim ppDesc As New BOParametroEquipe
-        ppDesc.CarregaAK1(eParametroEquipe.DescricaoEnvioAcionamento, equipe.CodEquipe)
+        ppDesc.CarregaAK1(BOParametroEquipe.eParametrosEquipe.SAPHMovelACRegulacao, equipe.CodEquipe)
         If String.IsNullOrWhiteSpace(ppDesc.ValorString) Then Throw New ApplicationException($"Problemas na configuração. Entre em contato com o administrador do sistema({ppDesc.Nome}).")
 
         ' Capturando Tipo de Socorro
         Dim ppTS As New BOParametroEquipe
-        ppTS.CarregaAK1(eParametroEquipe.TipoSocorro, equipe.CodEquipe)
+        ppTS.CarregaAK1(BOParametroEquipe.eParametrosEquipe.SAPHMovelACTipoSocorro, equipe.CodEquipe)
         With ppTS
             ' The tipo de socorro must load and allow telephone or location registration, and
             ' it must also have a CodPai.
@@ -196,7 +196,7 @@ Public Class GeradorChamadoEquipe
 
         ' Capturando o tipo de acionamento
         Dim ppTAC As New BOParametroEquipe
-        ppTAC.CarregaAK1(eParametroEquipe.TipoAcionamento, equipe.CodEquipe)
+        ppTAC.CarregaAK1(BOParametroEquipe.eParametrosEquipe.SAPHMovelACAcionamento, equipe.CodEquipe)
         ' TipoAcionamento is accepted only from 1 to 3 inclusive.
         If ppTAC.ValorInt Is Nothing OrElse ppTAC.ValorInt < 1 OrElse ppTAC.ValorInt > 3 Then Throw New ApplicationException($"Problemas na configuração. Entre em contato com o administrador do sistema({ppTAC.Nome}).")
 
@@ -205,7 +205,7 @@ Public Class GeradorChamadoEquipe
         decisao.TextoTsCid10 = tipoSocorro.ToString
 
         decisao.Descricao = ppDesc.ValorString
-        decisao.Decisao = eGestaoDecisao.EnvioAcionamento
+        decisao.Decisao = SAPHPBO.Enumeradores.eDecisoes.EnvioAcionamento
         decisao.TipoDecisao = eTipoDecisao.Interrupcao
         ' User and severity come from the prepared call, so the decision and the call agree.
         decisao.CodUsuario = chamado.CodUsuario

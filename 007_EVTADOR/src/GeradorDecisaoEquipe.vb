@@ -235,11 +235,11 @@ Public Class GeradorDecisaoEquipe
       Throw New ApplicationException(ML.Valor("GDE_DecisaoMotivoIncorreto"))
     End If
 
-    If decisao.Paciente.Situacao.Value = BOPaciente.eSituacoesPaciente.Finalizado Then
+    If decisao.Paciente.Situacao.Value = eSituacaoPaciente.Finalizado Then
       Throw New ApplicationException(ML.Valor("GDE_DecisaoPacienteFinalizado"))
     End If
 
-    If decisao.Paciente.Chamado.Situacao.Value = eSituacoesChamado.Finalizado Then
+    If decisao.Paciente.Chamado.Situacao.Value = eSituacaoChamado.Encerrado Then
       Throw New ApplicationException(ML.Valor("GDE_DecisaoChamadoFinalizado"))
     End If
 
@@ -252,11 +252,11 @@ Public Class GeradorDecisaoEquipe
 
     ' Only these three decision kinds are supported. Any other kind throws before anything is
     ' registered.
-    If decisao.Decisao = eDecisoes.CancelarAtendimento Then
+    If decisao.Decisao = eDecisoes.Cancelado Then
       dadosDecisao = CarregaDadosCancelarAPH(equipe, decisao)
     ElseIf decisao.Decisao = eDecisoes.RemocaoNaoNecessaria Then
       dadosDecisao = CarregaDadosRemocaoNaoNecessaria(equipe, decisao)
-    ElseIf decisao.Decisao = eDecisoes.RemocaoNecessariaPossivel Then
+    ElseIf decisao.Decisao = eDecisoes.RemocaoNecessariaEPossivel Then
       dadosDecisao = CarregaDadosRemocaoNecessariaEPossivel(equipe, decisao)
     Else
       Throw New ApplicationException(ML.Valor("GDE_DecisaoNaoSuportada"))
@@ -321,7 +321,7 @@ Public Class GeradorDecisaoEquipe
     Dim ParametroPaciente As New BOParametroEquipe
     Dim CodDecisao As eDecisoes?
 
-    If Not ParametroPaciente.CarregaAK1(BOParametroEquipe.eParametrosEquipe.MoestraAdicionarPacienteEquipe, equipe.CodEquipe, Nothing) OrElse Not ParametroPaciente.ValorBit.GetValueOrDefault(False) Then
+    If Not ParametroPaciente.CarregaAK1(BOParametroEquipe.eParametrosEquipe.SAPHMovelAdicionarPaciente, equipe.CodEquipe, Nothing) OrElse Not ParametroPaciente.ValorBit.GetValueOrDefault(False) Then
       Throw New ApplicationException(ML.Valor("GDE_AdPacienteEquipeNaoPodeAdicionarPacientes"))
     End If
 
@@ -337,13 +337,13 @@ Public Class GeradorDecisaoEquipe
       Throw New ApplicationException(ML.Valor("GDE_AdPacienteMotivoIncorreto"))
     End If
 
-    If equipe.Evento.Decisao.Paciente.Chamado.Situacao.Value = eSituacoesChamado.Finalizado Then
+    If equipe.Evento.Decisao.Paciente.Chamado.Situacao.Value = eSituacaoChamado.Encerrado Then
       Throw New ApplicationException(ML.Valor("GDE_AdPacienteChamadoEncerrado"))
     End If
 
     Dim filtroEventos As New FiltroEvento With {.CodChamado = codChamado, _
                                                 .CodEquipe = equipe.CodEquipe, _
-                                                .Evento = eEventos.ChegadaLocal}
+                                                .Evento = eEventos.NoLocal}
 
     ' The team must have a ChegadaLocal event on this call.
     Dim estaNoLocal As Integer() = BOEvento.CarregaArrayCod(filtroEventos, 0, Nothing, eDatabases.Producao)
@@ -370,8 +370,8 @@ Public Class GeradorDecisaoEquipe
         ' A team that has already left the scene or reached the hospital closes the current
         ' patient as transport to its current destination. Otherwise the patient is closed as no
         ' transport.
-        If {eEventos.SaidaLocal, eEventos.ChegadaHospital}.Contains(CType(equipe.Evento.Evento, eEventos)) Then
-          decisao.Decisao = eDecisoes.RemocaoNecessariaPossivel
+        If {eEventos.Removendo, eEventos.NoDestino}.Contains(CType(equipe.Evento.Evento, eEventos)) Then
+          decisao.Decisao = eDecisoes.RemocaoNecessariaEPossivel
           decisao.CodHospitalDestino = equipe.Evento.Decisao.CodHospitalDestino
         Else
           decisao.Decisao = eDecisoes.RemocaoNaoNecessaria
@@ -407,7 +407,7 @@ Public Class GeradorDecisaoEquipe
                                    0, tran, eDatabases.Producao).ToList.First
 
       ' Moves the team to the new patient with a ChegadaLocal event, inside the same transaction.
-      fde.TrocaPaciente(Me, equipe, -2, eOrigensEventos.Automacao, eEventos.ChegadaLocal, ultimaDecisao, tran, Nothing)
+      fde.TrocaPaciente(Me, equipe, -2, eOrigensEventos.Automacao, eEventos.NoLocal, ultimaDecisao, tran, Nothing)
 
       DBControl.FinalizaTransacao(tran, True)
 

@@ -28,7 +28,7 @@ Public Class GtLoc
         Get
             ' Falls back to 30 when the parameter is unset, unlike the limits above, which fall
             ' back to 0.
-            Return BOParametro.CacheValorInt(eParametros.SAPHGtLocApiLogIntervalo).GetValueOrDefault(30)
+            Return BOParametro.CacheValorInt(eParametros.SAPHGtLocApiIntervaloProcessamentoLog).GetValueOrDefault(30)
         End Get
     End Property
 

@@ -1118,7 +1118,7 @@ Public Class ManagerMigracaoChamadosWorker
 						eq.Carrega(oEvento.CodEquipe, _TransProd)
 						Dim BOEvnt As New BOEvento.FabricaDeEventos
 						BOEvnt.Cria(
-										Nothing, eq, oEvento.CodUsuario, eOrigensEventos.SAPHDWManager, eEventos.Liberar, "", "", "", DateTime.MinValue, False, 0, 0, Nothing, _TransProd, Nothing)
+										Nothing, eq, oEvento.CodUsuario, eOrigensEventos.SAPHDWManager, eEventos.Disponivel, "", "", "", DateTime.MinValue, False, 0, 0, Nothing, _TransProd, Nothing)
 						Try
 							oEvento.Remove(_TransProd)
 						Catch

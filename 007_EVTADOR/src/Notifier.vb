@@ -126,7 +126,7 @@ Public Class Notifier
                 evt.Confirmado = momento
                 evt.DatahoraEnvioSmartphone = momento
                 evt.ErroRecebido = Integer.MaxValue
-                evt.MetodoEnvioSmartphone = CType(SAPHPBO.Enumeradores.eMetodoEnvioTelefone.Viva_Voz, Integer?)
+                evt.MetodoEnvioSmartphone = CType(SAPHPBO.Enumeradores.eMetodoEnvioSmartphone.Viva_Voz, Integer?)
 
                 If ExigirConfirmacao Then
                     evt.SucessoEnvioSmartphone = False
@@ -142,7 +142,7 @@ Public Class Notifier
                 Dim momento As DateTime = BOMisc.DataHoraAtual(Nothing, Nothing)
                 evt.Confirmado = momento
                 evt.DatahoraEnvioSmartphone = momento
-                evt.MetodoEnvioSmartphone = CType(SAPHPBO.Enumeradores.eMetodoEnvioTelefone.Viva_Voz, Integer?)
+                evt.MetodoEnvioSmartphone = CType(SAPHPBO.Enumeradores.eMetodoEnvioSmartphone.Viva_Voz, Integer?)
                 evt.ErroRecebido = 1
                 evt.SucessoEnvioSmartphone = True
 

@@ -11,4 +11,6 @@ Public Enum eGPSQualidade
     Cadastro = 6
     AppSamu192 = 7
     SAPHGtLoc = 8
+    NaoLocalizado = 9
+    Nulo = 10
 End Enum

@@ -6,4 +6,15 @@ Public Enum eMotivo
     SocorroMultiplo = 1
     Transporte = 2
     OutrosEventos = 3
+    HospitalizacaoIndevida = 4
+    Clinico = 5
+    Trauma = 6
+    Ciclico = 7
+    MudancaDestino = 8
+    Agendamento = 9
+    ReguladoLocal = 10
+    IntecorrenciaDependente = 11
+    IgnorarAgendamento = 12
+    Servico = 13
+    NaoDefinido = -1
 End Enum

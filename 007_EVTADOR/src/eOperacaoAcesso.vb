@@ -24,4 +24,6 @@ Public Enum eOperacaoAcesso
     SalvarVideo = 20
     ConfirmaEnvioEquipe = 21
     ConfirmaDestinoRemocao = 22
+    DecisaoHospitalDiferenteMunicipio = 23
+    DecisaoEquipeDiferenteMunicipio = 24
 End Enum

@@ -12,4 +12,5 @@ Public Enum eOrigensEventos
     SAPHChecklist = 8
     SAPHUS = 9
     Automacao = 10
+    Geracao = 11
 End Enum

@@ -13,6 +13,9 @@ Partial Public Class BoletimAPH
         ETR = -9
         ETP_EscoreTraumaPadronizado = -10
         Observacao = -11
+        IdentificadorETS = -12
+        IdentificadorENF = -13
+        BemEstarGeral = -14
 
         HearScore_Historia = -20
         HearScore_ECG = -21

@@ -11,5 +11,31 @@ Public Enum eDecisoes
     Cancelado = 9
     MantemRegulacao = 10
     TrasnferidoApoioRegulacao = 11
+    Atender = 12
+    BO_Cancelado = 13
+    Cirurgica = 14
+    Recusado = 15
+    RefereAtendido = 16
+    CanceladoAntesDecisao = 17
+    CanceladoDespachante = 18
+    NaoSeAplica = 19
+    DecisaoDespacho = 20
+    AtualizaRemocao = 21
+    Despacho = 22
+    Informação = 23
+    DespachoUsuario = 24
+    AutorizacaoEvento = 25
+    RedirecionaEquipe = 26
+    Solicitar = 27
+    Agendar = 28
+    PermanecerParado = 29
+    RegulacaoConcluida = 30
+    Transportar = 31
+    Orientar = 32
+    TS = 33
+    UrgenciaEmerg = 34
+    Desalocacao = 35
+    EnvioAcionamento = 36
+    Apoio = 37
 End Enum
 End Namespace

@@ -1,5 +1,6 @@
 Namespace Enumeradores
 Public Enum eEventos As Integer
+    Nenhum = 0
     Deslocar = 1
     Comunicado = 2
     Deslocando = 3
@@ -32,5 +33,23 @@ Public Enum eEventos As Integer
     RemoverPacienteTransporte = 31
     InformarIntegrantesErro = 32
     InformarPlaca = 33
+    Alocar_Equipe = 34
+    InicializacaoEquipe = 35
+    EmRota = 36
+    Cortesia = 37
+    EncerramentoCortesia = 38
+    Indisponivel = 39
+    Advertencia = 40
+    Alarme = 41
+    Aviso = 42
+    TempoEstimado = 43
+    QuilometragemEstimada = 44
+    FecharChamado = 45
+    Aguardar = 46
+    DecisaoCentral = 47
+    DirecionaAoEstabelecimento = 48
+    EnviarRegulacao = 49
+    TriagemInicial = 50
+    Regulador = 51
 End Enum
 End Namespace

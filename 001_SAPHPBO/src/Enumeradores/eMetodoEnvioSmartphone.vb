@@ -5,5 +5,6 @@ Public Enum eMetodoEnvioSmartphone
     AtualizacaoDispositivoTimer = 3
     AtualizacaoDispositivoComando = 4
     FCM = 5
+    Viva_Voz = 6
 End Enum
 End Namespace

@@ -4,6 +4,7 @@ Public Enum eUsuariosEspeciais As Integer
     SAPHMovel = -2
     SOSDaldaren = -3
     SAPHUSAPI = -4
+    SelecionadoCentral = -5
 
     IntegracaoterceirizadasInicio = -100
     IntegracaoterceirizadasFim = -199

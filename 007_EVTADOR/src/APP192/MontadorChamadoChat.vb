@@ -16,7 +16,7 @@ Public Class MontadorChamadoChat
       Static ultimoCarregamento As Date = Date.MinValue
       If chamado Is Nothing OrElse (Date.Now.Subtract(ultimoCarregamento).TotalSeconds > 10) Then
         Dim parametro = New BOParametro
-        If parametro.CarregaAK1(eParametros.Chamado_ModeloChatOperacoes) Then
+        If parametro.CarregaAK1(eParametros.APP192ChamadoModelo) Then
           chamado = DirectCast(JsonConvert.DeserializeObject(parametro.ValorText, GetType(BOChamado)), BOChamado)
           ' Keys are cleared so values copied from the template never point at the template's own
           ' call, origin, destination or client.

@@ -15,7 +15,7 @@ Namespace Checklist
         ''' </summary>
         Public Shared ReadOnly Property AlertaDemora As Integer
             Get
-                Return BOParametro.CacheValorInt(eParametros.ChecklistAlertaDeTempo).GetValueOrDefault()
+                Return BOParametro.CacheValorInt(eParametros.ChecklistAlertaDemora).GetValueOrDefault()
             End Get
         End Property
 

@@ -158,7 +158,7 @@ Namespace Checklist
 		''' </summary>
 		Public ReadOnly Property SemValores(Optional trans As Object = Nothing) As Boolean
 			Get
-				If TipoQuestao.HasValue AndAlso (TipoQuestao = eTipoQuestao.Texto OrElse TipoQuestao = eTipoQuestao.Numero) Then
+				If TipoQuestao.HasValue AndAlso (TipoQuestao = eChecklistTipoQuestao.Texto OrElse TipoQuestao = eChecklistTipoQuestao.Numero) Then
 					If CodChecklistQuestao.HasValue Then
 						Return BOChecklistValorLista.CarregaArray(New FiltroChecklistValorLista With {.CodChecklistQuestao = CodChecklistQuestao}, 1, trans).Count = 0
 					Else

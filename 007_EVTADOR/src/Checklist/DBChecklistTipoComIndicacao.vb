@@ -41,7 +41,7 @@ Namespace Checklist
                     ' The type's object kind picks the reference date: the team date for team
                     ' types, the vehicle date otherwise. Only inspections strictly after that date
                     ' count.
-                    SQL.AppendFormat("	WHERE	A.DATAHORA > CASE P.TIPO_OBJETO WHEN {0} THEN @DataEquipe ELSE @DataVeiculo END ", CStr(DBChecklistTipo.eTipoObjeto.Equipe))
+                    SQL.AppendFormat("	WHERE	A.DATAHORA > CASE P.TIPO_OBJETO WHEN {0} THEN @DataEquipe ELSE @DataVeiculo END ", CStr(eChecklistTipoObjeto.Equipe))
                     SQL.Append("	AND		A.COD_EQUIPE = @CodEquipe ")
                     SQL.Append("	AND		A.COD_VEICULO = @CodVeiculo ")
                     ' Counts inspections linked to this group, so each type yields one row per

@@ -7,6 +7,7 @@ Namespace Checklist
         Visualizar = 0
         Responder = 1
         Solucionar = 2
+        Integrante = 3
     End Enum
 
 End Namespace

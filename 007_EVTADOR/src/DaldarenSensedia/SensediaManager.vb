@@ -15,7 +15,7 @@ Public Class SensediaManager
             Dim boParam As New BOParametro
             ' AndAlso reads ValorString only after the load succeeds. An empty value is rejected
             ' the same way as a missing parameter.
-            If boParam.CarregaAK1(eParametros.DaldarenSensediaAPIURI) AndAlso Not String.IsNullOrEmpty(boParam.ValorString) Then
+            If boParam.CarregaAK1(eParametros.UnimedSensediaAPIURI) AndAlso Not String.IsNullOrEmpty(boParam.ValorString) Then
                 Return boParam.ValorString
             Else
                 Throw New ApplicationException("URI da API Sensedia não configurada.")
@@ -31,7 +31,7 @@ Public Class SensediaManager
     Private Shared ReadOnly Property SensediaAPICliente() As String
         Get
             Dim boParam As New BOParametro
-            If boParam.CarregaAK1(eParametros.DaldarenSensediaAPICliente) AndAlso Not String.IsNullOrEmpty(boParam.ValorString) Then
+            If boParam.CarregaAK1(eParametros.UnimedSensediaAPICliente) AndAlso Not String.IsNullOrEmpty(boParam.ValorString) Then
                 Return boParam.ValorString
             Else
                 Throw New ApplicationException("Cliente da API Sensedia não configurado.")
@@ -48,7 +48,7 @@ Public Class SensediaManager
     Private Shared ReadOnly Property SensediaAPISenhaCliente() As String
         Get
             Dim boParam As New BOParametro
-            If boParam.CarregaAK1(eParametros.DaldarenSensediaAPISenhaCliente) AndAlso Not String.IsNullOrEmpty(boParam.ValorString) Then
+            If boParam.CarregaAK1(eParametros.UnimedSensediaAPISenhaCliente) AndAlso Not String.IsNullOrEmpty(boParam.ValorString) Then
                 Dim crypt As Cryptography = New Cryptography()
                 crypt.SetPassword = "<CRYPTO_PASSWORD>"
                 Try

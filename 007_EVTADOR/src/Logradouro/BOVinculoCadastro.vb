@@ -25,13 +25,13 @@ Public Class BOVinculoCadastro
     ''' <summary>
     ''' A value outside the three cases returns an empty string.
     ''' </summary>
-    Public Shared Function Valor2Texto(Valor As Enumeradores.eMetodoEnvioSmartphone) As String
+    Public Shared Function Valor2Texto(Valor As eVinculoCadastro) As String
         Select Case Valor
-            Case Enumeradores.eMetodoEnvioSmartphone.Desativado
+            Case eVinculoCadastro.Desativado
                 Return ML.Valor("eVinculoCadastro_Desativado")
-            Case Enumeradores.eMetodoEnvioSmartphone.SAPH
+            Case eVinculoCadastro.SAPH
                 Return ML.Valor("eVinculoCadastro_SAPH")
-            Case Enumeradores.eMetodoEnvioSmartphone.Torvilia
+            Case eVinculoCadastro.Torvilia
                 Return ML.Valor("eVinculoCadastro_Torvilia")
             Case Else
                 Return String.Empty
@@ -44,14 +44,14 @@ Public Class BOVinculoCadastro
     ''' Compares against the translated labels, so text in another language or unmatched text falls
     ''' through and returns the enum's default value.
     ''' </summary>
-    Public Shared Function Texto2Valor(Valor As String) As Enumeradores.eMetodoEnvioSmartphone
+    Public Shared Function Texto2Valor(Valor As String) As eVinculoCadastro
         Select Case Valor
             Case ML.Valor("eVinculoCadastro_Desativado")
-                Return Enumeradores.eMetodoEnvioSmartphone.Desativado
+                Return eVinculoCadastro.Desativado
             Case ML.Valor("eVinculoCadastro_SAPH")
-                Return Enumeradores.eMetodoEnvioSmartphone.SAPH
+                Return eVinculoCadastro.SAPH
             Case ML.Valor("eVinculoCadastro_Torvilia")
-                Return Enumeradores.eMetodoEnvioSmartphone.Torvilia
+                Return eVinculoCadastro.Torvilia
         End Select
     End Function
 #End Region

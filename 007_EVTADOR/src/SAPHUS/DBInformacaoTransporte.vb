@@ -257,7 +257,7 @@ Public Class DBInformacaoTransporte
         sb.AppendLine("	INNER JOIN LOCAIS LO	ON C.COD_ORIGEM = LO.COD_LOCAL")
         ' Outer joins keep calls without patients or decisions; their MAX_D is NULL.
         sb.AppendLine("	LEFT OUTER JOIN PACIENTES P	ON C.COD_CHAMADO = P.COD_CHAMADO")
-        sb.AppendLine(String.Format("	LEFT OUTER JOIN DECISOES D	ON P.COD_PACIENTE = D.COD_PACIENTE AND D.DECISAO = {0} AND D.TIPO_DECISAO = {1}", CInt(eDecisao.Transporte), CInt(eTipoDecisao.Previsao)))
+        sb.AppendLine(String.Format("	LEFT OUTER JOIN DECISOES D	ON P.COD_PACIENTE = D.COD_PACIENTE AND D.DECISAO = {0} AND D.TIPO_DECISAO = {1}", CInt(SAPHPBO.Enumeradores.eDecisoes.Transportar), CInt(eTipoDecisao.Previsao)))
         sb.AppendLine(String.Format("WHERE C.MOTIVO = {0}", CInt(eMotivo.Transporte)))
 
         Return sb.ToString
@@ -314,7 +314,7 @@ Public Class DBInformacaoTransporte
                     ' Tested through a subquery, not on the outer D.TSTAMP, so a matching call
                     ' still keeps all its decisions. MIN(D.DATAHORA) is therefore not computed
                     ' from the changed ones alone.
-                    sb.Append(String.Format(" C.COD_CHAMADO IN (SELECT DISTINCT P1.COD_CHAMADO FROM PACIENTES P1 INNER JOIN DECISOES D1 ON P1.COD_PACIENTE = D1.COD_PACIENTE AND D1.DECISAO = {0} AND D1.TIPO_DECISAO = {1} AND CAST(D1.TSTAMP AS INT) > {2} ) ", CInt(eDecisao.Transporte), CInt(eTipoDecisao.Previsao), Filtro.MaxTSDecisao.Value))
+                    sb.Append(String.Format(" C.COD_CHAMADO IN (SELECT DISTINCT P1.COD_CHAMADO FROM PACIENTES P1 INNER JOIN DECISOES D1 ON P1.COD_PACIENTE = D1.COD_PACIENTE AND D1.DECISAO = {0} AND D1.TIPO_DECISAO = {1} AND CAST(D1.TSTAMP AS INT) > {2} ) ", CInt(SAPHPBO.Enumeradores.eDecisoes.Transportar), CInt(eTipoDecisao.Previsao), Filtro.MaxTSDecisao.Value))
                 End If
                 sb.Append(" ) ")
 

@@ -14,18 +14,18 @@ Public Class BOImagemVideo
     ''' </summary>
     Public Shared Sub CarregaLista(ByRef oList As Object)
         oList.Items.Clear()
-        oList.Items.Add(New ListItem(ML.Valor("eImagemVideo_Nenhum"), SAPHPBO.Enumeradores.eMetodoEnvioSmartphone.NaoEnviado))
-        oList.Items.Add(New ListItem(ML.Valor("eImagemVideo_Imagem"), SAPHPBO.Enumeradores.eMetodoEnvioSmartphone.ApenasFoto))
-        oList.Items.Add(New ListItem(ML.Valor("eImagemVideo_ImagemVideo"), SAPHPBO.Enumeradores.eMetodoEnvioSmartphone.FotoEVideo))
+        oList.Items.Add(New ListItem(ML.Valor("eImagemVideo_Nenhum"), SAPHPBO.Enumeradores.eImagemVideo.Nenhum))
+        oList.Items.Add(New ListItem(ML.Valor("eImagemVideo_Imagem"), SAPHPBO.Enumeradores.eImagemVideo.Imagem))
+        oList.Items.Add(New ListItem(ML.Valor("eImagemVideo_ImagemVideo"), SAPHPBO.Enumeradores.eImagemVideo.ImagemVideo))
     End Sub
 
-    Public Shared Function Valor2Texto(ByVal Valor As SAPHPBO.Enumeradores.eMetodoEnvioSmartphone) As String
+    Public Shared Function Valor2Texto(ByVal Valor As SAPHPBO.Enumeradores.eImagemVideo) As String
         Select Case Valor
-            Case SAPHPBO.Enumeradores.eMetodoEnvioSmartphone.NaoEnviado
+            Case SAPHPBO.Enumeradores.eImagemVideo.Nenhum
                 Return ML.Valor("eImagemVideo_Nenhum")
-            Case SAPHPBO.Enumeradores.eMetodoEnvioSmartphone.ApenasFoto
+            Case SAPHPBO.Enumeradores.eImagemVideo.Imagem
                 Return ML.Valor("eImagemVideo_Imagem")
-            Case SAPHPBO.Enumeradores.eMetodoEnvioSmartphone.FotoEVideo
+            Case SAPHPBO.Enumeradores.eImagemVideo.ImagemVideo
                 Return ML.Valor("eImagemVideo_ImagemVideo")
             ' An enum value outside the three known ones maps to an empty string.
             Case Else
@@ -37,14 +37,14 @@ Public Class BOImagemVideo
     ''' Text that matches none of the localized labels, including text in another language, falls
     ''' through and returns the enum's zero value.
     ''' </summary>
-    Public Shared Function Texto2Valor(ByVal Valor As String) As SAPHPBO.Enumeradores.eMetodoEnvioSmartphone
+    Public Shared Function Texto2Valor(ByVal Valor As String) As SAPHPBO.Enumeradores.eImagemVideo
         Select Case Valor
             Case ML.Valor("eImagemVideo_Nenhum")
-                Return SAPHPBO.Enumeradores.eMetodoEnvioSmartphone.NaoEnviado
+                Return SAPHPBO.Enumeradores.eImagemVideo.Nenhum
             Case ML.Valor("eImagemVideo_Imagem")
-                Return SAPHPBO.Enumeradores.eMetodoEnvioSmartphone.ApenasFoto
+                Return SAPHPBO.Enumeradores.eImagemVideo.Imagem
             Case ML.Valor("eImagemVideo_ImagemVideo")
-                Return SAPHPBO.Enumeradores.eMetodoEnvioSmartphone.FotoEVideo
+                Return SAPHPBO.Enumeradores.eImagemVideo.ImagemVideo
         End Select
     End Function
 

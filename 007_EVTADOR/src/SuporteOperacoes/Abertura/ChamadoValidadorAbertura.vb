@@ -45,7 +45,7 @@ Namespace SuporteOperacoes.Abertura
             ' The per-centre service rules are added only when the call's reason is Servico and
             ' the opening user is a health unit. Every other call runs only the seven general
             ' rules.
-            If _dados.Chamado.Motivo.GetValueOrDefault() = eChamadoMotivo.Servico AndAlso _
+            If _dados.Chamado.Motivo.GetValueOrDefault() = eMotivo.Servico AndAlso _
                 BOUsuario.EhUnidadeDeSaude(_dados.Chamado.CodUsuario) Then
 
                 ' .Value throws if the loaded default centre has no code, so a missing default

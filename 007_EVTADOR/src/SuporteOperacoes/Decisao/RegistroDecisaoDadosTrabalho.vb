@@ -156,7 +156,7 @@ Namespace SuporteOperacoes.Decisao
         ''' </summary>
         Public Function EhDespacho() As Boolean
             Dim retorno As Nullable(Of Boolean)
-            retorno = Decisao.Decisao = eTiposOperacoes.Despacho
+            retorno = Decisao.Decisao = SAPHPBO.Enumeradores.eDecisoes.Despacho
 
             If retorno Then Return True
             If EhApoio() Then Return True
@@ -169,7 +169,7 @@ Namespace SuporteOperacoes.Decisao
         ''' displacement.
         ''' </summary>
         Public Function EhApoio() As Boolean
-            Dim apoio As Nullable(Of Boolean) = (Decisao.Decisao = eTiposOperacoes.Apoio)
+            Dim apoio As Nullable(Of Boolean) = (Decisao.Decisao = SAPHPBO.Enumeradores.eDecisoes.Apoio)
 
             ' Só é tratado como apoio se houver incidente local
             apoio = apoio AndAlso Decisao.CodIncidenteLocal.HasValue
@@ -179,7 +179,7 @@ Namespace SuporteOperacoes.Decisao
 
             ' AndAlso stops on a false apoio, so IncidenteLocal is read only when the decision has
             ' an incident code. It must be loaded by then.
-            incidenteEhDesloca = apoio AndAlso IncidenteLocal.TipoConduta = eTipoCondutaIncidente.DeslocamentoPaciente
+            incidenteEhDesloca = apoio AndAlso IncidenteLocal.TipoConduta = eIncidenteLocais.DeslocamentoPaciente
             Return incidenteEhDesloca
         End Function
 
@@ -196,7 +196,7 @@ Namespace SuporteOperacoes.Decisao
             If origemAnteriorEhIncidente Then
                 ' Apoio ao Deslocamento
                 Dim tipoCondutaIncidente As Nullable(Of Integer) = decisaoAnteriorEquipe?.IncidenteLocal?.TipoConduta
-                If tipoCondutaIncidente = eTipoCondutaIncidente.DeslocamentoPaciente AndAlso origemAnteriorEhIncidente Then
+                If tipoCondutaIncidente = eIncidenteLocais.DeslocamentoPaciente AndAlso origemAnteriorEhIncidente Then
                     ' apoio 
                     Return True
                 End If
@@ -222,7 +222,7 @@ Namespace SuporteOperacoes.Decisao
 
             If Not primeiraVez Then
                 If _Decisao.CodEquipe.HasValue Then
-                    decisaoPaciente = Decisoes.Where(Function(x) x.CodPaciente = Decisao.CodPaciente AndAlso x.Decisao <> eTiposOperacoes.Transferencia).OrderByDescending(Function(x) x.Datahora).FirstOrDefault
+                    decisaoPaciente = Decisoes.Where(Function(x) x.CodPaciente = Decisao.CodPaciente AndAlso x.Decisao <> SAPHPBO.Enumeradores.eDecisoes.TrasnferidoApoioRegulacao).OrderByDescending(Function(x) x.Datahora).FirstOrDefault
                 End If
 
                 primeiraVez = True

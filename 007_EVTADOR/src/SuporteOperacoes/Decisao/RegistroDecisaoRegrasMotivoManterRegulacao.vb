@@ -40,7 +40,7 @@ Public Class RegistroDecisaoRegrasMotivoManterRegulacao
         Dim result As RegraMensagemValidacao
         Dim invalido As Boolean?
 
-        invalido = _dados.Decisao.Decisao <> eDecisoes.ManterNaRegulacao
+        invalido = _dados.Decisao.Decisao <> eDecisoes.MantemRegulacao
 
         ' A reason is rejected only when a decision is set and differs from ManterNaRegulacao;
         ' with no decision the inner test needs a value, so no message is produced.
@@ -61,7 +61,7 @@ Public Class RegistroDecisaoRegrasMotivoManterRegulacao
         Dim inconsistente, tipoDeSocorro, manterRegulacao As Boolean?
 
         tipoDeSocorro = _dados.Decisao.TipoDecisao = eTipoDecisao.TipoSocorro
-        manterRegulacao = _dados.Decisao.Decisao = eDecisoes.ManterNaRegulacao
+        manterRegulacao = _dados.Decisao.Decisao = eDecisoes.MantemRegulacao
 
         inconsistente = tipoDeSocorro AndAlso manterRegulacao
 

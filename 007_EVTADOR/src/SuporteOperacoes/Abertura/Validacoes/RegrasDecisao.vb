@@ -93,12 +93,12 @@ Namespace SuporteOperacoes.Abertura.Validacoes
 
 		Private Function AvaliaDecisao() As RegraMensagemValidacao
 			If _info.Decisao IsNot Nothing Then
-				If _info.Chamado.Situacao = eSituacoes.Cancelada Then
+				If _info.Chamado.Situacao = eSituacaoChamado.Cancelado Then
 					Return New RegraMensagemValidacao With {.Escopo = "Decisao", .Mensagem = "Chamados interrompidos não podem ter uma decisão!"}
 				End If
 
 				' A missing TipoDecisao is compared as 0, so it fails unless that equals Conjunta.
-				If _info.Decisao.TipoDecisao.GetValueOrDefault(0) <> eTiposDecisao.Conjunta Then
+				If _info.Decisao.TipoDecisao.GetValueOrDefault(0) <> eTipoDecisao.Conjunta Then
 					Return New RegraMensagemValidacao With {.Escopo = "Decisao.TipoDecisao", .Mensagem = "Decisão conjunta com a abertura de chamado deve ser do tipo 1!"}
 				End If
 
@@ -116,7 +116,7 @@ Namespace SuporteOperacoes.Abertura.Validacoes
 							If _info.Decisao.CodigoAcionamento Is Nothing Then
 								Return New RegraMensagemValidacao With {.Escopo = "Decisao.CodigoAcionamento", .Mensagem = "Este tipo de decisão requer um código de acionamento!"}
 							End If
-						Case eDecisoes.ManterRegulacao
+						Case eDecisoes.MantemRegulacao
 							If _info.Decisao.CodMotivoManterRegulacao Is Nothing Then
 								Return New RegraMensagemValidacao With {.Escopo = "Decisao.CodMotivoManterRegulacao", .Mensagem = "Este tipo de decisão requer um motivo para manter em regulação!"}
 							End If

@@ -127,7 +127,7 @@ Public Class RegrasOrigem
 
             ' Apenas avalia se o hospital está ativo se NÃO for uma alta,
             ' já que em altas hospitalares configuram-se os hospitais de alta.
-            If _info.Chamado.Situacao IsNot Nothing AndAlso _info.Chamado.Situacao <> eSituacao.AltaHospitalar AndAlso Not hospital.Ativo.GetValueOrDefault(False) Then Return New RegraMensagemValidacao With {
+            If _info.Chamado.Situacao IsNot Nothing AndAlso _info.Chamado.Situacao <> eSituacaoChamado.AltaHospitalar AndAlso Not hospital.Ativo.GetValueOrDefault(False) Then Return New RegraMensagemValidacao With {
                 .Escopo = "Origem.CodHospital",
                 .Mensagem = String.Format("Hospital de origem '{0}' está inativo.", hospital.Nome)
             }
@@ -186,7 +186,7 @@ Public Class RegrasOrigem
         Dim endConfirmado As Boolean = _info.Origem.EnderecoConfirmado.GetValueOrDefault(False)
         ' Calls being forwarded to regulation or cancelled do not need the address to be
         ' confirmed.
-        Dim finalChamado As Boolean = (_info.Chamado.Situacao.HasValue AndAlso (_info.Chamado.Situacao = eSituacao.EncaminhadaRegulacao OrElse _info.Chamado.Situacao = eSituacao.Cancelada))
+        Dim finalChamado As Boolean = (_info.Chamado.Situacao.HasValue AndAlso (_info.Chamado.Situacao = eSituacaoChamado.Regulacao OrElse _info.Chamado.Situacao = eSituacaoChamado.Cancelado))
         If temFonteEndereco = False Then
             'Valida campo confirmado
             If _info.Origem.EnderecoConfirmado IsNot Nothing Then

@@ -271,11 +271,11 @@ Namespace SuporteOperacoes.Abertura.Validacoes
                 Dim arrayQuestao As SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais() = {
                 SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.IdentificadorETS,
                 SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.IdentificadorENF,
-                SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.PressaoArterialSistolicaMmhg,
-                SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.PressaoArterialDiastolicaMmhg,
-                SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.FrequenciaCardiacaBpm,
-                SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.FrequenciaRespiratoriaIrpm,
-                SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SaturacaoOxigenioPorcentagem,
+                SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.PAS_PressaoArterialSistolica,
+                SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.PAD_PressaoArterialDiastolica,
+                SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.FC_FrequenciaCardiaca,
+                SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.FR_FrequenciaRespiratoria,
+                SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SAT_SaturacaoOximetria,
                 SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.BemEstarGeral
             }
 

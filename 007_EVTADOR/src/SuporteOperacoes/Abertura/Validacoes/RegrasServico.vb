@@ -65,7 +65,7 @@ Public Class RegrasServico
         ' Verifica se o serviço especificado está apto a receber chamados para o motivo especificado.
         Dim msg As RegraMensagemValidacao = Nothing
 
-        If servico.Fluxo(CType(_info.Chamado.Motivo, eMotivo)) = eOS.NaoSeSolicita Then _
+        If servico.Fluxo(CType(_info.Chamado.Motivo, eMotivo)) = eServicoFluxo.NaoPermitido Then _
             msg = New RegraMensagemValidacao With {
                 .Escopo = "Chamado.CodServico",
                 .Mensagem = $"O serviço '{servico.Nome}' não está habilitado para solicitações de {BOMotivo.Valor2Texto(_info.Chamado.Motivo)}."

@@ -17,7 +17,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
 
                 ' A False result means the call has no progress row, so the step does nothing.
                 If andamento.CarregaAK1(registro.Chamado.CodChamado, registro.Transacao) Then
-                    If registro.Chamado.Situacao = eChamadosSituacao.Encerrado Then
+                    If registro.Chamado.Situacao = eSituacaoChamado.Encerrado Then
                         andamento.Remove(registro.Transacao)
                     Else
                         With andamento
@@ -53,12 +53,12 @@ Namespace SuporteOperacoes.Decisao.Etapas
                             If BODecisoes.Valor2Texto(registro.Decisao.Decisao) <> String.Empty Then
                                 .DecisaoStr = BODecisoes.Valor2Texto(registro.Decisao.Decisao)
 
-                                If registro.Decisao.TipoDecisao = eTipoDecisao.Finalizadora And registro.Decisao.Decisao.Value = eDecisoes.ManterRegulacao Then
+                                If registro.Decisao.TipoDecisao = eTipoDecisao.Finalizadora And registro.Decisao.Decisao.Value = eDecisoes.MantemRegulacao Then
                                     .DecisaoStr = String.Format("{0}: {1}", .DecisaoStr, registro.Decisao.MotivoManterRegulacao.Nome)
                                 End If
                             End If
 
-                            If registro.Chamado.Motivo.Value = eChamadosMotivo.SolicitacaoTransferencia Then
+                            If registro.Chamado.Motivo.Value = eMotivo.Transporte Then
                                 Dim oLocal As New BOLocal
 
                                 If oLocal.Carrega(registro.Chamado.CodOrigem, registro.Transacao, Nothing) Then

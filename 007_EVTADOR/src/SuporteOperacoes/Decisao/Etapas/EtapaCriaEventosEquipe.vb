@@ -13,7 +13,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
         ''' </summary>
         Private Shared Function FinalizaPaciente(registro As RegistroDecisaoDadosTrabalho) As RegistroDecisaoDadosTrabalho
             With registro
-                .Paciente.Situacao = ePacientesSituacao.Encerrado
+                .Paciente.Situacao = eSituacaoPaciente.Finalizado
                 .Paciente.Salva(.Transacao)
                 .Paciente.Carrega(.Paciente.CodPaciente, .Transacao)
             End With

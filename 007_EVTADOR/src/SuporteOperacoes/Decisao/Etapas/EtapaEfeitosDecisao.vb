@@ -61,8 +61,8 @@ Namespace SuporteOperacoes.Decisao.Etapas
 
                 ' Call becomes active and patient goes into regulation. Each Salva is followed by
                 ' Carrega so later steps read the stored values.
-                registro.Chamado.Situacao = eChamadosSituacao.Ativo
-                registro.Paciente.Situacao = ePacientesSituacao.EmRegulacao
+                registro.Chamado.Situacao = eSituacaoChamado.Missao
+                registro.Paciente.Situacao = eSituacaoPaciente.Atendimento
                 registro.Chamado.Salva(registro.Transacao)
                 registro.Chamado.Carrega(registro.Chamado.CodChamado, registro.Transacao, Nothing)
                 registro.Paciente.Salva(registro.Transacao)
@@ -82,7 +82,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
             Try
                 ' Transfer requests use the LimiteF7Transporte limit; other calls use
                 ' LimiteDecisaoSemRecursos.
-                Dim parametro As eParametros = IIf(registro.Chamado.Motivo = eChamadosMotivo.SolicitacaoTransferencia, eParametros.LimiteF7Transporte, eParametros.LimiteDecisaoSemRecursos)
+                Dim parametro As eParametros = IIf(registro.Chamado.Motivo = eMotivo.Transporte, eParametros.LimiteF7Transporte, eParametros.LimiteDecisaoSemRecursos)
                 ' The +1 counts the decision being recorded on top of the patient's earlier "no
                 ' means" decisions in registro.Decisoes.
                 Dim decisoesTransferencia As Integer = registro.Decisoes.Where(Function(x) x.CodPaciente = registro.Paciente.CodPaciente AndAlso x.Decisao = eDecisoes.IntervencaoNecessariaESemMeios).Count + 1
@@ -93,13 +93,13 @@ Namespace SuporteOperacoes.Decisao.Etapas
                 If decisoesTransferencia < If(BOParametro.ExtraiValorInt(parametro, Nothing, Nothing), 1) Then
                     ' Below the limit the call goes back to pending and the patient status is
                     ' unchanged.
-                    registro.Chamado.Situacao = eChamadosSituacao.Pendente
+                    registro.Chamado.Situacao = eSituacaoChamado.Aguardando
                     registro.Chamado.Salva(registro.Transacao)
                     registro.Chamado.Carrega(registro.Chamado.CodChamado, registro.Transacao, Nothing)
                 Else
                     ' At or above the limit the patient is closed, which lets
                     ' EtapaEncerramentoChamado close the call.
-                    registro.Paciente.Situacao = ePacientesSituacao.Encerrado
+                    registro.Paciente.Situacao = eSituacaoPaciente.Finalizado
                     registro.Paciente.Salva(registro.Transacao)
                     registro.Paciente.Carrega(registro.Paciente.CodPaciente, registro.Transacao)
                 End If
@@ -116,7 +116,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
 
         Private Shared Function RegistraDecisaoIntervencaoNaoPertinente(registro As RegistroDecisaoDadosTrabalho) As List(Of RegraMensagemValidacao)
             Try
-                registro.Paciente.Situacao = ePacientesSituacao.Encerrado
+                registro.Paciente.Situacao = eSituacaoPaciente.Finalizado
                 registro.Paciente.Salva(registro.Transacao)
                 registro.Paciente.Carrega(registro.Paciente.CodPaciente, registro.Transacao)
             Catch ex As Exception
@@ -132,7 +132,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
 
         Private Shared Function RegistraDecisaoSemDadosParaDecidir(registro As RegistroDecisaoDadosTrabalho) As List(Of RegraMensagemValidacao)
             Try
-                registro.Paciente.Situacao = ePacientesSituacao.Encerrado
+                registro.Paciente.Situacao = eSituacaoPaciente.Finalizado
                 registro.Paciente.Salva(registro.Transacao)
                 registro.Paciente.Carrega(registro.Paciente.CodPaciente, registro.Transacao)
             Catch ex As Exception

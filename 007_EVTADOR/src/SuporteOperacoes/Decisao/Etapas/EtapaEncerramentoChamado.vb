@@ -14,8 +14,8 @@ Namespace SuporteOperacoes.Decisao.Etapas
             Try
                 ' Reads the patient status as stored in registro, so it sees only closures written
                 ' before this step runs. A null status throws and is reported by the catch.
-                If registro.Paciente.Situacao.Value = ePacientesSituacao.Encerrado AndAlso registro.Chamado.EncerraChamado(registro.Transacao, False) Then
-                    registro.Chamado.Situacao = eChamadosSituacao.Encerrado
+                If registro.Paciente.Situacao.Value = eSituacaoPaciente.Finalizado AndAlso registro.Chamado.EncerraChamado(registro.Transacao, False) Then
+                    registro.Chamado.Situacao = eSituacaoChamado.Encerrado
                     registro.Chamado.Salva(registro.Transacao)
                     registro.Chamado.Carrega(registro.Chamado.CodChamado, registro.Transacao, Nothing)
                 End If

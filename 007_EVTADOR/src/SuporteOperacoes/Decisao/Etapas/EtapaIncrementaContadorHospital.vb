@@ -14,8 +14,8 @@ Namespace SuporteOperacoes.Decisao.Etapas
                     ' request decided as IntervencaoNecessariaEPossivel. The other is a
                     ' non-transfer call that is either RegulacaoConcluida or a Decisora decision
                     ' with a different destination.
-                    If (registro.Decisao.Decisao = eDecisoes.IntervencaoNecessariaEPossivel AndAlso registro.Chamado.Motivo = eChamadosMotivo.SolicitacaoTransferencia) OrElse
-                        (registro.Chamado.Motivo <> eChamadosMotivo.SolicitacaoTransferencia AndAlso
+                    If (registro.Decisao.Decisao = eDecisoes.IntervencaoNecessariaEPossivel AndAlso registro.Chamado.Motivo = eMotivo.Transporte) OrElse
+                        (registro.Chamado.Motivo <> eMotivo.Transporte AndAlso
                         (registro.Decisao.Decisao = eDecisoes.RegulacaoConcluida OrElse (registro.EhDestinoDiferente() AndAlso registro.Decisao.TipoDecisao = eTipoDecisao.Decisora))) Then
                         Call BOHospital.IncrementaUso(registro.Decisao.CodHospitalDestino.Value, registro.Transacao)
                     End If

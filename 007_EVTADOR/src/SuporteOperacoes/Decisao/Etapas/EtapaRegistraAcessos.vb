@@ -13,21 +13,21 @@ Namespace SuporteOperacoes.Decisao.Etapas
 
             If registro.Respondido(eConfirmacoesDecisao.EquipeSemMedico) Then
                registro.Acessos.Add(New BOAcesso With {
-                          .Operacao = eAcessos.LiberacaoEquipeSemMedico,
+                          .Operacao = eOperacaoAcesso.EnviouEquipeMedicalizadaSemMedico,
                           .Obs = String.Format("Chamado: {0} - Equipe: {1}", registro.Chamado.CodChamado, registro.Decisao.CodEquipe)
                          })
             End If
 
             If registro.Respondido(eConfirmacoesDecisao.HospitalMunicipioDiferente) Then
                registro.Acessos.Add(New BOAcesso With {
-                          .Operacao = eAcessos.DecisaoHospitalDiferenteMunicipio,
+                          .Operacao = eOperacaoAcesso.DecisaoHospitalDiferenteMunicipio,
                           .Obs = String.Format("O município {0} do hospital selecionado como destino é divergente da origem {1}, referente ao chamado {2}", registro.Destino.Bairro.Cidade.Nome, registro.Origem.Bairro.Cidade.Nome, registro.Chamado.CodChamado)
                          })
             End If
 
             If registro.Respondido(eConfirmacoesDecisao.EquipeMunicipioDiferente) Then
                registro.Acessos.Add(New BOAcesso With {
-                          .Operacao = eAcessos.DecisaoEquipeDiferenteMunicipio,
+                          .Operacao = eOperacaoAcesso.DecisaoEquipeDiferenteMunicipio,
                           .Obs = String.Format("O município {0} da equipe {1} selecionada é divergente da origem {2}, referente ao chamado {3}", registro.Equipe.Base.Bairro.Cidade.Nome, registro.Equipe.Nome, registro.Origem.Bairro.Cidade.Nome, registro.Chamado.CodChamado)
                          })
             End If
@@ -42,7 +42,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
                   If hospital.Carrega(registro.Decisao.CodHospitalDestino, registro.Transacao) AndAlso hospital.CodInfoHospital.HasValue AndAlso infoHospital.Carrega(hospital.CodInfoHospital, registro.Transacao) Then
                      If infoHospital.Situacao = eSimNao.SIM AndAlso infoHospital.Validade > registro.Agora Then
                         registro.Acessos.Add(New BOAcesso With {
-                           .Operacao = eAcessos.DecisaoHospitalRestricao,
+                           .Operacao = eOperacaoAcesso.HospitalSelecionadoComRestricao,
                            .Obs = String.Format("Chamado: {0} - {1}", registro.Chamado.CodChamado, String.Format(ML.Valor("frmChDecisao.msg.035"), infoHospital.Restricao, infoHospital.Validade))
                          })
                      End If
@@ -59,7 +59,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
                   If Not BOHospitalEspecialidade.ValidaHospitalEspecialidade(registro.Destino.CodHospital, registro.Decisao.CodTs, descricaoHospital, descricaoEspecialidade, registro.Transacao) Then
                      If Not String.IsNullOrWhiteSpace(descricaoHospital) Then
                         registro.Acessos.Add(New BOAcesso With {
-                          .Operacao = eAcessos.SemLinhaAtencaoConfirmada,
+                          .Operacao = eOperacaoAcesso.HospitalSelecionadoForaEspecialidade,
                           .Obs = String.Format("Chamado: {0} - {1}", registro.Chamado.CodChamado, String.Format(ML.Valor("frmChDecisao.msg.036"), descricaoHospital, descricaoEspecialidade))
                          })
                      End If
@@ -69,7 +69,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
 
             If registro.Respondido(eConfirmacoesDecisao.EquipesDisponiveis) Then
                registro.Acessos.Add(New BOAcesso With {
-                          .Operacao = eAcessos.SemLinhaAtencaoConfirmada,
+                          .Operacao = eOperacaoAcesso.HospitalSelecionadoForaEspecialidade,
                           .Obs = String.Format("Chamado: {0} - {1}", registro.Chamado.CodChamado, registro.Confirmacoes(eConfirmacoesDecisao.EquipesDisponiveis).Item2)
                          })
             End If

@@ -10,7 +10,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
             ' Applies only to dependent-intercurrence calls whose RetornoRealizado confirmation
             ' was answered yes. An unanswered confirmation counts as no. Motivo and CodDestino
             ' must have values, since .Value throws otherwise.
-            If registro.Chamado.Motivo.Value = eMotivoChamado.IntecorrenciaDependente Then
+            If registro.Chamado.Motivo.Value = eMotivo.IntecorrenciaDependente Then
                If registro.RespostaConfirmacao(eConfirmacoesDecisao.RetornoRealizado).GetValueOrDefault(False) Then
                   Dim origem As Integer = registro.Chamado.CodDestino.Value
                   registro.Chamado.CodDestino = registro.Chamado.CodOrigem

@@ -20,7 +20,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
         Public Function Executa(registro As RegistroDecisaoDadosTrabalho) As List(Of RegraMensagemValidacao) Implements IEtapaDecisao.Executa
             Try
                 ' True only for a non-Desalocacao decision that has a team.
-                Dim verificaMissao As Boolean? = registro.Decisao.Decisao <> eDecisao.Desalocacao AndAlso registro.Decisao.CodEquipe.HasValue
+                Dim verificaMissao As Boolean? = registro.Decisao.Decisao <> SAPHPBO.Enumeradores.eDecisoes.Desalocacao AndAlso registro.Decisao.CodEquipe.HasValue
 
                 ' Events are loaded when the flag is True or has no value. Inside this block,
                 ' HasValue at the next check implies True, so only that case can finish the
@@ -41,7 +41,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
                         ' Any team still on a mission for this call and patient keeps the
                         ' transport open. Only zero teams marks it finished.
                         If equipes.Count = 0 Then
-                            registro.Paciente.Situacao = ePacienteSituacao.TransporteFinalizado
+                            registro.Paciente.Situacao = eSituacaoPaciente.Finalizado
                             registro.Paciente.Salva(registro.Transacao)
                             registro.Paciente.Carrega(registro.Paciente.CodPaciente, registro.Transacao)
                         End If

@@ -125,7 +125,7 @@ Public Class RegrasIncidenteLocal
             'Se existir local de incidente cadastrado
             temLOcalDeIncidente = naosolicitarMissao AndAlso _dados.Decisao.CodIncidenteLocal IsNot Nothing
             'Se a conduta do local de incidente for de Base
-            baseDeConduta = temLOcalDeIncidente AndAlso _dados.IncidenteLocal.TipoConduta = eTipoLocal.Base
+            baseDeConduta = temLOcalDeIncidente AndAlso _dados.IncidenteLocal.TipoConduta = eIncidenteLocais.Base
             'Se o status do paciente não for Liberado
             naoLiberado = baseDeConduta AndAlso _dados.Paciente.Situacao <> eSituacaoPaciente.Liberado
             'Se foi designada equipe e se equipe for ambulancia
@@ -182,7 +182,7 @@ Public Class RegrasTransporte
 
         ' The Is Nothing test must stay before CType, since converting a null Decisao to eDecisoes
         ' throws. A MotivoChamado of Nothing skips the rule.
-        If _dados.MotivoChamado = eMotivo.Transportes AndAlso (Not _dados.Decisao.Decisao Is Nothing AndAlso {eDecisoes.Solicitar, eDecisoes.Agendar}.Contains(CType(_dados.Decisao.Decisao, eDecisoes))) Then
+        If _dados.MotivoChamado = eMotivo.Transporte AndAlso (Not _dados.Decisao.Decisao Is Nothing AndAlso {eDecisoes.Solicitar, eDecisoes.Agendar}.Contains(CType(_dados.Decisao.Decisao, eDecisoes))) Then
             ' Transport reason is checked before transport type; both share one message and only
             ' Escopo tells which field is missing.
             If _dados.Decisao.CodMotivoTransporte Is Nothing Then
@@ -258,7 +258,7 @@ Public Class RegrasOrigem
         Dim result As RegraMensagemValidacao
         Dim enderecoOuReferencia, ehTransporte, temHospital, pedidoSocorro, partindoDeLocal As Boolean?
 
-        ehTransporte = _dados.MotivoChamado = eMotivo.Transportes
+        ehTransporte = _dados.MotivoChamado = eMotivo.Transporte
         pedidoSocorro = _dados.Decisao.Decisao = eDecisoes.Solicitar
 
         ' A Nothing on either side is treated as False, so the rule is skipped.
@@ -320,7 +320,7 @@ Public Class RegrasIncidente
         Dim inconsistente, ehSocorro, ehInformado As Boolean?
 
         ehSocorro = _dados.Decisao.TipoDecisao = eTipoDecisao.TipoSocorro
-        ehInformado = _dados.Decisao.Decisao = eDecisoes.Informar
+        ehInformado = _dados.Decisao.Decisao = eDecisoes.Informação
 
         ' The incident is required only when the type is TipoSocorro and the decision is Informar;
         ' if either comparison is Nothing, no message is produced.
@@ -399,7 +399,7 @@ Partial Public Class RegrasDiagnostico
 
         ' REGRA PARA TRANSPORTES
         ' Caso seja transportes necessariamente é tipos de socorro
-        ehTransportes = (_dados.MotivoChamado = eMotivo.Transportes)
+        ehTransportes = (_dados.MotivoChamado = eMotivo.Transporte)
         ' A MotivoChamado of Nothing is not treated as transport and falls to the decision type
         ' branch.
         If ehTransportes Then

@@ -25,7 +25,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
             If _dados.Condutas?.Count > 0 Then
                 ' Decisao.Decisao is read with .Value, so it must be set whenever care records
                 ' exist.
-                If {eDecisoes.APHNaoRealizado, eDecisoes.ServicoCancelado}.Contains(CType(_dados.Decisao.Decisao.Value, eDecisoes)) Then
+                If {eDecisoes.APHNaoRealizado, eDecisoes.Cancelado}.Contains(CType(_dados.Decisao.Decisao.Value, eDecisoes)) Then
                     Return New RegraMensagemValidacao() With {
                         .Escopo = "Condutas",
                         .Mensagem = ML.Valor("frmChDecisao.msg.021")

@@ -37,7 +37,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
         ''' below.
         ''' </summary>
         Private Function AvaliaRemocaoNecessaria() As RegraMensagemValidacao
-            If _dados.Decisao.Decisao = eDecisoes.Removido Then
+            If _dados.Decisao.Decisao = eDecisoes.RemocaoNecessariaEPossivel Then
                 ' A null TipoConduta is treated as 0 before the cast. A mission cancelled or
                 ' asking for support needs no destination.
                 If _dados.Decisao.CodIncidenteLocal IsNot Nothing AndAlso {eIncidenteLocais.CancelaMissao, eIncidenteLocais.SolicitaApoioAMissao}.Contains(CType(If(_dados.IncidenteLocal.TipoConduta, 0), eIncidenteLocais)) Then
@@ -90,7 +90,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
         Private Function AvaliaRemocaoNaoNecessaria() As RegraMensagemValidacao
             ' OutraSaidaAntesRemocao means no removal happened, so a hospital cannot be chosen.
             ' Only the message depends on the reason.
-            If _dados.Destino IsNot Nothing AndAlso _dados.Decisao.Decisao = eDecisoes.OutraSaidaAntesRemocao AndAlso _dados.Destino.CodHospital IsNot Nothing Then
+            If _dados.Destino IsNot Nothing AndAlso _dados.Decisao.Decisao = eDecisoes.RemocaoNaoNecessaria AndAlso _dados.Destino.CodHospital IsNot Nothing Then
                 ' A null reason makes this comparison Nothing, which If treats as False, so it
                 ' gets message 016.
                 If _dados.MotivoChamado = eMotivo.HospitalizacaoIndevida Then
@@ -113,8 +113,8 @@ Namespace SuporteOperacoes.Decisao.Validacoes
             Dim ehTipo1 = _dados.Destino IsNot Nothing AndAlso _dados.Destino.CodHospital IsNot Nothing
             ' Only a cancelled service that also names a hospital is checked further. Cancelling
             ' must not change the hospital already set.
-            If ehTipo1 OrElse _dados.Decisao.Decisao = eDecisoes.ServicoCancelado Then
-                If _dados.Decisao.Decisao = eDecisoes.ServicoCancelado AndAlso ehTipo1 Then
+            If ehTipo1 OrElse _dados.Decisao.Decisao = eDecisoes.Cancelado Then
+                If _dados.Decisao.Decisao = eDecisoes.Cancelado AndAlso ehTipo1 Then
                     Dim ehMotivo2 = _dados.MotivoChamado IsNot Nothing AndAlso _dados.MotivoChamado = eMotivo.HospitalizacaoIndevida
                     If ehMotivo2 Then
                         Dim destinoChamado = _dados.Chamado.CodDestino
@@ -144,7 +144,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
         End Function
 
         Private Function AvaliaRestricao() As RegraMensagemValidacao
-            If _dados.Decisao.Decisao = eDecisoes.Removido Then
+            If _dados.Decisao.Decisao = eDecisoes.RemocaoNecessariaEPossivel Then
                 ' Once the user has answered this confirmation, Respondido skips it, so the next
                 ' call reaches the following rule.
                 If Not _dados.Respondido(eConfirmacoesDecisao.HospitalComRestricao) AndAlso _dados.Destino?.CodHospital IsNot Nothing Then
@@ -200,7 +200,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
         Private Function AvaliaEspecialidade() As RegraMensagemValidacao
             ' This is skipped entirely when TorviliaManager.UtilizarReferencias is on, and also
             ' when no CodTs is set.
-            If _dados.Decisao.Decisao = eDecisoes.Removido AndAlso Not TorviliaManager.UtilizarReferencias Then
+            If _dados.Decisao.Decisao = eDecisoes.RemocaoNecessariaEPossivel AndAlso Not TorviliaManager.UtilizarReferencias Then
                 If Not _dados.Respondido(eConfirmacoesDecisao.HospitalSemLinhaAtencao) AndAlso _dados.Destino?.CodHospital IsNot Nothing Then
                     If _dados.Decisao.CodTs IsNot Nothing Then
                         Dim especialidade = String.Empty
@@ -231,7 +231,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
         End Function
 
         Private Function AvaliaMunicipioDiferente() As RegraMensagemValidacao
-            If _dados.Decisao.Decisao = eDecisoes.Removido Then
+            If _dados.Decisao.Decisao = eDecisoes.RemocaoNecessariaEPossivel Then
                 ' Exit Function returns Nothing, the same as passing.
                 If _dados.Respondido(eConfirmacoesDecisao.HospitalMunicipioDiferente) Then
                     Exit Function

@@ -80,7 +80,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
                 Dim parametro = New BOParametroEquipe
                 ' A true ValorBit on this team's PermiteEquipeRemover parameter blocks the
                 ' decision. A missing parameter or a Nothing value lets it through.
-                If parametro.CarregaAK1(eParametroEquipe.PermiteEquipeRemover, _dados.Decisao.CodEquipe, Nothing) AndAlso parametro.ValorBit.GetValueOrDefault(False) Then
+                If parametro.CarregaAK1(BOParametroEquipe.eParametrosEquipe.DecisaoEquipeNaoRemove, _dados.Decisao.CodEquipe, Nothing) AndAlso parametro.ValorBit.GetValueOrDefault(False) Then
                     Return New RegraMensagemValidacao With {.Escopo = "Decisao.CodEquipe", .Mensagem = "Equipe configurada para não realizar remoções!"}
                 End If
             End If
@@ -101,7 +101,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
                         ' Informação decision on a local incident whose conduct is UnidadeDestino,
                         ' and DecisaoApoioAMissao lets that same case through. A Nothing conduct
                         ' counts as the enum default.
-                        If _dados.EhEquipeDiferente() AndAlso Not (_dados.Decisao.Decisao = eDecisoes.Informação AndAlso _dados.Decisao.CodIncidenteLocal.HasValue AndAlso _dados.IncidenteLocal.TipoConduta.GetValueOrDefault() = eTipoConduta.UnidadeDestino) Then semDespacho = True
+                        If _dados.EhEquipeDiferente() AndAlso Not (_dados.Decisao.Decisao = eDecisoes.Informação AndAlso _dados.Decisao.CodIncidenteLocal.HasValue AndAlso _dados.IncidenteLocal.TipoConduta.GetValueOrDefault() = eIncidenteLocais.UnidadeDestino) Then semDespacho = True
                     End If
                     ' A Remocao is flagged for every decision except DecisaoDespacho.
                     If _dados.Decisao.TipoDecisao = eTipoDecisao.Remocao AndAlso _dados.Decisao.Decisao <> eDecisoes.DecisaoDespacho Then semDespacho = True
@@ -121,7 +121,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
             ' conduct. The only exemption is an Informação decision to a different team. A Nothing
             ' TipoConduta makes the comparison Nothing, which If treats as False, so that case
             ' does not block.
-            If _dados.Decisao.TipoDecisao = eTipoDecisao.Acionar AndAlso _dados.Decisao.CodIncidenteLocal.HasValue AndAlso _dados.IncidenteLocal.TipoConduta = eTipoConduta.UnidadeDestino AndAlso Not (_dados.Decisao.CodEquipe.HasValue AndAlso _dados.Decisao.Decisao = eDecisoes.Informação AndAlso _dados.EhEquipeDiferente()) Then
+            If _dados.Decisao.TipoDecisao = eTipoDecisao.Acionar AndAlso _dados.Decisao.CodIncidenteLocal.HasValue AndAlso _dados.IncidenteLocal.TipoConduta = eIncidenteLocais.UnidadeDestino AndAlso Not (_dados.Decisao.CodEquipe.HasValue AndAlso _dados.Decisao.Decisao = eDecisoes.Informação AndAlso _dados.EhEquipeDiferente()) Then
                 Return New RegraMensagemValidacao With {.Escopo = "Decisao.Decisao", .Mensagem = TeldeRex.ML.Valor("frmchdecisao.msg.013")}
             End If
 

@@ -44,7 +44,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
                         Dim servicoApoio = New BOServicoApoio
                         If Not servicoApoio.Carrega(_dados.Chamado.CodServico.Value, Nothing) Then
                             Return New RegraMensagemValidacao With {.Escopo = "Chamado.CodServico", .Mensagem = "Serviço do chamado não existe!"}
-                        ElseIf servicoApoio.Fluxo(_dados.MotivoChamado.Value) = eFluxoServico.NaoUtiliza Then
+                        ElseIf servicoApoio.Fluxo(_dados.MotivoChamado.Value) = eServicoFluxo.NaoPermitido Then
                             Return New RegraMensagemValidacao With {.Escopo = "MotivoChamado", .Mensagem = "Serviço não permite este motivo de chamado!"}
                         ElseIf String.IsNullOrWhiteSpace(_dados.Decisao.Descricao) Then
                             Return New RegraMensagemValidacao With {.Escopo = "Decisao.Descricao", .Mensagem = "Decisão com troca de motivo do chamado precisa ser justificada!"}

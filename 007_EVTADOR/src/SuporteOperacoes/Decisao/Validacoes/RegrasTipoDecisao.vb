@@ -25,9 +25,9 @@ Namespace SuporteOperacoes.Decisao.Validacoes
             ' TipoDecisao is read with .Value and must be set. Any type other than Decisoes1 or
             ' Decisoes2 is rejected.
             Select Case _dados.Decisao.TipoDecisao.Value
-                Case eTipoDecisao.Decisoes1
+                Case eTipoDecisao.Primeira
                     Return AvaliaPrimeiraDecisao()
-                Case eTipoDecisao.Decisoes2
+                Case eTipoDecisao.Segunda
                     Return AvaliaSegundaDecisao()
                 Case Else
                     Return New RegraMensagemValidacao With {
@@ -53,7 +53,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
 
         Private Function AvaliaSegundaDecisao() As RegraMensagemValidacao
             Select Case _dados.Decisao.Decisao
-                Case eDecisoes.Removido, eDecisoes.OutraSaidaAntesRemocao, eDecisoes.ServicoCancelado, eDecisoes.NaoSeAplica
+                Case eDecisoes.RemocaoNecessariaEPossivel, eDecisoes.RemocaoNaoNecessaria, eDecisoes.Cancelado, eDecisoes.NaoSeAplica
                     Return Nothing
                 ' APHNaoRealizado is the only type-2 decision that also needs a non-blank
                 ' description.

@@ -147,6 +147,7 @@ Public Enum eSituacaoChamado As Byte
     Transferido = 11
     Desativado = 12
     AltaHospitalar = 13
+    AvaliacaoSOS = 14
 End Enum
 
 ''' <summary>

@@ -716,7 +716,7 @@ Public Class DBChecklistTipo
         sb.Append("	INNER JOIN	CHECKLIST_PERMISSOES_USUARIOS PU	ON PE.COD_CHECKLIST_PERMISSAO = PU.COD_CHECKLIST_PERMISSAO ")
         sb.Append("	INNER JOIN	CHECKLIST_PERMISSOES CP	ON PU.COD_CHECKLIST_PERMISSAO = CP.COD_CHECKLIST_PERMISSAO ")
         ' The enum value is written into the text as its number, not as a parameter.
-        sb.AppendFormat("WHERE	CP.TIPO_PERMISSAO = {0} ", CStr(TipoPermissao.Aresponder))
+        sb.AppendFormat("WHERE	CP.TIPO_PERMISSAO = {0} ", CStr(eChecklistTipoPermissao.Responder))
         sb.Append("AND		PU.COD_USUARIO = @CodUsuario ")
         sb.Append("AND		(PE.COD_TIPO_EQUIPE IS NULL OR PE.COD_TIPO_EQUIPE = @CodTipoEquipe ) ")
         sb.Append("AND		CP.ATIVO = 1")

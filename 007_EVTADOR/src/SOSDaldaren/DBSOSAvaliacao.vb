@@ -90,7 +90,7 @@ Public Class DBSOSAvaliacao
                 End If
                 ' The NOT EXISTS below is joined with AND because it always follows this clause,
                 ' so a WHERE is already present.
-                sb.AppendFormat("	( C.SITUACAO = '{0}' OR C.SITUACAO = '{1}' ) ", CStr(VO.SituacaoSOS.Concluido), CStr(VO.SituacaoSOS.AvaliacaoSOS))
+                sb.AppendFormat("	( C.SITUACAO = '{0}' OR C.SITUACAO = '{1}' ) ", CStr(eSituacaoChamado.Encerrado), CStr(eSituacaoChamado.AvaliacaoSOS))
 
                 'Cláusula que pega somente os chamados que ainda não possuem um registro em SOS_SATISFACAO_RESPOSTAS
                 sb.Append(" AND NOT EXISTS ( SELECT 1 FROM SOS_SATISFACAO_RESPOSTAS R WHERE R.COD_CHAMADO = C.COD_CHAMADO ) ")

@@ -1257,7 +1257,7 @@ Public Class BOChamado
                 End If
         End Select
         Dim decisaoCirurgica As Integer = BODecisao.CarregaArray(New FiltroDecisao With {.CodPaciente = _equipe.Evento.Decisao.CodPaciente,
-                                                .TipoDecisao = eTipoDecisao.Remocao, .Decisao = SAPHPBO.Enumeradores.eDecisoes.Cirurgica}).Count
+                                                .TipoDecisao = eTipoDecisao.Segunda, .Decisao = SAPHPBO.Enumeradores.eDecisoes.Cirurgica}).Count
         ' Printing and the responsibility term are not required once the patient has a surgical
         ' removal decision. The term is required only while at least one active term exists, so a
         ' single row is enough to decide.

@@ -333,17 +333,7 @@ Public Enum eTipoDecisao
     Primeira = 1
     Segunda = 2
     Previsao = 3
-    TipoSocorro = 4
-    Solicitar = 5
-    Acionar = 6
-    Remocao = 7
-    Decisora = 8
-    Finalizadora = 9
-    Interrupcao = 10
-    BO_Aprovado = 11
-    Conjunta = 12
-    Equipe = 13
-    TriagemUsoRecursoRegulação = 14
+    BO_Aprovado = 4
 End Enum
 
 ''' <summary>

@@ -205,8 +205,8 @@ Public Class GeradorChamadoEquipe
         decisao.TextoTsCid10 = tipoSocorro.ToString
 
         decisao.Descricao = ppDesc.ValorString
-        decisao.Decisao = SAPHPBO.Enumeradores.eDecisoes.EnvioAcionamento
-        decisao.TipoDecisao = eTipoDecisao.Interrupcao
+        decisao.Decisao = SAPHPBO.Enumeradores.eDecisoes.Transportar
+        decisao.TipoDecisao = eTipoDecisao.Primeira
         ' User and severity come from the prepared call, so the decision and the call agree.
         decisao.CodUsuario = chamado.CodUsuario
 

@@ -230,8 +230,8 @@ Public Class GeradorDecisaoEquipe
       Throw New ApplicationException(ML.Valor("GDE_DecisaoPacienteIncorreto"))
     End If
 
-    ' Only clinical or trauma calls can be decided by the team.
-    If decisao.Paciente.Chamado.Motivo.Value <> eMotivo.Clinico AndAlso decisao.Paciente.Chamado.Motivo.Value <> eMotivo.Trauma Then
+    ' Only rescue calls, single (Socorro) or multiple (SocorroMultiplo), can be decided by the team.
+    If decisao.Paciente.Chamado.Motivo.Value <> eMotivo.Socorro AndAlso decisao.Paciente.Chamado.Motivo.Value <> eMotivo.SocorroMultiplo Then
       Throw New ApplicationException(ML.Valor("GDE_DecisaoMotivoIncorreto"))
     End If
 
@@ -333,7 +333,7 @@ Public Class GeradorDecisaoEquipe
       Throw New ApplicationException(ML.Valor("GDE_AdPacienteChamadoDiferente"))
     End If
 
-    If equipe.Evento.Decisao.Paciente.Chamado.Motivo.Value <> eMotivo.Clinico AndAlso equipe.Evento.Decisao.Paciente.Chamado.Motivo.Value <> eMotivo.Trauma Then
+    If equipe.Evento.Decisao.Paciente.Chamado.Motivo.Value <> eMotivo.Socorro AndAlso equipe.Evento.Decisao.Paciente.Chamado.Motivo.Value <> eMotivo.SocorroMultiplo Then
       Throw New ApplicationException(ML.Valor("GDE_AdPacienteMotivoIncorreto"))
     End If
 

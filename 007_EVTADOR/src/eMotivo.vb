@@ -7,14 +7,12 @@ Public Enum eMotivo
     Transporte = 2
     OutrosEventos = 3
     HospitalizacaoIndevida = 4
-    Clinico = 5
-    Trauma = 6
-    Ciclico = 7
-    MudancaDestino = 8
-    Agendamento = 9
-    ReguladoLocal = 10
-    IntecorrenciaDependente = 11
-    IgnorarAgendamento = 12
-    Servico = 13
+    Ciclico = 5
+    MudancaDestino = 6
+    Agendamento = 7
+    ReguladoLocal = 8
+    IntecorrenciaDependente = 9
+    IgnorarAgendamento = 10
+    Servico = 11
     NaoDefinido = -1
 End Enum

@@ -35,7 +35,6 @@ Public Enum eDecisoes
     TS = 33
     UrgenciaEmerg = 34
     Desalocacao = 35
-    EnvioAcionamento = 36
-    Apoio = 37
+    Apoio = 36
 End Enum
 End Namespace

@@ -88,7 +88,7 @@ Public Class BOPCR
         If Not UtilizarPCR Then Return False
 
         'Verificação genérica para casos de Triagem/Uso de Recurso/Regulação (TS)
-        If decisao.TipoDecisao.GetValueOrDefault = eTipoDecisao.TriagemUsoRecursoRegulação AndAlso
+        If decisao.TipoDecisao.GetValueOrDefault = eTipoDecisao.Primeira AndAlso
                 New Enumeradores.eDecisoes() {eDecisoes.TS, eDecisoes.UrgenciaEmerg}.Contains(CType(decisao.Decisao.GetValueOrDefault, Enumeradores.eDecisoes)) Then
 
             If Not decisao.CodTs.HasValue OrElse Not BOPCR.EhTipoSocorroPCR(decisao.CodTs.Value) Then Return False

@@ -60,7 +60,7 @@ Public Class RegistroDecisaoRegrasMotivoManterRegulacao
         Dim result As RegraMensagemValidacao
         Dim inconsistente, tipoDeSocorro, manterRegulacao As Boolean?
 
-        tipoDeSocorro = _dados.Decisao.TipoDecisao = eTipoDecisao.TipoSocorro
+        tipoDeSocorro = _dados.Decisao.TipoDecisao = eTipoDecisao.Primeira
         manterRegulacao = _dados.Decisao.Decisao = eDecisoes.MantemRegulacao
 
         inconsistente = tipoDeSocorro AndAlso manterRegulacao

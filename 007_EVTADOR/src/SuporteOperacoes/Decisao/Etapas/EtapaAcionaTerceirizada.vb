@@ -8,7 +8,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
          Try
             ' Only a positive team decision for a team registered as outsourced is forwarded. That
             ' team is read from the production database outside the transaction.
-            If registro.Decisao.TipoDecisao = eTipoDecisao.Equipe AndAlso registro.Decisao.Decisao.Value = eSimNao.SIM Then
+            If registro.Decisao.TipoDecisao = eTipoDecisao.Primeira AndAlso registro.Decisao.Decisao.Value = eSimNao.SIM Then
                Dim eqterc As New BOEquipeTerceirizada
                If eqterc.CarregaAK1(registro.Decisao.CodEquipe, Nothing, eDatabases.Producao) Then
                   Dim chamadoTerc As New BOChamadoTerceirizada

@@ -53,7 +53,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
                             If BODecisoes.Valor2Texto(registro.Decisao.Decisao) <> String.Empty Then
                                 .DecisaoStr = BODecisoes.Valor2Texto(registro.Decisao.Decisao)
 
-                                If registro.Decisao.TipoDecisao = eTipoDecisao.Finalizadora And registro.Decisao.Decisao.Value = eDecisoes.MantemRegulacao Then
+                                If registro.Decisao.TipoDecisao = eTipoDecisao.Segunda And registro.Decisao.Decisao.Value = eDecisoes.MantemRegulacao Then
                                     .DecisaoStr = String.Format("{0}: {1}", .DecisaoStr, registro.Decisao.MotivoManterRegulacao.Nome)
                                 End If
                             End If
@@ -68,7 +68,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
                                 End If
                             End If
 
-                            If registro.Decisao.TipoDecisao = eTipoDecisao.Decisora AndAlso registro.Decisao.CodHospitalDestino.HasValue Then
+                            If registro.Decisao.TipoDecisao = eTipoDecisao.Segunda AndAlso registro.Decisao.CodHospitalDestino.HasValue Then
                                 .GpsQualidade = registro.Destino.GpsQualidade
                             End If
 

@@ -16,7 +16,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
                     ' with a different destination.
                     If (registro.Decisao.Decisao = eDecisoes.IntervencaoNecessariaEPossivel AndAlso registro.Chamado.Motivo = eMotivo.Transporte) OrElse
                         (registro.Chamado.Motivo <> eMotivo.Transporte AndAlso
-                        (registro.Decisao.Decisao = eDecisoes.RegulacaoConcluida OrElse (registro.EhDestinoDiferente() AndAlso registro.Decisao.TipoDecisao = eTipoDecisao.Decisora))) Then
+                        (registro.Decisao.Decisao = eDecisoes.RegulacaoConcluida OrElse (registro.EhDestinoDiferente() AndAlso registro.Decisao.TipoDecisao = eTipoDecisao.Segunda))) Then
                         Call BOHospital.IncrementaUso(registro.Decisao.CodHospitalDestino.Value, registro.Transacao)
                     End If
                 End If

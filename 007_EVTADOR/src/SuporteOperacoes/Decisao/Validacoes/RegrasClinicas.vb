@@ -72,7 +72,7 @@ Public Class RegrasIncidenteLocal
         Dim invalido As Boolean?
 
         'Tipo de decisao
-        invalido = _dados.Decisao.TipoDecisao = eTipoDecisao.TipoSocorro
+        invalido = _dados.Decisao.TipoDecisao = eTipoDecisao.Primeira
 
         ' Only a decision type equal to TipoSocorro rejects a local incident; a type of Nothing
         ' never produces a message.
@@ -94,7 +94,7 @@ Public Class RegrasIncidenteLocal
 
         ' Whatever the names say, the local incident is required when the type is Solicitar and
         ' the decision is PermanecerParado.
-        ehPermanecerParado = _dados.Decisao.TipoDecisao = eTipoDecisao.Solicitar
+        ehPermanecerParado = _dados.Decisao.TipoDecisao = eTipoDecisao.Primeira
         faltaPreencher = _dados.Decisao.Decisao = eDecisoes.PermanecerParado
 
         inconsistente = ehPermanecerParado AndAlso faltaPreencher
@@ -121,7 +121,7 @@ Public Class RegrasIncidenteLocal
             ' Each step below is combined with AndAlso on the previous one, so a False step skips
             ' the reads on its right of IncidenteLocal, Paciente and Equipe. This variable is True
             ' when the type is Solicitar.
-            naosolicitarMissao = _dados.Decisao.TipoDecisao = eTipoDecisao.Solicitar
+            naosolicitarMissao = _dados.Decisao.TipoDecisao = eTipoDecisao.Primeira
             'Se existir local de incidente cadastrado
             temLOcalDeIncidente = naosolicitarMissao AndAlso _dados.Decisao.CodIncidenteLocal IsNot Nothing
             'Se a conduta do local de incidente for de Base
@@ -319,7 +319,7 @@ Public Class RegrasIncidente
         Dim result As RegraMensagemValidacao
         Dim inconsistente, ehSocorro, ehInformado As Boolean?
 
-        ehSocorro = _dados.Decisao.TipoDecisao = eTipoDecisao.TipoSocorro
+        ehSocorro = _dados.Decisao.TipoDecisao = eTipoDecisao.Primeira
         ehInformado = _dados.Decisao.Decisao = eDecisoes.Informação
 
         ' The incident is required only when the type is TipoSocorro and the decision is Informar;
@@ -407,7 +407,7 @@ Partial Public Class RegrasDiagnostico
         Else
             codTipoDecisao = _dados.Decisao.TipoDecisao
             ' A TipoDecisao of Nothing is treated as TipoSocorro and uses DiagPrimeiraDecisao.
-            If codTipoDecisao.GetValueOrDefault(eTipoDecisao.TipoSocorro) = eTipoDecisao.TipoSocorro Then
+            If codTipoDecisao.GetValueOrDefault(eTipoDecisao.Primeira) = eTipoDecisao.Primeira Then
                 parametro = SAPHPBO.Parametros.eParametros.DiagPrimeiraDecisao
             Else
                 parametro = SAPHPBO.Parametros.eParametros.DiagDemaisSocorros

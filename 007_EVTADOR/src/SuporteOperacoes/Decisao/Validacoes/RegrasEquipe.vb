@@ -96,7 +96,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
 
                 If _dados.Decisao.CodEquipe.HasValue Then
                     'Despacho automático de equipes disponíveis
-                    If _dados.Decisao.TipoDecisao = eTipoDecisao.Acionar Then
+                    If _dados.Decisao.TipoDecisao = eTipoDecisao.Primeira Then
                         ' An Acionar to a different team is flagged. The exception is an
                         ' Informação decision on a local incident whose conduct is UnidadeDestino,
                         ' and DecisaoApoioAMissao lets that same case through. A Nothing conduct
@@ -104,7 +104,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
                         If _dados.EhEquipeDiferente() AndAlso Not (_dados.Decisao.Decisao = eDecisoes.Informação AndAlso _dados.Decisao.CodIncidenteLocal.HasValue AndAlso _dados.IncidenteLocal.TipoConduta.GetValueOrDefault() = eIncidenteLocais.UnidadeDestino) Then semDespacho = True
                     End If
                     ' A Remocao is flagged for every decision except DecisaoDespacho.
-                    If _dados.Decisao.TipoDecisao = eTipoDecisao.Remocao AndAlso _dados.Decisao.Decisao <> eDecisoes.DecisaoDespacho Then semDespacho = True
+                    If _dados.Decisao.TipoDecisao = eTipoDecisao.Segunda AndAlso _dados.Decisao.Decisao <> eDecisoes.DecisaoDespacho Then semDespacho = True
                 End If
 
                 If semDespacho Then
@@ -121,7 +121,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
             ' conduct. The only exemption is an Informação decision to a different team. A Nothing
             ' TipoConduta makes the comparison Nothing, which If treats as False, so that case
             ' does not block.
-            If _dados.Decisao.TipoDecisao = eTipoDecisao.Acionar AndAlso _dados.Decisao.CodIncidenteLocal.HasValue AndAlso _dados.IncidenteLocal.TipoConduta = eIncidenteLocais.UnidadeDestino AndAlso Not (_dados.Decisao.CodEquipe.HasValue AndAlso _dados.Decisao.Decisao = eDecisoes.Informação AndAlso _dados.EhEquipeDiferente()) Then
+            If _dados.Decisao.TipoDecisao = eTipoDecisao.Primeira AndAlso _dados.Decisao.CodIncidenteLocal.HasValue AndAlso _dados.IncidenteLocal.TipoConduta = eIncidenteLocais.UnidadeDestino AndAlso Not (_dados.Decisao.CodEquipe.HasValue AndAlso _dados.Decisao.Decisao = eDecisoes.Informação AndAlso _dados.EhEquipeDiferente()) Then
                 Return New RegraMensagemValidacao With {.Escopo = "Decisao.Decisao", .Mensagem = TeldeRex.ML.Valor("frmchdecisao.msg.013")}
             End If
 

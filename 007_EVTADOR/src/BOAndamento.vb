@@ -752,7 +752,7 @@ Public Class BOAndamento
 
             ' A call that is cancelled or deactivated keeps no progress record. If the record was
             ' already saved it is removed, and if it was never saved nothing is written at all.
-            If _Situacao.HasValue AndAlso (_Situacao.Value = eSituacaoChamado.Cancelado Or _Situacao.Value = eSituacaoChamado.Desativado) Then
+            If _Situacao.HasValue AndAlso (_Situacao.Value = eSituacaoChamado.Interrompido Or _Situacao.Value = eSituacaoChamado.Desativado) Then
                 If _CodAndamento.HasValue Then
                     Remove(Trans)
                 End If

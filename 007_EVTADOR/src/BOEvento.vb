@@ -1800,7 +1800,7 @@ Public Class BOEvento
                 If CodChamadoDevice.Number.HasValue Then
                     Dim oChamado As New BOChamado
                     oChamado.Carrega(CodChamadoDevice.Number.Value, oTrans, Nothing)
-                    If oChamado.Situacao = eSituacaoChamado.CANCELADO OrElse oChamado.Situacao = eSituacaoChamado.ENCERRADO Then
+                    If oChamado.Situacao = eSituacaoChamado.Interrompido OrElse oChamado.Situacao = eSituacaoChamado.ENCERRADO Then
 
                         Dim nummerChamado As String = ""
                         If CodChamadoDevice.Number.HasValue Then

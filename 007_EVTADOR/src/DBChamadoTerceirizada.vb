@@ -328,9 +328,9 @@ Public Class DBChamadoTerceirizada
                 ' True keeps calls whose SITUACAO is neither Finalizado nor Cancelado. CStr writes
                 ' each enum's underlying value as text inside the quotes.
                 If Filtro.ChamadoAberto.GetValueOrDefault Then
-                    sb.AppendFormat("	P.COD_CHAMADO IN (SELECT C.COD_CHAMADO FROM CHAMADOS C WHERE C.COD_CHAMADO = P.COD_CHAMADO AND SITUACAO <> '{0}' AND SITUACAO <> '{1}' ) ", CStr(eSituacaoChamado.Encerrado), CStr(eSituacaoChamado.Cancelado))
+                    sb.AppendFormat("	P.COD_CHAMADO IN (SELECT C.COD_CHAMADO FROM CHAMADOS C WHERE C.COD_CHAMADO = P.COD_CHAMADO AND SITUACAO <> '{0}' AND SITUACAO <> '{1}' ) ", CStr(eSituacaoChamado.Encerrado), CStr(eSituacaoChamado.Interrompido))
                 Else
-                    sb.AppendFormat("	P.COD_CHAMADO IN (SELECT C.COD_CHAMADO FROM CHAMADOS C WHERE C.COD_CHAMADO = P.COD_CHAMADO AND SITUACAO = '{0}' OR SITUACAO = '{1}' ) ", CStr(eSituacaoChamado.Encerrado), CStr(eSituacaoChamado.Cancelado))
+                    sb.AppendFormat("	P.COD_CHAMADO IN (SELECT C.COD_CHAMADO FROM CHAMADOS C WHERE C.COD_CHAMADO = P.COD_CHAMADO AND SITUACAO = '{0}' OR SITUACAO = '{1}' ) ", CStr(eSituacaoChamado.Encerrado), CStr(eSituacaoChamado.Interrompido))
                 End If
             End If
         End If

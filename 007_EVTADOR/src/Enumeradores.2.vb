@@ -143,11 +143,10 @@ Public Enum eSituacaoChamado As Byte
     NoLocal = 7
     FaltandoSegunda = 8
     ApoioRegulacao = 9
-    Cancelado = 10
-    Transferido = 11
-    Desativado = 12
-    AltaHospitalar = 13
-    AvaliacaoSOS = 14
+    Transferido = 10
+    Desativado = 11
+    AltaHospitalar = 12
+    AvaliacaoSOS = 13
 End Enum
 
 ''' <summary>

@@ -77,7 +77,7 @@ Namespace SuporteOperacoes.Abertura.Validacoes
 		Private Function AvaliaSolicitante() As RegraMensagemValidacao
 			' With a missing Situacao or Motivo the comparison yields Nothing, which If treats as
 			' False, so the requester check is skipped.
-			If _info.Chamado.Situacao <> eSituacaoChamado.Cancelado Then
+			If _info.Chamado.Situacao <> eSituacaoChamado.Interrompido Then
 				If _info.Chamado.Motivo = eMotivo.Transporte Then
 					' Only a health unit opening a transport call must name the requester.
 					If BOUsuario.EhUnidadeDeSaude(_info.Chamado.CodUsuario) AndAlso String.IsNullOrWhiteSpace(_info.Chamado.SolicitanteNome) Then

@@ -93,7 +93,7 @@ Namespace SuporteOperacoes.Abertura.Validacoes
 
 		Private Function AvaliaDecisao() As RegraMensagemValidacao
 			If _info.Decisao IsNot Nothing Then
-				If _info.Chamado.Situacao = eSituacaoChamado.Cancelado Then
+				If _info.Chamado.Situacao = eSituacaoChamado.Interrompido Then
 					Return New RegraMensagemValidacao With {.Escopo = "Decisao", .Mensagem = "Chamados interrompidos não podem ter uma decisão!"}
 				End If
 

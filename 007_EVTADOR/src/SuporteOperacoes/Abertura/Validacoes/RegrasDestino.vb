@@ -42,7 +42,7 @@ Namespace SuporteOperacoes.Abertura.Validacoes
 			Get
 				' A missing Motivo never needs a destination. A missing Situacao is compared as 2,
 				' so it counts as cancelled only if Cancelada has that value.
-				If _info.Chamado.Motivo.GetValueOrDefault(eMotivo.NaoDefinido) = eMotivo.Transporte AndAlso _info.Chamado.Situacao.GetValueOrDefault(2) <> eSituacaoChamado.Cancelado Then
+				If _info.Chamado.Motivo.GetValueOrDefault(eMotivo.NaoDefinido) = eMotivo.Transporte AndAlso _info.Chamado.Situacao.GetValueOrDefault(2) <> eSituacaoChamado.Interrompido Then
 					Return Not PermiteTransporteSemDestino
 				End If
 
@@ -182,7 +182,7 @@ Namespace SuporteOperacoes.Abertura.Validacoes
 				' Existence of the hospital is always checked. Being inactive is only refused for
 				' calls whose Situacao is set and not cancelled, and a hospital with no Ativo
 				' value passes.
-				If _info.Chamado.Situacao IsNot Nothing AndAlso _info.Chamado.Situacao <> eSituacaoChamado.Cancelado Then
+				If _info.Chamado.Situacao IsNot Nothing AndAlso _info.Chamado.Situacao <> eSituacaoChamado.Interrompido Then
 					If hospital.Ativo IsNot Nothing AndAlso Not hospital.Ativo.GetValueOrDefault(False) Then
 						Return New RegraMensagemValidacao With {.Escopo = "Destino.CodHospital", .Mensagem = $"Hospital de destino '{hospital.Nome}' está inativo."}
 					End If

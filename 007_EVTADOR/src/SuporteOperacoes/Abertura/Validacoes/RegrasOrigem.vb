@@ -186,7 +186,7 @@ Public Class RegrasOrigem
         Dim endConfirmado As Boolean = _info.Origem.EnderecoConfirmado.GetValueOrDefault(False)
         ' Calls being forwarded to regulation or cancelled do not need the address to be
         ' confirmed.
-        Dim finalChamado As Boolean = (_info.Chamado.Situacao.HasValue AndAlso (_info.Chamado.Situacao = eSituacaoChamado.Regulacao OrElse _info.Chamado.Situacao = eSituacaoChamado.Cancelado))
+        Dim finalChamado As Boolean = (_info.Chamado.Situacao.HasValue AndAlso (_info.Chamado.Situacao = eSituacaoChamado.Regulacao OrElse _info.Chamado.Situacao = eSituacaoChamado.Interrompido))
         If temFonteEndereco = False Then
             'Valida campo confirmado
             If _info.Origem.EnderecoConfirmado IsNot Nothing Then

@@ -51,7 +51,7 @@ Namespace SuporteOperacoes.Abertura.Validacoes
 		Private Function AvaliaInformacoes() As RegraMensagemValidacao
 			' A missing Situacao is compared as 1. Cancelled calls skip all patient field checks
 			' below.
-			If _info.Chamado.Situacao.GetValueOrDefault(1) <> eSituacaoChamado.Cancelado Then
+			If _info.Chamado.Situacao.GetValueOrDefault(1) <> eSituacaoChamado.Interrompido Then
 				If _info.Paciente Is Nothing Then
 					' Only help and transport calls must bring a patient. Other reasons may open
 					' without one.

@@ -20,3 +20,19 @@ stub_start() {
 export STUB_HTTP_PORT=${STUB_HTTP_PORT:-5080}
 dotnet build "$STUBS_DIR/Http/HttpStandIn.csproj" -c Release -v:q -nologo >/dev/null || return 1
 stub_start http "$STUB_HTTP_PORT" dotnet "$STUBS_DIR/Http/bin/Release/net10.0/HttpStandIn.dll" "$STUB_HTTP_PORT" || return 1
+
+# SQL Server stand-in on STUB_SQL_PORT (default 1433), with the schema of 007_EVTADOR/db.
+export STUB_SQL_PORT=${STUB_SQL_PORT:-1433}
+dotnet build "$STUBS_DIR/SqlServer/SqlServerStandIn.csproj" -c Release -v:q -nologo >/dev/null || return 1
+stub_start sql "$STUB_SQL_PORT" dotnet "$STUBS_DIR/SqlServer/bin/Release/net10.0/SqlServerStandIn.dll" "$STUB_SQL_PORT" "$STUBS_DIR/../007_EVTADOR/db" || return 1
+# The main connection that BOUtil.InicializaBancos reads from HKLM\SOFTWARE\TRUE Information Technology\SAPH.
+# Mono keeps LocalMachine in $MONO_REGISTRY_PATH/LocalMachine, a folder per key (lower case), values in values.xml.
+# The stand-in takes any password: DBPassword only has to be text that BOSeguranca.Decodifica decodes.
+export MONO_REGISTRY_PATH="$STUBS_DIR/.run/registro"
+mkdir -p "$MONO_REGISTRY_PATH/LocalMachine/software/true information technology/saph"
+cat >"$MONO_REGISTRY_PATH/LocalMachine/software/true information technology/saph/values.xml" <<FIM
+<values>
+<value name="DBConn" type="string">User Id=Producao;Data Source=127.0.0.1,$STUB_SQL_PORT;Connect Timeout=30;</value>
+<value name="DBPassword" type="string">c2FwaA==</value>
+</values>
+FIM

@@ -1,0 +1,1 @@
+-- Database AutotrackIntegra (eDatabases.AutotrackIntegra): its tables come with the jobs that use them.

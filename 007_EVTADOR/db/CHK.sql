@@ -1,0 +1,1 @@
+-- Database CHK (eDatabases.CHK): its tables come with the jobs that use them.

@@ -1,0 +1,1 @@
+-- Database GPS (eDatabases.GPS): its tables come with the jobs that use them.

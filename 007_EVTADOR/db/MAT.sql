@@ -1,0 +1,1 @@
+-- Database MAT (eDatabases.MAT): its tables come with the jobs that use them.

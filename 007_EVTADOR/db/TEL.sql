@@ -1,0 +1,1 @@
+-- Database TEL (eDatabases.TEL): its tables come with the jobs that use them.

@@ -402,9 +402,7 @@ Public Class THelpButton
             Else
                 ' The page is resolved under a HELP folder beside the executable. For
                 ' C:\App\app.exe and page "a.htm", the path is C:\App\HELP\a.htm.
-                _HTMLFile = Application.ExecutablePath
-                _HTMLFile = _HTMLFile.Substring(0, _HTMLFile.LastIndexOf("\"))
-                _HTMLFile = String.Format("{0}\HELP\{1}", _HTMLFile, _sHelpPage)
+                _HTMLFile = IO.Path.Combine(IO.Path.GetDirectoryName(Application.ExecutablePath), "HELP", _sHelpPage)
             End If
         End Set
     End Property

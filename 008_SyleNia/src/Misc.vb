@@ -103,7 +103,9 @@ Public Class TCNPJTextBox
 
 			' An empty box is not flagged, but any partial entry is, because ValidaCNPJ needs 14
 			' digits.
-			If Not String.IsNullOrEmpty(Me.Text) AndAlso Not ValidaCNPJ(Me.Text) Then
+			' Under Mono, TextChanged runs while Text still shows the mask's literals and prompts.
+			Dim sDigitos As String = Me.Text.Replace(".", "").Replace("/", "").Replace("-", "").Replace("_", "")
+			If Not String.IsNullOrEmpty(sDigitos) AndAlso Not ValidaCNPJ(sDigitos) Then
 				_Invalido = True
 				Me.ForeColor = Color.Red
 			End If
@@ -178,10 +180,10 @@ Public Class TCNPJTextBox
 		' 
 		' txtCNPJ
 		' 
-		Me.CutCopyMaskFormat = MaskFormat.ExcludePromptAndLiterals
-		Me.TextMaskFormat = MaskFormat.ExcludePromptAndLiterals
 		Me.Mask = "99.999.999/9999-99"
 		Me.Culture = New System.Globalization.CultureInfo("en-US")
+		Me.CutCopyMaskFormat = MaskFormat.ExcludePromptAndLiterals
+		Me.TextMaskFormat = MaskFormat.ExcludePromptAndLiterals
 		Me.ResumeLayout(False)
 
 	End Sub
@@ -412,7 +414,8 @@ Public Class TCPFTextBox
 			_Invalido = False
 
 			' An empty box is marked invalid too, since ValidaCPF accepts only exactly 11 digits.
-			If ValidaCPF(Me.Text) Then
+			' Under Mono, TextChanged runs while Text still shows the mask's literals and prompts.
+			If ValidaCPF(Me.Text.Replace(".", "").Replace("-", "").Replace("_", "")) Then
 				Me.ForeColor = Estilo.cTextTexto
 			Else
 				_Invalido = True
@@ -482,10 +485,10 @@ Public Class TCPFTextBox
 		' 
 		' txtCPF
 		' 
-		Me.CutCopyMaskFormat = MaskFormat.ExcludePromptAndLiterals
-		Me.TextMaskFormat = MaskFormat.ExcludePromptAndLiterals
 		Me.Mask = "999.999.999-99"
 		Me.Culture = New System.Globalization.CultureInfo("en-US")
+		Me.CutCopyMaskFormat = MaskFormat.ExcludePromptAndLiterals
+		Me.TextMaskFormat = MaskFormat.ExcludePromptAndLiterals
 		Me.ResumeLayout(False)
 
 	End Sub

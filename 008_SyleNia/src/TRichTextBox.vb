@@ -140,7 +140,7 @@ Public Class TRichTextBox
                         Try
                             ' Integer.Parse accepts no thousands or decimal separator. "R$ 1.000"
                             ' is therefore rejected once the symbol is removed.
-                            ValorInteger = Integer.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""))
+                            ValorInteger = Integer.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""), Globalization.NumberStyles.Currency)
                             Me.Text = ValorInteger.ToString("c") 'c exibe já com o R$ do Culture
                         Catch ex As Exception
                             e.Cancel = True
@@ -170,7 +170,7 @@ Public Class TRichTextBox
                 Select Case nFormato
                     Case eFormat.Dinheiro
                         Try
-                            ValorLong = Long.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""))
+                            ValorLong = Long.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""), Globalization.NumberStyles.Currency)
                             Me.Text = ValorLong.ToString("c") 'c exibe já com o R$ do Culture
                         Catch ex As Exception
                             e.Cancel = True
@@ -304,7 +304,7 @@ Public Class TRichTextBox
                             Try
                                 ' Returns an Integer. A decimal part in the text makes the parse
                                 ' fail, which ends in Nothing.
-                                Return Integer.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""))
+                                Return Integer.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""), Globalization.NumberStyles.Currency)
                             Catch ex As Exception
                                 If ExibirErro Then MsgBox(String.Format(ML.Valor("TTextBox003"), NomeCampo), MsgBoxStyle.OkOnly)
                             End Try
@@ -325,7 +325,7 @@ Public Class TRichTextBox
                     Select Case Me.nFormato
                         Case eFormat.Dinheiro
                             Try
-                                Return Long.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""))
+                                Return Long.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""), Globalization.NumberStyles.Currency)
                             Catch ex As Exception
                                 If ExibirErro Then MsgBox(String.Format(ML.Valor("TTextBox003"), NomeCampo), MsgBoxStyle.OkOnly)
                             End Try

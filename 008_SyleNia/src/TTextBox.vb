@@ -147,7 +147,7 @@ Public Class TTextBox
                     Select Case nFormato
                         Case eFormat.Dinheiro
                             Try
-                                nInt = Integer.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""))
+                                nInt = Integer.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""), Globalization.NumberStyles.Currency)
                                 Me.Text = nInt.ToString("c")
                             Catch ex As Exception
                                 e.Cancel = True
@@ -181,7 +181,7 @@ Public Class TTextBox
                     Select Case nFormato
                         Case eFormat.Dinheiro
                             Try
-                                nLong = Long.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""))
+                                nLong = Long.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""), Globalization.NumberStyles.Currency)
                                 Me.Text = nLong.ToString("c")
                             Catch ex As Exception
                                 e.Cancel = True
@@ -345,7 +345,7 @@ Public Class TTextBox
                     Select Case nFormato
                         Case eFormat.Dinheiro
                             Try
-                                PegaValor = Integer.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""))
+                                PegaValor = Integer.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""), Globalization.NumberStyles.Currency)
                             Catch ex As Exception
                                 If ExibirErro Then
                                     MsgBox(String.Format(ML.Valor("TTextBox003"), NomeCampo))
@@ -376,7 +376,7 @@ Public Class TTextBox
                     Select Case nFormato
                         Case eFormat.Dinheiro
                             Try
-                                PegaValor = Long.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""))
+                                PegaValor = Long.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""), Globalization.NumberStyles.Currency)
                             Catch ex As Exception
                                 If ExibirErro Then
                                     MsgBox(String.Format(ML.Valor("TTextBox003"), NomeCampo))

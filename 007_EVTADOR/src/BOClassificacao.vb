@@ -13,12 +13,12 @@ Public Class BOClassificacao
 
 
 #Region "Propriedades"
-    Protected Friend _DefaultDB As TrueDT.Generic.eDatabases = TrueDT.Generic.eDatabases.Producao
-    Public Property CurrentDB() As TrueDT.Generic.eDatabases
+    Protected Friend _DefaultDB As eDatabases = eDatabases.Producao
+    Public Property CurrentDB() As eDatabases
         Get
             CurrentDB = _DefaultDB
         End Get
-        Set(ByVal Value As TrueDT.Generic.eDatabases)
+        Set(ByVal Value As eDatabases)
             _DefaultDB = Value
         End Set
     End Property
@@ -96,14 +96,14 @@ Public Class BOClassificacao
     Public Function CarregaAK1(ByVal FiltroNome As String, Optional ByVal Trans As Object = Nothing) As Boolean
         Return EVTADOR.DBClassificacao.CarregaAK1(Me, FiltroNome, Trans)
     End Function
-    Public Shared Sub CarregaListaAK1(ByVal oList As Object, ByVal Filtro As FiltroClassificacao, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As TrueDT.Generic.eDatabases = TrueDT.Generic.eDatabases.Producao)
+    Public Shared Sub CarregaListaAK1(ByVal oList As Object, ByVal Filtro As FiltroClassificacao, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao)
         ' Same as CarregaListaAK1Excecao with no exception list, except this overload lets the
         ' caller choose the database.
         EVTADOR.DBClassificacao.CarregaListaAK1Excecao(oList, Filtro, Nothing, nMaxReg, Trans, UseDB)
     End Sub
     Public Shared Sub CarregaListaAK1Excecao(ByVal oList As Object, ByVal Filtro As FiltroClassificacao, ByVal oExceptionList As Object, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing)
         ' Always reads from Producao, whatever CurrentDB is set to.
-        EVTADOR.DBClassificacao.CarregaListaAK1Excecao(oList, Filtro, oExceptionList, nMaxReg, Trans, TrueDT.Generic.eDatabases.Producao)
+        EVTADOR.DBClassificacao.CarregaListaAK1Excecao(oList, Filtro, oExceptionList, nMaxReg, Trans, eDatabases.Producao)
     End Sub
     Public Shared Function CarregaArray(Filtro As FiltroClassificacao, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing) As BOClassificacao()
         Return EVTADOR.DBClassificacao.CarregaArray(Filtro, nMaxReg, Trans)

@@ -13,12 +13,12 @@ Public Class BOClassificacaoChamado
 
 
 #Region "Propriedades"
-    Protected Friend _DefaultDB As TrueDT.Generic.eDatabases = TrueDT.Generic.eDatabases.Producao
-    Public Property CurrentDB() As TrueDT.Generic.eDatabases
+    Protected Friend _DefaultDB As eDatabases = eDatabases.Producao
+    Public Property CurrentDB() As eDatabases
         Get
             CurrentDB = _DefaultDB
         End Get
-        Set(ByVal Value As TrueDT.Generic.eDatabases)
+        Set(ByVal Value As eDatabases)
             _DefaultDB = Value
         End Set
     End Property
@@ -175,7 +175,7 @@ Public Class BOClassificacaoChamado
     ''' <summary>
     ''' Of the list loaders, only this one lets the caller choose the database.
     ''' </summary>
-    Public Shared Sub CarregaListaFKCodChamado(ByVal oList As Object, ByVal CodChamado As System.Nullable(Of Integer), ByVal Dentro As Boolean, ByVal Filtro As FiltroClassificacaoChamado, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As TrueDT.Generic.eDatabases = TrueDT.Generic.eDatabases.Producao)
+    Public Shared Sub CarregaListaFKCodChamado(ByVal oList As Object, ByVal CodChamado As System.Nullable(Of Integer), ByVal Dentro As Boolean, ByVal Filtro As FiltroClassificacaoChamado, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao)
         EVTADOR.DBClassificacaoChamado.CarregaListaFKCodChamado(oList, CodChamado, Dentro, Filtro, nMaxReg, Trans, UseDB)
     End Sub
     Public Shared Sub CarregaListaFKCodClassificacao(ByVal oList As Object, ByVal CodClassificacao As System.Nullable(Of Integer), ByVal Dentro As Boolean, ByVal Filtro As FiltroClassificacaoChamado, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing)

@@ -11,7 +11,7 @@ Imports TeldeRex
    Public Class BOEquipe
 
        Public Const EquipeAtual As String = "*"
-       Protected Friend _DefaultDB As SAPHPBO.eDatabases = SAPHPBO.eDatabases.Producao
+       Protected Friend _DefaultDB As eDatabases = eDatabases.Producao
        Protected Friend _CellPhone As String
        Protected Friend _CodBase As Integer?
        Protected Friend _refCodBase As BOBase
@@ -674,7 +674,7 @@ Imports TeldeRex
 
            _refCodEventoSelecao = Nothing
        End Sub
-       Public Shared Sub CarregaListaAK1(ByVal oList As Object, ByVal Filtro As FiltroEquipe, Optional ByVal nMaxReg As Integer = Nothing, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As SAPHPBO.eDatabases = SAPHPBO.eDatabases.Producao)
+       Public Shared Sub CarregaListaAK1(ByVal oList As Object, ByVal Filtro As FiltroEquipe, Optional ByVal nMaxReg As Integer = Nothing, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao)
            EVTADOR.DBEquipe.CarregaListaAK1Excecao(oList, Filtro, Nothing, nMaxReg, Trans, UseDB)
        End Sub
        ''' <summary>
@@ -682,7 +682,7 @@ Imports TeldeRex
        ''' database.
        ''' </summary>
        Public Shared Sub CarregaListaAK1Excecao(ByVal oList As Object, ByVal Filtro As FiltroEquipe, ByVal oExceptionList As Object, Optional ByVal nMaxReg As Integer = Nothing, Optional ByVal Trans As Object = Nothing)
-           EVTADOR.DBEquipe.CarregaListaAK1Excecao(oList, Filtro, oExceptionList, nMaxReg, Trans, SAPHPBO.eDatabases.Producao)
+           EVTADOR.DBEquipe.CarregaListaAK1Excecao(oList, Filtro, oExceptionList, nMaxReg, Trans, eDatabases.Producao)
        End Sub
        Public Shared Function CarregaDTMovimentacao(ByVal Filtro As EVTADOR.FiltroEquipe, Optional ByVal nMaxReg As Integer = Nothing, Optional ByVal Trans As Object = Nothing) As DataTable
            ' Static, so the parameter is read once per process and reused by every later call. A
@@ -691,7 +691,7 @@ Imports TeldeRex
            Static regraCatAtencao As Boolean?
            Dim oPar As New BOParametro
            If regraCatAtencao Is Nothing Then
-               If oPar.CarregaAK1(SAPHPBO.eParametros.CategoriasAtencaoUtilizar, Nothing, Trans) Then
+               If oPar.CarregaAK1(eParametros.CategoriasAtencaoUtilizar, Nothing, Trans) Then
                    If oPar.ValorBit.HasValue Then
                        If oPar.ValorBit.Value = True Then
                            regraCatAtencao = True

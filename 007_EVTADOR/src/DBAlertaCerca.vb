@@ -164,7 +164,7 @@ Public Class DBAlertaCerca
                                              ByVal oExceptionList As Object, _
                                              Optional ByVal nMaxReg As Integer = 0, _
                                              Optional ByVal Trans As Object = Nothing, _
-                                             Optional ByVal UseDB As SPEnumerations.eDatabases = SPEnumerations.eDatabases.Producao)
+                                             Optional ByVal UseDB As eDatabases = eDatabases.Producao)
         Dim oCn As SqlClient.SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim oExc As ApplicationException = Nothing
@@ -744,7 +744,7 @@ Public Class DBAlertaCerca
         If Trans Is Nothing Then
             '   Conexão de leitura (SomenteLeitura = True por default)
             Try
-                oCn = DBControl.GetDBConnection(SPEnumerations.eDatabases.Producao)
+                oCn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException("Equipes: Erro durante a conexão com o banco de dados. ", ex)
             End Try
@@ -826,7 +826,7 @@ Public Class DBAlertaCerca
                                              sEquipeNome As String, _
                                             Optional nMaxReg As Integer = 0, _
                                              Optional Trans As Object = Nothing, _
-                                             Optional UseDB As SPEnumerations.eDatabases = SPEnumerations.eDatabases.Producao) As DataTable
+                                             Optional UseDB As eDatabases = eDatabases.Producao) As DataTable
         Dim oCn As SqlClient.SqlConnection = Nothing
         Dim sb As System.Text.StringBuilder
         Dim oExc As ApplicationException = Nothing

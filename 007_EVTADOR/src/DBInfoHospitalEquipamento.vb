@@ -412,7 +412,7 @@ ByVal Datahora As Nullable(Of Date), _
     ''' Loads every record matching Filtro as full objects. No ORDER BY is added, so the order
     ''' is whatever the database returns. Without Trans it connects to UseDB.
     ''' </summary>
-    Public Shared Function CarregaArray(ByVal Filtro As FiltroInfoHospitalEquipamento, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As DBControl.eDatabases = DBControl.eDatabases.Producao) As BOInfoHospitalEquipamento()
+    Public Shared Function CarregaArray(ByVal Filtro As FiltroInfoHospitalEquipamento, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As BOInfoHospitalEquipamento()
         Dim oCnx As SqlConnection = Nothing
         Dim sql As StringBuilder
         Dim oApplicationException As ApplicationException = Nothing

@@ -1,6 +1,6 @@
 Imports System.Text
 Imports EVTADOR.DBControl
-Imports EVTADOR.DBControl.eDatabases
+Imports EVTADOR.eDatabases
 Imports TeldeRex
 
 
@@ -393,7 +393,7 @@ Public Class DBPaciente
     ''' nMaxReg above 0 adds TOP, and 0 or less means no limit. Filtro must not be Nothing:
     ''' MontaFiltros accepts it, but OrderbyAsc is read afterwards.
     ''' </summary>
-    Public Shared Function CarregaArray(ByVal Filtro As FiltroPaciente, Optional ByVal nMaxReg As Int32 = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As DBControl.eDatabases = DBControl.eDatabases.Producao) As BOPaciente()
+    Public Shared Function CarregaArray(ByVal Filtro As FiltroPaciente, Optional ByVal nMaxReg As Int32 = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As BOPaciente()
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sSQL As StringBuilder
         Dim excp As ApplicationException = Nothing
@@ -464,7 +464,7 @@ Public Class DBPaciente
     ''' time on may have EVENTO 7, or EVENTO 9 with SITUACAO_EQUIPE 2. When codChamado has a value,
     ''' patients of that call are left out. The result is an empty array when nothing matches.
     ''' </summary>
-    Friend Shared Function PacientesAbertosDaEquipe(ByVal codEquipe As Integer, ByVal codChamado As System.Nullable(Of Integer), Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As DBControl.eDatabases = DBControl.eDatabases.Producao) As BOPaciente()
+    Friend Shared Function PacientesAbertosDaEquipe(ByVal codEquipe As Integer, ByVal codChamado As System.Nullable(Of Integer), Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As BOPaciente()
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sSQL As StringBuilder
         Dim excp As ApplicationException = Nothing
@@ -905,7 +905,7 @@ Sair:
     ''' <summary>
     ''' Light listing for grids: seven columns, newest calls first. nMaxReg above 0 adds TOP.
     ''' </summary>
-    Public Shared Function CarregaDT(ByVal Filtro As FiltroPaciente, Optional ByVal nMaxReg As Int32 = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As DBControl.eDatabases = DBControl.eDatabases.Producao, Optional ByVal sFiltroServicos As String = "") As DataTable
+    Public Shared Function CarregaDT(ByVal Filtro As FiltroPaciente, Optional ByVal nMaxReg As Int32 = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao, Optional ByVal sFiltroServicos As String = "") As DataTable
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sSQL As StringBuilder
         Dim excp As ApplicationException = Nothing
@@ -1029,7 +1029,7 @@ Sair:
     ''' decision's text and the destination hospital. When CodObs has a value, only that
     ''' classification is kept. A nonzero nMaxReg adds TOP.
     ''' </summary>
-    Public Shared Function CarregaDTConsultaChObservacoes(ByVal dDataInicio As DateTime, ByVal dDataFim As DateTime, ByVal CodObs As System.Nullable(Of Integer), Optional ByVal nMaxReg As Int32 = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As DBControl.eDatabases = DBControl.eDatabases.DataWarehouse) As DataTable
+    Public Shared Function CarregaDTConsultaChObservacoes(ByVal dDataInicio As DateTime, ByVal dDataFim As DateTime, ByVal CodObs As System.Nullable(Of Integer), Optional ByVal nMaxReg As Int32 = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.DataWarehouse) As DataTable
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sSQL As StringBuilder
         Dim excp As ApplicationException = Nothing
@@ -1146,7 +1146,7 @@ Sair:
     ''' query then adds the team and the account data. bNova selects patients without an account
     ''' (True) or with one (False). Output is capped at 1000000 rows by the fixed TOP.
     ''' </summary>
-    Public Shared Function CarregaDTConsultaApropriacoes(ByVal dDataInicio As DateTime, ByVal dDataFim As DateTime, ByVal bNova As Boolean, ByVal CodApropriacao As Integer, ByVal sListaTiposClientes As String, Optional ByVal nMaxReg As Int32 = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As DBControl.eDatabases = DBControl.eDatabases.DataWarehouse) As DataTable
+    Public Shared Function CarregaDTConsultaApropriacoes(ByVal dDataInicio As DateTime, ByVal dDataFim As DateTime, ByVal bNova As Boolean, ByVal CodApropriacao As Integer, ByVal sListaTiposClientes As String, Optional ByVal nMaxReg As Int32 = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.DataWarehouse) As DataTable
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sSQL As StringBuilder
         Dim excp As ApplicationException = Nothing
@@ -1306,7 +1306,7 @@ Sair:
     ''' the same way. Here X takes decisions with DECISAO 3 and skips patients that have any
     ''' decision with TIPO_DECISAO 3. No team tables are joined.
     ''' </summary>
-    Public Shared Function CarregaDTConsultaApropriacoes2(ByVal dDataInicio As DateTime, ByVal dDataFim As DateTime, ByVal bNova As Boolean, ByVal CodApropriacao As Integer, ByVal sListaTiposClientes As String, Optional ByVal nMaxReg As Int32 = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As DBControl.eDatabases = DBControl.eDatabases.DataWarehouse) As DataTable
+    Public Shared Function CarregaDTConsultaApropriacoes2(ByVal dDataInicio As DateTime, ByVal dDataFim As DateTime, ByVal bNova As Boolean, ByVal CodApropriacao As Integer, ByVal sListaTiposClientes As String, Optional ByVal nMaxReg As Int32 = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.DataWarehouse) As DataTable
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sSQL As StringBuilder
         Dim excp As ApplicationException = Nothing
@@ -1447,7 +1447,7 @@ Sair:
     ''' 14:00 the day before up to 14:00. Teams with no event in that window are absent. An unknown
     ''' CodDecisao gives an empty table.
     ''' </summary>
-    Public Shared Function CarregaDTPosicaoEquipesDecisao(ByVal CodDecisao As Integer, ByVal CodServico As Integer, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As DBControl.eDatabases = DBControl.eDatabases.Producao) As DataTable
+    Public Shared Function CarregaDTPosicaoEquipesDecisao(ByVal CodDecisao As Integer, ByVal CodServico As Integer, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As DataTable
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sSQL As StringBuilder
         Dim excp As ApplicationException = Nothing
@@ -1517,7 +1517,7 @@ Sair:
     ''' decision. Beside it, every team of support service 3 with its last event in the 24 hours up
     ''' to that decision.
     ''' </summary>
-    Public Shared Function CarregaDTPosicaoEquipesNoHorario(ByVal dDataInicio As DateTime, ByVal dDataFim As DateTime, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As DBControl.eDatabases = DBControl.eDatabases.Producao) As DataTable
+    Public Shared Function CarregaDTPosicaoEquipesNoHorario(ByVal dDataInicio As DateTime, ByVal dDataFim As DateTime, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As DataTable
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sSQL As StringBuilder
         Dim excp As ApplicationException = Nothing

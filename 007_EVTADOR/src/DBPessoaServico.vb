@@ -33,7 +33,7 @@ Public Class DBPessoaServico
 
         If Trans Is Nothing Then
             Try
-                cn = SyleNia.DBControl.GetDBConnection(obj.CurrentDB)
+                cn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPESSOAS_SERVICOSSingular")), ex)
             End Try
@@ -67,7 +67,7 @@ Public Class DBPessoaServico
         End Try
         ' The error is held in e until the connection is released, so a failed load does not leave
         ' the connection held.
-        If Trans Is Nothing Then SyleNia.DBControl.ReleaseDBConnection(cn)
+        If Trans Is Nothing Then DBControl.ReleaseDBConnection(cn)
         If Not e Is Nothing Then Throw e
         Return bLoaded
     End Function
@@ -88,7 +88,7 @@ Public Class DBPessoaServico
 
         If Trans Is Nothing Then
             Try
-                cn = SyleNia.DBControl.GetDBConnection(eDatabases.Producao)
+                cn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPESSOAS_SERVICOSSingular")), ex)
             End Try
@@ -119,7 +119,7 @@ Public Class DBPessoaServico
             FechaDataReader(oDR)
             e = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDa"), ML.Valor("TabPESSOAS_SERVICOSSingular")), ex)
         End Try
-        If Trans Is Nothing Then SyleNia.DBControl.ReleaseDBConnection(cn)
+        If Trans Is Nothing Then DBControl.ReleaseDBConnection(cn)
         If Not e Is Nothing Then Throw e
         Return bLoaded
     End Function
@@ -142,7 +142,7 @@ Public Class DBPessoaServico
 
         If Trans Is Nothing Then
             Try
-                cn = SyleNia.DBControl.GetDBConnection(eDatabases.Producao)
+                cn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException("Pessoa Serviço: Erro durante a conexão com o banco de dados. ", ex)
             End Try
@@ -171,7 +171,7 @@ Public Class DBPessoaServico
             FechaDataReader(oDR)
             e = New ApplicationException("Erro durante a carga do array de pessoas servicos. ", ex)
         End Try
-        If Trans Is Nothing Then SyleNia.DBControl.ReleaseDBConnection(cn)
+        If Trans Is Nothing Then DBControl.ReleaseDBConnection(cn)
         If Not e Is Nothing Then Throw e
         Return CType(al.ToArray(GetType(BOPessoaServico)), BOPessoaServico())
     End Function
@@ -194,7 +194,7 @@ Public Class DBPessoaServico
 
         If Trans Is Nothing Then
             Try
-                cn = SyleNia.DBControl.GetDBConnection(eDatabases.Producao)
+                cn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPESSOAS_SERVICOSSingular")), ex)
             End Try
@@ -255,7 +255,7 @@ Public Class DBPessoaServico
             FechaDataReader(oDR)
             e = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaF"), ML.Valor("TabPESSOAS_SERVICOSPlural")), ex)
         End Try
-        If Trans Is Nothing Then SyleNia.DBControl.ReleaseDBConnection(cn)
+        If Trans Is Nothing Then DBControl.ReleaseDBConnection(cn)
         If Not e Is Nothing Then Throw e
     End Sub
 
@@ -277,7 +277,7 @@ Public Class DBPessoaServico
 
         If Trans Is Nothing Then
             Try
-                cn = SyleNia.DBControl.GetDBConnection(eDatabases.Producao)
+                cn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPESSOAS_SERVICOSSingular")), ex)
             End Try
@@ -335,7 +335,7 @@ Public Class DBPessoaServico
             FechaDataReader(oDR)
             e = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaF"), ML.Valor("TabPESSOAS_SERVICOSPlural")), ex)
         End Try
-        If Trans Is Nothing Then SyleNia.DBControl.ReleaseDBConnection(cn)
+        If Trans Is Nothing Then DBControl.ReleaseDBConnection(cn)
         If Not e Is Nothing Then Throw e
     End Sub
 
@@ -356,7 +356,7 @@ Public Class DBPessoaServico
 
         If Trans Is Nothing Then
             Try
-                cn = SyleNia.DBControl.GetDBConnection(eDatabases.Producao)
+                cn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPESSOAS_SERVICOSSingular")), ex)
             End Try
@@ -418,7 +418,7 @@ Public Class DBPessoaServico
             FechaDataReader(oDR)
             e = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaF"), ML.Valor("TabPESSOAS_SERVICOSPlural")), ex)
         End Try
-        If Trans Is Nothing Then SyleNia.DBControl.ReleaseDBConnection(cn)
+        If Trans Is Nothing Then DBControl.ReleaseDBConnection(cn)
         If Not e Is Nothing Then Throw e
 
         Return Retorno
@@ -441,7 +441,7 @@ Public Class DBPessoaServico
 
         If Trans Is Nothing Then
             Try
-                cn = SyleNia.DBControl.GetDBConnection(eDatabases.Producao)
+                cn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPESSOAS_SERVICOSSingular")), ex)
             End Try
@@ -499,7 +499,7 @@ Public Class DBPessoaServico
             FechaDataReader(oDR)
             e = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaF"), ML.Valor("TabPESSOAS_SERVICOSPlural")), ex)
         End Try
-        If Trans Is Nothing Then SyleNia.DBControl.ReleaseDBConnection(cn)
+        If Trans Is Nothing Then DBControl.ReleaseDBConnection(cn)
         If Not e Is Nothing Then Throw e
     End Sub
 
@@ -511,7 +511,7 @@ Public Class DBPessoaServico
         Dim Trans As SqlClient.SqlTransaction = Nothing
 
         Try
-            cn = SyleNia.DBControl.GetDBConnection(eDatabases.Producao)
+            cn = DBControl.GetDBConnection(eDatabases.Producao)
         Catch ex As Exception
             Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPESSOAS_SERVICOSSingular")), ex)
         End Try
@@ -598,7 +598,7 @@ Public Class DBPessoaServico
             End If
         Finally
             ' Release runs whether or not the sync failed. The wrapped error is thrown afterwards.
-            SyleNia.DBControl.ReleaseDBConnection(cn)
+            DBControl.ReleaseDBConnection(cn)
         End Try
         If Not e Is Nothing Then Throw e
     End Sub
@@ -611,7 +611,7 @@ Public Class DBPessoaServico
         Dim Trans As SqlClient.SqlTransaction = Nothing
 
         Try
-            cn = SyleNia.DBControl.GetDBConnection(eDatabases.Producao)
+            cn = DBControl.GetDBConnection(eDatabases.Producao)
         Catch ex As Exception
             Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPESSOAS_SERVICOSSingular")), ex)
         End Try
@@ -681,7 +681,7 @@ Public Class DBPessoaServico
                 Trans = Nothing
             End If
         Finally
-            SyleNia.DBControl.ReleaseDBConnection(cn)
+            DBControl.ReleaseDBConnection(cn)
         End Try
         If Not e Is Nothing Then Throw e
     End Sub
@@ -871,7 +871,7 @@ Public Class DBPessoaServico
         If Trans Is Nothing Then
             bExternTransaction = False
             Try
-                cn = SyleNia.DBControl.GetDBConnection(obj.CurrentDB)
+                cn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPESSOAS_SERVICOSSingular")), ex)
             End Try
@@ -973,7 +973,7 @@ Public Class DBPessoaServico
             Throw e
         Finally
             ' Only a connection opened here is released; a caller's connection stays open.
-            If Not bExternTransaction Then SyleNia.DBControl.ReleaseDBConnection(cn)
+            If Not bExternTransaction Then DBControl.ReleaseDBConnection(cn)
         End Try
         If Not e Is Nothing Then Throw e
     End Sub
@@ -992,7 +992,7 @@ Public Class DBPessoaServico
         If Trans Is Nothing Then
             bExternTransaction = False
             Try
-                cn = SyleNia.DBControl.GetDBConnection(obj.CurrentDB)
+                cn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPESSOAS_SERVICOSSingular")), ex)
             End Try
@@ -1046,7 +1046,7 @@ Public Class DBPessoaServico
             End If
         End Try
         ' The error is thrown only after an owned connection is released.
-        If Not bExternTransaction Then SyleNia.DBControl.ReleaseDBConnection(cn)
+        If Not bExternTransaction Then DBControl.ReleaseDBConnection(cn)
         If Not e Is Nothing Then Throw e
     End Sub
 

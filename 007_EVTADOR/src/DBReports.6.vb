@@ -12,7 +12,7 @@ Partial Public Class DBReports
     ''' start. Otherwise it returns one row per call. Any failure surfaces as an
     ''' ApplicationException, and the connection is released first.
     ''' </summary>
-    Public Shared Function CarregaDTReport108(ByVal Filtro As FiltroReports, ByVal oRelatorio As SAPHPBO.SAPHObj.Relatorio) As DataTable
+    Public Shared Function CarregaDTReport108(ByVal Filtro As FiltroReports, ByVal oRelatorio As Relatorio) As DataTable
 
         Dim cnPrincipal As SqlConnection = Nothing
         Dim strComando As StringBuilder
@@ -163,7 +163,7 @@ Partial Public Class DBReports
     ''' in one table. Sintetico counts rows per decision code; the other modes list one row per
     ''' decision. DadosOrigem also adds address and bairro columns.
     ''' </summary>
-    Public Shared Function CarregaDTReport210(ByVal Filtro As FiltroReports, ByVal oRelatorio As SAPHPBO.SAPHObj.Relatorio) As DataTable
+    Public Shared Function CarregaDTReport210(ByVal Filtro As FiltroReports, ByVal oRelatorio As Relatorio) As DataTable
 
         Dim cnPrincipal As SqlConnection = Nothing
         Dim strComando As StringBuilder

@@ -1,7 +1,7 @@
 Imports System.Text
 Imports SAPHPBO
 Imports SAPHPBO.DBControl
-Imports SAPHPBO.eDatabases
+Imports EVTADOR.eDatabases
 Imports System.Data.SqlClient
 Imports TeldeRex
 

@@ -638,7 +638,7 @@ Public Class DBConversaMensagem
         Optional ByVal nMaxReg As Integer = 0, _
         Optional ByVal OrderByAsc As Boolean = True, _
         Optional ByVal Trans As Object = Nothing, _
-        Optional ByVal UseDB As SyleNia.DBControl.eDatabases = DBControl.eDatabases.Producao _
+        Optional ByVal UseDB As eDatabases = eDatabases.Producao _
     ) As List(Of BOConversaMensagem)
 
         Dim oSB As StringBuilder

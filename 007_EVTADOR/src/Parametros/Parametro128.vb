@@ -11,7 +11,7 @@ Public Class Parametro128
   ''' </summary>
   Private Shared ReadOnly Property Ativo() As Boolean
     Get
-      Return BOParametro.ExtraiValorBoolean(SAPHPBO.eParametros.EquipeConsistirTipoVeiculo).Value
+      Return BOParametro.ExtraiValorBoolean(eParametros.EquipeConsistirTipoVeiculo).Value
     End Get
   End Property
 #End Region

@@ -8,7 +8,7 @@ Public Class Parametro129
 #Region "Propriedades"
   Private Shared ReadOnly Property Ativo() As Boolean
     Get
-      Return BOParametro.ExtraiValorBoolean(SAPHPBO.eParametros.EquipeConsistirCidadeVeiculo).Value
+      Return BOParametro.ExtraiValorBoolean(eParametros.EquipeConsistirCidadeVeiculo).Value
     End Get
   End Property
 #End Region

@@ -17,7 +17,7 @@ Namespace SOSDaldaren
         Public CodSatisfacaoResposta As Nullable(Of Integer)
         Public CodSatisfacaoRespostaItem As Nullable(Of Integer)
         Public Property Valor As Nullable(Of Integer)
-        Public CurrentDB As SAPHPBO.eDatabases
+        Public CurrentDB As eDatabases
 
         Public Shared Function Consulta(filtro As FiltroSOSConsultaPesquisaSatisfacao, Optional maxReg As Nullable(Of Integer) = Nothing, Optional ByVal useDB As eDatabases = eDatabases.Producao) As List(Of BOSOSConsultaSatisfacaoItem)
             Dim preResult As List(Of BOSOSConsultaSatisfacaoItem) = DBSOSConsultaSatisfacaoItem.Consulta(filtro, maxReg, useDB)

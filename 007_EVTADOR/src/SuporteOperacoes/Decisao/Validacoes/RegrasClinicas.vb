@@ -393,7 +393,7 @@ Partial Public Class RegrasDiagnostico
     End Function
 
     Private Function DefineTipoDiagnostico() As RegraMensagemValidacao
-        Dim parametro As SAPHPBO.Parametros.eParametros
+        Dim parametro As eParametros
         Dim codTipoDecisao As Integer?
         Dim ehTransportes As Boolean?
 
@@ -403,19 +403,19 @@ Partial Public Class RegrasDiagnostico
         ' A MotivoChamado of Nothing is not treated as transport and falls to the decision type
         ' branch.
         If ehTransportes Then
-            parametro = SAPHPBO.Parametros.eParametros.DiagTransportes
+            parametro = eParametros.DiagTransportes
         Else
             codTipoDecisao = _dados.Decisao.TipoDecisao
             ' A TipoDecisao of Nothing is treated as TipoSocorro and uses DiagPrimeiraDecisao.
             If codTipoDecisao.GetValueOrDefault(eTipoDecisao.TipoSocorro) = eTipoDecisao.TipoSocorro Then
-                parametro = SAPHPBO.Parametros.eParametros.DiagPrimeiraDecisao
+                parametro = eParametros.DiagPrimeiraDecisao
             Else
-                parametro = SAPHPBO.Parametros.eParametros.DiagDemaisSocorros
+                parametro = eParametros.DiagDemaisSocorros
             End If
         End If
 
         ' A True parameter selects TipoSocorro diagnosis; False or a missing value selects Cid10.
-        If SAPHPBO.Parametros.BOParametro.ExtraiValorBoolean(parametro, Nothing, Nothing).GetValueOrDefault(False) Then
+        If BOParametro.ExtraiValorBoolean(parametro, Nothing, Nothing).GetValueOrDefault(False) Then
             _tipoDiagnostico = eTipoDiagnostico.TipoSocorro
         Else
             _tipoDiagnostico = eTipoDiagnostico.Cid10

@@ -1897,7 +1897,7 @@ Public Class BOChamado
                 regLocal.GPSSituacao = Nothing
                 regLocal.GpsPrecisao = String.Empty
                 regLocal.GpsQualidade = Nothing
-                regLocal.SetInfoGPS()
+                regLocal.SetInfoGPS(Nothing)
                 regLocal.DatahoraPrevista = Nothing
                 regLocal.Apresentar = Nothing
                 regLocal.Retornar = 0

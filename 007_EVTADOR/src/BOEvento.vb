@@ -443,7 +443,7 @@ Public Class BOEvento
             If oUsuario.ValidaSenha(Password) Then
                 If Not oUsuario.Ativo.Value Then
                     result = False
-                ElseIf oUsuario.PossuiDireito(eDireitos.SAPHMovelConfiguracoes, Nothing) Then
+                ElseIf oUsuario.PossuiDireito(eDireitos.SAPHMovelConfiguracoes) Then
                     result = True
                 End If
             Else

@@ -285,7 +285,7 @@ Public Class BOParametro
 
     End Function
 
-    Public Function CarregaAK1(ByVal nTipoParametro As eParametros, ByVal nCodCentral As Integer?,
+    Public Function CarregaAK1(ByVal nTipoParametro As eParametros, Optional ByVal nCodCentral As Integer? = Nothing,
                      Optional ByVal Trans As Object = Nothing) As Boolean
 
 
@@ -647,7 +647,7 @@ Public Class BOParametro
 
     End Function
 
-    Public Shared Function CacheValorBit(ByVal Tipo As eParametros, ByVal CodCentral As Integer?) As Boolean?
+    Public Shared Function CacheValorBit(ByVal Tipo As eParametros, Optional ByVal CodCentral As Integer? = Nothing) As Boolean?
 
         Dim Parm As BOParametro = BOParametro.CacheParametro(Tipo, CodCentral)
         If Parm IsNot Nothing Then
@@ -664,7 +664,7 @@ Public Class BOParametro
     ''' <summary>
     ''' No TipoValor check, unlike the other Cache methods.
     ''' </summary>
-    Public Shared Function CacheValorInt(ByVal Tipo As eParametros, ByVal CodCentral As Integer?) As Integer?
+    Public Shared Function CacheValorInt(ByVal Tipo As eParametros, Optional ByVal CodCentral As Integer? = Nothing) As Integer?
 
         Dim Parm As BOParametro = BOParametro.CacheParametro(Tipo, CodCentral)
         If Parm IsNot Nothing Then

@@ -14,15 +14,15 @@ Public Class BOTipoQuestao
     ''' </summary>
     Public Shared Sub CarregaLista(ByRef oList As Object)
         oList.Items.Clear()
-        oList.Items.Add(New ListItem(TeldeRex.Valor("eTipoQuestao_Texto"), eTipoQuestao.Texto))
-        oList.Items.Add(New ListItem(TeldeRex.Valor("eTipoQuestao_Inteiro"), eTipoQuestao.Inteiro))
-        oList.Items.Add(New ListItem(TeldeRex.Valor("eTipoQuestao_Decimal"), eTipoQuestao.Decimal))
-        oList.Items.Add(New ListItem(TeldeRex.Valor("eTipoQuestao_Bit"), eTipoQuestao.Bit))
-        oList.Items.Add(New ListItem(TeldeRex.Valor("eTipoQuestao_Radio"), eTipoQuestao.Radio))
-        oList.Items.Add(New ListItem(TeldeRex.Valor("eTipoQuestao_Combo"), eTipoQuestao.Combo))
-        oList.Items.Add(New ListItem(TeldeRex.Valor("eTipoQuestao_SelecaoMultipla"), eTipoQuestao.SelecaoMultipla))
-        oList.Items.Add(New ListItem(TeldeRex.Valor("eTipoQuestao_TextoLongo"), eTipoQuestao.TextoLongo))
-        oList.Items.Add(New ListItem(TeldeRex.Valor("eTipoQuestao_BitDetalhado"), eTipoQuestao.BitDetalhado))
+        oList.Items.Add(New ListItem(TeldeRex.ML.Valor("eTipoQuestao_Texto"), eTipoQuestao.Texto))
+        oList.Items.Add(New ListItem(TeldeRex.ML.Valor("eTipoQuestao_Inteiro"), eTipoQuestao.Inteiro))
+        oList.Items.Add(New ListItem(TeldeRex.ML.Valor("eTipoQuestao_Decimal"), eTipoQuestao.Decimal))
+        oList.Items.Add(New ListItem(TeldeRex.ML.Valor("eTipoQuestao_Bit"), eTipoQuestao.Bit))
+        oList.Items.Add(New ListItem(TeldeRex.ML.Valor("eTipoQuestao_Radio"), eTipoQuestao.Radio))
+        oList.Items.Add(New ListItem(TeldeRex.ML.Valor("eTipoQuestao_Combo"), eTipoQuestao.Combo))
+        oList.Items.Add(New ListItem(TeldeRex.ML.Valor("eTipoQuestao_SelecaoMultipla"), eTipoQuestao.SelecaoMultipla))
+        oList.Items.Add(New ListItem(TeldeRex.ML.Valor("eTipoQuestao_TextoLongo"), eTipoQuestao.TextoLongo))
+        oList.Items.Add(New ListItem(TeldeRex.ML.Valor("eTipoQuestao_BitDetalhado"), eTipoQuestao.BitDetalhado))
     End Sub
 
     ''' <summary>
@@ -30,15 +30,15 @@ Public Class BOTipoQuestao
     ''' </summary>
     Public Shared Function Valor2Texto(ByVal Valor As eTipoQuestao) As String
         Select Case Valor
-            Case eTipoQuestao.Texto : Return TeldeRex.Valor("eTipoQuestao_Texto")
-            Case eTipoQuestao.Inteiro : Return TeldeRex.Valor("eTipoQuestao_Inteiro")
-            Case eTipoQuestao.Decimal : Return TeldeRex.Valor("eTipoQuestao_Decimal")
-            Case eTipoQuestao.Bit : Return TeldeRex.Valor("eTipoQuestao_Bit")
-            Case eTipoQuestao.Radio : Return TeldeRex.Valor("eTipoQuestao_Radio")
-            Case eTipoQuestao.Combo : Return TeldeRex.Valor("eTipoQuestao_Combo")
-            Case eTipoQuestao.SelecaoMultipla : Return TeldeRex.Valor("eTipoQuestao_SelecaoMultipla")
-            Case eTipoQuestao.TextoLongo : Return TeldeRex.Valor("eTipoQuestao_TextoLongo")
-            Case eTipoQuestao.BitDetalhado : Return TeldeRex.Valor("eTipoQuestao_BitDetalhado")
+            Case eTipoQuestao.Texto : Return TeldeRex.ML.Valor("eTipoQuestao_Texto")
+            Case eTipoQuestao.Inteiro : Return TeldeRex.ML.Valor("eTipoQuestao_Inteiro")
+            Case eTipoQuestao.Decimal : Return TeldeRex.ML.Valor("eTipoQuestao_Decimal")
+            Case eTipoQuestao.Bit : Return TeldeRex.ML.Valor("eTipoQuestao_Bit")
+            Case eTipoQuestao.Radio : Return TeldeRex.ML.Valor("eTipoQuestao_Radio")
+            Case eTipoQuestao.Combo : Return TeldeRex.ML.Valor("eTipoQuestao_Combo")
+            Case eTipoQuestao.SelecaoMultipla : Return TeldeRex.ML.Valor("eTipoQuestao_SelecaoMultipla")
+            Case eTipoQuestao.TextoLongo : Return TeldeRex.ML.Valor("eTipoQuestao_TextoLongo")
+            Case eTipoQuestao.BitDetalhado : Return TeldeRex.ML.Valor("eTipoQuestao_BitDetalhado")
             Case Else : Return String.Empty
         End Select
     End Function
@@ -50,15 +50,15 @@ Public Class BOTipoQuestao
     ''' </summary>
     Public Shared Function Texto2Valor(ByVal Valor As String) As eTipoQuestao
         Select Case Valor
-            Case TeldeRex.Valor("eTipoQuestao_Texto") : Return eTipoQuestao.Texto
-            Case TeldeRex.Valor("eTipoQuestao_Inteiro") : Return eTipoQuestao.Inteiro
-            Case TeldeRex.Valor("eTipoQuestao_Decimal") : Return eTipoQuestao.Decimal
-            Case TeldeRex.Valor("eTipoQuestao_Bit") : Return eTipoQuestao.Bit
-            Case TeldeRex.Valor("eTipoQuestao_Radio") : Return eTipoQuestao.Radio
-            Case TeldeRex.Valor("eTipoQuestao_Combo") : Return eTipoQuestao.Combo
-            Case TeldeRex.Valor("eTipoQuestao_SelecaoMultipla") : Return eTipoQuestao.SelecaoMultipla
-            Case TeldeRex.Valor("eTipoQuestao_TextoLongo") : Return eTipoQuestao.TextoLongo
-            Case TeldeRex.Valor("eTipoQuestao_BitDetalhado") : Return eTipoQuestao.BitDetalhado
+            Case TeldeRex.ML.Valor("eTipoQuestao_Texto") : Return eTipoQuestao.Texto
+            Case TeldeRex.ML.Valor("eTipoQuestao_Inteiro") : Return eTipoQuestao.Inteiro
+            Case TeldeRex.ML.Valor("eTipoQuestao_Decimal") : Return eTipoQuestao.Decimal
+            Case TeldeRex.ML.Valor("eTipoQuestao_Bit") : Return eTipoQuestao.Bit
+            Case TeldeRex.ML.Valor("eTipoQuestao_Radio") : Return eTipoQuestao.Radio
+            Case TeldeRex.ML.Valor("eTipoQuestao_Combo") : Return eTipoQuestao.Combo
+            Case TeldeRex.ML.Valor("eTipoQuestao_SelecaoMultipla") : Return eTipoQuestao.SelecaoMultipla
+            Case TeldeRex.ML.Valor("eTipoQuestao_TextoLongo") : Return eTipoQuestao.TextoLongo
+            Case TeldeRex.ML.Valor("eTipoQuestao_BitDetalhado") : Return eTipoQuestao.BitDetalhado
         End Select
     End Function
 

@@ -190,7 +190,7 @@ Imports System.Windows.Forms
 			SyncLock oLock
 				Dim lcLoCacheListItem As Generic.List(Of CacheListItemInfo)
 				Dim loCacheListItem As CacheListItemInfo = Nothing
-				Dim ldtAtual As DateTime = DataHoraAtual(UseDB)
+				Dim ldtAtual As DateTime = DataHoraAtual(Nothing, UseDB)
 				Dim iCont As Integer = 0
 				If dicCache.ContainsKey(UseDB) Then
 					lcLoCacheListItem = dicCache(UseDB)

@@ -150,7 +150,7 @@ Public Class DBConduta
   Public Shared Sub CarregaListaAK1Excecao( _
   ByVal oList As Object, _
   ByVal Filtro As FiltroConduta, _
-  ByVal oExceptionList As Object, _
+  Optional ByVal oExceptionList As Object = Nothing, _
   Optional ByVal nMaxReg As Integer = Nothing, _
   Optional Trans As Object = Nothing, _
   Optional ByVal UseDB As eDatabases = eDatabases.Producao _

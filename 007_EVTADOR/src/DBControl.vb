@@ -770,7 +770,7 @@ Public Class DBControl
     ''' Returns the affected-row count from ExecuteNonQuery. When params is Nothing, the command
     ''' runs with no parameters.
     ''' </summary>
-    Public Shared Function ExecuteNonQuery(ByVal sSql As String, ByVal params As List(Of Parametro), Optional ByVal Database As eDatabases = eDatabases.Producao, Optional CmdTimeout As Nullable(Of Integer) = Nothing) As Integer
+    Public Shared Function ExecuteNonQuery(ByVal sSql As String, Optional ByVal params As List(Of Parametro) = Nothing, Optional ByVal Database As eDatabases = eDatabases.Producao, Optional CmdTimeout As Nullable(Of Integer) = Nothing) As Integer
 
         Dim oApplicationException As ApplicationException = Nothing
         Dim Conn As SqlConnection = Nothing

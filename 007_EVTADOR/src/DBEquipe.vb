@@ -565,7 +565,7 @@ Public Class DBEquipe
     ''' Grid of crews with plate, type, base and current event name, ordered by NOME. The inner
     ''' joins to VEICULOS, TIPOS_EQUIPES and BASES drop crews without a vehicle, a type or a base.
     ''' </summary>
-    Public Shared Function CarregaDT(ByVal Filtro As FiltroEquipe, _
+    Public Shared Function CarregaDT(Optional ByVal Filtro As FiltroEquipe = Nothing, _
                                 Optional ByVal nMaxReg As Integer = 0, _
                                 Optional ByVal Trans As Object = Nothing) As DataTable
 

@@ -101,7 +101,7 @@ Public Class DBMotivoManterRegulacao
 		If Not oApplicationException Is Nothing Then Throw oApplicationException
 		Return bEncontrado
 	End Function
-	Public Shared Sub CarregaListaAK1Excecao(ByVal oList As Object, ByVal Filtro As FiltroMotivoManterRegulacao, ByVal oExceptionList As Object, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao)
+	Public Shared Sub CarregaListaAK1Excecao(ByVal oList As Object, Optional ByVal Filtro As FiltroMotivoManterRegulacao = Nothing, Optional ByVal oExceptionList As Object = Nothing, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao)
 		Dim cnn As SqlConnection = Nothing
 		If Trans Is Nothing Then
 			Try
@@ -231,7 +231,7 @@ Public Class DBMotivoManterRegulacao
         If Not oApplicationException Is Nothing Then Throw oApplicationException
         Return CType(alMotivoManterRegulacao.ToArray(GetType(BOMotivoManterRegulacao)), BOMotivoManterRegulacao())
     End Function
-    Public Shared Sub InfoDados(ByRef oDados As CacheInfoDados, ByVal oFiltro As FiltroMotivoManterRegulacao, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao)
+    Public Shared Sub InfoDados(ByRef oDados As CacheInfoDados, Optional ByVal oFiltro As FiltroMotivoManterRegulacao = Nothing, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao)
 		Dim cnn As SqlConnection = Nothing
 		If Trans Is Nothing Then
 			Try

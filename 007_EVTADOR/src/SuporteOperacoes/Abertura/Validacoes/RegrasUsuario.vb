@@ -77,7 +77,7 @@ Public Class RegrasUsuario
     Private Function AvaliaRegiao() As RegraMensagemValidacao
         ' Se o chamado for de socorro deve-se verificar se o usuário possui acesso
         ' à região de origem do chamado.
-        If {eMotivo.Socorro, eMotivo.SocorroMultiplo}.Contains(CType(_info.Chamado.Motivo.Value, eMotivo)) AndAlso Not _usuario.PossuiDireito(eDireitos.VerTodasRegioes, Nothing) Then
+        If {eMotivo.Socorro, eMotivo.SocorroMultiplo}.Contains(CType(_info.Chamado.Motivo.Value, eMotivo)) AndAlso Not _usuario.PossuiDireito(eDireitos.VerTodasRegioes) Then
 
             Dim pr = New BOPessoaRegiao
 
@@ -105,7 +105,7 @@ Public Class RegrasUsuario
 
         Dim dir As (eDireitos, String)
         ' Chamado.Motivo must have a value here.
-        If dic.TryGetValue(_info.Chamado.Motivo.Value, dir) AndAlso Not _usuario.PossuiDireito(dir.Item1, Nothing) Then Return New RegraMensagemValidacao With {
+        If dic.TryGetValue(_info.Chamado.Motivo.Value, dir) AndAlso Not _usuario.PossuiDireito(dir.Item1) Then Return New RegraMensagemValidacao With {
                 .Escopo = "Chamado.CodUsuario",
                 .Mensagem = dir.Item2
             }

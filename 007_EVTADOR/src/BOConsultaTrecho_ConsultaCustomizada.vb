@@ -40,11 +40,11 @@ Public Class BOConsultaTrecho_ConsultaCustomizada
 
 #Region "Carrega - Um"
 
-	Public Shadows Function Carrega(Cod As Integer, Optional Trans = Nothing) As Boolean
+	Public Shadows Function Carrega(Cod As Integer, Optional Trans As Object = Nothing) As Boolean
 		Return meuDB.Carrega(Me, Cod, Trans)
 	End Function
 
-	Public Shadows Function CarregaAK1(prmCodConsulta As Integer, prmCodTrecho As Integer, Optional Trans = Nothing) As Boolean
+	Public Shadows Function CarregaAK1(prmCodConsulta As Integer, prmCodTrecho As Integer, Optional Trans As Object = Nothing) As Boolean
 		Return meuDB.CarregaAK1(Me, prmCodConsulta, prmCodTrecho, Trans)
 	End Function
 
@@ -53,12 +53,12 @@ Public Class BOConsultaTrecho_ConsultaCustomizada
 #Region "Carrega - Vários"
 
 	Public Shadows Function CarregaArray(Filtro As FiltroConsultaTrecho_ConsultaCustomizada, _
-									Optional nMaxReg As Integer = 0, Optional Trans = Nothing) As BOConsultaTrecho_ConsultaCustomizada()
+									Optional nMaxReg As Integer = 0, Optional Trans As Object = Nothing) As BOConsultaTrecho_ConsultaCustomizada()
 		Return meuDB.CarregaArray(Of BOConsultaTrecho_ConsultaCustomizada, FiltroConsultaTrecho_ConsultaCustomizada)(Filtro, nMaxReg, Trans)
 	End Function
 
 	Public Shadows Function CarregaDT(Filtro As FiltroConsultaTrecho_ConsultaCustomizada, _
-			Optional nMaxReg As Integer = 0, Optional Trans = Nothing) As DataTable
+			Optional nMaxReg As Integer = 0, Optional Trans As Object = Nothing) As DataTable
 		Return meuDB.CarregaDT(Filtro, nMaxReg, Trans)
 	End Function
 
@@ -84,7 +84,7 @@ Public Class BOConsultaTrecho_ConsultaCustomizada
 
 #Region "Salva"
 
-	Public Shadows Sub Salva(Optional Trans = Nothing)
+	Public Shadows Sub Salva(Optional Trans As Object = Nothing)
 		meuDB.Salva(Me, Trans)
 	End Sub
 
@@ -92,7 +92,7 @@ Public Class BOConsultaTrecho_ConsultaCustomizada
 
 #Region "Remove"
 
-	Public Shadows Sub Remove(Optional Trans = Nothing)
+	Public Shadows Sub Remove(Optional Trans As Object = Nothing)
 		' Both the key and the timestamp must be present. A record lacking either is rejected
 		' before the data layer is called.
 		If (Not CodConsultaTrecho.HasValue) Then Throw New ApplicationException("Este " & meuDB.NomeDoBO & " ainda não foi salvo no banco de dados para poder ser removido.")

@@ -25,7 +25,7 @@ Partial Public Class DBReports
 
         Dim DbCon As SqlConnection = Nothing
         Dim ExceptionVB As ApplicationException = Nothing
-        Dim SB As Text.StringBuilder
+        Dim SB As System.Text.StringBuilder
         Dim existeClausulaWhere As Boolean = False
 
         Dim DTRetorno As New DataTable
@@ -40,7 +40,7 @@ Partial Public Class DBReports
 
             Using Cmd As New SqlCommand
 
-                SB = New Text.StringBuilder
+                SB = New System.Text.StringBuilder
                 ' The command gets the same number of seconds as the connection timeout.
                 Cmd.CommandTimeout = DbCon.ConnectionTimeout
 
@@ -234,7 +234,7 @@ Partial Public Class DBReports
 
         Dim DbCon As SqlConnection = Nothing
         Dim ExceptionVB As ApplicationException = Nothing
-        Dim SB As Text.StringBuilder
+        Dim SB As System.Text.StringBuilder
         Dim existeClausulaWhere As Boolean = False
         Dim strOrdenar As String = String.Empty
 
@@ -250,7 +250,7 @@ Partial Public Class DBReports
 
             Using Cmd As New SqlCommand
 
-                SB = New Text.StringBuilder
+                SB = New System.Text.StringBuilder
                 ' This query gets ten times the connection timeout, for example 150 seconds when
                 ' ConnectionTimeout is 15.
                 Cmd.CommandTimeout = 10 * DbCon.ConnectionTimeout

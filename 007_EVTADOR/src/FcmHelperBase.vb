@@ -90,6 +90,8 @@ Public MustInherit Class FcmHelperBase
 		End Get
 	End Property
 
+	' Decrypted credential kept by each helper's Credential property.
+	Protected _credential As String
 	Public MustOverride ReadOnly Property Credential As String Implements FcmV1.IFcmHelper.Credential
 
 	Private _computerName As String

@@ -54,6 +54,10 @@ Public Class BOSAPHGestaoAutorizacao
         End Set
     End Property
 
+    ''' <summary>
+    ''' CodUsuarioAutorizador and DatahoraAutorizacao are separate from CodUsuario and Datahora,
+    ''' so a record can hold the request fields while these are still Nothing.
+    ''' </summary>
     Public Property [CodUsuarioAutorizador]() As Nullable(Of Integer)
         Get
             Return _CodUsuarioAutorizador
@@ -99,6 +103,9 @@ Public Class BOSAPHGestaoAutorizacao
         End Set
     End Property
 
+    ''' <summary>
+    ''' Situacao is a raw nullable Integer; no range is checked here.
+    ''' </summary>
     Public Property [Situacao]() As Nullable(Of Integer)
         Get
             Return _Situacao

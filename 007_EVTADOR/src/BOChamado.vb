@@ -1863,6 +1863,13 @@ Public Class BOChamado
 
     End Class
 
+    ''' <summary>
+    ''' As decisões registradas para este chamado.
+    ''' </summary>
+    Public Function ArrayDecisoes(Optional ByVal Trans As Object = Nothing) As BODecisao()
+        Return BODecisao.CarregaArray(New FiltroDecisao With {.CodChamado = _CodChamado}, 0, Trans)
+    End Function
+
     Public Class Copiador
         ''' <summary>
         ''' The model is read from its own database. The copy then targets Producao, starts in

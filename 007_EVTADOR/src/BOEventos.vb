@@ -48,6 +48,13 @@ Public Class BOEventos
     End Property
 
     ''' <summary>
+    ''' Eventos que podem disparar o envio do boletim ao hospital de destino: os eventos de missão.
+    ''' </summary>
+    Public Shared Function EventosEnvioBoletim() As List(Of SAPHPBO.Enumeradores.eEventos)
+        Return [Enum].GetValues(GetType(Enumeradores.eEventos)).Cast(Of Enumeradores.eEventos).Where(Function(e) EhEventoDeMissao(e)).ToList
+    End Function
+
+    ''' <summary>
     ''' Carrega a lista passada com os eventos existentes no SAPH Móvel.
     ''' </summary>
     Public Shared Sub CarregaLista(ByRef oList As Object)

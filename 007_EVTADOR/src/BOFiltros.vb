@@ -312,7 +312,7 @@ Public Class FiltroCidade
     Public CidadeContemBairroValido As Boolean?
     Public CodPessoa As Integer?
     Public Timestamp As Integer?
-    Public SOSUnimed As Boolean?
+    Public SOSDaldaren As Boolean?
 End Class
 
 Public Class FiltroCliente

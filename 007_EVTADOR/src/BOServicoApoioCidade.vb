@@ -214,9 +214,9 @@ Public Class BOServicoApoioCidade
 	''' </summary>
 	Public Overrides Function ToString() As String
 		If (CodCidade.HasValue) AndAlso (CodServico.HasValue) Then
-			Return String.Format("{0}\{1} ({2})", CacheEstado.Item(CacheCidade.Item(CodCidade.Value).CodEstado.Value).Uf, CacheCidade.Item(CodCidade.Value).Nome, CacheServico.Item(CodServico.Value).Nome)
+			Return String.Format("{0}\{1} ({2})", CacheEstado(CacheCidade(CodCidade.Value).CodEstado.Value).Uf, CacheCidade(CodCidade.Value).Nome, CacheServico(CodServico.Value).Nome)
 		ElseIf (CodCidade.HasValue) Then
-			Return String.Format("{0}\{1}", CacheEstado.Item(CacheCidade.Item(CodCidade.Value).CodEstado.Value).Uf, CacheCidade.Item(CodCidade.Value).Nome)
+			Return String.Format("{0}\{1}", CacheEstado(CacheCidade(CodCidade.Value).CodEstado.Value).Uf, CacheCidade(CodCidade.Value).Nome)
 		Else
 			Return String.Empty
 		End If

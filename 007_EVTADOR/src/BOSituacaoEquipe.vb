@@ -17,6 +17,8 @@ Public Class BOSituacaoEquipe
                 Return ML.Valor("eSituacaoEquipe_ForaDeAcao")
             Case eSituacaoEquipe.Inativa
                 Return ML.Valor("eSituacaoEquipe_Inativa")
+            Case eSituacaoEquipe.Regulador
+                Return ML.Valor("eSituacaoEquipe_Regulador")
             Case Else
                 Return String.Empty
         End Select

@@ -122,7 +122,7 @@ Public Class GeradorDecisaoEquipe
       Dim Gravidade As Integer? = .Decisao.Gravidade
 
       If Not Gravidade.HasValue Then
-        .Decisao.Gravidade = EVTADOR.GeradorDecisaoEquipe.Gravidade(equipe)
+        .Decisao.Gravidade = Me.Gravidade(equipe)
       End If
 
       ' Fills the destination from the chosen hospital. The Destino created above must exist
@@ -170,7 +170,7 @@ Public Class GeradorDecisaoEquipe
       Dim Gravidade As Integer? = .Decisao.Gravidade
 
       If Not Gravidade.HasValue Then
-        .Decisao.Gravidade = EVTADOR.GeradorDecisaoEquipe.Gravidade(equipe)
+        .Decisao.Gravidade = Me.Gravidade(equipe)
       End If
 
     End With

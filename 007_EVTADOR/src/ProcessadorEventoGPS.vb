@@ -195,8 +195,8 @@ Public Class ProcessadorEventoGPS
                     If Not eventoGPS.CarregaAK1(evento.CodEvento.Value, Nothing) Then
                         eventoGPS.CodEvento = evento.CodEvento
 
-                        Dim coordenadaMaisProxima = CoordenadaMaisProxima(coordenadasEquipe, evento.Datahora.Value)
-                        Dim veiculoMaisProximo = CoordenadaMaisProxima(coordenadasVeiculos, evento.Datahora.Value)
+                        Dim coordenadaMaisProxima = Me.CoordenadaMaisProxima(coordenadasEquipe, evento.Datahora.Value)
+                        Dim veiculoMaisProximo = Me.CoordenadaMaisProxima(coordenadasVeiculos, evento.Datahora.Value)
 
                         If coordenadaMaisProxima IsNot Nothing Then
                             'Se achou uma coordenada dentro da margem, preenche o evento_GPS

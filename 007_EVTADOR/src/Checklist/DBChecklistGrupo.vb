@@ -715,7 +715,7 @@ Public Class DBChecklistGrupo
 
         ' The permission type is written into the SQL as its numeric enum value, not passed as a
         ' parameter.
-        sb.AppendFormat("WHERE	CP.TIPO_PERMISSAO = {0} ", CStr(CHK.eChecklistPermissoesTipoPermissao.Responder))
+        sb.AppendFormat("WHERE	CP.TIPO_PERMISSAO = {0} ", CStr(eChecklistTipoPermissao.Responder))
         sb.Append("AND		PU.COD_USUARIO = @CodUsuario ")
         ' A team permission with NULL COD_TIPO_EQUIPE applies to every team type.
         sb.Append("AND		(PE.COD_TIPO_EQUIPE IS NULL OR PE.COD_TIPO_EQUIPE = @CodTipoEquipe ) ")

@@ -20,8 +20,8 @@ Public Class PesquisaReferencias
     Private Hospitais As New Dictionary(Of Tuple(Of String, Guid?), BOHospital)
 
     Public Sub New()
-        operacoesRede = CriaOperacoesReferencia()
-        operacoesCnes = CriaOperacoesCnes()
+        operacoesRede = TorviliaManager.CriaOperacoesReferencia()
+        operacoesCnes = TorviliaManager.CriaOperacoesCnes()
     End Sub
 
     ''' <summary>

@@ -200,6 +200,18 @@ Public Class BOPessoa
 			End Get
 		End Property
 		
+		''' <summary>
+		''' The person's rule values by name, as "True"/"False" text. PERMITE_SUPERVISAO is "True" when
+		''' the person's rules hold PodeFazerSupervisãoBase (31).
+		''' </summary>
+		Protected Friend ReadOnly Property _theDicionario As Generic.Dictionary(Of String, String)
+			Get
+				Dim Regras As BOEscalaRegraEntidade() = BOEscalaRegra.CacheRegrasPessoas(CodPessoa)
+				Dim PermiteSupervisao As Boolean = Regras IsNot Nothing AndAlso Regras.Any(Function(r) r.CodEscalasRegras.GetValueOrDefault() = BOEscalaRegra.PodeFazerSupervisãoBase)
+				Return New Generic.Dictionary(Of String, String) From {{"PERMITE_SUPERVISAO", PermiteSupervisao.ToString}}
+			End Get
+		End Property
+		
 		Public ReadOnly Property Regras As Collections.Generic.SortedDictionary(Of Integer, BOEscalaRegraEntidade)
 			Get
 				' When CodPessoa has no value, nothing is loaded and Nothing is returned.

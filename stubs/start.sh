@@ -27,12 +27,14 @@ dotnet build "$STUBS_DIR/SqlServer/SqlServerStandIn.csproj" -c Release -v:q -nol
 stub_start sql "$STUB_SQL_PORT" dotnet "$STUBS_DIR/SqlServer/bin/Release/net10.0/SqlServerStandIn.dll" "$STUB_SQL_PORT" "$STUBS_DIR/../007_EVTADOR/db" || return 1
 # The main connection that BOUtil.InicializaBancos reads from HKLM\SOFTWARE\TRUE Information Technology\SAPH.
 # Mono keeps LocalMachine in $MONO_REGISTRY_PATH/LocalMachine, a folder per key (lower case), values in values.xml.
-# The stand-in takes any password: DBPassword only has to be text that BOSeguranca.Decodifica decodes.
+# The stand-in takes any password; DBPassword is the password "saph" as BOSeguranca.Decodifica reads it,
+# encrypted once with the project's own Cryptography (SetPassword as in Decodifica, then EncryptString("saph");
+# a random salt, so another run gives another, equally good, text). Producao.sql's PARAMETROS rows use it too.
 export MONO_REGISTRY_PATH="$STUBS_DIR/.run/registro"
 mkdir -p "$MONO_REGISTRY_PATH/LocalMachine/software/true information technology/saph"
 cat >"$MONO_REGISTRY_PATH/LocalMachine/software/true information technology/saph/values.xml" <<FIM
 <values>
 <value name="DBConn" type="string">User Id=Producao;Data Source=127.0.0.1,$STUB_SQL_PORT;Connect Timeout=30;</value>
-<value name="DBPassword" type="string">c2FwaA==</value>
+<value name="DBPassword" type="string">mCoEBk1YMe4Z4Dc1TccULQ==</value>
 </values>
 FIM

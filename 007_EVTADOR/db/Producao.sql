@@ -147,3 +147,23 @@ CREATE TABLE SOS_FAVORITOS_CIDADES (
     COD_CIDADE int NOT NULL PRIMARY KEY REFERENCES CIDADES (COD_CIDADE)
 )
 GO
+
+-- The other databases' connections (BOUtil.InicializaBancos: InicializaTEL, InicializaDW, InicializaGPS,
+-- InicializaATI, InicializaMAT, InicializaCHK), pointed at the SQL Server stand-in, with the database's
+-- name as user. $(STUB_SQL_PORT) is a sqlcmd scripting variable (sqlcmd takes it from the environment).
+-- The passwords are decoded by BOSeguranca.Decodifica (the ATI one is used as stored): the same value
+-- as the registry's DBPassword (stubs/start.sh).
+INSERT INTO PARAMETROS (TIPO_PARAMETRO, NOME, TIPO_VALOR, VALOR_STRING) VALUES
+    (1101, 'DBConnDW', 2, 'User Id=DataWarehouse;Data Source=127.0.0.1,$(STUB_SQL_PORT);Connect Timeout=30;'),
+    (1102, 'DBPasswordDW', 2, 'mCoEBk1YMe4Z4Dc1TccULQ=='),
+    (1103, 'DBConnGPS', 2, 'User Id=GPS;Data Source=127.0.0.1,$(STUB_SQL_PORT);Connect Timeout=30;'),
+    (1104, 'DBPasswordGPS', 2, 'mCoEBk1YMe4Z4Dc1TccULQ=='),
+    (1107, 'DBConnATI', 2, 'User Id=AutotrackIntegra;Data Source=127.0.0.1,$(STUB_SQL_PORT);Connect Timeout=30;'),
+    (1108, 'DBPasswordATI', 2, 'saph'),
+    (1109, 'DBConnTEL', 2, 'User Id=TEL;Data Source=127.0.0.1,$(STUB_SQL_PORT);Connect Timeout=30;'),
+    (1110, 'DBPasswordTEL', 2, 'mCoEBk1YMe4Z4Dc1TccULQ=='),
+    (1500, 'DBConnMAT', 2, 'User Id=MAT;Data Source=127.0.0.1,$(STUB_SQL_PORT);Connect Timeout=30;'),
+    (1501, 'DBPasswordMAT', 2, 'mCoEBk1YMe4Z4Dc1TccULQ=='),
+    (1800, 'DBConnCHK', 2, 'User Id=CHK;Data Source=127.0.0.1,$(STUB_SQL_PORT);Connect Timeout=30;'),
+    (1801, 'DBPasswordCHK', 2, 'mCoEBk1YMe4Z4Dc1TccULQ==')
+GO

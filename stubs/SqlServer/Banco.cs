@@ -46,7 +46,9 @@ public class Banco
             bases[nome] = nome;
             Roda($"ATTACH DATABASE ':memory:' AS [{nome}]");
             var sessao = new Sessao(nome);
-            var erro = Executa(sessao, File.ReadAllText(arquivo), new()).Select(r => r.Erro).FirstOrDefault(e => e != null);
+            // $(NAME) is a sqlcmd scripting variable: the environment's value, as sqlcmd gives it.
+            string texto = System.Text.RegularExpressions.Regex.Replace(File.ReadAllText(arquivo), @"\$\((\w+)\)", m => Environment.GetEnvironmentVariable(m.Groups[1].Value) ?? m.Value);
+            var erro = Executa(sessao, texto, new()).Select(r => r.Erro).FirstOrDefault(e => e != null);
             if (erro != null) throw new Exception($"{arquivo}: {erro.Message}");
         }
     }

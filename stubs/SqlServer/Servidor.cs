@@ -15,6 +15,7 @@ public static class Programa
     public static void Main(string[] args)
     {
         int porta = int.Parse(args.Length > 0 ? args[0] : Environment.GetEnvironmentVariable("STUB_SQL_PORT") ?? "1433");
+        Environment.SetEnvironmentVariable("STUB_SQL_PORT", porta.ToString()); // for the schema's $(STUB_SQL_PORT)
         var banco = new Banco(args.Length > 1 ? args[1] : Path.Combine(AppContext.BaseDirectory, "db"));
         var ouvinte = new TcpListener(IPAddress.Loopback, porta);
         ouvinte.Start();

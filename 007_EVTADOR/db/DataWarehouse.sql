@@ -34,6 +34,13 @@ CREATE TABLE BAIRROS (
 )
 GO
 
+-- History copies of the neighbourhoods seeded in Producao.sql.
+INSERT INTO PAISES (COD_PAIS, NOME, ATIVO) VALUES (1, 'Brasil', 1)
+INSERT INTO ESTADOS (COD_ESTADO, COD_PAIS, NOME, UF, ATIVO) VALUES (1, 1, 'Pernambuco', 'PE', 1)
+INSERT INTO CIDADES (COD_CIDADE, COD_ESTADO, NOME, ATIVO) VALUES (1, 1, 'Recife', 1)
+INSERT INTO BAIRROS (COD_BAIRRO, COD_CIDADE, NOME, ATIVO) VALUES (1, 1, 'Boa Viagem', 1), (2, 1, 'Casa Forte', 1), (3, 1, 'Pina', 1)
+GO
+
 CREATE TABLE CENTRAIS (
     COD_CENTRAL int NOT NULL PRIMARY KEY,
     NOME varchar(60) NULL,

@@ -148,6 +148,14 @@ CREATE TABLE SOS_FAVORITOS_CIDADES (
 )
 GO
 
+-- The neighbourhoods that the example program (example/Exemplo) lists: a host finds its catalogue in the
+-- database. Fresh tables number them from 1; DataWarehouse.sql holds their history copies with those keys.
+INSERT INTO PAISES (NOME, ATIVO) VALUES ('Brasil', 1)
+INSERT INTO ESTADOS (COD_PAIS, NOME, UF, ATIVO) VALUES (1, 'Pernambuco', 'PE', 1)
+INSERT INTO CIDADES (COD_ESTADO, NOME, ATIVO) VALUES (1, 'Recife', 1)
+INSERT INTO BAIRROS (COD_CIDADE, NOME, ATIVO) VALUES (1, 'Boa Viagem', 1), (1, 'Casa Forte', 1), (1, 'Pina', 1)
+GO
+
 -- The other databases' connections (BOUtil.InicializaBancos: InicializaTEL, InicializaDW, InicializaGPS,
 -- InicializaATI, InicializaMAT, InicializaCHK), pointed at the SQL Server stand-in, with the database's
 -- name as user. $(STUB_SQL_PORT) is a sqlcmd scripting variable (sqlcmd takes it from the environment).

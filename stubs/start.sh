@@ -38,3 +38,10 @@ cat >"$MONO_REGISTRY_PATH/LocalMachine/software/true information technology/saph
 <value name="DBPassword" type="string">mCoEBk1YMe4Z4Dc1TccULQ==</value>
 </values>
 FIM
+
+# SMTP stand-in on STUB_SMTP_PORT (default 2525): the messages it takes are files in STUB_SMTP_DIR.
+export STUB_SMTP_PORT=${STUB_SMTP_PORT:-2525} STUB_SMTP_DIR="$STUBS_DIR/.run/smtp"
+dotnet build "$STUBS_DIR/Smtp/SmtpStandIn.csproj" -c Release -v:q -nologo >/dev/null || return 1
+stub_start smtp "$STUB_SMTP_PORT" dotnet "$STUBS_DIR/Smtp/bin/Release/net10.0/SmtpStandIn.dll" "$STUB_SMTP_PORT" "$STUB_SMTP_DIR" || return 1
+# The Windows event log (BOUtil.EventMsg): Mono's own file-backed one, under .run/eventlog.
+export MONO_EVENTLOG_TYPE="local:$STUBS_DIR/.run/eventlog"

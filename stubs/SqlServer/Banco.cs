@@ -127,6 +127,10 @@ public class Banco
                     CriaTabela(s.Base, criacao, tokens);
                     resultados.Add(new Resultado());
                     return true;
+                case CreateFunctionStatement funcao:
+                    CriaFuncao(s, funcao, tokens);
+                    resultados.Add(new Resultado());
+                    return true;
                 case SelectStatement or InsertStatement or UpdateStatement or DeleteStatement:
                     var reescrita = new Reescrita(this, s, tokens, Tipos(parametros));
                     string texto = reescrita.Texto(comando);
@@ -277,6 +281,17 @@ public class Banco
                 Roda($"CREATE TRIGGER [{baseDados}].[{tabela}_{evento}_{tstampColuna}] AFTER {evento} ON [{tabela}] " +
                      (evento == "UPDATE" ? $"WHEN NEW.[{tstampColuna}] IS OLD.[{tstampColuna}] " : "") +
                      $"BEGIN UPDATE [{tabela}] SET [{tstampColuna}] = TSTAMP_NOVO() WHERE rowid = NEW.rowid; END");
+    }
+
+    /// <summary>A scalar function of the schema whose body is one RETURN expression: a SQLite function of that
+    /// name (called without its schema, see Reescrita) that evaluates the expression on this connection.</summary>
+    void CriaFuncao(Sessao s, CreateFunctionStatement funcao, IList<TSqlParserToken> tokens)
+    {
+        var corpo = funcao.StatementList.Statements;
+        if (corpo.Count == 1 && corpo[0] is BeginEndBlockStatement bloco) corpo = bloco.StatementList.Statements;
+        var retorno = corpo.OfType<ReturnStatement>().Single();
+        string texto = new Reescrita(this, s, tokens, new()).Texto(retorno.Expression);
+        conexao.CreateFunction(funcao.Name.BaseIdentifier.Value, () => Roda("SELECT " + texto));
     }
 
     static string Lista(IList<Identifier> nomes) => string.Join(", ", nomes.Select(n => $"[{n.Value}]"));

@@ -139,6 +139,8 @@ public class Reescrita : TSqlFragmentVisitor
     public override void Visit(FunctionCall node)
     {
         if (coletando) return;
+        // dbo.Funcao(): a function of the schema (Banco.CriaFuncao), called by its name alone.
+        if (node.CallTarget is MultiPartIdentifierCallTarget alvo) Apaga(alvo.FirstTokenIndex, node.FunctionName.FirstTokenIndex - 1);
         switch (node.FunctionName.Value.ToUpperInvariant())
         {
             case "ISNULL": troca[node.FunctionName.FirstTokenIndex] = "IFNULL"; break;

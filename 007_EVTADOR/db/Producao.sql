@@ -556,3 +556,13 @@ GO
 -- Hospital usage is counted (BOHospital.IncrementaUso) only while VisualizarPorPreferencia has a value.
 INSERT INTO PARAMETROS (TIPO_PARAMETRO, NOME, TIPO_VALOR, VALOR_BIT) VALUES (1113, 'VisualizarPorPreferencia', 3, 1)
 GO
+
+CREATE TABLE GEOCODER_CONTADOR (
+    COD_GC int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    DATA datetime NOT NULL,
+    PESQUISAS int NOT NULL,
+    PESQUISAS_DW int NOT NULL,
+    TSTAMP timestamp NOT NULL,
+    CONSTRAINT AK1_GEOCODER_CONTADOR UNIQUE (DATA)
+)
+GO

@@ -59,6 +59,18 @@ Public Class RegioesTests
         Dim dw = DBControl.CarregaDT(String.Format("SELECT COD_REGIAO FROM REGIOES_LOCAIS WHERE COD_BAIRRO = {0}", oBairro.CodBairro), Nothing, eDatabases.DataWarehouse)
         Assert.Equal(oNorte.CodRegiao, CInt(Assert.Single(dw.Rows.Cast(Of DataRow)())(0)))
         Assert.Contains(oBairro.Nome, BORegiaoLocal.CarregaListaFKCodRegiao(oNorte.CodRegiao.Value, True, New FiltroRegiaoLocal With {.CodCidade = oBairro.CodCidade}).Select(Function(i) i.Text))
+
+        ' The region tree: the region's cities, then the city's neighbourhoods in that region.
+        Using oArvore As New TreeView
+            Dim oNodoRegiao = oArvore.Nodes.Add(CStr(oNorte.CodRegiao), oNorte.Nome)
+            oNodoRegiao.Name = CStr(oNorte.CodRegiao)
+            BORegiaoLocal.CarregaNodoRegioes(oNodoRegiao, oNorte.CodRegiao, 2, Nothing)
+            Dim oNodoCidade = Assert.Single(oNodoRegiao.Nodes.Cast(Of TreeNode)())
+            Assert.Equal(CStr(oBairro.CodCidade), oNodoCidade.Name)
+            Assert.Equal("...", oNodoCidade.Nodes(0).Text)
+            BORegiaoLocal.CarregaNodoRegioes(oNodoCidade, oBairro.CodCidade, 3, Nothing)
+            Assert.Equal(oBairro.Nome, Assert.Single(oNodoCidade.Nodes.Cast(Of TreeNode)()).Text)
+        End Using
     End Sub
 
     <Fact>

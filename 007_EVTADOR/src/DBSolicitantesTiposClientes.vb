@@ -536,15 +536,15 @@ Public Class DBSolicitantesTiposClientes
 	''' </summary>
 	Protected Shared Sub MontaFiltros(ByVal Filtro As FiltroSolicitantesTiposClientes, ByRef sb As StringBuilder, ByRef oCmd As SqlCommand, ByRef bWhere As Boolean)
 		If Not Filtro Is Nothing Then
-			If Filtro.CodTSI.HasValue Then
+			If Filtro.CodTS.HasValue Then
 				If Not bWhere Then
 					sb.Append(" WHERE ")
 					bWhere = True
 				Else
 					sb.Append(" AND ")
 				End If
-				sb.Append("	SOLICITANTES_TIPOS_CLIENTES.CodSolicitanteTipoCL = @CodSolicitanteTipoCL ")
-				oCmd.Parameters.AddWithValue("@CodTSI", Filtro.CodTSI.Value)
+				sb.Append("	SOLICITANTES_TIPOS_CLIENTES.COD_STC = @CodTS ")
+				oCmd.Parameters.AddWithValue("@CodTS", Filtro.CodTS.Value)
 			End If
 			If Filtro.CodTSI.HasValue Then
 				If Not bWhere Then
@@ -553,8 +553,8 @@ Public Class DBSolicitantesTiposClientes
 				Else
 					sb.Append(" AND ")
 				End If
-				sb.Append("	SOLICITANTES_TIPOS_CLIENTES.CodTSI >= @CodTSII ")
-				oCmd.Parameters.AddWithValue("@CodTS", Filtro.CodTSI.Value)
+				sb.Append("	SOLICITANTES_TIPOS_CLIENTES.COD_STC >= @CodTSI ")
+				oCmd.Parameters.AddWithValue("@CodTSI", Filtro.CodTSI.Value)
 			End If
 			If Filtro.CodTSF.HasValue Then
 				If Not bWhere Then
@@ -563,7 +563,7 @@ Public Class DBSolicitantesTiposClientes
 				Else
 					sb.Append(" AND ")
 				End If
-				sb.Append("	SOLICITANTES_TIPOS_CLIENTES.CodTSF <= @CodTSF ")
+				sb.Append("	SOLICITANTES_TIPOS_CLIENTES.COD_STC <= @CodTSF ")
 				oCmd.Parameters.AddWithValue("@CodTSF", Filtro.CodTSF.Value)
 			End If
 			If Filtro.CodSolicitante.HasValue Then

@@ -238,7 +238,8 @@ public class Sessao
         {
             string nome = l.Texto(n);
             l.Byte();
-            valores.Add((nome.ToLowerInvariant(), LeParametro(l)));
+            // A name written with a trailing space ("@COD ") names the declared @COD, as SQL Server takes it.
+            valores.Add((nome.TrimEnd().ToLowerInvariant(), LeParametro(l)));
         }
         List<Resultado> resultados;
         if (!procedimento.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) || valores.Count == 0)

@@ -1,0 +1,72 @@
+''' <summary>
+''' E12: requesters, the client types they serve, and the phone directory.
+''' </summary>
+Public Class SolicitantesTests
+
+    Private Shared Function NovoSolicitante(sNome As String) As BOSolicitante
+        Dim oSolicitante As New BOSolicitante With {.Nome = sNome, .CodBairro = 1, .Endereco = "Rua E12", .Numeral = "10", .Transporte = False, .Ativo = True}
+        oSolicitante.Salva()
+        Return oSolicitante
+    End Function
+
+    Private Shared Function Lista(ParamArray aItens As Object()) As ListBox
+        Dim oLista As New ListBox
+        For Each oItem In aItens
+            oLista.Items.Add(New SyleNia.ListItem(oItem.Nome, oItem.Codigo.ToString))
+        Next
+        Return oLista
+    End Function
+
+    Private Shared Function Textos(oLista As ListBox) As String()
+        Return oLista.Items.Cast(Of SyleNia.ListItem).Select(Function(i) i.Text).OrderBy(Function(s) s).ToArray
+    End Function
+
+    <Fact>
+    Public Sub SolicitanteAtendeTiposDeClienteETelefonesSeparamDDD()
+        Banco.Inicializa()
+        ' Numbers in the SAPH form (DDD + number, no separators): 10 or 11 digits carry a 2-digit DDD, 12 a 3-digit one.
+        Assert.Equal(("81", "33334444"), BOTelefone.SeparaDDDeTelefone("8133334444"))
+        Assert.Equal(("081", "333344445"), BOTelefone.SeparaDDDeTelefone("081333344445"))
+        Assert.Equal(("", "33334444"), BOTelefone.SeparaDDDeTelefone("33334444"))
+
+        Dim oSolicitante = NovoSolicitante("E12 UPA Norte")
+        Dim oTipo As New BOTipoCliente With {.Nome = "E12 Convênio", .Ativo = True}
+        oTipo.Salva()
+        BOSolicitantesTiposClientes.SalvaListaCodTipoCliente(Lista(New With {.Nome = oTipo.Nome, .Codigo = oTipo.CodTipoCl}), oSolicitante.CodSolicitante)
+        Dim oLista As New ListBox
+        BOSolicitantesTiposClientes.CarregaListaFKCodTiposClientes(oLista, oSolicitante.CodSolicitante, True, Nothing)
+        Assert.Equal({"E12 Convênio"}, Textos(oLista))
+        DBTipoCliente.CarregalistaComOuSemSolicitantes(oLista, oSolicitante.CodSolicitante, Nothing, False)
+        Assert.Equal({"E12 Convênio"}, Textos(oLista))
+
+        ' A hospital's phones are replaced by the new list.
+        For Each sNumero In {"33334444", "33335555"}
+            Dim oTelefone As New BOTelefone With {.CodHospital = 9120, .TipoTelefone = eTiposTelefones.Principal, .DDD = "81", .Numero = sNumero}
+            BOTelefone.SalvaListaTelefones(BOTelefone.TipoNumero.Hospitais, 9120, New List(Of BOTelefone) From {oTelefone})
+        Next
+        Assert.Equal({"33335555"}, BOTelefone.CarregaLista(New FiltroTelefone With {.CodHospital = 9120}).Select(Function(t) t.Numero).ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub ListaDeSolicitantesDoTipoTrocaOsRetiradosEFiltraPelaChaveDaLigacao()
+        Banco.Inicializa()
+        Dim oTipo As New BOTipoCliente With {.Nome = "E12 Particular", .Ativo = True}
+        oTipo.Salva()
+        Dim s1 = NovoSolicitante("E12 Hospital A"), s2 = NovoSolicitante("E12 Hospital B"), s3 = NovoSolicitante("E12 Hospital C")
+        BOSolicitantesTiposClientes.SalvaListaCodSolicitante(Lista(New With {.Nome = s1.Nome, .Codigo = s1.CodSolicitante}, New With {.Nome = s2.Nome, .Codigo = s2.CodSolicitante}), oTipo.CodTipoCl)
+        BOSolicitantesTiposClientes.SalvaListaCodSolicitante(Lista(New With {.Nome = s2.Nome, .Codigo = s2.CodSolicitante}, New With {.Nome = s3.Nome, .Codigo = s3.CodSolicitante}), oTipo.CodTipoCl)
+
+        Dim oLista As New ListBox
+        BOSolicitantesTiposClientes.CarregaListaFKCodSolicitantes(oLista, oTipo.CodTipoCl, True, Nothing)
+        Assert.Equal({"E12 Hospital B", "E12 Hospital C"}, Textos(oLista))
+
+        ' The filter's CodTS range is the link's own key (COD_STC).
+        Dim oLigacao As New BOSolicitantesTiposClientes
+        Assert.True(oLigacao.CarregaAK1(s3.CodSolicitante, oTipo.CodTipoCl))
+        BOSolicitantesTiposClientes.CarregaListaFKCodSolicitantes(oLista, oTipo.CodTipoCl, True, New FiltroSolicitantesTiposClientes With {.CodTSI = oLigacao.CodStc, .CodTSF = oLigacao.CodStc})
+        Assert.Equal({"E12 Hospital C"}, Textos(oLista))
+        BOSolicitantesTiposClientes.CarregaListaFKCodSolicitantes(oLista, oTipo.CodTipoCl, True, New FiltroSolicitantesTiposClientes With {.CodTS = oLigacao.CodStc})
+        Assert.Equal({"E12 Hospital C"}, Textos(oLista))
+    End Sub
+
+End Class

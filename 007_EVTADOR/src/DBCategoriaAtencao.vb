@@ -652,7 +652,7 @@ Public Class DBCategoriaAtencao
                     ' insert needs it. The parameters were cleared first because
                     ' ParametrosSqlCommand adds the same names again.
                     cmd.CommandText = "SELECT @@IDENTITY"
-                    obj._CodCA = cmd.ExecuteScalar
+                    obj._CodCA = CInt(cmd.ExecuteScalar)
 
                     sb.Append(String.Format("INSERT INTO {0}(ATIVO, COD_CA, NOME, ORDEM ", sTableHist))
                     sb.Append(") VALUES ( ")

@@ -29,6 +29,7 @@ public static class Funcoes
         c.CreateFunction("GETDATE", () => TextoData(DateTime.Now));
         c.CreateFunction("GETUTCDATE", () => TextoData(DateTime.UtcNow));
         c.CreateFunction("NEWID", () => Guid.NewGuid().ToString().ToUpperInvariant());
+        c.CreateFunction("ISNUMERIC", (object v) => v is long or double || v is string s && double.TryParse(s, NumberStyles.Float | NumberStyles.AllowThousands | NumberStyles.AllowCurrencySymbol, Inv, out _) ? 1L : 0L);
         c.CreateFunction("LEN", (string s) => s == null ? null : (long?)s.TrimEnd(' ').Length);
         c.CreateFunction("CHARINDEX", (object[] a) => a[0] is DBNull || a[1] is DBNull ? DBNull.Value :
             (object)(long)(a[1].ToString().IndexOf(a[0].ToString(), a.Length > 2 ? Math.Max(0, Convert.ToInt32(a[2]) - 1) : 0, StringComparison.OrdinalIgnoreCase) + 1));

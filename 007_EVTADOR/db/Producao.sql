@@ -379,3 +379,38 @@ CREATE TABLE LOGS_IMPORTACAO (
     QTDE_TOTAL int NOT NULL
 )
 GO
+
+CREATE TABLE LIGACOES (
+    COD_LIGACAO int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ASSINANTE varchar(50) NULL,
+    CLASSIFICACAO int NOT NULL,
+    COD_BAIRRO int NULL,
+    COD_CHAMADO int NULL,
+    COD_USUARIO int NULL,
+    COD_SERVICO int NULL,
+    ENDERECO varchar(100) NULL,
+    NUMERAL varchar(10) NULL,
+    HORA_CLASSIFICACAO datetime NULL,
+    HORA_INICIO datetime NOT NULL,
+    HORA_FIM datetime NULL,
+    PRV_CNN varchar(20) NULL,
+    RAMAL varchar(4) NOT NULL,
+    SENTIDO int NOT NULL,
+    TELEFONE varchar(20) NOT NULL,
+    TEMPO_ESPERA real NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO
+
+CREATE TABLE LOG_CSTA (
+    COD_LCSTA int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ESTACAO varchar(50) NULL,
+    IP varchar(50) NULL,
+    RAMAL varchar(20) NULL,
+    EXTESION varchar(20) NULL,
+    COD_USUARIO int NULL,
+    DHCLIENTE datetime NULL,
+    DHSERVIDOR datetime NULL,
+    MENSAGEM varchar(max) NULL
+)
+GO

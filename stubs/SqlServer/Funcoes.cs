@@ -40,6 +40,7 @@ public static class Funcoes
         c.CreateFunction("DAY", (object d) => d is DBNull ? DBNull.Value : (object)(long)Data(d).Day);
         c.CreateFunction("DATEPART", (string parte, object d) => d is DBNull ? DBNull.Value : (object)Parte(parte, Data(d)));
         c.CreateFunction("DATEADD", (string parte, object n, object d) => n is DBNull || d is DBNull ? DBNull.Value : (object)TextoData(Soma(parte, Convert.ToInt64(n), Data(d))));
+        c.CreateFunction("DATA_SOMA", (object d, object n) => d is DBNull || n is DBNull ? DBNull.Value : (object)TextoData(Data(d).AddDays(Convert.ToDouble(n, Inv))));
         c.CreateFunction("DATEDIFF", (string parte, object a, object b) => a is DBNull || b is DBNull ? DBNull.Value : (object)Diferenca(parte, Data(a), Data(b)));
         c.CreateFunction("CONVERT", (string tipo, object v, object estilo, string origem) => Nulo(Converte(tipo, v is DBNull ? null : v, estilo is DBNull ? null : Convert.ToInt32(estilo), origem)));
     }

@@ -181,9 +181,37 @@ public class Reescrita : TSqlFragmentVisitor
         depois[ultimo.LastTokenIndex] += (node.Style == null ? ", NULL" : "") + $", '{Tipo(node.Parameter)}'";
     }
 
+    // DELETE [FROM] T FROM T AS P ... WHERE ... (T names P, its only reference in FROM, or its alias):
+    // SQLite has no second FROM, so the rows go by rowid:
+    // DELETE FROM T WHERE rowid IN (SELECT P.rowid FROM T AS P ... WHERE ...).
+    public override void ExplicitVisit(DeleteSpecification node)
+    {
+        base.ExplicitVisit(node);
+        if (coletando || node.FromClause == null || node.Target is not NamedTableReference alvo) return;
+        string nome = alvo.SchemaObject.BaseIdentifier.Value;
+        var origem = node.FromClause.TableReferences.OfType<NamedTableReference>()
+            .FirstOrDefault(t => new[] { t.Alias?.Value, t.SchemaObject.BaseIdentifier.Value }.Contains(nome, StringComparer.OrdinalIgnoreCase));
+        if (origem == null) return;
+        var (baseDados, tabela) = Resolve(origem.SchemaObject);
+        Substitui(alvo.SchemaObject, $"[{baseDados}].[{tabela}]");
+        antes[node.FromClause.FirstTokenIndex] = $"WHERE rowid IN (SELECT {origem.Alias?.Value ?? $"[{baseDados}].[{tabela}]"}.rowid ";
+        depois[node.LastTokenIndex] += ")";
+    }
+
     public override void Visit(BinaryExpression node)
     {
-        if (coletando || node.BinaryExpressionType != BinaryExpressionType.Add) return;
+        if (coletando) return;
+        // date + n and date - n count days, as SQL Server does (GETDATE()-1 is yesterday).
+        if (node.BinaryExpressionType is BinaryExpressionType.Add or BinaryExpressionType.Subtract
+            && EhData(Tipo(node.FirstExpression)) && Tipo(node.SecondExpression) is "int" or "decimal" or "float")
+        {
+            antes[node.FirstExpression.FirstTokenIndex] = "DATA_SOMA(" + antes[node.FirstExpression.FirstTokenIndex];
+            for (int i = node.FirstExpression.LastTokenIndex + 1; i < node.SecondExpression.FirstTokenIndex; i++)
+                if (tokens[i].TokenType is TSqlTokenType.Plus or TSqlTokenType.Minus) troca[i] = node.BinaryExpressionType == BinaryExpressionType.Add ? ", " : ", -";
+            depois[node.SecondExpression.LastTokenIndex] += ")";
+            return;
+        }
+        if (node.BinaryExpressionType != BinaryExpressionType.Add) return;
         if (!EhTexto(Tipo(node.FirstExpression)) || !EhTexto(Tipo(node.SecondExpression))) return;
         for (int i = node.FirstExpression.LastTokenIndex + 1; i < node.SecondExpression.FirstTokenIndex; i++)
             if (tokens[i].TokenType == TSqlTokenType.Plus) troca[i] = "||";

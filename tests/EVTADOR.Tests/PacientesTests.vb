@@ -1,0 +1,37 @@
+''' <summary>
+''' E17: patients, and the open patients of a team (decided to it and not yet released by it).
+''' </summary>
+Public Class PacientesTests
+
+    Private Shared Function NovoPaciente(nCodChamado As Integer, sNome As String) As BOPaciente
+        Dim oPaciente As New BOPaciente With {.CodChamado = nCodChamado, .Nome = sNome, .IdentIgnorada = False, .Ordem = 1, .Sexo = "F", .Situacao = 1, .TipoCliente = 1}
+        oPaciente.Salva()
+        Return oPaciente
+    End Function
+
+    Private Shared Function NovaDecisao(oPaciente As BOPaciente, nCodEquipe As Integer, dDataHora As Date) As BODecisao
+        Dim oDecisao As New BODecisao With {.CodPaciente = oPaciente.CodPaciente, .CodEquipe = nCodEquipe, .CodLocal = 1, .CodUsuario = 1, .Datahora = dDataHora, .Decisao = 1, .Medicalizado = False}
+        oDecisao.Salva()
+        Return oDecisao
+    End Function
+
+    <Fact>
+    Public Sub PacientesAbertosDaEquipeSaoOsAindaNaoLiberados()
+        Banco.Inicializa()
+        Const Equipe As Integer = 1715
+        Dim dInicio As Date = Now.AddMinutes(-30)
+        Dim oAberto = NovoPaciente(17001, "E17 Ana")
+        NovaDecisao(oAberto, Equipe, dInicio)
+        Dim oLiberado = NovoPaciente(17002, "E17 Bia")
+        Dim oDecisao = NovaDecisao(oLiberado, Equipe, dInicio)
+        ' Event 7 on the team's decision releases the patient from it.
+        Dim oEvento As New BOEvento With {.CodDecisao = oDecisao.CodDecisao, .CodEquipe = Equipe, .CodUsuario = 1, .Datahora = Now, .Evento = 7}
+        oEvento.Salva()
+
+        Assert.Equal({"E17 Ana"}, BOPaciente.PacientesAbertosDaEquipe(Equipe, Nothing).Select(Function(p) p.Nome).ToArray)
+        ' The patients of the call being handled are left out.
+        Assert.Empty(BOPaciente.PacientesAbertosDaEquipe(Equipe, 17001))
+        Assert.Equal(oAberto.CodPaciente, BOPaciente.BuscaUltimoPaciente(17001).CodPaciente)
+    End Sub
+
+End Class

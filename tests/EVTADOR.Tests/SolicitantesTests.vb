@@ -39,12 +39,12 @@ Public Class SolicitantesTests
         DBTipoCliente.CarregalistaComOuSemSolicitantes(oLista, oSolicitante.CodSolicitante, Nothing, False)
         Assert.Equal({"E12 Convênio"}, Textos(oLista))
 
-        ' A hospital's phones are replaced by the new list.
+        ' A team's phones are replaced by the new list.
         For Each sNumero In {"33334444", "33335555"}
-            Dim oTelefone As New BOTelefone With {.CodHospital = 9120, .TipoTelefone = eTiposTelefones.Principal, .DDD = "81", .Numero = sNumero}
-            BOTelefone.SalvaListaTelefones(BOTelefone.TipoNumero.Hospitais, 9120, New List(Of BOTelefone) From {oTelefone})
+            Dim oTelefone As New BOTelefone With {.CodEquipe = 9120, .TipoTelefone = eTiposTelefones.Principal, .DDD = "81", .Numero = sNumero}
+            BOTelefone.SalvaListaTelefones(BOTelefone.TipoNumero.Equipes, 9120, New List(Of BOTelefone) From {oTelefone})
         Next
-        Assert.Equal({"33335555"}, BOTelefone.CarregaLista(New FiltroTelefone With {.CodHospital = 9120}).Select(Function(t) t.Numero).ToArray)
+        Assert.Equal({"33335555"}, BOTelefone.CarregaArray(New FiltroTelefone With {.CodEquipe = 9120}).Select(Function(t) t.Numero).ToArray)
     End Sub
 
     <Fact>

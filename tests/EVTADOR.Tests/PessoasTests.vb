@@ -1,0 +1,45 @@
+''' <summary>
+''' E32: people (staff) found by their registration number (CPF), their professional role and regions.
+''' </summary>
+Public Class PessoasTests
+
+    Private Shared Function NovaFuncao(sNome As String, sNomeCurto As String) As BOFuncaoProfissional
+        Dim oFuncao As New BOFuncaoProfissional With {.Nome = sNome, .NomeCurto = sNomeCurto, .Integrante = True}
+        oFuncao.Salva()
+        Return oFuncao
+    End Function
+
+    <Fact>
+    Public Sub PessoaPeloCpfComFuncaoERegioes()
+        Banco.Inicializa()
+        Dim oFuncao = NovaFuncao("E32 Médico regulador", "E32MR")
+        Assert.Equal(oFuncao.CodFp, BOFuncaoProfissional.RetornaFuncaoProfissional(New FiltroFuncaoProfissional With {.NomeCurto = "E32MR"}).CodFp)
+
+        Dim oPessoa As New BOPessoa With {.Nome = "E32 Carla", .CodFP = oFuncao.CodFp, .CodCentral = 1, .NumRegistro = "12345678900", .Ativo = True}
+        oPessoa.Salva(Nothing)
+        Dim oLida As New BOPessoa
+        Assert.True(oLida.CarregaAK2("12345678900"))
+        Assert.Equal("E32 Carla", oLida.Nome)
+        Assert.Equal("E32MR", oLida.FuncaoProfissional.NomeCurto)
+
+        Dim oPessoas As New ListBox
+        oPessoas.Items.Add(New SyleNia.ListItem(oPessoa.Nome, oPessoa.CodPessoa.ToString))
+        BOPessoaRegiao.SalvaListaCodRegiao(oPessoas, 3201)
+        Assert.Equal({3201}, BOPessoaRegiao.CarregaListaFKCodPessoa(oPessoa.CodPessoa.Value).ToArray)
+        Dim oLista As New ListBox
+        BOPessoaRegiao.CarregaListaFKCodRegiao(oLista, 3201, True, Nothing)
+        Assert.Equal(oPessoa.CodPessoa.ToString, CType(oLista.Items(0), SyleNia.ListItem).Value)
+    End Sub
+
+    <Fact>
+    Public Sub NumeroDeRegistroEGuardadoComoNumero()
+        Banco.Inicializa()
+        Dim oPessoa As New BOPessoa With {.Nome = "E32 Davi", .CodFP = NovaFuncao("E32 Condutor", "E32CD").CodFp, .CodCentral = 1, .NumRegistro = "E32-1", .Ativo = True}
+        Dim ex = Assert.Throws(Of ApplicationException)(Sub() oPessoa.Salva(Nothing))
+        Assert.Equal(String.Format(ML.Valor("WCampoValorInvalido"), ML.Valor("frmPessoasColNUM_REGISTRO")), ex.Message)
+        oPessoa.NumRegistro = " 0032000 "
+        oPessoa.Salva(Nothing)
+        Assert.True(New BOPessoa().CarregaAK2("32000"))
+    End Sub
+
+End Class

@@ -29,6 +29,7 @@ public static class Funcoes
         c.CreateFunction("GETDATE", () => TextoData(DateTime.Now));
         c.CreateFunction("GETUTCDATE", () => TextoData(DateTime.UtcNow));
         c.CreateFunction("NEWID", () => Guid.NewGuid().ToString().ToUpperInvariant());
+        c.CreateFunction("ISNUMERIC", (object v) => v is long or double || v is string s && double.TryParse(s, NumberStyles.Float | NumberStyles.AllowThousands | NumberStyles.AllowCurrencySymbol, Inv, out _) ? 1L : 0L);
         c.CreateFunction("LEN", (string s) => s == null ? null : (long?)s.TrimEnd(' ').Length);
         c.CreateFunction("CHARINDEX", (object[] a) => a[0] is DBNull || a[1] is DBNull ? DBNull.Value :
             (object)(long)(a[1].ToString().IndexOf(a[0].ToString(), a.Length > 2 ? Math.Max(0, Convert.ToInt32(a[2]) - 1) : 0, StringComparison.OrdinalIgnoreCase) + 1));
@@ -39,6 +40,7 @@ public static class Funcoes
         c.CreateFunction("DAY", (object d) => d is DBNull ? DBNull.Value : (object)(long)Data(d).Day);
         c.CreateFunction("DATEPART", (string parte, object d) => d is DBNull ? DBNull.Value : (object)Parte(parte, Data(d)));
         c.CreateFunction("DATEADD", (string parte, object n, object d) => n is DBNull || d is DBNull ? DBNull.Value : (object)TextoData(Soma(parte, Convert.ToInt64(n), Data(d))));
+        c.CreateFunction("DATA_SOMA", (object d, object n) => d is DBNull || n is DBNull ? DBNull.Value : (object)TextoData(Data(d).AddDays(Convert.ToDouble(n, Inv))));
         c.CreateFunction("DATEDIFF", (string parte, object a, object b) => a is DBNull || b is DBNull ? DBNull.Value : (object)Diferenca(parte, Data(a), Data(b)));
         c.CreateFunction("CONVERT", (string tipo, object v, object estilo, string origem) => Nulo(Converte(tipo, v is DBNull ? null : v, estilo is DBNull ? null : Convert.ToInt32(estilo), origem)));
     }

@@ -359,7 +359,7 @@ Public Class BOQuestao
             Throw New System.ApplicationException(String.Format("{0}: Campo obrigatório não preenchido.", ML.Valor("frmQuestoesColTipo")))
         End If
         If Obrigatorio Is Nothing Then
-            Throw New System.ApplicationException(String.Format("{0}: Campo obrigatório não preenchido.", ML.Valor("frmQuestoesColImprimeBoletim")))
+            Throw New System.ApplicationException(String.Format("{0}: Campo obrigatório não preenchido.", ML.Valor("frmQuestoesColObrigatorio")))
         End If
         If ImprimeBoletim Is Nothing Then
             Throw New System.ApplicationException(String.Format("{0}: Campo obrigatório não preenchido.", ML.Valor("frmQuestoesColImprimeBoletim")))

@@ -84,6 +84,7 @@ public class Reescrita : TSqlFragmentVisitor
 
     public override void Visit(NamedTableReference node)
     {
+        if (node == alvoDelete) return;
         var nome = node.SchemaObject;
         if (ctes.Contains(nome.BaseIdentifier.Value) && nome.SchemaIdentifier == null) return;
         if (string.Equals(nome.SchemaIdentifier?.Value, "INFORMATION_SCHEMA", StringComparison.OrdinalIgnoreCase))
@@ -103,6 +104,33 @@ public class Reescrita : TSqlFragmentVisitor
         // Table hints (WITH (NOLOCK), READPAST...) mean nothing here: one connection runs everything.
         if (node.TableHints.Count > 0)
             Apaga((node.Alias ?? (TSqlFragment)nome).LastTokenIndex + 1, node.LastTokenIndex);
+    }
+
+    // DELETE FROM T FROM T P WHERE ... and DELETE P FROM T P WHERE ...: the second FROM names the rows
+    // that T-SQL deletes; SQLite deletes them by rowid.
+    NamedTableReference alvoDelete;
+
+    public override void Visit(DeleteSpecification node)
+    {
+        if (node.FromClause == null || node.Target is not NamedTableReference alvo) return;
+        alvoDelete = alvo;
+        if (coletando) return;
+        string nome = alvo.SchemaObject.BaseIdentifier.Value;
+        var origens = new List<NamedTableReference>();
+        node.FromClause.Accept(new Coletor(origens));
+        var origem = origens.FirstOrDefault(t => string.Equals(t.Alias?.Value, nome, StringComparison.OrdinalIgnoreCase))
+            ?? origens.First(t => string.Equals(t.SchemaObject.BaseIdentifier.Value, nome, StringComparison.OrdinalIgnoreCase));
+        var (baseDados, tabela) = Resolve(origem.SchemaObject);
+        Apaga(node.FirstTokenIndex + 1, alvo.LastTokenIndex);
+        troca[alvo.LastTokenIndex] = $" FROM [{baseDados}].[{tabela}] WHERE rowid IN (SELECT [{origem.Alias?.Value ?? tabela}].rowid";
+        depois[node.LastTokenIndex] += ")";
+    }
+
+    class Coletor : TSqlFragmentVisitor
+    {
+        readonly List<NamedTableReference> lista;
+        public Coletor(List<NamedTableReference> lista) { this.lista = lista; }
+        public override void Visit(NamedTableReference node) => lista.Add(node);
     }
 
     public override void Visit(InsertSpecification node)

@@ -1,1 +1,5 @@
--- Database MAT (eDatabases.MAT): its tables come with the jobs that use them.
+-- Database MAT (eDatabases.MAT): no tables of its own here. The code reaches the material tables
+-- both through the MAT connection and through Producao's (the call's closing check of consumption,
+-- the decision's prescriptions) and joins them to PACIENTES and CHAMADOS, so they are one database:
+-- PARAMETROS DBConnMAT logs in as Producao (a login's database is its default one) and the tables
+-- are in Producao.sql.

@@ -425,7 +425,7 @@ Public Class DBProcedimento
         ' TSTAMP is read as INT and kept on the object. Salva sends it back for its concurrency
         ' check.
         sql.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
-        sql.Append("FROM	PROCEDIMENTOS ")
+        sql.Append("FROM	PROCEDIMENTOS P ")
 
         Return sql.ToString
     End Function

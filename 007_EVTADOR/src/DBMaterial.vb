@@ -311,7 +311,7 @@ Public Class DBMaterial
 		' back to TIMESTAMP for the concurrency check.
 		sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		' The trailing space lets callers append WHERE directly.
-		sb.Append("FROM	MATERIAIS ")
+		sb.Append("FROM	MATERIAIS P ")
 		sqlSelect = sb.ToString()
 	End Function
 	''' <summary>

@@ -28,7 +28,7 @@ Public Class BOConferenciaConsumoMateriais
 
               'Verificando se consumo de quantidade de prescrição bate com soma de quantidades de consumo
               'e se existe consumo com nao utilizado para validar se prescricao pode estar Ok
-              If presc.QuantidadePrescrita <> ConsumoPaciente.Where(Function(x) x.CodPrescricao.HasValue AndAlso x.CodPrescricao = presc.CodPrescricao).Sum(Function(x) x.Quantidade) AndAlso Not ConsumoPaciente.Any(Function(x) x.CodPrescricao.HasValue AndAlso x.CodPrescricao = presc.CodPrescricao AndAlso x.NaoUtilizado) Then
+              If presc.QuantidadePrescrita <> ConsumoPaciente.Where(Function(x) x.CodPrescricao.HasValue AndAlso x.CodPrescricao = presc.CodPrescricao).Sum(Function(x) x.Quantidade) AndAlso Not ConsumoPaciente.Any(Function(x) x.CodPrescricao.HasValue AndAlso x.CodPrescricao = presc.CodPrescricao AndAlso x.NaoUtilizado.GetValueOrDefault(False)) Then
                 tudoOk = False
                 Exit For
               End If

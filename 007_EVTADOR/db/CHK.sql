@@ -1,1 +1,4 @@
--- Database CHK (eDatabases.CHK): its tables come with the jobs that use them.
+-- Database CHK (eDatabases.CHK): no tables of its own here. The checklist lists and the accepted
+-- terms are read through Producao's connection joined to EQUIPES, BASES, USUARIOS and PESSOAS, so
+-- the CHECKLIST_* tables are in that same database: PARAMETROS DBConnCHK logs in as Producao (a
+-- login's database is its default one) and the tables are in Producao.sql.

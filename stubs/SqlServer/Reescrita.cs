@@ -41,6 +41,8 @@ public class Reescrita : TSqlFragmentVisitor
             sb.Append(antes[i]);
             sb.Append(troca[i] ?? TextoToken(i));
             sb.Append(depois[i]);
+            // T-SQL reads "1AND" as 1 AND; SQLite needs the space.
+            if (tokens[i].TokenType is TSqlTokenType.Integer or TSqlTokenType.Numeric && i < ate && char.IsLetter(tokens[i + 1].Text[0])) sb.Append(' ');
         }
         return sb.ToString();
     }
@@ -131,6 +133,24 @@ public class Reescrita : TSqlFragmentVisitor
         readonly List<NamedTableReference> lista;
         public Coletor(List<NamedTableReference> lista) { this.lista = lista; }
         public override void Visit(NamedTableReference node) => lista.Add(node);
+    }
+
+    // (VALUES (a, b), (c, d)) AS T(x, y): SQLite names no columns of a derived table, so the rows
+    // become SELECT a AS [x], b AS [y] UNION ALL SELECT c, d.
+    public override void Visit(InlineDerivedTable node)
+    {
+        if (coletando) return;
+        var linhas = node.RowValues;
+        Apaga(node.FirstTokenIndex + 1, linhas[0].FirstTokenIndex - 1);
+        for (int i = 0; i < linhas.Count; i++)
+        {
+            troca[linhas[i].FirstTokenIndex] = i == 0 ? "SELECT " : " UNION ALL SELECT ";
+            troca[linhas[i].LastTokenIndex] = "";
+            if (i > 0) Apaga(linhas[i - 1].LastTokenIndex + 1, linhas[i].FirstTokenIndex - 1);
+        }
+        for (int c = 0; c < node.Columns.Count; c++)
+            depois[linhas[0].ColumnValues[c].LastTokenIndex] += $" AS [{node.Columns[c].Value}]";
+        Apaga(node.Alias.LastTokenIndex + 1, node.LastTokenIndex);
     }
 
     public override void Visit(InsertSpecification node)

@@ -153,12 +153,12 @@ Namespace Checklist
 		End Property
 
 		''' <summary>
-		''' True only for Texto or Numero questions with no list values. Any other type, or no type,
-		''' gives False. An unsaved Texto or Numero question counts as having no values.
+		''' True only for single- or multiple-choice questions with no list values. Any other type,
+		''' or no type, gives False. An unsaved choice question counts as having no values.
 		''' </summary>
 		Public ReadOnly Property SemValores(Optional trans As Object = Nothing) As Boolean
 			Get
-				If TipoQuestao.HasValue AndAlso (TipoQuestao = eChecklistTipoQuestao.Texto OrElse TipoQuestao = eChecklistTipoQuestao.Numero) Then
+				If TipoQuestao.HasValue AndAlso (TipoQuestao = eChecklistTipoQuestao.SelecaoSimples OrElse TipoQuestao = eChecklistTipoQuestao.SelecaoMultipla) Then
 					If CodChecklistQuestao.HasValue Then
 						Return BOChecklistValorLista.CarregaArray(New FiltroChecklistValorLista With {.CodChecklistQuestao = CodChecklistQuestao}, 1, trans).Count = 0
 					Else

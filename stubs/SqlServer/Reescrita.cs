@@ -41,6 +41,8 @@ public class Reescrita : TSqlFragmentVisitor
             sb.Append(antes[i]);
             sb.Append(troca[i] ?? TextoToken(i));
             sb.Append(depois[i]);
+            // T-SQL reads "1AND" as 1 AND; SQLite needs the space.
+            if (tokens[i].TokenType is TSqlTokenType.Integer or TSqlTokenType.Numeric && i < ate && char.IsLetter(tokens[i + 1].Text[0])) sb.Append(' ');
         }
         return sb.ToString();
     }
@@ -84,6 +86,7 @@ public class Reescrita : TSqlFragmentVisitor
 
     public override void Visit(NamedTableReference node)
     {
+        if (node == alvoDelete) return;
         var nome = node.SchemaObject;
         if (ctes.Contains(nome.BaseIdentifier.Value) && nome.SchemaIdentifier == null) return;
         if (string.Equals(nome.SchemaIdentifier?.Value, "INFORMATION_SCHEMA", StringComparison.OrdinalIgnoreCase))
@@ -103,6 +106,51 @@ public class Reescrita : TSqlFragmentVisitor
         // Table hints (WITH (NOLOCK), READPAST...) mean nothing here: one connection runs everything.
         if (node.TableHints.Count > 0)
             Apaga((node.Alias ?? (TSqlFragment)nome).LastTokenIndex + 1, node.LastTokenIndex);
+    }
+
+    // DELETE FROM T FROM T P WHERE ... and DELETE P FROM T P WHERE ...: the second FROM names the rows
+    // that T-SQL deletes; SQLite deletes them by rowid.
+    NamedTableReference alvoDelete;
+
+    public override void Visit(DeleteSpecification node)
+    {
+        if (node.FromClause == null || node.Target is not NamedTableReference alvo) return;
+        alvoDelete = alvo;
+        if (coletando) return;
+        string nome = alvo.SchemaObject.BaseIdentifier.Value;
+        var origens = new List<NamedTableReference>();
+        node.FromClause.Accept(new Coletor(origens));
+        var origem = origens.FirstOrDefault(t => string.Equals(t.Alias?.Value, nome, StringComparison.OrdinalIgnoreCase))
+            ?? origens.First(t => string.Equals(t.SchemaObject.BaseIdentifier.Value, nome, StringComparison.OrdinalIgnoreCase));
+        var (baseDados, tabela) = Resolve(origem.SchemaObject);
+        Apaga(node.FirstTokenIndex + 1, alvo.LastTokenIndex);
+        troca[alvo.LastTokenIndex] = $" FROM [{baseDados}].[{tabela}] WHERE rowid IN (SELECT [{origem.Alias?.Value ?? tabela}].rowid";
+        depois[node.LastTokenIndex] += ")";
+    }
+
+    class Coletor : TSqlFragmentVisitor
+    {
+        readonly List<NamedTableReference> lista;
+        public Coletor(List<NamedTableReference> lista) { this.lista = lista; }
+        public override void Visit(NamedTableReference node) => lista.Add(node);
+    }
+
+    // (VALUES (a, b), (c, d)) AS T(x, y): SQLite names no columns of a derived table, so the rows
+    // become SELECT a AS [x], b AS [y] UNION ALL SELECT c, d.
+    public override void Visit(InlineDerivedTable node)
+    {
+        if (coletando) return;
+        var linhas = node.RowValues;
+        Apaga(node.FirstTokenIndex + 1, linhas[0].FirstTokenIndex - 1);
+        for (int i = 0; i < linhas.Count; i++)
+        {
+            troca[linhas[i].FirstTokenIndex] = i == 0 ? "SELECT " : " UNION ALL SELECT ";
+            troca[linhas[i].LastTokenIndex] = "";
+            if (i > 0) Apaga(linhas[i - 1].LastTokenIndex + 1, linhas[i].FirstTokenIndex - 1);
+        }
+        for (int c = 0; c < node.Columns.Count; c++)
+            depois[linhas[0].ColumnValues[c].LastTokenIndex] += $" AS [{node.Columns[c].Value}]";
+        Apaga(node.Alias.LastTokenIndex + 1, node.LastTokenIndex);
     }
 
     public override void Visit(InsertSpecification node)
@@ -181,23 +229,6 @@ public class Reescrita : TSqlFragmentVisitor
         Substitui(node.DataType, $"'{NomeTipo(node.DataType, tokens)}'");
         var ultimo = (TSqlFragment)node.Style ?? node.Parameter;
         depois[ultimo.LastTokenIndex] += (node.Style == null ? ", NULL" : "") + $", '{Tipo(node.Parameter)}'";
-    }
-
-    // DELETE [FROM] T FROM T AS P ... WHERE ... (T names P, its only reference in FROM, or its alias):
-    // SQLite has no second FROM, so the rows go by rowid:
-    // DELETE FROM T WHERE rowid IN (SELECT P.rowid FROM T AS P ... WHERE ...).
-    public override void ExplicitVisit(DeleteSpecification node)
-    {
-        base.ExplicitVisit(node);
-        if (coletando || node.FromClause == null || node.Target is not NamedTableReference alvo) return;
-        string nome = alvo.SchemaObject.BaseIdentifier.Value;
-        var origem = node.FromClause.TableReferences.OfType<NamedTableReference>()
-            .FirstOrDefault(t => new[] { t.Alias?.Value, t.SchemaObject.BaseIdentifier.Value }.Contains(nome, StringComparer.OrdinalIgnoreCase));
-        if (origem == null) return;
-        var (baseDados, tabela) = Resolve(origem.SchemaObject);
-        Substitui(alvo.SchemaObject, $"[{baseDados}].[{tabela}]");
-        antes[node.FromClause.FirstTokenIndex] = $"WHERE rowid IN (SELECT {origem.Alias?.Value ?? $"[{baseDados}].[{tabela}]"}.rowid ";
-        depois[node.LastTokenIndex] += ")";
     }
 
     public override void Visit(BinaryExpression node)

@@ -167,3 +167,116 @@ INSERT INTO PARAMETROS (TIPO_PARAMETRO, NOME, TIPO_VALOR, VALOR_STRING) VALUES
     (1800, 'DBConnCHK', 2, 'User Id=CHK;Data Source=127.0.0.1,$(STUB_SQL_PORT);Connect Timeout=30;'),
     (1801, 'DBPasswordCHK', 2, 'mCoEBk1YMe4Z4Dc1TccULQ==')
 GO
+
+-- The outside APIs' settings, pointed at the HTTP stand-in (stubs/Http, port $(STUB_HTTP_PORT)) and its identity
+-- server's client "backoffice": geocoding through GeoAPI (provider 6) with its daily quota, the route key, the
+-- phone-location API and its log queue, the Sensedia beneficiary API and the health-network, postal and CNES APIs
+-- of Torvilia (the Torvilia switches stay off). The client secrets are stored as the code reads them: encrypted
+-- with each class's own Cryptography password.
+INSERT INTO PARAMETROS (TIPO_PARAMETRO, NOME, TIPO_VALOR, VALOR_INT) VALUES
+    (1015, 'GEORefProvedor', 1, 6),
+    (1022, 'GEORefLimiteDiario', 1, 1000),
+    (1023, 'GEORefLimiteDiarioDW', 1, 300),
+    (1024, 'GEORefMinimoDisponivelDW', 1, 50),
+    (4101, 'SAPHGtLocAPIRaioLimite', 1, 500),
+    (4102, 'SAPHGtLocApiTempoLimite', 1, 10),
+    (4109, 'SAPHGtLocApiIntervaloProcessamentoLog', 1, 1)
+GO
+INSERT INTO PARAMETROS (TIPO_PARAMETRO, NOME, TIPO_VALOR, VALOR_BIT) VALUES
+    (4002, 'ChamadosUtilizarSAPHGtLocAPI', 3, 1),
+    (4108, 'SAPHGtLocApiLogHabilitado', 3, 1)
+GO
+INSERT INTO PARAMETROS (TIPO_PARAMETRO, NOME, TIPO_VALOR, VALOR_STRING) VALUES
+    (1030, 'GeoRotasKey', 2, 'chave-rotas-local'),
+    (1032, 'GeoAPIIdServerURI', 2, 'http://127.0.0.1:$(STUB_HTTP_PORT)/ids'),
+    (1033, 'GeoAPICliente', 2, 'backoffice'),
+    (1034, 'GeoAPISenhaCliente', 2, 'YqrL+NtZ2W7cFCiKmduRfEXnuR4gWfNk'),
+    (1035, 'GeoAPIEscopo', 2, 'geoapi'),
+    (1036, 'GeoAPIURI', 2, 'http://127.0.0.1:$(STUB_HTTP_PORT)/geoapi'),
+    (4103, 'SAPHGtLocApiCliente', 2, 'backoffice'),
+    (4104, 'SAPHGtLocApiSenhaCliente', 2, '8L3+TsKO9imclGjGjR+eP+vMvLo33reW'),
+    (4105, 'SAPHGtLocApiEscopo', 2, 'gtloc'),
+    (4106, 'SAPHGtLocApiIdServerURI', 2, 'http://127.0.0.1:$(STUB_HTTP_PORT)/ids'),
+    (4107, 'SAPHGtLocApiURI', 2, 'http://127.0.0.1:$(STUB_HTTP_PORT)/gtloc'),
+    (212, 'UnimedSensediaAPIURI', 2, 'http://127.0.0.1:$(STUB_HTTP_PORT)/sensedia'),
+    (213, 'UnimedSensediaAPICliente', 2, 'backoffice'),
+    (214, 'UnimedSensediaAPISenhaCliente', 2, 'hZeV6ltmwLZaAZOCHZ75gbvO67ecNKPZ'),
+    (3002, 'TorviliaRedeAssistencialIdServerURI', 2, 'http://127.0.0.1:$(STUB_HTTP_PORT)/ids'),
+    (3003, 'TorviliaRedeAssistencialCliente', 2, 'backoffice'),
+    (3004, 'TorviliaRedeAssistencialSenhaCliente', 2, '2q7mKG3LU9aoOZGtvU9dzz2TgO/UxE68'),
+    (3005, 'TorviliaRedeAssistencialEscopo', 2, 'redeassistencial'),
+    (3006, 'TorviliaRedeAssistencialURI', 2, 'http://127.0.0.1:$(STUB_HTTP_PORT)/rede'),
+    (3012, 'TorviliaCorreiosAPIIdServerURI', 2, 'http://127.0.0.1:$(STUB_HTTP_PORT)/ids'),
+    (3013, 'TorviliaCorreiosAPICliente', 2, 'backoffice'),
+    (3014, 'TorviliaCorreiosAPISenhaCliente', 2, '2q7mKG3LU9aoOZGtvU9dzz2TgO/UxE68'),
+    (3015, 'TorviliaCorreiosAPIEscopo', 2, 'correios'),
+    (3016, 'TorviliaCorreiosAPIURI', 2, 'http://127.0.0.1:$(STUB_HTTP_PORT)/correios'),
+    (3022, 'TorviliaCnesAPIIdServerURI', 2, 'http://127.0.0.1:$(STUB_HTTP_PORT)/ids'),
+    (3023, 'TorviliaCnesAPICliente', 2, 'backoffice'),
+    (3024, 'TorviliaCnesAPISenhaCliente', 2, '2q7mKG3LU9aoOZGtvU9dzz2TgO/UxE68'),
+    (3025, 'TorviliaCnesAPIEscopo', 2, 'cnes'),
+    (3026, 'TorviliaCnesAPIURI', 2, 'http://127.0.0.1:$(STUB_HTTP_PORT)/cnes')
+GO
+
+CREATE TABLE GEOCODER_CONTADOR (
+    COD_GC int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    DATA datetime NOT NULL,
+    PESQUISAS int NULL,
+    PESQUISAS_DW int NULL,
+    TSTAMP timestamp NOT NULL,
+    CONSTRAINT AK1_GEOCODER_CONTADOR UNIQUE (DATA)
+)
+GO
+
+CREATE TABLE LOG_INTEGRACAO_GTLOC (
+    COD_LOG_INTEGRACAO int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    COD_LIGACAO int NOT NULL,
+    NUMERO_TENTATIVA int NULL,
+    DT_HR_REQUISICAO_GTLOC datetime NULL,
+    DT_HR_RETORNO_GTLOC datetime NULL,
+    SUCESSO_GTLOC bit NULL,
+    ERRO_GTLOC varchar(4000) NULL,
+    DT_HR_REQUISICAO_GEOAPI datetime NULL,
+    DT_HR_RETORNO_GEOAPI datetime NULL,
+    SUCESSO_GEOAPI bit NULL,
+    RETORNOU_ENDERECO_GEOAPI bit NULL,
+    ERRO_GEOAPI varchar(4000) NULL,
+    LATITUDE decimal(18,8) NULL,
+    LONGITUDE decimal(18,8) NULL,
+    RAIO decimal(12,2) NULL,
+    ESTACAO varchar(100) NULL,
+    COD_USUARIO int NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO
+
+CREATE TABLE CHAMADOS_GTLOC (
+    COD_CHAMADO_GTLOC int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    COD_CHAMADO int NOT NULL,
+    LATITUDE float NOT NULL,
+    LONGITUDE float NOT NULL,
+    RAIO decimal(12,2) NOT NULL,
+    CIDADE varchar(500) NULL,
+    BAIRRO varchar(500) NULL,
+    LOGRADOURO varchar(1000) NULL,
+    NUMERAL varchar(300) NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO
+
+CREATE TABLE PARAMETROS_ESTACOES (
+    COD_PE int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    DESCRICAO varchar(500) NULL,
+    ESTACAO varchar(100) NOT NULL,
+    NOME varchar(50) NULL,
+    TIPO_PARAMETRO int NOT NULL,
+    TIPO_VALOR int NULL,
+    UNICO bit NULL,
+    VALOR_BIT bit NULL,
+    VALOR_DATE datetime NULL,
+    VALOR_INT int NULL,
+    VALOR_STRING varchar(4000) NULL,
+    TSTAMP timestamp NOT NULL,
+    CONSTRAINT AK1_PARAMETROS_ESTACOES UNIQUE (ESTACAO, TIPO_PARAMETRO)
+)
+GO

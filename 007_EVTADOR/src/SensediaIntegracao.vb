@@ -223,13 +223,13 @@ Public Class SensediaIntegracao
             New RegraAtivacao(Function() detalhes?.modulos.sos = True, {"sos unimed"}),
             New RegraAtivacao(Function() detalhes?.modulos.area_protegida = True, {"área protegida"}),
             New RegraAtivacao(Function() detalhes?.modulos.familiar_medico = True, {"dependente de cooperado"}),
-            New RegraAtivacao(Function() detalhes?.cooperado?.nr_registro > 0, {"cooperado"})
+            New RegraAtivacao(Function() If(detalhes?.cooperado?.nr_registro, 0) > 0, {"cooperado"})
         }
 
         ' Aplica todas as regras de ativação
         For Each regra As RegraAtivacao In regras
             ' The rules are evaluated independently, and several can set flags. A missing
-            ' cooperado makes the comparison Nothing, which becomes False.
+            ' cooperado counts as no registration number, so its rule is False.
             If regra.Condicao.Invoke() Then
                 MarcarBandeira(bandeiras, bandeirasCadastradas, regra.Termos)
             End If

@@ -22,7 +22,7 @@ Public Class FCMHelperApp192
 
                 'Recupera a credencial do aplicativo
                 Dim p As New BOParametro
-                If Not p.CarregaAK1(eParametros.APP192FCMCredencial, Nothing, Nothing) AndAlso Not String.IsNullOrWhiteSpace(p.ValorText) Then Throw New ApplicationException("Credencial do FCM não configurada!")
+                If Not p.CarregaAK1(eParametros.APP192FCMCredencial, Nothing, Nothing) OrElse String.IsNullOrWhiteSpace(p.ValorText) Then Throw New ApplicationException("Credencial do FCM não configurada!")
 
                 'Descriptografa credencial
                 Dim cc As New Cryptography

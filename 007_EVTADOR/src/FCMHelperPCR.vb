@@ -22,7 +22,7 @@ Public Class FcmHelperPCR
 
             'Recupera a credencial do aplicativo
             Dim p As New BOParametro
-            If Not p.CarregaAK1(eParametros.PCRFCMCredencial, Nothing, Nothing) AndAlso Not String.IsNullOrWhiteSpace(p.ValorText) Then Throw New ApplicationException("Credencial do FCM não configurada!")
+            If Not p.CarregaAK1(eParametros.PCRFCMCredencial, Nothing, Nothing) OrElse String.IsNullOrWhiteSpace(p.ValorText) Then Throw New ApplicationException("Credencial do FCM não configurada!")
 
             'Descriptografa credencial
             Dim cc As New Cryptography

@@ -111,7 +111,7 @@ Public Class Notifier
     Private Sub EnviaMensagemDiretaFCM(mensagem As FcmV1.NotificacaoSAPHMovel, evt As BOEvento, ExigirConfirmacao As Boolean)
         Dim msgErro As String = String.Empty
         Try
-            mensagem.Enviar()
+            mensagem.Enviar().Wait()
         Catch ex As Exception
             msgErro = String.Format("A COMUNICAÇÃO COM A EQUIPE {0} VIA FCM FALHOU! E:{1}", Me.Equipe.Nome, ex.ToString())
         End Try

@@ -362,3 +362,25 @@ GO
 -- Parametros): MarcaAtualizacao only updates them.
 INSERT INTO SOS_ATUALIZACOES (TIPO, DATAHORA) VALUES (1, GETDATE()), (2, GETDATE()), (3, GETDATE()), (4, GETDATE())
 GO
+
+CREATE TABLE CORREIOS_LOCALIDADES (
+    LOC_NU int NOT NULL PRIMARY KEY,
+    UFE_SG char(2) NOT NULL,
+    LOC_NU_SUB int NULL,
+    MUN_NU int NULL,
+    LOC_NO varchar(72) NOT NULL,
+    LOC_IN_TIPO_LOC char(1) NULL
+)
+GO
+
+CREATE TABLE CORREIOS_LOGRADOUROS (
+    LOG_NU int NOT NULL PRIMARY KEY,
+    UFE_SG char(2) NOT NULL,
+    LOC_NU int NOT NULL,
+    MUN_NU int NULL,
+    BAI_NU int NULL,
+    BAI_NO varchar(72) NULL,
+    LOG_NO varchar(100) NOT NULL,
+    TLO_TX varchar(36) NULL
+)
+GO

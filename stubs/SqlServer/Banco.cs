@@ -127,11 +127,11 @@ public class Banco
                     CriaTabela(s.Base, criacao, tokens);
                     resultados.Add(new Resultado());
                     return true;
-                case SelectStatement or InsertStatement or UpdateStatement or DeleteStatement:
+                case SelectStatement or InsertStatement or UpdateStatement or DeleteStatement or TruncateTableStatement:
                     var reescrita = new Reescrita(this, s, tokens, Tipos(parametros));
                     string texto = reescrita.Texto(comando);
                     var r = Consulta(texto, parametros, reescrita.Colunas(comando), reescrita.TipoPorNome);
-                    r.Comando = comando switch { InsertStatement => (ushort)0xC3, DeleteStatement => 0xC4, UpdateStatement => 0xC5, _ => 0xC1 };
+                    r.Comando = comando switch { InsertStatement => (ushort)0xC3, DeleteStatement or TruncateTableStatement => 0xC4, UpdateStatement => 0xC5, _ => 0xC1 };
                     if (r.Comando == 0xC3 && reescrita.AlvoInsert is { } alvo && comIdentidade.Contains(alvo.Base + "." + alvo.Tabela) && r.Contagem > 0)
                         s.Identidade = (long)Roda("SELECT last_insert_rowid()");
                     s.Contagem = r.Contagem ?? 0;

@@ -114,6 +114,12 @@ public class Reescrita : TSqlFragmentVisitor
                 AjustaValor(linha.ColumnValues[i], Tipo(node.Columns[i]));
     }
 
+    // TRUNCATE TABLE empties the table: SQLite's DELETE without WHERE.
+    public override void Visit(TruncateTableStatement node)
+    {
+        if (!coletando) { var (baseDados, tabela) = Resolve(node.TableName); Substitui(node, $"DELETE FROM [{baseDados}].[{tabela}]"); }
+    }
+
     public override void Visit(AssignmentSetClause node) { if (!coletando && node.Column != null) AjustaValor(node.NewValue, Tipo(node.Column)); }
 
     /// <summary>A value stored in a decimal column keeps the column's scale, as SQL Server rounds it.</summary>

@@ -22,17 +22,16 @@ Public Class LinhaExibicao
     Private _porta As RedeAssistencial.Modelo.Referencia.V1.ESPortaDestinoVO
 
     ''' <summary>
-    ''' CDbl uses the current culture, so turning "-23.5" into "-23,5" parses correctly only where
-    ''' comma is the decimal separator.
+    ''' The CNES API writes the coordinates with a point, whatever the culture.
     ''' </summary>
     Public ReadOnly Property Latitude As Double
         Get
-            Return CDbl(ES.Latitude.Replace(".", ","))
+            Return Double.Parse(ES.Latitude, Globalization.CultureInfo.InvariantCulture)
         End Get
     End Property
     Public ReadOnly Property Longitude As Double
         Get
-            Return CDbl(ES.Longitude.Replace(".", ","))
+            Return Double.Parse(ES.Longitude, Globalization.CultureInfo.InvariantCulture)
         End Get
     End Property
 

@@ -153,6 +153,35 @@ Public Class TorviliaTests
     End Sub
 
     <Fact>
+    Public Sub MapasDeCodigosDoSAPHParaARede()
+        Banco.Inicializa()
+        Dim cidade As Integer = New Random().Next(100000000, 999999999)
+        Dim municipio As New BOTorviliaMunicipio With {.CodCidade = cidade, .CodLocalidade = cidade + 1, .Municipio = 2611606, .Sinonimo = False}
+        Dim avancado As New BOTorviliaProcedimento With {.Motivo = cidade, .Procedimento = "0301030103", .EquipeMedicalizada = True}
+        Dim basico As New BOTorviliaProcedimento With {.Motivo = cidade, .Procedimento = "0301030170", .EquipeMedicalizada = False}
+        municipio.Salva()
+        avancado.Salva()
+        basico.Salva()
+        Try
+            ' A town by its city and by the postal locality; a procedure by the call's reason and the team's kind.
+            Dim lido As New BOTorviliaMunicipio
+            Assert.True(lido.CarregaAK1(cidade))
+            Assert.Equal(2611606, lido.Municipio)
+            Assert.True(New BOTorviliaMunicipio().CarregaAK2(cidade + 1))
+            Dim procedimento As New BOTorviliaProcedimento
+            Assert.True(procedimento.CarregaAK1(cidade, True))
+            Assert.Equal("0301030103", procedimento.Procedimento)
+            Assert.True(procedimento.CarregaAK1(cidade, False))
+            Assert.Equal("0301030170", procedimento.Procedimento)
+        Finally
+            municipio.Remove()
+            avancado.Remove()
+            basico.Remove()
+        End Try
+        Assert.False(New BOTorviliaMunicipio().CarregaAK1(cidade))
+    End Sub
+
+    <Fact>
     Public Sub IncidenteContaAsOcorrenciasDoDia()
         Banco.Inicializa()
         Dim referencia = "E56-" & Guid.NewGuid().ToString("N").Substring(0, 8)

@@ -55,6 +55,9 @@ Public Class DBControlOLEDB
     ''' ReleaseDBConnection, even on error.
     ''' </summary>
     Public Shared Function GetDBConnection() As OleDbConnection
+        ' Mono has no OLE DB: its OleDbConnection throws when built and again from its finalizer, which
+        ' ends the process, so none is built there.
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then Throw New PlatformNotSupportedException("OLE DB")
         Dim Conn As OleDbConnection = New OleDbConnection(oCS.ToString)
         Conn.Open()
         Return Conn

@@ -1087,7 +1087,7 @@ retry:
                Dim qy As New List(Of BOEquipe)
                qy.AddRange(Eqs)
                For Each e In qy
-                   If e.CodEquipe.Value <> Me._CodEquipe.Value Then
+                   If Not Me._CodEquipe.HasValue OrElse e.CodEquipe.Value <> Me._CodEquipe.Value Then
                        Throw New System.ApplicationException($"GPS ID está associado na equipe {e.Nome}.")
                    End If
                Next

@@ -143,6 +143,8 @@ public class Banco
         }
         catch (ErroSql e) { resultados.Add(new Resultado { Erro = e }); }
         catch (SqliteException e) { resultados.Add(new Resultado { Erro = Traduz(e) }); }
+        // "Must add values for the following parameters": a parameter the statement names and the call did not send.
+        catch (InvalidOperationException e) { resultados.Add(new Resultado { Erro = new ErroSql(137, e.Message) }); }
         return false;
     }
 

@@ -1,1 +1,34 @@
 -- Database GPS (eDatabases.GPS): its tables come with the jobs that use them.
+
+-- The tracking vendor's readings: written to GPS_DADOS_PRINCIPAL, read through the view GPS_DADOS.
+CREATE TABLE GPS_DADOS_PRINCIPAL (
+    COD int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    GPS_CURSO real NULL,
+    GPS_DH datetime NOT NULL,
+    GPS_ID varchar(100) NOT NULL,
+    GPS_LAT real NULL,
+    GPS_LONG real NULL,
+    GPS_VEL real NULL
+)
+GO
+
+CREATE VIEW GPS_DADOS AS
+SELECT COD, GPS_CURSO, GPS_DH, GPS_ID, GPS_LAT, GPS_LONG, GPS_VEL FROM GPS_DADOS_PRINCIPAL
+GO
+
+CREATE TABLE GPS_ULT_LEITURA (
+    COD int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    GPS_DADOS_COD int NOT NULL,
+    GPS_ID varchar(100) NOT NULL,
+    CONSTRAINT AK1_GPS_ULT_LEITURA UNIQUE (GPS_ID)
+)
+GO
+
+CREATE TABLE GPS_COMANDO (
+    COD_GC int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    GPS_ID varchar(100) NOT NULL,
+    COMANDO varchar(50) NOT NULL,
+    HORARIO datetime NULL,
+    RESPOSTA varchar(1500) NULL
+)
+GO

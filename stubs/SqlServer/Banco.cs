@@ -127,6 +127,13 @@ public class Banco
                     CriaTabela(s.Base, criacao, tokens);
                     resultados.Add(new Resultado());
                     return true;
+                case CreateViewStatement vista:
+                    var rVista = new Reescrita(this, s, tokens, new());
+                    string vistaNome = vista.SchemaObjectName.BaseIdentifier.Value;
+                    Roda($"CREATE VIEW [{s.Base}].[{vistaNome}] AS {rVista.Texto(vista.SelectStatement)}");
+                    colunas[s.Base + "." + vistaNome] = rVista.Colunas(vista.SelectStatement).ToDictionary(c => c.Nome, c => c.Tipo, StringComparer.OrdinalIgnoreCase);
+                    resultados.Add(new Resultado());
+                    return true;
                 case SelectStatement or InsertStatement or UpdateStatement or DeleteStatement:
                     var reescrita = new Reescrita(this, s, tokens, Tipos(parametros));
                     string texto = reescrita.Texto(comando);

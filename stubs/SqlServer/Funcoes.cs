@@ -34,6 +34,8 @@ public static class Funcoes
             (object)(long)(a[1].ToString().IndexOf(a[0].ToString(), a.Length > 2 ? Math.Max(0, Convert.ToInt32(a[2]) - 1) : 0, StringComparison.OrdinalIgnoreCase) + 1));
         c.CreateFunction("TSQL_LEFT", (string s, long n) => s == null ? null : s.Substring(0, (int)Math.Min(n, s.Length)));
         c.CreateFunction("TSQL_RIGHT", (string s, long n) => s == null ? null : s.Substring(s.Length - (int)Math.Min(n, s.Length)));
+        c.CreateFunction("TSQL_SOMADIAS", (object a, object b) => a is DBNull || b is DBNull ? DBNull.Value :
+            (object)(LeData(a) is DateTime d ? TextoData(d.AddDays(Convert.ToDouble(b, Inv))) : TextoData(Data(b).AddDays(Convert.ToDouble(a, Inv)))));
         c.CreateFunction("YEAR", (object d) => d is DBNull ? DBNull.Value : (object)(long)Data(d).Year);
         c.CreateFunction("MONTH", (object d) => d is DBNull ? DBNull.Value : (object)(long)Data(d).Month);
         c.CreateFunction("DAY", (object d) => d is DBNull ? DBNull.Value : (object)(long)Data(d).Day);

@@ -183,8 +183,19 @@ public class Reescrita : TSqlFragmentVisitor
 
     public override void Visit(BinaryExpression node)
     {
-        if (coletando || node.BinaryExpressionType != BinaryExpressionType.Add) return;
-        if (!EhTexto(Tipo(node.FirstExpression)) || !EhTexto(Tipo(node.SecondExpression))) return;
+        if (coletando) return;
+        bool soma = node.BinaryExpressionType == BinaryExpressionType.Add;
+        string a = Tipo(node.FirstExpression), b = Tipo(node.SecondExpression);
+        // A date plus or minus a number of days (GETDATE()-0.5) goes through TSQL_SOMADIAS(data, dias).
+        if ((soma || node.BinaryExpressionType == BinaryExpressionType.Subtract) && (EhData(a) && EhNumero(b) || soma && EhNumero(a) && EhData(b)))
+        {
+            antes[node.FirstExpression.FirstTokenIndex] = "TSQL_SOMADIAS(" + antes[node.FirstExpression.FirstTokenIndex];
+            for (int i = node.FirstExpression.LastTokenIndex + 1; i < node.SecondExpression.FirstTokenIndex; i++)
+                if (tokens[i].TokenType is TSqlTokenType.Plus or TSqlTokenType.Minus) troca[i] = soma ? ", " : ", -(";
+            depois[node.SecondExpression.LastTokenIndex] += soma ? ")" : "))";
+            return;
+        }
+        if (!soma || !EhTexto(a) || !EhTexto(b)) return;
         for (int i = node.FirstExpression.LastTokenIndex + 1; i < node.SecondExpression.FirstTokenIndex; i++)
             if (tokens[i].TokenType == TSqlTokenType.Plus) troca[i] = "||";
     }
@@ -213,6 +224,7 @@ public class Reescrita : TSqlFragmentVisitor
     // ---- types ----
 
     public static bool EhTexto(string tipo) => tipo != null && (tipo.Contains("char") || tipo.Contains("text") || tipo == "xml");
+    static bool EhNumero(string tipo) => tipo != null && !EhTexto(tipo) && !EhData(tipo) && tipo is not ("bit" or "uniqueidentifier" or "timestamp" or "varbinary");
     public static bool EhData(string tipo) => tipo != null && (tipo.StartsWith("date") || tipo.StartsWith("smalldate"));
 
     /// <summary>Name and type of each column of the statement's result; Nothing where a * hides them.</summary>
@@ -274,8 +286,9 @@ public class Reescrita : TSqlFragmentVisitor
                     case "COUNT_BIG": case "ROW_NUMBER": return "bigint";
                     case "SCOPE_IDENTITY": return "numeric(38,0)";
                     case "NEWID": return "uniqueidentifier";
+                    case "REPLACE": return "varchar";
                     case "ISNULL": case "MAX": case "MIN": case "SUM": case "AVG": case "ABS": case "ROUND": case "UPPER": case "LOWER":
-                    case "LTRIM": case "RTRIM": case "SUBSTRING": case "REPLACE": case "FLOOR": case "CEILING":
+                    case "LTRIM": case "RTRIM": case "SUBSTRING": case "FLOOR": case "CEILING":
                         return f.Parameters.Count > 0 ? Tipo(f.Parameters[0]) : null;
                 }
                 return null;

@@ -52,7 +52,8 @@ GO
 
 CREATE TABLE CLIENTES (
     COD_CLIENTE varchar(25) NOT NULL PRIMARY KEY,
-    COD_SINGULAR int NULL
+    COD_SINGULAR int NULL,
+    NOME varchar(500) NULL
 )
 GO
 
@@ -372,5 +373,84 @@ CREATE TABLE ALERTAS_CERCA_USUARIOS (
     DATAHORA_EXIBICAO datetime NULL,
     NAO_PERTURBAR datetime NULL,
     TSTAMP timestamp NOT NULL
+)
+GO
+
+CREATE TABLE HOSPITAIS (
+    COD_HOSPITAL int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    COD_BAIRRO int NULL,
+    COD_INFO_HOSPITAL int NULL,
+    COD_USUARIO int NULL,
+    CONTADOR_USO int NULL,
+    EMAILS varchar(500) NULL,
+    ENDERECO varchar(100) NULL,
+    HORA_INICIO datetime NULL,
+    HORA_FIM datetime NULL,
+    LEITOS int NULL,
+    NOME varchar(100) NOT NULL,
+    NUMERAL varchar(10) NULL,
+    REFERENCIA varchar(100) NULL,
+    SIGLA varchar(20) NULL,
+    TIPO_HOSPITAL int NULL,
+    VAGAS_EMERGENCIA int NULL,
+    CNES varchar(12) NULL,
+    INFO_GPS varchar(max) NULL,
+    ATIVO bit NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO
+
+CREATE TABLE SERVICOS_APOIO (
+    COD_SERVICO int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    NOME varchar(50) NOT NULL
+)
+GO
+
+-- Referrals as the hospitals see them (copied from calls, patients and decisions).
+CREATE TABLE ENCAMINHAMENTOS (
+    COD_ENCAMINHAMENTO int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    COD_CHAMADO int NOT NULL,
+    COD_PACIENTE int NOT NULL,
+    COD_HOSPITAL_DESTINO int NULL,
+    COD_HOSPITAL_ORIGEM int NULL,
+    COD_SERVICO int NULL,
+    CONSCIENCIA varchar(30) NULL,
+    DATAHORA_EVENTO datetime NOT NULL,
+    DATAHORA_INCLUSAO datetime NOT NULL,
+    DESCRICAO varchar(200) NULL,
+    EQUIPE varchar(20) NULL,
+    EVENTO varchar(30) NULL,
+    EXPOSICAO varchar(30) NULL,
+    IDADE int NULL,
+    NOME_HOSPITAL_DESTINO varchar(60) NULL,
+    NOME_PACIENTE varchar(100) NULL,
+    PULSO varchar(30) NULL,
+    SEXO varchar(1) NOT NULL,
+    TIPO_EQUIPE varchar(30) NULL,
+    TS_DESCRICAO varchar(300) NULL,
+    VIAS_AEREAS varchar(30) NULL,
+    GRAVIDADE varchar(30) NULL,
+    NOME_CENTRAL varchar(100) NULL,
+    REMOVIDO varchar(1) NULL,
+    EM_VAGA_ZERO bit NULL,
+    CONSTRAINT AK1_ENCAMINHAMENTOS UNIQUE (COD_CHAMADO, COD_PACIENTE)
+)
+GO
+
+CREATE TABLE TELEFONES (
+    COD_FONE int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    COD_BAIRRO int NULL,
+    COD_CLIENTE varchar(25) NULL,
+    COD_EQUIPE int NULL,
+    COD_HOSPITAL int NULL,
+    TIPO_TELEFONE int NULL,
+    DDD varchar(3) NULL,
+    NUMERO varchar(12) NULL,
+    ENDERECO varchar(60) NULL,
+    NUMERAL varchar(10) NULL,
+    COMPLEMENTO varchar(50) NULL,
+    BAIRRO6 varchar(50) NULL,
+    CIDADE6 varchar(50) NULL,
+    DESCRICAO varchar(60) NULL
 )
 GO

@@ -143,10 +143,27 @@ public class Reescrita : TSqlFragmentVisitor
         {
             case "ISNULL": troca[node.FunctionName.FirstTokenIndex] = "IFNULL"; break;
             case "SCOPE_IDENTITY": Substitui(node, sessao.Identidade?.ToString() ?? "NULL"); break;
+            case "COL_LENGTH" when node.Parameters.Count == 2 && node.Parameters.All(x => x is StringLiteral):
+                // The column's length in bytes, from the schema; NULL for a table or column that is not there.
+                string tipo = banco.TipoColuna(sessao.Base, ((StringLiteral)node.Parameters[0]).Value.Split('.').Last(), ((StringLiteral)node.Parameters[1]).Value);
+                Substitui(node, tipo == null ? "NULL" : Bytes(tipo).ToString()); break;
             case "DATEADD": case "DATEDIFF": case "DATEPART": case "DATENAME":
                 // The date part is a bare word in T-SQL (day, mm...): it goes as a string.
                 Substitui(node.Parameters[0], $"'{Original(node.Parameters[0])}'"); break;
         }
+    }
+
+    static int Bytes(string tipo)
+    {
+        var partes = tipo.TrimEnd(')').Split('(', ',');
+        int n = partes.Length > 1 && int.TryParse(partes[1], out int v) ? v : partes.Length > 1 ? -1 : 1;
+        return partes[0] switch
+        {
+            "bit" or "tinyint" => 1, "smallint" => 2, "int" or "real" or "smalldatetime" or "smallmoney" => 4, "date" => 3,
+            "bigint" or "float" or "datetime" or "money" or "timestamp" or "rowversion" => 8, "uniqueidentifier" or "text" or "ntext" or "image" => 16,
+            "decimal" or "numeric" => n <= 9 ? 5 : n <= 19 ? 9 : n <= 28 ? 13 : 17,
+            "nvarchar" or "nchar" => n < 0 ? -1 : 2 * n, _ => n
+        };
     }
 
     public override void Visit(LeftFunctionCall node) { if (!coletando) troca[node.FirstTokenIndex] = "TSQL_LEFT"; }
@@ -282,6 +299,7 @@ public class Reescrita : TSqlFragmentVisitor
                 {
                     case "GETDATE": case "GETUTCDATE": case "SYSDATETIME": return "datetime";
                     case "DATEADD": return f.Parameters.Count > 2 ? Tipo(f.Parameters[2]) ?? "datetime" : "datetime";
+                    case "COL_LENGTH": return "smallint";
                     case "COUNT": case "LEN": case "CHARINDEX": case "DATEDIFF": case "DATEPART": case "YEAR": case "MONTH": case "DAY": return "int";
                     case "COUNT_BIG": case "ROW_NUMBER": return "bigint";
                     case "SCOPE_IDENTITY": return "numeric(38,0)";

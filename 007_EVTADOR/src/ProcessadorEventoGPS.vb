@@ -173,7 +173,7 @@ Public Class ProcessadorEventoGPS
 
                 If Parar Then Exit Sub
 
-                Dim coordenadasVeiculos = BOGPSDado.CarregaListaHistoricoVeiculoGPSIDs(codEquipe,
+                Dim coordenadasVeiculos = BOGPSDado.CarregaListaHistoricoEquipeVeiculosGPSIDs(codEquipe,
                                                                                        ultimoEquipe.AddMinutes(-Margem),
                                                                                        primeiroEquipe.AddMinutes(Margem),
                                                                                        Nothing)

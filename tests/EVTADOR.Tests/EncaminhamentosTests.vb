@@ -54,4 +54,40 @@ Public Class EncaminhamentosTests
         Assert.Equal("E24 Regulação", oVagaZero("SERVICOAPOIO"))
     End Sub
 
+    ''' <summary>Inserts a row of another area's table (calls, patients, decisions) and gives its new code.</summary>
+    Friend Shared Function Insere(Tabela As String, Chave As String, Colunas As String, Valores As String) As Integer
+        DBControl.ExecuteSQL($"INSERT INTO {Tabela} ({Colunas}) VALUES ({Valores})")
+        Return CInt(DBControl.CarregaDT($"SELECT MAX({Chave}) FROM {Tabela}", Nothing).Rows(0)(0))
+    End Function
+
+    <Fact>
+    Public Sub AtualizadorGeraOEncaminhamentoDeUmChamadoEmAndamento()
+        Banco.Inicializa()
+        Dim CodHospital = NovoHospital("E50 Hospital")
+        Dim oEquipe = EquipesTests.NovaEquipe("E50 Equipe")
+        Dim CodLocal = Insere("LOCAIS", "COD_LOCAL", "COD_HOSPITAL", "NULL")
+        Dim CodChamado = Insere("CHAMADOS", "COD_CHAMADO", "COD_ORIGEM, MOTIVO", $"{CodLocal}, 1")
+        Dim CodPaciente = Insere("PACIENTES", "COD_PACIENTE", "COD_CHAMADO, NOME, SEXO, IDADE", $"{CodChamado}, 'E50 Paciente', 'M', 30")
+        Insere("DECISOES", "COD_DECISAO", "COD_PACIENTE, COD_EQUIPE, COD_HOSPITAL_DESTINO, DATAHORA, GRAVIDADE", $"{CodPaciente}, {oEquipe.CodEquipe}, {CodHospital}, GETDATE(), 4")
+        Insere("ANDAMENTOS", "COD_ANDAMENTO", "COD_CHAMADO, SITUACAO, MOTIVO", $"{CodChamado}, 1, 1")
+
+        ' The loop's first pass reads the call board and refreshes the call's referral.
+        Dim oAtualizador As New EncaminhamentosAtualizador
+        Dim oEncaminhamento As New BOEncaminhamento
+        Try
+            oAtualizador.Iniciar()
+            Dim Limite = Now.AddSeconds(20)
+            While Not oEncaminhamento.CarregaAK1(CodChamado, CodPaciente) AndAlso Now < Limite
+                Threading.Thread.Sleep(200)
+            End While
+        Finally
+            oAtualizador.Parar()
+        End Try
+        Assert.Equal("E50 Paciente", oEncaminhamento.NomePaciente)
+        Assert.Equal(CodHospital, oEncaminhamento.CodHospitalDestino)
+        Assert.Equal("E50 Hospital", oEncaminhamento.NomeHospitalDestino)
+        Assert.Equal("E50 Equipe", oEncaminhamento.Equipe)
+        Assert.Equal("SEVERA", oEncaminhamento.Gravidade)
+    End Sub
+
 End Class

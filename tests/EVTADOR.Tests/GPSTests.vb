@@ -54,4 +54,78 @@ Public Class GPSTests
         Assert.Equal("E22 Dirija-se à base", oLida.IifwdText)
     End Sub
 
+    ''' <summary>An integer parameter of the GPS backfill, created for the test; Remove puts the table back.</summary>
+    Private Shared Function Parametro(Tipo As eParametros, Valor As Integer) As BOParametro
+        Dim oParametro As New BOParametro With {.TipoParametro = Tipo, .Nome = Tipo.ToString, .Especifico = False, .TipoValor = eTiposValorParametro.Inteiro, .ValorInt = Valor}
+        oParametro.Salva()
+        oParametro.CarregaAK1(Tipo)
+        Return oParametro
+    End Function
+
+    ''' <summary>A team event as the migration leaves it in the data warehouse.</summary>
+    Private Shared Function EventoNoDW(CodEquipe As Integer?, Datahora As Date) As BOEvento
+        Dim oEvento As New BOEvento With {.CodEquipe = CodEquipe, .CodUsuario = 5001, .Datahora = Datahora, .Evento = SAPHPBO.Enumeradores.eEventos.NoLocal}
+        oEvento.Salva()
+        oEvento.CurrentDB = eDatabases.DataWarehouse
+        oEvento.SaveAs = True
+        oEvento.Salva()
+        Return oEvento
+    End Function
+
+    <Fact>
+    Public Sub EventoRecebeAsLeiturasMaisProximasDaEquipeEDoVeiculo()
+        Banco.Inicializa()
+        Dim oVeiculo = EquipesTests.NovoVeiculo("E50A001", "E50-GPS-VE")
+        Dim oEquipe = EquipesTests.NovaEquipe("E50 Equipe GPS", oVeiculo.CodVeiculo, "E50-GPS-EQ")
+        oEquipe.Salva(New BOLogInfo(5001, eOperacoes.EquipeTrocaVeiculo), Nothing)
+        Dim T = Now.AddMinutes(5)
+        Leitura("E50-GPS-EQ", T.AddMinutes(-1))
+        Leitura("E50-GPS-EQ", T.AddSeconds(30))
+        Leitura("E50-GPS-EQ", T.AddMinutes(3))
+        Leitura("E50-GPS-VE", T.AddMinutes(2))
+        Dim oEvento = EventoNoDW(oEquipe.CodEquipe, T)
+        Dim oMargem = Parametro(eParametros.EventoGPSMargem, 5)
+        Try
+            Dim oProcessador As New ProcessadorEventoGPS
+            oProcessador.ProcessaPeriodo(T.AddMinutes(-2), T.AddMinutes(2))
+            ' A second pass over the same slice adds nothing.
+            oProcessador.ProcessaPeriodo(T.AddMinutes(-2), T.AddMinutes(2))
+        Finally
+            oMargem.Remove()
+        End Try
+        Dim oEventoGPS = BOEventoGPS.CarregaList(New FiltroEventoGPS With {.CodEvento = oEvento.CodEvento}).Single
+        Assert.Equal("E50-GPS-EQ", oEventoGPS.GpsIdEquipe)
+        Assert.Equal(T.AddSeconds(30), oEventoGPS.DatahoraEquipe.Value, TimeSpan.FromSeconds(1))
+        Assert.Equal("E50-GPS-VE", oEventoGPS.GpsIdVeiculo)
+        Assert.Equal(T.AddMinutes(2), oEventoGPS.DatahoraVeiculo.Value, TimeSpan.FromSeconds(1))
+    End Sub
+
+    <Fact>
+    Public Sub ProcessaPercorreOPeriodoConfiguradoEmSegundoPlano()
+        Banco.Inicializa()
+        ' The configured window is hours 1000 to 999 before the current hour; the event has no fix.
+        Dim Hora = Now.Date.AddHours(Now.Hour)
+        Dim oEquipe = EquipesTests.NovaEquipe("E50 Equipe Antiga")
+        Dim oEvento = EventoNoDW(oEquipe.CodEquipe, Hora.AddHours(-999.5))
+        Dim aParametros = {Parametro(eParametros.EventoGPSMargem, 5), Parametro(eParametros.EventoGPSIntervaloProcessamento, 30),
+                           Parametro(eParametros.EventoGPSPeriodoInicio, 1000), Parametro(eParametros.EventoGPSPeriodoFim, 999)}
+        Dim aRegistros As New List(Of BOEventoGPS)
+        Try
+            Dim oProcessador As New ProcessadorEventoGPS
+            oProcessador.Processa()
+            Dim Limite = Now.AddSeconds(20)
+            While aRegistros.Count = 0 AndAlso Now < Limite
+                Threading.Thread.Sleep(200)
+                aRegistros = BOEventoGPS.CarregaList(New FiltroEventoGPS With {.CodEvento = oEvento.CodEvento})
+            End While
+            oProcessador.Parar = True
+        Finally
+            For Each oParametro In aParametros
+                oParametro.Remove()
+            Next
+        End Try
+        Assert.Equal("", aRegistros.Single.GpsIdEquipe)
+        Assert.Null(aRegistros.Single.DatahoraEquipe)
+    End Sub
+
 End Class

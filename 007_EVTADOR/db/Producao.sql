@@ -556,3 +556,87 @@ CREATE TABLE ANDAMENTOS (
     TSTAMP timestamp NOT NULL
 )
 GO
+
+CREATE TABLE FUNCOES_PROFISSIONAIS (
+    COD_FP int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    NOME varchar(50) NOT NULL,
+    NOME_CURTO varchar(10) NULL,
+    INTEGRANTE bit NULL,
+    OBRIGATORIO bit NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO
+
+CREATE TABLE PESSOAS (
+    COD_PESSOA int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    COD_FP int NULL,
+    COD_BAIRRO int NULL,
+    COD_CENTRAL int NULL,
+    NOME varchar(100) NOT NULL,
+    CELULAR varchar(11) NULL,
+    TELEFONE varchar(11) NULL,
+    EMAIL varchar(100) NULL,
+    ENDERECO varchar(100) NULL,
+    NUMERAL varchar(10) NULL,
+    NUM_REGISTRO varchar(30) NULL,
+    ORGAO_EMISSOR varchar(30) NULL,
+    UF_EMISSOR varchar(2) NULL,
+    PESO int NULL,
+    GERAR_ESCALAS bit NULL,
+    ATIVO bit NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO
+
+-- A team's crew, per configuration ("*" is the current one), and the history of the current crew.
+CREATE TABLE INTEGRANTES (
+    COD_INTEGRANTE int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    COD_EQUIPE int NOT NULL,
+    COD_PESSOA int NOT NULL,
+    CONFIGURACAO varchar(8) NOT NULL,
+    COD_USUARIO int NULL,
+    DATAHORA datetime NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO
+
+CREATE TABLE INTEGRANTES_HISTORICO (
+    COD_IH int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    COD_EQUIPE int NOT NULL,
+    COD_PESSOA int NOT NULL,
+    COD_FP int NULL,
+    COD_USUARIO int NULL,
+    DATAHORA datetime NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO
+
+CREATE TABLE BASES (
+    COD_BASE int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    COD_BAIRRO int NULL,
+    COD_REGIAO int NULL,
+    NOME varchar(60) NOT NULL,
+    ENDERECO varchar(100) NULL,
+    NUMERAL varchar(10) NULL,
+    INFO_GPS varchar(max) NULL,
+    ATIVO bit NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO
+
+-- The crew of a team as it was at a decision.
+CREATE TABLE INFO_EQUIPES (
+    COD_INFO_EQUIPE int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    COD_DECISAO int NOT NULL,
+    COD_USUARIO int NULL,
+    DATAHORA datetime NULL,
+    BASE varchar(60) NULL,
+    EQUIPE varchar(20) NULL,
+    FUNCAO varchar(30) NOT NULL,
+    NOME_PESSOA varchar(100) NOT NULL,
+    PLACA_VEICULO varchar(20) NULL,
+    NUM_REGISTRO varchar(30) NULL,
+    ORGAO_EMISSOR varchar(30) NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO

@@ -6,8 +6,8 @@ Imports SAPHPBO.Enumeradores
 Public Class EquipesTests
 
     ''' <summary>A team of the E20 tests, saved through BOEquipe.Salva as the team register does.</summary>
-    Friend Shared Function NovaEquipe(Nome As String, Optional CodVeiculo As Integer? = Nothing, Optional GPSId As String = "") As BOEquipe
-        Dim oEquipe As New BOEquipe With {.Nome = Nome, .CodTipoEquipe = 1, .CodCentral = 1, .CodBase = 1, .CodVeiculo = CodVeiculo,
+    Friend Shared Function NovaEquipe(Nome As String, Optional CodVeiculo As Integer? = Nothing, Optional GPSId As String = "", Optional CodBase As Integer = 1) As BOEquipe
+        Dim oEquipe As New BOEquipe With {.Nome = Nome, .CodTipoEquipe = 1, .CodCentral = 1, .CodBase = CodBase, .CodVeiculo = CodVeiculo,
                                           .Situacao = If(CodVeiculo.HasValue, eSituacaoEquipe.Operacional, eSituacaoEquipe.Inativa), .GPSId = GPSId}
         oEquipe.Salva()
         oEquipe.Carrega(oEquipe.CodEquipe.Value)
@@ -62,6 +62,34 @@ Public Class EquipesTests
         Assert.Equal({oVeiculo1.CodVeiculo, oVeiculo2.CodVeiculo}, aPeriodos.Select(Function(x) x.CodVeiculo))
         Assert.NotNull(aPeriodos(0).Datahorafim)
         Assert.Null(aPeriodos(1).Datahorafim)
+    End Sub
+
+    <Fact>
+    Public Sub SalvaIntegrantesTrocaATripulacaoAtualENomeiaOsInativos()
+        Banco.Inicializa()
+        Dim CodBase = EncaminhamentosTests.Insere("BASES", "COD_BASE", "NOME, ATIVO", "'E20 Base', 1")
+        Dim oEquipe = NovaEquipe("E20 Tripulada", CodBase:=CodBase)
+        Dim CodFP = EncaminhamentosTests.Insere("FUNCOES_PROFISSIONAIS", "COD_FP", "NOME, NOME_CURTO, INTEGRANTE", "'E20 Condutor', 'COND', 1")
+        Dim CodAtivo = EncaminhamentosTests.Insere("PESSOAS", "COD_PESSOA", "COD_FP, NOME, ATIVO", $"{CodFP}, 'E20 Ana', 1")
+        Dim CodInativo = EncaminhamentosTests.Insere("PESSOAS", "COD_PESSOA", "COD_FP, NOME, ATIVO", $"{CodFP}, 'E20 Bruno', 0")
+
+        Assert.Equal("Inativos/Inexistentes: E20 Bruno", BOIntegrante.SalvaIntegrantes(New List(Of Integer) From {CodAtivo, CodInativo}, oEquipe.CodEquipe.Value, BOEquipe.EquipeAtual, 2001))
+        Dim oLista As New ListBox
+        BOIntegrante.CarregaListaFKCodEquipe(oLista, oEquipe.CodEquipe, BOEquipe.EquipeAtual, True, Nothing)
+        Assert.Equal({CStr(CodAtivo)}, oLista.Items.Cast(Of SyleNia.ListItem).Select(Function(x) x.Value))
+        Dim oHistorico = BOIntegranteHistorico.CarregaArray(New FiltroIntegranteHistorico With {.CodEquipe = oEquipe.CodEquipe}).Single
+        Assert.Equal(CodAtivo, oHistorico.CodPessoa)
+        Assert.Equal(CodFP, oHistorico.CodFP)
+
+        ' A decision keeps the crew as it was.
+        BOInfoEquipe.GeraDadosDecisao(20001, oEquipe.CodEquipe.Value, 2001)
+        Dim oInfo = BOInfoEquipe.CarregaArray(New FiltroInfoEquipe With {.CodDecisao = 20001}).Single
+        Assert.Equal({"E20 Ana", "COND", "E20 Tripulada", "E20 Base"}, {oInfo.NomePessoa, oInfo.Funcao, oInfo.Equipe, oInfo.Base})
+
+        ' An empty roster takes the crew off the team.
+        Assert.Equal("", BOIntegrante.SalvaIntegrantes(New List(Of Integer), oEquipe.CodEquipe.Value, BOEquipe.EquipeAtual, 2001))
+        BOIntegrante.CarregaListaFKCodEquipe(oLista, oEquipe.CodEquipe, BOEquipe.EquipeAtual, True, Nothing)
+        Assert.Empty(oLista.Items)
     End Sub
 
 End Class

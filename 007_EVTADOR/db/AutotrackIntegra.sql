@@ -27,3 +27,25 @@ CREATE TABLE ForwardMessage_IIFWD (
     IIFWD_VehicleIgnition int NULL
 )
 GO
+
+-- Replies of the vehicles' terminals, written by the tracking vendor's gateway.
+CREATE TABLE ReturnMessage_IIRTN (
+    IIRTN_AccountNumber int NOT NULL,
+    IIRTN_GRMN int NOT NULL,
+    IIRTN_MctAddres int NOT NULL,
+    IIRTN_BinaryDatatype int NULL,
+    IIRTN_ExternalSensorAlarm int NULL,
+    IIRTN_Landmark varchar(255) NULL,
+    IIRTN_MacroNumber int NULL,
+    IIRTN_MacroVersion int NULL,
+    IIRTN_MessageTime datetime NULL,
+    IIRTN_MsgPriority int NULL,
+    IIRTN_MsgSubtype int NULL,
+    IIRTN_MsgTag varchar(50) NULL,
+    IIRTN_PositionTime datetime NULL,
+    IIRTN_ReplyGFMN int NULL,
+    IIRTN_Text varchar(4000) NULL,
+    IIRTN_VehicleIgnition int NULL,
+    PRIMARY KEY (IIRTN_AccountNumber, IIRTN_GRMN, IIRTN_MctAddres)
+)
+GO

@@ -4,7 +4,7 @@
 ''' </summary>
 Public Class BOReturnmessage
 
-    Protected Friend _DefaultDB As eDatabases = eDatabases.Producao
+    Protected Friend _DefaultDB As eDatabases = eDatabases.AutotrackIntegra
 
     Protected Friend _IirtnAccountnumber As Integer?
     Protected Friend _IirtnBinarydatatype As Integer?

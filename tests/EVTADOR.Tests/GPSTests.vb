@@ -35,7 +35,7 @@ Public Class GPSTests
     End Sub
 
     <Fact>
-    Public Sub ComandoEMensagemParaOTerminalFicamNasTabelasDoFornecedor()
+    Public Sub ComandosMensagensERespostasDoTerminalNasTabelasDoFornecedor()
         Banco.Inicializa()
         Dim oComando As New BOGPSComando With {.GpsId = "E22-GPS-C", .Comando = "POSICAO", .Horario = Now}
         oComando.Salva()
@@ -52,6 +52,16 @@ Public Class GPSTests
         Assert.True(oLida.Carrega(oMensagem.IifwdMsgnumber.Value))
         Assert.Equal(2201, oLida.IifwdMctaddress)
         Assert.Equal("E22 Dirija-se à base", oLida.IifwdText)
+
+        ' The terminal's replies, as the gateway writes them: the time of the account's latest one.
+        Assert.Equal(New Date(1900, 1, 1), DBReturnMessage.UltimoHorario(2202))
+        For Each Grmn In {1, 2}
+            DBControl.ExecuteSQL($"INSERT INTO ReturnMessage_IIRTN (IIRTN_AccountNumber, IIRTN_GRMN, IIRTN_MctAddres, IIRTN_MessageTime, IIRTN_Text) VALUES (2202, {Grmn}, 2201, '2024-05-0{Grmn} 10:00:00', 'E22 Ciente')", eDatabases.AutotrackIntegra)
+        Next
+        Assert.Equal(New Date(2024, 5, 2, 10, 0, 0), DBReturnMessage.UltimoHorario(2202))
+        Dim oResposta As New BOReturnmessage
+        Assert.True(oResposta.Carrega(2202, 1, 2201))
+        Assert.Equal("E22 Ciente", oResposta.IirtnText)
     End Sub
 
     ''' <summary>An integer parameter of the GPS backfill, created for the test; Remove puts the table back.</summary>
@@ -103,12 +113,12 @@ Public Class GPSTests
     <Fact>
     Public Sub ProcessaPercorreOPeriodoConfiguradoEmSegundoPlano()
         Banco.Inicializa()
-        ' The configured window is hours 1000 to 999 before the current hour; the event has no fix.
+        ' The configured window is hours 1001 to 999 before the current hour; the event has no fix.
         Dim Hora = Now.Date.AddHours(Now.Hour)
         Dim oEquipe = EquipesTests.NovaEquipe("E50 Equipe Antiga")
         Dim oEvento = EventoNoDW(oEquipe.CodEquipe, Hora.AddHours(-999.5))
         Dim aParametros = {Parametro(eParametros.EventoGPSMargem, 5), Parametro(eParametros.EventoGPSIntervaloProcessamento, 30),
-                           Parametro(eParametros.EventoGPSPeriodoInicio, 1000), Parametro(eParametros.EventoGPSPeriodoFim, 999)}
+                           Parametro(eParametros.EventoGPSPeriodoInicio, 1001), Parametro(eParametros.EventoGPSPeriodoFim, 999)}
         Dim aRegistros As New List(Of BOEventoGPS)
         Try
             Dim oProcessador As New ProcessadorEventoGPS

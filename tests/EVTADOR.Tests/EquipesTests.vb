@@ -65,6 +65,36 @@ Public Class EquipesTests
     End Sub
 
     <Fact>
+    Public Sub ComARegra128OVeiculoPrecisaDeUmTipoAceitoPeloTipoDaEquipe()
+        Banco.Inicializa()
+        Dim oTipoEquipe As New BOTipoEquipe With {.Nome = "E20 Suporte avançado", .Ativo = True}
+        oTipoEquipe.Salva()
+        Dim oTipoVeiculo As New BOTipoVeiculo With {.Nome = "E20 Furgão UTI"}
+        oTipoVeiculo.Salva()
+        Dim oVeiculo As New BOVeiculo With {.Placa = "E20C001", .CodCentral = 1, .Tipo = "USA", .Ativo = True, .CodTipoVeiculo = oTipoVeiculo.CodTipoVeiculo}
+        oVeiculo.Salva()
+        Dim oRegra As New BOParametro
+        oRegra.CarregaAK1(eParametros.EquipeConsistirTipoVeiculo)
+        oRegra.ValorBit = True
+        oRegra.Salva()
+        Try
+            Dim oEquipe As New BOEquipe With {.Nome = "E20 Regra 128", .CodTipoEquipe = oTipoEquipe.CodTipoEquipe, .CodCentral = 1, .CodBase = 1,
+                                              .CodVeiculo = oVeiculo.CodVeiculo, .Situacao = eSituacaoEquipe.Operacional}
+            Assert.Contains("E20 Regra 128", Assert.Throws(Of ApplicationException)(Sub() oEquipe.Salva()).Message)
+            ' Once the team type takes that vehicle type, the team is saved.
+            Dim oTiposAceitos As New ListBox
+            oTiposAceitos.Items.Add(New SyleNia.ListItem(oTipoVeiculo.Nome, CStr(oTipoVeiculo.CodTipoVeiculo)))
+            BOTipoVeiculoTipoEquipe.SalvaListaCodTipoEquipe(oTiposAceitos, oTipoEquipe.CodTipoEquipe)
+            oEquipe.Salva()
+            Assert.True(oEquipe.CodEquipe.HasValue)
+        Finally
+            oRegra.CarregaAK1(eParametros.EquipeConsistirTipoVeiculo)
+            oRegra.ValorBit = False
+            oRegra.Salva()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SalvaIntegrantesTrocaATripulacaoAtualENomeiaOsInativos()
         Banco.Inicializa()
         Dim CodBase = EncaminhamentosTests.Insere("BASES", "COD_BASE", "NOME, ATIVO", "'E20 Base', 1")

@@ -1,8 +1,9 @@
 // Part of the SQL Server stand-in: rewrites one T-SQL statement, parsed by ScriptDom, into SQLite's
 // dialect by editing its tokens: names get their database ([Base].[TABELA]), TOP becomes LIMIT,
 // table hints go, ISNULL becomes IFNULL, CAST/CONVERT and the date parts go through the functions
-// of Funcoes.cs, @@IDENTITY and SCOPE_IDENTITY() become the session's value, and + between strings
-// becomes ||. It also works out SQL Server's type of each result column.
+// of Funcoes.cs, @@IDENTITY and SCOPE_IDENTITY() become the session's value, + between strings
+// becomes ||, a date plus or minus a number of days goes through TSQL_SOMADIAS and COL_LENGTH is read
+// from the schema. It also works out SQL Server's type of each result column.
 using Microsoft.SqlServer.TransactSql.ScriptDom;
 
 public class Reescrita : TSqlFragmentVisitor

@@ -131,6 +131,13 @@ public class Banco
                     CriaFuncao(s, funcao, tokens);
                     resultados.Add(new Resultado());
                     return true;
+                case CreateViewStatement vista:
+                    var rVista = new Reescrita(this, s, tokens, new());
+                    string vistaNome = vista.SchemaObjectName.BaseIdentifier.Value;
+                    Roda($"CREATE VIEW [{s.Base}].[{vistaNome}] AS {rVista.Texto(vista.SelectStatement)}");
+                    colunas[s.Base + "." + vistaNome] = rVista.Colunas(vista.SelectStatement).ToDictionary(c => c.Nome, c => c.Tipo, StringComparer.OrdinalIgnoreCase);
+                    resultados.Add(new Resultado());
+                    return true;
                 case SelectStatement or InsertStatement or UpdateStatement or DeleteStatement or TruncateTableStatement:
                     var reescrita = new Reescrita(this, s, tokens, Tipos(parametros));
                     string texto = reescrita.Texto(comando);
@@ -147,6 +154,8 @@ public class Banco
         }
         catch (ErroSql e) { resultados.Add(new Resultado { Erro = e }); }
         catch (SqliteException e) { resultados.Add(new Resultado { Erro = Traduz(e) }); }
+        // "Must add values for the following parameters": a parameter the statement names and the call did not send.
+        catch (InvalidOperationException e) { resultados.Add(new Resultado { Erro = new ErroSql(137, e.Message) }); }
         return false;
     }
 

@@ -35,12 +35,13 @@ public static class Funcoes
             (object)(long)(a[1].ToString().IndexOf(a[0].ToString(), a.Length > 2 ? Math.Max(0, Convert.ToInt32(a[2]) - 1) : 0, StringComparison.OrdinalIgnoreCase) + 1));
         c.CreateFunction("TSQL_LEFT", (string s, long n) => s == null ? null : s.Substring(0, (int)Math.Min(n, s.Length)));
         c.CreateFunction("TSQL_RIGHT", (string s, long n) => s == null ? null : s.Substring(s.Length - (int)Math.Min(n, s.Length)));
+        c.CreateFunction("TSQL_SOMADIAS", (object a, object b) => a is DBNull || b is DBNull ? DBNull.Value :
+            (object)(LeData(a) is DateTime d ? TextoData(d.AddDays(Convert.ToDouble(b, Inv))) : TextoData(Data(b).AddDays(Convert.ToDouble(a, Inv)))));
         c.CreateFunction("YEAR", (object d) => d is DBNull ? DBNull.Value : (object)(long)Data(d).Year);
         c.CreateFunction("MONTH", (object d) => d is DBNull ? DBNull.Value : (object)(long)Data(d).Month);
         c.CreateFunction("DAY", (object d) => d is DBNull ? DBNull.Value : (object)(long)Data(d).Day);
         c.CreateFunction("DATEPART", (string parte, object d) => d is DBNull ? DBNull.Value : (object)Parte(parte, Data(d)));
         c.CreateFunction("DATEADD", (string parte, object n, object d) => n is DBNull || d is DBNull ? DBNull.Value : (object)TextoData(Soma(parte, Convert.ToInt64(n), Data(d))));
-        c.CreateFunction("DATA_SOMA", (object d, object n) => d is DBNull || n is DBNull ? DBNull.Value : (object)TextoData(Data(d).AddDays(Convert.ToDouble(n, Inv))));
         c.CreateFunction("DATEDIFF", (string parte, object a, object b) => a is DBNull || b is DBNull ? DBNull.Value : (object)Diferenca(parte, Data(a), Data(b)));
         c.CreateFunction("CONVERT", (string tipo, object v, object estilo, string origem) => Nulo(Converte(tipo, v is DBNull ? null : v, estilo is DBNull ? null : Convert.ToInt32(estilo), origem)));
     }

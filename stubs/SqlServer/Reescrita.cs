@@ -1,8 +1,9 @@
 // Part of the SQL Server stand-in: rewrites one T-SQL statement, parsed by ScriptDom, into SQLite's
 // dialect by editing its tokens: names get their database ([Base].[TABELA]), TOP becomes LIMIT,
 // table hints go, ISNULL becomes IFNULL, CAST/CONVERT and the date parts go through the functions
-// of Funcoes.cs, @@IDENTITY and SCOPE_IDENTITY() become the session's value, and + between strings
-// becomes ||. It also works out SQL Server's type of each result column.
+// of Funcoes.cs, @@IDENTITY and SCOPE_IDENTITY() become the session's value, + between strings
+// becomes ||, a date plus or minus a number of days goes through TSQL_SOMADIAS and COL_LENGTH is read
+// from the schema. It also works out SQL Server's type of each result column.
 using Microsoft.SqlServer.TransactSql.ScriptDom;
 
 public class Reescrita : TSqlFragmentVisitor
@@ -199,10 +200,27 @@ public class Reescrita : TSqlFragmentVisitor
         {
             case "ISNULL": troca[node.FunctionName.FirstTokenIndex] = "IFNULL"; break;
             case "SCOPE_IDENTITY": Substitui(node, sessao.Identidade?.ToString() ?? "NULL"); break;
+            case "COL_LENGTH" when node.Parameters.Count == 2 && node.Parameters.All(x => x is StringLiteral):
+                // The column's length in bytes, from the schema; NULL for a table or column that is not there.
+                string tipo = banco.TipoColuna(sessao.Base, ((StringLiteral)node.Parameters[0]).Value.Split('.').Last(), ((StringLiteral)node.Parameters[1]).Value);
+                Substitui(node, tipo == null ? "NULL" : Bytes(tipo).ToString()); break;
             case "DATEADD": case "DATEDIFF": case "DATEPART": case "DATENAME":
                 // The date part is a bare word in T-SQL (day, mm...): it goes as a string.
                 Substitui(node.Parameters[0], $"'{Original(node.Parameters[0])}'"); break;
         }
+    }
+
+    static int Bytes(string tipo)
+    {
+        var partes = tipo.TrimEnd(')').Split('(', ',');
+        int n = partes.Length > 1 && int.TryParse(partes[1], out int v) ? v : partes.Length > 1 ? -1 : 1;
+        return partes[0] switch
+        {
+            "bit" or "tinyint" => 1, "smallint" => 2, "int" or "real" or "smalldatetime" or "smallmoney" => 4, "date" => 3,
+            "bigint" or "float" or "datetime" or "money" or "timestamp" or "rowversion" => 8, "uniqueidentifier" or "text" or "ntext" or "image" => 16,
+            "decimal" or "numeric" => n <= 9 ? 5 : n <= 19 ? 9 : n <= 28 ? 13 : 17,
+            "nvarchar" or "nchar" => n < 0 ? -1 : 2 * n, _ => n
+        };
     }
 
     public override void Visit(LeftFunctionCall node) { if (!coletando) troca[node.FirstTokenIndex] = "TSQL_LEFT"; }
@@ -240,18 +258,18 @@ public class Reescrita : TSqlFragmentVisitor
     public override void Visit(BinaryExpression node)
     {
         if (coletando) return;
-        // date + n and date - n count days, as SQL Server does (GETDATE()-1 is yesterday).
-        if (node.BinaryExpressionType is BinaryExpressionType.Add or BinaryExpressionType.Subtract
-            && EhData(Tipo(node.FirstExpression)) && Tipo(node.SecondExpression) is "int" or "decimal" or "float")
+        bool soma = node.BinaryExpressionType == BinaryExpressionType.Add;
+        string a = Tipo(node.FirstExpression), b = Tipo(node.SecondExpression);
+        // A date plus or minus a number of days (GETDATE()-0.5) goes through TSQL_SOMADIAS(data, dias).
+        if ((soma || node.BinaryExpressionType == BinaryExpressionType.Subtract) && (EhData(a) && EhNumero(b) || soma && EhNumero(a) && EhData(b)))
         {
-            antes[node.FirstExpression.FirstTokenIndex] = "DATA_SOMA(" + antes[node.FirstExpression.FirstTokenIndex];
+            antes[node.FirstExpression.FirstTokenIndex] = "TSQL_SOMADIAS(" + antes[node.FirstExpression.FirstTokenIndex];
             for (int i = node.FirstExpression.LastTokenIndex + 1; i < node.SecondExpression.FirstTokenIndex; i++)
-                if (tokens[i].TokenType is TSqlTokenType.Plus or TSqlTokenType.Minus) troca[i] = node.BinaryExpressionType == BinaryExpressionType.Add ? ", " : ", -";
-            depois[node.SecondExpression.LastTokenIndex] += ")";
+                if (tokens[i].TokenType is TSqlTokenType.Plus or TSqlTokenType.Minus) troca[i] = soma ? ", " : ", -(";
+            depois[node.SecondExpression.LastTokenIndex] += soma ? ")" : "))";
             return;
         }
-        if (node.BinaryExpressionType != BinaryExpressionType.Add) return;
-        if (!EhTexto(Tipo(node.FirstExpression)) || !EhTexto(Tipo(node.SecondExpression))) return;
+        if (!soma || !EhTexto(a) || !EhTexto(b)) return;
         for (int i = node.FirstExpression.LastTokenIndex + 1; i < node.SecondExpression.FirstTokenIndex; i++)
             if (tokens[i].TokenType == TSqlTokenType.Plus) troca[i] = "||";
     }
@@ -280,6 +298,7 @@ public class Reescrita : TSqlFragmentVisitor
     // ---- types ----
 
     public static bool EhTexto(string tipo) => tipo != null && (tipo.Contains("char") || tipo.Contains("text") || tipo == "xml");
+    static bool EhNumero(string tipo) => tipo != null && !EhTexto(tipo) && !EhData(tipo) && tipo is not ("bit" or "uniqueidentifier" or "timestamp" or "varbinary");
     public static bool EhData(string tipo) => tipo != null && (tipo.StartsWith("date") || tipo.StartsWith("smalldate"));
 
     /// <summary>Name and type of each column of the statement's result; Nothing where a * hides them.</summary>
@@ -337,12 +356,14 @@ public class Reescrita : TSqlFragmentVisitor
                 {
                     case "GETDATE": case "GETUTCDATE": case "SYSDATETIME": return "datetime";
                     case "DATEADD": return f.Parameters.Count > 2 ? Tipo(f.Parameters[2]) ?? "datetime" : "datetime";
+                    case "COL_LENGTH": return "smallint";
                     case "COUNT": case "LEN": case "CHARINDEX": case "DATEDIFF": case "DATEPART": case "YEAR": case "MONTH": case "DAY": return "int";
                     case "COUNT_BIG": case "ROW_NUMBER": return "bigint";
                     case "SCOPE_IDENTITY": return "numeric(38,0)";
                     case "NEWID": return "uniqueidentifier";
+                    case "REPLACE": return "varchar";
                     case "ISNULL": case "MAX": case "MIN": case "SUM": case "AVG": case "ABS": case "ROUND": case "UPPER": case "LOWER":
-                    case "LTRIM": case "RTRIM": case "SUBSTRING": case "REPLACE": case "FLOOR": case "CEILING":
+                    case "LTRIM": case "RTRIM": case "SUBSTRING": case "FLOOR": case "CEILING":
                         return f.Parameters.Count > 0 ? Tipo(f.Parameters[0]) : null;
                 }
                 return null;

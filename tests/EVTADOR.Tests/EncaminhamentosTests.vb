@@ -1,0 +1,93 @@
+Imports SAPHPBO.Enumeradores
+
+''' <summary>
+''' E24: the referral of a regulated patient to a hospital, as the hospital sees it, and "vaga zero".
+''' </summary>
+Public Class EncaminhamentosTests
+
+    Friend Shared Function NovoHospital(Nome As String) As Integer
+        DBControl.ExecuteSQL($"INSERT INTO HOSPITAIS (NOME, TIPO_HOSPITAL, ATIVO) VALUES ('{Nome}', 1, 1)")
+        Return CInt(DBControl.CarregaDT($"SELECT COD_HOSPITAL FROM HOSPITAIS WHERE NOME = '{Nome}'", Nothing).Rows(0)(0))
+    End Function
+
+    <Fact>
+    Public Sub EncaminhamentoFicaVisivelParaOHospitalDeDestino()
+        Banco.Inicializa()
+        Dim CodHospital = NovoHospital("E24 Hospital")
+        DBControl.ExecuteSQL("INSERT INTO SERVICOS_APOIO (NOME) VALUES ('E24 Regulação')")
+        Dim CodServico = CInt(DBControl.CarregaDT("SELECT COD_SERVICO FROM SERVICOS_APOIO WHERE NOME = 'E24 Regulação'", Nothing).Rows(0)(0))
+        DBControl.ExecuteSQL("INSERT INTO CENTRAIS (NOME, ATIVO) VALUES ('E24 Central', 1)")
+        Dim CodCentral = CInt(DBControl.CarregaDT("SELECT COD_CENTRAL FROM CENTRAIS WHERE NOME = 'E24 Central'", Nothing).Rows(0)(0))
+        Dim oTipo As New BOTipoEquipe With {.Nome = "E24 USA", .Ativo = True}
+        oTipo.Salva()
+        Dim oEquipe As New BOEquipe With {.Nome = "E24 Equipe", .CodTipoEquipe = oTipo.CodTipoEquipe, .CodCentral = CodCentral, .CodBase = 1, .Situacao = eSituacaoEquipe.Inativa}
+        oEquipe.Salva()
+        Dim oEvento As New BOEvento With {.CodEquipe = oEquipe.CodEquipe, .CodUsuario = 2401, .Datahora = Now, .Evento = eEventos.Removendo, .Descricao = "E24 removendo"}
+        oEvento.Salva()
+        oEquipe.Carrega(oEquipe.CodEquipe.Value)
+        oEquipe.CodEvento = oEvento.CodEvento
+        oEquipe.Salva()
+
+        ' The regulator sends the team's patient to the hospital with no bed ("vaga zero").
+        Dim oChamado As New BOChamado With {.CodChamado = 24001, .CodServico = CodServico}
+        Dim oPaciente As New BOPaciente With {.CodChamado = 24001, .CodPaciente = 24001, .Nome = "E24 Paciente", .Idade = 40, .Sexo = "F"}
+        Dim oDecisao As New BODecisao With {.CodEquipe = oEquipe.CodEquipe, .CodHospitalDestino = CodHospital, .Gravidade = eGravidades.Media, .EmVagaZero = True}
+        Dim Trans As Object = DBControl.CriaTransacao(eDatabases.Producao)
+        BOEncaminhamento.GeraESalvaEncaminhamento(oChamado, oPaciente, oDecisao, Trans)
+        DBControl.FinalizaTransacao(Trans, True)
+
+        Dim oTotal = BOEncaminhamento.CarregaDTTotalHospital(Nothing, Nothing, Nothing).Select($"COD_HOSPITAL = {CodHospital}").Single
+        Assert.Equal("E24 Hospital", oTotal("HOSPITAL"))
+        Assert.Equal(1, oTotal("QTDE"))
+        Dim oEncaminhamento As New BOEncaminhamento
+        Assert.True(oEncaminhamento.CarregaAK1(24001, 24001))
+        Assert.Equal("E24 Equipe", oEncaminhamento.Equipe)
+        Assert.Equal("E24 USA", oEncaminhamento.TipoEquipe)
+        Assert.Equal("E24 removendo", oEncaminhamento.Descricao)
+        Assert.Equal(BOGravidades.Valor2Texto(eGravidades.Media), oEncaminhamento.Gravidade)
+        Assert.Equal("E24 Central", oEncaminhamento.NomeCentral)
+        Assert.Equal("0", oEncaminhamento.Removido)
+
+        Assert.True(BOEncaminhamento.VerificaExistenciaAtributoEmVagaZero())
+        Dim oVagaZero = BOEncaminhamento.CarregaDTVagaZero().Select("CHAMADO = '24001'").Single
+        Assert.Equal("E24 Paciente", oVagaZero("PACIENTE"))
+        Assert.Equal("E24 Regulação", oVagaZero("SERVICOAPOIO"))
+    End Sub
+
+    ''' <summary>Inserts a row of another area's table (calls, patients, decisions) and gives its new code.</summary>
+    Friend Shared Function Insere(Tabela As String, Chave As String, Colunas As String, Valores As String) As Integer
+        DBControl.ExecuteSQL($"INSERT INTO {Tabela} ({Colunas}) VALUES ({Valores})")
+        Return CInt(DBControl.CarregaDT($"SELECT MAX({Chave}) FROM {Tabela}", Nothing).Rows(0)(0))
+    End Function
+
+    <Fact>
+    Public Sub AtualizadorGeraOEncaminhamentoDeUmChamadoEmAndamento()
+        Banco.Inicializa()
+        Dim CodHospital = NovoHospital("E50 Hospital")
+        Dim oEquipe = EquipesTests.NovaEquipe("E50 Equipe")
+        Dim CodLocal = Insere("LOCAIS", "COD_LOCAL", "COD_HOSPITAL", "NULL")
+        Dim CodChamado = Insere("CHAMADOS", "COD_CHAMADO", "COD_ORIGEM, MOTIVO", $"{CodLocal}, 1")
+        Dim CodPaciente = Insere("PACIENTES", "COD_PACIENTE", "COD_CHAMADO, NOME, SEXO, IDADE", $"{CodChamado}, 'E50 Paciente', 'M', 30")
+        Insere("DECISOES", "COD_DECISAO", "COD_PACIENTE, COD_EQUIPE, COD_HOSPITAL_DESTINO, DATAHORA, GRAVIDADE", $"{CodPaciente}, {oEquipe.CodEquipe}, {CodHospital}, GETDATE(), 4")
+        Insere("ANDAMENTOS", "COD_ANDAMENTO", "COD_CHAMADO, SITUACAO, MOTIVO", $"{CodChamado}, 1, 1")
+
+        ' The loop's first pass reads the call board and refreshes the call's referral.
+        Dim oAtualizador As New EncaminhamentosAtualizador
+        Dim oEncaminhamento As New BOEncaminhamento
+        Try
+            oAtualizador.Iniciar()
+            Dim Limite = Now.AddSeconds(20)
+            While Not oEncaminhamento.CarregaAK1(CodChamado, CodPaciente) AndAlso Now < Limite
+                Threading.Thread.Sleep(200)
+            End While
+        Finally
+            oAtualizador.Parar()
+        End Try
+        Assert.Equal("E50 Paciente", oEncaminhamento.NomePaciente)
+        Assert.Equal(CodHospital, oEncaminhamento.CodHospitalDestino)
+        Assert.Equal("E50 Hospital", oEncaminhamento.NomeHospitalDestino)
+        Assert.Equal("E50 Equipe", oEncaminhamento.Equipe)
+        Assert.Equal("SEVERA", oEncaminhamento.Gravidade)
+    End Sub
+
+End Class

@@ -1,0 +1,123 @@
+Imports SAPHPBO.Enumeradores
+
+''' <summary>
+''' E20: teams, their vehicle and their selection lock, through BOEquipe, BOEvento and BOEquipeVeiculo.
+''' </summary>
+Public Class EquipesTests
+
+    ''' <summary>A team of the E20 tests, saved through BOEquipe.Salva as the team register does.</summary>
+    Friend Shared Function NovaEquipe(Nome As String, Optional CodVeiculo As Integer? = Nothing, Optional GPSId As String = "", Optional CodBase As Integer = 1) As BOEquipe
+        Dim oEquipe As New BOEquipe With {.Nome = Nome, .CodTipoEquipe = 1, .CodCentral = 1, .CodBase = CodBase, .CodVeiculo = CodVeiculo,
+                                          .Situacao = If(CodVeiculo.HasValue, eSituacaoEquipe.Operacional, eSituacaoEquipe.Inativa), .GPSId = GPSId}
+        oEquipe.Salva()
+        oEquipe.Carrega(oEquipe.CodEquipe.Value)
+        Return oEquipe
+    End Function
+
+    Friend Shared Function NovoVeiculo(Placa As String, Optional GPSId As String = "") As BOVeiculo
+        Dim oVeiculo As New BOVeiculo With {.Placa = Placa, .CodCentral = 1, .Tipo = "USA", .Ativo = True, .GPSId = GPSId}
+        oVeiculo.Salva()
+        Return oVeiculo
+    End Function
+
+    <Fact>
+    Public Sub LiberaEquipeSoltaApenasASelecaoDoProprioUsuario()
+        Banco.Inicializa()
+        Dim oEquipe = NovaEquipe("E20 Liberada")
+        Dim oSelecao As New BOEvento With {.CodEquipe = oEquipe.CodEquipe, .CodUsuario = 2001, .Datahora = Now, .Evento = eEventos.Selecionado}
+        oSelecao.Salva()
+        oEquipe.CodEventoSelecao = oSelecao.CodEvento
+        oEquipe.Salva()
+
+        ' Another user's lock stays; the user who selected the team frees it.
+        For Each CodUsuario In {2002, 2001}
+            Dim Trans As Object = DBControl.CriaTransacao(eDatabases.Producao)
+            BOEquipe.LiberaEquipe(oEquipe.CodEquipe, CodUsuario, Trans)
+            DBControl.FinalizaTransacao(Trans, True)
+            Assert.True(oEquipe.Carrega(oEquipe.CodEquipe.Value))
+            Assert.Equal(If(CodUsuario = 2001, Nothing, oSelecao.CodEvento), oEquipe.CodEventoSelecao)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub SalvaRecusaVeiculoOuGPSDeOutraEquipeERegistraATrocaDeVeiculo()
+        Banco.Inicializa()
+        Dim oVeiculo1 = NovoVeiculo("E20A001")
+        Dim oVeiculo2 = NovoVeiculo("E20A002")
+        Dim oEquipe = NovaEquipe("E20 Troca", oVeiculo1.CodVeiculo, "E20-GPS-1")
+        Dim ex = Assert.Throws(Of ApplicationException)(Sub() NovaEquipe("E20 Outra", oVeiculo1.CodVeiculo))
+        Assert.Contains("E20 Troca", ex.Message)
+        ex = Assert.Throws(Of ApplicationException)(Sub() NovaEquipe("E20 Outra", oVeiculo2.CodVeiculo, "E20-GPS-1"))
+        Assert.Contains("E20 Troca", ex.Message)
+
+        ' The team's tracker is in its history; a swap saved as EquipeTrocaVeiculo closes the old
+        ' vehicle's period and opens the new one.
+        Assert.Equal("E20-GPS-1", BOGPSIDEquipe.CarregaArray(New FiltroGPSIDEquipe With {.CodEquipe = oEquipe.CodEquipe}).Single.GPSId)
+        For Each oVeiculo In {oVeiculo1, oVeiculo2}
+            oEquipe.Carrega(oEquipe.CodEquipe.Value)
+            oEquipe.CodVeiculo = oVeiculo.CodVeiculo
+            oEquipe.Salva(New BOLogInfo(2001, eOperacoes.EquipeTrocaVeiculo), Nothing)
+        Next
+        Dim aPeriodos = BOEquipeVeiculo.CarregaArray(New FiltroEquipeVeiculo With {.CodEquipe = oEquipe.CodEquipe}).OrderBy(Function(x) x.CodEv).ToArray
+        Assert.Equal({oVeiculo1.CodVeiculo, oVeiculo2.CodVeiculo}, aPeriodos.Select(Function(x) x.CodVeiculo))
+        Assert.NotNull(aPeriodos(0).Datahorafim)
+        Assert.Null(aPeriodos(1).Datahorafim)
+    End Sub
+
+    <Fact>
+    Public Sub ComARegra128OVeiculoPrecisaDeUmTipoAceitoPeloTipoDaEquipe()
+        Banco.Inicializa()
+        Dim oTipoEquipe As New BOTipoEquipe With {.Nome = "E20 Suporte avançado", .Ativo = True}
+        oTipoEquipe.Salva()
+        Dim oTipoVeiculo As New BOTipoVeiculo With {.Nome = "E20 Furgão UTI"}
+        oTipoVeiculo.Salva()
+        Dim oVeiculo As New BOVeiculo With {.Placa = "E20C001", .CodCentral = 1, .Tipo = "USA", .Ativo = True, .CodTipoVeiculo = oTipoVeiculo.CodTipoVeiculo}
+        oVeiculo.Salva()
+        ' Switched on in the table: saving it through BOParametro would first check every team of the
+        ' other tests (AvaliaHabilitarParametro).
+        Dim sLiga = "UPDATE PARAMETROS SET VALOR_BIT = {0} WHERE TIPO_PARAMETRO = " & CInt(eParametros.EquipeConsistirTipoVeiculo)
+        DBControl.ExecuteSQL(String.Format(sLiga, 1))
+        Try
+            Dim oEquipe As New BOEquipe With {.Nome = "E20 Regra 128", .CodTipoEquipe = oTipoEquipe.CodTipoEquipe, .CodCentral = 1, .CodBase = 1,
+                                              .CodVeiculo = oVeiculo.CodVeiculo, .Situacao = eSituacaoEquipe.Operacional}
+            Assert.Contains("E20 Regra 128", Assert.Throws(Of ApplicationException)(Sub() oEquipe.Salva()).Message)
+            ' Once the team type takes that vehicle type, the team is saved.
+            Dim oTiposAceitos As New ListBox
+            oTiposAceitos.Items.Add(New SyleNia.ListItem(oTipoVeiculo.Nome, CStr(oTipoVeiculo.CodTipoVeiculo)))
+            BOTipoVeiculoTipoEquipe.SalvaListaCodTipoEquipe(oTiposAceitos, oTipoEquipe.CodTipoEquipe)
+            oEquipe.Salva()
+            Assert.True(oEquipe.CodEquipe.HasValue)
+        Finally
+            DBControl.ExecuteSQL(String.Format(sLiga, 0))
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SalvaIntegrantesTrocaATripulacaoAtualENomeiaOsInativos()
+        Banco.Inicializa()
+        Dim CodBase = EncaminhamentosTests.Insere("BASES", "COD_BASE", "NOME, ATIVO", "'E20 Base', 1")
+        Dim oEquipe = NovaEquipe("E20 Tripulada", CodBase:=CodBase)
+        Dim CodFP = EncaminhamentosTests.Insere("FUNCOES_PROFISSIONAIS", "COD_FP", "NOME, NOME_CURTO, INTEGRANTE", "'E20 Condutor', 'COND', 1")
+        Dim CodAtivo = EncaminhamentosTests.Insere("PESSOAS", "COD_PESSOA", "COD_FP, NOME, ATIVO", $"{CodFP}, 'E20 Ana', 1")
+        Dim CodInativo = EncaminhamentosTests.Insere("PESSOAS", "COD_PESSOA", "COD_FP, NOME, ATIVO", $"{CodFP}, 'E20 Bruno', 0")
+
+        Assert.Equal("Inativos/Inexistentes: E20 Bruno", BOIntegrante.SalvaIntegrantes(New List(Of Integer) From {CodAtivo, CodInativo}, oEquipe.CodEquipe.Value, BOEquipe.EquipeAtual, 2001))
+        Dim oLista As New ListBox
+        BOIntegrante.CarregaListaFKCodEquipe(oLista, oEquipe.CodEquipe, BOEquipe.EquipeAtual, True, Nothing)
+        Assert.Equal({CStr(CodAtivo)}, oLista.Items.Cast(Of SyleNia.ListItem).Select(Function(x) x.Value))
+        Dim oHistorico = BOIntegranteHistorico.CarregaArray(New FiltroIntegranteHistorico With {.CodEquipe = oEquipe.CodEquipe}).Single
+        Assert.Equal(CodAtivo, oHistorico.CodPessoa)
+        Assert.Equal(CodFP, oHistorico.CodFP)
+
+        ' A decision keeps the crew as it was.
+        BOInfoEquipe.GeraDadosDecisao(20001, oEquipe.CodEquipe.Value, 2001)
+        Dim oInfo = BOInfoEquipe.CarregaArray(New FiltroInfoEquipe With {.CodDecisao = 20001}).Single
+        Assert.Equal({"E20 Ana", "COND", "E20 Tripulada", "E20 Base"}, {oInfo.NomePessoa, oInfo.Funcao, oInfo.Equipe, oInfo.Base})
+
+        ' An empty roster takes the crew off the team.
+        Assert.Equal("", BOIntegrante.SalvaIntegrantes(New List(Of Integer), oEquipe.CodEquipe.Value, BOEquipe.EquipeAtual, 2001))
+        BOIntegrante.CarregaListaFKCodEquipe(oLista, oEquipe.CodEquipe, BOEquipe.EquipeAtual, True, Nothing)
+        Assert.Empty(oLista.Items)
+    End Sub
+
+End Class

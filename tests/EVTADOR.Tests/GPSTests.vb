@@ -1,0 +1,141 @@
+''' <summary>
+''' E22: GPS readings of the tracking vendor (GPS database) and its gateway tables (AutotrackIntegra).
+''' </summary>
+Public Class GPSTests
+
+    Friend Shared Sub Leitura(GpsId As String, GpsDh As Date)
+        Dim oDado As New BOGPSDado With {.GpsId = GpsId, .GpsDh = GpsDh, .GpsLat = -8.05F, .GpsLong = -34.9F, .GpsVel = 40}
+        oDado.Salva()
+    End Sub
+
+    <Fact>
+    Public Sub GPSIDsComLeituraRecente()
+        Banco.Inicializa()
+        ' A fix 3 minutes old for A, one 2 hours old for B, then a late reading of A 30 minutes old.
+        Dim Agora = Now
+        Leitura("E22-GPS-A", Agora.AddMinutes(-3))
+        Leitura("E22-GPS-B", Agora.AddHours(-2))
+        Leitura("E22-GPS-A", Agora.AddMinutes(-30))
+
+        Dim Recentes = BOGpsUltLeitura.CarregaGPSIDComDadosRecentes(10).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("gps_id"))).ToList
+        Assert.Contains("E22-GPS-A", Recentes)
+        Assert.DoesNotContain("E22-GPS-B", Recentes)
+        ' The late, older reading is stored but does not become A's last reading.
+        Dim oUltima As New BOGpsUltLeitura
+        Assert.True(oUltima.CarregaAK1("E22-GPS-A"))
+        Assert.Equal(Agora.AddMinutes(-3), oUltima.GpsDado.GpsDh.Value, TimeSpan.FromSeconds(1))
+        Assert.Equal(2, BOGPSDado.CarregaArray(New FiltroGPSDado With {.GpsId = "E22-GPS-A"}).Length)
+
+        ' The trackers of teams and vehicles with a fix within 10 minutes either side of now.
+        EquipesTests.NovaEquipe("E22 Equipe", GPSId:="E22-GPS-A")
+        EquipesTests.NovoVeiculo("E22A001", "E22-GPS-B")
+        Dim Rastreados = BOGpsUltLeitura.BuscaGPSIDSEquipesVeiculos(10, Nothing)
+        Assert.Contains("E22-GPS-A", Rastreados)
+        Assert.DoesNotContain("E22-GPS-B", Rastreados)
+    End Sub
+
+    <Fact>
+    Public Sub ComandosMensagensERespostasDoTerminalNasTabelasDoFornecedor()
+        Banco.Inicializa()
+        Dim oComando As New BOGPSComando With {.GpsId = "E22-GPS-C", .Comando = "POSICAO", .Horario = Now}
+        oComando.Salva()
+        Dim oLido As New BOGPSComando
+        Assert.True(oLido.Carrega(oComando.CodGC.Value))
+        Assert.Equal("POSICAO", oLido.Comando)
+
+        ' A message without text is refused; with it, the gateway's table gets a new message number.
+        Dim oMensagem As New BOForwardmessage With {.IifwdAccountnumber = 1, .IifwdMctaddress = 2201, .IifwdMsgstatus = 0, .IifwdTimesent = Now}
+        Assert.Throws(Of ApplicationException)(Sub() oMensagem.Salva())
+        oMensagem.IifwdText = "E22 Dirija-se à base"
+        oMensagem.Salva()
+        Dim oLida As New BOForwardmessage
+        Assert.True(oLida.Carrega(oMensagem.IifwdMsgnumber.Value))
+        Assert.Equal(2201, oLida.IifwdMctaddress)
+        Assert.Equal("E22 Dirija-se à base", oLida.IifwdText)
+
+        ' The terminal's replies, as the gateway writes them: the time of the account's latest one.
+        Assert.Equal(New Date(1900, 1, 1), DBReturnMessage.UltimoHorario(2202))
+        For Each Grmn In {1, 2}
+            DBControl.ExecuteSQL($"INSERT INTO ReturnMessage_IIRTN (IIRTN_AccountNumber, IIRTN_GRMN, IIRTN_MctAddres, IIRTN_MessageTime, IIRTN_Text) VALUES (2202, {Grmn}, 2201, '2024-05-0{Grmn} 10:00:00', 'E22 Ciente')", eDatabases.AutotrackIntegra)
+        Next
+        Assert.Equal(New Date(2024, 5, 2, 10, 0, 0), DBReturnMessage.UltimoHorario(2202))
+        Dim oResposta As New BOReturnmessage
+        Assert.True(oResposta.Carrega(2202, 1, 2201))
+        Assert.Equal("E22 Ciente", oResposta.IirtnText)
+    End Sub
+
+    ''' <summary>An integer parameter of the GPS backfill, created for the test; Remove puts the table back.</summary>
+    Private Shared Function Parametro(Tipo As eParametros, Valor As Integer) As BOParametro
+        Dim oParametro As New BOParametro With {.TipoParametro = Tipo, .Nome = Tipo.ToString, .Especifico = False, .TipoValor = eTiposValorParametro.Inteiro, .ValorInt = Valor}
+        oParametro.Salva()
+        oParametro.CarregaAK1(Tipo)
+        Return oParametro
+    End Function
+
+    ''' <summary>A team event as the migration leaves it in the data warehouse.</summary>
+    Private Shared Function EventoNoDW(CodEquipe As Integer?, Datahora As Date) As BOEvento
+        Dim oEvento As New BOEvento With {.CodEquipe = CodEquipe, .CodUsuario = 5001, .Datahora = Datahora, .Evento = SAPHPBO.Enumeradores.eEventos.NoLocal}
+        oEvento.Salva()
+        oEvento.CurrentDB = eDatabases.DataWarehouse
+        oEvento.SaveAs = True
+        oEvento.Salva()
+        Return oEvento
+    End Function
+
+    <Fact>
+    Public Sub EventoRecebeAsLeiturasMaisProximasDaEquipeEDoVeiculo()
+        Banco.Inicializa()
+        Dim oVeiculo = EquipesTests.NovoVeiculo("E50A001", "E50-GPS-VE")
+        Dim oEquipe = EquipesTests.NovaEquipe("E50 Equipe GPS", oVeiculo.CodVeiculo, "E50-GPS-EQ")
+        oEquipe.Salva(New BOLogInfo(5001, eOperacoes.EquipeTrocaVeiculo), Nothing)
+        Dim T = Now.AddMinutes(5)
+        Leitura("E50-GPS-EQ", T.AddMinutes(-1))
+        Leitura("E50-GPS-EQ", T.AddSeconds(30))
+        Leitura("E50-GPS-EQ", T.AddMinutes(3))
+        Leitura("E50-GPS-VE", T.AddMinutes(2))
+        Dim oEvento = EventoNoDW(oEquipe.CodEquipe, T)
+        Dim oMargem = Parametro(eParametros.EventoGPSMargem, 5)
+        Try
+            Dim oProcessador As New ProcessadorEventoGPS
+            oProcessador.ProcessaPeriodo(T.AddMinutes(-2), T.AddMinutes(2))
+            ' A second pass over the same slice adds nothing.
+            oProcessador.ProcessaPeriodo(T.AddMinutes(-2), T.AddMinutes(2))
+        Finally
+            oMargem.Remove()
+        End Try
+        Dim oEventoGPS = BOEventoGPS.CarregaList(New FiltroEventoGPS With {.CodEvento = oEvento.CodEvento}).Single
+        Assert.Equal("E50-GPS-EQ", oEventoGPS.GpsIdEquipe)
+        Assert.Equal(T.AddSeconds(30), oEventoGPS.DatahoraEquipe.Value, TimeSpan.FromSeconds(1))
+        Assert.Equal("E50-GPS-VE", oEventoGPS.GpsIdVeiculo)
+        Assert.Equal(T.AddMinutes(2), oEventoGPS.DatahoraVeiculo.Value, TimeSpan.FromSeconds(1))
+    End Sub
+
+    <Fact>
+    Public Sub ProcessaPercorreOPeriodoConfiguradoEmSegundoPlano()
+        Banco.Inicializa()
+        ' The configured window is hours 1001 to 999 before the current hour; the event has no fix.
+        Dim Hora = Now.Date.AddHours(Now.Hour)
+        Dim oEquipe = EquipesTests.NovaEquipe("E50 Equipe Antiga")
+        Dim oEvento = EventoNoDW(oEquipe.CodEquipe, Hora.AddHours(-999.5))
+        Dim aParametros = {Parametro(eParametros.EventoGPSMargem, 5), Parametro(eParametros.EventoGPSIntervaloProcessamento, 30),
+                           Parametro(eParametros.EventoGPSPeriodoInicio, 1001), Parametro(eParametros.EventoGPSPeriodoFim, 999)}
+        Dim aRegistros As New List(Of BOEventoGPS)
+        Try
+            Dim oProcessador As New ProcessadorEventoGPS
+            oProcessador.Processa()
+            Dim Limite = Now.AddSeconds(20)
+            While aRegistros.Count = 0 AndAlso Now < Limite
+                Threading.Thread.Sleep(200)
+                aRegistros = BOEventoGPS.CarregaList(New FiltroEventoGPS With {.CodEvento = oEvento.CodEvento})
+            End While
+            oProcessador.Parar = True
+        Finally
+            For Each oParametro In aParametros
+                oParametro.Remove()
+            Next
+        End Try
+        Assert.Equal("", aRegistros.Single.GpsIdEquipe)
+        Assert.Null(aRegistros.Single.DatahoraEquipe)
+    End Sub
+
+End Class

@@ -1,0 +1,108 @@
+Imports SAPHPBO.Enumeradores
+Imports EVTADOR.SuporteOperacoes.Abertura
+
+''' <summary>
+''' E14: a call opened through BOChamado.AbreChamado and its validation pipeline, the patient's
+''' reservation (BOChamadoTicket) and the call's notes (BOObservacao).
+''' </summary>
+Public Class ChamadosTests
+
+    Private Shared Function Texto(resposta As ChamadoAberturaResposta) As String
+        Return String.Join(" | ", resposta.Mensagens.Select(Function(m) m.Escopo & ": " & m.Mensagem))
+    End Function
+
+    <Fact>
+    Public Sub AbreChamadoGravaChamadoOrigemPacienteObservacaoEAndamento()
+        Banco.Inicializa()
+        Dim c = CenarioOperacao.Novo("E14", eDireitos.AberturaChamadoSocorro)
+        Dim dados = c.DadosSocorro("Maria E14", "Queda da própria altura")
+        dados.Observacoes = New List(Of BOObservacao) From {New BOObservacao With {.CodUsuario = c.Usuario.CodUsuario, .Obs = "Vizinho ligou"}}
+
+        Dim resposta = BOChamado.AbreChamado(dados)
+
+        Assert.True(resposta.Sucesso, Texto(resposta))
+        Dim chamado As New BOChamado
+        Assert.True(chamado.Carrega(resposta.CodChamado.Value))
+        Assert.Equal(CInt(eSituacaoChamado.Aguardando), chamado.Situacao)
+        Assert.Equal("Maria E14", chamado.Paciente)
+        Dim origem As New BOLocal
+        Assert.True(origem.Carrega(chamado.CodOrigem.Value))
+        Assert.Equal(chamado.CodChamado, origem.CodChamado)
+        Assert.Equal("Rua da Aurora", origem.Endereco)
+        Dim paciente = BOPaciente.CarregaArray(New FiltroPaciente With {.CodChamado = chamado.CodChamado}).Single()
+        Assert.Equal(CInt(eSituacaoPaciente.Aberto), paciente.Situacao)
+        Assert.Equal("Vizinho ligou", BOObservacao.CarregaArray(New FiltroObservacao With {.CodChamado = chamado.CodChamado}).Single().Obs)
+        Dim andamento As New BOAndamento
+        Assert.True(andamento.CarregaAK1(chamado.CodChamado))
+        Assert.Equal(c.Regiao.CodRegiao, andamento.CodRegiao)
+        Assert.Equal("E14 Bairro", andamento.Bairro)
+    End Sub
+
+    <Fact>
+    Public Sub RegraRecusadaDevolveSucessoFalsoComSuaMensagem()
+        Banco.Inicializa()
+        ' An operator without the right to open rescue calls.
+        Dim c = CenarioOperacao.Novo("E14R")
+        Dim dados = c.DadosSocorro("João E14R", "Dor no peito")
+
+        Dim resposta = BOChamado.AbreChamado(dados)
+
+        Assert.False(resposta.Sucesso)
+        Assert.Null(resposta.CodChamado)
+        Assert.Equal("Usuário não possui direito para abrir chamados de Socorro", resposta.Mensagens.Single().Mensagem)
+        Assert.Null(dados.Chamado.CodChamado)
+
+        ' The rules run in their order: a neighbourhood outside every region stops at the origin's
+        ' rule, before the user's.
+        Dim bairro As New BOBairro With {.CodCidade = c.Bairro.CodCidade, .Nome = "E14R Sem região", .Ativo = True}
+        bairro.Salva()
+        dados.Origem.CodBairro = bairro.CodBairro
+        resposta = BOChamado.AbreChamado(dados)
+        Assert.Equal("Origem.CodBairro", resposta.Mensagens.Single().Escopo)
+        Assert.Equal("Bairro E14R Sem região não está associado a uma região.", resposta.Mensagens.Single().Mensagem)
+    End Sub
+
+    <Fact>
+    Public Sub EtapaQueFalhaDesfazOQueAAberturaJaGravou()
+        Banco.Inicializa()
+        Dim c = CenarioOperacao.Novo("E14T", eDireitos.AberturaChamadoSocorro)
+        Dim dados = c.DadosSocorro("Ana E14T", "Convulsão")
+        ' A note without text passes the rules and fails when saved, after the call, its origin and
+        ' its patient were written.
+        dados.Observacoes = New List(Of BOObservacao) From {New BOObservacao With {.CodUsuario = c.Usuario.CodUsuario}}
+
+        Dim resposta = BOChamado.AbreChamado(dados)
+
+        Assert.False(resposta.Sucesso)
+        Assert.Equal("Observacoes", resposta.Mensagens.Single().Escopo)
+        Assert.True(dados.Chamado.CodChamado.HasValue)
+        Assert.False(New BOChamado().Carrega(dados.Chamado.CodChamado.Value))
+        Assert.False(New BOLocal().Carrega(dados.Origem.CodLocal.Value))
+        Assert.Empty(BOPaciente.CarregaArray(New FiltroPaciente With {.CodChamado = dados.Chamado.CodChamado}))
+    End Sub
+
+    <Fact>
+    Public Sub ReservaDoPacienteBarraOutroOperadorAteSerLiberada()
+        Banco.Inicializa()
+        Dim c = CenarioOperacao.Novo("E14Q", eDireitos.AberturaChamadoSocorro)
+        Dim resposta = BOChamado.AbreChamado(c.DadosSocorro("Rui E14Q", "Desmaio"))
+        Assert.True(resposta.Sucesso, Texto(resposta))
+        Dim codChamado = resposta.CodChamado.Value
+        Dim codPaciente = BOPaciente.CarregaArray(New FiltroPaciente With {.CodChamado = codChamado}).Single().CodPaciente.Value
+        Dim outro = CenarioOperacao.Novo("E14Q2")
+
+        Dim reserva = BOChamadoTicket.ReservaChamado(codChamado, codPaciente, New BOChamadoTicket.Reserva With {.CodUsuario = c.Usuario.CodUsuario.Value}, Nothing)
+        Assert.Equal(c.Usuario.CodUsuario.Value, BOChamadoTicket.ExisteReservaChamado(codChamado, codPaciente).CodUsuario)
+
+        ' Another operator is refused while the 30 seconds last; the owner renews with the time he got.
+        Dim ex = Assert.Throws(Of ApplicationException)(Function() BOChamadoTicket.ReservaChamado(codChamado, codPaciente, New BOChamadoTicket.Reserva With {.CodUsuario = outro.Usuario.CodUsuario.Value}, Nothing))
+        Assert.StartsWith("Este paciente está em reserva pelo usuário E14Q Operador", ex.Message)
+        Assert.Throws(Of ApplicationException)(Sub() BOChamadoTicket.LiberaReserva(codChamado, New BOChamadoTicket.Reserva With {.CodUsuario = outro.Usuario.CodUsuario.Value, .CodPaciente = codPaciente}))
+        reserva = BOChamadoTicket.ReservaChamado(codChamado, codPaciente, reserva, reserva)
+
+        BOChamadoTicket.LiberaReserva(codChamado, reserva)
+        Assert.Null(BOChamadoTicket.ExisteReservaChamado(codChamado, codPaciente))
+        Assert.Equal(outro.Usuario.CodUsuario.Value, BOChamadoTicket.ReservaChamado(codChamado, codPaciente, New BOChamadoTicket.Reserva With {.CodUsuario = outro.Usuario.CodUsuario.Value}, Nothing).CodUsuario)
+    End Sub
+
+End Class

@@ -38,6 +38,31 @@ Public Class ChamadosTests
         Assert.Equal("E14 Bairro", andamento.Bairro)
     End Sub
 
+    ''' <summary>E15: the dispatch board lists one row per open call of the regions and reasons asked for.</summary>
+    <Fact>
+    Public Sub QuadroDeAndamentoTemUmaLinhaPorChamadoAbertoDaRegiao()
+        Banco.Inicializa()
+        Dim c = CenarioOperacao.Novo("E15", eDireitos.AberturaChamadoSocorro)
+        Dim outra = CenarioOperacao.Novo("E15B", eDireitos.AberturaChamadoSocorro)
+        Dim codigos As New List(Of Integer)
+        For Each paciente In {"Pedro E15", "Paula E15"}
+            codigos.Add(BOChamado.AbreChamado(c.DadosSocorro(paciente, "Falta de ar")).CodChamado.Value)
+        Next
+        Assert.True(BOChamado.AbreChamado(outra.DadosSocorro("Outro E15B", "Falta de ar")).Sucesso)
+
+        Dim filtro As New FiltroAndamento With {.MotivosAndamento = "0,1", .ListaRegioes = New List(Of Integer) From {c.Regiao.CodRegiao.Value}}
+        Dim quadro = BOAndamento.CarregaDT(filtro)
+
+        Assert.Equal(codigos, quadro.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("COD_CHAMADO"))).OrderBy(Function(x) x))
+        Dim linha = quadro.Rows(0)
+        Assert.Equal("E15 Serviço", linha("SERVICO"))
+        Assert.Equal("E15 Operador", linha("TARM"))
+        Assert.Equal(BOSituacaoChamado.Valor2Texto(eSituacaoChamado.Aguardando), linha("SITUACAO_STR"))
+        ' Transport calls are another board.
+        filtro.MotivosAndamento = "2"
+        Assert.Equal(0, BOAndamento.CarregaDT(filtro).Rows.Count)
+    End Sub
+
     <Fact>
     Public Sub RegraRecusadaDevolveSucessoFalsoComSuaMensagem()
         Banco.Inicializa()

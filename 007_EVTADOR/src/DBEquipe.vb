@@ -3412,7 +3412,8 @@ Public Class DBEquipe
                     ' Clearing the parameters keeps the INSERT's values off this command.
                     oCmd.Parameters.Clear()
                     oCmd.CommandText = "SELECT @@IDENTITY"
-                    obj._CodEquipe = oCmd.ExecuteScalar
+                    obj._CodEquipe = CInt(oCmd.ExecuteScalar)
+                    objGPSID._CodEquipe = obj._CodEquipe
                 End If
 
 

@@ -236,7 +236,8 @@ public class Sessao
         var valores = new List<(string Nome, Parametro P)>();
         while (!l.Fim && l.Byte() is var n && n != 0xFF && n != 0x80)
         {
-            string nome = l.Texto(n);
+            // SQL Server ignores trailing spaces in a parameter's name ("@NOME " binds @NOME), as in names.
+            string nome = l.Texto(n).TrimEnd();
             l.Byte();
             valores.Add((nome.ToLowerInvariant(), LeParametro(l)));
         }

@@ -64,6 +64,103 @@ Public Class CenarioOperacao
         Return c
     End Function
 
+    ''' <summary>
+    ''' An operational team of the region with its base at the neighbourhood and its ambulance, the
+    ''' crew's phone registered for pushes under fcmToken, started (InicializacaoEquipe) as the team registry does.
+    ''' </summary>
+    Public Function NovaEquipe(nome As String, fcmToken As String) As BOEquipe
+        Parametro(eParametros.EquipeConsistirTipoVeiculo)
+        Parametro(eParametros.EquipeConsistirCidadeVeiculo)
+        Dim tipoEquipe As New BOTipoEquipe With {.Nome = nome & " USB", .Ativo = True, .Medicalizada = False, .Apoio = False, .Ambulatorial = False}
+        tipoEquipe.Salva()
+        Dim base As New BOBase With {.Nome = nome & " Base", .CodRegiao = Regiao.CodRegiao, .CodBairro = Bairro.CodBairro, .Endereco = "Rua da Base", .Numeral = "5", .Ativo = True}
+        base.Salva()
+        Dim tipoVeiculo As New BOTipoVeiculo With {.Nome = nome & " Ambulância"}
+        tipoVeiculo.Salva()
+        Dim veiculo As New BOVeiculo With {.Placa = nome.Replace(" ", "").ToUpper, .Tipo = "A", .CodCentral = Regiao.CodCentral, .CodTipoVeiculo = tipoVeiculo.CodTipoVeiculo, .CodCidade = Bairro.CodCidade, .Ativo = True}
+        veiculo.Salva()
+        Dim equipe As New BOEquipe With {.Nome = nome, .CodTipoEquipe = tipoEquipe.CodTipoEquipe, .CodCentral = Regiao.CodCentral, .CodBase = base.CodBase,
+                                         .CodVeiculo = veiculo.CodVeiculo, .Situacao = eSituacaoEquipe.Operacional, .CodServicoApoio = Servico.CodServico,
+                                         .GPSId = "GPS-" & nome, .FcmRegistrationId = fcmToken}
+        equipe.Salva()
+        ' Its first event, before any mission.
+        BOEvento.InicializaEquipe(equipe.CodEquipe.Value, Usuario.CodUsuario.Value)
+        equipe.Carrega(equipe.CodEquipe.Value)
+        Return equipe
+    End Function
+
+    ''' <summary>An aid type chosen on the phone, under a group of its own (team-opened calls take only such a one).</summary>
+    Public Shared Function NovoTipoSocorro(nome As String) As BOTipoSocorro
+        Dim grupo As New BOTipoSocorro With {.Descricao = nome & " (grupo)", .SelecionarRegLocal = False, .SelecionarRegTelefone = False, .VisualizarRegLocal = True, .VisualizarRegTelefone = True}
+        grupo.Salva()
+        Dim tipo As New BOTipoSocorro With {.CodPai = grupo.CodTs, .Descricao = nome, .SelecionarRegLocal = False, .SelecionarRegTelefone = True, .VisualizarRegLocal = True, .VisualizarRegTelefone = True}
+        tipo.Salva()
+        Return tipo
+    End Function
+
+    ''' <summary>
+    ''' The system parameter of that type as a bit, created switched off when the installation lacks
+    ''' it; with valor, set to it (the caller puts it back).
+    ''' </summary>
+    Public Shared Function Parametro(tipo As eParametros, Optional valor As Boolean? = Nothing) As Boolean
+        Dim p As New BOParametro
+        If Not p.CarregaAK1(tipo) Then
+            p = New BOParametro With {.TipoParametro = tipo, .Nome = tipo.ToString, .Especifico = False, .TipoValor = eTiposValorParametro.Bit, .ValorBit = False}
+            p.Salva()
+            p.CarregaAK1(tipo)
+        End If
+        Dim anterior = p.ValorBit.GetValueOrDefault(False)
+        If valor.HasValue Then
+            p.ValorBit = valor
+            p.Salva()
+        End If
+        Return anterior
+    End Function
+
+    Private Shared ReadOnly BaseHttp As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("STUB_HTTP_PORT"), "5080")
+
+    ''' <summary>
+    ''' Points the crew-phone pushes at the FCM part of the HTTP stand-in, as README says for FcmV1: the
+    ''' app under FcmHelperSAPHMovel's InstanceName, with the test service account of FcmV1.Tests (its
+    ''' token_uri at the stand-in) and an HttpClientFactory that sends fcm.googleapis.com to /fcm. FcmV1's
+    ''' Sender deletes the app after each send, so every push a test waits for needs this first.
+    ''' </summary>
+    Public Shared Sub CelularesNoStandIn()
+        If FirebaseAdmin.FirebaseApp.GetInstance("SAPHMovel") IsNot Nothing Then Return
+        Dim conta = Newtonsoft.Json.Linq.JObject.Parse(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "FcmV1.Tests", "conta-servico.json")))
+        conta("token_uri") = BaseHttp & "/fcm/token"
+        FirebaseAdmin.FirebaseApp.Create(New FirebaseAdmin.AppOptions With {
+            .Credential = Google.Apis.Auth.OAuth2.GoogleCredential.FromJson(conta.ToString()),
+            .HttpClientFactory = New FabricaStandIn}, "SAPHMovel")
+    End Sub
+
+    ''' <summary>The messages the stand-in received for a device token, waiting up to 15 s for the first (pushes go out on a thread of their own).</summary>
+    Public Shared Function MensagensDoCelular(token As String) As Newtonsoft.Json.Linq.JArray
+        Using http As New Net.Http.HttpClient
+            For i = 1 To 75
+                Dim recebidas = Newtonsoft.Json.Linq.JArray.Parse(http.GetStringAsync(BaseHttp & "/fcm/_mensagens?token=" & token).Result)
+                If recebidas.Count > 0 Then Return recebidas
+                Threading.Thread.Sleep(200)
+            Next
+        End Using
+        Return New Newtonsoft.Json.Linq.JArray
+    End Function
+
+    Private Class FabricaStandIn
+        Inherits Google.Apis.Http.HttpClientFactory
+        Protected Overrides Function CreateHandler(args As Google.Apis.Http.CreateHttpClientArgs) As Net.Http.HttpMessageHandler
+            Return New ParaStandIn With {.InnerHandler = MyBase.CreateHandler(args)}
+        End Function
+    End Class
+
+    Private Class ParaStandIn
+        Inherits Net.Http.DelegatingHandler
+        Protected Overrides Function SendAsync(pedido As Net.Http.HttpRequestMessage, cancelamento As Threading.CancellationToken) As Threading.Tasks.Task(Of Net.Http.HttpResponseMessage)
+            pedido.RequestUri = New Uri(BaseHttp & "/fcm" & pedido.RequestUri.PathAndQuery)
+            Return MyBase.SendAsync(pedido, cancelamento)
+        End Function
+    End Class
+
     ''' <summary>The opening data of a rescue call at the neighbourhood, with one patient, as the call-taker's screen fills it.</summary>
     Public Function DadosSocorro(paciente As String, descricao As String) As SuporteOperacoes.Abertura.ChamadoAberturaDados
         Dim dados As New SuporteOperacoes.Abertura.ChamadoAberturaDados(

@@ -77,6 +77,7 @@ Public Class BOChamado
                 Dim controlador As New SuporteOperacoes.Abertura.ChamadoValidadorAbertura(dados)
                 resposta.Mensagens = controlador.ValidaRegras(trans)
                 If resposta.Mensagens?.Count > 0 Then
+                    DBControl.FinalizaTransacao(trans, False)
                     resposta.Sucesso = False
                 End If
             Catch ex As Exception

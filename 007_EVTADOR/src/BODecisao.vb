@@ -1584,6 +1584,7 @@ Public Class BODecisao
                 ' Any validation message at all, not only a critical one, stops the registration
                 ' before anything is written.
                 If oResposta.Mensagens?.Count > 0 Then
+                    DBControl.FinalizaTransacao(trans, False)
                     oResposta.Sucesso = False
 
                 End If

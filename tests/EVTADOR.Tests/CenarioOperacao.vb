@@ -66,7 +66,7 @@ Public Class CenarioOperacao
 
     ''' <summary>
     ''' An operational team of the region with its base at the neighbourhood and its ambulance, the
-    ''' crew's phone registered for pushes under fcmToken, started (InicializacaoEquipe) as the team registry does.
+    ''' crew's phone registered for pushes under fcmToken (none when empty), started (InicializacaoEquipe) as the team registry does.
     ''' </summary>
     Public Function NovaEquipe(nome As String, fcmToken As String) As BOEquipe
         Parametro(eParametros.EquipeConsistirTipoVeiculo)
@@ -87,6 +87,23 @@ Public Class CenarioOperacao
         BOEvento.InicializaEquipe(equipe.CodEquipe.Value, Usuario.CodUsuario.Value)
         equipe.Carrega(equipe.CodEquipe.Value)
         Return equipe
+    End Function
+
+    ''' <summary>
+    ''' The operator picks the team (Selecionado) and opens a rescue call that sends it at once
+    ''' (AbreChamado with a first decision to transport: the Deslocar event). The aid type is the
+    ''' diagnosis, as PacienteExistenteSocorro asks (the caller sets it).
+    ''' </summary>
+    Public Function AbreChamadoComEquipe(paciente As String, equipe As BOEquipe, tipoSocorro As BOTipoSocorro) As SuporteOperacoes.Abertura.ChamadoAberturaDados
+        Dim dados = DadosSocorro(paciente, "Atropelamento")
+        dados.Decisao = New BODecisao With {.TipoDecisao = eTipoDecisao.Primeira, .Decisao = eDecisoes.Transportar, .CodEquipe = equipe.CodEquipe,
+                                            .CodigoAcionamento = eCodigoAcionamento.Codigo1, .CodUsuario = Usuario.CodUsuario, .CodTs = tipoSocorro.CodTs,
+                                            .Gravidade = 2, .Medicalizado = False}
+        dados.TransfereDadosChamado()
+        Assert.True(New BOEvento.FabricaDeEventos().CriaSelecionado(equipe, dados.Decisao, Usuario, eOrigensEventos.SAPHCliente))
+        Dim resposta = BOChamado.AbreChamado(dados)
+        Assert.True(resposta.Sucesso, String.Join(" | ", resposta.Mensagens.Select(Function(m) m.Escopo & ": " & m.Mensagem)))
+        Return dados
     End Function
 
     ''' <summary>An aid type chosen on the phone, under a group of its own (team-opened calls take only such a one).</summary>

@@ -1,5 +1,4 @@
 Imports SAPHPBO.Enumeradores
-Imports EVTADOR.SuporteOperacoes.Abertura
 
 ''' <summary>
 ''' E19: the dispatch events of a team (BOEvento.FabricaDeEventos), the push that tells the crew's
@@ -16,18 +15,10 @@ Public Class EventosTests
         Dim tipoSocorro = CenarioOperacao.NovoTipoSocorro("E19 Trauma")
         Dim anterior = CenarioOperacao.Parametro(eParametros.PacienteExistenteSocorro, True)
         Try
-            ' The call-taker picks the team, then opens the call sending it.
-            Dim dados = c.DadosSocorro("Luiz E19", "Atropelamento")
-            dados.Decisao = New BODecisao With {.TipoDecisao = eTipoDecisao.Primeira, .Decisao = eDecisoes.Transportar, .CodEquipe = equipe.CodEquipe,
-                                                .CodigoAcionamento = eCodigoAcionamento.Codigo1, .CodUsuario = c.Usuario.CodUsuario, .CodTs = tipoSocorro.CodTs,
-                                                .Gravidade = 2, .Medicalizado = False}
-            dados.TransfereDadosChamado()
-            Assert.True(New BOEvento.FabricaDeEventos().CriaSelecionado(equipe, dados.Decisao, c.Usuario, eOrigensEventos.SAPHCliente))
             CenarioOperacao.CelularesNoStandIn()
 
-            Dim resposta = BOChamado.AbreChamado(dados)
+            Dim dados = c.AbreChamadoComEquipe("Luiz E19", equipe, tipoSocorro)
 
-            Assert.True(resposta.Sucesso, String.Join(" | ", resposta.Mensagens.Select(Function(m) m.Escopo & ": " & m.Mensagem)))
             equipe.Carrega(equipe.CodEquipe.Value)
             Assert.Null(equipe.CodEventoSelecao)
             Dim deslocar As New BOEvento
@@ -35,7 +26,7 @@ Public Class EventosTests
             Assert.Equal(CInt(eEventos.Deslocar), deslocar.Evento)
             Assert.Equal(dados.Decisao.CodDecisao, deslocar.CodDecisao)
             Dim chamado As New BOChamado
-            chamado.Carrega(resposta.CodChamado.Value)
+            chamado.Carrega(dados.Chamado.CodChamado.Value)
             Assert.Equal(CInt(eSituacaoChamado.Missao), chamado.Situacao)
             Assert.Single(CenarioOperacao.MensagensDoCelular(token))
 

@@ -5,22 +5,22 @@ Namespace SuporteOperacoes.Decisao.Etapas
 
         ''' <summary>
         ''' Creates the decision's event for its team through registro.FabricaEventos, which later
-        ''' steps read and notify. A dispatch sends the team (Deslocar) to the decision's place. A
-        ''' new destination for a team already on the patient is told to it (Comunicado). A
-        ''' cancelled, not performed or unnecessary service ends the team's part (Cancelado) and
-        ''' closes the patient. A decision confirmed without dispatch, whose team was already
-        ''' released, or without a team creates nothing.
+        ''' steps read and notify. A dispatch sends the team (Deslocar) to the decision's place,
+        ''' unless it was confirmed without dispatch (its selection was released). A new destination
+        ''' for a team already on the patient is told to it (Comunicado). A cancelled, not performed
+        ''' or unnecessary service ends the team's part (Cancelado) and closes the patient. A
+        ''' decision without a team creates nothing.
         ''' </summary>
         Public Function Executa(registro As RegistroDecisaoDadosTrabalho) As List(Of RegraMensagemValidacao) Implements IEtapaDecisao.Executa
             Try
-                If registro.Decisao.CodEquipe.HasValue AndAlso Not registro.Respondido(eConfirmacoesDecisao.DecisaoSemDespacho) Then
+                If registro.Decisao.CodEquipe.HasValue Then
                     ' Decisions made by the team itself (user -2) come from the crew's phone.
                     Dim origem As eOrigensEventos = If(registro.Decisao.CodUsuario = -2, eOrigensEventos.SAPHMovelService, eOrigensEventos.SAPHCliente)
 
                     If {eDecisoes.Cancelado, eDecisoes.APHNaoRealizado, eDecisoes.RemocaoNaoNecessaria}.Contains(CType(registro.Decisao.Decisao.Value, eDecisoes)) Then
                         registro.FabricaEventos.CriaCancelado(registro.Solicitante, registro.Equipe, registro.Decisao.CodUsuario, registro.Decisao, origem, "", BOEvento.eChamador.PopulaClasse, registro.Transacao)
                         FinalizaPaciente(registro)
-                    ElseIf registro.EhDespacho() Then
+                    ElseIf registro.EhDespacho() AndAlso Not registro.Respondido(eConfirmacoesDecisao.DecisaoSemDespacho) Then
                         registro.FabricaEventos.CriaDeslocar(registro.Solicitante, registro.Equipe, registro.Decisao, registro.Decisao.CodUsuario.Value, origem, Nothing, Nothing, registro.EhApoio(), BOEvento.eChamador.PopulaClasse, registro.Transacao)
                     ElseIf registro.EhDestinoDiferente() Then
                         registro.FabricaEventos.CriaComunicado(registro.Solicitante, registro.Equipe, registro.Decisao, registro.Decisao.CodUsuario, origem, registro.Destino, registro.EhApoio(), "", BOEvento.eChamador.PopulaClasse, registro.Transacao)

@@ -40,7 +40,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
         Private Function AvaliaPrimeiraDecisao() As RegraMensagemValidacao
             Select Case _dados.Decisao.Decisao
                 ' NaoSeAplica is accepted for both decision types.
-                Case eDecisoes.Recusado, eDecisoes.RefereAtendido, eDecisoes.CanceladoAntesDecisao, eDecisoes.CanceladoDespachante, eDecisoes.NaoSeAplica
+                Case eDecisoes.IntervencaoNecessariaEPossivel, eDecisoes.IntervencaoNecessariaESemMeios, eDecisoes.IntervencaoNaoPertinente, eDecisoes.SemDadosParaDecidir, eDecisoes.MantemRegulacao, eDecisoes.NaoSeAplica
                     Return Nothing
                 ' A null decision matches no Case and ends up here, so it is rejected.
                 Case Else

@@ -755,3 +755,26 @@ CREATE TABLE SOLICITACOES_PRIORIDADE (
     COD_CHAMADO int NOT NULL
 )
 GO
+
+CREATE TABLE SOLICITANTES (
+    COD_SOLICITANTE int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    NOME varchar(100) NOT NULL,
+    COD_BAIRRO int NULL,
+    ENDERECO varchar(100) NULL,
+    NUMERAL varchar(10) NULL,
+    REFERENCIA varchar(100) NULL,
+    TRANSPORTE bit NULL,
+    ATIVO bit NULL,
+    SEM_RESTRICAO_DE_TIPO_DE_CLIENTE bit NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO
+
+-- The special user of eUsuariosEspeciais under which what a team sends from the field is recorded
+-- (GeradorChamadoEquipe, GeradorDecisaoEquipe: SAPHMovel, -2); installation data no code writes.
+SET IDENTITY_INSERT USUARIOS ON
+GO
+INSERT INTO USUARIOS (COD_USUARIO, LOGIN, ATIVO) VALUES (-2, 'SAPHMovel', 1)
+GO
+SET IDENTITY_INSERT USUARIOS OFF
+GO

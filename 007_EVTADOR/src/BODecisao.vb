@@ -2270,10 +2270,10 @@ Public Class BODecisao
 
         Dim oRegrasRegAut As New RegrasRegulacaoAutomatica
         oRegrasRegAut.RegrasRegAutomatica(fatoCausador,
+                                         Nothing,
                                          codTipoSocorro,
                                          codCid10Regra,
-                                         codTipoTransporte,
-                                         codMotivoTransporteRegra,
+                                         Nothing,
                                          motivo,
                                          OndeParametroGenCid10,
                                          OndeParametroGenTransporte)

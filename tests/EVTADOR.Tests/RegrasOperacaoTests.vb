@@ -1,0 +1,99 @@
+Imports SAPHPBO.Enumeradores
+
+''' <summary>
+''' E52: the automatic regulation of a call from its cause (RegrasRegulacaoAutomatica, as
+''' BODecisao.VerificaRegOuFluxoAutomatica joins it) and the team/vehicle rules of parameters 128
+''' and 129 (Parametro128, Parametro129, as BOEquipe.Salva applies them).
+''' </summary>
+Public Class RegrasOperacaoTests
+
+    ''' <summary>The positional defaults (aid type;CID-10;transport type;transport reason) of RecepcaoComRegulacaoInformacoes, created or changed; returns the old text.</summary>
+    Private Shared Function PadroesRegulacao(valor As String) As String
+        Dim p As New BOParametro
+        If Not p.CarregaAK1(eParametros.RecepcaoComRegulacaoInformacoes) Then
+            p = New BOParametro With {.TipoParametro = eParametros.RecepcaoComRegulacaoInformacoes, .Nome = "RecepcaoComRegulacaoInformacoes", .Especifico = False, .TipoValor = eTiposValorParametro.Texto}
+        End If
+        Dim anterior = p.ValorString
+        p.ValorString = valor
+        p.Salva()
+        Return anterior
+    End Function
+
+    <Fact>
+    Public Sub FatoCausadorRegulaADecisaoAutomaticamente()
+        Banco.Inicializa()
+        Dim motivo As New BOMotivoManterRegulacao With {.Nome = "E52 Aguarda vaga"}
+        motivo.Salva()
+        Dim tipoSocorro = CenarioOperacao.NovoTipoSocorro("E52 Dor torácica")
+        Dim completo As New BOFatoCausador With {.Nome = "E52 Dor no peito", .Fluxo = eServicoFluxo.RegulacaoAutomatica, .Gravidade = 2, .CodTS = tipoSocorro.CodTs, .CodMotivoManterRegulacao = motivo.CodMotMReg}
+        completo.Salva()
+        ' Without an aid type of its own, the default of the reception parameter stands in.
+        Dim semTipo As New BOFatoCausador With {.Nome = "E52 Mal-estar", .Fluxo = eServicoFluxo.RegulacaoAutomatica, .Gravidade = 4, .CodMotivoManterRegulacao = motivo.CodMotMReg}
+        semTipo.Salva()
+        Dim primeira = CenarioOperacao.Parametro(eParametros.DiagPrimeiraDecisao, True)
+        Dim transportes = CenarioOperacao.Parametro(eParametros.DiagTransportes, False)
+        Dim padroes = PadroesRegulacao(tipoSocorro.CodTs.Value.ToString() & ";0")
+        Try
+            Dim decisao As New BODecisao
+            Assert.True(decisao.VerificaRegOuFluxoAutomatica(eMotivo.Socorro, completo.CodFato.Value, eServicoFluxo.RegulacaoAutomatica))
+            Assert.Equal((2, tipoSocorro.CodTs, motivo.CodMotMReg), (decisao.Gravidade.Value, decisao.CodTs, decisao.CodMotivoManterRegulacao))
+            Assert.Null(decisao.CodCid10)
+
+            decisao = New BODecisao
+            Assert.True(decisao.VerificaRegOuFluxoAutomatica(eMotivo.Socorro, semTipo.CodFato.Value, eServicoFluxo.RegulacaoAutomatica))
+            Assert.Equal((4, tipoSocorro.CodTs), (decisao.Gravidade.Value, decisao.CodTs))
+
+            ' A transport needs the cause's transport type and reason: the rules are not met and the
+            ' automatic flow fills nothing.
+            decisao = New BODecisao
+            Assert.False(decisao.VerificaRegOuFluxoAutomatica(eMotivo.Transporte, completo.CodFato.Value, eServicoFluxo.RegulacaoAutomatica))
+            Assert.Null(decisao.Gravidade)
+        Finally
+            CenarioOperacao.Parametro(eParametros.DiagPrimeiraDecisao, primeira)
+            CenarioOperacao.Parametro(eParametros.DiagTransportes, transportes)
+            PadroesRegulacao(padroes)
+        End Try
+    End Sub
+
+    ''' <summary>The rule of that parameter switched on or off, as it stands in an installation (DBParametro: the switch-on check of BOParametro looks at every team of the database).</summary>
+    Private Shared Sub Regra(tipo As eParametros, ligada As Boolean)
+        CenarioOperacao.Parametro(tipo)
+        Dim p As New BOParametro
+        p.CarregaAK1(tipo)
+        p.ValorBit = ligada
+        DBParametro.Salva(p)
+    End Sub
+
+    <Fact>
+    Public Sub VeiculoDeOutroTipoOuCidadeNaoEntraNaEquipe()
+        Banco.Inicializa()
+        Dim c = CenarioOperacao.Novo("E52")
+        Dim equipe = c.NovaEquipe("E52 USA", String.Empty)
+        ' The rule of vehicle types is not switched on while a team breaks it.
+        Dim p128 As New BOParametro
+        p128.CarregaAK1(eParametros.EquipeConsistirTipoVeiculo)
+        p128.ValorBit = True
+        Assert.Contains("E52 USA", Assert.Throws(Of ApplicationException)(Sub() p128.Salva()).Message)
+        Try
+            Regra(eParametros.EquipeConsistirTipoVeiculo, True)
+            Dim ex = Assert.Throws(Of ApplicationException)(Sub() equipe.Salva())
+            Assert.Equal("Não é possível registrar o veículo com um tipo incompatível com o tipo da equipe E52 USA.", ex.Message)
+            Dim compativel As New BOTipoVeiculoTipoEquipe With {.CodTipoVeiculo = equipe.Veiculo.CodTipoVeiculo, .CodTipoEquipe = equipe.CodTipoEquipe}
+            compativel.Salva()
+            equipe.Salva()
+
+            ' With parameter 129 the team's vehicle stays in the city of the team's base.
+            Regra(eParametros.EquipeConsistirCidadeVeiculo, True)
+            Dim outraCidade As New BOCidade With {.CodEstado = c.Bairro.Cidade.CodEstado, .Nome = "E52 Outra cidade", .Ativo = True}
+            outraCidade.Salva()
+            Dim veiculo = equipe.Veiculo
+            veiculo.CodCidade = outraCidade.CodCidade
+            ex = Assert.Throws(Of ApplicationException)(Sub() veiculo.Salva())
+            Assert.Equal("Não é possível registrar o veículo em cidade diferente da base da equipe E52 USA.", ex.Message)
+        Finally
+            Regra(eParametros.EquipeConsistirTipoVeiculo, False)
+            Regra(eParametros.EquipeConsistirCidadeVeiculo, False)
+        End Try
+    End Sub
+
+End Class

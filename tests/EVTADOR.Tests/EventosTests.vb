@@ -43,4 +43,34 @@ Public Class EventosTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub FabricaRecusaEventoForaDaMissaoEOQueOCelularMandaAdiantado()
+        Banco.Inicializa()
+        Dim c = CenarioOperacao.Novo("E19R", eDireitos.AberturaChamadoSocorro)
+        Dim equipe = c.NovaEquipe("E19R USB", String.Empty)
+        Dim outra = c.NovaEquipe("E19R USA", String.Empty)
+        Dim anterior = CenarioOperacao.Parametro(eParametros.PacienteExistenteSocorro, True)
+        Try
+            Dim dados = c.AbreChamadoComEquipe("Rita E19R", equipe, CenarioOperacao.NovoTipoSocorro("E19R Trauma"))
+
+            ' A team nobody selected is not sent.
+            Dim ex = Assert.Throws(Of ApplicationException)(Function() New BOEvento.FabricaDeEventos().CriaDeslocar(dados.Chamado, outra, dados.Decisao, c.Usuario.CodUsuario.Value, eOrigensEventos.SAPHCliente))
+            Assert.Equal("A equipe não está mais selecionada ou foi utilizada recentemente para outro chamado.", ex.Message)
+            ' A team on a mission takes no event of the ones outside a mission.
+            ex = Assert.Throws(Of ApplicationException)(Function() New BOEvento.FabricaDeEventos().Cria(Nothing, equipe, c.Usuario.CodUsuario, eOrigensEventos.SAPHCliente, eEventos.Disponivel))
+            Assert.StartsWith("Não é possível criar Eventos Fora de Missão com a Equipe Em Missão", ex.Message)
+
+            ' The phone's clock ahead of the server's is refused, and the refusal is recorded as an occurrence of the team.
+            Dim retorno = New BOEvento.FabricaDeEventos().Cria(Nothing, equipe, -2, eOrigensEventos.SAPHMovel, eEventos.Deslocando, DataHoraExt:=Date.Now.AddMinutes(10))
+            Assert.Equal(SAPHPBO.eRetornoFabrica.Falha, retorno.retorno)
+            Dim ocorrencia = BOEvento.CarregaArray(New FiltroEvento With {.CodEquipe = equipe.CodEquipe, .Evento = eEventos.Ocorrencia}).Single()
+            Assert.StartsWith(ML.Valor("fabricadeeventos.msg.001"), retorno.msg)
+            Assert.Contains("rejeitado pelo seguinte erro: " & ML.Valor("fabricadeeventos.msg.001"), ocorrencia.Descricao)
+            equipe.Carrega(equipe.CodEquipe.Value)
+            Assert.Equal(CInt(eEventos.Deslocar), equipe.Evento.Evento)
+        Finally
+            CenarioOperacao.Parametro(eParametros.PacienteExistenteSocorro, anterior)
+        End Try
+    End Sub
+
 End Class

@@ -34,23 +34,23 @@ Public Class CenarioOperacao
         Dim regiaoLocal As New BORegiaoLocal With {.CodRegiao = c.Regiao.CodRegiao, .CodBairro = c.Bairro.CodBairro}
         regiaoLocal.Salva()
 
-        ' One eServicoFluxo a call reason (eMotivo 0 to 3): every one allowed.
+        ' An eServicoFluxo for each call reason (eMotivo 0 to 3): all allowed.
         c.Servico = New BOServicoApoio With {.Nome = prefixo & " Serviço", .Ativo = True, .MotivosChPermitidos = "1,1,1,1", .CodBairro = c.Bairro.CodBairro, .Endereco = "Rua do Serviço", .Numeral = "1", .Telefone = "8130000000"}
         c.Servico.Salva()
 
         ' The person behind the operator (the staff registry and its roster rules are not this area's).
-        Dim pessoa As New BOPessoa
+        Dim codPessoa As Integer
         Using oCmd As New SqlCommand("INSERT INTO PESSOAS (NOME, COD_CENTRAL, ATIVO) VALUES (@NOME, @COD_CENTRAL, 1) SELECT @@IDENTITY", DBControl.GetDBConnection(eDatabases.Producao))
             oCmd.Parameters.AddWithValue("@NOME", prefixo & " Operador")
             oCmd.Parameters.AddWithValue("@COD_CENTRAL", central.CodCentral.Value)
-            pessoa.CodPessoa = CInt(oCmd.ExecuteScalar())
+            codPessoa = CInt(oCmd.ExecuteScalar())
             DBControl.ReleaseDBConnection(oCmd.Connection)
         End Using
-        c.Usuario = New BOUsuario With {.CodPessoa = pessoa.CodPessoa, .Login = prefixo.ToLower & ".operador", .Ativo = True}
+        c.Usuario = New BOUsuario With {.CodPessoa = codPessoa, .Login = prefixo.ToLower & ".operador", .Ativo = True}
         c.Usuario.Salva()
-        Dim pessoaServico As New BOPessoaServico With {.CodPessoa = pessoa.CodPessoa, .CodServico = c.Servico.CodServico}
+        Dim pessoaServico As New BOPessoaServico With {.CodPessoa = codPessoa, .CodServico = c.Servico.CodServico}
         pessoaServico.Salva()
-        Dim pessoaRegiao As New BOPessoaRegiao With {.CodPessoa = pessoa.CodPessoa, .CodRegiao = c.Regiao.CodRegiao}
+        Dim pessoaRegiao As New BOPessoaRegiao With {.CodPessoa = codPessoa, .CodRegiao = c.Regiao.CodRegiao}
         pessoaRegiao.Salva()
 
         Dim perfil As New BOPerfil With {.Nome = prefixo & " Perfil", .TipoDireito = 1}

@@ -3413,7 +3413,7 @@ Public Class DBEquipe
                     oCmd.Parameters.Clear()
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodEquipe = CInt(oCmd.ExecuteScalar)
-                    objGPSID._CodEquipe = New Integer?(obj._CodEquipe.Value)
+                    objGPSID._CodEquipe = obj._CodEquipe
                 End If
 
 

@@ -239,8 +239,7 @@ public class Sessao
             // SQL Server matches a name with trailing spaces ("@NOME ") to its declaration.
             string nome = l.Texto(n).TrimEnd();
             l.Byte();
-            // A name written with a trailing space ("@COD ") names the declared @COD, as SQL Server takes it.
-            valores.Add((nome.TrimEnd().ToLowerInvariant(), LeParametro(l)));
+            valores.Add((nome.ToLowerInvariant(), LeParametro(l)));
         }
         List<Resultado> resultados;
         if (!procedimento.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) || valores.Count == 0)

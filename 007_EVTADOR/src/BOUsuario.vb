@@ -13,6 +13,7 @@ Public Class BOUsuario
   Friend _CodUsuario As System.Nullable(Of Integer)
   Friend _Login As String
   Friend _Senha As String
+  Friend _SenhaGravada As String
   Friend _Tstamp As System.Nullable(Of Integer)
 #End Region
 
@@ -178,12 +179,13 @@ Public Class BOUsuario
       Throw New System.ApplicationException(String.Format(ML.Valor("WCampoObrigatorioNaoPreenchido"), ML.Valor("frmUsuariosColLOGIN")))
     End If
     '-- Verifica se a senha informada é uma nova senha
-    If _Senha <> String.Empty Then
+    If _Senha <> String.Empty AndAlso _Senha <> _SenhaGravada Then
       Dim cryptObject As New Cryptography
       cryptObject.SetPassword = _Login.ToLower
       _Senha = cryptObject.EncryptString(_Senha)
     End If
     DBUsuario.Salva(Me, Trans)
+    _SenhaGravada = _Senha
   End Sub
   Public Sub Remove(Optional ByVal Trans As Object = Nothing)
     If Not _CodUsuario.HasValue Then
@@ -230,7 +232,7 @@ Public Class BOUsuario
       If oUser.CarregaAK1(sUsuario) Then
         If oUser.ValidaSenhaEncrypt(sSenha) Then
           If oUser.Ativo.Value Then
-            If sSenha <> "123456" Then
+            If Not oUser.ValidaSenha("123456") Then
               If oUser.PossuiDireito(eDireitos.VisualizarEncaminhamentos) Then
                 If BOHospital.CarregaArray(New FiltroHospital With {.CodUsuario = oUser.CodUsuario}).Length > 0 Then
                   Return oUser
@@ -252,7 +254,7 @@ Public Class BOUsuario
       If oUser.CarregaAK1(sUsuario) Then
         If oUser.ValidaSenhaEncrypt(sSenha) Then
           If oUser.Ativo.Value Then
-            If sSenha <> "123456" Then
+            If Not oUser.ValidaSenha("123456") Then
               If oUser.PossuiDireito(eDireitos.VisualizarEncaminhamentos) Then
                 If BOHospital.CarregaArray(New FiltroHospital With {.CodUsuario = oUser.CodUsuario}).Length > 0 Then
                   sResult = "2;Usuário válido"
@@ -305,7 +307,7 @@ Public Class BOUsuario
       If oUser.CarregaAK1(sUsuario) Then
         If oUser.ValidaSenhaEncrypt(sSenha) Then
           If oUser.Ativo.Value Then
-            If sSenha <> "123456" Then
+            If Not oUser.ValidaSenha("123456") Then
               If oUser.PossuiDireito(eDireitos.ConsultaChamadosViaWebService) Then
                 Return oUser
               End If

@@ -706,7 +706,7 @@ Public Class DBAcesso
 				sb.Append("         WHERE OPERACAO=2 ")
 				If Filtro.Estacao <> String.Empty Then sb.Append("           AND ESTACAO = @Estacao ")
 				sb.Append("         GROUP BY COD_USUARIO) Y ")
-				sb.Append("  WHERE X.T-Y.T > 0 ")
+				sb.Append("  WHERE X.COD_USUARIO = Y.COD_USUARIO AND X.T-Y.T > 0 ")
 				' The same @Estacao is used in both subqueries, so it is added once.
 				If Filtro.Estacao <> String.Empty Then cmd.Parameters.AddWithValue("@Estacao", Filtro.Estacao)
 
@@ -763,6 +763,7 @@ Public Class DBAcesso
 				sb.Append("          FROM ACESSOS ")
 				sb.Append("         WHERE OPERACAO=2 ")
 				sb.Append("         GROUP BY COD_USUARIO) Y ")
+				sb.Append("  WHERE X.COD_USUARIO = Y.COD_USUARIO ")
 
 				cmd.CommandText = sb.ToString
 				cmd.Connection = sqlcon

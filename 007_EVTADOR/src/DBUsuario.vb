@@ -663,6 +663,7 @@ Public Class DBUsuario
         End If
         If oDR("SENHA") IsNot DBNull.Value Then
             obj._Senha = CStr(oDR("SENHA"))
+            obj._SenhaGravada = obj._Senha
         Else
             obj._Senha = String.Empty
         End If

@@ -1,0 +1,111 @@
+''' <summary>
+''' E31: users, profiles, rights, logged-in users and the access audit.
+''' </summary>
+Public Class UsuariosTests
+
+    ' A user with a profile that holds the right; the password is given in plain text, as the screen does.
+    Private Shared Function NovoUsuario(sLogin As String, sSenha As String, direito As eDireitos) As BOUsuario
+        Dim oPerfil As New BOPerfil With {.Nome = "Perfil " & sLogin, .TipoDireito = eTipoDireito.Geral}
+        oPerfil.Salva()
+        Call New BODireitoPerfil With {.CodDireito = direito, .CodPerfil = oPerfil.CodPerfil}.Salva()
+        Dim oUsuario As New BOUsuario With {.Ativo = True, .CodPessoa = 31, .Login = sLogin, .Senha = sSenha}
+        oUsuario.Salva()
+        Call New BOUsuarioPerfil With {.CodUsuario = oUsuario.CodUsuario, .CodPerfil = oPerfil.CodPerfil}.Salva()
+        Return oUsuario
+    End Function
+
+    ' What the web service receives: the password encrypted with the lower-cased login.
+    Private Shared Function Cifra(sLogin As String, sSenha As String) As String
+        Dim oCrypt As New Cryptography
+        oCrypt.SetPassword = sLogin.ToLower
+        Return oCrypt.EncryptString(sSenha)
+    End Function
+
+    <Fact>
+    Public Sub UsuarioComDireitoEntraMarcaSessaoERegistraAcesso()
+        Banco.Inicializa()
+        Dim oNovo = NovoUsuario("E31.Entra", "e31-segredo", eDireitos.ConsultaChamadosViaWebService)
+
+        Dim oUsuario = BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("E31.Entra", Cifra("E31.Entra", "e31-segredo"))
+        Assert.Equal(oNovo.CodUsuario, oUsuario.CodUsuario)
+        Assert.True(oUsuario.ValidaSenha("e31-segredo"))
+        Assert.Contains(CInt(eDireitos.ConsultaChamadosViaWebService), oUsuario.CarregaDireitos(eTipoDireito.Geral))
+        Assert.Equal("Perfil E31.Entra", oUsuario.Perfis(eTipoDireito.Geral).Single().Nome)
+
+        ' The session row is kept one per user; it expires 30 seconds after the last mark.
+        BOUsuarioLogado.MarcaUsuarioLogado(oUsuario.CodUsuario.Value)
+        BOUsuarioLogado.MarcaUsuarioLogado(oUsuario.CodUsuario.Value)
+        Dim oSessoes = BOUsuarioLogado.CarregaArray(New FiltroUsuarioLogado With {.CodUsuario = oUsuario.CodUsuario})
+        Assert.Single(oSessoes)
+        Assert.False(oSessoes(0).Expirou(oSessoes(0).Datahora.Value.AddSeconds(30)))
+        Assert.True(oSessoes(0).Expirou(oSessoes(0).Datahora.Value.AddSeconds(31)))
+
+        ' Two logins and one logoff at the station leave the user logged in there once.
+        For Each operacao In {eOperacaoAcesso.Login, eOperacaoAcesso.Login, eOperacaoAcesso.Logoff}
+            BOAcesso.RegistraAcesso(oUsuario.CodUsuario.Value, Now, "E31-ESTACAO", operacao.ToString, operacao, Nothing, Nothing)
+        Next
+        Dim dt = BOAcesso.DiferencaLogin(New FiltroAcesso With {.Estacao = "E31-ESTACAO"})
+        Assert.Equal(oUsuario.CodUsuario.Value, CInt(dt.Rows.Cast(Of DataRow).Single()("COD_USUARIO")))
+        Assert.Equal(1, CInt(dt.Rows(0)("DIFF")))
+        Assert.Equal(3, BOAcesso.CarregaArray(New FiltroAcesso With {.CodUsuario = oUsuario.CodUsuario}).Length)
+    End Sub
+
+    <Fact>
+    Public Sub WebServiceRecusaSenhaErradaSenhaPadraoInativoESemDireito()
+        Banco.Inicializa()
+        NovoUsuario("E31.Padrao", "123456", eDireitos.ConsultaChamadosViaWebService)
+        NovoUsuario("E31.SemDireito", "e31-segredo", eDireitos.CadastroUsuariosLeitura)
+        NovoUsuario("E31.Inativo", "e31-segredo", eDireitos.ConsultaChamadosViaWebService)
+        Dim oInativo As New BOUsuario
+        oInativo.CarregaAK1("E31.Inativo")
+        oInativo.Ativo = False
+        oInativo.Salva()
+
+        Assert.Null(BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("E31.Inativo", Cifra("E31.Inativo", "outra")))
+        Assert.Null(BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("E31.Padrao", Cifra("E31.Padrao", "123456")))
+        Assert.Null(BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("E31.Inativo", Cifra("E31.Inativo", "e31-segredo")))
+        Assert.Null(BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("E31.SemDireito", Cifra("E31.SemDireito", "e31-segredo")))
+        Assert.Null(BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("E31.Ninguem", Cifra("E31.Ninguem", "e31-segredo")))
+    End Sub
+
+    <Fact>
+    Public Sub UsuarioCarregadoESalvoDeNovoGuardaASenha()
+        Banco.Inicializa()
+        NovoUsuario("E31.Resalva", "e31-segredo", eDireitos.CadastroUsuariosLeitura)
+        Dim oUsuario As New BOUsuario
+        Assert.True(oUsuario.CarregaAK1("E31.Resalva"))
+        oUsuario.Ativo = False
+        oUsuario.Salva()
+
+        Dim oLido As New BOUsuario
+        Assert.True(oLido.Carrega(oUsuario.CodUsuario.Value))
+        Assert.True(oLido.ValidaSenha("e31-segredo"))
+        ' A new password given in plain text is encrypted again.
+        Assert.False(oLido.Ativo)
+        oLido.Senha = "e31-nova"
+        oLido.Salva()
+        Assert.True(oLido.CarregaAK1("E31.Resalva"))
+        Assert.True(oLido.ValidaSenha("e31-nova"))
+    End Sub
+
+    <Fact>
+    Public Sub DiferencaLoginContaCadaUsuarioComSeusProprioAcessos()
+        Banco.Inicializa()
+        Dim nAntes = BOAcesso.UsuariosLogados()
+        Dim oUm = NovoUsuario("E31.Um", "e31", eDireitos.CadastroUsuariosLeitura)
+        Dim oDois = NovoUsuario("E31.Dois", "e31", eDireitos.CadastroUsuariosLeitura)
+        For Each operacao In {eOperacaoAcesso.Login, eOperacaoAcesso.Login, eOperacaoAcesso.Login, eOperacaoAcesso.Logoff}
+            BOAcesso.RegistraAcesso(oUm.CodUsuario.Value, Now, "E31-DUAS", operacao.ToString, operacao, Nothing, Nothing)
+        Next
+        For Each operacao In {eOperacaoAcesso.Login, eOperacaoAcesso.Logoff}
+            BOAcesso.RegistraAcesso(oDois.CodUsuario.Value, Now, "E31-DUAS", operacao.ToString, operacao, Nothing, Nothing)
+        Next
+
+        ' Only the first user has more logins than logoffs, by two.
+        Dim dt = BOAcesso.DiferencaLogin(New FiltroAcesso With {.Estacao = "E31-DUAS"})
+        Assert.Equal(oUm.CodUsuario.Value, CInt(dt.Rows.Cast(Of DataRow).Single()("COD_USUARIO")))
+        Assert.Equal(2, CInt(dt.Rows(0)("DIFF")))
+        Assert.Equal(nAntes + 2, BOAcesso.UsuariosLogados())
+    End Sub
+
+End Class

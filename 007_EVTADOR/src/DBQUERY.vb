@@ -371,7 +371,7 @@ Public Class DBQuery
 
             'Executa a carga
             oSQL = New StringBuilder
-            oSQL.Append("SELECT COALESCE(MAX(NUMBER),0)")
+            oSQL.Append("SELECT COALESCE(MAX(NUMERO),0)")
             oSQL.Append(" FROM QUERY ")
             oSQL.Append("WHERE COD_CONSULTA_CUSTOMIZADA_BD = @COD_CONSULTA_CUSTOMIZADA_BD ")
             Using oCmd = New SqlCommand(oSQL.ToString, oConn)
@@ -994,11 +994,11 @@ Public Class DBQuery
 
                 oSQL = New StringBuilder
                 oSQL.Append("select	")
-                oSQL.Append(" q.query_id ")
-                oSQL.Append(" ,q.number ")
+                oSQL.Append(" q.COD_QUERY ")
+                oSQL.Append(" ,q.NUMERO ")
                 oSQL.Append(" ,q.sql ")
                 oSQL.Append(" From Query q ")
-                oSQL.Append("Where  q.query_id = @query_id ")
+                oSQL.Append("Where  q.COD_QUERY = @query_id ")
 
                 oCmd.CommandText = oSQL.ToString
                 oCmd.Connection = oConn

@@ -1,0 +1,102 @@
+Imports System.IO
+
+''' <summary>
+''' E35: custom SQL queries (BOConsulta with its fragments and parameters) and the SQL template
+''' assembler (SqlBuilder over QUERY and SLOTS).
+''' </summary>
+Public Class ConsultasTests
+
+    Private Shared Function Trecho(nCod As Integer, sSql As String) As BOConsultaTrecho_ConsultaCustomizada
+        Return New BOConsultaTrecho_ConsultaCustomizada With {.CodTrecho = nCod, .TrechoSQL = sSql}
+    End Function
+
+    Private Shared Function Parametro(sNome As String) As BOParametro_ConsultaCustomizada
+        Return New BOParametro_ConsultaCustomizada With {.NomeParametro = sNome, .RotuloParametro = sNome,
+            .CodTipoParametro = BOParametro_ConsultaCustomizada.eTipoParametro.Texto,
+            .CodFormaParametro = BOParametro_ConsultaCustomizada.eFormaParametro.TextBox, .Obrigatorio = True}
+    End Function
+
+    <Fact>
+    Public Sub ConsultaSalvaComTrechosEParametrosEExportada()
+        Banco.Inicializa()
+        Dim oConsulta As New BOConsulta With {.Nome = "E35 Países", .Banco = eDatabases.Producao, .Ativo = True,
+            .CodDireito = eDireitos.ConsultaChamadosViaWebService,
+            .SQLBase = "SELECT NOME FROM PAISES WHERE 1 = 1 @1"}
+        oConsulta.Salva(Nothing, New List(Of BOConsultaTrecho_ConsultaCustomizada) From {Trecho(1, "AND NOME LIKE @Nome")},
+                        New List(Of BOParametro_ConsultaCustomizada) From {Parametro("Nome")})
+
+        Dim oLida As New BOConsulta
+        Assert.True(oLida.CarregaAK1("E35 Países"))
+        Assert.Equal("AND NOME LIKE @Nome", oLida.lstTrechos.Single().TrechoSQL)
+        Assert.Equal("Nome", oLida.lstParametros.Single().NomeParametro)
+        Assert.Equal(oLida.CodConsulta, oLida.lstParametros.Single().CodConsulta)
+
+        ' A query tied to a right is listed only for a user who holds it.
+        Dim oFiltro As New FiltroConsulta With {.Nome = "E35 Países"}
+        Assert.Empty(oLida.CarregaArrayFiltrandoPorDireitos(New HashSet(Of Integer), oFiltro))
+        Assert.Single(oLida.CarregaArrayFiltrandoPorDireitos(New HashSet(Of Integer) From {eDireitos.ConsultaChamadosViaWebService}, oFiltro))
+
+        Dim sArquivo As String = Path.Combine(Path.GetTempPath(), "E35-consulta.xml")
+        oLida.ExportaConsulta(sArquivo)
+        Dim ds As New DataSet
+        ds.ReadXml(sArquivo)
+        Assert.Equal("SELECT NOME FROM PAISES WHERE 1 = 1 @1", ds.Tables("Consulta").Rows(0)("SQL_BASE"))
+        Assert.Equal("AND NOME LIKE @Nome", ds.Tables("Trechos").Rows(0)("TRECHO_SQL"))
+        Assert.Equal("Nome", ds.Tables("Parametros").Rows(0)("NOME_PARAMETRO"))
+        File.Delete(sArquivo)
+
+        ' Saved again with no fragments nor parameters, the query loses the ones it had.
+        oLida.SQLBase = "SELECT NOME FROM PAISES"
+        oLida.Salva(Nothing, New List(Of BOConsultaTrecho_ConsultaCustomizada), New List(Of BOParametro_ConsultaCustomizada))
+        Dim oRelida As New BOConsulta
+        Assert.True(oRelida.Carrega(oLida.CodConsulta.Value))
+        Assert.Equal("SELECT NOME FROM PAISES", oRelida.SQLBase)
+        Assert.Empty(oRelida.lstTrechos)
+        Assert.Empty(oRelida.lstParametros)
+    End Sub
+
+    <Fact>
+    Public Sub ConsultaComPalavraProibidaOuReferenciaSemCadastroERecusada()
+        Banco.Inicializa()
+        Dim oConsulta As New BOConsulta With {.Nome = "E35 Recusada", .Banco = eDatabases.Producao, .Ativo = True,
+            .SQLBase = "SELECT NOME FROM PAISES; DELETE FROM PAISES @1 @2 @Codigo"}
+        Dim ex = Assert.Throws(Of ApplicationException)(
+            Sub() oConsulta.Salva(Nothing, New List(Of BOConsultaTrecho_ConsultaCustomizada) From {Trecho(1, "AND 1 = 1; update PAISES SET NOME = ''")},
+                                  New List(Of BOParametro_ConsultaCustomizada)))
+        Assert.Contains("A palavra reservada DELETE foi encontrada no SQL Base", ex.Message)
+        Assert.Contains("A palavra reservada UPDATE foi encontrada no Trecho 1", ex.Message)
+        Assert.Contains("Trecho @2 não encontrado", ex.Message)
+        Assert.Contains("Parâmetro @Codigo não encontrado", ex.Message)
+        Assert.False(New BOConsulta().CarregaAK1("E35 Recusada"))
+    End Sub
+
+    <Fact>
+    Public Sub SqlBuilderMontaASqlDaQueryComOsSlotsCujosParametrosTemValor()
+        Banco.Inicializa()
+        Dim oQuery As New BOQuery With {.Cod_Consulta_Customizada_BD = 35, .numero = 1, .sql = "SELECT * FROM X WHERE 1=1 S1 S2"}
+        oQuery.Salva()
+        Call New BOSlot With {.codquery = oQuery.CodQuery, .numero = 1, .depends = "TP1", .sqlpart = "AND A='P1'"}.Salva()
+        Call New BOSlot With {.codquery = oQuery.CodQuery, .numero = 2, .depends = "QP2", .sqlpart = "AND B='P2'"}.Salva()
+        Assert.Equal(1, BOQuery.SelectMax(35))
+        Assert.Equal(oQuery.sql, oQuery.CarregaDS(oQuery.CodQuery.Value).Tables(0).Rows(0)("SQL"))
+
+        Dim ds As New DataSet
+        Dim dtQuery = BOQuery.CarregaDT(35)
+        dtQuery.TableName = "QUERY"
+        Dim dtSlots = BOSlot.CarregaDT(oQuery.CodQuery.Value)
+        dtSlots.TableName = "SLOTS"
+        Dim dtParam As New DataTable("PARAM")
+        dtParam.Columns.Add("NUMERO", GetType(Integer))
+        dtParam.Columns.Add("TIPO", GetType(Integer))
+        dtParam.Columns.Add("VALOR", GetType(String))
+        dtParam.Rows.Add(1, eParamType.TypeString, "O'7")
+        dtParam.Rows.Add(2, eParamType.TypeString, " ")
+        ds.Tables.AddRange({dtQuery, dtSlots, dtParam})
+
+        ' P2 is blank, so S2 drops out; the quote of P1 is doubled.
+        Dim sSql As String = Nothing
+        Assert.True(SqlBuilder.GetSql(1, ds, sSql))
+        Assert.Equal("SELECT * FROM X WHERE 1=1 AND A='O''7' ", Text.RegularExpressions.Regex.Replace(sSql, "\s+", " "))
+    End Sub
+
+End Class

@@ -288,3 +288,46 @@ CREATE TABLE SLOTS (
     SQL_PART varchar(max) NULL
 )
 GO
+
+CREATE TABLE PROCESSOS (
+    Cod int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Descricao varchar(100) NULL,
+    Logar bit NOT NULL,
+    TS binary(8) NULL
+)
+GO
+
+CREATE TABLE LOGPERFORMANCE (
+    Cod int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    Cod_Usuario int NOT NULL,
+    CodProcesso int NOT NULL,
+    DataHoraInicial datetime NOT NULL,
+    DataHoraFinal datetime NULL,
+    Equipamento varchar(1000) NULL,
+    Sessao int NOT NULL
+)
+GO
+
+CREATE TABLE LOG_SAPH_MOVEL (
+    COD int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    APARELHO_ID varchar(100) NULL,
+    COD_CHAMADO int NULL,
+    COD_COMANDO int NOT NULL,
+    DATA_CLIQUE datetime NULL,
+    DATA_CLIQUE_DEVICE datetime NULL,
+    DATA_ENVIO datetime NULL,
+    DATA_ENVIO_DEVICE datetime NULL,
+    EQUIPE_ID varchar(100) NULL,
+    TRUE_ID varchar(100) NULL
+)
+GO
+
+CREATE TABLE SAPH_VERSOESDB (
+    Versao varchar(50) NOT NULL PRIMARY KEY,
+    arquivo varchar(255) NULL,
+    Conexao varchar(255) NULL,
+    Descricao varchar(500) NULL,
+    DH datetime NULL,
+    resultado varchar(max) NULL
+)
+GO

@@ -447,7 +447,8 @@ Public Class BOLogperformance
 
         Me._Datahorainicial = DateTime.Now
         ' Writes the field directly, so the 1000-character check in the setter is not applied.
-        Me._Equipamento = System.Environment.GetEnvironmentVariable("COMPUTERNAME")
+        ' COMPUTERNAME is set by Windows only; elsewhere the machine name stands for it.
+        Me._Equipamento = If(System.Environment.GetEnvironmentVariable("COMPUTERNAME"), System.Environment.MachineName)
         Me.Sessao = theSessao
     End Sub
 

@@ -527,7 +527,7 @@ Public Class DBLogSaphMovel
         sSQL.Append("	,EQUIPE_ID ")
         sSQL.Append("	,TRUE_ID ")
 
-        sSQL.Append("FROM	LOG_SAPH_MOVEL ")
+        sSQL.Append("FROM	LOG_SAPH_MOVEL P ")
         Return sSQL.ToString
     End Function
 
@@ -781,7 +781,7 @@ Public Class DBLogSaphMovel
                         ' the INSERT. The value comes back as a decimal and is converted into
                         ' _Cod.
                         .CommandText = "SELECT @@IDENTITY"
-                        obj._Cod = .ExecuteScalar
+                        obj._Cod = CInt(.ExecuteScalar)
                     End With
                 End If
 

@@ -114,6 +114,27 @@ public class Reescrita : TSqlFragmentVisitor
                 AjustaValor(linha.ColumnValues[i], Tipo(node.Columns[i]));
     }
 
+    // DELETE [FROM] T FROM T AS P WHERE ... (T-SQL's second FROM) becomes
+    // DELETE FROM T WHERE rowid IN (SELECT P.rowid FROM T AS P WHERE ...).
+    public override void Visit(DeleteSpecification node)
+    {
+        if (coletando || node.FromClause == null || node.Target is not NamedTableReference alvo) return;
+        string nome = alvo.SchemaObject.BaseIdentifier.Value;
+        var origem = node.FromClause.TableReferences.OfType<NamedTableReference>().FirstOrDefault(t =>
+            string.Equals(t.Alias?.Value, nome, StringComparison.OrdinalIgnoreCase) ||
+            string.Equals(t.SchemaObject.BaseIdentifier.Value, nome, StringComparison.OrdinalIgnoreCase));
+        if (origem == null) return;
+        if (origem.Alias != null && string.Equals(origem.Alias.Value, nome, StringComparison.OrdinalIgnoreCase))
+        {
+            var (b, t) = Resolve(origem.SchemaObject);
+            Substitui(alvo.SchemaObject, $"[{b}].[{t}]");
+        }
+        if (!Enumerable.Range(node.FirstTokenIndex, alvo.FirstTokenIndex - node.FirstTokenIndex).Any(i => tokens[i].TokenType == TSqlTokenType.From))
+            antes[alvo.FirstTokenIndex] = "FROM " + antes[alvo.FirstTokenIndex];
+        antes[node.FromClause.FirstTokenIndex] = $" WHERE rowid IN (SELECT {origem.Alias?.Value ?? nome}.rowid " + antes[node.FromClause.FirstTokenIndex];
+        depois[node.LastTokenIndex] += ")";
+    }
+
     public override void Visit(AssignmentSetClause node) { if (!coletando && node.Column != null) AjustaValor(node.NewValue, Tipo(node.Column)); }
 
     /// <summary>A value stored in a decimal column keeps the column's scale, as SQL Server rounds it.</summary>

@@ -1,0 +1,52 @@
+''' <summary>
+''' E36: the report catalogue, the filters taken from the report screen's trees, and a report's data.
+''' </summary>
+Public Class RelatoriosTests
+
+    <Fact>
+    Public Sub Relatorio101ContaAsLigacoesRecebidasPorClassificacao()
+        Banco.Inicializa()
+        Dim oRelatorio As Relatorio = RelatorioLigacoes.GeraListaRelatorios()(0)
+        Assert.Equal(101, oRelatorio.Tipo)
+        Assert.Equal("101 - Ligações recebidas - por classificação", oRelatorio.Nome)
+        Assert.False(oRelatorio.Grafico.MostrarLegenda)
+        Assert.Equal("Classificação", oRelatorio.CampoAgragador)
+        Assert.True(oRelatorio.FiltrarDiaSemana)
+
+        ' Calls of March 2031 in the history database: received (SENTIDO 1) on a Monday or a
+        ' Tuesday, one of them of a classification report 101 leaves out, one made (SENTIDO 2).
+        Dim nCod As Integer = 360000
+        For Each oLigacao In {("2031-03-03 08:10", 1, 2), ("2031-03-03 09:15", 1, 2), ("2031-03-10 10:00", 1, 6),
+                              ("2031-03-04 08:00", 1, 2), ("2031-03-03 11:00", 1, 3), ("2031-03-03 12:00", 2, 2), ("2031-04-07 08:00", 1, 2)}
+            nCod += 1
+            DBControl.ExecuteSQL(String.Format("INSERT INTO LIGACOES (COD_LIGACAO, CLASSIFICACAO, HORA_INICIO, SENTIDO, TELEFONE) VALUES ({0}, {1}, '{2}', {3}, '8133334444')",
+                                               nCod, oLigacao.Item3, oLigacao.Item1, oLigacao.Item2), eDatabases.DataWarehouse)
+        Next
+
+        ' What the screen's trees give: the month March 2031 and, of the weekdays, Monday (2).
+        Dim oMes As New TreeNode("Março") With {.Tag = "3/2031"}
+        Dim oDias As New TreeNode("Dias")
+        oDias.Nodes.Add(New TreeNode("Domingo") With {.Tag = "1"})
+        oDias.Nodes.Add(New TreeNode("Segunda") With {.Tag = "2", .Checked = True})
+        oDias.Nodes.Add(New TreeNode("Terça") With {.Tag = "3"})
+        Dim oFiltro As New FiltroReports With {.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados,
+            .FiltroDatas = MetodosCheckInterfaceReports.CheckFiltroPorDatas(New List(Of TreeNode) From {oMes}),
+            .FiltroDiasdaSemana = MetodosCheckInterfaceReports.CheckFiltroPorDiaSemana(oDias)}
+
+        Dim dt As DataTable = BOReports.ExecutaRelatorio(oFiltro, oRelatorio)
+        Assert.Equal({"Atendida", "Trote"}, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Classificação"))))
+        Assert.Equal({2, 1}, dt.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("Valor"))))
+    End Sub
+
+    <Fact>
+    Public Sub RelatorioSemOFiltroPedidoERecusado()
+        Banco.Inicializa()
+        ' Report 101 offers no team filter; report 601 is listed only for a user with the right.
+        Dim oFiltro As New FiltroReports With {.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados, .FiltroEquipes = "1"}
+        Dim ex = Assert.Throws(Of ApplicationException)(Function() BOReports.ExecutaRelatorio(oFiltro, RelatorioLigacoes.GeraListaRelatorios()(0)))
+        Assert.Equal("Filtro Equipes não disponível para esse relatório.", ex.InnerException.Message)
+        Assert.Equal({600}, RelatorioOutros.GeraListaRelatorios().Select(Function(r) r.Tipo))
+        Assert.Equal({600, 601}, RelatorioOutros.GeraListaRelatorios(True).Select(Function(r) r.Tipo))
+    End Sub
+
+End Class

@@ -66,6 +66,8 @@ Public Class DBChamadosAFaturar
 
                 If Not oListChamadosDW Is Nothing Then
                     lstChamados = New List(Of BOChamadosAFaturar)
+                    ' The invoices are in production, not in the warehouse that cn reaches.
+                    Dim cnProducao As SqlConnection = DBControl.GetDBConnection(eDatabases.Producao)
                     For Each oChamado In oListChamadosDW
                         ' This overwrites the client code in the caller's filter object. After the
                         ' loop it holds the client code of the last call read.
@@ -80,7 +82,7 @@ Public Class DBChamadosAFaturar
                         sb.Append(ConsultaChamadosAFaturarDW(oChamado.CodChamado.Value, oConfigConsulta.nMaxReg, eDatabases.Producao))
                         Dim ChamFatDW As New ChamadosAFaturar(sb, Filtro, oCmd, True, eDatabases.Producao, False, True)
                         MontaFiltrosChamadosAFaturar(ChamFatDW)
-                        Dim oListChamadosDW2 = ExecutaConsulta(ChamFatDW, cn, oConfigConsulta.Trans)
+                        Dim oListChamadosDW2 = ExecutaConsulta(ChamFatDW, cnProducao, Nothing)
 
                         If Not oListChamadosDW2 Is Nothing Then
 
@@ -90,13 +92,13 @@ Public Class DBChamadosAFaturar
                             Dim oTabTemp = (From oResult1 In oListChamadosDW
                             Join oResult2 In oListChamadosDW2
                             On oResult1.CodChamado Equals oResult2.CodChamado
-                            Select oResult1.NomeCliente, oResult1.TipoCliente,
-                                oResult1.CodCliente, oResult1.CodChamado,
-                                oResult1.Motivo, oResult2.DataFatura, oResult1.Origem,
-                                oResult1.Destino, oResult2._NF, oResult1.TipoAtendimento,
-                                oResult1.Paciente, oResult1.Valor, oResult1.HoraInicio,
-                                oResult1.TipoEquipe, oResult1.Decisao, oResult1.Remocao,
-                                oResult2.CurrentDB).ToList()
+                            Select New BOChamadosAFaturar With {.NomeCliente = oResult1.NomeCliente, .TipoCliente = oResult1.TipoCliente,
+                                .CodCliente = oResult1.CodCliente, .CodChamado = oResult1.CodChamado,
+                                .Motivo = oResult1.Motivo, .DataFatura = oResult2.DataFatura, .Origem = oResult1.Origem,
+                                .Destino = oResult1.Destino, ._NF = oResult2._NF, .TipoAtendimento = oResult1.TipoAtendimento,
+                                .Paciente = oResult1.Paciente, .Valor = oResult1.Valor, .HoraInicio = oResult1.HoraInicio,
+                                .TipoEquipe = oResult1.TipoEquipe, .Decisao = oResult1.Decisao, .Remocao = oResult1.Remocao,
+                                .CurrentDB = oResult2.CurrentDB}).ToList()
 
                             If Not oTabTemp Is Nothing Then
 
@@ -109,6 +111,7 @@ Public Class DBChamadosAFaturar
                             lstChamados.Add(oChamado)
                         End If
                     Next
+                    DBControl.ReleaseDBConnection(cnProducao)
                 End If
             Else
 
@@ -152,7 +155,7 @@ Public Class DBChamadosAFaturar
         Dim BaseDW As String = String.Empty
         If UseDB = eDatabases.DataWarehouse Then
             If DBControl.UtilizarLinkServer Then
-                BaseDW = String.Format("SAPH_Historico.dbo.", DBControl.UserDW)
+                BaseDW = String.Format("SAPH_Historico.{0}.dbo.", DBControl.UserDW)
             Else
                 ' The table prefix is built from UserDW. With UserDW = Hist, the tables read as
                 ' Hist.dbo.CHAMADOS.
@@ -236,7 +239,7 @@ Public Class DBChamadosAFaturar
         Dim BaseDW As String = String.Empty
         If UseDB = eDatabases.DataWarehouse Then
             If DBControl.UtilizarLinkServer Then
-                BaseDW = String.Format("SAPH_Historico.dbo.", DBControl.UserDW)
+                BaseDW = String.Format("SAPH_Historico.{0}.dbo.", DBControl.UserDW)
             Else
                 BaseDW = String.Format("{0}.dbo.", DBControl.UserDW)
             End If
@@ -373,9 +376,9 @@ Public Class DBChamadosAFaturar
                     ' True keeps only calls on an invoice. False keeps only calls not on an
                     ' invoice.
                     If oChamadosAFaturar.Filtro.Faturado.Value Then
-                        oChamadosAFaturar.sb.Append("	P.COD_FATURA IS NOT NULL")
+                        oChamadosAFaturar.sb.Append("	P.COD_FATURA IS NOT NULL ")
                     Else
-                        oChamadosAFaturar.sb.Append("	P.COD_FATURA IS NULL")
+                        oChamadosAFaturar.sb.Append("	P.COD_FATURA IS NULL ")
                     End If
                 End If
             End If

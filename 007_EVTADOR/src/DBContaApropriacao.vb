@@ -918,10 +918,10 @@ Public Class DBContaApropriacao
 					' error.
 					xml = xml.Replace("<ansTISS:registroANS>004800930048</ansTISS:registroANS>", String.Format("<ansTISS:codigoPrestadorNaOperadora>{0}<ansTISS:codigoPrestadorNaOperadora>004800930048</ansTISS:codigoPrestadorNaOperadora>{0}</ansTISS:codigoPrestadorNaOperadora>", Environment.NewLine))
 					xml = xml.Replace("<?xml version=""1.0"" encoding=""utf-8""?>", "")
-					' This drops the two characters left in front of the root element once the
-					' declaration text is removed. It assumes the declaration is the first thing
-					' the serializer writes.
-					xml = xml.Substring(2)
+					' This drops the line break left in front of the root element once the
+					' declaration text is removed (CR LF on Windows, LF elsewhere). It assumes the
+					' declaration is the first thing the serializer writes.
+					xml = xml.TrimStart()
 
 					mensagem.epilogo = New mensagemTISSEpilogo()
 					' The hash covers the first serialization, from the first <ansTISS:cabecalho>
@@ -949,7 +949,7 @@ Public Class DBContaApropriacao
 					' file content.
 					XML2 = XML2.Replace("<ansTISS:registroANS>004800930048</ansTISS:registroANS>", String.Format("<ansTISS:codigoPrestadorNaOperadora>{0}<ansTISS:codigoPrestadorNaOperadora>004800930048</ansTISS:codigoPrestadorNaOperadora>{0}</ansTISS:codigoPrestadorNaOperadora>", Environment.NewLine))
 					XML2 = XML2.Replace("<?xml version=""1.0"" encoding=""utf-8""?>", "")
-					XML2 = XML2.Substring(2)
+					XML2 = XML2.TrimStart()
 					' CreateText overwrites an existing file of the same name. The same text is
 					' handed back through sConteudoXML.
 					Dim arquivo As IO.StreamWriter = IO.File.CreateText(sXmlFile)

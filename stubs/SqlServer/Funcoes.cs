@@ -40,6 +40,8 @@ public static class Funcoes
         c.CreateFunction("DATEPART", (string parte, object d) => d is DBNull ? DBNull.Value : (object)Parte(parte, Data(d)));
         c.CreateFunction("DATEADD", (string parte, object n, object d) => n is DBNull || d is DBNull ? DBNull.Value : (object)TextoData(Soma(parte, Convert.ToInt64(n), Data(d))));
         c.CreateFunction("DATEDIFF", (string parte, object a, object b) => a is DBNull || b is DBNull ? DBNull.Value : (object)Diferenca(parte, Data(a), Data(b)));
+        c.CreateFunction("TSQL_SOMA_DIAS", (object a, object b) => a is DBNull || b is DBNull ? DBNull.Value :
+            (object)(LeData(a) is DateTime d1 ? TextoData(d1.AddDays(Convert.ToDouble(b, Inv))) : TextoData(Data(b).AddDays(Convert.ToDouble(a, Inv)))));
         c.CreateFunction("CONVERT", (string tipo, object v, object estilo, string origem) => Nulo(Converte(tipo, v is DBNull ? null : v, estilo is DBNull ? null : Convert.ToInt32(estilo), origem)));
     }
 

@@ -205,6 +205,15 @@ public class Reescrita : TSqlFragmentVisitor
     public override void Visit(BinaryExpression node)
     {
         if (coletando || node.BinaryExpressionType != BinaryExpressionType.Add) return;
+        // date + n adds n days, as in SQL Server.
+        if (EhData(Tipo(node.FirstExpression)) != EhData(Tipo(node.SecondExpression)) && !EhTexto(Tipo(node.FirstExpression)) && !EhTexto(Tipo(node.SecondExpression)))
+        {
+            antes[node.FirstTokenIndex] = "TSQL_SOMA_DIAS(" + antes[node.FirstTokenIndex];
+            for (int i = node.FirstExpression.LastTokenIndex + 1; i < node.SecondExpression.FirstTokenIndex; i++)
+                if (tokens[i].TokenType == TSqlTokenType.Plus) troca[i] = ",";
+            depois[node.LastTokenIndex] += ")";
+            return;
+        }
         if (!EhTexto(Tipo(node.FirstExpression)) || !EhTexto(Tipo(node.SecondExpression))) return;
         for (int i = node.FirstExpression.LastTokenIndex + 1; i < node.SecondExpression.FirstTokenIndex; i++)
             if (tokens[i].TokenType == TSqlTokenType.Plus) troca[i] = "||";

@@ -69,6 +69,21 @@ Public Class UsuariosTests
     End Sub
 
     <Fact>
+    Public Sub VisualizadorDeEncaminhamentosPrecisaDeUmHospital()
+        Banco.Inicializa()
+        Dim oUsuario = NovoUsuario("E31.Hospital", "e31-segredo", eDireitos.VisualizarEncaminhamentos)
+        Dim sSenha = Cifra("E31.Hospital", "e31-segredo")
+        Assert.Null(BOUsuario.ValidaUsuarioViewer("E31.Hospital", sSenha))
+        Assert.StartsWith("8;", BOUsuario.ValidaUsuarioViewerDebug("E31.Hospital", sSenha))
+
+        ' The health unit's own login: its hospital names the user.
+        DBControl.ExecuteSQL(String.Format("INSERT INTO HOSPITAIS (NOME, COD_USUARIO, ATIVO) VALUES ('E31 Hospital', {0}, 1)", oUsuario.CodUsuario))
+        Assert.Equal(oUsuario.CodUsuario, BOUsuario.ValidaUsuarioViewer("E31.Hospital", sSenha).CodUsuario)
+        Assert.StartsWith("2;", BOUsuario.ValidaUsuarioViewerDebug("E31.Hospital", sSenha))
+        Assert.StartsWith("4;", BOUsuario.ValidaUsuarioViewerDebug("E31.Hospital", Cifra("E31.Hospital", "outra")))
+    End Sub
+
+    <Fact>
     Public Sub UsuarioCarregadoESalvoDeNovoGuardaASenha()
         Banco.Inicializa()
         NovoUsuario("E31.Resalva", "e31-segredo", eDireitos.CadastroUsuariosLeitura)

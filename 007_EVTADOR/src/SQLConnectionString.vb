@@ -97,7 +97,9 @@ Public Class SQLConnectionString
             result.Append("Failover Partner=")
             result.Append(FailoverPartner)
             result.Append(";")
+        End If
 
+        If FailoverPartner <> String.Empty OrElse Catalog <> String.Empty Then
             result.Append("Initial Catalog=")
             result.Append(Catalog)
             result.Append(";")

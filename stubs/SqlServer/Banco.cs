@@ -127,6 +127,12 @@ public class Banco
                     CriaTabela(s.Base, criacao, tokens);
                     resultados.Add(new Resultado());
                     return true;
+                case CreateIndexStatement indice:
+                    string baseIndice = indice.OnName.DatabaseIdentifier == null ? s.Base : NomeDaBase(indice.OnName.DatabaseIdentifier.Value) ?? s.Base;
+                    Roda($"CREATE {(indice.Unique ? "UNIQUE " : "")}INDEX [{baseIndice}].[{indice.Name.Value}] ON [{indice.OnName.BaseIdentifier.Value}] (" +
+                         string.Join(", ", indice.Columns.Select(c => $"[{c.Column.MultiPartIdentifier.Identifiers.Last().Value}]")) + ")");
+                    resultados.Add(new Resultado());
+                    return true;
                 case SelectStatement or InsertStatement or UpdateStatement or DeleteStatement:
                     var reescrita = new Reescrita(this, s, tokens, Tipos(parametros));
                     string texto = reescrita.Texto(comando);

@@ -146,6 +146,12 @@ public class Reescrita : TSqlFragmentVisitor
             case "DATEADD": case "DATEDIFF": case "DATEPART": case "DATENAME":
                 // The date part is a bare word in T-SQL (day, mm...): it goes as a string.
                 Substitui(node.Parameters[0], $"'{Original(node.Parameters[0])}'"); break;
+            case "OBJECT_ID" when node.Parameters.Count > 0 && node.Parameters[0] is StringLiteral objeto:
+                // OBJECT_ID('[Base.][dbo.]TABELA'): the table's row number in its database's catalogue, else NULL.
+                var partes = objeto.Value.Split('.');
+                string baseObjeto = partes.Length > 2 ? banco.NomeDaBase(partes[^3].Trim('[', ']')) ?? sessao.Base : sessao.Base;
+                Substitui(node, $"(SELECT rowid FROM [{baseObjeto}].sqlite_master WHERE type IN ('table', 'view') AND name = '{partes[^1].Trim('[', ']').Replace("'", "''")}' COLLATE NOCASE)");
+                break;
         }
     }
 
@@ -270,7 +276,7 @@ public class Reescrita : TSqlFragmentVisitor
                 {
                     case "GETDATE": case "GETUTCDATE": case "SYSDATETIME": return "datetime";
                     case "DATEADD": return f.Parameters.Count > 2 ? Tipo(f.Parameters[2]) ?? "datetime" : "datetime";
-                    case "COUNT": case "LEN": case "CHARINDEX": case "DATEDIFF": case "DATEPART": case "YEAR": case "MONTH": case "DAY": return "int";
+                    case "COUNT": case "LEN": case "CHARINDEX": case "DATEDIFF": case "DATEPART": case "YEAR": case "MONTH": case "DAY": case "OBJECT_ID": return "int";
                     case "COUNT_BIG": case "ROW_NUMBER": return "bigint";
                     case "SCOPE_IDENTITY": return "numeric(38,0)";
                     case "NEWID": return "uniqueidentifier";

@@ -469,7 +469,7 @@ Namespace APP192
 
             Catch ex As Exception
                 ' The full exception text, including the stack, goes to the event log.
-                EventMsg(String.Format("MigraSOSLigacoesCompletadasSemChamado: {0}", ex.ToString), EventLogEntryType.Error)
+                EventMsg(String.Format("MigraLigacoesCompletadasSemChamado: {0}", ex.ToString), EventLogEntryType.Error)
                 FinalizaTransacao(tPBO, False)
                 FinalizaTransacao(tDW, False)
             End Try

@@ -656,7 +656,7 @@ Public Class DBAPPLigacaoCompletada
                 If Not obj._CodAPPLigacaoCompletada.HasValue Then
                     oCmd.Parameters.Clear()
                     oCmd.CommandText = "SELECT @@IDENTITY"
-                    obj._CodAPPLigacaoCompletada = oCmd.ExecuteScalar
+                    obj._CodAPPLigacaoCompletada = CInt(oCmd.ExecuteScalar)
                 End If
             End Using
             If Not bUseTrans Then

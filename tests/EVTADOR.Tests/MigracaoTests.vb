@@ -1,0 +1,100 @@
+''' <summary>
+''' E49: a closed call moves from Producao to the DataWarehouse; side data is archived.
+''' </summary>
+Public Class MigracaoTests
+
+    ''' <summary>The service loop that calls the migrations hands in its stop flag; this one never stops.</summary>
+    Private Class Mestre
+        Implements IInterromper
+        Public ReadOnly Property Parar As Boolean Implements IInterromper.Parar
+            Get
+                Return False
+            End Get
+        End Property
+    End Class
+
+    Private Shared Function NovoChamado(sDescricao As String) As BOChamado
+        Dim oChamado As New BOChamado With {.CodUsuario = 1, .Descricao = sDescricao, .HoraInicio = Now.AddHours(-2), .HoraFim = Now.AddHours(-1),
+            .Motivo = 1, .MotivoRegistrado = 1, .Relacao = 1, .Situacao = eSituacaoChamado.Encerrado}
+        oChamado.Salva()
+        Return oChamado
+    End Function
+
+    Private Shared Function Conta(sTabela As String, nCodChamado As Integer, oBase As eDatabases) As Integer
+        Return DBControl.CarregaDT("SELECT COD_CHAMADO FROM " & sTabela & " WHERE COD_CHAMADO = " & nCodChamado, Nothing, oBase).Rows.Count
+    End Function
+
+    <Fact>
+    Public Sub ExecutaLevaOChamadoEncerradoParaODataWarehouse()
+        Banco.Inicializa()
+        Dim oChamado As BOChamado = NovoChamado("Chamado E49")
+        Dim nCod As Integer = oChamado.CodChamado.Value
+        Dim oLocal As New BOLocal With {.CodChamado = nCod, .CodBairro = 1, .Endereco = "Rua E49", .EquipesReservadas = False, .LeitoConfirmado = False, .Reagendavel = False, .Retornar = False}
+        oLocal.Salva()
+        oChamado.Carrega(nCod)
+        oChamado.CodOrigem = oLocal.CodLocal
+        oChamado.Salva()
+        Call New BOLigacao With {.CodChamado = nCod, .Classificacao = 1, .HoraInicio = Now.AddHours(-2), .Ramal = "4901", .Sentido = 1, .Telefone = "8133334949"}.Salva()
+        Call New BOPaciente With {.CodChamado = nCod, .Nome = "Paciente E49", .IdentIgnorada = False, .Ordem = 1, .Sexo = "F", .Situacao = 1, .TipoCliente = 1}.Salva()
+        Call New BOObservacao With {.CodChamado = nCod, .CodUsuario = 1, .Datahora = Now, .Obs = "Observação E49", .TipoObservacao = 0}.Salva()
+
+        Dim oLogs As New List(Of Tuple(Of String, EventLogEntryType))
+        Dim dHora As DateTime, nQtd As Integer = 0, nMax As Integer = 1
+        Dim bOk As Boolean = ManagerMigracaoChamadosWorker.Executa(nCod, False, eSituacaoChamado.Encerrado, oLogs, dHora, nQtd, nMax)
+        Assert.True(bOk, String.Join(vbCrLf, oLogs.Select(Function(l) l.Item1)))
+        Assert.Equal(1, nQtd)
+        Assert.Equal(oChamado.HoraInicio.Value.ToString("s"), dHora.ToString("s"))
+        For Each sTabela In {"CHAMADOS", "LIGACOES", "PACIENTES", "LOCAIS", "OBSERVACOES"}
+            Assert.Equal(0, Conta(sTabela, nCod, eDatabases.Producao))
+            Assert.Equal(1, Conta(sTabela, nCod, eDatabases.DataWarehouse))
+        Next
+        Dim oHistorico As New BOChamado
+        Assert.True(oHistorico.Carrega(nCod, Nothing, eDatabases.DataWarehouse))
+        Assert.Equal("Chamado E49", oHistorico.Descricao)
+        Assert.Equal(oLocal.CodLocal, oHistorico.CodOrigem)
+    End Sub
+
+    <Fact>
+    Public Sub ChamadoQueNaoCarregaFicaNoLogEOMaximoContaSoSucessos()
+        Banco.Inicializa()
+        Dim oLogs As New List(Of Tuple(Of String, EventLogEntryType))
+        Dim dHora As DateTime, nQtd As Integer = 0, nMax As Integer = 2
+        Assert.False(ManagerMigracaoChamadosWorker.Executa(-49, False, eSituacaoChamado.Encerrado, oLogs, dHora, nQtd, nMax))
+        Assert.Equal(EventLogEntryType.Error, oLogs.Single().Item2)
+        Assert.Contains("Não foi possível carregar o chamado -49", oLogs.Single().Item1)
+        Assert.Equal(2, nMax)
+        ' A success that leaves the maximum above zero migrates the call but answers False.
+        Dim nCod As Integer = NovoChamado("Chamado E49 sem filhos").CodChamado.Value
+        Assert.False(ManagerMigracaoChamadosWorker.Executa(nCod, False, eSituacaoChamado.Encerrado, oLogs, dHora, nQtd, nMax))
+        Assert.Equal(1, nMax)
+        Assert.Equal(1, nQtd)
+        Assert.Equal(1, Conta("CHAMADOS", nCod, eDatabases.DataWarehouse))
+    End Sub
+
+    <Fact>
+    Public Sub LigacaoDoAppSemChamadoELogDeGestaoVaoParaODataWarehouse()
+        Banco.Inicializa()
+        Dim oAntiga As New APP192.BOAPPLigacaoCompletada With {.Nome = "App E49 antiga", .Telefone1 = "81999994901"}
+        oAntiga.Insere()
+        Dim oRecente As New APP192.BOAPPLigacaoCompletada With {.Nome = "App E49 recente", .Telefone1 = "81999994902"}
+        oRecente.Insere()
+        ' Only app calls inserted more than a day ago are archived.
+        DBControl.ExecuteSQL("UPDATE APP_LIGACOES_COMPLETADAS SET DATAHORA_INSERCAO = DATEADD(hour, -25, GETDATE()) WHERE COD_APP_LIGACAO_COMPLETADA = " & oAntiga.CodAPPLigacaoCompletada.Value, eDatabases.Producao)
+        Dim oLog As New SAPHGestao.BOSAPHGestaoLog With {.Login = "gestor.e49", .Instalacao = "E49", .Datahora = New Date(2023, 5, 1, 10, 0, 0), .Operacao = SAPHGestao.eOperacoesGestao.LoginSucesso}
+        oLog.Insere()
+
+        APP192.BOAPPLigacaoCompletada.MigraLigacoesCompletadasSemChamado(New Mestre)
+        SAPHGestao.BOSAPHGestaoLog.MigraLogs(New Mestre)
+
+        Dim oLida As New APP192.BOAPPLigacaoCompletada With {.CurrentDB = eDatabases.DataWarehouse}
+        Assert.True(oLida.Carrega(oAntiga.CodAPPLigacaoCompletada.Value))
+        Assert.Equal("App E49 antiga", oLida.Nome)
+        Assert.False(New APP192.BOAPPLigacaoCompletada().Carrega(oAntiga.CodAPPLigacaoCompletada.Value))
+        Assert.True(New APP192.BOAPPLigacaoCompletada().Carrega(oRecente.CodAPPLigacaoCompletada.Value))
+        Dim oLogLido As New SAPHGestao.BOSAPHGestaoLog With {.CurrentDB = eDatabases.DataWarehouse}
+        Assert.True(oLogLido.Carrega(oLog.CodGestaoLog.Value, 2023))
+        Assert.Equal("gestor.e49", oLogLido.Login)
+        Assert.Equal(0, DBControl.CarregaDT("SELECT COD_GESTAO_LOG FROM GESTAO_LOGS WHERE COD_GESTAO_LOG = " & oLog.CodGestaoLog.Value, Nothing).Rows.Count)
+    End Sub
+
+End Class

@@ -332,7 +332,7 @@ CREATE TABLE PRESCRICOES_NOVAS (
 GO
 
 CREATE TABLE CONVERSAS_MENSAGENS (
-    COD_CONVERSA_MENSAGEM int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    COD_CONVERSA_MENSAGEM uniqueidentifier NOT NULL PRIMARY KEY DEFAULT NEWID(),
     COD_CHAMADO int NULL,
     SENTIDO int NULL,
     HORARIO_REGISTO datetime NULL,
@@ -342,7 +342,7 @@ CREATE TABLE CONVERSAS_MENSAGENS (
     COD_USUARIO_LEITOR int NULL,
     COD_USUARIO_REMETENTE int NULL,
     MENSAGEM varchar(255) NULL,
-    ACAO varchar(255) NULL,
+    ACAO int NULL,
     ERROS int NULL,
     MENSAGEM_ULTIMO_ERRO varchar(255) NULL,
     TSTAMP timestamp NOT NULL
@@ -359,7 +359,7 @@ CREATE TABLE APP_CONVERSAS_COMPLETADAS (
     LOGRADOURO varchar(255) NULL,
     NUMERO varchar(255) NULL,
     COMPLEMENTO varchar(255) NULL,
-    REFERENCIA bit NULL,
+    REFERENCIA varchar(255) NULL,
     LATITUDE float NULL,
     LONGITUDE float NULL,
     QUEIXA varchar(255) NULL,
@@ -388,7 +388,7 @@ CREATE TABLE APP_LIGACOES_COMPLETADAS (
     LOGRADOURO varchar(255) NULL,
     NUMERO varchar(255) NULL,
     COMPLEMENTO varchar(255) NULL,
-    REFERENCIA bit NULL,
+    REFERENCIA varchar(255) NULL,
     LATITUDE float NULL,
     LONGITUDE float NULL,
     QUEIXA varchar(255) NULL,
@@ -568,7 +568,7 @@ CREATE TABLE FATURAMENTO (
     COD_ORCAMENTO int NULL,
     COD_FP int NULL,
     COD_CHAMADO int NULL,
-    VALOR_ORCADO bit NULL,
+    VALOR_ORCADO decimal(18,2) NULL,
     VALOR_PAGO_ATO decimal(18,2) NULL,
     NR_RECIBO varchar(255) NULL,
     NR_SOLICITACAO varchar(255) NULL,
@@ -613,7 +613,7 @@ CREATE TABLE ALERTAS_TERCEIRIZADAS (
     TIPO_ALERTA int NULL,
     DATAHORA datetime NULL,
     DATAHORA_FIM datetime NULL,
-    NAO_PERTURBAR datetime NULL,
+    NAO_PERTURBAR bit NULL,
     STATUS int NULL
 )
 GO
@@ -879,5 +879,96 @@ CREATE TABLE GESTAO_LOGS (
     DATAHORA datetime NOT NULL,
     OPERACAO int NOT NULL,
     DETALHES varchar(4000) NULL
+)
+GO
+
+-- Calls from the citizen app 192 (APP192.BOAPPLigacao), kept for 30 minutes.
+CREATE TABLE APP_LIGACOES (
+    COD_APP_LIGACAO int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    NOME varchar(255) NULL,
+    SEXO varchar(255) NULL,
+    DATA_NASCIMENTO datetime NULL,
+    CIDADE varchar(255) NULL,
+    BAIRRO varchar(255) NULL,
+    LOGRADOURO varchar(255) NULL,
+    NUMERO varchar(255) NULL,
+    COMPLEMENTO varchar(255) NULL,
+    REFERENCIA varchar(255) NULL,
+    LATITUDE float NULL,
+    LONGITUDE float NULL,
+    QUEIXA varchar(255) NULL,
+    DATAHORA_INSERCAO datetime NULL,
+    CHAVE1 varchar(255) NULL,
+    CHAVE2 varchar(255) NULL,
+    FCM_REGISTRATION varchar(255) NULL,
+    IDENTIFICADOR varchar(255) NULL,
+    LATITUDE_APP float NULL,
+    LONGITUDE_APP float NULL,
+    OUTRA_PESSOA bit NULL,
+    SISTEMA int NULL,
+    TELEFONE1 varchar(255) NULL,
+    TELEFONE2 varchar(255) NULL,
+    ENDERECO_IP varchar(255) NULL,
+    UF varchar(255) NULL
+)
+GO
+
+-- The call board (BOAndamento): one row per open call, updated when the call closes.
+CREATE TABLE ANDAMENTOS (
+    BAIRRO varchar(255) NULL,
+    CIDADE varchar(255) NULL,
+    COD_ANDAMENTO int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    COD_CHAMADO int NULL,
+    COD_DECISAO int NULL,
+    COD_DESTINO int NULL,
+    COD_LIGACAO int NULL,
+    COD_ORIGEM int NULL,
+    COD_REGIAO int NULL,
+    DATAHORA_PREVISTA datetime NULL,
+    DECISAO_STR varchar(255) NULL,
+    DECISAO_VAL int NULL,
+    DESC_EVENTO varchar(255) NULL,
+    DESCRICAO varchar(255) NULL,
+    ENDERECO varchar(255) NULL,
+    EQUIPE varchar(255) NULL,
+    EQUIPE_RESERVADA bit NULL,
+    EVENTO varchar(255) NULL,
+    GPS_QUALIDADE int NULL,
+    GRAVIDADE int NULL,
+    HORA_INICIO datetime NULL,
+    HORARIO_DECISAO datetime NULL,
+    HORARIO_EVENTO datetime NULL,
+    MEDICO varchar(255) NULL,
+    MOTIVO int NULL,
+    NOME_REGIAO varchar(255) NULL,
+    NR_EQUIPES int NULL,
+    NR_PACIENTES int NULL,
+    NUMERAL varchar(255) NULL,
+    PACIENTE1 varchar(255) NULL,
+    PAIS varchar(255) NULL,
+    REFERENCIA varchar(255) NULL,
+    SITUACAO int NULL,
+    SITUACAO_STR varchar(255) NULL,
+    TARM varchar(255) NULL,
+    TIPO_TRANSF int NULL,
+    TSTAMP timestamp NOT NULL,
+    COD_LIGACAO2 int NULL
+)
+GO
+
+-- Station parameters (BOParametroEstacao), e.g. the FCM helpers' proxy settings 10 to 13.
+CREATE TABLE PARAMETROS_ESTACOES (
+    COD_PE int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    ESTACAO varchar(255) NULL,
+    DESCRICAO varchar(255) NULL,
+    NOME varchar(255) NULL,
+    TIPO_PARAMETRO int NULL,
+    TIPO_VALOR int NULL,
+    UNICO bit NULL,
+    VALOR_BIT bit NULL,
+    VALOR_DATE datetime NULL,
+    VALOR_INT int NULL,
+    VALOR_STRING varchar(255) NULL,
+    TSTAMP timestamp NOT NULL
 )
 GO

@@ -14,6 +14,7 @@ public class Reescrita : TSqlFragmentVisitor
     readonly string[] antes, troca, depois;
     readonly Dictionary<string, (string Base, string Tabela)> apelidos = new(StringComparer.OrdinalIgnoreCase);
     readonly HashSet<string> ctes = new(StringComparer.OrdinalIgnoreCase);
+    readonly HashSet<TSqlFragment> alvosDelete = new();
     bool coletando;
 
     /// <summary>The (database, table) of an INSERT, for @@IDENTITY.</summary>
@@ -82,8 +83,21 @@ public class Reescrita : TSqlFragmentVisitor
 
     public override void Visit(CommonTableExpression node) { if (coletando) ctes.Add(node.ExpressionName.Value); }
 
+    // DELETE P FROM TABELA P [JOIN ...] WHERE ...: SQLite deletes from one named table, so it becomes
+    // DELETE FROM TABELA WHERE rowid IN (SELECT P.rowid FROM TABELA P [JOIN ...] WHERE ...).
+    public override void Visit(DeleteSpecification node)
+    {
+        if (node.FromClause == null || node.Target is not NamedTableReference alvo) return;
+        if (coletando) { alvosDelete.Add(alvo); return; }
+        string nome = alvo.SchemaObject.BaseIdentifier.Value;
+        var (baseDados, tabela) = apelidos.TryGetValue(nome, out var t) ? t : Resolve(alvo.SchemaObject);
+        Substitui(alvo, $"FROM [{baseDados}].[{tabela}] WHERE rowid IN (SELECT [{nome}].rowid");
+        depois[node.LastTokenIndex] += ")";
+    }
+
     public override void Visit(NamedTableReference node)
     {
+        if (alvosDelete.Contains(node)) return;
         var nome = node.SchemaObject;
         if (ctes.Contains(nome.BaseIdentifier.Value) && nome.SchemaIdentifier == null) return;
         if (string.Equals(nome.SchemaIdentifier?.Value, "INFORMATION_SCHEMA", StringComparison.OrdinalIgnoreCase))
@@ -108,6 +122,14 @@ public class Reescrita : TSqlFragmentVisitor
     public override void Visit(InsertSpecification node)
     {
         if (node.Target is NamedTableReference alvo) AlvoInsert = Resolve(alvo.SchemaObject);
+        // INSERT ... OUTPUT INSERTED.COL VALUES (...) gives the inserted row back: SQLite's RETURNING.
+        if (!coletando && node.OutputClause != null)
+        {
+            var saida = node.OutputClause.SelectColumns.OfType<SelectScalarExpression>()
+                .Select(e => $"[{((ColumnReferenceExpression)e.Expression).MultiPartIdentifier.Identifiers.Last().Value}]");
+            Apaga(node.OutputClause.FirstTokenIndex, node.OutputClause.LastTokenIndex);
+            depois[node.LastTokenIndex] += " RETURNING " + string.Join(", ", saida);
+        }
         if (coletando || node.InsertSource is not ValuesInsertSource valores || AlvoInsert == null) return;
         foreach (var linha in valores.RowValues)
             for (int i = 0; i < linha.ColumnValues.Count && i < node.Columns.Count; i++)

@@ -1,0 +1,175 @@
+Imports EVTADOR.APP192
+
+''' <summary>
+''' E53: the citizen app 192, its calls and its chat with the regulation desk.
+''' </summary>
+Public Class App192Tests
+
+    Private Shared Sub Parametro(nTipo As eParametros, sTexto As String)
+        DBControl.ExecuteSQL("DELETE FROM PARAMETROS WHERE TIPO_PARAMETRO = " & CInt(nTipo), eDatabases.Producao)
+        If sTexto IsNot Nothing Then
+            Using oCmd As New SqlCommand("INSERT INTO PARAMETROS (TIPO_PARAMETRO, NOME, TIPO_VALOR, VALOR_TEXT) VALUES (@TIPO, @NOME, 3, @TEXTO)", DBControl.GetDBConnection(eDatabases.Producao))
+                oCmd.Parameters.AddWithValue("@TIPO", CInt(nTipo))
+                oCmd.Parameters.AddWithValue("@NOME", nTipo.ToString())
+                oCmd.Parameters.AddWithValue("@TEXTO", sTexto)
+                oCmd.ExecuteNonQuery()
+                DBControl.ReleaseDBConnection(oCmd.Connection)
+            End Using
+        End If
+    End Sub
+
+    Private Shared Function NovoChamado(sDescricao As String) As BOChamado
+        Dim oChamado As New BOChamado With {.CodUsuario = 1, .Descricao = sDescricao, .HoraInicio = Now.AddMinutes(-30),
+            .Motivo = 1, .MotivoRegistrado = 1, .Relacao = 1, .Situacao = eSituacaoChamado.Missao}
+        oChamado.Salva()
+        Return oChamado
+    End Function
+
+    Private Shared ReadOnly BaseHttp As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("STUB_HTTP_PORT"), "5080")
+
+    ''' <summary>The service account of tests/FcmV1.Tests, its token_uri pointed at the FCM part of the HTTP stand-in.</summary>
+    Private Shared Function CredencialLocal() As String
+        Dim oConta = Newtonsoft.Json.Linq.JObject.Parse(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "FcmV1.Tests", "conta-servico.json")))
+        oConta("token_uri") = BaseHttp & "/fcm/token"
+        Return oConta.ToString()
+    End Function
+
+    ''' <summary>Sends https://fcm.googleapis.com/... to the stand-in's /fcm/...: nothing leaves the machine.</summary>
+    Private Class ParaStandIn
+        Inherits Net.Http.DelegatingHandler
+        Protected Overrides Function SendAsync(pedido As Net.Http.HttpRequestMessage, cancelamento As Threading.CancellationToken) As Threading.Tasks.Task(Of Net.Http.HttpResponseMessage)
+            pedido.RequestUri = New Uri(BaseHttp & "/fcm" & pedido.RequestUri.PathAndQuery)
+            Return MyBase.SendAsync(pedido, cancelamento)
+        End Function
+    End Class
+
+    Private Class FabricaLocal
+        Inherits Google.Apis.Http.HttpClientFactory
+        Protected Overrides Function CreateHandler(args As Google.Apis.Http.CreateHttpClientArgs) As Net.Http.HttpMessageHandler
+            Return New ParaStandIn With {.InnerHandler = MyBase.CreateHandler(args)}
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub EncerrarChamadoDoChatEnviaAMensagemDeEncerramento()
+        Banco.Inicializa()
+        Try
+            Parametro(eParametros.APP192MensagemEncerramento, "Atendimento E53 encerrado")
+            Dim oConversa As New BOAPPConversaCompletada With {.Nome = "Cidadão E53", .Telefone1 = "81988885353", .Queixa = "Dor no peito", .FcmRegistration = "fcm-e53-" & Guid.NewGuid().ToString("N")}
+            oConversa.Insere()
+            Dim oChamado As BOChamado = NovoChamado("Chamado E53 chat")
+            Call New BOAPPChamado With {.CodChamado = oChamado.CodChamado, .CodAppConversaCompletada = oConversa.CodAPPConversaCompletada, .Identificador = "app-e53"}.Salva()
+            Dim oRecebida As New BOConversaMensagem With {.CodChamado = oChamado.CodChamado, .Sentido = 1, .Mensagem = "Preciso de ajuda", .HorarioRegistro = Now, .Acao = 0, .Erros = 0}
+            oRecebida.Salva()
+            Assert.True(oRecebida.CodConversaMensagem.HasValue)
+
+            Assert.True(oChamado.EncerraChamado())
+
+            Dim lMensagens As List(Of BOConversaMensagem) = BOConversaMensagem.CarregaArray(New FiltroConversaMensagem With {.CodChamado = oChamado.CodChamado})
+            Assert.Equal(2, lMensagens.Count)
+            Dim oSaida As BOConversaMensagem = lMensagens.Single(Function(m) m.Sentido = 2)
+            Assert.Equal("Atendimento E53 encerrado", oSaida.Mensagem)
+            Assert.Equal(-1, oSaida.CodUsuarioRemetente)
+
+            ' The calling application pushes it to the app: FCMHelperApp192 (credential from PARAMETROS, encrypted as
+            ' it reads it) and 004's NotificacaoChamar192, through the Firebase app under the helper's InstanceName.
+            Parametro(eParametros.APP192FCMCredencial, New Cryptography With {.SetPassword = "<FCM_CRYPTO_PASSWORD>"}.EncryptString(CredencialLocal()))
+            Dim oHelper As New FCMHelperApp192(My.Computer.Name)
+            FirebaseAdmin.FirebaseApp.Create(New FirebaseAdmin.AppOptions With {.Credential = Google.Apis.Auth.OAuth2.GoogleCredential.FromJson(oHelper.Credential), .HttpClientFactory = New FabricaLocal}, oHelper.InstanceName)
+            Call New FcmV1.NotificacaoChamar192(oHelper) With {.RegistrationId = oConversa.FcmRegistration, .Titulo = "192", .Corpo = oSaida.Mensagem,
+                .CodConversaMensagem = oSaida.CodConversaMensagem.Value, .HorarioRegistro = oSaida.HorarioRegistro.Value, .Mensagem = oSaida.Mensagem}.Enviar().Wait()
+            Dim sRecebidas As String = New Net.WebClient().DownloadString(BaseHttp & "/fcm/_mensagens?token=" & oConversa.FcmRegistration)
+            Assert.Contains("Atendimento E53 encerrado", sRecebidas)
+            Assert.Contains(oSaida.CodConversaMensagem.Value.ToString(), sRecebidas, StringComparison.OrdinalIgnoreCase)
+            Dim oFiltroPendentes As New FiltroConversaMensagem With {.CodChamado = oChamado.CodChamado, .Sentido = 2, .HorarioEnviadaNula = True}
+            Assert.Single(BOConversaMensagem.CarregaArray(oFiltroPendentes))
+            oSaida.HorarioEnviada = Now
+            oSaida.Salva()
+            Assert.Empty(BOConversaMensagem.CarregaArray(oFiltroPendentes))
+        Finally
+            Parametro(eParametros.APP192MensagemEncerramento, Nothing)
+            Parametro(eParametros.APP192FCMCredencial, Nothing)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MensagemComCarimboAntigoERecusadaEChamadoSemChatNaoGanhaMensagem()
+        Banco.Inicializa()
+        Dim oChamado As BOChamado = NovoChamado("Chamado E53 carimbo")
+        Dim oMensagem As New BOConversaMensagem With {.CodChamado = oChamado.CodChamado, .Sentido = 1, .Mensagem = "Oi", .HorarioRegistro = Now, .Acao = 0, .Erros = 0}
+        oMensagem.Salva()
+        Dim oCopia As New BOConversaMensagem, oLeitora As New BOConversaMensagem
+        Assert.True(oCopia.Carrega(oMensagem.CodConversaMensagem.Value))
+        oLeitora.Carrega(oMensagem.CodConversaMensagem.Value)
+        oLeitora.HorarioLida = Now
+        oLeitora.Salva()
+        ' The copy was read before the other save: its TSTAMP no longer matches, until UpdateStamp reads it again.
+        oCopia.HorarioRecebida = Now
+        Assert.Throws(Of ApplicationException)(Sub() oCopia.Salva())
+        oCopia.UpdateStamp()
+        oCopia.Salva()
+
+        ' A call with no app chat closes without a message.
+        Assert.True(oChamado.EncerraChamado())
+        Assert.Single(BOConversaMensagem.CarregaArray(New FiltroConversaMensagem With {.CodChamado = oChamado.CodChamado}))
+    End Sub
+
+    <Fact>
+    Public Sub LigacaoDoAppMaisRecenteFiltroEValidade()
+        Banco.Inicializa()
+        Dim sChave As String = "E53" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim oPrimeira As New BOAPPLigacao With {.Chave1 = sChave, .FcmRegistration = "fcm-e53", .Identificador = "app-e53-1", .Nome = "Maria E53",
+            .Telefone1 = "81977775353", .Telefone2 = "", .Logradouro = "Rua da Aurora", .Numero = "53", .Cidade = "Recife", .UF = "PE"}
+        oPrimeira.Salva()
+        Dim oSegunda As New BOAPPLigacao With {.Chave1 = sChave, .FcmRegistration = "fcm-e53", .Identificador = "app-e53-2", .Nome = "Maria E53",
+            .Telefone1 = "81977775353", .Telefone2 = ""}
+        oSegunda.Salva()
+        ' Salva does not read the new key back: the calls are found by their key.
+        Dim aLigacoes As BOAPPLigacao() = BOAPPLigacao.CarregaArray(New FiltroAppLigacao With {.Chave = sChave})
+        Dim nPrimeira As Integer = aLigacoes.Single(Function(l) l.Identificador = "app-e53-1").CodAPPLigacao.Value
+        Dim nSegunda As Integer = aLigacoes.Single(Function(l) l.Identificador = "app-e53-2").CodAPPLigacao.Value
+        DBControl.ExecuteSQL("UPDATE APP_LIGACOES SET DATAHORA_INSERCAO = DATEADD(minute, -40, GETDATE()) WHERE COD_APP_LIGACAO = " & nPrimeira, eDatabases.Producao)
+
+        Assert.Equal("app-e53-2", BOAPPLigacao.CarregaLigacaoMaisRecente(sChave).Identificador)
+        Dim oLida As New BOAPPLigacao
+        Assert.True(oLida.Carrega(nPrimeira))
+        Assert.True(oLida.AtendeFiltro("7777", "maria", "aurora 53"))
+        Assert.False(oLida.AtendeFiltro("7777", "joão", ""))
+        Assert.Throws(Of ApplicationException)(Sub() oLida.UF = "PER")
+
+        ' Calls older than the 30 minutes they live are removed; the recent one stays.
+        BOAPPLigacao.RemoveLigacoesNaoUtilizadas()
+        Assert.False(New BOAPPLigacao().Carrega(nPrimeira))
+        Assert.True(New BOAPPLigacao().Carrega(nSegunda))
+        Dim ex = Assert.Throws(Of ApplicationException)(Sub() Call New BOAPPLigacao With {.Chave1 = "E53-x", .Identificador = "app"}.Salva())
+        Assert.Equal("Fcm Registration: Campo obrigatório não preenchido.", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub ChatMontaOChamadoComOEnderecoDaCidadeEAIdade()
+        Banco.Inicializa()
+        Try
+            Parametro(eParametros.APP192ChamadoModelo, "{""Descricao"":""Modelo E53"",""Telefone"":""0000""}")
+            Dim oConversa As New BOAPPConversaCompletada With {.Nome = "José E53", .Telefone1 = "81966665353", .Queixa = "Falta de ar",
+                .UF = "PE", .Cidade = "RECIFE", .Bairro = "boa viagem", .Logradouro = "Av. Boa Viagem", .Numero = "5300", .Referencia = "",
+                .Latitude = -8.12, .Longitude = -34.9, .Sexo = "M", .DataNascimento = Today.AddYears(-40).AddMonths(-3)}
+            Dim oDados = MontadorChamadoChat.GeraDadosAbertura(oConversa, New BOUsuario With {.CodUsuario = 1})
+
+            Assert.Equal("81966665353", oDados.Chamado.Telefone)
+            Assert.Equal("Falta de ar", oDados.Chamado.Descricao)
+            Assert.Equal(1, oDados.Origem.CodBairro)
+            Assert.Equal(7, oDados.Origem.GpsQualidade)
+            Assert.Equal(-8.12, oDados.Origem.InfoGPS.Marcador.GpsLat)
+            Assert.Equal(40, oDados.Paciente.Idade)
+            Assert.Equal(3, oDados.Paciente.Meses)
+            Assert.False(oDados.Paciente.IdentIgnorada)
+
+            ' A city the state does not hold keeps the template's neighbourhood and no GPS point.
+            oConversa.Cidade = "Olinda E53"
+            Assert.Equal(0, MontadorChamadoChat.GeraDadosAbertura(oConversa, New BOUsuario With {.CodUsuario = 1}).Origem.GPSSituacao)
+        Finally
+            Parametro(eParametros.APP192ChamadoModelo, Nothing)
+        End Try
+    End Sub
+
+End Class

@@ -5,19 +5,6 @@ Imports EVTADOR.APP192
 ''' </summary>
 Public Class App192Tests
 
-    Private Shared Sub Parametro(nTipo As eParametros, sTexto As String)
-        DBControl.ExecuteSQL("DELETE FROM PARAMETROS WHERE TIPO_PARAMETRO = " & CInt(nTipo), eDatabases.Producao)
-        If sTexto IsNot Nothing Then
-            Using oCmd As New SqlCommand("INSERT INTO PARAMETROS (TIPO_PARAMETRO, NOME, TIPO_VALOR, VALOR_TEXT) VALUES (@TIPO, @NOME, 3, @TEXTO)", DBControl.GetDBConnection(eDatabases.Producao))
-                oCmd.Parameters.AddWithValue("@TIPO", CInt(nTipo))
-                oCmd.Parameters.AddWithValue("@NOME", nTipo.ToString())
-                oCmd.Parameters.AddWithValue("@TEXTO", sTexto)
-                oCmd.ExecuteNonQuery()
-                DBControl.ReleaseDBConnection(oCmd.Connection)
-            End Using
-        End If
-    End Sub
-
     Private Shared Function NovoChamado(sDescricao As String) As BOChamado
         Dim oChamado As New BOChamado With {.CodUsuario = 1, .Descricao = sDescricao, .HoraInicio = Now.AddMinutes(-30),
             .Motivo = 1, .MotivoRegistrado = 1, .Relacao = 1, .Situacao = eSituacaoChamado.Missao}
@@ -54,7 +41,7 @@ Public Class App192Tests
     Public Sub EncerrarChamadoDoChatEnviaAMensagemDeEncerramento()
         Banco.Inicializa()
         Try
-            Parametro(eParametros.APP192MensagemEncerramento, "Atendimento E53 encerrado")
+            ParametroTeste.Define(eParametros.APP192MensagemEncerramento, "Atendimento E53 encerrado", True)
             Dim oConversa As New BOAPPConversaCompletada With {.Nome = "Cidadão E53", .Telefone1 = "81988885353", .Queixa = "Dor no peito", .FcmRegistration = "fcm-e53-" & Guid.NewGuid().ToString("N")}
             oConversa.Insere()
             Dim oChamado As BOChamado = NovoChamado("Chamado E53 chat")
@@ -73,7 +60,7 @@ Public Class App192Tests
 
             ' The calling application pushes it to the app: FCMHelperApp192 (credential from PARAMETROS, encrypted as
             ' it reads it) and 004's NotificacaoChamar192, through the Firebase app under the helper's InstanceName.
-            Parametro(eParametros.APP192FCMCredencial, New Cryptography With {.SetPassword = "<FCM_CRYPTO_PASSWORD>"}.EncryptString(CredencialLocal()))
+            ParametroTeste.Define(eParametros.APP192FCMCredencial, New Cryptography With {.SetPassword = "<FCM_CRYPTO_PASSWORD>"}.EncryptString(CredencialLocal()), True)
             Dim oHelper As New FCMHelperApp192(My.Computer.Name)
             FirebaseAdmin.FirebaseApp.Create(New FirebaseAdmin.AppOptions With {.Credential = Google.Apis.Auth.OAuth2.GoogleCredential.FromJson(oHelper.Credential), .HttpClientFactory = New FabricaLocal}, oHelper.InstanceName)
             Call New FcmV1.NotificacaoChamar192(oHelper) With {.RegistrationId = oConversa.FcmRegistration, .Titulo = "192", .Corpo = oSaida.Mensagem,
@@ -87,8 +74,8 @@ Public Class App192Tests
             oSaida.Salva()
             Assert.Empty(BOConversaMensagem.CarregaArray(oFiltroPendentes))
         Finally
-            Parametro(eParametros.APP192MensagemEncerramento, Nothing)
-            Parametro(eParametros.APP192FCMCredencial, Nothing)
+            ParametroTeste.Define(eParametros.APP192MensagemEncerramento)
+            ParametroTeste.Define(eParametros.APP192FCMCredencial)
         End Try
     End Sub
 
@@ -149,7 +136,7 @@ Public Class App192Tests
     Public Sub ChatMontaOChamadoComOEnderecoDaCidadeEAIdade()
         Banco.Inicializa()
         Try
-            Parametro(eParametros.APP192ChamadoModelo, "{""Descricao"":""Modelo E53"",""Telefone"":""0000""}")
+            ParametroTeste.Define(eParametros.APP192ChamadoModelo, "{""Descricao"":""Modelo E53"",""Telefone"":""0000""}", True)
             Dim oConversa As New BOAPPConversaCompletada With {.Nome = "José E53", .Telefone1 = "81966665353", .Queixa = "Falta de ar",
                 .UF = "PE", .Cidade = "RECIFE", .Bairro = "boa viagem", .Logradouro = "Av. Boa Viagem", .Numero = "5300", .Referencia = "",
                 .Latitude = -8.12, .Longitude = -34.9, .Sexo = "M", .DataNascimento = Today.AddYears(-40).AddMonths(-3)}
@@ -168,7 +155,7 @@ Public Class App192Tests
             oConversa.Cidade = "Olinda E53"
             Assert.Equal(0, MontadorChamadoChat.GeraDadosAbertura(oConversa, New BOUsuario With {.CodUsuario = 1}).Origem.GPSSituacao)
         Finally
-            Parametro(eParametros.APP192ChamadoModelo, Nothing)
+            ParametroTeste.Define(eParametros.APP192ChamadoModelo)
         End Try
     End Sub
 

@@ -474,7 +474,7 @@ CREATE TABLE SOS_SATISFACAO_RESPOSTAS_ITENS (
     COD_SATISFACAO_QUESTAO int NULL,
     COD_SATISFACAO_RESPOSTA int NULL,
     TSTAMP timestamp NOT NULL,
-    VALOR real NULL
+    VALOR int NULL
 )
 GO
 
@@ -1000,4 +1000,67 @@ CREATE TABLE PCR_DISPOSITIVOS (
     FCM_REGISTRATION varchar(255) NULL,
     TSTAMP timestamp NOT NULL
 )
+GO
+
+-- The SOS member app (SOSDaldaren): panic calls, the satisfaction survey, the refer-a-friend text.
+CREATE TABLE SOS_LIGACOES (
+    BAIRRO varchar(255) NULL,
+    CARTEIRA varchar(255) NULL,
+    CHAVE1 varchar(255) NULL,
+    CHAVE2 varchar(255) NULL,
+    CIDADE varchar(255) NULL,
+    COD_LIGACAO int NULL,
+    COD_SOS_LIGACAO int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    COMPLEMENTO varchar(255) NULL,
+    CONVENIO varchar(255) NULL,
+    CPF varchar(255) NULL,
+    DATA_NASCIMENTO datetime NULL,
+    DATAHORA datetime NULL,
+    ENDERECO_IP varchar(255) NULL,
+    FCM_REGISTRATION varchar(255) NULL,
+    IDENTIFICADOR varchar(255) NULL,
+    LATITUDE float NULL,
+    LATITUDE_APP float NULL,
+    LOGRADOURO varchar(255) NULL,
+    LONGITUDE float NULL,
+    LONGITUDE_APP float NULL,
+    NOME varchar(255) NULL,
+    NUMERAL varchar(255) NULL,
+    OUTRA_PESSOA bit NULL,
+    QUEIXA varchar(255) NULL,
+    REFERENCIA varchar(255) NULL,
+    SEXO varchar(255) NULL,
+    SISTEMA int NULL,
+    TELEFONE1 varchar(255) NULL,
+    TELEFONE2 varchar(255) NULL,
+    UF varchar(255) NULL
+)
+GO
+
+CREATE TABLE SOS_SATISFACAO_QUESTOES (
+    ATIVO bit NULL,
+    COD_SATISFACAO_QUESTAO int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    NOME varchar(255) NULL,
+    ORDEM int NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO
+
+CREATE TABLE SOS_INDIQUE_UM_AMIGO (
+    COD_INDIQUE_AMIGO int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    IMAGEM varbinary(max) NULL,
+    TEXTO varchar(255) NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO
+
+-- When each of the app's lists last changed (BOSOSAtualizacao.eSOSTipoAtualizacao: 1 cities, 2 refer-a-friend,
+-- 3 survey questions, 4 parameters). DBSOSAtualizacao.MarcaAtualizacao only updates these rows.
+CREATE TABLE SOS_ATUALIZACOES (
+    TIPO int NOT NULL PRIMARY KEY,
+    DATAHORA datetime NULL
+)
+GO
+
+INSERT INTO SOS_ATUALIZACOES (TIPO, DATAHORA) VALUES (1, '2024-01-01'), (2, '2024-01-01'), (3, '2024-01-01'), (4, '2024-01-01')
 GO

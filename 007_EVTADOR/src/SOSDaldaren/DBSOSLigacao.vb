@@ -1229,7 +1229,7 @@ Namespace SOSDaldaren
 						' @@IDENTITY returns the last identity value generated in this session,
 						' which this assigns to obj as its new code.
 						oCmd.CommandText = "SELECT @@IDENTITY"
-						obj._CodSosLigacao = oCmd.ExecuteScalar()
+						obj._CodSosLigacao = CInt(oCmd.ExecuteScalar())
 					End If
 				End Using
 				' The commit happens only after the row count check and the identity read, so a

@@ -289,3 +289,12 @@ CREATE TABLE APP_LIGACOES_COMPLETADAS (
     UF varchar(255) NULL
 )
 GO
+
+-- History copy of the consent terms (DBTermoBoletim writes it with the Producao key).
+CREATE TABLE TERMOS_BOLETIM (
+    COD_TERMO_BOLETIM int NOT NULL PRIMARY KEY,
+    NOME varchar(255) NULL,
+    ATIVO bit NULL,
+    TEXTO varchar(255) NULL
+)
+GO

@@ -1064,3 +1064,60 @@ GO
 
 INSERT INTO SOS_ATUALIZACOES (TIPO, DATAHORA) VALUES (1, '2024-01-01'), (2, '2024-01-01'), (3, '2024-01-01'), (4, '2024-01-01')
 GO
+
+-- Users and people (read by the patient-report queries), the queue of reports e-mailed to hospitals, and the
+-- consent terms offered with the report.
+CREATE TABLE USUARIOS (
+    COD_USUARIO int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    LOGIN varchar(255) NULL,
+    ATIVO bit NULL,
+    COD_PESSOA int NULL,
+    SENHA varchar(255) NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO
+
+CREATE TABLE PESSOAS (
+    PESO int NULL,
+    COD_PESSOA int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    NOME varchar(255) NULL,
+    COD_FP int NULL,
+    CELULAR varchar(255) NULL,
+    COD_BAIRRO int NULL,
+    COD_CENTRAL int NULL,
+    ENDERECO varchar(255) NULL,
+    NUM_REGISTRO varchar(255) NULL,
+    NUMERAL varchar(255) NULL,
+    ORGAO_EMISSOR varchar(255) NULL,
+    TELEFONE varchar(255) NULL,
+    EMAIL varchar(255) NULL,
+    GERAR_ESCALAS bit NULL,
+    TSTAMP timestamp NOT NULL,
+    UF_EMISSOR varchar(255) NULL,
+    ATIVO bit NULL
+)
+GO
+
+CREATE TABLE BOLETINS_ENVIOS (
+    COD_BOLETIM_ENVIO int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    COD_EVENTO int NULL,
+    COD_HOSPITAL int NULL,
+    COD_PACIENTE int NULL,
+    EMAIL_DESTINO varchar(255) NULL,
+    ERROS int NULL,
+    HORARIO datetime NULL,
+    HORARIO_REGISTRO datetime NULL,
+    MENSAGEM varchar(255) NULL,
+    SITUACAO int NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO
+
+CREATE TABLE TERMOS_BOLETIM (
+    COD_TERMO_BOLETIM int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    NOME varchar(255) NULL,
+    ATIVO bit NULL,
+    TEXTO varchar(255) NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO

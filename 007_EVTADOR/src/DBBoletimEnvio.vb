@@ -64,7 +64,7 @@ Public Class DBBoletimEnvio
         Return Ret
     End Function
 
-    Public Shared Function CarregaAK1(ByRef obj As BOBoletimEnvio, ByVal CodPaciente As Integer?, Optional ByVal Trans As Object = Nothing)
+    Public Shared Function CarregaAK1(ByRef obj As BOBoletimEnvio, ByVal CodEvento As Integer?, Optional ByVal Trans As Object = Nothing)
 
         Dim sSql As StringBuilder
         Dim oConn As SqlClient.SqlConnection = Nothing
@@ -88,10 +88,10 @@ Public Class DBBoletimEnvio
             Using oCmd As New SqlCommand
                 sSql = New StringBuilder
                 sSql.Append(SqlSelect)
-                sSql.Append("WHERE  COD_PACIENTE = @COD_PACIENTE ")
-                ' CodPaciente must have a value; a Nothing argument fails at .Value and is
+                sSql.Append("WHERE  COD_EVENTO = @COD_EVENTO ")
+                ' CodEvento must have a value; a Nothing argument fails at .Value and is
                 ' reported as a load error.
-                oCmd.Parameters.AddWithValue("@COD_PACIENTE", CodPaciente.Value)
+                oCmd.Parameters.AddWithValue("@COD_EVENTO", CodEvento.Value)
 
                 oCmd.CommandText = sSql.ToString
                 oCmd.Connection = oConn
@@ -102,7 +102,7 @@ Public Class DBBoletimEnvio
                 End If
 
                 oDR = oCmd.ExecuteReader
-                ' If the patient has several records, only the first row returned is loaded. The
+                ' If the event has several records, only the first row returned is loaded. The
                 ' query has no ORDER BY, so which row comes first is not fixed.
                 If oDR.Read Then
                     Ret = True

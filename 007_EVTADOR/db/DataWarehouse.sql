@@ -298,3 +298,11 @@ CREATE TABLE TERMOS_BOLETIM (
     TEXTO varchar(255) NULL
 )
 GO
+
+-- History copy of the outsourced providers (DBTerceirizada writes it with the Producao key).
+CREATE TABLE TERCEIRIZADAS (
+    COD_TERCEIRIZADA int NOT NULL PRIMARY KEY,
+    NOME varchar(255) NULL,
+    ATIVO bit NULL
+)
+GO

@@ -1077,6 +1077,13 @@ CREATE TABLE USUARIOS (
 )
 GO
 
+-- The user under which an outsourced provider's center creates calls here: such users have the codes -199 to
+-- -100 (BOChamadoSyncTerceirizada), which no Salva gives, so the installation creates them.
+SET IDENTITY_INSERT USUARIOS ON
+INSERT INTO USUARIOS (COD_USUARIO, LOGIN, ATIVO) VALUES (-101, 'terceirizada', 1)
+SET IDENTITY_INSERT USUARIOS OFF
+GO
+
 CREATE TABLE PESSOAS (
     PESO int NULL,
     COD_PESSOA int IDENTITY(1,1) NOT NULL PRIMARY KEY,
@@ -1118,6 +1125,33 @@ CREATE TABLE TERMOS_BOLETIM (
     NOME varchar(255) NULL,
     ATIVO bit NULL,
     TEXTO varchar(255) NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO
+
+-- Outsourced providers (Terceirizadas) and the tables that translate local codes into theirs.
+CREATE TABLE TERCEIRIZADAS (
+    COD_TERCEIRIZADA int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    NOME varchar(255) NULL,
+    ATIVO bit NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO
+
+CREATE TABLE TERCEIRIZADAS_TRADUTOR (
+    COD_TERCEIRIZADA_TRADUTOR int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    COD_TERCEIRIZADA int NULL,
+    TIPO int NULL,
+    VALOR_LOCAL varchar(255) NULL,
+    VALOR_TERCEIRIZADA varchar(255) NULL
+)
+GO
+
+-- Regions (BORegiao), read to name the region of a call's place.
+CREATE TABLE REGIOES (
+    COD_REGIAO int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    COD_CENTRAL int NULL,
+    NOME varchar(255) NULL,
     TSTAMP timestamp NOT NULL
 )
 GO

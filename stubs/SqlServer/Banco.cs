@@ -113,7 +113,7 @@ public class Banco
         {
             switch (comando)
             {
-                case PredicateSetStatement or SetTransactionIsolationLevelStatement:
+                case PredicateSetStatement or SetTransactionIsolationLevelStatement or SetIdentityInsertStatement:
                     resultados.Add(new Resultado());
                     return true;
                 case BeginEndBlockStatement bloco:

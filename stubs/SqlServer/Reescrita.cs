@@ -90,8 +90,12 @@ public class Reescrita : TSqlFragmentVisitor
         if (node.FromClause == null || node.Target is not NamedTableReference alvo) return;
         if (coletando) { alvosDelete.Add(alvo); return; }
         string nome = alvo.SchemaObject.BaseIdentifier.Value;
+        // DELETE FROM T FROM T P: a table named once in the FROM clause is the target under its alias.
+        if (!apelidos.ContainsKey(nome))
+            nome = apelidos.FirstOrDefault(a => a.Value.Tabela.Equals(nome, StringComparison.OrdinalIgnoreCase)).Key ?? nome;
         var (baseDados, tabela) = apelidos.TryGetValue(nome, out var t) ? t : Resolve(alvo.SchemaObject);
-        Substitui(alvo, $"FROM [{baseDados}].[{tabela}] WHERE rowid IN (SELECT [{nome}].rowid");
+        Apaga(node.FirstTokenIndex + 1, alvo.FirstTokenIndex - 1);
+        Substitui(alvo, $" FROM [{baseDados}].[{tabela}] WHERE rowid IN (SELECT [{nome}].rowid");
         depois[node.LastTokenIndex] += ")";
     }
 

@@ -238,7 +238,8 @@ public class Sessao
         {
             string nome = l.Texto(n);
             l.Byte();
-            valores.Add((nome.ToLowerInvariant(), LeParametro(l)));
+            // SQL Server ignores trailing spaces in a name ("@ATIVAR_SAPH_PCR " is @ATIVAR_SAPH_PCR).
+            valores.Add((nome.TrimEnd().ToLowerInvariant(), LeParametro(l)));
         }
         List<Resultado> resultados;
         if (!procedimento.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) || valores.Count == 0)

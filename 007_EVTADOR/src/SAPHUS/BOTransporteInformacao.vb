@@ -79,7 +79,7 @@ Public Class BOTransporteInformacao
     End Sub
 
     Public Shared Sub Remove(ByVal CodChamado As Integer,
-                  Optional ByVal Database As eDatabases = eDatabases.Producao, Optional ByVal Trans As Object = True)
+                  Optional ByVal Database As eDatabases = eDatabases.Producao, Optional ByVal Trans As Object = Nothing)
         DBInformacaoTransporte.Remove(CodChamado, Database, Trans)
     End Sub
 

@@ -1181,3 +1181,15 @@ CREATE TABLE GESTAO_AUTORIZACOES (
     TSTAMP timestamp NOT NULL
 )
 GO
+
+-- The access audit (BOAcesso): who did what from which station, e.g. a recording exported.
+CREATE TABLE ACESSOS (
+    COD_ACESSO int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    COD_USUARIO int NULL,
+    DATA_HORA datetime NULL,
+    ESTACAO varchar(255) NULL,
+    OBS varchar(255) NULL,
+    OPERACAO int NULL,
+    TSTAMP timestamp NOT NULL
+)
+GO

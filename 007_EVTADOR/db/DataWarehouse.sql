@@ -306,3 +306,36 @@ CREATE TABLE TERCEIRIZADAS (
     ATIVO bit NULL
 )
 GO
+
+-- SOS panic calls that never became a call (BOSOSLigacaoCompletada.MigraSOSLigacoesCompletadasSemChamado).
+CREATE TABLE SOS_LIGACOES_COMPLETADAS (
+    BAIRRO varchar(255) NULL,
+    CARTEIRA varchar(255) NULL,
+    CIDADE varchar(255) NULL,
+    COD_LIGACAO int NULL,
+    COD_SOS_LIGACAO_COMPLETADA int NOT NULL PRIMARY KEY,
+    COMPLEMENTO varchar(255) NULL,
+    CONVENIO varchar(255) NULL,
+    CPF varchar(255) NULL,
+    DATA_NASCIMENTO datetime NULL,
+    DATAHORA datetime NULL,
+    ENDERECO_IP varchar(255) NULL,
+    FCM_REGISTRATION varchar(255) NULL,
+    IDENTIFICADOR varchar(255) NULL,
+    LATITUDE float NULL,
+    LATITUDE_APP float NULL,
+    LOGRADOURO varchar(255) NULL,
+    LONGITUDE float NULL,
+    LONGITUDE_APP float NULL,
+    NOME varchar(255) NULL,
+    NUMERAL varchar(255) NULL,
+    OUTRA_PESSOA bit NULL,
+    QUEIXA varchar(255) NULL,
+    REFERENCIA varchar(255) NULL,
+    SEXO varchar(255) NULL,
+    SISTEMA int NULL,
+    TELEFONE1 varchar(255) NULL,
+    TELEFONE2 varchar(255) NULL,
+    UF varchar(255) NULL
+)
+GO

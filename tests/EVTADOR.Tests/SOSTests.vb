@@ -14,6 +14,16 @@ Public Class SOSTests
         Return oLigacao
     End Function
 
+    ''' <summary>The archiving service's stop flag; this one never stops.</summary>
+    Private Class Mestre
+        Implements IInterromper
+        Public ReadOnly Property Parar As Boolean Implements IInterromper.Parar
+            Get
+                Return False
+            End Get
+        End Property
+    End Class
+
     Private Shared Function Questao(sNome As String, nOrdem As Integer) As BOSOSSatisfacaoQuestao
         Dim oQuestao As New BOSOSSatisfacaoQuestao With {.Nome = sNome, .Ordem = nOrdem, .Ativo = True}
         oQuestao.Salva()
@@ -96,7 +106,7 @@ Public Class SOSTests
     End Sub
 
     <Fact>
-    Public Sub LigacaoNaoUtilizadaExpiraECidadesFavoritasSaoGravadas()
+    Public Sub LigacaoNaoUtilizadaExpiraAvulsaEArquivadaECidadesFavoritasSaoGravadas()
         Banco.Inicializa()
         Assert.Equal("987654321", BOSOSUtil.ChaveTelefone("(11) 98765-4321"))
         Dim sIdentificador As String = "sos-e54-" & Guid.NewGuid().ToString("N").Substring(0, 8)
@@ -104,6 +114,15 @@ Public Class SOSTests
         DBControl.ExecuteSQL("UPDATE SOS_LIGACOES SET DATAHORA = DATEADD(hour, -2, GETDATE()) WHERE COD_SOS_LIGACAO = " & oVelha.CodSosLigacao.Value, eDatabases.Producao)
         BOSOSLigacao.RemoveLigacoesNaoUtilizadas()
         Assert.False(New BOSOSLigacao().Carrega(oVelha.CodSosLigacao.Value))
+
+        ' A panic call completed a day ago that never became a call is archived in the DataWarehouse.
+        NovaLigacao("81944440055", sIdentificador)
+        Dim oAvulsa As New BOSOSLigacaoCompletada(BOSOSLigacao.CarregaLigacaoMaisRecente(BOSOSUtil.ChaveTelefone("81944440055")))
+        oAvulsa.Insere()
+        DBControl.ExecuteSQL("UPDATE SOS_LIGACOES_COMPLETADAS SET DATAHORA = DATEADD(hour, -25, GETDATE()) WHERE COD_SOS_LIGACAO_COMPLETADA = " & oAvulsa.CodSosLigacaoCompletada.Value, eDatabases.Producao)
+        BOSOSLigacaoCompletada.MigraSOSLigacoesCompletadasSemChamado(New Mestre)
+        Assert.False(New BOSOSLigacaoCompletada().Carrega(oAvulsa.CodSosLigacaoCompletada.Value))
+        Assert.True(New BOSOSLigacaoCompletada With {.CurrentDB = eDatabases.DataWarehouse}.Carrega(oAvulsa.CodSosLigacaoCompletada.Value))
 
         Dim lAntes As List(Of Integer) = BOSOSFavoritoCidade.CarregaLista()
         Try

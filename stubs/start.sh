@@ -45,3 +45,5 @@ dotnet build "$STUBS_DIR/Smtp/SmtpStandIn.csproj" -c Release -v:q -nologo >/dev/
 stub_start smtp "$STUB_SMTP_PORT" dotnet "$STUBS_DIR/Smtp/bin/Release/net10.0/SmtpStandIn.dll" "$STUB_SMTP_PORT" "$STUB_SMTP_DIR" || return 1
 # The Windows event log (BOUtil.EventMsg): Mono's own file-backed one, under .run/eventlog.
 export MONO_EVENTLOG_TYPE="local:$STUBS_DIR/.run/eventlog"
+# The code's Windows paths (a folder, "\" and a file name): Mono maps the backslashes, as test.sh does.
+export MONO_IOMAP=all

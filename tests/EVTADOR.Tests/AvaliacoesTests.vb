@@ -81,6 +81,8 @@ Public Class AvaliacoesTests
         Assert.Equal("PAD deve ser menor que PAS.", ex.Message)
         ' Vital signs repeat for a patient.
         Grava(25002, eAvaliacaoTipo.SinaisVitais, pressao(80, 120))
+        ' At another time of the server's clock: two within a datetime's precision (1/300 s) would be one AK1_AVALIACOES key.
+        Threading.Thread.Sleep(10)
         Grava(25002, eAvaliacaoTipo.SinaisVitais, pressao(70, 110))
         Assert.Equal(2, BOAvaliacao.CarregaArray(New FiltroAvaliacao With {.CodPaciente = 25002}).Length)
 

@@ -101,6 +101,11 @@ Public Class AvisosTests
         silencioso.Salva()
         Using tela As New Form
             AddHandler AlertasAtivos.AlertasAtualizados, contaAtualizacoes
+            ' The requester's window, as a shown form has it (xunit may run this on any thread): Mono starts a WinForms
+            ' timer only on a thread with a message queue, which its first window handle gives it, and the posts go to it.
+            Dim janela = tela.Handle
+            Dim contexto = SynchronizationContext.Current
+            SynchronizationContext.SetSynchronizationContext(New ContextoDaJanela(tela))
             AlertasAtivos.AtivarCache(tela)
             Try
                 ' The timer reloads the open alerts every 5 seconds, on the requester's thread.
@@ -115,12 +120,28 @@ Public Class AvisosTests
                 Assert.True(atualizacoes > antes)
             Finally
                 AlertasAtivos.DesativarCache(tela)
+                SynchronizationContext.SetSynchronizationContext(contexto)
                 RemoveHandler AlertasAtivos.AlertasAtualizados, contaAtualizacoes
                 alerta.Remove()
                 silencioso.Remove()
             End Try
         End Using
     End Sub
+
+    ''' <summary>
+    ''' What .NET's WindowsFormsSynchronizationContext is for the requester's thread: a post (the timer's reload
+    ''' finishing) runs on the window's thread. Mono's posts to the thread that used WinForms first.
+    ''' </summary>
+    Private Class ContextoDaJanela
+        Inherits SynchronizationContext
+        Private ReadOnly _janela As Control
+        Public Sub New(janela As Control)
+            _janela = janela
+        End Sub
+        Public Overrides Sub Post(d As SendOrPostCallback, state As Object)
+            _janela.BeginInvoke(d, New Object() {state})
+        End Sub
+    End Class
 
     ''' <summary>Runs the thread's message loop until the condition holds, for at most 20 seconds.</summary>
     Private Shared Function Aguarda(condicao As Func(Of Boolean)) As Boolean

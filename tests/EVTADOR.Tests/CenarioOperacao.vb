@@ -144,7 +144,7 @@ Public Class CenarioOperacao
     ''' </summary>
     Public Shared Sub CelularesNoStandIn()
         If FirebaseAdmin.FirebaseApp.GetInstance("SAPHMovel") IsNot Nothing Then Return
-        Dim conta = Newtonsoft.Json.Linq.JObject.Parse(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "FcmV1.Tests", "conta-servico.json")))
+        Dim conta = Newtonsoft.Json.Linq.JObject.Parse(IO.File.ReadAllText(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(CenarioOperacao).Assembly.Location), "..", "..", "..", "..", "FcmV1.Tests", "conta-servico.json")))
         conta("token_uri") = BaseHttp & "/fcm/token"
         FirebaseAdmin.FirebaseApp.Create(New FirebaseAdmin.AppOptions With {
             .Credential = Google.Apis.Auth.OAuth2.GoogleCredential.FromJson(conta.ToString()),

@@ -25,7 +25,8 @@ Public Class ContasTests
             .Apropriado = True, .Cnes = "1234567"}.Salva(oLog)
         Assert.Equal(250.75D, BOContaApropriacao.CalculaTotal(New FiltroContaApropriacao With {.CodApropriacao = oLote.CodApropriacao}))
 
-        Dim sPasta As String = Path.Combine(Path.GetTempPath(), "E38-TISS")
+        ' A folder of this run's own: the file name holds only the batch code and the time, and the code starts again with every stand-in.
+        Dim sPasta As String = Path.Combine(Path.GetTempPath(), "E38-TISS-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sPasta)
         Dim sXml As String = Nothing
         Assert.True(BOContaApropriacao.GeraAquivoTISS(sPasta, oLote.CodApropriacao.Value, sXml))
@@ -33,7 +34,7 @@ Public Class ContasTests
         ' The file is named by the batch code and holds the text handed back.
         Dim sArquivo As String = Directory.GetFiles(sPasta, "C6941923*" & oLote.CodApropriacao.Value.ToString("00000") & ".xml").Single()
         Assert.Equal(sXml, File.ReadAllText(sArquivo))
-        File.Delete(sArquivo)
+        Directory.Delete(sPasta, True)
 
         Dim oDoc As New Xml.XmlDocument
         oDoc.LoadXml(sXml)

@@ -223,7 +223,10 @@ Public Class TorviliaTests
     End Function
 
     Private Shared Function NovaEquipe(cnes As String) As Integer
-        Return CInt(ExecutaSql("INSERT INTO EQUIPES (NOME, COD_TIPO_EQUIPE, COD_CENTRAL, COD_BASE, SITUACAO, MISSION_ID, CNES) VALUES ('E56', 1, 1, 1, 1, 0, @P) SELECT @@IDENTITY", If(cnes, CObj(DBNull.Value))))
+        ' A name of its own: EQUIPES_AK1 keeps team names unique.
+        Dim codigo = CInt(ExecutaSql("INSERT INTO EQUIPES (NOME, COD_TIPO_EQUIPE, COD_CENTRAL, COD_BASE, SITUACAO, MISSION_ID) VALUES (@P, 1, 1, 1, 1, 0) SELECT @@IDENTITY", "E56 " & Guid.NewGuid().ToString("N")))
+        If cnes IsNot Nothing Then ExecutaSql("UPDATE EQUIPES SET CNES = @P WHERE COD_EQUIPE = " & codigo, cnes)
+        Return codigo
     End Function
 
     Private Shared Function ExecutaSql(sql As String, Optional valor As Object = Nothing) As Object

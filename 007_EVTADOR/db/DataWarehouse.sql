@@ -516,7 +516,7 @@ CREATE TABLE CHAMADOS (
     COD_DESTINO int NULL,
     MOTIVO int NULL,
     SITUACAO int NULL,
-    VALOR float NULL,
+    VALOR money NULL,
     CICLICO int NULL,
     COD_BAIRRO int NULL,
     COD_CLIENTE varchar(255) NULL,

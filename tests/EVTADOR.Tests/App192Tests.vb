@@ -14,29 +14,6 @@ Public Class App192Tests
 
     Private Shared ReadOnly BaseHttp As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("STUB_HTTP_PORT"), "5080")
 
-    ''' <summary>The service account of tests/FcmV1.Tests, its token_uri pointed at the FCM part of the HTTP stand-in.</summary>
-    Private Shared Function CredencialLocal() As String
-        Dim oConta = Newtonsoft.Json.Linq.JObject.Parse(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "FcmV1.Tests", "conta-servico.json")))
-        oConta("token_uri") = BaseHttp & "/fcm/token"
-        Return oConta.ToString()
-    End Function
-
-    ''' <summary>Sends https://fcm.googleapis.com/... to the stand-in's /fcm/...: nothing leaves the machine.</summary>
-    Private Class ParaStandIn
-        Inherits Net.Http.DelegatingHandler
-        Protected Overrides Function SendAsync(pedido As Net.Http.HttpRequestMessage, cancelamento As Threading.CancellationToken) As Threading.Tasks.Task(Of Net.Http.HttpResponseMessage)
-            pedido.RequestUri = New Uri(BaseHttp & "/fcm" & pedido.RequestUri.PathAndQuery)
-            Return MyBase.SendAsync(pedido, cancelamento)
-        End Function
-    End Class
-
-    Private Class FabricaLocal
-        Inherits Google.Apis.Http.HttpClientFactory
-        Protected Overrides Function CreateHandler(args As Google.Apis.Http.CreateHttpClientArgs) As Net.Http.HttpMessageHandler
-            Return New ParaStandIn With {.InnerHandler = MyBase.CreateHandler(args)}
-        End Function
-    End Class
-
     <Fact>
     Public Sub EncerrarChamadoDoChatEnviaAMensagemDeEncerramento()
         Banco.Inicializa()
@@ -60,9 +37,9 @@ Public Class App192Tests
 
             ' The calling application pushes it to the app: FCMHelperApp192 (credential from PARAMETROS, encrypted as
             ' it reads it) and 004's NotificacaoChamar192, through the Firebase app under the helper's InstanceName.
-            ParametroTeste.Define(eParametros.APP192FCMCredencial, New Cryptography With {.SetPassword = "<FCM_CRYPTO_PASSWORD>"}.EncryptString(CredencialLocal()), True)
+            ParametroTeste.Define(eParametros.APP192FCMCredencial, New Cryptography With {.SetPassword = "<FCM_CRYPTO_PASSWORD>"}.EncryptString(CenarioOperacao.ContaServicoFcm()), True)
             Dim oHelper As New FCMHelperApp192(My.Computer.Name)
-            FirebaseAdmin.FirebaseApp.Create(New FirebaseAdmin.AppOptions With {.Credential = Google.Apis.Auth.OAuth2.GoogleCredential.FromJson(oHelper.Credential), .HttpClientFactory = New FabricaLocal}, oHelper.InstanceName)
+            CenarioOperacao.AppFcmNoStandIn(oHelper.InstanceName, oHelper.Credential)
             Call New FcmV1.NotificacaoChamar192(oHelper) With {.RegistrationId = oConversa.FcmRegistration, .Titulo = "192", .Corpo = oSaida.Mensagem,
                 .CodConversaMensagem = oSaida.CodConversaMensagem.Value, .HorarioRegistro = oSaida.HorarioRegistro.Value, .Mensagem = oSaida.Mensagem}.Enviar().Wait()
             Dim sRecebidas As String = New Net.WebClient().DownloadString(BaseHttp & "/fcm/_mensagens?token=" & oConversa.FcmRegistration)

@@ -1,8 +1,6 @@
-Imports System.IO
 Imports System.Net.Http
 Imports System.Threading
 Imports FirebaseAdmin
-Imports Google.Apis.Auth.OAuth2
 Imports Newtonsoft.Json.Linq
 Imports SAPHPBO.Enumeradores
 
@@ -18,7 +16,7 @@ Public Class AvisosTests
     <Fact>
     Public Sub EventoEnviadoAoCelularDaEquipe()
         Banco.Inicializa()
-        Dim desfaz = DefineParametro(eParametros.SAPHMovelFCMCredencial, eTiposValorParametro.TextoLongo, Cifra(SenhaFcm, ContaServico()))
+        Dim desfaz = DefineParametro(eParametros.SAPHMovelFCMCredencial, eTiposValorParametro.TextoLongo, Cifra(SenhaFcm, CenarioOperacao.ContaServicoFcm()))
         Try
             Dim token = Guid.NewGuid().ToString("N")
             Dim equipe = NovaEquipe(token)
@@ -71,7 +69,7 @@ Public Class AvisosTests
     <Fact>
     Public Sub CredenciaisFcmDosAplicativos()
         Banco.Inicializa()
-        Dim conta = ContaServico()
+        Dim conta = CenarioOperacao.ContaServicoFcm()
         For Each caso In {(eParametros.APP192FCMCredencial, CType(New FCMHelperApp192("PC1"), FcmV1.IFcmHelper), "App192"),
                           (eParametros.PCRFCMCredencial, New FcmHelperPCR("PC1"), "PCR"),
                           (eParametros.SOSUnimedFCMCredencial, New FcmHelperSOSDaldaren("PC1"), "SOSDaldaren")}
@@ -183,14 +181,6 @@ Public Class AvisosTests
         Return evento
     End Function
 
-    ''' <summary>The service account of tests/FcmV1.Tests, its token endpoint the stand-in's.</summary>
-    Private Shared Function ContaServico() As String
-        Dim pasta = Path.GetDirectoryName(GetType(AvisosTests).Assembly.Location)
-        Dim conta = JObject.Parse(File.ReadAllText(Path.Combine(pasta, "..", "..", "..", "..", "FcmV1.Tests", "conta-servico.json")))
-        conta("token_uri") = Base & "/fcm/token"
-        Return conta.ToString()
-    End Function
-
     ''' <summary>
     ''' FCM's host is fixed inside FirebaseAdmin: the app that Sender finds under the helper's name sends it to the
     ''' stand-in's /fcm (Sender deletes the app after each send).
@@ -198,7 +188,7 @@ Public Class AvisosTests
     Private Shared Sub PreparaApp()
         Dim helper As New FcmHelperSAPHMovel(My.Computer.Name)
         FirebaseApp.GetInstance(helper.InstanceName)?.Delete()
-        FirebaseApp.Create(New AppOptions With {.Credential = GoogleCredential.FromJson(helper.Credential), .HttpClientFactory = New FabricaLocal()}, helper.InstanceName)
+        CenarioOperacao.AppFcmNoStandIn(helper.InstanceName, helper.Credential)
     End Sub
 
     Private Shared Function Recebidas(token As String) As List(Of JObject)
@@ -206,22 +196,5 @@ Public Class AvisosTests
             Return JArray.Parse(http.GetStringAsync(Base & "/fcm/_mensagens?token=" & token).Result).Cast(Of JObject)().ToList()
         End Using
     End Function
-
-    Private Class FabricaLocal
-        Inherits Google.Apis.Http.HttpClientFactory
-
-        Protected Overrides Function CreateHandler(args As Google.Apis.Http.CreateHttpClientArgs) As HttpMessageHandler
-            Return New ParaStandIn With {.InnerHandler = MyBase.CreateHandler(args)}
-        End Function
-    End Class
-
-    Private Class ParaStandIn
-        Inherits DelegatingHandler
-
-        Protected Overrides Function SendAsync(pedido As HttpRequestMessage, cancelamento As CancellationToken) As Task(Of HttpResponseMessage)
-            pedido.RequestUri = New Uri(Base & "/fcm" & pedido.RequestUri.PathAndQuery)
-            Return MyBase.SendAsync(pedido, cancelamento)
-        End Function
-    End Class
 
 End Class

@@ -102,8 +102,13 @@ Public Class CenarioOperacao
         dados.TransfereDadosChamado()
         Assert.True(New BOEvento.FabricaDeEventos().CriaSelecionado(equipe, dados.Decisao, Usuario, eOrigensEventos.SAPHCliente))
         Dim resposta = BOChamado.AbreChamado(dados)
-        Assert.True(resposta.Sucesso, String.Join(" | ", resposta.Mensagens.Select(Function(m) m.Escopo & ": " & m.Mensagem)))
+        Assert.True(resposta.Sucesso, Texto(resposta.Mensagens))
         Return dados
+    End Function
+
+    ''' <summary>The messages of a refused opening or decision, one text, for an assertion's message.</summary>
+    Public Shared Function Texto(mensagens As IEnumerable(Of SuporteOperacoes.RegraMensagemValidacao)) As String
+        Return String.Join(" | ", mensagens.Select(Function(m) m.Escopo & ": " & m.Mensagem))
     End Function
 
     ''' <summary>An aid type chosen on the phone, under a group of its own (team-opened calls take only such a one).</summary>
@@ -138,17 +143,29 @@ Public Class CenarioOperacao
 
     ''' <summary>
     ''' Points the crew-phone pushes at the FCM part of the HTTP stand-in, as README says for FcmV1: the
-    ''' app under FcmHelperSAPHMovel's InstanceName, with the test service account of FcmV1.Tests (its
-    ''' token_uri at the stand-in) and an HttpClientFactory that sends fcm.googleapis.com to /fcm. FcmV1's
+    ''' app under FcmHelperSAPHMovel's InstanceName, with the test service account of FcmV1.Tests. FcmV1's
     ''' Sender deletes the app after each send, so every push a test waits for needs this first.
     ''' </summary>
     Public Shared Sub CelularesNoStandIn()
         If FirebaseAdmin.FirebaseApp.GetInstance("SAPHMovel") IsNot Nothing Then Return
+        AppFcmNoStandIn("SAPHMovel", ContaServicoFcm())
+    End Sub
+
+    ''' <summary>The service account of tests/FcmV1.Tests (found from the test assembly), its token_uri at the FCM part of the HTTP stand-in.</summary>
+    Public Shared Function ContaServicoFcm() As String
         Dim conta = Newtonsoft.Json.Linq.JObject.Parse(IO.File.ReadAllText(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(CenarioOperacao).Assembly.Location), "..", "..", "..", "..", "FcmV1.Tests", "conta-servico.json")))
         conta("token_uri") = BaseHttp & "/fcm/token"
+        Return conta.ToString()
+    End Function
+
+    ''' <summary>
+    ''' The Firebase app that FcmV1's Sender finds under that name, with that credential and an HttpClientFactory
+    ''' that sends https://fcm.googleapis.com/... to the stand-in's /fcm/... (FCM's host is fixed inside FirebaseAdmin).
+    ''' </summary>
+    Public Shared Sub AppFcmNoStandIn(nome As String, credencial As String)
         FirebaseAdmin.FirebaseApp.Create(New FirebaseAdmin.AppOptions With {
-            .Credential = Google.Apis.Auth.OAuth2.GoogleCredential.FromJson(conta.ToString()),
-            .HttpClientFactory = New FabricaStandIn}, "SAPHMovel")
+            .Credential = Google.Apis.Auth.OAuth2.GoogleCredential.FromJson(credencial),
+            .HttpClientFactory = New FabricaStandIn}, nome)
     End Sub
 
     ''' <summary>The messages the stand-in received for a device token, waiting up to 15 s for the first (pushes go out on a thread of their own).</summary>

@@ -1,15 +1,10 @@
 Imports SAPHPBO.Enumeradores
-Imports EVTADOR.SuporteOperacoes.Abertura
 
 ''' <summary>
 ''' E14: a call opened through BOChamado.AbreChamado and its validation pipeline, the patient's
 ''' reservation (BOChamadoTicket) and the call's notes (BOObservacao).
 ''' </summary>
 Public Class ChamadosTests
-
-    Private Shared Function Texto(resposta As ChamadoAberturaResposta) As String
-        Return String.Join(" | ", resposta.Mensagens.Select(Function(m) m.Escopo & ": " & m.Mensagem))
-    End Function
 
     <Fact>
     Public Sub AbreChamadoGravaChamadoOrigemPacienteObservacaoEAndamento()
@@ -20,7 +15,7 @@ Public Class ChamadosTests
 
         Dim resposta = BOChamado.AbreChamado(dados)
 
-        Assert.True(resposta.Sucesso, Texto(resposta))
+        Assert.True(resposta.Sucesso, CenarioOperacao.Texto(resposta.Mensagens))
         Dim chamado As New BOChamado
         Assert.True(chamado.Carrega(resposta.CodChamado.Value))
         Assert.Equal(CInt(eSituacaoChamado.Aguardando), chamado.Situacao)
@@ -111,7 +106,7 @@ Public Class ChamadosTests
         Banco.Inicializa()
         Dim c = CenarioOperacao.Novo("E14Q", eDireitos.AberturaChamadoSocorro)
         Dim resposta = BOChamado.AbreChamado(c.DadosSocorro("Rui E14Q", "Desmaio"))
-        Assert.True(resposta.Sucesso, Texto(resposta))
+        Assert.True(resposta.Sucesso, CenarioOperacao.Texto(resposta.Mensagens))
         Dim codChamado = resposta.CodChamado.Value
         Dim codPaciente = BOPaciente.CarregaArray(New FiltroPaciente With {.CodChamado = codChamado}).Single().CodPaciente.Value
         Dim outro = CenarioOperacao.Novo("E14Q2")

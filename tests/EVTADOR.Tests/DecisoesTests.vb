@@ -7,10 +7,6 @@ Imports EVTADOR.SuporteOperacoes.Decisao
 ''' </summary>
 Public Class DecisoesTests
 
-    Private Shared Function Texto(resposta As RegistraDecisaoResposta) As String
-        Return String.Join(" | ", resposta.Mensagens.Select(Function(m) m.Escopo & ": " & m.Mensagem))
-    End Function
-
     ''' <summary>A call sent to a team at opening, under the parameters its diagnosis asks for; the action runs with them and puts them back.</summary>
     Private Shared Sub ComChamadoEnviado(prefixo As String, acao As Action(Of CenarioOperacao, BOEquipe, SuporteOperacoes.Abertura.ChamadoAberturaDados))
         Dim c = CenarioOperacao.Novo(prefixo, eDireitos.AberturaChamadoSocorro, eDireitos.RegularChamadoEqMovel)
@@ -43,7 +39,7 @@ Public Class DecisoesTests
 
                 Dim resposta = BODecisao.RegistraDecisao(New BODecisao.InjetorDependencias With {.Solicitante = abertura.Chamado}, dados)
 
-                Assert.True(resposta.Sucesso, Texto(resposta))
+                Assert.True(resposta.Sucesso, CenarioOperacao.Texto(resposta.Mensagens))
                 Dim gravada As New BODecisao
                 Assert.True(gravada.Carrega(resposta.CodDecisao.Value))
                 Assert.Equal(CInt(eDecisoes.IntervencaoNecessariaEPossivel), gravada.Decisao)
@@ -113,7 +109,7 @@ Public Class DecisoesTests
                 dados.Confirmacoes.Add(eConfirmacoesDecisao.DecisaoSemDespacho, Tuple.Create(True, pergunta.Mensagem))
                 resposta = BODecisao.RegistraDecisao(dependencias, dados)
 
-                Assert.True(resposta.Sucesso, Texto(resposta))
+                Assert.True(resposta.Sucesso, CenarioOperacao.Texto(resposta.Mensagens))
                 ' The team's part ends with a Cancelado event on this decision, and the patient is closed.
                 equipe.Carrega(equipe.CodEquipe.Value)
                 Assert.Equal(CInt(eEventos.Cancelado), equipe.Evento.Evento)

@@ -3,8 +3,8 @@
 ''' </summary>
 Public Class MigracaoTests
 
-    ''' <summary>The service loop that calls the migrations hands in its stop flag; this one never stops.</summary>
-    Private Class Mestre
+    ''' <summary>The stop flag that the service loop hands to the migrations and archivings (SOSTests' too); this one never stops.</summary>
+    Friend Class Mestre
         Implements IInterromper
         Public ReadOnly Property Parar As Boolean Implements IInterromper.Parar
             Get

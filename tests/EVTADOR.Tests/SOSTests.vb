@@ -14,16 +14,6 @@ Public Class SOSTests
         Return oLigacao
     End Function
 
-    ''' <summary>The archiving service's stop flag; this one never stops.</summary>
-    Private Class Mestre
-        Implements IInterromper
-        Public ReadOnly Property Parar As Boolean Implements IInterromper.Parar
-            Get
-                Return False
-            End Get
-        End Property
-    End Class
-
     Private Shared Function Questao(sNome As String, nOrdem As Integer) As BOSOSSatisfacaoQuestao
         Dim oQuestao As New BOSOSSatisfacaoQuestao With {.Nome = sNome, .Ordem = nOrdem, .Ativo = True}
         oQuestao.Salva()
@@ -120,7 +110,7 @@ Public Class SOSTests
         Dim oAvulsa As New BOSOSLigacaoCompletada(BOSOSLigacao.CarregaLigacaoMaisRecente(BOSOSUtil.ChaveTelefone("81944440055")))
         oAvulsa.Insere()
         DBControl.ExecuteSQL("UPDATE SOS_LIGACOES_COMPLETADAS SET DATAHORA = DATEADD(hour, -25, GETDATE()) WHERE COD_SOS_LIGACAO_COMPLETADA = " & oAvulsa.CodSosLigacaoCompletada.Value, eDatabases.Producao)
-        BOSOSLigacaoCompletada.MigraSOSLigacoesCompletadasSemChamado(New Mestre)
+        BOSOSLigacaoCompletada.MigraSOSLigacoesCompletadasSemChamado(New MigracaoTests.Mestre)
         Assert.False(New BOSOSLigacaoCompletada().Carrega(oAvulsa.CodSosLigacaoCompletada.Value))
         Assert.True(New BOSOSLigacaoCompletada With {.CurrentDB = eDatabases.DataWarehouse}.Carrega(oAvulsa.CodSosLigacaoCompletada.Value))
 

@@ -20,6 +20,15 @@ Public Class SOSTests
         Return oQuestao
     End Function
 
+    ''' <summary>Takes the test's questions out of the active set again, so other surveys don't need them.</summary>
+    Private Shared Sub Desativa(ParamArray aQuestoes As BOSOSSatisfacaoQuestao())
+        For Each oQuestao In aQuestoes
+            oQuestao.Carrega(oQuestao.CodSatisfacaoQuestao.Value)
+            oQuestao.Ativo = False
+            oQuestao.Salva()
+        Next
+    End Sub
+
     <Fact>
     Public Sub LigacaoDoPanicoViraChamadoAcompanhadoEAvaliado()
         Banco.Inicializa()
@@ -62,11 +71,7 @@ Public Class SOSTests
             Assert.Equal({4, 5}, BOSOSConsultaSatisfacaoItem.Consulta(oFiltro).Select(Function(i) i.Valor.Value).OrderBy(Function(v) v).ToArray())
             Assert.Equal("Muito bom E54", BOSOSConsultaSatisfacaoComentario.Consulta(oFiltro).Single().Comentario)
         Finally
-            For Each oQuestao In {oAtendimento, oTempo}
-                oQuestao.Carrega(oQuestao.CodSatisfacaoQuestao.Value)
-                oQuestao.Ativo = False
-                oQuestao.Salva()
-            Next
+            Desativa(oAtendimento, oTempo)
         End Try
     End Sub
 
@@ -87,11 +92,7 @@ Public Class SOSTests
             ' Questions changed: the app's list of questions is marked as updated.
             Assert.True(BOSOSAtualizacao.PegaUltimaAtualizacao(BOSOSAtualizacao.eSOSTipoAtualizacao.SatisfacaoQuestoes) > Now.AddMinutes(-5))
         Finally
-            For Each oQuestao In {oUma, oOutra}
-                oQuestao.Carrega(oQuestao.CodSatisfacaoQuestao.Value)
-                oQuestao.Ativo = False
-                oQuestao.Salva()
-            Next
+            Desativa(oUma, oOutra)
         End Try
     End Sub
 

@@ -53,7 +53,7 @@ Namespace Checklist
                     SQL.Append("	INNER JOIN	CHECKLIST_PERMISSOES_EQUIPES PE		ON G.COD_CHECKLIST_GRUPO = PE.COD_CHECKLIST_GRUPO ")
                     SQL.Append("	INNER JOIN	CHECKLIST_PERMISSOES_USUARIOS PU	ON PE.COD_CHECKLIST_PERMISSAO = PU.COD_CHECKLIST_PERMISSAO ")
                     SQL.Append("	INNER JOIN	CHECKLIST_PERMISSOES CP	ON PU.COD_CHECKLIST_PERMISSAO = CP.COD_CHECKLIST_PERMISSAO ")
-                    SQL.AppendFormat("WHERE	CP.TIPO_PERMISSAO = {0} ", CStr(DBChecklistTipoPermissao.eTipoPermissao.Avaliar))
+                    SQL.AppendFormat("WHERE	CP.TIPO_PERMISSAO = {0} ", CStr(eChecklistTipoPermissao.Responder))
                     SQL.Append("AND		PU.COD_USUARIO = @CodUsuario ")
                     ' A permission with no team type applies to every team type.
                     SQL.Append("AND		(PE.COD_TIPO_EQUIPE IS NULL OR PE.COD_TIPO_EQUIPE = @CodTipoEquipe ) ")

@@ -770,7 +770,7 @@ Public Class DBContaLog
 					' out so the database assigns it. Parameters are cleared first because this
 					' query takes none.
 					cmd.CommandText = "SELECT @@IDENTITY"
-					obj._CodContaLog = cmd.ExecuteScalar
+					obj._CodContaLog = CInt(cmd.ExecuteScalar)
 
 				End If
 			End Using

@@ -18,6 +18,8 @@ Namespace Checklist
                     Return ML.Valor("eChecklistTipoPermissao_Responder")
                 Case eChecklistTipoPermissao.Solucionar
                     Return ML.Valor("eChecklistTipoPermissao_Solucionar")
+                Case eChecklistTipoPermissao.Integrante
+                    Return ML.Valor("eChecklistTipoPermissao_Integrante")
                 Case Else
                     Return String.Empty
             End Select

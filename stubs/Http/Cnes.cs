@@ -5,9 +5,8 @@ public static class Cnes
     public static void Registra(Servidor servidor)
     {
         var estabelecimentos = servidor.Dados("cnes.json").AsArray();
-        servidor.Rota("GET", "/cnes/api/v1/EstabelecimentosSaude/([^/]+)", p =>
+        Identidade.Rota(servidor, "GET", "/cnes/api/v1/EstabelecimentosSaude/([^/]+)", p =>
         {
-            if (!Identidade.Autorizado(p)) return Identidade.NaoAutorizado();
             var es = estabelecimentos.FirstOrDefault(e => (string)e["Cnes"] == p.Rota.Groups[1].Value);
             return es == null ? Resposta.NaoEncontrado("EstabelecimentoSaudeNaoEncontrado") : Resposta.Json(es.ToJsonString());
         });

@@ -38,11 +38,11 @@ public static class Correios
             };
         }).ToList();
 
-        servidor.Rota("GET", "/correios/api/v1/UFs", p => Pesquisa(p, ufs));
-        servidor.Rota("GET", "/correios/api/v1/Municipios", p => Pesquisa(p, p.Query["SomenteMunicipios"]?.ToLower() == "true"
+        Identidade.Rota(servidor, "GET", "/correios/api/v1/UFs", p => Pesquisa(p, ufs));
+        Identidade.Rota(servidor, "GET", "/correios/api/v1/Municipios", p => Pesquisa(p, p.Query["SomenteMunicipios"]?.ToLower() == "true"
             ? municipios.Where(m => (string)m["Nome"] == (string)m["NomeLocalidade"]) : municipios));
-        servidor.Rota("GET", "/correios/api/v1/Bairros", p => Pesquisa(p, bairros));
-        servidor.Rota("GET", "/correios/api/v1/Logradouros", p => Pesquisa(p, logradouros));
+        Identidade.Rota(servidor, "GET", "/correios/api/v1/Bairros", p => Pesquisa(p, bairros));
+        Identidade.Rota(servidor, "GET", "/correios/api/v1/Logradouros", p => Pesquisa(p, logradouros));
     }
 
     // Each query parameter that names a field of the records filters on it: Nome and NomeLocalidade by part of
@@ -50,7 +50,6 @@ public static class Correios
     // client's Valida() get 400 with the message.
     private static Resposta Pesquisa(Pedido p, IEnumerable<JsonObject> registros)
     {
-        if (!Identidade.Autorizado(p)) return Identidade.NaoAutorizado();
         string cep = p.Query["CEP"], limite = p.Query["LimiteRegistros"];
         if (!string.IsNullOrWhiteSpace(cep) && !(cep.Length == 8 && cep.All(char.IsAsciiDigit)))
             return Resposta.Texto("CEP: Valor inválido", 400);

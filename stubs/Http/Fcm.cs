@@ -44,8 +44,7 @@ public static class Fcm
         servidor.Rota("POST", "/fcm/v1/projects/([^/]+)/messages:send", p =>
         {
             string projeto = p.Rota.Groups[1].Value;
-            var cabecalho = p.Cabecalho("Authorization") ?? "";
-            if (!cabecalho.StartsWith("Bearer ") || !tokens.TryGetValue(cabecalho.Substring(7), out var dono) || dono.Expira < DateTime.UtcNow)
+            if (!(p.Bearer is string token && tokens.TryGetValue(token, out var dono)) || dono.Expira < DateTime.UtcNow)
                 return Erro(401, "UNAUTHENTICATED", "Request had invalid authentication credentials.");
             if (dono.Projeto != projeto)
                 return Erro(403, "PERMISSION_DENIED", "SenderId mismatch", "SENDER_ID_MISMATCH");

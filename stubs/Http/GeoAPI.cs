@@ -17,9 +17,8 @@ public static class GeoAPI
     {
         var enderecos = servidor.Dados("geoapi.json").AsArray().Select(e => e.AsObject()).ToList();
 
-        servidor.Rota("GET", "/geoapi/api/v1/Georreferencia", p =>
+        Identidade.Rota(servidor, "GET", "/geoapi/api/v1/Georreferencia", p =>
         {
-            if (!Identidade.Autorizado(p)) return Identidade.NaoAutorizado();
             var cidade = enderecos.Where(e => Igual(e["Cidade"], p.Query["Cidade"]) && Igual(e["Estado"], p.Query["Estado"])).ToList();
             var rua = cidade.Where(e => Igual(e["Logradouro"], p.Query["Logradouro"])).ToList();
             var numero = rua.Where(e => Igual(e["Numeral"], p.Query["Numeral"])).ToList();
@@ -35,9 +34,8 @@ public static class GeoAPI
             });
         });
 
-        servidor.Rota("GET", "/geoapi/api/v1/GeorreferenciaReversa", p =>
+        Identidade.Rota(servidor, "GET", "/geoapi/api/v1/GeorreferenciaReversa", p =>
         {
-            if (!Identidade.Autorizado(p)) return Identidade.NaoAutorizado();
             if (!double.TryParse(p.Query["Latitude"], NumberStyles.Float, CultureInfo.InvariantCulture, out double lat) ||
                 !double.TryParse(p.Query["Longitude"], NumberStyles.Float, CultureInfo.InvariantCulture, out double lon))
                 return Resposta.Texto("Latitude e Longitude: Valor inválido", 400);

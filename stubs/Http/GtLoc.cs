@@ -5,9 +5,8 @@ public static class GtLoc
     public static void Registra(Servidor servidor)
     {
         var posicoes = servidor.Dados("gtloc.json").AsArray();
-        servidor.Rota("GET", "/gtloc/api/v1/LocalizacaoTelefones/(?<telefone>[^/]+)", p =>
+        Identidade.Rota(servidor, "GET", "/gtloc/api/v1/LocalizacaoTelefones/(?<telefone>[^/]+)", p =>
         {
-            if (!Identidade.Autorizado(p)) return Identidade.NaoAutorizado();
             string telefone = Uri.UnescapeDataString(p.Rota.Groups["telefone"].Value);
             var posicao = posicoes.Where(x => (string)x["Telefone"] == telefone).MaxBy(x => (DateTime)x["Datahora"]);
             return posicao == null ? Resposta.NaoEncontrado($"Telefone {telefone} não localizado.") : Resposta.Json(posicao.ToJsonString());

@@ -1,5 +1,5 @@
 // Identity server stand-in: POST /ids/connect/token (OAuth 2 client credentials) issues bearer tokens to the
-// clients of dados/identidade.json; the API stand-ins check them with Identidade.Autorizado.
+// clients of dados/identidade.json; the API stand-ins add their routes with Identidade.Rota, which checks them.
 using System.Web;
 
 public static class Identidade
@@ -30,12 +30,9 @@ public static class Identidade
     }
 
     /// <summary>True when the request carries a bearer token this server issued and that has not expired.</summary>
-    public static bool Autorizado(Pedido p)
-    {
-        var cabecalho = p.Cabecalho("Authorization") ?? "";
-        if (!cabecalho.StartsWith("Bearer ")) return false;
-        return tokens.TryGetValue(cabecalho.Substring(7), out var expira) && expira > DateTime.UtcNow;
-    }
+    public static bool Autorizado(Pedido p) => p.Bearer is string token && tokens.TryGetValue(token, out var expira) && expira > DateTime.UtcNow;
 
-    public static Resposta NaoAutorizado() => Resposta.Texto("Unauthorized", 401);
+    /// <summary>Adds a route of an API that answers 401 to a request that is not Autorizado.</summary>
+    public static void Rota(Servidor servidor, string metodo, string padrao, Func<Pedido, Resposta> tratador) =>
+        servidor.Rota(metodo, padrao, p => Autorizado(p) ? tratador(p) : Resposta.Texto("Unauthorized", 401));
 }

@@ -130,7 +130,7 @@ public static class RedeAssistencial
     }
 
     private static void Rota(Servidor servidor, string metodo, string caminho, Func<Pedido, Resposta> tratador) =>
-        servidor.Rota(metodo, Api + caminho, p => Identidade.Autorizado(p) ? tratador(p) : Identidade.NaoAutorizado());
+        Identidade.Rota(servidor, metodo, Api + caminho, tratador);
 
     private static JsonArray Lista(string nome) => dados[nome]?.AsArray() ?? (JsonArray)(dados[nome] = new JsonArray());
 

@@ -19,9 +19,8 @@ public static class Sensedia
             return servidor.Atende(p);
         });
 
-        servidor.Rota("GET", "/sensedia/api/v1/Beneficiarios", p =>
+        Identidade.Rota(servidor, "GET", "/sensedia/api/v1/Beneficiarios", p =>
         {
-            if (!Identidade.Autorizado(p)) return Identidade.NaoAutorizado();
             string nome = p.Query["nome"], cpf = p.Query["cpf"], carteira = p.Query["carteira"], telefone = p.Query["telefone"];
             if (new[] { nome, cpf, carteira, telefone }.All(string.IsNullOrWhiteSpace))
                 return Resposta.Texto("Informe carteira, nome, telefone ou cpf", 400);
@@ -40,9 +39,8 @@ public static class Sensedia
             }).ToList());
         });
 
-        servidor.Rota("GET", "/sensedia/api/v1/Beneficiarios/([^/]+)", p =>
+        Identidade.Rota(servidor, "GET", "/sensedia/api/v1/Beneficiarios/([^/]+)", p =>
         {
-            if (!Identidade.Autorizado(p)) return Identidade.NaoAutorizado();
             var b = beneficiarios.FirstOrDefault(x => Digitos((string)x["cd_cpf"]) == Digitos(Uri.UnescapeDataString(p.Rota.Groups[1].Value)));
             if (b == null) return Resposta.NaoEncontrado("BeneficiarioNaoEncontrado");
             var detalhes = b.DeepClone().AsObject();

@@ -1,7 +1,8 @@
 // Stand-in for the outside HTTP hosts that the parts call (identity server and the APIs): a small HTTP
 // server on 127.0.0.1 that does the real work on its own data (dados/*.json) and on what is posted to it.
 // Each host is a static class with `public static void Registra(Servidor servidor)`, found by reflection,
-// under its own path prefix (/ids, /correios, /gtloc, ...). Usage: dotnet HttpStandIn.dll [port]
+// under its own path prefix (/ids, /correios, /gtloc, ...); an API's routes that need a token of the identity server
+// are added with Identidade.Rota. Usage: dotnet HttpStandIn.dll [port]
 using System.Net;
 using System.Reflection;
 using System.Text;
@@ -18,6 +19,9 @@ public class Pedido
     public HttpListenerRequest Bruto;
 
     public string Cabecalho(string nome) => Bruto.Headers[nome];
+
+    /// <summary>The token of an "Authorization: Bearer ..." header, or null.</summary>
+    public string Bearer => Cabecalho("Authorization") is string c && c.StartsWith("Bearer ") ? c.Substring(7) : null;
 }
 
 public class Resposta

@@ -1,8 +1,6 @@
 // Postal-address API stand-in (003_CorreiosUtils): GET /correios/api/v1/{UFs|Municipios|Bairros|Logradouros}
 // answers, to a bearer token of the identity server, from dados/correios.json (states, localities, neighbourhoods,
 // streets), filtered on the query parameters that the client sends (the search options' properties by name).
-using System.Globalization;
-using System.Text;
 using System.Text.Json.Nodes;
 
 public static class Correios
@@ -59,12 +57,9 @@ public static class Correios
         {
             string valor = p.Query[chave];
             registros = registros.Where(r => !r.ContainsKey(chave) || (chave.StartsWith("Nome")
-                ? SemAcentos(r[chave].ToString()).Contains(SemAcentos(valor))
+                ? Servidor.SemAcentos(r[chave].ToString()).Contains(Servidor.SemAcentos(valor))
                 : string.Equals(r[chave].ToString(), valor, StringComparison.OrdinalIgnoreCase)));
         }
         return Resposta.Json(registros.Take(limite == null ? int.MaxValue : int.Parse(limite)).ToList());
     }
-
-    private static string SemAcentos(string texto) => new string(texto.Normalize(NormalizationForm.FormD)
-        .Where(c => CharUnicodeInfo.GetUnicodeCategory(c) != UnicodeCategory.NonSpacingMark).ToArray()).ToLowerInvariant();
 }

@@ -3,7 +3,6 @@
 // among the addresses of dados/geoapi.json, and GET /geoapi/api/v1/GeorreferenciaReversa gives the nearest one
 // to a point (Latitude, Longitude); bearer tokens come from Identidade.
 using System.Globalization;
-using System.Text;
 using System.Text.Json.Nodes;
 
 public static class GeoAPI
@@ -55,8 +54,5 @@ public static class GeoAPI
     }
 
     private static bool Igual(JsonNode valor, string pesquisa) =>
-        pesquisa != null && string.Equals(SemAcentos((string)valor), SemAcentos(pesquisa.Trim()), StringComparison.OrdinalIgnoreCase);
-
-    private static string SemAcentos(string texto) => new string((texto ?? "").Normalize(NormalizationForm.FormD)
-        .Where(c => CharUnicodeInfo.GetUnicodeCategory(c) != UnicodeCategory.NonSpacingMark).ToArray());
+        pesquisa != null && Servidor.SemAcentos((string)valor) == Servidor.SemAcentos(pesquisa.Trim());
 }

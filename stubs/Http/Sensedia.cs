@@ -3,8 +3,6 @@
 // own address; Identidade's clients and tokens), GET /sensedia/api/v1/Beneficiarios searches the beneficiaries of
 // dados/sensedia.json (nome: part of the name; cpf, carteira, telefone: equal digits; fetch_size: at most) and
 // GET /sensedia/api/v1/Beneficiarios/{cpf}[?carteira=] gives one's details, its plans narrowed to that card.
-using System.Globalization;
-using System.Text;
 using System.Text.Json.Nodes;
 
 public static class Sensedia
@@ -25,7 +23,7 @@ public static class Sensedia
             if (new[] { nome, cpf, carteira, telefone }.All(string.IsNullOrWhiteSpace))
                 return Resposta.Texto("Informe carteira, nome, telefone ou cpf", 400);
             var achados = beneficiarios.Where(b =>
-                (string.IsNullOrWhiteSpace(nome) || SemAcentos((string)b["nome"]).Contains(SemAcentos(nome))) &&
+                (string.IsNullOrWhiteSpace(nome) || Servidor.SemAcentos((string)b["nome"]).Contains(Servidor.SemAcentos(nome))) &&
                 (string.IsNullOrWhiteSpace(cpf) || Digitos((string)b["cd_cpf"]) == Digitos(cpf)) &&
                 (string.IsNullOrWhiteSpace(carteira) || Carteiras(b).Contains(Digitos(carteira))) &&
                 (string.IsNullOrWhiteSpace(telefone) || b["contatos"].AsArray().Any(c => Digitos((string)c["ds_contato"]).EndsWith(Digitos(telefone)))));
@@ -58,7 +56,4 @@ public static class Sensedia
         b["planos"].AsArray().Select(x => (string)x["carteiras"]?["numero"]).Where(x => !string.IsNullOrEmpty(x)).ToList();
 
     private static string Digitos(string texto) => new string((texto ?? "").Where(char.IsAsciiDigit).ToArray());
-
-    private static string SemAcentos(string texto) => new string((texto ?? "").Normalize(NormalizationForm.FormD)
-        .Where(c => CharUnicodeInfo.GetUnicodeCategory(c) != UnicodeCategory.NonSpacingMark).ToArray()).ToLowerInvariant();
 }

@@ -3,6 +3,7 @@
 // Each host is a static class with `public static void Registra(Servidor servidor)`, found by reflection,
 // under its own path prefix (/ids, /correios, /gtloc, ...); an API's routes that need a token of the identity server
 // are added with Identidade.Rota. Usage: dotnet HttpStandIn.dll [port]
+using System.Globalization;
 using System.Net;
 using System.Reflection;
 using System.Text;
@@ -52,6 +53,10 @@ public class Servidor
 
     /// <summary>Reads a data file of dados/ as a JSON node.</summary>
     public JsonNode Dados(string arquivo) => JsonNode.Parse(File.ReadAllText(Path.Combine(PastaDados, arquivo)));
+
+    /// <summary>The text in lower case without accents, for searches by name ("São" finds "sao"); null gives "".</summary>
+    public static string SemAcentos(string texto) => new string((texto ?? "").Normalize(NormalizationForm.FormD)
+        .Where(c => CharUnicodeInfo.GetUnicodeCategory(c) != UnicodeCategory.NonSpacingMark).ToArray()).ToLowerInvariant();
 
     public Resposta Atende(Pedido pedido)
     {

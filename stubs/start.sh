@@ -3,11 +3,13 @@
 STUBS_DIR="$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)"
 mkdir -p "$STUBS_DIR/.run"
 
-# $1 name, $2 port, $3... command
+# $1 name, $2 port, $3 folder of stubs/ with its <folder>StandIn.csproj, $4... arguments after the port.
+# Builds the program, then starts it unless something already listens on the port.
 stub_start() {
-  local nome=$1 porta=$2; shift 2
+  local nome=$1 porta=$2 pasta=$3; shift 3
+  dotnet build "$STUBS_DIR/$pasta/${pasta}StandIn.csproj" -c Release -v:q -nologo >/dev/null || return 1
   if (exec 3<>"/dev/tcp/127.0.0.1/$porta") 2>/dev/null; then return 0; fi
-  "$@" >"$STUBS_DIR/.run/$nome.log" 2>&1 &
+  dotnet "$STUBS_DIR/$pasta/bin/Release/net10.0/${pasta}StandIn.dll" "$porta" "$@" >"$STUBS_DIR/.run/$nome.log" 2>&1 &
   echo $! >"$STUBS_DIR/.run/$nome.pid"
   for _ in $(seq 1 100); do
     if (exec 3<>"/dev/tcp/127.0.0.1/$porta") 2>/dev/null; then return 0; fi
@@ -18,13 +20,11 @@ stub_start() {
 
 # Ports: STUB_HTTP_PORT (default 5080); tests read the same variables.
 export STUB_HTTP_PORT=${STUB_HTTP_PORT:-5080}
-dotnet build "$STUBS_DIR/Http/HttpStandIn.csproj" -c Release -v:q -nologo >/dev/null || return 1
-stub_start http "$STUB_HTTP_PORT" dotnet "$STUBS_DIR/Http/bin/Release/net10.0/HttpStandIn.dll" "$STUB_HTTP_PORT" || return 1
+stub_start http "$STUB_HTTP_PORT" Http || return 1
 
 # SQL Server stand-in on STUB_SQL_PORT (default 1433), with the schema of 007_EVTADOR/db.
 export STUB_SQL_PORT=${STUB_SQL_PORT:-1433}
-dotnet build "$STUBS_DIR/SqlServer/SqlServerStandIn.csproj" -c Release -v:q -nologo >/dev/null || return 1
-stub_start sql "$STUB_SQL_PORT" dotnet "$STUBS_DIR/SqlServer/bin/Release/net10.0/SqlServerStandIn.dll" "$STUB_SQL_PORT" "$STUBS_DIR/../007_EVTADOR/db" || return 1
+stub_start sql "$STUB_SQL_PORT" SqlServer "$STUBS_DIR/../007_EVTADOR/db" || return 1
 # The main connection that BOUtil.InicializaBancos reads from HKLM\SOFTWARE\TRUE Information Technology\SAPH.
 # Mono keeps LocalMachine in $MONO_REGISTRY_PATH/LocalMachine, a folder per key (lower case), values in values.xml.
 # The stand-in takes any password; DBPassword is the password "saph" as BOSeguranca.Decodifica reads it,
@@ -41,8 +41,7 @@ FIM
 
 # SMTP stand-in on STUB_SMTP_PORT (default 2525): the messages it takes are files in STUB_SMTP_DIR.
 export STUB_SMTP_PORT=${STUB_SMTP_PORT:-2525} STUB_SMTP_DIR="$STUBS_DIR/.run/smtp"
-dotnet build "$STUBS_DIR/Smtp/SmtpStandIn.csproj" -c Release -v:q -nologo >/dev/null || return 1
-stub_start smtp "$STUB_SMTP_PORT" dotnet "$STUBS_DIR/Smtp/bin/Release/net10.0/SmtpStandIn.dll" "$STUB_SMTP_PORT" "$STUB_SMTP_DIR" || return 1
+stub_start smtp "$STUB_SMTP_PORT" Smtp "$STUB_SMTP_DIR" || return 1
 # The Windows event log (BOUtil.EventMsg): Mono's own file-backed one, under .run/eventlog.
 export MONO_EVENTLOG_TYPE="local:$STUBS_DIR/.run/eventlog"
 # The code's Windows paths (a folder, "\" and a file name): Mono maps the backslashes, as test.sh does.

@@ -1,8 +1,6 @@
 // Postal-address API stand-in (003_CorreiosUtils): GET /correios/api/v1/{UFs|Municipios|Bairros|Logradouros}
 // answers, to a bearer token of the identity server, from dados/correios.json (states, localities, neighbourhoods,
 // streets), filtered on the query parameters that the client sends (the search options' properties by name).
-using System.Globalization;
-using System.Text;
 using System.Text.Json.Nodes;
 
 public static class Correios
@@ -38,11 +36,11 @@ public static class Correios
             };
         }).ToList();
 
-        servidor.Rota("GET", "/correios/api/v1/UFs", p => Pesquisa(p, ufs));
-        servidor.Rota("GET", "/correios/api/v1/Municipios", p => Pesquisa(p, p.Query["SomenteMunicipios"]?.ToLower() == "true"
+        Identidade.Rota(servidor, "GET", "/correios/api/v1/UFs", p => Pesquisa(p, ufs));
+        Identidade.Rota(servidor, "GET", "/correios/api/v1/Municipios", p => Pesquisa(p, p.Query["SomenteMunicipios"]?.ToLower() == "true"
             ? municipios.Where(m => (string)m["Nome"] == (string)m["NomeLocalidade"]) : municipios));
-        servidor.Rota("GET", "/correios/api/v1/Bairros", p => Pesquisa(p, bairros));
-        servidor.Rota("GET", "/correios/api/v1/Logradouros", p => Pesquisa(p, logradouros));
+        Identidade.Rota(servidor, "GET", "/correios/api/v1/Bairros", p => Pesquisa(p, bairros));
+        Identidade.Rota(servidor, "GET", "/correios/api/v1/Logradouros", p => Pesquisa(p, logradouros));
     }
 
     // Each query parameter that names a field of the records filters on it: Nome and NomeLocalidade by part of
@@ -50,7 +48,6 @@ public static class Correios
     // client's Valida() get 400 with the message.
     private static Resposta Pesquisa(Pedido p, IEnumerable<JsonObject> registros)
     {
-        if (!Identidade.Autorizado(p)) return Identidade.NaoAutorizado();
         string cep = p.Query["CEP"], limite = p.Query["LimiteRegistros"];
         if (!string.IsNullOrWhiteSpace(cep) && !(cep.Length == 8 && cep.All(char.IsAsciiDigit)))
             return Resposta.Texto("CEP: Valor inválido", 400);
@@ -60,12 +57,9 @@ public static class Correios
         {
             string valor = p.Query[chave];
             registros = registros.Where(r => !r.ContainsKey(chave) || (chave.StartsWith("Nome")
-                ? SemAcentos(r[chave].ToString()).Contains(SemAcentos(valor))
+                ? Servidor.SemAcentos(r[chave].ToString()).Contains(Servidor.SemAcentos(valor))
                 : string.Equals(r[chave].ToString(), valor, StringComparison.OrdinalIgnoreCase)));
         }
         return Resposta.Json(registros.Take(limite == null ? int.MaxValue : int.Parse(limite)).ToList());
     }
-
-    private static string SemAcentos(string texto) => new string(texto.Normalize(NormalizationForm.FormD)
-        .Where(c => CharUnicodeInfo.GetUnicodeCategory(c) != UnicodeCategory.NonSpacingMark).ToArray()).ToLowerInvariant();
 }

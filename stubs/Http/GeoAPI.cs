@@ -3,7 +3,6 @@
 // among the addresses of dados/geoapi.json, and GET /geoapi/api/v1/GeorreferenciaReversa gives the nearest one
 // to a point (Latitude, Longitude); bearer tokens come from Identidade.
 using System.Globalization;
-using System.Text;
 using System.Text.Json.Nodes;
 
 public static class GeoAPI
@@ -17,9 +16,8 @@ public static class GeoAPI
     {
         var enderecos = servidor.Dados("geoapi.json").AsArray().Select(e => e.AsObject()).ToList();
 
-        servidor.Rota("GET", "/geoapi/api/v1/Georreferencia", p =>
+        Identidade.Rota(servidor, "GET", "/geoapi/api/v1/Georreferencia", p =>
         {
-            if (!Identidade.Autorizado(p)) return Identidade.NaoAutorizado();
             var cidade = enderecos.Where(e => Igual(e["Cidade"], p.Query["Cidade"]) && Igual(e["Estado"], p.Query["Estado"])).ToList();
             var rua = cidade.Where(e => Igual(e["Logradouro"], p.Query["Logradouro"])).ToList();
             var numero = rua.Where(e => Igual(e["Numeral"], p.Query["Numeral"])).ToList();
@@ -35,9 +33,8 @@ public static class GeoAPI
             });
         });
 
-        servidor.Rota("GET", "/geoapi/api/v1/GeorreferenciaReversa", p =>
+        Identidade.Rota(servidor, "GET", "/geoapi/api/v1/GeorreferenciaReversa", p =>
         {
-            if (!Identidade.Autorizado(p)) return Identidade.NaoAutorizado();
             if (!double.TryParse(p.Query["Latitude"], NumberStyles.Float, CultureInfo.InvariantCulture, out double lat) ||
                 !double.TryParse(p.Query["Longitude"], NumberStyles.Float, CultureInfo.InvariantCulture, out double lon))
                 return Resposta.Texto("Latitude e Longitude: Valor inválido", 400);
@@ -57,8 +54,5 @@ public static class GeoAPI
     }
 
     private static bool Igual(JsonNode valor, string pesquisa) =>
-        pesquisa != null && string.Equals(SemAcentos((string)valor), SemAcentos(pesquisa.Trim()), StringComparison.OrdinalIgnoreCase);
-
-    private static string SemAcentos(string texto) => new string((texto ?? "").Normalize(NormalizationForm.FormD)
-        .Where(c => CharUnicodeInfo.GetUnicodeCategory(c) != UnicodeCategory.NonSpacingMark).ToArray());
+        pesquisa != null && Servidor.SemAcentos((string)valor) == Servidor.SemAcentos(pesquisa.Trim());
 }

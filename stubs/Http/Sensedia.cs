@@ -3,8 +3,6 @@
 // own address; Identidade's clients and tokens), GET /sensedia/api/v1/Beneficiarios searches the beneficiaries of
 // dados/sensedia.json (nome: part of the name; cpf, carteira, telefone: equal digits; fetch_size: at most) and
 // GET /sensedia/api/v1/Beneficiarios/{cpf}[?carteira=] gives one's details, its plans narrowed to that card.
-using System.Globalization;
-using System.Text;
 using System.Text.Json.Nodes;
 
 public static class Sensedia
@@ -19,14 +17,13 @@ public static class Sensedia
             return servidor.Atende(p);
         });
 
-        servidor.Rota("GET", "/sensedia/api/v1/Beneficiarios", p =>
+        Identidade.Rota(servidor, "GET", "/sensedia/api/v1/Beneficiarios", p =>
         {
-            if (!Identidade.Autorizado(p)) return Identidade.NaoAutorizado();
             string nome = p.Query["nome"], cpf = p.Query["cpf"], carteira = p.Query["carteira"], telefone = p.Query["telefone"];
             if (new[] { nome, cpf, carteira, telefone }.All(string.IsNullOrWhiteSpace))
                 return Resposta.Texto("Informe carteira, nome, telefone ou cpf", 400);
             var achados = beneficiarios.Where(b =>
-                (string.IsNullOrWhiteSpace(nome) || SemAcentos((string)b["nome"]).Contains(SemAcentos(nome))) &&
+                (string.IsNullOrWhiteSpace(nome) || Servidor.SemAcentos((string)b["nome"]).Contains(Servidor.SemAcentos(nome))) &&
                 (string.IsNullOrWhiteSpace(cpf) || Digitos((string)b["cd_cpf"]) == Digitos(cpf)) &&
                 (string.IsNullOrWhiteSpace(carteira) || Carteiras(b).Contains(Digitos(carteira))) &&
                 (string.IsNullOrWhiteSpace(telefone) || b["contatos"].AsArray().Any(c => Digitos((string)c["ds_contato"]).EndsWith(Digitos(telefone)))));
@@ -40,9 +37,8 @@ public static class Sensedia
             }).ToList());
         });
 
-        servidor.Rota("GET", "/sensedia/api/v1/Beneficiarios/([^/]+)", p =>
+        Identidade.Rota(servidor, "GET", "/sensedia/api/v1/Beneficiarios/([^/]+)", p =>
         {
-            if (!Identidade.Autorizado(p)) return Identidade.NaoAutorizado();
             var b = beneficiarios.FirstOrDefault(x => Digitos((string)x["cd_cpf"]) == Digitos(Uri.UnescapeDataString(p.Rota.Groups[1].Value)));
             if (b == null) return Resposta.NaoEncontrado("BeneficiarioNaoEncontrado");
             var detalhes = b.DeepClone().AsObject();
@@ -60,7 +56,4 @@ public static class Sensedia
         b["planos"].AsArray().Select(x => (string)x["carteiras"]?["numero"]).Where(x => !string.IsNullOrEmpty(x)).ToList();
 
     private static string Digitos(string texto) => new string((texto ?? "").Where(char.IsAsciiDigit).ToArray());
-
-    private static string SemAcentos(string texto) => new string((texto ?? "").Normalize(NormalizationForm.FormD)
-        .Where(c => CharUnicodeInfo.GetUnicodeCategory(c) != UnicodeCategory.NonSpacingMark).ToArray()).ToLowerInvariant();
 }

@@ -10,11 +10,12 @@ public static class Funcoes
 
     public static string TextoData(DateTime d) => d.ToString("yyyy-MM-dd HH:mm:ss.fff", Inv);
 
+    static readonly string[] formatos = { "yyyy-MM-dd HH:mm:ss.fff", "yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd HH:mm", "yyyy-MM-dd", "yyyyMMdd", "yyyyMMdd HH:mm:ss", "yyyy-MM-ddTHH:mm:ss.fff", "yyyy-MM-ddTHH:mm:ss" };
+
     public static DateTime? LeData(object v)
     {
         if (v is DateTime d) return d;
         if (v is not string s) return null;
-        string[] formatos = { "yyyy-MM-dd HH:mm:ss.fff", "yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd HH:mm", "yyyy-MM-dd", "yyyyMMdd", "yyyyMMdd HH:mm:ss", "yyyy-MM-ddTHH:mm:ss.fff", "yyyy-MM-ddTHH:mm:ss" };
         if (DateTime.TryParseExact(s.Trim(), formatos, Inv, DateTimeStyles.None, out d)) return d;
         return DateTime.TryParse(s, Inv, DateTimeStyles.None, out d) ? d : null;
     }

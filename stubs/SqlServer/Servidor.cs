@@ -360,13 +360,14 @@ public class Sessao
     {
         int colunas = r.Colunas.Count;
         var tipos = r.Colunas.Select(c => c.Tipo.ToLowerInvariant()).ToArray();
+        var categorias = tipos.Select(Categoria).ToArray();
         var longos = Enumerable.Range(0, colunas).Select(i => tipos[i].Contains("(max)") || tipos[i] is "text" or "ntext" or "image" or "xml"
             || r.Linhas.Any(l => l[i] is string s && s.Length > 4000 || l[i] is byte[] b && b.Length > 8000)).ToArray();
         w.Write((byte)0x81); w.Write((ushort)colunas);
         for (int i = 0; i < colunas; i++)
         {
             w.Write(0); w.Write((ushort)0x09);
-            string t = Categoria(tipos[i]);
+            string t = categorias[i];
             switch (t)
             {
                 case "int": case "bigint": case "smallint": case "tinyint": w.Write((byte)0x26); w.Write((byte)Tamanho(t)); break;
@@ -384,7 +385,7 @@ public class Sessao
         foreach (var linha in r.Linhas)
         {
             w.Write((byte)0xD1);
-            for (int i = 0; i < colunas; i++) EscreveValor(w, Categoria(tipos[i]), tipos[i], linha[i], longos[i]);
+            for (int i = 0; i < colunas; i++) EscreveValor(w, categorias[i], tipos[i], linha[i], longos[i]);
         }
     }
 

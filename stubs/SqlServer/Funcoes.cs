@@ -38,9 +38,9 @@ public static class Funcoes
         c.CreateFunction("TSQL_RIGHT", (string s, long n) => s == null ? null : s.Substring(s.Length - (int)Math.Min(n, s.Length)));
         c.CreateFunction("TSQL_SOMADIAS", (object a, object b) => a is DBNull || b is DBNull ? DBNull.Value :
             (object)(LeData(a) is DateTime d ? TextoData(d.AddDays(Convert.ToDouble(b, Inv))) : TextoData(Data(b).AddDays(Convert.ToDouble(a, Inv)))));
-        c.CreateFunction("YEAR", (object d) => d is DBNull ? DBNull.Value : (object)(long)Data(d).Year);
-        c.CreateFunction("MONTH", (object d) => d is DBNull ? DBNull.Value : (object)(long)Data(d).Month);
-        c.CreateFunction("DAY", (object d) => d is DBNull ? DBNull.Value : (object)(long)Data(d).Day);
+        // YEAR(d), MONTH(d) and DAY(d) are DATEPART of that part.
+        foreach (var parte in new[] { "YEAR", "MONTH", "DAY" })
+            c.CreateFunction(parte, (object d) => d is DBNull ? DBNull.Value : (object)Parte(parte, Data(d)));
         c.CreateFunction("DATEPART", (string parte, object d) => d is DBNull ? DBNull.Value : (object)Parte(parte, Data(d)));
         c.CreateFunction("DATEADD", (string parte, object n, object d) => n is DBNull || d is DBNull ? DBNull.Value : (object)TextoData(Soma(parte, Convert.ToInt64(n), Data(d))));
         c.CreateFunction("DATEDIFF", (string parte, object a, object b) => a is DBNull || b is DBNull ? DBNull.Value : (object)Diferenca(parte, Data(a), Data(b)));

@@ -22,8 +22,7 @@ public static class Funcoes
 
     static DateTime Data(object v) => LeData(v) ?? throw new SqliteException($"Conversion failed when converting date and/or time from character string '{v}'.", 1);
 
-    static object Nulo(object v) => v ?? DBNull.Value;
-
+    // T-SQL's functions give NULL for a NULL argument. SQLite hands a NULL to an object or string parameter as null.
     public static void Registra(SqliteConnection c)
     {
         c.CreateCollation("CI_AS", (a, b) => string.Compare(a.TrimEnd(' '), b.TrimEnd(' '), Inv, CompareOptions.IgnoreCase));
@@ -32,19 +31,19 @@ public static class Funcoes
         c.CreateFunction("NEWID", () => Guid.NewGuid().ToString().ToUpperInvariant());
         c.CreateFunction("ISNUMERIC", (object v) => v is long or double || v is string s && double.TryParse(s, NumberStyles.Float | NumberStyles.AllowThousands | NumberStyles.AllowCurrencySymbol, Inv, out _) ? 1L : 0L);
         c.CreateFunction("LEN", (string s) => s == null ? null : (long?)s.TrimEnd(' ').Length);
-        c.CreateFunction("CHARINDEX", (object[] a) => a[0] is DBNull || a[1] is DBNull ? DBNull.Value :
+        c.CreateFunction("CHARINDEX", (object[] a) => a[0] is null || a[1] is null ? null :
             (object)(long)(a[1].ToString().IndexOf(a[0].ToString(), a.Length > 2 ? Math.Max(0, Convert.ToInt32(a[2]) - 1) : 0, StringComparison.OrdinalIgnoreCase) + 1));
         c.CreateFunction("TSQL_LEFT", (string s, long n) => s == null ? null : s.Substring(0, (int)Math.Min(n, s.Length)));
         c.CreateFunction("TSQL_RIGHT", (string s, long n) => s == null ? null : s.Substring(s.Length - (int)Math.Min(n, s.Length)));
-        c.CreateFunction("TSQL_SOMADIAS", (object a, object b) => a is DBNull || b is DBNull ? DBNull.Value :
+        c.CreateFunction("TSQL_SOMADIAS", (object a, object b) => a is null || b is null ? null :
             (object)(LeData(a) is DateTime d ? TextoData(d.AddDays(Convert.ToDouble(b, Inv))) : TextoData(Data(b).AddDays(Convert.ToDouble(a, Inv)))));
         // YEAR(d), MONTH(d) and DAY(d) are DATEPART of that part.
         foreach (var parte in new[] { "YEAR", "MONTH", "DAY" })
-            c.CreateFunction(parte, (object d) => d is DBNull ? DBNull.Value : (object)Parte(parte, Data(d)));
-        c.CreateFunction("DATEPART", (string parte, object d) => d is DBNull ? DBNull.Value : (object)Parte(parte, Data(d)));
-        c.CreateFunction("DATEADD", (string parte, object n, object d) => n is DBNull || d is DBNull ? DBNull.Value : (object)TextoData(Soma(parte, Convert.ToInt64(n), Data(d))));
-        c.CreateFunction("DATEDIFF", (string parte, object a, object b) => a is DBNull || b is DBNull ? DBNull.Value : (object)Diferenca(parte, Data(a), Data(b)));
-        c.CreateFunction("CONVERT", (string tipo, object v, object estilo, string origem) => Nulo(Converte(tipo, v is DBNull ? null : v, estilo is DBNull ? null : Convert.ToInt32(estilo), origem)));
+            c.CreateFunction(parte, (object d) => d is null ? null : (object)Parte(parte, Data(d)));
+        c.CreateFunction("DATEPART", (string parte, object d) => d is null ? null : (object)Parte(parte, Data(d)));
+        c.CreateFunction("DATEADD", (string parte, object n, object d) => n is null || d is null ? null : (object)TextoData(Soma(parte, Convert.ToInt64(n), Data(d))));
+        c.CreateFunction("DATEDIFF", (string parte, object a, object b) => a is null || b is null ? null : (object)Diferenca(parte, Data(a), Data(b)));
+        c.CreateFunction("CONVERT", (string tipo, object v, long? estilo, string origem) => Converte(tipo, v, (int?)estilo, origem));
     }
 
     static string Parte(string p) => p.ToLowerInvariant() switch

@@ -67,6 +67,11 @@ public class Reescrita : TSqlFragmentVisitor
 
     void Apaga(int de, int ate) { for (int i = de; i <= ate; i++) troca[i] = ""; }
 
+    // Fragments are visited from the outside in, so what a later visit writes around a token goes inside
+    // what an earlier one wrote there: CAST(GETDATE() - 1 AS date), TOP 1 ... WHERE D > GETDATE() - 1.
+    void Antes(int i, string texto) => antes[i] += texto;
+    void Depois(int i, string texto) => depois[i] = texto + depois[i];
+
     /// <summary>SQL Server's type name of a T-SQL type as written ("varchar(100)", "int").</summary>
     public static string NomeTipo(DataTypeReference tipo, IList<TSqlParserToken> tokens) =>
         string.Concat(Enumerable.Range(tipo.FirstTokenIndex, tipo.LastTokenIndex - tipo.FirstTokenIndex + 1)
@@ -126,7 +131,7 @@ public class Reescrita : TSqlFragmentVisitor
         var (baseDados, tabela) = Resolve(origem.SchemaObject);
         Apaga(node.FirstTokenIndex + 1, alvo.LastTokenIndex);
         troca[alvo.LastTokenIndex] = $" FROM [{baseDados}].[{tabela}] WHERE rowid IN (SELECT [{origem.Alias?.Value ?? tabela}].rowid";
-        depois[node.LastTokenIndex] += ")";
+        Depois(node.LastTokenIndex, ")");
     }
 
     class Coletor : TSqlFragmentVisitor
@@ -150,7 +155,7 @@ public class Reescrita : TSqlFragmentVisitor
             if (i > 0) Apaga(linhas[i - 1].LastTokenIndex + 1, linhas[i].FirstTokenIndex - 1);
         }
         for (int c = 0; c < node.Columns.Count; c++)
-            depois[linhas[0].ColumnValues[c].LastTokenIndex] += $" AS [{node.Columns[c].Value}]";
+            Depois(linhas[0].ColumnValues[c].LastTokenIndex, $" AS [{node.Columns[c].Value}]");
         Apaga(node.Alias.LastTokenIndex + 1, node.LastTokenIndex);
     }
 
@@ -163,7 +168,7 @@ public class Reescrita : TSqlFragmentVisitor
             var saida = node.OutputClause.SelectColumns.OfType<SelectScalarExpression>()
                 .Select(e => $"[{((ColumnReferenceExpression)e.Expression).MultiPartIdentifier.Identifiers.Last().Value}]");
             Apaga(node.OutputClause.FirstTokenIndex, node.OutputClause.LastTokenIndex);
-            depois[node.LastTokenIndex] += " RETURNING " + string.Join(", ", saida);
+            Depois(node.LastTokenIndex, " RETURNING " + string.Join(", ", saida));
         }
         if (coletando || node.InsertSource is not ValuesInsertSource valores || AlvoInsert == null) return;
         foreach (var linha in valores.RowValues)
@@ -185,8 +190,8 @@ public class Reescrita : TSqlFragmentVisitor
         NormalizaData(valor, tipo);
         if (tipo != null && (tipo.StartsWith("decimal") || tipo.StartsWith("numeric") || tipo.Contains("money")))
         {
-            antes[valor.FirstTokenIndex] = $"CONVERT('{tipo}', " + antes[valor.FirstTokenIndex];
-            depois[valor.LastTokenIndex] += ", NULL, NULL)";
+            Antes(valor.FirstTokenIndex, $"CONVERT('{tipo}', ");
+            Depois(valor.LastTokenIndex, ", NULL, NULL)");
         }
     }
 
@@ -196,7 +201,7 @@ public class Reescrita : TSqlFragmentVisitor
     {
         if (coletando || node.TopRowFilter == null) return;
         Apaga(node.TopRowFilter.FirstTokenIndex, node.TopRowFilter.LastTokenIndex);
-        depois[node.LastTokenIndex] += " LIMIT " + Original(node.TopRowFilter.Expression);
+        Depois(node.LastTokenIndex, " LIMIT " + Original(node.TopRowFilter.Expression));
     }
 
     public override void Visit(FunctionCall node)
@@ -256,9 +261,9 @@ public class Reescrita : TSqlFragmentVisitor
     {
         if (coletando) return;
         troca[node.FirstTokenIndex] = "CONVERT";
-        antes[node.Parameter.FirstTokenIndex] = $"'{NomeTipo(node.DataType, tokens)}', " + antes[node.Parameter.FirstTokenIndex];
+        Antes(node.Parameter.FirstTokenIndex, $"'{NomeTipo(node.DataType, tokens)}', ");
         Apaga(node.Parameter.LastTokenIndex + 1, node.DataType.LastTokenIndex);
-        depois[node.Parameter.LastTokenIndex] += $", NULL, '{Tipo(node.Parameter)}'";
+        Depois(node.Parameter.LastTokenIndex, $", NULL, '{Tipo(node.Parameter)}'");
     }
 
     public override void Visit(ConvertCall node)
@@ -266,7 +271,7 @@ public class Reescrita : TSqlFragmentVisitor
         if (coletando) return;
         Substitui(node.DataType, $"'{NomeTipo(node.DataType, tokens)}'");
         var ultimo = (TSqlFragment)node.Style ?? node.Parameter;
-        depois[ultimo.LastTokenIndex] += (node.Style == null ? ", NULL" : "") + $", '{Tipo(node.Parameter)}'";
+        Depois(ultimo.LastTokenIndex, (node.Style == null ? ", NULL" : "") + $", '{Tipo(node.Parameter)}'");
     }
 
     public override void Visit(BinaryExpression node)
@@ -277,10 +282,10 @@ public class Reescrita : TSqlFragmentVisitor
         // A date plus or minus a number of days (GETDATE()-0.5) goes through TSQL_SOMADIAS(data, dias).
         if ((soma || node.BinaryExpressionType == BinaryExpressionType.Subtract) && (EhData(a) && EhNumero(b) || soma && EhNumero(a) && EhData(b)))
         {
-            antes[node.FirstExpression.FirstTokenIndex] = "TSQL_SOMADIAS(" + antes[node.FirstExpression.FirstTokenIndex];
+            Antes(node.FirstExpression.FirstTokenIndex, "TSQL_SOMADIAS(");
             for (int i = node.FirstExpression.LastTokenIndex + 1; i < node.SecondExpression.FirstTokenIndex; i++)
                 if (tokens[i].TokenType is TSqlTokenType.Plus or TSqlTokenType.Minus) troca[i] = soma ? ", " : ", -(";
-            depois[node.SecondExpression.LastTokenIndex] += soma ? ")" : "))";
+            Depois(node.SecondExpression.LastTokenIndex, soma ? ")" : "))");
             return;
         }
         if (!soma || !EhTexto(a) || !EhTexto(b)) return;

@@ -188,7 +188,7 @@ public class Reescrita : TSqlFragmentVisitor
     void AjustaValor(ScalarExpression valor, string tipo)
     {
         NormalizaData(valor, tipo);
-        if (tipo != null && (tipo.StartsWith("decimal") || tipo.StartsWith("numeric") || tipo.Contains("money")))
+        if (EhDecimal(tipo))
         {
             Antes(valor.FirstTokenIndex, $"CONVERT('{tipo}', ");
             Depois(valor.LastTokenIndex, ", NULL, NULL)");
@@ -319,6 +319,7 @@ public class Reescrita : TSqlFragmentVisitor
     public static bool EhTexto(string tipo) => tipo != null && (tipo.Contains("char") || tipo.Contains("text") || tipo == "xml");
     static bool EhNumero(string tipo) => tipo != null && !EhTexto(tipo) && !EhData(tipo) && tipo is not ("bit" or "uniqueidentifier" or "timestamp" or "varbinary");
     public static bool EhData(string tipo) => tipo != null && (tipo.StartsWith("date") || tipo.StartsWith("smalldate"));
+    static bool EhDecimal(string tipo) => tipo != null && (tipo.StartsWith("decimal") || tipo.StartsWith("numeric") || tipo.Contains("money"));
 
     /// <summary>Name and type of each column of the statement's result; Nothing where a * hides them.</summary>
     public List<(string Nome, string Tipo)> Colunas(TSqlStatement comando)
@@ -391,5 +392,5 @@ public class Reescrita : TSqlFragmentVisitor
     }
 
     static int Precedencia(string tipo) =>
-        tipo.StartsWith("date") ? 5 : tipo is "float" or "real" ? 4 : tipo.StartsWith("decimal") || tipo.StartsWith("numeric") || tipo.Contains("money") ? 3 : tipo == "bigint" ? 2 : 1;
+        tipo.StartsWith("date") ? 5 : tipo is "float" or "real" ? 4 : EhDecimal(tipo) ? 3 : tipo == "bigint" ? 2 : 1;
 }

@@ -14,15 +14,7 @@ Public Class CenarioOperacao
     Public Usuario As BOUsuario
 
     Public Shared Function Novo(prefixo As String, ParamArray direitos As eDireitos()) As CenarioOperacao
-        Dim c As New CenarioOperacao
-        Dim pais As New BOPais With {.Nome = prefixo & " País", .Ativo = True}
-        pais.Salva()
-        Dim estado As New BOEstado With {.CodPais = pais.CodPais, .Nome = prefixo & " Estado", .UF = "PE", .Ativo = True}
-        estado.Salva()
-        Dim cidade As New BOCidade With {.CodEstado = estado.CodEstado, .Nome = prefixo & " Cidade", .Ativo = True}
-        cidade.Salva()
-        c.Bairro = New BOBairro With {.CodCidade = cidade.CodCidade, .Nome = prefixo & " Bairro", .Ativo = True}
-        c.Bairro.Salva()
+        Dim c As New CenarioOperacao With {.Bairro = NovoBairro(prefixo & " Bairro")}
 
         Dim central As New BOCentral
         If Not central.CarregaPadrao() Then

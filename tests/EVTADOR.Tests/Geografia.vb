@@ -1,5 +1,5 @@
 ''' <summary>
-''' The neighbourhood that the tests of regions, places, bases and hospitals stand in: a new country,
+''' The neighbourhood that the tests of regions, places, bases, hospitals and dispatch stand in: a new country,
 ''' state, city and neighbourhood saved through the address registry's own BO classes.
 ''' </summary>
 Friend Module Geografia

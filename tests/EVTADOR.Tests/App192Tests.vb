@@ -17,8 +17,9 @@ Public Class App192Tests
     <Fact>
     Public Sub EncerrarChamadoDoChatEnviaAMensagemDeEncerramento()
         Banco.Inicializa()
+        Dim oDesfazMensagem = DefineParametro(eParametros.APP192MensagemEncerramento, eTiposValorParametro.TextoLongo, "Atendimento E53 encerrado")
+        Dim oDesfazCredencial As Action = Nothing
         Try
-            ParametroTeste.Define(eParametros.APP192MensagemEncerramento, "Atendimento E53 encerrado", True)
             Dim oConversa As New BOAPPConversaCompletada With {.Nome = "Cidadão E53", .Telefone1 = "81988885353", .Queixa = "Dor no peito", .FcmRegistration = "fcm-e53-" & Guid.NewGuid().ToString("N")}
             oConversa.Insere()
             Dim oChamado As BOChamado = NovoChamado("Chamado E53 chat")
@@ -37,7 +38,7 @@ Public Class App192Tests
 
             ' The calling application pushes it to the app: FCMHelperApp192 (credential from PARAMETROS, encrypted as
             ' it reads it) and 004's NotificacaoChamar192, through the Firebase app under the helper's InstanceName.
-            ParametroTeste.Define(eParametros.APP192FCMCredencial, New Cryptography With {.SetPassword = "<FCM_CRYPTO_PASSWORD>"}.EncryptString(CenarioOperacao.ContaServicoFcm()), True)
+            oDesfazCredencial = DefineParametro(eParametros.APP192FCMCredencial, eTiposValorParametro.TextoLongo, Cifra("<FCM_CRYPTO_PASSWORD>", CenarioOperacao.ContaServicoFcm()))
             Dim oHelper As New FCMHelperApp192(My.Computer.Name)
             CenarioOperacao.AppFcmNoStandIn(oHelper.InstanceName, oHelper.Credential)
             Call New FcmV1.NotificacaoChamar192(oHelper) With {.RegistrationId = oConversa.FcmRegistration, .Titulo = "192", .Corpo = oSaida.Mensagem,
@@ -51,8 +52,8 @@ Public Class App192Tests
             oSaida.Salva()
             Assert.Empty(BOConversaMensagem.CarregaArray(oFiltroPendentes))
         Finally
-            ParametroTeste.Define(eParametros.APP192MensagemEncerramento)
-            ParametroTeste.Define(eParametros.APP192FCMCredencial)
+            oDesfazMensagem()
+            oDesfazCredencial?.Invoke()
         End Try
     End Sub
 
@@ -112,8 +113,8 @@ Public Class App192Tests
     <Fact>
     Public Sub ChatMontaOChamadoComOEnderecoDaCidadeEAIdade()
         Banco.Inicializa()
+        Dim oDesfaz = DefineParametro(eParametros.APP192ChamadoModelo, eTiposValorParametro.TextoLongo, "{""Descricao"":""Modelo E53"",""Telefone"":""0000""}")
         Try
-            ParametroTeste.Define(eParametros.APP192ChamadoModelo, "{""Descricao"":""Modelo E53"",""Telefone"":""0000""}", True)
             Dim oConversa As New BOAPPConversaCompletada With {.Nome = "José E53", .Telefone1 = "81966665353", .Queixa = "Falta de ar",
                 .UF = "PE", .Cidade = "RECIFE", .Bairro = "boa viagem", .Logradouro = "Av. Boa Viagem", .Numero = "5300", .Referencia = "",
                 .Latitude = -8.12, .Longitude = -34.9, .Sexo = "M", .DataNascimento = Today.AddYears(-40).AddMonths(-3)}
@@ -132,7 +133,7 @@ Public Class App192Tests
             oConversa.Cidade = "Olinda E53"
             Assert.Equal(0, MontadorChamadoChat.GeraDadosAbertura(oConversa, New BOUsuario With {.CodUsuario = 1}).Origem.GPSSituacao)
         Finally
-            ParametroTeste.Define(eParametros.APP192ChamadoModelo)
+            oDesfaz()
         End Try
     End Sub
 

@@ -61,8 +61,6 @@ Public Class CenarioOperacao
     ''' crew's phone registered for pushes under fcmToken (none when empty), started (InicializacaoEquipe) as the team registry does.
     ''' </summary>
     Public Function NovaEquipe(nome As String, fcmToken As String) As BOEquipe
-        Parametro(eParametros.EquipeConsistirTipoVeiculo)
-        Parametro(eParametros.EquipeConsistirCidadeVeiculo)
         Dim tipoEquipe As New BOTipoEquipe With {.Nome = nome & " USB", .Ativo = True, .Medicalizada = False, .Apoio = False, .Ambulatorial = False}
         tipoEquipe.Salva()
         Dim base As New BOBase With {.Nome = nome & " Base", .CodRegiao = Regiao.CodRegiao, .CodBairro = Bairro.CodBairro, .Endereco = "Rua da Base", .Numeral = "5", .Ativo = True}
@@ -110,25 +108,6 @@ Public Class CenarioOperacao
         Dim tipo As New BOTipoSocorro With {.CodPai = grupo.CodTs, .Descricao = nome, .SelecionarRegLocal = False, .SelecionarRegTelefone = True, .VisualizarRegLocal = True, .VisualizarRegTelefone = True}
         tipo.Salva()
         Return tipo
-    End Function
-
-    ''' <summary>
-    ''' The system parameter of that type as a bit, created switched off when the installation lacks
-    ''' it; with valor, set to it (the caller puts it back).
-    ''' </summary>
-    Public Shared Function Parametro(tipo As eParametros, Optional valor As Boolean? = Nothing) As Boolean
-        Dim p As New BOParametro
-        If Not p.CarregaAK1(tipo) Then
-            p = New BOParametro With {.TipoParametro = tipo, .Nome = tipo.ToString, .Especifico = False, .TipoValor = eTiposValorParametro.Bit, .ValorBit = False}
-            p.Salva()
-            p.CarregaAK1(tipo)
-        End If
-        Dim anterior = p.ValorBit.GetValueOrDefault(False)
-        If valor.HasValue Then
-            p.ValorBit = valor
-            p.Salva()
-        End If
-        Return anterior
     End Function
 
     Private Shared ReadOnly BaseHttp As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("STUB_HTTP_PORT"), "5080")

@@ -1,5 +1,6 @@
 ''' <summary>
-''' Settings that a test changes for itself, through the program's own BOParametro, and puts back afterwards.
+''' Settings that a test changes for itself, through the program's own BOParametro (DBParametro for a rule whose
+''' switch-on check looks further than the test), and puts back afterwards.
 ''' </summary>
 Friend Module Configuracao
 
@@ -50,6 +51,17 @@ Friend Module Configuracao
             Case Else
                 p.ValorString = CStr(valor)
         End Select
+    End Sub
+
+    ''' <summary>
+    ''' The team/vehicle rule of that parameter (128, 129, seeded switched off) switched on or off in its row, as it stands
+    ''' in an installation: DBParametro, since BOParametro's switch-on check looks at every team of the database.
+    ''' </summary>
+    Friend Sub DefineRegra(tipo As eParametros, ligada As Boolean)
+        Dim p As New BOParametro
+        p.CarregaAK1(tipo)
+        p.ValorBit = ligada
+        DBParametro.Salva(p)
     End Sub
 
     ''' <summary>A secret as the code stores it: encrypted with the reading class's own Cryptography password.</summary>

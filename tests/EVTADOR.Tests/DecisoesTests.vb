@@ -11,15 +11,15 @@ Public Class DecisoesTests
     Private Shared Sub ComChamadoEnviado(prefixo As String, acao As Action(Of CenarioOperacao, BOEquipe, SuporteOperacoes.Abertura.ChamadoAberturaDados))
         Dim c = CenarioOperacao.Novo(prefixo, eDireitos.AberturaChamadoSocorro, eDireitos.RegularChamadoEqMovel)
         Dim equipe = c.NovaEquipe(prefixo & " USA", String.Empty)
-        Dim socorro = CenarioOperacao.Parametro(eParametros.PacienteExistenteSocorro, True)
-        Dim primeira = CenarioOperacao.Parametro(eParametros.DiagPrimeiraDecisao, True)
-        Dim demais = CenarioOperacao.Parametro(eParametros.DiagDemaisSocorros, True)
+        Dim desfaz = {DefineParametro(eParametros.PacienteExistenteSocorro, eTiposValorParametro.Bit, True),
+                      DefineParametro(eParametros.DiagPrimeiraDecisao, eTiposValorParametro.Bit, True),
+                      DefineParametro(eParametros.DiagDemaisSocorros, eTiposValorParametro.Bit, True)}
         Try
             acao(c, equipe, c.AbreChamadoComEquipe("Ana " & prefixo, equipe, CenarioOperacao.NovoTipoSocorro(prefixo & " Trauma")))
         Finally
-            CenarioOperacao.Parametro(eParametros.PacienteExistenteSocorro, socorro)
-            CenarioOperacao.Parametro(eParametros.DiagPrimeiraDecisao, primeira)
-            CenarioOperacao.Parametro(eParametros.DiagDemaisSocorros, demais)
+            For Each d In desfaz
+                d()
+            Next
         End Try
     End Sub
 

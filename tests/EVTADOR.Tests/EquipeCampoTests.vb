@@ -39,8 +39,7 @@ Public Class EquipeCampoTests
         Dim c = CenarioOperacao.Novo("E51")
         Dim equipe = c.NovaEquipe("E51 USB", String.Empty)
         ParametrizaEquipe(c, equipe, CenarioOperacao.NovoTipoSocorro("E51 Queda"))
-        Dim socorro = CenarioOperacao.Parametro(eParametros.PacienteExistenteSocorro, True)
-        Dim demais = CenarioOperacao.Parametro(eParametros.DiagDemaisSocorros, True)
+        Dim desfaz = {DefineParametro(eParametros.PacienteExistenteSocorro, eTiposValorParametro.Bit, True), DefineParametro(eParametros.DiagDemaisSocorros, eTiposValorParametro.Bit, True)}
         Try
             GeradorChamadoEquipe.AbreSolicitacaoEquipe(equipe.GPSId)
 
@@ -65,8 +64,9 @@ Public Class EquipeCampoTests
             paciente.Carrega(decisaoAbertura.CodPaciente.Value)
             Assert.Equal(CInt(eSituacaoPaciente.Finalizado), paciente.Situacao)
         Finally
-            CenarioOperacao.Parametro(eParametros.PacienteExistenteSocorro, socorro)
-            CenarioOperacao.Parametro(eParametros.DiagDemaisSocorros, demais)
+            For Each d In desfaz
+                d()
+            Next
         End Try
     End Sub
 
@@ -76,7 +76,7 @@ Public Class EquipeCampoTests
         Dim c = CenarioOperacao.Novo("E51R")
         Dim equipe = c.NovaEquipe("E51R USB", String.Empty)
         ParametrizaEquipe(c, equipe, CenarioOperacao.NovoTipoSocorro("E51R Queda"))
-        Dim socorro = CenarioOperacao.Parametro(eParametros.PacienteExistenteSocorro, True)
+        Dim desfaz = DefineParametro(eParametros.PacienteExistenteSocorro, eTiposValorParametro.Bit, True)
         Try
             equipe.Situacao = eSituacaoEquipe.ForaDeAcao
             equipe.Salva()
@@ -89,7 +89,7 @@ Public Class EquipeCampoTests
             GeradorChamadoEquipe.AbreSolicitacaoEquipe(equipe.GPSId)
             Assert.Equal("Equipe não está disponível.", Assert.Throws(Of ApplicationException)(Sub() GeradorChamadoEquipe.AbreSolicitacaoEquipe(equipe.GPSId)).Message)
         Finally
-            CenarioOperacao.Parametro(eParametros.PacienteExistenteSocorro, socorro)
+            desfaz()
         End Try
     End Sub
 

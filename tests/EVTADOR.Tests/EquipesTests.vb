@@ -73,10 +73,7 @@ Public Class EquipesTests
         oTipoVeiculo.Salva()
         Dim oVeiculo As New BOVeiculo With {.Placa = "E20C001", .CodCentral = 1, .Tipo = "USA", .Ativo = True, .CodTipoVeiculo = oTipoVeiculo.CodTipoVeiculo}
         oVeiculo.Salva()
-        ' Switched on in the table: saving it through BOParametro would first check every team of the
-        ' other tests (AvaliaHabilitarParametro).
-        Dim sLiga = "UPDATE PARAMETROS SET VALOR_BIT = {0} WHERE TIPO_PARAMETRO = " & CInt(eParametros.EquipeConsistirTipoVeiculo)
-        DBControl.ExecuteSQL(String.Format(sLiga, 1))
+        DefineRegra(eParametros.EquipeConsistirTipoVeiculo, True)
         Try
             Dim oEquipe As New BOEquipe With {.Nome = "E20 Regra 128", .CodTipoEquipe = oTipoEquipe.CodTipoEquipe, .CodCentral = 1, .CodBase = 1,
                                               .CodVeiculo = oVeiculo.CodVeiculo, .Situacao = eSituacaoEquipe.Operacional}
@@ -88,7 +85,7 @@ Public Class EquipesTests
             oEquipe.Salva()
             Assert.True(oEquipe.CodEquipe.HasValue)
         Finally
-            DBControl.ExecuteSQL(String.Format(sLiga, 0))
+            DefineRegra(eParametros.EquipeConsistirTipoVeiculo, False)
         End Try
     End Sub
 

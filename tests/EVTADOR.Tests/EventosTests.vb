@@ -13,7 +13,7 @@ Public Class EventosTests
         Dim token = Guid.NewGuid().ToString("N")
         Dim equipe = c.NovaEquipe("E19 USB", token)
         Dim tipoSocorro = CenarioOperacao.NovoTipoSocorro("E19 Trauma")
-        Dim anterior = CenarioOperacao.Parametro(eParametros.PacienteExistenteSocorro, True)
+        Dim desfaz = DefineParametro(eParametros.PacienteExistenteSocorro, eTiposValorParametro.Bit, True)
         Try
             CenarioOperacao.CelularesNoStandIn()
 
@@ -39,7 +39,7 @@ Public Class EventosTests
             Assert.True(confirmado.SucessoEnvioSmartphone)
             Assert.True(confirmado.DatahoraRecebimentoSmartphone.HasValue)
         Finally
-            CenarioOperacao.Parametro(eParametros.PacienteExistenteSocorro, anterior)
+            desfaz()
         End Try
     End Sub
 
@@ -49,7 +49,7 @@ Public Class EventosTests
         Dim c = CenarioOperacao.Novo("E19R", eDireitos.AberturaChamadoSocorro)
         Dim equipe = c.NovaEquipe("E19R USB", String.Empty)
         Dim outra = c.NovaEquipe("E19R USA", String.Empty)
-        Dim anterior = CenarioOperacao.Parametro(eParametros.PacienteExistenteSocorro, True)
+        Dim desfaz = DefineParametro(eParametros.PacienteExistenteSocorro, eTiposValorParametro.Bit, True)
         Try
             Dim dados = c.AbreChamadoComEquipe("Rita E19R", equipe, CenarioOperacao.NovoTipoSocorro("E19R Trauma"))
 
@@ -69,7 +69,7 @@ Public Class EventosTests
             equipe.Carrega(equipe.CodEquipe.Value)
             Assert.Equal(CInt(eEventos.Deslocar), equipe.Evento.Evento)
         Finally
-            CenarioOperacao.Parametro(eParametros.PacienteExistenteSocorro, anterior)
+            desfaz()
         End Try
     End Sub
 

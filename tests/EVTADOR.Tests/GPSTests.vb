@@ -64,14 +64,6 @@ Public Class GPSTests
         Assert.Equal("E22 Ciente", oResposta.IirtnText)
     End Sub
 
-    ''' <summary>An integer parameter of the GPS backfill, created for the test; Remove puts the table back.</summary>
-    Private Shared Function Parametro(Tipo As eParametros, Valor As Integer) As BOParametro
-        Dim oParametro As New BOParametro With {.TipoParametro = Tipo, .Nome = Tipo.ToString, .Especifico = False, .TipoValor = eTiposValorParametro.Inteiro, .ValorInt = Valor}
-        oParametro.Salva()
-        oParametro.CarregaAK1(Tipo)
-        Return oParametro
-    End Function
-
     ''' <summary>A team event as the migration leaves it in the data warehouse.</summary>
     Private Shared Function EventoNoDW(CodEquipe As Integer?, Datahora As Date) As BOEvento
         Dim oEvento As New BOEvento With {.CodEquipe = CodEquipe, .CodUsuario = 5001, .Datahora = Datahora, .Evento = SAPHPBO.Enumeradores.eEventos.NoLocal}
@@ -94,14 +86,14 @@ Public Class GPSTests
         Leitura("E50-GPS-EQ", T.AddMinutes(3))
         Leitura("E50-GPS-VE", T.AddMinutes(2))
         Dim oEvento = EventoNoDW(oEquipe.CodEquipe, T)
-        Dim oMargem = Parametro(eParametros.EventoGPSMargem, 5)
+        Dim oDesfaz = DefineParametro(eParametros.EventoGPSMargem, eTiposValorParametro.Inteiro, 5)
         Try
             Dim oProcessador As New ProcessadorEventoGPS
             oProcessador.ProcessaPeriodo(T.AddMinutes(-2), T.AddMinutes(2))
             ' A second pass over the same slice adds nothing.
             oProcessador.ProcessaPeriodo(T.AddMinutes(-2), T.AddMinutes(2))
         Finally
-            oMargem.Remove()
+            oDesfaz()
         End Try
         Dim oEventoGPS = BOEventoGPS.CarregaList(New FiltroEventoGPS With {.CodEvento = oEvento.CodEvento}).Single
         Assert.Equal("E50-GPS-EQ", oEventoGPS.GpsIdEquipe)
@@ -117,8 +109,8 @@ Public Class GPSTests
         Dim Hora = Now.Date.AddHours(Now.Hour)
         Dim oEquipe = EquipesTests.NovaEquipe("E50 Equipe Antiga")
         Dim oEvento = EventoNoDW(oEquipe.CodEquipe, Hora.AddHours(-999.5))
-        Dim aParametros = {Parametro(eParametros.EventoGPSMargem, 5), Parametro(eParametros.EventoGPSIntervaloProcessamento, 30),
-                           Parametro(eParametros.EventoGPSPeriodoInicio, 1001), Parametro(eParametros.EventoGPSPeriodoFim, 999)}
+        Dim aDesfaz = {DefineParametro(eParametros.EventoGPSMargem, eTiposValorParametro.Inteiro, 5), DefineParametro(eParametros.EventoGPSIntervaloProcessamento, eTiposValorParametro.Inteiro, 30),
+                      DefineParametro(eParametros.EventoGPSPeriodoInicio, eTiposValorParametro.Inteiro, 1001), DefineParametro(eParametros.EventoGPSPeriodoFim, eTiposValorParametro.Inteiro, 999)}
         Dim aRegistros As New List(Of BOEventoGPS)
         Try
             Dim oProcessador As New ProcessadorEventoGPS
@@ -130,8 +122,8 @@ Public Class GPSTests
             End While
             oProcessador.Parar = True
         Finally
-            For Each oParametro In aParametros
-                oParametro.Remove()
+            For Each oDesfaz In aDesfaz
+                oDesfaz()
             Next
         End Try
         Assert.Equal("", aRegistros.Single.GpsIdEquipe)

@@ -19,8 +19,8 @@ Public Class PCRTests
     <Fact>
     Public Sub NovaChaveRegistraODispositivoEUmaNovaChaveODesregistra()
         Banco.Inicializa()
+        Dim oDesfaz = DefineParametro(eParametros.PCRBrokerTag, eTiposValorParametro.Texto, "SP")
         Try
-            ParametroTeste.Define(eParametros.PCRBrokerTag, "SP")
             Dim oVoluntario As BOPCRVoluntario = NovoVoluntario("Voluntário E59")
             Assert.Empty(oVoluntario.NovaChave())
             Dim oDispositivo As BOPCRDispositivo = Dispositivos(oVoluntario).Single()
@@ -44,7 +44,7 @@ Public Class PCRTests
             Assert.Equal(2, lDispositivos.Count)
             Assert.NotEqual(oDispositivo.Chave, lDispositivos.Single(Function(d) Not d.DataDesregistro.HasValue).Chave)
         Finally
-            ParametroTeste.Define(eParametros.PCRBrokerTag)
+            oDesfaz()
         End Try
     End Sub
 
@@ -52,12 +52,12 @@ Public Class PCRTests
     Public Sub ChaveSemTagDoBrokerOuVoluntarioInativoERecusada()
         Banco.Inicializa()
         Dim oVoluntario As BOPCRVoluntario = NovoVoluntario("Voluntário E59 inativo")
+        Dim oDesfaz = DefineParametro(eParametros.PCRBrokerTag, eTiposValorParametro.Texto, "SPX")
         Try
-            ParametroTeste.Define(eParametros.PCRBrokerTag, "SPX")
             Dim ex = Assert.Throws(Of ApplicationException)(Function() oVoluntario.NovaChave())
             Assert.Equal("Parâmetro TAG do broker não configurado. Contate o administrador do sistema.", ex.InnerException.Message)
 
-            ParametroTeste.Define(eParametros.PCRBrokerTag, "RJ")
+            DefineParametro(eParametros.PCRBrokerTag, eTiposValorParametro.Texto, "RJ")
             oVoluntario.NovaChave()
             Dim sChave As String = Dispositivos(oVoluntario).Single().Chave
             oVoluntario.Ativo = False
@@ -68,22 +68,22 @@ Public Class PCRTests
             Assert.Null(BOPCRVoluntario.RegistraDispositivo(sChave, "inst-e59-inativo"))
             Assert.Null(BOPCRDispositivo.BuscaDispositivoRegistrado("inst-e59-inativo"))
         Finally
-            ParametroTeste.Define(eParametros.PCRBrokerTag)
+            oDesfaz()
         End Try
     End Sub
 
     <Fact>
     Public Sub TiposDeSocorroDoPCRVemDaListaDoParametro()
         Banco.Inicializa()
+        Dim oDesfaz = DefineParametro(eParametros.PCRTiposSocorro, eTiposValorParametro.Texto, "12,59")
         Try
-            ParametroTeste.Define(eParametros.PCRTiposSocorro, "12,59")
             Assert.True(BOPCR.EhTipoSocorroPCR(59))
             Assert.False(BOPCR.EhTipoSocorroPCR(5))
-            ParametroTeste.Define(eParametros.PCRTiposSocorro)
-            Assert.False(BOPCR.EhTipoSocorroPCR(59))
         Finally
-            ParametroTeste.Define(eParametros.PCRTiposSocorro)
+            oDesfaz()
         End Try
+        ' Without the parameter's row no aid type is one of the PCR's.
+        Assert.False(BOPCR.EhTipoSocorroPCR(59))
         ' PCRUtilizar is not set: no decision offers to alert the volunteers.
         Assert.False(BOPCR.UtilizarPCR)
         Assert.False(BOPCR.VerificaPCR(New BODecisao With {.TipoDecisao = eTipoDecisao.Primeira, .CodTs = 59}, Nothing))

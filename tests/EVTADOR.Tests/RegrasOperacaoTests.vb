@@ -7,18 +7,6 @@ Imports SAPHPBO.Enumeradores
 ''' </summary>
 Public Class RegrasOperacaoTests
 
-    ''' <summary>The positional defaults (aid type;CID-10;transport type;transport reason) of RecepcaoComRegulacaoInformacoes, created or changed; returns the old text.</summary>
-    Private Shared Function PadroesRegulacao(valor As String) As String
-        Dim p As New BOParametro
-        If Not p.CarregaAK1(eParametros.RecepcaoComRegulacaoInformacoes) Then
-            p = New BOParametro With {.TipoParametro = eParametros.RecepcaoComRegulacaoInformacoes, .Nome = "RecepcaoComRegulacaoInformacoes", .Especifico = False, .TipoValor = eTiposValorParametro.Texto}
-        End If
-        Dim anterior = p.ValorString
-        p.ValorString = valor
-        p.Salva()
-        Return anterior
-    End Function
-
     <Fact>
     Public Sub FatoCausadorRegulaADecisaoAutomaticamente()
         Banco.Inicializa()
@@ -30,9 +18,9 @@ Public Class RegrasOperacaoTests
         ' Without an aid type of its own, the default of the reception parameter stands in.
         Dim semTipo As New BOFatoCausador With {.Nome = "E52 Mal-estar", .Fluxo = eServicoFluxo.RegulacaoAutomatica, .Gravidade = 4, .CodMotivoManterRegulacao = motivo.CodMotMReg}
         semTipo.Salva()
-        Dim primeira = CenarioOperacao.Parametro(eParametros.DiagPrimeiraDecisao, True)
-        Dim transportes = CenarioOperacao.Parametro(eParametros.DiagTransportes, False)
-        Dim padroes = PadroesRegulacao(tipoSocorro.CodTs.Value.ToString() & ";0")
+        ' The diagnosis switches, and the reception parameter's positional defaults (aid type;CID-10;transport type;transport reason).
+        Dim desfaz = {DefineParametro(eParametros.DiagPrimeiraDecisao, eTiposValorParametro.Bit, True), DefineParametro(eParametros.DiagTransportes, eTiposValorParametro.Bit, False),
+                      DefineParametro(eParametros.RecepcaoComRegulacaoInformacoes, eTiposValorParametro.Texto, tipoSocorro.CodTs.Value.ToString() & ";0")}
         Try
             Dim decisao As New BODecisao
             Assert.True(decisao.VerificaRegOuFluxoAutomatica(eMotivo.Socorro, completo.CodFato.Value, eServicoFluxo.RegulacaoAutomatica))
@@ -49,19 +37,10 @@ Public Class RegrasOperacaoTests
             Assert.False(decisao.VerificaRegOuFluxoAutomatica(eMotivo.Transporte, completo.CodFato.Value, eServicoFluxo.RegulacaoAutomatica))
             Assert.Null(decisao.Gravidade)
         Finally
-            CenarioOperacao.Parametro(eParametros.DiagPrimeiraDecisao, primeira)
-            CenarioOperacao.Parametro(eParametros.DiagTransportes, transportes)
-            PadroesRegulacao(padroes)
+            For Each d In desfaz
+                d()
+            Next
         End Try
-    End Sub
-
-    ''' <summary>The rule of that parameter switched on or off, as it stands in an installation (DBParametro: the switch-on check of BOParametro looks at every team of the database).</summary>
-    Private Shared Sub Regra(tipo As eParametros, ligada As Boolean)
-        CenarioOperacao.Parametro(tipo)
-        Dim p As New BOParametro
-        p.CarregaAK1(tipo)
-        p.ValorBit = ligada
-        DBParametro.Salva(p)
     End Sub
 
     <Fact>
@@ -75,7 +54,7 @@ Public Class RegrasOperacaoTests
         p128.ValorBit = True
         Assert.Contains("E52 USA", Assert.Throws(Of ApplicationException)(Sub() p128.Salva()).Message)
         Try
-            Regra(eParametros.EquipeConsistirTipoVeiculo, True)
+            DefineRegra(eParametros.EquipeConsistirTipoVeiculo, True)
             Dim ex = Assert.Throws(Of ApplicationException)(Sub() equipe.Salva())
             Assert.Equal("Não é possível registrar o veículo com um tipo incompatível com o tipo da equipe E52 USA.", ex.Message)
             Dim compativel As New BOTipoVeiculoTipoEquipe With {.CodTipoVeiculo = equipe.Veiculo.CodTipoVeiculo, .CodTipoEquipe = equipe.CodTipoEquipe}
@@ -83,7 +62,7 @@ Public Class RegrasOperacaoTests
             equipe.Salva()
 
             ' With parameter 129 the team's vehicle stays in the city of the team's base.
-            Regra(eParametros.EquipeConsistirCidadeVeiculo, True)
+            DefineRegra(eParametros.EquipeConsistirCidadeVeiculo, True)
             Dim outraCidade As New BOCidade With {.CodEstado = c.Bairro.Cidade.CodEstado, .Nome = "E52 Outra cidade", .Ativo = True}
             outraCidade.Salva()
             Dim veiculo = equipe.Veiculo
@@ -91,8 +70,8 @@ Public Class RegrasOperacaoTests
             ex = Assert.Throws(Of ApplicationException)(Sub() veiculo.Salva())
             Assert.Equal("Não é possível registrar o veículo em cidade diferente da base da equipe E52 USA.", ex.Message)
         Finally
-            Regra(eParametros.EquipeConsistirTipoVeiculo, False)
-            Regra(eParametros.EquipeConsistirCidadeVeiculo, False)
+            DefineRegra(eParametros.EquipeConsistirTipoVeiculo, False)
+            DefineRegra(eParametros.EquipeConsistirCidadeVeiculo, False)
         End Try
     End Sub
 

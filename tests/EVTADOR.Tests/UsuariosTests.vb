@@ -16,9 +16,7 @@ Public Class UsuariosTests
 
     ' What the web service receives: the password encrypted with the lower-cased login.
     Private Shared Function Cifra(sLogin As String, sSenha As String) As String
-        Dim oCrypt As New Cryptography
-        oCrypt.SetPassword = sLogin.ToLower
-        Return oCrypt.EncryptString(sSenha)
+        Return Configuracao.Cifra(sLogin.ToLower, sSenha)
     End Function
 
     <Fact>

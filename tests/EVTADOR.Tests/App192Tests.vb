@@ -12,8 +12,6 @@ Public Class App192Tests
         Return oChamado
     End Function
 
-    Private Shared ReadOnly BaseHttp As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("STUB_HTTP_PORT"), "5080")
-
     <Fact>
     Public Sub EncerrarChamadoDoChatEnviaAMensagemDeEncerramento()
         Banco.Inicializa()

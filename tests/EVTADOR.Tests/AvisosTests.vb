@@ -10,7 +10,6 @@ Imports SAPHPBO.Enumeradores
 ''' </summary>
 Public Class AvisosTests
 
-    Private Shared ReadOnly Base As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("STUB_HTTP_PORT"), "5080")
     Private Const SenhaFcm As String = "<FCM_CRYPTO_PASSWORD>"
 
     <Fact>
@@ -37,7 +36,7 @@ Public Class AvisosTests
             ' A device that FCM no longer knows: the send fails and the event records the failure.
             Dim perdido = Guid.NewGuid().ToString("N")
             Using http As New HttpClient
-                http.PostAsync(Base & "/fcm/_desregistra/" & perdido, New StringContent("")).Result.EnsureSuccessStatusCode()
+                http.PostAsync(BaseHttp & "/fcm/_desregistra/" & perdido, New StringContent("")).Result.EnsureSuccessStatusCode()
             End Using
             Dim outro = NovoEvento(NovaEquipe(perdido), 5)
             PreparaApp()
@@ -193,7 +192,7 @@ Public Class AvisosTests
 
     Private Shared Function Recebidas(token As String) As List(Of JObject)
         Using http As New HttpClient
-            Return JArray.Parse(http.GetStringAsync(Base & "/fcm/_mensagens?token=" & token).Result).Cast(Of JObject)().ToList()
+            Return JArray.Parse(http.GetStringAsync(BaseHttp & "/fcm/_mensagens?token=" & token).Result).Cast(Of JObject)().ToList()
         End Using
     End Function
 

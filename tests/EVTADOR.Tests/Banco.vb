@@ -10,4 +10,7 @@ Public Module Banco
         BOUtil.InicializaBancos()
     End Sub
 
+    ''' <summary>The HTTP stand-in (stubs/Http) at the port stubs/start.sh gives it.</summary>
+    Public ReadOnly BaseHttp As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("STUB_HTTP_PORT"), "5080")
+
 End Module

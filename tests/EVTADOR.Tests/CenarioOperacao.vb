@@ -110,8 +110,6 @@ Public Class CenarioOperacao
         Return tipo
     End Function
 
-    Private Shared ReadOnly BaseHttp As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("STUB_HTTP_PORT"), "5080")
-
     ''' <summary>
     ''' Points the crew-phone pushes at the FCM part of the HTTP stand-in, as README says for FcmV1: the
     ''' app under FcmHelperSAPHMovel's InstanceName, with the test service account of FcmV1.Tests. FcmV1's

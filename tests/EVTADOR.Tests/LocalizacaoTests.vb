@@ -6,8 +6,6 @@ Imports System.Net
 ''' </summary>
 Public Class LocalizacaoTests
 
-    Private Shared ReadOnly Base As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("STUB_HTTP_PORT"), "5080")
-
     <Fact>
     Public Sub PesquisaEPesquisaReversaPelaGeoAPI()
         Banco.Inicializa()
@@ -166,7 +164,7 @@ Public Class LocalizacaoTests
         End Sub
 
         Public Function Create(uri As Uri) As WebRequest Implements IWebRequestCreate.Create
-            Return WebRequest.CreateDefault(New Uri(Base & _prefixo & uri.PathAndQuery))
+            Return WebRequest.CreateDefault(New Uri(BaseHttp & _prefixo & uri.PathAndQuery))
         End Function
     End Class
 

@@ -41,7 +41,7 @@ Public Class App192Tests
             CenarioOperacao.AppFcmNoStandIn(oHelper.InstanceName, oHelper.Credential)
             Call New FcmV1.NotificacaoChamar192(oHelper) With {.RegistrationId = oConversa.FcmRegistration, .Titulo = "192", .Corpo = oSaida.Mensagem,
                 .CodConversaMensagem = oSaida.CodConversaMensagem.Value, .HorarioRegistro = oSaida.HorarioRegistro.Value, .Mensagem = oSaida.Mensagem}.Enviar().Wait()
-            Dim sRecebidas As String = New Net.WebClient().DownloadString(BaseHttp & "/fcm/_mensagens?token=" & oConversa.FcmRegistration)
+            Dim sRecebidas As String = CenarioOperacao.MensagensRecebidas(oConversa.FcmRegistration).ToString()
             Assert.Contains("Atendimento E53 encerrado", sRecebidas)
             Assert.Contains(oSaida.CodConversaMensagem.Value.ToString(), sRecebidas, StringComparison.OrdinalIgnoreCase)
             Dim oFiltroPendentes As New FiltroConversaMensagem With {.CodChamado = oChamado.CodChamado, .Sentido = 2, .HorarioEnviadaNula = True}

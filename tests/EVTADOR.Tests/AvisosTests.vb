@@ -1,7 +1,6 @@
 Imports System.Net.Http
 Imports System.Threading
 Imports FirebaseAdmin
-Imports Newtonsoft.Json.Linq
 Imports SAPHPBO.Enumeradores
 
 ''' <summary>
@@ -28,7 +27,7 @@ Public Class AvisosTests
             notifier.Run_TRUE()
 
             ' A data message to the team's device, high priority for event 2, with nothing to confirm.
-            Dim m = Espera(Function() Recebidas(token).FirstOrDefault())
+            Dim m = Espera(Function() CenarioOperacao.MensagensRecebidas(token).FirstOrDefault())
             Assert.Equal("", CStr(m("data")("msg")))
             Assert.Equal("high", CStr(m("android")("priority")))
             Assert.Empty(erros)
@@ -49,7 +48,7 @@ Public Class AvisosTests
                                 End Function)
             Assert.Equal(CInt(eMetodoEnvioSmartphone.Viva_Voz), falhou.MetodoEnvioSmartphone)
             Assert.NotNull(falhou.Confirmado)
-            Assert.Empty(Recebidas(perdido))
+            Assert.Empty(CenarioOperacao.MensagensRecebidas(perdido))
         Finally
             desfaz()
         End Try
@@ -189,11 +188,5 @@ Public Class AvisosTests
         FirebaseApp.GetInstance(helper.InstanceName)?.Delete()
         CenarioOperacao.AppFcmNoStandIn(helper.InstanceName, helper.Credential)
     End Sub
-
-    Private Shared Function Recebidas(token As String) As List(Of JObject)
-        Using http As New HttpClient
-            Return JArray.Parse(http.GetStringAsync(BaseHttp & "/fcm/_mensagens?token=" & token).Result).Cast(Of JObject)().ToList()
-        End Using
-    End Function
 
 End Class

@@ -137,15 +137,20 @@ Public Class CenarioOperacao
             .HttpClientFactory = New FabricaStandIn}, nome)
     End Sub
 
+    ''' <summary>The messages the stand-in has received so far for a device token.</summary>
+    Public Shared Function MensagensRecebidas(token As String) As Newtonsoft.Json.Linq.JArray
+        Using http As New Net.Http.HttpClient
+            Return Newtonsoft.Json.Linq.JArray.Parse(http.GetStringAsync(BaseHttp & "/fcm/_mensagens?token=" & token).Result)
+        End Using
+    End Function
+
     ''' <summary>The messages the stand-in received for a device token, waiting up to 15 s for the first (pushes go out on a thread of their own).</summary>
     Public Shared Function MensagensDoCelular(token As String) As Newtonsoft.Json.Linq.JArray
-        Using http As New Net.Http.HttpClient
-            For i = 1 To 75
-                Dim recebidas = Newtonsoft.Json.Linq.JArray.Parse(http.GetStringAsync(BaseHttp & "/fcm/_mensagens?token=" & token).Result)
-                If recebidas.Count > 0 Then Return recebidas
-                Threading.Thread.Sleep(200)
-            Next
-        End Using
+        For i = 1 To 75
+            Dim recebidas = MensagensRecebidas(token)
+            If recebidas.Count > 0 Then Return recebidas
+            Threading.Thread.Sleep(200)
+        Next
         Return New Newtonsoft.Json.Linq.JArray
     End Function
 

@@ -49,12 +49,7 @@ Public Class LogradourosTests
     End Sub
 
     Private Shared Sub Executa(sql As String, ParamArray valores As Object()())
-        Using conexao = DBControl.GetDBConnection(eDatabases.Producao), cmd As New SqlCommand(sql, conexao)
-            For Each v In valores
-                cmd.Parameters.AddWithValue(CStr(v(0)), v(1))
-            Next
-            cmd.ExecuteNonQuery()
-        End Using
+        DBControl.ExecuteNonQuery(sql, valores.Select(Function(v) New DBControl.Parametro(CStr(v(0)), v(1))).ToList())
     End Sub
 
 End Class

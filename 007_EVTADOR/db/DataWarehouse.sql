@@ -1,6 +1,9 @@
 -- Database DataWarehouse (eDatabases.DataWarehouse): history copies of the catalogue tables, which
 -- the DB classes write as <UserDW>.dbo.TABLE (or SAPH_Historico.<UserDW>.dbo.TABLE over a linked
--- server), so the DW connection's user names this database. Keys are copied from Producao.
+-- server), so the DW connection's user names this database. Keys are copied from Producao. It also
+-- holds the closed calls (calls, phone calls, patients, places, decisions, notes) that
+-- ManagerMigracaoChamadosWorker moves here, which the reports and billing read, and the billing's
+-- patient accounts (CONTAS*), kept only here.
 
 CREATE TABLE PAISES (
     COD_PAIS int NOT NULL PRIMARY KEY,

@@ -14,15 +14,7 @@ Public Class CenarioOperacao
     Public Usuario As BOUsuario
 
     Public Shared Function Novo(prefixo As String, ParamArray direitos As eDireitos()) As CenarioOperacao
-        Dim c As New CenarioOperacao
-        Dim pais As New BOPais With {.Nome = prefixo & " País", .Ativo = True}
-        pais.Salva()
-        Dim estado As New BOEstado With {.CodPais = pais.CodPais, .Nome = prefixo & " Estado", .UF = "PE", .Ativo = True}
-        estado.Salva()
-        Dim cidade As New BOCidade With {.CodEstado = estado.CodEstado, .Nome = prefixo & " Cidade", .Ativo = True}
-        cidade.Salva()
-        c.Bairro = New BOBairro With {.CodCidade = cidade.CodCidade, .Nome = prefixo & " Bairro", .Ativo = True}
-        c.Bairro.Salva()
+        Dim c As New CenarioOperacao With {.Bairro = NovoBairro(prefixo & " Bairro")}
 
         Dim central As New BOCentral
         If Not central.CarregaPadrao() Then
@@ -69,8 +61,6 @@ Public Class CenarioOperacao
     ''' crew's phone registered for pushes under fcmToken (none when empty), started (InicializacaoEquipe) as the team registry does.
     ''' </summary>
     Public Function NovaEquipe(nome As String, fcmToken As String) As BOEquipe
-        Parametro(eParametros.EquipeConsistirTipoVeiculo)
-        Parametro(eParametros.EquipeConsistirCidadeVeiculo)
         Dim tipoEquipe As New BOTipoEquipe With {.Nome = nome & " USB", .Ativo = True, .Medicalizada = False, .Apoio = False, .Ambulatorial = False}
         tipoEquipe.Salva()
         Dim base As New BOBase With {.Nome = nome & " Base", .CodRegiao = Regiao.CodRegiao, .CodBairro = Bairro.CodBairro, .Endereco = "Rua da Base", .Numeral = "5", .Ativo = True}
@@ -121,27 +111,6 @@ Public Class CenarioOperacao
     End Function
 
     ''' <summary>
-    ''' The system parameter of that type as a bit, created switched off when the installation lacks
-    ''' it; with valor, set to it (the caller puts it back).
-    ''' </summary>
-    Public Shared Function Parametro(tipo As eParametros, Optional valor As Boolean? = Nothing) As Boolean
-        Dim p As New BOParametro
-        If Not p.CarregaAK1(tipo) Then
-            p = New BOParametro With {.TipoParametro = tipo, .Nome = tipo.ToString, .Especifico = False, .TipoValor = eTiposValorParametro.Bit, .ValorBit = False}
-            p.Salva()
-            p.CarregaAK1(tipo)
-        End If
-        Dim anterior = p.ValorBit.GetValueOrDefault(False)
-        If valor.HasValue Then
-            p.ValorBit = valor
-            p.Salva()
-        End If
-        Return anterior
-    End Function
-
-    Private Shared ReadOnly BaseHttp As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("STUB_HTTP_PORT"), "5080")
-
-    ''' <summary>
     ''' Points the crew-phone pushes at the FCM part of the HTTP stand-in, as README says for FcmV1: the
     ''' app under FcmHelperSAPHMovel's InstanceName, with the test service account of FcmV1.Tests. FcmV1's
     ''' Sender deletes the app after each send, so every push a test waits for needs this first.
@@ -168,15 +137,20 @@ Public Class CenarioOperacao
             .HttpClientFactory = New FabricaStandIn}, nome)
     End Sub
 
+    ''' <summary>The messages the stand-in has received so far for a device token.</summary>
+    Public Shared Function MensagensRecebidas(token As String) As Newtonsoft.Json.Linq.JArray
+        Using http As New Net.Http.HttpClient
+            Return Newtonsoft.Json.Linq.JArray.Parse(http.GetStringAsync(BaseHttp & "/fcm/_mensagens?token=" & token).Result)
+        End Using
+    End Function
+
     ''' <summary>The messages the stand-in received for a device token, waiting up to 15 s for the first (pushes go out on a thread of their own).</summary>
     Public Shared Function MensagensDoCelular(token As String) As Newtonsoft.Json.Linq.JArray
-        Using http As New Net.Http.HttpClient
-            For i = 1 To 75
-                Dim recebidas = Newtonsoft.Json.Linq.JArray.Parse(http.GetStringAsync(BaseHttp & "/fcm/_mensagens?token=" & token).Result)
-                If recebidas.Count > 0 Then Return recebidas
-                Threading.Thread.Sleep(200)
-            Next
-        End Using
+        For i = 1 To 75
+            Dim recebidas = MensagensRecebidas(token)
+            If recebidas.Count > 0 Then Return recebidas
+            Threading.Thread.Sleep(200)
+        Next
         Return New Newtonsoft.Json.Linq.JArray
     End Function
 

@@ -692,21 +692,21 @@ Public Class DBAcesso
 		Try
 			Using cmd As New SqlCommand
 				sb = New StringBuilder
-				sb.Append("SELECT X.COD_USUARIO, X.T-Y.T AS DIFF ")
+				sb.Append("SELECT X.COD_USUARIO, X.T-ISNULL(Y.T, 0) AS DIFF ")
 				sb.Append("  FROM ")
 				sb.Append("       (SELECT COD_USUARIO, COUNT(*) AS T ")
 				sb.Append("          FROM ACESSOS ")
-				' Counts rows with OPERACAO 1 in X and OPERACAO 2 in Y; only rows where the first
+				' Counts rows with OPERACAO 1 in X and OPERACAO 2 in Y (none is 0); only rows where the first
 				' count exceeds the second are returned.
 				sb.Append("         WHERE OPERACAO=1 ")
 				If Filtro.Estacao <> String.Empty Then sb.Append("           AND ESTACAO = @Estacao ")
-				sb.Append("         GROUP BY COD_USUARIO) X, ")
+				sb.Append("         GROUP BY COD_USUARIO) X LEFT JOIN ")
 				sb.Append("       (SELECT COD_USUARIO, COUNT(*) AS T ")
 				sb.Append("          FROM ACESSOS ")
 				sb.Append("         WHERE OPERACAO=2 ")
 				If Filtro.Estacao <> String.Empty Then sb.Append("           AND ESTACAO = @Estacao ")
-				sb.Append("         GROUP BY COD_USUARIO) Y ")
-				sb.Append("  WHERE X.COD_USUARIO = Y.COD_USUARIO AND X.T-Y.T > 0 ")
+				sb.Append("         GROUP BY COD_USUARIO) Y ON X.COD_USUARIO = Y.COD_USUARIO ")
+				sb.Append("  WHERE X.T-ISNULL(Y.T, 0) > 0 ")
 				' The same @Estacao is used in both subqueries, so it is added once.
 				If Filtro.Estacao <> String.Empty Then cmd.Parameters.AddWithValue("@Estacao", Filtro.Estacao)
 
@@ -753,17 +753,16 @@ Public Class DBAcesso
 		Try
 			Using cmd As New SqlCommand
 				sb = New StringBuilder
-				sb.Append("SELECT SUM(X.T-Y.T) AS TOTAL ")
+				sb.Append("SELECT SUM(X.T-ISNULL(Y.T, 0)) AS TOTAL ")
 				sb.Append("  FROM ")
 				sb.Append("       (SELECT COD_USUARIO, COUNT(*) AS T ")
 				sb.Append("          FROM ACESSOS ")
 				sb.Append("         WHERE OPERACAO=1 ")
-				sb.Append("         GROUP BY COD_USUARIO) X, ")
+				sb.Append("         GROUP BY COD_USUARIO) X LEFT JOIN ")
 				sb.Append("       (SELECT COD_USUARIO, COUNT(*) AS T ")
 				sb.Append("          FROM ACESSOS ")
 				sb.Append("         WHERE OPERACAO=2 ")
-				sb.Append("         GROUP BY COD_USUARIO) Y ")
-				sb.Append("  WHERE X.COD_USUARIO = Y.COD_USUARIO ")
+				sb.Append("         GROUP BY COD_USUARIO) Y ON X.COD_USUARIO = Y.COD_USUARIO ")
 
 				cmd.CommandText = sb.ToString
 				cmd.Connection = sqlcon

@@ -113,12 +113,14 @@ Public Class UsuariosTests
         For Each operacao In {eOperacaoAcesso.Login, eOperacaoAcesso.Logoff}
             BOAcesso.RegistraAcesso(oDois.CodUsuario.Value, Now, "E31-DUAS", operacao.ToString, operacao, Nothing, Nothing)
         Next
+        Dim oTres = NovoUsuario("E31.Tres", "e31", eDireitos.CadastroUsuariosLeitura)
+        BOAcesso.RegistraAcesso(oTres.CodUsuario.Value, Now, "E31-DUAS", "Login", eOperacaoAcesso.Login, Nothing, Nothing)
 
-        ' Only the first user has more logins than logoffs, by two.
+        ' The first user has more logins than logoffs, by two; the third never logged off.
         Dim dt = BOAcesso.DiferencaLogin(New FiltroAcesso With {.Estacao = "E31-DUAS"})
-        Assert.Equal(oUm.CodUsuario.Value, CInt(dt.Rows.Cast(Of DataRow).Single()("COD_USUARIO")))
-        Assert.Equal(2, CInt(dt.Rows(0)("DIFF")))
-        Assert.Equal(nAntes + 2, BOAcesso.UsuariosLogados())
+        Dim oDiferencas = dt.Rows.Cast(Of DataRow).ToDictionary(Function(r) CInt(r("COD_USUARIO")), Function(r) CInt(r("DIFF")))
+        Assert.Equal(New Dictionary(Of Integer, Integer) From {{oUm.CodUsuario.Value, 2}, {oTres.CodUsuario.Value, 1}}, oDiferencas)
+        Assert.Equal(nAntes + 3, BOAcesso.UsuariosLogados())
     End Sub
 
 End Class

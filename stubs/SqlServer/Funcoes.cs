@@ -128,7 +128,7 @@ public static class Funcoes
     static string FormataData(DateTime d, int estilo) => estilo switch
     {
         101 => d.ToString("MM/dd/yyyy", Inv), 103 => d.ToString("dd/MM/yyyy", Inv), 104 => d.ToString("dd.MM.yyyy", Inv),
-        105 => d.ToString("dd-MM-yyyy", Inv), 108 => d.ToString("HH:mm:ss", Inv), 112 => d.ToString("yyyyMMdd", Inv),
+        105 => d.ToString("dd-MM-yyyy", Inv), 108 => d.ToString("HH:mm:ss", Inv), 114 or 14 => d.ToString("HH:mm:ss:fff", Inv), 112 => d.ToString("yyyyMMdd", Inv),
         120 or 20 => d.ToString("yyyy-MM-dd HH:mm:ss", Inv), 121 or 21 => d.ToString("yyyy-MM-dd HH:mm:ss.fff", Inv),
         23 => d.ToString("yyyy-MM-dd", Inv), 126 => d.ToString("yyyy-MM-ddTHH:mm:ss.fff", Inv),
         _ => d.ToString("MMM dd yyyy h:mmtt", Inv)

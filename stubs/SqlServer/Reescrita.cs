@@ -353,7 +353,11 @@ public class Reescrita : TSqlFragmentVisitor
                 return TipoPorNome(coluna);
             case StringLiteral: return "varchar";
             case IntegerLiteral: return "int";
-            case NumericLiteral: return "decimal";
+            case NumericLiteral n:
+                // SQL Server types 2.0 as numeric(2,1): the precision and scale of its digits.
+                var digitos = n.Value.Split('.');
+                int escala = digitos.Length > 1 ? digitos[1].Length : 0;
+                return $"decimal({Math.Max(1, digitos[0].TrimStart('0').Length + escala)},{escala})";
             case VariableReference v: return tiposParametros.GetValueOrDefault(v.Name.ToLowerInvariant());
             case GlobalVariableExpression g: return g.Name.Equals("@@IDENTITY", StringComparison.OrdinalIgnoreCase) ? "numeric(38,0)" : "int";
             case CastCall cast: return NomeTipo(cast.DataType, tokens);

@@ -39,6 +39,30 @@ Public Class RelatoriosTests
     End Sub
 
     <Fact>
+    Public Sub Relatorio102MediaPorDiaERelatorio101HoraDasLigacoes()
+        Banco.Inicializa()
+        ' Two days of May 2032 at extension 201: one call at nine on each day, one at ten on the first.
+        Dim nCod As Integer = 360100
+        For Each sHora In {"2032-05-03 09:10", "2032-05-04 09:20", "2032-05-03 10:00"}
+            nCod += 1
+            DBControl.ExecuteSQL(String.Format("INSERT INTO LIGACOES (COD_LIGACAO, CLASSIFICACAO, HORA_INICIO, SENTIDO, TELEFONE, RAMAL) VALUES ({0}, 2, '{1}', 1, '8133334444', '201')",
+                                               nCod, sHora), eDatabases.DataWarehouse)
+        Next
+        Dim oDias = MetodosCheckInterfaceReports.CheckFiltroPorDatas(New List(Of TreeNode) From {New TreeNode With {.Tag = "2032/05/03"}, New TreeNode With {.Tag = "2032/05/04"}})
+
+        ' Report 102 averages the calls of each hour over the two days.
+        Dim dt = BOReports.ExecutaRelatorio(New FiltroReports With {.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados, .FiltroDatas = oDias, .NumeroDias = 2},
+                                            RelatorioLigacoes.GeraListaRelatorios()(1))
+        Assert.Equal({"09", "10"}, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Código"))))
+        Assert.Equal({1D, 0.5D}, dt.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Valor"))))
+
+        ' Report 101's raw rows give each call's hour and minute.
+        dt = BOReports.ExecutaRelatorio(New FiltroReports With {.TipoDadosConsulta = eTipoDadosConsultaSaphReports.DadosOrigem, .FiltroDatas = oDias},
+                                        RelatorioLigacoes.GeraListaRelatorios()(0))
+        Assert.Equal({"09:10", "10:00", "09:20"}, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Hora Início"))))
+    End Sub
+
+    <Fact>
     Public Sub RelatorioSemOFiltroPedidoERecusado()
         Banco.Inicializa()
         ' Report 101 offers no team filter; report 601 is listed only for a user with the right.

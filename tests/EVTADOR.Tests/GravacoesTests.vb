@@ -65,6 +65,7 @@ Public Class GravacoesTests
     Public Sub ProcessamentoSeparaPequenosEMudosECriptografaOsDemais()
         Banco.Inicializa()
         Dim sPasta As String = Pasta()
+        Dim sPastaMp3 As String = Pasta()
         Dim sOriginal As String = AudioKhomp.PathAudio
         Try
             AudioKhomp.PathAudio = sPasta
@@ -92,9 +93,24 @@ Public Class GravacoesTests
             BOSeguranca.EncriptaDecriptaArquivo(sComSom & ".TRUEAudio", sComSom, "chave e47", BOSeguranca.AcaoCriptografia.Decripta, False)
             Assert.Equal(aComSom, File.ReadAllBytes(sComSom))
             Assert.True(File.Exists(sMp3))
+
+            ' With ConverterMP3 on, lame turns the recording into an MP3, the WAV goes and the MP3 is encrypted.
+            AudioKhomp.PathAudio = sPastaMp3
+            Dim sWav As String = Gravacao(sPastaMp3, "5", "09-40-00", "09-41-00", ".wav")
+            Wav(sWav, 4000, False)
+            AudioKhomp.LamePath = "/usr/bin/lame"
+            oRetorno = AudioKhomp.ProcessaArquivos(New AudioKhomp.ParametrosProcessamento With {
+                .DataInicio = New Date(2024, 3, 5), .ConverterMP3 = True, .ApagarConvertido = True, .ChaveCriptografia = "chave e47", .CriptografarTudo = True})
+            Assert.Empty(oRetorno.Excecoes)
+            Assert.False(File.Exists(sWav))
+            Dim sMp3Convertido As String = sWav.Replace(".wav", ".mp3")
+            BOSeguranca.EncriptaDecriptaArquivo(sMp3Convertido & ".TRUEAudio", sMp3Convertido, "chave e47", BOSeguranca.AcaoCriptografia.Decripta, False)
+            Dim aMp3 As Byte() = File.ReadAllBytes(sMp3Convertido)
+            Assert.True(aMp3(0) = &HFF AndAlso (aMp3(1) And &HE0) = &HE0)
         Finally
             AudioKhomp.PathAudio = sOriginal
             Directory.Delete(sPasta, True)
+            Directory.Delete(sPastaMp3, True)
         End Try
     End Sub
 

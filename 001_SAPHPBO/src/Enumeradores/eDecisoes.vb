@@ -14,10 +14,6 @@ Public Enum eDecisoes
     Atender = 12
     BO_Cancelado = 13
     Cirurgica = 14
-    Recusado = 15
-    RefereAtendido = 16
-    CanceladoAntesDecisao = 17
-    CanceladoDespachante = 18
     NaoSeAplica = 19
     DecisaoDespacho = 20
     AtualizaRemocao = 21

@@ -1,5 +1,6 @@
 using Google.Apis.Auth.OAuth2;
 using System;
+using System.Threading;
 using System.Threading.Tasks;
 using FirebaseAdmin;
 using FirebaseAdmin.Messaging;
@@ -8,6 +9,7 @@ namespace FcmV1
 {
     public class Sender
     {
+        private static readonly SemaphoreSlim AppLock = new SemaphoreSlim(1, 1);
         /// <summary>
         /// Reuses the named Firebase app if one exists, or else creates it, with or without a
         /// proxy. Either way the app is deleted after every send, so each call sets the app up
@@ -16,6 +18,7 @@ namespace FcmV1
         public static async Task<string> SendMessage(IFcmHelper helper, Message message)
         {
             FirebaseApp app = null;
+            await AppLock.WaitAsync();
 
             try
             {
@@ -61,6 +64,7 @@ namespace FcmV1
                 // Also runs after a failed send, so a half-configured app does not linger under
                 // this name.
                 app?.Delete();
+                AppLock.Release();
             }
         }
     }

@@ -32,6 +32,17 @@ public class NotificacoesTests
     }
 
     [Fact]
+    public async Task SAPHMovel_EnviosSimultaneosComOMesmoApp()
+    {
+        var tokens = Enumerable.Range(0, 4).Select(_ => Guid.NewGuid().ToString("N")).ToList();
+
+        await Task.WhenAll(tokens.Select(t => new NotificacaoSAPHMovel(helper, "{\"evento\":8}", true, t).Enviar()));
+
+        foreach (var t in tokens)
+            Assert.Single(await Recebidas("token", t));
+    }
+
+    [Fact]
     public async Task Chamar192_NotificacaoComMensagemSerializadaEPrioridadeAlta()
     {
         var notificacao = new NotificacaoChamar192(helper)

@@ -2,63 +2,34 @@
  System.CodeDom.Compiler.GeneratedCodeAttribute("xsd", "4.0.30319.17929"),
  System.Diagnostics.DebuggerStepThroughAttribute(),
  System.ComponentModel.DesignerCategoryAttribute("code"),
- System.Xml.Serialization.XmlTypeAttribute(Namespace:="http://www.ans.gov.br/padroes/tiss/schemas")>
-Partial Public Class ct_atendimentoConsulta
+ System.Xml.Serialization.XmlTypeAttribute(AnonymousType:=True, Namespace:="http://www.ans.gov.br/padroes/tiss/schemas")>
+Partial Public Class ct_atendimentoConsultaProcedimento
 
     ''' <summary>
-    ''' Written as a date only, so any time component is lost when serialized and reads back as
-    ''' midnight.
+    ''' Always written, as an enum with no Specified flag, while codigoProcedimento is omitted when
+    ''' Nothing. Both follow this declaration order.
     ''' </summary>
-    Private dataAtendimentoField As Date
+    Private codigoTabelaField As st_tabela
 
-    Private procedimentoField As ct_atendimentoConsultaProcedimento
-
-    ''' <summary>
-    ''' tipoConsulta and tipoSaida are enum value types with no Specified flag, so both are always
-    ''' emitted and default when unset.
-    ''' </summary>
-    Private tipoConsultaField As st_tipoConsulta
-
-    Private tipoSaidaField As st_tipoSaidaGuiaConsulta
+    Private codigoProcedimentoField As String
 
     '''<remarks/>
-    <System.Xml.Serialization.XmlElementAttribute(DataType:="date")>
-    Public Property dataAtendimento() As Date
+    Public Property codigoTabela() As st_tabela
         Get
-            Return Me.dataAtendimentoField
+            Return Me.codigoTabelaField
         End Get
         Set
-            Me.dataAtendimentoField = value
+            Me.codigoTabelaField = value
         End Set
     End Property
 
     '''<remarks/>
-    Public Property procedimento() As ct_atendimentoConsultaProcedimento
+    Public Property codigoProcedimento() As String
         Get
-            Return Me.procedimentoField
+            Return Me.codigoProcedimentoField
         End Get
         Set
-            Me.procedimentoField = value
-        End Set
-    End Property
-
-    '''<remarks/>
-    Public Property tipoConsulta() As st_tipoConsulta
-        Get
-            Return Me.tipoConsultaField
-        End Get
-        Set
-            Me.tipoConsultaField = value
-        End Set
-    End Property
-
-    '''<remarks/>
-    Public Property tipoSaida() As st_tipoSaidaGuiaConsulta
-        Get
-            Return Me.tipoSaidaField
-        End Get
-        Set
-            Me.tipoSaidaField = value
+            Me.codigoProcedimentoField = value
         End Set
     End Property
 End Class

@@ -1,5 +1,5 @@
 ''' <summary>
-''' E23: geofence alerts of a team, seen, acknowledged and closed with a comment.
+''' Geofence alerts of a team, seen, acknowledged and closed with a comment.
 ''' </summary>
 Public Class AlertasCercaTests
 

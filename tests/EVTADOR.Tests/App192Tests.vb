@@ -1,7 +1,7 @@
 Imports EVTADOR.APP192
 
 ''' <summary>
-''' E53: the citizen app 192, its calls and its chat with the regulation desk.
+''' The citizen app 192, its calls and its chat with the regulation desk.
 ''' </summary>
 Public Class App192Tests
 

@@ -2,7 +2,7 @@ Imports SAPHPBO.Enumeradores
 Imports SAPHPBO.Enumeradores.BoletimAPH
 
 ''' <summary>
-''' E25: clinical assessments of the mobile patient care report: question groups and questions,
+''' Clinical assessments of the mobile patient care report: question groups and questions,
 ''' an assessment with its answers, the "new assessment" flag and the questionnaire list.
 ''' </summary>
 Public Class AvaliacoesTests

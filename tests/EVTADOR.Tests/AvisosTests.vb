@@ -4,8 +4,8 @@ Imports FirebaseAdmin
 Imports SAPHPBO.Enumeradores
 
 ''' <summary>
-''' E45: an event pushed to the crew's phone through the FCM part of the HTTP stand-in, and the FCM credentials of
-''' the apps; E46: the cache of calls with open outsourced alerts, refreshed by its WinForms timer.
+''' An event pushed to the crew's phone through the FCM part of the HTTP stand-in, and the FCM credentials of
+''' the apps; the cache of calls with open outsourced alerts, refreshed by its WinForms timer.
 ''' </summary>
 Public Class AvisosTests
 

@@ -1,7 +1,7 @@
 Imports EVTADOR.BeneficiariosIntegracao
 
 ''' <summary>
-''' E55: the health plan's beneficiaries from the Sensedia API (HTTP stand-in), the simulated members, the Oracle
+''' The health plan's beneficiaries from the Sensedia API (HTTP stand-in), the simulated members, the Oracle
 ''' base (not reachable here) and the signed link to the client page.
 ''' </summary>
 Public Class BeneficiariosTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' E40: the patient report (boletim): its print, download and e-mail requests, the queue of reports
+''' The patient report (boletim): its print, download and e-mail requests, the queue of reports
 ''' e-mailed to hospitals, and the consent terms signed for the patient.
 ''' </summary>
 Public Class BoletimTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' E11: the dispatch catalogues (transport reasons and types, causing facts) and the enum lists.
+''' The dispatch catalogues (transport reasons and types, causing facts) and the enum lists.
 ''' </summary>
 Public Class CatalogosTests
 

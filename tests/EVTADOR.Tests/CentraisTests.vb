@@ -1,5 +1,5 @@
 ''' <summary>
-''' E08: the operational structure: centrals, bases, support services and the units of the
+''' The operational structure: centrals, bases, support services and the units of the
 ''' health-plan cooperative.
 ''' </summary>
 Public Class CentraisTests

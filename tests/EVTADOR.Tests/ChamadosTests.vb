@@ -1,7 +1,7 @@
 Imports SAPHPBO.Enumeradores
 
 ''' <summary>
-''' E14: a call opened through BOChamado.AbreChamado and its validation pipeline, the patient's
+''' A call opened through BOChamado.AbreChamado and its validation pipeline, the patient's
 ''' reservation (BOChamadoTicket) and the call's notes (BOObservacao).
 ''' </summary>
 Public Class ChamadosTests
@@ -33,7 +33,7 @@ Public Class ChamadosTests
         Assert.Equal("E14 Bairro", andamento.Bairro)
     End Sub
 
-    ''' <summary>E15: the dispatch board lists one row per open call of the regions and reasons asked for.</summary>
+    ''' <summary>The dispatch board lists one row per open call of the regions and reasons asked for.</summary>
     <Fact>
     Public Sub QuadroDeAndamentoTemUmaLinhaPorChamadoAbertoDaRegiao()
         Banco.Inicializa()

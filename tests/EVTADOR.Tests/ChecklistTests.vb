@@ -1,7 +1,7 @@
 Imports EVTADOR.Checklist
 
 ''' <summary>
-''' E58: vehicle and team checklist forms: a form set up with its question, value ranges and the
+''' Vehicle and team checklist forms: a form set up with its question, value ranges and the
 ''' permission to answer it; a crew's inspection whose answers are judged against the ranges; the
 ''' pending photo; and the terms the crew accepts.
 ''' </summary>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' E13: health-plan clients (code, phones, flags and their care category), the import log and the
+''' Health-plan clients (code, phones, flags and their care category), the import log and the
 ''' monthly closing.
 ''' </summary>
 Public Class ClientesTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' E10: clinical coding: the CID-10 tree, aid types, conducts and call classifications.
+''' Clinical coding: the CID-10 tree, aid types, conducts and call classifications.
 ''' </summary>
 Public Class CodificacaoClinicaTests
 

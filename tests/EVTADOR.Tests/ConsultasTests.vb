@@ -1,7 +1,7 @@
 Imports System.IO
 
 ''' <summary>
-''' E35: custom SQL queries (BOConsulta with its fragments and parameters) and the SQL template
+''' Custom SQL queries (BOConsulta with its fragments and parameters) and the SQL template
 ''' assembler (SqlBuilder over QUERY and SLOTS).
 ''' </summary>
 Public Class ConsultasTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' E29: material used on a patient, the closing of a call's consumption (by hand and the automatic
+''' Material used on a patient, the closing of a call's consumption (by hand and the automatic
 ''' check at the call's end) and the checklist of a stock.
 ''' </summary>
 Public Class ConsumoMateriaisTests

@@ -1,7 +1,7 @@
 Imports System.IO
 
 ''' <summary>
-''' E38: patient accounts of an appropriation batch and the batch's TISS XML file.
+''' Patient accounts of an appropriation batch and the batch's TISS XML file.
 ''' </summary>
 Public Class ContasTests
 

@@ -2,7 +2,7 @@ Imports SAPHPBO.Enumeradores
 Imports EVTADOR.SuporteOperacoes.Decisao
 
 ''' <summary>
-''' E18: the regulator's decisions through BODecisao.RegistraDecisao: the rules of
+''' The regulator's decisions through BODecisao.RegistraDecisao: the rules of
 ''' DecisaoValidadorRegistro, the steps of DecisaoRegistrador and the team's events after them.
 ''' </summary>
 Public Class DecisoesTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' E41: the performance log of timed processes, the purge of the mobile command log and the list of
+''' The performance log of timed processes, the purge of the mobile command log and the list of
 ''' database versions.
 ''' </summary>
 Public Class DiagnosticoTests

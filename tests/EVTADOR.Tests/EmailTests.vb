@@ -1,5 +1,5 @@
 ''' <summary>
-''' E03: BOUtil.SendMail delivers through the SMTP stand-in of stubs/Smtp (the host and port that the
+''' BOUtil.SendMail delivers through the SMTP stand-in of stubs/Smtp (the host and port that the
 ''' program sets in BOUtil's mail fields), and BOUtil.EventMsg writes to the event log, Mono's
 ''' file-backed one (MONO_EVENTLOG_TYPE of stubs/start.sh).
 ''' </summary>

@@ -1,7 +1,7 @@
 Imports SAPHPBO.Enumeradores
 
 ''' <summary>
-''' E24: the referral of a regulated patient to a hospital, as the hospital sees it, and "vaga zero".
+''' The referral of a regulated patient to a hospital, as the hospital sees it, and "vaga zero".
 ''' </summary>
 Public Class EncaminhamentosTests
 

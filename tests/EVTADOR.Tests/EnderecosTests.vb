@@ -1,5 +1,5 @@
 ''' <summary>
-''' E04: the address registry, from the country down to the address and the reference point.
+''' The address registry, from the country down to the address and the reference point.
 ''' </summary>
 Public Class EnderecosTests
 

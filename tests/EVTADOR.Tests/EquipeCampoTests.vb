@@ -1,7 +1,7 @@
 Imports SAPHPBO.Enumeradores
 
 ''' <summary>
-''' E51: what a team in the field starts from its phone: a call opened for it
+''' What a team in the field starts from its phone: a call opened for it
 ''' (GeradorChamadoEquipe.AbreSolicitacaoEquipe) and its decision on the patient
 ''' (GeradorDecisaoEquipe.RegistraDecisao), both recorded under the SAPHMovel user (-2).
 ''' </summary>

@@ -1,11 +1,11 @@
 Imports SAPHPBO.Enumeradores
 
 ''' <summary>
-''' E20: teams, their vehicle and their selection lock, through BOEquipe, BOEvento and BOEquipeVeiculo.
+''' Teams, their vehicle and their selection lock, through BOEquipe, BOEvento and BOEquipeVeiculo.
 ''' </summary>
 Public Class EquipesTests
 
-    ''' <summary>A team of the E20 tests, saved through BOEquipe.Salva as the team register does.</summary>
+    ''' <summary>A team of these tests, saved through BOEquipe.Salva as the team register does.</summary>
     Friend Shared Function NovaEquipe(Nome As String, Optional CodVeiculo As Integer? = Nothing, Optional GPSId As String = "", Optional CodBase As Integer = 1) As BOEquipe
         Dim oEquipe As New BOEquipe With {.Nome = Nome, .CodTipoEquipe = 1, .CodCentral = 1, .CodBase = CodBase, .CodVeiculo = CodVeiculo,
                                           .Situacao = If(CodVeiculo.HasValue, eSituacaoEquipe.Operacional, eSituacaoEquipe.Inativa), .GPSId = GPSId}

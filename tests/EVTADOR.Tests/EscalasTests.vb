@@ -1,5 +1,5 @@
 ''' <summary>
-''' E33: the staff roster. A shift (BOTurno) gives a roster entry (BOEscala) of a generation; people are
+''' The staff roster. A shift (BOTurno) gives a roster entry (BOEscala) of a generation; people are
 ''' checked (PodeAlocar) and saved to it in bulk; a leave (BOAfastamento) takes a person off it.
 ''' </summary>
 Public Class EscalasTests

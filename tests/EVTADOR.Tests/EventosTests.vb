@@ -1,7 +1,7 @@
 Imports SAPHPBO.Enumeradores
 
 ''' <summary>
-''' E19: the dispatch events of a team (BOEvento.FabricaDeEventos), the push that tells the crew's
+''' The dispatch events of a team (BOEvento.FabricaDeEventos), the push that tells the crew's
 ''' phone, and the phone's confirmation (BOEvento.ConfirmaEvento).
 ''' </summary>
 Public Class EventosTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' E37: billing. Closed calls (SITUACAO 5) to invoice, invoices with their items, and the bank-slip
+''' Billing. Closed calls (SITUACAO 5) to invoice, invoices with their items, and the bank-slip
 ''' data of a call.
 ''' </summary>
 Public Class FaturamentoTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' E22: GPS readings of the tracking vendor (GPS database) and its gateway tables (AutotrackIntegra).
+''' GPS readings of the tracking vendor (GPS database) and its gateway tables (AutotrackIntegra).
 ''' </summary>
 Public Class GPSTests
 

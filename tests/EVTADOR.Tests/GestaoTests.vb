@@ -3,7 +3,7 @@ Imports EVTADOR.SAPHUS
 Imports SituacaoDispositivo = EVTADOR.SAPHGestao.BOSAPHGestaoDispositivoSituacoes.eDispositivoSituacao
 
 ''' <summary>
-''' E60: the management app's back end (devices, dashboards, queue history), inter-facility
+''' The management app's back end (devices, dashboards, queue history), inter-facility
 ''' transport, the score export for the viewer, and the lookup caches.
 ''' </summary>
 Public Class GestaoTests

@@ -1,7 +1,7 @@
 Imports System.IO
 
 ''' <summary>
-''' E47: call recordings: found by the call's time and phone in the recorder's dated folders,
+''' Call recordings: found by the call's time and phone in the recorder's dated folders,
 ''' post-processed (small, silent, encrypted) and their export audited. The recorder's share is a
 ''' temporary folder.
 ''' </summary>

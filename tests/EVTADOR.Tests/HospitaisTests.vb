@@ -1,5 +1,5 @@
 ''' <summary>
-''' E09: hospitals, their specialties and regions, the rankings that suggest a destination and the
+''' Hospitals, their specialties and regions, the rankings that suggest a destination and the
 ''' availability board.
 ''' </summary>
 Public Class HospitaisTests

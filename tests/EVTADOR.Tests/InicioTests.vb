@@ -1,5 +1,5 @@
 ''' <summary>
-''' E01: the start-up reads the registry and PARAMETROS and gives DBControl its connections.
+''' The start-up reads the registry and PARAMETROS and gives DBControl its connections.
 ''' </summary>
 Public Class InicioTests
 

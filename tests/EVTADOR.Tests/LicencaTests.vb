@@ -1,5 +1,5 @@
 ''' <summary>
-''' E02: the licence check stays in force. No key is made for it: with none, and with one that the
+''' The licence check stays in force. No key is made for it: with none, and with one that the
 ''' project's Cryptography does not take, BOUtil.Valida answers -1.
 ''' </summary>
 Public Class LicencaTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' E16: the phone calls register (found by the PBX connection id) and the telephony log.
+''' The phone calls register (found by the PBX connection id) and the telephony log.
 ''' </summary>
 Public Class LigacoesTests
 

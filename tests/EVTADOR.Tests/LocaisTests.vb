@@ -1,5 +1,5 @@
 ''' <summary>
-''' E07: places of occurrence (LOCAIS) and their teams, and the incident types of calls and places.
+''' Places of occurrence (LOCAIS) and their teams, and the incident types of calls and places.
 ''' </summary>
 Public Class LocaisTests
 

@@ -1,7 +1,7 @@
 Imports System.Net
 
 ''' <summary>
-''' E42, E43, E44: geocoding through the configured provider (GeoAPI, PARAMETROS of Producao.sql), road routes,
+''' Geocoding through the configured provider (GeoAPI, PARAMETROS of Producao.sql), road routes,
 ''' the caller's phone position and its log queue, against the HTTP stand-in.
 ''' </summary>
 Public Class LocalizacaoTests

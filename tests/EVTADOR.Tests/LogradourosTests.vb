@@ -1,7 +1,7 @@
 Imports EVTADOR.Logradouro
 
 ''' <summary>
-''' E57: the postal street tables (CORREIOS_LOCALIDADES, CORREIOS_LOGRADOUROS) emptied for an import and searched by
+''' The postal street tables (CORREIOS_LOCALIDADES, CORREIOS_LOGRADOUROS) emptied for an import and searched by
 ''' town and term. The import itself reads an Access file through Windows' ODBC Access driver, which this machine
 ''' can't have: the rows an import leaves are written here directly.
 ''' </summary>

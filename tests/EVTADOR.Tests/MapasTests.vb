@@ -1,5 +1,5 @@
 ''' <summary>
-''' E06: geocoding through the web map page: the daily count of geocoder searches, and BOMapas,
+''' Geocoding through the web map page: the daily count of geocoder searches, and BOMapas,
 ''' which hands the address to the page in a WinForms WebBrowser. Mono's WebBrowser has no engine
 ''' here, so the page is never loaded and the coordinates can't be read back (see README).
 ''' </summary>

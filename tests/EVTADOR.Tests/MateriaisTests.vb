@@ -1,5 +1,5 @@
 ''' <summary>
-''' E28: the material catalogue (units, presentations, manufacturers, active principles, material
+''' The material catalogue (units, presentations, manufacturers, active principles, material
 ''' types with their composition and supplies) and the stocks that hold them.
 ''' </summary>
 Public Class MateriaisTests

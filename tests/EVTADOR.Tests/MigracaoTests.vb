@@ -1,5 +1,5 @@
 ''' <summary>
-''' E49: a closed call moves from Producao to the DataWarehouse; side data is archived.
+''' A closed call moves from Producao to the DataWarehouse; side data is archived.
 ''' </summary>
 Public Class MigracaoTests
 

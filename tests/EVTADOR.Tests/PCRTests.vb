@@ -1,7 +1,7 @@
 Imports EVTADOR.PCR
 
 ''' <summary>
-''' E59: volunteer CPR alerts: the volunteers, the keys of their devices and the aid types that call them.
+''' Volunteer CPR alerts: the volunteers, the keys of their devices and the aid types that call them.
 ''' </summary>
 Public Class PCRTests
 

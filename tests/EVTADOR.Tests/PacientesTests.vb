@@ -1,5 +1,5 @@
 ''' <summary>
-''' E17: patients, and the open patients of a team (decided to it and not yet released by it).
+''' Patients, and the open patients of a team (decided to it and not yet released by it).
 ''' </summary>
 Public Class PacientesTests
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' E34: system parameters: global with a default for every central, per station, per team and per
+''' System parameters: global with a default for every central, per station, per team and per
 ''' service, each level falling back to the general value.
 ''' </summary>
 Public Class ParametrosTests

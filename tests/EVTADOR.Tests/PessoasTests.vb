@@ -1,5 +1,5 @@
 ''' <summary>
-''' E32: people (staff) found by their registration number (CPF), their professional role and regions.
+''' People (staff) found by their registration number (CPF), their professional role and regions.
 ''' </summary>
 Public Class PessoasTests
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' E27: care protocols (procedure types, protocol procedures and their prescriptions), a patient's
+''' Care protocols (procedure types, protocol procedures and their prescriptions), a patient's
 ''' prescription made from a protocol under a decision, and the tablet's "new prescription" and read flags.
 ''' </summary>
 Public Class PrescricoesTests

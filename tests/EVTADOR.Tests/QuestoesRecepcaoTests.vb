@@ -2,7 +2,7 @@ Imports eExibirNoChamado = EVTADOR.BOQuestoesRecepcao.eExibirNoChamado
 Imports eExibirNoChamadoMotivo = EVTADOR.BOQuestoesRecepcao.eExibirNoChamadoMotivo
 
 ''' <summary>
-''' E26: the call-taker's questionnaire: which questions a call shows for its reason and service, and
+''' The call-taker's questionnaire: which questions a call shows for its reason and service, and
 ''' the answers stored with the call.
 ''' </summary>
 Public Class QuestoesRecepcaoTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' E05: operational regions, the neighbourhoods they cover and their map polygons.
+''' Operational regions, the neighbourhoods they cover and their map polygons.
 ''' </summary>
 Public Class RegioesTests
 

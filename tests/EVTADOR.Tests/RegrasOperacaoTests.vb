@@ -1,7 +1,7 @@
 Imports SAPHPBO.Enumeradores
 
 ''' <summary>
-''' E52: the automatic regulation of a call from its cause (RegrasRegulacaoAutomatica, as
+''' The automatic regulation of a call from its cause (RegrasRegulacaoAutomatica, as
 ''' BODecisao.VerificaRegOuFluxoAutomatica joins it) and the team/vehicle rules of parameters 128
 ''' and 129 (Parametro128, Parametro129, as BOEquipe.Salva applies them).
 ''' </summary>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' E36: the report catalogue, the filters taken from the report screen's trees, and a report's data.
+''' The report catalogue, the filters taken from the report screen's trees, and a report's data.
 ''' </summary>
 Public Class RelatoriosTests
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' E30: removing a catalogue row leaves a tombstone for the mobile devices' sync; the purge deletes
+''' Removing a catalogue row leaves a tombstone for the mobile devices' sync; the purge deletes
 ''' the tombstones up to a date and keeps the later ones.
 ''' </summary>
 Public Class RemocoesTests

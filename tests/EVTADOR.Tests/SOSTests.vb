@@ -1,7 +1,7 @@
 Imports EVTADOR.SOSDaldaren
 
 ''' <summary>
-''' E54: the SOS member app: a panic call becomes a call, the member follows it, and answers the
+''' The SOS member app: a panic call becomes a call, the member follows it, and answers the
 ''' satisfaction survey.
 ''' </summary>
 Public Class SOSTests

@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports System.IO
 
 ''' <summary>
-''' E48: encryption, password hashing, the server list file and the connection-string builder.
+''' Encryption, password hashing, the server list file and the connection-string builder.
 ''' </summary>
 Public Class SegurancaTests
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' E12: requesters, the client types they serve, and the phone directory.
+''' Requesters, the client types they serve, and the phone directory.
 ''' </summary>
 Public Class SolicitantesTests
 

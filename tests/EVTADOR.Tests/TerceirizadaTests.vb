@@ -1,7 +1,7 @@
 Imports DetalhesChamado = EVTADOR.BOChamadoSyncTerceirizada.DetalhesChamadoRO
 
 ''' <summary>
-''' E39: outsourced providers: a call forwarded by a partner's center is created here, and local codes
+''' Outsourced providers: a call forwarded by a partner's center is created here, and local codes
 ''' are translated into the partner's.
 ''' </summary>
 Public Class TerceirizadaTests

@@ -4,7 +4,7 @@ Imports RedeAssistencial.Modelo.Pactuacao.V1
 Imports RedeAssistencial.Modelo.Referencia.V1
 
 ''' <summary>
-''' E56: the regional health network (Torvilia): referrals and team restrictions marked from decisions and events,
+''' The regional health network (Torvilia): referrals and team restrictions marked from decisions and events,
 ''' restrictions sent to the network's API, the reference-hospital search and the code maps and incidents, against
 ''' the /rede and /cnes parts of the HTTP stand-in (API settings in Producao.sql's PARAMETROS).
 ''' </summary>

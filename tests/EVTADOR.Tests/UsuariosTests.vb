@@ -1,5 +1,5 @@
 ''' <summary>
-''' E31: users, profiles, rights, logged-in users and the access audit.
+''' Users, profiles, rights, logged-in users and the access audit.
 ''' </summary>
 Public Class UsuariosTests
 

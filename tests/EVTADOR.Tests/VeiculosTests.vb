@@ -1,5 +1,5 @@
 ''' <summary>
-''' E21: vehicles (with their trackers' last fix), ambulances, aircraft and their setups.
+''' Vehicles (with their trackers' last fix), ambulances, aircraft and their setups.
 ''' </summary>
 Public Class VeiculosTests
 

@@ -43,15 +43,14 @@ namespace RedeAssistencial.Modelo.ServicoApoio.V1
         public void Valida(StringProvider stringLocalizer)
         {
             var validador = new Validador(stringLocalizer);
-            // Casting a nullable to object turns an empty value into a null reference, and that is
-            // what Obrigatorio receives.
-            validador.Obrigatorio((object)Id, PropertyHelper.ClassAndPropertyName(() => Id));
-            validador.Obrigatorio((object)IdServicoApoioTipo, PropertyHelper.ClassAndPropertyName(() => IdServicoApoioTipo));
+            // Obrigatorio takes an object, so an empty nullable reaches it as a null reference.
+            validador.Obrigatorio(Id, PropertyHelper.ClassAndPropertyName(() => Id));
+            validador.Obrigatorio(IdServicoApoioTipo, PropertyHelper.ClassAndPropertyName(() => IdServicoApoioTipo));
             // Nome is checked twice: required here, and limited to 1 to 100 characters further
             // down.
             validador.Obrigatorio(Nome, PropertyHelper.ClassAndPropertyName(() => Nome));
             validador.Obrigatorio(UF, PropertyHelper.ClassAndPropertyName(() => UF));
-            validador.Obrigatorio((object)Municipio, PropertyHelper.ClassAndPropertyName(() => Municipio));
+            validador.Obrigatorio(Municipio, PropertyHelper.ClassAndPropertyName(() => Municipio));
             validador.CEP(Cep, PropertyHelper.ClassAndPropertyName(() => Cep));
             // A null minimum leaves only the maximum, so Complemento may be up to 60 characters.
             validador.Tamanho(Complemento, PropertyHelper.ClassAndPropertyName(() => Complemento), null, 60);

@@ -34,9 +34,6 @@ namespace GtLocAPIClient.Operacoes.V1
         //     Coordenadas atuais do telefone
         public async Task<GtLocRespostaVO> LocalizacaoTelefones(GtLocEntradaVO gtlocEntradaVO)
         {
-            string textoJson = JsonConvert.SerializeObject(gtlocEntradaVO, Formatting.None);
-            string textoJsonCodificado = Uri.EscapeDataString(textoJson);
-
             // Telefone goes into the path as-is, so it must form a valid path segment.
             string url = this.URI + "/api/v1/LocalizacaoTelefones/" + gtlocEntradaVO.Telefone;
             string output = await RestUtils.GetString(url);

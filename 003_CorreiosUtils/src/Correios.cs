@@ -467,8 +467,7 @@ namespace Correios.Operacoes.V1
         {
             // The request blocks on Result. A JSON null body gives a null sequence, and an HTTP
             // failure surfaces wrapped in an AggregateException.
-            var bairros = JsonConvert.DeserializeObject<Bairro[]>(this.RestUtils.GetString($"{URI}/api/v1/Bairros{ RestUtils.QueryString(opcoes)}").Result);
-            return bairros;
+            return JsonConvert.DeserializeObject<Bairro[]>(this.RestUtils.GetString($"{URI}/api/v1/Bairros{ RestUtils.QueryString(opcoes)}").Result);
         }
 
         /// <summary>
@@ -478,8 +477,7 @@ namespace Correios.Operacoes.V1
         /// <returns><see cref="IEnumerable{Logradouro}">Consulta realizada com sucesso </see></returns>
         public IEnumerable<Logradouro> PesquisaLogradouros(OpcoesPesquisaLogradouros opcoes)
         {
-            var logradouros = JsonConvert.DeserializeObject<Logradouro[]>(this.RestUtils.GetString($"{URI}/api/v1/Logradouros{ RestUtils.QueryString(opcoes)}").Result);
-            return logradouros;
+            return JsonConvert.DeserializeObject<Logradouro[]>(this.RestUtils.GetString($"{URI}/api/v1/Logradouros{ RestUtils.QueryString(opcoes)}").Result);
         }
         /// <summary>
         /// Consultar municípios que compõem a base de dados dos Correios
@@ -488,8 +486,7 @@ namespace Correios.Operacoes.V1
         /// <returns><see cref="IEnumerable{Municipio}">Consulta realizada com sucesso </see></returns>
         public IEnumerable<Municipio> PesquisaMunicipios(OpcoesPesquisaMunicipios opcoes)
         {
-            var municipios = JsonConvert.DeserializeObject<Municipio[]>(this.RestUtils.GetString($"{URI}/api/v1/Municipios{RestUtils.QueryString(opcoes)}").Result);
-            return municipios;
+            return JsonConvert.DeserializeObject<Municipio[]>(this.RestUtils.GetString($"{URI}/api/v1/Municipios{RestUtils.QueryString(opcoes)}").Result);
         }
 
         /// <summary>
@@ -499,8 +496,7 @@ namespace Correios.Operacoes.V1
         /// <returns><see cref="IEnumerable{UF}">Consulta realizada com sucesso </see></returns>
         public IEnumerable<UF> PesquisaUF(OpcoesPesquisaUFs opcoes)
         {
-            var ufs = JsonConvert.DeserializeObject<UF[]>(this.RestUtils.GetString($"{URI}/api/v1/UFs{RestUtils.QueryString(opcoes)}").Result);
-            return ufs;
+            return JsonConvert.DeserializeObject<UF[]>(this.RestUtils.GetString($"{URI}/api/v1/UFs{RestUtils.QueryString(opcoes)}").Result);
         }
     }
 }

@@ -60,7 +60,7 @@ Public Class TRichTextBox
     ''' </summary>
     Public Sub AjustaLayOut() Implements ILayOut.AjustaLayOut
         If bAutoEstilo Then
-            Dim nFont As FontStyle = 0
+            Dim nFont As FontStyle = FontStyle.Regular
             If Estilo.bTextBold Then nFont += FontStyle.Bold
             If Estilo.bTextItalic Then nFont += FontStyle.Italic
             Me.Font = New Font(Estilo.sFont, Estilo.FontSize, nFont)

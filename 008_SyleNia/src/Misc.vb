@@ -427,7 +427,7 @@ Public Class TCPFTextBox
 	End Sub
 
 	Public Shared Function ValidaCPF(ByVal CPF As String) As Boolean
-		Dim IntArray, intContador, intCont As Integer
+		Dim intSoma, intContador, intCont As Integer
 		Dim charArray() As Char
 
 		If CPF Is Nothing Then
@@ -456,22 +456,22 @@ Public Class TCPFTextBox
 
 		For intCont = 0 To 1
 
-			IntArray = 0
+			intSoma = 0
 
 			' First digit uses weights 10..2 over 9 digits, the second 11..2 over 10 digits.
 			For intContador = 0 To 8 + intCont
-				IntArray += (Integer.Parse(charArray(intContador)) * (10 + intCont - intContador))
+				intSoma += (Integer.Parse(charArray(intContador)) * (10 + intCont - intContador))
 			Next
 
 			' Example: sum 162 gives remainder 8, so the digit is 11 - 8 = 3; a result of 10 or 11
 			' becomes 0.
-			IntArray = 11 - (IntArray - (IntArray \ 11) * 11)
+			intSoma = 11 - (intSoma - (intSoma \ 11) * 11)
 
-			If (IntArray = 10) Or (IntArray = 11) Then
-				IntArray = 0
+			If (intSoma = 10) Or (intSoma = 11) Then
+				intSoma = 0
 			End If
 
-			If IntArray <> Integer.Parse(charArray(9 + intCont)) Then
+			If intSoma <> Integer.Parse(charArray(9 + intCont)) Then
 				Return False
 			End If
 		Next

@@ -76,7 +76,7 @@ Public Class TCNPJTextBox
 	''' <summary>
 	''' Keeps the background in step with ReadOnly after AjustaLayOut has run.
 	''' </summary>
-	Private Sub TTextBox_ReadOnlyChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.ReadOnlyChanged
+	Private Sub TCNPJTextBox_ReadOnlyChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.ReadOnlyChanged
 		If Me.ReadOnly Then
 			Me.BackColor = Estilo.cTextFundoRO
 		Else
@@ -233,7 +233,7 @@ Public Class TComboBoxObj
 
 	End Sub
 
-	Private Sub TComboBox_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.GotFocus
+	Private Sub TComboBoxObj_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.GotFocus
 		Try
 			If Not Me.DroppedDown Then
 
@@ -400,7 +400,7 @@ Public Class TCPFTextBox
 
 	End Sub
 
-	Private Sub TTextBox_ReadOnlyChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.ReadOnlyChanged
+	Private Sub TCPFTextBox_ReadOnlyChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.ReadOnlyChanged
 		If Me.ReadOnly Then
 			Me.BackColor = Estilo.cTextFundoRO
 		Else

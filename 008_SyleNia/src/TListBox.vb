@@ -523,7 +523,7 @@ Public Class TCheckedListBox
 #Region "Mouse Move"
     Private oToolTip As ToolTip
 
-    Private Sub TListBox_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
+    Private Sub TCheckedListBox_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
 
         'On MouseMove, grab the item under the moving pointer & display its text
         Try

@@ -78,7 +78,7 @@ Public Class TRichTextBox
     ''' Keeps the background in step with ReadOnly after the first layout. Does nothing when
     ''' AutoEstilo is off.
     ''' </summary>
-    Private Sub TTextBox_ReadOnlyChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.ReadOnlyChanged
+    Private Sub TRichTextBox_ReadOnlyChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.ReadOnlyChanged
         If bAutoEstilo Then
             If Me.ReadOnly Then
                 Me.BackColor = Estilo.cTextFundoRO
@@ -92,7 +92,7 @@ Public Class TRichTextBox
     ''' Empty text is always accepted. On a parse failure, Cancel keeps the focus in the box and a
     ''' message is shown. On success, the text is rewritten in its standard form.
     ''' </summary>
-    Private Sub TTextBox_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Validating
+    Private Sub TRichTextBox_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Validating
         If Me.Text = String.Empty Then
             Exit Sub
         End If

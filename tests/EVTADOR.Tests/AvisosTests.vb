@@ -91,8 +91,8 @@ Public Class AvisosTests
         Dim chamado As Integer = New Random().Next(100000000, 999999999)
         Dim atualizacoes As Integer = 0
         Dim contaAtualizacoes As New AlertasAtivos.AlertasAtualizadosEventHandler(Sub(s, e) atualizacoes += 1)
-        Dim alerta As New BOAlertaTerceirizada With {.CodChamado = chamado, .Datahora = Date.Now, .NaoPerturbar = False, .Status = 0, .TipoAlerta = 1}
-        Dim silencioso As New BOAlertaTerceirizada With {.CodChamado = chamado + 1, .Datahora = Date.Now, .NaoPerturbar = True, .Status = 0, .TipoAlerta = 1}
+        Dim alerta As New BOAlertaTerceirizada With {.CodChamado = chamado, .Datahora = Date.Now, .NaoPerturbar = False, .Status = eStatusAlertaTerceirizada.Aberto, .TipoAlerta = eTipoAlertaTerceirizada.TempoDeslocar}
+        Dim silencioso As New BOAlertaTerceirizada With {.CodChamado = chamado + 1, .Datahora = Date.Now, .NaoPerturbar = True, .Status = eStatusAlertaTerceirizada.Aberto, .TipoAlerta = eTipoAlertaTerceirizada.TempoDeslocar}
         alerta.Salva()
         silencioso.Salva()
         Using tela As New Form
@@ -110,7 +110,7 @@ Public Class AvisosTests
                 Dim antes = atualizacoes
                 Assert.True(antes > 0)
 
-                alerta.Status = 1
+                alerta.Status = eStatusAlertaTerceirizada.Fechado
                 alerta.Salva()
                 Assert.True(Aguarda(Function() Not AlertasAtivos.ChamadoPossuiAlertas(chamado)))
                 Assert.True(atualizacoes > antes)

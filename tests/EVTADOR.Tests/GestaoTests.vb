@@ -118,11 +118,11 @@ Public Class GestaoTests
     Public Sub EscoreDoPacienteExportaSinaisVitaisEDescricao()
         Banco.Inicializa()
         Dim oPaciente As BOPaciente = NovoChamado("E60 escore", eMotivo.Socorro, 1, Nothing)
-        Dim oSinais As New BOAvaliacao With {.CodPaciente = oPaciente.CodPaciente, .CodUsuario = 1, .Datahora = Now.AddMinutes(-5), .Tipo = 3}
+        Dim oSinais As New BOAvaliacao With {.CodPaciente = oPaciente.CodPaciente, .CodUsuario = 1, .Datahora = Now.AddMinutes(-5), .Tipo = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.SinaisVitais}
         oSinais.Salva()
         Call New BOAvaliacaoItem With {.CodAvaliacao = oSinais.CodAvaliacao, .CodQuestao = SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.FC_FrequenciaCardiaca, .ValorInt = 88}.Salva()
         Call New BOAvaliacaoItem With {.CodAvaliacao = oSinais.CodAvaliacao, .CodQuestao = SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.TAX_TemperaturaAxilar, .ValorDecimal = 36.5D}.Salva()
-        Dim oDescricao As New BOAvaliacao With {.CodPaciente = oPaciente.CodPaciente, .CodUsuario = 1, .Datahora = Now, .Tipo = 1}
+        Dim oDescricao As New BOAvaliacao With {.CodPaciente = oPaciente.CodPaciente, .CodUsuario = 1, .Datahora = Now, .Tipo = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.Inicial}
         oDescricao.Salva()
         Call New BOAvaliacaoItem With {.CodAvaliacao = oDescricao.CodAvaliacao, .CodQuestao = SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.Observacao, .ValorTexto = "Consciente E60"}.Salva()
 

@@ -41,7 +41,7 @@ public class RedeAssistencialTests
     };
 
     [Fact]
-    public void R1_Parametros_BoleanoInteiroETexto()
+    public void Parametros_BoleanoInteiroETexto()
     {
         var operacoes = new OperacoesParametro(Credenciais, Uri);
         Assert.True(operacoes.CarregaValorBoleano(new Guid("00000001-0000-0000-0000-000000000001")));
@@ -50,7 +50,7 @@ public class RedeAssistencialTests
     }
 
     [Fact]
-    public void R2_PesquisaReferenciaPaciente_PorMunicipio()
+    public void PesquisaReferenciaPaciente_PorMunicipio()
     {
         var resultado = new OperacoesReferencia(Credenciais, Uri).PesquisaReferenciaPaciente(new OpcoesPesquisaReferenciaPaciente { Uf = "PE", Municipio = 2611606 });
 
@@ -62,7 +62,7 @@ public class RedeAssistencialTests
     }
 
     [Fact]
-    public void R3_Restricao_InsereCarregaAtualizaRemove()
+    public void Restricao_InsereCarregaAtualizaRemove()
     {
         var operacoes = new OperacoesRestricao(Credenciais, Uri);
         var restricao = NovaRestricao();
@@ -84,7 +84,7 @@ public class RedeAssistencialTests
     }
 
     [Fact]
-    public void R4_Encaminhamento_InsereCarregaCompletoRemove_CopiaVagaZeroENecessitaCiencia()
+    public void Encaminhamento_InsereCarregaCompletoRemove_CopiaVagaZeroENecessitaCiencia()
     {
         var operacoes = new OperacoesEncaminhamento(Credenciais, Uri);
         var chamado = Guid.NewGuid().GetHashCode() & int.MaxValue;
@@ -111,7 +111,7 @@ public class RedeAssistencialTests
     }
 
     [Fact]
-    public void R5_EspecialidadeHabilitacaoEGrupo_InsereAtualizaCarregaRemove()
+    public void EspecialidadeHabilitacaoEGrupo_InsereAtualizaCarregaRemove()
     {
         var operacoes = new OperacoesHabilitacao(Credenciais, Uri);
         var especialidade = new Especialidade { Id = Guid.NewGuid(), Ativo = true, Nome = "Neurologia" };
@@ -135,7 +135,7 @@ public class RedeAssistencialTests
     }
 
     [Fact]
-    public void R6_ServicoApoio_AgendaContatoCompletoETipos()
+    public void ServicoApoio_AgendaContatoCompletoETipos()
     {
         var operacoes = new OperacoesServicoApoio(Credenciais, Uri);
 
@@ -147,7 +147,7 @@ public class RedeAssistencialTests
     }
 
     [Fact]
-    public void R7_Valida_ModelosCompletosPassam()
+    public void Valida_ModelosCompletosPassam()
     {
         var textos = Textos();
         var servico = new Guid("0000000d-0000-0000-0000-000000000001");
@@ -178,7 +178,7 @@ public class RedeAssistencialTests
     }
 
     [Fact]
-    public void R8_EstabelecimentosFaixasEtariasECnes()
+    public void EstabelecimentosFaixasEtariasECnes()
     {
         var estabelecimentos = new OperacoesEstabelecimentoSaude(Credenciais, Uri);
         Assert.Equal("HOSPITAL SAO LUCAS DO NORTE", Assert.Single(estabelecimentos.CarregaESNome(new OpcoesPesquisaESNome { Cnes = "0000101" })).NomeNormalizado);

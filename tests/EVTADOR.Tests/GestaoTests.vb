@@ -25,7 +25,7 @@ Public Class GestaoTests
     Private Shared Sub NovaDecisao(oPaciente As BOPaciente, nDecisao As Integer)
         Dim oChamado As New BOChamado
         oChamado.Carrega(oPaciente.CodChamado.Value)
-        Call New BODecisao With {.CodPaciente = oPaciente.CodPaciente, .CodLocal = oChamado.CodOrigem, .CodUsuario = 1, .Datahora = Now, .TipoDecisao = 1,
+        Call New BODecisao With {.CodPaciente = oPaciente.CodPaciente, .CodLocal = oChamado.CodOrigem, .CodUsuario = 1, .Datahora = Now, .TipoDecisao = eTipoDecisao.Primeira,
             .Decisao = nDecisao, .Medicalizado = False}.Salva()
     End Sub
 

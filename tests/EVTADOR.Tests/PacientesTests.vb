@@ -1,3 +1,4 @@
+Imports SAPHPBO.Enumeradores
 ''' <summary>
 ''' Patients, and the open patients of a team (decided to it and not yet released by it).
 ''' </summary>
@@ -10,7 +11,7 @@ Public Class PacientesTests
     End Function
 
     Private Shared Function NovaDecisao(oPaciente As BOPaciente, nCodEquipe As Integer, dDataHora As Date) As BODecisao
-        Dim oDecisao As New BODecisao With {.CodPaciente = oPaciente.CodPaciente, .CodEquipe = nCodEquipe, .CodLocal = 1, .CodUsuario = 1, .Datahora = dDataHora, .Decisao = 1, .Medicalizado = False}
+        Dim oDecisao As New BODecisao With {.CodPaciente = oPaciente.CodPaciente, .CodEquipe = nCodEquipe, .CodLocal = 1, .CodUsuario = 1, .Datahora = dDataHora, .Decisao = eDecisoes.IntervencaoNecessariaEPossivel, .Medicalizado = False}
         oDecisao.Salva()
         Return oDecisao
     End Function
@@ -25,7 +26,7 @@ Public Class PacientesTests
         Dim oLiberado = NovoPaciente(17002, "E17 Bia")
         Dim oDecisao = NovaDecisao(oLiberado, Equipe, dInicio)
         ' Event 7 on the team's decision releases the patient from it.
-        Dim oEvento As New BOEvento With {.CodDecisao = oDecisao.CodDecisao, .CodEquipe = Equipe, .CodUsuario = 1, .Datahora = Now, .Evento = 7}
+        Dim oEvento As New BOEvento With {.CodDecisao = oDecisao.CodDecisao, .CodEquipe = Equipe, .CodUsuario = 1, .Datahora = Now, .Evento = eEventos.Retornando}
         oEvento.Salva()
 
         Assert.Equal({"E17 Ana"}, BOPaciente.PacientesAbertosDaEquipe(Equipe, Nothing).Select(Function(p) p.Nome).ToArray)

@@ -1,3 +1,4 @@
+Imports SAPHPBO.Enumeradores
 Imports System.Reflection
 Imports EVTADOR.Torvilia
 Imports RedeAssistencial.Modelo.Pactuacao.V1
@@ -64,11 +65,11 @@ Public Class TorviliaTests
         es.Salva()
         Try
             Dim paciente As New BOPaciente With {.CodPaciente = New Random().Next(100000000, 999999999)}
-            Dim chamado As New BOChamado With {.Motivo = 0, .CodDestino = NovoLocal(hospital)}
+            Dim chamado As New BOChamado With {.Motivo = eMotivo.Socorro, .CodDestino = NovoLocal(hospital)}
             Dim detalhe As New PactuacaoDetalhe With {.Cnes = Cnes101, .IdHabilitacao = Guid.NewGuid()}
 
             ' Regulated decision 6 to a hospital with an establishment: update, with the agreement chosen for it.
-            ControleEncaminhamento.AvaliaDecisao(New BODecisao With {.CodDecisao = 61, .TipoDecisao = 2, .Decisao = 6}, paciente, chamado, detalhe, Nothing)
+            ControleEncaminhamento.AvaliaDecisao(New BODecisao With {.CodDecisao = 61, .TipoDecisao = eTipoDecisao.Segunda, .Decisao = eDecisoes.RemocaoNecessariaEPossivel}, paciente, chamado, detalhe, Nothing)
             Dim enc = Encaminhamento(paciente)
             Assert.Equal(1, enc.Acao)
             Assert.Equal(Cnes101, enc.Cnes)
@@ -77,20 +78,20 @@ Public Class TorviliaTests
             Assert.Equal(detalhe.IdHabilitacao, enc.IdHabilitacao)
 
             ' An agreement of another establishment is not kept.
-            ControleEncaminhamento.AvaliaDecisao(New BODecisao With {.CodDecisao = 62, .TipoDecisao = 2, .Decisao = 6}, paciente, chamado,
+            ControleEncaminhamento.AvaliaDecisao(New BODecisao With {.CodDecisao = 62, .TipoDecisao = eTipoDecisao.Segunda, .Decisao = eDecisoes.RemocaoNecessariaEPossivel}, paciente, chamado,
                                                  New PactuacaoDetalhe With {.Cnes = Cnes102, .IdHabilitacao = Guid.NewGuid()}, Nothing)
             Assert.Null(Encaminhamento(paciente).IdHabilitacao)
 
             ' A destination whose hospital has no establishment removes the referral, and it stays removed.
             chamado.CodDestino = NovoLocal(semVinculo)
-            ControleEncaminhamento.AvaliaDecisao(New BODecisao With {.CodDecisao = 63, .TipoDecisao = 2, .Decisao = 6}, paciente, chamado, Nothing, Nothing)
+            ControleEncaminhamento.AvaliaDecisao(New BODecisao With {.CodDecisao = 63, .TipoDecisao = eTipoDecisao.Segunda, .Decisao = eDecisoes.RemocaoNecessariaEPossivel}, paciente, chamado, Nothing, Nothing)
             Assert.Equal(2, Encaminhamento(paciente).Acao)
             ControleEncaminhamento.AtualizaEncaminhamentoSeHouver(paciente.CodPaciente.Value, Nothing)
             Assert.Equal(2, Encaminhamento(paciente).Acao)
 
             ' Decisions that don't regulate leave it as it is.
             Dim registro = Encaminhamento(paciente).HorarioRegistro
-            ControleEncaminhamento.AvaliaDecisao(New BODecisao With {.CodDecisao = 64, .TipoDecisao = 1, .Decisao = 6}, paciente, chamado, Nothing, Nothing)
+            ControleEncaminhamento.AvaliaDecisao(New BODecisao With {.CodDecisao = 64, .TipoDecisao = eTipoDecisao.Primeira, .Decisao = eDecisoes.RemocaoNecessariaEPossivel}, paciente, chamado, Nothing, Nothing)
             Assert.Equal(registro, Encaminhamento(paciente).HorarioRegistro)
             Assert.Equal(62, Encaminhamento(paciente).CodDecisao)
         Finally
@@ -108,7 +109,7 @@ Public Class TorviliaTests
             Dim cnes = CStr(New Random().Next(1000000, 9999999))
             Dim usuario = NovoUsuario()
             Dim codEquipe = NovaEquipe(cnes)
-            Dim bloqueio As New BOEvento With {.CodEquipe = codEquipe, .CodUsuario = usuario, .Datahora = New Date(2024, 5, 10, 10, 0, 0), .Evento = 9, .Descricao = "Viatura em manutenção"}
+            Dim bloqueio As New BOEvento With {.CodEquipe = codEquipe, .CodUsuario = usuario, .Datahora = New Date(2024, 5, 10, 10, 0, 0), .Evento = eEventos.Ocorrencia, .Descricao = "Viatura em manutenção"}
             bloqueio.Salva()
 
             ' Available (1) to blocked (2): an open restriction to send.
@@ -133,7 +134,7 @@ Public Class TorviliaTests
 
             ' Blocked back to available: the restriction is closed by that event and removed by hand in the network.
             ExecutaSql("UPDATE EQUIPES SET SITUACAO = 2 WHERE COD_EQUIPE = " & codEquipe)
-            Dim liberacao As New BOEvento With {.CodEquipe = codEquipe, .CodUsuario = usuario, .Datahora = New Date(2024, 5, 10, 11, 0, 0), .Evento = 8}
+            Dim liberacao As New BOEvento With {.CodEquipe = codEquipe, .CodUsuario = usuario, .Datahora = New Date(2024, 5, 10, 11, 0, 0), .Evento = eEventos.Disponivel}
             liberacao.Salva()
             equipe.Situacao = 1
             ControleRestricao.AvaliaEvento(equipe, liberacao, Nothing)

@@ -60,18 +60,18 @@ Public Class BOChamadoDistancia
     ''' </summary>
     Public ReadOnly Property Chamado() As BOChamado
         Get
-            Dim x As Boolean = False
+            Dim bCarrega As Boolean = False
             If _refCodChamado Is Nothing Then
                 _refCodChamado = New BOChamado()
                 _refCodChamado.CurrentDB = Me._DefaultDB
-                x = True
+                bCarrega = True
             End If
-            If Not x And Not _CodChamado.HasValue Then x = True
-            If Not x And Not _refCodChamado.CodChamado.HasValue Then x = True
-            If Not x Then
-                If _refCodChamado.CodChamado.Value <> _CodChamado.Value Then x = True
+            If Not bCarrega And Not _CodChamado.HasValue Then bCarrega = True
+            If Not bCarrega And Not _refCodChamado.CodChamado.HasValue Then bCarrega = True
+            If Not bCarrega Then
+                If _refCodChamado.CodChamado.Value <> _CodChamado.Value Then bCarrega = True
             End If
-            If x Then
+            If bCarrega Then
                 If Not _CodChamado.HasValue Then
                     _refCodChamado = New BOChamado()
                     _refCodChamado.CurrentDB = _DefaultDB
@@ -100,18 +100,18 @@ Public Class BOChamadoDistancia
     ''' </summary>
     Public ReadOnly Property LocalOrigem() As BOLocal
         Get
-            Dim x As Boolean = False
+            Dim bCarrega As Boolean = False
             If _refCodLocalOrigem Is Nothing Then
                 _refCodLocalOrigem = New BOLocal()
                 _refCodLocalOrigem.CurrentDB = Me._DefaultDB
-                x = True
+                bCarrega = True
             End If
-            If Not x And Not _CodLocalOrigem.HasValue Then x = True
-            If Not x And Not _refCodLocalOrigem.CodLocal.HasValue Then x = True
-            If Not x Then
-                If _refCodLocalOrigem.CodLocal.Value <> _CodLocalOrigem.Value Then x = True
+            If Not bCarrega And Not _CodLocalOrigem.HasValue Then bCarrega = True
+            If Not bCarrega And Not _refCodLocalOrigem.CodLocal.HasValue Then bCarrega = True
+            If Not bCarrega Then
+                If _refCodLocalOrigem.CodLocal.Value <> _CodLocalOrigem.Value Then bCarrega = True
             End If
-            If x Then
+            If bCarrega Then
                 If Not _CodLocalOrigem.HasValue Then
                     _refCodLocalOrigem = New BOLocal()
                     _refCodLocalOrigem.CurrentDB = _DefaultDB
@@ -138,18 +138,18 @@ Public Class BOChamadoDistancia
     ''' </summary>
     Public ReadOnly Property LocalDestino() As BOLocal
         Get
-            Dim x As Boolean = False
+            Dim bCarrega As Boolean = False
             If _refCodLocalDestino Is Nothing Then
                 _refCodLocalDestino = New BOLocal()
                 _refCodLocalDestino.CurrentDB = Me._DefaultDB
-                x = True
+                bCarrega = True
             End If
-            If Not x And Not _CodLocalDestino.HasValue Then x = True
-            If Not x And Not _refCodLocalDestino.CodLocal.HasValue Then x = True
-            If Not x Then
-                If _refCodLocalDestino.CodLocal.Value <> _CodLocalDestino.Value Then x = True
+            If Not bCarrega And Not _CodLocalDestino.HasValue Then bCarrega = True
+            If Not bCarrega And Not _refCodLocalDestino.CodLocal.HasValue Then bCarrega = True
+            If Not bCarrega Then
+                If _refCodLocalDestino.CodLocal.Value <> _CodLocalDestino.Value Then bCarrega = True
             End If
-            If x Then
+            If bCarrega Then
                 If Not _CodLocalDestino.HasValue Then
                     _refCodLocalDestino = New BOLocal()
                     _refCodLocalDestino.CurrentDB = _DefaultDB
@@ -177,18 +177,18 @@ Public Class BOChamadoDistancia
     ''' </summary>
     Public ReadOnly Property HospitalOrigem() As BOHospital
         Get
-            Dim x As Boolean = False
+            Dim bCarrega As Boolean = False
             If _refCodHospitalOrigem Is Nothing Then
                 _refCodHospitalOrigem = New BOHospital()
                 _refCodHospitalOrigem.CurrentDB = Me._DefaultDB
-                x = True
+                bCarrega = True
             End If
-            If Not x And Not _CodHospitalOrigem.HasValue Then x = True
-            If Not x And Not _refCodHospitalOrigem.CodHospital.HasValue Then x = True
-            If Not x Then
-                If _refCodHospitalOrigem.CodHospital.Value <> _CodHospitalOrigem.Value Then x = True
+            If Not bCarrega And Not _CodHospitalOrigem.HasValue Then bCarrega = True
+            If Not bCarrega And Not _refCodHospitalOrigem.CodHospital.HasValue Then bCarrega = True
+            If Not bCarrega Then
+                If _refCodHospitalOrigem.CodHospital.Value <> _CodHospitalOrigem.Value Then bCarrega = True
             End If
-            If x Then
+            If bCarrega Then
                 If Not _CodHospitalOrigem.HasValue Then
                     _refCodHospitalOrigem = New BOHospital()
                     _refCodHospitalOrigem.CurrentDB = _DefaultDB
@@ -215,18 +215,18 @@ Public Class BOChamadoDistancia
     ''' </summary>
     Public ReadOnly Property HospitalDestino() As BOHospital
         Get
-            Dim x As Boolean = False
+            Dim bCarrega As Boolean = False
             If _refCodHospitalDestino Is Nothing Then
                 _refCodHospitalDestino = New BOHospital()
                 _refCodHospitalDestino.CurrentDB = Me._DefaultDB
-                x = True
+                bCarrega = True
             End If
-            If Not x And Not _CodHospitalDestino.HasValue Then x = True
-            If Not x And Not _refCodHospitalDestino.CodHospital.HasValue Then x = True
-            If Not x Then
-                If _refCodHospitalDestino.CodHospital.Value <> _CodHospitalDestino.Value Then x = True
+            If Not bCarrega And Not _CodHospitalDestino.HasValue Then bCarrega = True
+            If Not bCarrega And Not _refCodHospitalDestino.CodHospital.HasValue Then bCarrega = True
+            If Not bCarrega Then
+                If _refCodHospitalDestino.CodHospital.Value <> _CodHospitalDestino.Value Then bCarrega = True
             End If
-            If x Then
+            If bCarrega Then
                 If Not _CodHospitalDestino.HasValue Then
                     _refCodHospitalDestino = New BOHospital()
                     _refCodHospitalDestino.CurrentDB = _DefaultDB
@@ -253,18 +253,18 @@ Public Class BOChamadoDistancia
     ''' </summary>
     Public ReadOnly Property Usuario() As BOUsuario
         Get
-            Dim x As Boolean = False
+            Dim bCarrega As Boolean = False
             If _refCodUsuario Is Nothing Then
                 _refCodUsuario = New BOUsuario()
                 _refCodUsuario.CurrentDB = Me._DefaultDB
-                x = True
+                bCarrega = True
             End If
-            If Not x And Not _CodUsuario.HasValue Then x = True
-            If Not x And Not _refCodUsuario.CodUsuario.HasValue Then x = True
-            If Not x Then
-                If _refCodUsuario.CodUsuario.Value <> _CodUsuario.Value Then x = True
+            If Not bCarrega And Not _CodUsuario.HasValue Then bCarrega = True
+            If Not bCarrega And Not _refCodUsuario.CodUsuario.HasValue Then bCarrega = True
+            If Not bCarrega Then
+                If _refCodUsuario.CodUsuario.Value <> _CodUsuario.Value Then bCarrega = True
             End If
-            If x Then
+            If bCarrega Then
                 If Not _CodUsuario.HasValue Then
                     _refCodUsuario = New BOUsuario()
                     _refCodUsuario.CurrentDB = _DefaultDB

@@ -46,28 +46,28 @@ Public Class BOChecklist
 	Public ReadOnly Property Estoque() As BOEstoque
 		Get
 
-			Dim flagAchou As Boolean = False
+			Dim bCarrega As Boolean = False
 
 			If _refCodEstoque Is Nothing Then
 				_refCodEstoque = New BOEstoque()
-				flagAchou = True
+				bCarrega = True
 			End If
 
-			If flagAchou = False And Not _CodEstoque.HasValue Then
-				flagAchou = True
+			If bCarrega = False And Not _CodEstoque.HasValue Then
+				bCarrega = True
 			End If
 
-			If flagAchou = False And Not _refCodEstoque.CodEstoque.HasValue Then
-				flagAchou = True
+			If bCarrega = False And Not _refCodEstoque.CodEstoque.HasValue Then
+				bCarrega = True
 			End If
 
-			If flagAchou = False Then
+			If bCarrega = False Then
 				If _refCodEstoque.CodEstoque.Value <> _CodEstoque.Value Then
-					flagAchou = True
+					bCarrega = True
 				End If
 			End If
 
-			If flagAchou Then
+			If bCarrega Then
 				If Not _CodEstoque.HasValue Then
 					_refCodEstoque = New BOEstoque()
 				Else

@@ -47,21 +47,21 @@ Public Class BOCondutaTipoSocorro
     ''' </summary>
     Public ReadOnly Property Conduta() As BOConduta
         Get
-            Dim useUnusedVar = False
+            Dim bCarrega = False
             If Me._refCodConduta Is Nothing Then
                 Me._refCodConduta = New BOConduta
                 Me._refCodConduta.CurrentDB = Me._DefaultDB
-                useUnusedVar = True
+                bCarrega = True
             End If
-            If Not useUnusedVar And Me._CodConduta Is Nothing Then useUnusedVar = True
-            If Not useUnusedVar And Me._refCodConduta.CodConduta Is Nothing Then useUnusedVar = True
+            If Not bCarrega And Me._CodConduta Is Nothing Then bCarrega = True
+            If Not bCarrega And Me._refCodConduta.CodConduta Is Nothing Then bCarrega = True
             ' Both keys are known to have values here, so .Value cannot throw. This check must
             ' stay after the Nothing checks.
-            If Not useUnusedVar Then
-                If Not Me._refCodConduta.CodConduta.Value = _CodConduta.Value Then useUnusedVar = True
+            If Not bCarrega Then
+                If Not Me._refCodConduta.CodConduta.Value = _CodConduta.Value Then bCarrega = True
             End If
 
-            If useUnusedVar Then
+            If bCarrega Then
                 If Me._CodConduta Is Nothing Then
                     Me._refCodConduta = New BOConduta
                     Me._refCodConduta.CurrentDB = Me._DefaultDB
@@ -99,20 +99,20 @@ Public Class BOCondutaTipoSocorro
     ''' </summary>
     Public ReadOnly Property TipoSocorro() As BOTipoSocorro
         Get
-            Dim useUnusedVar = False
+            Dim bCarrega = False
             If Me._refCodTs Is Nothing Then
                 Me._refCodTs = New BOTipoSocorro
                 Me._refCodTs.CurrentDB = Me._DefaultDB
-                useUnusedVar = True
+                bCarrega = True
             End If
-            If Not useUnusedVar And Me._CodTs Is Nothing Then useUnusedVar = True
-            If Not useUnusedVar And Me._refCodTs.CodTs Is Nothing Then useUnusedVar = True
+            If Not bCarrega And Me._CodTs Is Nothing Then bCarrega = True
+            If Not bCarrega And Me._refCodTs.CodTs Is Nothing Then bCarrega = True
             ' Both keys have values here; keep this check after the Nothing checks.
-            If Not useUnusedVar Then
-                If Not Me._refCodTs.CodTs.Value = _CodTs.Value Then useUnusedVar = True
+            If Not bCarrega Then
+                If Not Me._refCodTs.CodTs.Value = _CodTs.Value Then bCarrega = True
             End If
 
-            If useUnusedVar Then
+            If bCarrega Then
                 If Me._CodTs Is Nothing Then
                     Me._refCodTs = New BOTipoSocorro
                     Me._refCodTs.CurrentDB = Me._DefaultDB

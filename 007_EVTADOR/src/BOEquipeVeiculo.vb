@@ -39,24 +39,24 @@ Public Class BOEquipeVeiculo
     ''' </summary>
     Public ReadOnly Property Equipe() As EVTADOR.BOEquipe
         Get
-            Dim csave As Boolean = False
+            Dim bCarrega As Boolean = False
             If _refCodEquipe Is Nothing Then
                 _refCodEquipe = New EVTADOR.BOEquipe
                 _refCodEquipe.CurrentDB = _DefaultDB
-                csave = True
+                bCarrega = True
             End If
-            If (csave = False) And (_CodEquipe.HasValue = False) Then
-                csave = True
+            If (bCarrega = False) And (_CodEquipe.HasValue = False) Then
+                bCarrega = True
             End If
-            If (csave = False) And (_refCodEquipe.CodEquipe.HasValue = False) Then
-                csave = True
+            If (bCarrega = False) And (_refCodEquipe.CodEquipe.HasValue = False) Then
+                bCarrega = True
             End If
-            If (csave = False) Then
+            If (bCarrega = False) Then
                 If (_refCodEquipe.CodEquipe.Value <> _CodEquipe.Value) Then
-                    csave = True
+                    bCarrega = True
                 End If
             End If
-            If (csave) Then
+            If (bCarrega) Then
                 ' With no team code this returns a new empty BOEquipe on every read, never
                 ' Nothing, so callers always get an object to read from.
                 If (Me._CodEquipe.HasValue = False) Then
@@ -99,24 +99,24 @@ Public Class BOEquipeVeiculo
     ''' </summary>
     Public ReadOnly Property Usuario() As EVTADOR.BOUsuario
         Get
-            Dim csave As Boolean = False
+            Dim bCarrega As Boolean = False
             If _refCodUsuario Is Nothing Then
                 _refCodUsuario = New EVTADOR.BOUsuario
                 _refCodUsuario.CurrentDB = _DefaultDB
-                csave = True
+                bCarrega = True
             End If
-            If (csave = False) And (_CodUsuario.HasValue = False) Then
-                csave = True
+            If (bCarrega = False) And (_CodUsuario.HasValue = False) Then
+                bCarrega = True
             End If
-            If (csave = False) And (_refCodUsuario.CodUsuario.HasValue = False) Then
-                csave = True
+            If (bCarrega = False) And (_refCodUsuario.CodUsuario.HasValue = False) Then
+                bCarrega = True
             End If
-            If (csave = False) Then
+            If (bCarrega = False) Then
                 If (_refCodUsuario.CodUsuario.Value <> _CodUsuario.Value) Then
-                    csave = True
+                    bCarrega = True
                 End If
             End If
-            If (csave) Then
+            If (bCarrega) Then
                 If (Me._CodUsuario.HasValue = False) Then
                     _refCodUsuario = New EVTADOR.BOUsuario
                     _refCodUsuario.CurrentDB = _DefaultDB
@@ -145,24 +145,24 @@ Public Class BOEquipeVeiculo
     ''' </summary>
     Public ReadOnly Property Veiculo() As EVTADOR.BOVeiculo
         Get
-            Dim csave As Boolean = False
+            Dim bCarrega As Boolean = False
             If _refCodVeiculo Is Nothing Then
                 _refCodVeiculo = New EVTADOR.BOVeiculo
                 _refCodVeiculo.CurrentDB = _DefaultDB
-                csave = True
+                bCarrega = True
             End If
-            If (csave = False) And (_CodVeiculo.HasValue = False) Then
-                csave = True
+            If (bCarrega = False) And (_CodVeiculo.HasValue = False) Then
+                bCarrega = True
             End If
-            If (csave = False) And (_refCodVeiculo.CodVeiculo.HasValue = False) Then
-                csave = True
+            If (bCarrega = False) And (_refCodVeiculo.CodVeiculo.HasValue = False) Then
+                bCarrega = True
             End If
-            If (csave = False) Then
+            If (bCarrega = False) Then
                 If (_refCodVeiculo.CodVeiculo.Value <> _CodVeiculo.Value) Then
-                    csave = True
+                    bCarrega = True
                 End If
             End If
-            If (csave) Then
+            If (bCarrega) Then
                 If (Me._CodVeiculo.HasValue = False) Then
                     _refCodVeiculo = New EVTADOR.BOVeiculo
                     _refCodVeiculo.CurrentDB = _DefaultDB

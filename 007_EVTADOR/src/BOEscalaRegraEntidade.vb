@@ -127,19 +127,19 @@ Public Class BOEscalaRegraEntidade
 	Public ReadOnly Property EscalaRegra() As BOEscalaRegra
 		Get
 
-			Dim flagAchou As Boolean = False
+			Dim bCarrega As Boolean = False
 
 			If _refCodEscalasRegras Is Nothing Then
 				_refCodEscalasRegras = New BOEscalaRegra()
 				_refCodEscalasRegras.CurrentDB = _DefaultDB
-				flagAchou = True
+				bCarrega = True
 			End If
 
-			If flagAchou = False And Not _CodEscalasRegras.HasValue Then
-				flagAchou = True
+			If bCarrega = False And Not _CodEscalasRegras.HasValue Then
+				bCarrega = True
 			End If
 
-			If flagAchou Then
+			If bCarrega Then
 				If Not _CodEscalasRegras.HasValue Then
 					_refCodEscalasRegras = New BOEscalaRegra()
 					_refCodEscalasRegras.CurrentDB = _DefaultDB
@@ -176,29 +176,29 @@ Public Class BOEscalaRegraEntidade
 	Public ReadOnly Property FuncaoProfissional() As BOFuncaoProfissional
 		Get
 
-			Dim flagAchou As Boolean = False
+			Dim bCarrega As Boolean = False
 
 			If _refCodFp Is Nothing Then
 				_refCodFp = New BOFuncaoProfissional()
 				_refCodFp.CurrentDB = _DefaultDB
-				flagAchou = True
+				bCarrega = True
 			End If
 
-			If flagAchou = False And Not _CodFp.HasValue Then
-				flagAchou = True
+			If bCarrega = False And Not _CodFp.HasValue Then
+				bCarrega = True
 			End If
 
-			If flagAchou = False And Not _refCodFp.CodFp.HasValue Then
-				flagAchou = True
+			If bCarrega = False And Not _refCodFp.CodFp.HasValue Then
+				bCarrega = True
 			End If
 
-			If flagAchou = False Then
+			If bCarrega = False Then
 				If _refCodFp.CodFp.Value <> _CodFp.Value Then
-					flagAchou = True
+					bCarrega = True
 				End If
 			End If
 
-			If flagAchou Then
+			If bCarrega Then
 				If Not _CodFp.HasValue Then
 					_refCodFp = New BOFuncaoProfissional()
 					_refCodFp.CurrentDB = _DefaultDB
@@ -232,29 +232,29 @@ Public Class BOEscalaRegraEntidade
 	Public ReadOnly Property Pessoa() As BOPessoa
 		Get
 
-			Dim flagAchou As Boolean = False
+			Dim bCarrega As Boolean = False
 
 			If _refCodPessoa Is Nothing Then
 				_refCodPessoa = New BOPessoa()
 				_refCodPessoa.CurrentDB = _DefaultDB
-				flagAchou = True
+				bCarrega = True
 			End If
 
-			If flagAchou = False And Not _CodPessoa.HasValue Then
-				flagAchou = True
+			If bCarrega = False And Not _CodPessoa.HasValue Then
+				bCarrega = True
 			End If
 
-			If flagAchou = False And Not _refCodPessoa.CodPessoa.HasValue Then
-				flagAchou = True
+			If bCarrega = False And Not _refCodPessoa.CodPessoa.HasValue Then
+				bCarrega = True
 			End If
 
-			If flagAchou = False Then
+			If bCarrega = False Then
 				If _refCodPessoa.CodPessoa.Value <> _CodPessoa.Value Then
-					flagAchou = True
+					bCarrega = True
 				End If
 			End If
 
-			If flagAchou Then
+			If bCarrega Then
 				If Not _CodPessoa.HasValue Then
 					_refCodPessoa = New BOPessoa()
 					_refCodPessoa.CurrentDB = _DefaultDB

@@ -68,19 +68,19 @@ Public Class BOEscalaRegraFk
 	Public ReadOnly Property EscalaRegraEntidade() As BOEscalaRegraEntidade
 		Get
 
-			Dim flagAchou As Boolean = False
+			Dim bCarrega As Boolean = False
 
 			If _refCodFk Is Nothing Then
 				_refCodFk = New BOEscalaRegraEntidade()
 				_refCodFk.CurrentDB = _DefaultDB
-				flagAchou = True
+				bCarrega = True
 			End If
 
-			If flagAchou = False And Not _CodFk.HasValue Then
-				flagAchou = True
+			If bCarrega = False And Not _CodFk.HasValue Then
+				bCarrega = True
 			End If
 
-			If flagAchou Then
+			If bCarrega Then
 				If Not _CodFk.HasValue Then
 					_refCodFk = New BOEscalaRegraEntidade()
 					_refCodFk.CurrentDB = _DefaultDB

@@ -53,32 +53,32 @@ Public Class BOHospitalPreferencia
     ''' </summary>
     Public ReadOnly Property Regiao() As BORegiao
         Get
-            Dim jaCarregado As Boolean = False
+            Dim bCarrega As Boolean = False
 
             ' On the first read the instance is created, so the comparisons below cannot hit
             ' Nothing, and it is marked for loading.
             If _refCodRegiao Is Nothing Then
                 _refCodRegiao = New BORegiao
-                jaCarregado = True
+                bCarrega = True
             End If
 
-            If Not jaCarregado And Not _CodRegiao.HasValue Then
-                jaCarregado = True
+            If Not bCarrega And Not _CodRegiao.HasValue Then
+                bCarrega = True
             End If
 
-            If Not jaCarregado And Not _refCodRegiao.CodRegiao.HasValue Then
-                jaCarregado = True
+            If Not bCarrega And Not _refCodRegiao.CodRegiao.HasValue Then
+                bCarrega = True
             End If
 
-            If Not jaCarregado Then
+            If Not bCarrega Then
                 ' Both HasValue checks above have passed, so .Value cannot throw here.
                 If _refCodRegiao.CodRegiao.Value <> _CodRegiao.Value Then
-                    jaCarregado = True
+                    bCarrega = True
                 End If
             End If
 
             ' With no key, a blank object replaces the cache instead of a load.
-            If jaCarregado Then
+            If bCarrega Then
                 If Not _CodRegiao.HasValue Then
                     _refCodRegiao = New BORegiao
                 Else
@@ -112,28 +112,28 @@ Public Class BOHospitalPreferencia
     ''' </summary>
     Public ReadOnly Property Especialidade() As BOEspecialidade
         Get
-            Dim jaCarregado As Boolean = False
+            Dim bCarrega As Boolean = False
 
             If _refCodEspecialidade Is Nothing Then
                 _refCodEspecialidade = New BOEspecialidade
-                jaCarregado = True
+                bCarrega = True
             End If
 
-            If Not jaCarregado And Not _CodEspecialidade.HasValue Then
-                jaCarregado = True
+            If Not bCarrega And Not _CodEspecialidade.HasValue Then
+                bCarrega = True
             End If
 
-            If Not jaCarregado And Not _refCodEspecialidade.CodEspecialidade.HasValue Then
-                jaCarregado = True
+            If Not bCarrega And Not _refCodEspecialidade.CodEspecialidade.HasValue Then
+                bCarrega = True
             End If
 
-            If Not jaCarregado Then
+            If Not bCarrega Then
                 If _refCodEspecialidade.CodEspecialidade.Value <> _CodEspecialidade.Value Then
-                    jaCarregado = True
+                    bCarrega = True
                 End If
             End If
 
-            If jaCarregado Then
+            If bCarrega Then
                 If Not _CodEspecialidade.HasValue Then
                     _refCodEspecialidade = New BOEspecialidade
                 Else
@@ -158,28 +158,28 @@ Public Class BOHospitalPreferencia
     ''' </summary>
     Public ReadOnly Property Hospital() As BOHospital
         Get
-            Dim jaCarregado As Boolean = False
+            Dim bCarrega As Boolean = False
 
             If _refCodHospital Is Nothing Then
                 _refCodHospital = New BOHospital
-                jaCarregado = True
+                bCarrega = True
             End If
 
-            If Not jaCarregado And Not _CodHospital.HasValue Then
-                jaCarregado = True
+            If Not bCarrega And Not _CodHospital.HasValue Then
+                bCarrega = True
             End If
 
-            If Not jaCarregado And Not _refCodHospital.CodHospital.HasValue Then
-                jaCarregado = True
+            If Not bCarrega And Not _refCodHospital.CodHospital.HasValue Then
+                bCarrega = True
             End If
 
-            If Not jaCarregado Then
+            If Not bCarrega Then
                 If _refCodHospital.CodHospital.Value <> _CodHospital.Value Then
-                    jaCarregado = True
+                    bCarrega = True
                 End If
             End If
 
-            If jaCarregado Then
+            If bCarrega Then
                 If Not _CodHospital.HasValue Then
                     _refCodHospital = New BOHospital
                 Else
@@ -231,28 +231,28 @@ Public Class BOHospitalPreferencia
     ''' </summary>
     Public ReadOnly Property Cidade() As BOCidade
         Get
-            Dim jaCarregado As Boolean = False
+            Dim bCarrega As Boolean = False
 
             If _refCodCidade Is Nothing Then
                 _refCodCidade = New BOCidade
-                jaCarregado = True
+                bCarrega = True
             End If
 
-            If Not jaCarregado And Not _CodCidade.HasValue Then
-                jaCarregado = True
+            If Not bCarrega And Not _CodCidade.HasValue Then
+                bCarrega = True
             End If
 
-            If Not jaCarregado And Not _refCodCidade.CodCidade.HasValue Then
-                jaCarregado = True
+            If Not bCarrega And Not _refCodCidade.CodCidade.HasValue Then
+                bCarrega = True
             End If
 
-            If Not jaCarregado Then
+            If Not bCarrega Then
                 If _refCodCidade.CodCidade.Value <> _CodCidade.Value Then
-                    jaCarregado = True
+                    bCarrega = True
                 End If
             End If
 
-            If jaCarregado Then
+            If bCarrega Then
                 If Not _CodCidade.HasValue Then
                     _refCodCidade = New BOCidade
                 Else
@@ -276,28 +276,28 @@ Public Class BOHospitalPreferencia
     ''' </summary>
     Public ReadOnly Property Singular() As BOSingular
         Get
-            Dim jaCarregado As Boolean = False
+            Dim bCarrega As Boolean = False
 
             If _refCodSingular Is Nothing Then
                 _refCodSingular = New BOSingular
-                jaCarregado = True
+                bCarrega = True
             End If
 
-            If Not jaCarregado And Not _CodSingular.HasValue Then
-                jaCarregado = True
+            If Not bCarrega And Not _CodSingular.HasValue Then
+                bCarrega = True
             End If
 
-            If Not jaCarregado And Not _refCodSingular.CodSingular.HasValue Then
-                jaCarregado = True
+            If Not bCarrega And Not _refCodSingular.CodSingular.HasValue Then
+                bCarrega = True
             End If
 
-            If Not jaCarregado Then
+            If Not bCarrega Then
                 If _refCodSingular.CodSingular.Value <> _CodSingular.Value Then
-                    jaCarregado = True
+                    bCarrega = True
                 End If
             End If
 
-            If jaCarregado Then
+            If bCarrega Then
                 If Not _CodSingular.HasValue Then
                     _refCodSingular = New BOSingular
                 Else
@@ -322,28 +322,28 @@ Public Class BOHospitalPreferencia
     ''' </summary>
     Public ReadOnly Property TipoSocorro() As BOTipoSocorro
         Get
-            Dim jaCarregado As Boolean = False
+            Dim bCarrega As Boolean = False
 
             If _refCodTipoSocorro Is Nothing Then
                 _refCodTipoSocorro = New BOTipoSocorro
-                jaCarregado = True
+                bCarrega = True
             End If
 
-            If Not jaCarregado And Not _CodTipoSocorro.HasValue Then
-                jaCarregado = True
+            If Not bCarrega And Not _CodTipoSocorro.HasValue Then
+                bCarrega = True
             End If
 
-            If Not jaCarregado And Not _refCodTipoSocorro.CodTs.HasValue Then
-                jaCarregado = True
+            If Not bCarrega And Not _refCodTipoSocorro.CodTs.HasValue Then
+                bCarrega = True
             End If
 
-            If Not jaCarregado Then
+            If Not bCarrega Then
                 If _refCodTipoSocorro.CodTs.Value <> _CodTipoSocorro.Value Then
-                    jaCarregado = True
+                    bCarrega = True
                 End If
             End If
 
-            If jaCarregado Then
+            If bCarrega Then
                 If Not _CodTipoSocorro.HasValue Then
                     _refCodTipoSocorro = New BOTipoSocorro
                 Else
@@ -388,28 +388,28 @@ Public Class BOHospitalPreferencia
     ''' </summary>
     Public ReadOnly Property HospitalOrigem() As BOHospital
         Get
-            Dim jaCarregado As Boolean = False
+            Dim bCarrega As Boolean = False
 
             If _refCodHospitalOrigem Is Nothing Then
                 _refCodHospitalOrigem = New BOHospital
-                jaCarregado = True
+                bCarrega = True
             End If
 
-            If Not jaCarregado And Not _CodHospitalOrigem.HasValue Then
-                jaCarregado = True
+            If Not bCarrega And Not _CodHospitalOrigem.HasValue Then
+                bCarrega = True
             End If
 
-            If Not jaCarregado And Not _refCodHospitalOrigem.CodHospital.HasValue Then
-                jaCarregado = True
+            If Not bCarrega And Not _refCodHospitalOrigem.CodHospital.HasValue Then
+                bCarrega = True
             End If
 
-            If Not jaCarregado Then
+            If Not bCarrega Then
                 If _refCodHospitalOrigem.CodHospital.Value <> _CodHospitalOrigem.Value Then
-                    jaCarregado = True
+                    bCarrega = True
                 End If
             End If
 
-            If jaCarregado Then
+            If bCarrega Then
                 If Not _CodHospitalOrigem.HasValue Then
                     _refCodHospitalOrigem = New BOHospital
                 Else

@@ -89,30 +89,30 @@ Public Class BOImpressaoBoletim
 	''' </summary>
 	Public ReadOnly Property EquipeSolicitacao() As BOEquipe
 		Get
-			Dim bNothing As Boolean = False
+			Dim bCarrega As Boolean = False
 			If _refCodEquipeSolicitacao Is Nothing Then
 				_refCodEquipeSolicitacao = New BOEquipe
 				_refCodEquipeSolicitacao.CurrentDB = _DefaultDB
-				bNothing = True
+				bCarrega = True
 			End If
 
 			' VB And does not short-circuit, so each test runs in full. The .Value comparison
 			' below is reached only after both HasValue checks have passed.
-			If bNothing = False And _CodEquipeSolicitacao.HasValue = False Then
-				bNothing = True
+			If bCarrega = False And _CodEquipeSolicitacao.HasValue = False Then
+				bCarrega = True
 			End If
 
-			If bNothing = False And _refCodEquipeSolicitacao.CodEquipe.HasValue = False Then
-				bNothing = True
+			If bCarrega = False And _refCodEquipeSolicitacao.CodEquipe.HasValue = False Then
+				bCarrega = True
 			End If
 
-			If bNothing = False Then
+			If bCarrega = False Then
 				If _refCodEquipeSolicitacao.CodEquipe.Value <> _CodEquipeSolicitacao.Value Then
-					bNothing = True
+					bCarrega = True
 				End If
 			End If
 
-			If bNothing Then
+			If bCarrega Then
 				If _CodEquipeSolicitacao.HasValue = False Then
 					_refCodEquipeSolicitacao = New BOEquipe
 					_refCodEquipeSolicitacao.CurrentDB = _DefaultDB
@@ -149,28 +149,28 @@ Public Class BOImpressaoBoletim
 	''' </summary>
 	Public ReadOnly Property Paciente() As BOPaciente
 		Get
-			Dim bNothing As Boolean = False
+			Dim bCarrega As Boolean = False
 			If _refCodPaciente Is Nothing Then
 				_refCodPaciente = New BOPaciente
 				_refCodPaciente.CurrentDB = _DefaultDB
-				bNothing = True
+				bCarrega = True
 			End If
 
-			If bNothing = False And _CodPaciente.HasValue = False Then
-				bNothing = True
+			If bCarrega = False And _CodPaciente.HasValue = False Then
+				bCarrega = True
 			End If
 
-			If bNothing = False And _refCodPaciente.CodPaciente.HasValue = False Then
-				bNothing = True
+			If bCarrega = False And _refCodPaciente.CodPaciente.HasValue = False Then
+				bCarrega = True
 			End If
 
-			If bNothing = False Then
+			If bCarrega = False Then
 				If _refCodPaciente.CodPaciente.Value <> _CodPaciente.Value Then
-					bNothing = True
+					bCarrega = True
 				End If
 			End If
 
-			If bNothing Then
+			If bCarrega Then
 				If _CodPaciente.HasValue = False Then
 					_refCodPaciente = New BOPaciente
 					_refCodPaciente.CurrentDB = _DefaultDB
@@ -199,28 +199,28 @@ Public Class BOImpressaoBoletim
 	''' </summary>
 	Public ReadOnly Property UsuarioCopiaFisica() As BOUsuario
 		Get
-			Dim bNothing As Boolean = False
+			Dim bCarrega As Boolean = False
 			If _refCodUsuarioCopiaFisica Is Nothing Then
 				_refCodUsuarioCopiaFisica = New BOUsuario
 				_refCodUsuarioCopiaFisica.CurrentDB = _DefaultDB
-				bNothing = True
+				bCarrega = True
 			End If
 
-			If bNothing = False And _CodUsuarioCopiaFisica.HasValue = False Then
-				bNothing = True
+			If bCarrega = False And _CodUsuarioCopiaFisica.HasValue = False Then
+				bCarrega = True
 			End If
 
-			If bNothing = False And _refCodUsuarioCopiaFisica.CodUsuario.HasValue = False Then
-				bNothing = True
+			If bCarrega = False And _refCodUsuarioCopiaFisica.CodUsuario.HasValue = False Then
+				bCarrega = True
 			End If
 
-			If bNothing = False Then
+			If bCarrega = False Then
 				If _refCodUsuarioCopiaFisica.CodUsuario.Value <> _CodUsuarioCopiaFisica.Value Then
-					bNothing = True
+					bCarrega = True
 				End If
 			End If
 
-			If bNothing Then
+			If bCarrega Then
 				If _CodUsuarioCopiaFisica.HasValue = False Then
 					_refCodUsuarioCopiaFisica = New BOUsuario
 					_refCodUsuarioCopiaFisica.CurrentDB = _DefaultDB
@@ -248,28 +248,28 @@ Public Class BOImpressaoBoletim
 	''' </summary>
 	Public ReadOnly Property UsuarioEmail() As BOUsuario
 		Get
-			Dim bNothing As Boolean = False
+			Dim bCarrega As Boolean = False
 			If _refCodUsuarioEmail Is Nothing Then
 				_refCodUsuarioEmail = New BOUsuario
 				_refCodUsuarioEmail.CurrentDB = _DefaultDB
-				bNothing = True
+				bCarrega = True
 			End If
 
-			If bNothing = False And _CodUsuarioEmail.HasValue = False Then
-				bNothing = True
+			If bCarrega = False And _CodUsuarioEmail.HasValue = False Then
+				bCarrega = True
 			End If
 
-			If bNothing = False And _refCodUsuarioEmail.CodUsuario.HasValue = False Then
-				bNothing = True
+			If bCarrega = False And _refCodUsuarioEmail.CodUsuario.HasValue = False Then
+				bCarrega = True
 			End If
 
-			If bNothing = False Then
+			If bCarrega = False Then
 				If _refCodUsuarioEmail.CodUsuario.Value <> _CodUsuarioEmail.Value Then
-					bNothing = True
+					bCarrega = True
 				End If
 			End If
 
-			If bNothing Then
+			If bCarrega Then
 				If _CodUsuarioEmail.HasValue = False Then
 					_refCodUsuarioEmail = New BOUsuario
 					_refCodUsuarioEmail.CurrentDB = _DefaultDB

@@ -34,19 +34,19 @@ Public Class BOIntegranteHistorico
     ''' </summary>
     Public ReadOnly Property Equipe() As BOEquipe
         Get
-            Dim igual As Boolean = False
+            Dim bCarrega As Boolean = False
             If _refCodEquipe Is Nothing Then
                 _refCodEquipe = New BOEquipe()
-                igual = True
+                bCarrega = True
             End If
             ' Plain And evaluates both sides, which is harmless here because HasValue never
             ' throws.
-            If igual = False And Not _CodEquipe.HasValue Then igual = True
-            If igual = False And Not _refCodEquipe.CodEquipe.HasValue Then igual = True
+            If bCarrega = False And Not _CodEquipe.HasValue Then bCarrega = True
+            If bCarrega = False And Not _refCodEquipe.CodEquipe.HasValue Then bCarrega = True
             ' AndAlso is required, since .Value would throw if an earlier check had found a
             ' code empty.
-            If igual = False AndAlso _refCodEquipe.CodEquipe.Value <> _CodEquipe.Value Then igual = True
-            If igual = True Then
+            If bCarrega = False AndAlso _refCodEquipe.CodEquipe.Value <> _CodEquipe.Value Then bCarrega = True
+            If bCarrega = True Then
                 If Not _CodEquipe.HasValue Then
                     _refCodEquipe = New BOEquipe()
                 Else
@@ -86,15 +86,15 @@ Public Class BOIntegranteHistorico
     ''' </summary>
     Public ReadOnly Property Pessoa() As BOPessoa
         Get
-            Dim igual As Boolean = False
+            Dim bCarrega As Boolean = False
             If _refCodPessoa Is Nothing Then
                 _refCodPessoa = New BOPessoa()
-                igual = True
+                bCarrega = True
             End If
-            If igual = False And Not _CodPessoa.HasValue Then igual = True
-            If igual = False And Not _refCodPessoa.CodPessoa.HasValue Then igual = True
-            If igual = False AndAlso _refCodPessoa.CodPessoa.Value <> _CodPessoa.Value Then igual = True
-            If igual = True Then
+            If bCarrega = False And Not _CodPessoa.HasValue Then bCarrega = True
+            If bCarrega = False And Not _refCodPessoa.CodPessoa.HasValue Then bCarrega = True
+            If bCarrega = False AndAlso _refCodPessoa.CodPessoa.Value <> _CodPessoa.Value Then bCarrega = True
+            If bCarrega = True Then
                 If Not _CodPessoa.HasValue Then
                     _refCodPessoa = New BOPessoa()
                 Else
@@ -143,15 +143,15 @@ Public Class BOIntegranteHistorico
     ''' </summary>
     Public ReadOnly Property Usuario() As BOUsuario
         Get
-            Dim igual As Boolean = False
+            Dim bCarrega As Boolean = False
             If _refCodUsuario Is Nothing Then
                 _refCodUsuario = New BOUsuario()
-                igual = True
+                bCarrega = True
             End If
-            If igual = False And Not _CodUsuario.HasValue Then igual = True
-            If igual = False And Not _refCodUsuario.CodUsuario.HasValue Then igual = True
-            If igual = False AndAlso _refCodUsuario.CodUsuario.Value <> _CodUsuario.Value Then igual = True
-            If igual = True Then
+            If bCarrega = False And Not _CodUsuario.HasValue Then bCarrega = True
+            If bCarrega = False And Not _refCodUsuario.CodUsuario.HasValue Then bCarrega = True
+            If bCarrega = False AndAlso _refCodUsuario.CodUsuario.Value <> _CodUsuario.Value Then bCarrega = True
+            If bCarrega = True Then
                 If Not _CodUsuario.HasValue Then
                     _refCodUsuario = New BOUsuario()
                 Else
@@ -179,15 +179,15 @@ Public Class BOIntegranteHistorico
     ''' </summary>
     Public ReadOnly Property FuncaoProfissional() As BOFuncaoProfissional
         Get
-            Dim igual As Boolean = False
+            Dim bCarrega As Boolean = False
             If _refCodFP Is Nothing Then
                 _refCodFP = New BOFuncaoProfissional()
-                igual = True
+                bCarrega = True
             End If
-            If igual = False And Not _CodFP.HasValue Then igual = True
-            If igual = False And Not _refCodFP.CodFp.HasValue Then igual = True
-            If igual = False AndAlso _refCodFP.CodFp.Value <> _CodFP.Value Then igual = True
-            If igual = True Then
+            If bCarrega = False And Not _CodFP.HasValue Then bCarrega = True
+            If bCarrega = False And Not _refCodFP.CodFp.HasValue Then bCarrega = True
+            If bCarrega = False AndAlso _refCodFP.CodFp.Value <> _CodFP.Value Then bCarrega = True
+            If bCarrega = True Then
                 If Not _CodFP.HasValue Then
                     _refCodFP = New BOFuncaoProfissional()
                 Else

@@ -52,30 +52,30 @@ Public Class BOObservacao
 	''' </summary>
 	Public ReadOnly Property Chamado As BOChamado
 		Get
-			Dim Vazio As Boolean = False
+			Dim bCarrega As Boolean = False
 			If _refCodChamado Is Nothing Then
 				_refCodChamado = New BOChamado
 				_refCodChamado.CurrentDB = _DefaultDB
-				Vazio = True
+				bCarrega = True
 			End If
 	
 			' Each check runs only if no earlier one has already marked the cache stale, so .Value
 			' is never read on an empty nullable.
-			If Vazio = False And Not _CodChamado.HasValue Then
-				Vazio = True
+			If bCarrega = False And Not _CodChamado.HasValue Then
+				bCarrega = True
 			End If
 	
-			If Vazio = False And Not _refCodChamado.CodChamado.HasValue Then
-				Vazio = True
+			If bCarrega = False And Not _refCodChamado.CodChamado.HasValue Then
+				bCarrega = True
 			End If
 	
-			If Vazio = False Then
+			If bCarrega = False Then
 				If _refCodChamado.CodChamado.Value <> _CodChamado.Value Then
-					Vazio = True
+					bCarrega = True
 				End If
 			End If
 	
-			If Vazio Then
+			If bCarrega Then
 				If _CodChamado.HasValue = False Then
 					_refCodChamado = New BOChamado
 					_refCodChamado.CurrentDB = _DefaultDB
@@ -112,28 +112,28 @@ Public Class BOObservacao
 	''' </summary>
 	Public ReadOnly Property Usuario As BOUsuario
 		Get
-			Dim Vazio As Boolean = False
+			Dim bCarrega As Boolean = False
 			If _refCodUsuario Is Nothing Then
 				_refCodUsuario = New BOUsuario
 				_refCodUsuario.CurrentDB = _DefaultDB
-				Vazio = True
+				bCarrega = True
 			End If
 	
-			If Vazio = False And Not _CodUsuario.HasValue Then
-				Vazio = True
+			If bCarrega = False And Not _CodUsuario.HasValue Then
+				bCarrega = True
 			End If
 	
-			If Vazio = False And Not _refCodUsuario.CodUsuario.HasValue Then
-				Vazio = True
+			If bCarrega = False And Not _refCodUsuario.CodUsuario.HasValue Then
+				bCarrega = True
 			End If
 	
-			If Vazio = False Then
+			If bCarrega = False Then
 				If _refCodUsuario.CodUsuario.Value <> _CodUsuario.Value Then
-					Vazio = True
+					bCarrega = True
 				End If
 			End If
 	
-			If Vazio Then
+			If bCarrega Then
 				If _CodUsuario.HasValue = False Then
 					_refCodUsuario = New BOUsuario
 					_refCodUsuario.CurrentDB = _DefaultDB

@@ -46,24 +46,24 @@ Partial Public Class BOSolicitante
 	''' </summary>
 	Public ReadOnly Property Bairro() As BOBairro
 		Get
-			Dim useDBL As Boolean = False
+			Dim bCarrega As Boolean = False
 			If _refCodBairro Is Nothing Then
 				_refCodBairro = New BOBairro
 				_refCodBairro.CurrentDB = _DefaultDB
-				useDBL = True
+				bCarrega = True
 			End If
-			If Not useDBL And (Not _CodBairro.HasValue) Then
-				useDBL = True
+			If Not bCarrega And (Not _CodBairro.HasValue) Then
+				bCarrega = True
 			End If
-			If Not useDBL And (Not _refCodBairro.CodBairro.HasValue) Then
-				useDBL = True
+			If Not bCarrega And (Not _refCodBairro.CodBairro.HasValue) Then
+				bCarrega = True
 			End If
-			If Not useDBL Then
+			If Not bCarrega Then
 				If _refCodBairro.CodBairro.Value <> _CodBairro.Value Then
-					useDBL = True
+					bCarrega = True
 				End If
 			End If
-			If useDBL Then
+			If bCarrega Then
 				' With no CodBairro a fresh blank BOBairro is returned. Its own code stays empty,
 				' so every later read builds another one.
 				If Not _CodBairro.HasValue Then

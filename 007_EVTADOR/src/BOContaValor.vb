@@ -422,7 +422,7 @@ Public Class BOContaValor
 		' rejected here too.
 		If _Descricao = String.Empty Then Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WCampoObrigatorioNaoPreenchido"), TeldeRex.ML.Valor("frmContasValoresColDescricao")))
 		If Not _Valor.HasValue Then Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WCampoObrigatorioNaoPreenchido"), TeldeRex.ML.Valor("frmContasValoresColValor")))
-		DBContaValor.Salva(CType(Me, BOContaValor), Trans)
+		DBContaValor.Salva(Me, Trans)
 	End Sub
 	''' <summary>
 	''' Removal requires a row that was loaded or saved: both the key and Tstamp must be present.
@@ -431,7 +431,7 @@ Public Class BOContaValor
 	Sub Remove(Optional ByVal Trans As Object = Nothing)
 		If Not _CodValor.HasValue Then Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WEsteTabAindaNaoFoiSalvoRemovido"), TeldeRex.ML.Valor("TabCONTASVALORESSingular").ToLower))
 		If Not _Tstamp.HasValue Then Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WEsteTabAindaNaoFoiSalvoRemovido"), TeldeRex.ML.Valor("TabCONTASVALORESSingular").ToLower))
-		DBContaValor.Remove(CType(Me, BOContaValor), Trans)
+		DBContaValor.Remove(Me, Trans)
 	End Sub
 
 End Class

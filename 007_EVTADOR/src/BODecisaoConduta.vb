@@ -172,14 +172,14 @@ Public Class BODecisaoConduta
 	Sub Salva(Optional ByVal Trans As Object = Nothing)
 		If Not _CodConduta.HasValue Then Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WCampoObrigatorioNaoPreenchido"), TeldeRex.ML.Valor("frmDecisoesCondutasColCOD_CONDUTA")))
 		If Not _CodDecisao.HasValue Then Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WCampoObrigatorioNaoPreenchido"), TeldeRex.ML.Valor("frmDecisoesCondutasColCOD_DECISAO")))
-		DBDecisaoConduta.Salva(CType(Me, BODecisaoConduta), Trans)
+		DBDecisaoConduta.Salva(Me, Trans)
 	End Sub
 	''' <summary>
 	''' Only the key is checked here; no timestamp is required, unlike the price object.
 	''' </summary>
 	Sub Remove(Optional ByVal Trans As Object = Nothing)
 		If Not _CodDc.HasValue Then Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WEsteTabAindaNaoFoiSalvoRemovido"), TeldeRex.ML.Valor("TabDECISOES_CONDUTASSingular").ToLower))
-		DBDecisaoConduta.Remove(CType(Me, BODecisaoConduta), Trans)
+		DBDecisaoConduta.Remove(Me, Trans)
 	End Sub
 
 End Class

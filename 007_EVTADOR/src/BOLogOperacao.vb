@@ -26,73 +26,73 @@ Public Class BOLogOperacao
 
     Public Property CodLo() As System.Nullable(Of Integer)
         Get
-            Return CType(Me._CodLo, System.Nullable(Of Integer))
+            Return Me._CodLo
         End Get
         Set(ByVal Value As System.Nullable(Of Integer))
-            Me._CodLo = CType(Value, System.Nullable(Of Integer))
+            Me._CodLo = Value
         End Set
     End Property
 
     Public Property CodUsuario() As System.Nullable(Of Integer)
         Get
-            Return CType(Me._CodUsuario, System.Nullable(Of Integer))
+            Return Me._CodUsuario
         End Get
         Set(ByVal Value As System.Nullable(Of Integer))
-            Me._CodUsuario = CType(Value, System.Nullable(Of Integer))
+            Me._CodUsuario = Value
         End Set
     End Property
 
     Public Property Objeto() As System.Nullable(Of Integer)
         Get
-            Return CType(Me._Objeto, System.Nullable(Of Integer))
+            Return Me._Objeto
         End Get
         Set(ByVal Value As System.Nullable(Of Integer))
-            Me._Objeto = CType(Value, System.Nullable(Of Integer))
+            Me._Objeto = Value
         End Set
     End Property
 
     Public Property ObjetoReferencia() As System.Nullable(Of Integer)
         Get
-            Return CType(Me._ObjetoReferencia, System.Nullable(Of Integer))
+            Return Me._ObjetoReferencia
         End Get
         Set(ByVal Value As System.Nullable(Of Integer))
-            Me._ObjetoReferencia = CType(Value, System.Nullable(Of Integer))
+            Me._ObjetoReferencia = Value
         End Set
     End Property
 
     Public Property Operacao() As System.Nullable(Of Integer)
         Get
-            Return CType(Me._Operacao, System.Nullable(Of Integer))
+            Return Me._Operacao
         End Get
         Set(ByVal Value As System.Nullable(Of Integer))
-            Me._Operacao = CType(Value, System.Nullable(Of Integer))
+            Me._Operacao = Value
         End Set
     End Property
 
     Public Property Pk() As System.Nullable(Of Integer)
         Get
-            Return CType(Me._Pk, System.Nullable(Of Integer))
+            Return Me._Pk
         End Get
         Set(ByVal Value As System.Nullable(Of Integer))
-            Me._Pk = CType(Value, System.Nullable(Of Integer))
+            Me._Pk = Value
         End Set
     End Property
 
     Public Property PkReferencia() As System.Nullable(Of Integer)
         Get
-            Return CType(Me._PkReferencia, System.Nullable(Of Integer))
+            Return Me._PkReferencia
         End Get
         Set(ByVal Value As System.Nullable(Of Integer))
-            Me._PkReferencia = CType(Value, System.Nullable(Of Integer))
+            Me._PkReferencia = Value
         End Set
     End Property
 
     Public Property Texto() As String
         Get
-            Return CType(Me._Texto, String)
+            Return Me._Texto
         End Get
         Set(ByVal Value As String)
-            Me._Texto = CType(Value, String)
+            Me._Texto = Value
         End Set
     End Property
 
@@ -102,7 +102,7 @@ Public Class BOLogOperacao
     ''' </summary>
     Public ReadOnly Property Horario() As System.Nullable(Of DateTime)
         Get
-            Return CType(Me._Horario, System.Nullable(Of DateTime))
+            Return Me._Horario
         End Get
     End Property
 

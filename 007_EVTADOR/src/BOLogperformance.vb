@@ -44,10 +44,10 @@ Public Class BOLogperformance
 
     Public Property Cod() As System.Nullable(Of Integer)
         Get
-            Return CType(Me._Cod, System.Nullable(Of Integer))
+            Return Me._Cod
         End Get
         Set(ByVal Value As System.Nullable(Of Integer))
-            Me._Cod = CType(Value, System.Nullable(Of Integer))
+            Me._Cod = Value
         End Set
     End Property
 
@@ -155,25 +155,25 @@ Public Class BOLogperformance
 
     Public Property Datahorafinal() As System.Nullable(Of DateTime)
         Get
-            Return CType(Me._Datahorafinal, System.Nullable(Of DateTime))
+            Return Me._Datahorafinal
         End Get
         Set(ByVal Value As System.Nullable(Of DateTime))
-            Me._Datahorafinal = CType(Value, System.Nullable(Of DateTime))
+            Me._Datahorafinal = Value
         End Set
     End Property
 
     Public Property Datahorainicial() As System.Nullable(Of DateTime)
         Get
-            Return CType(Me._Datahorainicial, System.Nullable(Of DateTime))
+            Return Me._Datahorainicial
         End Get
         Set(ByVal Value As System.Nullable(Of DateTime))
-            Me._Datahorainicial = CType(Value, System.Nullable(Of DateTime))
+            Me._Datahorainicial = Value
         End Set
     End Property
 
     Public Property Equipamento() As String
         Get
-            Return CType(Me._Equipamento, String)
+            Return Me._Equipamento
         End Get
         Set(ByVal Value As String)
             ' The limit is 1000 characters. Nothing is not accepted, because the length check
@@ -181,7 +181,7 @@ Public Class BOLogperformance
             If Value.Length > 1000 Then
                 Throw New System.ApplicationException(String.Format(TeldeRex.ML.Valor("WTamanhoMaiorQueOSuportado"), TeldeRex.ML.Valor("frmLogperformancesColEquipamento"), "1000", Value))
             End If
-            Me._Equipamento = CType(Value, String)
+            Me._Equipamento = Value
         End Set
     End Property
 
@@ -197,10 +197,10 @@ Public Class BOLogperformance
 
     Public Property Sessao() As System.Nullable(Of Integer)
         Get
-            Return CType(Me._Sessao, System.Nullable(Of Integer))
+            Return Me._Sessao
         End Get
         Set(ByVal Value As System.Nullable(Of Integer))
-            Me._Sessao = CType(Value, System.Nullable(Of Integer))
+            Me._Sessao = Value
         End Set
     End Property
 

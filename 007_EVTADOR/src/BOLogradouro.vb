@@ -32,16 +32,16 @@ Public Class BOLogradouro
 
     Public Property CodLogra() As System.Nullable(Of Integer)
         Get
-            Return CType(Me._CodLogra, System.Nullable(Of Integer))
+            Return Me._CodLogra
         End Get
         Set(ByVal Value As System.Nullable(Of Integer))
-            Me._CodLogra = CType(Value, System.Nullable(Of Integer))
+            Me._CodLogra = Value
         End Set
     End Property
 
     Public Property Nome() As String
         Get
-            Return CType(Me._Nome, String)
+            Return Me._Nome
         End Get
         Set(ByVal Value As String)
             ' The limit is 140 characters. Nothing throws on the length check instead of being
@@ -49,33 +49,33 @@ Public Class BOLogradouro
             If Value.Length > 140 Then
                 Throw New System.ApplicationException(String.Format(TeldeRex.ML.Valor("WTamanhoMaiorQueOSuportado"), TeldeRex.ML.Valor("frmLogradourosColNome"), "140", Value))
             End If
-            Me._Nome = CType(Value, String)
+            Me._Nome = Value
         End Set
     End Property
 
     Public Property Tipo() As String
         Get
-            Return CType(Me._Tipo, String)
+            Return Me._Tipo
         End Get
         Set(ByVal Value As String)
             ' The limit is 26 characters.
             If Value.Length > 26 Then
                 Throw New System.ApplicationException(String.Format(TeldeRex.ML.Valor("WTamanhoMaiorQueOSuportado"), TeldeRex.ML.Valor("frmLogradourosColTipo"), "26", Value))
             End If
-            Me._Tipo = CType(Value, String)
+            Me._Tipo = Value
         End Set
     End Property
 
     Public Property Titulos() As String
         Get
-            Return CType(Me._Titulos, String)
+            Return Me._Titulos
         End Get
         Set(ByVal Value As String)
             ' The limit is 100 characters. Titulos is not required on save.
             If Value.Length > 100 Then
                 Throw New System.ApplicationException(String.Format(TeldeRex.ML.Valor("WTamanhoMaiorQueOSuportado"), TeldeRex.ML.Valor("frmLogradourosColTitulos"), "100", Value))
             End If
-            Me._Titulos = CType(Value, String)
+            Me._Titulos = Value
         End Set
     End Property
 

@@ -53,7 +53,7 @@ Public Class BOOpcoes
         Else
             Me.bTExterna = True
             ' Uses the connection of the caller's transaction instead of opening a new one.
-            Conn = CType(CType(Trans, Object).Connection, SqlConnection)
+            Conn = CType(Trans.Connection, SqlConnection)
         End If
     End Sub
 
@@ -124,8 +124,8 @@ Public Class BOOpcoes
         ' Afterwards bTExterna is False, so the object no longer treats the transaction as
         ' external.
         If Not bTExterna Or FinalizarExterna Then
-            CType(Trans, Object).Commit()
-            CType(Trans, Object).Dispose()
+            Trans.Commit()
+            Trans.Dispose()
             Trans = Nothing
             bTExterna = False
         End If
@@ -135,8 +135,8 @@ Public Class BOOpcoes
         ' Safe to call when no transaction was started; nothing happens then.
         If Trans IsNot Nothing Then
             If Not bTExterna Or FinalizarExterna Then
-                CType(Trans, Object).Rollback()
-                CType(Trans, Object).Dispose()
+                Trans.Rollback()
+                Trans.Dispose()
                 Trans = Nothing
                 bTExterna = False
             End If

@@ -217,8 +217,7 @@ Public Class BOContaLog
 	Public Overloads Shared Function CarregaArray(ByVal Filtro As FiltroContaLog, Optional ByVal nMaxReg As Int32 = 0, Optional ByVal Trans As Object = Nothing) As BOContaLog()
 		' Elements come back without a snapshot, since this class keeps no baseline and writes no
 		' change log.
-		Dim oArray As BOContaLog() = DBContaLog.CarregaArray(Filtro, nMaxReg, Trans)
-		Return oArray
+		Return DBContaLog.CarregaArray(Filtro, nMaxReg, Trans)
 	End Function
 
 

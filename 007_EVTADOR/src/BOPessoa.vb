@@ -830,8 +830,7 @@ Public Class BOPessoa
 		Public Function CarregaAK2(NumRegistro as String, Optional ByVal Trans As Object = Nothing) As Boolean
 			' The lookup references are not reset here. Their getters still reload whenever the
 			' loaded code differs from the cached one.
-			Dim nRet As Boolean = DBPessoa.CarregaAK2(Me, NumRegistro, Trans)
-			Return nRet
+			Return DBPessoa.CarregaAK2(Me, NumRegistro, Trans)
 		End Function
 		Public Shared Sub CarregaListaAK1(oList As Object, Filtro AS FiltroPessoa, Optional nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing)
 			' This delegates to the exception-list variant with no exception list.
@@ -996,8 +995,7 @@ Public Class BOPessoa
 
 	#Region "Métodos - Outras Funcionalidades"
 		Public Shared Function CarregaPessoasForaInfoEquipe(CodDecisao as Integer, FiltroNomePessoa as String, FiltroFuncao as Nullable(Of Integer), Optional Trans As Object = nothing) As List(Of Tuple(Of string, string, string))
-			Dim plista As List(Of Tuple(Of string, string, string)) = DBPessoa.CarregaPessoasForaInfoEquipe(CodDecisao, FiltroNomePessoa, FiltroFuncao, Nothing)
-			return plista
+			return DBPessoa.CarregaPessoasForaInfoEquipe(CodDecisao, FiltroNomePessoa, FiltroFuncao, Nothing)
 		End Function
 		
 	#End Region

@@ -981,7 +981,7 @@ Public Class AudioKhomp
 
         Next
 
-        prmParamRetProc.NroArqsSelecionados = CInt(lstArquivos.Count)
+        prmParamRetProc.NroArqsSelecionados = lstArquivos.Count
 
         Return lstArquivos
 

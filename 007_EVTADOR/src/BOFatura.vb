@@ -33,7 +33,7 @@ Public Class BOFatura
          ' Limits are inclusive: 50 characters pass and 51 raise the localized message. A Nothing
          ' value throws on Length first, so use String.Empty to clear the field.
          If value.Length > 50 Then Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmFaturasColBAIRRO"), "50", value))
-         _Bairro = CStr(value)
+         _Bairro = value
       End Set
    End Property
   ''' <summary>
@@ -83,7 +83,7 @@ Public Class BOFatura
       End Get
       Set
          If value.Length > 50 Then Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmFaturasColCIDADE"), "50", value))
-         _Cidade = CStr(value)
+         _Cidade = value
       End Set
    End Property
   Protected Friend _CodCliente As String
@@ -93,7 +93,7 @@ Public Class BOFatura
       End Get
       Set
          If value.Length > 25 Then Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmFaturasColCOD_CLIENTE"), "25", value))
-         _CodCliente = CStr(value)
+         _CodCliente = value
       End Set
    End Property
   Protected Friend _CodFatura As Nullable(Of Integer)
@@ -180,7 +180,7 @@ Public Class BOFatura
       Set
          ' Sixteen characters pass and seventeen are rejected.
          If value.Length > 16 Then Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmFaturasColCPF"), "16", value))
-         _Cpf = CStr(value)
+         _Cpf = value
       End Set
    End Property
   Protected Friend _Data As Nullable(Of Date)
@@ -208,7 +208,7 @@ Public Class BOFatura
       End Get
       Set
          If value.Length > 50 Then Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmFaturasColENDERECO"), "50", value))
-         _Endereco = CStr(value)
+         _Endereco = value
       End Set
    End Property
   Protected Friend _InscricaoEstadual As String
@@ -218,7 +218,7 @@ Public Class BOFatura
       End Get
       Set
          If value.Length > 16 Then Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmFaturasColINSCRICAO_ESTADUAL"), "16", value))
-         _InscricaoEstadual = CStr(value)
+         _InscricaoEstadual = value
       End Set
    End Property
   Protected Friend _Ir As Nullable(Of Single)
@@ -247,7 +247,7 @@ Public Class BOFatura
       Set
          ' Salva also requires Nf, so a saved invoice has 1 to 20 characters here.
          If value.Length > 20 Then Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmFaturasColNF"), "20", value))
-         _Nf = CStr(value)
+         _Nf = value
       End Set
    End Property
   Protected Friend _Nome As String
@@ -257,7 +257,7 @@ Public Class BOFatura
       End Get
       Set
          If value.Length > 60 Then Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmFaturasColNOME"), "60", value))
-         _Nome = CStr(value)
+         _Nome = value
       End Set
    End Property
   Protected Friend _Numeral As String
@@ -267,7 +267,7 @@ Public Class BOFatura
       End Get
       Set
          If value.Length > 10 Then Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmFaturasColNUMERAL"), "10", value))
-         _Numeral = CStr(value)
+         _Numeral = value
       End Set
    End Property
   Protected Friend _Pis As Nullable(Of Single)
@@ -314,7 +314,7 @@ Public Class BOFatura
          ' A two-letter code passes and three characters are rejected. An empty value passes,
          ' since Salva does not require it.
          If value.Length > 2 Then Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmFaturasColUF"), "2", value))
-         _Uf = CStr(value)
+         _Uf = value
       End Set
    End Property
   Protected Friend _ValorCofins As Nullable(Of Single)

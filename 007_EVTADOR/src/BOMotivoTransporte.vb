@@ -61,7 +61,7 @@ Public Class BOMotivoTransporte
 		End Get
 		Set(value As String)
 			'TAMANHO
-			If CStr(value).Length > 30 Then
+			If value.Length > 30 Then
 				' Only the length is checked here. An empty name is rejected later, by Salva.
 				Throw (New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmMotivosTransportesColNOME"), "30", value)))
 			Else

@@ -44,7 +44,7 @@ Public Class AlertasAtivos
     Protected Sub CarregaDadosBanco(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles bgWkr.DoWork
         Try
             _novosDados = Nothing
-            _novosDados = (From x In BOAlertaTerceirizada.CarregaArray(New FiltroAlertaTerceirizada With {.Status = 0, .NaoPerturbar = False}, 0, eDatabases.Producao, Nothing)
+            _novosDados = (From x In BOAlertaTerceirizada.CarregaArray(New FiltroAlertaTerceirizada With {.Status = eStatusAlertaTerceirizada.Aberto, .NaoPerturbar = False}, 0, eDatabases.Producao, Nothing)
                           Select x.CodChamado.Value).Distinct().ToList
         Catch ex As Exception
             Erro(ex)

@@ -425,7 +425,7 @@ Public Class BOBoletimEnvio
     ''' all of Salva's required-field checks apply here.
     ''' </summary>
     Public Sub RegistraSucesso()
-        Me.Situacao = 2
+        Me.Situacao = eBoletimSituacaoEnvio.Enviado
         Me.HorarioRegistro = BOMisc.DataHoraAtual()
         Me.Salva()
     End Sub
@@ -437,7 +437,7 @@ Public Class BOBoletimEnvio
         ' Erros is Nothing the sum stays Nothing, and Salva then rejects the missing Erros.
         Me.Erros += 1
         If Me.Erros >= MaximoErros Then
-            Me.Situacao = 3
+            Me.Situacao = eBoletimSituacaoEnvio.Erro
         End If
 
         ' Mensagem is overwritten with the latest error text, so earlier messages are not kept.

@@ -183,7 +183,7 @@ Public Class BOChamado
                 }
                 ' Only Motivo 2 copies a destination, swapped like the origin when requested. A
                 ' Nothing Motivo makes this test false.
-                If chamadoModelo.Motivo = 2 Then
+                If chamadoModelo.Motivo = eMotivo.Transporte Then
                     dadosOperacao.Destino = Copiador.CopiaDadosLocal(If(inverterOrigemDestino, chamadoModelo.CodOrigem, chamadoModelo.CodDestino), chamadoModelo.CurrentDB)
                 End If
                 ' The copy goes through the same validation and transaction as a freshly opened
@@ -925,7 +925,7 @@ Public Class BOChamado
         If Me.CodChamado.HasValue Then
             ' Closing needs a Motivo other than 3, unless Force is set. If CodChamado is missing
             ' or this test fails, the function falls through and returns False.
-            If (Me.Motivo.HasValue AndAlso Me.Motivo <> 3) Or Force Then
+            If (Me.Motivo.HasValue AndAlso Me.Motivo <> eMotivo.OutrosEventos) Or Force Then
 
                 ' antes de encerrar vamos conferir se existem pacientes ligados a esse chamado
                 ' que não estão com a situação encerrado.
@@ -951,7 +951,7 @@ Public Class BOChamado
                     ' HoraFim, Situacao and TempoTotal are set in memory only, because this method
                     ' does not call Salva on the call. Only the Andamento row is saved, and only
                     ' when one exists for the call.
-                    _Situacao = 5
+                    _Situacao = eSituacaoChamado.Encerrado
                     ' TempoRecepcao is divided by 60 before the minutes between HoraInicio and
                     ' HoraFim are added. For example, 90 and a 30-minute span give 1.5 + 30 =
                     ' 31.5. HoraInicio must have a value here.
@@ -1065,7 +1065,7 @@ Public Class BOChamado
             Dim cAtualizado As New EVTADOR.BOChamado
 
             cAtualizado.Carrega(CodChamado, trans)
-            cAtualizado.Motivo = 1
+            cAtualizado.Motivo = eMotivo.SocorroMultiplo
 
             cAtualizado.Salva(trans)
             cAtualizado.Carrega(CodChamado, trans)
@@ -1882,7 +1882,7 @@ Public Class BOChamado
             Dim regChamado As New BOChamado With {.CurrentDB = currentDB}
             If Not regChamado.Carrega(codChamado) Then Throw New ApplicationException("Não foi possível carregar o chamado modelo para cópia.")
             regChamado.CurrentDB = eDatabases.Producao
-            regChamado.Situacao = 1
+            regChamado.Situacao = eSituacaoChamado.Aguardando
             regChamado.CodUsuario = codUsuario
             regChamado.HoraFim = Nothing
             regChamado.TempoRecepcao = Nothing
@@ -1921,7 +1921,7 @@ Public Class BOChamado
             Dim paciente As BOPaciente = BOPaciente.CarregaArray(New FiltroPaciente With {.CodChamado = codChamado}, 1, , currentDB).FirstOrDefault
             If paciente IsNot Nothing Then
                 paciente.CurrentDB = eDatabases.Producao
-                paciente.Situacao = 1
+                paciente.Situacao = eSituacaoPaciente.Aberto
                 paciente.CodPaciente = Nothing
                 paciente.CodChamado = Nothing
             End If
@@ -1935,7 +1935,7 @@ Public Class BOChamado
                     {
                         .CodUsuario = codUsuario,
                         .Obs = $"Este chamado foi cópia do chamado {codChamado}",
-                        .TipoObservacao = 2
+                        .TipoObservacao = eTipoObservacao.Sistema
                     }
             Return observacao
         End Function

@@ -72,13 +72,13 @@ Public Class BOChamadoSyncTerceirizada
             ' happens even if the call is later rejected.
             info.Chamado.CodCliente = String.Empty
             info.Chamado.NomeCliente = String.Empty
-            info.Chamado.TipoCliente = 0
+            info.Chamado.TipoCliente = eTipoCliente.Geral
 
             info.Pacientes(0).Paciente.Bandeiras = String.Empty
             info.Pacientes(0).Paciente.CodCliente = String.Empty
             info.Pacientes(0).Paciente.CpfCnpj = String.Empty
             info.Pacientes(0).Paciente.NomeCliente = String.Empty
-            info.Pacientes(0).Paciente.TipoCliente = 0
+            info.Pacientes(0).Paciente.TipoCliente = eTipoCliente.Geral
 
         End If
 
@@ -95,7 +95,7 @@ Public Class BOChamadoSyncTerceirizada
         ' Every decision must have TipoDecisao 1. The first one that does not rejects the whole
         ' call.
         For Each decisao In info.Pacientes(0).Decisoes
-            If decisao.Decisao.TipoDecisao <> 1 Then
+            If decisao.Decisao.TipoDecisao <> eTipoDecisao.Primeira Then
                 Return ML.Valor("wTerceirizadaTipoDeDecisaoIncorreto")
             End If
         Next
@@ -151,7 +151,7 @@ Public Class BOChamadoSyncTerceirizada
             Dim paciente = info.Pacientes(0).Paciente
             paciente.CodChamado = info.Chamado.CodChamado
             ' Status 1 is applied only when the incoming patient has no status.
-            If Not paciente.Situacao.HasValue Then paciente.Situacao = 1 'Pré admissão
+            If Not paciente.Situacao.HasValue Then paciente.Situacao = eSituacaoPaciente.Aberto 'Pré admissão
             paciente.Salva(TR)
 
 
@@ -180,7 +180,7 @@ Public Class BOChamadoSyncTerceirizada
                     If info.Origem IsNot Nothing Then .CodLocal = info.Origem.CodLocal
                     .CodPaciente = paciente.CodPaciente
                     .CodUsuario = Usu.CodUsuario
-                    .Decisao = 10
+                    .Decisao = eDecisoes.MantemRegulacao
                     .Datahora = dtAtual
                     .Salva(TR)
                 End With
@@ -246,7 +246,7 @@ Public Class BOChamadoSyncTerceirizada
                 .CodUsuario = -1,
                 .Datahora = dtAtual,
                 .Obs = String.Format(ML.Valor("wObservacaoChamadoRemotoAberto"), CodChamadoOriginal.ToString),
-                .TipoObservacao = 2
+                .TipoObservacao = eTipoObservacao.Sistema
             }
             obs.Salva(TR)
 

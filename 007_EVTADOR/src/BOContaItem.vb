@@ -413,7 +413,7 @@ Public Class BOContaItem
 			Dim oLog As BOLogOperacao = New BOLogOperacao()
 			oLog.Operacao = oLogInfo.Operacao
 			oLog.Pk = CodContaItem
-			oLog.Objeto = 3
+			oLog.Objeto = eObjeto.ApropriacaoContaItem
 			' Needs CodConta. Without it, Value throws and the error surfaces as the
 			' ApplicationException below.
 			If Not LogCodApropriacao.HasValue Then
@@ -422,7 +422,7 @@ Public Class BOContaItem
 				LogCodApropriacao = oConta.CodApropriacao
 			End If
 			oLog.PkReferencia = LogCodApropriacao
-			oLog.ObjetoReferencia = 1
+			oLog.ObjetoReferencia = eObjeto.Apropriacao
 			oLog.CodUsuario = oLogInfo.CodUsuario
 			' A baseline without CodConta is treated as having no prior state and gives a full
 			' log.

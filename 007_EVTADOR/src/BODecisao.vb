@@ -1196,7 +1196,7 @@ Public Class BODecisao
     Public Function PermiteSemMeios(ByVal Limite As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
         If CarregaDT(New FiltroDecisao With {.CodPaciente = CodPaciente,
                                              .CodLocal = CodLocal,
-                                             .Decisao = 2}, Trans:=Trans).Rows.Count + 1 >= Limite Then
+                                             .Decisao = eDecisoes.IntervencaoNecessariaESemMeios}, Trans:=Trans).Rows.Count + 1 >= Limite Then
             Return False
         Else
             Return True
@@ -1219,7 +1219,7 @@ Public Class BODecisao
             ' First step: looks only at decisions with TipoDecisao 2 for this call and patient.
             oFiltro.CodChamado = CodChamado
             oFiltro.CodPaciente = CodPaciente
-            oFiltro.TipoDecisao = 2
+            oFiltro.TipoDecisao = eTipoDecisao.Segunda
             dt = CarregaDT(oFiltro, Trans:=Trans)
 
             If dt.Rows.Count > 0 AndAlso oDecisao.Carrega(CInt(dt.Rows(0)("cod_decisao")), Trans, Nothing) Then
@@ -1396,12 +1396,12 @@ Public Class BODecisao
             ' is set here, so the validation in Salva does not stop this path.
             oDecisao.Descricao = "Decisão automática gerada pelo True Tracker"
             oDecisao.TipoDecisao = eTipoDecisao.Primeira
-            oDecisao.Decisao = 1
+            oDecisao.Decisao = eDecisoes.IntervencaoNecessariaEPossivel
             oDecisao.CodUsuario = CodUsuario
             oDecisao.Datahora = agora
             oDecisao.Medicalizado = False
             oDecisao.CodTs = 7
-            oDecisao.Gravidade = 3
+            oDecisao.Gravidade = eGravidades.Media
             oDecisao.CodigoAcionamento = 1
             oDecisao.Salva(trans)
 
@@ -1420,7 +1420,7 @@ Public Class BODecisao
                                          Nothing)
 
             oChamado.CodDestino = oDecisao.CodLocal
-            oChamado.Situacao = 3
+            oChamado.Situacao = eSituacaoChamado.Missao
             oChamado.Salva(trans)
 
             With oAndamento
@@ -1503,7 +1503,7 @@ Public Class BODecisao
             Return Nothing
         End If
         Dim _paciente As BOPaciente = New BOPaciente
-        If Not _paciente.Carrega(CodPaciente, Nothing) OrElse _paciente.Situacao = 3 Then Return Nothing
+        If Not _paciente.Carrega(CodPaciente, Nothing) OrElse _paciente.Situacao = eSituacaoPaciente.Finalizado Then Return Nothing
         Dim proximaDecisao As BODecisao
         Dim ultimaDecisao As BODecisao
 
@@ -1792,7 +1792,7 @@ Public Class BODecisao
         ' Nothing, means no local filter.
         Dim bFiltrarPorLocal As Nullable(Of Boolean) = If(oFiltroBuscaTipoDecisao.oChamado Is Nothing,
             False,
-            oFiltroBuscaTipoDecisao.oChamado.Motivo = 0 Or oFiltroBuscaTipoDecisao.oChamado.Motivo = 1)
+            oFiltroBuscaTipoDecisao.oChamado.Motivo = eMotivo.Socorro Or oFiltroBuscaTipoDecisao.oChamado.Motivo = eMotivo.SocorroMultiplo)
         If bFiltrarPorLocal Then
             ' A Segunda search uses the call's destination, falling back to its origin. A Primeira
             ' search always uses the origin.
@@ -2037,7 +2037,7 @@ Public Class BODecisao
         If decisao.CodPaciente.HasValue Then
 
             If oPaciente.Carrega(decisao.CodPaciente.Value, oTrans) Then
-                oPaciente.Situacao = 3
+                oPaciente.Situacao = eSituacaoPaciente.Finalizado
                 oPaciente.Salva(oTrans)
                 Torvilia.ControleEncaminhamento.AtualizaEncaminhamentoSeHouver(oPaciente.CodPaciente.Value, oTrans)
             End If
@@ -2085,7 +2085,7 @@ Public Class BODecisao
 
                 If oChamado.Carrega(iCodChamado, oTrans, Nothing) Then
 
-                    oChamado.Situacao = 5
+                    oChamado.Situacao = eSituacaoChamado.Encerrado
                     oChamado.HoraFim = BOMisc.DataHoraAtual(Nothing, Nothing)
                     If oChamado.TempoRecepcao.HasValue Then
                         ' TempoTotal is in minutes. TempoRecepcao is divided by 60 and added to
@@ -2123,7 +2123,7 @@ Public Class BODecisao
 
         Dim decisoes = BODecisao.CarregaArray(New FiltroDecisao With {.CodChamado = chamado.CodChamado,
                                                          .TipoDecisao = eTipoDecisao.Primeira,
-                                                         .Decisao = 1},
+                                                         .Decisao = eDecisoes.IntervencaoNecessariaEPossivel},
                                                   trans:=trans)
         ' Typed Object, so the member accesses below are late-bound and their names are matched
         ' without regard to case.
@@ -2147,7 +2147,7 @@ Public Class BODecisao
                                                          .TextoTsCid10 = decisaoOrigem.TextoTSCid10,
                                                          .TipoDecisao = decisaoOrigem.TipoDecisao
                                                          }
-            paciente.Situacao = 2
+            paciente.Situacao = eSituacaoPaciente.Atendimento
             paciente.Salva(trans)
             paciente.Carrega(paciente.CodPaciente, trans)
 

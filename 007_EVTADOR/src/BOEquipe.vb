@@ -869,7 +869,7 @@ retry:
                Throw New System.ApplicationException(String.Format(ML.Valor("WCampoObrigatorioNaoPreenchido"), ML.Valor("frmEquipesColSITUACAO")))
            End If
            ' Every status other than 3 requires a vehicle.
-           If _Situacao <> 3 AndAlso Not _CodVeiculo.HasValue Then
+           If _Situacao <> eSituacaoEquipe.Inativa AndAlso Not _CodVeiculo.HasValue Then
                Throw New System.ApplicationException(ML.Valor("WEquipePrecisaDeVeiculo"))
            End If
            If Not _MissionID.HasValue Then

@@ -237,7 +237,7 @@ Public Class BOObservacao
 
 		' A missing type is saved as 0 instead of being treated as an error.
 		If Not _TipoObservacao.HasValue Then
-			_TipoObservacao = 0
+			_TipoObservacao = eTipoObservacao.Normal
 		End If
 
 		DBObservacao.Salva(Me, Trans )
@@ -320,7 +320,7 @@ Public Class BOObservacao
 															.CodUsuario = CodUsuario, _
 															.Datahora = Data, _
 															.Obs = Obs, _
-															.TipoObservacao = 2 }
+															.TipoObservacao = eTipoObservacao.Sistema }
 			oObs.Salva(Trans)
 		End If
 	End Sub

@@ -761,7 +761,7 @@ Public Class BOPaciente
         ' True when the call has at least one other patient whose Situacao is not 3. For example,
         ' with patient 1 (Situacao 1) and patient 2 (Situacao 3), asking for patient 1 gives
         ' False.
-        Return lPacientes.Where(Function(x) x.Situacao <> 3).ToList.Exists(Function(z) z.CodPaciente.Value <> iCodPaciente)
+        Return lPacientes.Where(Function(x) x.Situacao <> eSituacaoPaciente.Finalizado).ToList.Exists(Function(z) z.CodPaciente.Value <> iCodPaciente)
     End Function
 
     Public Shared Function PacientesAbertosDaEquipe(ByVal codEquipe As Int32, ByVal codChamado As System.Nullable(Of Int32), Optional ByVal trans As Object = Nothing) As BOPaciente()
@@ -783,12 +783,12 @@ Public Class BOPaciente
             Dim enc As New BODecisao With {
                 .CodLocal = orig.CodOrigem,
                 .CodPaciente = CodPaciente,
-                .Decisao = 10,
+                .Decisao = eDecisoes.MantemRegulacao,
                 .Descricao = String.Empty,
                 .CodMotivoManterRegulacao = -1,
                 .CodUsuario = codUsuario,
                 .Datahora = BOMisc.DataHoraAtual(Nothing),
-                .TipoDecisao = 1,
+                .TipoDecisao = eTipoDecisao.Primeira,
                 .TempoDecisao = 0,
                 .Medicalizado = False
             }
@@ -833,7 +833,7 @@ Public Class BOPaciente
                 andto.DecisaoStr = BODecisoes.Valor2Texto(enc.Decisao.Value)
                 ' Given the TipoDecisao and Decisao set above, this condition always holds here,
                 ' so the motive name is always appended to the text.
-                If enc.TipoDecisao = 1 And enc.Decisao.Value = 10 Then
+                If enc.TipoDecisao = eTipoDecisao.Primeira And enc.Decisao.Value = eDecisoes.MantemRegulacao Then
                     'Motivo de manter a regulação:
                     andto.DecisaoStr = $"{andto.DecisaoStr}: {enc.MotivoManterRegulacao.Nome}"
                 End If
@@ -865,7 +865,7 @@ Public Class BOPaciente
                                              .IdentIgnorada = True,
                                              .Idade = 99,
                                              .Sexo = "M",
-                                             .TipoCliente = 4}
+                                             .TipoCliente = eTipoCliente.NaoIdentificado}
         Return paciente
     End Function
 
@@ -881,7 +881,7 @@ Public Class BOPaciente
             ' Situacao, Ordem and CodChamado are the required fields that
             ' InicializaNaoIdentificado leaves unset. They must be filled before Salva, or it
             ' throws.
-            .Situacao = 1
+            .Situacao = eSituacaoPaciente.Aberto
             .Ordem = ordem
             .Salva(trans)
             ' Reading .Value requires Salva to have filled CodPaciente. The reload refreshes the

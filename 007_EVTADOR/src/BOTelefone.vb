@@ -577,7 +577,7 @@ Public Class BOTelefone
 			Return False
 		End If
 		' A missing type defaults to 1 so the entry can pass the type check in Salva.
-		If Not TipoTelefone.HasValue Then TipoTelefone = 1
+		If Not TipoTelefone.HasValue Then TipoTelefone = eTiposTelefones.Residencial
 		Return True
 	End Function
 

@@ -139,12 +139,12 @@ Public Class BOCondutaTipoSocorro
     End Sub
 
     Public Function Carrega(ByVal CodCts As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
-        Dim f As Boolean = DBCondutaTipoSocorro.Carrega(Me, CodCts, Trans)
+        Dim ret As Boolean = DBCondutaTipoSocorro.Carrega(Me, CodCts, Trans)
         ' The references are cleared after the load so that Conduta and TipoSocorro follow the
         ' newly loaded keys.
         Me._refCodConduta = Nothing
         Me._refCodTs = Nothing
-        Return f
+        Return ret
     End Function
 
     Public Shared Function CarregaArray(ByVal Filtro As FiltroCondutaTipoSocorro, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing) As BOCondutaTipoSocorro()

@@ -228,11 +228,11 @@ Public Class BOEquipeVeiculo
     Public Function Carrega(ByVal CodEv As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
         ' After the load, the cached related objects are dropped so the next read builds them from
         ' the codes just loaded, even when a code is equal to the earlier one.
-        Dim z As Boolean = DBEquipeVeiculo.Carrega(Me, CodEv, Trans)
+        Dim ret As Boolean = DBEquipeVeiculo.Carrega(Me, CodEv, Trans)
         Me._refCodEquipe = Nothing
         Me._refCodUsuario = Nothing
         Me._refCodVeiculo = Nothing
-        Return z
+        Return ret
     End Function
 
     Public Function CarregaAK1(ByVal CodEquipe As Nullable(Of Integer), Optional ByVal Trans As Object = Nothing, Optional UseDB As eDatabases = eDatabases.Producao) As Boolean

@@ -212,12 +212,12 @@ Public Class BOFuncaoProfissional
 		If _NomeCurto = String.Empty Then Throw New ApplicationException(String.Format(ML.Valor("WCampoObrigatorioNaoPreenchido"), ML.Valor("frmFuncoesProfissionaisColNOME_CURTO")))
 
 		Dim bInseriu As Boolean
-		Dim bFuncaoIncojetnoAtiva As Boolean?
+		Dim bFuncaoObrigatoriaSalva As Boolean?
 
 		' The mandatory rename check applies only to a role already stored; a new role is
 		' never blocked here.
-		bFuncaoIncojetnoAtiva = CodFp.HasValue AndAlso (If(Obrigatorio, False))
-		If bFuncaoIncojetnoAtiva Then
+		bFuncaoObrigatoriaSalva = CodFp.HasValue AndAlso (If(Obrigatorio, False))
+		If bFuncaoObrigatoriaSalva Then
 			If PossuiNomenclaturaDiferente Then
 				Throw New ApplicationException("Esta função é obrigatória no sistema e não pode ser alterada")
 			End If

@@ -631,16 +631,16 @@ Public Class BOParametro
             ' Same order as CarregaAK1: the central's own row first, then the row with no
             ' central. With several matches the first one in load order wins. When CodCentral
             ' is Nothing, only the default row is searched.
-            Dim X0 As IList = (From p As BOParametro In _cache Where (p.TipoParametro = CInt(Tipo)) AndAlso (p.CodCentral.HasValue) AndAlso (p.CodCentral = CodCentral)).ToList
-            If X0.Count > 0 Then
-                Return DirectCast(X0(0), BOParametro)
+            Dim lDaCentral As IList = (From p As BOParametro In _cache Where (p.TipoParametro = CInt(Tipo)) AndAlso (p.CodCentral.HasValue) AndAlso (p.CodCentral = CodCentral)).ToList
+            If lDaCentral.Count > 0 Then
+                Return DirectCast(lDaCentral(0), BOParametro)
             End If
         End If
 
         ' Se não acharmos o parametro para a central então procuramos por um parametro stantard ...
-        Dim X As IList = (From p As BOParametro In _cache Where (p.TipoParametro = CInt(Tipo)) AndAlso (p.CodCentral.HasValue = False)).ToList
-        If X.Count > 0 Then
-            Return DirectCast(X(0), BOParametro)
+        Dim lPadrao As IList = (From p As BOParametro In _cache Where (p.TipoParametro = CInt(Tipo)) AndAlso (p.CodCentral.HasValue = False)).ToList
+        If lPadrao.Count > 0 Then
+            Return DirectCast(lPadrao(0), BOParametro)
         End If
 
         Return Nothing

@@ -38,7 +38,7 @@ Public Class BOTurno
 
     ''' <summary>
     ''' The member order fixes the values: Turno_Horario_Dia is 0 and Turno_Horas_Corridos is 1.
-    ''' Descricao and Salva compare TipoTurno with the literal 0, so reordering these members
+    ''' Stored rows hold these numbers, so reordering these members
     ''' changes their behaviour.
     ''' </summary>
     Enum enumTipoTurno
@@ -82,7 +82,7 @@ Public Class BOTurno
 
             ' TipoTurno is nullable. When it is Nothing, both comparisons yield Nothing, which If
             ' treats as False, so neither the day part nor the hours part is added.
-            If Me.TipoTurno = 0 Then
+            If Me.TipoTurno = enumTipoTurno.Turno_Horario_Dia Then
                 'dia
 
                 ReportString = ReportString & DBTurnoHorario.Valor2Texto(CodTurnosHorarios, BOTurnoHorario.enumTipoDescricao.Abreviada) & ", "
@@ -855,10 +855,10 @@ Public Class BOTurno
             Throw New ApplicationException(String.Format(ML.Valor("WCampoObrigatorioNaoPreenchido"), ML.Valor("frmTurnosColATIVO")))
 
         Else
-            ' Case 0 is Turno_Horario_Dia. Turno_Horas_Corridos and any other value fall into Case
+            ' Turno_Horas_Corridos and any other value than Turno_Horario_Dia fall into Case
             ' Else and require rest time and duration.
             Select Case Me._TipoTurno
-                Case 0
+                Case enumTipoTurno.Turno_Horario_Dia
                     If Me._CodTurnosHorarios Is Nothing Then
                         Throw New ApplicationException(String.Format(ML.Valor("WCampoObrigatorioNaoPreenchido"), ML.Valor("frmTurnosColATIVO")))
                     End If

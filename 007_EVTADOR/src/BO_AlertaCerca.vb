@@ -515,42 +515,42 @@ Public Class BOAlertaCerca
     Public Sub AjustaChaves()
         If TipoAlerta Is Nothing Then Exit Sub
         Select Case Me.TipoAlerta.Value
-            Case 7, 13
-            Case 1, 2, 3, 4
+            Case eAlertasCerca.EquipeEmLocalInesperado, eAlertasCerca.DemoraParaChegada
+            Case eAlertasCerca.EquipeDeslocando, eAlertasCerca.EquipeNoLocal, eAlertasCerca.EquipeRemovendo, eAlertasCerca.EquipeNoDestino
                 ' Cleared codes also affect the linked-object properties. On next access they
                 ' return a blank object instead of the cached one.
                 Me.CodBase = Nothing
                 Me.CodHospital = Nothing
-            Case 5, 6
+            Case eAlertasCerca.EquipeRetornando, eAlertasCerca.EquipeNaBase
                 Me.CodLocal = Nothing
                 Me.CodHospital = Nothing
-            Case 8
+            Case eAlertasCerca.EquipeParadaSemMotivo
                 Me.CodBase = Nothing
                 Me.CodLocal = Nothing
                 Me.CodHospital = Nothing
-            Case 9
+            Case eAlertasCerca.EquipeDeslocandoSemMotivo
                 Me.CodHospital = Nothing
-            Case 10, 11, 12
+            Case eAlertasCerca.DemoraParaComunicar, eAlertasCerca.DemoraParaCiencia, eAlertasCerca.DemoraParaDeslocar
                 Me.CodBase = Nothing
                 Me.CodHospital = Nothing
-            Case 14, 15, 16
+            Case eAlertasCerca.DemoraNoDestino, eAlertasCerca.DemoraParaDecisao, eAlertasCerca.LocalNaoGeorreferenciado
                 Me.CodBase = Nothing
                 Me.CodHospital = Nothing
             ' Types 17 to 24 keep only the team code among the links.
-            Case 17, 18, 19, 20, 21, 22, 23, 24
+            Case eAlertasCerca.EquipeSemVeiculo, eAlertasCerca.VeiculoSemRastreador, eAlertasCerca.EquipeSemDispositivo, eAlertasCerca.EquipeSemInformacoesRecentes, eAlertasCerca.VeiculoSemInformacoesRecentes, eAlertasCerca.DispositivoEVeiculoDistantes, eAlertasCerca.EquipeSemIntegrantes, eAlertasCerca.EquipeSemMedico
                 Me.CodBase = Nothing
                 Me.CodChamado = Nothing
                 Me.CodDecisao = Nothing
                 Me.CodEvento = Nothing
                 Me.CodLocal = Nothing
                 Me.CodHospital = Nothing
-            Case 25
+            Case eAlertasCerca.DemoraParaRemover
                 Me.CodBase = Nothing
                 Me.CodHospital = Nothing
-            Case 26
+            Case eAlertasCerca.DemoraParaRetornar
                 Me.CodLocal = Nothing
                 Me.CodHospital = Nothing
-            Case 27, 28, 29
+            Case eAlertasCerca.DemoraParaChegadaOrigem, eAlertasCerca.DemoraParaChegadaDestino, eAlertasCerca.DemoraParaChegadaBase
                 Me.CodHospital = Nothing
             Case Else
         End Select

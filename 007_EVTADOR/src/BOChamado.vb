@@ -1691,11 +1691,11 @@ Public Class BOChamado
                                 _andamento.Evento = EVTADOR.BOEventos.Valor2Texto(oEvento.Evento)
                                 _andamento.HorarioEvento = oEvento.Datahora
                                 _andamento.DescEvento = oEvento.Descricao
-                                If dados.Decisao.CodUsuario = -2 Then
+                                If dados.Decisao.CodUsuario = SAPHPBO.Enumeradores.eUsuariosEspeciais.SAPHMovel Then
                                     _andamento.Medico = oEquipe.Nome
                                 End If
                             End If
-                            If Not dados.Decisao.CodUsuario = -2 Then
+                            If Not dados.Decisao.CodUsuario = SAPHPBO.Enumeradores.eUsuariosEspeciais.SAPHMovel Then
                                 If dados.Chamado.Usuario.CodPessoa.HasValue Then
                                     .Medico = dados.Chamado.Usuario.Pessoa.Nome
                                 Else
@@ -1804,12 +1804,12 @@ Public Class BOChamado
                     ' A CodUsuario of -2 selects the SAPHMovelService origin. It is also the only
                     ' case in which a Selecionado event is created before Deslocar. SalvaAndamento
                     ' uses the same marker to put the team name in Medico.
-                    If dados.Decisao.CodUsuario = -2 Then
+                    If dados.Decisao.CodUsuario = SAPHPBO.Enumeradores.eUsuariosEspeciais.SAPHMovel Then
                         eOrigem = eOrigensEventos.SAPHMovelService
                     Else
                         eOrigem = eOrigensEventos.SAPHUS
                     End If
-                    If dados.Decisao.CodUsuario = -2 Then
+                    If dados.Decisao.CodUsuario = SAPHPBO.Enumeradores.eUsuariosEspeciais.SAPHMovel Then
                         fde.CriaSelecionado(oEquipe, dados.Decisao, dados.Decisao.Usuario, eOrigem, trans, Nothing)
                     End If
                     ' Deslocar is always created for the assigned team, pointing at the origin
@@ -1829,7 +1829,7 @@ Public Class BOChamado
                     ' The Alocar_Equipe event is created under the same team parameter that makes
                     ' AvaliaSituacao return NoLocal. The two checks must stay in step, or the
                     ' stored situation will disagree with the events created.
-                    If dados.Decisao.CodUsuario = -2 Then
+                    If dados.Decisao.CodUsuario = SAPHPBO.Enumeradores.eUsuariosEspeciais.SAPHMovel Then
                         Dim paramentro As New BOParametroEquipe
                         If paramentro.CarregaAK1(BOParametroEquipe.eParametrosEquipe.EquipeUtlizaoTimeOutRegulacao, oEquipe.CodEquipe) Then
                             If paramentro.ValorBit Then

@@ -121,11 +121,11 @@ Public Class BONotificacao
         ' Without CodNotificacao or Tstamp, the object is treated as never saved and cannot be
         ' removed.
         If Not _CodNotificacao.HasValue Then
-            Throw New ApplicationException(String.Format(ML.Valor("WEstaTabAindaNaoFoiSalvaRemovida"), ML.Valor("TabNotificacaoSSingular").ToString().ToLower()))
+            Throw New ApplicationException(String.Format(ML.Valor("WEstaTabAindaNaoFoiSalvaRemovida"), ML.Valor("TabNotificacaoSSingular").ToLower()))
         End If
 
         If Not _Tstamp.HasValue Then
-            Throw New ApplicationException(String.Format(ML.Valor("WEstaTabAindaNaoFoiSalvaRemovida"), ML.Valor("TabNotificacaoSSingular").ToString().ToLower()))
+            Throw New ApplicationException(String.Format(ML.Valor("WEstaTabAindaNaoFoiSalvaRemovida"), ML.Valor("TabNotificacaoSSingular").ToLower()))
         End If
 
         DBNotificacao.Remove(Me, Trans)

@@ -31,7 +31,7 @@ Public Class DBAcesso
 		Else
 			' With a transaction, the command runs on that transaction's connection, and the
 			' connection is not released here.
-			sqlcon = DirectCast(CType(Trans.Connection, SqlConnection), SqlConnection)
+			sqlcon = CType(Trans.Connection, SqlConnection)
 		End If
 		Try
 			sb = New StringBuilder
@@ -328,7 +328,7 @@ Public Class DBAcesso
 			' True when the caller passed a transaction. This method then never commits, rolls
 			' back or releases the connection; the caller owns all three.
 			NOvTRANSACAO = True
-			sqlcon = DirectCast(CType(Trans.Connection, SqlConnection), SqlConnection)
+			sqlcon = CType(Trans.Connection, SqlConnection)
 		End If
 		Try
 			If NOvTRANSACAO = False Then
@@ -493,7 +493,7 @@ Public Class DBAcesso
 			End Try
 		Else
 			NOvTRANSACAO = True
-			sqlcon = DirectCast(CType(Trans.Connection, SqlConnection), SqlConnection)
+			sqlcon = CType(Trans.Connection, SqlConnection)
 		End If
 		Try
 			If NOvTRANSACAO = False Then
@@ -562,7 +562,7 @@ Public Class DBAcesso
 				Throw New ApplicationException("Acesso: Erro durante a conexão com o banco de dados. ", ex)
 			End Try
 		Else
-			sqlcon = DirectCast(CType(Trans.Connection, SqlConnection), SqlConnection)
+			sqlcon = CType(Trans.Connection, SqlConnection)
 		End If
 
 		Try
@@ -619,7 +619,7 @@ Public Class DBAcesso
 				Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
 			End Try
 		Else
-			sqlcon = DirectCast(CType(Trans.Connection, SqlConnection), SqlConnection)
+			sqlcon = CType(Trans.Connection, SqlConnection)
 		End If
 
 		Try
@@ -686,7 +686,7 @@ Public Class DBAcesso
 				Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
 			End Try
 		Else
-			sqlcon = DirectCast(CType(Trans.Connection, SqlConnection), SqlConnection)
+			sqlcon = CType(Trans.Connection, SqlConnection)
 		End If
 
 		Try
@@ -747,7 +747,7 @@ Public Class DBAcesso
 				Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
 			End Try
 		Else
-			sqlcon = DirectCast(CType(Trans.Connection, SqlConnection), SqlConnection)
+			sqlcon = CType(Trans.Connection, SqlConnection)
 		End If
 
 		Try

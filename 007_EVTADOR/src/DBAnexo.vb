@@ -657,7 +657,7 @@ Public Class DBAnexo
             If oDR("ANEXO") IsNot System.DBNull.Value Then
                 obj._Anexo = CType(oDR("ANEXO"),Byte())
             Else
-                obj._Anexo = CType(Nothing,Byte())
+                obj._Anexo = Nothing
             End If
         End If
 

@@ -692,13 +692,13 @@ Public Class DBBandeira
         If oDR("FLAG_OFF") IsNot DBNull.Value Then
             obj._FlagOff = CType(oDR("FLAG_OFF"), Byte())
         Else
-            obj._FlagOff = CType(Nothing, Byte())
+            obj._FlagOff = Nothing
         End If
 
         If oDR("FLAG_ON") IsNot DBNull.Value Then
             obj._FlagOn = CType(oDR("FLAG_ON"), Byte())
         Else
-            obj._FlagOn = CType(Nothing, Byte())
+            obj._FlagOn = Nothing
         End If
 
         If oDR("NOME") IsNot DBNull.Value Then

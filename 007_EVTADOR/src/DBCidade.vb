@@ -253,7 +253,7 @@ Public Class DBCidade
                             Dim nIdCidade As Integer
                             ' Only values that parse as Integer are written, so the NOT IN list
                             ' holds digits and commas only. Other item values are skipped.
-                            If Integer.TryParse(CStr(item.Value), nIdCidade) Then
+                            If Integer.TryParse(item.Value, nIdCidade) Then
                                 If strIDs.Length > 0 Then
                                     strIDs.Append(",")
                                 End If
@@ -500,7 +500,7 @@ Public Class DBCidade
                 sb.Append("	P.COD_CIDADE ")
                 ' True keeps cities with at least one neighborhood listed in REGIOES_LOCAIS; False
                 ' keeps the rest.
-                If CBool(Filtro.EmRegiaoExistente.Value) Then
+                If Filtro.EmRegiaoExistente.Value Then
                     sb.Append("IN ")
                 Else
                     sb.Append("NOT IN ")

@@ -138,7 +138,7 @@ Public Class DBEquipeVeiculo
                 cm.Parameters.AddWithValue("@COD_EQUIPE", CodEquipe.Value)
                 If Datahora.HasValue Then
                     sqlTXT.Append("AND  DATAHORA = @DATAHORA ")
-                    cm.Parameters.AddWithValue("@DATAHORA", CDate(Datahora.Value))
+                    cm.Parameters.AddWithValue("@DATAHORA", Datahora.Value)
                 End If
 
                 'preencher o command com o SQL text a ser executado
@@ -400,7 +400,7 @@ Public Class DBEquipeVeiculo
             'Para ação específica com parâmetro (@CodEquipe)
             sb.Append("	P.COD_EQUIPE = @CodEquipe ")
             'Para ação específica COD_EQUIPE
-            oCmd.Parameters.AddWithValue("@CodEquipe", CInt(Filtro.CodEquipe.Value))
+            oCmd.Parameters.AddWithValue("@CodEquipe", Filtro.CodEquipe.Value)
         End If
 
         'COD_EQUIPE >= @Cod_Equipe 
@@ -416,7 +416,7 @@ Public Class DBEquipeVeiculo
             'Para ação específica com parâmetro (@CodEquipeI)
             sb.Append("	P.COD_EQUIPE >= @CodEquipeI ")
             'Para ação específica COD_EQUIPE
-            oCmd.Parameters.AddWithValue("@CodEquipeI", CInt(Filtro.CodEquipeI.Value))
+            oCmd.Parameters.AddWithValue("@CodEquipeI", Filtro.CodEquipeI.Value)
         End If
         'COD_EQUIPE <= @Cod_Equipe 
         If Filtro.CodEquipeF.HasValue Then
@@ -431,7 +431,7 @@ Public Class DBEquipeVeiculo
             'Para ação específica com parâmetro (@CodEquipeF)
             sb.Append("	P.COD_EQUIPE <= @CodEquipeF ")
             'Para ação específica COD_EQUIPE
-            oCmd.Parameters.AddWithValue("@CodEquipeF", CInt(Filtro.CodEquipeF.Value))
+            oCmd.Parameters.AddWithValue("@CodEquipeF", Filtro.CodEquipeF.Value)
         End If
 
         'COD_EV = @CodEv
@@ -447,7 +447,7 @@ Public Class DBEquipeVeiculo
             'Para ação específica com parâmetro (@CodEv)
             sb.Append("	P.COD_EV = @CodEv ")
             'Para ação específica COD_EV
-            oCmd.Parameters.AddWithValue("@CodEv", CInt(Filtro.CodEv.Value))
+            oCmd.Parameters.AddWithValue("@CodEv", Filtro.CodEv.Value)
         End If
 
         'COD_EV >= @Cod_Ev 
@@ -463,7 +463,7 @@ Public Class DBEquipeVeiculo
             'Para ação específica com parâmetro (@CodEvI)
             sb.Append("	P.COD_EV >= @CodEvI ")
             'Para ação específica COD_EV
-            oCmd.Parameters.AddWithValue("@CodEvI", CInt(Filtro.CodEvI.Value))
+            oCmd.Parameters.AddWithValue("@CodEvI", Filtro.CodEvI.Value)
         End If
         'COD_EV <= @Cod_Ev 
         If Filtro.CodEvF.HasValue Then
@@ -478,7 +478,7 @@ Public Class DBEquipeVeiculo
             'Para ação específica com parâmetro (@CodEvF)
             sb.Append("	P.COD_EV <= @CodEvF ")
             'Para ação específica COD_EV
-            oCmd.Parameters.AddWithValue("@CodEvF", CInt(Filtro.CodEvF.Value))
+            oCmd.Parameters.AddWithValue("@CodEvF", Filtro.CodEvF.Value)
         End If
 
         'COD_USUARIO = @CodUsuario
@@ -494,7 +494,7 @@ Public Class DBEquipeVeiculo
             'Para ação específica com parâmetro (@CodUsuario)
             sb.Append("	P.COD_USUARIO = @CodUsuario ")
             'Para ação específica COD_USUARIO
-            oCmd.Parameters.AddWithValue("@CodUsuario", CInt(Filtro.CodUsuario.Value))
+            oCmd.Parameters.AddWithValue("@CodUsuario", Filtro.CodUsuario.Value)
         End If
 
         'COD_USUARIO >= @Cod_Usuario 
@@ -510,7 +510,7 @@ Public Class DBEquipeVeiculo
             'Para ação específica com parâmetro (@CodUsuarioI)
             sb.Append("	P.COD_USUARIO >= @CodUsuarioI ")
             'Para ação específica COD_USUARIO
-            oCmd.Parameters.AddWithValue("@CodUsuarioI", CInt(Filtro.CodUsuarioI.Value))
+            oCmd.Parameters.AddWithValue("@CodUsuarioI", Filtro.CodUsuarioI.Value)
         End If
         'COD_USUARIO <= @Cod_Usuario 
         If Filtro.CodUsuarioF.HasValue Then
@@ -525,7 +525,7 @@ Public Class DBEquipeVeiculo
             'Para ação específica com parâmetro (@CodUsuarioF)
             sb.Append("	P.COD_USUARIO <= @CodUsuarioF ")
             'Para ação específica COD_USUARIO
-            oCmd.Parameters.AddWithValue("@CodUsuarioF", CInt(Filtro.CodUsuarioF.Value))
+            oCmd.Parameters.AddWithValue("@CodUsuarioF", Filtro.CodUsuarioF.Value)
         End If
 
         'COD_VEICULO = @CodVeiculo
@@ -541,7 +541,7 @@ Public Class DBEquipeVeiculo
             'Para ação específica com parâmetro (@CodVeiculo)
             sb.Append("	P.COD_VEICULO = @CodVeiculo ")
             'Para ação específica COD_VEICULO
-            oCmd.Parameters.AddWithValue("@CodVeiculo", CInt(Filtro.CodVeiculo.Value))
+            oCmd.Parameters.AddWithValue("@CodVeiculo", Filtro.CodVeiculo.Value)
         End If
 
         'COD_VEICULO >= @Cod_Veiculo 
@@ -557,7 +557,7 @@ Public Class DBEquipeVeiculo
             'Para ação específica com parâmetro (@CodVeiculoI)
             sb.Append("	P.COD_VEICULO >= @CodVeiculoI ")
             'Para ação específica COD_VEICULO
-            oCmd.Parameters.AddWithValue("@CodVeiculoI", CInt(Filtro.CodVeiculoI.Value))
+            oCmd.Parameters.AddWithValue("@CodVeiculoI", Filtro.CodVeiculoI.Value)
         End If
         'COD_VEICULO <= @Cod_Veiculo 
         If Filtro.CodVeiculoF.HasValue Then
@@ -572,7 +572,7 @@ Public Class DBEquipeVeiculo
             'Para ação específica com parâmetro (@CodVeiculoF)
             sb.Append("	P.COD_VEICULO <= @CodVeiculoF ")
             'Para ação específica COD_VEICULO
-            oCmd.Parameters.AddWithValue("@CodVeiculoF", CInt(Filtro.CodVeiculoF.Value))
+            oCmd.Parameters.AddWithValue("@CodVeiculoF", Filtro.CodVeiculoF.Value)
         End If
 
         'DATAHORA = @Datahora
@@ -588,7 +588,7 @@ Public Class DBEquipeVeiculo
             'Para ação específica com parâmetro (@Datahora)
             sb.Append("	P.DATAHORA = @Datahora ")
             'Para ação específica DATAHORA
-            oCmd.Parameters.AddWithValue("@Datahora", CDate(Filtro.Datahora.Value))
+            oCmd.Parameters.AddWithValue("@Datahora", Filtro.Datahora.Value)
         End If
 
         'DATAHORA >= @Datahora 
@@ -604,7 +604,7 @@ Public Class DBEquipeVeiculo
             'Para ação específica com parâmetro (@DatahoraI)
             sb.Append("	P.DATAHORA >= @DatahoraI ")
             'Para ação específica DATAHORA
-            oCmd.Parameters.AddWithValue("@DatahoraI", CDate(Filtro.DatahoraI.Value))
+            oCmd.Parameters.AddWithValue("@DatahoraI", Filtro.DatahoraI.Value)
         End If
         'DATAHORA <= @Datahora 
         If Filtro.DatahoraF.HasValue Then
@@ -619,7 +619,7 @@ Public Class DBEquipeVeiculo
             'Para ação específica com parâmetro (@DatahoraF)
             sb.Append("	P.DATAHORA <= @DatahoraF ")
             'Para ação específica DATAHORA
-            oCmd.Parameters.AddWithValue("@DatahoraF", CDate(Filtro.DatahoraF.Value))
+            oCmd.Parameters.AddWithValue("@DatahoraF", Filtro.DatahoraF.Value)
         End If
 
     End Sub

@@ -765,19 +765,19 @@ Partial Public Class DBIntegrante
 			If oDR("COD_EQUIPE") IsNot DBNull.Value Then
 				._CodEquipe = DirectCast(oDR("COD_EQUIPE"), Nullable(Of Integer))
 			Else
-				._CodEquipe = CType(Nothing, Nullable(Of Integer))
+				._CodEquipe = Nothing
 			End If
 
 			If oDR("COD_INTEGRANTE") IsNot DBNull.Value Then
 				._CodIntegrante = DirectCast(oDR("COD_INTEGRANTE"), Nullable(Of Integer))
 			Else
-				._CodIntegrante = CType(Nothing, Nullable(Of Integer))
+				._CodIntegrante = Nothing
 			End If
 
 			If oDR("COD_PESSOA") IsNot DBNull.Value Then
 				._CodPessoa = DirectCast(oDR("COD_PESSOA"), Nullable(Of Integer))
 			Else
-				._CodPessoa = CType(Nothing, Nullable(Of Integer))
+				._CodPessoa = Nothing
 			End If
 
 			If oDR("CONFIGURACAO") IsNot DBNull.Value Then
@@ -789,19 +789,19 @@ Partial Public Class DBIntegrante
 			If oDR("DATAHORA") IsNot DBNull.Value Then
 				._Datahora = DirectCast(oDR("DATAHORA"), Nullable(Of DateTime))
 			Else
-				._Datahora = CType(Nothing, Nullable(Of DateTime))
+				._Datahora = Nothing
 			End If
 
 			If oDR("TSTAMP") IsNot DBNull.Value Then
 				._Tstamp = DirectCast(oDR("TSTAMP"), Nullable(Of Integer))
 			Else
-				._Tstamp = CType(Nothing, Nullable(Of Integer))
+				._Tstamp = Nothing
 			End If
 
 			If oDR("COD_USUARIO") IsNot DBNull.Value Then
 				._CodUsuario = DirectCast(oDR("COD_USUARIO"), Nullable(Of Integer))
 			Else
-				._CodUsuario = CType(Nothing, Nullable(Of Integer))
+				._CodUsuario = Nothing
 			End If
 		End With
 

@@ -35,7 +35,7 @@ Public Class DBMotivoManterRegulacao
 			sb.Append(SqlSelect)
 			sb.Append("WHERE  COD_MOTMREG = @COD_MOTMREG ")
 			Using cmd As New SqlCommand(sb.ToString, cnn)
-				cmd.Parameters.AddWithValue("@COD_MOTMREG", CType(CodMotMReg, Integer))
+				cmd.Parameters.AddWithValue("@COD_MOTMREG", CodMotMReg)
 				If Not Trans Is Nothing Then cmd.Transaction = Trans
 				dr = cmd.ExecuteReader()
 				If dr.Read Then

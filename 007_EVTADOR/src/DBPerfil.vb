@@ -577,7 +577,7 @@ Public Class DBPerfil
                     sql.Append("WHERE" & vbTab & "COD_PERFIL = @COD_PERFIL ")
                     ' A profile without a code fails at .Value, and that failure is reported as a
                     ' removal error.
-                    .Parameters.AddWithValue("@COD_PERFIL", CType(obj._CodPerfil.Value, Int32))
+                    .Parameters.AddWithValue("@COD_PERFIL", obj._CodPerfil.Value)
                     'Executa o SqlCommand
                     .CommandText = sql.ToString
                     ' The affected row count is not checked, so deleting a code that does not
@@ -631,7 +631,7 @@ Public Class DBPerfil
         With oCmd
             'Não modificar os valores das chaves primárias durante uma Atualização
             If obj._CodPerfil.HasValue = True Then
-                .Parameters.AddWithValue("@COD_PERFIL", CType(obj._CodPerfil.Value, Int32))
+                .Parameters.AddWithValue("@COD_PERFIL", obj._CodPerfil.Value)
             End If
             ' An empty name is stored as NULL, and CarregaDR reads NULL back as String.Empty. The
             ' type is set explicitly because a DBNull value gives no type to infer.

@@ -434,9 +434,9 @@ Public Class DBProcedimento
     Protected Shared Sub CarregaDR(ByVal oDR As SqlDataReader, ByRef obj As BOProcedimento)
         ' Null columns map to Nothing for code and timestamp, and to String.Empty for the
         ' description.
-        If Not CType(oDR("COD_PROCEDIMENTO"), Object) Is DBNull.Value Then obj._CodProcedimento = DirectCast(oDR("COD_PROCEDIMENTO"), Integer?) Else obj._CodProcedimento = Nothing
-        If Not CType(oDR("DESCRICAO"), Object) Is DBNull.Value Then obj._Descricao = CType(oDR("DESCRICAO"), String) Else obj._Descricao = String.Empty
-        If Not CType(oDR("TSTAMP"), Object) Is DBNull.Value Then obj._Tstamp = DirectCast(oDR("TSTAMP"), Integer?) Else obj._Tstamp = Nothing
+        If Not oDR("COD_PROCEDIMENTO") Is DBNull.Value Then obj._CodProcedimento = DirectCast(oDR("COD_PROCEDIMENTO"), Integer?) Else obj._CodProcedimento = Nothing
+        If Not oDR("DESCRICAO") Is DBNull.Value Then obj._Descricao = CType(oDR("DESCRICAO"), String) Else obj._Descricao = String.Empty
+        If Not oDR("TSTAMP") Is DBNull.Value Then obj._Tstamp = DirectCast(oDR("TSTAMP"), Integer?) Else obj._Tstamp = Nothing
     End Sub
 #End Region
 

@@ -29,7 +29,7 @@ Partial Public Class DBQuestoesRecepcao
       ' Cache is set now, so this recursion goes straight to the lookup and recurses no further.
       Return Valor2Texto(Cod_QuestoesRecepcao)
     Else
-      Return CType(Cache.Item(Cod_QuestoesRecepcao), BOQuestoesRecepcao).Nome
+      Return Cache.Item(Cod_QuestoesRecepcao).Nome
     End If
   End Function
 

@@ -56,7 +56,7 @@ Public Class DBRespostasRecepcao
                 Throw New ApplicationException("TurnoHorario: Erro durante a conexão com o banco de dados. ", e)
             End Try
         Else
-            oConn = CType(CType(Trans, Object).Connection, SqlConnection)
+            oConn = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
@@ -135,7 +135,7 @@ Public Class DBRespostasRecepcao
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabRESPOSTAS_RECEPCAOSingular")), e)
             End Try
         Else
-            oConn = CType(CType(Trans, Object).Connection, SqlConnection)
+            oConn = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
@@ -188,7 +188,7 @@ Public Class DBRespostasRecepcao
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabRESPOSTAS_RECEPCAOSingular")), e)
             End Try
         Else
-            oConn = CType(CType(Trans, Object).Connection, SqlConnection)
+            oConn = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
@@ -257,7 +257,7 @@ Public Class DBRespostasRecepcao
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabRESPOSTAS_RECEPCAOSingular")), e)
             End Try
         Else
-            oConn = CType(CType(Trans, Object).Connection, SqlConnection)
+            oConn = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
@@ -351,7 +351,7 @@ Public Class DBRespostasRecepcao
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabRESPOSTAS_RECEPCAOSingular")), e)
             End Try
         Else
-            oConn = CType(CType(Trans, Object).Connection, SqlConnection)
+            oConn = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
@@ -556,7 +556,7 @@ Public Class DBRespostasRecepcao
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabRESPOSTAS_RECEPCAOSingular")), e)
             End Try
         Else
-            oConn = CType(CType(Trans, Object).Connection, SqlConnection)
+            oConn = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
@@ -619,7 +619,7 @@ Public Class DBRespostasRecepcao
             End Try
         Else
             bIntransaction = True
-            oConn = CType(CType(Trans, Object).Connection, SqlConnection)
+            oConn = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
@@ -854,7 +854,7 @@ Public Class DBRespostasRecepcao
             End Try
         Else
             bIntransaction = True
-            oConn = CType(CType(Trans, Object).Connection, SqlConnection)
+            oConn = CType(Trans.Connection, SqlConnection)
         End If
 
         Try

@@ -497,7 +497,7 @@ Public Class DBTransporteAereo
                         sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
                         ' @COD_TRANSP_AEREO for this WHERE comes from ParametrosSqlCommand. Only
                         ' @TSTAMP is added here.
-                        .Parameters.AddWithValue("@TSTAMP", CObj(obj._Tstamp))
+                        .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 
                     ParametrosSqlCommand(cmd, obj)

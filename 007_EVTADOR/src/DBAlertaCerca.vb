@@ -670,7 +670,7 @@ Public Class DBAlertaCerca
                 End If
                 ' Fechado acts only when True, and then leaves out rows with STATUS 0. False
                 ' and no value add no condition.
-                sb.AppendFormat(" P.STATUS <> {0} ", Integer.Parse(CStr(0)))
+                sb.AppendFormat(" P.STATUS <> {0} ", CInt(eAlertaCercaStatus.Aberto))
             End If
 
             If Filtro.SemMissao.HasValue AndAlso Filtro.SemMissao.Value Then

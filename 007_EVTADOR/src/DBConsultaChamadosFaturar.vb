@@ -1,5 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.Text
+Imports SAPHPBO.Enumeradores
 Imports TeldeRex
 
 ''' <summary>
@@ -160,17 +161,17 @@ Public Class DBConsultaChamadosFaturar
                 sb.Append("SELECT D.COD_PACIENTE ")
                 sb.AppendFormat("FROM {0}DECISOES D ", sDatabaseLink)
                 sb.Append("WHERE D.COD_PACIENTE = PC.COD_PACIENTE ")
-                sb.AppendFormat("AND D.DECISAO = {0}) ", Integer.Parse(CStr(4)))
+                sb.AppendFormat("AND D.DECISAO = {0}) ", CInt(eDecisoes.SemDadosParaDecidir))
                 sb.Append(" AND ")
                 sb.Append("	PC.COD_PACIENTE NOT IN ( ")
                 sb.Append("SELECT D.COD_PACIENTE ")
                 sb.AppendFormat("FROM {0}DECISOES D ", sDatabaseLink)
                 sb.Append("WHERE D.COD_PACIENTE = PC.COD_PACIENTE ")
-                sb.AppendFormat("AND D.DECISAO = {0} ", Integer.Parse(CStr(9)))
+                sb.AppendFormat("AND D.DECISAO = {0} ", CInt(eDecisoes.Cancelado))
                 sb.Append("AND D.COD_INCIDENTE_LOCAL IN ( ")
                 sb.Append(" SELECT IL.COD_INCIDENTE_LOCAL ")
                 sb.AppendFormat("FROM {0}INCIDENTES_LOCAIS IL ", sDatabaseLink)
-                sb.AppendFormat("WHERE IL.TIPO_CONDUTA = {0})) ", Integer.Parse(CStr(1)))
+                sb.AppendFormat("WHERE IL.TIPO_CONDUTA = {0})) ", CInt(eIncidenteLocais.CancelaMissao))
             End If
         End If
     End Sub

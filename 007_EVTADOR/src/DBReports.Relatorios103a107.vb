@@ -30,7 +30,7 @@ Partial Public Class DBReports
                 ' The command gets as many seconds as the connection's timeout.
                 Cmd.CommandTimeout = oConn.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     str.Append(" SELECT HORA AS ""Código"",  ")
                     str.Append(" HORA AS ""Descrição"",  ")
                     ' If NumeroDias is zero, the SQL division fails and reaches the caller as
@@ -82,7 +82,7 @@ Partial Public Class DBReports
                 ' In summary mode the shared FROM/WHERE below becomes the body of derived
                 ' table X. In detail mode it follows the column list directly. The column
                 ' list, this opening and the shared clause must stay in this order.
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     str.Append(" FROM ( ")
                     str.Append("     SELECT  P.COD_FP AS FUNCAO,  ")
                     ' CONVERT style 108 gives hh:mi:ss, and VARCHAR(2) keeps only the hour, so
@@ -106,7 +106,7 @@ Partial Public Class DBReports
                 ' query sees only X's columns.
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, str, Cmd, AddAND)
 
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     ' FUNCAO is fixed by the COD_FP condition, so grouping yields one row per
                     ' hour. Both ordered columns are the hour.
                     str.Append(" ) AS X GROUP BY HORA, FUNCAO")
@@ -165,7 +165,7 @@ Partial Public Class DBReports
                 str = New StringBuilder
                 Cmd.CommandTimeout = oConn.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
 
                     str.Append(" SELECT HORA AS ""Código"",  HORA AS ""Descrição"", ")
                     ' Both operands are cast to DECIMAL so the average is not cut by integer
@@ -185,7 +185,7 @@ Partial Public Class DBReports
                     str.Append(" , LI.TELEFONE AS Telefone  ")
                     str.Append(" , cast(LI.TEMPO_ESPERA as int) as ""Tempo Reação""  ")
                 End If
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     str.Append(" FROM ( ")
                     str.Append("     SELECT  P.COD_FP AS FUNCAO, ")
                     str.Append("     SUBSTRING (CONVERT (VARCHAR (2), LI.HORA_INICIO, 108), 1, 5) AS HORA,	")
@@ -205,7 +205,7 @@ Partial Public Class DBReports
                 AddAND = True
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, str, Cmd, AddAND)
 
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     str.Append(" ) AS X GROUP BY HORA, FUNCAO")
                     str.Append(" ORDER BY 1, 2")
                 Else
@@ -255,7 +255,7 @@ Partial Public Class DBReports
                 ' This query gets ten times the connection timeout, so 15 seconds becomes 150.
                 Cmd.CommandTimeout = oConn.ConnectionTimeout * 10
 
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     str.Append(" SELECT HORA AS ""Código"", HORA AS ""Descrição"", ")
                     ' DECIMAL(5,0) holds at most 99999. An hour whose rounded average is
                     ' larger raises an arithmetic overflow, and the whole load fails.
@@ -302,7 +302,7 @@ Partial Public Class DBReports
                     str.Append(" LI.TELEFONE AS Telefone,  ")
                     str.Append(" cast(LI.TEMPO_ESPERA as bigint) as ""Tempo Espera (Segundos)""  ")
                 End If
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     str.Append(" FROM ( ")
                     str.Append("     SELECT  P.COD_FP AS FUNCAO, ")
                     str.Append("     SUBSTRING (CONVERT (VARCHAR (2), LI.HORA_INICIO, 108), 1, 5) AS HORA,	")
@@ -323,7 +323,7 @@ Partial Public Class DBReports
                 AddAND = True
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, str, Cmd, AddAND)
 
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     str.Append(" ) AS X GROUP BY HORA, FUNCAO ")
                     str.Append(" order by 1,2 ")
                 Else
@@ -373,7 +373,7 @@ Partial Public Class DBReports
                 str = New StringBuilder
                 Cmd.CommandTimeout = oConn.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
 
                     str.Append(" SELECT HORA AS ""Código"", HORA AS ""Descrição"", ")
                     ' Same DECIMAL average and rounding as report 104, applied to
@@ -419,7 +419,7 @@ Partial Public Class DBReports
                     str.Append(" LI.TELEFONE AS Telefone,  ")
                     str.Append(" cast(LI.TEMPO_ESPERA as int) AS ""Tempo Espera"" ")
                 End If
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     str.Append(" FROM ( ")
                     ' TEMPO_ESPERA is carried into X because the outer SUM can only see X's
                     ' columns.
@@ -439,7 +439,7 @@ Partial Public Class DBReports
                 AddAND = True
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, str, Cmd, AddAND)
 
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     ' Groups by hour alone. FUNCAO is constant here anyway, so the row count
                     ' matches the other reports.
                     str.Append(" ) AS X GROUP BY HORA")
@@ -490,7 +490,7 @@ Partial Public Class DBReports
                 str = New StringBuilder
                 Cmd.CommandTimeout = oConn.ConnectionTimeout
 
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     str.Append(" SELECT HORA AS ""Código"",  HORA AS ""Descrição"",  ")
                     ' A zero NumeroDias fails in SQL and reaches the caller as the wrapped
                     ' load error. If it is an integer, the per-day figure truncates toward
@@ -535,7 +535,7 @@ Partial Public Class DBReports
                     str.Append(" LI.RAMAL AS Ramal, ")
                     str.Append(" LI.TELEFONE AS Telefone  ")
                 End If
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     str.Append(" FROM ( ")
                     str.Append("     SELECT  P.COD_FP AS FUNCAO,  ")
                     str.Append("     SUBSTRING (CONVERT (VARCHAR (2), LI.HORA_INICIO, 108), 1, 5) AS HORA	")
@@ -552,7 +552,7 @@ Partial Public Class DBReports
                 ' U and P.
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, str, Cmd, AddAND)
 
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     str.Append(" ) AS X GROUP BY HORA, FUNCAO")
                     str.Append(" ORDER BY 1, 2")
                 Else

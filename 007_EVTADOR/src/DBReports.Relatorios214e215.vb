@@ -37,7 +37,7 @@ Partial Public Class DBReports
 
 
                 '<--- motivo, pois as decisões de regulação não trazem médicos, equipes e etc...
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     sSQL.Append(" SELECT   ")
                 Else
                     'Relatorio 171 detalhado
@@ -57,7 +57,7 @@ Partial Public Class DBReports
                 End If
 
                 If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
-                    If Filtro.TipoDadosConsulta = 0 Then
+                    If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                         ' This is the parent type of the decision's emergency type, or 0 when it
                         ' has none.
                         sSQL.Append(" ISNULL((SELECT TS1.COD_PAI FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) WHERE TS1.COD_TS = D.COD_TS), 0) AS ""Código"", ")
@@ -66,13 +66,13 @@ Partial Public Class DBReports
                     ' parent.
                     sSQL.Append(" ISNULL((SELECT TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) LEFT OUTER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS1.COD_TS = TS.COD_PAI WHERE TS.COD_TS = D.COD_TS), 'Não Registrado') AS ""Descrição"", ")
                 Else
-                    If Filtro.TipoDadosConsulta = 0 Then
+                    If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                         sSQL.Append(" ISNULL(D.COD_CID10, 0) AS ""Código"", ")
                     End If
                     sSQL.Append(" ISNULL((SELECT DESCRICAO FROM CID10 WITH (NOLOCK) WHERE CID10.COD_CID10 = D.COD_CID10), 'Não Registrado') AS ""Descrição"", ")
                 End If
 
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     sSQL.Append(" COUNT(*) AS ""Valor""	")
                 Else
                     'Relatorio 171 detalhado
@@ -140,14 +140,14 @@ Partial Public Class DBReports
 
 
                 If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
-                    If Filtro.TipoDadosConsulta = 0 Then
+                    If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                         sSQL.Append(" GROUP BY TS.COD_PAI	")
                         ' Ordinal 3 is the "Valor" count column, giving the largest groups first.
                         ' Adding a column before it in count mode changes what is sorted.
                         sSQL.Append(" ORDER BY 3 DESC	")
                     End If
                 Else
-                    If Filtro.TipoDadosConsulta = 0 Then
+                    If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                         sSQL.Append(" GROUP BY D.COD_CID10	")
                         sSQL.Append(" ORDER BY 3 DESC	")
                     End If
@@ -210,7 +210,7 @@ Partial Public Class DBReports
 
 
                 '<--- motivo, pois as decisões de regulação não trazem médicos, equipes e etc...
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     sSQL.Append(" SELECT   ")
                 Else
                     'Relatorio 171 detalhado
@@ -227,14 +227,14 @@ Partial Public Class DBReports
                     ' TipoSocorroFilho is nullable. Nothing behaves like False, so results are
                     ' grouped by parent type.
                     If Filtro.TipoSocorroFilho IsNot Nothing AndAlso Filtro.TipoSocorroFilho Then
-                        If Filtro.TipoDadosConsulta = 0 Then
+                        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                             sSQL.Append(" TS.COD_TS AS ""Código"",  ")
                         End If
                         ' With child grouping, each emergency type is reported under its own code
                         ' and description.
                         sSQL.Append(" ISNULL( (SELECT TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) WHERE TS1.COD_TS = TS.COD_TS), 'Não Registrado') AS ""Descrição"", ")
                     Else
-                        If Filtro.TipoDadosConsulta = 0 Then
+                        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                             sSQL.Append(" ISNULL(TS.COD_PAI, 0) AS ""Código"", ")
                         End If
                         sSQL.Append(" ISNULL( (SELECT TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) WHERE TS1.COD_TS = TS.COD_PAI), 'Não Registrado') AS ""Descrição"", ")
@@ -243,19 +243,19 @@ Partial Public Class DBReports
                     ' For diagnoses, child grouping reports the patient's own CID10 code.
                     ' Otherwise the code is the top-level ancestor from the derived table below.
                     If Filtro.TipoSocorroFilho IsNot Nothing AndAlso Filtro.TipoSocorroFilho Then
-                        If Filtro.TipoDadosConsulta = 0 Then
+                        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                             sSQL.Append(" CID.COD_CID10 AS ""Código"", ")
                         End If
                         sSQL.Append(" CID.DESCRICAO AS ""Descrição"", ")
                     Else
-                        If Filtro.TipoDadosConsulta = 0 Then
+                        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                             sSQL.Append(" CID.COD AS ""Código"", ")
                         End If
                         sSQL.Append(" CID.DESCRICAO AS ""Descrição"", ")
                     End If
                 End If
 
-                If Filtro.TipoDadosConsulta = 0 Then
+                If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                     sSQL.Append(" COUNT(*) AS ""Valor""	")
                 Else
                     'Relatorio 171 detalhado
@@ -338,7 +338,7 @@ Partial Public Class DBReports
 
 
                 If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
-                    If Filtro.TipoDadosConsulta = 0 Then
+                    If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                         If Filtro.TipoSocorroFilho IsNot Nothing AndAlso Filtro.TipoSocorroFilho Then
                             sSQL.Append(" GROUP BY TS.COD_TS, TS.DESCRICAO	")
                         Else
@@ -351,7 +351,7 @@ Partial Public Class DBReports
                     End If
                 Else
                     If Filtro.TipoSocorroFilho IsNot Nothing AndAlso Filtro.TipoSocorroFilho Then
-                        If Filtro.TipoDadosConsulta = 0 Then
+                        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                             ' Description is grouped along with the code because it is selected
                             ' without an aggregate.
                             sSQL.Append(" GROUP BY CID.COD_CID10, CID.DESCRICAO ")
@@ -360,7 +360,7 @@ Partial Public Class DBReports
                             sSQL.Append(" ORDER BY CH.HORA_INICIO	")
                         End If
                     Else
-                        If Filtro.TipoDadosConsulta = 0 Then
+                        If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                             ' COD here is the top-level ancestor code from the derived table, so
                             ' all descendants are counted together.
                             sSQL.Append(" GROUP BY CID.COD, CID.DESCRICAO ")

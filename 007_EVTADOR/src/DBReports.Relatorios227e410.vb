@@ -4,7 +4,7 @@ Partial Public Class DBReports
 
    ''' <summary>
    ''' Builds the rescue-call report (MOTIVO 0 or 1) from each patient's latest type 2 decision.
-   ''' TipoDadosConsulta 0 gives counts per client type or per client. Any other value gives a
+   ''' TipoDadosConsulta Dados gives counts per client type or per client. Any other value gives a
    ''' detailed list.
    ''' </summary>
    Public Shared Function CarregaDTReport227(ByVal Filtro As FiltroReports, ByVal oRelatorio As Relatorio) As DataTable
@@ -37,7 +37,7 @@ Partial Public Class DBReports
             DBcmd.CommandTimeout = DBConn.ConnectionTimeout
             ' Count mode wraps the grouped query in a derived table X. That lets the outer SELECT
             ' resolve the description from the grouped code.
-            If Filtro.TipoDadosConsulta = 0 Then
+            If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                sSQL.Append(" SELECT  CODIGO as ""Código"", ")
                If Filtro.TipoClienteCod.HasValue AndAlso Filtro.TipoClienteCod.Value > 0 Then
                   sSQL.Append(" NOME_CLIENTE AS ""Descrição"", ")
@@ -81,7 +81,7 @@ Partial Public Class DBReports
 
                ' The column name changes with the option, so consumers must accept either
                ' "Descrição Tipo Socorro" or "Descrição CID".
-               If oRelatorio.TipoSocorroCID = 1 Then
+               If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
                   ' Shows the decision's rescue type followed by its parent's description, as
                   ' 'type/parent'. When no row matches, it falls back to 'Não Registrado'.
                   sSQL.Append(" , ISNULL((SELECT ISNULL(TS.DESCRICAO+'/', '')+TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) LEFT OUTER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS1.COD_TS = TS.COD_PAI WHERE TS.COD_TS = D.COD_TS), 'Não Registrado') AS ""Descrição Tipo Socorro""  ")
@@ -145,7 +145,7 @@ Partial Public Class DBReports
             ' appends lands inside the WHERE clause, and it can add its parameters to DBcmd.
             MontaFiltrosSAPHReports(Filtro, oRelatorio, sSQL, DBcmd, True)
 
-            If Filtro.TipoDadosConsulta = 0 Then
+            If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                ' Must test the same condition as the branch that opened the derived table, or the
                ' parenthesis and the GROUP BY will not match the selected columns.
                If Filtro.TipoClienteCod.HasValue AndAlso Filtro.TipoClienteCod.Value > 0 Then
@@ -224,7 +224,7 @@ Partial Public Class DBReports
          Using DBcmd As New SqlClient.SqlCommand
             sSQL = New System.Text.StringBuilder
             DBcmd.CommandTimeout = DBConn.ConnectionTimeout
-            If Filtro.TipoDadosConsulta = 0 Then
+            If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                sSQL.Append(" SELECT D.DECISAO AS ""Código"", ")
             Else
                ' Caps the list at one million rows.
@@ -252,7 +252,7 @@ Partial Public Class DBReports
             sSQL.Append(" WHEN 11 THEN 'Transferido para o Apoio da Regulação' ")
             sSQL.Append(" ELSE 'Decisão Não Definida' ")
             sSQL.Append(" END AS ""Descrição"", ")
-            If Filtro.TipoDadosConsulta = 0 Then
+            If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                sSQL.Append(" COUNT(*) AS ""Valor"" ")
             Else
                ' A location with no hospital shows 'Não registrado'. A call with no matching
@@ -290,7 +290,7 @@ Partial Public Class DBReports
             sSQL.Append(" AND (D.DECISAO = 1 OR D.DECISAO = 2 OR D.DECISAO = 3 OR D.DECISAO = 4) ")
             EhNecessarioPmtoDecisao = True
             MontaFiltrosSAPHReports(Filtro, oRelatorio, sSQL, DBcmd, EhNecessarioPmtoDecisao)
-            If Filtro.TipoDadosConsulta = 0 Then
+            If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                sSQL.Append(" GROUP BY D.DECISAO ")
                sSQL.Append("  ORDER BY 3 DESC	")
             Else
@@ -324,7 +324,7 @@ Partial Public Class DBReports
          Using DBcmd As New SqlClient.SqlCommand
             sSQL = New System.Text.StringBuilder
             DBcmd.CommandTimeout = DBConn.ConnectionTimeout
-            If Filtro.TipoDadosConsulta = 0 Then
+            If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                sSQL.Append(" SELECT D.DECISAO AS ""Código"", ")
             Else
                sSQL.Append(" SELECT TOP 1000000   ")
@@ -353,7 +353,7 @@ Partial Public Class DBReports
             sSQL.Append(" WHEN 4  THEN 'SEG DEC: Sem Dados Para Decidir'  ")
             sSQL.Append(" ELSE 'Decisão Não Definida'  ")
             sSQL.Append(" END AS ""Descrição"", ")
-            If Filtro.TipoDadosConsulta = 0 Then
+            If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                sSQL.Append(" COUNT(*) AS Valor ")
             Else
                sSQL.Append(" (SELECT ISNULL(HO.NOME, 'Não registrado') FROM LOCAIS LO WITH (NOLOCK) LEFT OUTER JOIN HOSPITAIS HO WITH (NOLOCK) ON HO.COD_HOSPITAL = LO.COD_HOSPITAL WHERE LO.COD_LOCAL = CH.COD_ORIGEM) AS ""Hospital Origem"", ")
@@ -388,7 +388,7 @@ Partial Public Class DBReports
             sSQL.Append(" AND (D.DECISAO = 1 OR D.DECISAO = 2 OR D.DECISAO = 3 OR D.DECISAO = 4) ")
             EhNecessarioPmtoDecisao = True
             MontaFiltrosSAPHReports(Filtro, oRelatorio, sSQL, DBcmd, EhNecessarioPmtoDecisao)
-            If Filtro.TipoDadosConsulta = 0 Then
+            If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                sSQL.Append(" GROUP BY D.DECISAO 	")
                sSQL.Append("  ORDER BY 3 DESC	")
             Else

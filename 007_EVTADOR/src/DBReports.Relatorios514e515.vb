@@ -180,7 +180,7 @@ Partial Public Class DBReports
                     ' Removes line feeds, carriage returns and hyphens from the name; a patient
                     ' without a name yields an empty string.
                     SQL.Append(" , ISNULL(REPLACE(REPLACE(REPLACE(P.NOME, CHAR(10), ''), CHAR(13), ''), CHAR(45), ''), '') as ""Paciente"" ")
-                    If oRelatorio.TipoSocorroCID = 1 Then
+                    If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
                         SQL.Append(" , ISNULL((SELECT TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WHERE TS1.COD_TS = TS.COD_PAI), 'Não Registrado') AS ""TS Presumido"" ")
                         SQL.Append(" , ISNULL((SELECT REPLACE(REPLACE(TS1.DESCRICAO, CHAR(10), ''), CHAR(13), '') FROM TIPOS_SOCORRO TS1 WHERE TS1.COD_TS = TS.COD_TS), 'Não Registrado') AS ""Afecção Presumida"" ")
                     Else
@@ -237,7 +237,7 @@ Partial Public Class DBReports
                 SQL.Append(" LEFT OUTER JOIN DECISOES D1 WITH (NOLOCK) ON D1.COD_PACIENTE = P.COD_PACIENTE AND D1.DECISAO = 1 ")
                 ' Must stay in step with the branch in the SELECT: the TS alias used there exists
                 ' only when this join is added.
-                If oRelatorio.TipoSocorroCID = 1 Then
+                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
                     SQL.Append(" LEFT OUTER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS.COD_TS = D1.COD_TS ")
                 Else
                     SQL.Append(" LEFT OUTER JOIN CID10 WITH (NOLOCK) ON CID10.COD_CID10 = D1.COD_CID10 ")

@@ -316,9 +316,9 @@ Public Class DBAcesso
 		Dim sb As StringBuilder
 		Dim erro As ApplicationException = Nothing
 		Dim lteminsert As Boolean
-		Dim NOvTRANSACAO As Boolean
+		Dim bTransExterna As Boolean
 		If Trans Is Nothing Then
-			NOvTRANSACAO = False
+			bTransExterna = False
 			Try
 				sqlcon = GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
@@ -327,11 +327,11 @@ Public Class DBAcesso
 		Else
 			' True when the caller passed a transaction. This method then never commits, rolls
 			' back or releases the connection; the caller owns all three.
-			NOvTRANSACAO = True
+			bTransExterna = True
 			sqlcon = CType(Trans.Connection, SqlConnection)
 		End If
 		Try
-			If NOvTRANSACAO = False Then
+			If bTransExterna = False Then
 				Trans = sqlcon.BeginTransaction()
 			End If
 			Using cmd As New SqlCommand
@@ -428,7 +428,7 @@ Public Class DBAcesso
 					' error is thrown after the Try.
 					If .ExecuteNonQuery = 0 Then
 						erro = New ApplicationException(String.Format(TeldeRex.ML.Valor("WDadoAlteradoM"), TeldeRex.ML.Valor("TabACESSOSSingular")))
-						If NOvTRANSACAO = False Then
+						If bTransExterna = False Then
 							Trans.Rollback
 							Trans.Dispose
 							Trans = Nothing
@@ -444,7 +444,7 @@ Public Class DBAcesso
 					obj._CodAcesso = CInt(cmd.ExecuteScalar)
 				End If
 			End Using
-			If NOvTRANSACAO = False Then
+			If bTransExterna = False Then
 				Trans.Commit()
 				Trans.Dispose
 				Trans = Nothing
@@ -457,7 +457,7 @@ Public Class DBAcesso
 			Else
 				erro = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
 			End If
-			If NOvTRANSACAO = False Then
+			If bTransExterna = False Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
@@ -465,14 +465,14 @@ Public Class DBAcesso
 			Throw erro
 		Catch ex As Exception
 			erro = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
-			If NOvTRANSACAO = False Then
+			If bTransExterna = False Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
 			Throw erro
 		Finally
-			If NOvTRANSACAO = False Then
+			If bTransExterna = False Then
 				DBControl.ReleaseDBConnection(sqlcon)
 			End If
 		End Try
@@ -483,20 +483,20 @@ Public Class DBAcesso
 		Dim sqlcon As SqlConnection = Nothing
 		Dim sb As StringBuilder
 		Dim erro As ApplicationException = Nothing
-		Dim NOvTRANSACAO As Boolean
+		Dim bTransExterna As Boolean
 		If Trans Is Nothing Then
-			NOvTRANSACAO = False
+			bTransExterna = False
 			Try
 				sqlcon = GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
 			End Try
 		Else
-			NOvTRANSACAO = True
+			bTransExterna = True
 			sqlcon = CType(Trans.Connection, SqlConnection)
 		End If
 		Try
-			If NOvTRANSACAO = False Then
+			If bTransExterna = False Then
 				Trans = sqlcon.BeginTransaction()
 			End If
 
@@ -514,7 +514,7 @@ Public Class DBAcesso
 					.ExecuteNonQuery
 				End With
 			End Using
-			If NOvTRANSACAO = False Then
+			If bTransExterna = False Then
 				Trans.Commit()
 				Trans.Dispose
 				Trans = Nothing
@@ -527,21 +527,21 @@ Public Class DBAcesso
 			Else
 				erro = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
 			End If
-			If NOvTRANSACAO = False Then
+			If bTransExterna = False Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			erro = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
-			If NOvTRANSACAO = False Then
+			If bTransExterna = False Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
 
 		End Try
-		If NOvTRANSACAO = False Then
+		If bTransExterna = False Then
 			DBControl.ReleaseDBConnection(sqlcon)
 		End If
 		If Not erro Is Nothing Then Throw erro

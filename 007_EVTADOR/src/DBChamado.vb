@@ -2870,13 +2870,13 @@ Public Class DBChamado
                     ' ends on the day of the last call.
                     DataCorrente = CDate(String.Format("01/{0}/{1}", DataCorrente.Month, DataCorrente.Year))
                     Do While DataCorrente.Month = CodPai.Month And DataCorrente <= DataMaxima.Value
-                        Dim lv As TreeNode
+                        Dim oNodo As TreeNode
                         'Checa se os mes é o primeiro e só cria os dias a partir do mes da data mínima
                         If DataCorrente >= DataMinima.Value Then
-                            lv = oNodoPai.Nodes.Add(DataCorrente.ToString, String.Format("{0} {1}", DataCorrente.Day.ToString, DataCorrente.ToString("dddd")))
+                            oNodo = oNodoPai.Nodes.Add(DataCorrente.ToString, String.Format("{0} {1}", DataCorrente.Day.ToString, DataCorrente.ToString("dddd")))
                             ' The tag is "d/M/yyyy" without leading zeros.
-                            lv.Tag = String.Format("{0}/{1}/{2}", DataCorrente.Day.ToString, DataCorrente.Month.ToString, DataCorrente.Year.ToString)
-                            lv.Name = DataCorrente.ToString
+                            oNodo.Tag = String.Format("{0}/{1}/{2}", DataCorrente.Day.ToString, DataCorrente.Month.ToString, DataCorrente.Year.ToString)
+                            oNodo.Name = DataCorrente.ToString
                         End If
                         'avança para o próximo dia
                         DataCorrente = DataCorrente.AddDays(1)

@@ -211,8 +211,8 @@ Public Class DBChamadoTicket
         Dim sb As StringBuilder
         Dim oError As ApplicationException = Nothing
         Dim bWhere As Boolean = False
-        Dim oIMDB As BOChamadoTicket
-        Dim oThs As New List(Of BOChamadoTicket)
+        Dim oTicket As BOChamadoTicket
+        Dim oTickets As New List(Of BOChamadoTicket)
 
         ' Se a Transação for nula então, pegamos uma conexão e abrimos uma nova transação
         ' Senão, usamos a conexão da transação
@@ -259,9 +259,9 @@ Public Class DBChamadoTicket
                 ' A new object is created per row, so the list never holds the same instance
                 ' twice.
                 Do While oReader.Read = True
-                    oIMDB = New BOChamadoTicket
-                    CarregaDR(oReader, oIMDB)
-                    oThs.Add(oIMDB)
+                    oTicket = New BOChamadoTicket
+                    CarregaDR(oReader, oTicket)
+                    oTickets.Add(oTicket)
                 Loop
                 oReader.Close()
                 oReader = Nothing
@@ -285,7 +285,7 @@ Public Class DBChamadoTicket
         If oError IsNot Nothing Then
             Throw oError
         End If
-        Return oThs.ToArray()
+        Return oTickets.ToArray()
     End Function
 
 #End Region

@@ -24,7 +24,7 @@ Partial Public Class DBDecisao
         Dim ex As ApplicationException = Nothing
         ' True only for a plain insert, whose new identity must be read back once the INSERT has
         ' run.
-        Dim sp As Boolean
+        Dim bSelectIdentity As Boolean
 
         If Trans Is Nothing Then
             ExtTrans = False
@@ -58,7 +58,7 @@ Partial Public Class DBDecisao
                     ' code". The UPDATE branch is therefore reached only when a code is present
                     ' and SaveAs is off.
                     If obj._CodDecisao Is Nothing Or obj.SaveAs And obj._CodDecisao IsNot Nothing Then
-                        sp = True
+                        bSelectIdentity = True
                         SQL.Append("INSERT INTO DECISOES( ")
                         SQL.Append("	CIENTE_VIEWER ")
                         SQL.Append("	,COD_CID10 ")
@@ -99,7 +99,7 @@ Partial Public Class DBDecisao
                         ' With SaveAs the row is inserted under the code already held in
                         ' _CodDecisao, so no identity is read back afterwards.
                         If obj.SaveAs Then
-                            sp = False
+                            bSelectIdentity = False
                             SQL.Append(" ,COD_DECISAO ")
                         End If
                         SQL.Append(") VALUES ( ")
@@ -446,7 +446,7 @@ Partial Public Class DBDecisao
                 End With
                 ' @@IDENTITY is per session, so it is read on the same connection and transaction,
                 ' right after the INSERT. The parameters are cleared because this query uses none.
-                If sp Then
+                If bSelectIdentity Then
                     cmd.Parameters.Clear()
                     cmd.CommandText = "SELECT @@IDENTITY"
                     ' Writing the new code back into obj makes a later Salva on the same object

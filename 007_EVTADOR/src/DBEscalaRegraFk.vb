@@ -266,18 +266,18 @@ Public Class DBEscalaRegraFk
         Dim DBConn As SqlClient.SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim oErr As ApplicationException = Nothing
-        Dim bTransPke As Boolean
+        Dim bTransExterna As Boolean
 
         'se nao estiver em uma transacao, cria uma transacao local
         If Trans Is Nothing Then
-            bTransPke = False
+            bTransExterna = False
             Try
                 DBConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch err As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabESCALAS_REGRAS_FKSingular")), err)
             End Try
         Else
-            bTransPke = True
+            bTransExterna = True
             DBConn = CType(Trans.Connection, SqlClient.SqlConnection)
         End If
 
@@ -285,7 +285,7 @@ Public Class DBEscalaRegraFk
 
             ' Trans is ByVal, so the local transaction created here never reaches the caller's
             ' variable.
-            If Not bTransPke Then
+            If Not bTransExterna Then
                 'cria transacao no banco de dados
                 Trans = DBConn.BeginTransaction
             End If
@@ -346,7 +346,7 @@ Public Class DBEscalaRegraFk
                         ' An UPDATE that touches no row means no row with this code exists any
                         ' more, so it is reported as changed data instead of silently succeeding.
                         oErr = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabESCALAS_REGRAS_FKSingular")))
-                        If Not bTransPke Then
+                        If Not bTransExterna Then
                             'desfaz transacao
                             Trans.Rollback()
                             Trans.Dispose()
@@ -371,7 +371,7 @@ Public Class DBEscalaRegraFk
 
             End Using
 
-            If Not bTransPke Then
+            If Not bTransExterna Then
                 'efetiva transacao
                 Trans.Commit()
                 Trans.Dispose()
@@ -391,7 +391,7 @@ Public Class DBEscalaRegraFk
 
             ' Only a transaction created here is rolled back; a caller's transaction is left for
             ' the caller to undo.
-            If Not bTransPke Then
+            If Not bTransExterna Then
                 'desfaz transacao
                 Trans.Rollback()
                 Trans.Dispose()
@@ -404,7 +404,7 @@ Public Class DBEscalaRegraFk
 
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_REGRAS_FKSingular")), err)
 
-            If Not bTransPke Then
+            If Not bTransExterna Then
                 'desfaz transacao
                 Trans.Rollback()
                 Trans.Dispose()
@@ -417,7 +417,7 @@ Public Class DBEscalaRegraFk
 
             ' Runs on success, on Exit Try and on both error paths, so a local connection is
             ' always returned.
-            If Not bTransPke Then
+            If Not bTransExterna Then
                 'devolve conexao
                 DBControl.ReleaseDBConnection(DBConn)
             End If
@@ -438,26 +438,26 @@ Public Class DBEscalaRegraFk
         Dim DBConn As SqlClient.SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim oErr As ApplicationException = Nothing
-        Dim bTransPke As Boolean
+        Dim bTransExterna As Boolean
 
 
         'se nao estiver em uma transacao, cria uma transacao local
         If Trans Is Nothing Then
-            bTransPke = False
+            bTransExterna = False
             Try
                 DBConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch err As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabESCALAS_REGRAS_FKSingular")), err)
             End Try
         Else
-            bTransPke = True
+            bTransExterna = True
             DBConn = CType(Trans.Connection, SqlClient.SqlConnection)
         End If
 
         Try
 
             'cria transacao no banco de dados
-            If Not bTransPke Then Trans = DBConn.BeginTransaction
+            If Not bTransExterna Then Trans = DBConn.BeginTransaction
 
             Dim oCmd As New SqlClient.SqlCommand
             Try
@@ -487,7 +487,7 @@ Public Class DBEscalaRegraFk
             End Try
 
             'conclui transacao
-            If Not bTransPke Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -503,7 +503,7 @@ Public Class DBEscalaRegraFk
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_REGRAS_FKSingular")), SqlExc)
             End If
 
-            If Not bTransPke Then
+            If Not bTransExterna Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -513,7 +513,7 @@ Public Class DBEscalaRegraFk
 
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_REGRAS_FKSingular")), err)
 
-            If Not bTransPke Then
+            If Not bTransExterna Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -522,7 +522,7 @@ Public Class DBEscalaRegraFk
         End Try
 
         ' Released after the Try so the connection is returned before oErr is thrown.
-        If Not bTransPke Then
+        If Not bTransExterna Then
             'devolve conexao
             DBControl.ReleaseDBConnection(DBConn)
         End If

@@ -170,7 +170,7 @@ Public Class DBMaterial
 		Dim oConn As SqlConnection = Nothing
 		Dim bWhere As Boolean = False
 		Dim exApp As ApplicationException = Nothing
-		Dim u As New ArrayList
+		Dim al As New ArrayList
 		Dim obj As BOMaterial
 		If Trans Is Nothing Then
 			Try
@@ -199,7 +199,7 @@ Public Class DBMaterial
 				Do While (oDRCont.Read)
 					obj = New BOMaterial
 					CarregaDR(oDRCont, obj)
-					u.Add(obj)
+					al.Add(obj)
 				Loop
 				oDRCont.Close ()
 				oDRCont = Nothing
@@ -210,7 +210,7 @@ Public Class DBMaterial
 		End Try
 		If Trans Is Nothing Then DBControl.ReleaseDBConnection(oConn)
 		If Not (exApp Is Nothing) Then Throw exApp
-		CarregaArray = CType(u.ToArray(GetType(BOMaterial)), BOMaterial())
+		CarregaArray = CType(al.ToArray(GetType(BOMaterial)), BOMaterial())
 	End Function
 	Public Shared Function CarregaDT(ByVal Filtro As FiltroMaterial, Optional ByVal nMaxReg As Int32 = 0, Optional ByVal Trans As Object = Nothing) As DataTable
 		Dim oConn As SqlConnection = Nothing

@@ -108,7 +108,7 @@ Public Class DBPessoa
         Dim SqlAux As StringBuilder
         Dim ex1 As ApplicationException = Nothing
         Dim DR As SqlDataReader = Nothing
-        Dim wh As Boolean = False
+        Dim bAchou As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -129,7 +129,7 @@ Public Class DBPessoa
                 If Trans IsNot Nothing Then oCmd.Transaction = Trans
                 DR = oCmd.ExecuteReader
                 If DR.Read Then
-                    wh = True
+                    bAchou = True
                     CarregaDR(DR, obj)
                 End If
                 DR.Close()
@@ -140,7 +140,7 @@ Public Class DBPessoa
         End Try
         If Trans Is Nothing Then ReleaseDBConnection(Conn)
         If ex1 IsNot Nothing Then Throw ex1
-        Carrega = wh
+        Carrega = bAchou
     End Function
 
     ''' <summary>
@@ -152,7 +152,7 @@ Public Class DBPessoa
         Dim SqlAux As StringBuilder
         Dim Ex1 As ApplicationException = Nothing
         Dim DR As SqlDataReader = Nothing
-        Dim wh As Boolean = False
+        Dim bAchou As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -184,7 +184,7 @@ Public Class DBPessoa
                 DR = oCmd.ExecuteReader
 
                 If DR.Read Then
-                    wh = True
+                    bAchou = True
                     CarregaDR(DR, obj)
                 End If
                 DR.Close()
@@ -198,7 +198,7 @@ Public Class DBPessoa
         End Try
         If Trans Is Nothing Then ReleaseDBConnection(Conn)
         If Ex1 IsNot Nothing Then Throw Ex1
-        Return wh
+        Return bAchou
     End Function
 
     ''' <summary>
@@ -209,7 +209,7 @@ Public Class DBPessoa
         Dim SqlAux As StringBuilder
         Dim Ex1 As ApplicationException = Nothing
         Dim DR As SqlDataReader = Nothing
-        Dim wh As Boolean = False
+        Dim bAchou As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -234,7 +234,7 @@ Public Class DBPessoa
                 If Trans IsNot Nothing Then oCmd.Transaction = Trans
                 DR = oCmd.ExecuteReader
                 If DR.Read Then
-                    wh = True
+                    bAchou = True
                     CarregaDR(DR, obj)
                 End If
                 DR.Close()
@@ -248,7 +248,7 @@ Public Class DBPessoa
         End Try
         If Trans Is Nothing Then ReleaseDBConnection(Conn)
         If Ex1 IsNot Nothing Then Throw Ex1
-        Return wh
+        Return bAchou
     End Function
 
     ''' <summary>
@@ -311,7 +311,7 @@ Public Class DBPessoa
         Dim DR As SqlDataReader = Nothing
         Dim oAL As New ArrayList
         Dim obj As BOPessoa
-        Dim wh As Integer
+        Dim nPeso As Integer
         Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
@@ -340,9 +340,9 @@ Public Class DBPessoa
                 ' nothing matches.
                 If DR.Read Then
                     If DR(0) IsNot DBNull.Value Then
-                        wh = Integer.Parse(DR(0))
+                        nPeso = Integer.Parse(DR(0))
                     Else
-                        wh = 1
+                        nPeso = 1
                     End If
 
                 End If
@@ -357,7 +357,7 @@ Public Class DBPessoa
         End Try
         If Trans Is Nothing Then ReleaseDBConnection(Conn)
         If ex1 IsNot Nothing Then Throw ex1
-        Return wh
+        Return nPeso
     End Function
 
     ''' <summary>

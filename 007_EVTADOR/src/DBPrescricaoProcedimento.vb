@@ -15,7 +15,7 @@ Public Class DBPrescricaoProcedimento
        Public Shared Function Carrega(ByRef obj As BOPrescricaoProcedimento, ByVal CodPrescricaoProcedimento As Integer, Optional Opcoes As BOOpcoes = Nothing) As Boolean
            Dim sSQL As StringBuilder
            Dim BApp As ApplicationException = Nothing
-           Dim a_ As SqlDataReader = Nothing
+           Dim aDR As SqlDataReader = Nothing
            Dim bAchou As Boolean = False
            ' Without options from the caller, a default set is created. It is then used for the
            ' connection in this call only.
@@ -31,22 +31,22 @@ Public Class DBPrescricaoProcedimento
                Using sCmd As New SqlCommand
                    sCmd.Parameters.AddWithValue("@COD_PRESCRICAO_PROCEDIMENTO", CodPrescricaoProcedimento)
 
-                   a_ = Opcoes.ExecutaDataReader(sCmd, sSQL.ToString)
+                   aDR = Opcoes.ExecutaDataReader(sCmd, sSQL.ToString)
 
                    ' The object is filled only when a row exists. With no match, obj is left
                    ' unchanged and False is returned. The caller must pass an instance that
                    ' already exists, because this method does not create one.
-                   If a_.Read Then
+                   If aDR.Read Then
                        bAchou = True
-                       CarregaDR(a_, obj)
+                       CarregaDR(aDR, obj)
                    End If
 
-                   a_.Close()
+                   aDR.Close()
                End Using
            Catch ex As Exception
                ' The reader is closed before the error is converted, so the connection can then
                ' be finalized.
-               DBControl.FechaDataReader(a_)
+               DBControl.FechaDataReader(aDR)
                BApp = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
            End Try
            ' The connection is finalized before any error is rethrown, so a failed query still
@@ -66,7 +66,7 @@ Public Class DBPrescricaoProcedimento
        Public Shared Function Existe(ByVal Filtro As FiltroPrescricaoProcedimento, Optional Opcoes As BOOpcoes = Nothing) As Boolean
            Dim sSQL As StringBuilder
            Dim BApp As ApplicationException = Nothing
-           Dim a_ As SqlDataReader = Nothing
+           Dim aDR As SqlDataReader = Nothing
            Dim bWhere As Boolean = False
            Dim bAchou As Boolean = False
            If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT
@@ -85,17 +85,17 @@ Public Class DBPrescricaoProcedimento
 
                    ' The command comes with parameters already added by MontaFiltros. sSQL and
                    ' sCmd must therefore be built together and in this order.
-                   a_ = Opcoes.ExecutaDataReader(sCmd, sSQL.ToString)
+                   aDR = Opcoes.ExecutaDataReader(sCmd, sSQL.ToString)
 
-                   If a_.Read Then
+                   If aDR.Read Then
                        bAchou = True
                    End If
 
-                   a_.Close()
-                   a_ = Nothing
+                   aDR.Close()
+                   aDR = Nothing
                End Using
            Catch ex As Exception
-               DBControl.FechaDataReader(a_)
+               DBControl.FechaDataReader(aDR)
                BApp = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
            End Try
            Opcoes.FinalizaConnection(False)

@@ -802,13 +802,13 @@ Public Class DBQuery
 
                 Do While oDR.Read
 
-                    Dim BS As BOQuery = New BOQuery
+                    Dim obj As BOQuery = New BOQuery
 
-                    BS.mark = False
-                    BS.Cod_Consulta_Customizada_BD = oDR("Cod_Consulta_Customizada_BD")
-                    BS.numero = oDR("numero")
-                    BS.sql = oDR("sql")
-                    Lista.Add(BS)
+                    obj.mark = False
+                    obj.Cod_Consulta_Customizada_BD = oDR("Cod_Consulta_Customizada_BD")
+                    obj.numero = oDR("numero")
+                    obj.sql = oDR("sql")
+                    Lista.Add(obj)
 
                 Loop
 

@@ -240,7 +240,7 @@ Public Class DBQuestaoGrupoServicoApoio
         Dim oAppEx As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
         Dim bWhere As Boolean = False
-        Dim it As New ArrayList
+        Dim al As New ArrayList
         Dim obj As BOQuestaoGrupoServicoApoio
 
         If Trans Is Nothing Then
@@ -271,7 +271,7 @@ Public Class DBQuestaoGrupoServicoApoio
                 Do While oDR.Read
                     obj = New BOQuestaoGrupoServicoApoio
                     CarregaDR(oDR, obj)
-                    it.Add(obj)
+                    al.Add(obj)
                 Loop
 
                 oDR.Close()
@@ -287,7 +287,7 @@ Public Class DBQuestaoGrupoServicoApoio
         If Not oAppEx Is Nothing Then Throw oAppEx
 
         ' ToArray with a Type builds a typed array, which the DirectCast requires.
-        Return DirectCast(it.ToArray(GetType(BOQuestaoGrupoServicoApoio)), BOQuestaoGrupoServicoApoio())
+        Return DirectCast(al.ToArray(GetType(BOQuestaoGrupoServicoApoio)), BOQuestaoGrupoServicoApoio())
     End Function
 
     ''' <summary>

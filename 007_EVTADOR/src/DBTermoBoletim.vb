@@ -233,7 +233,7 @@ Public Class DBTermoBoletim
         Dim dr As SqlDataReader = Nothing
         Dim bWhere As Boolean = False
         Dim alRetorno As New ArrayList
-        Dim TBDummy As BOTermoBoletim
+        Dim obj As BOTermoBoletim
 
         If Trans Is Nothing Then
             Try
@@ -261,12 +261,12 @@ Public Class DBTermoBoletim
                 If Trans IsNot Nothing Then theCmd.Transaction = Trans
                 dr = theCmd.ExecuteReader()
                 Do While dr.Read()
-                    TBDummy = New BOTermoBoletim
+                    obj = New BOTermoBoletim
                     ' Each loaded object keeps the database it came from, so a later Salva writes
                     ' back there.
-                    TBDummy.CurrentDB = UseDB
-                    CarregaDR(dr, TBDummy)
-                    alRetorno.Add(TBDummy)
+                    obj.CurrentDB = UseDB
+                    CarregaDR(dr, obj)
+                    alRetorno.Add(obj)
                 Loop
                 dr.Close()
                 dr = Nothing

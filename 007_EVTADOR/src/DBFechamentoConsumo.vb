@@ -408,7 +408,6 @@ Public Class DBFechamentoConsumo
 
             Using oCmd As New SqlClient.SqlCommand
                 Dim sb As New Text.StringBuilder
-                Dim w As SqlClient.SqlCommand = oCmd
 
                 'Salva a tabela principal
                 If obj._CodFechamentoConsumo Is Nothing Then
@@ -431,43 +430,43 @@ Public Class DBFechamentoConsumo
                     sb.Append("	,COD_PACIENTE = @COD_PACIENTE ")
                     sb.Append("	,DATA_CHECAGEM = @DATA_CHECAGEM ")
                     sb.Append(" WHERE COD_FECHAMENTO_CONSUMO = @COD_FECHAMENTO_CONSUMO ")
-                    w.Parameters.AddWithValue("@COD_FECHAMENTO_CONSUMO", obj._CodFechamentoConsumo.Value)
+                    oCmd.Parameters.AddWithValue("@COD_FECHAMENTO_CONSUMO", obj._CodFechamentoConsumo.Value)
                     ' The version check makes the update optimistic. TSTAMP was read as an INT
                     ' by SqlSelect, so it is cast back to TIMESTAMP here before comparing. If
                     ' the row was changed or deleted since it was loaded, no row matches, and
                     ' the zero count below turns into an exception.
                     sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
-                    w.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
+                    oCmd.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                 End If
 
                 If Not obj._CodJCP Is Nothing Then
-                    w.Parameters.AddWithValue("@COD_JCP", obj._CodJCP.Value)
+                    oCmd.Parameters.AddWithValue("@COD_JCP", obj._CodJCP.Value)
                 Else
                     ' A DBNull value gives no type to infer, so each null column is added with
                     ' an explicit SqlDbType.
-                    w.Parameters.Add("@COD_JCP", SqlDbType.Int)
-                    w.Parameters("@COD_JCP").Value = DBNull.Value
+                    oCmd.Parameters.Add("@COD_JCP", SqlDbType.Int)
+                    oCmd.Parameters("@COD_JCP").Value = DBNull.Value
                 End If
 
                 If Not obj._DataChecagem Is Nothing Then
-                    w.Parameters.AddWithValue("@DATA_CHECAGEM", obj._DataChecagem.Value)
+                    oCmd.Parameters.AddWithValue("@DATA_CHECAGEM", obj._DataChecagem.Value)
                 Else
-                    w.Parameters.Add("@DATA_CHECAGEM", SqlDbType.DateTime)
-                    w.Parameters("@DATA_CHECAGEM").Value = DBNull.Value
+                    oCmd.Parameters.Add("@DATA_CHECAGEM", SqlDbType.DateTime)
+                    oCmd.Parameters("@DATA_CHECAGEM").Value = DBNull.Value
                 End If
 
                 If Not obj._CodUsuarioChecagem Is Nothing Then
-                    w.Parameters.AddWithValue("@COD_USUARIO_CHECAGEM", obj._CodUsuarioChecagem.Value)
+                    oCmd.Parameters.AddWithValue("@COD_USUARIO_CHECAGEM", obj._CodUsuarioChecagem.Value)
                 Else
-                    w.Parameters.Add("@COD_USUARIO_CHECAGEM", SqlDbType.Int)
-                    w.Parameters("@COD_USUARIO_CHECAGEM").Value = DBNull.Value
+                    oCmd.Parameters.Add("@COD_USUARIO_CHECAGEM", SqlDbType.Int)
+                    oCmd.Parameters("@COD_USUARIO_CHECAGEM").Value = DBNull.Value
                 End If
 
                 If Not obj._CodPaciente Is Nothing Then
-                    w.Parameters.AddWithValue("@COD_PACIENTE", obj._CodPaciente.Value)
+                    oCmd.Parameters.AddWithValue("@COD_PACIENTE", obj._CodPaciente.Value)
                 Else
-                    w.Parameters.Add("@COD_PACIENTE", SqlDbType.Int)
-                    w.Parameters("@COD_PACIENTE").Value = DBNull.Value
+                    oCmd.Parameters.Add("@COD_PACIENTE", SqlDbType.Int)
+                    oCmd.Parameters("@COD_PACIENTE").Value = DBNull.Value
                 End If
 
                 ' Zero affected rows means the key or the version did not match. Exit Try
@@ -477,7 +476,6 @@ Public Class DBFechamentoConsumo
                     Excp = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
                     Exit Try
                 End If
-                w = Nothing
 
                 'Obtem o Identity
                 If inserir Then

@@ -452,7 +452,7 @@ Public Class DBAcesso
 		Catch ex As SqlClient.SqlException
 			' 2601 and 2627 are SQL Server's duplicate-key errors on a unique index or constraint;
 			' they get the "already registered" message.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				erro = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroJaCadastradoM"), TeldeRex.ML.Valor("TabACESSOSSingular"), String.Empty), ex)
 			Else
 				erro = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
@@ -522,7 +522,7 @@ Public Class DBAcesso
 		Catch ex As SqlClient.SqlException
 			' 547 is SQL Server's constraint-conflict error, reported as a dependency, for example
 			' a row in another table that still refers to this entry.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				erro = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDependenciaM"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
 			Else
 				erro = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)

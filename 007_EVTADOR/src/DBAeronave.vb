@@ -475,7 +475,7 @@ Partial Public Class DBAeronave
 
 			' SQL Server raises 2601 and 2627 for duplicate keys on unique indexes and
 			' constraints, so these are reported as already registered.
-			If ex.number = 2601 Or ex.Number = 2627 Then
+			If ex.number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				oExcp = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabAERONAVESSingular"),string.empty), ex)
 			Else
 				oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAERONAVESSingular")), ex)
@@ -560,7 +560,7 @@ FIM:
 		Catch ex As SqlException
 			' 547 is a constraint conflict, which here means other records still reference this
 			' aircraft.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				oExcp = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabAERONAVESSingular")), ex)
 			Else
 				oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAERONAVESSingular")), ex)

@@ -830,7 +830,7 @@ Public Class DBAfastamento
             ' 2601 and 2627 are the SQL Server duplicate-key errors for a unique index or a unique
             ' constraint. The message names COD_AFASTAMENTO_TIPO and DATA_INICIO, the same pair
             ' that CarregaAK1 looks up by.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oError = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), _
                                               ML.Valor("TabAFASTAMENTOSSingular"), _
                                               String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), _
@@ -919,7 +919,7 @@ Public Class DBAfastamento
         Catch ex As SqlClient.SqlException
             ' 547 is the SQL Server constraint-conflict error, raised when other rows still
             ' reference this leave.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oError = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabAFASTAMENTOSSingular")), ex)
             Else
                 oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAFASTAMENTOSSingular")), ex)

@@ -628,7 +628,7 @@ RELEASE_OBJECTS:
             ' SQL Server raises 2601 for a duplicate key in a unique index and 2627 for a unique
             ' constraint violation. Both are reported as an already registered record, naming
             ' MOTIVO as the field that cannot repeat.
-            If oSQLEx.Number = 2601 Or oSQLEx.Number = 2627 Then
+            If oSQLEx.Number = SQL_CHAVE_DUPLICADA Or oSQLEx.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabAFASTAMENTO_TIPOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmAfastamentosTiposColMOTIVO"))), oSQLEx)
             Else
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAFASTAMENTO_TIPOSSingular")), oSQLEx)
@@ -711,7 +711,7 @@ RELEASE_OBJECTS:
             ' 547 is the SQL Server constraint conflict number, raised when other rows still
             ' reference this type. It gets the dependency message instead of the generic removal
             ' error.
-            If sqlEx.Number = 547 Then
+            If sqlEx.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabAFASTAMENTO_TIPOSSingular")), sqlEx)
             Else
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAFASTAMENTO_TIPOSSingular")), sqlEx)

@@ -1063,7 +1063,7 @@ Public Class DBAlertaCerca
             ' SQL Server reports 2601 and 2627 for a duplicate key on a unique index or unique
             ' constraint. The message names the six columns of the natural key that CarregaAK1
             ' searches by.
-            If (ex.Number = 2601) Or (ex.Number = 2627) Then
+            If (ex.Number = SQL_CHAVE_DUPLICADA) Or (ex.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
                 oExc = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroJaCadastradoF"), _
                                                               TeldeRex.ML.Valor("TabALERTAS_CERCASingular"), _
                                                               String.Format("{0} {1},{2},{3},{4},{5},{6}.", _
@@ -1208,7 +1208,7 @@ Public Class DBAlertaCerca
             ' SQL Server error 547 is a constraint conflict, for example rows elsewhere still
             ' referencing this alert. It is reported as a dependency error, not as a generic
             ' removal error.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oExc = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDependenciaF"), TeldeRex.ML.Valor("TabALERTAS_CERCASingular")), ex)
             Else
                 oExc = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabALERTAS_CERCASingular")), ex)

@@ -741,7 +741,7 @@ Public Class DBAlertaCercaComentario
 		Catch oExc As SqlClient.SqlException
 			' 2601 and 2627 are SQL Server's duplicate-key errors. The message names COD_AC,
 			' COD_USUARIO and DATAHORA, the same key CarregaAK1 searches by.
-			If (oExc.Number = 2601) Or (oExc.Number = 2627) Then
+			If (oExc.Number = SQL_CHAVE_DUPLICADA) Or (oExc.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
                 oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroJaCadastradoF"), TeldeRex.ML.Valor("TabALERTAS_CERCA_COMENTARIOSSingular"), _
                     String.Format("{0} {1},{2},{3}.",
                                       TeldeRex.ML.Valor("WNaoPodeHaverRepeticaoEntre"), _
@@ -823,7 +823,7 @@ Public Class DBAlertaCercaComentario
 		Catch oExc As SqlClient.SqlException
 			' 547 is SQL Server's constraint-conflict error. Here it means other rows still depend
 			' on this comment.
-			If oExc.Number = 547 Then
+			If oExc.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDependenciaF"), TeldeRex.ML.Valor("TabALERTAS_CERCA_COMENTARIOSSingular")), oExc)
 			Else
                 oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabALERTAS_CERCA_COMENTARIOSSingular")), oExc)

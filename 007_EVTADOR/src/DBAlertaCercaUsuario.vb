@@ -747,7 +747,7 @@ Public Class DBAlertaCercaUsuario
         Catch ex As SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and a unique
             ' constraint. The message reports that the COD_AC and COD_USUARIO pair cannot repeat.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 errConstraint = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmAlertasCercasUsuariosColCOD_AC"), ML.Valor("frmAlertasCercasUsuariosColCOD_USUARIO"))), ex)
             Else
                 errConstraint = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")), ex)
@@ -819,7 +819,7 @@ Public Class DBAlertaCercaUsuario
         Catch ex As SqlException
             ' 547 is SQL Server's constraint-conflict error. It is reported as a dependency error
             ' rather than a generic removal failure.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 errConstraint = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")), ex)
             Else
                 errConstraint = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")), ex)

@@ -490,7 +490,7 @@ Public Class DBAlertaTerceirizada
         Catch ex As SqlClient.SqlException
             ' 2601 and 2627 are the SQL Server duplicate-key errors for a unique index and for a
             ' unique or primary key constraint.
-            If (ex.Number = 2601 Or ex.Number = 2627) Then
+            If (ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
                 exc = New ApplicationException("Este chamado terceirizada já está cadastrado no sistema. ", ex)
             Else
                 exc = New ApplicationException("Erro durante a gravação do chamado terceirizada. ", ex)
@@ -565,7 +565,7 @@ Public Class DBAlertaTerceirizada
                 Trans = Nothing
             End If
         Catch ex As SqlClient.SqlException
-            If (ex.Number = 2601 Or ex.Number = 2627) Then
+            If (ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
                 exc = New ApplicationException("Este chamado terceirizada já está cadastrado no sistema. ", ex)
             Else
                 exc = New ApplicationException("Erro durante a gravação do chamado terceirizada. ", ex)
@@ -649,7 +649,7 @@ Public Class DBAlertaTerceirizada
         Catch ex As SqlClient.SqlException
             ' 547 is the SQL Server constraint-conflict error, reported here as other rows still
             ' depending on this alert.
-            If (ex.Number = 547) Then
+            If (ex.Number = SQL_POSSUI_DEPENDENCIAS) Then
                 exc = New ApplicationException("Este chamado terceirizada não pode ser removido porque outros objetos dependem dele.", ex)
             Else
                 exc = New ApplicationException("Erro durante a remoção do chamado terceirizada. ", ex)

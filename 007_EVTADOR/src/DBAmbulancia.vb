@@ -543,7 +543,7 @@ Public Class DBAmbulancia
 		Catch ex2 As SqlClient.SqlException
 			' 2601 and 2627 are SQL Server duplicate-key errors for a unique index or constraint.
 			' They are shown as "already registered" instead of a generic save error.
-			If ex2.Number = 2601 Or ex2.Number = 2627 Then
+			If ex2.Number = SQL_CHAVE_DUPLICADA Or ex2.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				AppEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabAMBULANCIASSingular"), String.Empty), ex2)
 			Else
 				AppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabAMBULANCIASSingular")), ex2)
@@ -642,7 +642,7 @@ Public Class DBAmbulancia
 		Catch ex2 As SqlClient.SqlException
 			' 547 is SQL Server's constraint-violation error, raised here when other rows still
 			' reference this ambulance.
-			If ex2.Number = 547 Then
+			If ex2.Number = SQL_POSSUI_DEPENDENCIAS Then
 				AppEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabAMBULANCIASSingular")), ex2)
 			Else
 				AppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabAMBULANCIASSingular")), ex2)

@@ -2185,7 +2185,7 @@ Public Class DBAndamento
         Catch ex As SqlException
             ' 2601 and 2627 are SQL Server duplicate-key errors (unique index, and unique or
             ' primary-key constraint). The message points at COD_CHAMADO.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 exReturn = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroJaCadastradoM"), TeldeRex.ML.Valor("TabANDAMENTOSSingular"), String.Format("{0} {1}.", TeldeRex.ML.Valor("WNaoPodeHaverRepeticaoEntre"), TeldeRex.ML.Valor("frmAndamentosColCOD_CHAMADO"))), ex)
             Else
                 exReturn = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabANDAMENTOSSingular")), ex)
@@ -2276,7 +2276,7 @@ Public Class DBAndamento
         Catch ex As SqlException
             ' 547 is SQL Server's constraint-conflict error. It is reported as the record still
             ' having dependents.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 exReturn = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDependenciaM"), TeldeRex.ML.Valor("TabANDAMENTOSSingular")), ex)
             Else
                 exReturn = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabANDAMENTOSSingular")), ex)

@@ -849,7 +849,7 @@ Public Class DBAnexo
 			' 2601 and 2627 are SQL Server's duplicate-key errors from a unique index or a unique
 			' or primary key constraint. The message ties them to the MESSAGE_ID and NOME_ANEXO
 			' pair.
-			If sqlEX.Number = 2601 Or sqlEX.Number = 2627 Then
+			If sqlEX.Number = SQL_CHAVE_DUPLICADA Or sqlEX.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				appExp = New ApplicationException("Este anexo já está cadastrado no sistema. Não pode haver repetição entre (MESSAGE_ID E NOME_ANEXO)  ", sqlEX)
 			Else
 				appExp = New ApplicationException("Erro durante a gravação do anexo. ", sqlEX)
@@ -916,7 +916,7 @@ Final:
 		Catch SqlEx As SqlException
 			' 547 is SQL Server's constraint-conflict error, raised when another row still refers
 			' to this one.
-			If SqlEx.Number = 547 Then
+			If SqlEx.Number = SQL_POSSUI_DEPENDENCIAS Then
 				appExp = New ApplicationException("Este anexo não pode ser removido porque outros objetos dependem dele.", SqlEx)
 			Else
 				appExp = New ApplicationException("Erro durante a remoção do anexo. ", SqlEx)

@@ -814,7 +814,7 @@ Public Class DBAvaliacao
             ' SQL Server errors 2601 and 2627 are unique-key violations. The message names
             ' COD_PACIENTE, DATAHORA and TIPO as the combination that must not repeat, which is
             ' the same key CarregaAK1 loads by.
-            If exSql.Number = 2601 Or exSql.Number = 2627 Then
+            If exSql.Number = SQL_CHAVE_DUPLICADA Or exSql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 Ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabAVALIACOESSingular"), String.Format("{0} {1},{2},{3}.", _
                     ML.Valor("WNaoPodeHaverRepeticaoEntre"), _
                     ML.Valor("frmAvaliacoesColCOD_PACIENTE"), _
@@ -911,7 +911,7 @@ Public Class DBAvaliacao
             ' SQL Server error 547 is a constraint conflict, such as another table still
             ' referencing this row. It gets the dependency message; every other SQL error gets the
             ' generic removal message.
-            If exSql.Number = 547 Then
+            If exSql.Number = SQL_POSSUI_DEPENDENCIAS Then
                 Ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabAVALIACOESSingular")), exSql)
             Else
 

@@ -767,7 +767,7 @@ Public Class DBAvaliacaoItem
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and a
             ' unique constraint. The message names the COD_AVALIACAO and COD_QUESTAO pair,
             ' shown as 0 when either is Nothing.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ae = New System.ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabAVALIACOES_ITENSSingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), String.Format("{0}({1})", ML.Valor("frmAvaliacoesItensColCOD_AVALIACAO"), obj.CodAvaliacao.GetValueOrDefault(0)), String.Format("{0}({1})", ML.Valor("frmAvaliacoesItensColCOD_QUESTAO"), obj.CodQuestao.GetValueOrDefault(0)))), ex)
             Else
                 ae = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabAVALIACOES_ITENSSingular")), ex)
@@ -853,7 +853,7 @@ Public Class DBAvaliacaoItem
         Catch ex As SqlClient.SqlException
             ' 547 is SQL Server's constraint-conflict error, raised when other rows still
             ' reference this item.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ae = New System.ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabAVALIACOES_ITENSSingular")), ex)
             Else
                 ae = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabAVALIACOES_ITENSSingular")), ex)

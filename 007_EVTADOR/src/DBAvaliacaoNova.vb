@@ -660,7 +660,7 @@ Public Class DBAvaliacaoNova
 		Catch ex As SqlException
 			' 2601 and 2627 are SQL Server duplicate-key errors for a unique index or
 			' constraint. The message names COD_PACIENTE as the value that may not repeat.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabAVALIACOES_NOVASSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("COD_PACIENTE"))), ex)
 			Else
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabAVALIACOES_NOVASSingular")), ex)
@@ -741,7 +741,7 @@ Public Class DBAvaliacaoNova
 		Catch ex As SqlException
 			' 547 is SQL Server's constraint-conflict error, reported as a dependency error
 			' when other rows still refer to this one.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabAVALIACOES_NOVASSingular")), ex)
 			Else
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabAVALIACOES_NOVASSingular")), ex)

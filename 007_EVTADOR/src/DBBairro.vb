@@ -970,7 +970,7 @@ Public Class DBBairro
         Catch ex As SqlException
             ' 2601 and 2627 are unique index and unique constraint violations. They are reported
             ' as a duplicate neighbourhood, showing the name and the city name.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 exResult = New ApplicationException(String.Format(ML.Valor("wRegistroJaCadastradoBairro"), obj.Nome, obj.Cidade.Nome))
             Else
                 exResult = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabBAIRROSSingular")), ex)
@@ -1094,7 +1094,7 @@ Public Class DBBairro
             '
             ' A constraint da chave estrangeira é verificada ao final da execução do comando, permitindo que
             ' problemas de dependência sejam detectados. Nestes casos, o erro é codigo = 547.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 exResult = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabBAIRROSSingular")), ex)
             Else
                 exResult = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabBAIRROSSingular")), ex)

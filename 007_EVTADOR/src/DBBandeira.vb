@@ -887,7 +887,7 @@ Public Class DBBandeira
             ' unique constraint. Matching the name BANDEIRAS_POSICAO in the message picks the
             ' position-specific text. Any other duplicate is reported as a repeated POSICAO or
             ' NOME.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 If ex.Message.Contains("BANDEIRAS_POSICAO") Then
                     ApplicationException = New ApplicationException(String.Format("A operação foi cancelada porque não podemos ter duas bandeiras com a mesma {0}", ML.Valor("frmBandeirasColPOSICAO")), ex)
                 Else
@@ -990,7 +990,7 @@ EndFinally:
         Catch ex As SqlException
             ' 547 is SQL Server's constraint-conflict error; here it means other rows still
             ' reference this flag.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabBANDEIRASSingular")), ex)
             Else
                 ApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabBANDEIRASSingular")), ex)

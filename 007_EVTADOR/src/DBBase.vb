@@ -755,7 +755,7 @@ Public Class DBBase
         Catch ex As SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and a unique
             ' constraint. The message cites the name column as the one that cannot repeat.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"),
                                         ML.Valor("TabBASESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmBasesColNOME"))), ex)
             Else
@@ -845,7 +845,7 @@ Public Class DBBase
                 Trans = Nothing
             End If
         Catch ex As SqlException
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"),
                                                                  ML.Valor("TabBASESSingular")), ex)
             Else
@@ -911,7 +911,7 @@ Public Class DBBase
                 Trans = Nothing
             End If
         Catch ex As SqlException
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"),
                                                                  ML.Valor("TabBASESSingular")), ex)
             Else

@@ -709,7 +709,7 @@ Public Class DBBoletimEnvio
         Catch ex As SqlException
             ' SQL Server raises 2601 and 2627 for duplicate keys on a unique index or primary key.
             ' Both are reported as a repeated record.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oEx = New ApplicationException( _
                     "Esta boletim envio já está cadastrada no sistema. Não pode haver repetição entre COD_EVENTO", _
                     ex)
@@ -790,7 +790,7 @@ Public Class DBBoletimEnvio
         Catch ex As SqlException
             ' SQL Server raises 547 for a constraint conflict. Here that means other rows still
             ' reference this record.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oEx = New ApplicationException( _
                     "Esta boletim envio não pode ser removida porque outros objetos dependem dela. ", _
                     ex)

@@ -704,7 +704,7 @@ Public Class DBCategoriaAtencao
 
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and a
             ' unique constraint. The message tells the user the name may not repeat.
-            If err.Number = 2601 Or err.Number = 2627 Then
+            If err.Number = SQL_CHAVE_DUPLICADA Or err.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 objException = New Global.System.ApplicationException( _
                     String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular"), _
                     String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmEspecialidadesColNOME"))), err)
@@ -837,7 +837,7 @@ Public Class DBCategoriaAtencao
             ' 547 is SQL Server's constraint-conflict error, raised for instance when other
             ' rows still reference this category. It gets the dependency message instead of
             ' the generic one.
-            If err.Number = 547 Then
+            If err.Number = SQL_POSSUI_DEPENDENCIAS Then
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")), err)
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")), err)

@@ -930,7 +930,7 @@ Public Class DBCentral
         Catch ex As SqlException
             ' 2601 and 2627 are the SQL Server duplicate-key errors for a unique index and a
             ' unique constraint. The message names NOME as the repeated field.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 objException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCENTRAISSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmCentraisColNOME"))), ex)
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCENTRAISSingular")), ex)
@@ -1133,7 +1133,7 @@ Public Class DBCentral
         Catch FKExc As SqlException
             ' 547 is the SQL Server constraint-conflict error, raised when other rows still
             ' reference this centre.
-            If FKExc.Number = 547 Then
+            If FKExc.Number = SQL_POSSUI_DEPENDENCIAS Then
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCENTRAISSingular")), FKExc)
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCENTRAISSingular")), FKExc)

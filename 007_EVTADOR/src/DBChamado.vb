@@ -2108,7 +2108,7 @@ Public Class DBChamado
             ' 2601 and 2627 are SQL Server's duplicate-key errors, raised for a unique index and
             ' for a unique or primary key constraint. They are reported as "already registered"
             ' instead of as a general save error.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 Excecao = New ApplicationException(
                     String.Format(ML.Valor("WErroJaCadastradoM"),
                                     ML.Valor("TabCHAMADOSSingular"),
@@ -2213,7 +2213,7 @@ Public Class DBChamado
         Catch ex As SqlException
             ' 547 is SQL Server's constraint-conflict error, raised when other rows still
             ' reference the call. It is reported as a dependency error.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 Excecao = New ApplicationException( _
                     String.Format(ML.Valor("WErroDependenciaM"), _
                         ML.Valor("TabCHAMADOSSingular")), ex)
@@ -2717,7 +2717,7 @@ Public Class DBChamado
             End If
 
         Catch ex As SqlException
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 Excecao = New ApplicationException( _
                     String.Format(ML.Valor("WErroJaCadastradoM"), _
                         ML.Valor("TabCHAMADOSSingular"), _

@@ -550,7 +550,7 @@ Public Class DBChamadoDistancia
         Catch ex As SqlException
             ' 2601 and 2627 are SQL Server duplicate-key errors (unique index and unique
             ' constraint). The message reports a repeated COD_CHAMADO.
-            If (ex.Number = 2601 Or ex.Number = 2627) Then
+            If (ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHAMADOS_DISTANCIASingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmChamadosDistanciasColCOD_CHAMADO"))), ex)
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHAMADOS_DISTANCIASingular")), ex)
@@ -633,7 +633,7 @@ Public Class DBChamadoDistancia
         Catch ex As SqlException
             ' 547 is SQL Server's constraint-violation error, reported here as a dependency
             ' blocking the delete.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHAMADOS_DISTANCIASingular")), ex)
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHAMADOS_DISTANCIASingular")), ex)

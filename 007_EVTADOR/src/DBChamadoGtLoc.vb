@@ -521,7 +521,7 @@ Public Class DBChamadoGtLoc
         Catch ex As SqlException
             ' 2601 and 2627 are the SQL Server duplicate-key errors for a unique index and a
             ' unique constraint. They are reported as "already registered".
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 Err = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHAMADOSGtLocSingular"), String.Empty), ex)
             Else
                 Err = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHAMADOSGtLocSingular")), ex)
@@ -606,7 +606,7 @@ Public Class DBChamadoGtLoc
         Catch ex As SqlException
             ' 547 is the SQL Server constraint-conflict error. Here it means other rows still
             ' reference this one.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 Err = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHAMADOSGtLocSingular")), ex)
             Else
                 Err = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHAMADOSGtLocSingular")), ex)

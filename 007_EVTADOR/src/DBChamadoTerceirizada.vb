@@ -505,7 +505,7 @@ Public Class DBChamadoTerceirizada
         Catch exsql As SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and a unique
             ' constraint.
-            If exsql.Number = 2601 Or exsql.Number = 2627 Then
+            If exsql.Number = SQL_CHAVE_DUPLICADA Or exsql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ex = New ApplicationException("Este chamado terceirizada já está cadastrado no sistema. ", exsql)
             Else
                 ex = New ApplicationException("Erro durante a gravação do chamado terceirizada. ", exsql)
@@ -582,7 +582,7 @@ Public Class DBChamadoTerceirizada
         Catch exSql As SqlException
             ' 547 is SQL Server's constraint-conflict error, raised here when other rows reference
             ' this one.
-            If exSql.Number = 547 Then
+            If exSql.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ex = New ApplicationException("Este chamado terceirizada não pode ser removido porque outros objetos dependem dele.", exSql)
             Else
                 ex = New ApplicationException("Erro durante a remoção do chamado terceirizada. ", exSql)

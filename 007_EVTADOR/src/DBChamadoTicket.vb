@@ -641,7 +641,7 @@ Public Class DBChamadoTicket
 
             ' SQL Server raises 2601 and 2627 for duplicate keys in a unique index or constraint.
             ' They are reported as a repeated COD_CHAMADO rather than as a generic save error.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oError = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), _
                                                                ML.Valor("TabCHAMADOS_TICKETSSingular"), _
                                                                String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmChamadosTicketsColCOD_CHAMADO"))), ex)
@@ -762,7 +762,7 @@ Public Class DBChamadoTicket
 
             ' SQL Server raises 547 when a constraint blocks the statement. Here that means other
             ' rows still refer to this ticket.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oError = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHAMADOS_TICKETSSingular")), ex)
             Else
                 oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHAMADOS_TICKETSSingular")), ex)

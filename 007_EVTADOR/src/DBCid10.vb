@@ -1098,7 +1098,7 @@ Public Class DBCid10
             ' SQL Server errors 2601 and 2627 are duplicate-key violations on a unique index or
             ' constraint. They become the already-registered message, which names CODIGO as the
             ' field that cannot repeat.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 owhatHappened = New System.ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabCID10Singular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmCid10ColCODIGO"))), ex)
             Else
                 owhatHappened = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabCID10Singular")), ex)
@@ -1191,7 +1191,7 @@ EndMethod:
             ' SQL Server error 547 is a constraint conflict, such as another table still
             ' referencing this id. It becomes the dependency message instead of the generic
             ' removal error.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 owhatHappened = New System.ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabCID10Singular")), ex)
             Else
                 owhatHappened = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCID10Singular")), ex)

@@ -302,7 +302,7 @@ Encerra:
 
         ' SQL Server errors 2601 and 2627 are duplicate-key violations on a unique index or
         ' constraint. They get the WErroJaCadastradoF message instead of the generic save error.
-        If (ex.Number = 2601 Or ex.Number = 2627) Then
+        If (ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
             exp = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabCID10_FAVORITOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmCid10FavColCODIGO"))), ex)
         Else
             exp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabCID10_FAVORITOSSingular")), ex)
@@ -412,7 +412,7 @@ Encerra:
 
         ' SQL Server error 547 is a constraint conflict, such as a reference from another row. It
         ' is reported with WErroDependenciaF.
-        If (ex.Number = 547) Then
+        If (ex.Number = SQL_POSSUI_DEPENDENCIAS) Then
             exp = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabCID10_FAVORITOSSingular")), ex)
         Else
             exp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCID10_FAVORITOSSingular")), ex)

@@ -788,7 +788,7 @@ Public Class DBCidade
         Catch err As SqlException
             ' 2601 and 2627 are SQL Server unique index and unique key violations. They are
             ' reported as a repeated name.
-            If err.Number = 2601 Or err.Number = 2627 Then
+            If err.Number = SQL_CHAVE_DUPLICADA Or err.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oErrFinal = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCIDADESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmCidadesColNOME"))), err)
             Else
                 oErrFinal = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCIDADESSingular")), err)
@@ -909,7 +909,7 @@ Public Class DBCidade
 
         Catch err As SqlException
             ' 547 is a SQL Server constraint conflict: other rows still reference this city.
-            If err.Number = 547 Then
+            If err.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oErrFinal = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCIDADESSingular")), err)
             Else
                 oErrFinal = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCIDADESSingular")), err)

@@ -625,7 +625,7 @@ Public Class DBClassificacao
         Catch ex As SqlClient.SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and a unique
             ' constraint. The message names NOME as the column that cannot repeat.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oAppEx = New ApplicationException( _
                  String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCLASSIFICACOESSingular"), _
                  String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmClassificacoesColNOME"))), ex)
@@ -744,7 +744,7 @@ Ending:
 
         Catch ex As SqlClient.SqlException
             ' 547 is SQL Server's constraint-conflict error, reported as a dependency error.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oAppEx = New ApplicationException( _
                  String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCLASSIFICACOESSingular")), ex)
             Else

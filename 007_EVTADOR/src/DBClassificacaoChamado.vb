@@ -836,7 +836,7 @@ Public Class DBClassificacaoChamado
 		Catch ex As SqlException
 			' 2601 and 2627 are SQL Server duplicate-key errors. They are reported as a repeated
 			' call and classification pair.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				excp = New ApplicationException(String.Format(Valor("WErroJaCadastradoM"), Valor("TabCLASSIFICACOES_CHAMADOSSingular"), String.Format("{0} {1},{2}.", Valor("WNaoPodeHaverRepeticaoEntre"), Valor("frmClassificacoesChamadosColCOD_CHAMADO"), Valor("frmClassificacoesChamadosColCOD_CLASSIFICACAO"))), ex)
 			Else
 				excp = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabCLASSIFICACOES_CHAMADOSSingular")), ex)
@@ -894,7 +894,7 @@ Final:
 		Catch ex As SqlException
 			' 547 is the SQL Server constraint-conflict error. It is reported as a dependency that
 			' blocks the removal.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				excp = New ApplicationException(String.Format(Valor("WErroDependenciaM"), Valor("TabCLASSIFICACOES_CHAMADOSSingular")), ex)
 			Else
 				excp = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCLASSIFICACOES_CHAMADOSSingular")), ex)

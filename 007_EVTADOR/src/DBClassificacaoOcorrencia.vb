@@ -393,7 +393,7 @@ Public Class DBClassificacaoOcorrencia
 		Catch ex As SqlClient.SqlException
 			' SQL Server numbers 2601 and 2627 are unique index and unique constraint violations.
 			' They are reported as a repeated name.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabCLASSIFICACOES_OCORRENCIASSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmClassificacoesOcorrenciasColNome"))), ex)
 			Else
 						oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabCLASSIFICACOES_OCORRENCIASSingular")), ex)
@@ -466,7 +466,7 @@ Public Class DBClassificacaoOcorrencia
 		Catch ex As SqlClient.SqlException
 			' SQL Server number 547 is a constraint conflict, which usually means other rows still
 			' reference this classification.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabCLASSIFICACOES_OCORRENCIASSingular")), ex)
 			Else
 						oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCLASSIFICACOES_OCORRENCIASSingular")), ex)

@@ -2564,7 +2564,7 @@ Public Class DBCliente
     Catch SqlEx As SqlClient.SqlException
       ' 2601 and 2627 are SQL Server's duplicate-key errors for unique indexes and unique
       ' constraints. Both are reported as a repeated client code.
-      If SqlEx.Number = 2601 Or SqlEx.Number = 2627 Then
+      If SqlEx.Number = SQL_CHAVE_DUPLICADA Or SqlEx.Number = SQL_CHAVE_INDICE_DUPLICADA Then
         eX = New ApplicationException(String.Format(Valor("WErroJaCadastradoM"), Valor("TabCLIENTESSingular"), String.Format("{0} {1}.", Valor("WNaoPodeHaverRepeticaoEntre"), Valor("frmClientesColCOD_CLIENTE"))), SqlEx)
       Else
         eX = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabCLIENTESSingular")), SqlEx)
@@ -2652,7 +2652,7 @@ Public Class DBCliente
     Catch SqlEx As SqlClient.SqlException
       ' 547 is SQL Server's constraint-conflict error, raised here when other tables still
       ' reference the client. It is reported as a dependency.
-      If SqlEx.Number = 547 Then
+      If SqlEx.Number = SQL_POSSUI_DEPENDENCIAS Then
         eX = New ApplicationException(String.Format(Valor("WErroDependenciaM"), Valor("TabCLIENTESSingular")), SqlEx)
       Else
         eX = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCLIENTESSingular")), SqlEx)

@@ -664,7 +664,7 @@ Public Class DBConduta
       Select Case excSQL.Number
         ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index or key. The
         ' message tells the user NOME cannot repeat.
-        Case 2601, 2627
+        Case SQL_CHAVE_DUPLICADA, SQL_CHAVE_INDICE_DUPLICADA
           oErro = New ApplicationException( _
           String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabCONDUTASSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmCondutasColNOME"))), excSQL)
         Case Else
@@ -758,7 +758,7 @@ Public Class DBConduta
       Select Case excSQL.Number
         ' 547 is SQL Server's constraint conflict, raised when other rows still reference this
         ' conduta.
-        Case 547
+        Case SQL_POSSUI_DEPENDENCIAS
           oErro = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabCONDUTASSingular")), excSQL)
         Case Else
           oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCONDUTASSingular")), excSQL)

@@ -1079,7 +1079,7 @@ Public Class DBCondutaTipoSocorro
 
 
         Catch e As SqlClient.SqlException
-            If e.Number = 2601 Or e.Number = 2627 Then 'Violação de unicidade (Registro duplicado)
+            If e.Number = SQL_CHAVE_DUPLICADA Or e.Number = SQL_CHAVE_INDICE_DUPLICADA Then 'Violação de unicidade (Registro duplicado)
                 Ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF") _
                     , ML.Valor("TabCONDUTAS_TIPOS_SOCORROSingular") _
                      , String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre") _
@@ -1167,7 +1167,7 @@ Public Class DBCondutaTipoSocorro
             If Not bNewTrans Then Trans.Commit() : Trans.Dispose() : Trans = Nothing
 
         Catch e As SqlClient.SqlException
-            If e.Number = 547 Then 'Violação de integridade referencial
+            If e.Number = SQL_POSSUI_DEPENDENCIAS Then 'Violação de integridade referencial
                 Ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF") _
                     , ML.Valor("TabCONDUTAS_TIPOS_SOCORROSingular")), e)
             Else

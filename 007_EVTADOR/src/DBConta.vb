@@ -687,7 +687,7 @@ fim:
 		Catch e As SqlClient.SqlException
 			' 2601 and 2627 are SQL Server's duplicate key errors for a unique index and a unique
 			' constraint.
-			If (e.Number = 2601 Or e.Number = 2627) Then
+			If (e.Number = SQL_CHAVE_DUPLICADA Or e.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
 				ex = New ApplicationException("Esta conta já está cadastrada no sistema. Não pode haver repetição entre COD_PACIENTE  ", e)
 			Else
 				ex = New ApplicationException("Erro durante a gravação da conta. ", e)
@@ -761,7 +761,7 @@ fim:
 		Catch e As SqlClient.SqlException
 			' 547 is SQL Server's constraint violation error; here other rows still reference this
 			' account.
-			If e.Number = 547 Then
+			If e.Number = SQL_POSSUI_DEPENDENCIAS Then
 				ex = New ApplicationException("Esta conta não pode ser removida porque outros objetos dependem dela. ", e)
 			Else
 				ex = New ApplicationException("Erro durante a remoção da conta. ", e)

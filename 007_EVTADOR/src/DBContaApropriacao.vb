@@ -534,7 +534,7 @@ Public Class DBContaApropriacao
 		Catch e As SqlException
 			' 2601 and 2627 are SQL Server's duplicate-key errors, for a unique index and a unique
 			' constraint. They are reported as an already-registered batch.
-			If e.Number = 2601 Or e.Number = 2627 Then
+			If e.Number = SQL_CHAVE_DUPLICADA Or e.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				objException = New ApplicationException("Esta contaapropriacao já está cadastrada no sistema. ", e)
 			Else
 				objException = New ApplicationException("Erro durante a gravação da contaapropriacao. ", e)
@@ -632,7 +632,7 @@ Public Class DBContaApropriacao
 		Catch Ex As SqlException
 			' 547 is SQL Server's constraint-violation error. Here it means rows elsewhere still
 			' reference this batch.
-			If Ex.Number = 547 Then
+			If Ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				objException = New ApplicationException("Esta contaapropriacao não pode ser removida porque outros objetos dependem dela. ", Ex)
 			Else
 				objException = New ApplicationException("Erro durante a remoção da contaapropriacao. ", Ex)

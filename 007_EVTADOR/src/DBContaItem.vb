@@ -780,7 +780,7 @@ Public Class DBContaItem
         Catch eSql As SqlException
             ' 2601 and 2627 are the SQL Server duplicate-key errors from a unique index or from a
             ' unique or primary key constraint.
-            If eSql.Number = 2601 Or eSql.Number = 2627 Then
+            If eSql.Number = SQL_CHAVE_DUPLICADA Or eSql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 eDB = New ApplicationException("Esta contaitem já está cadastrada no sistema." + _
                 " Não pode haver repetição entre (COD_CONTA,COD_CONTA_ITEM)  ", eSql)
             Else
@@ -863,7 +863,7 @@ Public Class DBContaItem
         Catch eSql As SqlException
             ' 547 is the SQL Server constraint-conflict error, raised here when other rows still
             ' reference this item.
-            If eSql.Number = 547 Then
+            If eSql.Number = SQL_POSSUI_DEPENDENCIAS Then
                 eDB = New ApplicationException("Esta contaitem não pode ser removida porque outros objetos dependem dela. ", eSql)
             Else
                 eDB = New ApplicationException("Erro durante a remoção da contaitem. ", eSql)

@@ -785,7 +785,7 @@ Public Class DBContaLog
 
 			' SQL Server errors 2601 and 2627 are unique index and unique constraint violations.
 			' Any other SqlException gets the generic save message.
-			If sqle.Number = 2601 Or sqle.Number = 2627 Then
+			If sqle.Number = SQL_CHAVE_DUPLICADA Or sqle.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				ex = New ApplicationException("Esta contalog já está cadastrada no sistema. Não pode haver repetição entre (COD_CONTA,COD_CONTA_LOG)  ", sqle)
 			Else
 				ex = New ApplicationException("Erro durante a gravação da contalog. ", sqle)
@@ -876,7 +876,7 @@ Public Class DBContaLog
 
 			' SQL Server error 547 is a constraint conflict, raised here when other rows still
 			' reference this entry.
-			If sql.Number = 547 Then
+			If sql.Number = SQL_POSSUI_DEPENDENCIAS Then
 				'objeto possui filhos não pode ser removido
 				ex = New ApplicationException("Esta contalog não pode ser removida porque outros objetos dependem dela. ", sql)
 			Else

@@ -1036,7 +1036,7 @@ Public Class DBContaValor
             ' 2601 and 2627 are the SQL Server duplicate-key errors, raised by a unique index
             ' or by a unique or primary key constraint. The message names client type, team
             ' type, procedure and material as the combination that cannot repeat.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ' Cadastro Duplicao
                 oex = New ApplicationException(String.Format(Valor("WErroJaCadastradoM"), Valor("TabCONTASVALORESSingular"), String.Format("{0} {1}, {2},{3} e {4}.", Valor("WNaoPodeHaverRepeticaoEntre"), Valor("frmContasValoresColTipoCliente"), Valor("frmContasValoresColTipoEquipe"), Valor("frmContasValoresColProcedimento"), Valor("frmContasValoresColMaterial"))), ex)
             Else
@@ -1123,7 +1123,7 @@ Public Class DBContaValor
         Catch ex As SqlClient.SqlException
             ' 547 is the SQL Server constraint-violation error. Here it is reported as the
             ' entry still being referenced elsewhere.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oex = New ApplicationException(String.Format(Valor("WErroDependenciaM"), Valor("TabCONTASVALORESSingular")), ex)
             Else
                 oex = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCONTASVALORESSingular")), ex)

@@ -61,7 +61,7 @@ Partial Public Class DBDecisao
         Catch sqlException As SqlException
             ' Error 547 is the SQL Server constraint conflict raised while other rows still
             ' reference this decision, so it gets the dependency message.
-            If sqlException.Number = 547 Then
+            If sqlException.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabDECISOESSingular")), sqlException)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabDECISOESSingular")), sqlException)

@@ -463,7 +463,7 @@ Partial Public Class DBDecisao
         Catch ex2 As SqlClient.SqlException
             ' SQL Server raises 2601 for a unique index violation and 2627 for a primary or unique
             ' key constraint. A SaveAs under a code that already exists ends up here.
-            If ex2.Number = 2601 Or ex2.Number = 2627 Then ' erro de duplicacao de registro
+            If ex2.Number = SQL_CHAVE_DUPLICADA Or ex2.Number = SQL_CHAVE_INDICE_DUPLICADA Then ' erro de duplicacao de registro
                 ex = New ApplicationException(
                 String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabDECISOESSingular"), String.Empty), ex2)
             Else

@@ -557,7 +557,7 @@ Public Class DBDecisaoConduta
     Catch exc As SqlException
       ' 2601 and 2627 are SQL Server duplicate-key errors. They are reported as a repeated
       ' conduct and decision pair rather than as a generic save error.
-      If exc.Number = 2601 Or exc.Number = 2627 Then
+      If exc.Number = SQL_CHAVE_DUPLICADA Or exc.Number = SQL_CHAVE_INDICE_DUPLICADA Then
         er = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabDECISOES_CONDUTASSingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmDecisoesCondutasColCOD_CONDUTA"), ML.Valor("frmDecisoesCondutasColCOD_DECISAO"))), exc)
       Else
         er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabDECISOES_CONDUTASSingular")), exc)
@@ -716,7 +716,7 @@ Public Class DBDecisaoConduta
       End Using
       If bTransExterna = False Then Trans.Commit() : Trans.Dispose() : Trans = Nothing
     Catch exc As SqlException
-      If exc.Number = 2601 Or exc.Number = 2627 Then
+      If exc.Number = SQL_CHAVE_DUPLICADA Or exc.Number = SQL_CHAVE_INDICE_DUPLICADA Then
         er = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabDECISOES_CONDUTASSingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmDecisoesCondutasColCOD_CONDUTA"), ML.Valor("frmDecisoesCondutasColCOD_DECISAO"))), exc)
       Else
         er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabDECISOES_CONDUTASSingular")), exc)
@@ -770,7 +770,7 @@ Public Class DBDecisaoConduta
     Catch exc As SqlException
       ' 547 is SQL Server's constraint-conflict error. It is reported as a dependency, meaning
       ' another row still refers to this link.
-      If exc.Number = 547 Then
+      If exc.Number = SQL_POSSUI_DEPENDENCIAS Then
         er = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabDECISOES_CONDUTASSingular")), exc)
       Else
         er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabDECISOES_CONDUTASSingular")), exc)

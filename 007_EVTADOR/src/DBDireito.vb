@@ -386,7 +386,7 @@ Public Class DBDireito
         Catch odbEX As SqlClient.SqlException
             ' SQL Server numbers 2601 and 2627 are duplicate-key violations on a unique index or
             ' constraint, reported to the user as a repeated NOME.
-            If odbEX.Number = 2601 Or odbEX.Number = 2627 Then
+            If odbEX.Number = SQL_CHAVE_DUPLICADA Or odbEX.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabDIREITOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmDireitosColNOME"))), odbEX)
             Else
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabDIREITOSSingular")), odbEX)
@@ -460,7 +460,7 @@ Finaliza:
         Catch odbEX As SqlClient.SqlException
             ' SQL Server number 547 is a constraint conflict, reported as the right still being
             ' referenced by other data.
-            If odbEX.Number = 547 Then
+            If odbEX.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabDIREITOSSingular")), odbEX)
             Else
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabDIREITOSSingular")), odbEX)

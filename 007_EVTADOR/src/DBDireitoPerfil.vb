@@ -1219,7 +1219,7 @@ Public Class DBDireitoPerfil
             ' 2601 and 2627 are SQL Server's duplicate key errors for unique indexes and unique
             ' constraints. They become the already-registered message naming COD_DIREITO and
             ' COD_PERFIL.
-            If SqlEx.Number = 2601 Or SqlEx.Number = 2627 Then
+            If SqlEx.Number = SQL_CHAVE_DUPLICADA Or SqlEx.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ExData = New ApplicationException _
                             (String.Format(ML.Valor("WErroJaCadastradoM"), _
                                            ML.Valor("TabDIREITOS_PERFISSingular"), _
@@ -1333,7 +1333,7 @@ FechaConexaoTrans:
         Catch sqlex As SqlClient.SqlException
             ' 547 is SQL Server's constraint conflict error and is reported with the dependency
             ' message.
-            If sqlex.Number = 547 Then
+            If sqlex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ExData = New ApplicationException _
                             (String.Format(ML.Valor("WErroDependenciaM"), _
                                             ML.Valor("TabDIREITOS_PERFISSingular")), _

@@ -417,7 +417,7 @@ Public Class DBDispositivosSemEquipe
       ' SQL Server numbers 2601 and 2627 are duplicate-key violations on a unique index or
       ' constraint. They are reported as an already-registered record, not as a generic save
       ' error.
-      If oSqlEx.Number = 2601 Or oSqlEx.Number = 2627 Then
+      If oSqlEx.Number = SQL_CHAVE_DUPLICADA Or oSqlEx.Number = SQL_CHAVE_INDICE_DUPLICADA Then
         ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabDISPOSITIVOS_SEM_EQUIPESingular"), String.Empty), oSqlEx)
       Else
         ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabDISPOSITIVOS_SEM_EQUIPESingular")), oSqlEx)
@@ -499,7 +499,7 @@ Public Class DBDispositivosSemEquipe
     Catch oEx As SqlException
       ' SQL Server number 547 is a constraint violation. Here it means other rows still reference
       ' this record.
-      If oEx.Number = 547 Then
+      If oEx.Number = SQL_POSSUI_DEPENDENCIAS Then
         ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabDISPOSITIVOS_SEM_EQUIPESingular")), oEx)
       Else
         ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabDISPOSITIVOS_SEM_EQUIPESingular")), oEx)

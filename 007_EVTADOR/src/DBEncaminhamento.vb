@@ -1435,7 +1435,7 @@ Public Class DBEncaminhamento
         Catch ex As SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors, for a unique index and for a
             ' unique or primary key constraint.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 retval = New ApplicationException("Este encaminhamento já está cadastrado no sistema. ", ex)
             Else
                 retval = New ApplicationException("Erro durante a gravação do encaminhamento. ", ex)
@@ -1527,7 +1527,7 @@ Public Class DBEncaminhamento
                 Trans = Nothing
             End If
         Catch ex As SqlException
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 retval = New ApplicationException("Este encaminhamento já está cadastrado no sistema. ", ex)
             Else
                 retval = New ApplicationException("Erro durante a gravação do encaminhamento. ", ex)
@@ -1598,7 +1598,7 @@ Public Class DBEncaminhamento
         Catch ex As SqlException
             ' 547 is SQL Server's constraint-conflict error, raised here when another table still
             ' references this row.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 retval = New ApplicationException("Este encaminhamento não pode ser removido porque outros objetos dependem dele.", ex)
             Else
                 retval = New ApplicationException("Erro durante a remoção do encaminhamento. ", ex)

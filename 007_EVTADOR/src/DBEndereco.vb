@@ -826,7 +826,7 @@ Public Class DBEndereco
 			' SQL Server error 2601 is a duplicate key in a unique index and 2627 is a unique or
 			' primary key constraint violation. Both are reported as "already registered" instead
 			' of a generic save error.
-			If (sqlEX.Number = 2601) Or (sqlEX.Number = 2627) Then
+			If (sqlEX.Number = SQL_CHAVE_DUPLICADA) Or (sqlEX.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
 				eOBJ = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabENDERECOSSingular"), String.Empty), sqlEX)
 			Else
 				eOBJ = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabENDERECOSSingular")), sqlEX)
@@ -915,7 +915,7 @@ Finaliza:
 		Catch sqlEX As SqlException
 			' SQL Server error 547 is a constraint conflict, for example another table still
 			' referencing this address. It is reported as a dependency error.
-			If sqlEX.Number = 547 Then
+			If sqlEX.Number = SQL_POSSUI_DEPENDENCIAS Then
 				eOBJ = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabENDERECOSSingular")), sqlEX)
 			Else
 				eOBJ = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabENDERECOSSingular")), sqlEX)
@@ -995,7 +995,7 @@ Finaliza:
 			End If
 
 		Catch sqlEX As SqlException
-			If sqlEX.Number = 547 Then
+			If sqlEX.Number = SQL_POSSUI_DEPENDENCIAS Then
 				eOBJ = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabENDERECOSSingular")), sqlEX)
 			Else
 				eOBJ = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabENDERECOSSingular")), sqlEX)
@@ -1076,7 +1076,7 @@ Finaliza:
 			End If
 
         Catch sqlEX As SqlException
-			If sqlEX.Number = 547 Then
+			If sqlEX.Number = SQL_POSSUI_DEPENDENCIAS Then
 				eOBJ = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabENDERECOSSingular")), sqlEX)
 			Else
 				eOBJ = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabENDERECOSSingular")), sqlEX)

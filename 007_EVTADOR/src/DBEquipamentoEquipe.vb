@@ -584,7 +584,7 @@ Sai:
 		Catch ex As SqlException
 			' 2601 and 2627 are SQL Server's duplicate-key errors for unique indexes and
 			' primary keys. They are reported as a repeated NOME.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				appEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabEQUIPAMENTOS_EQUIPESSingular"), _
 				String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmEquipamentosEquipesColNOME"))), ex)
 			Else
@@ -671,7 +671,7 @@ Sai:
 		Catch ex As SqlException
 			' 547 is SQL Server's constraint-conflict error, raised when other rows still
 			' reference this record.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				appEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabEQUIPAMENTOS_EQUIPESSingular")), ex)
 			Else
 				appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPAMENTOS_EQUIPESSingular")), ex)

@@ -543,7 +543,7 @@ Public Class DBEquipamentoHospital
         Catch excpt As SqlClient.SqlException
             ' SQL Server errors 2601 and 2627 are unique-key violations. The message tells the
             ' user that COD_HOSPITAL and NOME together may not repeat.
-            If ((excpt.Number = 2601) Or (excpt.Number = 2627)) Then
+            If ((excpt.Number = SQL_CHAVE_DUPLICADA) Or (excpt.Number = SQL_CHAVE_INDICE_DUPLICADA)) Then
                 exception = New System.ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmEquipamentosHospitaisColCOD_HOSPITAL"), ML.Valor("frmEquipamentosHospitaisColNOME"))), excpt)
             Else
                 exception = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)
@@ -633,7 +633,7 @@ Public Class DBEquipamentoHospital
             End If
         Catch excpt As SqlClient.SqlException
             ' Error 547 is a constraint conflict, such as other rows still referencing this item.
-            If excpt.Number = 547 Then
+            If excpt.Number = SQL_POSSUI_DEPENDENCIAS Then
                 exception = New System.ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)
             Else
                 exception = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)

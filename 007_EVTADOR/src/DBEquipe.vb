@@ -3552,7 +3552,7 @@ Public Class DBEquipe
             ' 2601 and 2627 are SQL Server's duplicate-key errors, for a unique index and a unique
             ' constraint. The index name in the message picks the text: EQUIPES_AK1 for a repeated
             ' name, EQUIPES_AK2 for a repeated vehicle, and any other for a repeated GPS id.
-            If eSqlI.Number = 2601 Or eSqlI.Number = 2627 Then
+            If eSqlI.Number = SQL_CHAVE_DUPLICADA Or eSqlI.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 If eSqlI.Message.Contains("EQUIPES_AK1") Then
                     oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroJaCadastradoF"), TeldeRex.ML.Valor("TabEQUIPESSingular"), String.Format("{0} {1}.", TeldeRex.ML.Valor("WNaoPodeHaverRepeticaoEntre"), TeldeRex.ML.Valor("frmEquipesColNOME"))), eSqlI)
                 ElseIf eSqlI.Message.Contains("EQUIPES_AK2") Then
@@ -3673,7 +3673,7 @@ Public Class DBEquipe
         Catch eSql As SqlClient.SqlException
             ' 547 is SQL Server's constraint-conflict error. A crew still referenced elsewhere is
             ' reported as a dependency rather than as a general removal failure.
-            If eSql.Number = 547 Then
+            If eSql.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDependenciaF"), TeldeRex.ML.Valor("TabEQUIPESSingular")), eSql)
             Else
                 oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabEQUIPESSingular")), eSql)
@@ -3776,7 +3776,7 @@ Public Class DBEquipe
             End If
 
         Catch eSqlI As SqlClient.SqlException
-            If eSqlI.Number = 2601 Or eSqlI.Number = 2627 Then
+            If eSqlI.Number = SQL_CHAVE_DUPLICADA Or eSqlI.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroJaCadastradoM"), TeldeRex.ML.Valor("TabEQUIPESSingular"), String.Empty), eSqlI)
             Else
                 oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabEQUIPESSingular")), eSqlI)

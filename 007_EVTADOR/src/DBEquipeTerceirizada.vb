@@ -907,7 +907,7 @@ Public Class DBEquipeTerceirizada
             ' 2601 and 2627 are SQL Server duplicate-key errors on a unique index or
             ' constraint. They are reported as a repeated COD_EQUIPE and COD_TERCEIRIZADA
             ' pair.
-            If (ex.Number = 2601) Or (ex.Number = 2627) Then
+            If (ex.Number = SQL_CHAVE_DUPLICADA) Or (ex.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
                 eAppException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabEQUIPES_TERCEIRIZADASingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmEquipesTerceirizadasColCOD_EQUIPE"), ML.Valor("frmEquipesTerceirizadasColCOD_TERCEIRIZADA"))), ex)
             Else
                 eAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabEQUIPES_TERCEIRIZADASingular")), ex)
@@ -1002,7 +1002,7 @@ Public Class DBEquipeTerceirizada
         Catch ex As SqlClient.SqlException
             ' 547 is the SQL Server constraint conflict raised when other rows still refer to
             ' this link. It is reported as a dependency error.
-            If (ex.Number = 547) Then
+            If (ex.Number = SQL_POSSUI_DEPENDENCIAS) Then
                 eAppException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabEQUIPES_TERCEIRIZADASingular")), ex)
 
             Else

@@ -893,7 +893,7 @@ Public Class DBEquipeVeiculo
 
         Catch e As SqlClient.SqlException
             'Tratamento de erro padrão em Visual Basic .NET
-            If e.Number = 2601 Or e.Number = 2627 Then
+            If e.Number = SQL_CHAVE_DUPLICADA Or e.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabEQUIPES_VEICULOSSingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmEquipesVeiculosColCOD_EQUIPE"), ML.Valor("frmEquipesVeiculosColDATAHORA"))), e)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabEQUIPES_VEICULOSSingular")), e)
@@ -1002,7 +1002,7 @@ Public Class DBEquipeVeiculo
 
         Catch e As SqlClient.SqlException
             'Tratamento de erro padrão em Visual Basic .NET
-            If e.Number = 547 Then
+            If e.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabEQUIPES_VEICULOSSingular")), e)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPES_VEICULOSSingular")), e)

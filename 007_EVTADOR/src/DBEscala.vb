@@ -671,7 +671,7 @@ Public Class DBEscala
 		Catch ex As SqlException
 			' 2601 and 2627 are SQL Server's duplicate-key errors, for a unique index and for a
 			' unique or primary key constraint. Both map to the "already registered" message.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				oError = New ApplicationException( _
 					String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabESCALASSingular"), String.Empty), ex)
 			Else
@@ -866,7 +866,7 @@ Public Class DBEscala
 				Trans = Nothing
 			End If
 		Catch ex As SqlException
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				oError = New ApplicationException( _
 					String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabESCALASSingular"), String.Empty), ex)
 			Else
@@ -952,7 +952,7 @@ Public Class DBEscala
 		Catch ex As SqlException
 			' Error 547 is a constraint conflict. Here it means other rows still reference this
 			' schedule, so the dependency message is raised instead of the generic one.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				oError = New ApplicationException( _
 					String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabESCALASSingular")), ex)
 			Else
@@ -1022,7 +1022,7 @@ Public Class DBEscala
 			Trans.Commit()
 			Trans.Dispose()
 		Catch ex As SqlException
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				oError = New ApplicationException( _
 					String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabESCALASSingular")), ex)
 			Else
@@ -1083,7 +1083,7 @@ Public Class DBEscala
             Trans.Commit()
             Trans.Dispose()
         Catch ex As SqlException
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oError = New ApplicationException( _
                     String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabESCALASSingular")), ex)
             Else

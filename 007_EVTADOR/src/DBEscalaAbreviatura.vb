@@ -686,7 +686,7 @@ Public Class DBEscalaAbreviatura
 			'se for por alguma restrição de integridade referencial.
 		Catch s As SqlClient.SqlException
 			'Constraint violation (FK ou PK)
-			If s.Number = 2601 Or s.Number = 2627 Then
+			If s.Number = SQL_CHAVE_DUPLICADA Or s.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				' 2601 and 2627 are SQL Server duplicate-key errors on a unique index or
 				' constraint. The message names ABREVIATURA and NOME as the pair that may not
 				' repeat.
@@ -785,7 +785,7 @@ Public Class DBEscalaAbreviatura
 
 		Catch s As SqlClient.SqlException
 			'se for por alguma restrição de integridade referencial.
-			If s.Number = 547 Then
+			If s.Number = SQL_POSSUI_DEPENDENCIAS Then
 				' 547 is the SQL Server constraint conflict error, raised when other rows
 				' still reference this abbreviation.
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabESCALAS_ABREVIATURASSingular")), s)

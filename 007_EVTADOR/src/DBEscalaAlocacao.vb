@@ -497,7 +497,7 @@ Public Class DBEscalaAlocacao
 		Catch sqle As SqlClient.SqlException
 			' 2601 and 2627 are SQL Server's duplicate-key errors, the first on a unique index and
 			' the second on a primary key or unique constraint.
-			If sqle.Number = 2601 Or sqle.Number = 2627 Then
+			If sqle.Number = SQL_CHAVE_DUPLICADA Or sqle.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				eApp = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabESCALAS_ALOCACAOSingular"), String.Empty), sqle)
 			Else
 				eApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_ALOCACAOSingular")), sqle)
@@ -657,7 +657,7 @@ Public Class DBEscalaAlocacao
 				Trans = Nothing
 			End If
 		Catch sqle As SqlClient.SqlException
-			If sqle.Number = 2601 Or sqle.Number = 2627 Then
+			If sqle.Number = SQL_CHAVE_DUPLICADA Or sqle.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				eApp = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabESCALAS_ALOCACAOSingular"), String.Empty), sqle)
 			Else
 				eApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_ALOCACAOSingular")), sqle)
@@ -749,7 +749,7 @@ Public Class DBEscalaAlocacao
 		Catch sqle As SqlClient.SqlException
 			' 547 is SQL Server's constraint conflict error, raised here when other rows still
 			' reference this one.
-			If sqle.Number = 547 Then
+			If sqle.Number = SQL_POSSUI_DEPENDENCIAS Then
                 eApp = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabESCALAS_ALOCACAOSingular")), sqle)
 			Else
                 eApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_ALOCACAOSingular")), sqle)

@@ -638,7 +638,7 @@ Public Class DBEscalaGeracao
             ' SQL Server error numbers 2601 and 2627 are duplicate key violations. They get the
             ' "already registered" message, and every other SqlException gets the generic save
             ' message.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabESCALAS_GERACAOSingular"), String.Empty), ex)
             Else
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_GERACAOSingular")), ex)
@@ -760,7 +760,7 @@ Public Class DBEscalaGeracao
         Catch ex As SqlClient.SqlException
             ' Error 547 is a constraint conflict, meaning some table outside the five cleared
             ' above still references this generation or its schedules.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 theException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabESCALAS_GERACAOSingular")), ex)
             Else
                 theException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_GERACAOSingular")), ex)

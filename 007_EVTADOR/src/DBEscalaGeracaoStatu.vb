@@ -330,7 +330,7 @@ Public Class DBEscalaGeracaoStatu
         Catch ex As SqlException
             ' SQL Server errors 2601 and 2627 are duplicate key violations on a unique index or
             ' constraint. They are reported as an already registered status.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 appException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabESCALAS_GERACAO_STATUSSingular"), String.Empty), ex)
             Else
                 appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_GERACAO_STATUSSingular")), ex)
@@ -417,7 +417,7 @@ Public Class DBEscalaGeracaoStatu
             ' SQL Server error 547 is a constraint violation, here a status still referenced by
             ' other rows. It is reported as a dependency error rather than a generic removal
             ' failure.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 appException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabESCALAS_GERACAO_STATUSSingular")), ex)
             Else
                 appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_GERACAO_STATUSSingular")), ex)

@@ -698,7 +698,7 @@ Public Class DBEscalaLog
             ' 2601 and 2627 are the SQL Server numbers for a duplicate key in a unique index
             ' and in a unique or primary key constraint. Both get the same "already
             ' registered" message.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 'Caso seja erro de chave primário duplicada.
                 err = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroJaCadastradoF"), TeldeRex.ML.Valor("TabESCALAS_LOGSingular"), String.Empty), ex)
             Else
@@ -795,7 +795,7 @@ Public Class DBEscalaLog
         Catch ex As SqlException
             ' 547 is the SQL Server number for a constraint conflict, such as a row still
             ' referenced through a foreign key.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 'Caso seja erro de dependência de DB.
                 err = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDependenciaF"), TeldeRex.ML.Valor("TabESCALAS_LOGSingular")), ex)
             Else

@@ -441,7 +441,7 @@ Public Class DBEscalaObservacao
 
         Catch ex As System.Data.SqlClient.SqlException
             ' Violação de chave primária ou chave única
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oAplEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroJaCadastradoF"), TeldeRex.ML.Valor("TabESCALAS_OBSERVACOESSingular"), ""), ex)
             Else
                 oAplEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabESCALAS_OBSERVACOESSingular")), ex)
@@ -532,7 +532,7 @@ Public Class DBEscalaObservacao
 			End If
 
 		Catch ex As System.Data.SqlClient.SqlException
-			If ex.Number = 547 Then ' 547 = Violação de constraint de chave estrangeira (integridade referencial)
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then ' 547 = Violação de constraint de chave estrangeira (integridade referencial)
 				oAplEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDependenciaF"), TeldeRex.ML.Valor("TabESCALAS_OBSERVACOESSingular")), ex)
 			Else
 				oAplEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabESCALAS_OBSERVACOESSingular")), ex)

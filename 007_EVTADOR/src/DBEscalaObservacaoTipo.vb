@@ -327,7 +327,7 @@ Public Class DBEscalaObservacaoTipo
 			' SQL Server numbers 2601 and 2627 are unique index and unique constraint
 			' violations, so they become the "already registered" message instead of a generic
 			' save error.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				er = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabESCALAS_OBSERVACOES_TIPOSSingular"), String.Empty), ex)
 			Else
 				er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_OBSERVACOES_TIPOSSingular")), ex)
@@ -406,7 +406,7 @@ Public Class DBEscalaObservacaoTipo
 		Catch ex As SqlException
 			' SQL Server number 547 is a constraint conflict, such as a row elsewhere still
 			' referencing this type. It becomes the dependency message.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				er = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabESCALAS_OBSERVACOES_TIPOSSingular")), ex)
 			Else
 				er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_OBSERVACOES_TIPOSSingular")), ex)

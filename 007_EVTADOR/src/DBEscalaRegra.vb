@@ -733,7 +733,7 @@ Public Class DBEscalaRegra
             ' SQL Server reports 2601 for a duplicate key in a unique index and 2627 for a
             ' PRIMARY KEY or UNIQUE constraint violation. Both map to the already-registered
             ' message, whose second argument is left empty.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ErrException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabESCALAS_REGRASSingular"), String.Empty), ex)
             Else
                 ErrException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_REGRASSingular")), ex)
@@ -823,7 +823,7 @@ Public Class DBEscalaRegra
         Catch ex As SqlException
             ' 547 is SQL Server's constraint-conflict error. For a DELETE it means a foreign
             ' key elsewhere still references this row.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ErrException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabESCALAS_REGRASSingular")), ex)
             Else
                 ErrException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_REGRASSingular")), ex)

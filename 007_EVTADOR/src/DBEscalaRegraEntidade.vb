@@ -596,7 +596,7 @@ Public Class DBEscalaRegraEntidade
     Catch ex As SqlException
       ' SQL Server raises 2601 for a duplicate key in a unique index and 2627 for a unique or
       ' primary key constraint. Both are reported as "already registered".
-      If ex.Number = 2601 Or ex.Number = 2627 Then
+      If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
         oEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular"), String.Empty), ex)
       Else
         oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular")), ex)
@@ -674,7 +674,7 @@ Public Class DBEscalaRegraEntidade
     Catch ex As SqlException
       ' SQL Server raises 547 when a constraint, such as a foreign key from another table, blocks
       ' the delete. This is reported as a dependency error.
-      If ex.Number = 547 Then
+      If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
         oEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular")), ex)
       Else
         oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular")), ex)

@@ -383,7 +383,7 @@ Public Class DBEscalaRegraFk
             ' 2601 and 2627 are SQL Server's duplicate key errors (unique index and unique or
             ' primary key constraint), reported as an already-registered record rather than a
             ' generic save error.
-            If SqlExc.Number = 2601 Or SqlExc.Number = 2627 Then
+            If SqlExc.Number = SQL_CHAVE_DUPLICADA Or SqlExc.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabESCALAS_REGRAS_FKSingular"), String.Empty), SqlExc)
             Else
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_REGRAS_FKSingular")), SqlExc)
@@ -497,7 +497,7 @@ Public Class DBEscalaRegraFk
 
             ' 547 is SQL Server's constraint conflict error, raised here when other rows still
             ' reference this one, and reported as a dependency error.
-            If SqlExc.Number = 547 Then
+            If SqlExc.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabESCALAS_REGRAS_FKSingular")), SqlExc)
             Else
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_REGRAS_FKSingular")), SqlExc)

@@ -476,7 +476,7 @@ Public Class DBEspecialidade
     Catch exSql As SqlClient.SqlException
       ' 2601 and 2627 are SQL Server's duplicate key errors for a unique index and a unique or
       ' primary key constraint. They are reported as a repeated NOME.
-      If exSql.Number = 2601 Or exSql.Number = 2627 Then
+      If exSql.Number = SQL_CHAVE_DUPLICADA Or exSql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
         ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabESPECIALIDADESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmEspecialidadesColNOME"))), exSql)
       Else
         ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabESPECIALIDADESSingular")), exSql)
@@ -563,7 +563,7 @@ Public Class DBEspecialidade
       End If
     Catch SqlEx As SqlClient.SqlException
       'Caso ocorra erro de foreign key (existe registros dependentes) retorna ApplicationException
-      If SqlEx.Number = 547 Then
+      If SqlEx.Number = SQL_POSSUI_DEPENDENCIAS Then
         ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabESPECIALIDADESSingular")), SqlEx)
       Else
         ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabESPECIALIDADESSingular")), SqlEx)

@@ -789,7 +789,7 @@ Public Class DBEspecialidadeSocorro
             ' SQL Server numbers 2601 and 2627 are duplicate-key violations on a unique index or
             ' constraint. The message names CID10, specialty and TS as the combination that cannot
             ' repeat.
-            If oSqlExcept.Number = 2601 Or oSqlExcept.Number = 2627 Then
+            If oSqlExcept.Number = SQL_CHAVE_DUPLICADA Or oSqlExcept.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabESPECIALIDADES_SOCORROSSingular"), String.Format("{0} {1},{2},{3}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmEspecialidadesSocorrosColCOD_CID10"), ML.Valor("frmEspecialidadesSocorrosColCOD_ESPECIALIDADE"), ML.Valor("frmEspecialidadesSocorrosColCOD_TS"))), oSqlExcept)
             Else
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabESPECIALIDADES_SOCORROSSingular")), oSqlExcept)
@@ -874,7 +874,7 @@ Public Class DBEspecialidadeSocorro
         Catch oSqlExcept As SqlClient.SqlException
             ' SQL Server error 547 is a constraint conflict; on a DELETE it means another table
             ' still references this record.
-            If oSqlExcept.Number = 547 Then
+            If oSqlExcept.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabESPECIALIDADES_SOCORROSSingular")), oSqlExcept)
             Else
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabESPECIALIDADES_SOCORROSSingular")), oSqlExcept)

@@ -936,7 +936,7 @@ Public Class DBEstado
             ' SQL Server errors 2601 and 2627 are duplicate-key violations. A violation naming
             ' ESTADOS_AK1 is reported as a repeated name; any other unique key is reported as a
             ' repeated UF.
-            If SqlExc.Number = 2601 Or SqlExc.Number = 2627 Then
+            If SqlExc.Number = SQL_CHAVE_DUPLICADA Or SqlExc.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 If SqlExc.Message.Contains("ESTADOS_AK1") Then
                     bErrorSalva = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabESTADOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmEstadosColNOME"))), SqlExc)
                 Else
@@ -1061,7 +1061,7 @@ Public Class DBEstado
         Catch SqlExc As SqlException
             ' Error 547 is a constraint conflict; on a DELETE it means other rows still reference
             ' this state.
-            If SqlExc.Number = 547 Then
+            If SqlExc.Number = SQL_POSSUI_DEPENDENCIAS Then
                 bErrorRemove = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabESTADOSSingular")), SqlExc)
             Else
                 bErrorRemove = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabESTADOSSingular")), SqlExc)

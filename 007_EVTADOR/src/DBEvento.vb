@@ -1481,7 +1481,7 @@ Public Class DBEvento
                 Trans = Nothing
             End If
         Catch ex As SqlClient.SqlException
-            If ex.Number = 2601 Or ex.Number = 2627 Then 'Violação de chave primária ou unicidade
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then 'Violação de chave primária ou unicidade
                 myException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), _
                                                                      ML.Valor("TabEVENTOSSingular"), _
                                                                      String.Empty), _
@@ -1576,7 +1576,7 @@ Termina:
             End If
 
         Catch ex As SqlClient.SqlException
-            If ex.Number = 547 Then 'Foreign Key conflict
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then 'Foreign Key conflict
                 myException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), _
                     ML.Valor("TabEVENTOSSingular")), ex)
             Else

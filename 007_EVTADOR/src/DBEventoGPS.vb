@@ -509,7 +509,7 @@ Public Class DBEventoGPS
         Catch ex As SqlException
             ' 2601 and 2627 are the SQL Server duplicate-key errors for a unique index and a
             ' unique constraint. The message treats them as a second entry for the same event.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 Erro = New ApplicationException("Este evento gps já está cadastrado no sistema. Não pode haver mais de uma entrada para cada evento.  ", ex)
             Else
                 Erro = New ApplicationException("Erro durante a gravação do gps do evento. ", ex)
@@ -522,7 +522,7 @@ Public Class DBEventoGPS
             ' The duplicate-key error is not thrown here but at the end of the method, after
             ' Finally. Every other SQL error is thrown at once, and Finally still releases the
             ' connection.
-            If Not (ex.Number = 2601 Or ex.Number = 2627) Then
+            If Not (ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
                 Throw Erro
             End If
 
@@ -604,7 +604,7 @@ Public Class DBEventoGPS
         Catch ex As SqlException
             ' 547 is the SQL Server error for a constraint conflict, here another row that
             ' references this one.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 Erro = New ApplicationException("Este gps do evento não pode ser removido porque outros objetos dependem dele.", ex)
             Else
                 Erro = New ApplicationException("Erro durante a remoção do gps do evento. ", ex)

@@ -679,7 +679,7 @@ SAIDA:
             ' 2601 and 2627 are SQL Server's duplicate-key errors, for a unique index and for a
             ' unique or primary key constraint. The message points at NOME as the column that
             ' cannot repeat.
-            If sqle.Number = 2601 Or sqle.Number = 2627 Then
+            If sqle.Number = SQL_CHAVE_DUPLICADA Or sqle.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabFATOS_CAUSADORESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmFatosCausadoresColNOME"))), sqle)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabFATOS_CAUSADORESSingular")), sqle)
@@ -775,7 +775,7 @@ SAIDA:
         Catch sqle As SqlClient.SqlException
             ' 547 is SQL Server's constraint-conflict error, raised here when other rows still
             ' reference this code. It is reported as a dependency error.
-            If sqle.Number = 547 Then
+            If sqle.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabFATOS_CAUSADORESSingular")), sqle)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabFATOS_CAUSADORESSingular")), sqle)

@@ -1112,7 +1112,7 @@ Public Class DBFatura
 				Trans = Nothing
 			End If
 		Catch ex As SqlClient.SqlException
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabFATURASSingular"), String.Empty), ex)
 			Else
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabFATURASSingular")), ex)
@@ -1185,7 +1185,7 @@ Public Class DBFatura
 				Trans = Nothing
 			End If
 		Catch ex As SqlClient.SqlException
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabFATURASSingular")), ex)
 			Else
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabFATURASSingular")), ex)

@@ -574,7 +574,7 @@ Public Class DBFechamento
 		Catch ex As SqlClient.SqlException
 			' SQL Server errors 2601 and 2627 are unique index and unique key violations. They are
 			' reported as a repeated cooperative and base date.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				exception = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroJaCadastradoM"), TeldeRex.ML.Valor("TabFECHAMENTOSSingular"), String.Format("{0} {1},{2}.", TeldeRex.ML.Valor("WNaoPodeHaverRepeticaoEntre"), TeldeRex.ML.Valor("frmFechamentosColCOD_SINGULAR"), TeldeRex.ML.Valor("frmFechamentosColDATA_BASE"))), ex)
 			Else
 				exception = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabFECHAMENTOSSingular")), ex)
@@ -646,7 +646,7 @@ Public Class DBFechamento
 		Catch ex As SqlClient.SqlException
 			' SQL Server error 547 is a constraint conflict, reported as a dependency that blocks
 			' the delete.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				exception = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDependenciaM"), TeldeRex.ML.Valor("TabFECHAMENTOSSingular")), ex)
 			Else
 				exception = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabFECHAMENTOSSingular")), ex)

@@ -520,7 +520,7 @@ Public Class DBFormaPagamento
         Catch exSql As SqlClient.SqlException
             ' 2601 and 2627 are SQL Server unique index and unique constraint violations. Here
             ' they are reported as a repeated NOME.
-            If exSql.Number = 2601 Or exSql.Number = 2627 Then
+            If exSql.Number = SQL_CHAVE_DUPLICADA Or exSql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oException = New ApplicationException(String.Format(Valor("WErroJaCadastradoM"), Valor("TabFormaPagamentoSingular"), String.Format("{0} {1}.", Valor("WNaoPodeHaverRepeticaoEntre"), Valor("frmFormaPagamentoColNOME"))), exSql)
             Else
                 oException = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabFormaPagamentoSingular")), exSql)
@@ -632,7 +632,7 @@ Public Class DBFormaPagamento
 
             ' 547 is a constraint conflict, for example a row elsewhere that still references this
             ' code. It is reported as a dependency error.
-            If exSql.Number = 547 Then
+            If exSql.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oException = New ApplicationException(String.Format(Valor("WErroDependenciaM"), Valor("TabFormaPagamentoSingular")), exSql)
             Else
                 oException = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabFormaPagamentoSingular")), exSql)

@@ -1375,7 +1375,7 @@ Public Class DBForwardmessage
 			' 2601 and 2627 are SQL Server's duplicate-key errors, for a unique index and for
 			' a unique or primary key constraint. They get the "already registered" message.
 			' The third format argument is String.Empty.
-			If excp.Number = 2601 Or excp.Number = 2627 Then
+			If excp.Number = SQL_CHAVE_DUPLICADA Or excp.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				oApplicationException = New ApplicationException(String.Format( _
 				  ML.Valor("WErroJaCadastradoM"), ML.Valor("TabForwardMessage_IIFWDSingular"), _
 				  String.Empty), excp)
@@ -1491,7 +1491,7 @@ Public Class DBForwardmessage
 			' 547 is SQL Server's constraint-conflict error, for example when another table
 			' still references this row. It gets the dependency message instead of the generic
 			' one.
-			If excp.Number = 547 Then
+			If excp.Number = SQL_POSSUI_DEPENDENCIAS Then
 				oApplicationException = New ApplicationException(String.Format( _
 				  ML.Valor("WErroDependenciaM"), ML.Valor("TabForwardMessage_IIFWDSingular")), excp)
 			Else

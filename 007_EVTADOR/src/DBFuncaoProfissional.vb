@@ -957,7 +957,7 @@ Public Class DBFuncaoProfissional
             ' SQL Server error 2601 (duplicate key in a unique index) and 2627 (unique or primary
             ' key constraint) both mean another role already has this NOME or NOME_CURTO, so they
             ' get the "already registered" message instead of the generic save error.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 TException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabFUNCOES_PROFISSIONAISSingular"), String.Format("{0} {1} {2} {3} .", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmFuncoesProfissionaisColNOME"), ML.Valor("WOu"), ML.Valor("frmFuncoesProfissionaisColNOME_CURTO"))), ex)
             Else
                 TException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabFUNCOES_PROFISSIONAISSingular")), ex)
@@ -1044,7 +1044,7 @@ Public Class DBFuncaoProfissional
         Catch ex As SqlClient.SqlException
             ' Error 547 is a constraint conflict, such as other rows still pointing at this role,
             ' and is reported as a dependency error.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 TException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabFUNCOES_PROFISSIONAISSingular")), ex)
             Else
                 TException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabFUNCOES_PROFISSIONAISSingular")), ex)

@@ -566,7 +566,7 @@ FimTrans:
 		Catch SqlEx As SqlClient.SqlException
 			' SQL Server error 547 is a constraint violation, so it is reported as a record
 			' that other rows depend on.
-			If SqlEx.Number = 547 Then
+			If SqlEx.Number = SQL_POSSUI_DEPENDENCIAS Then
 				ex = New ApplicationException("Este GPSComando não pode ser removido porque outros objetos dependem dele.", SqlEx)
 			Else
 				ex = New ApplicationException("Erro durante a remoção do GPSComando. ", SqlEx)

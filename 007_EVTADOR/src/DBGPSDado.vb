@@ -1082,7 +1082,7 @@ Public Class DBGPSDado
       ' 2601 and 2627 are SQL Server duplicate key errors, and they are not rethrown. An own
       ' transaction is rolled back and the method returns normally, so an insert leaves _Cod as
       ' Nothing.
-      If Not (ex.Number = 2601 Or ex.Number = 2627) Then
+      If Not (ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
         ex1 = New ApplicationException("Erro durante a gravação do gpsdado. ", ex)
       End If
 
@@ -1092,7 +1092,7 @@ Public Class DBGPSDado
         Trans = Nothing
       End If
 
-      If Not (ex.Number = 2601 Or ex.Number = 2627) Then
+      If Not (ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
         Throw ex1
       End If
     Catch ex As Exception
@@ -1172,7 +1172,7 @@ Public Class DBGPSDado
     Catch ex As SqlException
       ' 547 is SQL Server's constraint conflict error, raised here when other rows reference this
       ' one.
-      If ex.Number = 547 Then
+      If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
         ex1 = New ApplicationException("Este gpsdado não pode ser removido porque outros objetos dependem dele.", ex)
       Else
         ex1 = New ApplicationException("Erro durante a remoção do gpsdado. ", ex)

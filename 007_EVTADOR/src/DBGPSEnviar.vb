@@ -481,7 +481,7 @@ Public Class DBGPSEnviar
 		Catch ex As SqlClient.SqlException
 			' SQL Server error 547 is a constraint conflict, such as rows in another table
 			' referencing this one.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				err = New ApplicationException("Este gpsenviar não pode ser removido porque outros objetos dependem dele.", ex)
 			Else
 				err = New ApplicationException("Erro durante a remoção do gpsenviar. ", ex)

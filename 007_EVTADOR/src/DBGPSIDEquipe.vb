@@ -737,7 +737,7 @@ Public Class DBGPSIDEquipe
 		Catch ex As SqlClient.SqlException
 			' 2601 and 2627 are the SQL Server errors for a duplicate key in a unique index or
 			' constraint.
-			If ((ex.Number = 2601) Or (ex.Number = 2627)) Then
+			If ((ex.Number = SQL_CHAVE_DUPLICADA) Or (ex.Number = SQL_CHAVE_INDICE_DUPLICADA)) Then
 				eLast = New ApplicationException("Este gpsidEquipes já está cadastrado no sistema. ", ex)
 			Else
 				eLast = New ApplicationException("Erro durante a gravação do gpsidEquipes. ", ex)
@@ -824,7 +824,7 @@ Public Class DBGPSIDEquipe
 		Catch ex As SqlClient.SqlException
 			' 547 is the SQL Server error for a constraint conflict, such as a row in another
 			' table that still refers to this one.
-			If (ex.Number = 547) Then
+			If (ex.Number = SQL_POSSUI_DEPENDENCIAS) Then
 				eLast = New ApplicationException("Este gpsidEquipes não pode ser removido porque outros objetos dependem dele.", ex)
 			Else
 				eLast = New ApplicationException("Erro durante a remoção do gpsidEquipes. ", ex)

@@ -793,7 +793,7 @@ Public Class DBGPSIDVeiculo
 			' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and for a
 			' primary key or unique constraint. They get a "already registered" message, and every
 			' other SQL error gets a generic one.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				'Violação da chave primária ou alternativa.
 				myError = New ApplicationException("Este gpsidveiculos já está cadastrado no sistema. ", ex)
 			Else
@@ -876,7 +876,7 @@ Public Class DBGPSIDVeiculo
 
 		Catch ex As SqlClient.SqlException
 			'Tratar aqui a violação da chave estrangeira (Constraint)
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				myError = New ApplicationException("Este gpsidveiculos não pode ser removido porque outros objetos dependem dele.", ex)
 			Else
 				myError = New ApplicationException("Erro durante a remoção do gpsidveiculos. ", ex)

@@ -326,7 +326,7 @@ Public Class DBGeocoderContador
     Catch ex As SqlClient.SqlException
       ' 2601 and 2627 are SQL Server duplicate-key errors from a unique index or a unique or
       ' primary key constraint. They are reported as already registered.
-      If ex.Number = 2601 Or ex.Number = 2627 Then
+      If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
         oExc = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabGEOCODER_CONTADORSingular"), String.Empty), ex)
       Else
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabGEOCODER_CONTADORSingular")), ex)
@@ -402,7 +402,7 @@ Final:
     Catch ex As SqlException
       ' 547 is the SQL Server constraint-conflict error, such as another row still referencing
       ' this one.
-      If ex.Number = 547 Then
+      If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabGEOCODER_CONTADORSingular")), ex)
       Else
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGEOCODER_CONTADORSingular")), ex)

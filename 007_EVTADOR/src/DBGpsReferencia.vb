@@ -750,7 +750,7 @@ exeExceptionHandler:
         Catch sqlex As SqlException
             ' SQL Server errors 2601 and 2627 are duplicate keys in a unique index or unique
             ' constraint, reported here as a repeated description.
-            If sqlex.Number = 2601 Or sqlex.Number = 2627 Then
+            If sqlex.Number = SQL_CHAVE_DUPLICADA Or sqlex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oException = New ApplicationException("Esta descrição já está cadastrada no sistema. Não pode haver repetição entre descrição ", sqlex)
             Else
                 oException = New ApplicationException("Erro durante a gravação do gpsreferencia. ", sqlex) ' rethrow
@@ -850,7 +850,7 @@ exeExit:
         Catch sqlex As SqlException
             ' SQL Server error 547 is a constraint conflict, raised when other rows still
             ' depend on this COD.
-            If sqlex.Number = 547 Then
+            If sqlex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oException = New ApplicationException("Esta referência não pode ser removido porque outros objetos dependem dele.", sqlex)
             Else
                 oException = New ApplicationException("Erro durante a remoção do gpsreferencia. ", sqlex) ' rethrow

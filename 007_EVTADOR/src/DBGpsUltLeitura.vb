@@ -811,7 +811,7 @@ Public Class DBGpsUltLeitura
 		Catch ex As SqlException
 			' 2601 and 2627 are the SQL Server numbers for unique index and unique constraint
 			' violations, and the message ties them to GPS_ID.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				oExcept = New ApplicationException("Esta gpsultleitura já está cadastrada no sistema. Não pode haver repetição entre GPS_ID  ", ex)
 			Else
 				oExcept = New ApplicationException("Erro durante a gravação da gpsultleitura. ", ex)
@@ -894,7 +894,7 @@ Finaliza:
 		Catch ex As SqlException
 			' 547 is the SQL Server constraint violation raised when other rows still
 			' reference this one.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				oExcept = New ApplicationException("Esta gpsultleitura não pode ser removida porque outros objetos dependem dela. ", ex)
 			Else
 				oExcept = New ApplicationException("Erro durante a remoção da gpsultleitura. ", ex)

@@ -479,7 +479,7 @@ Public Class DBHorarioEspecialidade
 			' SQL Server reports duplicate keys as 2601 (unique index) or 2627 (unique
 			' constraint). These get the "already registered" message instead of the generic
 			' save error.
-			If dbEx.Number = 2601 Or dbEx.Number = 2627
+			If dbEx.Number = SQL_CHAVE_DUPLICADA Or dbEx.Number = SQL_CHAVE_INDICE_DUPLICADA
 				' String.Empty fills the second placeholder of the WErroJaCadastradoM text.
 				ErroGravacao = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabHORARIOS_ESPECIALIDADESSingular"), String.Empty), dbEx)
 			Else
@@ -560,7 +560,7 @@ Public Class DBHorarioEspecialidade
 		Catch dbEx As SqlException
 			' Error 547 is a constraint violation, such as rows elsewhere still referencing
 			' this one. It is reported as a dependency error.
-			If dbEx.Number = 547
+			If dbEx.Number = SQL_POSSUI_DEPENDENCIAS
 				ErroGravacao = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabHORARIOS_ESPECIALIDADESSingular")), dbEx)
 			Else
 				ErroGravacao = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHORARIOS_ESPECIALIDADESSingular")), dbEx)
@@ -635,7 +635,7 @@ Public Class DBHorarioEspecialidade
 			End If
 
 		Catch dbEx As SqlException
-			If dbEx.Number = 547
+			If dbEx.Number = SQL_POSSUI_DEPENDENCIAS
 				ErroGravacao = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabHORARIOS_ESPECIALIDADESSingular")), dbEx)
 			Else
 				ErroGravacao = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHORARIOS_ESPECIALIDADESSingular")), dbEx)

@@ -1537,7 +1537,7 @@ Public Class DBHospital
             ' 2601 and 2627 are SQL Server's duplicate key errors. The constraint name in the
             ' message tells a user already linked to another hospital apart from a repeated
             ' hospital name.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 If ex.Message.Contains("USUARIOS_HOSPITAIS_AK1") Then
                     ErrApp = New ApplicationException("Este usuário já está cadastrado em outro hospital!", ex)
                 Else
@@ -1642,7 +1642,7 @@ Public Class DBHospital
         Catch ex As SqlException
             ' 547 is SQL Server's constraint violation, reported as a dependency: other rows still
             ' refer to this hospital.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabHOSPITAISSingular")), ex)
             Else
                 ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHOSPITAISSingular")), ex)
@@ -1804,7 +1804,7 @@ Public Class DBHospital
                 Trans = Nothing
             End If
         Catch ex As SqlException
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabLOCAISSingular")), ex)
             Else
                 ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabLOCAISSingular")), ex)

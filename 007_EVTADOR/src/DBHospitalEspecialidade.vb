@@ -619,7 +619,7 @@ Public Class DBHospitalEspecialidade
             ' 2601 and 2627 are SQL Server's duplicate key errors for a unique index and a unique
             ' constraint. The message names the specialty and hospital pair as the repeated
             ' values.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabHOSPITAIS_ESPECIALIDADESSingular"), String.Format("{0} {1},{2}.", _
 																									ML.Valor("WNaoPodeHaverRepeticaoEntre"), _
 																									ML.Valor("frmHospitaisEspecialidadesColCOD_ESPECIALIDADE"), _
@@ -713,7 +713,7 @@ Public Class DBHospitalEspecialidade
 		Catch ex As SqlException
 			' 547 is SQL Server's constraint conflict error; here it means other rows still depend
 			' on this record.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabHOSPITAIS_ESPECIALIDADESSingular")), ex)
 			Else
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHOSPITAIS_ESPECIALIDADESSingular")), ex)

@@ -567,7 +567,7 @@ Public Class DBHospitalRegiao
 		Catch exDB As SqlClient.SqlException
 			' 2601 and 2627 are SQL Server duplicate-key errors. The message names the
 			' hospital and region columns as the pair that may not repeat.
-			If exDB.Number = 2601 Or exDB.Number = 2627 Then
+			If exDB.Number = SQL_CHAVE_DUPLICADA Or exDB.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				exVB = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabHOSPITAIS_REGIOESSingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmHospitaisRegioesColCOD_HOSPITAL"), ML.Valor("frmHospitaisRegioesColCOD_REGIAO"))), exDB)
 			Else
 				exVB = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAIS_REGIOESSingular")), exDB)
@@ -651,7 +651,7 @@ Public Class DBHospitalRegiao
 				Trans.Dispose()
 				Trans = Nothing
 			End If
-		Catch exDB As SqlClient.SqlException When exDB.Number = 547
+		Catch exDB As SqlClient.SqlException When exDB.Number = SQL_POSSUI_DEPENDENCIAS
 			exVB = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabHOSPITAIS_REGIOESSingular")), exDB)
 			If Not bInterno Then
 				Trans.Rollback()

@@ -1287,7 +1287,7 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
     Catch e As SqlException
       ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and a unique
       ' constraint. The message names COD_PACIENTE as the column that may not repeat.
-      If e.Number = 2601 Or e.Number = 2627 Then
+      If e.Number = SQL_CHAVE_DUPLICADA Or e.Number = SQL_CHAVE_INDICE_DUPLICADA Then
         oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroJaCadastradoM"), TeldeRex.ML.Valor("TabIMPRESSOES_BOLETINSSingular"), String.Format("{0} {1}.", TeldeRex.ML.Valor("WNaoPodeHaverRepeticaoEntre"), TeldeRex.ML.Valor("frmImpressoesBoletinsColCOD_PACIENTE"))), e)
       Else
         oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabIMPRESSOES_BOLETINSSingular")), e)
@@ -1393,7 +1393,7 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
     Catch e As SqlException
       ' 547 is SQL Server's constraint-conflict error, reported here as a dependency error, such
       ' as another table still referencing this record.
-      If e.Number = 547 Then
+      If e.Number = SQL_POSSUI_DEPENDENCIAS Then
         oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDependenciaM"), TeldeRex.ML.Valor("TabIMPRESSOES_BOLETINSSingular")), e)
       Else
         oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabIMPRESSOES_BOLETINSSingular")), e)

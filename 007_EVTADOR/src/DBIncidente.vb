@@ -687,7 +687,7 @@ Public Class DBIncidente
 
 		Catch excSql As SqlClient.SqlException
 			'chave única repetida (registro duplicado)
-			If excSql.Number() = 2601 Or excSql.Number() = 2627 Then
+			If excSql.Number() = SQL_CHAVE_DUPLICADA Or excSql.Number() = SQL_CHAVE_INDICE_DUPLICADA Then
 				excThrow = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabINCIDENTESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmIncidentesColNOME"))), excSql)
 			Else
 				excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINCIDENTESSingular")), excSql)
@@ -806,7 +806,7 @@ Public Class DBIncidente
 		Catch sqlEx As System.Data.SqlClient.SqlException
 			' 547 is SQL Server's constraint violation, so another table still references this
 			' record.
-			If sqlEx.Number() = 547 Then
+			If sqlEx.Number() = SQL_POSSUI_DEPENDENCIAS Then
 				excThrow = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabINCIDENTESSingular")), sqlEx)
 			Else
 				excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINCIDENTESSingular")), sqlEx)

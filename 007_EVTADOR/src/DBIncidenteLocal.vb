@@ -743,7 +743,7 @@ Public Class DBIncidenteLocal
         Catch ex As SqlException
             ' 2601 and 2627 are SQL Server duplicate-key errors. The message tells the user that
             ' NOME may not repeat.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), _
                     ML.Valor("TabINCIDENTES_LOCAISSingular"), _
                     String.Format("{0} {1}.", _
@@ -856,7 +856,7 @@ Public Class DBIncidenteLocal
         Catch ex As SqlException
             ' 547 is the SQL Server constraint-conflict error. It is raised when other rows still
             ' reference this location.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), _
                     ML.Valor("TabINCIDENTES_LOCAISSingular")), ex)
             Else

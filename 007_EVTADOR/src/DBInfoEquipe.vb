@@ -841,7 +841,7 @@ Public Class DBInfoEquipe
             ' SQL Server reports 2601 for a duplicate in a unique index and 2627 for a primary key
             ' or unique constraint violation. The message names decision, role and person as the
             ' columns that may not repeat.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 'PK ou constraint
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabINFO_EQUIPESSingular"), String.Format("{0} {1},{2},{3}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmInfosEquipesColCOD_DECISAO"), ML.Valor("frmInfosEquipesColFUNCAO"), ML.Valor("frmInfosEquipesColNOME_PESSOA"))), ex)
             Else
@@ -949,7 +949,7 @@ Public Class DBInfoEquipe
             ' 547 is SQL Server's constraint-conflict error, raised when other rows still
             ' reference this one. It is reported as a dependency error rather than a generic
             ' removal failure.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabINFO_EQUIPESSingular")), ex)
             Else
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_EQUIPESSingular")), ex)

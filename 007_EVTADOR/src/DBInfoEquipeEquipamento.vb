@@ -814,7 +814,7 @@ Public Class DBInfoEquipeEquipamento
 
 			' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index or
 			' constraint. The message names COD_DECISAO and NOME as the pair that must not repeat.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				_Excp = New ApplicationException( _
 				   String.Format(ML.Valor("WErroJaCadastradoM"), _
 							  ML.Valor("TabINFO_EQUIPES_EQUIPAMENTOSSingular"), _
@@ -922,7 +922,7 @@ Public Class DBInfoEquipeEquipamento
 
 			' 547 is SQL Server's constraint-conflict error: another row still refers to this one,
 			' so a dependency message is shown instead of the generic one.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				_Excp = New ApplicationException( _
 				  String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabINFO_EQUIPES_EQUIPAMENTOSSingular")), ex)
 			Else

@@ -640,7 +640,7 @@ Retorno:
         Catch sqlex As SqlException
             ' SQL Server raises 2601 for a duplicate key in a unique index and 2627 for a unique
             ' or primary key constraint. Both are reported as "already registered".
-            If sqlex.Number = 2601 Or sqlex.Number = 2627 Then
+            If sqlex.Number = SQL_CHAVE_DUPLICADA Or sqlex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oExcep = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabINFO_HOSPITAISSingular"), String.Empty), sqlex)
             Else
                 oExcep = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_HOSPITAISSingular")), sqlex)
@@ -712,7 +712,7 @@ Retorno:
         Catch sqlex As SqlException
             ' 547 is a constraint conflict, here rows elsewhere still referencing this status. It
             ' is reported as a dependency error, not a generic failure.
-            If sqlex.Number = 547 Then
+            If sqlex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oExcep = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabINFO_HOSPITAISSingular")), sqlex)
             Else
                 oExcep = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_HOSPITAISSingular")), sqlex)

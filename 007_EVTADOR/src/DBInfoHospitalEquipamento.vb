@@ -841,7 +841,7 @@ ByVal Datahora As Nullable(Of Date), _
             ' SQL Server errors 2601 and 2627 are duplicate-key violations on a unique index
             ' or constraint. They are reported as an already-registered record rather than as
             ' a generic save error.
-            If exSql.Number = 2601 Or exSql.Number = 2627 Then
+            If exSql.Number = SQL_CHAVE_DUPLICADA Or exSql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 appException = New ApplicationException( _
                                     String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabINFO_HOSPITAIS_EQUIPAMENTOSSingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmInfosHospitaisEquipamentosColCOD_EQ_HOSP"), ML.Valor("frmInfosHospitaisEquipamentosColCOD_INFO_HOSPITAL"))), _
                                     exSql)
@@ -948,7 +948,7 @@ ByVal Datahora As Nullable(Of Date), _
         Catch exSql As SqlException
             ' SQL Server error 547 is a constraint conflict. It is reported as a dependency
             ' error because other rows still reference this record.
-            If (exSql.Number = 547) Then
+            If (exSql.Number = SQL_POSSUI_DEPENDENCIAS) Then
                 appException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabINFO_HOSPITAIS_EQUIPAMENTOSSingular")), exSql)
             Else
                 appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_HOSPITAIS_EQUIPAMENTOSSingular")), exSql)

@@ -828,7 +828,7 @@ Public Class DBInfoHospitalEspecialidade
 		Catch ex As SqlException
 			' 2601 and 2627 are the SQL Server errors for duplicate keys in a unique index or
 			' constraint.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				oExcept = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabINFO_HOSPITAIS_ESPECIALIDADESingular"), String.Empty), ex)
 			Else
 				oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_HOSPITAIS_ESPECIALIDADESingular")), ex)
@@ -921,7 +921,7 @@ Public Class DBInfoHospitalEspecialidade
 		Catch ex As SqlException
 			' 547 is the SQL Server constraint-conflict error, raised when other rows still
 			' reference this record.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				oExcept = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabINFO_HOSPITAIS_ESPECIALIDADESingular")), ex)
 			Else
 				oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_HOSPITAIS_ESPECIALIDADESingular")), ex)

@@ -980,7 +980,7 @@ Partial Public Class DBIntegrante
 			' 2601 and 2627 are SQL Server's duplicate key errors for a unique index and a
 			' unique constraint. The message names COD_EQUIPE, COD_PESSOA and CONFIGURACAO as
 			' the combination that cannot repeat.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				appException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabINTEGRANTESSingular"), _
 					String.Format("{0} {1},{2},{3}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmIntegrantesColCOD_EQUIPE"), ML.Valor("frmIntegrantesColCOD_PESSOA"), ML.Valor("frmIntegrantesColCONFIGURACAO"))), ex)
 			Else
@@ -1067,7 +1067,7 @@ Partial Public Class DBIntegrante
 		Catch ex As SqlException
 			' 547 is SQL Server's constraint violation error, reported to the user as a
 			' dependency error.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				appException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabINTEGRANTESSingular")), ex)
 			Else
 				appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINTEGRANTESSingular")), ex)

@@ -811,7 +811,7 @@ Public Class DBIntegranteHistorico
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and a unique
             ' constraint. They are reported as an already-registered record, and the message lists
             ' the three column labels that may not repeat together.
-            If (SqlEx.Number = 2601 Or SqlEx.Number = 2627) Then
+            If (SqlEx.Number = SQL_CHAVE_DUPLICADA Or SqlEx.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
                 objException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), _
                     ML.Valor("TabINTEGRANTES_HISTORICOSingular"), String.Format("{0} {1},{2},{3}.", _
                                         ML.Valor("WNaoPodeHaverRepeticaoEntre"), _
@@ -907,7 +907,7 @@ Public Class DBIntegranteHistorico
         Catch SqlEx As SqlException
             ' 547 is SQL Server's constraint-conflict error. It is reported as a dependency error,
             ' meaning other data still refers to this record.
-            If SqlEx.Number = 547 Then
+            If SqlEx.Number = SQL_POSSUI_DEPENDENCIAS Then
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), _
                     ML.Valor("TabINTEGRANTES_HISTORICOSingular")), SqlEx)
             Else

@@ -453,7 +453,7 @@ Public Class DBItemFatura
 		Catch ex As SqlException
 			' SQL Server error numbers 2601 and 2627 are duplicate-key violations of a unique
 			' index or primary key. They are reported as "already registered".
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				lAux = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabITENS_FATURASSingular"), String.Empty), ex)
 			Else
 				lAux = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabITENS_FATURASSingular")), ex)
@@ -527,7 +527,7 @@ Fim:
 		Catch ex As SqlException
 			' SQL Server error 547 is a constraint conflict, such as rows in another table that
 			' still reference this item.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				lAux = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabITENS_FATURASSingular")), ex)
 			Else
 				lAux = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabITENS_FATURASSingular")), ex)

@@ -1252,7 +1252,7 @@ Public Class DBLigacao
             ' 2601 and 2627 are SQL Server's duplicate-key errors, for a unique index and for
             ' a unique or primary key constraint. They get the "already registered" message;
             ' any other SQL error gets the general save message.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 exc = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabLIGACOESSingular"), String.Empty), ex)
             Else
                 exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabLIGACOESSingular")), ex)
@@ -1364,7 +1364,7 @@ Public Class DBLigacao
         Catch ex As SqlClient.SqlException
             ' 547 is SQL Server's constraint-conflict error. Here it means other rows still
             ' reference this call, and it is reported as a dependency error.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 exc = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabLIGACOESSingular")), ex)
             Else
                 exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabLIGACOESSingular")), ex)

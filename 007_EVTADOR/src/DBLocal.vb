@@ -1933,7 +1933,7 @@ Public Class DBLocal
             ' 2601 and 2627 are SQL Server's duplicate-key errors for unique indexes and
             ' primary keys. They are reported as "already registered", and every other SQL
             ' error as a generic save failure.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 appEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabLOCAISSingular"), String.Empty), ex)
             Else
                 appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabLOCAISSingular")), ex)
@@ -2014,7 +2014,7 @@ Saida:
         Catch ex As SqlException
             ' 547 is SQL Server's constraint violation. Here it means other rows still
             ' reference this one, and that is reported as a dependency error.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 appEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabLOCAISSingular")), ex)
             Else
                 appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabLOCAISSingular")), ex)

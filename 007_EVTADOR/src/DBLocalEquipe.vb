@@ -844,7 +844,7 @@ Public Class DBLocalEquipe
             ' SQL Server errors 2601 and 2627 are duplicate keys on a unique index or
             ' constraint. The message names the COD_EQUIPE and COD_LOCAL pair as the
             ' combination that cannot repeat.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 appException = New ApplicationException( _
                 String.Format(ML.Valor("WErroJaCadastradoM"), _
                               ML.Valor("TabLOCAIS_EQUIPESSingular"), _
@@ -942,7 +942,7 @@ exit_function:
             ' Error 547 means another table still references this link, so it is reported as a
             ' dependency. Deleting a key that no longer exists affects zero rows and raises no
             ' error.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 appException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), _
                                                                       ML.Valor("TabLOCAIS_EQUIPESSingular")), ex)
             Else
@@ -1034,7 +1034,7 @@ exit_function:
             ' SQL Server error 547 is a constraint conflict, here a row still referenced
             ' elsewhere. It is reported as a dependency error instead of a generic removal
             ' error.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 appException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), _
                                                                       ML.Valor("TabLOCAIS_EQUIPESSingular")), ex)
             Else

@@ -270,7 +270,7 @@ Public Class DBLogCSTA
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and for a
             ' primary or unique key constraint. They are reported as "already registered" rather
             ' than as a generic save error.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oErro = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabLOGPERFORMANCESingular"), String.Empty), ex)
             Else
                 oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabLOGPERFORMANCESingular")), ex)

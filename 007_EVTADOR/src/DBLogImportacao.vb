@@ -367,7 +367,7 @@ Public Class DBLogImportacao
 		Catch sqlex As SqlException
 			' SQL Server raises 2601 for a duplicate key in a unique index and 2627 for a unique
 			' or primary key constraint violation. Both are reported as a repeated log.
-			If sqlex.Number = 2601 Or sqlex.Number = 2627 Then
+			If sqlex.Number = SQL_CHAVE_DUPLICADA Or sqlex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				oExption = New ApplicationException("Este Log de Importação já está cadastrado no sistema. Não pode haver repetição entre (COD_SINGULAR,COD_UNIDADE,DATA_HORA,MES_ANO)  ", sqlex)
 			Else
 				oExption = New ApplicationException("Erro durante a gravação do Log de Importação. ", sqlex)
@@ -448,7 +448,7 @@ Public Class DBLogImportacao
 		Catch sqlex As SqlException
 			' SQL Server error 547 is a constraint conflict, such as rows in other tables
 			' referencing this COD.
-			If sqlex.Number = 547 Then
+			If sqlex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				oExption = New ApplicationException("Este Log de Importação não pode ser removido porque outros objetos dependem dele.", sqlex)
 			Else
 				oExption = New ApplicationException("Erro durante a remoção do Log de Importação. ", sqlex)

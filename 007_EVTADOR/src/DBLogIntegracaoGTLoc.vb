@@ -566,7 +566,7 @@ Public Class DBLogIntegracaoGTLoc
         Catch ex As SqlClient.SqlException
             ' 2601 and 2627 are the SQL Server duplicate-key errors, for a unique index and a
             ' unique constraint respectively.
-            If ex.Number = 2601 Or ex.Number = 2627 Then 'Unique Key 
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then 'Unique Key 
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), "Log de Integração", String.Empty), ex)
             Else
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), "Log de Integração"), ex)
@@ -662,7 +662,7 @@ Public Class DBLogIntegracaoGTLoc
         Catch ex As SqlClient.SqlException
             ' 547 is the SQL Server constraint-violation error. Here it means another row still
             ' references this log, and it is reported as a dependency error.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), "Log de Integração"), ex)
             Else
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), "Log de Integração"), ex)

@@ -687,7 +687,7 @@ Public Class DBLogOperacao
         Catch ex As SqlException
             ' 2601 and 2627 are SQL Server's duplicate key errors, for a unique index and for a
             ' unique or primary key constraint.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 eRet = New ApplicationException("Este log operação já está cadastrado no sistema. ", ex)
             Else
                 eRet = New ApplicationException("Erro durante a gravação do log operação. ", ex)
@@ -764,7 +764,7 @@ Public Class DBLogOperacao
         Catch ex As SqlException
             ' 547 is SQL Server's constraint conflict error, raised when another table's foreign
             ' key still refers to this entry.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 eRet = New ApplicationException("Este log operação não pode ser removido porque outros objetos dependem dele.", ex)
             Else
                 eRet = New ApplicationException("Erro durante a remoção do log operação. ", ex)

@@ -797,7 +797,7 @@ Public Class DBLogSaphMovel
             ' SQL Server errors 2601 and 2627 are duplicate key violations of a unique index or
             ' constraint. They get a separate "already registered" message; any other SQL error
             ' gets the generic one.
-            If exSql.Number = 2601 Or exSql.Number = 2627 Then
+            If exSql.Number = SQL_CHAVE_DUPLICADA Or exSql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oApplicationException = New ApplicationException("Este logsaphmovel já está cadastrado no sistema. ", exSql)
             Else
                 oApplicationException = New ApplicationException("Erro durante a gravação do logsaphmovel. ", exSql)
@@ -888,7 +888,7 @@ Public Class DBLogSaphMovel
         Catch exSql As SqlException
             ' SQL Server error 547 is a constraint conflict, such as another table still referring
             ' to this row. It gets a specific message.
-            If exSql.Number = 547 Then
+            If exSql.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oApplicationException = New ApplicationException("Este logsaphmovel não pode ser removido porque outros objetos dependem dele.", exSql)
             Else
                 oApplicationException = New ApplicationException("Erro durante a remoção do logsaphmovel. ", exSql)

@@ -466,7 +466,7 @@ Public Class DBLogradouro
         Catch ex As SqlException
             ' 2601 and 2627 are SQL Server's unique index and unique constraint violations,
             ' reported to the user as a repeated Nome, Tipo and Titulos combination.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oAppException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabLOGRADOUROSSingular"), String.Format("{0} {1},{2},{3}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmLogradourosColNome"), ML.Valor("frmLogradourosColTipo"), ML.Valor("frmLogradourosColTitulos"))), ex)
             Else
                 oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabLOGRADOUROSSingular")), ex)
@@ -549,7 +549,7 @@ Public Class DBLogradouro
                 Trans = Nothing
             End If
         Catch ex As SqlException
-            If ex.Number = 547 Then 'Violação de Integridade Referencial
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then 'Violação de Integridade Referencial
                 oAppException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabLOGRADOUROSSingular")), ex)
             Else
                 oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabLOGRADOUROSSingular")), ex)

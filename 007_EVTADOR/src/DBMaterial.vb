@@ -421,7 +421,7 @@ Public Class DBMaterial
 		Catch ex As System.Data.SqlClient.SqlException
 			' SQL Server errors 2601 and 2627 are unique index and unique constraint
 			' violations, reported as a duplicate description.
-			If (ex.Number = 2601 Or ex.Number = 2627) Then
+			If (ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
 				exApp = New ApplicationException("Este material já está cadastrado no sistema. Não pode haver repetição entre DESCRICAO  ", ex)
 			Else
 				exApp = New ApplicationException("Erro durante a gravação do material. ", ex)
@@ -490,7 +490,7 @@ Public Class DBMaterial
 		Catch ex As SqlException
 			' SQL Server error 547 is a constraint conflict, reported as other rows depending
 			' on this material.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				exApp = New ApplicationException("Este material não pode ser removido porque outros objetos dependem dele.", ex)
 			Else
 				exApp = New ApplicationException("Erro durante a remoção do material. ", ex)

@@ -497,7 +497,7 @@ Public Class DBMotivoManterRegulacao
 		Catch ex As System.Data.SqlClient.SqlException
 			' 2601 and 2627 are SQL Server duplicate-key errors. They are reported as a repeated
 			' NOME.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				oApplicationException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabMOTIVOS_MANTER_REGULACAOSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmMotivosManterRegulacaoColNOME"))), ex)
 			Else
 				oApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabMOTIVOS_MANTER_REGULACAOSingular")), ex)
@@ -582,7 +582,7 @@ Public Class DBMotivoManterRegulacao
 			End If
 		Catch ex As SqlException
 			' 547 is a constraint conflict: other rows still reference this reason.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				oApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabMOTIVOS_MANTER_REGULACAOSingular")), ex)
 			Else
 				oApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabMOTIVOS_MANTER_REGULACAOSingular")), ex)

@@ -562,7 +562,7 @@ Public Class DBMotivoSaida
 		Catch sqle As SqlClient.SqlException
 			' 2601 and 2627 are the SQL Server duplicate-key errors for a unique index or
 			' constraint. They are reported as a repeated COD_PERFIL.
-			If (sqle.Number = 2601 Or sqle.Number = 2627) Then
+			If (sqle.Number = SQL_CHAVE_DUPLICADA Or sqle.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
 				ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabMOTIVOS_SAIDASingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmMotivosSaidasColCOD_PERFIL"))), sqle)
 			Else
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabMOTIVOS_SAIDASingular")), sqle)
@@ -642,7 +642,7 @@ Public Class DBMotivoSaida
 		Catch sqle As SqlClient.SqlException
 			' 547 is the SQL Server constraint-conflict error: other rows still reference this
 			' reason.
-			If (sqle.Number = 547) Then
+			If (sqle.Number = SQL_POSSUI_DEPENDENCIAS) Then
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabMOTIVOS_SAIDASingular")), sqle)
 			Else
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabMOTIVOS_SAIDASingular")), sqle)

@@ -755,7 +755,7 @@ Public Class DBMotivoTransporte
         Catch dbex As SqlClient.SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index or
             ' constraint. They are reported as a repeated NOME.
-            If dbex.Number = 2601 Or dbex.Number = 2627 Then
+            If dbex.Number = SQL_CHAVE_DUPLICADA Or dbex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabMOTIVOS_TRANSPORTESingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmMotivosTransportesColNOME"))), dbex)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabMOTIVOS_TRANSPORTESingular")), dbex)
@@ -861,7 +861,7 @@ Public Class DBMotivoTransporte
         Catch dbex As SqlClient.SqlException
             ' 547 is SQL Server's constraint-conflict error, raised when other rows still
             ' reference this reason.
-            If dbex.Number = 547 Then
+            If dbex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabMOTIVOS_TRANSPORTESingular")), dbex)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabMOTIVOS_TRANSPORTESingular")), dbex)

@@ -462,7 +462,7 @@ Public Class DBNotificacao
             End If
         Catch ex As SqlException
             ' 2601 and 2627 are SQL Server unique index and primary key violations.
-            If ex.Number = 2601 Or ex.Number = 2627 Then  ' Duplicate Key / Cannot insert duplicate key
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then  ' Duplicate Key / Cannot insert duplicate key
                 oEx = New ApplicationException(
                         String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabNotificacaoSSingular"),
                                       String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmNotificacaosColNOME"))), ex)
@@ -561,7 +561,7 @@ Public Class DBNotificacao
         Catch ex As SqlException
             ' 547 is the SQL Server constraint conflict raised when other rows still reference
             ' this one.
-            If ex.Number = 547 Then ' Constraint / Cannot
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then ' Constraint / Cannot
                 oEx = New ApplicationException(
                         String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabNotificacaoSSingular")),
                         ex)

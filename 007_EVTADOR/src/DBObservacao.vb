@@ -465,7 +465,7 @@ Public Class DBObservacao
 
 		Catch excecao As SqlException
 			' 2601 and 2627 are SQL Server duplicate-key errors on a unique index or constraint.
-			If excecao.Number = 2601 Or excecao.Number = 2627 Then 'Viola uma restrição de índice
+			If excecao.Number = SQL_CHAVE_DUPLICADA Or excecao.Number = SQL_CHAVE_INDICE_DUPLICADA Then 'Viola uma restrição de índice
 				ExcecaoTratada = New ApplicationException( _
 					String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabOBSERVACOESSingular"), _
 					String.Empty), excecao)
@@ -566,7 +566,7 @@ Public Class DBObservacao
 
 		Catch excecao As SqlException
 			' 547 is a constraint conflict: other rows still reference this note.
-			If excecao.Number = 547 Then 'Conflito de chave estrangeira
+			If excecao.Number = SQL_POSSUI_DEPENDENCIAS Then 'Conflito de chave estrangeira
 				ExcecaoTratada = New ApplicationException( _
 					String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabOBSERVACOESSingular")), excecao)
 			Else

@@ -793,7 +793,7 @@ Public Class DBPaciente
             End If
         Catch ex As SqlClient.SqlException
             'Levanta a exceção a ser reportada na camada de apresentação
-            If (ex.Number = (2601) Or ex.Number = (2627)) Then 'Violação de constraint de PK ou UNIQUE
+            If (ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA) Then 'Violação de constraint de PK ou UNIQUE
                 excp = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabPACIENTESSingular"), String.Empty), ex)
             Else
                 excp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPACIENTESSingular")), ex)
@@ -871,7 +871,7 @@ Sair:
         Catch ex As SqlClient.SqlException
             ' Error 547 is a constraint conflict, such as other rows still referencing this
             ' patient, so it gets the dependency message.
-            If ex.Number = 547 Then 'Violação de constraint 
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then 'Violação de constraint 
                 excp = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabPACIENTESSingular")), ex)
             Else
                 excp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPACIENTESSingular")), ex)

@@ -503,7 +503,7 @@ Public Class DBPais
 
             ' 2601 and 2627 are SQL Server duplicate key errors; the message tells the user NOME
             ' must not repeat.
-            If exSql.Number = 2601 Or exSql.Number = 2627 Then
+            If exSql.Number = SQL_CHAVE_DUPLICADA Or exSql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oExc = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabPAISESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmPaisesColNOME"))), exSql)
             Else
                 oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPAISESSingular")), exSql)
@@ -608,7 +608,7 @@ Fim:
         Catch exSql As SqlException
             ' 547 is the SQL Server constraint conflict raised when other rows still reference
             ' this country.
-            If exSql.Number = 547 Then
+            If exSql.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oExc = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabPAISESSingular")), exSql)
             Else
                 oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPAISESSingular")), exSql)

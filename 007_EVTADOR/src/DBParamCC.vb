@@ -247,7 +247,7 @@ Public Class DBParamCC
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and a
             ' unique constraint. Both become the "already registered" message, and any other
             ' SQL error becomes the generic save message.
-            If sqlEx.Number = 2601 Or sqlEx.Number = 2627 Then
+            If sqlEx.Number = SQL_CHAVE_DUPLICADA Or sqlEx.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 excp = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabACESSOSSingular"), ""), sqlEx)
             Else
                 excp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabACESSOSSingular")), sqlEx)
@@ -335,7 +335,7 @@ Public Class DBParamCC
         Catch SqlExc As SqlException
             ' 547 is SQL Server's constraint-conflict error. Here it means another row still
             ' references this setting, and it becomes the dependency message.
-            If SqlExc.Number = 547 Then
+            If SqlExc.Number = SQL_POSSUI_DEPENDENCIAS Then
                 excp = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabACESSOSSingular")), SqlExc)
             Else
                 excp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabACESSOSSingular")), SqlExc)

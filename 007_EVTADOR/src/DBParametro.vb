@@ -757,7 +757,7 @@ Public Class DBParametro
         Catch ex As SqlException
             ' A duplicate row is reported as a repeated COD_CENTRAL and TIPO_PARAMETRO pair.
             ' Every other SQL error gets the generic save message.
-            If ex.Number = 2601 Or ex.Number = 2627 Then ' Unique Constraint error
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then ' Unique Constraint error
                 appEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabPARAMETROSSingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmParametrosColCOD_CENTRAL"), ML.Valor("frmParametrosColTIPO_PARAMETRO"))), ex)
             Else
                 appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROSSingular")), ex)
@@ -848,7 +848,7 @@ Public Class DBParametro
             End If
 
         Catch ex As SqlException
-            If ex.Number = 547 Then ' Foreign Key violation
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then ' Foreign Key violation
                 ' Rows in other tables still depend on this one, so nothing was deleted.
                 appEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabPARAMETROSSingular")), ex)
             Else

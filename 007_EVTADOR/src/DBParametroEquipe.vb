@@ -793,7 +793,7 @@ Public Class DBParametroEquipe
         Catch ex As SqlException
             ' SQL Server numbers 2601 and 2627 are unique index and unique constraint violations.
             ' The message reports them as a repeat of team and parameter type.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 RestoreException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabPARAMETROS_EQUIPESSingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmParametrosEquipesColEQUIPE"), ML.Valor("frmParametrosEquipesColTIPO_PARAMETRO"))), ex)
             Else
                 RestoreException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROS_EQUIPESSingular")), ex)
@@ -870,7 +870,7 @@ Public Class DBParametroEquipe
         Catch ex As SqlException
             ' SQL Server number 547 is a constraint conflict, reported as the setting still being
             ' referenced.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 RestoreException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabPARAMETROS_EQUIPESSingular")), ex)
             Else
                 RestoreException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROS_EQUIPESSingular")), ex)

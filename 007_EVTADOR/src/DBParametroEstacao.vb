@@ -931,7 +931,7 @@ Public Class DBParametroEstacao
 			' 2601 and 2627 are the SQL Server duplicate-key errors for a unique index or
 			' constraint. The message tells the user that ESTACAO and TIPO_PARAMETRO cannot
 			' repeat.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				AppException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabPARAMETROS_ESTACOESSingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmParametrosEstacoesColESTACAO"), ML.Valor("frmParametrosEstacoesColTIPO_PARAMETRO"))), ex)
 			Else
 				AppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROS_ESTACOESSingular")), ex)
@@ -1010,7 +1010,7 @@ Public Class DBParametroEstacao
 		Catch ex As SqlException
 			' 547 is the SQL Server constraint-conflict error, reported as the setting still
 			' having dependent rows.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				AppException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabPARAMETROS_ESTACOESSingular")), ex)
 			Else
 				AppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROS_ESTACOESSingular")), ex)

@@ -928,7 +928,7 @@ Public Class DBParametroServico
       ' These are SQL Server's duplicate-key errors, for a unique index and a unique constraint.
       ' The message names central, parameter type, service and hospital as the combination that
       ' must not repeat.
-      If ex.Number = 2601 Or ex.Number = 2627 Then
+      If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
         E = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabPARAMETROS_SERVICOSSingular"), String.Format("{0} {1},{2},{3},{4}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmParametrosServicoColCOD_CENTRAL"), ML.Valor("frmParametrosServicoColTIPO_PARAMETRO"), ML.Valor("frmParametrosServicoColCOD_SERVICO"), ML.Valor("frmParametrosServicoColCOD_HOSPITAL"))), ex)
       Else
         E = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROS_SERVICOSSingular")), ex)
@@ -1011,7 +1011,7 @@ Public Class DBParametroServico
     Catch ex As SqlException
       ' This is SQL Server's constraint-conflict error. It is reported as a dependency error, so
       ' the user learns the row is still referenced rather than getting a generic removal failure.
-      If ex.Number = 547 Then
+      If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
         E = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabPARAMETROS_SERVICOSSingular")), ex)
       Else
         E = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROS_SERVICOSSingular")), ex)

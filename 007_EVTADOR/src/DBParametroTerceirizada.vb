@@ -882,7 +882,7 @@ Public Class DBParametroTerceirizada
 		Catch exSQL As SqlClient.SqlException
 			' Errors 2601 and 2627 are duplicate-key violations. The message says the contractor
 			' and parameter type pair must not repeat.
-			If exSQL.Number = 2601 Or exSQL.Number = 2627 Then
+			If exSQL.Number = SQL_CHAVE_DUPLICADA Or exSQL.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				' Registro já cadastrado.
 				ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabPARAMETROS_TERCEIRIZADASSingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmParametrosTerceirizadasColTERCEIRIZADA"), ML.Valor("frmParametrosTerceirizadasColTIPO_PARAMETRO"))), exSQL)
 			Else
@@ -974,7 +974,7 @@ Public Class DBParametroTerceirizada
 		Catch exSQL As SqlClient.SqlException
 			' Error 547 means other rows still reference this record. It is reported as a
 			' dependency error.
-			If exSQL.Number = 547 Then
+			If exSQL.Number = SQL_POSSUI_DEPENDENCIAS Then
 				' Violação de integridade referencial.
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabPARAMETROS_TERCEIRIZADASSingular")), exSQL)
 			Else

@@ -495,7 +495,7 @@ Public Class DBPerfil
         Catch ex2 As SqlException
             ' 2601 and 2627 are the SQL Server duplicate-key errors for a unique index and a
             ' unique constraint. They are reported as a repeated NOME.
-            If ex2.Number = 2601 Or ex2.Number = 2627 Then
+            If ex2.Number = SQL_CHAVE_DUPLICADA Or ex2.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabPERFISSingular"),
                                                             String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmPerfisColNOME"))), ex2)
             Else
@@ -594,7 +594,7 @@ Public Class DBPerfil
         Catch ex2 As SqlException
             ' 547 is the SQL Server constraint-conflict error. It is reported as a dependency
             ' error, for example when other rows still reference this profile.
-            If ex2.Number = 547 Then
+            If ex2.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabPERFISSingular")), ex2)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPERFISSingular")), ex2)

@@ -1265,7 +1265,7 @@ Public Class DBPessoa
             Next
             If Not bInTrans Then Trans.Commit() : Trans.Dispose() : Trans = Nothing
         Catch sqlex As SqlClient.SqlException
-            If sqlex.Number = 2601 Or sqlex.Number = 2627 Then
+            If sqlex.Number = SQL_CHAVE_DUPLICADA Or sqlex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ex1 = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabPESSOASSingular"),
                                              $"{ML.Valor("WNaoPodeHaverRepeticaoEntre")} {ML.Valor("frmPessoasColFUNCAO")},{ML.Valor("frmPessoasColNOME")}."), sqlex)
             Else
@@ -1505,7 +1505,7 @@ Public Class DBPessoa
         Catch sqlex As SqlClient.SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and a unique
             ' constraint. The message tells the user that function and name cannot repeat.
-            If sqlex.Number = 2601 Or sqlex.Number = 2627 Then
+            If sqlex.Number = SQL_CHAVE_DUPLICADA Or sqlex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ex1 = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabPESSOASSingular"),
                                              $"{ML.Valor("WNaoPodeHaverRepeticaoEntre")} {ML.Valor("frmPessoasColFUNCAO")},{ML.Valor("frmPessoasColNOME")}."), sqlex)
             Else
@@ -1589,7 +1589,7 @@ Public Class DBPessoa
             ' 547 is SQL Server's constraint-conflict error, raised when other rows still
             ' reference this person. It is reported as a dependency error rather than as a generic
             ' removal failure.
-            If sqlex.Number = 547 Then
+            If sqlex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ex1 = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabPESSOASSingular")), sqlex)
             Else
                 ex1 = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPESSOASSingular")), sqlex)

@@ -938,7 +938,7 @@ Public Class DBPessoaRegiao
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and a
             ' unique constraint. They are reported as an already-registered person/region
             ' pair.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 objException = New ApplicationException( _
                     String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabPESSOAS_REGIOESSingular"), _
                         String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), _
@@ -1026,7 +1026,7 @@ Public Class DBPessoaRegiao
             End If
         Catch ex As SqlException
             ' 547 is SQL Server's constraint-conflict error, reported as a dependency error.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabPESSOAS_REGIOESSingular")), ex)
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPESSOAS_REGIOESSingular")), ex)

@@ -947,7 +947,7 @@ Public Class DBPessoaServico
         Catch ex As SqlClient.SqlException
             ' SQL Server errors 2601 and 2627 are duplicate-key violations of a unique index or
             ' constraint. They are reported as a repeated person/service pair.
-            If (ex.Number = 2601) Or (ex.Number = 2627) Then
+            If (ex.Number = SQL_CHAVE_DUPLICADA) Or (ex.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
                 e = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), _
                                                            ML.Valor("TabPESSOAS_SERVICOSSingular"), _
                                                            String.Format("{0} {1},{2}.", _
@@ -1026,7 +1026,7 @@ Public Class DBPessoaServico
         Catch ex As SqlClient.SqlException
             ' 547 is SQL Server's constraint-violation error, raised here when other rows still
             ' reference this link.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 e = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabPESSOAS_SERVICOSSingular")), ex)
 
             Else

@@ -534,7 +534,7 @@ Public Class DBPositionhistory
             ' SQL Server numbers 2601 and 2627 are duplicate-key violations of a unique index or
             ' of a primary key or unique constraint. They get the "already registered" message,
             ' and any other SqlException gets the generic save message.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 objException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabPositionHistory_IIPOSSingular"), String.Empty), ex)
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPositionHistory_IIPOSSingular")), ex)
@@ -614,7 +614,7 @@ TrataExit:
         Catch ex As SqlException
             ' SQL Server number 547 is a constraint conflict, such as another row still
             ' referencing this one. It is reported as a dependency error.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabPositionHistory_IIPOSSingular")), ex)
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPositionHistory_IIPOSSingular")), ex)

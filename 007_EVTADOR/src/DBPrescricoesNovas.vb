@@ -684,7 +684,7 @@ Public Class DBPrescricoesNovas
 
         Catch ex As SqlClient.SqlException
             'Verifica se o erro é de chave duplicado..
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabPRESCRICOES_NOVASSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("COD_PACIENTE"))), ex)
             Else
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabPRESCRICOES_NOVASSingular")), ex)
@@ -783,7 +783,7 @@ Public Class DBPrescricoesNovas
         Catch ex As SqlClient.SqlException
             ' 547 is the SQL Server constraint-conflict error, reported as the row still being
             ' referenced by other data.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabPRESCRICOES_NOVASSingular")), ex)
             Else
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPRESCRICOES_NOVASSingular")), ex)

@@ -546,7 +546,7 @@ Public Class DBProcedimento
         Catch exSql As SqlException
             ' SQL Server numbers 2601 and 2627 are unique index and unique constraint violations.
             ' Here they are reported as a duplicate description.
-            If exSql.Number = 2601 Or exSql.Number = 2627 Then
+            If exSql.Number = SQL_CHAVE_DUPLICADA Or exSql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oErro = New ApplicationException("Este procedimento já está cadastrado no sistema. Não pode haver repetição entre DESCRICAO  ", exSql)
             Else
                 oErro = New ApplicationException("Erro durante a gravação do procedimento. ", exSql)
@@ -634,7 +634,7 @@ Public Class DBProcedimento
         Catch exSql As SqlException
             ' SQL Server number 547 is a constraint conflict, raised here when rows in other
             ' tables still reference this procedure.
-            If exSql.Number = 547 Then
+            If exSql.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oErro = New ApplicationException("Este procedimento não pode ser removido porque outros objetos dependem dele.", exSql)
             Else
                 oErro = New ApplicationException("Erro durante a remoção do procedimento. ", exSql)

@@ -374,7 +374,7 @@ Public Class DBProcesso
         Catch ex1 As SqlClient.SqlException
             ' SQL Server raises 2601 for a unique index violation and 2627 for a primary or unique
             ' key constraint violation. Both are shown as "already registered".
-            If ex1.Number = 2601 Or ex1.Number = 2627 Then
+            If ex1.Number = SQL_CHAVE_DUPLICADA Or ex1.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 Ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabPROCESSOSSingular"), String.Empty), ex1)
             Else
                 Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPROCESSOSSingular")), ex1)
@@ -452,7 +452,7 @@ T:
         Catch Ex1 As SqlClient.SqlException
             ' Error 547 is a constraint conflict, such as another table still referencing this
             ' Cod. It is shown as a dependency error.
-            If Ex1.Number = 547 Then
+            If Ex1.Number = SQL_POSSUI_DEPENDENCIAS Then
                 Ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabPROCESSOSSingular")), Ex1)
             Else
                 Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPROCESSOSSingular")), Ex1)

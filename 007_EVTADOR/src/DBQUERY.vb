@@ -167,7 +167,7 @@ Public Class DBQuery
             ' SQL Server raises 2601 for a duplicate key in a unique index and 2627 for a unique
             ' constraint violation. Both are reported as "already registered"; any other SQL error
             ' is reported as a save failure.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 
                 ' Violação do indice UK_ACESSOS (Item duplicado).
                 nErro = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabACESSOSSingular"), String.Empty), ex)
@@ -284,7 +284,7 @@ Public Class DBQuery
             ' SQL Server raises 547 when a constraint blocks the statement, such as another row
             ' referencing this one. That case is reported as a dependency error instead of a
             ' generic removal failure.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 nErro = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabACESSOSSingular")), ex)
             Else
                 nErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabACESSOSSingular")), ex)

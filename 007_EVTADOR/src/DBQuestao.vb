@@ -984,7 +984,7 @@ Public Class DBQuestao
     Catch SqlExc As SqlException
       ' 2601 and 2627 are SQL Server's unique index and unique/primary key violations. The message
       ' tells the user that group plus name may not repeat.
-      If SqlExc.Number = 2601 Or SqlExc.Number = 2627 Then 'erro de chave duplicada, agora pode ocorrer dfora da base do modelo quando existir uma restrição UNIQUE.
+      If SqlExc.Number = SQL_CHAVE_DUPLICADA Or SqlExc.Number = SQL_CHAVE_INDICE_DUPLICADA Then 'erro de chave duplicada, agora pode ocorrer dfora da base do modelo quando existir uma restrição UNIQUE.
         oExc = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabQUESTOESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmQuestoesColCOD_QUESTAO_GRUPO"), ML.Valor("frmQuestoesColNOME"))), SqlExc)
       Else
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOESSingular")), SqlExc)
@@ -1093,7 +1093,7 @@ Public Class DBQuestao
     Catch SqlExc As SqlException
       ' 547 is SQL Server's constraint conflict, here raised when other rows still reference this
       ' question.
-      If SqlExc.Number = 547 Then 'erro de violação de chave referente foreign key
+      If SqlExc.Number = SQL_POSSUI_DEPENDENCIAS Then 'erro de violação de chave referente foreign key
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabQUESTOESSingular")), SqlExc)
       Else
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOESSingular")), SqlExc)

@@ -868,7 +868,7 @@ Public Class DBQuestaoGrupo
 
         Catch sqlEx As SqlClient.SqlException
             'Condição de Erro
-            If sqlEx.Number = 2601 Or sqlEx.Number = 2627 Then
+            If sqlEx.Number = SQL_CHAVE_DUPLICADA Or sqlEx.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ' 2601 and 2627 are SQL Server's duplicate key errors. The message names NOME as
                 ' the value that cannot repeat.
                 oAE = New ApplicationException( _
@@ -1017,7 +1017,7 @@ Public Class DBQuestaoGrupo
 
         Catch SqlEx As SqlClient.SqlException
             'Condição de Erro
-            If SqlEx.Number = 547 Then
+            If SqlEx.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ' 547 is SQL Server's constraint conflict error, reported here as a dependency
                 ' error.
                 oAE = New ApplicationException(

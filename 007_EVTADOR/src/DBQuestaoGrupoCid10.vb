@@ -603,7 +603,7 @@ Public Class DBQuestaoGrupoCid10
 			' SQL Server numbers 2601 and 2627 are unique index and unique constraint violations.
 			' The message names COD_CID10, COD_QUESTAO_GRUPO and DECISAO as the combination that
 			' cannot repeat.
-			If exs.Number = 2601 Or exs.Number = 2627 Then
+			If exs.Number = SQL_CHAVE_DUPLICADA Or exs.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), _
 					ML.Valor("TabQUESTOES_GRUPOS_CID10Singular"), _
 					String.Format("{0} {1},{2},{3}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), _
@@ -697,7 +697,7 @@ Public Class DBQuestaoGrupoCid10
 		Catch exdb As SqlClient.SqlException
 			' SQL Server number 547 is a constraint conflict. Here it is reported as the row still
 			' having dependent records.
-			If exdb.Number = 547 Then
+			If exdb.Number = SQL_POSSUI_DEPENDENCIAS Then
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), _
 					ML.Valor("TabQUESTOES_GRUPOS_CID10Singular")), exdb)
 			Else

@@ -620,8 +620,8 @@ Public Class DBQuestaoGrupoServicoApoio
         Catch sqlex As SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors for unique indexes and unique
             ' constraints. The message lists the columns that must not repeat together.
-            If sqlex.Number = 2601 Or _
-               sqlex.Number = 2627 Then
+            If sqlex.Number = SQL_CHAVE_DUPLICADA Or _
+               sqlex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabQUESTOES_GRUPOS_SERVICOS_APOIOSingular"), String.Format("{0} {1},{2},{3}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmQuestoesGruposTiposSocorrosColCOD_QUESTAO"), ML.Valor("frmQuestoesGruposTiposSocorrosColCOD_SERVICO"), ML.Valor("frmQuestoesGruposTiposSocorrosColDecisao"))), sqlex)
             Else
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_GRUPOS_SERVICOS_APOIOSingular")), sqlex)
@@ -707,7 +707,7 @@ Public Class DBQuestaoGrupoServicoApoio
         Catch sqlex As SqlException
             ' 547 is SQL Server's constraint-conflict error. Here it means other rows still
             ' reference this one.
-            If sqlex.Number = 547 Then
+            If sqlex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabQUESTOES_GRUPOS_SERVICOS_APOIOSingular")), sqlex)
             Else
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOS_SERVICOS_APOIOSingular")), sqlex)

@@ -641,7 +641,7 @@ Public Class DBQuestaoGrupoTipoEquipe
             ' These are SQL Server's duplicate key errors for a unique index (2601) and a unique
             ' constraint (2627). They become a message about repeated values instead of a generic
             ' save error.
-            If oExcSql.Number = 2601 Or oExcSql.Number = 2627 Then
+            If oExcSql.Number = SQL_CHAVE_DUPLICADA Or oExcSql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oExcSave = New ApplicationException( _
                     String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular"), String.Format("{0} {1},{2},{3}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), _
                     ML.Valor("frmQuestoesGruposTiposSocorrosColCOD_QUESTAO"), ML.Valor("frmQuestoesGruposTiposSocorrosColCOD_TIPO_EQUIPE"), ML.Valor("frmQuestoesGruposTiposSocorrosColDecisao"))), _
@@ -727,7 +727,7 @@ Public Class DBQuestaoGrupoTipoEquipe
         Catch oExcSql As SqlException
             ' 547 is SQL Server's constraint conflict error. It is reported as a dependency error,
             ' for example when other rows still reference this link.
-            If oExcSql.Number = 547 Then
+            If oExcSql.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oExcRem = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular")), oExcSql)
             Else
                 oExcRem = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular")), oExcSql)

@@ -586,7 +586,7 @@ Public Class DBQuestaoGrupoTipoSocorro
         Catch es As SqlClient.SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors on a unique index or constraint.
             ' They are reported as a repeated combination of question group, TS and decision.
-            If es.Number = 2601 Or es.Number = 2627 Then
+            If es.Number = SQL_CHAVE_DUPLICADA Or es.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_SOCORROSingular"), String.Format("{0} {1},{2},{3}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmQuestoesGruposTiposSocorrosColCOD_QUESTAO"), ML.Valor("frmQuestoesGruposTiposSocorrosColCOD_TS"), ML.Valor("frmQuestoesGruposTiposSocorrosColDecisao"))), es)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_SOCORROSingular")), es)
@@ -656,7 +656,7 @@ Public Class DBQuestaoGrupoTipoSocorro
             ' 547 is SQL Server's constraint-conflict error, raised when other rows still
             ' reference this link. It is reported as a dependency error instead of a generic
             ' removal error.
-            If es.Number = 547 Then
+            If es.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_SOCORROSingular")), es)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_SOCORROSingular")), es)

@@ -716,7 +716,7 @@ Public Class DBQuestionario
         Catch oErr As SqlClient.SqlException
             ' 2601 and 2627 are SQL Server duplicate-key errors. The message names NOME and TIPO
             ' as the pair that cannot repeat.
-            If oErr.Number = 2601 Or oErr.Number = 2627 Then
+            If oErr.Number = SQL_CHAVE_DUPLICADA Or oErr.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oApplicationException = New ApplicationException(String.Format(Valor("WErroJaCadastradoM"), Valor("TabQUESTIONARIOSSingular"), _
                                        String.Format("{0} {1},{2}.", Valor("WNaoPodeHaverRepeticaoEntre"), Valor("frmQuestionariosColNOME"), Valor("frmQuestionariosColTIPO"))), oErr)
             Else
@@ -815,7 +815,7 @@ Public Class DBQuestionario
         Catch oErr As SqlClient.SqlException
             ' 547 is a constraint conflict, reported as the questionnaire still being referenced.
             ' Deleting a code that does not exist affects no rows and is not treated as an error.
-            If oErr.Number = 547 Then
+            If oErr.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oApplicationException = New ApplicationException(String.Format(Valor("WErroDependenciaM"), Valor("TabQUESTIONARIOSSingular")), oErr)
             Else
                 oApplicationException = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabQUESTIONARIOSSingular")), oErr)

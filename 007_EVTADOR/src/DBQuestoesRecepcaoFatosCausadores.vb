@@ -795,7 +795,7 @@ Public Class DBQuestoesRecepcaoFatosCausadores
             ' 2601 and 2627 are the SQL Server numbers for a duplicate key on a unique index or on
             ' a unique or primary key constraint. Both are reported as a repeated record instead
             ' of a generic save error.
-            If oErroSql.Number = 2601 Or oErroSql.Number = 2627 Then 'Registro Duplicado
+            If oErroSql.Number = SQL_CHAVE_DUPLICADA Or oErroSql.Number = SQL_CHAVE_INDICE_DUPLICADA Then 'Registro Duplicado
                 ex = New ApplicationException(String.Format(Valor("WErroJaCadastradoF"), Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular"), String.Format("{0} {1}.", Valor("WNaoPodeHaverRepeticaoEntre"), Valor("frmRespostasRecepcaoColNOME"))), oErroSql)
             Else
                 ex = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDa"), Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), oErroSql)
@@ -905,7 +905,7 @@ Public Class DBQuestoesRecepcaoFatosCausadores
         Catch oErroSql As SqlException
             ' 547 is the SQL Server constraint-conflict error, raised here when another table
             ' still references this row.
-            If oErroSql.Number = 547 Then 'Erro de ação conflitante em chave estrangeira
+            If oErroSql.Number = SQL_POSSUI_DEPENDENCIAS Then 'Erro de ação conflitante em chave estrangeira
                 ex = New ApplicationException(String.Format(Valor("WErroDependenciaF"), Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), oErroSql)
             Else
                 ex = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDa"), Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), oErroSql)
@@ -1019,7 +1019,7 @@ Public Class DBQuestoesRecepcaoFatosCausadores
         Catch oErroSql As SqlException
             ' 547 is the SQL Server constraint-conflict error; any matching row that is still
             ' referenced elsewhere makes the whole delete fail and roll back.
-            If oErroSql.Number = 547 Then 'Erro de ação conflitante em chave estrangeira
+            If oErroSql.Number = SQL_POSSUI_DEPENDENCIAS Then 'Erro de ação conflitante em chave estrangeira
                 ex = New ApplicationException(String.Format(Valor("WErroDependenciaF"), Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), oErroSql)
             Else
                 ex = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDa"), Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), oErroSql)

@@ -555,7 +555,7 @@ Public Class DBQuestoesRecepcaoServicosApoio
             ' 2601 and 2627 are the SQL Server numbers for duplicate keys in a unique index or
             ' unique constraint. They get the "already registered" message instead of the general
             ' save error.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabQUESTOES_RECEPCAO_SERVICOS_APOIOSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmRespostasRecepcaoColNOME"))), ex)
             Else
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_RECEPCAO_SERVICOS_APOIOSingular")), ex)
@@ -635,7 +635,7 @@ Public Class DBQuestoesRecepcaoServicosApoio
         Catch ex As SqlClient.SqlException
             ' 547 is the SQL Server constraint-conflict number, reported here as the row still
             ' being referenced.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabQUESTOES_RECEPCAO_SERVICOS_APOIOSingular")), ex)
             Else
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_RECEPCAO_SERVICOS_APOIOSingular")), ex)
@@ -718,7 +718,7 @@ Public Class DBQuestoesRecepcaoServicosApoio
                 Trans = Nothing
             End If
         Catch ex As SqlClient.SqlException
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), ex)
             Else
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), ex)

@@ -171,7 +171,7 @@ Partial Public Class DBQuestoesRecepcao
     Catch SqlExcpt As SqlClient.SqlException
       ' 2601 and 2627 are SQL Server's duplicate key errors on a unique index or constraint. They
       ' are reported as a repeated NOME.
-      If SqlExcpt.Number = 2601 Or SqlExcpt.Number = 2627 Then
+      If SqlExcpt.Number = SQL_CHAVE_DUPLICADA Or SqlExcpt.Number = SQL_CHAVE_INDICE_DUPLICADA Then
         appException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabQUESTOES_RECEPCAOSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmQuestoesRecepcaoColNOME"))), SqlExcpt)
       Else
         appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_RECEPCAOSingular")), SqlExcpt)
@@ -265,7 +265,7 @@ Partial Public Class DBQuestoesRecepcao
     Catch SqlExcpt As SqlClient.SqlException
       ' 547 is SQL Server's constraint conflict error, raised here when other rows still reference
       ' this question.
-      If SqlExcpt.Number = 547 Then
+      If SqlExcpt.Number = SQL_POSSUI_DEPENDENCIAS Then
         appException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabQUESTOES_RECEPCAOSingular")), SqlExcpt)
       Else
         appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_RECEPCAOSingular")), SqlExcpt)

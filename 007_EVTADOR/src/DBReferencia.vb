@@ -602,7 +602,7 @@ Public Class DBReferencia
         Catch SqlEx As SqlClient.SqlException
             ' 2601 and 2627 are the SQL Server duplicate-key errors. The message tells the user
             ' that NOME and COD_CIDADE together may not repeat.
-            If SqlEx.Number = 2601 Or SqlEx.Number = 2627 Then
+            If SqlEx.Number = SQL_CHAVE_DUPLICADA Or SqlEx.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabREFERENCIASSingular"), String.Format("{0} {1} e {2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmReferenciasColNOME"), ML.Valor("frmReferenciasColCOD_CIDADE"))), SqlEx)
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabREFERENCIASSingular")), SqlEx)
@@ -681,7 +681,7 @@ Public Class DBReferencia
 		Catch sqlEx As SqlClient.SqlException
 			' 547 is the SQL Server constraint-conflict error. Here it is reported as the record
 			' being in use elsewhere.
-			If sqlEx.Number = 547 Then
+			If sqlEx.Number = SQL_POSSUI_DEPENDENCIAS Then
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabREFERENCIASSingular")), sqlEx)
 			Else
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabREFERENCIASSingular")), sqlEx)
@@ -754,7 +754,7 @@ Public Class DBReferencia
 				Trans = Nothing
 			End If
 		Catch sqlEx As SqlClient.SqlException
-			If sqlEx.Number = 547 Then
+			If sqlEx.Number = SQL_POSSUI_DEPENDENCIAS Then
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabREFERENCIASSingular")), sqlEx)
 			Else
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabREFERENCIASSingular")), sqlEx)

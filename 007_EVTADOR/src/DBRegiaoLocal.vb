@@ -688,7 +688,7 @@ Public Class DBRegiaoLocal
         Catch exsql As SqlClient.SqlException
             ' SQL Server reports a unique index or unique constraint violation as 2601 or 2627.
             ' Here that means the neighbourhood and region pair already exists.
-            If exsql.Number = 2601 Or exsql.Number = 2627 Then
+            If exsql.Number = SQL_CHAVE_DUPLICADA Or exsql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ex = New ApplicationException(String.Format(ML.Valor("werrojacadastradof"), ML.Valor("TabREGIOES_LOCAISSingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmRegioesLocaisColCOD_BAIRRO"), ML.Valor("frmRegioesLocaisColCOD_REGIAO"))), exsql)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabREGIOES_LOCAISSingular")), exsql)
@@ -786,7 +786,7 @@ Public Class DBRegiaoLocal
 
         Catch exsql As SqlClient.SqlException
             ' 547 is a constraint conflict, raised when other rows still reference this link.
-            If exsql.Number = 547 Then
+            If exsql.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ' restricao de FKs
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabREGIOES_LOCAISSingular")), exsql)
             Else

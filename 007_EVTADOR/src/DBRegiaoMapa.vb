@@ -382,7 +382,7 @@ Public Class DBRegiaoMapa
 		Catch expSql As SqlClient.SqlException
 			' SQL Server error 547 is a constraint violation, such as another row referencing this
 			' one. It is reported as a dependency error.
-			If expSql.Number = 547 Then
+			If expSql.Number = SQL_POSSUI_DEPENDENCIAS Then
                 erro = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabREGIOES_MAPASSingular")), expSql)
             Else
                 erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabREGIOES_MAPASSingular")), expSql)
@@ -462,7 +462,7 @@ Public Class DBRegiaoMapa
                 Trans = Nothing
             End If
         Catch expSql As SqlClient.SqlException
-            If expSql.Number = 547 Then
+            If expSql.Number = SQL_POSSUI_DEPENDENCIAS Then
                 erro = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabREGIOES_MAPASSingular")), expSql)
             Else
                 erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabREGIOES_MAPASSingular")), expSql)

@@ -415,7 +415,7 @@ Public Class DBRespostasQuestoesRecepcao
         Catch sqlex As SqlClient.SqlException
             ' SQL Server raises 2601 for a duplicate in a unique index and 2627 for a unique
             ' constraint violation. Both are reported as an already registered record.
-            If sqlex.Number = 2601 Or sqlex.Number = 2627 Then
+            If sqlex.Number = SQL_CHAVE_DUPLICADA Or sqlex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 er = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabRESPOSTAS_QUESTOES_RECEPCAOSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmRespostasRecepcaoColNOME"))), sqlex)
             Else
                 er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabRESPOSTAS_QUESTOES_RECEPCAOSingular")), sqlex)
@@ -504,7 +504,7 @@ Public Class DBRespostasQuestoesRecepcao
         Catch sqlex As SqlClient.SqlException
             ' SQL Server raises 547 for a constraint conflict, such as another row still
             ' referencing this one. It is reported as a dependency error.
-            If sqlex.Number = 547 Then
+            If sqlex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 er = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabRESPOSTAS_QUESTOES_RECEPCAOSingular")), sqlex)
             Else
                 er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabRESPOSTAS_QUESTOES_RECEPCAOSingular")), sqlex)

@@ -802,7 +802,7 @@ Public Class DBRespostasRecepcao
         Catch sqlex As SqlException
 
             'Viola uma chave única
-            If sqlex.Number = 2601 Or sqlex.Number = 2627 Then
+            If sqlex.Number = SQL_CHAVE_DUPLICADA Or sqlex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 If sqlex.Message.Contains("RESPOSTAS_RECEPCAO_AK1") Then
                     ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabRESPOSTAS_RECEPCAOSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmRespostasRecepcaoColNOME"))), sqlex)
                 Else
@@ -906,7 +906,7 @@ Public Class DBRespostasRecepcao
 
         Catch sqlex As SqlException
             'Verifica violação de fk
-            If sqlex.Number = 547 Then
+            If sqlex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabRESPOSTAS_RECEPCAOSingular")), sqlex)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabRESPOSTAS_RECEPCAOSingular")), sqlex)

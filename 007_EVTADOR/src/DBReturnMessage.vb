@@ -839,7 +839,7 @@ Public Class DBReturnmessage
 		Catch ex1 As SqlException
 			' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and a primary
 			' key. Both are reported as an already-registered record.
-			If ex1.Number = 2601 Or ex1.Number = 2627 Then
+			If ex1.Number = SQL_CHAVE_DUPLICADA Or ex1.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabReturnMessage_IIRTNSingular"), String.Empty), ex1)
 			Else
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
@@ -932,7 +932,7 @@ Public Class DBReturnmessage
 		Catch ex1 As SqlException
 			' 547 is SQL Server's constraint-conflict error; on a delete it means other rows still
 			' reference this message.
-			If ex1.Number = 547 Then
+			If ex1.Number = SQL_POSSUI_DEPENDENCIAS Then
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
 			Else
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
@@ -1086,7 +1086,7 @@ Public Class DBReturnmessage
 			End If
 
 		Catch ex1 As SqlException
-			If ex1.Number = 547 Then
+			If ex1.Number = SQL_POSSUI_DEPENDENCIAS Then
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
 			Else
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)

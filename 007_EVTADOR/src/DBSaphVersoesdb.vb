@@ -495,7 +495,7 @@ Public Class DBSaphVersoesdb
         Catch ex As SqlClient.SqlException
             ' SQL Server error 547 is a constraint conflict, such as rows still referenced through
             ' a foreign key. It gets its own message; every other SQL error gets the generic one.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oAppEx = New ApplicationException("Este saphversoesdb não pode ser removido porque outros objetos dependem dele.", ex)
             Else
                 oAppEx = New ApplicationException("Erro durante a remoção do saphversoesdb. ", ex)

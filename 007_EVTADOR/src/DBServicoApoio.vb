@@ -1104,7 +1104,7 @@ Public Class DBServicoApoio
             ' SQL Server errors 2601 and 2627 are duplicate-key violations from a unique index
             ' or unique constraint. They are reported as a repeated name, so the only
             ' duplicate this message describes is NOME.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oErro = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabSERVICOS_APOIOSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmServicosApoiosColNOME"))), ex)
             Else
                 oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSERVICOS_APOIOSingular")), ex)
@@ -1204,7 +1204,7 @@ Public Class DBServicoApoio
         Catch ex As SqlException
             ' Error 547 is a constraint violation, such as another table still referencing
             ' this service. It is reported as a dependency error.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oErro = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabSERVICOS_APOIOSingular")), ex)
             Else
                 oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSERVICOS_APOIOSingular")), ex)

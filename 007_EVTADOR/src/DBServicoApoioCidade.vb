@@ -569,8 +569,8 @@ Public Class DBServicoApoioCidade
         Catch sqlEx As SqlException
             ' 2601 and 2627 are SQL Server duplicate key errors on a unique index or constraint.
             ' Both are reported as the city already being linked.
-            If sqlEx.Number = 2601 _
-               Or sqlEx.Number = 2627 Then
+            If sqlEx.Number = SQL_CHAVE_DUPLICADA _
+               Or sqlEx.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ex = New ApplicationException("Esta cidade já está associada a um serviço", sqlEx)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSERVICOS_APOIO_CIDADESSingular")), sqlEx)
@@ -668,7 +668,7 @@ Public Class DBServicoApoioCidade
         Catch sqlEx As SqlException
             ' 547 is the SQL Server constraint conflict raised when other rows still reference
             ' this one.
-            If sqlEx.Number = 547 Then
+            If sqlEx.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabSERVICOS_APOIO_CIDADESSingular")), sqlEx)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSERVICOS_APOIO_CIDADESSingular")), sqlEx)

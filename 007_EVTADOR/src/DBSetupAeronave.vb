@@ -598,7 +598,7 @@ Public Class DBSetupAeronave
             ' 2601 and 2627 are SQL Server's duplicate-key errors (unique index, and primary
             ' or unique constraint). They are reported as "already registered" instead of a
             ' generic save failure.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 e1 = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabSETUP_AERONAVESSingular"), String.Empty), ex)
             Else
                 e1 = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSETUP_AERONAVESSingular")), ex)
@@ -692,7 +692,7 @@ Finish:
         Catch ex As SqlException
             ' 547 is SQL Server's constraint-violation error, so a setup still referenced by
             ' other rows is reported as a dependency instead of a generic removal failure.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 e1 = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabSETUP_AERONAVESSingular")), ex)
             Else
                 e1 = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSETUP_AERONAVESSingular")), ex)

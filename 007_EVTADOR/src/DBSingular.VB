@@ -559,7 +559,7 @@ Public Class DBSingular
                 Trans = Nothing
             End If
         Catch ex As SqlException
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oExcpt = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabSINGULARESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmSingularesColNOME"))), ex)
             Else
                 oExcpt = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSINGULARESSingular")), ex)
@@ -642,7 +642,7 @@ Public Class DBSingular
                 Trans = Nothing
             End If
         Catch ex As SqlException
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oExcpt = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabSINGULARESSingular")), ex)
             Else
                 oExcpt = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSINGULARESSingular")), ex)

@@ -175,7 +175,7 @@ Public Class DBSlot
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and for a
             ' unique or primary key constraint. They get the "already registered" message instead
             ' of the generic save error.
-            If e.Number = 2601 Or e.Number = 2627 Then
+            If e.Number = SQL_CHAVE_DUPLICADA Or e.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroJaCadastradoM"), TeldeRex.ML.Valor("TabACESSOSSingular"), String.Empty), e)
             Else
                 oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabACESSOSSingular")), e)
@@ -269,7 +269,7 @@ Public Class DBSlot
         Catch e As SqlClient.SqlException
             ' 547 is SQL Server's constraint-conflict error. On a DELETE it usually means other
             ' rows still reference this slot, and it is mapped to the dependency message.
-            If e.Number = 547 Then
+            If e.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDependenciaM"), TeldeRex.ML.Valor("TabACESSOSSingular")), e)
             Else
                 oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabACESSOSSingular")), e)

@@ -590,7 +590,7 @@ Public Class DBSolicitante
         Catch ex As SqlClient.SqlException
             ' SQL Server errors 2601 and 2627 are duplicate-key violations on a unique index or
             ' constraint. The message names NOME as the value that cannot repeat.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 Err = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabSOLICITANTESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmSolicitantesColNOME"))), ex)
             Else
                 Err = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSOLICITANTESSingular")), ex)
@@ -684,7 +684,7 @@ Public Class DBSolicitante
                 Trans = Nothing
             End If
         Catch ex As SqlClient.SqlException
-            If ex.Number = 547 Then ' The DELETE statement conflicted with the REFERENCE constraint
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then ' The DELETE statement conflicted with the REFERENCE constraint
                 Err = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabSOLICITANTESSingular")), ex)
             Else
                 Err = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSOLICITANTESSingular")), ex)

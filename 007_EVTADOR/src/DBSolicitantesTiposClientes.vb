@@ -767,7 +767,7 @@ Public Class DBSolicitantesTiposClientes
 		Catch ex As SqlException
 			' 2601 and 2627 are SQL Server's duplicate key errors for a unique index and a unique
 			' constraint, so a repeated pair gets the "already registered" message.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				e2 = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabSOLICITANTESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmSolicitantesColNOME"))), ex)
 			Else
 				e2 = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSOLICITANTESSingular")), ex)
@@ -854,7 +854,7 @@ FIM:
 		Catch ex As SqlException
 			' 547 is SQL Server's constraint conflict error, reported to the user as a dependency
 			' that blocks the delete.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				e2 = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabSOLICITANTESSingular")), ex)
 			Else
 				e2 = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSOLICITANTESSingular")), ex)

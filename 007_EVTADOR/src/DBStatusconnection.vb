@@ -340,7 +340,7 @@ Public Class DBStatusconnection
             ' 2601 and 2627 are SQL Server's duplicate-key errors (unique index and unique
             ' constraint), so they get the "already registered" message instead of the generic
             ' save error.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 AppEx = New System.ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabStatusConnection_IICONSingular"), String.Empty), ex)
             Else
                 AppEx = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabStatusConnection_IICONSingular")), ex)
@@ -426,7 +426,7 @@ Public Class DBStatusconnection
             End If
 
         Catch ex As System.Data.SqlClient.SqlException
-            If ex.Number = 547 Then        'Ocorre quando existe dependencia FK
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then        'Ocorre quando existe dependencia FK
                 AppEx = New System.ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabStatusConnection_IICONSingular")), ex)
             Else
                 AppEx = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabStatusConnection_IICONSingular")), ex)

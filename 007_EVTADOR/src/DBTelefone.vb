@@ -1129,7 +1129,7 @@ Public Class DBTelefone
         Catch sqlex As SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and for a
             ' unique or primary key constraint. They are reported as "already registered".
-            If sqlex.Number = 2601 Or sqlex.Number = 2627 Then
+            If sqlex.Number = SQL_CHAVE_DUPLICADA Or sqlex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 exProd = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTELEFONESSingular"), String.Empty), sqlex)
             Else
                 exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTELEFONESSingular")), sqlex)
@@ -1208,7 +1208,7 @@ Public Class DBTelefone
         Catch sqlex As SqlException
             ' 547 is SQL Server's constraint-conflict error. A phone still referenced elsewhere is
             ' reported as a dependency error.
-            If sqlex.Number = 547 Then
+            If sqlex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 exProd = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTELEFONESSingular")), sqlex)
             Else
                 exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTELEFONESSingular")), sqlex)
@@ -1279,7 +1279,7 @@ Public Class DBTelefone
                 Trans = Nothing
             End If
         Catch sqlex As SqlException
-            If sqlex.Number = 547 Then
+            If sqlex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 exProd = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTELEFONESSingular")), sqlex)
             Else
                 exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTELEFONESSingular")), sqlex)
@@ -1349,7 +1349,7 @@ Public Class DBTelefone
                 Trans = Nothing
             End If
         Catch sqlex As SqlException
-            If sqlex.Number = 547 Then
+            If sqlex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 exProd = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTELEFONESSingular")), sqlex)
             Else
                 exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTELEFONESSingular")), sqlex)

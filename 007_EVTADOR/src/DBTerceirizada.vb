@@ -511,7 +511,7 @@ Public Class DBTerceirizada
             ' A unique-key violation is reported as a duplicate, and the message names NOME as the
             ' field that cannot repeat.
             Select Case ex.Number
-                Case 2601, 2627 'violaçăo da constraint única:  instruçăo INSERT foi finalizada.   -    Cannot insert duplicate key in object 'table name'.
+                Case SQL_CHAVE_DUPLICADA, SQL_CHAVE_INDICE_DUPLICADA 'violaçăo da constraint única:  instruçăo INSERT foi finalizada.   -    Cannot insert duplicate key in object 'table name'.
                     ApplicationException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabTERCEIRIZADASSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTerceirizadasColNOME"))), ex)
                 Case Else
                     ApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabTERCEIRIZADASSingular")), ex)
@@ -614,7 +614,7 @@ Public Class DBTerceirizada
             ' Errors are kept, not thrown here, so the connection is released below before the
             ' exception is raised.
             Select Case ex.Number
-                Case 547    'instruçăo DELETE conflitou com a restriçăo do REFERENCE.  O conflito pode ocorrer no banco de dados 'x', tabela 'y', coluna 'z'.
+                Case SQL_POSSUI_DEPENDENCIAS    'instruçăo DELETE conflitou com a restriçăo do REFERENCE.  O conflito pode ocorrer no banco de dados 'x', tabela 'y', coluna 'z'.
                     ApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabTERCEIRIZADASSingular")), ex)
                 Case Else
                     ApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTERCEIRIZADASSingular")), ex)

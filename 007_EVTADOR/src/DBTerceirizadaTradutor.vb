@@ -440,7 +440,7 @@ ByVal ValorLocal As String,
 		Catch ex As SqlException
 			' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and a primary
 			' key, reported here as an already-registered item.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				oexcpt = New ApplicationException("Este item de tradutor terceirizada já está cadastrado no sistema. ", ex)
 			Else
 				oexcpt = New ApplicationException("Erro durante a gravação do item de tradutor terceirizada. ", ex)
@@ -517,7 +517,7 @@ ByVal ValorLocal As String,
 		Catch ex As SqlException
 			' 547 is SQL Server's constraint-conflict error, raised here when other rows still
 			' reference this one.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				oexcpt = New ApplicationException("Este item de tradutor terceirizada não pode ser removido porque outros objetos dependem dele.", ex)
 			Else
 				oexcpt = New ApplicationException("Erro durante a remoção do item de tradutor terceirizada. ", ex)
@@ -604,7 +604,7 @@ ByVal ValorLocal As String,
 				Trans = Nothing
 			End If
 		Catch ex As SqlException
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				oexcpt = New ApplicationException("Este item de tradutor terceirizada não pode ser removido porque outros objetos dependem dele.", ex)
 			Else
 				oexcpt = New ApplicationException("Erro durante a remoção do item de tradutor terceirizada. ", ex)

@@ -695,7 +695,7 @@ Public Class DBTermoAssinatura
             ' SQL Server errors 2601 and 2627 are unique index and unique constraint
             ' violations. The message says COD_TERMO_PACIENTE and TIPO_PESSOA cannot repeat
             ' together.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 e = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"),
                                                             ML.Valor("TabTERMOS_ASSINATURASSingular"),
                                                             String.Format("{0} {1} e {2}.",
@@ -798,7 +798,7 @@ Public Class DBTermoAssinatura
 
             ' 547 is the SQL Server constraint-conflict error. On a DELETE it means another
             ' table still references the row, and it is reported as a dependency.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 e = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), _
                                                            ML.Valor("TabTERMOS_ASSINATURASSingular")), ex)
             Else

@@ -640,7 +640,7 @@ Public Class DBTermoBoletim
         Catch eSql As SqlException
             ' 2601 and 2627 are SQL Server's duplicate key errors. The message tells the user that
             ' NOME must not repeat.
-            If eSql.Number = 2601 Or eSql.Number = 2627 Then
+            If eSql.Number = SQL_CHAVE_DUPLICADA Or eSql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 excecao = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTERMOS_BOLETIMSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTermosBoletimColNOME"))), eSql)
             Else
                 excecao = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTERMOS_BOLETIMSingular")), eSql)
@@ -751,7 +751,7 @@ Public Class DBTermoBoletim
         Catch eSql As SqlException
             ' 547 is SQL Server's constraint conflict error, raised here when other rows still
             ' reference this term.
-            If eSql.Number = 547 Then
+            If eSql.Number = SQL_POSSUI_DEPENDENCIAS Then
                 excecao = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTERMOS_BOLETIMSingular")), eSql)
             Else
                 excecao = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTERMOS_BOLETIMSingular")), eSql)

@@ -738,7 +738,7 @@ Public Class DBTermoPaciente
             ' SQL Server numbers 2601 and 2627 are duplicate-key errors on a unique index or
             ' constraint. They get the "already registered" message instead of the generic
             ' save error.
-            If sqlex.Number = 2601 Or sqlex.Number = 2627 Then
+            If sqlex.Number = SQL_CHAVE_DUPLICADA Or sqlex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTERMOS_PACIENTESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmQuestoesGruposColCOD_PACIENTE"))), sqlex)
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTERMOS_PACIENTESSingular")), sqlex)
@@ -818,7 +818,7 @@ Public Class DBTermoPaciente
         Catch sqlex As SqlException
             ' SQL Server number 547 is a constraint conflict, such as rows elsewhere that
             ' still reference this record. It is reported as a dependency error.
-            If sqlex.Number = 547 Then
+            If sqlex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTERMOS_PACIENTESSingular")), sqlex)
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTERMOS_PACIENTESSingular")), sqlex)

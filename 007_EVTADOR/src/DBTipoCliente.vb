@@ -848,7 +848,7 @@ Public Class DBTipoCliente
 		Catch ex As SqlClient.SqlException
 			' Errors 2601 and 2627 are SQL Server unique index and unique constraint violations.
 			' They are reported as a repeated name.
-			If (ex.Number = 2601) Or (ex.Number = 2627) Then
+			If (ex.Number = SQL_CHAVE_DUPLICADA) Or (ex.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
 
                 oAppEx = New ApplicationException(
                                         String.Format(ML.Valor("WErroJaCadastradoM"),
@@ -982,7 +982,7 @@ Public Class DBTipoCliente
 		Catch ex As SqlClient.SqlException
             ' Error 547 is a constraint conflict, for example rows elsewhere that still reference
             ' this type. It is reported as a dependency error.
-            If (ex.Number = 547) Then
+            If (ex.Number = SQL_POSSUI_DEPENDENCIAS) Then
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTIPOS_CLIENTESSingular")), ex)
             Else
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_CLIENTESSingular")), ex)

@@ -641,7 +641,7 @@ Public Class DBTipoEquipe
 		Catch ex As SqlException
 			' SQL Server duplicate-key errors. The message tells the user that NOME must not
 			' repeat.
-			If ex.Number = 2601 Or ex.Number = 2627 Then 'Violação de UNIQUE KEY em campo modificado
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then 'Violação de UNIQUE KEY em campo modificado
 				oException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTIPOS_EQUIPESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTiposEquipesColNOME"))), ex)
 			Else
 				oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTIPOS_EQUIPESSingular")), ex)
@@ -745,7 +745,7 @@ Public Class DBTipoEquipe
 
 		Catch ex As SqlException
 			' Reference constraint conflict: a type still used by other rows cannot be deleted.
-			If ex.Number = 547 Then 'Violação ao deletar em outra tabela por causa de chave estrangeira
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then 'Violação ao deletar em outra tabela por causa de chave estrangeira
 				oException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTIPOS_EQUIPESSingular")), ex)
 			Else
 				oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_EQUIPESSingular")), ex)

@@ -1141,7 +1141,7 @@ Public Class DBTipoLayout
             ' Houve falha durante a atualização.
             ' Verifica se foi erro de chave duplicada
             '
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 '
                 ' Constraint de unique key
                 '
@@ -1266,7 +1266,7 @@ finalizar:
             ' Houve falha durante a atualização.
             ' Verifica se foi erro de integridade referencial
             '
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 '
                 ' Constraint de referencial
                 '

@@ -532,7 +532,7 @@ Public Class DBTipoOrcamento
         Catch ex As SqlException
             ' Errors 2601 and 2627 are unique index and unique constraint violations, reported as
             ' a repeated name.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 errException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTipoOrcamentoSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTipoOrcamentoColNOME"))), ex)
             Else
                 errException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTipoOrcamentoSingular")), ex)
@@ -639,7 +639,7 @@ Public Class DBTipoOrcamento
         Catch ex As SqlException
             ' Error 547 is a constraint conflict, meaning other rows still refer to this budget
             ' type.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 errException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTipoOrcamentoSingular")), ex)
             Else
                 errException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTipoOrcamentoSingular")), ex)

@@ -456,7 +456,7 @@ Public Class DBTipoOutroEvento
         Catch ex As SqlException
             ' 2601 and 2627 are SQL Server duplicate-key errors on a unique index or
             ' constraint. They are reported as a repeated NOME.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), _
                     ML.Valor("TabTIPOS_OUTRO_EVENTOSingular"), _
                     String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTiposOutrosEventosColNOME"))), ex)
@@ -558,7 +558,7 @@ Public Class DBTipoOutroEvento
         Catch ex As SqlException
             ' 547 is a SQL Server constraint conflict. It is reported as the type still having
             ' dependants.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), _
                     ML.Valor("TabTIPOS_OUTRO_EVENTOSingular")), ex)
             Else

@@ -1285,7 +1285,7 @@ Friend BOTipoSocorro
             ' 2601 and 2627 are the SQL Server duplicate-key errors for a unique index and a
             ' unique constraint. The message built here tells the user that DESCRICAO must not
             ' repeat.
-            If exp.Number = 2601 Or exp.Number = 2627 Then
+            If exp.Number = SQL_CHAVE_DUPLICADA Or exp.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), _
                                                             ML.Valor("TabTIPOS_SOCORROSingular"), _
                                                             String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTiposSocorrosColDESCRICAO"))), _
@@ -1399,7 +1399,7 @@ Friend BOTipoSocorro
 
         Catch exp As SqlException
             ' Trata a violação de constraint de chave-estrangeira 
-            If exp.Number = 547 Then
+            If exp.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTIPOS_SOCORROSingular")), exp)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_SOCORROSingular")), exp)

@@ -563,7 +563,7 @@ Public Class DBTipoTransporte
        Catch dbexFault As SqlClient.SqlException
            ' 2601 and 2627 are SQL Server duplicate-key errors. The message tells the user that
            ' NOME must not repeat.
-           If dbexFault.Number = 2601 Or dbexFault.Number = 2627 Then 'Registro Duplicado
+           If dbexFault.Number = SQL_CHAVE_DUPLICADA Or dbexFault.Number = SQL_CHAVE_INDICE_DUPLICADA Then 'Registro Duplicado
                exFault = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTIPOS_TRANSPORTESingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTiposTransportesColNOME"))), dbexFault)
            Else
                exFault = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTIPOS_TRANSPORTESingular")), dbexFault)
@@ -653,7 +653,7 @@ Public Class DBTipoTransporte
        Catch dbexFault As SqlClient.SqlException
            ' 547 is a foreign-key conflict: other tables still refer to this transport type, so
            ' it cannot be deleted.
-           If dbexFault.Number = 547 Then  'DELETE ou UPDATE instrução conflitando com TABELA REFERENCIA
+           If dbexFault.Number = SQL_POSSUI_DEPENDENCIAS Then  'DELETE ou UPDATE instrução conflitando com TABELA REFERENCIA
                exFault = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTIPOS_TRANSPORTESingular")), dbexFault)
            Else
                exFault = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_TRANSPORTESingular")), dbexFault)

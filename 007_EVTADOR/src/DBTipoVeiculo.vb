@@ -451,7 +451,7 @@ Public Class DBTipoVeiculo
         Catch ex As SqlClient.SqlException
             ' SQL Server errors 2601 and 2627 are unique index and unique constraint violations.
             ' Here they are reported as a repeated name.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTIPOS_VEICULOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTiposVeiculoColNOME"))), ex)
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTIPOS_VEICULOSSingular")), ex)
@@ -531,7 +531,7 @@ Public Class DBTipoVeiculo
         Catch ex As SqlClient.SqlException
             ' SQL Server error 547 is a constraint conflict, such as rows in another table that
             ' still reference this vehicle type.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTIPOS_VEICULOSSingular")), ex)
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_VEICULOSSingular")), ex)

@@ -827,7 +827,7 @@ Public Class DBTipoVeiculoTipoEquipe
 			' SQL Server numbers 2601 and 2627 are unique index and unique constraint
 			' violations. They get the duplicate-pair message; anything else gets the generic
 			' save message.
-			If _ex.Number = 2601 Or _ex.Number = 2627 Then
+			If _ex.Number = SQL_CHAVE_DUPLICADA Or _ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				_oApplicationException = New System.ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabTIPOS_VEICULOS_TIPOS_EQUIPESSingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTipoVeiculosRegioesColCOD_TIPO_VEICULO"), ML.Valor("frmTipoVeiculosRegioesColCOD_TIPO_EQUIPE"))), _ex)
 			Else
 				_oApplicationException = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabTIPOS_VEICULOS_TIPOS_EQUIPESSingular")), _ex)
@@ -906,7 +906,7 @@ Public Class DBTipoVeiculoTipoEquipe
 		Catch _ex As SqlException
 			' SQL Server number 547 is a constraint conflict and is reported as a dependency
 			' error.
-			If _ex.Number = 547 Then
+			If _ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				_oApplicationException = New System.ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabTIPOS_VEICULOS_TIPOS_EQUIPESSingular")), _ex)
 			Else
 				_oApplicationException = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTIPOS_VEICULOS_TIPOS_EQUIPESSingular")), _ex)

@@ -584,7 +584,7 @@ Public Class DBTransporteAereo
         Catch ex_sql As SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors on a unique index or constraint.
             ' They are reported as a repeated name.
-            If ex_sql.Number = 2601 Or ex_sql.Number = 2627 Then
+            If ex_sql.Number = SQL_CHAVE_DUPLICADA Or ex_sql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTRANSPORTES_AEREOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTransportesAereosColNOME"))), ex_sql)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTRANSPORTES_AEREOSSingular")), ex_sql)
@@ -692,7 +692,7 @@ Public Class DBTransporteAereo
 
             ' 547 is SQL Server's constraint-conflict error. Here it means other rows still
             ' reference this provider.
-            If ex2.Number = 547 Then
+            If ex2.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTRANSPORTES_AEREOSSingular")), ex2)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTRANSPORTES_AEREOSSingular")), ex2)

@@ -1340,7 +1340,7 @@ Public Class DBTurno
             ' SQL Server raises 2601 for a duplicate key in a unique index and 2627 for a unique
             ' or primary key constraint violation. Both are reported as "already registered";
             ' every other SQL error becomes a generic save error.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 MyEX = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTURNOSSingular"), String.Empty), ex)
             Else
                 MyEX = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTURNOSSingular")), ex)
@@ -1454,7 +1454,7 @@ Public Class DBTurno
         Catch ex As SqlClient.SqlException
             ' 547 is SQL Server's constraint-conflict error. Here it means some other table still
             ' references the shift, and it is reported as a dependency error.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 MyEX = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTURNOSSingular")), ex)
             Else
                 MyEX = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTURNOSSingular")), ex)

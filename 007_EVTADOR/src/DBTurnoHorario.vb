@@ -496,7 +496,7 @@ Public Class DBTurnoHorario
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and a unique
             ' or primary key constraint. They get the already-registered message, and any other
             ' SQL error gets the generic save message.
-            If dbex.Number = 2601 Or dbex.Number = 2627 Then
+            If dbex.Number = SQL_CHAVE_DUPLICADA Or dbex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ExceptionSalva = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTURNOS_HORARIOSSingular"), String.Empty), dbex)
             Else
                 ExceptionSalva = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTURNOS_HORARIOSSingular")), dbex)
@@ -571,7 +571,7 @@ Public Class DBTurnoHorario
             ' 547 is SQL Server's constraint-conflict error, raised when other rows still
             ' reference this slot. Unlike Salva, errors are stored and thrown only after the
             ' connection is released.
-            If dbex.Number = 547 Then
+            If dbex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ExceptionRemove = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTURNOS_HORARIOSSingular")), dbex)
             Else
                 ExceptionRemove = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTURNOS_HORARIOSSingular")), dbex)

@@ -810,7 +810,7 @@ Public Class DBTurnoPreferenciaProfissional
         Catch e As SqlException
             ' 2601 and 2627 are SQL Server's duplicate key errors. The message names COD_PESSOA
             ' and COD_TURNO as the pair that may not repeat.
-            If e.Number = 2601 Or e.Number = 2627 Then
+            If e.Number = SQL_CHAVE_DUPLICADA Or e.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTURNOS_PREFERENCIA_PROFISSIONAISSingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTurnosPreferenciasProfissionaisColCOD_PESSOA"), ML.Valor("frmTurnosPreferenciasProfissionaisColCOD_TURNO"))), e)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTURNOS_PREFERENCIA_PROFISSIONAISSingular")), e)
@@ -885,7 +885,7 @@ Public Class DBTurnoPreferenciaProfissional
         Catch e As SqlException
             ' 547 is SQL Server's constraint conflict error, raised on this delete when other rows
             ' still reference the preference. It yields the dependency message.
-            If e.Number = 547 Then
+            If e.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTURNOS_PREFERENCIA_PROFISSIONAISSingular")), e)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTURNOS_PREFERENCIA_PROFISSIONAISSingular")), e)

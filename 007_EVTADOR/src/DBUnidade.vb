@@ -721,7 +721,7 @@ Public Class DBUnidade
         Catch ex As SqlException
             ' 2601 and 2627 are SQL Server's duplicate key errors for unique indexes and for
             ' unique or primary key constraints. Both are reported as a duplicate unit.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oExcept = New ApplicationException("Esta unidade já está cadastrado no sistema. Digite Código e Nome válidos.", ex)
             Else
                 oExcept = New ApplicationException("Erro durante a gravação da unidade. ", ex)
@@ -821,7 +821,7 @@ Public Class DBUnidade
         Catch ex As SqlException
             ' 547 is SQL Server's constraint conflict error, raised here when another table still
             ' references this COD.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oExcept = New ApplicationException("Este unidade não pode ser removido porque outros objetos dependem dele.", ex)
             Else
                 oExcept = New ApplicationException("Erro durante a remoção do unidade. ", ex)

@@ -806,7 +806,7 @@ Public Class DBUsuario
 			End If
 
 		Catch oE As SqlClient.SqlException
-            If oE.Number = 2601 Or oE.Number = 2627 Then
+            If oE.Number = SQL_CHAVE_DUPLICADA Or oE.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ' Violação de constraint UNIQUE
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabUSUARIOSSingular"), String.Format("{0} {1}{2} {3} .", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmUsuariosColLOGIN"), ML.Valor("frmUsuariosColCOD_PESSOA"), ML.Valor("WOu"))), oE)
             Else
@@ -902,7 +902,7 @@ FIM:
 			End If
 
 		Catch oE As SqlClient.SqlException
-            If oE.Number = 547 Then
+            If oE.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabUSUARIOSSingular")), oE)
             Else
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabUSUARIOSSingular")), oE)

@@ -636,7 +636,7 @@ Public Class DBUsuarioLogado
         Catch exSQL As SqlClient.SqlException
             ' 2601 and 2627 are SQL Server duplicate key errors, from a unique index and a unique
             ' constraint respectively.
-            If exSQL.Number = 2601 Or exSQL.Number = 2627 Then
+            If exSQL.Number = SQL_CHAVE_DUPLICADA Or exSQL.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), _
                             ML.Valor("TabUSUARIOS_LOGADOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("COD_PACIENTE"))), _
                             exSQL)
@@ -722,7 +722,7 @@ Public Class DBUsuarioLogado
         Catch exSQL As SqlClient.SqlException
             ' 547 is SQL Server's constraint conflict error, raised when other rows still
             ' reference this one.
-            If exSQL.Number = 547 Then
+            If exSQL.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), _
                             ML.Valor("TabUSUARIOS_LOGADOSSingular")), exSQL)
             Else

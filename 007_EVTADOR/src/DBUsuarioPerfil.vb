@@ -530,7 +530,7 @@ Public Class DBUsuarioPerfil
             ' SQL Server errors 2601 and 2627 are duplicate-key violations on a unique index
             ' or constraint. They are reported as "already registered" instead of as a generic
             ' write error.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oAE = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), _
                   ML.Valor("TabUSUARIOS_PERFISSingular"), _
                   String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), _
@@ -621,7 +621,7 @@ Public Class DBUsuarioPerfil
         Catch ex As SqlClient.SqlException
             ' SQL Server error 547 is a constraint conflict: another table still references
             ' this link.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oAE = New ApplicationException( _
                     String.Format(ML.Valor("WErroDependenciaM"), _
                     ML.Valor("TabUSUARIOS_PERFISSingular")), ex)

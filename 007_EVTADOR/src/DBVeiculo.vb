@@ -776,7 +776,7 @@ Public Class DBVeiculo
             ' Numbers 2601 and 2627 are the SQL Server duplicate-key errors for unique indexes and
             ' unique constraints. A violation of VEICULOS_AK1 is reported as a repeated plate, and
             ' any other is reported as a repeated GPS id.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 If ex.Message.Contains("VEICULOS_AK1") Then
                     oEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabVEICULOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmVeiculosColPLACA"))), ex)
                 Else
@@ -894,7 +894,7 @@ SingleExit:
         Catch ex As SqlException
             ' Number 547 is a constraint violation, reported as the vehicle still being referenced
             ' elsewhere.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabVEICULOSSingular")), ex)
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabVEICULOSSingular")), ex)

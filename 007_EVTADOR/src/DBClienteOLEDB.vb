@@ -235,9 +235,9 @@ Public Class DBClienteOLEDB
                             "Singular"}
 
                         oResult.Cliente = New BOCliente
-                        ' CodTipoCl is set to 1 before the properties are copied from the OLE DB
+                        ' CodTipoCl is set to Associado before the properties are copied from the OLE DB
                         ' client.
-                        oResult.Cliente.CodTipoCl = 1
+                        oResult.Cliente.CodTipoCl = eTipoCliente.Associado
 
                         oResult.Cliente = DBControlOLEDB.PublicInstancePropertiesEqual(oResult.Cliente, oClienteOledb, lista)
 
@@ -733,9 +733,9 @@ Public Class DBClienteOLEDB
             ' Only the text after the first character is compared. For example "XR" gives 1, while
             ' "R" or "RES" give 2.
             If oDR("TIPO_ENDERECO").ToString.Substring(1) = "R" Then
-                obj._TipoEndereco = 1
+                obj._TipoEndereco = eTiposEnderecos.Residencial
             Else
-                obj._TipoEndereco = 2
+                obj._TipoEndereco = eTiposEnderecos.Comercial
             End If
         Else
             obj._TipoEndereco = Nothing

@@ -90,9 +90,9 @@ Public Class DBEnderecoOLEDB
 
         If dr("TIPO_ENDERECO") IsNot DBNull.Value Then
             If dr("TIPO_ENDERECO").ToString.Substring(1) = "R" Then
-                o._TipoEndereco = 1
+                o._TipoEndereco = eTiposEnderecos.Residencial
             Else
-                o._TipoEndereco = 2
+                o._TipoEndereco = eTiposEnderecos.Comercial
             End If
         Else
             o._TipoEndereco = Nothing

@@ -21,9 +21,9 @@ Public MustInherit Class FcmHelperBase
 				Dim boParam As New BOParametroEstacao()
 				' A row for this computer wins. Otherwise the row stored with String.Empty as the
 				' station name is used.
-				If boParam.CarregaAK1(13, _computerName, Nothing) Then
+				If boParam.CarregaAK1(BOParametroEstacao.eParametrosEstacao.ProxyDominio, _computerName, Nothing) Then
 					_domain = boParam.ValorString
-				ElseIf boParam.CarregaAK1(13, String.Empty, Nothing) Then
+				ElseIf boParam.CarregaAK1(BOParametroEstacao.eParametrosEstacao.ProxyDominio, String.Empty, Nothing) Then
 					_domain = boParam.ValorString
 				End If
 				blnJaCarregado = True
@@ -38,9 +38,9 @@ Public MustInherit Class FcmHelperBase
 			Static blnJaCarregado As Boolean = False
 			If Not blnJaCarregado Then
 				Dim boParam As New BOParametroEstacao
-				If boParam.CarregaAK1(10, _computerName, Nothing) Then
+				If boParam.CarregaAK1(BOParametroEstacao.eParametrosEstacao.ProxyUsuario, _computerName, Nothing) Then
 					_user = boParam.ValorString
-				ElseIf boParam.CarregaAK1(10, String.Empty, Nothing) Then
+				ElseIf boParam.CarregaAK1(BOParametroEstacao.eParametrosEstacao.ProxyUsuario, String.Empty, Nothing) Then
 					_user = boParam.ValorString
 				End If
 				blnJaCarregado = True
@@ -55,9 +55,9 @@ Public MustInherit Class FcmHelperBase
 			Static blnJaCarregado As Boolean = False
 			If Not blnJaCarregado Then
 				Dim boParam As New BOParametroEstacao
-				If boParam.CarregaAK1(11, _computerName, Nothing) Then
+				If boParam.CarregaAK1(BOParametroEstacao.eParametrosEstacao.ProxySenha, _computerName, Nothing) Then
 					_password = boParam.ValorString
-				ElseIf boParam.CarregaAK1(11, String.Empty, Nothing) Then
+				ElseIf boParam.CarregaAK1(BOParametroEstacao.eParametrosEstacao.ProxySenha, String.Empty, Nothing) Then
 					_password = boParam.ValorString
 				End If
 				blnJaCarregado = True
@@ -72,9 +72,9 @@ Public MustInherit Class FcmHelperBase
 			Static blnJaCarregado As Boolean = False
 			If Not blnJaCarregado Then
 				Dim boParam As New BOParametroEstacao
-				If boParam.CarregaAK1(12, _computerName, Nothing) Then
+				If boParam.CarregaAK1(BOParametroEstacao.eParametrosEstacao.ProxyServidor, _computerName, Nothing) Then
 					_proxyUri = boParam.ValorString
-				ElseIf boParam.CarregaAK1(12, String.Empty, Nothing) Then
+				ElseIf boParam.CarregaAK1(BOParametroEstacao.eParametrosEstacao.ProxyServidor, String.Empty, Nothing) Then
 					_proxyUri = boParam.ValorString
 				End If
 				blnJaCarregado = True

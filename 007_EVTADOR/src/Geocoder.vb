@@ -11,7 +11,7 @@ Public Class Geocoder
             ' takes effect only after a restart.
             If Not _API.HasValue Then
                 Dim bop = New BOParametro
-                bop.CarregaAK1(CType(1015, eParametros))
+                bop.CarregaAK1(eParametros.GEORefProvedor)
                 ' Only the value is checked, not the load result; a missing value throws instead
                 ' of defaulting.
                 If Not bop._ValorInt.HasValue Then
@@ -96,9 +96,9 @@ Public Class Geocoder
             Select Case qualidade
                 Case eGPSQualidade.Desconhecido, eGPSQualidade.Impreciso, eGPSQualidade.Proximo
                     Return RaioProximo
-                ' Qualities from Exato through 6 use the exact radius. Everything else, including
+                ' Qualities from Exato through Cadastro use the exact radius. Everything else, including
                 ' unknown values, uses the near radius.
-                Case eGPSQualidade.Exato To CType(6, eGPSQualidade)
+                Case eGPSQualidade.Exato To eGPSQualidade.Cadastro
                     Return RaioExato
                 Case Else
                     Return RaioProximo

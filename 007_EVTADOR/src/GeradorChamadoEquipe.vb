@@ -110,7 +110,7 @@ Public Class GeradorChamadoEquipe
         bo.Situacao = eSituacaoChamado.Missao
         ' The call is filed under the team's CodServicoApoio.
         bo.CodServico = equipe.CodServicoApoio
-        bo.CodUsuario = -2
+        bo.CodUsuario = SAPHPBO.Enumeradores.eUsuariosEspeciais.SAPHMovel
         bo.Relacao = eRelacaoChamados.Proprio
         ' Informações de Abertura do Chamado
         bo.Descricao = ppDesc.ValorString
@@ -128,7 +128,7 @@ Public Class GeradorChamadoEquipe
         Dim BOPac As BOPaciente = BOPaciente.InicializaNaoIdentificado()
         BOPac.TipoCliente = eTipoCliente.Paciente
         BOPac.Ordem = eTipoOrdem.Solicitante
-        BOPac.Situacao = 1
+        BOPac.Situacao = eSituacaoPaciente.Aberto
         If cliente IsNot Nothing Then
             BOPac.TipoCliente = cliente.CodTipoCl
             BOPac.CodCliente = cliente.CodCliente

@@ -77,12 +77,12 @@ Public Class GeradorDecisaoEquipe
                                        .CodLocal = Nothing,
                                        .CodPaciente = decisao.CodPaciente,
                                        .CodTs = decisao.CodTs,
-                                       .CodUsuario = -2,
+                                       .CodUsuario = eUsuariosEspeciais.SAPHMovel,
                                        .DatahoraInicio = BOMisc.DataHoraAtual(),
                                        .Decisao = decisao.Decisao,
                                        .Descricao = decisao.Descricao,
                                        .Gravidade = decisao.Gravidade,
-                                       .TipoDecisao = 2,
+                                       .TipoDecisao = eTipoDecisao.Segunda,
                                        .Medicalizado = False,
                                        .DespachoRapido = False,
                                        .EmVagaZero = False}
@@ -94,7 +94,7 @@ Public Class GeradorDecisaoEquipe
                                      .UtilizarAerea = False,
                                      .UtilizarEquipe = False,
                                      .Reagendavel = False,
-                                     .Retornar = 0,
+                                     .Retornar = elocalRetorno.SemRetorno,
                                      .LeitoConfirmado = False}
 
     Dados.Estacao = equipe.GPSId
@@ -145,12 +145,12 @@ Public Class GeradorDecisaoEquipe
                           .CodEquipe = equipe.CodEquipe, _
                           .CodPaciente = decisao.CodPaciente, _
                           .CodTs = decisao.CodTs, _
-                          .CodUsuario = -2, _
+                          .CodUsuario = eUsuariosEspeciais.SAPHMovel, _
                           .DatahoraInicio = BOMisc.DataHoraAtual(), _
                           .Decisao = decisao.Decisao, _
                           .Descricao = decisao.Descricao, _
                           .Gravidade = decisao.Gravidade, _
-                          .TipoDecisao = 2, _
+                          .TipoDecisao = eTipoDecisao.Segunda, _
                           .Medicalizado = False, _
                           .DespachoRapido = False, _
                           .EmVagaZero = False},
@@ -188,11 +188,11 @@ Public Class GeradorDecisaoEquipe
                           .CodEquipe = equipe.CodEquipe, _
                           .CodIncidenteLocal = decisao.CodIncidenteLocal, _
                           .CodPaciente = decisao.CodPaciente, _
-                          .CodUsuario = -2, _
+                          .CodUsuario = eUsuariosEspeciais.SAPHMovel, _
                           .DatahoraInicio = BOMisc.DataHoraAtual(Nothing, Nothing), _
                           .Decisao = decisao.Decisao, _
                           .Descricao = decisao.Descricao, _
-                          .TipoDecisao = 2, _
+                          .TipoDecisao = eTipoDecisao.Segunda, _
                           .Medicalizado = False, _
                           .DespachoRapido = False, _
                           .EmVagaZero = False},

@@ -83,9 +83,9 @@ Public Class GrandBOChamado
     End Function
     Private ReadOnly Property Encerrado As Boolean
         Get
-            ' The HasValue guard keeps a missing Situacao from counting as closed; only a value of
-            ' 5 does.
-            Return Me.mChamado.Situacao.HasValue AndAlso Me.mChamado.Situacao = 5
+            ' The HasValue guard keeps a missing Situacao from counting as closed; only Encerrado
+            ' does.
+            Return Me.mChamado.Situacao.HasValue AndAlso Me.mChamado.Situacao = eSituacaoChamado.Encerrado
         End Get
     End Property
     Private ReadOnly Property TemEventoDeEquipe As Boolean

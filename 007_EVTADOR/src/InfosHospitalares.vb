@@ -250,24 +250,24 @@ Public Class BOInfoHospital
     ''' required-field checks run in this method.
     ''' </summary>
     Public Sub SalvaInfo(oaEqu As BOInfoHospitalEquipamento(), oaEsp As BOInfoHospitalEspecialidade())
-        ' A missing Situacao becomes 0 on this object before the checks. It stays 0 even if a
+        ' A missing Situacao becomes NaoAvaliado on this object before the checks. It stays 0 even if a
         ' check below throws.
         If Me.Situacao Is Nothing Then
-            Me.Situacao = 0
+            Me.Situacao = eSituacaoHospitais.NaoAvaliado
         End If
-        ' Situacao 2 is the only value that may carry Validade or Restricao. Any other value with
+        ' ForaDeAcao is the only value that may carry Validade or Restricao. Any other value with
         ' either one set is rejected. An empty Restricao counts as absent, the same as Nothing.
-        If ((Me.Situacao.Value <> 2) And (Not Me.Validade Is Nothing Or Not String.IsNullOrEmpty(Me.Restricao))) Then
+        If ((Me.Situacao.Value <> eSituacaoHospitais.ForaDeAcao) And (Not Me.Validade Is Nothing Or Not String.IsNullOrEmpty(Me.Restricao))) Then
             Throw New ApplicationException(String.Format("Data de validade e restrição só pode ser informados quando o hospital for avaliado como {0}", EVTADOR.BOSituacaoHospitais.Valor2Texto(EVTADOR.eSituacaoHospitais.ForaDeAcao)))
         End If
-        ' With Situacao 2 both are required, so Validade alone or Restricao alone fails here.
-        If ((Me.Situacao.Value = 2) And (Me.Validade Is Nothing Or String.IsNullOrEmpty(Me.Restricao))) Then
+        ' With ForaDeAcao both are required, so Validade alone or Restricao alone fails here.
+        If ((Me.Situacao.Value = eSituacaoHospitais.ForaDeAcao) And (Me.Validade Is Nothing Or String.IsNullOrEmpty(Me.Restricao))) Then
             Throw New ApplicationException(String.Format("Data de validade e restrição são obrigatórios quando o hospital for avaliado como {0}", EVTADOR.BOSituacaoHospitais.Valor2Texto(EVTADOR.eSituacaoHospitais.ForaDeAcao)))
         End If
         If Not Me.Validade Is Nothing Then
             ' Two minutes of slack let a validity entered as "now" pass after a short delay. At
             ' 10:00:00 a Validade of 09:58:30 is accepted and 09:57:59 is rejected. Only a set
-            ' Validade is checked, and under the rules above that means Situacao 2.
+            ' Validade is checked, and under the rules above that means ForaDeAcao.
             If Me.Validade.Value < BOMisc.DataHoraAtual().AddMinutes(-2) Then
                 Throw New ApplicationException("Data de validade não pode ser anterior ao horário corrente.")
             End If

@@ -1285,7 +1285,7 @@ Public Class ManagerMigracaoChamadosWorker
 					Dim oObservacao As New BOObservacao
 					oObservacao.CodChamado = oPaciente.CodChamado
 					oObservacao.CodUsuario = -1
-					oObservacao.TipoObservacao = 0
+					oObservacao.TipoObservacao = eTipoObservacao.Normal
 					oObservacao.Datahora = BOMisc.DataHoraAtual(oTransHist, Nothing)
 					oObservacao.CurrentDB = eDatabases.DataWarehouse
 					oObservacao.Obs = $" CLIENTE: {oPaciente.NomeCliente}{vbCrLf}PACIENTE: {oPaciente.Nome}{vbCrLf}BANDEIRAS: {ListaNomeBandeiras(oPaciente, bandeiras)}"

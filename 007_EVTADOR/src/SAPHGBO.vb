@@ -24,7 +24,7 @@ Public Class BOParametroServico
         SelecaoEquipe_Bases = 14
     End Enum
     ''' <summary>
-    ''' Salva compares TipoValor against the literals 1 to 4, so these values must stay as they
+    ''' Salva compares TipoValor against Inteiro to Data, so these values must stay as they
     ''' are.
     ''' </summary>
     Public Enum eTiposValor
@@ -401,19 +401,19 @@ Public Class BOParametroServico
         End If
 
         ' CHECK VALUES
-        If Me.TipoValor.Value = 3 And (Me.ValorDate.HasValue Or Me.ValorInt.HasValue Or Me.ValorString <> String.Empty) Then
+        If Me.TipoValor.Value = eTiposValor.Bit And (Me.ValorDate.HasValue Or Me.ValorInt.HasValue Or Me.ValorString <> String.Empty) Then
             Throw New ApplicationException("EP: Tipo de Parâmetro Bit contém valores em colunas de outros tipos.")
         End If
 
-        If Me.TipoValor.Value = 4 And (Me.ValorBit.HasValue Or Me.ValorInt.HasValue Or Me.ValorString <> String.Empty) Then
+        If Me.TipoValor.Value = eTiposValor.Data And (Me.ValorBit.HasValue Or Me.ValorInt.HasValue Or Me.ValorString <> String.Empty) Then
             Throw New ApplicationException("EP: Tipo de Parâmetro Data contém valores em colunas de outros tipos.")
         End If
 
-        If Me.TipoValor.Value = 1 And (Me.ValorDate.HasValue Or Me.ValorBit.HasValue Or Me.ValorString <> String.Empty) Then
+        If Me.TipoValor.Value = eTiposValor.Inteiro And (Me.ValorDate.HasValue Or Me.ValorBit.HasValue Or Me.ValorString <> String.Empty) Then
             Throw New ApplicationException("EP: Tipo de Parâmetro Inteiro contém valores em colunas de outros tipos.")
         End If
 
-        If Me.TipoValor.Value = 2 And (Me.ValorBit.HasValue Or Me.ValorDate.HasValue Or Me.ValorInt.HasValue) Then
+        If Me.TipoValor.Value = eTiposValor.Varchar And (Me.ValorBit.HasValue Or Me.ValorDate.HasValue Or Me.ValorInt.HasValue) Then
             Throw New ApplicationException("EP: Tipo de Parâmetro Varchar contém valores em colunas de outros tipos.")
         End If
 

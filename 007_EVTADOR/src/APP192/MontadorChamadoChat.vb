@@ -93,10 +93,10 @@ Public Class MontadorChamadoChat
     Else
       chamado.Descricao = ChamadoPadraoChat.Descricao
     End If
-    chamado.Situacao = 1
-    chamado.Motivo = 0
+    chamado.Situacao = eSituacaoChamado.Aguardando
+    chamado.Motivo = eMotivo.Socorro
     chamado.MotivoRegistrado = chamado.Motivo
-    chamado.Relacao = 0
+    chamado.Relacao = eRelacaoChamados.NaoInformado
     chamado.TempoRecepcao = 0
     chamado.CodUsuario = usuario.CodUsuario
     Return chamado
@@ -181,7 +181,7 @@ Public Class MontadorChamadoChat
     origem.LeitoConfirmado = False
     origem.EquipesReservadas = False
     origem.Reagendavel = False
-    origem.Retornar = 0
+    origem.Retornar = elocalRetorno.SemRetorno
     Return origem
   End Function
 
@@ -195,7 +195,7 @@ Public Class MontadorChamadoChat
       paciente = BOPaciente.InicializaNaoIdentificado
     Else
       paciente = New BOPaciente
-      paciente.TipoCliente = 0
+      paciente.TipoCliente = eTipoCliente.Geral
       If Not String.IsNullOrWhiteSpace(conversa.Nome) Then
         paciente.Nome = conversa.Nome.Substring(0, Math.Min(100, conversa.Nome.Length))
       Else
@@ -237,7 +237,7 @@ Public Class MontadorChamadoChat
     Dim observacao = New BOObservacao
     observacao.CodUsuario = codUsuario
     observacao.Obs = mensagem
-    observacao.TipoObservacao = 0
+    observacao.TipoObservacao = eTipoObservacao.Normal
     Return observacao
   End Function
 

@@ -336,7 +336,7 @@ Public Class DBSAPHGestaoEquipe
             obj.Evento = CType(oDR("EVENTO"), eEventos)
         Else
             ' A team with no event, or with an unmatched LEFT JOIN, gets enum value 0.
-            obj.Evento = CType(0, eEventos)
+            obj.Evento = eEventos.Nenhum
         End If
         If oDR("COD_TIPO_EQUIPE") IsNot DBNull.Value Then
             obj.CodTipoEquipe = oDR("COD_TIPO_EQUIPE")

@@ -166,9 +166,9 @@ Namespace Torvilia
             r.NomeClienteOrigem = central.Nome
             r.CnesCentral = central.Cnes
 
-            ' For Motivo 2, the origin is the call's origin hospital if it has one. In every other
+            ' For Transporte, the origin is the call's origin hospital if it has one. In every other
             ' case the origin is the central's own Cnes.
-            If paciente.Chamado.Motivo = 2 Then
+            If paciente.Chamado.Motivo = eMotivo.Transporte Then
                 If paciente.Chamado.Origem.CodHospital Is Nothing Then
                     r.CnesOrigem = central.Cnes
                 Else
@@ -229,26 +229,28 @@ Namespace Torvilia
         End Function
 
         ''' <summary>
-        ''' For Motivo 0 and 1, only TipoDecisao 2 acts. Decisions 7, 8 and 9 remove, 6 updates, and
-        ''' 10 removes only when the local incident has TipoConduta 1. Transporte does the same
-        ''' without the TipoDecisao check and also updates on 1. Every other Motivo removes.
+        ''' For Socorro and SocorroMultiplo, only TipoDecisao Segunda acts. RemocaoNaoNecessaria,
+        ''' APHNaoRealizado and Cancelado remove, RemocaoNecessariaEPossivel updates, and
+        ''' MantemRegulacao removes only when the local incident has TipoConduta CancelaMissao.
+        ''' Transporte does the same without the TipoDecisao check and also updates on
+        ''' IntervencaoNecessariaEPossivel. Every other Motivo removes.
         ''' </summary>
         Private Shared Function AvaliaAcao(decisao As BODecisao, chamado As BOChamado, trans As Object) As eAcaoEncaminhamento
             Dim acao As eAcaoEncaminhamento = eAcaoEncaminhamento.SemAcao
 
             Select Case CType(chamado.Motivo, eMotivo)
-                Case 0, 1
-                    If decisao.TipoDecisao = 2 Then
+                Case eMotivo.Socorro, eMotivo.SocorroMultiplo
+                    If decisao.TipoDecisao = eTipoDecisao.Segunda Then
                         Select Case CType(decisao.Decisao, SAPHPBO.Enumeradores.eDecisoes)
-                            Case 7, 8, 9
+                            Case SAPHPBO.Enumeradores.eDecisoes.RemocaoNaoNecessaria, SAPHPBO.Enumeradores.eDecisoes.APHNaoRealizado, SAPHPBO.Enumeradores.eDecisoes.Cancelado
                                 acao = eAcaoEncaminhamento.Remover
-                            Case 6
+                            Case SAPHPBO.Enumeradores.eDecisoes.RemocaoNecessariaEPossivel
                                 acao = eAcaoEncaminhamento.Atualizar
-                            Case 10
+                            Case SAPHPBO.Enumeradores.eDecisoes.MantemRegulacao
                                 If decisao.CodIncidenteLocal Is Nothing = False Then
                                     Dim incidente As New BOIncidenteLocal
                                     If incidente.Carrega(decisao.CodIncidenteLocal, Nothing) AndAlso
-                                    incidente.TipoConduta = 1 Then
+                                    incidente.TipoConduta = eIncidenteLocais.CancelaMissao Then
                                         acao = eAcaoEncaminhamento.Remover
                                     End If
                                 End If
@@ -256,15 +258,15 @@ Namespace Torvilia
                     End If
                 Case eMotivo.Transporte
                     Select Case CType(decisao.Decisao, SAPHPBO.Enumeradores.eDecisoes)
-                        Case 7, 8, 9
+                        Case SAPHPBO.Enumeradores.eDecisoes.RemocaoNaoNecessaria, SAPHPBO.Enumeradores.eDecisoes.APHNaoRealizado, SAPHPBO.Enumeradores.eDecisoes.Cancelado
                             acao = eAcaoEncaminhamento.Remover
-                        Case 1, 6
+                        Case SAPHPBO.Enumeradores.eDecisoes.IntervencaoNecessariaEPossivel, SAPHPBO.Enumeradores.eDecisoes.RemocaoNecessariaEPossivel
                             acao = eAcaoEncaminhamento.Atualizar
-                        Case 10
+                        Case SAPHPBO.Enumeradores.eDecisoes.MantemRegulacao
                             If decisao.CodIncidenteLocal Is Nothing = False Then
                                 Dim incidente As New BOIncidenteLocal
                                 If incidente.Carrega(decisao.CodIncidenteLocal, Nothing) AndAlso
-                                incidente.TipoConduta = 1 Then
+                                incidente.TipoConduta = eIncidenteLocais.CancelaMissao Then
                                     acao = eAcaoEncaminhamento.Remover
                                 End If
                             End If

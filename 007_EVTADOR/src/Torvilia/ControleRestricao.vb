@@ -24,15 +24,15 @@ Public Class ControleRestricao
            equipe.Cnes.Length = 7 Then
                 Dim equipeAtual As New BOEquipe
                 If equipeAtual.Carrega(equipe.CodEquipe.Value, trans) Then
-                    ' Only 1→2 and 2→1 changes act; every other change is ignored.
-                    If equipeAtual.Situacao = 1 AndAlso
-                    equipe.Situacao = 2 Then
+                    ' Only Operacional→ForaDeAcao and back act; every other change is ignored.
+                    If equipeAtual.Situacao = eSituacaoEquipe.Operacional AndAlso
+                    equipe.Situacao = eSituacaoEquipe.ForaDeAcao Then
                         'Sai de disponível para bloqueada, devemos marcar restrição
                         MarcaRestricaoEquipe(equipe, evento, trans)
                         Exit Sub
                     End If
-                    If equipeAtual.Situacao = 2 AndAlso
-                    equipe.Situacao = 1 Then
+                    If equipeAtual.Situacao = eSituacaoEquipe.ForaDeAcao AndAlso
+                    equipe.Situacao = eSituacaoEquipe.Operacional Then
                         'Sai de bloqueada para disponível, devemos desmarcar restrição
                         DesmarcaRestricaoEquipe(equipe, evento, trans)
                         Exit Sub

@@ -245,7 +245,7 @@ Namespace SuporteOperacoes.Decisao
                         .Where(Function(x) x.CodPaciente = Decisao.CodPaciente AndAlso
                                     x.CodEquipe.HasValue AndAlso
                                     x.CodEquipe = Decisao.CodEquipe AndAlso
-                                    x.TipoDecisao = 2).OrderByDescending(Function(x) x.Datahora).FirstOrDefault
+                                    x.TipoDecisao = eTipoDecisao.Segunda).OrderByDescending(Function(x) x.Datahora).FirstOrDefault
                 End If
 
                 primeiraVez = True
@@ -274,7 +274,7 @@ Namespace SuporteOperacoes.Decisao
         ''' </summary>
         Public Function EhDestinoDiferente() As Boolean
 
-            Dim ehTransferencia As Nullable(Of Boolean) = Decisao.TipoDecisao = 2
+            Dim ehTransferencia As Nullable(Of Boolean) = Decisao.TipoDecisao = eTipoDecisao.Segunda
             If ehTransferencia AndAlso (Not Destino Is Nothing) Then
                 Dim EhTipo2Anterior As BODecisao = DecisaoTipo2Anterior()
 

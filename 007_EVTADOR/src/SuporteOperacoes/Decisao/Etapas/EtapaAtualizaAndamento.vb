@@ -21,9 +21,9 @@ Namespace SuporteOperacoes.Decisao.Etapas
                         andamento.Remove(registro.Transacao)
                     Else
                         With andamento
-                            ' With user code -2 and a team set, the team's name is shown as the
+                            ' With user SAPHMovel and a team set, the team's name is shown as the
                             ' doctor instead of a user's name.
-                            If registro.Decisao.CodUsuario = -2 And registro.Decisao.CodEquipe.HasValue Then
+                            If registro.Decisao.CodUsuario = eUsuariosEspeciais.SAPHMovel And registro.Decisao.CodEquipe.HasValue Then
                                 andamento.Medico = registro.Equipe.Nome
                             Else
                                 .Medico = registro.Decisao.Usuario.Pessoa.Nome

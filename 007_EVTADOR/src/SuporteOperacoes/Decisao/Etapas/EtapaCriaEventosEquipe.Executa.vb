@@ -14,8 +14,8 @@ Namespace SuporteOperacoes.Decisao.Etapas
         Public Function Executa(registro As RegistroDecisaoDadosTrabalho) As List(Of RegraMensagemValidacao) Implements IEtapaDecisao.Executa
             Try
                 If registro.Decisao.CodEquipe.HasValue Then
-                    ' Decisions made by the team itself (user -2) come from the crew's phone.
-                    Dim origem As eOrigensEventos = If(registro.Decisao.CodUsuario = -2, eOrigensEventos.SAPHMovelService, eOrigensEventos.SAPHCliente)
+                    ' Decisions made by the team itself (user SAPHMovel) come from the crew's phone.
+                    Dim origem As eOrigensEventos = If(registro.Decisao.CodUsuario = eUsuariosEspeciais.SAPHMovel, eOrigensEventos.SAPHMovelService, eOrigensEventos.SAPHCliente)
 
                     If {eDecisoes.Cancelado, eDecisoes.APHNaoRealizado, eDecisoes.RemocaoNaoNecessaria}.Contains(CType(registro.Decisao.Decisao.Value, eDecisoes)) Then
                         registro.FabricaEventos.CriaCancelado(registro.Solicitante, registro.Equipe, registro.Decisao.CodUsuario, registro.Decisao, origem, "", BOEvento.eChamador.PopulaClasse, registro.Transacao)

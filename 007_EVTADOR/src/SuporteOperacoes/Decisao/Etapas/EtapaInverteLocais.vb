@@ -9,9 +9,9 @@ Namespace SuporteOperacoes.Decisao.Etapas
             Try
                 ' Reads the Motivo already saved and reloaded by EtapaMudancaMotivo. A Motivo
                 ' without a value throws here and comes back as an InverteLocais message.
-                If registro.Chamado.Motivo.Value = 2 Then
-                    ' A missing TipoConduta counts as 0, so only an explicit 1 triggers the swap.
-                    If registro.Decisao.CodIncidenteLocal.HasValue AndAlso registro.IncidenteLocal.TipoConduta.GetValueOrDefault(0) = 1 Then
+                If registro.Chamado.Motivo.Value = eMotivo.Transporte Then
+                    ' A missing TipoConduta counts as Normal, so only an explicit CancelaMissao triggers the swap.
+                    If registro.Decisao.CodIncidenteLocal.HasValue AndAlso registro.IncidenteLocal.TipoConduta.GetValueOrDefault(0) = eIncidenteLocais.CancelaMissao Then
                         registro.Chamado.DesinvertendoOrigemDestino()
                         registro.Chamado.Salva(registro.Transacao)
                         ' Reloaded so that later steps see the swapped places as stored.

@@ -13,8 +13,8 @@ Namespace SuporteOperacoes.Decisao.Etapas
 
                     ' A Motivo of Nothing makes remocao Nothing as well. The inner check needs a
                     ' value, so the old destination is considered for deletion only when the
-                    ' current Motivo is 2.
-                    Dim remocao As Boolean? = registro.Chamado.Motivo = 2
+                    ' current Motivo is Transporte.
+                    Dim remocao As Boolean? = registro.Chamado.Motivo = eMotivo.Transporte
                     If Not remocao.HasValue OrElse remocao Then
                         If registro.Chamado.CodDestino.HasValue AndAlso remocao.HasValue Then
                             ' Fetches at most one decision code for that place. The destination is
@@ -27,8 +27,8 @@ Namespace SuporteOperacoes.Decisao.Etapas
                     End If
 
                     registro.Chamado.Motivo = registro.MotivoChamado
-                    ' Only reason 2 keeps a destination.
-                    If registro.MotivoChamado <> 2 Then
+                    ' Only Transporte keeps a destination.
+                    If registro.MotivoChamado <> eMotivo.Transporte Then
                         'Define que não tem destino
                         registro.Chamado.CodDestino = Nothing
                     End If

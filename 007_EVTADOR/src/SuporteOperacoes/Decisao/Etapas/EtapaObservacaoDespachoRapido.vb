@@ -8,14 +8,14 @@ Namespace SuporteOperacoes.Decisao.Etapas
          Try
             ' Only quick dispatch writes this note, and an unset flag counts as no. CodUsuario and
             ' Datahora must have values, or .Value throws. The note goes on the patient's call
-            ' with type 2.
+            ' with type Sistema.
             If registro.Decisao.DespachoRapido.GetValueOrDefault(False) Then
                Dim obs As New BOObservacao
                obs.CodChamado = registro.Paciente.CodChamado
                obs.CodUsuario = registro.Decisao.CodUsuario.Value
                obs.Datahora = registro.Decisao.Datahora.Value
                obs.Obs = String.Format("Decisão de Intervenção Necessária e Possível com Despacho Rápido da equipe {0}", registro.Equipe.Nome)
-               obs.TipoObservacao = 2
+               obs.TipoObservacao = eTipoObservacao.Sistema
                obs.Salva(registro.Transacao)
             End If
             Return Nothing

@@ -23,13 +23,13 @@ Namespace SuporteOperacoes.Decisao.Etapas
 
                   Dim destino As New BOLocal
                   destino.Carrega(registro.Chamado.CodDestino, registro.Transacao, Nothing)
-                  destino.Retornar = 3
+                  destino.Retornar = elocalRetorno.Realizado
                   destino.Salva(registro.Transacao, False)
 
                   ' registro.Origem is reloaded after saving so the working object matches the
                   ' swapped record.
                   registro.Origem.Carrega(registro.Chamado.CodOrigem, registro.Transacao, Nothing)
-                  registro.Origem.Retornar = 3
+                  registro.Origem.Retornar = elocalRetorno.Realizado
                   registro.Origem.Salva(registro.Transacao, False)
                   registro.Origem.Carrega(registro.Chamado.CodOrigem, registro.Transacao, Nothing)
 

@@ -156,9 +156,9 @@ Namespace SuporteOperacoes.Decisao.Validacoes
                     Try
                         If bo.Carrega(_dados.Destino.CodHospital, _dados.Transacao) Then
                             If bo.CodInfoHospital IsNot Nothing AndAlso boInfo.Carrega(bo.CodInfoHospital, _dados.Transacao) Then
-                                ' Only Situacao 2 with a Validade later than now raises the
+                                ' Only ForaDeAcao with a Validade later than now raises the
                                 ' confirmation. An expired, undated or different situation passes.
-                                If boInfo.Situacao = 2 Then
+                                If boInfo.Situacao = eSituacaoHospitais.ForaDeAcao Then
                                     If IsDate(boInfo.Validade) Then
                                         If boInfo.Validade > BOMisc.DataHoraAtual(Nothing, Nothing) Then
                                             mensagem = boInfo.Restricao

@@ -55,8 +55,8 @@ Public Class GeocoderGeocodefarmV3
       End If
       ' Usage figures are stored before status is checked. A missing element throws and is handled
       ' by the catch below.
-      _LimiteDeUso = Integer.Parse(doc.GetElementsByTagName("usage_limit").Item(0).InnerText.ToString.Replace(".", ","))
-      _UtilizadoHoje = Integer.Parse(doc.GetElementsByTagName("used_today").Item(0).InnerText.ToString.Replace(".", ","))
+      _LimiteDeUso = Integer.Parse(doc.GetElementsByTagName("usage_limit").Item(0).InnerText.Replace(".", ","))
+      _UtilizadoHoje = Integer.Parse(doc.GetElementsByTagName("used_today").Item(0).InnerText.Replace(".", ","))
 
       strAux = doc.GetElementsByTagName("status").Item(0).InnerText
       If strAux <> "SUCCESS" Then

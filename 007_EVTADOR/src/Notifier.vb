@@ -39,7 +39,7 @@ Public Class Notifier
 
             localEvent = New BOEvento
             ' An event that cannot be loaded ends the send silently.
-            If Not localEvent.Carrega(CType(CodEvento, Integer), Nothing, Nothing) Then
+            If Not localEvent.Carrega(CodEvento, Nothing, Nothing) Then
                 Exit Sub
             End If
 

@@ -244,9 +244,9 @@ Namespace Checklist
                 ckOld.Carrega(CodChecklistGrupo.Value, trans)
                 If BOMisc.Mudou(ckOld.TipoObjeto, TipoObjeto) Then
                     If Me.AssociadoATipos(trans) Then
-                        Throw New ApplicationException("" & CStr(ML.Valor("frmChecklistGruposColTipoObjeto")) & ": Não pode ser alterado. Existem tipos associados a este grupo.")
+                        Throw New ApplicationException("" & ML.Valor("frmChecklistGruposColTipoObjeto") & ": Não pode ser alterado. Existem tipos associados a este grupo.")
                     ElseIf Me.Avaliado(trans) Then
-                        Throw New ApplicationException("" & CStr(ML.Valor("frmChecklistGruposColTipoObjeto")) & ": Não pode ser alterado pois grupo possui avaliações.")
+                        Throw New ApplicationException("" & ML.Valor("frmChecklistGruposColTipoObjeto") & ": Não pode ser alterado pois grupo possui avaliações.")
                     End If
                 End If
             End If

@@ -194,7 +194,7 @@ Namespace Checklist
                 ckOld.Carrega(CodChecklistPermissao.Value, trans)
                 If BOMisc.Mudou(ckOld.TipoPermissao, TipoPermissao) Then
                     If EmUso(trans) Then
-                        Throw New ApplicationException("" & CStr(ML.Valor("frmChecklistPermissoesColTipoPermissao")) & ": Não pode ser alterado. Permissão está referenciada em grupos ou atribuída a usuários.")
+                        Throw New ApplicationException("" & ML.Valor("frmChecklistPermissoesColTipoPermissao") & ": Não pode ser alterado. Permissão está referenciada em grupos ou atribuída a usuários.")
                     End If
                 End If
             End If

@@ -33,7 +33,7 @@ Namespace Checklist
 			Else
 				' Late-bound access. Trans is then cast to SqlClient.SqlTransaction for the
 				' command, so any other type fails there.
-				cn = CType(Trans, Object).Connection
+				cn = Trans.Connection
 			End If
 
 			Try
@@ -95,7 +95,7 @@ Namespace Checklist
 					Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_TERMOS_ACEITOSSingular")), exp)
 				End Try
 			Else
-				cn = CType(Trans, Object).Connection
+				cn = Trans.Connection
 			End If
 
 			Try
@@ -163,7 +163,7 @@ Namespace Checklist
 					Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_TERMOS_ACEITOSSingular")), exp)
 				End Try
 			Else
-				cn = CType(Trans, Object).Connection
+				cn = Trans.Connection
 			End If
 
 			Try
@@ -257,7 +257,7 @@ Namespace Checklist
 					Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_TERMOS_ACEITOSSingular")), exp)
 				End Try
 			Else
-				cn = CType(Trans, Object).Connection
+				cn = Trans.Connection
 			End If
 
 			Try
@@ -519,7 +519,7 @@ Namespace Checklist
 				End Try
 			Else
 				bHouveTransacao = True
-				cn = CType(Trans, Object).Connection
+				cn = Trans.Connection
 			End If
 
 			Try
@@ -662,7 +662,7 @@ PontoSaida:
 				End Try
 			Else
 				bHouveTransacao = True
-				cn = CType(Trans, Object).Connection
+				cn = Trans.Connection
 			End If
 
 			Try

@@ -339,7 +339,7 @@ Public Class BOSAPHGestaoUsuarioCidade
     Public Overloads Shared Sub Remove(ByVal filtro As FiltroSAPHGestaoUsuarioCidade, Optional ByVal Trans As Object = Nothing)
         ' Refuses a Nothing filter or one that reports EhVazio, so this bulk delete always runs
         ' with some criterion.
-        If filtro Is Nothing OrElse CType(filtro, FiltroSAPHGestaoUsuarioCidade).EhVazio Then Throw New ApplicationException("Remoção sem filtro não permitida.")
+        If filtro Is Nothing OrElse filtro.EhVazio Then Throw New ApplicationException("Remoção sem filtro não permitida.")
         DBSAPHGestaoUsuarioCidade.Remove(filtro, Trans)
     End Sub
 #End Region

@@ -341,7 +341,7 @@ Public Class BOSAPHGestaoUsuarioServico
     Public Overloads Shared Sub Remove(ByVal filtro As FiltroSAPHGestaoUsuarioServico, Optional ByVal Trans As Object = Nothing)
         ' Rejects a Nothing or EhVazio filter, so the bulk delete never runs without a criterion.
         ' BOSAPHGestaoUsuario passes a filter holding CodUsuario.
-        If filtro Is Nothing OrElse CType(filtro, FiltroSAPHGestaoUsuarioServico).EhVazio Then Throw New ApplicationException("Remoção sem filtro não permitida.")
+        If filtro Is Nothing OrElse filtro.EhVazio Then Throw New ApplicationException("Remoção sem filtro não permitida.")
         DBSAPHGestaoUsuarioServico.Remove(filtro, Trans)
     End Sub
 #End Region

@@ -209,9 +209,7 @@ Public Class BOSAPHGestaoUsuarioCidade
                                 Optional ByVal Trans As Object = Nothing) As Boolean
         ' Unlike Carrega, this keeps the cached references. The Usuario and Cidade getters still
         ' reload when the stored key no longer matches.
-        Dim ret = DBSAPHGestaoUsuarioCidade.CarregaAK1(Me, CodUsuario, CodCidade, Trans)
-
-        Return ret
+        Return DBSAPHGestaoUsuarioCidade.CarregaAK1(Me, CodUsuario, CodCidade, Trans)
 
     End Function
 

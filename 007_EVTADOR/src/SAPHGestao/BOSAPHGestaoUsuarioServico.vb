@@ -209,9 +209,7 @@ Public Class BOSAPHGestaoUsuarioServico
                                 Optional ByVal Trans As Object = Nothing) As Boolean
         ' The caches are left in place here; the getters still reload whenever a stored key no
         ' longer matches.
-        Dim ret = DBSAPHGestaoUsuarioServico.CarregaAK1(Me, CodUsuario, CodServico, Trans)
-
-        Return ret
+        Return DBSAPHGestaoUsuarioServico.CarregaAK1(Me, CodUsuario, CodServico, Trans)
 
     End Function
 

@@ -16,9 +16,7 @@ Public Class BOSOSAtualizacao
     End Enum
 
     Public Shared Function PegaUltimaAtualizacao(tipo As eSOSTipoAtualizacao, Optional trans As Object = Nothing) As DateTime
-        Dim dt As Date = DBSOSAtualizacao.PegaUltimaAtualizacao(tipo, trans)
-
-        Return dt
+        Return DBSOSAtualizacao.PegaUltimaAtualizacao(tipo, trans)
     End Function
 End Class
 End Namespace

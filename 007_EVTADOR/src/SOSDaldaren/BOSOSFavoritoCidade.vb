@@ -9,9 +9,7 @@ Public Class BOSOSFavoritoCidade
     ''' CurrentDB setting.
     ''' </summary>
     Public Shared Function CarregaLista() As List(Of Integer)
-        Dim cidades As List(Of Integer) = DBSOSFavoritoCidade.CarregaLista(eDatabases.Producao, Nothing)
-
-        Return cidades
+        Return DBSOSFavoritoCidade.CarregaLista(eDatabases.Producao, Nothing)
     End Function
 
     Public Shared Sub SalvaLista(lista As List(Of Integer))

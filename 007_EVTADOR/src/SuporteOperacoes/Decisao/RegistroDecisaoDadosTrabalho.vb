@@ -276,23 +276,23 @@ Namespace SuporteOperacoes.Decisao
 
             Dim ehTransferencia As Nullable(Of Boolean) = Decisao.TipoDecisao = eTipoDecisao.Segunda
             If ehTransferencia AndAlso (Not Destino Is Nothing) Then
-                Dim EhTipo2Anterior As BODecisao = DecisaoTipo2Anterior()
+                Dim decisaoAnteriorTipo2 As BODecisao = DecisaoTipo2Anterior()
 
-                If Not EhTipo2Anterior Is Nothing Then
-                    If BOMisc.Mudou(EhTipo2Anterior.CodHospitalDestino, Decisao.CodHospitalDestino) Then
+                If Not decisaoAnteriorTipo2 Is Nothing Then
+                    If BOMisc.Mudou(decisaoAnteriorTipo2.CodHospitalDestino, Decisao.CodHospitalDestino) Then
                         ' Destino com codHospital diferente
                         Return True
                     Else
                         '  Novo ou Local ou Endereço diferente
-                        If BOMisc.Mudou(EhTipo2Anterior.CodLocal, Destino.CodLocal) Then
+                        If BOMisc.Mudou(decisaoAnteriorTipo2.CodLocal, Destino.CodLocal) Then
                             ' Requires the earlier decision to have its Local loaded.
-                            If BOMisc.Mudou(EhTipo2Anterior.Local.CodBairro, Destino.CodBairro) Then
+                            If BOMisc.Mudou(decisaoAnteriorTipo2.Local.CodBairro, Destino.CodBairro) Then
                                 Return True
                             End If
-                            If BOMisc.Mudou(EhTipo2Anterior.Local.Endereco, Destino.Endereco) Then
+                            If BOMisc.Mudou(decisaoAnteriorTipo2.Local.Endereco, Destino.Endereco) Then
                                 Return True
                             End If
-                            If BOMisc.Mudou(EhTipo2Anterior.Local.Numeral, Destino.Numeral) Then
+                            If BOMisc.Mudou(decisaoAnteriorTipo2.Local.Numeral, Destino.Numeral) Then
                                 Return True
                             End If
                         End If

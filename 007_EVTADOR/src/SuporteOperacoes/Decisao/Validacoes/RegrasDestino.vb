@@ -110,13 +110,13 @@ Namespace SuporteOperacoes.Decisao.Validacoes
         End Function
 
         Private Function AvaliaCancelamento() As RegraMensagemValidacao
-            Dim ehTipo1 = _dados.Destino IsNot Nothing AndAlso _dados.Destino.CodHospital IsNot Nothing
+            Dim temHospitalDestino = _dados.Destino IsNot Nothing AndAlso _dados.Destino.CodHospital IsNot Nothing
             ' Only a cancelled service that also names a hospital is checked further. Cancelling
             ' must not change the hospital already set.
-            If ehTipo1 OrElse _dados.Decisao.Decisao = eDecisoes.Cancelado Then
-                If _dados.Decisao.Decisao = eDecisoes.Cancelado AndAlso ehTipo1 Then
-                    Dim ehMotivo2 = _dados.MotivoChamado IsNot Nothing AndAlso _dados.MotivoChamado = eMotivo.HospitalizacaoIndevida
-                    If ehMotivo2 Then
+            If temHospitalDestino OrElse _dados.Decisao.Decisao = eDecisoes.Cancelado Then
+                If _dados.Decisao.Decisao = eDecisoes.Cancelado AndAlso temHospitalDestino Then
+                    Dim ehHospitalizacaoIndevida = _dados.MotivoChamado IsNot Nothing AndAlso _dados.MotivoChamado = eMotivo.HospitalizacaoIndevida
+                    If ehHospitalizacaoIndevida Then
                         Dim destinoChamado = _dados.Chamado.CodDestino
                         ' Chamado.Destino is read whenever CodDestino is set, so it must be loaded
                         ' together with it.

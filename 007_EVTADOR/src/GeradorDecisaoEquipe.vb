@@ -4,7 +4,7 @@ Imports TeldeRex
 #Region "Classes"
 
 ''' <summary>
-''' Registers team decisions and adds patients as an automatic user (-2). It acts as the event
+''' Registers team decisions and adds patients as the automatic user SAPHMovel (-2). It acts as the event
 ''' requester passed to decision registration and to the event factory.
 ''' </summary>
 Public Class GeradorDecisaoEquipe
@@ -401,13 +401,13 @@ Public Class GeradorDecisaoEquipe
 
       tran = DBControl.CriaTransacao(eDatabases.Producao)
 
-      Dim novoPaciente As BOPaciente = equipe.Evento.Decisao.Paciente.Chamado.AdicionaPaciente(-2, tran)
+      Dim novoPaciente As BOPaciente = equipe.Evento.Decisao.Paciente.Chamado.AdicionaPaciente(eUsuariosEspeciais.SAPHMovel, tran)
       ' First throws if the new patient has no decision.
       Dim ultimaDecisao As BODecisao = BODecisao.CarregaArray(New FiltroDecisao With {.CodPaciente = novoPaciente.CodPaciente.Value},
                                    0, tran, eDatabases.Producao).ToList.First
 
       ' Moves the team to the new patient with a ChegadaLocal event, inside the same transaction.
-      fde.TrocaPaciente(Me, equipe, -2, eOrigensEventos.Automacao, eEventos.NoLocal, ultimaDecisao, tran, Nothing)
+      fde.TrocaPaciente(Me, equipe, eUsuariosEspeciais.SAPHMovel, eOrigensEventos.Automacao, eEventos.NoLocal, ultimaDecisao, tran, Nothing)
 
       DBControl.FinalizaTransacao(tran, True)
 

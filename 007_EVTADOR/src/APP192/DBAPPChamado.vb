@@ -660,7 +660,7 @@ Namespace APP192
                 ' SQL Server errors 2601 and 2627 are unique index and primary key violations.
                 ' They are reported as an already registered record; every other SQL error gets
                 ' the generic message.
-                If ex2.Number = 2601 Or ex2.Number = 2627 Then
+                If ex2.Number = SQL_CHAVE_DUPLICADA Or ex2.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                     ex = New ApplicationException("Este AppChamado já está cadastrado no sistema. ", ex2)
                 Else
                     ex = New ApplicationException("Erro durante a gravação do Appchamado. ", ex2)
@@ -745,7 +745,7 @@ Namespace APP192
             Catch ex2 As SqlException
                 ' SQL Server error 547 is a constraint conflict, such as another table still
                 ' pointing at this row. It is reported as a record other objects depend on.
-                If ex2.Number = 547 Then
+                If ex2.Number = SQL_POSSUI_DEPENDENCIAS Then
                     ex = New ApplicationException("Este AppChamado não pode ser removido porque outros objetos dependem dele.", ex2)
                 Else
                     ex = New ApplicationException("Erro durante a remoção do AppChamado. ", ex2)

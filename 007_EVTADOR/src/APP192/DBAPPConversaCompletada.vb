@@ -740,7 +740,7 @@ Public Class DBAPPConversaCompletada
             ' 547 is the SQL Server error number for a constraint conflict. Here it means the
             ' delete is blocked by a row that references this one, so it gets the dependency
             ' message instead of the generic removal message.
-            If ex.Number = 547 Then 'CONSTRAINT DELETE
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then 'CONSTRAINT DELETE
                 excThrow = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabAPPConversasCompletadasSingular")), ex)
             Else
                 excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAPPConversasCompletadasSingular")), ex)

@@ -1007,7 +1007,7 @@ Public Class DBAPPLigacao
         Catch sq As SqlClient.SqlException
             ' 547 is the SQL Server error raised when a statement conflicts with a constraint,
             ' such as a row that is still referenced through a foreign key.
-            If sq.Number = 547 Then
+            If sq.Number = SQL_POSSUI_DEPENDENCIAS Then
                 'Tenta entender melhor o erro
                 oAEx = New ApplicationException("Este registro de ligação do app não pode ser removido porque outros objetos dependem dele.", sq)
             Else

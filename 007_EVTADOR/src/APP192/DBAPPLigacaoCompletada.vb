@@ -741,7 +741,7 @@ Public Class DBAPPLigacaoCompletada
         Catch sqlex As SqlClient.SqlException
             ' SQL Server error 547 is a constraint conflict, such as another row still referencing
             ' this one, and it gets its own dependency message.
-            If sqlex.Number = 547 Then
+            If sqlex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 eException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabAPPLigacoesCompletadasSingular")), sqlex)
             Else
                 eException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"),

@@ -1068,7 +1068,7 @@ Public Class DBConversaMensagem
             ' SQL Server errors 2601 and 2627 are duplicate-key violations on a unique index or a
             ' unique or primary key constraint. They are reported as already registered rather
             ' than as a generic save failure.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ReaderEx = New ApplicationException( _
                     String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCONVERSAMENSAGEMSingular"), String.Empty), ex)
             Else
@@ -1168,7 +1168,7 @@ THEEND:
             ' this message through a foreign key. It is reported as a dependency error. The error
             ' is not thrown from the Catch; execution falls through so the connection is released
             ' first.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ReaderEx = _
                     New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCONVERSAMENSAGEMSingular")), _
                                              ex)

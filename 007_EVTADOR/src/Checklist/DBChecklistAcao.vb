@@ -548,7 +548,7 @@ Public Class DBChecklistAcao
         Catch oExSql As SqlException
             ' SQL Server numbers 2601 and 2627 are duplicate-key violations of a unique index or
             ' constraint. They are reported as a repeated action.
-            If oExSql.Number = 2601 Or oExSql.Number = 2627 Then
+            If oExSql.Number = SQL_CHAVE_DUPLICADA Or oExSql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oExc = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHECKLIST_ACOESSingular"), String.Format("{0} {1} e {2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("TabCHECKLIST_AVALIACAOSSingular"), ML.Valor("TabUSUARIOSSingular"))), oExSql)
             Else
                 oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_ACOESSingular")), oExSql)
@@ -633,7 +633,7 @@ Public Class DBChecklistAcao
         Catch oExSql As SqlException
             ' SQL Server number 547 is a constraint conflict. Here it means other rows still
             ' depend on this action.
-            If oExSql.Number = 547 Then 'Foreign Key
+            If oExSql.Number = SQL_POSSUI_DEPENDENCIAS Then 'Foreign Key
                 oExc = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_ACOESSingular")), oExSql)
             Else
                 oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_ACOESSingular")), oExSql)

@@ -530,7 +530,7 @@ Public Class DBChecklistArquivo
         Catch ex As SqlException
             ' 2601 and 2627 are SQL Server's duplicate key errors, for a unique index and a unique
             ' constraint respectively.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 MyExcept = New ApplicationException( _
                         String.Format(ML.Valor("WErroJaCadastradoM"),
                         ML.Valor("TabCHECKLIST_ARQUIVOSSingular"),
@@ -617,7 +617,7 @@ Public Class DBChecklistArquivo
         Catch ex As SqlException
             ' 547 is SQL Server's constraint conflict error, such as another table still
             ' referencing this row.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 MyExcept = New ApplicationException( _
                         String.Format(ML.Valor("WErroDependenciaM"),
                         ML.Valor("TabCHECKLIST_ARQUIVOSSingular")), ex)

@@ -566,7 +566,7 @@ Public Class DBChecklistAvaliacao
         Catch ex As SqlException
 			' SQL Server error numbers 2601 and 2627 are unique index and unique constraint
 			' violations. They are reported as a duplicate record, not as a generic save error.
-			If (ex.Number = 2601 Or ex.Number = 2627) Then
+			If (ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
 				_ex = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroJaCadastradoM"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular"), String.Format("{0} {1} e {2}.", TeldeRex.ML.Valor("WNaoPodeHaverRepeticaoEntre"), TeldeRex.ML.Valor("TabCHECKLIST_TIPOSSingular"), TeldeRex.ML.Valor("TabCHECKLIST_GRUPOSSingular"))), ex)
 			Else
 				_ex = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular")), ex)
@@ -653,7 +653,7 @@ Public Class DBChecklistAvaliacao
 		Catch ex As SqlException
 			' SQL Server error 547 is a constraint conflict. Here it means other rows still
 			' reference this evaluation, so a dependency message is shown.
-			If (ex.Number = 547) Then
+			If (ex.Number = SQL_POSSUI_DEPENDENCIAS) Then
 				_ex = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDependenciaM"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular")), ex)
 			Else
 				_ex = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular")), ex)

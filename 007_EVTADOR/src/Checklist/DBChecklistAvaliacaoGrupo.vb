@@ -507,7 +507,7 @@ Public Class DBChecklistAvaliacaoGrupo
     Catch db_ex As SqlException
       ' SQL Server reports duplicate keys as 2601 (unique index) or 2627 (unique constraint). The
       ' message states that the evaluation and group pair cannot repeat.
-      If db_ex.Number = 2601 Or db_ex.Number = 2627 Then
+      If db_ex.Number = SQL_CHAVE_DUPLICADA Or db_ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
         oExc = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular"), String.Format("{0} {1} e {2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("TabCHECKLIST_AVALIACAOSSingular"), ML.Valor("TabCHECKLIST_GRUPOSSingular"))), db_ex)
       Else
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular")), db_ex)
@@ -588,7 +588,7 @@ Public Class DBChecklistAvaliacaoGrupo
     Catch db_ex As SqlException
       ' Error 547 is a constraint conflict, reported as a dependency on this record. Any other
       ' database error becomes a generic removal error.
-      If db_ex.Number = 547 Then 'foreign key violation
+      If db_ex.Number = SQL_POSSUI_DEPENDENCIAS Then 'foreign key violation
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular")), db_ex)
       Else
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular")), db_ex)

@@ -520,8 +520,8 @@ Public Class DBChecklistCienciaAlerta
         Catch ex As SqlClient.SqlException
             ' SQL Server raises 2601 (unique index) and 2627 (unique or primary key constraint) on
             ' duplicate keys. Both are reported as an already-registered record.
-            If ex.Number = 2601 _
-            Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA _
+            Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oErro = New ApplicationException(
                 String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHECKLIST_CIENCIA_ALERTASSingular"),
                               String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmQuestoesGruposColCOD_USUARIO"))), ex)
@@ -601,7 +601,7 @@ Public Class DBChecklistCienciaAlerta
         Catch ex As SqlClient.SqlException
             ' SQL Server raises 547 on a constraint conflict, such as another table still
             ' referencing this row. It is reported as a dependency error.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oErro = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_CIENCIA_ALERTASSingular")), ex)
             Else
                 oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_CIENCIA_ALERTASSingular")), ex)

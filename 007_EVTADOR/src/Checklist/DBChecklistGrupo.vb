@@ -538,7 +538,7 @@ Public Class DBChecklistGrupo
         Catch sqlX As SqlClient.SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors on a unique index or constraint.
             ' The message names NOME as the field that must not repeat.
-            If sqlX.Number = 2601 Or sqlX.Number = 2627 Then
+            If sqlX.Number = SQL_CHAVE_DUPLICADA Or sqlX.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 e = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHECKLIST_GRUPOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmChecklistGruposColNOME"))), sqlX)
             Else
                 e = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_GRUPOSSingular")), sqlX)
@@ -622,7 +622,7 @@ Public Class DBChecklistGrupo
         Catch sqlX As SqlClient.SqlException
             ' 547 is SQL Server's constraint-conflict error. Here it means other rows still
             ' reference the group, so it is reported as a dependency error.
-            If sqlX.Number = 547 Then
+            If sqlX.Number = SQL_POSSUI_DEPENDENCIAS Then
                 e = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_GRUPOSSingular")), sqlX)
             Else
                 e = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_GRUPOSSingular")), sqlX)

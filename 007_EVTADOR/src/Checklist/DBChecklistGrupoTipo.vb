@@ -711,7 +711,7 @@ Namespace Checklist
                 End If
             Catch ex1 As SqlException
                 'violacao de chave
-                If ex1.Number = 2601 Or ex1.Number = 2627 Then
+                If ex1.Number = SQL_CHAVE_DUPLICADA Or ex1.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                     ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHECKLIST_GRUPOS_TIPOSSingular"),
                                                                         String.Format("{0} {1} e {2}.", _
                                                                             ML.Valor("WNaoPodeHaverRepeticaoEntre"), _
@@ -806,7 +806,7 @@ Namespace Checklist
             Catch ex1 As SqlException
                 ' 547 is the SQL Server constraint conflict error. It is reported as a dependency,
                 ' meaning other rows still refer to this one.
-                If ex1.Number = 547 Then
+                If ex1.Number = SQL_POSSUI_DEPENDENCIAS Then
                     ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_GRUPOS_TIPOSSingular")), ex1)
                 Else
                     ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_GRUPOS_TIPOSSingular")), ex1)

@@ -535,7 +535,7 @@ Public Class DBChecklistPermissao
         Catch ex As SqlClient.SqlException
             ' SQL Server errors 2601 and 2627 are unique index and unique constraint violations.
             ' They are reported as a repeated name.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ' Duplicidade de chave
                 erro = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabCHECKLIST_PERMISSOESSingular"), _
                 String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmChecklistPermissoesColNOME"))), ex)
@@ -630,7 +630,7 @@ Public Class DBChecklistPermissao
 
             ' SQL Server error 547 is a constraint conflict. It is reported as the record still
             ' being used elsewhere.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ' Erro de chave estrangeira
                 erro = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_PERMISSOESSingular")), ex)
             Else

@@ -523,7 +523,7 @@ Public Class DBChecklistPermissaoEquipe
 			' 2601 and 2627 are the SQL Server duplicate-key errors for a unique index or
 			' constraint. The message names group, permission and team type as the combination
 			' that cannot repeat.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				er = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular"), String.Format("{0} {1},{2} e {3}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("TabCHECKLIST_PERMISSOESSingular"), ML.Valor("TabCHECKLIST_GRUPOSSingular"), ML.Valor("TabTIPOS_EQUIPESSingular"))), ex)
 			Else
 				er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")), ex)
@@ -605,7 +605,7 @@ Public Class DBChecklistPermissaoEquipe
 		Catch ex As SqlClient.SqlException
 			' 547 is the SQL Server constraint-conflict error, reported here as a dependency that
 			' blocks the delete.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				er = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")), ex)
 			Else
 				er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")), ex)

@@ -616,7 +616,7 @@ Namespace Checklist
       Catch expSql As System.Data.SqlClient.SqlException
         ' SQL Server errors 2601 and 2627 are duplicate-key violations. The message lists the
         ' columns that must not repeat together.
-        If expSql.Number = 2601 Or expSql.Number = 2627 Then
+        If expSql.Number = SQL_CHAVE_DUPLICADA Or expSql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
           bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroJaCadastradoM"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular"), String.Format("{0} {1},{2},{3},{4} e {5}.", TeldeRex.ML.Valor("WNaoPodeHaverRepeticaoEntre"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOESSingular"), TeldeRex.ML.Valor("TabUSUARIOSSingular"), TeldeRex.ML.Valor("TabCIDADESSingular"), TeldeRex.ML.Valor("TabREGIOESSingular"), TeldeRex.ML.Valor("frmChecklistPermissaoUsuariosColIntegrante"))), expSql)
         Else
           bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), expSql)
@@ -698,7 +698,7 @@ Namespace Checklist
       Catch expSql As SqlClient.SqlException
         ' SQL Server error 547 is a constraint conflict, such as other rows still referencing this
         ' record.
-        If expSql.Number = 547 Then
+        If expSql.Number = SQL_POSSUI_DEPENDENCIAS Then
           bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDependenciaM"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), expSql)
         Else
           bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), expSql)

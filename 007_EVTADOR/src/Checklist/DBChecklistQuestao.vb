@@ -545,7 +545,7 @@ Nome As String, _
 		Catch ex As SqlClient.SqlException
 			' SQL Server raises 2601 and 2627 on a unique index or unique constraint violation.
 			' The message reports a repeated NOME.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				exc = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHECKLIST_QUESTOESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmChecklistQuestaosColNOME"))), ex)
 			Else
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
@@ -627,7 +627,7 @@ Nome As String, _
 			' SQL Server raises 547 on a constraint conflict, such as a row still referenced
 			' elsewhere. It is reported as a dependency error instead of a generic removal
 			' failure.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
 			Else
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)

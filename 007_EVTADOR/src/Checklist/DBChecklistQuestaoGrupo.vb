@@ -902,7 +902,7 @@ Public Class DBChecklistQuestaoGrupo
 			' 2601 and 2627 are SQL Server's duplicate key errors for a unique index and a unique
 			' constraint. Both get the "already registered" message, and any other error gets the
 			' generic save message.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				ExcRet = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular"), String.Format("{0} {1} e {2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("TabCHECKLIST_TIPOSSingular"), ML.Valor("TabCHECKLIST_GRUPOSSingular"))), ex)
 			Else
 				ExcRet = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")), ex)
@@ -1007,7 +1007,7 @@ Public Class DBChecklistQuestaoGrupo
 		Catch ex As SqlException
 			' 547 is SQL Server's constraint conflict error, raised when other rows still
 			' reference this one.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				ExcRet = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")), ex)
 			Else
 				ExcRet = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")), ex)

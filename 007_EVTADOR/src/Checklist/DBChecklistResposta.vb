@@ -637,7 +637,7 @@ Public Class DBChecklistResposta
 
             ' SQL Server numbers 2601 and 2627 are duplicate key violations. The message tells the
             ' user that the same group and question pair cannot be saved twice.
-            If exSQL.Number = 2601 Or exSQL.Number = 2627 Then
+            If exSQL.Number = SQL_CHAVE_DUPLICADA Or exSQL.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHECKLIST_RESPOSTASSingular"), String.Format("{0} {1} e {2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("TabCHECKLIST_AVALIACAO_GRUPOSSingular"), ML.Valor("TabCHECKLIST_QUESTAOSSingular"))), exSQL)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_RESPOSTASSingular")), exSQL)
@@ -739,7 +739,7 @@ Public Class DBChecklistResposta
             ' SQL Server number 547 is a constraint violation, such as other rows still
             ' referencing this answer. It gets the dependency message instead of the generic
             ' removal error.
-            If exSQL.Number = 547 Then
+            If exSQL.Number = SQL_POSSUI_DEPENDENCIAS Then
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_RESPOSTASSingular")), exSQL)
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_RESPOSTASSingular")), exSQL)

@@ -432,7 +432,7 @@ Public Class DBChecklistTermo
 		Catch exSql As SqlClient.SqlException
 			' 2601 and 2627 are SQL Server duplicate-key errors. The message points at NOME as the
 			' column that must not repeat.
-			If exSql.Number = 2601 Or exSql.Number = 2627 Then
+			If exSql.Number = SQL_CHAVE_DUPLICADA Or exSql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHECKLIST_TERMOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmChecklistTermosColNOME"))), exSql)
 			Else : ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TERMOSSingular")), exSql)
 			End If
@@ -495,7 +495,7 @@ Public Class DBChecklistTermo
 			End If
 		Catch exSql As SqlClient.SqlException
 			' 547 is a constraint conflict, such as the term still being referenced elsewhere.
-			If exSql.Number = 547 Then
+			If exSql.Number = SQL_POSSUI_DEPENDENCIAS Then
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_TERMOSSingular")), exSql)
 			Else : ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_TERMOSSingular")), exSql)
 			End If

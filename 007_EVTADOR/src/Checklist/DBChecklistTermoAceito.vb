@@ -611,7 +611,7 @@ Namespace Checklist
 				' 2601 and 2627 are SQL Server duplicate-key errors (unique index and unique
 				' constraint). They are reported as an already-registered record, and the message
 				' names COD_USUARIO.
-				If sqlExp.Number = 2601 Or sqlExp.Number = 2627 Then
+				If sqlExp.Number = SQL_CHAVE_DUPLICADA Or sqlExp.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 					appEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHECKLIST_TERMOS_ACEITOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmQuestoesGruposColCOD_USUARIO"))), sqlExp)
 				Else
 					appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TERMOS_ACEITOSSingular")), sqlExp)
@@ -700,7 +700,7 @@ PontoSaida:
 			Catch sqlExp As SqlClient.SqlException
 				' 547 is SQL Server's constraint-conflict error: another row still references this
 				' one.
-				If sqlExp.Number = 547 Then
+				If sqlExp.Number = SQL_POSSUI_DEPENDENCIAS Then
 					appEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_TERMOS_ACEITOSSingular")), sqlExp)
 				Else
 					appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_TERMOS_ACEITOSSingular")), sqlExp)

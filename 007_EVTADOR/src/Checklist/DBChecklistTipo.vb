@@ -543,7 +543,7 @@ Public Class DBChecklistTipo
         Catch objSQLE As SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors for unique indexes and unique
             ' constraints; the message names NOME as the column that must not repeat.
-            If objSQLE.Number = 2601 Or objSQLE.Number = 2627 Then
+            If objSQLE.Number = SQL_CHAVE_DUPLICADA Or objSQLE.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 objT = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHECKLIST_TIPOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmChecklistTiposColNOME"))), objSQLE)
             Else
                 objT = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), objSQLE)
@@ -633,7 +633,7 @@ Public Class DBChecklistTipo
         Catch objSQLE As SqlException
             ' 547 is SQL Server's constraint-conflict error, raised here when other rows still
             ' reference this type.
-            If objSQLE.Number = 547 Then
+            If objSQLE.Number = SQL_POSSUI_DEPENDENCIAS Then
                 objT = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_TIPOSSingular")), objSQLE)
             Else
                 objT = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), objSQLE)

@@ -553,7 +553,7 @@ Public Shared Sub Salva(ByRef obj As BOChecklistValorIntervalo, Optional ByVal T
 		End If
 	Catch e As SqlClient.SqlException
 		' Violacao de PK ou UNIQUE
-		If e.Number = 2601 Or e.Number = 2627 Then
+		If e.Number = SQL_CHAVE_DUPLICADA Or e.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 			ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHECKLIST_VALORES_INTERVALOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmChecklistValorIntervalosColVALOR"))), e)
 		Else
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_VALORES_INTERVALOSSingular")), e)
@@ -630,7 +630,7 @@ Public Shared Sub Remove(ByRef obj As BOChecklistValorIntervalo, Optional ByVal 
 	Catch e As SqlClient.SqlException
 		' With a caller's transaction the error is only wrapped. Rolling back is left to the
 		' caller.
-		If e.Number = 547 Then ' Violação de integridade referencial 
+		If e.Number = SQL_POSSUI_DEPENDENCIAS Then ' Violação de integridade referencial 
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_VALORES_INTERVALOSSingular")), e)
 		Else
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_VALORES_INTERVALOSSingular")), e)

@@ -540,7 +540,7 @@ Public Class DBChecklistValorLista
             Select Case ex.Number
                 ' These SQL Server numbers mean a duplicate key in a unique index or constraint.
                 ' The message says that VALOR must not repeat.
-                Case 2601, 2627
+                Case SQL_CHAVE_DUPLICADA, SQL_CHAVE_INDICE_DUPLICADA
                     aex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHECKLIST_VALORES_LISTASSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmChecklistValorListasColVALOR"))), ex)
                 Case Else
                     aex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_VALORES_LISTASSingular")), ex)
@@ -612,7 +612,7 @@ Public Class DBChecklistValorLista
             Select Case ex.Number
                 ' 547 is a SQL Server constraint conflict, reported as the row still being
                 ' referenced elsewhere.
-                Case 547
+                Case SQL_POSSUI_DEPENDENCIAS
                     aex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_VALORES_LISTASSingular")), ex)
                 Case Else
                     aex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_VALORES_LISTASSingular")), ex)

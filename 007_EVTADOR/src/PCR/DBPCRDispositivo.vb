@@ -564,7 +564,7 @@ Namespace PCR
                 ' SQL Server error numbers 2601 and 2627 are duplicate-key violations on a unique
                 ' index or constraint. Any such violation is reported with the fixed
                 ' one-active-device-per-volunteer message.
-                If ex.Number = 2601 Or ex.Number = 2627 Then
+                If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                     oErr = New ApplicationException("Apenas um dispositivo por voluntário pode estar cadastrado e ativo por vez.", ex)
                 Else
                     oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPCR_DISPOSITIVOSSingular")), ex)
@@ -652,7 +652,7 @@ Namespace PCR
                 ' Error 547 is a constraint violation. Here it means other rows still reference
                 ' this device, and it is reported as a dependency error instead of a generic
                 ' removal failure.
-                If ex.Number = 547 Then
+                If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                     oErr = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabPCR_DISPOSITIVOSSingular")), ex)
                 Else
                     oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPCR_DISPOSITIVOSSingular")), ex)

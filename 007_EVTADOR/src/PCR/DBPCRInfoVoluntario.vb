@@ -517,7 +517,7 @@ Public Class DBPCRInfoVoluntario
 		Catch dbEx As SqlException
 			' 2601 and 2627 are SQL Server's duplicate key errors on a unique index or constraint.
 			' Here they mean the volunteer is already linked to this patient.
-			If dbEx.Number = 2601 Or dbEx.Number = 2627 Then
+			If dbEx.Number = SQL_CHAVE_DUPLICADA Or dbEx.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				ex = New ApplicationException("Voluntário já está vinculado a este paciente.", dbEx)
 			Else
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPCR_INFO_VOLUNTARIOSSingular")), dbEx)
@@ -592,7 +592,7 @@ Public Class DBPCRInfoVoluntario
 		Catch DbEx As SqlException
 			' 547 is SQL Server's constraint conflict error, so other rows still refer to this
 			' one.
-			If DbEx.Number = 547 Then
+			If DbEx.Number = SQL_POSSUI_DEPENDENCIAS Then
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabPCR_INFO_VOLUNTARIOSSingular")), DbEx)
 			Else
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPCR_INFO_VOLUNTARIOSSingular")), DbEx)

@@ -375,7 +375,7 @@ Public Class DBPCRPacienteVoluntario
         Catch ex As SqlClient.SqlException
             ' SQL Server errors 2601 and 2627 are unique index and primary key violations. Here
             ' they mean the volunteer is already linked to this patient.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oExcp = New ApplicationException("Voluntário já está vinculado a este paciente.", ex)
             Else
                 oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPCR_PACIENTES_VOLUNTARIOSSingular")), ex)
@@ -454,7 +454,7 @@ Public Class DBPCRPacienteVoluntario
         Catch ex As SqlClient.SqlException
             ' SQL Server error 547 is a constraint conflict. Here it means other rows still
             ' reference this link.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oExcp = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabPCR_PACIENTES_VOLUNTARIOSSingular")), ex)
             Else
                 oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPCR_PACIENTES_VOLUNTARIOSSingular")), ex)

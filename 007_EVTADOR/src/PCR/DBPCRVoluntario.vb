@@ -660,7 +660,7 @@ Public Class DBPCRVoluntario
 			' SQL Server raises 2601 for a unique index violation and 2627 for a unique constraint
 			' violation. The message names NOME and DATA_NASCIMENTO as the pair that cannot
 			' repeat, the same pair CarregaAK1 looks up.
-			If sqlex.Number = 2601 Or sqlex.Number = 2627 Then
+			If sqlex.Number = SQL_CHAVE_DUPLICADA Or sqlex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				ae = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabPCR_VOLUNTARIOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), String.Format("{0} e {1}", ML.Valor("frmPCRVoluntarioColNOME"), ML.Valor("frmPCRVoluntarioColDATANASCIMENTO")))), sqlex)
 			Else
 				ae = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPCR_VOLUNTARIOSSingular")), sqlex)
@@ -752,7 +752,7 @@ Public Class DBPCRVoluntario
 		Catch sqlex As SqlClient.SqlException
 			' SQL Server error 547 is a constraint conflict, here reported as other records still
 			' depending on this volunteer.
-			If sqlex.Number = 547 Then
+			If sqlex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				ae = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabPCR_VOLUNTARIOSSingular")), sqlex)
 			Else
 				ae = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPCR_VOLUNTARIOSSingular")), sqlex)

@@ -637,7 +637,7 @@ Public Class DBSAPHGestaoAcesso
         Catch ex As SqlException
             ' 547 is the SQL Server constraint-conflict error, raised when other rows still
             ' reference this one.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 bvException = New ApplicationException( _
                        "Este registro de SAPHGestaoFilasHistorico não pode ser removido " & _
                        "porque outros objetos dependem dele.", ex)

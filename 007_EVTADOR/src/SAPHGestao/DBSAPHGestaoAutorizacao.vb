@@ -527,7 +527,7 @@ Public Class DBSAPHGestaoAutorizacao
 		Catch ex As SqlException
 			' SQL Server error 547 is a constraint conflict, here reported as other records
 			' depending on this one.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				appEx = New ApplicationException("Este registro de SAPHGestaoFilasHistorico não pode ser removido porque outros objetos dependem dele.", ex)
 			Else
 				appEx = New ApplicationException("Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", ex)

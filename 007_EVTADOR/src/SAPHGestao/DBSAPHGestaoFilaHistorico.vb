@@ -628,7 +628,7 @@ Namespace SAPHGestao
             Catch DbEx As SqlException
                 ' SQL Server error 547 is a constraint conflict, typically other rows still
                 ' referencing this one, so it gets its own message.
-                If (DbEx.Number = 547) Then
+                If (DbEx.Number = SQL_POSSUI_DEPENDENCIAS) Then
                     oException = New ApplicationException("Este registro de SAPHGestaoFilasHistorico não pode ser removido porque outros objetos dependem dele.", DbEx)
                 Else
                     oException = New ApplicationException("Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", DbEx)

@@ -641,7 +641,7 @@ Namespace SAPHGestao
             Catch ex As SqlClient.SqlException
                 ' SQL Server error 547 is a constraint violation, raised when other rows still
                 ' reference this log.
-                If (ex.Number = 547) Then
+                If (ex.Number = SQL_POSSUI_DEPENDENCIAS) Then
                     oException = New ApplicationException("Este registro de SAPHGestaoLogs não pode ser removido porque outros objetos dependem dele.", ex)
                 Else
                     oException = New ApplicationException("Erro durante a remoção de registro em SAPHGestaoLogs. ", ex)

@@ -498,7 +498,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 		Catch Exc As SqlException
 			' 2601 and 2627 are SQL Server's duplicate key errors: the user and city pair already
 			' exists.
-			If Exc.Number = 2601 Or Exc.Number = 2627 Then
+			If Exc.Number = SQL_CHAVE_DUPLICADA Or Exc.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				oAppException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmHospitaisRegioesColCOD_USUARIO"), ML.Valor("frmHospitaisRegioesColCOD_CIDADE"))), Exc)
 			Else
 				oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), Exc)
@@ -577,7 +577,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 			End If
 
 		Catch exSAP As SqlException
-			If exSAP.Number = 547 Then ' CONFLITO NA INTEGRIDADE REFERENCIAL
+			If exSAP.Number = SQL_POSSUI_DEPENDENCIAS Then ' CONFLITO NA INTEGRIDADE REFERENCIAL
 				oAppException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), exSAP)
 			Else
 				oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), exSAP)
@@ -653,7 +653,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 			End If
 
 		Catch exSAP As SqlException
-			If exSAP.Number = 547 Then ' CONFLITO NA INTEGRIDADE REFERENCIAL
+			If exSAP.Number = SQL_POSSUI_DEPENDENCIAS Then ' CONFLITO NA INTEGRIDADE REFERENCIAL
 				oAppException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), exSAP)
 			Else
 				oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), exSAP)

@@ -458,7 +458,7 @@ Namespace SAPHGestao
             Catch exSQL As SqlException
                 ' SQL Server numbers 2601 and 2627 are duplicate-key errors. The message names the
                 ' user and region pair as the fields that may not repeat.
-                If exSQL.Number = 2601 Or exSQL.Number = 2627 Then
+                If exSQL.Number = SQL_CHAVE_DUPLICADA Or exSQL.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                     'unique constraint error
                     oException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabGESTAO_USUARIOS_REGIOESSingular"), String.Format("{0} {1},{2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmHospitaisRegioesColCOD_USUARIO"), ML.Valor("frmHospitaisRegioesColCOD_REGIAO"))), exSQL)
                 Else
@@ -530,7 +530,7 @@ Namespace SAPHGestao
             Catch exSQL As SqlException
                 ' SQL Server number 547 is a constraint conflict, reported as the row still having
                 ' dependants.
-                If exSQL.Number = 547 Then
+                If exSQL.Number = SQL_POSSUI_DEPENDENCIAS Then
                     'foreign key constraint error
                     oException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabGESTAO_USUARIOS_REGIOESSingular")), exSQL)
                 Else
@@ -598,7 +598,7 @@ Namespace SAPHGestao
                     Trans = Nothing
                 End If
             Catch exSQL As SqlException
-                If exSQL.Number = 547 Then
+                If exSQL.Number = SQL_POSSUI_DEPENDENCIAS Then
                     'foreign key constraint error
                     oException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabGESTAO_USUARIOS_REGIOESSingular")), exSQL)
                 Else

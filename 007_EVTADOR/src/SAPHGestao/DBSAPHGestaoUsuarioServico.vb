@@ -480,7 +480,7 @@ Namespace SAPHGestao
             Catch ex As SqlException
                 ' 2601 and 2627 are SQL Server's duplicate-key errors. They are reported as a
                 ' repeated user and service pair.
-                If ex.Number = 2601 Or ex.Number = 2627 Then
+                If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                     oEx = New ApplicationException( _
                         String.Format(TeldeRex.ML.Valor("WErroJaCadastradoM"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular"), _
                                       String.Format("{0} {1},{2}.", TeldeRex.ML.Valor("WNaoPodeHaverRepeticaoEntre"), TeldeRex.ML.Valor("frmHospitaisServicosColCOD_USUARIO"), TeldeRex.ML.Valor("frmHospitaisServicosColCOD_SERVICO"))), _
@@ -565,7 +565,7 @@ Fim:
             Catch ex As SqlException
                 ' 547 is SQL Server's constraint-violation error, reported as the link still
                 ' having dependents.
-                If ex.Number = 547 Then
+                If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                     oEx = New ApplicationException( _
                         String.Format(TeldeRex.ML.Valor("WErroDependenciaM"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")), _
                         ex)
@@ -645,7 +645,7 @@ Fim:
                     Trans = Nothing
                 End If
             Catch ex As SqlException
-                If ex.Number = 547 Then
+                If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                     oEx = New ApplicationException( _
                         String.Format(TeldeRex.ML.Valor("WErroDependenciaM"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")), _
                         ex)

@@ -78,7 +78,7 @@ Public Class DBInformacaoTransporte
         Catch ex As SqlClient.SqlException
             ' 2601 and 2627 are SQL Server duplicate-key errors, raised when another insert for
             ' the same call wins the race.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 OutError = New ApplicationException("Este chamado já possuía informações de transporte.", ex)
             Else
                 OutError = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTRANSPORTES_INFORMACOESSingular")), ex)
@@ -152,7 +152,7 @@ Public Class DBInformacaoTransporte
         Catch ex As SqlClient.SqlException
             ' 547 is a SQL Server constraint conflict, reported as a dependency error instead of a
             ' generic removal failure.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 OutError = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabTRANSPORTES_INFORMACOESSingular")), ex)
             Else
                 OutError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTRANSPORTES_INFORMACOESSingular")), ex)

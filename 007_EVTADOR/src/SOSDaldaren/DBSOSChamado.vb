@@ -767,7 +767,7 @@ Namespace SOSDaldaren
             Catch expsql As SqlException
                 ' SQL Server errors 2601 and 2627 are duplicate-key violations on a unique index
                 ' or constraint, and they are reported as an existing record.
-                If expsql.Number = 2601 Or expsql.Number = 2627 Then
+                If expsql.Number = SQL_CHAVE_DUPLICADA Or expsql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                     ex = New ApplicationException("Este soschamado já está cadastrado no sistema. ", expsql)
                 Else
                     ex = New ApplicationException("Erro durante a gravação do soschamado. ", expsql)
@@ -868,7 +868,7 @@ Namespace SOSDaldaren
             Catch expsql As SqlException
                 ' SQL Server error 547 is a constraint violation, here reported as other records
                 ' depending on this one.
-                If expsql.Number = 547 Then
+                If expsql.Number = SQL_POSSUI_DEPENDENCIAS Then
                     ex = New ApplicationException("Este soschamado não pode ser removido porque outros objetos dependem dele.", expsql)
                 Else
                     ex = New ApplicationException("Erro durante a remoção do soschamado. ", expsql)

@@ -122,7 +122,7 @@ Friend Class DBSOSFavoritoCidade
         Catch SQLex As SqlException
             ' 2601 and 2627 are SQL Server's duplicate key errors, reported as an item already
             ' registered.
-            If SQLex.Number = 2601 Or SQLex.Number = 2627 Then
+            If SQLex.Number = SQL_CHAVE_DUPLICADA Or SQLex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroJaCadastradoM"), "Favorito Cidade"), SQLex)
             Else
                 oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), "Favorito Cidade"), SQLex)

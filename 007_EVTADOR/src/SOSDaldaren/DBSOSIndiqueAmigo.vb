@@ -186,7 +186,7 @@ Public Class DBSOSIndiqueAmigo
                 Trans = Nothing
             End If
         Catch SQLex As SqlException
-            If SQLex.Number = 2601 Or SQLex.Number = 2627 Then
+            If SQLex.Number = SQL_CHAVE_DUPLICADA Or SQLex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroJaCadastradoF"), TeldeRex.ML.Valor("TabSOS_INDIQUE_UM_AMIGOSingular"), String.Format("{0} {1}.", TeldeRex.ML.Valor("WNaoPodeHaverRepeticaoEntre"), TeldeRex.ML.Valor("frmSatisfacaoQuestoesColNOME"))), SQLex)
             Else
                 oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabSOS_INDIQUE_UM_AMIGOSingular")), SQLex)
@@ -263,7 +263,7 @@ Public Class DBSOSIndiqueAmigo
         Catch SQLex As SqlException
             ' 547 is SQL Server's constraint conflict error, reported here as the row still having
             ' dependants.
-            If SQLex.Number = 547 Then
+            If SQLex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDependenciaF"), TeldeRex.ML.Valor("TabSOS_INDIQUE_UM_AMIGOSingular")), SQLex)
             Else
                 oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabSOS_INDIQUE_UM_AMIGOSingular")), SQLex)

@@ -1313,7 +1313,7 @@ Namespace SOSDaldaren
 			Catch ex As SqlException
 				' Both catch paths roll back only a transaction begun here and keep the error to
 				' throw after the connection is released.
-				If ex.Number = 547 Then
+				If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 					' erro de chave estrangeira
 					oEx = New ApplicationException("Este registro de sos ligação não pode ser removido porque outros objetos dependem dele.", ex)
 				Else
@@ -1391,7 +1391,7 @@ Namespace SOSDaldaren
             Catch ex As SqlException
                 ' Same handling as the single-row removal. A constraint failure on any matched row
                 ' rolls back the whole delete when the transaction was begun here.
-                If ex.Number = 547 Then
+                If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                     ' erro de chave estrangeira
                     oEx = New ApplicationException("Este registro de sos ligação não pode ser removido porque outros objetos dependem dele.", ex)
                 Else

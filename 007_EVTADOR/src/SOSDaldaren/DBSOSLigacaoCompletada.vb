@@ -1140,7 +1140,7 @@ Public Class DBSOSLigacaoCompletada
             ' 547 is the SQL Server error number for a constraint conflict, raised when a foreign
             ' key or check constraint blocks the delete. It is reported as "other records depend
             ' on this one". Every other SqlException gets the generic removal message.
-            If e.Number = 547 Then
+            If e.Number = SQL_POSSUI_DEPENDENCIAS Then
                 objErr = New ApplicationException("Este registro de sos ligação não pode ser removido porque outros objetos dependem dele.", e)
             Else
                 objErr = New ApplicationException("Erro durante a remoção de registro em sos ligação. ", e)

@@ -398,7 +398,7 @@ Public Class DBSOSSatisfacaoQuestao
         Catch ex As SqlException
             ' 2601 and 2627 are SQL Server duplicate-key errors. The message tells the user that
             ' NOME may not repeat.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 erro = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabSOS_SATISFACAO_QUESTOESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmSatisfacaoQuestoesColNOME"))), ex)
             Else
                 erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabSOS_SATISFACAO_QUESTOESSingular")), ex)
@@ -477,7 +477,7 @@ Public Class DBSOSSatisfacaoQuestao
         Catch ex As SqlException
             ' 547 is a SQL Server constraint conflict. Here it is reported as the question still
             ' being referenced elsewhere.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 erro = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"), ML.Valor("TabSOS_SATISFACAO_QUESTOESSingular")), ex)
             Else
                 erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabSOS_SATISFACAO_QUESTOESSingular")), ex)

@@ -603,7 +603,7 @@ Public Class DBSOSSatisfacaoResposta
         Catch ex As SqlClient.SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors. The message says COD_CHAMADO
             ' must not repeat, so at most one answer is expected per call.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 objException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabSOS_SATISFACAO_RESPOSTASSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmSosSatisfacoesRespostasColCOD_CHAMADO"))), ex)
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSOS_SATISFACAO_RESPOSTASSingular")), ex)
@@ -690,7 +690,7 @@ SaiRotina:
         Catch ex As SqlClient.SqlException
             ' 547 is SQL Server's constraint-conflict error. It is reported as a dependency, for
             ' example when other rows still reference this answer.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabSOS_SATISFACAO_RESPOSTASSingular")), ex)
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSOS_SATISFACAO_RESPOSTASSingular")), ex)

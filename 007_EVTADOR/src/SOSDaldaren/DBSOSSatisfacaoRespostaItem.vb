@@ -704,7 +704,7 @@ Namespace SOSDaldaren
                 ' 2601 and 2627 are SQL Server's duplicate-key errors, for a unique index and for
                 ' a unique or primary-key constraint. The message names question and response
                 ' together, the same pair CarregaAK1 looks up by.
-                If ex.Number = 2601 Or ex.Number = 2627 Then
+                If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                     Msg = String.Format(Valor("WErroJaCadastradoM"), _
                                         Valor("TabSOS_SATISFACAO_RESPOSTAS_ITENSSingular"), _
                                         String.Format("{0} {1},{2}.", Valor("WNaoPodeHaverRepeticaoEntre"), _
@@ -797,7 +797,7 @@ Namespace SOSDaldaren
                     Trans = Nothing
                 End If
             Catch ex As SqlException
-                If ex.Number = 547 Then ' Foreign Key Constraint
+                If ex.Number = SQL_POSSUI_DEPENDENCIAS Then ' Foreign Key Constraint
                     oEx = New ApplicationException( _
                         String.Format(Valor("WErroDependenciaM"), _
                                       Valor("TabSOS_SATISFACAO_RESPOSTAS_ITENSSingular")), ex)

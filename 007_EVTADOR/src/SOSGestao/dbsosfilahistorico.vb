@@ -526,7 +526,7 @@ Namespace SOSGestao
 			Catch ex As SqlException
 				' SQL Server error 547 is a constraint conflict, such as other rows referencing
 				' this one by foreign key.
-				If ex.Number = 547 Then
+				If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 					oEx = New ApplicationException("Este registro de SosFilaHistorico não pode ser removido porque outros objetos dependem dele.", ex)
 				Else
 					oEx = New ApplicationException("Erro durante a remoção de registro em SosFilaHistorico. ", ex)

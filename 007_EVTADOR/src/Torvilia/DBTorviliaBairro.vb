@@ -383,7 +383,7 @@ Public Class DBTorviliaBairro
 		Catch ex As SqlException
 			' SQL Server duplicate-key errors: 2601 is a unique index, 2627 is a unique
 			' constraint. The message says COD_BAIRRO cannot repeat.
-			If ex.Number = 2601 Or ex.Number = 2627 Then
+			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				exc = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTORVILIA_BAIRROSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTorviliaBairrosColCOD_BAIRRO"))), ex)
 			Else
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_BAIRROSSingular")), ex)
@@ -459,7 +459,7 @@ Public Class DBTorviliaBairro
 		Catch ex As SqlException
 			' SQL Server constraint conflict: the row is still referenced elsewhere, so it cannot
 			' be deleted.
-			If ex.Number = 547 Then
+			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTORVILIA_BAIRROSSingular")), ex)
 			Else
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_BAIRROSSingular")), ex)

@@ -254,8 +254,8 @@ Public Class DBTorviliaChamado
         Catch ex As SqlClient.SqlException
             ' SQL Server errors 2601 and 2627 are duplicate-key violations on a unique index or
             ' primary key. They are reported as an already-registered record.
-            If ex.Number = 2601 _
-                Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA _
+                Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 
                 AppException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTORVILIA_CHAMADOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTorviliaESsColCOD_HOSPITAL"))), ex)
             Else
@@ -343,7 +343,7 @@ Public Class DBTorviliaChamado
         Catch ex As SqlClient.SqlException
             ' SQL Server error 547 is a constraint violation, such as another table still
             ' referencing this row. It is reported as a dependency error.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 AppException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTORVILIA_CHAMADOSSingular")), ex)
             Else
                 AppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_CHAMADOSSingular")), ex)

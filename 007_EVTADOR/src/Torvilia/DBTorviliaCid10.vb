@@ -575,7 +575,7 @@ Public Class DBTorviliaCid10
         Catch ex As SqlException
             ' SQL Server numbers 2601 and 2627 are duplicate-key violations. They are reported as
             ' a repeated entry, naming the CID10 code column.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 eReturn = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTORVILIA_CID10Singular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTorviliaCid10sColCOD_CID10"))), ex)
             Else
                 eReturn = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_CID10Singular")), ex)
@@ -665,7 +665,7 @@ Public Class DBTorviliaCid10
         Catch ex As SqlException
             ' SQL Server error 547 is a constraint conflict. Here it is reported as the row still
             ' having dependent records.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 eReturn = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTORVILIA_CID10Singular")), ex)
             Else
                 eReturn = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_CID10Singular")), ex)

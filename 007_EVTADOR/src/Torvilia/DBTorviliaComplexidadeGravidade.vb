@@ -356,7 +356,7 @@ Public Class DBTorviliaComplexidadeGravidade
 		Catch exSql As SqlClient.SqlException
 			' 2601 and 2627 are SQL Server duplicate-key errors on a unique index or constraint.
 			' The message names GRAVIDADE as the field that cannot repeat.
-			If exSql.Number = 2601 Or exSql.Number = 2627 Then
+			If exSql.Number = SQL_CHAVE_DUPLICADA Or exSql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 				exc = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTORVILIA_COMPLEXIDADES_GRAVIDADESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTorviliaComplexidadeGravidadesColGRAVIDADE"))), exSql)
 			Else
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_COMPLEXIDADES_GRAVIDADESSingular")), exSql)
@@ -441,7 +441,7 @@ Sair:
 		Catch exSql As SqlClient.SqlException
 			' 547 is SQL Server's constraint conflict, reported as a dependency: other rows still
 			' reference this one.
-			If exSql.Number = 547 Then
+			If exSql.Number = SQL_POSSUI_DEPENDENCIAS Then
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTORVILIA_COMPLEXIDADES_GRAVIDADESSingular")), exSql)
 			Else
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_COMPLEXIDADES_GRAVIDADESSingular")), exSql)

@@ -453,7 +453,7 @@ Public Class DBTorviliaES
         Catch ex As SqlException
             ' 2601 and 2627 are the SQL Server errors for a duplicate key in a unique index or
             ' constraint. The message names the hospital column as the one that cannot repeat.
-            If ex.Number = 2601 Or ex.Number = 2627 Then  'Violation in unique index or Violation in unique constraint
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then  'Violation in unique index or Violation in unique constraint
                 'Cadastro Duplicado 
                 objAppException = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), _
                                                                          ML.Valor("TabTORVILIA_ESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTorviliaESsColCOD_HOSPITAL"))), ex)
@@ -538,7 +538,7 @@ sai:
         Catch ex As SqlException
             ' 547 is the SQL Server error for a constraint conflict, reported as the record still
             ' having dependents.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 objAppException = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTORVILIA_ESSingular")), ex)
             Else
                 objAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_ESSingular")), ex)

@@ -586,7 +586,7 @@ Namespace Torvilia
                 ' 2601 and 2627 are the SQL Server errors for a duplicate in a unique index or in
                 ' a unique or primary key constraint. They get the "already registered" message.
                 ' All other SQL errors get the generic save message.
-                If (sqlex.Number = 2601 Or sqlex.Number = 2627) Then
+                If (sqlex.Number = SQL_CHAVE_DUPLICADA Or sqlex.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
                     e = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTORVILIA_ENCAMINHAMENTOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTorviliaServicoTipoSocorrosColCOD_DECISAO"))), sqlex)
                 Else
                     e = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_ENCAMINHAMENTOSSingular")), sqlex)
@@ -668,7 +668,7 @@ Namespace Torvilia
             Catch sqlex As SqlClient.SqlException
                 ' 547 is the SQL Server constraint-conflict error, raised when other rows still
                 ' reference this one. It gets the dependency message.
-                If sqlex.Number = 547 Then
+                If sqlex.Number = SQL_POSSUI_DEPENDENCIAS Then
                     e = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTORVILIA_ENCAMINHAMENTOSSingular")), sqlex)
                 Else
                     e = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_ENCAMINHAMENTOSSingular")), sqlex)

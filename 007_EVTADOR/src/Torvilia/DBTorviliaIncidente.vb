@@ -491,7 +491,7 @@ Public Class DBTorviliaIncidente
             ' SQL Server raises 2601 for a duplicate key in a unique index and 2627 for a unique
             ' or primary key constraint. Both are reported as a repeated record, and the message
             ' names the TIPO column.
-            If sqlExp.Number = 2601 Or sqlExp.Number = 2627 Then
+            If sqlExp.Number = SQL_CHAVE_DUPLICADA Or sqlExp.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTORVILIA_INCIDENTESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTorviliaIncidentesColTIPO"))), sqlExp)
             Else
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_INCIDENTESSingular")), sqlExp)
@@ -580,7 +580,7 @@ Public Class DBTorviliaIncidente
         Catch sqlExp As SqlClient.SqlException
             ' SQL Server error 547 is a constraint conflict, reported here as the record still
             ' having dependents. Any other SQL error gets the generic removal message.
-            If sqlExp.Number = 547 Then
+            If sqlExp.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTORVILIA_INCIDENTESSingular")), sqlExp)
             Else
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_INCIDENTESSingular")), sqlExp)

@@ -505,7 +505,7 @@ Namespace Torvilia
                 ' SQL Server numbers 2601 and 2627 are unique index and unique constraint
                 ' violations. The message names the COD_CIDADE column as the one that cannot
                 ' repeat.
-                If ex.Number = 2601 Or ex.Number = 2627 Then
+                If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                     oErr = New ApplicationException( _
                                 String.Format(ML.Valor("WErroJaCadastradoM"), _
                                 ML.Valor("TabTORVILIA_MUNICIPIOSSingular"), _
@@ -605,7 +605,7 @@ Namespace Torvilia
             Catch ex As SqlException
                 ' SQL Server number 547 is a constraint conflict, reported as a dependency error
                 ' rather than a generic removal failure.
-                If ex.Number = 547 Then
+                If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                     oErr = New ApplicationException( _
                                 String.Format(ML.Valor("WErroDependenciaM"), _
                                 ML.Valor("TabTORVILIA_MUNICIPIOSSingular")), ex)

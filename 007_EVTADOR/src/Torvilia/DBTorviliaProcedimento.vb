@@ -338,7 +338,7 @@ Public Class DBTorviliaProcedimento
             ' 2601 and 2627 are SQL Server's duplicate key errors for a unique index and a unique
             ' constraint. They are shown as an "already registered" message naming MOTIVO as the
             ' column that may not repeat.
-            If ex.Number = 2601 Or ex.Number = 2627 Then
+            If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 errReturn = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTORVILIA_PROCEDIMENTOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTorviliaProcedimentosColMOTIVO"))), ex)
             Else : errReturn = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_PROCEDIMENTOSSingular")), ex)
             End If
@@ -415,7 +415,7 @@ Public Class DBTorviliaProcedimento
             ' 547 is SQL Server's constraint conflict error. Here it means other rows still
             ' reference this procedure, so it is reported as a dependency rather than a generic
             ' removal error.
-            If ex.Number = 547 Then
+            If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 errReturn = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTORVILIA_PROCEDIMENTOSSingular")), ex)
             Else : errReturn = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_PROCEDIMENTOSSingular")), ex)
             End If

@@ -643,7 +643,7 @@ Namespace Torvilia
                 ' 2601 and 2627 are the SQL Server duplicate-key and unique-constraint errors.
                 ' They get the "already registered" message, and any other SQL error gets the
                 ' generic save message.
-                If (sqlEx.Number = 2601 Or sqlEx.Number = 2627) Then
+                If (sqlEx.Number = SQL_CHAVE_DUPLICADA Or sqlEx.Number = SQL_CHAVE_INDICE_DUPLICADA) Then
                     oE = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTORVILIA_RESTRICOESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTorviliaServicoTipoSocorrosColCOD_DECISAO"))), sqlEx)
                 Else
                     oE = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_RESTRICOESSingular")), sqlEx)
@@ -731,7 +731,7 @@ Namespace Torvilia
             Catch sqlEx As SqlException
                 ' 547 is the SQL Server constraint-violation error, raised here when other rows
                 ' still reference this record. It is mapped to the dependency message.
-                If sqlEx.Number = 547 Then
+                If sqlEx.Number = SQL_POSSUI_DEPENDENCIAS Then
                     oE = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTORVILIA_RESTRICOESSingular")), sqlEx)
                 Else
                     oE = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_RESTRICOESSingular")), sqlEx)

@@ -495,7 +495,7 @@ Public Class DBTorviliaTipoSocorro
         Catch sqlEx As SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and a unique
             ' constraint. They are reported as a repeated COD_TS.
-            If sqlEx.Number = 2601 Or sqlEx.Number = 2627 Then
+            If sqlEx.Number = SQL_CHAVE_DUPLICADA Or sqlEx.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), _
                             ML.Valor("TabTORVILIA_TIPOS_SOCORROSingular"), _
                             String.Format("{0} {1}.", _
@@ -563,7 +563,7 @@ Public Class DBTorviliaTipoSocorro
         Catch sqlEx As SqlException
             ' 547 is SQL Server's constraint-conflict error. Here it means another table still
             ' references this row.
-            If sqlEx.Number = 547 Then
+            If sqlEx.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), _
                                             ML.Valor("TabTORVILIA_TIPOS_SOCORROSingular")), sqlEx)
             Else

@@ -173,10 +173,10 @@ Public Class MontadorChamadoChat
       origem.SetInfoGPS(New BOInfoGPS)
       origem.InfoGPS.Marcador = New BOGPSCoordenada(conversa.Latitude.Value, conversa.Longitude.Value)
       origem.InfoGPS.raio = Geocoder.Raio(eGPSQualidade.AppSamu192)
-      origem.GpsQualidade = 7
-      origem.GPSSituacao = 6
+      origem.GpsQualidade = eGPSQualidade.AppSamu192
+      origem.GPSSituacao = eGPSSituacao.AtualizadoApp192
     Else
-      origem.GPSSituacao = 0
+      origem.GPSSituacao = eGPSSituacao.NãoAtualizado
     End If
     origem.LeitoConfirmado = False
     origem.EquipesReservadas = False

@@ -53,7 +53,7 @@ Namespace Torvilia
             If encaminhamento.CarregaAK1(codPaciente, trans) Then
 
                 encaminhamento.HorarioRegistro = BOMisc.DataHoraAtual(trans)
-                encaminhamento.Acao = 2
+                encaminhamento.Acao = eAcaoEncaminhamento.Remover
                 encaminhamento.Erros = 0
 
                 encaminhamento.Salva(trans)
@@ -75,7 +75,7 @@ Namespace Torvilia
             encaminhamento.IdHabilitacaoGrupo = detalhe?.IdHabilitacaoGrupo
 
             encaminhamento.HorarioRegistro = BOMisc.DataHoraAtual(trans)
-            encaminhamento.Acao = 1
+            encaminhamento.Acao = eAcaoEncaminhamento.Atualizar
             ' Erros returns to 0 whenever a new action is marked.
             encaminhamento.Erros = 0
 
@@ -87,12 +87,12 @@ Namespace Torvilia
                 Dim encaminhamento As New BOTorviliaEncaminhamento
                 If encaminhamento.CarregaAK1(CodPaciente, trans) Then
                     ' A record holding the Acao written by MarcaRemocaoEncaminhamento is never
-                    ' switched back to 1. A missing Acao counts as 0.
-                    If encaminhamento.Acao.GetValueOrDefault(0) <> 2 Then
+                    ' switched back to Atualizar. A missing Acao counts as SemAcao.
+                    If encaminhamento.Acao.GetValueOrDefault(0) <> eAcaoEncaminhamento.Remover Then
                         ' Only records that already carry an IdEncaminhamento are marked again.
                         If encaminhamento.IdEncaminhamento IsNot Nothing Then
                             encaminhamento.HorarioRegistro = BOMisc.DataHoraAtual(trans)
-                            encaminhamento.Acao = 1
+                            encaminhamento.Acao = eAcaoEncaminhamento.Atualizar
                             encaminhamento.Erros = 0
 
                             encaminhamento.Salva(trans)

@@ -1,7 +1,7 @@
 Namespace Torvilia
 ''' <summary>
-''' Keeps local restriction rows in step with team status: Acao 1 marks a restriction and Acao 2
-''' removes it.
+''' Keeps local restriction rows in step with team status: Acao Atualizar marks a restriction
+''' and Acao Remover removes it.
 ''' </summary>
 Public Class ControleRestricao
 
@@ -80,11 +80,11 @@ Public Class ControleRestricao
         restricaoTorvilia.Cnes = equipe.Cnes
         restricaoTorvilia.Criacao = evento.Datahora
         restricaoTorvilia.Justificativa = evento.Descricao
-        restricaoTorvilia.NivelRestricao = 2
+        restricaoTorvilia.NivelRestricao = RedeAssistencial.Modelo.Restricao.V1.Restricao.NiveisRestricao.Bloqueado
         restricaoTorvilia.NomeClienteOrigem = central.Nome
         ' Throws if the event has no date and time.
         restricaoTorvilia.PrevisaoFim = evento.Datahora.Value.AddHours(HORAS_RESTRICAO)
-        restricaoTorvilia.TipoRestricao = 1
+        restricaoTorvilia.TipoRestricao = RedeAssistencial.Modelo.Restricao.V1.Restricao.TiposRestricao.ES
         Return restricaoTorvilia
     End Function
 
@@ -130,7 +130,7 @@ Public Class ControleRestricao
                                                     trans,
                                                     eDatabases.Producao)
         For Each r In restricoes
-            r.Acao = 2
+            r.Acao = eAcaoRestricao.Remover
             r.CodEventoRemocao = evento.CodEvento
             ' Clears the error count on every closed row.
             r.Erros = 0
@@ -146,7 +146,7 @@ Public Class ControleRestricao
         DesmarcaTodasRestricoesEquipe(equipe, evento, trans)
 
         Dim r As New BOTorviliaRestricao With {
-            .Acao = 1,
+            .Acao = eAcaoRestricao.Atualizar,
             .CodEquipe = equipe.CodEquipe,
             .CodEvento = evento.CodEvento,
             .Erros = 0,

@@ -163,11 +163,11 @@ Public Class LinhaExibicao
         _municipio = es.Municipio
         _referencia = ref
 
-        ' A missing level, or any value other than 1 or 2, shows as "Operacional".
+        ' A missing level, or any value other than Restrito or Bloqueado, shows as "Operacional".
         Select Case ref.NivelRestricao.GetValueOrDefault(0)
-            Case 1
+            Case RedeAssistencial.Modelo.Restricao.V1.Restricao.NiveisRestricao.Restrito
                 _situacao = "Restrito"
-            Case 2
+            Case RedeAssistencial.Modelo.Restricao.V1.Restricao.NiveisRestricao.Bloqueado
                 _situacao = "Bloqueado"
             Case Else
                 _situacao = "Operacional"

@@ -191,9 +191,9 @@ Namespace Torvilia
             r.IdHabilitacaoGrupo = enc.IdHabilitacaoGrupo
 
             ' Acknowledgement is needed only for a patient found in Producao whose decision has no
-            ' CienteViewer, whose Situacao (default 1) is not 3, and whose call (situation default
-            ' 1) is neither interrupted nor closed.
-            r.NecessitaCiencia = db = eDatabases.Producao AndAlso decisao.CienteViewer Is Nothing AndAlso paciente.Situacao.GetValueOrDefault(1) <> 3 AndAlso Not {eSituacaoChamado.Interrompido, eSituacaoChamado.Encerrado}.Contains(CType(paciente.Chamado.Situacao.GetValueOrDefault(1), eSituacaoChamado))
+            ' CienteViewer, whose Situacao (default Aberto) is not Finalizado, and whose call (situation
+            ' default Aguardando) is neither interrupted nor closed.
+            r.NecessitaCiencia = db = eDatabases.Producao AndAlso decisao.CienteViewer Is Nothing AndAlso paciente.Situacao.GetValueOrDefault(eSituacaoPaciente.Aberto) <> eSituacaoPaciente.Finalizado AndAlso Not {eSituacaoChamado.Interrompido, eSituacaoChamado.Encerrado}.Contains(CType(paciente.Chamado.Situacao.GetValueOrDefault(eSituacaoChamado.Aguardando), eSituacaoChamado))
             Return r
         End Function
 

@@ -1284,7 +1284,7 @@ Public Class ManagerMigracaoChamadosWorker
 				For Each oPaciente As BOPaciente In lstPacientes
 					Dim oObservacao As New BOObservacao
 					oObservacao.CodChamado = oPaciente.CodChamado
-					oObservacao.CodUsuario = -1
+					oObservacao.CodUsuario = eUsuariosEspeciais.SAPHAdmin
 					oObservacao.TipoObservacao = eTipoObservacao.Normal
 					oObservacao.Datahora = BOMisc.DataHoraAtual(oTransHist, Nothing)
 					oObservacao.CurrentDB = eDatabases.DataWarehouse

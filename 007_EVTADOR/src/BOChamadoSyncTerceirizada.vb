@@ -239,11 +239,11 @@ Public Class BOChamadoSyncTerceirizada
             info.Chamado.Salva(TR)
 
 
-            ' The note is recorded under user -1 with type 2, and its text carries the call code
-            ' from the outsourced center.
+            ' The note is recorded under the SAPHAdmin user as a system note, and its text carries the
+            ' call code from the outsourced center.
             Dim obs As New BOObservacao With {
                 .CodChamado = info.Chamado.CodChamado,
-                .CodUsuario = -1,
+                .CodUsuario = eUsuariosEspeciais.SAPHAdmin,
                 .Datahora = dtAtual,
                 .Obs = String.Format(ML.Valor("wObservacaoChamadoRemotoAberto"), CodChamadoOriginal.ToString),
                 .TipoObservacao = eTipoObservacao.Sistema

@@ -9,8 +9,8 @@ Public Class ChamadosTests
     <Fact>
     Public Sub AbreChamadoGravaChamadoOrigemPacienteObservacaoEAndamento()
         Banco.Inicializa()
-        Dim c = CenarioOperacao.Novo("E14", eDireitos.AberturaChamadoSocorro)
-        Dim dados = c.DadosSocorro("Maria E14", "Queda da própria altura")
+        Dim c = CenarioOperacao.Novo("Chamados", eDireitos.AberturaChamadoSocorro)
+        Dim dados = c.DadosSocorro("Maria Chamados", "Queda da própria altura")
         dados.Observacoes = New List(Of BOObservacao) From {New BOObservacao With {.CodUsuario = c.Usuario.CodUsuario, .Obs = "Vizinho ligou"}}
 
         Dim resposta = BOChamado.AbreChamado(dados)
@@ -19,7 +19,7 @@ Public Class ChamadosTests
         Dim chamado As New BOChamado
         Assert.True(chamado.Carrega(resposta.CodChamado.Value))
         Assert.Equal(CInt(eSituacaoChamado.Aguardando), chamado.Situacao)
-        Assert.Equal("Maria E14", chamado.Paciente)
+        Assert.Equal("Maria Chamados", chamado.Paciente)
         Dim origem As New BOLocal
         Assert.True(origem.Carrega(chamado.CodOrigem.Value))
         Assert.Equal(chamado.CodChamado, origem.CodChamado)
@@ -30,28 +30,28 @@ Public Class ChamadosTests
         Dim andamento As New BOAndamento
         Assert.True(andamento.CarregaAK1(chamado.CodChamado))
         Assert.Equal(c.Regiao.CodRegiao, andamento.CodRegiao)
-        Assert.Equal("E14 Bairro", andamento.Bairro)
+        Assert.Equal("Chamados Bairro", andamento.Bairro)
     End Sub
 
     ''' <summary>The dispatch board lists one row per open call of the regions and reasons asked for.</summary>
     <Fact>
     Public Sub QuadroDeAndamentoTemUmaLinhaPorChamadoAbertoDaRegiao()
         Banco.Inicializa()
-        Dim c = CenarioOperacao.Novo("E15", eDireitos.AberturaChamadoSocorro)
-        Dim outra = CenarioOperacao.Novo("E15B", eDireitos.AberturaChamadoSocorro)
+        Dim c = CenarioOperacao.Novo("Quadro", eDireitos.AberturaChamadoSocorro)
+        Dim outra = CenarioOperacao.Novo("ForaDoQuadro", eDireitos.AberturaChamadoSocorro)
         Dim codigos As New List(Of Integer)
-        For Each paciente In {"Pedro E15", "Paula E15"}
+        For Each paciente In {"Pedro Quadro", "Paula Quadro"}
             codigos.Add(BOChamado.AbreChamado(c.DadosSocorro(paciente, "Falta de ar")).CodChamado.Value)
         Next
-        Assert.True(BOChamado.AbreChamado(outra.DadosSocorro("Outro E15B", "Falta de ar")).Sucesso)
+        Assert.True(BOChamado.AbreChamado(outra.DadosSocorro("Outro ForaDoQuadro", "Falta de ar")).Sucesso)
 
         Dim filtro As New FiltroAndamento With {.MotivosAndamento = "0,1", .ListaRegioes = New List(Of Integer) From {c.Regiao.CodRegiao.Value}}
         Dim quadro = BOAndamento.CarregaDT(filtro)
 
         Assert.Equal(codigos, quadro.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("COD_CHAMADO"))).OrderBy(Function(x) x))
         Dim linha = quadro.Rows(0)
-        Assert.Equal("E15 Serviço", linha("SERVICO"))
-        Assert.Equal("E15 Operador", linha("TARM"))
+        Assert.Equal("Quadro Serviço", linha("SERVICO"))
+        Assert.Equal("Quadro Operador", linha("TARM"))
         Assert.Equal(BOSituacaoChamado.Valor2Texto(eSituacaoChamado.Aguardando), linha("SITUACAO_STR"))
         ' Transport calls are another board.
         filtro.MotivosAndamento = "2"
@@ -62,8 +62,8 @@ Public Class ChamadosTests
     Public Sub RegraRecusadaDevolveSucessoFalsoComSuaMensagem()
         Banco.Inicializa()
         ' An operator without the right to open rescue calls.
-        Dim c = CenarioOperacao.Novo("E14R")
-        Dim dados = c.DadosSocorro("João E14R", "Dor no peito")
+        Dim c = CenarioOperacao.Novo("AberturaNegada")
+        Dim dados = c.DadosSocorro("João AberturaNegada", "Dor no peito")
 
         Dim resposta = BOChamado.AbreChamado(dados)
 
@@ -74,19 +74,19 @@ Public Class ChamadosTests
 
         ' The rules run in their order: a neighbourhood outside every region stops at the origin's
         ' rule, before the user's.
-        Dim bairro As New BOBairro With {.CodCidade = c.Bairro.CodCidade, .Nome = "E14R Sem região", .Ativo = True}
+        Dim bairro As New BOBairro With {.CodCidade = c.Bairro.CodCidade, .Nome = "AberturaNegada Sem região", .Ativo = True}
         bairro.Salva()
         dados.Origem.CodBairro = bairro.CodBairro
         resposta = BOChamado.AbreChamado(dados)
         Assert.Equal("Origem.CodBairro", resposta.Mensagens.Single().Escopo)
-        Assert.Equal("Bairro E14R Sem região não está associado a uma região.", resposta.Mensagens.Single().Mensagem)
+        Assert.Equal("Bairro AberturaNegada Sem região não está associado a uma região.", resposta.Mensagens.Single().Mensagem)
     End Sub
 
     <Fact>
     Public Sub EtapaQueFalhaDesfazOQueAAberturaJaGravou()
         Banco.Inicializa()
-        Dim c = CenarioOperacao.Novo("E14T", eDireitos.AberturaChamadoSocorro)
-        Dim dados = c.DadosSocorro("Ana E14T", "Convulsão")
+        Dim c = CenarioOperacao.Novo("EtapaFalha", eDireitos.AberturaChamadoSocorro)
+        Dim dados = c.DadosSocorro("Ana EtapaFalha", "Convulsão")
         ' A note without text passes the rules and fails when saved, after the call, its origin and
         ' its patient were written.
         dados.Observacoes = New List(Of BOObservacao) From {New BOObservacao With {.CodUsuario = c.Usuario.CodUsuario}}
@@ -104,19 +104,19 @@ Public Class ChamadosTests
     <Fact>
     Public Sub ReservaDoPacienteBarraOutroOperadorAteSerLiberada()
         Banco.Inicializa()
-        Dim c = CenarioOperacao.Novo("E14Q", eDireitos.AberturaChamadoSocorro)
-        Dim resposta = BOChamado.AbreChamado(c.DadosSocorro("Rui E14Q", "Desmaio"))
+        Dim c = CenarioOperacao.Novo("Reserva", eDireitos.AberturaChamadoSocorro)
+        Dim resposta = BOChamado.AbreChamado(c.DadosSocorro("Rui Reserva", "Desmaio"))
         Assert.True(resposta.Sucesso, CenarioOperacao.Texto(resposta.Mensagens))
         Dim codChamado = resposta.CodChamado.Value
         Dim codPaciente = BOPaciente.CarregaArray(New FiltroPaciente With {.CodChamado = codChamado}).Single().CodPaciente.Value
-        Dim outro = CenarioOperacao.Novo("E14Q2")
+        Dim outro = CenarioOperacao.Novo("Barrado")
 
         Dim reserva = BOChamadoTicket.ReservaChamado(codChamado, codPaciente, New BOChamadoTicket.Reserva With {.CodUsuario = c.Usuario.CodUsuario.Value}, Nothing)
         Assert.Equal(c.Usuario.CodUsuario.Value, BOChamadoTicket.ExisteReservaChamado(codChamado, codPaciente).CodUsuario)
 
         ' Another operator is refused while the 30 seconds last; the owner renews with the time he got.
         Dim ex = Assert.Throws(Of ApplicationException)(Function() BOChamadoTicket.ReservaChamado(codChamado, codPaciente, New BOChamadoTicket.Reserva With {.CodUsuario = outro.Usuario.CodUsuario.Value}, Nothing))
-        Assert.StartsWith("Este paciente está em reserva pelo usuário E14Q Operador", ex.Message)
+        Assert.StartsWith("Este paciente está em reserva pelo usuário Reserva Operador", ex.Message)
         Assert.Throws(Of ApplicationException)(Sub() BOChamadoTicket.LiberaReserva(codChamado, New BOChamadoTicket.Reserva With {.CodUsuario = outro.Usuario.CodUsuario.Value, .CodPaciente = codPaciente}))
         reserva = BOChamadoTicket.ReservaChamado(codChamado, codPaciente, reserva, reserva)
 

@@ -33,7 +33,7 @@ Public Class DecisoesTests
     <Fact>
     Public Sub PrimeiraDecisaoDoReguladorGravaDecisaoEPoeOChamadoEmMissao()
         Banco.Inicializa()
-        ComChamadoEnviado("E18",
+        ComChamadoEnviado("Decisao",
             Sub(c, equipe, abertura)
                 Dim dados = Decisao(c, abertura, eTipoDecisao.Primeira, eDecisoes.IntervencaoNecessariaEPossivel)
 
@@ -57,15 +57,15 @@ Public Class DecisoesTests
                 andamento.CarregaAK1(chamado.CodChamado)
                 Assert.Equal(gravada.CodDecisao, andamento.CodDecisao)
                 Assert.Equal(BODecisoes.Valor2Texto(eDecisoes.IntervencaoNecessariaEPossivel), andamento.DecisaoStr)
-                Assert.Equal("E18 Operador", andamento.Medico)
+                Assert.Equal("Decisao Operador", andamento.Medico)
             End Sub)
     End Sub
 
     <Fact>
     Public Sub RegraRecusadaDevolveSuaMensagemEAEtapaNaoGrava()
         Banco.Inicializa()
-        Dim semDireito = CenarioOperacao.Novo("E18U")
-        ComChamadoEnviado("E18R",
+        Dim semDireito = CenarioOperacao.Novo("SemDireito")
+        ComChamadoEnviado("Recusa",
             Sub(c, equipe, abertura)
                 Dim casos As New List(Of (Dados As RegistroDecisaoDados, Escopo As String, Mensagem As String))
                 Dim futura = Decisao(c, abertura, eTipoDecisao.Primeira, eDecisoes.IntervencaoNaoPertinente)
@@ -93,7 +93,7 @@ Public Class DecisoesTests
     <Fact>
     Public Sub SegundaDecisaoComAEquipePedeConfirmacaoEEncerraSuaMissao()
         Banco.Inicializa()
-        ComChamadoEnviado("E18S",
+        ComChamadoEnviado("Segunda",
             Sub(c, equipe, abertura)
                 Dim dados = Decisao(c, abertura, eTipoDecisao.Segunda, eDecisoes.RemocaoNaoNecessaria)
                 Dim dependencias As New BODecisao.InjetorDependencias With {.Solicitante = abertura.Chamado}

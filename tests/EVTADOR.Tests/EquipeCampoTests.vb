@@ -36,9 +36,9 @@ Public Class EquipeCampoTests
     <Fact>
     Public Sub EquipeAbreChamadoEDecideQueNaoPrecisaRemover()
         Banco.Inicializa()
-        Dim c = CenarioOperacao.Novo("E51")
-        Dim equipe = c.NovaEquipe("E51 USB", String.Empty)
-        ParametrizaEquipe(c, equipe, CenarioOperacao.NovoTipoSocorro("E51 Queda"))
+        Dim c = CenarioOperacao.Novo("Campo")
+        Dim equipe = c.NovaEquipe("Campo USB", String.Empty)
+        ParametrizaEquipe(c, equipe, CenarioOperacao.NovoTipoSocorro("Campo Queda"))
         Dim desfaz = {DefineParametro(eParametros.PacienteExistenteSocorro, eTiposValorParametro.Bit, True), DefineParametro(eParametros.DiagDemaisSocorros, eTiposValorParametro.Bit, True)}
         Try
             GeradorChamadoEquipe.AbreSolicitacaoEquipe(equipe.GPSId)
@@ -73,15 +73,15 @@ Public Class EquipeCampoTests
     <Fact>
     Public Sub EquipeForaDeOperacaoOuEmMissaoNaoAbreChamado()
         Banco.Inicializa()
-        Dim c = CenarioOperacao.Novo("E51R")
-        Dim equipe = c.NovaEquipe("E51R USB", String.Empty)
-        ParametrizaEquipe(c, equipe, CenarioOperacao.NovoTipoSocorro("E51R Queda"))
+        Dim c = CenarioOperacao.Novo("Parada")
+        Dim equipe = c.NovaEquipe("Parada USB", String.Empty)
+        ParametrizaEquipe(c, equipe, CenarioOperacao.NovoTipoSocorro("Parada Queda"))
         Dim desfaz = DefineParametro(eParametros.PacienteExistenteSocorro, eTiposValorParametro.Bit, True)
         Try
             equipe.Situacao = eSituacaoEquipe.ForaDeAcao
             equipe.Salva()
             Assert.Equal("Equipe não se encontra operacional.", Assert.Throws(Of ApplicationException)(Sub() GeradorChamadoEquipe.AbreSolicitacaoEquipe(equipe.GPSId)).Message)
-            Assert.Equal("Não foi possível encontrar uma equipe registrada para 'E51R nenhuma'", Assert.Throws(Of ApplicationException)(Sub() GeradorChamadoEquipe.AbreSolicitacaoEquipe("E51R nenhuma")).Message)
+            Assert.Equal("Não foi possível encontrar uma equipe registrada para 'Parada nenhuma'", Assert.Throws(Of ApplicationException)(Sub() GeradorChamadoEquipe.AbreSolicitacaoEquipe("Parada nenhuma")).Message)
 
             equipe.Carrega(equipe.CodEquipe.Value)
             equipe.Situacao = eSituacaoEquipe.Operacional

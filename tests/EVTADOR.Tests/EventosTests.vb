@@ -9,15 +9,15 @@ Public Class EventosTests
     <Fact>
     Public Sub DeslocarGravaOEventoDaEquipeEAvisaOCelular()
         Banco.Inicializa()
-        Dim c = CenarioOperacao.Novo("E19", eDireitos.AberturaChamadoSocorro)
+        Dim c = CenarioOperacao.Novo("Eventos", eDireitos.AberturaChamadoSocorro)
         Dim token = Guid.NewGuid().ToString("N")
-        Dim equipe = c.NovaEquipe("E19 USB", token)
-        Dim tipoSocorro = CenarioOperacao.NovoTipoSocorro("E19 Trauma")
+        Dim equipe = c.NovaEquipe("Eventos USB", token)
+        Dim tipoSocorro = CenarioOperacao.NovoTipoSocorro("Eventos Trauma")
         Dim desfaz = DefineParametro(eParametros.PacienteExistenteSocorro, eTiposValorParametro.Bit, True)
         Try
             CenarioOperacao.CelularesNoStandIn()
 
-            Dim dados = c.AbreChamadoComEquipe("Luiz E19", equipe, tipoSocorro)
+            Dim dados = c.AbreChamadoComEquipe("Luiz Eventos", equipe, tipoSocorro)
 
             equipe.Carrega(equipe.CodEquipe.Value)
             Assert.Null(equipe.CodEventoSelecao)
@@ -46,12 +46,12 @@ Public Class EventosTests
     <Fact>
     Public Sub FabricaRecusaEventoForaDaMissaoEOQueOCelularMandaAdiantado()
         Banco.Inicializa()
-        Dim c = CenarioOperacao.Novo("E19R", eDireitos.AberturaChamadoSocorro)
-        Dim equipe = c.NovaEquipe("E19R USB", String.Empty)
-        Dim outra = c.NovaEquipe("E19R USA", String.Empty)
+        Dim c = CenarioOperacao.Novo("Fabrica", eDireitos.AberturaChamadoSocorro)
+        Dim equipe = c.NovaEquipe("Fabrica USB", String.Empty)
+        Dim outra = c.NovaEquipe("Fabrica USA", String.Empty)
         Dim desfaz = DefineParametro(eParametros.PacienteExistenteSocorro, eTiposValorParametro.Bit, True)
         Try
-            Dim dados = c.AbreChamadoComEquipe("Rita E19R", equipe, CenarioOperacao.NovoTipoSocorro("E19R Trauma"))
+            Dim dados = c.AbreChamadoComEquipe("Rita Fabrica", equipe, CenarioOperacao.NovoTipoSocorro("Fabrica Trauma"))
 
             ' A team nobody selected is not sent.
             Dim ex = Assert.Throws(Of ApplicationException)(Function() New BOEvento.FabricaDeEventos().CriaDeslocar(dados.Chamado, outra, dados.Decisao, c.Usuario.CodUsuario.Value, eOrigensEventos.SAPHCliente))

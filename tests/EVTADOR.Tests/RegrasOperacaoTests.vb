@@ -10,13 +10,13 @@ Public Class RegrasOperacaoTests
     <Fact>
     Public Sub FatoCausadorRegulaADecisaoAutomaticamente()
         Banco.Inicializa()
-        Dim motivo As New BOMotivoManterRegulacao With {.Nome = "E52 Aguarda vaga"}
+        Dim motivo As New BOMotivoManterRegulacao With {.Nome = "Regras Aguarda vaga"}
         motivo.Salva()
-        Dim tipoSocorro = CenarioOperacao.NovoTipoSocorro("E52 Dor torácica")
-        Dim completo As New BOFatoCausador With {.Nome = "E52 Dor no peito", .Fluxo = eServicoFluxo.RegulacaoAutomatica, .Gravidade = 2, .CodTS = tipoSocorro.CodTs, .CodMotivoManterRegulacao = motivo.CodMotMReg}
+        Dim tipoSocorro = CenarioOperacao.NovoTipoSocorro("Regras Dor torácica")
+        Dim completo As New BOFatoCausador With {.Nome = "Regras Dor no peito", .Fluxo = eServicoFluxo.RegulacaoAutomatica, .Gravidade = 2, .CodTS = tipoSocorro.CodTs, .CodMotivoManterRegulacao = motivo.CodMotMReg}
         completo.Salva()
         ' Without an aid type of its own, the default of the reception parameter stands in.
-        Dim semTipo As New BOFatoCausador With {.Nome = "E52 Mal-estar", .Fluxo = eServicoFluxo.RegulacaoAutomatica, .Gravidade = 4, .CodMotivoManterRegulacao = motivo.CodMotMReg}
+        Dim semTipo As New BOFatoCausador With {.Nome = "Regras Mal-estar", .Fluxo = eServicoFluxo.RegulacaoAutomatica, .Gravidade = 4, .CodMotivoManterRegulacao = motivo.CodMotMReg}
         semTipo.Salva()
         ' The diagnosis switches, and the reception parameter's positional defaults (aid type;CID-10;transport type;transport reason).
         Dim desfaz = {DefineParametro(eParametros.DiagPrimeiraDecisao, eTiposValorParametro.Bit, True), DefineParametro(eParametros.DiagTransportes, eTiposValorParametro.Bit, False),
@@ -46,29 +46,29 @@ Public Class RegrasOperacaoTests
     <Fact>
     Public Sub VeiculoDeOutroTipoOuCidadeNaoEntraNaEquipe()
         Banco.Inicializa()
-        Dim c = CenarioOperacao.Novo("E52")
-        Dim equipe = c.NovaEquipe("E52 USA", String.Empty)
+        Dim c = CenarioOperacao.Novo("Regras")
+        Dim equipe = c.NovaEquipe("Regras USA", String.Empty)
         ' The rule of vehicle types is not switched on while a team breaks it.
         Dim p128 As New BOParametro
         p128.CarregaAK1(eParametros.EquipeConsistirTipoVeiculo)
         p128.ValorBit = True
-        Assert.Contains("E52 USA", Assert.Throws(Of ApplicationException)(Sub() p128.Salva()).Message)
+        Assert.Contains("Regras USA", Assert.Throws(Of ApplicationException)(Sub() p128.Salva()).Message)
         Try
             DefineRegra(eParametros.EquipeConsistirTipoVeiculo, True)
             Dim ex = Assert.Throws(Of ApplicationException)(Sub() equipe.Salva())
-            Assert.Equal("Não é possível registrar o veículo com um tipo incompatível com o tipo da equipe E52 USA.", ex.Message)
+            Assert.Equal("Não é possível registrar o veículo com um tipo incompatível com o tipo da equipe Regras USA.", ex.Message)
             Dim compativel As New BOTipoVeiculoTipoEquipe With {.CodTipoVeiculo = equipe.Veiculo.CodTipoVeiculo, .CodTipoEquipe = equipe.CodTipoEquipe}
             compativel.Salva()
             equipe.Salva()
 
             ' With parameter 129 the team's vehicle stays in the city of the team's base.
             DefineRegra(eParametros.EquipeConsistirCidadeVeiculo, True)
-            Dim outraCidade As New BOCidade With {.CodEstado = c.Bairro.Cidade.CodEstado, .Nome = "E52 Outra cidade", .Ativo = True}
+            Dim outraCidade As New BOCidade With {.CodEstado = c.Bairro.Cidade.CodEstado, .Nome = "Regras Outra cidade", .Ativo = True}
             outraCidade.Salva()
             Dim veiculo = equipe.Veiculo
             veiculo.CodCidade = outraCidade.CodCidade
             ex = Assert.Throws(Of ApplicationException)(Sub() veiculo.Salva())
-            Assert.Equal("Não é possível registrar o veículo em cidade diferente da base da equipe E52 USA.", ex.Message)
+            Assert.Equal("Não é possível registrar o veículo em cidade diferente da base da equipe Regras USA.", ex.Message)
         Finally
             DefineRegra(eParametros.EquipeConsistirTipoVeiculo, False)
             DefineRegra(eParametros.EquipeConsistirCidadeVeiculo, False)

@@ -165,7 +165,7 @@ Public Class AvisosTests
         ' The team's last answered event is another one, so confirming this event leaves the team as it is.
         Using conexao = DBControl.GetDBConnection(eDatabases.Producao),
               cmd As New SqlCommand("INSERT INTO EQUIPES (NOME, COD_TIPO_EQUIPE, COD_CENTRAL, COD_BASE, SITUACAO, MISSION_ID, COD_EVENTO, FCM_REGISTRATION_ID) VALUES (@NOME, 1, 1, 1, 3, 0, 0, @TOKEN) SELECT @@IDENTITY", conexao)
-            cmd.Parameters.AddWithValue("@NOME", "E45 " & token.Substring(0, 8))
+            cmd.Parameters.AddWithValue("@NOME", "Avisos " & token.Substring(0, 8))
             cmd.Parameters.AddWithValue("@TOKEN", token)
             Dim equipe As New BOEquipe
             Assert.True(equipe.Carrega(CInt(cmd.ExecuteScalar())))

@@ -13,16 +13,16 @@ Public Class EncaminhamentosTests
     <Fact>
     Public Sub EncaminhamentoFicaVisivelParaOHospitalDeDestino()
         Banco.Inicializa()
-        Dim CodHospital = NovoHospital("E24 Hospital")
-        DBControl.ExecuteSQL("INSERT INTO SERVICOS_APOIO (NOME) VALUES ('E24 Regulação')")
-        Dim CodServico = CInt(DBControl.CarregaDT("SELECT COD_SERVICO FROM SERVICOS_APOIO WHERE NOME = 'E24 Regulação'", Nothing).Rows(0)(0))
-        DBControl.ExecuteSQL("INSERT INTO CENTRAIS (NOME, ATIVO) VALUES ('E24 Central', 1)")
-        Dim CodCentral = CInt(DBControl.CarregaDT("SELECT COD_CENTRAL FROM CENTRAIS WHERE NOME = 'E24 Central'", Nothing).Rows(0)(0))
-        Dim oTipo As New BOTipoEquipe With {.Nome = "E24 USA", .Ativo = True}
+        Dim CodHospital = NovoHospital("VagaZero Hospital")
+        DBControl.ExecuteSQL("INSERT INTO SERVICOS_APOIO (NOME) VALUES ('VagaZero Regulação')")
+        Dim CodServico = CInt(DBControl.CarregaDT("SELECT COD_SERVICO FROM SERVICOS_APOIO WHERE NOME = 'VagaZero Regulação'", Nothing).Rows(0)(0))
+        DBControl.ExecuteSQL("INSERT INTO CENTRAIS (NOME, ATIVO) VALUES ('VagaZero Central', 1)")
+        Dim CodCentral = CInt(DBControl.CarregaDT("SELECT COD_CENTRAL FROM CENTRAIS WHERE NOME = 'VagaZero Central'", Nothing).Rows(0)(0))
+        Dim oTipo As New BOTipoEquipe With {.Nome = "VagaZero USA", .Ativo = True}
         oTipo.Salva()
-        Dim oEquipe As New BOEquipe With {.Nome = "E24 Equipe", .CodTipoEquipe = oTipo.CodTipoEquipe, .CodCentral = CodCentral, .CodBase = 1, .Situacao = eSituacaoEquipe.Inativa}
+        Dim oEquipe As New BOEquipe With {.Nome = "VagaZero Equipe", .CodTipoEquipe = oTipo.CodTipoEquipe, .CodCentral = CodCentral, .CodBase = 1, .Situacao = eSituacaoEquipe.Inativa}
         oEquipe.Salva()
-        Dim oEvento As New BOEvento With {.CodEquipe = oEquipe.CodEquipe, .CodUsuario = 2401, .Datahora = Now, .Evento = eEventos.Removendo, .Descricao = "E24 removendo"}
+        Dim oEvento As New BOEvento With {.CodEquipe = oEquipe.CodEquipe, .CodUsuario = 2401, .Datahora = Now, .Evento = eEventos.Removendo, .Descricao = "VagaZero removendo"}
         oEvento.Salva()
         oEquipe.Carrega(oEquipe.CodEquipe.Value)
         oEquipe.CodEvento = oEvento.CodEvento
@@ -30,28 +30,28 @@ Public Class EncaminhamentosTests
 
         ' The regulator sends the team's patient to the hospital with no bed ("vaga zero").
         Dim oChamado As New BOChamado With {.CodChamado = 24001, .CodServico = CodServico}
-        Dim oPaciente As New BOPaciente With {.CodChamado = 24001, .CodPaciente = 24001, .Nome = "E24 Paciente", .Idade = 40, .Sexo = "F"}
+        Dim oPaciente As New BOPaciente With {.CodChamado = 24001, .CodPaciente = 24001, .Nome = "VagaZero Paciente", .Idade = 40, .Sexo = "F"}
         Dim oDecisao As New BODecisao With {.CodEquipe = oEquipe.CodEquipe, .CodHospitalDestino = CodHospital, .Gravidade = eGravidades.Media, .EmVagaZero = True}
         Dim Trans As Object = DBControl.CriaTransacao(eDatabases.Producao)
         BOEncaminhamento.GeraESalvaEncaminhamento(oChamado, oPaciente, oDecisao, Trans)
         DBControl.FinalizaTransacao(Trans, True)
 
         Dim oTotal = BOEncaminhamento.CarregaDTTotalHospital(Nothing, Nothing, Nothing).Select($"COD_HOSPITAL = {CodHospital}").Single
-        Assert.Equal("E24 Hospital", oTotal("HOSPITAL"))
+        Assert.Equal("VagaZero Hospital", oTotal("HOSPITAL"))
         Assert.Equal(1, oTotal("QTDE"))
         Dim oEncaminhamento As New BOEncaminhamento
         Assert.True(oEncaminhamento.CarregaAK1(24001, 24001))
-        Assert.Equal("E24 Equipe", oEncaminhamento.Equipe)
-        Assert.Equal("E24 USA", oEncaminhamento.TipoEquipe)
-        Assert.Equal("E24 removendo", oEncaminhamento.Descricao)
+        Assert.Equal("VagaZero Equipe", oEncaminhamento.Equipe)
+        Assert.Equal("VagaZero USA", oEncaminhamento.TipoEquipe)
+        Assert.Equal("VagaZero removendo", oEncaminhamento.Descricao)
         Assert.Equal(BOGravidades.Valor2Texto(eGravidades.Media), oEncaminhamento.Gravidade)
-        Assert.Equal("E24 Central", oEncaminhamento.NomeCentral)
+        Assert.Equal("VagaZero Central", oEncaminhamento.NomeCentral)
         Assert.Equal("0", oEncaminhamento.Removido)
 
         Assert.True(BOEncaminhamento.VerificaExistenciaAtributoEmVagaZero())
         Dim oVagaZero = BOEncaminhamento.CarregaDTVagaZero().Select("CHAMADO = '24001'").Single
-        Assert.Equal("E24 Paciente", oVagaZero("PACIENTE"))
-        Assert.Equal("E24 Regulação", oVagaZero("SERVICOAPOIO"))
+        Assert.Equal("VagaZero Paciente", oVagaZero("PACIENTE"))
+        Assert.Equal("VagaZero Regulação", oVagaZero("SERVICOAPOIO"))
     End Sub
 
     ''' <summary>Inserts a row of another area's table (calls, patients, decisions) and gives its new code.</summary>
@@ -63,11 +63,11 @@ Public Class EncaminhamentosTests
     <Fact>
     Public Sub AtualizadorGeraOEncaminhamentoDeUmChamadoEmAndamento()
         Banco.Inicializa()
-        Dim CodHospital = NovoHospital("E50 Hospital")
-        Dim oEquipe = EquipesTests.NovaEquipe("E50 Equipe")
+        Dim CodHospital = NovoHospital("Atualizador Hospital")
+        Dim oEquipe = EquipesTests.NovaEquipe("Atualizador Equipe")
         Dim CodLocal = Insere("LOCAIS", "COD_LOCAL", "COD_HOSPITAL", "NULL")
         Dim CodChamado = Insere("CHAMADOS", "COD_CHAMADO", "COD_ORIGEM, MOTIVO", $"{CodLocal}, 1")
-        Dim CodPaciente = Insere("PACIENTES", "COD_PACIENTE", "COD_CHAMADO, NOME, SEXO, IDADE", $"{CodChamado}, 'E50 Paciente', 'M', 30")
+        Dim CodPaciente = Insere("PACIENTES", "COD_PACIENTE", "COD_CHAMADO, NOME, SEXO, IDADE", $"{CodChamado}, 'Atualizador Paciente', 'M', 30")
         Insere("DECISOES", "COD_DECISAO", "COD_PACIENTE, COD_EQUIPE, COD_HOSPITAL_DESTINO, DATAHORA, GRAVIDADE", $"{CodPaciente}, {oEquipe.CodEquipe}, {CodHospital}, GETDATE(), 4")
         Insere("ANDAMENTOS", "COD_ANDAMENTO", "COD_CHAMADO, SITUACAO, MOTIVO", $"{CodChamado}, 1, 1")
 
@@ -83,10 +83,10 @@ Public Class EncaminhamentosTests
         Finally
             oAtualizador.Parar()
         End Try
-        Assert.Equal("E50 Paciente", oEncaminhamento.NomePaciente)
+        Assert.Equal("Atualizador Paciente", oEncaminhamento.NomePaciente)
         Assert.Equal(CodHospital, oEncaminhamento.CodHospitalDestino)
-        Assert.Equal("E50 Hospital", oEncaminhamento.NomeHospitalDestino)
-        Assert.Equal("E50 Equipe", oEncaminhamento.Equipe)
+        Assert.Equal("Atualizador Hospital", oEncaminhamento.NomeHospitalDestino)
+        Assert.Equal("Atualizador Equipe", oEncaminhamento.Equipe)
         Assert.Equal("SEVERA", oEncaminhamento.Gravidade)
     End Sub
 

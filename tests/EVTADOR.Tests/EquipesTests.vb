@@ -23,7 +23,7 @@ Public Class EquipesTests
     <Fact>
     Public Sub LiberaEquipeSoltaApenasASelecaoDoProprioUsuario()
         Banco.Inicializa()
-        Dim oEquipe = NovaEquipe("E20 Liberada")
+        Dim oEquipe = NovaEquipe("Equipes Liberada")
         Dim oSelecao As New BOEvento With {.CodEquipe = oEquipe.CodEquipe, .CodUsuario = 2001, .Datahora = Now, .Evento = eEventos.Selecionado}
         oSelecao.Salva()
         oEquipe.CodEventoSelecao = oSelecao.CodEvento
@@ -42,17 +42,17 @@ Public Class EquipesTests
     <Fact>
     Public Sub SalvaRecusaVeiculoOuGPSDeOutraEquipeERegistraATrocaDeVeiculo()
         Banco.Inicializa()
-        Dim oVeiculo1 = NovoVeiculo("E20A001")
-        Dim oVeiculo2 = NovoVeiculo("E20A002")
-        Dim oEquipe = NovaEquipe("E20 Troca", oVeiculo1.CodVeiculo, "E20-GPS-1")
-        Dim ex = Assert.Throws(Of ApplicationException)(Sub() NovaEquipe("E20 Outra", oVeiculo1.CodVeiculo))
-        Assert.Contains("E20 Troca", ex.Message)
-        ex = Assert.Throws(Of ApplicationException)(Sub() NovaEquipe("E20 Outra", oVeiculo2.CodVeiculo, "E20-GPS-1"))
-        Assert.Contains("E20 Troca", ex.Message)
+        Dim oVeiculo1 = NovoVeiculo("EQUIPEA001")
+        Dim oVeiculo2 = NovoVeiculo("EQUIPEA002")
+        Dim oEquipe = NovaEquipe("Equipes Troca", oVeiculo1.CodVeiculo, "Equipes-GPS-1")
+        Dim ex = Assert.Throws(Of ApplicationException)(Sub() NovaEquipe("Equipes Outra", oVeiculo1.CodVeiculo))
+        Assert.Contains("Equipes Troca", ex.Message)
+        ex = Assert.Throws(Of ApplicationException)(Sub() NovaEquipe("Equipes Outra", oVeiculo2.CodVeiculo, "Equipes-GPS-1"))
+        Assert.Contains("Equipes Troca", ex.Message)
 
         ' The team's tracker is in its history; a swap saved as EquipeTrocaVeiculo closes the old
         ' vehicle's period and opens the new one.
-        Assert.Equal("E20-GPS-1", BOGPSIDEquipe.CarregaArray(New FiltroGPSIDEquipe With {.CodEquipe = oEquipe.CodEquipe}).Single.GPSId)
+        Assert.Equal("Equipes-GPS-1", BOGPSIDEquipe.CarregaArray(New FiltroGPSIDEquipe With {.CodEquipe = oEquipe.CodEquipe}).Single.GPSId)
         For Each oVeiculo In {oVeiculo1, oVeiculo2}
             oEquipe.Carrega(oEquipe.CodEquipe.Value)
             oEquipe.CodVeiculo = oVeiculo.CodVeiculo
@@ -67,17 +67,17 @@ Public Class EquipesTests
     <Fact>
     Public Sub ComARegra128OVeiculoPrecisaDeUmTipoAceitoPeloTipoDaEquipe()
         Banco.Inicializa()
-        Dim oTipoEquipe As New BOTipoEquipe With {.Nome = "E20 Suporte avançado", .Ativo = True}
+        Dim oTipoEquipe As New BOTipoEquipe With {.Nome = "Equipes Suporte avançado", .Ativo = True}
         oTipoEquipe.Salva()
-        Dim oTipoVeiculo As New BOTipoVeiculo With {.Nome = "E20 Furgão UTI"}
+        Dim oTipoVeiculo As New BOTipoVeiculo With {.Nome = "Equipes Furgão UTI"}
         oTipoVeiculo.Salva()
-        Dim oVeiculo As New BOVeiculo With {.Placa = "E20C001", .CodCentral = 1, .Tipo = "USA", .Ativo = True, .CodTipoVeiculo = oTipoVeiculo.CodTipoVeiculo}
+        Dim oVeiculo As New BOVeiculo With {.Placa = "EQUIPEC001", .CodCentral = 1, .Tipo = "USA", .Ativo = True, .CodTipoVeiculo = oTipoVeiculo.CodTipoVeiculo}
         oVeiculo.Salva()
         DefineRegra(eParametros.EquipeConsistirTipoVeiculo, True)
         Try
-            Dim oEquipe As New BOEquipe With {.Nome = "E20 Regra 128", .CodTipoEquipe = oTipoEquipe.CodTipoEquipe, .CodCentral = 1, .CodBase = 1,
+            Dim oEquipe As New BOEquipe With {.Nome = "Equipes Regra 128", .CodTipoEquipe = oTipoEquipe.CodTipoEquipe, .CodCentral = 1, .CodBase = 1,
                                               .CodVeiculo = oVeiculo.CodVeiculo, .Situacao = eSituacaoEquipe.Operacional}
-            Assert.Contains("E20 Regra 128", Assert.Throws(Of ApplicationException)(Sub() oEquipe.Salva()).Message)
+            Assert.Contains("Equipes Regra 128", Assert.Throws(Of ApplicationException)(Sub() oEquipe.Salva()).Message)
             ' Once the team type takes that vehicle type, the team is saved.
             Dim oTiposAceitos As New ListBox
             oTiposAceitos.Items.Add(New SyleNia.ListItem(oTipoVeiculo.Nome, CStr(oTipoVeiculo.CodTipoVeiculo)))
@@ -92,13 +92,13 @@ Public Class EquipesTests
     <Fact>
     Public Sub SalvaIntegrantesTrocaATripulacaoAtualENomeiaOsInativos()
         Banco.Inicializa()
-        Dim CodBase = EncaminhamentosTests.Insere("BASES", "COD_BASE", "NOME, ATIVO", "'E20 Base', 1")
-        Dim oEquipe = NovaEquipe("E20 Tripulada", CodBase:=CodBase)
-        Dim CodFP = EncaminhamentosTests.Insere("FUNCOES_PROFISSIONAIS", "COD_FP", "NOME, NOME_CURTO, INTEGRANTE", "'E20 Condutor', 'COND', 1")
-        Dim CodAtivo = EncaminhamentosTests.Insere("PESSOAS", "COD_PESSOA", "COD_FP, NOME, ATIVO", $"{CodFP}, 'E20 Ana', 1")
-        Dim CodInativo = EncaminhamentosTests.Insere("PESSOAS", "COD_PESSOA", "COD_FP, NOME, ATIVO", $"{CodFP}, 'E20 Bruno', 0")
+        Dim CodBase = EncaminhamentosTests.Insere("BASES", "COD_BASE", "NOME, ATIVO", "'Equipes Base', 1")
+        Dim oEquipe = NovaEquipe("Equipes Tripulada", CodBase:=CodBase)
+        Dim CodFP = EncaminhamentosTests.Insere("FUNCOES_PROFISSIONAIS", "COD_FP", "NOME, NOME_CURTO, INTEGRANTE", "'Equipes Condutor', 'COND', 1")
+        Dim CodAtivo = EncaminhamentosTests.Insere("PESSOAS", "COD_PESSOA", "COD_FP, NOME, ATIVO", $"{CodFP}, 'Equipes Ana', 1")
+        Dim CodInativo = EncaminhamentosTests.Insere("PESSOAS", "COD_PESSOA", "COD_FP, NOME, ATIVO", $"{CodFP}, 'Equipes Bruno', 0")
 
-        Assert.Equal("Inativos/Inexistentes: E20 Bruno", BOIntegrante.SalvaIntegrantes(New List(Of Integer) From {CodAtivo, CodInativo}, oEquipe.CodEquipe.Value, BOEquipe.EquipeAtual, 2001))
+        Assert.Equal("Inativos/Inexistentes: Equipes Bruno", BOIntegrante.SalvaIntegrantes(New List(Of Integer) From {CodAtivo, CodInativo}, oEquipe.CodEquipe.Value, BOEquipe.EquipeAtual, 2001))
         Dim oLista As New ListBox
         BOIntegrante.CarregaListaFKCodEquipe(oLista, oEquipe.CodEquipe, BOEquipe.EquipeAtual, True, Nothing)
         Assert.Equal({CStr(CodAtivo)}, oLista.Items.Cast(Of SyleNia.ListItem).Select(Function(x) x.Value))
@@ -109,7 +109,7 @@ Public Class EquipesTests
         ' A decision keeps the crew as it was.
         BOInfoEquipe.GeraDadosDecisao(20001, oEquipe.CodEquipe.Value, 2001)
         Dim oInfo = BOInfoEquipe.CarregaArray(New FiltroInfoEquipe With {.CodDecisao = 20001}).Single
-        Assert.Equal({"E20 Ana", "COND", "E20 Tripulada", "E20 Base"}, {oInfo.NomePessoa, oInfo.Funcao, oInfo.Equipe, oInfo.Base})
+        Assert.Equal({"Equipes Ana", "COND", "Equipes Tripulada", "Equipes Base"}, {oInfo.NomePessoa, oInfo.Funcao, oInfo.Equipe, oInfo.Base})
 
         ' An empty roster takes the crew off the team.
         Assert.Equal("", BOIntegrante.SalvaIntegrantes(New List(Of Integer), oEquipe.CodEquipe.Value, BOEquipe.EquipeAtual, 2001))

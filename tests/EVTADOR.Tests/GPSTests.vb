@@ -13,31 +13,31 @@ Public Class GPSTests
         Banco.Inicializa()
         ' A fix 3 minutes old for A, one 2 hours old for B, then a late reading of A 30 minutes old.
         Dim Agora = Now
-        Leitura("E22-GPS-A", Agora.AddMinutes(-3))
-        Leitura("E22-GPS-B", Agora.AddHours(-2))
-        Leitura("E22-GPS-A", Agora.AddMinutes(-30))
+        Leitura("Rastreio-GPS-A", Agora.AddMinutes(-3))
+        Leitura("Rastreio-GPS-B", Agora.AddHours(-2))
+        Leitura("Rastreio-GPS-A", Agora.AddMinutes(-30))
 
         Dim Recentes = BOGpsUltLeitura.CarregaGPSIDComDadosRecentes(10).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("gps_id"))).ToList
-        Assert.Contains("E22-GPS-A", Recentes)
-        Assert.DoesNotContain("E22-GPS-B", Recentes)
+        Assert.Contains("Rastreio-GPS-A", Recentes)
+        Assert.DoesNotContain("Rastreio-GPS-B", Recentes)
         ' The late, older reading is stored but does not become A's last reading.
         Dim oUltima As New BOGpsUltLeitura
-        Assert.True(oUltima.CarregaAK1("E22-GPS-A"))
+        Assert.True(oUltima.CarregaAK1("Rastreio-GPS-A"))
         Assert.Equal(Agora.AddMinutes(-3), oUltima.GpsDado.GpsDh.Value, TimeSpan.FromSeconds(1))
-        Assert.Equal(2, BOGPSDado.CarregaArray(New FiltroGPSDado With {.GpsId = "E22-GPS-A"}).Length)
+        Assert.Equal(2, BOGPSDado.CarregaArray(New FiltroGPSDado With {.GpsId = "Rastreio-GPS-A"}).Length)
 
         ' The trackers of teams and vehicles with a fix within 10 minutes either side of now.
-        EquipesTests.NovaEquipe("E22 Equipe", GPSId:="E22-GPS-A")
-        EquipesTests.NovoVeiculo("E22A001", "E22-GPS-B")
+        EquipesTests.NovaEquipe("Rastreio Equipe", GPSId:="Rastreio-GPS-A")
+        EquipesTests.NovoVeiculo("RASTA001", "Rastreio-GPS-B")
         Dim Rastreados = BOGpsUltLeitura.BuscaGPSIDSEquipesVeiculos(10, Nothing)
-        Assert.Contains("E22-GPS-A", Rastreados)
-        Assert.DoesNotContain("E22-GPS-B", Rastreados)
+        Assert.Contains("Rastreio-GPS-A", Rastreados)
+        Assert.DoesNotContain("Rastreio-GPS-B", Rastreados)
     End Sub
 
     <Fact>
     Public Sub ComandosMensagensERespostasDoTerminalNasTabelasDoFornecedor()
         Banco.Inicializa()
-        Dim oComando As New BOGPSComando With {.GpsId = "E22-GPS-C", .Comando = "POSICAO", .Horario = Now}
+        Dim oComando As New BOGPSComando With {.GpsId = "Rastreio-GPS-C", .Comando = "POSICAO", .Horario = Now}
         oComando.Salva()
         Dim oLido As New BOGPSComando
         Assert.True(oLido.Carrega(oComando.CodGC.Value))
@@ -46,22 +46,22 @@ Public Class GPSTests
         ' A message without text is refused; with it, the gateway's table gets a new message number.
         Dim oMensagem As New BOForwardmessage With {.IifwdAccountnumber = 1, .IifwdMctaddress = 2201, .IifwdMsgstatus = 0, .IifwdTimesent = Now}
         Assert.Throws(Of ApplicationException)(Sub() oMensagem.Salva())
-        oMensagem.IifwdText = "E22 Dirija-se à base"
+        oMensagem.IifwdText = "Rastreio Dirija-se à base"
         oMensagem.Salva()
         Dim oLida As New BOForwardmessage
         Assert.True(oLida.Carrega(oMensagem.IifwdMsgnumber.Value))
         Assert.Equal(2201, oLida.IifwdMctaddress)
-        Assert.Equal("E22 Dirija-se à base", oLida.IifwdText)
+        Assert.Equal("Rastreio Dirija-se à base", oLida.IifwdText)
 
         ' The terminal's replies, as the gateway writes them: the time of the account's latest one.
         Assert.Equal(New Date(1900, 1, 1), DBReturnMessage.UltimoHorario(2202))
         For Each Grmn In {1, 2}
-            DBControl.ExecuteSQL($"INSERT INTO ReturnMessage_IIRTN (IIRTN_AccountNumber, IIRTN_GRMN, IIRTN_MctAddres, IIRTN_MessageTime, IIRTN_Text) VALUES (2202, {Grmn}, 2201, '2024-05-0{Grmn} 10:00:00', 'E22 Ciente')", eDatabases.AutotrackIntegra)
+            DBControl.ExecuteSQL($"INSERT INTO ReturnMessage_IIRTN (IIRTN_AccountNumber, IIRTN_GRMN, IIRTN_MctAddres, IIRTN_MessageTime, IIRTN_Text) VALUES (2202, {Grmn}, 2201, '2024-05-0{Grmn} 10:00:00', 'Rastreio Ciente')", eDatabases.AutotrackIntegra)
         Next
         Assert.Equal(New Date(2024, 5, 2, 10, 0, 0), DBReturnMessage.UltimoHorario(2202))
         Dim oResposta As New BOReturnmessage
         Assert.True(oResposta.Carrega(2202, 1, 2201))
-        Assert.Equal("E22 Ciente", oResposta.IirtnText)
+        Assert.Equal("Rastreio Ciente", oResposta.IirtnText)
     End Sub
 
     ''' <summary>A team event as the migration leaves it in the data warehouse.</summary>
@@ -77,14 +77,14 @@ Public Class GPSTests
     <Fact>
     Public Sub EventoRecebeAsLeiturasMaisProximasDaEquipeEDoVeiculo()
         Banco.Inicializa()
-        Dim oVeiculo = EquipesTests.NovoVeiculo("E50A001", "E50-GPS-VE")
-        Dim oEquipe = EquipesTests.NovaEquipe("E50 Equipe GPS", oVeiculo.CodVeiculo, "E50-GPS-EQ")
+        Dim oVeiculo = EquipesTests.NovoVeiculo("EVENTOA001", "Evento-GPS-VE")
+        Dim oEquipe = EquipesTests.NovaEquipe("Evento Equipe GPS", oVeiculo.CodVeiculo, "Evento-GPS-EQ")
         oEquipe.Salva(New BOLogInfo(5001, eOperacoes.EquipeTrocaVeiculo), Nothing)
         Dim T = Now.AddMinutes(5)
-        Leitura("E50-GPS-EQ", T.AddMinutes(-1))
-        Leitura("E50-GPS-EQ", T.AddSeconds(30))
-        Leitura("E50-GPS-EQ", T.AddMinutes(3))
-        Leitura("E50-GPS-VE", T.AddMinutes(2))
+        Leitura("Evento-GPS-EQ", T.AddMinutes(-1))
+        Leitura("Evento-GPS-EQ", T.AddSeconds(30))
+        Leitura("Evento-GPS-EQ", T.AddMinutes(3))
+        Leitura("Evento-GPS-VE", T.AddMinutes(2))
         Dim oEvento = EventoNoDW(oEquipe.CodEquipe, T)
         Dim oDesfaz = DefineParametro(eParametros.EventoGPSMargem, eTiposValorParametro.Inteiro, 5)
         Try
@@ -96,9 +96,9 @@ Public Class GPSTests
             oDesfaz()
         End Try
         Dim oEventoGPS = BOEventoGPS.CarregaList(New FiltroEventoGPS With {.CodEvento = oEvento.CodEvento}).Single
-        Assert.Equal("E50-GPS-EQ", oEventoGPS.GpsIdEquipe)
+        Assert.Equal("Evento-GPS-EQ", oEventoGPS.GpsIdEquipe)
         Assert.Equal(T.AddSeconds(30), oEventoGPS.DatahoraEquipe.Value, TimeSpan.FromSeconds(1))
-        Assert.Equal("E50-GPS-VE", oEventoGPS.GpsIdVeiculo)
+        Assert.Equal("Evento-GPS-VE", oEventoGPS.GpsIdVeiculo)
         Assert.Equal(T.AddMinutes(2), oEventoGPS.DatahoraVeiculo.Value, TimeSpan.FromSeconds(1))
     End Sub
 
@@ -107,7 +107,7 @@ Public Class GPSTests
         Banco.Inicializa()
         ' The configured window is hours 1001 to 999 before the current hour; the event has no fix.
         Dim Hora = Now.Date.AddHours(Now.Hour)
-        Dim oEquipe = EquipesTests.NovaEquipe("E50 Equipe Antiga")
+        Dim oEquipe = EquipesTests.NovaEquipe("Evento Equipe Antiga")
         Dim oEvento = EventoNoDW(oEquipe.CodEquipe, Hora.AddHours(-999.5))
         Dim aDesfaz = {DefineParametro(eParametros.EventoGPSMargem, eTiposValorParametro.Inteiro, 5), DefineParametro(eParametros.EventoGPSIntervaloProcessamento, eTiposValorParametro.Inteiro, 30),
                       DefineParametro(eParametros.EventoGPSPeriodoInicio, eTiposValorParametro.Inteiro, 1001), DefineParametro(eParametros.EventoGPSPeriodoFim, eTiposValorParametro.Inteiro, 999)}

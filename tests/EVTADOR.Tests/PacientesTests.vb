@@ -21,15 +21,15 @@ Public Class PacientesTests
         Banco.Inicializa()
         Const Equipe As Integer = 1715
         Dim dInicio As Date = Now.AddMinutes(-30)
-        Dim oAberto = NovoPaciente(17001, "E17 Ana")
+        Dim oAberto = NovoPaciente(17001, "Pacientes Ana")
         NovaDecisao(oAberto, Equipe, dInicio)
-        Dim oLiberado = NovoPaciente(17002, "E17 Bia")
+        Dim oLiberado = NovoPaciente(17002, "Pacientes Bia")
         Dim oDecisao = NovaDecisao(oLiberado, Equipe, dInicio)
         ' Event 7 on the team's decision releases the patient from it.
         Dim oEvento As New BOEvento With {.CodDecisao = oDecisao.CodDecisao, .CodEquipe = Equipe, .CodUsuario = 1, .Datahora = Now, .Evento = eEventos.Retornando}
         oEvento.Salva()
 
-        Assert.Equal({"E17 Ana"}, BOPaciente.PacientesAbertosDaEquipe(Equipe, Nothing).Select(Function(p) p.Nome).ToArray)
+        Assert.Equal({"Pacientes Ana"}, BOPaciente.PacientesAbertosDaEquipe(Equipe, Nothing).Select(Function(p) p.Nome).ToArray)
         ' The patients of the call being handled are left out.
         Assert.Empty(BOPaciente.PacientesAbertosDaEquipe(Equipe, 17001))
         Assert.Equal(oAberto.CodPaciente, BOPaciente.BuscaUltimoPaciente(17001).CodPaciente)

@@ -19,7 +19,7 @@ Public Class TorviliaTests
     <Fact>
     Public Sub PesquisaDeReferenciasComHospitaisAssociados()
         Banco.Inicializa()
-        Dim hospital = NovoHospital("E56 São Lucas"), porta = NovoHospital("E56 São Lucas Adulto")
+        Dim hospital = NovoHospital("Torvilia São Lucas"), porta = NovoHospital("Torvilia São Lucas Adulto")
         Dim vinculos = {New BOTorviliaES With {.CodHospital = hospital, .Cnes = Cnes101},
                         New BOTorviliaES With {.CodHospital = porta, .Cnes = Cnes101, .IdESPortaEntrada = PortaAdulto}}
         Try
@@ -60,7 +60,7 @@ Public Class TorviliaTests
     Public Sub DecisaoMarcaOEncaminhamentoDoPaciente()
         Banco.Inicializa()
         Dim desfaz = DefineParametro(eParametros.TorviliaEncaminhamentosUtilizar, eTiposValorParametro.Bit, True)
-        Dim hospital = NovoHospital("E56 Destino"), semVinculo = NovoHospital("E56 Sem vínculo")
+        Dim hospital = NovoHospital("Torvilia Destino"), semVinculo = NovoHospital("Torvilia Sem vínculo")
         Dim es As New BOTorviliaES With {.CodHospital = hospital, .Cnes = Cnes101}
         es.Salva()
         Try
@@ -128,7 +128,7 @@ Public Class TorviliaTests
             Dim naRede = operacoes.CarregaRestricao(restricao.Id.Value)
             Assert.Equal(cnes, naRede.Cnes)
             Assert.Equal("Viatura em manutenção", naRede.Justificativa)
-            Assert.Equal("e56-" & usuario, naRede.NomeUsuarioCriacao)
+            Assert.Equal("torvilia-" & usuario, naRede.NomeUsuarioCriacao)
             Assert.Equal(New Date(2024, 5, 10, 14, 0, 0), naRede.PrevisaoFim.Value)
             Assert.Equal(2, naRede.NivelRestricao)
 
@@ -185,7 +185,7 @@ Public Class TorviliaTests
     <Fact>
     Public Sub IncidenteContaAsOcorrenciasDoDia()
         Banco.Inicializa()
-        Dim referencia = "E56-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim referencia = "Torvilia-" & Guid.NewGuid().ToString("N").Substring(0, 8)
         BOTorviliaIncidente.RegistraIncidente(BOTorviliaIncidente.eTipoIncidente.MunicipioNaoAssociado, referencia, "primeira")
         Dim incidente = BOTorviliaIncidente.RegistraIncidente(BOTorviliaIncidente.eTipoIncidente.MunicipioNaoAssociado, referencia, "segunda")
         Assert.Equal(2, incidente.Ocorrencias)
@@ -219,13 +219,13 @@ Public Class TorviliaTests
 
     Private Shared Function NovoUsuario() As Integer
         Dim codigo = CInt(ExecutaSql("INSERT INTO USUARIOS (LOGIN, ATIVO) VALUES (@P, 1) SELECT @@IDENTITY", Guid.NewGuid().ToString("N")))
-        ExecutaSql("UPDATE USUARIOS SET LOGIN = @P WHERE COD_USUARIO = " & codigo, "e56-" & codigo)
+        ExecutaSql("UPDATE USUARIOS SET LOGIN = @P WHERE COD_USUARIO = " & codigo, "torvilia-" & codigo)
         Return codigo
     End Function
 
     Private Shared Function NovaEquipe(cnes As String) As Integer
         ' A name of its own: EQUIPES_AK1 keeps team names unique.
-        Dim codigo = CInt(ExecutaSql("INSERT INTO EQUIPES (NOME, COD_TIPO_EQUIPE, COD_CENTRAL, COD_BASE, SITUACAO, MISSION_ID) VALUES (@P, 1, 1, 1, 1, 0) SELECT @@IDENTITY", "E56 " & Guid.NewGuid().ToString("N")))
+        Dim codigo = CInt(ExecutaSql("INSERT INTO EQUIPES (NOME, COD_TIPO_EQUIPE, COD_CENTRAL, COD_BASE, SITUACAO, MISSION_ID) VALUES (@P, 1, 1, 1, 1, 0) SELECT @@IDENTITY", "Torvilia " & Guid.NewGuid().ToString("N")))
         If cnes IsNot Nothing Then ExecutaSql("UPDATE EQUIPES SET CNES = @P WHERE COD_EQUIPE = " & codigo, cnes)
         Return codigo
     End Function

@@ -6,19 +6,19 @@ Public Class VeiculosTests
     <Fact>
     Public Sub VeiculosComAUltimaLeituraGPSEOLinkDoMapa()
         Banco.Inicializa()
-        Dim oVeiculo = EquipesTests.NovoVeiculo("E21A001", "E21-GPS-1")
-        EquipesTests.NovoVeiculo("E21A002", "E21-GPS-2")
-        EquipesTests.NovaEquipe("E21 Equipe", oVeiculo.CodVeiculo)
-        GPSTests.Leitura("E21-GPS-1", Now.AddMinutes(-1))
+        Dim oVeiculo = EquipesTests.NovoVeiculo("VEICA001", "Veiculos-GPS-1")
+        EquipesTests.NovoVeiculo("VEICA002", "Veiculos-GPS-2")
+        EquipesTests.NovaEquipe("Veiculos Equipe", oVeiculo.CodVeiculo)
+        GPSTests.Leitura("Veiculos-GPS-1", Now.AddMinutes(-1))
 
         Dim dt = BOVeiculo.CarregaDTVeiculosStatusGPS(New FiltroVeiculo)
-        Dim oComLeitura = dt.Select("PLACA = 'E21A001'").Single
-        Assert.Equal("E21 Equipe", oComLeitura("Equipe"))
+        Dim oComLeitura = dt.Select("PLACA = 'VEICA001'").Single
+        Assert.Equal("Veiculos Equipe", oComLeitura("Equipe"))
         Assert.Equal(Now.AddMinutes(-1), CDate(oComLeitura("UltimaLeituraGPS")), TimeSpan.FromSeconds(5))
         Assert.StartsWith("https://maps.google.com/maps?q=-8.05", CStr(oComLeitura("URLDireta")))
         Assert.Contains(",-34.9", CStr(oComLeitura("URLDireta")))
         ' A vehicle whose tracker never reported keeps an empty reading and link.
-        Dim oSemLeitura = dt.Select("PLACA = 'E21A002'").Single
+        Dim oSemLeitura = dt.Select("PLACA = 'VEICA002'").Single
         Assert.Equal(DBNull.Value, oSemLeitura("UltimaLeituraGPS"))
         Assert.Equal("", oSemLeitura("URLDireta"))
         Assert.Equal("", oSemLeitura("Equipe"))
@@ -27,12 +27,12 @@ Public Class VeiculosTests
     <Fact>
     Public Sub VeiculoDeUmaEquipeNaoPodeSerDesativado()
         Banco.Inicializa()
-        Dim oVeiculo = EquipesTests.NovoVeiculo("E21B001")
-        EquipesTests.NovaEquipe("E21 Desativa", oVeiculo.CodVeiculo)
-        oVeiculo.CarregaAK1("E21B001")
+        Dim oVeiculo = EquipesTests.NovoVeiculo("VEICB001")
+        EquipesTests.NovaEquipe("Veiculos Desativa", oVeiculo.CodVeiculo)
+        oVeiculo.CarregaAK1("VEICB001")
         oVeiculo.Ativo = False
         Dim ex = Assert.Throws(Of ApplicationException)(Sub() oVeiculo.Salva())
-        Assert.Contains("E21B001", ex.Message)
+        Assert.Contains("VEICB001", ex.Message)
         Assert.True(oVeiculo.Carrega(oVeiculo.CodVeiculo.Value))
         Assert.True(oVeiculo.Ativo)
     End Sub
@@ -40,33 +40,33 @@ Public Class VeiculosTests
     <Fact>
     Public Sub AmbulanciasEAeronavesComSuasConfiguracoes()
         Banco.Inicializa()
-        Dim oPais As New BOPais With {.Nome = "País E21", .Ativo = True}
+        Dim oPais As New BOPais With {.Nome = "País Veiculos", .Ativo = True}
         oPais.Salva()
-        Dim oEstado As New BOEstado With {.CodPais = oPais.CodPais, .Nome = "Estado E21", .UF = "PE", .Ativo = True}
+        Dim oEstado As New BOEstado With {.CodPais = oPais.CodPais, .Nome = "Estado Veiculos", .UF = "PE", .Ativo = True}
         oEstado.Salva()
-        Dim oCidade As New BOCidade With {.CodEstado = oEstado.CodEstado, .Nome = "Cidade E21", .Ativo = True}
+        Dim oCidade As New BOCidade With {.CodEstado = oEstado.CodEstado, .Nome = "Cidade Veiculos", .Ativo = True}
         oCidade.Salva()
-        Dim oAmbulancia As New BOAmbulancia With {.CodCidade = oCidade.CodCidade, .Nome = "E21 Ambulância", .Telefone = "8133334444", .Ativo = True}
+        Dim oAmbulancia As New BOAmbulancia With {.CodCidade = oCidade.CodCidade, .Nome = "Veiculos Ambulância", .Telefone = "8133334444", .Ativo = True}
         oAmbulancia.Salva()
         ' A state's list names each ambulance under its city.
         Dim oLista As New ListBox
         BOAmbulancia.CarregaListaAK1(oLista, New FiltroAmbulancia With {.CodEstado = oEstado.CodEstado})
-        Assert.Equal("Cidade E21\E21 Ambulância", oLista.Items.Cast(Of SyleNia.ListItem).Single.Text)
+        Assert.Equal("Cidade Veiculos\Veiculos Ambulância", oLista.Items.Cast(Of SyleNia.ListItem).Single.Text)
 
-        Dim oEmpresa As New BOTransporteAereo With {.Nome = "E21 Táxi Aéreo", .Telefone = "8133335555", .Ativo = True}
+        Dim oEmpresa As New BOTransporteAereo With {.Nome = "Veiculos Táxi Aéreo", .Telefone = "8133335555", .Ativo = True}
         oEmpresa.Salva()
-        Assert.True(oEmpresa.CarregaAK1("E21 Táxi Aéreo"))
-        Dim oAeronave As New BOAeronave With {.CodTranspAereo = oEmpresa.CodTranspAereo, .Nome = "E21 PR-ABC", .Ativo = True}
+        Assert.True(oEmpresa.CarregaAK1("Veiculos Táxi Aéreo"))
+        Dim oAeronave As New BOAeronave With {.CodTranspAereo = oEmpresa.CodTranspAereo, .Nome = "Veiculos PR-ABC", .Ativo = True}
         oAeronave.Salva()
-        Dim oSetup As New BOSetupAeronave With {.CodNave = oAeronave.CodNave, .Nome = "E21 UTI aérea", .CargaMax = 450, .Lotacao = 4, .Ativo = True}
+        Dim oSetup As New BOSetupAeronave With {.CodNave = oAeronave.CodNave, .Nome = "Veiculos UTI aérea", .CargaMax = 450, .Lotacao = 4, .Ativo = True}
         oSetup.Salva()
 
         Dim oLida As New BOSetupAeronave
         Assert.True(oLida.Carrega(oSetup.CodSetup.Value))
-        Assert.Equal("E21 PR-ABC", oLida.Aeronave.Nome)
-        Assert.Equal("E21 Táxi Aéreo", oLida.Aeronave.TransporteAereo.Nome)
+        Assert.Equal("Veiculos PR-ABC", oLida.Aeronave.Nome)
+        Assert.Equal("Veiculos Táxi Aéreo", oLida.Aeronave.TransporteAereo.Nome)
         ' An aircraft needs its operator.
-        Assert.Throws(Of ApplicationException)(Sub() Call New BOAeronave With {.Nome = "E21 PR-XYZ", .Ativo = True}.Salva())
+        Assert.Throws(Of ApplicationException)(Sub() Call New BOAeronave With {.Nome = "Veiculos PR-XYZ", .Ativo = True}.Salva())
     End Sub
 
 End Class

@@ -23,7 +23,7 @@ Public Class AvaliacoesTests
     <Fact>
     Public Sub GravaAvaliacaoComRespostasEMarcaNovaAvaliacao()
         Banco.Inicializa()
-        Dim grupo = NovoGrupo("E25 Exame físico")
+        Dim grupo = NovoGrupo("Avaliacoes Exame físico")
         NovaQuestao(grupo.CodQuestaoGrupo.Value, "Pulso", 1, eQuestaoTipo.Inteiro, True)
         NovaQuestao(grupo.CodQuestaoGrupo.Value, "Observação", 2, eQuestaoTipo.Texto, False)
         Dim questoes = BOQuestao.CarregaArray(New FiltroQuestao With {.CodQuestaoGrupo = grupo.CodQuestaoGrupo, .Ativo = True}).OrderBy(Function(q) q.Ordem).ToList
@@ -61,7 +61,7 @@ Public Class AvaliacoesTests
     <Fact>
     Public Sub GravaAvaliacaoRecusaRespostasInvalidasEPacienteComTermo()
         Banco.Inicializa()
-        Dim grupo = NovoGrupo("E25 Regras")
+        Dim grupo = NovoGrupo("Avaliacoes Regras")
         Dim pulso = NovaQuestao(grupo.CodQuestaoGrupo.Value, "Pulso", 1, eQuestaoTipo.Inteiro, True)
         Dim questoes As New List(Of BOQuestao) From {pulso}
         Dim Grava = Sub(CodPaciente As Integer, Tipo As eAvaliacaoTipo, Itens As List(Of BOAvaliacaoItem))
@@ -96,10 +96,10 @@ Public Class AvaliacoesTests
     <Fact>
     Public Sub QuestaoRespondidaNaoMudaEOrdemNaoRepeteNoGrupo()
         Banco.Inicializa()
-        Dim grupo = NovoGrupo("E25 Questões")
+        Dim grupo = NovoGrupo("Avaliacoes Questões")
         Dim pulso = NovaQuestao(grupo.CodQuestaoGrupo.Value, "Pulso", 1, eQuestaoTipo.Inteiro, False)
         Dim ex = Assert.Throws(Of ApplicationException)(Sub() NovaQuestao(grupo.CodQuestaoGrupo.Value, "Ritmo", 1, eQuestaoTipo.Texto, False))
-        Assert.Equal(String.Format(ML.Valor("frmQuestoes.msg.001"), 1, "E25 Questões"), ex.Message)
+        Assert.Equal(String.Format(ML.Valor("frmQuestoes.msg.001"), 1, "Avaliacoes Questões"), ex.Message)
 
         ' Before it is answered a question may be renamed; afterwards only its other settings change.
         pulso.Carrega(pulso.CodQuestao.Value)
@@ -120,11 +120,11 @@ Public Class AvaliacoesTests
     <Fact>
     Public Sub ListaDeQuestionariosVemDoCache()
         Banco.Inicializa()
-        Dim questionario As New BOQuestionario With {.Nome = "E25 Vias aéreas", .Tipo = 25, .Ordem = 1, .Ativo = True}
+        Dim questionario As New BOQuestionario With {.Nome = "Avaliacoes Vias aéreas", .Tipo = 25, .Ordem = 1, .Ativo = True}
         questionario.Salva()
         Dim lista As New SyleNia.TComboBox
         BOQuestionario.CarregaListaAK1Cache(lista, New FiltroQuestionario With {.Tipo = 25})
-        Assert.Equal({"E25 Vias aéreas"}, lista.Items.Cast(Of SyleNia.ListItem).Select(Function(i) i.ToString))
+        Assert.Equal({"Avaliacoes Vias aéreas"}, lista.Items.Cast(Of SyleNia.ListItem).Select(Function(i) i.ToString))
         Assert.Equal(questionario.CodQuestionario.ToString, CType(lista.Items(0), SyleNia.ListItem).Value.ToString)
     End Sub
 

@@ -12,28 +12,28 @@ Public Class CatalogosTests
         BOGravidades.CarregaLista(oLista)
         Assert.Equal(6, oLista.Items.Count)
 
-        Dim oMotivo As New BOMotivoTransporte With {.Nome = "E11 Alta a pedido", .Ativo = True}
+        Dim oMotivo As New BOMotivoTransporte With {.Nome = "Catalogos Alta a pedido", .Ativo = True}
         oMotivo.Salva()
-        BOMotivoTransporte.CarregaListaAK1Cache(oLista, New FiltroMotivoTransporte With {.Nome = "E11 Alta%"})
-        Assert.Equal("E11 Alta a pedido", CType(oLista.Items(0), SyleNia.ListItem).Text)
+        BOMotivoTransporte.CarregaListaAK1Cache(oLista, New FiltroMotivoTransporte With {.Nome = "Catalogos Alta%"})
+        Assert.Equal("Catalogos Alta a pedido", CType(oLista.Items(0), SyleNia.ListItem).Text)
         Assert.Equal(oMotivo.CodMotran.ToString, CType(oLista.Items(0), SyleNia.ListItem).Value)
         ' The history copy in the DataWarehouse carries the same key.
-        Assert.Equal("E11 Alta a pedido", DBControl.CarregaDT("SELECT NOME FROM MOTIVOS_TRANSPORTE WHERE COD_MOTRAN = " & oMotivo.CodMotran, Nothing, eDatabases.DataWarehouse).Rows(0)(0))
+        Assert.Equal("Catalogos Alta a pedido", DBControl.CarregaDT("SELECT NOME FROM MOTIVOS_TRANSPORTE WHERE COD_MOTRAN = " & oMotivo.CodMotran, Nothing, eDatabases.DataWarehouse).Rows(0)(0))
     End Sub
 
     <Fact>
     Public Sub MotivoEmUsoPorFatoCausadorNaoPodeSerDesativado()
         Banco.Inicializa()
-        Dim oMotivo As New BOMotivoTransporte With {.Nome = "E11 Remoção", .Ativo = True}
+        Dim oMotivo As New BOMotivoTransporte With {.Nome = "Catalogos Remoção", .Ativo = True}
         oMotivo.Salva()
-        Dim oTipo As New BOTipoTransporte With {.Nome = "E11 Aeromédico", .Ativo = True}
+        Dim oTipo As New BOTipoTransporte With {.Nome = "Catalogos Aeromédico", .Ativo = True}
         oTipo.Salva()
-        Dim oFato As New BOFatoCausador With {.Nome = "E11 Queda de moto", .CodMotivoTransporte = oMotivo.CodMotran, .CodTipoTransporte = oTipo.CodTptran}
+        Dim oFato As New BOFatoCausador With {.Nome = "Catalogos Queda de moto", .CodMotivoTransporte = oMotivo.CodMotran, .CodTipoTransporte = oTipo.CodTptran}
         oFato.Salva()
 
         Dim oNomes As New AutoCompleteStringCollection
         BOFatoCausador.CarregaStringCollectionAK1(oNomes, New FiltroFatoCausador With {.CodMotivoTransporte = oMotivo.CodMotran})
-        Assert.Equal({"E11 Queda de moto"}, oNomes.Cast(Of String).ToArray)
+        Assert.Equal({"Catalogos Queda de moto"}, oNomes.Cast(Of String).ToArray)
 
         ' As the screen does: the reason is loaded (with its TSTAMP) before it is changed.
         Assert.True(oMotivo.Carrega(oMotivo.CodMotran))
@@ -45,7 +45,7 @@ Public Class CatalogosTests
         oFato.Remove()
         oMotivo.Salva()
         Dim oLido As New BOMotivoTransporte
-        Assert.True(oLido.CarregaAK1("E11 Remoção"))
+        Assert.True(oLido.CarregaAK1("Catalogos Remoção"))
         Assert.False(oLido.Ativo)
     End Sub
 

@@ -13,7 +13,7 @@ Public Class CentraisTests
         Banco.Inicializa()
         ' Only one central may be flagged while the test runs: the others are put back afterwards.
         Dim outras = BOCentral.CarregaArray(New FiltroCentral With {.Padrao = True})
-        Dim oPadrao As New BOCentral With {.Nome = Unico("Central E08"), .Padrao = True, .Ativo = True, .Cnes = "1234567"}
+        Dim oPadrao As New BOCentral With {.Nome = Unico("Central Centrais"), .Padrao = True, .Ativo = True, .Cnes = "1234567"}
         Try
             For Each oCentral In outras
                 oCentral.Padrao = False
@@ -40,12 +40,12 @@ Public Class CentraisTests
     <Fact>
     Public Sub BaseGeorreferenciadaContemOPonto()
         Banco.Inicializa()
-        Dim oBairro = NovoBairro("Bairro E08")
-        Dim oCentral As New BOCentral With {.Nome = Unico("Central E08"), .Padrao = False, .Ativo = True}
+        Dim oBairro = NovoBairro("Bairro Centrais")
+        Dim oCentral As New BOCentral With {.Nome = Unico("Central Centrais"), .Padrao = False, .Ativo = True}
         oCentral.Salva()
-        Dim oRegiao As New BORegiao With {.CodCentral = oCentral.CodCentral, .Nome = "Região E08"}
+        Dim oRegiao As New BORegiao With {.CodCentral = oCentral.CodCentral, .Nome = "Região Centrais"}
         oRegiao.Salva()
-        Dim oBase As New BOBase With {.Nome = Unico("Base E08"), .CodRegiao = oRegiao.CodRegiao, .CodBairro = oBairro.CodBairro, .Endereco = "Rua E08", .Numeral = "8", .Ativo = True}
+        Dim oBase As New BOBase With {.Nome = Unico("Base Centrais"), .CodRegiao = oRegiao.CodRegiao, .CodBairro = oBairro.CodBairro, .Endereco = "Rua Centrais", .Numeral = "8", .Ativo = True}
         oBase.SetInfoGPS(New BOInfoGPS With {.raio = 300, .Marcador = New BOGPSCoordenada(-8.05, -34.9)})
         oBase.Salva()
 
@@ -54,9 +54,9 @@ Public Class CentraisTests
         Assert.True(oCarregada.Dentro(New BOGPSCoordenada(-8.051, -34.9)))
         Assert.False(oCarregada.Dentro(New BOGPSCoordenada(-8.06, -34.9)))
         Assert.Equal(oBase.Nome, Assert.Single(BOBase.CarregaArray(New FiltroBase With {.CodCidade = oBairro.CodCidade, .InfoGPS = True})).Nome)
-        Assert.Equal("Rua E08", DBControl.CarregaDT(String.Format("SELECT ENDERECO FROM BASES WHERE COD_BASE = {0}", oBase.CodBase), Nothing, eDatabases.DataWarehouse).Rows(0)(0))
+        Assert.Equal("Rua Centrais", DBControl.CarregaDT(String.Format("SELECT ENDERECO FROM BASES WHERE COD_BASE = {0}", oBase.CodBase), Nothing, eDatabases.DataWarehouse).Rows(0)(0))
         ' A georeference with neither radius nor polygon is refused.
-        Dim oInvalida As New BOBase With {.Nome = Unico("Base E08"), .CodRegiao = oRegiao.CodRegiao, .CodBairro = oBairro.CodBairro, .Endereco = "Rua E08", .Numeral = "8", .Ativo = True}
+        Dim oInvalida As New BOBase With {.Nome = Unico("Base Centrais"), .CodRegiao = oRegiao.CodRegiao, .CodBairro = oBairro.CodBairro, .Endereco = "Rua Centrais", .Numeral = "8", .Ativo = True}
         oInvalida.SetInfoGPS(New BOInfoGPS With {.Marcador = New BOGPSCoordenada(-8.05, -34.9)})
         Assert.Equal(ML.Valor("WGeorreferenciaInvalida"), Assert.Throws(Of ApplicationException)(Sub() oInvalida.Salva()).Message)
     End Sub
@@ -64,8 +64,8 @@ Public Class CentraisTests
     <Fact>
     Public Sub ServicoDeApoioECidadesAtendidas()
         Banco.Inicializa()
-        Dim oBairro = NovoBairro("Bairro E08")
-        Dim oServico As New BOServicoApoio With {.Nome = Unico("Serviço E08"), .CodBairro = oBairro.CodBairro, .Endereco = "Rua E08", .Numeral = "8", .Telefone = "8133334444", .Ativo = True}
+        Dim oBairro = NovoBairro("Bairro Centrais")
+        Dim oServico As New BOServicoApoio With {.Nome = Unico("Serviço Centrais"), .CodBairro = oBairro.CodBairro, .Endereco = "Rua Centrais", .Numeral = "8", .Telefone = "8133334444", .Ativo = True}
         oServico.Salva()
         Assert.Equal(oServico.CodServico, BOServicoApoio.RetornaCodServicoSelecionado(New FiltroServicoApoio With {.Nome = oServico.Nome}, Nothing))
 
@@ -90,9 +90,9 @@ Public Class CentraisTests
     Public Sub UnidadeComSuasSingulares()
         Banco.Inicializa()
         Dim sCodigo = Guid.NewGuid.ToString("N").Substring(0, 8)
-        Dim oUnidade As New BOUnidade With {.CodUnidade = sCodigo, .Nome = "Unidade E08", .Ativo = True}
+        Dim oUnidade As New BOUnidade With {.CodUnidade = sCodigo, .Nome = "Unidade Centrais", .Ativo = True}
         oUnidade.Salva()
-        Dim oSingular As New BOSingular With {.Nome = Unico("Singular E08"), .CodExterno = "E08", .CodUnidade = oUnidade.Cod, .Ativo = True}
+        Dim oSingular As New BOSingular With {.Nome = Unico("Singular Centrais"), .CodExterno = "Centrais", .CodUnidade = oUnidade.Cod, .Ativo = True}
         oSingular.Salva()
 
         Dim oCarregada As New BOUnidade

@@ -27,21 +27,21 @@ Public Class ChecklistTests
     Public Sub VistoriaDaViaturaJulgaRespostasPelosIntervalos()
         Banco.Inicializa()
         ' The form: type, group, question with its ranges, and who may answer it.
-        Dim tipo As New BOChecklistTipo With {.Nome = "E58 Viatura", .TipoObjeto = eChecklistTipoObjeto.Veiculo, .Ativo = True}
+        Dim tipo As New BOChecklistTipo With {.Nome = "Vistoria Viatura", .TipoObjeto = eChecklistTipoObjeto.Veiculo, .Ativo = True}
         tipo.Salva()
-        Dim grupo As New BOChecklistGrupo With {.Nome = "E58 Pneus", .TipoObjeto = eChecklistTipoObjeto.Veiculo, .Ativo = False}
+        Dim grupo As New BOChecklistGrupo With {.Nome = "Vistoria Pneus", .TipoObjeto = eChecklistTipoObjeto.Veiculo, .Ativo = False}
         grupo.Salva()
-        Dim questao = NovaQuestaoNumerica("E58 Calibragem dianteira")
+        Dim questao = NovaQuestaoNumerica("Vistoria Calibragem dianteira")
         Call New BOChecklistQuestaoGrupo With {.CodChecklistGrupo = grupo.CodChecklistGrupo, .CodChecklistQuestao = questao.CodChecklistQuestao, .Ordem = 1}.Salva()
         grupo.Carrega(grupo.CodChecklistGrupo.Value)
         grupo.Ativo = True
         grupo.Salva()
         Call New BOChecklistGrupoTipo With {.CodChecklistTipo = tipo.CodChecklistTipo, .CodChecklistGrupo = grupo.CodChecklistGrupo, .Ordem = 1}.Salva()
-        Dim permissao As New BOChecklistPermissao With {.Nome = "E58 Socorristas", .TipoPermissao = eChecklistTipoPermissao.Responder, .Ativo = True}
+        Dim permissao As New BOChecklistPermissao With {.Nome = "Vistoria Socorristas", .TipoPermissao = eChecklistTipoPermissao.Responder, .Ativo = True}
         permissao.Salva()
         Call New BOChecklistPermissaoUsuario With {.CodChecklistPermissao = permissao.CodChecklistPermissao, .CodUsuario = 5801}.Salva()
         Call New BOChecklistPermissaoEquipe With {.CodChecklistPermissao = permissao.CodChecklistPermissao, .CodChecklistGrupo = grupo.CodChecklistGrupo}.Salva()
-        Assert.Contains("E58 Viatura", BOChecklistTipo.ChecklistsAResponder(5801, 3).Select(Function(t) t.Nome))
+        Assert.Contains("Vistoria Viatura", BOChecklistTipo.ChecklistsAResponder(5801, 3).Select(Function(t) t.Nome))
         Assert.Empty(BOChecklistTipo.ChecklistsAResponder(5802, 3))
 
         ' The crew's inspection: 25 psi is above the conforming range.
@@ -74,7 +74,7 @@ Public Class ChecklistTests
     <Fact>
     Public Sub RespostasForaDaFaixaArredondadasEOpcoesDesconhecidas()
         Banco.Inicializa()
-        Dim questao = NovaQuestaoNumerica("E58 Calibragem traseira")
+        Dim questao = NovaQuestaoNumerica("Vistoria Calibragem traseira")
         Dim orientacao As String = Nothing
         Assert.True(Responde(questao, 15D, orientacao).Conforme)
         ' With no decimals 19.6 is read as 20, which is not conforming.
@@ -84,7 +84,7 @@ Public Class ChecklistTests
         Assert.Equal("Valor fora dos intervalos cadastrados", abaixo.RegraNaoConforme)
 
         ' A choice question is activated only once it has its options, and an unknown option fails.
-        Dim escolha As New BOChecklistQuestao With {.Nome = "E58 Estado do estepe", .TipoQuestao = eChecklistTipoQuestao.SelecaoSimples,
+        Dim escolha As New BOChecklistQuestao With {.Nome = "Vistoria Estado do estepe", .TipoQuestao = eChecklistTipoQuestao.SelecaoSimples,
             .Obrigatorio = True, .UltimoValor = False, .Ativo = True}
         Dim ex = Assert.Throws(Of ApplicationException)(Sub() escolha.Salva())
         Assert.Equal(ML.Valor("wChecklistAvisoQuestaoSemValores"), ex.Message)
@@ -109,7 +109,7 @@ Public Class ChecklistTests
                         t.Salva()
                         Return t
                     End Function
-        Dim primeiro = Termo("E58 Termo 1"), segundo = Termo("E58 Termo 2")
+        Dim primeiro = Termo("Vistoria Termo 1"), segundo = Termo("Vistoria Termo 2")
         BOChecklistTermo.IniciaVigencia(primeiro.CodChecklistTermo)
         BOChecklistTermo.IniciaVigencia(segundo.CodChecklistTermo)
         Assert.Equal(segundo.CodChecklistTermo, BOChecklistTermo.CarregaTermoVigente().CodChecklistTermo)

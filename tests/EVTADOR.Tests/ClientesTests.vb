@@ -13,12 +13,12 @@ Public Class ClientesTests
     <Fact>
     Public Sub ClienteNovoGanhaCodigoTelefoneECategoriaDaBandeira()
         Banco.Inicializa()
-        Dim oCategoria As New BOCategoriaAtencao With {.Nome = "E13 Ouro", .Ordem = 1, .Ativo = True}
+        Dim oCategoria As New BOCategoriaAtencao With {.Nome = "Clientes Ouro", .Ordem = 1, .Ativo = True}
         oCategoria.Salva()
-        Dim oBandeira As New BOBandeira With {.Nome = "E13 Ouro", .Posicao = 3, .FlagOn = {1}, .CodCa = oCategoria.CodCA}
+        Dim oBandeira As New BOBandeira With {.Nome = "Clientes Ouro", .Posicao = 3, .FlagOn = {1}, .CodCa = oCategoria.CodCA}
         oBandeira.Salva()
 
-        Dim oCliente As New BOCliente With {.Nome = "E13 Maria", .Bandeiras = "0010000000", .CodTipoCl = NovoTipo("E13 Plano", False).CodTipoCl}
+        Dim oCliente As New BOCliente With {.Nome = "Clientes Maria", .Bandeiras = "0010000000", .CodTipoCl = NovoTipo("Clientes Plano", False).CodTipoCl}
         Dim oTelefone As New BOTelefone With {.TipoTelefone = eTiposTelefones.Principal, .DDD = "81", .Numero = "33334444"}
         oCliente.SalvaComComplementos(New List(Of BOEndereco), New List(Of BOTelefone) From {oTelefone})
         ' The code is the next free number.
@@ -28,7 +28,7 @@ Public Class ClientesTests
         BOCliente.LimpaCache()
         Dim oLido As BOCliente = Nothing
         Assert.True(BOCliente.CarregaAK1Cache(New FiltroCliente With {.CodCliente = oCliente.CodCliente}, oLido))
-        Assert.Equal("E13 Maria", oLido.Nome)
+        Assert.Equal("Clientes Maria", oLido.Nome)
         ' Position 3 of Bandeiras is on: the client is in that flag's care category.
         Assert.Equal(oCategoria.CodCA, oLido.DecideCategoriaAtencao().CodCA)
     End Sub
@@ -36,7 +36,7 @@ Public Class ClientesTests
     <Fact>
     Public Sub ClientePessoaFisicaPedeNascimentoESexo()
         Banco.Inicializa()
-        Dim oCliente As New BOCliente With {.Nome = "E13 João", .Bandeiras = "0", .CodTipoCl = NovoTipo("E13 Individual", True).CodTipoCl}
+        Dim oCliente As New BOCliente With {.Nome = "Clientes João", .Bandeiras = "0", .CodTipoCl = NovoTipo("Clientes Individual", True).CodTipoCl}
         Dim ex = Assert.Throws(Of ApplicationException)(Sub() oCliente.Salva())
         Assert.Equal(String.Format(ML.Valor("WCampoObrigatorioNaoPreenchido"), ML.Valor("frmClientesColDATA_NASC")), ex.Message)
         oCliente.DataNasc = #5/1/1980#
@@ -51,11 +51,11 @@ Public Class ClientesTests
     <Fact>
     Public Sub FechamentoDoMesContaInclusoesEExclusoesDaSingular()
         Banco.Inicializa()
-        Dim oSingular As New BOSingular With {.Nome = "E13 Singular", .CodExterno = "913", .CodUnidade = 913, .Ativo = True}
+        Dim oSingular As New BOSingular With {.Nome = "Clientes Singular", .CodExterno = "913", .CodUnidade = 913, .Ativo = True}
         oSingular.Salva()
-        Dim oTipo = NovoTipo("E13 Empresa", False)
+        Dim oTipo = NovoTipo("Clientes Empresa", False)
         For Each aDatas As Date?() In {New Date?() {#3/5/2024#, Nothing}, New Date?() {#3/20/2024#, #3/28/2024#}, New Date?() {#1/10/2024#, Nothing}}
-            Dim oCliente As New BOCliente With {.Nome = "E13 Beneficiário", .Bandeiras = "0", .CodTipoCl = oTipo.CodTipoCl, .Campo3 = 913, .DataInclusao = aDatas(0), .DataExclusao = aDatas(1)}
+            Dim oCliente As New BOCliente With {.Nome = "Clientes Beneficiário", .Bandeiras = "0", .CodTipoCl = oTipo.CodTipoCl, .Campo3 = 913, .DataInclusao = aDatas(0), .DataExclusao = aDatas(1)}
             oCliente.Salva()
         Next
 
@@ -66,7 +66,7 @@ Public Class ClientesTests
         Assert.Equal(1, oFechamento.Exclusoes)
         oFechamento.Salva()
 
-        Dim oLog As New BOLogImportacao With {.CodSingular = oSingular.CodSingular, .CodUnidade = 913, .MesAno = #3/1/2024#, .NomeArquivo = "E13.txt",
+        Dim oLog As New BOLogImportacao With {.CodSingular = oSingular.CodSingular, .CodUnidade = 913, .MesAno = #3/1/2024#, .NomeArquivo = "Clientes.txt",
             .QtdeAtualizados = 0, .QtdeErro = 0, .QtdeExcluidos = 1, .QtdeIncluidos = 2, .QtdeLidos = 3, .QtdeTotal = 3}
         oLog.Salva()
         Assert.Contains("03/2024", BOLogImportacao.CarregaDTComboMesAno().Rows.Cast(Of DataRow).Select(Function(r) r("MES_ANO").ToString))

@@ -44,16 +44,16 @@ Public Class CodificacaoClinicaTests
     Public Sub CondutasDosTiposDeSocorro()
         Banco.Inicializa()
         Dim sUnico = Guid.NewGuid.ToString("N").Substring(0, 8)
-        Dim oPai As New BOTipoSocorro With {.Descricao = "Clínico E10 " & sUnico, .SelecionarRegLocal = True, .SelecionarRegTelefone = True, .VisualizarRegLocal = True, .VisualizarRegTelefone = True}
+        Dim oPai As New BOTipoSocorro With {.Descricao = "Clínico Codificacao " & sUnico, .SelecionarRegLocal = True, .SelecionarRegTelefone = True, .VisualizarRegLocal = True, .VisualizarRegTelefone = True}
         oPai.Salva()
-        Dim oFilhos = {"Dor torácica E10 ", "Dispneia E10 "}.Select(Function(s)
+        Dim oFilhos = {"Dor torácica Codificacao ", "Dispneia Codificacao "}.Select(Function(s)
                                                                      Dim oTS As New BOTipoSocorro With {.Descricao = s & sUnico, .CodPai = oPai.CodTs, .SelecionarRegLocal = True, .SelecionarRegTelefone = False, .VisualizarRegLocal = True, .VisualizarRegTelefone = True}
                                                                      oTS.Salva()
                                                                      Return oTS
                                                                  End Function).ToList()
         Assert.Equal(oFilhos(0).Descricao, DBControl.CarregaDT(String.Format("SELECT DESCRICAO FROM TIPOS_SOCORRO WHERE COD_TS = {0} AND COD_PAI = {1}", oFilhos(0).CodTs, oPai.CodTs), Nothing, eDatabases.DataWarehouse).Rows(0)(0))
 
-        Dim oConduta As New BOConduta With {.Nome = "Protocolo SCA E10 " & sUnico, .UrlHelp = "http://127.0.0.1/sca", .Ativo = True}
+        Dim oConduta As New BOConduta With {.Nome = "Protocolo SCA Codificacao " & sUnico, .UrlHelp = "http://127.0.0.1/sca", .Ativo = True}
         oConduta.Salva()
         Using oLista As New ListBox
             ' The list of the conduct's aid types is replaced by what the control holds.
@@ -73,7 +73,7 @@ Public Class CodificacaoClinicaTests
     Public Sub ClassificacoesDoChamado()
         Banco.Inicializa()
         Dim sUnico = Guid.NewGuid.ToString("N").Substring(0, 8)
-        Dim oaClassificacoes = {"Trote E10 ", "Orientação E10 ", "Engano E10 "}.Select(Function(s)
+        Dim oaClassificacoes = {"Trote Codificacao ", "Orientação Codificacao ", "Engano Codificacao "}.Select(Function(s)
                                                                                        Dim oClassificacao As New BOClassificacao With {.Nome = s & sUnico}
                                                                                        oClassificacao.Salva()
                                                                                        Return oClassificacao
@@ -91,7 +91,7 @@ Public Class CodificacaoClinicaTests
             Assert.Contains(oaClassificacoes(2).Nome, oLista.Items.Cast(Of SyleNia.ListItem)().Select(Function(i) i.Text))
         End Using
 
-        Dim oOcorrencia As New BOClassificacaoOcorrencia With {.Nome = "Ocorrência E10 " & sUnico, .Ativo = True}
+        Dim oOcorrencia As New BOClassificacaoOcorrencia With {.Nome = "Ocorrência Codificacao " & sUnico, .Ativo = True}
         oOcorrencia.Salva()
         Assert.Contains(oOcorrencia.Nome, BOClassificacaoOcorrencia.CarregaList(New FiltroClassificacaoOcorrencia With {.Ativo = True}).Select(Function(c) c.Nome))
     End Sub

@@ -6,7 +6,7 @@ Public Class ConsumoMateriaisTests
 
     ''' <summary>A prescription of Quantidade of the material for the patient, as a decision stores it.</summary>
     Private Shared Function Prescreve(CodPaciente As Integer, Material As BOMaterialTipo, Quantidade As Decimal) As BOPrescricao
-        Dim tipo As New BOProcedimentoTipo With {.Nome = "E29 Medicação " & CodPaciente, .Ativo = True}
+        Dim tipo As New BOProcedimentoTipo With {.Nome = "Consumo Medicação " & CodPaciente, .Ativo = True}
         tipo.Salva()
         Dim procedimento As New BOPrescricaoProcedimento With {.CodPaciente = CodPaciente, .CodProcedimentoTipo = tipo.CodProcedimentoTipo}
         procedimento.Salva()
@@ -24,10 +24,10 @@ Public Class ConsumoMateriaisTests
     <Fact>
     Public Sub ConsumoDoChamadoFechaComChecklistDoEstoque()
         Banco.Inicializa()
-        Dim ml = MateriaisTests.NovaUnidade("E29 Mililitro", "ml")
-        Dim soro = MateriaisTests.NovoMaterial("E29 Soro fisiológico", ml.CodUm)
+        Dim ml = MateriaisTests.NovaUnidade("Consumo Mililitro", "ml")
+        Dim soro = MateriaisTests.NovoMaterial("Consumo Soro fisiológico", ml.CodUm)
         Dim prescricao = Prescreve(29001, soro, 500D)
-        Dim justificativa As New BOJustificativaChecagemPrescricao With {.Nome = "E29 Conferido", .Ativo = True}
+        Dim justificativa As New BOJustificativaChecagemPrescricao With {.Nome = "Consumo Conferido", .Ativo = True}
         justificativa.Salva()
 
         BOFechamentoConsumo.RegistraFechamentoChamado(
@@ -40,7 +40,7 @@ Public Class ConsumoMateriaisTests
         Assert.True(BOMaterialConsumo.Existe(New FiltroMaterialConsumo With {.CodMt = soro.CodMt}))
 
         ' The ambulance's stock is checked: one line per material, all or nothing.
-        Dim estoque = MateriaisTests.NovoEstoque("E29 USA 02")
+        Dim estoque = MateriaisTests.NovoEstoque("Consumo USA 02")
         Dim item As New BOMaterialEstoque With {.CodEstoque = estoque.CodEstoque, .CodMt = soro.CodMt, .CodUm = ml.CodUm, .EstoqueMinimo = 2D, .TipoChecklist = 1, .Ativo = True}
         item.Salva()
         Dim checklist As New BOChecklist With {.CodEstoque = estoque.CodEstoque, .CodUsuario = 1, .Datahora = Now}
@@ -54,8 +54,8 @@ Public Class ConsumoMateriaisTests
     <Fact>
     Public Sub FechamentoAutomaticoSoQuandoConsumoBateComPrescricao()
         Banco.Inicializa()
-        Dim un = MateriaisTests.NovaUnidade("E29 Unidade", "un")
-        Dim gaze = MateriaisTests.NovoMaterial("E29 Gaze", un.CodUm)
+        Dim un = MateriaisTests.NovaUnidade("Consumo Unidade", "un")
+        Dim gaze = MateriaisTests.NovoMaterial("Consumo Gaze", un.CodUm)
         Dim prescricoes = {Prescreve(29002, gaze, 3D), Prescreve(29003, gaze, 3D), Prescreve(29004, gaze, 3D)}
         ' 29002 used all that was prescribed, 29003 only part of it, 29004 part and the rest marked unused.
         Call Consumo(29002, prescricoes(0), 3D).Salva()

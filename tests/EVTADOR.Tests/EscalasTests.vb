@@ -23,7 +23,7 @@ Public Class EscalasTests
             .TipoTurno = BOTurno.enumTipoTurno.Turno_Horas_Corridos, .DuracaoTurno = 12, .TempoDescanso = 36}
         oTurno.Salva()
 
-        Dim oGeracao As New BOEscalaGeracao With {.AnoMes = #5/1/2031#, .CodUsuarioResponsavel = 33, .Descricao = "E33 maio"}
+        Dim oGeracao As New BOEscalaGeracao With {.AnoMes = #5/1/2031#, .CodUsuarioResponsavel = 33, .Descricao = "Escalas maio"}
         oGeracao.Salva()
         Dim oEscala As New BOEscala(oGeracao) With {.Chave = String.Format("{0},2031,05,10,08", oTurno.CodTurno), .CodTurno = oTurno.CodTurno,
             .HorarioInicio = #5/10/2031 8:00:00 AM#, .LotacaoCodBase = 3301, .TipoLotacao = 0}
@@ -31,7 +31,7 @@ Public Class EscalasTests
 
         Dim oUm = Pessoa(330001), oDois = Pessoa(330002), oTres = Pessoa(330003)
         Assert.Equal(ResultadoTesteDeAlocacao.PodeAlocar, oEscala.PodeAlocar(oUm, oEscala))
-        BOEscalaAlocacao.BulkSave({New BOEscalaAlocacao(oUm, oEscala, "E33", 0), New BOEscalaAlocacao(oDois, oEscala, "E33", 0)},
+        BOEscalaAlocacao.BulkSave({New BOEscalaAlocacao(oUm, oEscala, "Escalas", 0), New BOEscalaAlocacao(oDois, oEscala, "Escalas", 0)},
                                   oGeracao.CodEscalasGeracao.Value)
 
         ' A leave from the day before, for three days, takes the second person off the shift.
@@ -45,7 +45,7 @@ Public Class EscalasTests
         Assert.Equal(ResultadoTesteDeAlocacao.PodeAlocar, oRelida.PodeAlocar(oTres, oRelida))
 
         ' With the third person in, the shift is full.
-        oRelida.Alocacoes.Add(330003, New BOEscalaAlocacao(oTres, oRelida, "E33", 0))
+        oRelida.Alocacoes.Add(330003, New BOEscalaAlocacao(oTres, oRelida, "Escalas", 0))
         Assert.Equal(ResultadoTesteDeAlocacao.EstamosCheios, oRelida.PodeAlocar(Pessoa(330004), oRelida))
     End Sub
 
@@ -61,10 +61,10 @@ Public Class EscalasTests
         Assert.Equal("Já existe um cadastro de turno com os dados informados", ex.Message)
 
         ' A leave that overlaps another leave of the same person is refused.
-        Dim oTipo As New BOAfastamentoTipo With {.Ativo = True, .CodCentral = 1, .Motivo = "E33 Férias"}
+        Dim oTipo As New BOAfastamentoTipo With {.Ativo = True, .CodCentral = 1, .Motivo = "Escalas Férias"}
         oTipo.Salva()
-        DBControl.ExecuteSQL("INSERT INTO PESSOAS (NOME, COD_FP, ATIVO) VALUES ('E33 Pessoa', 33, 1)")
-        Dim nCodPessoa As Integer = CInt(DBControl.CarregaDT("SELECT COD_PESSOA FROM PESSOAS WHERE NOME = 'E33 Pessoa'", Nothing).Rows(0)(0))
+        DBControl.ExecuteSQL("INSERT INTO PESSOAS (NOME, COD_FP, ATIVO) VALUES ('Escalas Pessoa', 33, 1)")
+        Dim nCodPessoa As Integer = CInt(DBControl.CarregaDT("SELECT COD_PESSOA FROM PESSOAS WHERE NOME = 'Escalas Pessoa'", Nothing).Rows(0)(0))
         Call New BOAfastamento With {.CodAfastamentoTipo = oTipo.CodAfastamentoTipo, .CodCentral = 1, .CodPessoa = nCodPessoa, .DataInicio = #6/1/2031#, .DiasAfastamento = 10}.Salva()
         ex = Assert.Throws(Of ApplicationException)(
             Sub() Call New BOAfastamento With {.CodAfastamentoTipo = oTipo.CodAfastamentoTipo, .CodCentral = 1, .CodPessoa = nCodPessoa, .DataInicio = #6/5/2031#, .DiasAfastamento = 2}.Salva())

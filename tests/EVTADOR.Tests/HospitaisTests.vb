@@ -5,7 +5,7 @@
 Public Class HospitaisTests
 
     Private Shared Function NovoHospital(sNome As String, nCodBairro As Integer) As BOHospital
-        Dim oHospital As New BOHospital With {.Nome = sNome & " " & Guid.NewGuid.ToString("N").Substring(0, 8), .TipoHospital = 1, .Endereco = "Av. E09", .Numeral = "9", .CodBairro = nCodBairro, .Ativo = True}
+        Dim oHospital As New BOHospital With {.Nome = sNome & " " & Guid.NewGuid.ToString("N").Substring(0, 8), .TipoHospital = 1, .Endereco = "Av. Hospitais", .Numeral = "9", .CodBairro = nCodBairro, .Ativo = True}
         oHospital.Salva()
         Return oHospital
     End Function
@@ -19,21 +19,21 @@ Public Class HospitaisTests
     <Fact>
     Public Sub RankingDosHospitaisParaUmTipoDeSocorro()
         Banco.Inicializa()
-        Dim oBairro = NovoBairro("Bairro E09")
-        Dim oCentral As New BOCentral With {.Nome = "Central E09 " & Guid.NewGuid.ToString("N").Substring(0, 8), .Padrao = False, .Ativo = True}
+        Dim oBairro = NovoBairro("Bairro Hospitais")
+        Dim oCentral As New BOCentral With {.Nome = "Central Hospitais " & Guid.NewGuid.ToString("N").Substring(0, 8), .Padrao = False, .Ativo = True}
         oCentral.Salva()
-        Dim oRegiao As New BORegiao With {.CodCentral = oCentral.CodCentral, .Nome = "Região E09"}
+        Dim oRegiao As New BORegiao With {.CodCentral = oCentral.CodCentral, .Nome = "Região Hospitais"}
         oRegiao.Salva()
-        Dim oTS As New BOTipoSocorro With {.Descricao = "Dor torácica E09 " & Guid.NewGuid.ToString("N").Substring(0, 8), .SelecionarRegLocal = True, .SelecionarRegTelefone = True, .VisualizarRegLocal = True, .VisualizarRegTelefone = True}
+        Dim oTS As New BOTipoSocorro With {.Descricao = "Dor torácica Hospitais " & Guid.NewGuid.ToString("N").Substring(0, 8), .SelecionarRegLocal = True, .SelecionarRegTelefone = True, .VisualizarRegLocal = True, .VisualizarRegTelefone = True}
         oTS.Salva()
-        Dim oCardiologia = NovaEspecialidade("Cardiologia E09"), oHemodinamica = NovaEspecialidade("Hemodinâmica E09")
+        Dim oCardiologia = NovaEspecialidade("Cardiologia Hospitais"), oHemodinamica = NovaEspecialidade("Hemodinâmica Hospitais")
         For Each oEspecialidade In {oCardiologia, oHemodinamica}
             Call New BOEspecialidadeSocorro With {.CodEspecialidade = oEspecialidade.CodEspecialidade, .CodTs = oTS.CodTs}.Salva()
         Next
 
-        Dim oGeral = NovoHospital("Hospital Geral E09", oBairro.CodBairro.Value)
-        Dim oCoracao = NovoHospital("Hospital do Coração E09", oBairro.CodBairro.Value)
-        Dim oForaDaRegiao = NovoHospital("Hospital Fora E09", oBairro.CodBairro.Value)
+        Dim oGeral = NovoHospital("Hospital Geral Hospitais", oBairro.CodBairro.Value)
+        Dim oCoracao = NovoHospital("Hospital do Coração Hospitais", oBairro.CodBairro.Value)
+        Dim oForaDaRegiao = NovoHospital("Hospital Fora Hospitais", oBairro.CodBairro.Value)
         Call New BOHospitalEspecialidade With {.CodHospital = oGeral.CodHospital, .CodEspecialidade = oCardiologia.CodEspecialidade, .Eh24hs = True}.Salva()
         For Each oEspecialidade In {oCardiologia, oHemodinamica}
             Call New BOHospitalEspecialidade With {.CodHospital = oCoracao.CodHospital, .CodEspecialidade = oEspecialidade.CodEspecialidade, .Eh24hs = True}.Salva()
@@ -67,10 +67,10 @@ Public Class HospitaisTests
     <Fact>
     Public Sub QuadroDeDisponibilidadeDoHospital()
         Banco.Inicializa()
-        Dim oHospital = NovoHospital("Hospital Quadro E09", NovoBairro("Bairro E09").CodBairro.Value)
+        Dim oHospital = NovoHospital("Hospital Quadro Hospitais", NovoBairro("Bairro Hospitais").CodBairro.Value)
         Dim oEquipamento As New BOEquipamentoHospital With {.CodHospital = oHospital.CodHospital, .Nome = "Tomógrafo"}
         oEquipamento.Salva()
-        Dim oHospEspecialidade As New BOHospitalEspecialidade With {.CodHospital = oHospital.CodHospital, .CodEspecialidade = NovaEspecialidade("Neurologia E09").CodEspecialidade, .Eh24hs = False}
+        Dim oHospEspecialidade As New BOHospitalEspecialidade With {.CodHospital = oHospital.CodHospital, .CodEspecialidade = NovaEspecialidade("Neurologia Hospitais").CodEspecialidade, .Eh24hs = False}
         oHospEspecialidade.Salva()
 
         ' Validity and restriction go only with situation 2 (out of action).

@@ -4,7 +4,7 @@
 Public Class LocaisTests
 
     Private Shared Function NovoLocal(nCodChamado As Integer) As BOLocal
-        Dim oLocal As New BOLocal With {.CodBairro = NovoBairro("Bairro E07").CodBairro, .CodChamado = nCodChamado, .Endereco = "Rua E07",
+        Dim oLocal As New BOLocal With {.CodBairro = NovoBairro("Bairro Locais").CodBairro, .CodChamado = nCodChamado, .Endereco = "Rua Locais",
             .EquipesReservadas = False, .LeitoConfirmado = False, .Reagendavel = False, .Retornar = 0}
         oLocal.Salva()
         Return oLocal
@@ -21,7 +21,7 @@ Public Class LocaisTests
         Dim oLido As New BOLocal
         Assert.True(oLido.Carrega(oLocal.CodLocal.Value))
         Assert.Equal(sSenha, oLido.SenhaLeitoDestino)
-        Assert.Equal("Rua E07", oLido.Endereco)
+        Assert.Equal("Rua Locais", oLido.Endereco)
     End Sub
 
     <Fact>
@@ -44,7 +44,7 @@ Public Class LocaisTests
     <Fact>
     Public Sub IncidentesSalvosComCopiaNoDWEListadosPeloCache()
         Banco.Inicializa()
-        Dim sNome = "Incidente E07 " & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim sNome = "Incidente Locais " & Guid.NewGuid.ToString("N").Substring(0, 8)
         Dim oIncidente As New BOIncidente With {.Nome = sNome, .Ativo = True}
         oIncidente.Salva()
         Dim oIncidenteLocal As New BOIncidenteLocal With {.Nome = sNome, .TipoConduta = 1, .Ativo = True}

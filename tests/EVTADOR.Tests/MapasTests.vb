@@ -30,7 +30,7 @@ Public Class MapasTests
     <Fact>
     Public Sub MapaNavegaSemErroNoMono()
         Banco.Inicializa()
-        Dim oBairro = NovoBairro("Bairro E06")
+        Dim oBairro = NovoBairro("Bairro Mapas")
         Dim oMapas As New BOMapas With {.CodBairro = oBairro.CodBairro.Value, .Logradouro = "Rua A", .Numero = "10", .Browser = New WebBrowser}
         oMapas.Carrega()
         ' Nothing completes the navigation on Mono, so the page never reports it was loaded.

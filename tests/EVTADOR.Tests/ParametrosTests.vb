@@ -7,7 +7,7 @@ Public Class ParametrosTests
     <Fact>
     Public Sub CadaNivelUsaOProprioValorOuOPadrao()
         Banco.Inicializa()
-        Dim oParametro As New BOParametro With {.TipoParametro = eParametros.OperadoraLongaDistancia, .Nome = "E34 Operadora", .Especifico = True, .TipoValor = eTiposValorParametro.Texto, .ValorString = "21"}
+        Dim oParametro As New BOParametro With {.TipoParametro = eParametros.OperadoraLongaDistancia, .Nome = "Parametros Operadora", .Especifico = True, .TipoValor = eTiposValorParametro.Texto, .ValorString = "21"}
         oParametro.Salva()
         ' A central without its own row gets the default one, as its own.
         Dim oLido As New BOParametro
@@ -17,23 +17,23 @@ Public Class ParametrosTests
         Assert.Equal("21", BOParametro.ExtraiValorString(eParametros.OperadoraLongaDistancia, 34))
 
         ' Station: the global row (empty station) and the station's own row.
-        For Each aValor In {({"", 1}), ({"E34-PC01", 2})}
-            Dim oEstacao As New BOParametroEstacao With {.Estacao = aValor(0), .Nome = "E34 Ramal", .TipoParametro = 3401, .TipoValor = eTiposValorParametro.Inteiro, .Unico = False, .ValorInt = aValor(1)}
+        For Each aValor In {({"", 1}), ({"Parametros-PC01", 2})}
+            Dim oEstacao As New BOParametroEstacao With {.Estacao = aValor(0), .Nome = "Parametros Ramal", .TipoParametro = 3401, .TipoValor = eTiposValorParametro.Inteiro, .Unico = False, .ValorInt = aValor(1)}
             oEstacao.Salva()
         Next
-        Assert.Equal(2, BOParametroEstacao.CarregaArrayValoresEstacao("E34-PC01").Single(Function(p) p.TipoParametro = 3401).ValorInt)
-        Assert.Equal(1, BOParametroEstacao.CarregaArrayValoresEstacao("E34-PC02").Single(Function(p) p.TipoParametro = 3401).ValorInt)
+        Assert.Equal(2, BOParametroEstacao.CarregaArrayValoresEstacao("Parametros-PC01").Single(Function(p) p.TipoParametro = 3401).ValorInt)
+        Assert.Equal(1, BOParametroEstacao.CarregaArrayValoresEstacao("Parametros-PC02").Single(Function(p) p.TipoParametro = 3401).ValorInt)
 
         ' Team: the global row (no team) and team 3415's own row.
         For Each aValor In {New Integer?() {Nothing, 10}, New Integer?() {3415, 20}}
-            Dim oEquipe As New BOParametroEquipe With {.CodEquipe = aValor(0), .Nome = "E34 Raio", .TipoParametro = 3402, .TipoValor = eTiposValorParametro.Inteiro, .Unico = False, .ValorInt = aValor(1)}
+            Dim oEquipe As New BOParametroEquipe With {.CodEquipe = aValor(0), .Nome = "Parametros Raio", .TipoParametro = 3402, .TipoValor = eTiposValorParametro.Inteiro, .Unico = False, .ValorInt = aValor(1)}
             oEquipe.Salva()
         Next
         Assert.Equal(20, BOParametroEquipe.CarregaArrayValoresEquipe(3415).Single(Function(p) p.TipoParametro = 3402).ValorInt)
         Assert.Equal(10, BOParametroEquipe.CarregaArrayValoresEquipe(3416).Single(Function(p) p.TipoParametro = 3402).ValorInt)
 
         ' Service: a central and service without their own row get the general one, in their scope.
-        Dim oServico As New BOParametroServico With {.TipoParametro = BOParametroServico.eTiposParametro.GravidadeObrigatoria, .Nome = "E34 Gravidade", .TipoValor = BOParametroServico.eTiposValor.Bit, .ValorBit = True}
+        Dim oServico As New BOParametroServico With {.TipoParametro = BOParametroServico.eTiposParametro.GravidadeObrigatoria, .Nome = "Parametros Gravidade", .TipoValor = BOParametroServico.eTiposValor.Bit, .ValorBit = True}
         oServico.Salva()
         Dim oServicoLido As New BOParametroServico
         Assert.True(oServicoLido.CarregaAK1(BOParametroServico.eTiposParametro.GravidadeObrigatoria, 34, 5, Nothing))
@@ -45,7 +45,7 @@ Public Class ParametrosTests
     <Fact>
     Public Sub ParametroSoGuardaOValorDoSeuTipo()
         Banco.Inicializa()
-        Dim oParametro As New BOParametro With {.TipoParametro = eParametros.TRUEMessage, .Nome = "E34 Mensagem", .Especifico = False, .TipoValor = eTiposValorParametro.Bit, .ValorBit = True, .ValorInt = 1}
+        Dim oParametro As New BOParametro With {.TipoParametro = eParametros.TRUEMessage, .Nome = "Parametros Mensagem", .Especifico = False, .TipoValor = eTiposValorParametro.Bit, .ValorBit = True, .ValorInt = 1}
         Dim ex = Assert.Throws(Of ApplicationException)(Sub() oParametro.Salva())
         Assert.Equal("EP: Tipo de Parâmetro Bit contém valores em colunas de outros tipos.", ex.Message)
         Assert.False(New BOParametro().CarregaAK1(eParametros.TRUEMessage))

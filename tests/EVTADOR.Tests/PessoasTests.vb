@@ -12,15 +12,15 @@ Public Class PessoasTests
     <Fact>
     Public Sub PessoaPeloCpfComFuncaoERegioes()
         Banco.Inicializa()
-        Dim oFuncao = NovaFuncao("E32 Médico regulador", "E32MR")
-        Assert.Equal(oFuncao.CodFp, BOFuncaoProfissional.RetornaFuncaoProfissional(New FiltroFuncaoProfissional With {.NomeCurto = "E32MR"}).CodFp)
+        Dim oFuncao = NovaFuncao("Pessoas Médico regulador", "PessoasMR")
+        Assert.Equal(oFuncao.CodFp, BOFuncaoProfissional.RetornaFuncaoProfissional(New FiltroFuncaoProfissional With {.NomeCurto = "PessoasMR"}).CodFp)
 
-        Dim oPessoa As New BOPessoa With {.Nome = "E32 Carla", .CodFP = oFuncao.CodFp, .CodCentral = 1, .NumRegistro = "12345678900", .Ativo = True}
+        Dim oPessoa As New BOPessoa With {.Nome = "Pessoas Carla", .CodFP = oFuncao.CodFp, .CodCentral = 1, .NumRegistro = "12345678900", .Ativo = True}
         oPessoa.Salva(Nothing)
         Dim oLida As New BOPessoa
         Assert.True(oLida.CarregaAK2("12345678900"))
-        Assert.Equal("E32 Carla", oLida.Nome)
-        Assert.Equal("E32MR", oLida.FuncaoProfissional.NomeCurto)
+        Assert.Equal("Pessoas Carla", oLida.Nome)
+        Assert.Equal("PessoasMR", oLida.FuncaoProfissional.NomeCurto)
 
         Dim oPessoas As New ListBox
         oPessoas.Items.Add(New SyleNia.ListItem(oPessoa.Nome, oPessoa.CodPessoa.ToString))
@@ -34,7 +34,7 @@ Public Class PessoasTests
     <Fact>
     Public Sub NumeroDeRegistroEGuardadoComoNumero()
         Banco.Inicializa()
-        Dim oPessoa As New BOPessoa With {.Nome = "E32 Davi", .CodFP = NovaFuncao("E32 Condutor", "E32CD").CodFp, .CodCentral = 1, .NumRegistro = "E32-1", .Ativo = True}
+        Dim oPessoa As New BOPessoa With {.Nome = "Pessoas Davi", .CodFP = NovaFuncao("Pessoas Condutor", "PessoasCD").CodFp, .CodCentral = 1, .NumRegistro = "Pessoas-1", .Ativo = True}
         Dim ex = Assert.Throws(Of ApplicationException)(Sub() oPessoa.Salva(Nothing))
         Assert.Equal(String.Format(ML.Valor("WCampoValorInvalido"), ML.Valor("frmPessoasColNUM_REGISTRO")), ex.Message)
         oPessoa.NumRegistro = " 0032000 "

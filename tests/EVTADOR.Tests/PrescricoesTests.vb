@@ -24,7 +24,7 @@ Public Class PrescricoesTests
     <Fact>
     Public Sub PrescricaoDeProtocoloChegaAoTabletEFicaLida()
         Banco.Inicializa()
-        Dim descr = Descritor(NovoProtocolo("E27 Acesso venoso"))
+        Dim descr = Descritor(NovoProtocolo("Prescricoes Acesso venoso"))
         Dim Trans = DBControl.CriaTransacao(eDatabases.MAT)
         Assert.True(descr.Salva(New BODecisao With {.CodDecisao = 2701, .CodPaciente = 27001}, Trans))
         DBControl.FinalizaTransacao(Trans, True)
@@ -50,7 +50,7 @@ Public Class PrescricoesTests
     <Fact>
     Public Sub PrescricaoIncompletaNaoPrendeOProcedimento()
         Banco.Inicializa()
-        Dim descr = Descritor(NovoProtocolo("E27 Curativo"))
+        Dim descr = Descritor(NovoProtocolo("Prescricoes Curativo"))
         descr.Procedimento.CodPrescricaoProcedimento = 99
         descr.Prescricoes(0).Quantidade = Nothing
         Dim Trans = DBControl.CriaTransacao(eDatabases.MAT)
@@ -66,10 +66,10 @@ Public Class PrescricoesTests
     <Fact>
     Public Sub ProcedimentoDeFaturamentoVemDoDataWarehouseSemRepetir()
         Banco.Inicializa()
-        Dim procedimento As New BOProcedimento With {.Descricao = "E27 Remoção simples"}
+        Dim procedimento As New BOProcedimento With {.Descricao = "Prescricoes Remoção simples"}
         procedimento.Salva()
-        Assert.Equal(procedimento.CodProcedimento, BOProcedimento.CarregaArray(New FiltroProcedimento With {.Descricao = "E27 Remoção simples"}).Single.CodProcedimento)
-        Dim ex = Assert.Throws(Of ApplicationException)(Sub() Call New BOProcedimento With {.Descricao = "E27 Remoção simples"}.Salva())
+        Assert.Equal(procedimento.CodProcedimento, BOProcedimento.CarregaArray(New FiltroProcedimento With {.Descricao = "Prescricoes Remoção simples"}).Single.CodProcedimento)
+        Dim ex = Assert.Throws(Of ApplicationException)(Sub() Call New BOProcedimento With {.Descricao = "Prescricoes Remoção simples"}.Salva())
         Assert.StartsWith("Este procedimento já está cadastrado no sistema.", ex.Message)
     End Sub
 

@@ -23,22 +23,22 @@ Public Class QuestoesRecepcaoTests
     Public Sub QuestionarioDoChamadoSegueMotivoEServicoERespostasFicamNoChamado()
         Banco.Inicializa()
         ' Reason 1 makes the fever question mandatory; the bleeding one is shown only for service 2601.
-        Dim febre = NovaQuestao("E26 Tem febre?", "1;2;0")
-        Dim sangramento = NovaQuestao("E26 Sangramento?", "1;1;1")
-        NovaQuestao("E26 Só no motivo 0", "1;0;0")
-        NovaQuestao("E26 Inativa", "2;2;2", False)
+        Dim febre = NovaQuestao("Recepcao Tem febre?", "1;2;0")
+        Dim sangramento = NovaQuestao("Recepcao Sangramento?", "1;1;1")
+        NovaQuestao("Recepcao Só no motivo 0", "1;0;0")
+        NovaQuestao("Recepcao Inativa", "2;2;2", False)
         BOQuestoesRecepcaoServicosApoio.AtualizaQuestoesRecepcaoServicoDeApoio(sangramento.CodQuestaoRecepcao.Value,
             New Specialized.NameValueCollection From {{"2601", CStr(eExibirNoChamado.Sim)}, {"2602", CStr(eExibirNoChamado.Indefinido)}})
 
         Dim Questionario = Function(CodServico As Integer) BOQuestoesRecepcao.CarregaArrayCustom(eExibirNoChamadoMotivo.Sim, "", CodServico, False) _
-            .Where(Function(i) i.questao.Nome.StartsWith("E26 ")).Select(Function(i) i.questao.Nome & If(i.obrigatoria, "*", "")).OrderBy(Function(n) n)
-        Assert.Equal({"E26 Sangramento?", "E26 Tem febre?*"}, Questionario(2601))
-        Assert.Equal({"E26 Tem febre?*"}, Questionario(2602))
+            .Where(Function(i) i.questao.Nome.StartsWith("Recepcao ")).Select(Function(i) i.questao.Nome & If(i.obrigatoria, "*", "")).OrderBy(Function(n) n)
+        Assert.Equal({"Recepcao Sangramento?", "Recepcao Tem febre?*"}, Questionario(2601))
+        Assert.Equal({"Recepcao Tem febre?*"}, Questionario(2602))
         ' The links are replaced as a whole.
         BOQuestoesRecepcaoServicosApoio.AtualizaQuestoesRecepcaoServicoDeApoio(sangramento.CodQuestaoRecepcao.Value,
             New Specialized.NameValueCollection From {{"2602", CStr(eExibirNoChamado.Obrigatorio)}})
-        Assert.Equal({"E26 Tem febre?*"}, Questionario(2601))
-        Assert.Equal({"E26 Sangramento?*", "E26 Tem febre?*"}, Questionario(2602))
+        Assert.Equal({"Recepcao Tem febre?*"}, Questionario(2601))
+        Assert.Equal({"Recepcao Sangramento?*", "Recepcao Tem febre?*"}, Questionario(2602))
 
         Dim sim = NovaResposta(febre, "Sim")
         Dim nao = NovaResposta(sangramento, "Não")
@@ -53,7 +53,7 @@ Public Class QuestoesRecepcaoTests
     <Fact>
     Public Sub RespostasDoChamadoGravamTodasOuNenhuma()
         Banco.Inicializa()
-        Dim questao = NovaQuestao("E26b Respira?", "1;1;1")
+        Dim questao = NovaQuestao("Respostas Respira?", "1;1;1")
         Dim sim = NovaResposta(questao, "Sim")
         Dim ex = Assert.Throws(Of Exception)(Sub() BORespostasQuestoesRecepcao.SalvaRespostasChamado({}, Nothing, eDatabases.Producao))
         Assert.Equal("Respostas à questões devem estar vinculadas à um Chamado!", ex.Message)

@@ -24,7 +24,7 @@ Public Class RegioesTests
     <Fact>
     Public Sub PontoDentroDoPoligonoDaRegiao()
         Banco.Inicializa()
-        Dim oRegiao = NovaRegiao("Zona Sul E05 " & Guid.NewGuid.ToString("N").Substring(0, 8))
+        Dim oRegiao = NovaRegiao("Zona Sul Regioes " & Guid.NewGuid.ToString("N").Substring(0, 8))
         BORegiaoMapa.SalvaMapasRegiao(oRegiao.CodRegiao.Value, New List(Of BOInfoGPS) From {Quadrado()})
 
         Dim oMapa = Assert.Single(BORegiaoMapa.CarregaArray(New FiltroRegiaoMapa With {.CodRegiao = oRegiao.CodRegiao}))
@@ -41,9 +41,9 @@ Public Class RegioesTests
     <Fact>
     Public Sub BairroLigadoARegiao()
         Banco.Inicializa()
-        Dim oBairro = NovoBairro("Boa Viagem E05")
-        Dim oSul = NovaRegiao("Sul E05 " & Guid.NewGuid.ToString("N").Substring(0, 8))
-        Dim oNorte = NovaRegiao("Norte E05 " & Guid.NewGuid.ToString("N").Substring(0, 8))
+        Dim oBairro = NovoBairro("Boa Viagem Regioes")
+        Dim oSul = NovaRegiao("Sul Regioes " & Guid.NewGuid.ToString("N").Substring(0, 8))
+        Dim oNorte = NovaRegiao("Norte Regioes " & Guid.NewGuid.ToString("N").Substring(0, 8))
         Assert.Null(BORegiao.RetornaPrimeiraRegiao(oBairro.CodBairro.Value))
 
         BORegiaoLocal.SalvaListaCodBairro(New List(Of Integer) From {oSul.CodRegiao.Value}, oBairro.CodBairro.Value)

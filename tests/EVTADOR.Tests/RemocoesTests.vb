@@ -7,20 +7,20 @@ Public Class RemocoesTests
     <Fact>
     Public Sub PurgaApagaRemocoesAteAData()
         Banco.Inicializa()
-        Dim antiga As New BOApresentacao With {.Nome = "E30 Frasco", .Ativo = True}
+        Dim antiga As New BOApresentacao With {.Nome = "Remocoes Frasco", .Ativo = True}
         antiga.Salva()
         antiga.Remove()
-        Dim um = MateriaisTests.NovaUnidade("E30 Grama", "g")
+        Dim um = MateriaisTests.NovaUnidade("Remocoes Grama", "g")
         um.Remove()
-        Dim fabricante As New BOFabricante With {.Nome = "E30 Fábrica", .Ativo = True}
+        Dim fabricante As New BOFabricante With {.Nome = "Remocoes Fábrica", .Ativo = True}
         fabricante.Salva()
         fabricante.Remove()
-        Dim estoque = MateriaisTests.NovoEstoque("E30 Base")
+        Dim estoque = MateriaisTests.NovoEstoque("Remocoes Base")
         estoque.Remove()
         Threading.Thread.Sleep(50)
         Dim limite = BOMisc.DataHoraAtual()
         Threading.Thread.Sleep(50)
-        Dim recente As New BOApresentacao With {.Nome = "E30 Bisnaga", .Ativo = True}
+        Dim recente As New BOApresentacao With {.Nome = "Remocoes Bisnaga", .Ativo = True}
         recente.Salva()
         recente.Remove()
 

@@ -4,7 +4,7 @@
 Public Class SolicitantesTests
 
     Private Shared Function NovoSolicitante(sNome As String) As BOSolicitante
-        Dim oSolicitante As New BOSolicitante With {.Nome = sNome, .CodBairro = 1, .Endereco = "Rua E12", .Numeral = "10", .Transporte = False, .Ativo = True}
+        Dim oSolicitante As New BOSolicitante With {.Nome = sNome, .CodBairro = 1, .Endereco = "Rua Solicitantes", .Numeral = "10", .Transporte = False, .Ativo = True}
         oSolicitante.Salva()
         Return oSolicitante
     End Function
@@ -29,15 +29,15 @@ Public Class SolicitantesTests
         Assert.Equal(("081", "333344445"), BOTelefone.SeparaDDDeTelefone("081333344445"))
         Assert.Equal(("", "33334444"), BOTelefone.SeparaDDDeTelefone("33334444"))
 
-        Dim oSolicitante = NovoSolicitante("E12 UPA Norte")
-        Dim oTipo As New BOTipoCliente With {.Nome = "E12 Convênio", .Ativo = True}
+        Dim oSolicitante = NovoSolicitante("Solicitantes UPA Norte")
+        Dim oTipo As New BOTipoCliente With {.Nome = "Solicitantes Convênio", .Ativo = True}
         oTipo.Salva()
         BOSolicitantesTiposClientes.SalvaListaCodTipoCliente(Lista(New With {.Nome = oTipo.Nome, .Codigo = oTipo.CodTipoCl}), oSolicitante.CodSolicitante)
         Dim oLista As New ListBox
         BOSolicitantesTiposClientes.CarregaListaFKCodTiposClientes(oLista, oSolicitante.CodSolicitante, True, Nothing)
-        Assert.Equal({"E12 Convênio"}, Textos(oLista))
+        Assert.Equal({"Solicitantes Convênio"}, Textos(oLista))
         DBTipoCliente.CarregalistaComOuSemSolicitantes(oLista, oSolicitante.CodSolicitante, Nothing, False)
-        Assert.Equal({"E12 Convênio"}, Textos(oLista))
+        Assert.Equal({"Solicitantes Convênio"}, Textos(oLista))
 
         ' A team's phones are replaced by the new list.
         For Each sNumero In {"33334444", "33335555"}
@@ -50,23 +50,23 @@ Public Class SolicitantesTests
     <Fact>
     Public Sub ListaDeSolicitantesDoTipoTrocaOsRetiradosEFiltraPelaChaveDaLigacao()
         Banco.Inicializa()
-        Dim oTipo As New BOTipoCliente With {.Nome = "E12 Particular", .Ativo = True}
+        Dim oTipo As New BOTipoCliente With {.Nome = "Solicitantes Particular", .Ativo = True}
         oTipo.Salva()
-        Dim s1 = NovoSolicitante("E12 Hospital A"), s2 = NovoSolicitante("E12 Hospital B"), s3 = NovoSolicitante("E12 Hospital C")
+        Dim s1 = NovoSolicitante("Solicitantes Hospital A"), s2 = NovoSolicitante("Solicitantes Hospital B"), s3 = NovoSolicitante("Solicitantes Hospital C")
         BOSolicitantesTiposClientes.SalvaListaCodSolicitante(Lista(New With {.Nome = s1.Nome, .Codigo = s1.CodSolicitante}, New With {.Nome = s2.Nome, .Codigo = s2.CodSolicitante}), oTipo.CodTipoCl)
         BOSolicitantesTiposClientes.SalvaListaCodSolicitante(Lista(New With {.Nome = s2.Nome, .Codigo = s2.CodSolicitante}, New With {.Nome = s3.Nome, .Codigo = s3.CodSolicitante}), oTipo.CodTipoCl)
 
         Dim oLista As New ListBox
         BOSolicitantesTiposClientes.CarregaListaFKCodSolicitantes(oLista, oTipo.CodTipoCl, True, Nothing)
-        Assert.Equal({"E12 Hospital B", "E12 Hospital C"}, Textos(oLista))
+        Assert.Equal({"Solicitantes Hospital B", "Solicitantes Hospital C"}, Textos(oLista))
 
         ' The filter's CodTS range is the link's own key (COD_STC).
         Dim oLigacao As New BOSolicitantesTiposClientes
         Assert.True(oLigacao.CarregaAK1(s3.CodSolicitante, oTipo.CodTipoCl))
         BOSolicitantesTiposClientes.CarregaListaFKCodSolicitantes(oLista, oTipo.CodTipoCl, True, New FiltroSolicitantesTiposClientes With {.CodTSI = oLigacao.CodStc, .CodTSF = oLigacao.CodStc})
-        Assert.Equal({"E12 Hospital C"}, Textos(oLista))
+        Assert.Equal({"Solicitantes Hospital C"}, Textos(oLista))
         BOSolicitantesTiposClientes.CarregaListaFKCodSolicitantes(oLista, oTipo.CodTipoCl, True, New FiltroSolicitantesTiposClientes With {.CodTS = oLigacao.CodStc})
-        Assert.Equal({"E12 Hospital C"}, Textos(oLista))
+        Assert.Equal({"Solicitantes Hospital C"}, Textos(oLista))
     End Sub
 
 End Class

@@ -15,13 +15,13 @@ Public Class App192Tests
     <Fact>
     Public Sub EncerrarChamadoDoChatEnviaAMensagemDeEncerramento()
         Banco.Inicializa()
-        Dim oDesfazMensagem = DefineParametro(eParametros.APP192MensagemEncerramento, eTiposValorParametro.TextoLongo, "Atendimento E53 encerrado")
+        Dim oDesfazMensagem = DefineParametro(eParametros.APP192MensagemEncerramento, eTiposValorParametro.TextoLongo, "Atendimento App192 encerrado")
         Dim oDesfazCredencial As Action = Nothing
         Try
-            Dim oConversa As New BOAPPConversaCompletada With {.Nome = "Cidadão E53", .Telefone1 = "81988885353", .Queixa = "Dor no peito", .FcmRegistration = "fcm-e53-" & Guid.NewGuid().ToString("N")}
+            Dim oConversa As New BOAPPConversaCompletada With {.Nome = "Cidadão App192", .Telefone1 = "81988885353", .Queixa = "Dor no peito", .FcmRegistration = "fcm-app192-" & Guid.NewGuid().ToString("N")}
             oConversa.Insere()
-            Dim oChamado As BOChamado = NovoChamado("Chamado E53 chat")
-            Call New BOAPPChamado With {.CodChamado = oChamado.CodChamado, .CodAppConversaCompletada = oConversa.CodAPPConversaCompletada, .Identificador = "app-e53"}.Salva()
+            Dim oChamado As BOChamado = NovoChamado("Chamado App192 chat")
+            Call New BOAPPChamado With {.CodChamado = oChamado.CodChamado, .CodAppConversaCompletada = oConversa.CodAPPConversaCompletada, .Identificador = "app-chat"}.Salva()
             Dim oRecebida As New BOConversaMensagem With {.CodChamado = oChamado.CodChamado, .Sentido = 1, .Mensagem = "Preciso de ajuda", .HorarioRegistro = Now, .Acao = 0, .Erros = 0}
             oRecebida.Salva()
             Assert.True(oRecebida.CodConversaMensagem.HasValue)
@@ -31,7 +31,7 @@ Public Class App192Tests
             Dim lMensagens As List(Of BOConversaMensagem) = BOConversaMensagem.CarregaArray(New FiltroConversaMensagem With {.CodChamado = oChamado.CodChamado})
             Assert.Equal(2, lMensagens.Count)
             Dim oSaida As BOConversaMensagem = lMensagens.Single(Function(m) m.Sentido = 2)
-            Assert.Equal("Atendimento E53 encerrado", oSaida.Mensagem)
+            Assert.Equal("Atendimento App192 encerrado", oSaida.Mensagem)
             Assert.Equal(-1, oSaida.CodUsuarioRemetente)
 
             ' The calling application pushes it to the app: FCMHelperApp192 (credential from PARAMETROS, encrypted as
@@ -42,7 +42,7 @@ Public Class App192Tests
             Call New FcmV1.NotificacaoChamar192(oHelper) With {.RegistrationId = oConversa.FcmRegistration, .Titulo = "192", .Corpo = oSaida.Mensagem,
                 .CodConversaMensagem = oSaida.CodConversaMensagem.Value, .HorarioRegistro = oSaida.HorarioRegistro.Value, .Mensagem = oSaida.Mensagem}.Enviar().Wait()
             Dim sRecebidas As String = CenarioOperacao.MensagensRecebidas(oConversa.FcmRegistration).ToString()
-            Assert.Contains("Atendimento E53 encerrado", sRecebidas)
+            Assert.Contains("Atendimento App192 encerrado", sRecebidas)
             Assert.Contains(oSaida.CodConversaMensagem.Value.ToString(), sRecebidas, StringComparison.OrdinalIgnoreCase)
             Dim oFiltroPendentes As New FiltroConversaMensagem With {.CodChamado = oChamado.CodChamado, .Sentido = 2, .HorarioEnviadaNula = True}
             Assert.Single(BOConversaMensagem.CarregaArray(oFiltroPendentes))
@@ -58,7 +58,7 @@ Public Class App192Tests
     <Fact>
     Public Sub MensagemComCarimboAntigoERecusadaEChamadoSemChatNaoGanhaMensagem()
         Banco.Inicializa()
-        Dim oChamado As BOChamado = NovoChamado("Chamado E53 carimbo")
+        Dim oChamado As BOChamado = NovoChamado("Chamado App192 carimbo")
         Dim oMensagem As New BOConversaMensagem With {.CodChamado = oChamado.CodChamado, .Sentido = 1, .Mensagem = "Oi", .HorarioRegistro = Now, .Acao = 0, .Erros = 0}
         oMensagem.Salva()
         Dim oCopia As New BOConversaMensagem, oLeitora As New BOConversaMensagem
@@ -80,20 +80,20 @@ Public Class App192Tests
     <Fact>
     Public Sub LigacaoDoAppMaisRecenteFiltroEValidade()
         Banco.Inicializa()
-        Dim sChave As String = "E53" & Guid.NewGuid().ToString("N").Substring(0, 6)
-        Dim oPrimeira As New BOAPPLigacao With {.Chave1 = sChave, .FcmRegistration = "fcm-e53", .Identificador = "app-e53-1", .Nome = "Maria E53",
+        Dim sChave As String = "App" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim oPrimeira As New BOAPPLigacao With {.Chave1 = sChave, .FcmRegistration = "fcm-app192", .Identificador = "app-ligacao-1", .Nome = "Maria App192",
             .Telefone1 = "81977775353", .Telefone2 = "", .Logradouro = "Rua da Aurora", .Numero = "53", .Cidade = "Recife", .UF = "PE"}
         oPrimeira.Salva()
-        Dim oSegunda As New BOAPPLigacao With {.Chave1 = sChave, .FcmRegistration = "fcm-e53", .Identificador = "app-e53-2", .Nome = "Maria E53",
+        Dim oSegunda As New BOAPPLigacao With {.Chave1 = sChave, .FcmRegistration = "fcm-app192", .Identificador = "app-ligacao-2", .Nome = "Maria App192",
             .Telefone1 = "81977775353", .Telefone2 = ""}
         oSegunda.Salva()
         ' Salva does not read the new key back: the calls are found by their key.
         Dim aLigacoes As BOAPPLigacao() = BOAPPLigacao.CarregaArray(New FiltroAppLigacao With {.Chave = sChave})
-        Dim nPrimeira As Integer = aLigacoes.Single(Function(l) l.Identificador = "app-e53-1").CodAPPLigacao.Value
-        Dim nSegunda As Integer = aLigacoes.Single(Function(l) l.Identificador = "app-e53-2").CodAPPLigacao.Value
+        Dim nPrimeira As Integer = aLigacoes.Single(Function(l) l.Identificador = "app-ligacao-1").CodAPPLigacao.Value
+        Dim nSegunda As Integer = aLigacoes.Single(Function(l) l.Identificador = "app-ligacao-2").CodAPPLigacao.Value
         DBControl.ExecuteSQL("UPDATE APP_LIGACOES SET DATAHORA_INSERCAO = DATEADD(minute, -40, GETDATE()) WHERE COD_APP_LIGACAO = " & nPrimeira, eDatabases.Producao)
 
-        Assert.Equal("app-e53-2", BOAPPLigacao.CarregaLigacaoMaisRecente(sChave).Identificador)
+        Assert.Equal("app-ligacao-2", BOAPPLigacao.CarregaLigacaoMaisRecente(sChave).Identificador)
         Dim oLida As New BOAPPLigacao
         Assert.True(oLida.Carrega(nPrimeira))
         Assert.True(oLida.AtendeFiltro("7777", "maria", "aurora 53"))
@@ -104,16 +104,16 @@ Public Class App192Tests
         BOAPPLigacao.RemoveLigacoesNaoUtilizadas()
         Assert.False(New BOAPPLigacao().Carrega(nPrimeira))
         Assert.True(New BOAPPLigacao().Carrega(nSegunda))
-        Dim ex = Assert.Throws(Of ApplicationException)(Sub() Call New BOAPPLigacao With {.Chave1 = "E53-x", .Identificador = "app"}.Salva())
+        Dim ex = Assert.Throws(Of ApplicationException)(Sub() Call New BOAPPLigacao With {.Chave1 = "App192-x", .Identificador = "app"}.Salva())
         Assert.Equal("Fcm Registration: Campo obrigatório não preenchido.", ex.Message)
     End Sub
 
     <Fact>
     Public Sub ChatMontaOChamadoComOEnderecoDaCidadeEAIdade()
         Banco.Inicializa()
-        Dim oDesfaz = DefineParametro(eParametros.APP192ChamadoModelo, eTiposValorParametro.TextoLongo, "{""Descricao"":""Modelo E53"",""Telefone"":""0000""}")
+        Dim oDesfaz = DefineParametro(eParametros.APP192ChamadoModelo, eTiposValorParametro.TextoLongo, "{""Descricao"":""Modelo App192"",""Telefone"":""0000""}")
         Try
-            Dim oConversa As New BOAPPConversaCompletada With {.Nome = "José E53", .Telefone1 = "81966665353", .Queixa = "Falta de ar",
+            Dim oConversa As New BOAPPConversaCompletada With {.Nome = "José App192", .Telefone1 = "81966665353", .Queixa = "Falta de ar",
                 .UF = "PE", .Cidade = "RECIFE", .Bairro = "boa viagem", .Logradouro = "Av. Boa Viagem", .Numero = "5300", .Referencia = "",
                 .Latitude = -8.12, .Longitude = -34.9, .Sexo = "M", .DataNascimento = Today.AddYears(-40).AddMonths(-3)}
             Dim oDados = MontadorChamadoChat.GeraDadosAbertura(oConversa, New BOUsuario With {.CodUsuario = 1})
@@ -128,7 +128,7 @@ Public Class App192Tests
             Assert.False(oDados.Paciente.IdentIgnorada)
 
             ' A city the state does not hold keeps the template's neighbourhood and no GPS point.
-            oConversa.Cidade = "Olinda E53"
+            oConversa.Cidade = "Olinda App192"
             Assert.Equal(0, MontadorChamadoChat.GeraDadosAbertura(oConversa, New BOUsuario With {.CodUsuario = 1}).Origem.GPSSituacao)
         Finally
             oDesfaz()

@@ -15,19 +15,19 @@ Public Class BoletimTests
     <Fact>
     Public Sub PedidoDoBoletimMarcaEmailECopiaUmaVezSo()
         Banco.Inicializa()
-        Dim oPaciente As BOPaciente = NovoPaciente("Paciente E40")
+        Dim oPaciente As BOPaciente = NovoPaciente("Paciente Boletim")
         ' The team that asked for the report (teams are the job of their own area).
-        DBControl.ExecuteSQL("INSERT INTO EQUIPES (NOME, SITUACAO) VALUES ('Equipe E40 " & oPaciente.CodPaciente.Value & "', 3)", eDatabases.Producao)
-        Dim nEquipe As Integer = CInt(DBControl.CarregaDT("SELECT COD_EQUIPE FROM EQUIPES WHERE NOME = 'Equipe E40 " & oPaciente.CodPaciente.Value & "'", Nothing).Rows(0)(0))
+        DBControl.ExecuteSQL("INSERT INTO EQUIPES (NOME, SITUACAO) VALUES ('Equipe Boletim " & oPaciente.CodPaciente.Value & "', 3)", eDatabases.Producao)
+        Dim nEquipe As Integer = CInt(DBControl.CarregaDT("SELECT COD_EQUIPE FROM EQUIPES WHERE NOME = 'Equipe Boletim " & oPaciente.CodPaciente.Value & "'", Nothing).Rows(0)(0))
         Dim oPedido As New BOImpressaoBoletim With {.CodPaciente = oPaciente.CodPaciente, .CodEquipeSolicitacao = nEquipe, .Assinatura = New Byte() {137, 80, 78, 71},
-            .DatahoraSolicitacao = Now, .Documento = "4040", .Responsavel = "Filha E40", .TipoPessoa = 2, .SolicitacaoEmail = True, .SolicitacaoCopiaFisica = True,
-            .SolicitacaoDownload = False, .DestinatarioEmail = "familia@e40.example"}
+            .DatahoraSolicitacao = Now, .Documento = "4040", .Responsavel = "Filha Boletim", .TipoPessoa = 2, .SolicitacaoEmail = True, .SolicitacaoCopiaFisica = True,
+            .SolicitacaoDownload = False, .DestinatarioEmail = "familia@boletim.example"}
         oPedido.Salva()
         Dim oLido As New BOImpressaoBoletim
         Assert.True(oLido.CarregaAK1(oPaciente.CodPaciente))
         Dim oFiltro As New FiltroConsultaImpressaoBoletim With {.ListaCodChamado = New List(Of Integer) From {oPaciente.CodChamado.Value}, .ComPendencia = True}
         Dim oPendente As BOConsultaImpressaoBoletim = BOConsultaImpressaoBoletim.Consulta(oFiltro).Single()
-        Assert.Equal("Paciente E40", oPendente.PacienteNome)
+        Assert.Equal("Paciente Boletim", oPendente.PacienteNome)
         Assert.Equal("Pendente", oPendente.Situacao)
 
         BOImpressaoBoletim.MarcaEmail(oLido.CodImpressaoBoletim, 1, Now)
@@ -49,7 +49,7 @@ Public Class BoletimTests
     <Fact>
     Public Sub EnvioAoHospitalContaErrosAteOMaximo()
         Banco.Inicializa()
-        Dim oPaciente As BOPaciente = NovoPaciente("Paciente E40 envio")
+        Dim oPaciente As BOPaciente = NovoPaciente("Paciente Boletim envio")
         Dim nMaximo As Integer = BOBoletimEnvio.MaximoErros
         Try
             BOBoletimEnvio.MaximoErros = 2
@@ -81,8 +81,8 @@ Public Class BoletimTests
     <Fact>
     Public Sub TermoAceitoPeloPacienteComAssinatura()
         Banco.Inicializa()
-        Dim oPaciente As BOPaciente = NovoPaciente("Paciente E40 termo")
-        Dim oTermo As New BOTermoBoletim With {.Nome = "Termo E40 " & oPaciente.CodPaciente.Value, .Texto = "Autorizo o atendimento.", .Ativo = True}
+        Dim oPaciente As BOPaciente = NovoPaciente("Paciente Boletim termo")
+        Dim oTermo As New BOTermoBoletim With {.Nome = "Termo Boletim " & oPaciente.CodPaciente.Value, .Texto = "Autorizo o atendimento.", .Ativo = True}
         oTermo.Salva()
         Assert.NotEmpty(BOTermoBoletim.CarregaArray(New FiltroTermoBoletim With {.Ativo = True}))
         Dim oAceite As New BOTermoPaciente With {.CodPaciente = oPaciente.CodPaciente, .CodTermoBoletim = oTermo.CodTermoBoletim, .Datahora = Now}
@@ -91,7 +91,7 @@ Public Class BoletimTests
         Assert.True(oLido.CarregaAK1(oPaciente.CodPaciente))
         Assert.Equal(oTermo.CodTermoBoletim, oLido.CodTermoBoletim)
 
-        Call New BOTermoAssinatura With {.CodTermoPaciente = oLido.CodTermoPaciente, .TipoPessoa = 2, .Assinatura = New Byte() {1, 2, 3}, .Documento = "4040", .Responsavel = "Filha E40"}.Salva()
+        Call New BOTermoAssinatura With {.CodTermoPaciente = oLido.CodTermoPaciente, .TipoPessoa = 2, .Assinatura = New Byte() {1, 2, 3}, .Documento = "4040", .Responsavel = "Filha Boletim"}.Salva()
         Dim oAssinatura As New BOTermoAssinatura
         Assert.True(oAssinatura.CarregaAK1(oLido.CodTermoPaciente, 2))
         Assert.Equal(New Byte() {1, 2, 3}, oAssinatura.Assinatura)

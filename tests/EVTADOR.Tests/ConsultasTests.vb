@@ -19,24 +19,24 @@ Public Class ConsultasTests
     <Fact>
     Public Sub ConsultaSalvaComTrechosEParametrosEExportada()
         Banco.Inicializa()
-        Dim oConsulta As New BOConsulta With {.Nome = "E35 Países", .Banco = eDatabases.Producao, .Ativo = True,
+        Dim oConsulta As New BOConsulta With {.Nome = "Consultas Países", .Banco = eDatabases.Producao, .Ativo = True,
             .CodDireito = eDireitos.ConsultaChamadosViaWebService,
             .SQLBase = "SELECT NOME FROM PAISES WHERE 1 = 1 @1"}
         oConsulta.Salva(Nothing, New List(Of BOConsultaTrecho_ConsultaCustomizada) From {Trecho(1, "AND NOME LIKE @Nome")},
                         New List(Of BOParametro_ConsultaCustomizada) From {Parametro("Nome")})
 
         Dim oLida As New BOConsulta
-        Assert.True(oLida.CarregaAK1("E35 Países"))
+        Assert.True(oLida.CarregaAK1("Consultas Países"))
         Assert.Equal("AND NOME LIKE @Nome", oLida.lstTrechos.Single().TrechoSQL)
         Assert.Equal("Nome", oLida.lstParametros.Single().NomeParametro)
         Assert.Equal(oLida.CodConsulta, oLida.lstParametros.Single().CodConsulta)
 
         ' A query tied to a right is listed only for a user who holds it.
-        Dim oFiltro As New FiltroConsulta With {.Nome = "E35 Países"}
+        Dim oFiltro As New FiltroConsulta With {.Nome = "Consultas Países"}
         Assert.Empty(oLida.CarregaArrayFiltrandoPorDireitos(New HashSet(Of Integer), oFiltro))
         Assert.Single(oLida.CarregaArrayFiltrandoPorDireitos(New HashSet(Of Integer) From {eDireitos.ConsultaChamadosViaWebService}, oFiltro))
 
-        Dim sArquivo As String = Path.Combine(Path.GetTempPath(), "E35-consulta.xml")
+        Dim sArquivo As String = Path.Combine(Path.GetTempPath(), "Consultas-consulta.xml")
         oLida.ExportaConsulta(sArquivo)
         Dim ds As New DataSet
         ds.ReadXml(sArquivo)
@@ -58,7 +58,7 @@ Public Class ConsultasTests
     <Fact>
     Public Sub ConsultaComPalavraProibidaOuReferenciaSemCadastroERecusada()
         Banco.Inicializa()
-        Dim oConsulta As New BOConsulta With {.Nome = "E35 Recusada", .Banco = eDatabases.Producao, .Ativo = True,
+        Dim oConsulta As New BOConsulta With {.Nome = "Consultas Recusada", .Banco = eDatabases.Producao, .Ativo = True,
             .SQLBase = "SELECT NOME FROM PAISES; DELETE FROM PAISES @1 @2 @Codigo"}
         Dim ex = Assert.Throws(Of ApplicationException)(
             Sub() oConsulta.Salva(Nothing, New List(Of BOConsultaTrecho_ConsultaCustomizada) From {Trecho(1, "AND 1 = 1; update PAISES SET NOME = ''")},
@@ -67,7 +67,7 @@ Public Class ConsultasTests
         Assert.Contains("A palavra reservada UPDATE foi encontrada no Trecho 1", ex.Message)
         Assert.Contains("Trecho @2 não encontrado", ex.Message)
         Assert.Contains("Parâmetro @Codigo não encontrado", ex.Message)
-        Assert.False(New BOConsulta().CarregaAK1("E35 Recusada"))
+        Assert.False(New BOConsulta().CarregaAK1("Consultas Recusada"))
     End Sub
 
     <Fact>

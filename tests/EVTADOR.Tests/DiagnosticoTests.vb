@@ -7,11 +7,11 @@ Public Class DiagnosticoTests
     <Fact>
     Public Sub ProcessoCronometradoGravaSeuTempoSemAsPausas()
         Banco.Inicializa()
-        Call New BOProcesso With {.Descricao = "E41 Impressao", .Logar = True}.Salva()
+        Call New BOProcesso With {.Descricao = "Diagnostico Impressao", .Logar = True}.Salva()
         Dim bHabilita As Boolean = BOLogperformance.HabilitaLogs
         Try
             BOLogperformance.HabilitaLogs = True
-            Dim oLog As New BOLogperformance("E41 Impressao", 41, 4101)
+            Dim oLog As New BOLogperformance("Diagnostico Impressao", 41, 4101)
             oLog.IniciaPausa()
             Threading.Thread.Sleep(1200)
             oLog.FinalizaPausa()
@@ -31,12 +31,12 @@ Public Class DiagnosticoTests
             Assert.Contains(Environment.MachineName, BOLogperformance.CarregaComputadores().Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Equipamento"))))
 
             Dim dt = BOLogperformance.CarregaArrayAgrupado(New FiltroLogperformance With {.Sessao = 4101, .Faixa1 = 1000, .Faixa2 = 2000, .Faixa3 = 3000, .Faixa4 = 4000})
-            Assert.Equal("E41 Impressao", dt.Rows(0)("Processo"))
+            Assert.Equal("Diagnostico Impressao", dt.Rows(0)("Processo"))
             Assert.Equal(1, CInt(dt.Rows(0)("Quantidade")))
             Assert.Equal(1, CInt(dt.Rows(0)("Faixa1")))
 
             ' A process that is not registered is timed but never saved.
-            Assert.Null(New BOLogperformance("E41 Desconhecido", 41, 4102).Codprocesso)
+            Assert.Null(New BOLogperformance("Diagnostico Desconhecido", 41, 4102).Codprocesso)
         Finally
             BOLogperformance.HabilitaLogs = bHabilita
         End Try
@@ -47,7 +47,7 @@ Public Class DiagnosticoTests
         Banco.Inicializa()
         Dim dtAgora As Date = BOMisc.DataHoraAtual()
         For Each oLinha In {(1, -10), (2, -9), (100, 0), (3, 0)}
-            Call New BOLogSaphMovel With {.CodChamado = 4141, .CodComando = oLinha.Item1, .DataEnvio = dtAgora.AddDays(oLinha.Item2), .AparelhoId = "E41"}.Salva()
+            Call New BOLogSaphMovel With {.CodChamado = 4141, .CodComando = oLinha.Item1, .DataEnvio = dtAgora.AddDays(oLinha.Item2), .AparelhoId = "Diagnostico"}.Salva()
         Next
 
         Assert.True(BOLogSaphMovel.ApagaLogs(5, 1000) >= 3)
@@ -59,9 +59,9 @@ Public Class DiagnosticoTests
     Public Sub VersoesDoBancoListadasPorFiltro()
         Banco.Inicializa()
         ' The version rows are written by the database update scripts, outside this code.
-        DBControl.ExecuteSQL("INSERT INTO SAPH_VERSOESDB (Versao, arquivo, Descricao, DH, resultado) VALUES ('E41.1', 'E41_1.sql', 'E41 versão', GETDATE(), 'OK')", eDatabases.Producao)
-        Dim oVersoes = DBSaphVersoesdb.CarregaArray(New FiltroSaphVersoesdb With {.Versao = "E41.%"})
-        Assert.Equal("E41_1.sql", oVersoes.Single().Arquivo)
+        DBControl.ExecuteSQL("INSERT INTO SAPH_VERSOESDB (Versao, arquivo, Descricao, DH, resultado) VALUES ('Diagnostico.1', 'Diagnostico_1.sql', 'Diagnostico versão', GETDATE(), 'OK')", eDatabases.Producao)
+        Dim oVersoes = DBSaphVersoesdb.CarregaArray(New FiltroSaphVersoesdb With {.Versao = "Diagnostico.%"})
+        Assert.Equal("Diagnostico_1.sql", oVersoes.Single().Arquivo)
         Assert.Equal("OK", oVersoes(0).Resultado)
         Assert.True(oVersoes(0).Dh.HasValue)
     End Sub

@@ -39,10 +39,10 @@ Public Class EmailTests
         Banco.Inicializa()
         ComServidor(
             Sub()
-                BOUtil.MailRodape = "Rodape E03"
-                Dim sAssunto = "E03 " & Guid.NewGuid.ToString("N")
+                BOUtil.MailRodape = "Rodape Email"
+                Dim sAssunto = "Email " & Guid.NewGuid.ToString("N")
                 Dim anexo As New BOUtil.ArquivoAnexo With {.Nome = "boletim.txt", .Conteudo = Text.Encoding.ASCII.GetBytes("conteudo")}
-                Dim retorno = BOUtil.SendMail("central@saph.example", "medico@saph.example", "a@saph.example;;b@saph.example", "c@saph.example", sAssunto, "Corpo E03", {anexo}, True)
+                Dim retorno = BOUtil.SendMail("central@saph.example", "medico@saph.example", "a@saph.example;;b@saph.example", "c@saph.example", sAssunto, "Corpo Email", {anexo}, True)
                 Assert.True(retorno.Item1, retorno.Item2)
 
                 Dim sTexto = Recebida(sAssunto)
@@ -53,7 +53,7 @@ Public Class EmailTests
                 Next
                 Assert.Contains("X-Envelope-From: central@saph.example", sTexto)
                 ' The footer follows the plain-text body after two line breaks; the attachment goes along.
-                Assert.Contains("Corpo E03" & vbCrLf & vbCrLf & "Rodape E03", sTexto)
+                Assert.Contains("Corpo Email" & vbCrLf & vbCrLf & "Rodape Email", sTexto)
                 Assert.Contains("boletim.txt", sTexto)
             End Sub)
     End Sub
@@ -64,13 +64,13 @@ Public Class EmailTests
         ComServidor(
             Sub()
                 ' The overload with returnMessage gives the failure back.
-                Dim retorno = BOUtil.SendMail("central@saph.example", "", "", "", "E03 sem destino", "Corpo", Nothing, True)
+                Dim retorno = BOUtil.SendMail("central@saph.example", "", "", "", "Email sem destino", "Corpo", Nothing, True)
                 Assert.False(retorno.Item1)
                 Assert.Contains("O destinatário do e-mail é um campo obrigatório!", retorno.Item2)
 
                 ' The others only log it, under event id 35.
                 Dim nAntes = Eventos(35).Count
-                BOUtil.SendMail("central@saph.example", Nothing, "", "", "E03 sem destino", "Corpo")
+                BOUtil.SendMail("central@saph.example", Nothing, "", "", "Email sem destino", "Corpo")
                 Dim eventos35 = Eventos(35)
                 Assert.Equal(nAntes + 1, eventos35.Count)
                 Assert.StartsWith("SendMail Erro: O destinatário do e-mail é um campo obrigatório!", eventos35.Last())
@@ -80,7 +80,7 @@ Public Class EmailTests
     <Fact>
     Public Sub EventMsgCortaMensagemLonga()
         Banco.Inicializa()
-        Dim sMarca = "E03" & Guid.NewGuid.ToString("N")
+        Dim sMarca = "Email" & Guid.NewGuid.ToString("N")
         BOUtil.EventMsg(sMarca & New String("x"c, 40000), EventLogEntryType.Warning, BOUtil.eEventID.Indefinido)
         BOUtil.EventMsg(sMarca & New String("y"c, 20000), EventLogEntryType.Information, BOUtil.eEventID.Indefinido)
         Dim mensagens = Eventos(BOUtil.eEventID.Indefinido).Where(Function(m) m.Contains(sMarca)).ToList()

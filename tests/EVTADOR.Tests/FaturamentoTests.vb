@@ -6,9 +6,9 @@ Public Class FaturamentoTests
 
     ' The calls and patients come from the dispatch screens; here they are written as rows.
     Private Shared Sub NovoChamado(nCod As Integer, nSituacao As Integer, sInicio As String, eBanco As eDatabases)
-        DBControl.ExecuteSQL(String.Format("INSERT INTO TIPOS_CLIENTES (COD_TIPO_CL, NOME) SELECT 3701, 'E37 Particular' WHERE NOT EXISTS (SELECT 1 FROM TIPOS_CLIENTES WHERE COD_TIPO_CL = 3701)"), eBanco)
+        DBControl.ExecuteSQL(String.Format("INSERT INTO TIPOS_CLIENTES (COD_TIPO_CL, NOME) SELECT 3701, 'Faturamento Particular' WHERE NOT EXISTS (SELECT 1 FROM TIPOS_CLIENTES WHERE COD_TIPO_CL = 3701)"), eBanco)
         DBControl.ExecuteSQL(String.Format("INSERT INTO CHAMADOS (COD_CHAMADO, HORA_INICIO, HORA_FIM, MOTIVO, SITUACAO, VALOR) VALUES ({0}, '{1}', '{1}', 0, {2}, 150.5)", nCod, sInicio, nSituacao), eBanco)
-        DBControl.ExecuteSQL(String.Format("INSERT INTO PACIENTES (COD_PACIENTE, COD_CHAMADO, NOME, COD_CLIENTE, NOME_CLIENTE, TIPO_CLIENTE) VALUES ({0}, {0}, 'E37 Paciente {0}', 'E37-{0}', 'E37 Cliente', 3701)", nCod), eBanco)
+        DBControl.ExecuteSQL(String.Format("INSERT INTO PACIENTES (COD_PACIENTE, COD_CHAMADO, NOME, COD_CLIENTE, NOME_CLIENTE, TIPO_CLIENTE) VALUES ({0}, {0}, 'Faturamento Paciente {0}', 'Faturamento-{0}', 'Faturamento Cliente', 3701)", nCod), eBanco)
     End Sub
 
     <Fact>
@@ -21,32 +21,32 @@ Public Class FaturamentoTests
         ' Only the closed call is to be invoiced.
         Dim dt = BOFatura.CarregaChamadoFaturarDT(oFiltro)
         Assert.Equal(370001, CInt(dt.Rows.Cast(Of DataRow).Single()("COD_CHAMADO")))
-        Assert.Equal("E37 Paciente 370001", dt.Rows(0)("PACIENTE"))
-        Assert.Equal("E37 Particular", dt.Rows(0)("TIPO_CLIENTE"))
+        Assert.Equal("Faturamento Paciente 370001", dt.Rows(0)("PACIENTE"))
+        Assert.Equal("Faturamento Particular", dt.Rows(0)("TIPO_CLIENTE"))
         Dim oAFaturar = BOChamadosAFaturar.CarregaChamadoFaturar(New FiltroFatura With {.TipoCliente = 3701, .Faturado = False}, New BOConfigConsulta).Single()
         Assert.Equal(150.5D, oAFaturar.Valor.Value)
-        Assert.Equal("E37-370001", oAFaturar.CodCliente)
+        Assert.Equal("Faturamento-370001", oAFaturar.CodCliente)
 
-        Dim oFatura As New BOFatura With {.Nf = "E37-NF1", .Data = #1/31/2031#, .CodUsuario = 37, .CodCliente = "E37-370001",
+        Dim oFatura As New BOFatura With {.Nf = "Faturamento-NF1", .Data = #1/31/2031#, .CodUsuario = 37, .CodCliente = "Faturamento-370001",
             .BaseIss = 150.5F, .Iss = 5.0F, .ValorIss = 7.53F, .ValorTotal = 150.5F}
         oFatura.Salva()
         Call New BOItemFatura With {.CodFatura = oFatura.CodFatura, .CodChamado = 370001, .Datahora = #1/31/2031#, .Valor = 150.5F}.Salva()
 
         ' Once on an invoice, the call is no longer to be invoiced, and is listed with its invoice.
         Assert.Equal(0, BOFatura.CarregaChamadoFaturarDT(oFiltro).Rows.Count)
-        Assert.Equal("E37-NF1", BOChamadosAFaturar.CarregaChamadoFaturar(New FiltroFatura With {.CodChamado = 370001, .Faturado = True}, New BOConfigConsulta).Single().NotaFiscal)
+        Assert.Equal("Faturamento-NF1", BOChamadosAFaturar.CarregaChamadoFaturar(New FiltroFatura With {.CodChamado = 370001, .Faturado = True}, New BOConfigConsulta).Single().NotaFiscal)
         Dim oLida As New BOFatura
         Assert.True(oLida.Carrega(oFatura.CodFatura.Value))
         Assert.Equal(150.5F, oLida.ValorTotal.Value)
 
         ' The bank slip: who pays, then the request number the bank gave.
         Call New BOFaturamento With {.CodChamado = 370001, .CodTipoOrcamento = 1, .CodFormaPagamento = 1, .ValorAto = 50D, .CodUsuario = 37,
-            .NomeRespPgto = "E37 Responsável", .CPFResp = "11122233344"}.Salva(New BOOpcoes)
+            .NomeRespPgto = "Faturamento Responsável", .CPFResp = "11122233344"}.Salva(New BOOpcoes)
         BOFaturamento.AtualizaNrSolicitacao(New List(Of Integer) From {370001}, "Boleto Gerado", eDatabases.Producao)
         Dim oBoleto = BOChamadosGeracaoBoletos.Consulta(New FiltroChamadosGeracaoBoletos With {.CodChamado = 370001, .BoletoGerado = True}).Single()
-        Assert.Equal("E37 Responsável", oBoleto.Faturamento_NomeResPgto)
+        Assert.Equal("Faturamento Responsável", oBoleto.Faturamento_NomeResPgto)
         Assert.Equal(50D, oBoleto.Faturamento_ValorPagoAto.Value)
-        Assert.Equal("E37 Paciente 370001", oBoleto.Paciente_NomePaciente)
+        Assert.Equal("Faturamento Paciente 370001", oBoleto.Paciente_NomePaciente)
         ' The amount paid is noted on the call.
         Assert.Contains("para 50", CStr(DBControl.CarregaDT("SELECT OBS FROM OBSERVACOES WHERE COD_CHAMADO = 370001", Nothing).Rows(0)("OBS")))
     End Sub
@@ -56,7 +56,7 @@ Public Class FaturamentoTests
         Banco.Inicializa()
         NovoChamado(370003, 5, "2031-02-10 10:00", eDatabases.DataWarehouse)
         NovoChamado(370003, 5, "2031-02-10 10:00", eDatabases.Producao)
-        Dim oFatura As New BOFatura With {.Nf = "E37-NF3", .Data = #2/28/2031#, .CodUsuario = 37, .BaseIss = 1.0F, .Iss = 1.0F, .ValorIss = 1.0F, .ValorTotal = 1.0F}
+        Dim oFatura As New BOFatura With {.Nf = "Faturamento-NF3", .Data = #2/28/2031#, .CodUsuario = 37, .BaseIss = 1.0F, .Iss = 1.0F, .ValorIss = 1.0F, .ValorTotal = 1.0F}
         oFatura.Salva()
         Call New BOItemFatura With {.CodFatura = oFatura.CodFatura, .CodChamado = 370003, .Datahora = #2/28/2031#, .Valor = 1.0F}.Salva()
 
@@ -68,8 +68,8 @@ Public Class FaturamentoTests
                 oLinkServer.SetValue(Nothing, CType(bUsa, Boolean?))
                 Dim oChamado = BOChamadosAFaturar.CarregaChamadoFaturar(New FiltroFatura With {.CodChamado = 370003},
                                                                        New BOConfigConsulta With {.UseDB = eDatabases.DataWarehouse}).Single()
-                Assert.Equal("E37-NF3", oChamado.NotaFiscal)
-                Assert.Equal("E37 Paciente 370003", oChamado.Paciente)
+                Assert.Equal("Faturamento-NF3", oChamado.NotaFiscal)
+                Assert.Equal("Faturamento Paciente 370003", oChamado.Paciente)
             Next
         Finally
             oLinkServer.SetValue(Nothing, bLinkServer)

@@ -11,7 +11,7 @@ Public Class GestaoTests
     Private Shared Function NovoChamado(sDescricao As String, nMotivo As eMotivo, nCodBairro As Integer, dPrevista As Date?) As BOPaciente
         Dim oChamado As New BOChamado With {.CodUsuario = 1, .Descricao = sDescricao, .HoraInicio = Now, .Motivo = nMotivo, .MotivoRegistrado = nMotivo, .Relacao = 1, .Situacao = eSituacaoChamado.Missao}
         oChamado.Salva()
-        Dim oOrigem As New BOLocal With {.CodChamado = oChamado.CodChamado, .CodBairro = nCodBairro, .Endereco = "Rua E60", .DatahoraPrevista = dPrevista,
+        Dim oOrigem As New BOLocal With {.CodChamado = oChamado.CodChamado, .CodBairro = nCodBairro, .Endereco = "Rua Gestao", .DatahoraPrevista = dPrevista,
             .EquipesReservadas = False, .LeitoConfirmado = False, .Reagendavel = False, .Retornar = False}
         oOrigem.Salva()
         oChamado.Carrega(oChamado.CodChamado.Value)
@@ -39,7 +39,7 @@ Public Class GestaoTests
     <Fact>
     Public Sub DispositivoDoGestorAutorizadoNegadoEAutorizadoDeNovo()
         Banco.Inicializa()
-        Dim sInstalacao As String = "gestao-e60-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim sInstalacao As String = "gestao-dispositivo-" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim oAcesso As New BOSAPHGestaoAcesso With {.CodUsuario = 60, .Instalacao = sInstalacao, .UltimoLogin = Now}
         oAcesso.Salva()
         Call New BOSAPHGestaoAcesso With {.CodUsuario = 60, .Instalacao = sInstalacao & "-tablet", .UltimoLogin = Now}.Salva()
@@ -69,13 +69,13 @@ Public Class GestaoTests
     <Fact>
     Public Sub PainelContaAtendimentosEDecisoesDaCidade()
         Banco.Inicializa()
-        Dim oCidade As New BOCidade With {.CodEstado = 1, .Nome = "Cidade E60 " & Guid.NewGuid().ToString("N").Substring(0, 6), .Ativo = True}
+        Dim oCidade As New BOCidade With {.CodEstado = 1, .Nome = "Cidade Gestao " & Guid.NewGuid().ToString("N").Substring(0, 6), .Ativo = True}
         oCidade.Salva()
         Dim oBairro As New BOBairro With {.CodCidade = oCidade.CodCidade, .Nome = "Centro", .Ativo = True}
         oBairro.Salva()
         ' The dashboards read the history: the calls are moved to the DataWarehouse as the service does.
         For Each nDecisao In {SAPHPBO.Enumeradores.eDecisoes.IntervencaoNecessariaEPossivel, SAPHPBO.Enumeradores.eDecisoes.IntervencaoNaoPertinente, SAPHPBO.Enumeradores.eDecisoes.IntervencaoNecessariaEPossivel}
-            Dim oPaciente As BOPaciente = NovoChamado("E60 painel", eMotivo.Socorro, oBairro.CodBairro.Value, Nothing)
+            Dim oPaciente As BOPaciente = NovoChamado("Gestao painel", eMotivo.Socorro, oBairro.CodBairro.Value, Nothing)
             NovaDecisao(oPaciente, nDecisao)
             Dim dHora As DateTime, nQtd As Integer = 0, nMax As Integer = 1
             Assert.True(ManagerMigracaoChamadosWorker.Executa(oPaciente.CodChamado.Value, False, eSituacaoChamado.Encerrado, New List(Of Tuple(Of String, EventLogEntryType)), dHora, nQtd, nMax))
@@ -94,7 +94,7 @@ Public Class GestaoTests
     Public Sub TransporteEntreUnidadesGuardaAHoraPrevista()
         Banco.Inicializa()
         Dim dPrevista As Date = Today.AddDays(1).AddHours(8)
-        Dim oPaciente As BOPaciente = NovoChamado("E60 transporte", eMotivo.Transporte, 1, dPrevista)
+        Dim oPaciente As BOPaciente = NovoChamado("Gestao transporte", eMotivo.Transporte, 1, dPrevista)
         Dim nCod As Integer = oPaciente.CodChamado.Value
         Dim oFiltro As New BOTransporteInformacao.FiltroPesquisa With {.CodChamado = nCod}
         Dim oResposta = BOTransporteInformacao.AtualizaInformacoes(oFiltro)
@@ -108,7 +108,7 @@ Public Class GestaoTests
         Assert.Empty(BOTransporteInformacao.PesquisaInformacoes(oFiltro))
 
         ' A call that is not a transport has none.
-        Dim oSocorro As BOPaciente = NovoChamado("E60 socorro", eMotivo.Socorro, 1, dPrevista)
+        Dim oSocorro As BOPaciente = NovoChamado("Gestao socorro", eMotivo.Socorro, 1, dPrevista)
         Assert.Equal(0, BOTransporteInformacao.AtualizaInformacoes(New BOTransporteInformacao.FiltroPesquisa With {.CodChamado = oSocorro.CodChamado}).Atualizados)
         BOTransporteInformacao.Remove(nCod)
         Assert.Equal(0, DBControl.CarregaDT("SELECT DATAHORA FROM TRANSPORTES_INFORMACOES WHERE COD_CHAMADO = " & nCod, Nothing).Rows.Count)
@@ -117,14 +117,14 @@ Public Class GestaoTests
     <Fact>
     Public Sub EscoreDoPacienteExportaSinaisVitaisEDescricao()
         Banco.Inicializa()
-        Dim oPaciente As BOPaciente = NovoChamado("E60 escore", eMotivo.Socorro, 1, Nothing)
+        Dim oPaciente As BOPaciente = NovoChamado("Gestao escore", eMotivo.Socorro, 1, Nothing)
         Dim oSinais As New BOAvaliacao With {.CodPaciente = oPaciente.CodPaciente, .CodUsuario = 1, .Datahora = Now.AddMinutes(-5), .Tipo = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.SinaisVitais}
         oSinais.Salva()
         Call New BOAvaliacaoItem With {.CodAvaliacao = oSinais.CodAvaliacao, .CodQuestao = SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.FC_FrequenciaCardiaca, .ValorInt = 88}.Salva()
         Call New BOAvaliacaoItem With {.CodAvaliacao = oSinais.CodAvaliacao, .CodQuestao = SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.TAX_TemperaturaAxilar, .ValorDecimal = 36.5D}.Salva()
         Dim oDescricao As New BOAvaliacao With {.CodPaciente = oPaciente.CodPaciente, .CodUsuario = 1, .Datahora = Now, .Tipo = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.Inicial}
         oDescricao.Salva()
-        Call New BOAvaliacaoItem With {.CodAvaliacao = oDescricao.CodAvaliacao, .CodQuestao = SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.Observacao, .ValorTexto = "Consciente E60"}.Salva()
+        Call New BOAvaliacaoItem With {.CodAvaliacao = oDescricao.CodAvaliacao, .CodQuestao = SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.Observacao, .ValorTexto = "Consciente Gestao"}.Salva()
 
         Dim lEscores As List(Of EscoreUS) = EscoreUS.CarregaList(oPaciente.CodPaciente.Value)
         Assert.Equal(2, lEscores.Count)
@@ -133,9 +133,9 @@ Public Class GestaoTests
         Assert.Equal(36.5F, lEscores(0).Tax)
         Assert.False(lEscores(0).Glasgow.HasValue)
         Assert.False(lEscores(1).PossuiSinaisVitais())
-        Assert.Equal("Consciente E60", lEscores(1).Descricao)
+        Assert.Equal("Consciente Gestao", lEscores(1).Descricao)
         ' The viewer gets nothing without valid credentials.
-        Assert.Null(EscoreUS.CarregaDTViewer("visitante.e60", "errada", oPaciente.CodPaciente.Value))
+        Assert.Null(EscoreUS.CarregaDTViewer("visitante.gestao", "errada", oPaciente.CodPaciente.Value))
     End Sub
 
     <Fact>
@@ -144,7 +144,7 @@ Public Class GestaoTests
         Dim oCidades As New Cache.CacheEstaticoCidade, oEstados As New Cache.CacheEstaticoEstado
         Assert.Equal("Recife", oCidades(1).Nome)
         Assert.Equal("PE", oEstados(1).Uf)
-        Dim oNova As New BOCidade With {.CodEstado = 1, .Nome = "Olinda E60 " & Guid.NewGuid().ToString("N").Substring(0, 6), .Ativo = True}
+        Dim oNova As New BOCidade With {.CodEstado = 1, .Nome = "Olinda Gestao " & Guid.NewGuid().ToString("N").Substring(0, 6), .Ativo = True}
         oNova.Salva()
         Assert.Null(oCidades(oNova.CodCidade.Value))
         oCidades.Renova()

@@ -8,7 +8,7 @@ Imports System.IO
 Public Class GravacoesTests
 
     Private Shared Function Pasta() As String
-        Dim sPasta As String = Path.Combine(Path.GetTempPath(), "e47-" & Guid.NewGuid().ToString("N"))
+        Dim sPasta As String = Path.Combine(Path.GetTempPath(), "gravacoes-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Path.Combine(sPasta, "2024", "03", "05"))
         Return sPasta
     End Function
@@ -80,7 +80,7 @@ Public Class GravacoesTests
             Dim aComSom As Byte() = File.ReadAllBytes(sComSom)
 
             Dim oRetorno As AudioKhomp.RetornoProcessamento = AudioKhomp.ProcessaArquivos(New AudioKhomp.ParametrosProcessamento With {
-                .DataInicio = New Date(2024, 3, 5), .TestarSilencio = True, .ConverterMP3 = False, .ChaveCriptografia = "chave e47", .CriptografarTudo = True})
+                .DataInicio = New Date(2024, 3, 5), .TestarSilencio = True, .ConverterMP3 = False, .ChaveCriptografia = "chave gravacoes", .CriptografarTudo = True})
 
             Assert.Empty(oRetorno.Excecoes)
             Assert.True(File.Exists(Path.Combine(sPasta, AudioKhomp.DirPequeno, "2024", "03", "05", Path.GetFileName(sPequeno))))
@@ -90,7 +90,7 @@ Public Class GravacoesTests
             Assert.Equal(0, oRetorno.ArquivosMudosConsecutivos)
             ' The recording with sound is kept only encrypted with the key, as BOSeguranca reads it back.
             Assert.False(File.Exists(sComSom))
-            BOSeguranca.EncriptaDecriptaArquivo(sComSom & ".TRUEAudio", sComSom, "chave e47", BOSeguranca.AcaoCriptografia.Decripta, False)
+            BOSeguranca.EncriptaDecriptaArquivo(sComSom & ".TRUEAudio", sComSom, "chave gravacoes", BOSeguranca.AcaoCriptografia.Decripta, False)
             Assert.Equal(aComSom, File.ReadAllBytes(sComSom))
             Assert.True(File.Exists(sMp3))
 
@@ -100,11 +100,11 @@ Public Class GravacoesTests
             Wav(sWav, 4000, False)
             AudioKhomp.LamePath = "/usr/bin/lame"
             oRetorno = AudioKhomp.ProcessaArquivos(New AudioKhomp.ParametrosProcessamento With {
-                .DataInicio = New Date(2024, 3, 5), .ConverterMP3 = True, .ApagarConvertido = True, .ChaveCriptografia = "chave e47", .CriptografarTudo = True})
+                .DataInicio = New Date(2024, 3, 5), .ConverterMP3 = True, .ApagarConvertido = True, .ChaveCriptografia = "chave gravacoes", .CriptografarTudo = True})
             Assert.Empty(oRetorno.Excecoes)
             Assert.False(File.Exists(sWav))
             Dim sMp3Convertido As String = sWav.Replace(".wav", ".mp3")
-            BOSeguranca.EncriptaDecriptaArquivo(sMp3Convertido & ".TRUEAudio", sMp3Convertido, "chave e47", BOSeguranca.AcaoCriptografia.Decripta, False)
+            BOSeguranca.EncriptaDecriptaArquivo(sMp3Convertido & ".TRUEAudio", sMp3Convertido, "chave gravacoes", BOSeguranca.AcaoCriptografia.Decripta, False)
             Dim aMp3 As Byte() = File.ReadAllBytes(sMp3Convertido)
             Assert.True(aMp3(0) = &HFF AndAlso (aMp3(1) And &HE0) = &HE0)
         Finally
@@ -117,9 +117,9 @@ Public Class GravacoesTests
     <Fact>
     Public Sub ExportacaoDeAudioFicaNoAcessoENoChamado()
         Banco.Inicializa()
-        Dim oChamado As New BOChamado With {.CodUsuario = 1, .Descricao = "Chamado E47", .HoraInicio = Now, .Motivo = 1, .MotivoRegistrado = 1, .Relacao = 1, .Situacao = eSituacaoChamado.Missao}
+        Dim oChamado As New BOChamado With {.CodUsuario = 1, .Descricao = "Chamado Gravacoes", .HoraInicio = Now, .Motivo = 1, .MotivoRegistrado = 1, .Relacao = 1, .Situacao = eSituacaoChamado.Missao}
         oChamado.Salva()
-        Dim sArquivo As String = "e47-" & Guid.NewGuid().ToString("N").Substring(0, 8) & ".mp3"
+        Dim sArquivo As String = "gravacoes-" & Guid.NewGuid().ToString("N").Substring(0, 8) & ".mp3"
         AudioExportacao.RegistraExportacaoAudio(47, sArquivo, oChamado.CodChamado)
         AudioExportacao.RegistraExportacaoAudio(47, " ", oChamado.CodChamado)
 

@@ -13,8 +13,8 @@ Public Class InicioTests
         Assert.False(DBControl.UtilizarLinkServer)
         Assert.Equal("saph", DBControl.CarregaDT("SELECT VALOR_STRING FROM PARAMETROS WHERE TIPO_PARAMETRO = 1108", Nothing).Rows(0)(0))
 
-        Assert.True(DBControl.ExecuteSQL("INSERT INTO PAISES (COD_PAIS, NOME, ATIVO) VALUES (9001, 'País E01', 1)", eDatabases.DataWarehouse))
-        Assert.Equal("País E01", DBControl.CarregaDT("SELECT NOME FROM PAISES WHERE COD_PAIS = 9001", 10, eDatabases.DataWarehouse).Rows(0)("NOME"))
+        Assert.True(DBControl.ExecuteSQL("INSERT INTO PAISES (COD_PAIS, NOME, ATIVO) VALUES (9001, 'País Inicio', 1)", eDatabases.DataWarehouse))
+        Assert.Equal("País Inicio", DBControl.CarregaDT("SELECT NOME FROM PAISES WHERE COD_PAIS = 9001", 10, eDatabases.DataWarehouse).Rows(0)("NOME"))
         Assert.Equal(0, DBControl.CarregaDT("SELECT NOME FROM PAISES WHERE COD_PAIS = 9001", Nothing).Rows.Count)
 
         ' What is written through the transaction's connection goes with a rollback and stays with a commit.

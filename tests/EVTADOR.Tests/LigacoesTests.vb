@@ -19,15 +19,15 @@ Public Class LigacoesTests
         Assert.Equal("8133334444", oLida.Telefone)
 
         ' The log row is written by a background thread.
-        Dim oLog As New BOLogCSTA With {.Estacao = "E16", .IP = "127.0.0.1", .Ramal = 2001, .Extension = 2001, .CodUsuario = 1, .DHCliente = Now, .Mensagem = "E16 MakeCall"}
+        Dim oLog As New BOLogCSTA With {.Estacao = "Ligacoes", .IP = "127.0.0.1", .Ramal = 2001, .Extension = 2001, .CodUsuario = 1, .DHCliente = Now, .Mensagem = "Ligacoes MakeCall"}
         oLog.ExecutarSalvarAsync()
         Dim Limite = Now.AddSeconds(10)
-        While DBControl.CarregaDT("SELECT COD_LCSTA FROM LOG_CSTA WHERE MENSAGEM = 'E16 MakeCall'", Nothing).Rows.Count = 0 AndAlso Now < Limite
+        While DBControl.CarregaDT("SELECT COD_LCSTA FROM LOG_CSTA WHERE MENSAGEM = 'Ligacoes MakeCall'", Nothing).Rows.Count = 0 AndAlso Now < Limite
             Threading.Thread.Sleep(50)
         End While
         ' Logs older than 0 days are all removed, up to the maximum asked for.
         Assert.True(BOLogCSTA.ApagaLogs(0, 100) >= 1)
-        Assert.Equal(0, DBControl.CarregaDT("SELECT COD_LCSTA FROM LOG_CSTA WHERE MENSAGEM = 'E16 MakeCall'", Nothing).Rows.Count)
+        Assert.Equal(0, DBControl.CarregaDT("SELECT COD_LCSTA FROM LOG_CSTA WHERE MENSAGEM = 'Ligacoes MakeCall'", Nothing).Rows.Count)
     End Sub
 
     <Fact>

@@ -96,7 +96,7 @@ Public Class LocalizacaoTests
         Try
             fila.AdicionarLog(New BOLogIntegracaoGTLoc With {.CodLigacao = ligacao, .NumeroTentativa = 1,
                 .DtHrRequisicaoGtLoc = contexto.DtHrInicioGtLoc, .DtHrRetornoGtLoc = contexto.DtHrFimGtLoc, .SucessoGtLoc = contexto.SucessoGtLoc,
-                .Latitude = CDec(resposta.Latitude), .Longitude = CDec(resposta.Longitude), .Raio = CDec(resposta.Raio), .Estacao = "E44"})
+                .Latitude = CDec(resposta.Latitude), .Longitude = CDec(resposta.Longitude), .Raio = CDec(resposta.Raio), .Estacao = "Localizacao"})
             Dim limite = DateTime.Now.AddSeconds(15)
             While Logs(ligacao).Count = 0 AndAlso DateTime.Now < limite
                 Await Task.Delay(200)
@@ -104,7 +104,7 @@ Public Class LocalizacaoTests
             Dim log = Logs(ligacao).Single()
             Assert.Equal(-23.5505D, log.Latitude.Value)
             Assert.True(log.SucessoGtLoc)
-            Assert.Equal("E44", log.Estacao)
+            Assert.Equal("Localizacao", log.Estacao)
 
             ' What is still queued at Encerrar is written then; what comes after it is dropped.
             fila.AdicionarLog(New BOLogIntegracaoGTLoc With {.CodLigacao = ligacao, .NumeroTentativa = 2})

@@ -27,16 +27,16 @@ Public Class MigracaoTests
     <Fact>
     Public Sub ExecutaLevaOChamadoEncerradoParaODataWarehouse()
         Banco.Inicializa()
-        Dim oChamado As BOChamado = NovoChamado("Chamado E49")
+        Dim oChamado As BOChamado = NovoChamado("Chamado Migracao")
         Dim nCod As Integer = oChamado.CodChamado.Value
-        Dim oLocal As New BOLocal With {.CodChamado = nCod, .CodBairro = 1, .Endereco = "Rua E49", .EquipesReservadas = False, .LeitoConfirmado = False, .Reagendavel = False, .Retornar = False}
+        Dim oLocal As New BOLocal With {.CodChamado = nCod, .CodBairro = 1, .Endereco = "Rua Migracao", .EquipesReservadas = False, .LeitoConfirmado = False, .Reagendavel = False, .Retornar = False}
         oLocal.Salva()
         oChamado.Carrega(nCod)
         oChamado.CodOrigem = oLocal.CodLocal
         oChamado.Salva()
         Call New BOLigacao With {.CodChamado = nCod, .Classificacao = 1, .HoraInicio = Now.AddHours(-2), .Ramal = "4901", .Sentido = 1, .Telefone = "8133334949"}.Salva()
-        Call New BOPaciente With {.CodChamado = nCod, .Nome = "Paciente E49", .IdentIgnorada = False, .Ordem = 1, .Sexo = "F", .Situacao = 1, .TipoCliente = 1}.Salva()
-        Call New BOObservacao With {.CodChamado = nCod, .CodUsuario = 1, .Datahora = Now, .Obs = "Observação E49", .TipoObservacao = 0}.Salva()
+        Call New BOPaciente With {.CodChamado = nCod, .Nome = "Paciente Migracao", .IdentIgnorada = False, .Ordem = 1, .Sexo = "F", .Situacao = 1, .TipoCliente = 1}.Salva()
+        Call New BOObservacao With {.CodChamado = nCod, .CodUsuario = 1, .Datahora = Now, .Obs = "Observação Migracao", .TipoObservacao = 0}.Salva()
 
         Dim oLogs As New List(Of Tuple(Of String, EventLogEntryType))
         Dim dHora As DateTime, nQtd As Integer = 0, nMax As Integer = 1
@@ -50,7 +50,7 @@ Public Class MigracaoTests
         Next
         Dim oHistorico As New BOChamado
         Assert.True(oHistorico.Carrega(nCod, Nothing, eDatabases.DataWarehouse))
-        Assert.Equal("Chamado E49", oHistorico.Descricao)
+        Assert.Equal("Chamado Migracao", oHistorico.Descricao)
         Assert.Equal(oLocal.CodLocal, oHistorico.CodOrigem)
     End Sub
 
@@ -64,7 +64,7 @@ Public Class MigracaoTests
         Assert.Contains("Não foi possível carregar o chamado -49", oLogs.Single().Item1)
         Assert.Equal(2, nMax)
         ' A success that leaves the maximum above zero migrates the call but answers False.
-        Dim nCod As Integer = NovoChamado("Chamado E49 sem filhos").CodChamado.Value
+        Dim nCod As Integer = NovoChamado("Chamado Migracao sem filhos").CodChamado.Value
         Assert.False(ManagerMigracaoChamadosWorker.Executa(nCod, False, eSituacaoChamado.Encerrado, oLogs, dHora, nQtd, nMax))
         Assert.Equal(1, nMax)
         Assert.Equal(1, nQtd)
@@ -74,13 +74,13 @@ Public Class MigracaoTests
     <Fact>
     Public Sub LigacaoDoAppSemChamadoELogDeGestaoVaoParaODataWarehouse()
         Banco.Inicializa()
-        Dim oAntiga As New APP192.BOAPPLigacaoCompletada With {.Nome = "App E49 antiga", .Telefone1 = "81999994901"}
+        Dim oAntiga As New APP192.BOAPPLigacaoCompletada With {.Nome = "App Migracao antiga", .Telefone1 = "81999994901"}
         oAntiga.Insere()
-        Dim oRecente As New APP192.BOAPPLigacaoCompletada With {.Nome = "App E49 recente", .Telefone1 = "81999994902"}
+        Dim oRecente As New APP192.BOAPPLigacaoCompletada With {.Nome = "App Migracao recente", .Telefone1 = "81999994902"}
         oRecente.Insere()
         ' Only app calls inserted more than a day ago are archived.
         DBControl.ExecuteSQL("UPDATE APP_LIGACOES_COMPLETADAS SET DATAHORA_INSERCAO = DATEADD(hour, -25, GETDATE()) WHERE COD_APP_LIGACAO_COMPLETADA = " & oAntiga.CodAPPLigacaoCompletada.Value, eDatabases.Producao)
-        Dim oLog As New SAPHGestao.BOSAPHGestaoLog With {.Login = "gestor.e49", .Instalacao = "E49", .Datahora = New Date(2023, 5, 1, 10, 0, 0), .Operacao = SAPHGestao.eOperacoesGestao.LoginSucesso}
+        Dim oLog As New SAPHGestao.BOSAPHGestaoLog With {.Login = "gestor.migracao", .Instalacao = "Migracao", .Datahora = New Date(2023, 5, 1, 10, 0, 0), .Operacao = SAPHGestao.eOperacoesGestao.LoginSucesso}
         oLog.Insere()
 
         APP192.BOAPPLigacaoCompletada.MigraLigacoesCompletadasSemChamado(New Mestre)
@@ -88,12 +88,12 @@ Public Class MigracaoTests
 
         Dim oLida As New APP192.BOAPPLigacaoCompletada With {.CurrentDB = eDatabases.DataWarehouse}
         Assert.True(oLida.Carrega(oAntiga.CodAPPLigacaoCompletada.Value))
-        Assert.Equal("App E49 antiga", oLida.Nome)
+        Assert.Equal("App Migracao antiga", oLida.Nome)
         Assert.False(New APP192.BOAPPLigacaoCompletada().Carrega(oAntiga.CodAPPLigacaoCompletada.Value))
         Assert.True(New APP192.BOAPPLigacaoCompletada().Carrega(oRecente.CodAPPLigacaoCompletada.Value))
         Dim oLogLido As New SAPHGestao.BOSAPHGestaoLog With {.CurrentDB = eDatabases.DataWarehouse}
         Assert.True(oLogLido.Carrega(oLog.CodGestaoLog.Value, 2023))
-        Assert.Equal("gestor.e49", oLogLido.Login)
+        Assert.Equal("gestor.migracao", oLogLido.Login)
         Assert.Equal(0, DBControl.CarregaDT("SELECT COD_GESTAO_LOG FROM GESTAO_LOGS WHERE COD_GESTAO_LOG = " & oLog.CodGestaoLog.Value, Nothing).Rows.Count)
     End Sub
 

@@ -7,7 +7,7 @@ Public Class PCRTests
 
     Private Shared Function NovoVoluntario(sNome As String) As BOPCRVoluntario
         Dim oVoluntario As New BOPCRVoluntario With {.Nome = sNome, .DataNascimento = New Date(1980, 5, 9), .CelularDDD = "11", .CelularNumero = "912345678",
-            .Conselho = "COREN", .NumeroConselho = "5959", .Email = "e59@example.org", .Ativo = True}
+            .Conselho = "COREN", .NumeroConselho = "5959", .Email = "pcr@example.org", .Ativo = True}
         oVoluntario.Salva()
         Return oVoluntario
     End Function
@@ -21,13 +21,13 @@ Public Class PCRTests
         Banco.Inicializa()
         Dim oDesfaz = DefineParametro(eParametros.PCRBrokerTag, eTiposValorParametro.Texto, "SP")
         Try
-            Dim oVoluntario As BOPCRVoluntario = NovoVoluntario("Voluntário E59")
+            Dim oVoluntario As BOPCRVoluntario = NovoVoluntario("Voluntário PCR")
             Assert.Empty(oVoluntario.NovaChave())
             Dim oDispositivo As BOPCRDispositivo = Dispositivos(oVoluntario).Single()
             Assert.Matches("^SP[0-9A-Z]{4}$", oDispositivo.Chave)
             Assert.False(oDispositivo.DataRegistro.HasValue)
 
-            Dim sInstalacao As String = "inst-e59-" & Guid.NewGuid().ToString("N")
+            Dim sInstalacao As String = "inst-pcr-" & Guid.NewGuid().ToString("N")
             Dim oRegistrado As BOPCRVoluntario = BOPCRVoluntario.RegistraDispositivo(oDispositivo.Chave, sInstalacao)
             Assert.Equal(oVoluntario.CodPCRVoluntario, oRegistrado.CodPCRVoluntario)
             Assert.Equal(oDispositivo.CodPCRDispositivo, BOPCRDispositivo.BuscaDispositivoRegistrado(sInstalacao).CodPCRDispositivo)
@@ -51,7 +51,7 @@ Public Class PCRTests
     <Fact>
     Public Sub ChaveSemTagDoBrokerOuVoluntarioInativoERecusada()
         Banco.Inicializa()
-        Dim oVoluntario As BOPCRVoluntario = NovoVoluntario("Voluntário E59 inativo")
+        Dim oVoluntario As BOPCRVoluntario = NovoVoluntario("Voluntário PCR inativo")
         Dim oDesfaz = DefineParametro(eParametros.PCRBrokerTag, eTiposValorParametro.Texto, "SPX")
         Try
             Dim ex = Assert.Throws(Of ApplicationException)(Function() oVoluntario.NovaChave())
@@ -65,8 +65,8 @@ Public Class PCRTests
             ex = Assert.Throws(Of ApplicationException)(Function() oVoluntario.NovaChave())
             Assert.Equal("Voluntário inativo!", ex.InnerException.Message)
             ' An inactive volunteer's key registers nothing.
-            Assert.Null(BOPCRVoluntario.RegistraDispositivo(sChave, "inst-e59-inativo"))
-            Assert.Null(BOPCRDispositivo.BuscaDispositivoRegistrado("inst-e59-inativo"))
+            Assert.Null(BOPCRVoluntario.RegistraDispositivo(sChave, "inst-pcr-inativo"))
+            Assert.Null(BOPCRDispositivo.BuscaDispositivoRegistrado("inst-pcr-inativo"))
         Finally
             oDesfaz()
         End Try

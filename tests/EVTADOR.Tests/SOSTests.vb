@@ -8,7 +8,7 @@ Public Class SOSTests
 
     Private Shared Function NovaLigacao(sTelefone As String, sIdentificador As String) As BOSOSLigacao
         Dim oLigacao As New BOSOSLigacao With {.Chave1 = BOSOSUtil.ChaveTelefone(sTelefone), .Chave2 = "", .Telefone1 = sTelefone, .FcmRegistration = "fcm-" & sIdentificador,
-            .Identificador = sIdentificador, .Nome = "Membro E54", .Carteira = "0054", .Logradouro = "Rua do SOS", .Numeral = "54", .Bairro = "Boa Viagem", .Cidade = "Recife",
+            .Identificador = sIdentificador, .Nome = "Membro SOS", .Carteira = "0054", .Logradouro = "Rua do SOS", .Numeral = "54", .Bairro = "Boa Viagem", .Cidade = "Recife",
             .UF = "PE", .Sistema = 1, .Latitude = -8.1, .Longitude = -34.9, .OutraPessoa = False}
         oLigacao.Salva()
         Return oLigacao
@@ -32,7 +32,7 @@ Public Class SOSTests
     <Fact>
     Public Sub LigacaoDoPanicoViraChamadoAcompanhadoEAvaliado()
         Banco.Inicializa()
-        Dim sIdentificador As String = "sos-e54-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim sIdentificador As String = "sos-membro-" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim sTelefone As String = "819" & New Random().Next(1000, 9999) & "5454"
         Dim oLigacao As BOSOSLigacao = NovaLigacao(sTelefone, sIdentificador)
 
@@ -41,9 +41,9 @@ Public Class SOSTests
         Assert.Equal(oLigacao.CodSosLigacao, oMaisRecente.CodSosLigacao)
         Dim oCompletada As New BOSOSLigacaoCompletada(oMaisRecente)
         oCompletada.Insere()
-        Dim oChamado As New BOChamado With {.CodUsuario = 1, .Descricao = "Chamado E54", .HoraInicio = Now, .Motivo = 1, .MotivoRegistrado = 1, .Relacao = 1, .Situacao = eSituacaoChamado.Missao}
+        Dim oChamado As New BOChamado With {.CodUsuario = 1, .Descricao = "Chamado SOS", .HoraInicio = Now, .Motivo = 1, .MotivoRegistrado = 1, .Relacao = 1, .Situacao = eSituacaoChamado.Missao}
         oChamado.Salva()
-        Call New BOPaciente With {.CodChamado = oChamado.CodChamado, .Nome = "Membro E54", .IdentIgnorada = False, .Ordem = 1, .Sexo = "F", .Situacao = 1, .TipoCliente = 1}.Salva()
+        Call New BOPaciente With {.CodChamado = oChamado.CodChamado, .Nome = "Membro SOS", .IdentIgnorada = False, .Ordem = 1, .Sexo = "F", .Situacao = 1, .TipoCliente = 1}.Salva()
         Call New BOSOSChamado With {.CodChamado = oChamado.CodChamado, .CodSosLigacaoCompletada = oCompletada.CodSosLigacaoCompletada, .Identificador = sIdentificador}.Salva()
 
         ' The member follows the open call; once it is closed, it waits for the survey.
@@ -55,9 +55,9 @@ Public Class SOSTests
         Assert.Null(BOSOSChamado.BuscaChamadoAberto(sIdentificador, "0054"))
         Assert.Equal(oChamado.CodChamado.Value, BOSOSAvaliacao.Consulta(New FiltroSOSAvaliacao With {.Identificador = sIdentificador, .SemPesquisaSatisfacao = True}).Single().CodChamado)
 
-        Dim oAtendimento As BOSOSSatisfacaoQuestao = Questao("Atendimento E54", 2), oTempo As BOSOSSatisfacaoQuestao = Questao("Tempo E54", 1)
+        Dim oAtendimento As BOSOSSatisfacaoQuestao = Questao("Atendimento SOS", 2), oTempo As BOSOSSatisfacaoQuestao = Questao("Tempo SOS", 1)
         Try
-            Dim oResposta As New BOSOSSatisfacaoResposta With {.CodChamado = oChamado.CodChamado, .Comentario = "Muito bom E54", .Datahora = Now}
+            Dim oResposta As New BOSOSSatisfacaoResposta With {.CodChamado = oChamado.CodChamado, .Comentario = "Muito bom SOS", .Datahora = Now}
             oResposta.SalvaComItens(New List(Of BOSOSSatisfacaoRespostaItem) From {
                 New BOSOSSatisfacaoRespostaItem With {.CodSatisfacaoQuestao = oAtendimento.CodSatisfacaoQuestao, .Valor = 5},
                 New BOSOSSatisfacaoRespostaItem With {.CodSatisfacaoQuestao = oTempo.CodSatisfacaoQuestao, .Valor = 4}})
@@ -65,11 +65,11 @@ Public Class SOSTests
 
             Dim oFiltro As New FiltroSOSConsultaPesquisaSatisfacao With {.Inicio = Today, .Fim = Today.AddDays(1), .CodChamado = oChamado.CodChamado}
             Dim lConsolidado = BOSOSConsultaSatisfacaoConsolidado.Ordena(BOSOSConsultaSatisfacaoConsolidado.Consulta(oFiltro))
-            Assert.Equal({"Tempo E54", "Atendimento E54"}, lConsolidado.Select(Function(c) c.NomeQuestao).ToArray())
+            Assert.Equal({"Tempo SOS", "Atendimento SOS"}, lConsolidado.Select(Function(c) c.NomeQuestao).ToArray())
             Assert.Equal(4D, lConsolidado(0).Media)
             Assert.Equal(1, lConsolidado(1).V5)
             Assert.Equal({4, 5}, BOSOSConsultaSatisfacaoItem.Consulta(oFiltro).Select(Function(i) i.Valor.Value).OrderBy(Function(v) v).ToArray())
-            Assert.Equal("Muito bom E54", BOSOSConsultaSatisfacaoComentario.Consulta(oFiltro).Single().Comentario)
+            Assert.Equal("Muito bom SOS", BOSOSConsultaSatisfacaoComentario.Consulta(oFiltro).Single().Comentario)
         Finally
             Desativa(oAtendimento, oTempo)
         End Try
@@ -78,7 +78,7 @@ Public Class SOSTests
     <Fact>
     Public Sub PesquisaRecusaRespostasQueNaoFechamAsQuestoesAtivas()
         Banco.Inicializa()
-        Dim oUma As BOSOSSatisfacaoQuestao = Questao("Limpeza E54", 3), oOutra As BOSOSSatisfacaoQuestao = Questao("Cortesia E54", 4)
+        Dim oUma As BOSOSSatisfacaoQuestao = Questao("Limpeza SOS", 3), oOutra As BOSOSSatisfacaoQuestao = Questao("Cortesia SOS", 4)
         Try
             Dim oResposta As New BOSOSSatisfacaoResposta With {.CodChamado = -54, .Comentario = "", .Datahora = Now}
             Dim ex = Assert.Throws(Of ApplicationException)(Sub() oResposta.SalvaComItens(New List(Of BOSOSSatisfacaoRespostaItem) From {
@@ -100,7 +100,7 @@ Public Class SOSTests
     Public Sub LigacaoNaoUtilizadaExpiraAvulsaEArquivadaECidadesFavoritasSaoGravadas()
         Banco.Inicializa()
         Assert.Equal("987654321", BOSOSUtil.ChaveTelefone("(11) 98765-4321"))
-        Dim sIdentificador As String = "sos-e54-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim sIdentificador As String = "sos-membro-" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim oVelha As BOSOSLigacao = NovaLigacao("81944440054", sIdentificador)
         DBControl.ExecuteSQL("UPDATE SOS_LIGACOES SET DATAHORA = DATEADD(hour, -2, GETDATE()) WHERE COD_SOS_LIGACAO = " & oVelha.CodSosLigacao.Value, eDatabases.Producao)
         BOSOSLigacao.RemoveLigacoesNaoUtilizadas()

@@ -8,26 +8,26 @@ Public Class SegurancaTests
 
     <Fact>
     Public Sub CriptografiaDecriptaOQueEncriptou()
-        Dim oCripto As New Cryptography With {.SetPassword = "chave e48"}
-        Dim sCifrado As String = oCripto.EncryptString("Senha E48 ção")
+        Dim oCripto As New Cryptography With {.SetPassword = "chave seguranca"}
+        Dim sCifrado As String = oCripto.EncryptString("Senha Seguranca ção")
         ' A new random salt each time: the same text gives another cipher text.
-        Assert.NotEqual(sCifrado, oCripto.EncryptString("Senha E48 ção"))
-        Assert.Equal("Senha E48 ção", New Cryptography With {.SetPassword = "chave e48"}.DecryptString(sCifrado))
+        Assert.NotEqual(sCifrado, oCripto.EncryptString("Senha Seguranca ção"))
+        Assert.Equal("Senha Seguranca ção", New Cryptography With {.SetPassword = "chave seguranca"}.DecryptString(sCifrado))
 
         Dim oEntrada As New MemoryStream(New Byte() {1, 2, 3, 250, 0, 7, 8, 9, 10})
         Dim oCifrada As MemoryStream = oCripto.EncryptStream(oEntrada)
         Assert.Equal(New Byte() {1, 2, 3, 250, 0, 7, 8, 9, 10}, oCripto.DecryptStream(oCifrada).ToArray())
 
-        Dim sPasta As String = Path.Combine(Path.GetTempPath(), "e48-" & Guid.NewGuid().ToString("N"))
+        Dim sPasta As String = Path.Combine(Path.GetTempPath(), "seguranca-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sPasta)
         Try
             Dim sOrigem As String = Path.Combine(sPasta, "a.txt"), sCifrada As String = Path.Combine(sPasta, "a.txt.TRUEAudio"), sVolta As String = Path.Combine(sPasta, "b.txt")
-            File.WriteAllText(sOrigem, "gravacao E48")
-            BOSeguranca.EncriptaDecriptaArquivo(sOrigem, sCifrada, "chave e48", BOSeguranca.AcaoCriptografia.Encripta, True)
+            File.WriteAllText(sOrigem, "gravacao Seguranca")
+            BOSeguranca.EncriptaDecriptaArquivo(sOrigem, sCifrada, "chave seguranca", BOSeguranca.AcaoCriptografia.Encripta, True)
             Assert.False(File.Exists(sOrigem))
-            Assert.Equal("gravacao E48", oCripto.DecryptFileToString(sCifrada))
-            BOSeguranca.EncriptaDecriptaArquivo(sCifrada, sVolta, "chave e48", BOSeguranca.AcaoCriptografia.Decripta, False)
-            Assert.Equal("gravacao E48", File.ReadAllText(sVolta))
+            Assert.Equal("gravacao Seguranca", oCripto.DecryptFileToString(sCifrada))
+            BOSeguranca.EncriptaDecriptaArquivo(sCifrada, sVolta, "chave seguranca", BOSeguranca.AcaoCriptografia.Decripta, False)
+            Assert.Equal("gravacao Seguranca", File.ReadAllText(sVolta))
         Finally
             Directory.Delete(sPasta, True)
         End Try
@@ -36,33 +36,33 @@ Public Class SegurancaTests
     <Fact>
     Public Sub HasherValidaSoASenhaDoHash()
         Dim oHasher As New Hasher(24, 24, 1155)
-        Dim aHash As Byte() = oHasher.ComputeHash("senha E48", oHasher.GenerateSalt())
+        Dim aHash As Byte() = oHasher.ComputeHash("senha Seguranca", oHasher.GenerateSalt())
         Assert.Equal(48, aHash.Length)
-        Assert.True(oHasher.ValidatePassword("senha E48", aHash))
-        Assert.False(oHasher.ValidatePassword("senha e48", aHash))
+        Assert.True(oHasher.ValidatePassword("senha Seguranca", aHash))
+        Assert.False(oHasher.ValidatePassword("senha seguranca", aHash))
         ' Other sizes than the ones the hash was made with don't find its salt.
-        Assert.False(New Hasher(16, 24, 1155).ValidatePassword("senha E48", aHash))
+        Assert.False(New Hasher(16, 24, 1155).ValidatePassword("senha Seguranca", aHash))
     End Sub
 
     <Fact>
     Public Sub ListaDeServidoresGuardaSenhasCifradasPeloUsuario()
-        Dim sPasta As String = Path.Combine(Path.GetTempPath(), "e48-" & Guid.NewGuid().ToString("N"))
+        Dim sPasta As String = Path.Combine(Path.GetTempPath(), "seguranca-" & Guid.NewGuid().ToString("N"))
         Dim oAdaptador As New ServidorListAdapter(Path.Combine(sPasta, "servidores.xml"))
         Try
             Assert.Empty(oAdaptador.CarregaListaServidores())
-            Dim oServidor As New Servidor With {.Nome = "Central E48", .Endereco = "http://127.0.0.1/ws", .Ativo = True, .UsuarioWS = "Operador", .UsuarioDB = "saph"}
-            oServidor.SenhaWS = "ws E48"
-            oServidor.SenhaDB = "db E48"
+            Dim oServidor As New Servidor With {.Nome = "Central Seguranca", .Endereco = "http://127.0.0.1/ws", .Ativo = True, .UsuarioWS = "Operador", .UsuarioDB = "saph"}
+            oServidor.SenhaWS = "ws Seguranca"
+            oServidor.SenhaDB = "db Seguranca"
             oAdaptador.SalvaListaServidores(New BindingList(Of Servidor) From {oServidor})
             Dim sArquivo As String = File.ReadAllText(Path.Combine(sPasta, "servidores.xml"))
-            Assert.DoesNotContain("db E48", sArquivo)
+            Assert.DoesNotContain("db Seguranca", sArquivo)
 
             Dim oLista As List(Of Servidor) = oAdaptador.CarregaListaServidoresAsList()
-            Assert.Equal("db E48", oLista(0).SenhaDB)
-            Assert.Equal("ws E48", oLista(0).SenhaWS)
+            Assert.Equal("db Seguranca", oLista(0).SenhaDB)
+            Assert.Equal("ws Seguranca", oLista(0).SenhaWS)
             Assert.True(oLista(0).Ativo)
             Assert.Same(oLista(0), Servidor.EncontraServidor(oLista, "HTTP://127.0.0.1/WS", "operador", oServidor.SenhaWSCrypt))
-            Assert.Null(Servidor.EncontraServidor(oLista, "http://127.0.0.1/ws", "Operador", "ws E48"))
+            Assert.Null(Servidor.EncontraServidor(oLista, "http://127.0.0.1/ws", "Operador", "ws Seguranca"))
             ' A new user clears the password that was ciphered with the old one.
             oLista(0).UsuarioDB = "outro"
             Assert.Equal("", oLista(0).SenhaDB)

@@ -13,7 +13,7 @@ Public Class TerceirizadaTests
             .Decisoes = aTiposDecisao.Select(Function(t, i) New DetalhesChamado.DetalhesPaciente.DetalhesDecisao With {
                 .Decisao = New BODecisao With {.TipoDecisao = t, .Datahora = Now.AddMinutes(-10 + i), .Medicalizado = False, .Descricao = "Decisão remota " & i}}).ToList()}
         Return New DetalhesChamado With {
-            .Chamado = New BOChamado With {.Descricao = "Chamado remoto E39", .Motivo = 1, .MotivoRegistrado = 1, .Relacao = 1, .Situacao = eSituacaoChamado.Regulacao, .CodCliente = "C39"},
+            .Chamado = New BOChamado With {.Descricao = "Chamado remoto Terceirizada", .Motivo = 1, .MotivoRegistrado = 1, .Relacao = 1, .Situacao = eSituacaoChamado.Regulacao, .CodCliente = "C39"},
             .Origem = New BOLocal With {.CodBairro = 1, .Endereco = "Rua da Parceira", .Numeral = "39", .Referencia = "Perto da praça", .EquipesReservadas = False, .LeitoConfirmado = False, .Reagendavel = False, .Retornar = False},
             .Pacientes = New List(Of DetalhesChamado.DetalhesPaciente) From {oPaciente}}
     End Function
@@ -21,7 +21,7 @@ Public Class TerceirizadaTests
     <Fact>
     Public Sub ChamadoDaCentralTerceirizadaECriadoComDecisoesEAndamento()
         Banco.Inicializa()
-        Dim oInfo As DetalhesChamado = Detalhes("Paciente E39", 1, 1)
+        Dim oInfo As DetalhesChamado = Detalhes("Paciente Terceirizada", 1, 1)
         Assert.Equal("", BOChamadoSyncTerceirizada.CriaChamadoTerceirizada(3939, New BOUsuario With {.CodUsuario = -101}, oInfo))
 
         Dim nCod As Integer = oInfo.Chamado.CodChamado.Value
@@ -63,7 +63,7 @@ Public Class TerceirizadaTests
     <Fact>
     Public Sub TradutorDaValorDaParceiraPadraoOuOLocal()
         Banco.Inicializa()
-        Dim oParceira As New BOTerceirizada With {.Nome = "Parceira E39 " & Guid.NewGuid().ToString("N").Substring(0, 6), .Ativo = True}
+        Dim oParceira As New BOTerceirizada With {.Nome = "Parceira Terceirizada " & Guid.NewGuid().ToString("N").Substring(0, 6), .Ativo = True}
         oParceira.Salva()
         Dim nCod As Integer = oParceira.CodTerceirizada.Value
         BOTerceirizadaTradutor.AtualizaTermosTradutor(nCod, eTradutorTipo.Hospital, "H-PADRAO", New Specialized.NameValueCollection From {{"12", "H-12"}, {"13", "H-13"}})
@@ -79,7 +79,7 @@ Public Class TerceirizadaTests
         ' Without a default the untranslated value goes as it is.
         BOTerceirizadaTradutor.AtualizaTermosTradutor(nCod, eTradutorTipo.Hospital, "", New Specialized.NameValueCollection From {{"12", "H-12"}})
         Assert.Equal("13", BOTerceirizadaTradutor.BuscaValor(nCod, eTradutorTipo.Hospital, "13"))
-        Assert.Equal("Parceira E39", DBControl.CarregaDT("SELECT NOME FROM TERCEIRIZADAS WHERE COD_TERCEIRIZADA = " & nCod, Nothing, eDatabases.DataWarehouse).Rows(0)(0).ToString().Substring(0, 12))
+        Assert.Equal("Parceira Terceirizada", DBControl.CarregaDT("SELECT NOME FROM TERCEIRIZADAS WHERE COD_TERCEIRIZADA = " & nCod, Nothing, eDatabases.DataWarehouse).Rows(0)(0).ToString().Substring(0, 21))
     End Sub
 
 End Class

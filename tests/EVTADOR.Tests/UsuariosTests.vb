@@ -22,13 +22,13 @@ Public Class UsuariosTests
     <Fact>
     Public Sub UsuarioComDireitoEntraMarcaSessaoERegistraAcesso()
         Banco.Inicializa()
-        Dim oNovo = NovoUsuario("E31.Entra", "e31-segredo", eDireitos.ConsultaChamadosViaWebService)
+        Dim oNovo = NovoUsuario("Usuarios.Entra", "usuarios-segredo", eDireitos.ConsultaChamadosViaWebService)
 
-        Dim oUsuario = BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("E31.Entra", Cifra("E31.Entra", "e31-segredo"))
+        Dim oUsuario = BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("Usuarios.Entra", Cifra("Usuarios.Entra", "usuarios-segredo"))
         Assert.Equal(oNovo.CodUsuario, oUsuario.CodUsuario)
-        Assert.True(oUsuario.ValidaSenha("e31-segredo"))
+        Assert.True(oUsuario.ValidaSenha("usuarios-segredo"))
         Assert.Contains(CInt(eDireitos.ConsultaChamadosViaWebService), oUsuario.CarregaDireitos(eTipoDireito.Geral))
-        Assert.Equal("Perfil E31.Entra", oUsuario.Perfis(eTipoDireito.Geral).Single().Nome)
+        Assert.Equal("Perfil Usuarios.Entra", oUsuario.Perfis(eTipoDireito.Geral).Single().Nome)
 
         ' The session row is kept one per user; it expires 30 seconds after the last mark.
         BOUsuarioLogado.MarcaUsuarioLogado(oUsuario.CodUsuario.Value)
@@ -40,9 +40,9 @@ Public Class UsuariosTests
 
         ' Two logins and one logoff at the station leave the user logged in there once.
         For Each operacao In {eOperacaoAcesso.Login, eOperacaoAcesso.Login, eOperacaoAcesso.Logoff}
-            BOAcesso.RegistraAcesso(oUsuario.CodUsuario.Value, Now, "E31-ESTACAO", operacao.ToString, operacao, Nothing, Nothing)
+            BOAcesso.RegistraAcesso(oUsuario.CodUsuario.Value, Now, "Usuarios-ESTACAO", operacao.ToString, operacao, Nothing, Nothing)
         Next
-        Dim dt = BOAcesso.DiferencaLogin(New FiltroAcesso With {.Estacao = "E31-ESTACAO"})
+        Dim dt = BOAcesso.DiferencaLogin(New FiltroAcesso With {.Estacao = "Usuarios-ESTACAO"})
         Assert.Equal(oUsuario.CodUsuario.Value, CInt(dt.Rows.Cast(Of DataRow).Single()("COD_USUARIO")))
         Assert.Equal(1, CInt(dt.Rows(0)("DIFF")))
         Assert.Equal(3, BOAcesso.CarregaArray(New FiltroAcesso With {.CodUsuario = oUsuario.CodUsuario}).Length)
@@ -51,73 +51,73 @@ Public Class UsuariosTests
     <Fact>
     Public Sub WebServiceRecusaSenhaErradaSenhaPadraoInativoESemDireito()
         Banco.Inicializa()
-        NovoUsuario("E31.Padrao", "123456", eDireitos.ConsultaChamadosViaWebService)
-        NovoUsuario("E31.SemDireito", "e31-segredo", eDireitos.CadastroUsuariosLeitura)
-        NovoUsuario("E31.Inativo", "e31-segredo", eDireitos.ConsultaChamadosViaWebService)
+        NovoUsuario("Usuarios.Padrao", "123456", eDireitos.ConsultaChamadosViaWebService)
+        NovoUsuario("Usuarios.SemDireito", "usuarios-segredo", eDireitos.CadastroUsuariosLeitura)
+        NovoUsuario("Usuarios.Inativo", "usuarios-segredo", eDireitos.ConsultaChamadosViaWebService)
         Dim oInativo As New BOUsuario
-        oInativo.CarregaAK1("E31.Inativo")
+        oInativo.CarregaAK1("Usuarios.Inativo")
         oInativo.Ativo = False
         oInativo.Salva()
 
-        Assert.Null(BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("E31.Inativo", Cifra("E31.Inativo", "outra")))
-        Assert.Null(BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("E31.Padrao", Cifra("E31.Padrao", "123456")))
-        Assert.Null(BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("E31.Inativo", Cifra("E31.Inativo", "e31-segredo")))
-        Assert.Null(BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("E31.SemDireito", Cifra("E31.SemDireito", "e31-segredo")))
-        Assert.Null(BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("E31.Ninguem", Cifra("E31.Ninguem", "e31-segredo")))
+        Assert.Null(BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("Usuarios.Inativo", Cifra("Usuarios.Inativo", "outra")))
+        Assert.Null(BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("Usuarios.Padrao", Cifra("Usuarios.Padrao", "123456")))
+        Assert.Null(BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("Usuarios.Inativo", Cifra("Usuarios.Inativo", "usuarios-segredo")))
+        Assert.Null(BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("Usuarios.SemDireito", Cifra("Usuarios.SemDireito", "usuarios-segredo")))
+        Assert.Null(BOUsuario.ValidaConsultaChamadosWebServiceSAPHUS("Usuarios.Ninguem", Cifra("Usuarios.Ninguem", "usuarios-segredo")))
     End Sub
 
     <Fact>
     Public Sub VisualizadorDeEncaminhamentosPrecisaDeUmHospital()
         Banco.Inicializa()
-        Dim oUsuario = NovoUsuario("E31.Hospital", "e31-segredo", eDireitos.VisualizarEncaminhamentos)
-        Dim sSenha = Cifra("E31.Hospital", "e31-segredo")
-        Assert.Null(BOUsuario.ValidaUsuarioViewer("E31.Hospital", sSenha))
-        Assert.StartsWith("8;", BOUsuario.ValidaUsuarioViewerDebug("E31.Hospital", sSenha))
+        Dim oUsuario = NovoUsuario("Usuarios.Hospital", "usuarios-segredo", eDireitos.VisualizarEncaminhamentos)
+        Dim sSenha = Cifra("Usuarios.Hospital", "usuarios-segredo")
+        Assert.Null(BOUsuario.ValidaUsuarioViewer("Usuarios.Hospital", sSenha))
+        Assert.StartsWith("8;", BOUsuario.ValidaUsuarioViewerDebug("Usuarios.Hospital", sSenha))
 
         ' The health unit's own login: its hospital names the user.
-        DBControl.ExecuteSQL(String.Format("INSERT INTO HOSPITAIS (NOME, COD_USUARIO, ATIVO) VALUES ('E31 Hospital', {0}, 1)", oUsuario.CodUsuario))
-        Assert.Equal(oUsuario.CodUsuario, BOUsuario.ValidaUsuarioViewer("E31.Hospital", sSenha).CodUsuario)
-        Assert.StartsWith("2;", BOUsuario.ValidaUsuarioViewerDebug("E31.Hospital", sSenha))
-        Assert.StartsWith("4;", BOUsuario.ValidaUsuarioViewerDebug("E31.Hospital", Cifra("E31.Hospital", "outra")))
+        DBControl.ExecuteSQL(String.Format("INSERT INTO HOSPITAIS (NOME, COD_USUARIO, ATIVO) VALUES ('Usuarios Hospital', {0}, 1)", oUsuario.CodUsuario))
+        Assert.Equal(oUsuario.CodUsuario, BOUsuario.ValidaUsuarioViewer("Usuarios.Hospital", sSenha).CodUsuario)
+        Assert.StartsWith("2;", BOUsuario.ValidaUsuarioViewerDebug("Usuarios.Hospital", sSenha))
+        Assert.StartsWith("4;", BOUsuario.ValidaUsuarioViewerDebug("Usuarios.Hospital", Cifra("Usuarios.Hospital", "outra")))
     End Sub
 
     <Fact>
     Public Sub UsuarioCarregadoESalvoDeNovoGuardaASenha()
         Banco.Inicializa()
-        NovoUsuario("E31.Resalva", "e31-segredo", eDireitos.CadastroUsuariosLeitura)
+        NovoUsuario("Usuarios.Resalva", "usuarios-segredo", eDireitos.CadastroUsuariosLeitura)
         Dim oUsuario As New BOUsuario
-        Assert.True(oUsuario.CarregaAK1("E31.Resalva"))
+        Assert.True(oUsuario.CarregaAK1("Usuarios.Resalva"))
         oUsuario.Ativo = False
         oUsuario.Salva()
 
         Dim oLido As New BOUsuario
         Assert.True(oLido.Carrega(oUsuario.CodUsuario.Value))
-        Assert.True(oLido.ValidaSenha("e31-segredo"))
+        Assert.True(oLido.ValidaSenha("usuarios-segredo"))
         ' A new password given in plain text is encrypted again.
         Assert.False(oLido.Ativo)
-        oLido.Senha = "e31-nova"
+        oLido.Senha = "usuarios-nova"
         oLido.Salva()
-        Assert.True(oLido.CarregaAK1("E31.Resalva"))
-        Assert.True(oLido.ValidaSenha("e31-nova"))
+        Assert.True(oLido.CarregaAK1("Usuarios.Resalva"))
+        Assert.True(oLido.ValidaSenha("usuarios-nova"))
     End Sub
 
     <Fact>
     Public Sub DiferencaLoginContaCadaUsuarioComSeusProprioAcessos()
         Banco.Inicializa()
         Dim nAntes = BOAcesso.UsuariosLogados()
-        Dim oUm = NovoUsuario("E31.Um", "e31", eDireitos.CadastroUsuariosLeitura)
-        Dim oDois = NovoUsuario("E31.Dois", "e31", eDireitos.CadastroUsuariosLeitura)
+        Dim oUm = NovoUsuario("Usuarios.Um", "usuarios", eDireitos.CadastroUsuariosLeitura)
+        Dim oDois = NovoUsuario("Usuarios.Dois", "usuarios", eDireitos.CadastroUsuariosLeitura)
         For Each operacao In {eOperacaoAcesso.Login, eOperacaoAcesso.Login, eOperacaoAcesso.Login, eOperacaoAcesso.Logoff}
-            BOAcesso.RegistraAcesso(oUm.CodUsuario.Value, Now, "E31-DUAS", operacao.ToString, operacao, Nothing, Nothing)
+            BOAcesso.RegistraAcesso(oUm.CodUsuario.Value, Now, "Usuarios-DUAS", operacao.ToString, operacao, Nothing, Nothing)
         Next
         For Each operacao In {eOperacaoAcesso.Login, eOperacaoAcesso.Logoff}
-            BOAcesso.RegistraAcesso(oDois.CodUsuario.Value, Now, "E31-DUAS", operacao.ToString, operacao, Nothing, Nothing)
+            BOAcesso.RegistraAcesso(oDois.CodUsuario.Value, Now, "Usuarios-DUAS", operacao.ToString, operacao, Nothing, Nothing)
         Next
-        Dim oTres = NovoUsuario("E31.Tres", "e31", eDireitos.CadastroUsuariosLeitura)
-        BOAcesso.RegistraAcesso(oTres.CodUsuario.Value, Now, "E31-DUAS", "Login", eOperacaoAcesso.Login, Nothing, Nothing)
+        Dim oTres = NovoUsuario("Usuarios.Tres", "usuarios", eDireitos.CadastroUsuariosLeitura)
+        BOAcesso.RegistraAcesso(oTres.CodUsuario.Value, Now, "Usuarios-DUAS", "Login", eOperacaoAcesso.Login, Nothing, Nothing)
 
         ' The first user has more logins than logoffs, by two; the third never logged off.
-        Dim dt = BOAcesso.DiferencaLogin(New FiltroAcesso With {.Estacao = "E31-DUAS"})
+        Dim dt = BOAcesso.DiferencaLogin(New FiltroAcesso With {.Estacao = "Usuarios-DUAS"})
         Dim oDiferencas = dt.Rows.Cast(Of DataRow).ToDictionary(Function(r) CInt(r("COD_USUARIO")), Function(r) CInt(r("DIFF")))
         Assert.Equal(New Dictionary(Of Integer, Integer) From {{oUm.CodUsuario.Value, 2}, {oTres.CodUsuario.Value, 1}}, oDiferencas)
         Assert.Equal(nAntes + 3, BOAcesso.UsuariosLogados())

@@ -250,7 +250,7 @@ Public Class BOInfoHospital
     ''' required-field checks run in this method.
     ''' </summary>
     Public Sub SalvaInfo(oaEqu As BOInfoHospitalEquipamento(), oaEsp As BOInfoHospitalEspecialidade())
-        ' A missing Situacao becomes NaoAvaliado on this object before the checks. It stays 0 even if a
+        ' A missing Situacao becomes NaoAvaliado on this object before the checks. It stays so even if a
         ' check below throws.
         If Me.Situacao Is Nothing Then
             Me.Situacao = eSituacaoHospitais.NaoAvaliado

@@ -320,7 +320,7 @@ Public Class BOAPPLigacao
     ''' </summary>
     Public ReadOnly Property EnderecoCompleto As String
         Get
-            Return String.Format("{0} {1} {2} {3} {4}", Logradouro, Numeral, Complemento, Bairro, Cidade).Trim
+            Return String.Format("{0} {1} {2} {3}", Logradouro, Numeral, Bairro, Cidade).Trim
         End Get
     End Property
 

@@ -464,8 +464,8 @@ Namespace APP192
                 ar.Remove(tPBO)
 
                 ' Commits happen only after both the insert and the remove succeeded.
-                FinalizaTransacao(tPBO, True)
                 FinalizaTransacao(tDW, True)
+                FinalizaTransacao(tPBO, True)
 
             Catch ex As Exception
                 ' The full exception text, including the stack, goes to the event log.

@@ -280,6 +280,7 @@ Public Class BOConversaMensagem
         _CodChamado = Nothing
         _refCodChamado = Nothing
         _Sentido = Nothing
+        _HorarioRegistro = Nothing
         _HorarioEnviada = Nothing
         _HorarioRecebida = Nothing
         _HorarioLida = Nothing
@@ -288,6 +289,9 @@ Public Class BOConversaMensagem
         _CodUsuarioRemetente = Nothing
         _refCodUsuarioRemetente = Nothing
         _Mensagem = Nothing
+        _Acao = Nothing
+        _Erros = Nothing
+        _MensagemUltimoErro = Nothing
         _Tstamp = Nothing
     End Sub
 
@@ -296,10 +300,12 @@ Public Class BOConversaMensagem
     ''' </summary>
     Public Function Clone() As BOConversaMensagem
 
-        ' MemberwiseClone is shallow. The clone shares the cached BOChamado and BOUsuario objects
-        ' with the original, and a reload through either one calls Carrega on that shared
-        ' instance, changing what the other sees.
+        ' MemberwiseClone is shallow. The cached BOChamado and BOUsuario objects are dropped from
+        ' the clone, so its getters load their own instances and never reload the original's.
         Dim nova As BOConversaMensagem = MemberwiseClone()
+        nova._refCodChamado = Nothing
+        nova._refCodUsuarioLeitor = Nothing
+        nova._refCodUsuarioRemetente = Nothing
 
         ' Without key and stamp the clone counts as not yet saved. Remove throws for it until it
         ' has been saved.

@@ -746,15 +746,21 @@ Public Class DBAPPConversaCompletada
                 excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAPPConversasCompletadasSingular")), ex)
             End If
             If Not bOwnTrans Then
-                Trans.Rollback()
-                Trans.Dispose()
+                Try
+                    Trans.Rollback()
+                    Trans.Dispose()
+                Catch
+                End Try
                 Trans = Nothing
             End If
         Catch ex As Exception
             excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAPPConversasCompletadasSingular")), ex)
             If Not bOwnTrans Then
-                Trans.Rollback()
-                Trans.Dispose()
+                Try
+                    Trans.Rollback()
+                    Trans.Dispose()
+                Catch
+                End Try
                 Trans = Nothing
             End If
         End Try

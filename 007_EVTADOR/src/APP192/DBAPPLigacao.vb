@@ -1016,10 +1016,13 @@ Public Class DBAPPLigacao
             End If
             'Em qualquer erro aborta a transação em andamento
             'Verifica se não há transação aberta
-            If Not bUsouTransacaoExterna Then
+            If Not bUsouTransacaoExterna AndAlso Trans IsNot Nothing Then
                 '[Nao] Não existe transação aberta
                 'Logo, a transação foi aberta nesta camada, e deve ser fechada nessa camada
-                Trans.Rollback()
+                Try
+                    Trans.Rollback()
+                Catch
+                End Try
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1027,10 +1030,13 @@ Public Class DBAPPLigacao
             oAEx = New ApplicationException("Erro durante a remoção de registro de ligação do aplicativo. ", ex)
             'Em qualquer erro aborta a transação em andamento
             'Verifica se não há transação aberta
-            If Not bUsouTransacaoExterna Then
+            If Not bUsouTransacaoExterna AndAlso Trans IsNot Nothing Then
                 '[Nao] Não existe transação aberta
                 'Logo, a transação foi aberta nesta camada, e deve ser fechada nessa camada
-                Trans.Rollback()
+                Try
+                    Trans.Rollback()
+                Catch
+                End Try
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -649,11 +649,11 @@ Public Class DBAPPLigacaoCompletada
                         Exit Try
                     End If
                 End With
-                ' The key is read back only when obj arrived without one, which is the
-                ' normal-database path; in the DataWarehouse the key was supplied. SELECT
+                ' The key is read back on the normal-database path, replacing any key obj
+                ' arrived with; in the DataWarehouse the key was supplied. SELECT
                 ' @@IDENTITY runs on the same connection and transaction as the insert, so it sees
                 ' that insert.
-                If Not obj._CodAPPLigacaoCompletada.HasValue Then
+                If obj.CurrentDB <> eDatabases.DataWarehouse Then
                     oCmd.Parameters.Clear()
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodAPPLigacaoCompletada = CInt(oCmd.ExecuteScalar)

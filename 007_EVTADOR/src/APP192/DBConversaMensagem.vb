@@ -700,12 +700,15 @@ Public Class DBConversaMensagem
                 End If
 
                 oDR = oCmd.ExecuteReader
-                While oDR.Read
-                    Dim bo As New BOConversaMensagem
-                    CarregaDR(oDR, bo)
-                    aRet.Add(bo)
-                End While
-                oDR.Close()
+                Try
+                    While oDR.Read
+                        Dim bo As New BOConversaMensagem
+                        CarregaDR(oDR, bo)
+                        aRet.Add(bo)
+                    End While
+                Finally
+                    oDR.Close()
+                End Try
                 oDR = Nothing
             End Using
         Catch ex As Exception

@@ -135,4 +135,21 @@ Public Class App192Tests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ChatSemBairroNumeroNemPosicaoAbreOChamadoNaCidade()
+        Banco.Inicializa()
+        Dim oDesfaz = DefineParametro(eParametros.APP192ChamadoModelo, eTiposValorParametro.TextoLongo, "{""Descricao"":""Modelo App192"",""Telefone"":""0000""}")
+        Try
+            ' The app leaves neighbourhood, number, reference and position empty: Recife has no "centro", so its first one.
+            Dim oConversa As New BOAPPConversaCompletada With {.Nome = "Ana App192", .Telefone1 = "81955555353", .UF = "PE", .Cidade = "Recife", .Logradouro = "Rua do Sol"}
+            Dim oDados = MontadorChamadoChat.GeraDadosAbertura(oConversa, New BOUsuario With {.CodUsuario = 1})
+
+            Assert.Equal(1, oDados.Origem.CodBairro)
+            Assert.Equal("", oDados.Chamado.Numeral)
+            Assert.Equal(0, oDados.Origem.GPSSituacao)
+        Finally
+            oDesfaz()
+        End Try
+    End Sub
+
 End Class

@@ -125,7 +125,7 @@ Public Class MontadorChamadoChat
           Dim bairros = (From item In BOBairro.CarregaArray(New FiltroBairro With {.Ativo = True, .CodCidade = cidade.CodCidade})).ToList
           If bairros.Count > 0 Then
             Dim bairro = (From item In bairros
-                          Where BOMisc.RemoveAcentos(item.Nome.ToLower) = BOMisc.RemoveAcentos(conversa.Bairro.ToLower)).FirstOrDefault
+                          Where Not String.IsNullOrWhiteSpace(conversa.Bairro) AndAlso BOMisc.RemoveAcentos(item.Nome.ToLower) = BOMisc.RemoveAcentos(conversa.Bairro.ToLower)).FirstOrDefault
             If bairro IsNot Nothing Then
               origem.CodBairro = bairro.CodBairro
               bairroRastreado = True
@@ -164,12 +164,14 @@ Public Class MontadorChamadoChat
                                                    conversa.Referencia)), usuario.CodUsuario.Value)
     End If
 
-    ' Number is cut to 10 characters and reference to 500.
-    origem.Numeral = conversa.Numeral.Substring(0, Math.Min(10, conversa.Numeral.Length))
-    origem.Referencia = conversa.Referencia.Substring(0, Math.Min(500, conversa.Referencia.Length))
+    ' Number is cut to 10 characters and reference to 500; one the app left empty becomes empty text.
+    Dim numeral As String = If(conversa.Numeral, String.Empty)
+    Dim referencia As String = If(conversa.Referencia, String.Empty)
+    origem.Numeral = numeral.Substring(0, Math.Min(10, numeral.Length))
+    origem.Referencia = referencia.Substring(0, Math.Min(500, referencia.Length))
 
-    ' Uses Latitude.Value and Longitude.Value, so both must be set whenever the city matched.
-    If localRastreado Then
+    ' Uses Latitude.Value and Longitude.Value, so GPS is set only when the city matched and both are present.
+    If localRastreado AndAlso conversa.Latitude.HasValue AndAlso conversa.Longitude.HasValue Then
       origem.SetInfoGPS(New BOInfoGPS)
       origem.InfoGPS.Marcador = New BOGPSCoordenada(conversa.Latitude.Value, conversa.Longitude.Value)
       origem.InfoGPS.raio = Geocoder.Raio(eGPSQualidade.AppSamu192)

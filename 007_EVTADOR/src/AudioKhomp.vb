@@ -67,17 +67,20 @@ Public Class AudioKhomp
         Dim reader As New System.IO.BinaryReader(stream)
         Dim sb As New System.Text.StringBuilder
 
-        sb.AppendFormat("Arquivo: {1}{0}", vbNewLine, PathArquivo)
-        stream.Position = 22
-        sb.AppendFormat("Canais: {1}{0}", vbNewLine, reader.ReadInt16.ToString)
-        stream.Position = 24
-        sb.AppendFormat("SampleRate: {1}{0}", vbNewLine, reader.ReadInt32.ToString)
-        stream.Position = 34
-        sb.AppendFormat("BitRate: {1}{0}", vbNewLine, reader.ReadInt16.ToString)
+        Try
+            sb.AppendFormat("Arquivo: {1}{0}", vbNewLine, PathArquivo)
+            stream.Position = 22
+            sb.AppendFormat("Canais: {1}{0}", vbNewLine, reader.ReadInt16.ToString)
+            stream.Position = 24
+            sb.AppendFormat("SampleRate: {1}{0}", vbNewLine, reader.ReadInt32.ToString)
+            stream.Position = 34
+            sb.AppendFormat("BitRate: {1}{0}", vbNewLine, reader.ReadInt16.ToString)
 
-        reader.Close()
-        stream.Close()
-        stream.Dispose()
+        Finally
+            reader.Close()
+            stream.Close()
+            stream.Dispose()
+        End Try
         reader = Nothing
         stream = Nothing
         Return sb.ToString()
@@ -246,32 +249,38 @@ Public Class AudioKhomp
             Dim dtUltimaGravacao As DateTime = IO.File.GetLastWriteTime(PathArquivoWAV)
 
             Dim pr As New Process
-            pr.StartInfo.FileName = AudioKhomp.LamePath
-            ' Placeholders map BitRateMin to -b, BitRateMax to -B and Qualidade to -V; with the
-            ' defaults this gives "-V 9 -B 8 -b 8". Paths are quoted so they may contain spaces.
-            pr.StartInfo.Arguments = String.Format("--silent -a -m mono -V {4} -B {3} -b {2} ""{0}"" ""{1}""", PathArquivoWAV, PathArquivoMP3, AudioKhomp.BitRateMin.ToString, AudioKhomp.BitRateMax.ToString, AudioKhomp.Qualidade.ToString)
-            pr.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-            pr.StartInfo.RedirectStandardError = True
-            pr.StartInfo.UseShellExecute = False
-            pr.StartInfo.ErrorDialog = False
-            pr.StartInfo.CreateNoWindow = True
-            pr.Start()
-            ' Standard error is read only when LAME exits with a non-zero code, and its text
-            ' becomes the exception message.
-            Dim srError As IO.StreamReader = pr.StandardError
-            pr.WaitForExit()
-            Dim exRetorno As ApplicationException = Nothing
-            If (pr.ExitCode = 0) Then
-                ' Copying the WAV's write time onto the MP3 lets ProcessaArquivos and the batch
-                ' conversion recognise an existing MP3 as current and skip reconverting it.
-                IO.File.SetLastWriteTime(PathArquivoMP3, dtUltimaGravacao)
-            Else
-                exRetorno = New ApplicationException(srError.ReadToEnd)
-            End If
-            srError.Close()
-            srError.Dispose()
-            srError = Nothing
-            If (exRetorno IsNot Nothing) Then Throw exRetorno
+            Dim srError As IO.StreamReader = Nothing
+            Try
+                pr.StartInfo.FileName = AudioKhomp.LamePath
+                ' Placeholders map BitRateMin to -b, BitRateMax to -B and Qualidade to -V; with the
+                ' defaults this gives "-V 9 -B 8 -b 8". Paths are quoted so they may contain spaces.
+                pr.StartInfo.Arguments = String.Format("--silent -a -m mono -V {4} -B {3} -b {2} ""{0}"" ""{1}""", PathArquivoWAV, PathArquivoMP3, AudioKhomp.BitRateMin.ToString, AudioKhomp.BitRateMax.ToString, AudioKhomp.Qualidade.ToString)
+                pr.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                pr.StartInfo.RedirectStandardError = True
+                pr.StartInfo.UseShellExecute = False
+                pr.StartInfo.ErrorDialog = False
+                pr.StartInfo.CreateNoWindow = True
+                pr.Start()
+                ' Standard error is read only when LAME exits with a non-zero code, and its text
+                ' becomes the exception message.
+                srError = pr.StandardError
+                pr.WaitForExit()
+                Dim exRetorno As ApplicationException = Nothing
+                If (pr.ExitCode = 0) Then
+                    ' Copying the WAV's write time onto the MP3 lets ProcessaArquivos and the batch
+                    ' conversion recognise an existing MP3 as current and skip reconverting it.
+                    IO.File.SetLastWriteTime(PathArquivoMP3, dtUltimaGravacao)
+                Else
+                    exRetorno = New ApplicationException(srError.ReadToEnd)
+                End If
+                srError.Close()
+                srError.Dispose()
+                srError = Nothing
+                If (exRetorno IsNot Nothing) Then Throw exRetorno
+            Finally
+                If srError IsNot Nothing Then srError.Close()
+                pr.Dispose()
+            End Try
 
         Catch ex As Exception
             ' Every failure, including the checks above and LAME's own error, is rethrown wrapped
@@ -700,7 +709,7 @@ Public Class AudioKhomp
 
                                             If Param.ConverterMP3 Then
 
-                                                Dim sPathMP3 As String = ag.NomeArquivo.Replace(".wav", ".mp3")
+                                                Dim sPathMP3 As String = String.Format("{0}mp3", ag.NomeArquivo.Substring(0, ag.NomeArquivo.Length - 3))
                                                 Dim bUsaAntigo As Boolean = False
 
                                                 ' An existing MP3 is reused only when
@@ -732,7 +741,7 @@ Public Class AudioKhomp
                                                 If Param.ApagarConvertido Then
                                                     Try
                                                         ' Apaga arquivo original
-                                                        RemoveArquivo(ag.NomeArquivo)
+                                                        If Not RemoveArquivo(ag.NomeArquivo) Then lArquivosApagar.Add(ag.NomeArquivo)
                                                     Catch ex As Exception
                                                         ' Aguarda
                                                         lArquivosApagar.Add(ag.NomeArquivo)
@@ -814,7 +823,7 @@ Public Class AudioKhomp
                                         Dim sFileNameEncriptado As String = String.Format("{0}.{1}", sFileName, AudioKhomp.ExtensaoArquivoAudioCriptografado)
                                         BOSeguranca.EncriptaDecriptaArquivo(sFileName, sFileNameEncriptado, Param.ChaveCriptografia, BOSeguranca.AcaoCriptografia.Encripta, False)
                                         Try
-                                            RemoveArquivo(sFileName)
+                                            If Not RemoveArquivo(sFileName) Then lArquivosApagar.Add(sFileName)
                                         Catch ex As Exception
                                             lArquivosApagar.Add(sFileName)
                                         End Try
@@ -839,8 +848,7 @@ Public Class AudioKhomp
                 For Each sFileName As String In lArquivosApagar
                     Try
                         If ArquivoExisteEEstaFechado(sFileName) Then
-                            RemoveArquivo(sFileName)
-                            alTemp.Add(sFileName)
+                            If RemoveArquivo(sFileName) Then alTemp.Add(sFileName)
                         End If
                     Catch ex As Exception
                         ret.Excecoes.Add(New ApplicationException(String.Format("Fase3 - Arquivo {0}", sFileName), ex))
@@ -1005,7 +1013,7 @@ Public Class AudioKhomp
                 If AudioKhomp.ArquivoExisteEEstaFechado(oAG.NomeArquivo) AndAlso prmParamProc.ConverterMP3 Then
 
                     ' Cria string de conversão
-                    strCaminhoMP3 = oAG.NomeArquivo.Replace(".wav", ".mp3")
+                    strCaminhoMP3 = String.Format("{0}mp3", oAG.NomeArquivo.Substring(0, oAG.NomeArquivo.Length - 3))
 
                     Dim bUsaAntigo As Boolean = False
 
@@ -1033,7 +1041,7 @@ Public Class AudioKhomp
                     If prmParamProc.ApagarConvertido Then
                         Try
                             ' Apaga arquivo original
-                            RemoveArquivo(oAG.NomeArquivo)
+                            If Not RemoveArquivo(oAG.NomeArquivo) Then lArquivosApagar.Add(oAG.NomeArquivo)
                         Catch ex As Exception
                             ' Aguarda
                             lArquivosApagar.Add(oAG.NomeArquivo)
@@ -1064,7 +1072,7 @@ Public Class AudioKhomp
 
             Try
                 ' No final criptografa os arquivos necessarios
-                If AudioKhomp.IntervaloCanaisE1.EstaNaLista(prmParamProc.CriptografarCanais, oAG.Placa, oAG.Canal, True) AndAlso ArquivoExisteEEstaFechado(oAG.NomeArquivo) Then
+                If (prmParamProc.CriptografarTudo OrElse AudioKhomp.IntervaloCanaisE1.EstaNaLista(prmParamProc.CriptografarCanais, oAG.Placa, oAG.Canal, True)) AndAlso ArquivoExisteEEstaFechado(oAG.NomeArquivo) Then
                     Dim sFileNameEncriptado As String = String.Format("{0}.{1}", oAG.NomeArquivo, AudioKhomp.ExtensaoArquivoAudioCriptografado)
                     BOSeguranca.EncriptaDecriptaArquivo(oAG.NomeArquivo, sFileNameEncriptado, prmParamProc.ChaveCriptografia, BOSeguranca.AcaoCriptografia.Encripta, False)
 
@@ -1075,7 +1083,7 @@ Public Class AudioKhomp
 
                     If prmParamProc.ApagarConvertido Then
                         Try
-                            RemoveArquivo(oAG.NomeArquivo)
+                            If Not RemoveArquivo(oAG.NomeArquivo) Then lArquivosApagar.Add(oAG.NomeArquivo)
                         Catch ex As Exception
                             lArquivosApagar.Add(oAG.NomeArquivo)
                         End Try
@@ -1096,8 +1104,7 @@ Public Class AudioKhomp
             For Each sFileName As String In lArquivosApagar
                 Try
                     If ArquivoExisteEEstaFechado(sFileName) Then
-                        RemoveArquivo(sFileName)
-                        alTemp.Add(sFileName)
+                        If RemoveArquivo(sFileName) Then alTemp.Add(sFileName)
                     End If
                 Catch ex As Exception
                     objRetProc.Excecoes.Add(New Tuple(Of String, Exception)(sFileName, New ApplicationException("Converte Arquivos em Lote - Operação Remoção")))

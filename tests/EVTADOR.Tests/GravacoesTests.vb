@@ -115,6 +115,24 @@ Public Class GravacoesTests
     End Sub
 
     <Fact>
+    Public Sub GravacaoComExtensaoMaiusculaSoSaiDepoisDeVirarMp3()
+        Dim sPasta As String = Pasta()
+        Try
+            AudioKhomp.LamePath = "/usr/bin/lame"
+            Dim sWav As String = Gravacao(sPasta, "6", "09-50-00", "09-51-00", ".WAV")
+            Wav(sWav, 4000, False)
+            Dim oRetorno = AudioKhomp.ConverteArquivosEmLote_ConverteArquivo(New AudioKhomp.ParametrosProcessamento With {.ConverterMP3 = True, .ApagarConvertido = True},
+                New ArquivoGravacao(sWav), New AudioKhomp.RetornoProcessamentoArquivoAArquivo)
+            Assert.Empty(oRetorno.Excecoes)
+            Assert.False(File.Exists(sWav))
+            Dim aMp3 As Byte() = File.ReadAllBytes(sWav.Substring(0, sWav.Length - 3) & "mp3")
+            Assert.True(aMp3(0) = &HFF AndAlso (aMp3(1) And &HE0) = &HE0)
+        Finally
+            Directory.Delete(sPasta, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ExportacaoDeAudioFicaNoAcessoENoChamado()
         Banco.Inicializa()
         Dim oChamado As New BOChamado With {.CodUsuario = 1, .Descricao = "Chamado Gravacoes", .HoraInicio = Now, .Motivo = 1, .MotivoRegistrado = 1, .Relacao = 1, .Situacao = eSituacaoChamado.Missao}

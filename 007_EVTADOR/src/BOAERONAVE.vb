@@ -96,7 +96,7 @@ Public Class BOAeronave
       End Get
       Set(ByVal Value As String)
          ' Over 50 characters is rejected rather than cut.
-         If Value.Length > 50 Then
+         If Value IsNot Nothing AndAlso Value.Length > 50 Then
             Throw New System.ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmAeronavesColNOME"), "50", Value))
          Else
             _Nome = Value

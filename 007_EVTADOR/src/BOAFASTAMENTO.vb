@@ -214,7 +214,9 @@ Public Class BOAfastamento
    End Function
 
    Public Function CarregaAK1(ByVal CodAfastamentoTipo As Integer?, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As Boolean
-      CarregaAK1 = DBAfastamento.CarregaAK1(Me, CodAfastamentoTipo, Trans, Nothing)
+      ' The alternate key pairs the given type with this object's DataInicio.
+      _DefaultDB = UseDB
+      CarregaAK1 = DBAfastamento.CarregaAK1(Me, CodAfastamentoTipo, DataInicio, Trans)
 
    End Function
 
@@ -253,7 +255,7 @@ Public Class BOAfastamento
          itemParaExcecao.Items.Add(item)
       End If
 
-      CarregaListaAK1Excecao(Itens, Filtro, itemParaExcecao)
+      CarregaListaAK1Excecao(Itens, Filtro, itemParaExcecao, 0, Trans, _DefaultDB)
 
       If Not _CodAfastamentoTipo.HasValue Then Throw New System.ApplicationException(String.Format(ML.Valor("WCampoObrigatorioNaoPreenchido"), ML.Valor("frmAfastamentosColCOD_AFASTAMENTO_TIPO")))
       If Not _CodCentral.HasValue Then Throw New System.ApplicationException(String.Format(ML.Valor("WCampoObrigatorioNaoPreenchido"), ML.Valor("frmAfastamentosColCOD_CENTRAL")))

@@ -440,18 +440,20 @@ Public Class BOAlertaCercaComentario
     ''' </summary>
     Public Shared Function [NovoCodAcc](ByVal codUsuario As Integer) As Integer
         Dim myTrans = CriaTransacao(eDatabases.Producao)
+        Dim codAccGerado As System.Nullable(Of Integer)
+        Try
+            ' Cria uma nova alerta cerca fake
+            Dim boAc As New BOAlertaCerca
+            boAc.Salva(myTrans)
 
-        ' Cria uma nova alerta cerca fake
-        Dim boAc As New BOAlertaCerca
-        boAc.Salva(myTrans)
-
-        ' boAc.CodAc.Value here and codAccGerado.Value below throw InvalidOperationException if
-        ' Salva leaves the code empty.
-        Dim codAccGerado As System.Nullable(Of Integer) = CriaComentario(boAc.CodAc.Value, codUsuario, "Fake", eDatabases.Producao, myTrans).CodAcc
-
-        ' The transaction is finalised with False before returning. The returned code is read from
-        ' the object, not from the database.
-        FinalizaTransacao(myTrans, False)
+            ' boAc.CodAc.Value here and codAccGerado.Value below throw InvalidOperationException if
+            ' Salva leaves the code empty.
+            codAccGerado = CriaComentario(boAc.CodAc.Value, codUsuario, "Fake", eDatabases.Producao, myTrans).CodAcc
+        Finally
+            ' The transaction is finalised with False before returning. The returned code is read from
+            ' the object, not from the database.
+            FinalizaTransacao(myTrans, False)
+        End Try
 
         Return codAccGerado.Value
     End Function

@@ -305,6 +305,7 @@ Public Class BOAlertaCercaUsuario
 	Public Function CarregaAK1(ByVal CodAc As System.Nullable(Of Integer), ByVal CodUsuario As System.Nullable(Of Integer), Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As Boolean
 		' Looks up by the CodAc and CodUsuario pair. Returns False when no row matches, which the
 		' Registra shortcuts use to decide between updating and creating.
+		If UseDB <> eDatabases.Producao Then Me._DefaultDB = UseDB
 		Return DBAlertaCercaUsuario.CarregaAK1(Me, CodAc, CodUsuario, Trans)
 	End Function
 

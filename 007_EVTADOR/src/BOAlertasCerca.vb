@@ -70,6 +70,7 @@ Public Class BOAlertasCerca
             Case eAlertasCerca.DemoraParaComunicar : Return ML.Valor("eAlertasCerca_DemoraParaComunicar")
             Case eAlertasCerca.DemoraParaCiencia : Return ML.Valor("eAlertasCerca_DemoraParaCiencia")
             Case eAlertasCerca.DemoraParaDeslocar : Return ML.Valor("eAlertasCerca_DemoraParaDeslocar")
+            Case eAlertasCerca.DemoraParaChegada : Return ML.Valor("eAlertasCerca_DemoraParaChegada")
             Case eAlertasCerca.DemoraParaChegadaOrigem : Return ML.Valor("eAlertasCerca_DemoraParaChegadaOrigem")
             Case eAlertasCerca.DemoraParaChegadaDestino : Return ML.Valor("eAlertasCerca_DemoraParaChegadaDestino")
             Case eAlertasCerca.DemoraParaChegadaBase : Return ML.Valor("eAlertasCerca_DemoraParaChegadaBase")
@@ -92,7 +93,7 @@ Public Class BOAlertasCerca
 
     ''' <summary>
     ''' Parses a displayed text back to its alert type. Each Case calls ML.Valor again, so a text
-    ''' near the end costs up to 28 lookups.
+    ''' near the end costs up to 29 lookups.
     ''' </summary>
     Public Shared Function Texto2Valor(ByVal Valor As String) As EVTADOR.eAlertasCerca
         ' Cases are tested top to bottom and the first equal text wins. If two keys translate to
@@ -112,6 +113,7 @@ Public Class BOAlertasCerca
             Case ML.Valor("eAlertasCerca_DemoraParaComunicar") : Return eAlertasCerca.DemoraParaComunicar
             Case ML.Valor("eAlertasCerca_DemoraParaCiencia") : Return eAlertasCerca.DemoraParaCiencia
             Case ML.Valor("eAlertasCerca_DemoraParaDeslocar") : Return eAlertasCerca.DemoraParaDeslocar
+            Case ML.Valor("eAlertasCerca_DemoraParaChegada") : Return eAlertasCerca.DemoraParaChegada
             Case ML.Valor("eAlertasCerca_DemoraParaChegadaOrigem") : Return eAlertasCerca.DemoraParaChegadaOrigem
             Case ML.Valor("eAlertasCerca_DemoraParaChegadaDestino") : Return eAlertasCerca.DemoraParaChegadaDestino
             Case ML.Valor("eAlertasCerca_DemoraParaChegadaBase") : Return eAlertasCerca.DemoraParaChegadaBase

@@ -725,7 +725,7 @@ Public Class BOAndamento
         Return DBAndamento.CarregaDTGPS(Filtro, nMaxReg, Trans, UseDB, "")
     End Function
     Public Shared Sub CarregaListaAtivosGPS(oList As Object, Filtro As FiltroAndamento, oExceptionList As Object, Optional ByVal nMaxReg As Int32 = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao)
-        DBAndamento.CarregaListaAtivosGPS(oList, Filtro, Nothing, nMaxReg, Trans, UseDB, "")
+        DBAndamento.CarregaListaAtivosGPS(oList, Filtro, oExceptionList, nMaxReg, Trans, UseDB, "")
     End Sub
 
     ''' <summary>

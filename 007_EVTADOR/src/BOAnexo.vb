@@ -215,6 +215,7 @@ Public Class BOAnexo
                 Me.CodAnexo = Nothing
                 Me.CurrentDB = NovaBase
                 Me.Salva(TransNova)
+                Dim nCodAnexoNovo As Integer? = Me.CodAnexo
 
                 Me.CodAnexo = nCodAnexoOriginal
                 ' After this step CurrentDB already points at NovaBase. The removal still runs in
@@ -224,6 +225,7 @@ Public Class BOAnexo
                 ' The new database is committed before the old one.
                 DBControl.FinalizaTransacao(TransNova, True)
                 DBControl.FinalizaTransacao(TransAntiga, True)
+                Me.CodAnexo = nCodAnexoNovo
             Catch ex As Exception
                 ' Each rollback has its own Try, so a failure rolling back one transaction does
                 ' not skip the other. The original error is kept as the inner exception. CodAnexo

@@ -268,11 +268,10 @@ Public Class BOAvaliacaoItem
       ' If the comparison yields Nothing, the If below treats it as False and the item takes the
       ' typed-value branch.
       Dim bQuestaoFechadaUnica As Boolean? = (Questao.Tipo = SAPHPBO.Enumeradores.BoletimAPH.eQuestaoTipo.Bit)
-      Dim bQuestaoInt As Boolean? = (Questao.Tipo = SAPHPBO.Enumeradores.BoletimAPH.eQuestaoTipo.Inteiro)
       
-      ' For these two types ValorInt is read as yes or no: 0 gives "Não", and any other value, for
-      ' example 5 or -1, gives "Sim".
-      If bQuestaoFechadaUnica OrElse bQuestaoInt Then
+      ' For this type ValorInt is read as yes or no: 0 gives "Não", and any other value, for
+      ' example 5 or -1, gives "Sim". Integer questions take the typed-value branch.
+      If bQuestaoFechadaUnica Then
         If ValorInt Is Nothing Then
           Out = Nothing
         ElseIf ValorInt = 0 Then

@@ -40,7 +40,7 @@ Public Class AvaliacoesTests
         Assert.Equal(CInt(eAvaliacaoTipo.Inicial), gravada.Tipo)
         Assert.True(gravada.Datahora.HasValue)
         Dim itens = BOAvaliacaoItem.CarregaArray(New FiltroAvaliacaoItem With {.CodAvaliacao = avaliacao.CodAvaliacao}).OrderBy(Function(i) i.CodQuestao).ToList
-        Assert.Equal({"Não", "consciente"}, itens.Select(Function(i) i.RespostaTexto(questoes.First(Function(q) q.CodQuestao = i.CodQuestao))))
+        Assert.Equal({"0", "consciente"}, itens.Select(Function(i) i.RespostaTexto(questoes.First(Function(q) q.CodQuestao = i.CodQuestao))))
 
         ' The regulator reads the new assessment; another one raises the flag again.
         Dim nova As New BOAvaliacaoNova

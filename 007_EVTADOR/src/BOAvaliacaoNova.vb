@@ -201,6 +201,7 @@ Public Class BOAvaliacaoNova
         Dim bo As New BOAvaliacaoNova
         If bo.CarregaAK1(CodPaciente, Trans) = True Then
             If bo.Lido.GetValueOrDefault(False) = True Then
+                bo.CodChamado = CodChamado
                 bo.Datahora = BOMisc.DataHoraAtual(Trans)
                 bo.Lido = False
                 bo.Salva(Trans)

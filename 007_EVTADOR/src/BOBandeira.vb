@@ -170,7 +170,7 @@ Public Class BOBandeira
 			data = BOMisc.DataHoraAtual(Nothing, Nothing)
 		End If
 		' Posicao picks which of the client's ten inclusion and exclusion date pairs applies.
-		' Any other position, including 0, which Salva accepts, is never active.
+		' Any other position is never active.
 		Select Case Posicao
 			Case 1
 				' VB binds And tighter than Or and OrElse, so this reads (no inclusion Or no
@@ -266,8 +266,8 @@ Public Class BOBandeira
 		If Not _Posicao.HasValue Then
 			Throw New ApplicationException(String.Format(ML.Valor("WCampoObrigatorioNaoPreenchido"), ML.Valor("frmBandeirasColPOSICAO")))
 		End If
-		' Accepts 0 through 10, while Ativo only recognises 1 through 10.
-		If _Posicao.Value < 0 Or _Posicao.Value > 10 Then
+		' Accepts 1 through 10, the positions Ativo recognises.
+		If _Posicao.Value < 1 Or _Posicao.Value > 10 Then
 			Throw New ApplicationException(ML.Valor("BOBandeira.msg.01"))
 		End If
 		DBBandeira.Salva(Me, Trans)

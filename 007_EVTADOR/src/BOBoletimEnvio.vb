@@ -109,7 +109,7 @@ Public Class BOBoletimEnvio
         End Get
         Set(value As String)
             ' Rejects values longer than 1000 characters before storing.
-            If value.Length > 1000 Then
+            If value IsNot Nothing AndAlso value.Length > 1000 Then
                 Throw New ApplicationException(
                    String.Format("EmailDestino só pode aceitar valores de até 1000 caracteres. O valor '{0}' não é válido.", value))
             End If

@@ -74,7 +74,7 @@ Public Class BOCategoriaAtencao
         Set(value As String)
             ' Same rule as Nome, with a 1000-character limit.
             If value.Length > 1000 Then
-                Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmCategoriaAtencaoColNOME"), "1000", value))
+                Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmCategoriaAtencaoColSUFIXO"), "1000", value))
             End If
             _Sufixo = value
         End Set

@@ -192,9 +192,9 @@ Public Class BOChamadoSyncTerceirizada
 
             Dim andamento As New BOAndamento
             With andamento
-                Dim regioes = BORegiao.RetornaPrimeiraRegiao(info.Origem.CodBairro.Value)
-                .Bairro = info.Origem.Bairro.Nome
-                .Cidade = info.Origem.Bairro.Cidade.Nome
+                Dim regioes = If(info.Origem IsNot Nothing, BORegiao.RetornaPrimeiraRegiao(info.Origem.CodBairro.Value), Nothing)
+                If info.Origem IsNot Nothing Then .Bairro = info.Origem.Bairro.Nome
+                If info.Origem IsNot Nothing Then .Cidade = info.Origem.Bairro.Cidade.Nome
                 .CodChamado = info.Chamado.CodChamado
                 .CodDecisao = objDecisao.CodDecisao
                 .CodDestino = info.Chamado.CodDestino
@@ -204,11 +204,11 @@ Public Class BOChamadoSyncTerceirizada
                     .CodRegiao = regioes.CodRegiao
                     .NomeRegiao = regioes.Nome
                 End If
-                .DatahoraPrevista = info.Origem.DatahoraPrevista
+                If info.Origem IsNot Nothing Then .DatahoraPrevista = info.Origem.DatahoraPrevista
                 .DecisaoStr = BODecisoes.Valor2Texto(objDecisao.Decisao)
                 .DecisaoVal = objDecisao.Decisao
                 .Descricao = info.Chamado.Descricao
-                .Endereco = info.Origem.Endereco
+                If info.Origem IsNot Nothing Then .Endereco = info.Origem.Endereco
                 .HoraInicio = info.Chamado.HoraInicio
                 .HorarioDecisao = objDecisao.Datahora
                 ' Medico and Tarm both use the user's person name when one is linked, otherwise
@@ -220,9 +220,9 @@ Public Class BOChamadoSyncTerceirizada
                 End If
                 .Motivo = info.Chamado.Motivo
                 .NrPacientes = 1
-                .Numeral = info.Origem.Numeral
-                .Pais = info.Origem.Bairro.Cidade.Estado.Paises.Nome
-                .Referencia = info.Origem.Referencia
+                If info.Origem IsNot Nothing Then .Numeral = info.Origem.Numeral
+                If info.Origem IsNot Nothing Then .Pais = info.Origem.Bairro.Cidade.Estado.Paises.Nome
+                If info.Origem IsNot Nothing Then .Referencia = info.Origem.Referencia
                 .Situacao = info.Chamado.Situacao
                 .SituacaoStr = BOSituacaoChamado.Valor2Texto(info.Chamado.Situacao)
                 If info.Chamado.Usuario.CodPessoa.HasValue Then

@@ -299,7 +299,7 @@ Public Class BOChamadoTicket
                 Dim tSiReserva As New BOChamadoTicket
                 ' Moving to another patient of the same call drops the user's previous ticket in
                 ' the same transaction. This load is not locked.
-                If tSiReserva.CarregaAK1(CodChamado, InfoAnterior.CodPaciente.Value, Trans, False) Then
+                If tSiReserva.CarregaAK1(CodChamado, InfoAnterior.CodPaciente.Value, Trans, False) AndAlso tSiReserva.CodUsuario.Value = Info.CodUsuario Then
                     tSiReserva.Remove(Trans)
                 End If
             End If

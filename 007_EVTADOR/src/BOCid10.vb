@@ -54,11 +54,11 @@ Public Class BOCid10
 			If (Not bLoad) And Not Me._CodPai.HasValue Then
 				bLoad = True
 			End If
-			If (Not bLoad) And Not Me._refCodPai.CodPai.HasValue Then
+			If (Not bLoad) And Not Me._refCodPai.CodCid10.HasValue Then
 				bLoad = True
 			End If
 			If Not bLoad Then
-				If Not Me._refCodPai.CodPai.Value = Me._CodPai.Value Then bLoad = True
+				If Not Me._refCodPai.CodCid10.Value = Me._CodPai.Value Then bLoad = True
 			End If
 			If bLoad Then
 				If Not (Me._CodPai.HasValue) Then
@@ -351,7 +351,7 @@ Public Class BOCid10
 		End If
 		If Filtro.CodPaiNull.HasValue Then
 			If Filtro.CodPaiNull.Value <> 0 Then
-				DvSb.Append("AND COD_PAI IS NULL")
+				DvSb.Append("AND COD_PAI IS NULL ")
 			End If
 		End If
 		If Not String.IsNullOrEmpty(Filtro.Descricao) Then

@@ -77,7 +77,7 @@ Public Class BOCid10Favoritos
     '			 no banco de dados
     ' *****************************************************
     Public Sub Salva(Optional ByVal Trans As Object = Nothing)
-        If _CodCid10 = 0 Then Throw New ApplicationException(String.Format(ML.Valor("WCampoObrigatorioNaoPreenchido"), ML.Valor("frmCid10FavoritosColCOD_CID10")))
+        If Not _CodCid10.HasValue OrElse _CodCid10 = 0 Then Throw New ApplicationException(String.Format(ML.Valor("WCampoObrigatorioNaoPreenchido"), ML.Valor("frmCid10FavoritosColCOD_CID10")))
         DBCid10Favoritos.Salva(Me, Trans)
     End Sub
 

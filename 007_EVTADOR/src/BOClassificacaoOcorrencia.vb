@@ -25,7 +25,7 @@ Public Class BOClassificacaoOcorrencia
 		Set(value As String)
 			' The 100-character limit is enforced when the value is set, not only in Salva.
 			' The message receives the field label, the limit and the rejected text.
-			If value.Length > 100 Then
+			If value IsNot Nothing AndAlso value.Length > 100 Then
 				Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmClassificacoesOcorrenciasColNome"), "100", value))
 			End If
 			_Nome = value

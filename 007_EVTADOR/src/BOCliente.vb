@@ -858,10 +858,12 @@ Public Class BOCliente
     ''' empty cache is left as it is.
     ''' </summary>
     Public Shared Sub LiberaMemoria()
-        If Not CacheItems Is Nothing AndAlso CacheItems.Count > 0 Then
-            CacheItems.Clear()
-            CacheItems = Nothing
-        End If
+        SyncLock ObjLock
+            If Not CacheItems Is Nothing AndAlso CacheItems.Count > 0 Then
+                CacheItems.Clear()
+                CacheItems = Nothing
+            End If
+        End SyncLock
     End Sub
     ''' <summary>
     ''' Returns the shared cached instance, not a copy. Changes made to oCliente are seen by every
@@ -884,7 +886,7 @@ Public Class BOCliente
                 ' The cache is filled once, with the filter of the first call that finds it empty.
                 ' Later calls with different singular filters reuse that content until LimpaCache
                 ' or LiberaMemoria runs. If the load returns no rows, every call reloads.
-                If CacheItems.Count = 0 Then
+                If CacheItems Is Nothing OrElse CacheItems.Count = 0 Then
                     CacheItems = DBCliente.CarregaAK1Cache(Nothing, FiltroCache)
                 End If
                 If CacheItems.ContainsKey(Filtro.CodCliente) Then
@@ -922,7 +924,7 @@ Public Class BOCliente
                 ' code is 13. With no rows, ISNULL gives 0 + 1 = 1.
                 COALESCE.AppendLine("SELECT ISNULL(MAX( ")
                 COALESCE.AppendLine("		CASE WHEN LEN(COD_CLIENTE) < 10 THEN ")
-                COALESCE.AppendLine("			CASE ISNUMERIC(COD_CLIENTE) WHEN 1 THEN CAST(CAST(COD_CLIENTE AS DECIMAL) AS int) ELSE 0 END ")
+                COALESCE.AppendLine("			CASE WHEN ISNUMERIC(COD_CLIENTE) = 1 AND COD_CLIENTE NOT LIKE '%[^0-9]%' THEN CAST(CAST(COD_CLIENTE AS DECIMAL) AS int) ELSE 0 END ")
                 COALESCE.AppendLine("			ELSE 0 END ")
                 COALESCE.AppendLine("		),0)+1 ")
                 ' READPAST skips rows locked by other transactions, so the query does not wait on

@@ -152,6 +152,7 @@ Public Class BOCondutaTipoSocorro
     End Function
 
     Public Function CarregaAK1(ByVal CodConduta As Nullable(Of Integer), ByVal CodTs As Nullable(Of Integer), Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As Boolean
+        Me._DefaultDB = UseDB
         Return CBool(DBCondutaTipoSocorro.CarregaAK1(Me, CodConduta, CodTs, Trans))
     End Function
 

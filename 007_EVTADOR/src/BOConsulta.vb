@@ -138,7 +138,7 @@ Public Class BOConsulta
     ''' <remarks></remarks>
     Public ReadOnly Property ReferenciasATrechos() As List(Of Integer)
         Get
-            Dim matches As Text.RegularExpressions.MatchCollection = Text.RegularExpressions.Regex.Matches(Me.SQLBase, "@[0-9]+")
+            Dim matches As Text.RegularExpressions.MatchCollection = Text.RegularExpressions.Regex.Matches(If(Me.SQLBase, String.Empty), "@[0-9]+")
             Dim retorno As New List(Of Integer)
 
             For Each match As Text.RegularExpressions.Match In matches
@@ -156,7 +156,7 @@ Public Class BOConsulta
     ''' <remarks></remarks>
     Public ReadOnly Property ReferenciasAParametrosNoSQLBase() As List(Of String)
         Get
-            Dim matches As Text.RegularExpressions.MatchCollection = Text.RegularExpressions.Regex.Matches(Me.SQLBase, "@[a-zA-Z]+")
+            Dim matches As Text.RegularExpressions.MatchCollection = Text.RegularExpressions.Regex.Matches(If(Me.SQLBase, String.Empty), "@[a-zA-Z]+")
             Dim retorno As New List(Of String)
 
             For Each match As Text.RegularExpressions.Match In matches
@@ -214,7 +214,7 @@ Public Class BOConsulta
         Next
     End Sub
 
-    Public Shared lstPalavrasReservadasProibidas As List(Of String) = New List(Of String)(New String() {"DROP", "ALTER", "CREATE", "INSERT", "DELETE", "UPDATE", "TRUNCATE"})
+    Public Shared lstPalavrasReservadasProibidas As List(Of String) = New List(Of String)(New String() {"DROP", "ALTER", "CREATE", "INSERT", "DELETE", "UPDATE", "TRUNCATE", "EXEC", "EXECUTE", "MERGE"})
     Public Sub Salva(Optional ByVal Trans As Object = Nothing,
                      Optional ByVal prmNovaListaDeTrechos As List(Of BOConsultaTrecho_ConsultaCustomizada) = Nothing,
                      Optional ByVal prmNovaListaDeParametros As List(Of BOParametro_ConsultaCustomizada) = Nothing)
@@ -228,7 +228,7 @@ Public Class BOConsulta
         If Not Me.Banco.HasValue Then sErros &= "O Banco onde a Consulta deve rodar é de preenchimento obrigatório." & Environment.NewLine
 
         For Each strPalavraReservada As String In lstPalavrasReservadasProibidas
-            If Text.RegularExpressions.Regex.IsMatch(Me.SQLBase, "\b" & strPalavraReservada & "\b", Text.RegularExpressions.RegexOptions.IgnoreCase) Then
+            If Text.RegularExpressions.Regex.IsMatch(If(Me.SQLBase, String.Empty), "\b" & strPalavraReservada & "\b", Text.RegularExpressions.RegexOptions.IgnoreCase) Then
                 sErros &= "A palavra reservada " & strPalavraReservada & " foi encontrada no SQL Base; por favor, corrija!" & Environment.NewLine
             End If
         Next
@@ -236,7 +236,7 @@ Public Class BOConsulta
         'Validar a consistência do SQL Base
         Dim lstTrechosASalvar As List(Of BOConsultaTrecho_ConsultaCustomizada)
         If prmNovaListaDeTrechos Is Nothing Then
-            lstTrechosASalvar = Me.lstTrechos
+            lstTrechosASalvar = If(Me.lstTrechos, New List(Of BOConsultaTrecho_ConsultaCustomizada)())
         Else
             lstTrechosASalvar = prmNovaListaDeTrechos
         End If
@@ -257,7 +257,7 @@ Public Class BOConsulta
 
         Dim lstParametrosASalvar As List(Of BOParametro_ConsultaCustomizada)
         If prmNovaListaDeParametros Is Nothing Then
-            lstParametrosASalvar = Me.lstParametros
+            lstParametrosASalvar = If(Me.lstParametros, New List(Of BOParametro_ConsultaCustomizada)())
         Else
             lstParametrosASalvar = prmNovaListaDeParametros
         End If
@@ -280,10 +280,12 @@ Public Class BOConsulta
 
         If sErros <> String.Empty Then Throw New ApplicationException(sErros)
 
+        Dim bTransacaoPropria As Boolean = False
         Try
             If Trans Is Nothing Then
                 If prmNovaListaDeTrechos IsNot Nothing Or prmNovaListaDeParametros IsNot Nothing Then
                     Trans = DBControl.CriaTransacao(eDatabases.Producao)
+                    bTransacaoPropria = True
                 End If
             End If
 
@@ -302,7 +304,9 @@ Public Class BOConsulta
                     oTrechoNovo.CodConsulta = Me.CodConsulta
                     oTrechoNovo.Salva(Trans)
                 Next
+            End If
 
+            If Not prmNovaListaDeParametros Is Nothing Then
                 'Remove tudo o que não veio dessa nova lista
                 For Each oParametroNoBanco As BOParametro_ConsultaCustomizada In New BOParametro_ConsultaCustomizada().CarregaArray(New FiltroParametro_ConsultaCustomizada With {.CodConsulta = Me.CodConsulta}, 0, Nothing)
                     If prmNovaListaDeParametros.Exists(Function(item) item.NomeParametro = oParametroNoBanco.NomeParametro) = False Then
@@ -315,12 +319,12 @@ Public Class BOConsulta
                     oParametroNovo.CodConsulta = Me.CodConsulta
                     oParametroNovo.Salva(Trans)
                 Next
-
-                CType(Trans, SqlTransaction).Commit()
             End If
 
+            If bTransacaoPropria Then CType(Trans, SqlTransaction).Commit()
+
         Catch ex As Exception
-            CType(Trans, SqlTransaction).Rollback()
+            If bTransacaoPropria Then CType(Trans, SqlTransaction).Rollback()
             Throw ex
         End Try
     End Sub
@@ -332,8 +336,12 @@ Public Class BOConsulta
             Throw New ApplicationException("Este " & meuDB.NomeDoBO & "  ainda não foi salvo no banco de dados para poder ser removido.")
         End If
 
+        Dim bTransacaoPropria As Boolean = False
         Try
-            If Trans Is Nothing Then Trans = DBControl.CriaTransacao(eDatabases.Producao)
+            If Trans Is Nothing Then
+                Trans = DBControl.CriaTransacao(eDatabases.Producao)
+                bTransacaoPropria = True
+            End If
 
             For Each oTrecho As BOConsultaTrecho_ConsultaCustomizada In Me.lstTrechos
                 oTrecho.Remove(Trans)
@@ -345,10 +353,10 @@ Public Class BOConsulta
 
             meuDB.Remove(Me, Trans)
 
-            CType(Trans, SqlTransaction).Commit()
+            If bTransacaoPropria Then CType(Trans, SqlTransaction).Commit()
 
         Catch ex As Exception
-            CType(Trans, SqlTransaction).Rollback()
+            If bTransacaoPropria Then CType(Trans, SqlTransaction).Rollback()
             Throw ex
         End Try
     End Sub

@@ -56,6 +56,24 @@ Public Class ConsultasTests
     End Sub
 
     <Fact>
+    Public Sub ConsultaNovaSalvaSemListasEDepoisSoComTrechos()
+        Banco.Inicializa()
+        ' A new query saved as it is, with neither fragments nor parameters.
+        Dim oConsulta As New BOConsulta With {.Nome = "Consultas Simples", .Banco = eDatabases.Producao, .Ativo = True,
+            .SQLBase = "SELECT NOME FROM PAISES"}
+        oConsulta.Salva()
+        Dim oLida As New BOConsulta
+        Assert.True(oLida.CarregaAK1("Consultas Simples"))
+
+        ' Saved again with a fragment and no parameter list.
+        oLida.SQLBase = "SELECT NOME FROM PAISES WHERE 1 = 1 @1"
+        oLida.Salva(Nothing, New List(Of BOConsultaTrecho_ConsultaCustomizada) From {Trecho(1, "AND NOME <> ''")})
+        Dim oRelida As New BOConsulta
+        Assert.True(oRelida.CarregaAK1("Consultas Simples"))
+        Assert.Equal("AND NOME <> ''", oRelida.lstTrechos.Single().TrechoSQL)
+    End Sub
+
+    <Fact>
     Public Sub ConsultaComPalavraProibidaOuReferenciaSemCadastroERecusada()
         Banco.Inicializa()
         Dim oConsulta As New BOConsulta With {.Nome = "Consultas Recusada", .Banco = eDatabases.Producao, .Ativo = True,

@@ -312,7 +312,7 @@ Public Class BOConta
             Throw New ApplicationException("Esta conta ainda não foi salva no banco de dados para poder ser removida.")
         End If
 
-        DBConta.Remove(Me, CType(Trans, BOLogInfo), Nothing)
+        DBConta.Remove(Me, Nothing, Trans)
     End Sub
 
     ''' <summary>
@@ -403,6 +403,7 @@ Public Class BOConta
         Dim BOProcedimento As BOProcedimento
         Dim BOMaterial As BOMaterial
         Dim oLogInfo As New BOLogInfo(CodUsuario, eOperacoes.ApropriacaoTrocarTipoCliente)
+        Dim CodTipoClAnterior As Int32? = CodTipoCl
 
         Try
 
@@ -546,6 +547,7 @@ Public Class BOConta
                 If oDtTrans IsNot Nothing Then DBControl.FinalizaTransacao(oDtTrans, False)
             Catch
             End Try
+            CodTipoCl = CodTipoClAnterior
 
             If Resultado.Length > 0 Then Throw New ApplicationException(Resultado.ToString)
             Throw oEx

@@ -1851,7 +1851,7 @@ Public Class BODecisao
         ' From here on, Gravidade, CodTs, CodVias, CodConsciencia, CodPulso and CodExposicao are
         ' kept only when flag_Desc_Doc ends up True. That can only happen for a
         ' Primeira-to-Segunda copy with the IACBloqueio parameter bit set.
-        If oDecisao.TipoDecisao <> opcoes.TipoDecisao = 2 Then
+        If oDecisao.TipoDecisao <> opcoes.TipoDecisao Then
 
             ' Defaults to False, so the clinical fields below are cleared unless the parameter
             ' explicitly says otherwise.
@@ -2151,9 +2151,10 @@ Public Class BODecisao
             paciente.Salva(trans)
             paciente.Carrega(paciente.CodPaciente, trans)
 
-            ' Only _Decisao is passed and _CodDecisao stays Nothing, so the protocol list is
-            ' rebuilt from whatever sCodCondutas already holds.
-            BODecisao.CarregaProtocoloCondutasSelecionados(New FiltroCarregaProtocoloCondutasSelecionados With {._Decisao = decisaoOrigem})
+            ' The origin decision's key is passed, so the protocol list is rebuilt from that
+            ' decision's stored protocols.
+            BODecisao.CarregaProtocoloCondutasSelecionados(New FiltroCarregaProtocoloCondutasSelecionados With {._Decisao = decisaoOrigem,
+                                                                                                                  ._CodDecisao = decisaoOrigem.CodDecisao})
 
             ' The copied key is cleared so the save cannot reuse the origin decision's record.
             decisao2.CodDecisao = Nothing

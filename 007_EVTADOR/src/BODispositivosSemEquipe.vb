@@ -77,6 +77,7 @@ Public Class BODispositivosSemEquipe
     Protected Sub ZeraObjeto()
         _CodDispositivosSemEquipe = Nothing
         _IMEI = String.Empty
+        _Descricao = String.Empty
         _DataHora = Nothing
         _Tstamp = Nothing
     End Sub

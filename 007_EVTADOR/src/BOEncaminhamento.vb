@@ -737,7 +737,7 @@ Public Class BOEncaminhamento
             If oEncaminhamento.Removido = "1" Then
                 If nDiasManterConcluidos > 0 Then
                     Dim dtAux As Date = BOMisc.DataHoraAtual
-                    If dtAux.Subtract(oEncaminhamento.DatahoraEvento.Value).TotalMinutes >= nDiasManterConcluidos Then
+                    If dtAux.Subtract(oEncaminhamento.DatahoraEvento.Value).TotalDays >= nDiasManterConcluidos Then
                         oEncaminhamento.Remove(Trans)
                     End If
                 Else

@@ -400,10 +400,12 @@ Public Class BOEndereco
     ''' its next call.
     ''' </summary>
     Public Shared Sub LiberaMemoria()
-        If CacheItems IsNot Nothing AndAlso CacheItems.Count > 0 Then
-            CacheItems.Clear()
-            CacheItems = Nothing
-        End If
+        SyncLock ObjLock
+            If CacheItems IsNot Nothing AndAlso CacheItems.Count > 0 Then
+                CacheItems.Clear()
+                CacheItems = Nothing
+            End If
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -433,7 +435,7 @@ Public Class BOEndereco
             SyncLock ObjLock
                 ' Loading and filtering share one lock, so concurrent first calls load the cache
                 ' only once. The Return inside SyncLock still releases the lock.
-                If CacheItems.Count = 0 Then CacheItems = DBEndereco.CarregaCache(Nothing, eDatabases.Producao, FiltroSemCodigo)
+                If CacheItems Is Nothing OrElse CacheItems.Count = 0 Then CacheItems = DBEndereco.CarregaCache(Nothing, eDatabases.Producao, FiltroSemCodigo)
                 If Filtro IsNot Nothing Then lRet = ExisteEndereco(Filtro.CodCliente, CacheItems)
                 Return lRet
             End SyncLock

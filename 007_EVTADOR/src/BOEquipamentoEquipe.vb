@@ -154,7 +154,7 @@ Public Class BOEquipamentoEquipe
     End Function
 
     Public Function CarregaAK1(ByVal FiltroNome As String, Optional ByVal Trans As Object = Nothing) As Boolean
-        Return DBEquipamentoEquipe.CarregaAK1(Me, CType(FiltroNome, Int32?), Trans, Nothing)
+        Return DBEquipamentoEquipe.CarregaAK1(Me, Nothing, FiltroNome, Trans)
     End Function
 
     Public Shared Function CarregaArray(ByVal Filtro As FiltroEquipamentoEquipe, Optional ByVal nMaxReg As Int32 = 0, _

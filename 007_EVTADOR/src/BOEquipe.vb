@@ -451,7 +451,7 @@ Imports TeldeRex
                    _GPSIP = String.Empty
                    ' Anything longer than 30 characters is discarded without running the pattern.
                    If value.Length <= 30 Then
-                       Dim expression As String = "^([1-9]|[1-9][0-9]|1[0-9][0-9]|2[0-4][0-9]|25[0-5])(.([0-9]|[1-9][0-9]|1[0-9][0-9]|2[0-4][0-9]|25[0-5])){3}$"
+                       Dim expression As String = "^([1-9]|[1-9][0-9]|1[0-9][0-9]|2[0-4][0-9]|25[0-5])(\.([0-9]|[1-9][0-9]|1[0-9][0-9]|2[0-4][0-9]|25[0-5])){3}$"
                        Dim reg As Regex = New Regex(expression)
                        If reg.IsMatch(value, 0) Then
                            Dim blocos As String() = value.Split("."c)
@@ -623,7 +623,7 @@ Imports TeldeRex
            _GPSLat = 0
            _GPSLong = 0
 
-           _CodEvento = Nothing
+           _CodEventoSelecao = Nothing
            _DescricaoEvento = String.Empty
            _SaphMovelSistema = Nothing
            LimpaReferencias()
@@ -957,7 +957,7 @@ retry:
        ''' UI must marshal back. Each pass is a full reload through IsUpdated, once a second.
        ''' </summary>
        Private Sub CheckUpdates()
-           Do While _IsRunning = True
+           Do While _IsRunning = True AndAlso _Worker Is Threading.Thread.CurrentThread
                If IsUpdated() Then
                    RaiseEvent OnUpdate(CodEquipe)
                End If
@@ -965,8 +965,8 @@ retry:
            Loop
        End Sub
        ''' <summary>
-       ''' Only clears the flag. The worker stops after its current sleep, and since _Worker is
-       ''' cleared at once, BeginUpdates may start a new thread before the old one has exited.
+       ''' Only clears the flag. The worker stops after its current sleep; if BeginUpdates starts a
+       ''' new thread meanwhile, the old one still stops, as it is no longer _Worker.
        ''' </summary>
        Public Sub EndUpdates()
            If _IsRunning = True Then

@@ -119,7 +119,7 @@ Public Class BOEquipeTerceirizada
     End Function
 
     Public Function CarregaAK1(ByVal CodEquipe As System.Nullable(Of Integer), Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As Boolean
-        Return DBEquipeTerceirizada.CarregaAK1(Me, CodEquipe, Trans)
+        Return DBEquipeTerceirizada.CarregaAK1(Me, CodEquipe, Trans, UseDB)
     End Function
 
     Public Shared Sub CarregaListaAK1(ByVal oList As Object, ByVal Filtro As FiltroEquipeTerceirizada, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao)

@@ -154,7 +154,8 @@ Public Class DBEquipeTerceirizada
 
     Public Shared Function CarregaAK1(ByRef obj As BOEquipeTerceirizada _
                                 , ByVal CodEquipe As System.Nullable(Of System.Int32) _
-                                , ByVal Optional Trans As Object = Nothing) As Object
+                                , ByVal Optional Trans As Object = Nothing _
+                                , ByVal Optional UseDB As eDatabases = eDatabases.Producao) As Object
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sb As Text.StringBuilder
         Dim eAppException As ApplicationException = Nothing
@@ -164,7 +165,7 @@ Public Class DBEquipeTerceirizada
 
         If Trans Is Nothing Then
             Try
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(UseDB)
 
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabEQUIPES_TERCEIRIZADASingular")), ex)
@@ -245,7 +246,7 @@ Public Class DBEquipeTerceirizada
 
         If Trans Is Nothing Then
             Try
-                ' UseDB picks the database here. The other loaders always use Producao.
+                ' UseDB picks the database here and in CarregaAK1. The other loaders always use Producao.
                 oConn = DBControl.GetDBConnection(UseDB)
 
             Catch ex As Exception

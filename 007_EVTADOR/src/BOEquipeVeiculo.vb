@@ -238,6 +238,7 @@ Public Class BOEquipeVeiculo
     Public Function CarregaAK1(ByVal CodEquipe As Nullable(Of Integer), Optional ByVal Trans As Object = Nothing, Optional UseDB As eDatabases = eDatabases.Producao) As Boolean
         ' The lookup pairs the given team code with this object's current Datahora, not with a
         ' value passed in.
+        Me.CurrentDB = UseDB
         Return CType(DBEquipeVeiculo.CarregaAK1(Me, CodEquipe, Datahora, Trans), Boolean)
     End Function
 

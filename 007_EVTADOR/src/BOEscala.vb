@@ -851,9 +851,9 @@ Public Class BOEscala
     End Sub
 
     ''' <summary>
-    ''' Clash test for two shifts, using only this shift's length. Any TipoTurno other than 0,
-    ''' including no value, takes DuracaoTurno here, whereas DuracaoReal and DuracaoComputada
-    ''' read it only for 1.
+    ''' Clash test for two shifts. The other shift's length comes from its DuracaoReal. For this
+    ''' shift, any TipoTurno other than 0, including no value, takes DuracaoTurno here, whereas
+    ''' DuracaoReal and DuracaoComputada read it only for 1.
     ''' </summary>
     Function IntersectaNoMesmoHorario(ByVal theEscalaTocheck As BOEscala) As Boolean
         Dim tDuracao As Double
@@ -868,10 +868,10 @@ Public Class BOEscala
         End If
 
         ' Cases treated as no clash: the other shift starts at or after this one ends, or
-        ' starts at or before this one starts. For a 12 h shift from 08:00, a start at 20:00
-        ' or 07:00 is not a clash, but 10:00 is.
+        ' ends at or before this one starts. For a 12 h shift from 08:00, a start at 20:00
+        ' or a shift ending by 08:00 is not a clash, but a start at 10:00 is.
         Dim compEsc1Esc2 = (theEscalaTocheck.HorarioInicio.Value >= HorarioInicio) And (theEscalaTocheck.HorarioInicio.Value >= HorarioInicio.Value.AddHours(tDuracao))
-        Dim compEsc2Esc1 = ((theEscalaTocheck.HorarioInicio.Value <= HorarioInicio) And (theEscalaTocheck.HorarioInicio.Value <= HorarioInicio.Value.AddHours(tDuracao)))
+        Dim compEsc2Esc1 = ((theEscalaTocheck.HorarioInicio.Value <= HorarioInicio) And (theEscalaTocheck.HorarioInicio.Value.AddHours(theEscalaTocheck.DuracaoReal) <= HorarioInicio))
         If (compEsc1Esc2 = True) Or (compEsc2Esc1 = True) Then
             Return False
         Else

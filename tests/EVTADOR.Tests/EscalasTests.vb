@@ -76,4 +76,23 @@ Public Class EscalasTests
         Assert.False(oDiaUtil.DiaDaSemanaSuportado(#5/10/2031#))
     End Sub
 
+    <Fact>
+    Public Sub TurnoQueComecaAntesEAvancaSobreOutroDaPessoaNaoEAlocado()
+        Banco.Inicializa()
+        Dim oTurno As New BOTurno(BOEscalaGeracao.LatestEscala) With {.LotacaoCodBase = 3303, .CodCentral = 1, .CodFp = 33, .Ativo = True, .QtdProf = 2,
+            .TipoTurno = BOTurno.enumTipoTurno.Turno_Horas_Corridos, .DuracaoTurno = 12, .TempoDescanso = 36}
+        oTurno.Salva()
+        Dim oGeracao As New BOEscalaGeracao With {.AnoMes = #7/1/2031#, .CodUsuarioResponsavel = 33, .Descricao = "Escalas julho"}
+        oGeracao.Salva()
+        Dim oDia As New BOEscala(oGeracao) With {.Chave = String.Format("{0},2031,07,10,08", oTurno.CodTurno), .CodTurno = oTurno.CodTurno,
+            .HorarioInicio = #7/10/2031 8:00:00 AM#, .LotacaoCodBase = 3303, .TipoLotacao = 0}
+        Dim oMadrugada As New BOEscala(oGeracao) With {.Chave = String.Format("{0},2031,07,10,02", oTurno.CodTurno), .CodTurno = oTurno.CodTurno,
+            .HorarioInicio = #7/10/2031 2:00:00 AM#, .LotacaoCodBase = 3303, .TipoLotacao = 0}
+
+        ' Someone on the 08:00 shift can't also take the one from 02:00 to 14:00.
+        Dim oPessoa = Pessoa(330005)
+        oPessoa.EscalasAlocadas.Add(oDia.Chave, oDia)
+        Assert.Equal(ResultadoTesteDeAlocacao.ElaJaEstaAlocadaNesseHorarioEmOutraEscala, oMadrugada.PodeAlocar(oPessoa, oMadrugada))
+    End Sub
+
 End Class

@@ -21,16 +21,17 @@ Public Class BOEscalaAbreviatura
         If theCurrentCache Is Nothing Then
             Dim Filtro As New FiltroEscalaAbreviatura
 
-            ' The dictionary is assigned before the rows are read. If the load throws, later calls
-            ' find a cache that is not Nothing and do not retry.
-            theCurrentCache = New SortedDictionary(Of Integer, String)
+            ' The dictionary is filled locally and published only after all rows are read. If the
+            ' load throws, the cache stays Nothing and a later call retries.
+            Dim novoCache As New SortedDictionary(Of Integer, String)
             Dim objs As BOEscalaAbreviatura() = CarregaArray(Filtro)
             ' With an empty array UBound is -1, so the loop body never runs.
             For i As Integer = LBound(objs) To UBound(objs)
                 ' Add throws on a repeated CodEab, and .Value throws if a row comes back without a
                 ' code.
-                theCurrentCache.Add(objs(i).CodEab.Value, objs(i).Abreviatura)
+                novoCache.Add(objs(i).CodEab.Value, objs(i).Abreviatura)
             Next
+            theCurrentCache = novoCache
         End If
 
         Return theCurrentCache(TipoAbreviatura)

@@ -86,7 +86,7 @@ Public Class BOEscalaAlocacao
         End Get
         Set(value As BOPessoa)
             _refCodPessoaEmTreinamento = value
-            Me.CodPessoaEmTreinamento = value.CodPessoa
+            If value Is Nothing Then Me.CodPessoaEmTreinamento = Nothing Else Me.CodPessoaEmTreinamento = value.CodPessoa
         End Set
     End Property
 
@@ -146,6 +146,7 @@ Public Class BOEscalaAlocacao
         Dim ret As Boolean = DBEscalaAlocacao.Carrega(Me, theEscalaPai, CodEscalasAlocacao, Trans)
         _refCodEscalas = Nothing
         _refCodPessoa = Nothing
+        _refCodPessoaEmTreinamento = Nothing
         Return ret
     End Function
     Public Shared Function CarregaArray(ByVal Filtro As FiltroEscalaAlocacao, ByRef theEscalaPai As BOEscalaGeracao, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing) As BOEscalaAlocacao()
@@ -208,7 +209,7 @@ Public Class BOEscalaAlocacao
         End If
         _Descricao = theDescricao
         _CodEscalaAbreviatura = theEscalaAbreviatura
-        If Not thePessoaToTreinamento Is Nothing Then _CodPessoaEmTreinamento = thePessoaToTreinamento.CodPessoa
+        If Not thePessoaToTreinamento Is Nothing Then PessoaEmTreinamento = thePessoaToTreinamento
     End Sub
     ''' <summary>
     ''' Yields "Nome em Chave", only the name when there is no schedule, and an empty string

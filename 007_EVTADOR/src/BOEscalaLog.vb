@@ -249,7 +249,7 @@ Public Class BOEscalaLog
         Set(ByVal value As String)
             ' Limit of 100 characters. The constructor assigns through this property, so the limit
             ' applies there too.
-            If value.Length > 100 Then
+            If value IsNot Nothing AndAlso value.Length > 100 Then
                 Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmEscalasLogColOPERACAO"), "100", value))
             End If
             _Operacao = value

@@ -317,7 +317,7 @@ Public Class BOEscalaRegra
         For i = LBound(Regras) To UBound(Regras)
             If Regras(i).CodFp IsNot Nothing Then
                 If Not theCacheRegrasFuncao.ContainsKey(Regras(i).CodFp) Then
-                    theCacheRegrasFuncao.Add(Regras(i).CodFp, CType(theCacheRegrasFuncaoTemp(RegrasFuncao(i).CodFp).ToArray(GetType(BOEscalaRegraEntidade)), BOEscalaRegraEntidade()))
+                    theCacheRegrasFuncao.Add(Regras(i).CodFp, CType(theCacheRegrasFuncaoTemp(Regras(i).CodFp).ToArray(GetType(BOEscalaRegraEntidade)), BOEscalaRegraEntidade()))
                 End If
             End If
         Next

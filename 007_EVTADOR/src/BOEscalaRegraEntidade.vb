@@ -113,6 +113,9 @@ Public Class BOEscalaRegraEntidade
 
 	 Set (ByVal value As Global.System.Nullable(Of Integer))
 
+		  If Not Global.System.Nullable.Equals(_CodEscalasRegras, value) Then
+			   _refCodEscalasRegras = Nothing
+		  End If
 		  _CodEscalasRegras = value
 	 End Set
 
@@ -120,9 +123,9 @@ Public Class BOEscalaRegraEntidade
 
 
 	''' <summary>
-	''' The cached object is not compared with _CodEscalasRegras, unlike FuncaoProfissional and
-	''' Pessoa. Once built, it is returned as is until Carrega or ZeraObjeto clears it. The
-	''' exception is when the code is empty; then a fresh blank object replaces it.
+	''' Once built, the cached object is returned as is until a changed CodEscalasRegras, Carrega
+	''' or ZeraObjeto clears it. The exception is when the code is empty; then a fresh blank object
+	''' replaces it.
 	''' </summary>
 	Public ReadOnly Property EscalaRegra() As BOEscalaRegra
 		Get
@@ -422,8 +425,8 @@ Public Class BOEscalaRegraEntidade
 	End Sub
 
 	''' <summary>
-	''' Runs without a transaction. Parameters is cleared only when at least one row is found, so an
-	''' empty result keeps whatever entries were already there.
+	''' Runs without a transaction. When CodEscalasEntidade has a value, Parameters is cleared and
+	''' refilled from the stored rows, so an empty result leaves it empty.
 	''' </summary>
 	Public Sub CarregaFilhos()
 
@@ -439,9 +442,7 @@ Public Class BOEscalaRegraEntidade
 
 				itens = BOEscalaRegraFk.CarregaArray( New FiltroEscalaRegraFk() With {.CodFk = Me.CodEscalasEntidade.Value} )
 
-				If itens.Length > 0 Then
-					Parameters.Clear()
-				End If
+				Parameters.Clear()
 
 				For FilhoItem = 0 To itens.Length - 1
 					Parameters.Add(itens(FilhoItem).Parametro, itens(FilhoItem) )

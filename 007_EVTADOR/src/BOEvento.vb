@@ -1769,7 +1769,7 @@ Public Class BOEvento
 
                 ElseIf BOEventos.EhEventoDeMissao(NovoEvento) Then
                     'Não pode criar evento de campo para equipe fora de missão
-                    Dim msg As String = String.Format("Não é possível criar um evento vinculado a um chamado com a Equipe fora de Missão. Equipe: {0} Descrição: {1}", oEquipe.CodEquipe, oEventoAnterior.Descricao)
+                    Dim msg As String = String.Format("Não é possível criar um evento vinculado a um chamado com a Equipe fora de Missão. Equipe: {0} Descrição: {1}", oEquipe.CodEquipe, Descricao)
                     rf.retorno = eRetornoFabrica.Falha
                     rf.msg = msg
                     Throw New ApplicationException(msg)
@@ -1808,8 +1808,8 @@ Public Class BOEvento
                         End If
 
                         Dim codChamado As String = ""
-                        If Not oChamado Is Nothing Then
-                            codChamado = CStr(oLocal.CodChamado.Value)
+                        If Not oChamado Is Nothing AndAlso oChamado.CodChamado.HasValue Then
+                            codChamado = CStr(oChamado.CodChamado.Value)
                         End If
 
                         'Cria uma ocorrencia pelo smartphone
@@ -1882,7 +1882,7 @@ Public Class BOEvento
                 oEventoConfirmado = New BOEvento
                 ' The acknowledged event has its ErroRecebido cleared, and the new Ciente event
                 ' takes over its decision.
-                If Descricao <> "Ciente" AndAlso Descricao <> "" AndAlso oEventoConfirmado.Carrega(CInt(seqConfirmado), Me.oTrans, Nothing) Then
+                If Descricao <> "Ciente" AndAlso Descricao <> "" AndAlso seqConfirmado <> "" AndAlso oEventoConfirmado.Carrega(CInt(seqConfirmado), Me.oTrans, Nothing) Then
                     oEventoConfirmado.ErroRecebido = Nothing
                     oEvento.CodDecisao = oEventoConfirmado.CodDecisao
                     oEventoConfirmado.Salva(oTrans)
@@ -2142,6 +2142,7 @@ Public Class BOEvento
                     temp = CSng(Math.Max(0, Me.oEvento.Datahora.Value.Subtract(oEventoUltimo.Datahora.Value).TotalSeconds))
                 Else
                     temp = Nothing
+                    oEventoUltimo = Nothing
                 End If
             End If
             Return temp

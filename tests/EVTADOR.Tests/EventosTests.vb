@@ -73,4 +73,24 @@ Public Class EventosTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub CienteSemNumeroDoEventoEGravado()
+        Banco.Inicializa()
+        Dim c = CenarioOperacao.Novo("Ciente", eDireitos.AberturaChamadoSocorro)
+        Dim equipe = c.NovaEquipe("Ciente USB", String.Empty)
+        Dim desfaz = DefineParametro(eParametros.PacienteExistenteSocorro, eTiposValorParametro.Bit, True)
+        Try
+            c.AbreChamadoComEquipe("Caio Ciente", equipe, CenarioOperacao.NovoTipoSocorro("Ciente Trauma"))
+
+            ' The crew acknowledges with a text that names no event.
+            Dim retorno = New BOEvento.FabricaDeEventos().Cria(Nothing, equipe, c.Usuario.CodUsuario, eOrigensEventos.SAPHMovel, eEventos.Ciente, Descricao:="Ciente da missão")
+
+            Assert.Equal(SAPHPBO.eRetornoFabrica.Gravou, retorno.retorno)
+            equipe.Carrega(equipe.CodEquipe.Value)
+            Assert.Equal(CInt(eEventos.Ciente), equipe.Evento.Evento)
+        Finally
+            desfaz()
+        End Try
+    End Sub
+
 End Class

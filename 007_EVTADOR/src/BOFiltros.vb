@@ -496,6 +496,8 @@ Public Class FiltroConduta
             EhIgual = False
         ElseIf Mudou(UrlHelp, Filtro.UrlHelp) Then
             EhIgual = False
+        ElseIf Mudou(sListaCodConduta, Filtro.sListaCodConduta) Then
+            EhIgual = False
         Else
             ' Reached only when Mudou has flagged none of the compared pairs.
             EhIgual = True

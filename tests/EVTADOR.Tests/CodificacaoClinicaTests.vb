@@ -96,4 +96,22 @@ Public Class CodificacaoClinicaTests
         Assert.Contains(oOcorrencia.Nome, BOClassificacaoOcorrencia.CarregaList(New FiltroClassificacaoOcorrencia With {.Ativo = True}).Select(Function(c) c.Nome))
     End Sub
 
+    <Fact>
+    Public Sub ListaDeCondutasEmCacheSegueOsCodigosPedidos()
+        Banco.Inicializa()
+        Dim sUnico = Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim oCondutas = {"Protocolo AVC Codificacao ", "Protocolo Sepse Codificacao "}.Select(Function(s)
+                                                                                       Dim oConduta As New BOConduta With {.Nome = s & sUnico, .UrlHelp = "http://127.0.0.1/protocolo", .Ativo = True}
+                                                                                       oConduta.Salva()
+                                                                                       Return oConduta
+                                                                                   End Function).ToList()
+        Using oLista As New ListBox
+            ' Each list of codes gets its own cached list.
+            For Each oConduta In oCondutas
+                BOConduta.CarregaListaAK1Cache(oLista, New FiltroConduta With {.sListaCodConduta = CStr(oConduta.CodConduta)})
+                Assert.Equal(CStr(oConduta.CodConduta), Assert.Single(oLista.Items.Cast(Of SyleNia.ListItem)()).Value)
+            Next
+        End Using
+    End Sub
+
 End Class

@@ -222,7 +222,7 @@ Public Class BOFuncaoProfissional
 				Throw New ApplicationException("Esta função é obrigatória no sistema e não pode ser alterada")
 			End If
 		End If
-		Obrigatorio = False
+		If Not bFuncaoObrigatoriaSalva Then Obrigatorio = False
 
 
 		' Read before saving, because a role with no code is an insert and gets its rules

@@ -42,4 +42,17 @@ Public Class PessoasTests
         Assert.True(New BOPessoa().CarregaAK2("32000"))
     End Sub
 
+    <Fact>
+    Public Sub FuncaoObrigatoriaContinuaObrigatoriaAoSalvar()
+        Banco.Inicializa()
+        Dim oFuncao = NovaFuncao("Pessoas Enfermeiro", "PessoasEN")
+        DBControl.ExecuteNonQuery("UPDATE FUNCOES_PROFISSIONAIS SET OBRIGATORIO = 1 WHERE COD_FP = @COD_FP", New List(Of DBControl.Parametro) From {New DBControl.Parametro("@COD_FP", oFuncao.CodFp)})
+        Dim oLida As New BOFuncaoProfissional
+        oLida.Carrega(oFuncao.CodFp.Value)
+        oLida.Salva()
+        oLida.Carrega(oFuncao.CodFp.Value)
+        Dim ex = Assert.Throws(Of ApplicationException)(Sub() oLida.Remove())
+        Assert.Equal("Esta função é obrigatória no sistema e não pode ser alterada", ex.Message)
+    End Sub
+
 End Class

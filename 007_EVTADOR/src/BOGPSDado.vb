@@ -339,7 +339,7 @@ Public Class BOGPSDado
         ' Logging errors are swallowed so that a failure here cannot escape Salva's Catch
         ' block.
         Try
-            BOUtil.EventMsg(Mensagem, EventLogEntryType.Information, BOUtil.eEventID.Indefinido, "Application", "SAPH BOGPSDado")
+            BOUtil.EventMsg(Mensagem, Tipo, BOUtil.eEventID.Indefinido, "Application", "SAPH BOGPSDado")
         Catch ex As Exception
 
         End Try
@@ -355,10 +355,12 @@ Public Class BOGPSDado
         Dim outroObj = DirectCast(obj, BOGPSDado)
         Dim retorno As Integer
         If outroObj.GpsDh.HasValue And _GpsDh.HasValue Then
-            If outroObj.GpsDh < _GpsDh Then
+            If outroObj.GpsDh.Value < _GpsDh.Value Then
                 retorno = 1
-            Else
+            ElseIf outroObj.GpsDh.Value > _GpsDh.Value Then
                 retorno = -1
+            Else
+                retorno = 0
             End If
         Else
             retorno = 0

@@ -64,6 +64,19 @@ Public Class GPSTests
         Assert.Equal("Rastreio Ciente", oResposta.IirtnText)
     End Sub
 
+    <Fact>
+    Public Sub HistoricoDaEquipeComLeiturasNoMesmoHorario()
+        Banco.Inicializa()
+        Dim oEquipe = EquipesTests.NovaEquipe("Historico Equipe GPS", GPSId:="Historico-GPS-EQ")
+        ' A parked tracker resends its last fix, so many readings share one time.
+        Dim T = Now.AddMinutes(5)
+        For i = 1 To 20
+            Leitura("Historico-GPS-EQ", T)
+        Next
+        Dim aLeituras = BOGPSDado.CarregaListaHistoricoEquipeGPSIDs(oEquipe.CodEquipe.Value, T.AddMinutes(-1), T.AddMinutes(1))
+        Assert.Equal(20, aLeituras.Count)
+    End Sub
+
     ''' <summary>A team event as the migration leaves it in the data warehouse.</summary>
     Private Shared Function EventoNoDW(CodEquipe As Integer?, Datahora As Date) As BOEvento
         Dim oEvento As New BOEvento With {.CodEquipe = CodEquipe, .CodUsuario = 5001, .Datahora = Datahora, .Evento = SAPHPBO.Enumeradores.eEventos.NoLocal}

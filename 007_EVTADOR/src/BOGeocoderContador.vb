@@ -146,7 +146,7 @@ Public Class BOGeocoderContador
 
     Private Shared Sub _RegistraPesquisa(Optional ByVal DW As Boolean = False, Optional ByVal Pesquisas As Nullable(Of Integer) = Nothing, Optional ByVal Trans As Object = Nothing)
         ' Declared outside the Try so the Catch can tell whether this call owns the transaction.
-        Dim LastTransParameter As Boolean
+        Dim LastTransParameter As Boolean = Not (Trans Is Nothing)
         Try
             Dim ContadorAtual As New BOGeocoderContador
             Dim DataHoraBanco As DateTime = BOMisc.DataHoraAtual(Nothing, Nothing)

@@ -29,7 +29,7 @@ Public Class BOGpsReferencia
         Set(ByVal value As String)
             ' Comentario is optional but limited to 500 characters. Longer values raise
             ' ApplicationException and leave the field unchanged.
-            If value.Length > 500 Then
+            If value IsNot Nothing AndAlso value.Length > 500 Then
                 Throw New System.ApplicationException(String.Format("Comentario só pode aceitar valores de até 500 caracteres. O valor '{0}' não é válido.", value))
             End If
             _Comentario = value

@@ -601,7 +601,7 @@ CREATE TABLE CLASSIFICACOES_OCORRENCIAS (
 )
 GO
 
--- Hospital usage is counted (BOHospital.IncrementaUso) only while VisualizarPorPreferencia has a value.
+-- Hospital usage is counted (BOHospital.IncrementaUso) only while VisualizarPorPreferencia is true.
 INSERT INTO PARAMETROS (TIPO_PARAMETRO, NOME, TIPO_VALOR, VALOR_BIT) VALUES (1113, 'VisualizarPorPreferencia', 3, 1)
 GO
 

@@ -644,9 +644,8 @@ Public lTelefones As List(Of BOTelefone)
 	Public Shared Sub IncrementaUso(CodHospital As Integer, Optional Trans As Object = Nothing)
 		Try
  Dim bVisualizar As Boolean? = BOParametro.CacheValorBit(eParametros.VisualizarPorPreferencia)
- ' When the parameter has no value, no usage is counted at all; any stored value lets the
- ' increment through.
- If bVisualizar.HasValue AndAlso Not bVisualizar.Value Then bVisualizar = True
+ ' When the parameter has no value or is false, no usage is counted at all; only a true
+ ' value lets the increment through.
  If bVisualizar.GetValueOrDefault() Then
 	DBHospital.IncrementaUso(CodHospital, Trans)
  End If
@@ -694,7 +693,7 @@ Public lTelefones As List(Of BOTelefone)
 
         Dim lista As New SyleNia.TListBox
 
-        CarregaListaAK1(lista, Nothing)
+        CarregaListaAK1(lista, Filtro, nMaxReg, Trans, UseDB)
 
 		If lista.Items.Count > 0 Then
 			' Each entry is copied into two new ListItem objects, so the origin and destination

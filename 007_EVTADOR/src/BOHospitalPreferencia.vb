@@ -462,6 +462,7 @@ Public Class BOHospitalPreferencia
         _refCodCidade = Nothing
         _refCodSingular = Nothing
         _refCodTipoSocorro = Nothing
+        _refCodHospitalOrigem = Nothing
 
 
         ' On success _Clone becomes a snapshot of the values just loaded. On failure it is

@@ -36,16 +36,15 @@ Public Class PontosGPS
         If Not Me.marcador Is Nothing Then
             oGps = New EVTADOR.BOGPSCoordenada With {.GpsLat = Me.marcador.lat, .GpsLong = Me.marcador.lng}
             oInfoGPS.Marcador = oGps
-        Else
-            ' With no saved marker, the first point becomes the marker; an empty point list makes
-            ' this index throw.
+        ElseIf oInfoGPS.pontos.Count > 0 Then
+            ' With no saved marker, the first point becomes the marker; with no points either,
+            ' there is no marker.
             oInfoGPS.Marcador = oInfoGPS.pontos(0)
         End If
 
         If Not Me.caneta Is Nothing Then
-            ' Only RGB is restored, so the pen is always opaque even though CanetaInfo stores
-            ' alpha.
-            Dim c As Color = Color.FromArgb(Me.caneta.cor.R, Me.caneta.cor.G, Me.caneta.cor.B)
+            ' The pen keeps the stored alpha, as CanetaInfo stores it.
+            Dim c As Color = Color.FromArgb(Me.caneta.cor.A, Me.caneta.cor.R, Me.caneta.cor.G, Me.caneta.cor.B)
             Dim o As Pen
             o = New System.Drawing.Pen(c, Me.caneta.largura)
             o.DashStyle = Me.caneta.estilo
@@ -198,9 +197,11 @@ Public Class BOInfoGPS
         For Each p As BOGPSCoordenada In infoGPS.pontos
             pontosGPS.pontos.Add(New PGPS() With {.lat = p.GpsLat, .lng = p.GpsLong})
         Next
-        ' The resolved marker is always written, including the first-point fallback. With neither
-        ' marker nor points, Marcador is Nothing and this line throws.
-        pontosGPS.marcador = New PGPS() With {.lat = infoGPS.Marcador.GpsLat, .lng = infoGPS.Marcador.GpsLong}
+        ' The resolved marker is written, including the first-point fallback. With neither
+        ' marker nor points, Marcador is Nothing and no marker is written.
+        If infoGPS.Marcador IsNot Nothing Then
+            pontosGPS.marcador = New PGPS() With {.lat = infoGPS.Marcador.GpsLat, .lng = infoGPS.Marcador.GpsLong}
+        End If
         If Not infoGPS.caneta Is Nothing Then
             Dim c As New CanetaInfo
             c.cor.A = infoGPS.caneta.Color.A
@@ -239,8 +240,8 @@ Public Class BOInfoGPS
     End Function
 
     ''' <summary>
-    ''' Malformed XML makes XmlSerializer throw InvalidOperationException. Pen alpha does not
-    ''' survive a round trip.
+    ''' Malformed XML makes XmlSerializer throw InvalidOperationException. Pen alpha survives a
+    ''' round trip.
     ''' </summary>
     Public Shared Function Deserialize(ByVal sInfoGPS As String) As BOInfoGPS
         Dim pontosGPS As New PontosGPS
@@ -410,25 +411,21 @@ Public Class BOInfoGPS
         ''' <summary>
         ''' Finds the foot (Cx, Cy) of the perpendicular from the point to the line. Inside the
         ''' edge's bounding box it returns the line distance in coordinate units; otherwise the
-        ''' haversine distance in metres to the nearer endpoint.
+        ''' haversine distance to the nearer endpoint, converted to coordinate units.
         ''' </summary>
         Public Function DistanciaPontoSegmento(ponto As BOGPSCoordenada) As Double
-            Dim retaPonto As Reta = New Reta
-            retaPonto.CoefAng = CoefAngPerp
-            retaPonto.CoefLin = ponto.GpsLat - retaPonto.CoefAng * ponto.GpsLong
-            retaPonto.A = retaPonto.CoefAng
-            retaPonto.B = -1
-            retaPonto.C = retaPonto.CoefLin
-            Dim Cx As Double = (retaPonto.CoefLin - CoefLin) / (CoefAng - retaPonto.CoefAng)
-            Dim Cy As Double = CoefAng * Cx + CoefLin
+            ' t is the foot's position along the edge, 0 at ponto1 and 1 at ponto2. Taken from
+            ' ponto1, the foot of a horizontal or vertical edge keeps that edge's exact coordinate.
+            Dim t As Double = ((ponto.GpsLong - ponto1.GpsLong) * B - (ponto.GpsLat - ponto1.GpsLat) * A) / (A ^ 2 + B ^ 2)
+            Dim Cx As Double = ponto1.GpsLong + B * t
+            Dim Cy As Double = ponto1.GpsLat - A * t
 
-            ' The comparisons are strict. A horizontal or vertical edge never passes them and
-            ' always falls back to the nearer endpoint.
-            If Cx > Math.Min(ponto1.GpsLong, ponto2.GpsLong) And Cx < Math.Max(ponto1.GpsLong, ponto2.GpsLong) And
-               Cy > Math.Min(ponto1.GpsLat, ponto2.GpsLat) And Cy < Math.Max(ponto1.GpsLat, ponto2.GpsLat) Then
+            ' The comparisons are inclusive, so horizontal and vertical edges can pass them.
+            If Cx >= Math.Min(ponto1.GpsLong, ponto2.GpsLong) And Cx <= Math.Max(ponto1.GpsLong, ponto2.GpsLong) And
+               Cy >= Math.Min(ponto1.GpsLat, ponto2.GpsLat) And Cy <= Math.Max(ponto1.GpsLat, ponto2.GpsLat) Then
                 Return DistanciaPontoReta(ponto)
             Else
-                Return Math.Min(DistanciaEntreDoisPontosEmMetros(ponto, ponto1), DistanciaEntreDoisPontosEmMetros(ponto, ponto2))
+                Return Math.Min(DistanciaEntreDoisPontosEmMetros(ponto, ponto1), DistanciaEntreDoisPontosEmMetros(ponto, ponto2)) / METERTOCOORDINATESFACTOR
             End If
         End Function
 

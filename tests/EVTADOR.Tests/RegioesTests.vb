@@ -93,4 +93,11 @@ Public Class RegioesTests
         Assert.Equal(-8.05, oCopia.Marcador.GpsLat)
     End Sub
 
+    <Fact>
+    Public Sub DistanciaAArestaDoPoligono()
+        ' Level with the middle of the square's west edge and 0.005° west of it: about 553 m to
+        ' the edge itself, not to a corner.
+        Assert.InRange(Quadrado().DistanciaDeUmPonto(New BOGPSCoordenada(-8.05, -34.91)), 540, 565)
+    End Sub
+
 End Class

@@ -218,6 +218,7 @@ Public Class BOIntegrante
         _CodIntegrante = Nothing
         _CodPessoa = Nothing
         _refCodPessoa = Nothing
+        _CodUsuario = Nothing
         _refCodUsuario = Nothing
         _Configuracao = String.Empty
         _Tstamp = Nothing

@@ -289,7 +289,7 @@ Public Class BOIntegranteHistorico
     End Sub
 
     Public Shared Function CarregaDTConsulta(ByVal Filtro As FiltroIntegranteHistorico, ByVal CodTipoEquipe As Int32?, Optional ByVal nMaxReg As Int32 = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As DataTable
-        Return DBIntegranteHistorico.CarregaDTConsultaDG(Filtro, CodTipoEquipe, nMaxReg, Nothing, UseDB)
+        Return DBIntegranteHistorico.CarregaDTConsultaDG(Filtro, CodTipoEquipe, nMaxReg, Trans, UseDB)
     End Function
 
     ''' <summary>

@@ -484,7 +484,7 @@ Public Class BOLigacao
 									 Optional ByVal IncluiChamado As Boolean = False,
 									 Optional ByVal UseDB As eDatabases = eDatabases.Producao,
 									 Optional sFiltroServicos as String = "") As DataTable
-		CarregaDT = DBLigacao.CarregaDT(Filtro, nMaxReg, Trans, IncluiChamado, UseDB, "")
+		CarregaDT = DBLigacao.CarregaDT(Filtro, nMaxReg, Trans, IncluiChamado, UseDB, sFiltroServicos)
 	End Function
 
 	Public Shared Function CarregaDTAbertura(Filtro As FiltroLigacao,
@@ -493,7 +493,7 @@ Public Class BOLigacao
 									 Optional ByVal IncluiChamado As Boolean = False,
 									 Optional ByVal UseDB As eDatabases = eDatabases.Producao,
 									 Optional sFiltroServicos As String = "") As DataTable
-		CarregaDTAbertura = DBLigacao.CarregaDTAbertura(Filtro, nMaxReg, Trans, IncluiChamado, UseDB, "")
+		CarregaDTAbertura = DBLigacao.CarregaDTAbertura(Filtro, nMaxReg, Trans, IncluiChamado, UseDB, sFiltroServicos)
 	End Function
 
 	Public Shared Function CarregaArray(Filtro As FiltroLigacao,

@@ -56,8 +56,8 @@ Public Class BOLogCSTA
             Return _Ramal
         End Get
         Set(ByVal value As Integer?)
-            ' Assigning Nothing throws InvalidOperationException from .Value.
-            _Ramal = value.Value
+            ' Assigning Nothing clears the field.
+            _Ramal = If(value.HasValue, CStr(value.Value), Nothing)
         End Set
     End Property
 
@@ -66,7 +66,7 @@ Public Class BOLogCSTA
             Return _Extension
         End Get
         Set(ByVal value As Integer?)
-            _Extension = value.Value
+            _Extension = If(value.HasValue, CStr(value.Value), Nothing)
         End Set
     End Property
 

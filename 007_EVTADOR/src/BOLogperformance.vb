@@ -459,7 +459,11 @@ Public Class BOLogperformance
     Private syncObj As Object = New Object()
 
     Protected Sub ExecutarSalvarAsync(Instancia As BOLogperformance)
-        Me.Salva()
+        Try
+            Me.Salva()
+        Catch ex As Exception
+            BOUtil.EventMsg(ex.Message, EventLogEntryType.Warning, BOUtil.eEventID.LogGravarExcecao)
+        End Try
     End Sub
 
 #End Region

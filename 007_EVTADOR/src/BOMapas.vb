@@ -23,13 +23,13 @@ Public Class BOMapas
                 ' The endereco parameter takes the form "street,number,city,country", e.g. "Rua
                 ' A,10,Recife,Brasil".
                 Dim strEndereco = String.Format("{0},{1},{2},{3}", oBOChamado.Endereco, oBOChamado.Numeral, oBOChamado.Bairro.Cidade.Nome, oBOChamado.Bairro.Cidade.Estado.Paises.Nome)
-                Browser.Navigate(String.Format("{0}/Default.aspx?endereco={1}", oBOParametro.ValorString, strEndereco))
+                Browser.Navigate(String.Format("{0}/Default.aspx?endereco={1}", oBOParametro.ValorString, Uri.EscapeDataString(strEndereco)))
             End If
         Else
             Dim oBoBairro = New BOBairro
             oBoBairro.Carrega(CodBairro, Nothing)
             Dim strEndereco = String.Format("{0},{1},{2},{3}", Logradouro, Numero, oBoBairro.Cidade.Nome, oBoBairro.Cidade.Estado.Paises.Nome)
-            Browser.Navigate(String.Format("{0}/Default.aspx?endereco={1}", oBOParametro.ValorString, strEndereco))
+            Browser.Navigate(String.Format("{0}/Default.aspx?endereco={1}", oBOParametro.ValorString, Uri.EscapeDataString(strEndereco)))
         End If
 
     End Sub

@@ -207,7 +207,7 @@ Public Class BOMaterialConsumo
                 bCarreg = True
             End If
             If Not bCarreg And Not Me._CodPrescricao.HasValue Then bCarreg = True
-            If Not bCarreg And Not Me._refCodPrescricao.CodMt.HasValue Then bCarreg = True
+            If Not bCarreg And Not Me._refCodPrescricao.CodPrescricao.HasValue Then bCarreg = True
             If Not bCarreg Then
                 If Me._refCodPrescricao.CodPrescricao.Value <> Me._CodPrescricao.Value Then
                     bCarreg = True

@@ -408,6 +408,7 @@ Public Class BOMaterialTipo
         _Tstamp = Nothing
         _UsoAtendimento = Nothing
         _UsoPrescrito = Nothing
+        _FatorPrescricaoApresentacao = Nothing
         _SemEtiqueta = Nothing
 
         _Clone = Nothing
@@ -521,9 +522,9 @@ Public Class BOMaterialTipo
     ''' </summary>
     Public Function MaterialEmUso(opcoes As BOOpcoes) As Boolean
         If Me.CodMt.HasValue Then
-            Return BOProtocoloPrescricao.Existe(New FiltroProtocoloPrescricao() With {.CodMt = Me.CodMt}, Nothing) _
-                OrElse BOPrescricao.Existe(New FiltroPrescricao() With {.CodMt = Me.CodMt}, Nothing) _
-                OrElse BOMaterialConsumo.Existe(New FiltroMaterialConsumo() With {.CodMt = Me.CodMt}, Nothing)
+            Return BOProtocoloPrescricao.Existe(New FiltroProtocoloPrescricao() With {.CodMt = Me.CodMt}, opcoes) _
+                OrElse BOPrescricao.Existe(New FiltroPrescricao() With {.CodMt = Me.CodMt}, opcoes) _
+                OrElse BOMaterialConsumo.Existe(New FiltroMaterialConsumo() With {.CodMt = Me.CodMt}, opcoes)
         Else
             Return False
         End If

@@ -70,12 +70,12 @@ Public Class BOMaterialTipoPrimario
                 carregar = True
             End If
 
-            If Not carregar And Not _refCodPadrao.CodPadrao.HasValue Then
+            If Not carregar And Not _refCodPadrao.CodMtp.HasValue Then
                 carregar = True
             End If
 
             If Not carregar Then
-                If _refCodPadrao.CodPadrao.Value <> _CodPadrao.Value Then
+                If _refCodPadrao.CodMtp.Value <> _CodPadrao.Value Then
                     carregar = True
                 End If
             End If

@@ -156,7 +156,7 @@ Public Class BOMonitorEquipeDetalhes
 
         If BOMonitorDevices.MonitorarGPSEquipe Then
             If Equipe Is Nothing Then
-                If Not BOMonitorDevices.MonitorarGPSEquipe Then
+                If Not BOMonitorDevices.MonitorarComunicacaoDevices Then
                     sb.AppendFormat("Sem informações da equipe{0}", vbCrLf)
                 End If
             Else

@@ -132,6 +132,7 @@ Public Class BOMotivoSaida
     End Function
 
     Public Function CarregaAK1(ByVal CodPerfil As Integer?, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As Boolean
+        _DefaultDB = UseDB
         Return DBMotivoSaida.CarregaAK1(Me, CodPerfil, Trans)
     End Function
 

@@ -70,7 +70,7 @@ Public Class BONotificacao
         Set(value As String)
             ' Limit of 25 characters, handled the same way as Notificacao.
             If value.Length > 25 Then
-                Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmNotificacaosColURL_HELP"), "25", value))
+                Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmNotificacaosColCodCliente"), "25", value))
             End If
 
             _CodCliente = value

@@ -301,6 +301,7 @@ Public Class BOObservacao
 			If Not vTemTrans AndAlso oTrans IsNot Nothing AndAlso oTrans.Connection IsNot Nothing Then
 				DBControl.FinalizaTransacao( oTrans, False )
 			End If
+			Throw
 		Finally
 			' Runs after a commit as well. The Connection check limits the call to a self-owned
 			' transaction that still has one.

@@ -125,4 +125,14 @@ Public Class ChamadosTests
         Assert.Equal(outro.Usuario.CodUsuario.Value, BOChamadoTicket.ReservaChamado(codChamado, codPaciente, New BOChamadoTicket.Reserva With {.CodUsuario = outro.Usuario.CodUsuario.Value}, Nothing).CodUsuario)
     End Sub
 
+    <Fact>
+    Public Sub NotaSemTextoEhRecusadaAoSalvar()
+        Banco.Inicializa()
+        Dim nota As New BOObservacao With {.CodChamado = 1, .CodUsuario = 1, .Datahora = Now}
+
+        Dim ex = Assert.Throws(Of ApplicationException)(Sub() nota.SalvaObs())
+
+        Assert.Equal(String.Format(ML.Valor("WCampoObrigatorioNaoPreenchido"), ML.Valor("frmObservacoesColOBS")), ex.Message)
+    End Sub
+
 End Class

@@ -565,7 +565,7 @@ Public Class BOPaciente
                                      Optional ByVal UseDB As eDatabases = eDatabases.Producao, _
                                      Optional sFiltroServicos As String = "" _
                                      ) As System.Data.DataTable
-        Return DBPaciente.CarregaDT(Filtro, nMaxReg, Trans, UseDB, "")
+        Return DBPaciente.CarregaDT(Filtro, nMaxReg, Trans, UseDB, sFiltroServicos)
     End Function
 
     Public Shared Function CarregaDTViewer(ByVal Usuario As String, ByVal Senha As String, ByVal Filtro As FiltroPaciente, _
@@ -808,7 +808,7 @@ Public Class BOPaciente
             If Not enc.Gravidade.HasValue Then
                 enc.Gravidade = orig.Gravidade
             End If
-            If Not enc.CodLocal Then
+            If Not enc.CodLocal.HasValue Then
                 enc.CodLocal = orig.CodOrigem 'Reencaminha para a origem.
             End If
 

@@ -35,4 +35,23 @@ Public Class PacientesTests
         Assert.Equal(oAberto.CodPaciente, BOPaciente.BuscaUltimoPaciente(17001).CodPaciente)
     End Sub
 
+    <Fact>
+    Public Sub EncaminharParaEnfermagemMantemOLocalDaUltimaDecisao()
+        Banco.Inicializa()
+        Dim c = CenarioOperacao.Novo("Enfermagem", eDireitos.AberturaChamadoSocorro)
+        Dim resposta = BOChamado.AbreChamado(c.DadosSocorro("Rita Enfermagem", "Tontura"))
+        Assert.True(resposta.Sucesso, CenarioOperacao.Texto(resposta.Mensagens))
+        Dim oPaciente = BOPaciente.CarregaArray(New FiltroPaciente With {.CodChamado = resposta.CodChamado}).Single()
+        Dim oOutro As New BOChamado
+        oOutro.Carrega(BOChamado.AbreChamado(c.DadosSocorro("Lia Enfermagem", "Queda")).CodChamado.Value)
+        ' The regulator's last decision, with no team, at a place other than the call's origin.
+        Dim oAnterior As New BODecisao With {.CodPaciente = oPaciente.CodPaciente, .CodLocal = oOutro.CodOrigem, .CodUsuario = c.Usuario.CodUsuario, .Datahora = Now.AddMinutes(-5), .Decisao = eDecisoes.IntervencaoNecessariaEPossivel, .Medicalizado = False}
+        oAnterior.Salva()
+
+        Assert.True(BOChamado.DecisaoEncaminharParaEnfermagem(resposta.CodChamado.Value, c.Usuario.CodUsuario.Value))
+
+        Dim oEncaminhada = BODecisao.CarregaArray(New FiltroDecisao With {.CodPaciente = oPaciente.CodPaciente}).Single(Function(d) d.Decisao = eDecisoes.MantemRegulacao)
+        Assert.Equal(oOutro.CodOrigem, oEncaminhada.CodLocal)
+    End Sub
+
 End Class

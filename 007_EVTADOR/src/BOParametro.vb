@@ -614,14 +614,16 @@ Public Class BOParametro
 
         If _cache Is Nothing Then
             Try
-                _cache = New List(Of BOParametro)
+                Dim lista As New List(Of BOParametro)
                 Dim BOS() As BOParametro = BOParametro.CarregaArray(Nothing)
                 For f As Integer = 0 To BOS.Length - 1
-                    _cache.Add(BOS(f))
+                    lista.Add(BOS(f))
                 Next
+                ' The list is shared only once it is fully loaded, so no other call reads it
+                ' while it is being filled.
+                _cache = lista
             Catch
-                ' Reset to Nothing so the next call retries the load instead of reading a
-                ' partly filled list.
+                ' Leave the cache as Nothing so the next call retries the load.
                 _cache = Nothing
                 Throw
             End Try

@@ -312,7 +312,7 @@ Public Class BOParametroEquipe
 
         Try
 
-            Dim ArrPadrao As BOParametroEquipe() = BOParametroEquipe.CarregaArray(New FiltroParametroEquipe)
+            Dim ArrPadrao As BOParametroEquipe() = BOParametroEquipe.CarregaArray(New FiltroParametroEquipe, 0, Trans, UseDB)
             Dim dValores As New Generic.Dictionary(Of Integer, BOParametroEquipe)
 
             'Carrega os padrões globais (que serão sobrepostos pelos locais)
@@ -349,8 +349,8 @@ Public Class BOParametroEquipe
 
             Dim ArrRet As New Generic.Dictionary(Of Integer, BOParametroEquipe)
 
-            Dim ArrEquipes As Generic.List(Of Integer) = (From l As BOEquipe In BOEquipe.CarregaArray(New FiltroEquipe) Select l.CodEquipe.Value).ToList
-            Dim ArrPadrao As BOParametroEquipe() = BOParametroEquipe.CarregaArray(New FiltroParametroEquipe With {.TipoParametro = TipoParametro})
+            Dim ArrEquipes As Generic.List(Of Integer) = (From l As BOEquipe In BOEquipe.CarregaArray(New FiltroEquipe, 0, Trans) Select l.CodEquipe.Value).ToList
+            Dim ArrPadrao As BOParametroEquipe() = BOParametroEquipe.CarregaArray(New FiltroParametroEquipe With {.TipoParametro = TipoParametro}, 0, Trans, UseDB)
 
             'Carrega os padrões globais (que serão sobrepostos pelos locais)
             Dim oPadrao As BOParametroEquipe = ArrPadrao.ToList.Find(Function(l) Not l.CodEquipe.HasValue)
@@ -358,7 +358,7 @@ Public Class BOParametroEquipe
             ArrRet.Add(0, oPadrao)
 
             'Cria um padrão local para cada equipe
-            For Each nCodEquipe As Integer In ArrEquipes
+            For Each nCodEquipe As Integer In If(oPadrao Is Nothing, New Generic.List(Of Integer), ArrEquipes)
                 ' Teams with no row of their own get a shallow copy of the default. CodPe is
                 ' cleared so ToString(Nome) shows the copy as "(Padrão)" rather than as a saved
                 ' team value.
@@ -426,45 +426,45 @@ Public Class BOParametroEquipe
         Select Case CType(_TipoValor.Value, eTiposValorParametro)
             Case eTiposValorParametro.Bit
                 If ValorBit.HasValue Then
-                    Dim Arr As BOParametroEquipe() = CarregaArray(New FiltroParametroEquipe With {.ValorBit = Me.ValorBit, .TipoParametro = Me.TipoParametro.Value})
+                    Dim Arr As BOParametroEquipe() = CarregaArray(New FiltroParametroEquipe With {.ValorBit = Me.ValorBit, .TipoParametro = Me.TipoParametro.Value}, 0, Trans, _DefaultDB)
                     If Arr.Length > 0 Then
                         If Me.CodPe.HasValue AndAlso Me.CodPe.Value = Arr(0).CodPe.Value Then
                             ' É a mesma linha
                         Else
-                            Throw New ApplicationException(String.Format("Este valor de parâmetro já está cadastrado para a equipe '{0}' ", Arr(0).CodEquipe.Value))
+                            Throw New ApplicationException(String.Format("Este valor de parâmetro já está cadastrado para a equipe '{0}' ", If(Arr(0).CodEquipe.HasValue, Arr(0).CodEquipe.Value.ToString, ML.Valor("wPadroesGLobais"))))
                         End If
                     End If
                 End If
             Case eTiposValorParametro.Data
                 If ValorDate.HasValue Then
-                    Dim Arr As BOParametroEquipe() = CarregaArray(New FiltroParametroEquipe With {.ValorDate = Me.ValorDate, .TipoParametro = Me.TipoParametro.Value})
+                    Dim Arr As BOParametroEquipe() = CarregaArray(New FiltroParametroEquipe With {.ValorDate = Me.ValorDate, .TipoParametro = Me.TipoParametro.Value}, 0, Trans, _DefaultDB)
                     If Arr.Length > 0 Then
                         If Me.CodPe.HasValue AndAlso Me.CodPe.Value = Arr(0).CodPe.Value Then
                             ' É a mesma linha
                         Else
-                            Throw New ApplicationException(String.Format("Este valor de parâmetro já está cadastrado para a equipe '{0}' ", Arr(0).CodEquipe.Value))
+                            Throw New ApplicationException(String.Format("Este valor de parâmetro já está cadastrado para a equipe '{0}' ", If(Arr(0).CodEquipe.HasValue, Arr(0).CodEquipe.Value.ToString, ML.Valor("wPadroesGLobais"))))
                         End If
                     End If
                 End If
             Case eTiposValorParametro.Inteiro
                 If ValorInt.HasValue Then
-                    Dim Arr As BOParametroEquipe() = CarregaArray(New FiltroParametroEquipe With {.ValorInt = Me.ValorInt, .TipoParametro = Me.TipoParametro.Value})
+                    Dim Arr As BOParametroEquipe() = CarregaArray(New FiltroParametroEquipe With {.ValorInt = Me.ValorInt, .TipoParametro = Me.TipoParametro.Value}, 0, Trans, _DefaultDB)
                     If Arr.Length > 0 Then
                         If Me.CodPe.HasValue AndAlso Me.CodPe.Value = Arr(0).CodPe.Value Then
                             ' É a mesma linha
                         Else
-                            Throw New ApplicationException(String.Format("Este valor de parâmetro já está cadastrado para a equipe '{0}' ", Arr(0).CodEquipe.Value))
+                            Throw New ApplicationException(String.Format("Este valor de parâmetro já está cadastrado para a equipe '{0}' ", If(Arr(0).CodEquipe.HasValue, Arr(0).CodEquipe.Value.ToString, ML.Valor("wPadroesGLobais"))))
                         End If
                     End If
                 End If
             Case eTiposValorParametro.Texto
                 If Not String.IsNullOrWhiteSpace(ValorString) Then
-                    Dim Arr As BOParametroEquipe() = CarregaArray(New FiltroParametroEquipe With {.ValorString = Me.ValorString, .TipoParametro = Me.TipoParametro.Value})
+                    Dim Arr As BOParametroEquipe() = CarregaArray(New FiltroParametroEquipe With {.ValorString = Me.ValorString, .TipoParametro = Me.TipoParametro.Value}, 0, Trans, _DefaultDB)
                     If Arr.Length > 0 Then
                         If Me.CodPe.HasValue AndAlso Me.CodPe.Value = Arr(0).CodPe.Value Then
                             ' É a mesma linha
                         Else
-                            Throw New ApplicationException(String.Format("Este valor de parâmetro já está cadastrado para a equipe '{0}' ", Arr(0).CodEquipe.Value))
+                            Throw New ApplicationException(String.Format("Este valor de parâmetro já está cadastrado para a equipe '{0}' ", If(Arr(0).CodEquipe.HasValue, Arr(0).CodEquipe.Value.ToString, ML.Valor("wPadroesGLobais"))))
                         End If
                     End If
                 End If

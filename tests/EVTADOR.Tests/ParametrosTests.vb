@@ -51,4 +51,15 @@ Public Class ParametrosTests
         Assert.False(New BOParametro().CarregaAK1(eParametros.TRUEMessage))
     End Sub
 
+    <Fact>
+    Public Sub ValorUnicoDaEquipeIgualAoGlobalERecusado()
+        Banco.Inicializa()
+        Dim oGlobal As New BOParametroEquipe With {.Nome = "Parametros Canal", .TipoParametro = 3403, .TipoValor = eTiposValorParametro.Inteiro, .Unico = True, .ValorInt = 7}
+        oGlobal.Salva()
+        ' The same value for a team clashes with the global row, which has no team.
+        Dim oEquipe As New BOParametroEquipe With {.CodEquipe = 3415, .Nome = "Parametros Canal", .TipoParametro = 3403, .TipoValor = eTiposValorParametro.Inteiro, .Unico = True, .ValorInt = 7}
+        Dim ex = Assert.Throws(Of ApplicationException)(Sub() oEquipe.Salva())
+        Assert.StartsWith("Este valor de parâmetro já está cadastrado", ex.Message)
+    End Sub
+
 End Class

@@ -277,10 +277,10 @@ Public Class BOParametroEstacao
             ' them by TipoParametro. Example: defaults for types 1, 2 and 3 plus a station row for
             ' type 2 give default 1, station 2, default 3. A type with no default row never
             ' appears, and a blank or whitespace Estacao returns the defaults alone.
-            Dim lValoresPadrao() = CarregaArray(New FiltroParametroEstacao() With {.Estacao = String.Empty})
+            Dim lValoresPadrao() = CarregaArray(New FiltroParametroEstacao() With {.Estacao = String.Empty}, 0, Trans, UseDB)
             If Not String.IsNullOrWhiteSpace(Estacao) Then
                 Dim lValoresEstacao = New List(Of BOParametroEstacao)
-                lValoresEstacao.AddRange(CarregaArray(New FiltroParametroEstacao() With {.Estacao = Estacao}))
+                lValoresEstacao.AddRange(CarregaArray(New FiltroParametroEstacao() With {.Estacao = Estacao}, 0, Trans, UseDB))
                 For i = 0 To lValoresPadrao.Length - 1
                     ' Reading TipoParametro.Value on a row without a type throws, and the Catch
                     ' wraps it.
@@ -309,9 +309,9 @@ Public Class BOParametroEstacao
                                                         Optional ByVal UseDB As eDatabases = eDatabases.Producao) As BOParametroEstacao()
         Try
             Dim lValoresParametro = New List(Of BOParametroEstacao)
-            lValoresParametro.AddRange(CarregaArray(New FiltroParametroEstacao() With {.TipoParametro = TipoParametro}))
+            lValoresParametro.AddRange(CarregaArray(New FiltroParametroEstacao() With {.TipoParametro = TipoParametro}, 0, Trans, UseDB))
             ' The result follows the order of this unfiltered station list, one entry per station.
-            Dim lEstacoes = DBParametroEstacao.CarregaArrayEstacoes(Nothing, Nothing, 0, Nothing, eDatabases.Producao)
+            Dim lEstacoes = DBParametroEstacao.CarregaArrayEstacoes(Nothing, Nothing, 0, Trans, UseDB)
             Dim laRetorno(lEstacoes.Length - 1) As BOParametroEstacao
             For i = 0 To lEstacoes.Length - 1
                 Dim lParm = (From x In lValoresParametro Where x.Estacao = lEstacoes(i))
@@ -374,7 +374,7 @@ Public Class BOParametroEstacao
         Select Case CType(_TipoValor.Value, eTiposValorParametro)
             Case eTiposValorParametro.Bit
                 If ValorBit.HasValue Then
-                    Dim LaParm() = CarregaArray(New FiltroParametroEstacao() With {.ValorBit = ValorBit, .TipoParametro = TipoParametro.Value})
+                    Dim LaParm() = CarregaArray(New FiltroParametroEstacao() With {.ValorBit = ValorBit, .TipoParametro = TipoParametro.Value}, 0, Trans)
                     If LaParm.Length > 0 Then
                         ' A match passes only when it is the row being saved, that is, when it has
                         ' the same CodPe. A row not yet saved (no CodPe) always fails when any
@@ -387,7 +387,7 @@ Public Class BOParametroEstacao
                 End If
             Case eTiposValorParametro.Data
                 If ValorDate.HasValue Then
-                    Dim LaParm() = CarregaArray(New FiltroParametroEstacao() With {.ValorDate = ValorDate, .TipoParametro = TipoParametro.Value})
+                    Dim LaParm() = CarregaArray(New FiltroParametroEstacao() With {.ValorDate = ValorDate, .TipoParametro = TipoParametro.Value}, 0, Trans)
                     If LaParm.Length > 0 Then
                         If CodPe.HasValue AndAlso CodPe.Value = LaParm(0).CodPe.Value Then
                         Else
@@ -397,7 +397,7 @@ Public Class BOParametroEstacao
                 End If
             Case eTiposValorParametro.Inteiro
                 If ValorInt.HasValue Then
-                    Dim LaParm() = CarregaArray(New FiltroParametroEstacao() With {.ValorInt = ValorInt, .TipoParametro = TipoParametro.Value})
+                    Dim LaParm() = CarregaArray(New FiltroParametroEstacao() With {.ValorInt = ValorInt, .TipoParametro = TipoParametro.Value}, 0, Trans)
                     If LaParm.Length > 0 Then
                         If CodPe.HasValue AndAlso CodPe.Value = LaParm(0).CodPe.Value Then
                         Else
@@ -407,7 +407,7 @@ Public Class BOParametroEstacao
                 End If
             Case eTiposValorParametro.Texto
                 If Not String.IsNullOrWhiteSpace(ValorString) Then
-                    Dim LaParm() = CarregaArray(New FiltroParametroEstacao() With {.ValorString = ValorString, .TipoParametro = TipoParametro.Value})
+                    Dim LaParm() = CarregaArray(New FiltroParametroEstacao() With {.ValorString = ValorString, .TipoParametro = TipoParametro.Value}, 0, Trans)
                     If LaParm.Length > 0 Then
                         If CodPe.HasValue AndAlso CodPe.Value = LaParm(0).CodPe.Value Then
                         Else

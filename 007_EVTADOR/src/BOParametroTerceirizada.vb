@@ -254,7 +254,7 @@ Public Class BOParametroTerceirizada
   ''' </summary>
   Public Shared Function CarregaArrayValoresTerceirizada(ByVal CodTerceirizada As Integer,Optional ByVal Trans As Object = Nothing,Optional ByVal UseDB As eDatabases = eDatabases.Producao) As BOParametroTerceirizada()
     Try
-      Dim oArray() As BOParametroTerceirizada = CarregaArray(New FiltroParametroTerceirizada, , , eDatabases.Producao)
+      Dim oArray() As BOParametroTerceirizada = CarregaArray(New FiltroParametroTerceirizada, , Trans, UseDB)
       Dim oColecao As New Dictionary(Of Integer, BOParametroTerceirizada)
 
       ' Defaults go in first so the next loop can overwrite them by key. Two default rows with the
@@ -280,14 +280,14 @@ Public Class BOParametroTerceirizada
   Public Shared Function CarregaArrayValoresParametro(ByVal TipoParametro As Integer,Optional ByVal Trans As Object = Nothing,Optional ByVal UseDB As eDatabases = eDatabases.Producao) As Dictionary(Of Integer,BOParametroTerceirizada)
     Try
       Dim oColecao As New Dictionary(Of Integer, BOParametroTerceirizada)
-      Dim oTerceirizadas As New List(Of Integer)(From l In BOTerceirizada.CarregaArray(New FiltroTerceirizada) Select l.CodTerceirizada.Value)
-      Dim oArray() As BOParametroTerceirizada = CarregaArray(New FiltroParametroTerceirizada With {.TipoParametro = TipoParametro}, , , eDatabases.Producao)    'traz valor default
+      Dim oTerceirizadas As New List(Of Integer)(From l In BOTerceirizada.CarregaArray(New FiltroTerceirizada, , Trans, UseDB) Select l.CodTerceirizada.Value)
+      Dim oArray() As BOParametroTerceirizada = CarregaArray(New FiltroParametroTerceirizada With {.TipoParametro = TipoParametro}, , Trans, UseDB)    'traz valor default
       Dim oValorDefault As BOParametroTerceirizada = New List(Of BOParametroTerceirizada)(oArray).Find(Function(l) Not l.CodTerceirizada.HasValue)
 
       ' Key 0 stands for the global defaults, matching the "0" entry added by
       ' CarregaListaTerceirizadas.
       oColecao.Add(0, oValorDefault)
-      For Each nCodTerceirizada As Integer In oTerceirizadas
+      For Each nCodTerceirizada As Integer In If(oValorDefault Is Nothing, New List(Of Integer), oTerceirizadas)
         ' MemberwiseClone makes a shallow copy. Clearing CodPT marks the copy as not being a
         ' stored row of this team, which is how ToString(Nome) shows it as "(Padrão)".
         Dim o As BOParametroTerceirizada = oValorDefault.MemberwiseClone       'copia valor default
@@ -314,7 +314,7 @@ Public Class BOParametroTerceirizada
     ' Value "0" selects the global defaults, matching key 0 in CarregaArrayValoresParametro.
     oList.Items.Add(New ListItem(ML.Valor("wPadroesGLobais"), "0"))
 
-    Dim oArray() As BOTerceirizada = BOTerceirizada.CarregaArray(New FiltroTerceirizada, nMaxReg, Trans, eDatabases.Producao)
+    Dim oArray() As BOTerceirizada = BOTerceirizada.CarregaArray(New FiltroTerceirizada, nMaxReg, Trans, UseDB)
 
     For Each o As BOTerceirizada In oArray
       oList.Items.Add(New ListItem(o.Nome, CStr(o.CodTerceirizada.Value)))
@@ -345,38 +345,38 @@ Public Class BOParametroTerceirizada
     Select Case CType(_TipoValor.Value, eTiposValorParametro)
       Case eTiposValorParametro.Bit
         If ValorBit.HasValue Then
-          Dim oArrayValores() As BOParametroTerceirizada = BOParametroTerceirizada.CarregaArray(New FiltroParametroTerceirizada With {.ValorBit = ValorBit, .TipoParametro = TipoParametro.Value}, , , eDatabases.Producao)
+          Dim oArrayValores() As BOParametroTerceirizada = BOParametroTerceirizada.CarregaArray(New FiltroParametroTerceirizada With {.ValorBit = ValorBit, .TipoParametro = TipoParametro.Value}, , Trans, _DefaultDB)
           If oArrayValores.Length > 0 Then
             If Not CodPT.HasValue OrElse (CodPT.HasValue AndAlso CodPT.Value <> oArrayValores(0).CodPT.Value) Then
-              Throw New ApplicationException(String.Format("Este valor de parâmetro já está cadastrado para a equipe '{0}' ", oArrayValores(0).CodTerceirizada.Value))
+              Throw New ApplicationException(String.Format("Este valor de parâmetro já está cadastrado para a equipe '{0}' ", If(oArrayValores(0).CodTerceirizada.HasValue, oArrayValores(0).CodTerceirizada.Value.ToString, ML.Valor("wPadroesGLobais"))))
             End If
           End If
         End If
       Case eTiposValorParametro.Data
         If ValorDate.HasValue Then
-          Dim oArrayValores() As BOParametroTerceirizada = BOParametroTerceirizada.CarregaArray(New FiltroParametroTerceirizada With {.ValorDate = ValorDate, .TipoParametro = TipoParametro.Value}, , , eDatabases.Producao)
+          Dim oArrayValores() As BOParametroTerceirizada = BOParametroTerceirizada.CarregaArray(New FiltroParametroTerceirizada With {.ValorDate = ValorDate, .TipoParametro = TipoParametro.Value}, , Trans, _DefaultDB)
           If oArrayValores.Length > 0 Then
             If Not CodPT.HasValue OrElse (CodPT.HasValue AndAlso CodPT.Value <> oArrayValores(0).CodPT.Value) Then
-              Throw New ApplicationException(String.Format("Este valor de parâmetro já está cadastrado para a equipe '{0}' ", oArrayValores(0).CodTerceirizada.Value))
+              Throw New ApplicationException(String.Format("Este valor de parâmetro já está cadastrado para a equipe '{0}' ", If(oArrayValores(0).CodTerceirizada.HasValue, oArrayValores(0).CodTerceirizada.Value.ToString, ML.Valor("wPadroesGLobais"))))
             End If
           End If
         End If
       Case eTiposValorParametro.Inteiro
         If ValorInt.HasValue Then
-          Dim oArrayValores() As BOParametroTerceirizada = BOParametroTerceirizada.CarregaArray(New FiltroParametroTerceirizada With {.ValorInt = ValorInt, .TipoParametro = TipoParametro.Value}, , , eDatabases.Producao)
+          Dim oArrayValores() As BOParametroTerceirizada = BOParametroTerceirizada.CarregaArray(New FiltroParametroTerceirizada With {.ValorInt = ValorInt, .TipoParametro = TipoParametro.Value}, , Trans, _DefaultDB)
           If oArrayValores.Length > 0 Then
             If Not CodPT.HasValue OrElse (CodPT.HasValue AndAlso CodPT.Value <> oArrayValores(0).CodPT.Value) Then
-              Throw New ApplicationException(String.Format("Este valor de parâmetro já está cadastrado para a equipe '{0}' ", oArrayValores(0).CodTerceirizada.Value))
+              Throw New ApplicationException(String.Format("Este valor de parâmetro já está cadastrado para a equipe '{0}' ", If(oArrayValores(0).CodTerceirizada.HasValue, oArrayValores(0).CodTerceirizada.Value.ToString, ML.Valor("wPadroesGLobais"))))
             End If
           End If
         End If
       Case eTiposValorParametro.Texto
         ' Blank or whitespace text is not checked for uniqueness.
         If Not String.IsNullOrWhiteSpace(ValorString) Then
-          Dim oArrayValores() As BOParametroTerceirizada = BOParametroTerceirizada.CarregaArray(New FiltroParametroTerceirizada With {.ValorString = ValorString, .TipoParametro = TipoParametro.Value}, , , eDatabases.Producao)
+          Dim oArrayValores() As BOParametroTerceirizada = BOParametroTerceirizada.CarregaArray(New FiltroParametroTerceirizada With {.ValorString = ValorString, .TipoParametro = TipoParametro.Value}, , Trans, _DefaultDB)
           If oArrayValores.Length > 0 Then
             If Not CodPT.HasValue OrElse (CodPT.HasValue AndAlso CodPT.Value <> oArrayValores(0).CodPT.Value) Then
-              Throw New ApplicationException(String.Format("Este valor de parâmetro já está cadastrado para a equipe '{0}' ", oArrayValores(0).CodTerceirizada.Value))
+              Throw New ApplicationException(String.Format("Este valor de parâmetro já está cadastrado para a equipe '{0}' ", If(oArrayValores(0).CodTerceirizada.HasValue, oArrayValores(0).CodTerceirizada.Value.ToString, ML.Valor("wPadroesGLobais"))))
             End If
           End If
         End If

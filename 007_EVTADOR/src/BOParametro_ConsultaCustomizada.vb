@@ -159,8 +159,8 @@ Public Class BOParametro_ConsultaCustomizada
     End Sub
 
     Public Sub Remove(Optional ByVal Trans As Object = Nothing)
-        ' Both CodConsulta and TStamp must be set, or this throws before the data layer is called.
-        If Not Me.CodConsulta.HasValue Then Throw New ApplicationException("Este " & meuDB.NomeDoBO & " ainda não foi salvo no banco de dados para poder ser removido.")
+        ' Both CodConsultaParametro and TStamp must be set, or this throws before the data layer is called.
+        If Not Me.CodConsultaParametro.HasValue Then Throw New ApplicationException("Este " & meuDB.NomeDoBO & " ainda não foi salvo no banco de dados para poder ser removido.")
         If Not Me.TStamp.HasValue Then Throw New ApplicationException("Este " & meuDB.NomeDoBO & "  ainda não foi salvo no banco de dados para poder ser removido.")
 
         meuDB.Remove(Me, Trans)

@@ -170,7 +170,7 @@ Public Class BOParametroscc
     End Function
 
     Public Shared Sub CarregaLista(ByVal oList As Object, ByVal codCC As Int32, Optional ByVal Trans As Object = Nothing, Optional ByVal useDB As eDatabases = eDatabases.Producao)
-        DBParamCC.CarregaLista(oList, codCC, Nothing, eDatabases.Producao)
+        DBParamCC.CarregaLista(oList, codCC, Trans, useDB)
     End Sub
     Public Shared Function CarregaDT(ByVal Filtro As Int32, Optional ByVal nMaxReg As Int32 = 0, Optional ByVal Trans As Object = Nothing) As DataTable
         Return DBParamCC.CarregaDT(Filtro, nMaxReg, Trans)
@@ -190,7 +190,7 @@ Public Class BOParametroscc
         If Not _numero.HasValue Then
             Throw New ApplicationException("Número campo obrigatório")
         End If
-        If _descricao Is String.Empty Then
+        If String.IsNullOrEmpty(_descricao) Then
             Throw New ApplicationException("Prompt campo obritório")
         End If
         If Not _tipo.HasValue Then

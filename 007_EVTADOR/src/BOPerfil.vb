@@ -39,7 +39,7 @@ Public Class BOPerfil
         Set(ByVal Value As String)
             ' The name is limited to 30 characters. A longer value throws before assignment, so
             ' the previous name is kept.
-            If Value.Length > 30 Then
+            If Value IsNot Nothing AndAlso Value.Length > 30 Then
                 Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmPerfisColNOME"), "30", Value))
             End If
             _Nome = Value

@@ -54,9 +54,9 @@ Public Class BOPositionhistory
         End Get
         Set(ByVal value As String)
             ' Strings up to 255 characters are accepted, and 256 or more are rejected with the
-            ' column name, limit and value. A Nothing value also fails here, because its Length is
-            ' read.
-            If value.Length > 255 Then
+            ' column name, limit and value. A Nothing value is accepted as an empty optional
+            ' value.
+            If value IsNot Nothing AndAlso value.Length > 255 Then
             Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmPositionhistoryColIIPOS_Landmark"), "255", value))
             End If
             _IiposLandmark = value
@@ -79,8 +79,8 @@ Public Class BOPositionhistory
             Return _IiposMctname
         End Get
         Set(ByVal value As String)
-            ' Same 255-character limit as IiposLandmark, with the same failure on Nothing.
-            If value.Length > 255 Then
+            ' Same 255-character limit as IiposLandmark, with Nothing accepted the same way.
+            If value IsNot Nothing AndAlso value.Length > 255 Then
             Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmPositionhistoryColIIPOS_MctName"), "255", value))
             End If
             _IiposMctname = value

@@ -320,8 +320,8 @@ Public Class BOPrescricao
         End Get
         Set(ByVal value As String)
             ' The limit is 36 characters, and a 37-character value throws with the value quoted in
-            ' the message. Nothing throws NullReferenceException because Length is read first.
-            If value.Length > 36 Then
+            ' the message. Nothing is accepted and clears the field.
+            If value IsNot Nothing AndAlso value.Length > 36 Then
                 Throw New System.ApplicationException(String.Format("Uid só pode aceitar valores de até 36 caracteres. O valor '{0}' não é válido.", value))
             End If
             _Uid = value
@@ -372,6 +372,7 @@ Public Class BOPrescricao
         _Quantidade = Nothing
         _QuantidadePrescrita = Nothing
         _Tstamp = Nothing
+        _Uid = Nothing
     End Sub
 
     Public Function Carrega(ByVal CodPrescricao As Int32, Optional Opcoes As BOOpcoes = Nothing) As Boolean

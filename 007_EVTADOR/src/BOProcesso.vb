@@ -16,6 +16,7 @@ Public Class BOProcesso
     ''' </summary>
     Protected Shared theProcessosSortedByDescricao As SortedDictionary(Of String, BOProcesso)
     Protected Shared theProcessosSortedByID As SortedDictionary(Of Integer, BOProcesso)
+    Private Shared ReadOnly theProcessosLock As New Object
 
     Public Shared Function CarregaArray(Filtro As FiltroProcesso,
 Optional ByVal nMaxReg As Integer = 0,
@@ -89,17 +90,21 @@ Optional Trans As Object = Nothing) As BOProcesso()
     ''' when no match exists.
     ''' </summary>
     Public Shared Function GetID(NomeDoProcesso As String) As BOProcesso
-        If theProcessosSortedByDescricao Is Nothing Or theProcessosSortedByID Is Nothing Then
-            ' An empty filter loads all processes. A duplicate Descricao or Cod, or a Nothing
-            ' Descricao, makes Add throw.
-            Dim oLista As BOProcesso() = CarregaArray(New FiltroProcesso)
-            theProcessosSortedByDescricao = New SortedDictionary(Of String, BOProcesso)
-            theProcessosSortedByID = New SortedDictionary(Of Integer, BOProcesso)
-            For Each oBO As BOProcesso In oLista
-                theProcessosSortedByDescricao.Add(oBO.Descricao, oBO)
-                theProcessosSortedByID.Add(oBO.Cod, oBO)
-            Next
-        End If
+        SyncLock theProcessosLock
+            If theProcessosSortedByDescricao Is Nothing Or theProcessosSortedByID Is Nothing Then
+                ' An empty filter loads all processes. A duplicate Descricao or Cod, or a Nothing
+                ' Descricao, makes Add throw.
+                Dim oLista As BOProcesso() = CarregaArray(New FiltroProcesso)
+                Dim oPorDescricao As New SortedDictionary(Of String, BOProcesso)
+                Dim oPorID As New SortedDictionary(Of Integer, BOProcesso)
+                For Each oBO As BOProcesso In oLista
+                    oPorDescricao.Add(oBO.Descricao, oBO)
+                    oPorID.Add(oBO.Cod, oBO)
+                Next
+                theProcessosSortedByID = oPorID
+                theProcessosSortedByDescricao = oPorDescricao
+            End If
+        End SyncLock
         If theProcessosSortedByDescricao.ContainsKey(NomeDoProcesso) Then
             Return theProcessosSortedByDescricao.Item(NomeDoProcesso)
         Else

@@ -92,19 +92,19 @@ Public Class BOQuery
 
     Public Shared Function SelectMax(ByVal ConsultaID As Integer, Optional ByVal Trans As Object = Nothing)
 
-        Return DBQuery.SelectMax(ConsultaID, Nothing)
+        Return DBQuery.SelectMax(ConsultaID, Trans)
 
     End Function
 
     Public Function Carrega(ByVal cod_query As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
 
-        Return DBQuery.Carrega(Me, cod_query, Nothing)
+        Return DBQuery.Carrega(Me, cod_query, Trans)
 
     End Function
 
     Public Function CarregaFK(ByVal Cod_consulta As System.Nullable(Of Integer), Optional ByVal Trans As Object = Nothing) As Boolean
 
-        Return DBQuery.CarregaFK(Me, Cod_consulta, Nothing)
+        Return DBQuery.CarregaFK(Me, Cod_consulta, Trans)
 
     End Function
 
@@ -119,12 +119,12 @@ Public Class BOQuery
     End Sub
 
     Public Shared Sub CarregaLista(oList As Object, codCC As Integer, Optional Trans As Object = Nothing, Optional useDB As eDatabases = eDatabases.Producao)
-        DBQuery.CarregaLista(oList, codCC, Nothing, eDatabases.Producao)
+        DBQuery.CarregaLista(oList, codCC, Trans, useDB)
     End Sub
 
     Public Function CarregaAK1(ByVal ConsultaId As Integer, ByVal Number As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
 
-        Return DBQuery.CarregaAK1(ConsultaId, Number, Nothing)
+        Return DBQuery.CarregaAK1(ConsultaId, Number, Trans)
 
     End Function
 

@@ -44,7 +44,7 @@ Public Class BOQuestionario
         Set(ByVal Value As String)
             ' Names longer than 30 characters are rejected and the old value is kept; exactly 30
             ' is accepted.
-            If Value.Length > 30 Then
+            If Value IsNot Nothing AndAlso Value.Length > 30 Then
                 Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmQuestionariosColNOME"), "30", Value))
             End If
             _Nome = Value

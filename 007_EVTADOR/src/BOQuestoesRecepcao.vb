@@ -279,7 +279,7 @@ Public Class BOQuestoesRecepcao
             Throw New ApplicationException(String.Format(ML.Valor("WEstaTabAindaNaoFoiSalvaRemovida"), ML.Valor("TabQUESTOESRECEPCAOSingular").ToLower))
         End If
         If (_Tstamp Is Nothing) Then
-            Throw New ApplicationException(String.Format(ML.Valor("WEstaTabAindaNaoFoiSalvaRemovida"), ML.Valor("TabQUESTOESRECEPCAOSSingular").ToLower))
+            Throw New ApplicationException(String.Format(ML.Valor("WEstaTabAindaNaoFoiSalvaRemovida"), ML.Valor("TabQUESTOESRECEPCAOSingular").ToLower))
         End If
 
         DBQuestoesRecepcao.Remove(Me, Trans)

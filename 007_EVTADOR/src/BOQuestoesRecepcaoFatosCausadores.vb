@@ -223,7 +223,7 @@ Public Class BOQuestoesRecepcaoFatosCausadores
             ' to.
             Trans = DBControl.CriaTransacao(eDatabases.Producao)
 
-            RemoveQuestao(CodQuestao)
+            RemoveQuestao(CodQuestao, Trans)
 
             For Each Chave As String In Valores.AllKeys
                 Dim novo As New BOQuestoesRecepcaoFatosCausadores
@@ -263,7 +263,7 @@ Public Class BOQuestoesRecepcaoFatosCausadores
             Throw New ApplicationException(String.Format(ML.Valor("WEstaTabAindaNaoFoiSalvaRemovida"), ML.Valor("TabQUESTOESRECEPCAOSingular").ToLower))
         End If
         If (_Tstamp Is Nothing) Then
-            Throw New ApplicationException(String.Format(ML.Valor("WEstaTabAindaNaoFoiSalvaRemovida"), ML.Valor("TabQUESTOESRECEPCAOSSingular").ToLower))
+            Throw New ApplicationException(String.Format(ML.Valor("WEstaTabAindaNaoFoiSalvaRemovida"), ML.Valor("TabQUESTOESRECEPCAOSingular").ToLower))
         End If
 
         DBQuestoesRecepcaoFatosCausadores.Remove(Me, Trans)

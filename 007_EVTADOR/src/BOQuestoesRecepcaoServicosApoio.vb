@@ -253,7 +253,7 @@ Protected Friend _Tstamp As Int32?
 
 		Try
 			Trans = DBControl.CriaTransacao(eDatabases.Producao)
-			RemoveQuestao(CodQuestao)
+			RemoveQuestao(CodQuestao, Trans)
 
 			For Each key In Valores.AllKeys
 				Dim q As New BOQuestoesRecepcaoServicosApoio
@@ -304,7 +304,7 @@ Protected Friend _Tstamp As Int32?
 		Throw New System.ApplicationException(String.Format(ML.Valor("WEstaTabAindaNaoFoiSalvaRemovida"), ML.Valor("TabQUESTOESRECEPCAOSingular").ToLower))
 		End If
 		If Not _Tstamp.HasValue Then
-		Throw New System.ApplicationException(String.Format(ML.Valor("WEstaTabAindaNaoFoiSalvaRemovida"), ML.Valor("TabQUESTOESRECEPCAOSSingular").ToLower))
+		Throw New System.ApplicationException(String.Format(ML.Valor("WEstaTabAindaNaoFoiSalvaRemovida"), ML.Valor("TabQUESTOESRECEPCAOSingular").ToLower))
 		End If
 	DBQuestoesRecepcaoServicosApoio.Remove( Me, Trans)
 	End Sub

@@ -48,7 +48,7 @@ Public Class BORegiao
 				_Central.CurrentDB = _Database
 				bRecarrega = True
 			End If
-			If Not bRecarrega AndAlso BOMisc.Mudou(_CodCentral, _CodCentral) Then
+			If Not bRecarrega AndAlso BOMisc.Mudou(_Central.CodCentral, _CodCentral) Then
 				bRecarrega = True
 			End If
 			If bRecarrega Then

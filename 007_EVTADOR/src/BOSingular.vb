@@ -115,7 +115,7 @@ Public Class BOSingular
     Get
       Dim needRefresh As Boolean = False
 
-      ' The BOUnidade built here is not given this record's CurrentDB.
+      ' The BOUnidade built here is given this record's CurrentDB before it loads.
       If _refCodUnidade Is Nothing Then
         _refCodUnidade = New BOUnidade
         needRefresh = True
@@ -139,6 +139,7 @@ Public Class BOSingular
         If Not _CodUnidade.HasValue Then
           _refCodUnidade = New BOUnidade
         Else
+          _refCodUnidade.CurrentDB = _DefaultDB
           _refCodUnidade.Carrega(_CodUnidade.Value)
         End If
       End If

@@ -1,6 +1,15 @@
 Imports EVTADOR.SyleNia
 
 Public Class BOUnidade
+  Friend _DefaultDB As eDatabases = eDatabases.Producao
+  Public Property CurrentDB() As eDatabases
+    Get
+      Return _DefaultDB
+    End Get
+    Set(ByVal Value As eDatabases)
+      _DefaultDB = Value
+    End Set
+  End Property
 
 #Region "Declarações de variáveis internas"
   Friend _Ativo As System.Nullable(Of Boolean)

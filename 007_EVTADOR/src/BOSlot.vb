@@ -88,7 +88,7 @@ Public Class BOSlot
     'Rotina Cria Para Atualizar a Query em memória Pois !! Aparentemente só executa a Query mas não a carrega na memória porque a imagem dela continua padrão (0).. 
     Public Shared Function SelectMax(ByVal QueryID As Integer, Optional ByVal Trans As Object = Nothing)
         ' No return type is declared, so the result is handed back as Object.
-        Return DBSlot.SelectMax(QueryID, Nothing)
+        Return DBSlot.SelectMax(QueryID, Trans)
     End Function
 
 #End Region
@@ -96,7 +96,7 @@ Public Class BOSlot
 #Region "Métodos Padrões"
 
     Public Function Carrega(ByVal SlotId As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
-        Return DBSlot.Carrega(Me, SlotId, Nothing)
+        Return DBSlot.Carrega(Me, SlotId, Trans)
     End Function 'Carrega
 
     ''' <summary>
@@ -107,7 +107,7 @@ Public Class BOSlot
     End Sub
 
     Public Function CarregaAK1(ByVal QueryId As Integer, ByVal Number As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
-        Return DBSlot.CarregaAK1(QueryId, Number, Nothing)
+        Return DBSlot.CarregaAK1(QueryId, Number, Trans)
     End Function 'Carrega
 
     Public Shared Function CarregaDT(ByVal queryID As Integer) As DataTable

@@ -64,7 +64,7 @@ Public Class BOSolicitantesTiposClientes
     ''' Loads the link identified by the requester and client type pair.
     ''' </summary>
     Public Function CarregaAK1(ByVal codSolicitante As Integer?, ByVal codtipoCL As Integer?, Optional ByVal Trans As Object = Nothing) As Boolean
-        Return DBSolicitantesTiposClientes.CarregaAK1(Me, codSolicitante, codtipoCL, Nothing)
+        Return DBSolicitantesTiposClientes.CarregaAK1(Me, codSolicitante, codtipoCL, Trans)
     End Function
 
     ''' <summary>

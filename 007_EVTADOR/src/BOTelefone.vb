@@ -493,10 +493,12 @@ Public Class BOTelefone
 	Public Shared Sub LiberaMemoria()
 		' An empty cache is left as is. A non-empty one is set to Nothing, and CarregaArrayCache
 		' recreates it on the next call.
-		If CacheItems IsNot Nothing AndAlso CacheItems.Count > 0 Then
-			CacheItems.Clear()
-			CacheItems = Nothing
-		End If
+		SyncLock ObjLock
+			If CacheItems IsNot Nothing AndAlso CacheItems.Count > 0 Then
+				CacheItems.Clear()
+				CacheItems = Nothing
+			End If
+		End SyncLock
 	End Sub
 
 	''' <summary>
@@ -527,7 +529,7 @@ Public Class BOTelefone
 			SyncLock ObjLock
 				' An empty load result leaves Count at zero, so the next call queries the database
 				' again.
-				If CacheItems.Count = 0 Then
+				If CacheItems Is Nothing OrElse CacheItems.Count = 0 Then
 					CacheItems = DBTelefone.CarregaCache(Nothing, eDatabases.Producao, f)
 				End If
 

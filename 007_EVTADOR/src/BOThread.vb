@@ -8,8 +8,8 @@ Public Class BOThread
     #End Region
 
     ''' <summary>
-    ''' Threads sharing a Name are aborted only once: the first one in the list is aborted and
-    ''' removed. Abort errors are ignored.
+    ''' Each tracked thread is aborted once and removed, even when several share a Name.
+    ''' Abort errors are ignored.
     ''' </summary>
     Public Sub RemoveThreadsExecucao()
         Dim lt As New Generic.List(Of System.Threading.Thread)
@@ -17,7 +17,7 @@ Public Class BOThread
             If ListaThreadExecucao IsNot Nothing AndAlso ListaThreadExecucao.Count > 0 Then
 
                 For Each t As System.Threading.Thread In ListaThreadExecucao
-                    If Not lt.Exists(Function(x) x.Name = t.Name) Then
+                    If Not lt.Exists(Function(x) x Is t) Then
                         lt.Add(t)
                     End If
                 Next

@@ -28,11 +28,11 @@ Imports System.Windows.Forms
 			If Not bReload And Not _CodPai.HasValue Then
 				bReload = True
 			End If
-			If Not bReload And Not _refCodPai.CodPai.HasValue Then
+			If Not bReload And Not _refCodPai.CodTs.HasValue Then
 				bReload = True
 			End If
 			If Not bReload Then
-				If _refCodPai.CodPai.Value <> _CodPai.Value Then
+				If _refCodPai.CodTs.Value <> _CodPai.Value Then
 					bReload = True
 				End If
 			End If
@@ -316,7 +316,7 @@ Imports System.Windows.Forms
 		End If
 		DBTipoSocorro.Remove(Me, Trans)
 	End Sub
-	Public Overloads Function ToString() As String
+	Public Overrides Function ToString() As String
 		Try
 			Const SEPARATOR As String = Chr(92) ' Escolha 1 caracter aqui que o usuario nao possa facilmente usar na sua descricao. Ex. Pontos nao. :) 
 

@@ -56,13 +56,13 @@ Public Class BOTradutorTipo
             Case eTradutorTipo.TipoTransporte
                 Return ML.Valor("tabtipos_transportesingular")
             Case eTradutorTipo.QuestionarioEstadoConsciencia
-                Return ML.Valor("equestionario_tipo_estadodeconsciencia ")
+                Return ML.Valor("equestionario_tipo_estadodeconsciencia")
             Case eTradutorTipo.QuestionarioExposicao
                 Return ML.Valor("equestionario_tipo_exposicao")
             Case eTradutorTipo.QuestionarioPulso
                 Return ML.Valor("equestionario_tipo_pulso")
             Case eTradutorTipo.QuestionarioVias
-                Return ML.Valor("equestionario_tipo_viasaereas ")
+                Return ML.Valor("equestionario_tipo_viasaereas")
             ' UF takes its label from the states form column key rather than a table-name key.
             Case eTradutorTipo.UF
                 Return ML.Valor("frmestadoscoluf")

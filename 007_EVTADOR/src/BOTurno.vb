@@ -142,6 +142,7 @@ Public Class BOTurno
 
             ' Every appended piece ends with ", ", and trimming the last two characters drops the
             ' final separator. For example, "Medic, Central A, " becomes "Medic, Central A".
+            If ReportString.Length < 2 Then Return ReportString
             Return ReportString.Substring(0, ReportString.Length - 2)
 
         End Get
@@ -403,8 +404,8 @@ Public Class BOTurno
             ' The reference objects below are resolved once through the BOEscalaGeracao given to
             ' the constructor and then kept. They need that context to be set.
             If Me._refCodCentral Is Nothing Then
-                If _LotacaoCodCentral Is Nothing Then Return Nothing
-                Me._refCodCentral = _theEscalasGeracao.CacheCentral(_LotacaoCodCentral)
+                If _CodCentral Is Nothing Then Return Nothing
+                Me._refCodCentral = _theEscalasGeracao.CacheCentral(_CodCentral)
 
             End If
             Return Me._refCodCentral
@@ -587,7 +588,7 @@ Public Class BOTurno
         Set(value As String)
             ' The limit is 500 characters. A 500-character text is accepted and a 501-character
             ' text is rejected, and the message includes the rejected text.
-            If value.Length > 500 Then
+            If value IsNot Nothing AndAlso value.Length > 500 Then
                 Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmTurnosColOBSERVACOES"), "500", value))
             End If
             _Observacoes = value
@@ -717,6 +718,7 @@ Public Class BOTurno
         Me._refLotacaoCodBase = Nothing
         Me._refLotacaoCodCentral = Nothing
         Me._refLotacaoCodEquipe = Nothing
+        Me._refLotacaoCodHosp = Nothing
 
         Return rtn
 
@@ -815,7 +817,7 @@ Public Class BOTurno
 
         ' The duplicate search runs before the required-field checks, but its result is only
         ' tested at the end, so a missing field is reported ahead of a duplicate.
-        CarregaListaAK1Excecao(result, filtro, ListaExceção)
+        CarregaListaAK1Excecao(result, filtro, ListaExceção, 0, Trans, CurrentDB)
 
         ' At least one of the four lotação codes must be set. All four are evaluated because And
         ' does not short-circuit.
@@ -862,10 +864,10 @@ Public Class BOTurno
                     If Me._CodTurnosHorarios Is Nothing Then
                         Throw New ApplicationException(String.Format(ML.Valor("WCampoObrigatorioNaoPreenchido"), ML.Valor("frmTurnosColATIVO")))
                     End If
-                    ' The weekday fields start as False rather than Nothing, so this check fires
-                    ' only when all seven were explicitly set to Nothing.
-                    If Me._Segunda Is Nothing And Me._Terca Is Nothing And Me._Quarta Is Nothing And Me._Quinta Is Nothing _
-                        And Me._Sexta Is Nothing And Me._Sabado Is Nothing And Me._Domingo Is Nothing Then
+                    ' A weekday that is False or Nothing counts as not worked, so this check fires
+                    ' when none of the seven is selected.
+                    If Not Me._Segunda.GetValueOrDefault() And Not Me._Terca.GetValueOrDefault() And Not Me._Quarta.GetValueOrDefault() And Not Me._Quinta.GetValueOrDefault() _
+                        And Not Me._Sexta.GetValueOrDefault() And Not Me._Sabado.GetValueOrDefault() And Not Me._Domingo.GetValueOrDefault() Then
                         Throw New ApplicationException(String.Format(ML.Valor("WCampoObrigatorioNaoPreenchido"), ML.Valor("frmTurnosColATIVO")))
                     End If
 

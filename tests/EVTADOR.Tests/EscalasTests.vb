@@ -95,4 +95,12 @@ Public Class EscalasTests
         Assert.Equal(ResultadoTesteDeAlocacao.ElaJaEstaAlocadaNesseHorarioEmOutraEscala, oMadrugada.PodeAlocar(oPessoa, oMadrugada))
     End Sub
 
+    <Fact>
+    Public Sub TurnoDeDiasSemNenhumDiaDaSemanaNaoESalvo()
+        Banco.Inicializa()
+        Assert.Throws(Of ApplicationException)(
+            Sub() Call New BOTurno(BOEscalaGeracao.LatestEscala) With {.LotacaoCodBase = 3304, .CodCentral = 1, .CodFp = 33, .Ativo = True, .QtdProf = 1,
+                .TipoTurno = BOTurno.enumTipoTurno.Turno_Horario_Dia, .CodTurnosHorarios = 1}.Salva())
+    End Sub
+
 End Class

@@ -179,7 +179,7 @@ Public Class BOTurnoHorario
 
 
     Shared Function CarregaListaAK1(ByVal oList As Object, ByVal Filtro As FiltroTurnoHorario, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing) As Object
-        DBTurnoHorario.CarregaListaAK1(oList, Nothing, Nothing, 0, Nothing)
+        DBTurnoHorario.CarregaListaAK1(oList, Nothing, Nothing, nMaxReg, Trans)
         Return True
     End Function
 

@@ -420,6 +420,7 @@ Public Class BOTurnoPreferenciaProfissional
     Function CarregaAK1(ByVal CodPessoa As Nullable(Of Integer), ByVal CodTurno As Nullable(Of Integer), Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As Boolean
         ' Loads by the person and shift pair instead of CodTpp. Unlike Carrega, this keeps the
         ' cached Pessoa and Turno, which reload only if the loaded keys differ from theirs.
+        _DefaultDB = UseDB
         Return DBTurnoPreferenciaProfissional.CarregaAK1(Me, CodPessoa, CodTurno, Trans)
     End Function
 

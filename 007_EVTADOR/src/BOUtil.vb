@@ -370,6 +370,8 @@ Public Class BOUtil
     Public Shared Sub SendMail(sFrom As String, sTo As String, sCC As String, sBCC As String, sTitulo As String, sBody As String, IsHTML As Boolean, saFiles As String(), Optional anexos() As BOUtil.ArquivoAnexo = Nothing, Optional returnMessage As Boolean = False)
         'Envia e-mail do grupo de suporte para o usuário
         Dim sAux As String
+        Dim sMail As System.Net.Mail.MailMessage = Nothing
+        Dim smtp As System.Net.Mail.SmtpClient = Nothing
 
         Try
 
@@ -381,7 +383,7 @@ Public Class BOUtil
 
             ' sTo goes to MailMessage unchanged; the ';' to ',' rewrite below applies only to CC
             ' and BCC.
-            Dim sMail As New System.Net.Mail.MailMessage(sFrom, sTo)
+            sMail = New System.Net.Mail.MailMessage(sFrom, sTo)
             sMail.Subject = sTitulo
 
             ' Replacing ';' with ',' lets both separators work. The empty entries left by "a;;b"
@@ -434,14 +436,13 @@ Public Class BOUtil
                 Next
             End If
 
-            Dim smtp As New System.Net.Mail.SmtpClient
+            smtp = New System.Net.Mail.SmtpClient
             smtp.Host = MailSMTPHost
             smtp.EnableSsl = MailEnableSSL
             ' Credentials are always set from the shared fields, even when MailUser is empty.
             smtp.Credentials = New System.Net.NetworkCredential(MailUser, MailPassword, MailDomain)
             smtp.Port = MailSMTPPort
             smtp.Send(sMail)
-            sMail.Dispose()
         Catch ex As Exception
             ' This logs under id 35, which has no named member in eEventID.
             EventMsg(String.Format("SendMail Erro: {0}", ex.Message), EventLogEntryType.Error, CType(35, eEventID))
@@ -450,6 +451,9 @@ Public Class BOUtil
             If returnMessage Then
                 Throw ex
             End If
+        Finally
+            If sMail IsNot Nothing Then sMail.Dispose()
+            If smtp IsNot Nothing Then smtp.Dispose()
         End Try
     End Sub
 
@@ -984,11 +988,11 @@ Public Class BOUtil
             Return dDatadata.Days
         ElseIf IdadeEm = eIdadeEm.Meses Then
 
-            ' This counts months since the last birthday month and compares days only when the
-            ' months are equal. Birth month 3 with current month 7 gives 4; birth month 9 with
-            ' month 7 gives 12 - 2 = 10.
+            ' This counts whole months since the last birthday month, taking one off while the
+            ' birth day of the month is not yet reached. With the day reached, birth month 3 with
+            ' current month 7 gives 4; birth month 9 with month 7 gives 12 - 2 = 10.
             If datanascimento.Month < Now.Month Then
-                Return Now.Month - datanascimento.Month
+                Return Now.Month - datanascimento.Month - If(Now.Day < datanascimento.Day, 1, 0)
             ElseIf datanascimento.Month = Now.Month Then
                 ' In the birthday month, a day already reached gives 0 and a day not yet reached
                 ' gives 11.
@@ -998,7 +1002,7 @@ Public Class BOUtil
                     Return 11
                 End If
             Else
-                Return 12 - (datanascimento.Month - Now.Month)
+                Return 12 - (datanascimento.Month - Now.Month) - If(Now.Day < datanascimento.Day, 1, 0)
             End If
         ElseIf IdadeEm = eIdadeEm.Anos Then
 

@@ -448,7 +448,7 @@ Public Class BOAlertaCerca
     ''' type.
     ''' </summary>
     Public Function CarregaAK1(CodDecisao As Global.System.Nullable(Of Integer), CodEquipe As Global.System.Nullable(Of Integer), CodEvento As Global.System.Nullable(Of Integer), CodLocal As Global.System.Nullable(Of Integer), DataHora As Global.System.Nullable(Of DateTime), TipoAlerta As Global.System.Nullable(Of Integer), Optional ByVal Trans As Object = Nothing, Optional UseDB As eDatabases = eDatabases.Producao) As Boolean
-        Return DBAlertaCerca.CarregaAK1(Me, CodDecisao, CodEquipe, CodEvento, CodLocal, DataHora, TipoAlerta, Nothing)
+        Return DBAlertaCerca.CarregaAK1(Me, CodDecisao, CodEquipe, CodEvento, CodLocal, DataHora, TipoAlerta, Trans)
     End Function
 
     ''' <summary>
@@ -503,6 +503,10 @@ Public Class BOAlertaCerca
             oTrans.Dispose()
             oTrans = Nothing
         Catch ex As Exception
+            Try
+                DBControl.FinalizaTransacao(oTrans, False)
+            Catch
+            End Try
             ' Every failure, including the Value reads above, reaches the caller as this
             ' ApplicationException with the cause as InnerException.
             Throw New ApplicationException("Ocorreu um erro na gravação de rejeição de alerta.", ex)

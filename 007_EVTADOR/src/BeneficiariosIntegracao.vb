@@ -6,7 +6,7 @@ Public Class BeneficiariosIntegracao
 
     ''' <summary>
     ''' Shared by every caller of this class. It maps CodCliente to the member last returned by the
-    ''' Sensedia API, and only ListarSensedia clears it.
+    ''' Sensedia API, and nothing clears it. Every access is made under SyncLock on this dictionary.
     ''' </summary>
     Private Shared _cacheBeneficiarios As New Dictionary(Of String, BOCliente)
 
@@ -84,9 +84,8 @@ Public Class BeneficiariosIntegracao
 
     Private Shared Function ListarSensedia(filtro As FiltroPesquisaBeneficiario) As List(Of ListItem)
         Try
-            ' Starts each list search from an empty cache, so keys from an earlier search no
-            ' longer resolve to a CPF.
-            _cacheBeneficiarios.Clear()
+            ' Entries from earlier searches are kept, so list items already shown to another
+            ' caller still resolve to a CPF.
             Dim opcoes = CriarOpcoesPesquisa(
                 matricula:=filtro.Matricula,
                 nome:=filtro.Nome,
@@ -96,13 +95,16 @@ Public Class BeneficiariosIntegracao
 
             Dim lista As New List(Of ListItem)
             For Each beneficiario In SensediaIntegracao.ListarBeneficiarios(opcoes)
-                ' A member with no CodCliente is stored under the empty key, so several such
-                ' members overwrite one another.
+                ' A member with no CodCliente is stored under the empty key, which several such
+                ' members share; their list items carry the CPF, so none is read back from it.
                 Dim cod = If(beneficiario.CodCliente, String.Empty)
                 ' This entry lets ObterDetalhesPorCpfSensedia and ObterCpfPorCarteira turn the
-                ' list item's value (CodCliente) back into the CPF.
-                _cacheBeneficiarios(cod) = beneficiario
-                lista.Add(New ListItem($"{beneficiario.Nome} ({cod})", cod))
+                ' list item's value (CodCliente) back into the CPF. Without a CodCliente the value
+                ' is the CPF itself.
+                SyncLock _cacheBeneficiarios
+                    _cacheBeneficiarios(cod) = beneficiario
+                End SyncLock
+                lista.Add(New ListItem($"{beneficiario.Nome} ({cod})", If(String.IsNullOrEmpty(cod), beneficiario.CpfCnpj, cod)))
             Next
             Return lista
         Catch ex As Exception
@@ -111,7 +113,7 @@ Public Class BeneficiariosIntegracao
     End Function
 
     ''' <summary>
-    ''' Unlike ListarSensedia, this does not clear the cache, so entries from earlier searches
+    ''' Like ListarSensedia, this does not clear the cache, so entries from earlier searches
     ''' remain.
     ''' </summary>
     Private Shared Function ListarSensediaComDetalhes(telefone As String) As List(Of ResultadoPesquisa)
@@ -128,10 +130,12 @@ Public Class BeneficiariosIntegracao
                 Dim cod = If(beneficiario.CodCliente, String.Empty)
                 ' Must come before the detail lookup, which reads the cache to find the CPF for
                 ' this code.
-                _cacheBeneficiarios(cod) = beneficiario
+                SyncLock _cacheBeneficiarios
+                    _cacheBeneficiarios(cod) = beneficiario
+                End SyncLock
                 ' Makes one more API call per listed member. Members whose details come back as
                 ' Nothing are left out.
-                Dim detalhes = ObterDetalhesPorCpfSensedia(cod)
+                Dim detalhes = ObterDetalhesPorCpfSensedia(If(String.IsNullOrEmpty(cod), beneficiario.CpfCnpj, cod))
                 If detalhes IsNot Nothing Then lista.Add(detalhes)
             Next
             Return lista
@@ -163,11 +167,13 @@ Public Class BeneficiariosIntegracao
             ' directly therefore works too, with an empty code.
             Dim cpf = chave
             Dim cod = String.Empty
-            If _cacheBeneficiarios.ContainsKey(chave) Then
-                Dim cachedClient = _cacheBeneficiarios(chave)
-                cpf = cachedClient.CpfCnpj
-                cod = If(cachedClient.CodCliente, String.Empty)
-            End If
+            SyncLock _cacheBeneficiarios
+                If _cacheBeneficiarios.ContainsKey(chave) Then
+                    Dim cachedClient = _cacheBeneficiarios(chave)
+                    cpf = cachedClient.CpfCnpj
+                    cod = If(cachedClient.CodCliente, String.Empty)
+                End If
+            End SyncLock
 
             Dim detalhes = SensediaIntegracao.DetalhesBeneficiario(cpf, cod)
             If detalhes IsNot Nothing Then
@@ -297,9 +303,11 @@ Public Class BeneficiariosIntegracao
     ''' </summary>
     Public Shared Function ObterCpfPorCarteira(carteira As String) As String
         If String.IsNullOrWhiteSpace(carteira) Then Return String.Empty
-        If _cacheBeneficiarios.ContainsKey(carteira) Then
-            Return _cacheBeneficiarios(carteira).CpfCnpj
-        End If
+        SyncLock _cacheBeneficiarios
+            If _cacheBeneficiarios.ContainsKey(carteira) Then
+                Return _cacheBeneficiarios(carteira).CpfCnpj
+            End If
+        End SyncLock
         Return String.Empty
     End Function
 

@@ -212,7 +212,7 @@ Namespace Checklist
 				If ciencia.CarregaAK1(codUsuario, codEquipe, t) Then
 					' The stored time only moves forward: an older datahora leaves it unchanged,
 					' though the record is still saved.
-					If ciencia.Datahora < datahora Then
+					If Not ciencia.Datahora.HasValue OrElse ciencia.Datahora.Value < datahora Then
 						ciencia.Datahora = datahora
 					End If
 				Else
@@ -225,7 +225,7 @@ Namespace Checklist
 				ciencia.Salva(t)
 				DBControl.FinalizaTransacao(t, True)
 			Catch ex As Exception
-				DBControl.FinalizaTransacao(t, True)
+				DBControl.FinalizaTransacao(t, False)
 				Throw
 			End Try
 		End Sub

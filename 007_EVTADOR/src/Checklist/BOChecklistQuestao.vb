@@ -282,7 +282,7 @@ Namespace Checklist
 					If bogr.Ativo Then
 						' Each active group holding this question is deactivated once SemQuestoes
 						' reports it true; inactive groups are left as they are.
-						If bogr.SemQuestoes Then
+						If bogr.SemQuestoes(Trans) Then
 							bogr.Ativo = False
 							bogr.Salva(Trans)
 						End If

@@ -123,4 +123,21 @@ Public Class ChecklistTests
         Assert.True(aceito.CarregaAK1(5801, segundo.CodChecklistTermo.Value))
     End Sub
 
+    <Fact>
+    Public Sub RespostaMultiplaCorrigidaPassaAConforme()
+        Banco.Inicializa()
+        Dim questao As New BOChecklistQuestao With {.Nome = "Vistoria Itens do kit", .TipoQuestao = eChecklistTipoQuestao.SelecaoMultipla,
+            .Obrigatorio = True, .UltimoValor = False, .Ativo = False}
+        questao.Salva()
+        Call New BOChecklistValorLista With {.CodChecklistQuestao = questao.CodChecklistQuestao, .Valor = "Vencido", .Conforme = False, .Orientacao = "Repor"}.Salva()
+        Call New BOChecklistValorLista With {.CodChecklistQuestao = questao.CodChecklistQuestao, .Valor = "Completo", .Conforme = True}.Salva()
+        Dim orientacao As String = Nothing
+        Dim resposta As New BOChecklistResposta With {.CodChecklistQuestao = questao.CodChecklistQuestao, .RespostaTexto = "Vencido"}
+        Assert.True(resposta.AvaliaResposta(orientacao) AndAlso resposta.Conforme = False)
+        ' Evaluated again once the kit is complete, the same answer becomes conforming.
+        resposta.RespostaTexto = "Completo"
+        Assert.True(resposta.AvaliaResposta(orientacao))
+        Assert.True(resposta.Conforme)
+    End Sub
+
 End Class

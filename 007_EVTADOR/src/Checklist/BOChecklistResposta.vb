@@ -334,6 +334,7 @@ Namespace Checklist
                     If Not String.IsNullOrWhiteSpace(RespostaTexto) Then
 
 
+                        Conforme = Nothing
                         ' Options are split on ';' with no trimming, so 'A; B' looks up ' B', and
                         ' empty segments are looked up too. Each option costs one query.
                         For Each value In RespostaTexto.Split(";"c)

@@ -182,7 +182,7 @@ Public Class DBChecklistAcao
                     sql.Append(" ) ")
                 End If
 
-                sql.Append("ORDER BY NOME ")
+                sql.Append("ORDER BY 2 ")
 
                 oCmd.CommandText = sql.ToString
                 oCmd.Connection = Conn

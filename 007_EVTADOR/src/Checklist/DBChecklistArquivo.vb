@@ -148,7 +148,7 @@ Public Class DBChecklistArquivo
                     sb.AppendFormat("TOP {0} ", nMaxReg.ToString())
                 End If
                 sb.Append("COD_CHECKLIST_ARQUIVO")
-                sb.Append(", COD_CHECKLIST_RESPOSTA +  NOME ")
+                sb.Append(", CAST(COD_CHECKLIST_RESPOSTA AS VARCHAR(12)) +  NOME ")
                 sb.Append("FROM")
                 sb.Append("	CHECKLIST_ARQUIVOS AS P ")
                 ' MontaFiltros sets bWhere when it writes WHERE, so the exclusion clause knows

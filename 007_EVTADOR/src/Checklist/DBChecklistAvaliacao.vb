@@ -180,7 +180,7 @@ Public Class DBChecklistAvaliacao
 					_sql.Append(Codes.ToString())
 					_sql.Append(" ) ")
 				End If
-				_sql.Append("ORDER BY NOME ")
+				_sql.Append("ORDER BY COD_CHECKLIST_AVALIACAO ")
 				_cmd.CommandText = _sql.ToString()
 				_cmd.Connection = _cn
 				If (Not Trans Is Nothing) Then
@@ -719,7 +719,7 @@ Public Class DBChecklistAvaliacao
             If obj._Datahora.HasValue Then
 				.Parameters.AddWithValue("@DATAHORA", obj._Datahora.Value)
 			Else
-				.Parameters.Add("@DATAHORA", SqlDbType.Int)
+				.Parameters.Add("@DATAHORA", SqlDbType.DateTime)
 				.Parameters("@DATAHORA").Value = DBNull.Value
 			End If
 			If obj._SemPendencias.HasValue Then

@@ -172,7 +172,7 @@ Public Class DBChecklistAvaliacaoGrupo
         sql.Append("SELECT" + vbTab)
         ' TOP is added only for a positive nMaxReg. Zero or a negative value returns every row.
         If nMaxReg > 0 Then sql.AppendFormat("TOP {0} ", nMaxReg.ToString)
-        sql.Append("COD_CHECKLIST_AVALIACAO_GRUPO, COD_CHECKLIST_GRUPO +  COD_CHECKLIST_AVALIACAO ")
+        sql.Append("COD_CHECKLIST_AVALIACAO_GRUPO, CAST(COD_CHECKLIST_GRUPO AS VARCHAR(10)) + ' - ' + CAST(COD_CHECKLIST_AVALIACAO AS VARCHAR(10)) ")
         sql.Append("FROM" + vbTab + "CHECKLIST_AVALIACOES_GRUPOS AS P ")
 
         MontaFiltros(Filtro, sql, oCmd, bWhere)
@@ -199,7 +199,7 @@ Public Class DBChecklistAvaliacaoGrupo
           sql.Append(" ) ")
         End If
 
-        sql.Append("ORDER BY NOME ")
+        sql.Append("ORDER BY COD_CHECKLIST_GRUPO, COD_CHECKLIST_AVALIACAO ")
 
         oCmd.CommandText = sql.ToString
         oCmd.Connection = oConn

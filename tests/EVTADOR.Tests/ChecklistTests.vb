@@ -140,4 +140,18 @@ Public Class ChecklistTests
         Assert.True(resposta.Conforme)
     End Sub
 
+    <Fact>
+    Public Sub ListaDosGruposDoTipoMostraGrupoETipo()
+        Banco.Inicializa()
+        Dim tipo As New BOChecklistTipo With {.Nome = "Vistoria Lista", .TipoObjeto = eChecklistTipoObjeto.Veiculo, .Ativo = False}
+        tipo.Salva()
+        Dim grupo As New BOChecklistGrupo With {.Nome = "Vistoria Lista Cabine", .TipoObjeto = eChecklistTipoObjeto.Veiculo, .Ativo = False}
+        grupo.Salva()
+        Call New BOChecklistGrupoTipo With {.CodChecklistTipo = tipo.CodChecklistTipo, .CodChecklistGrupo = grupo.CodChecklistGrupo, .Ordem = 1}.Salva()
+        Using lista As New ListBox
+            BOChecklistGrupoTipo.CarregaListaAK1(lista, New FiltroChecklistGrupoTipo With {.CodChecklistTipo = tipo.CodChecklistTipo})
+            Assert.Equal($"{grupo.CodChecklistGrupo} - {tipo.CodChecklistTipo}", Assert.Single(lista.Items.Cast(Of SyleNia.ListItem)()).Text)
+        End Using
+    End Sub
+
 End Class

@@ -226,7 +226,7 @@ Namespace Checklist
                     If nMaxReg > 0 Then
                         sb.AppendFormat("TOP {0} ", nMaxReg.ToString())
                     End If
-                    sb.Append("COD_CHECKLIST_GRUPO_TIPO, COD_CHECKLIST_GRUPO +  COD_CHECKLIST_TIPO ")
+                    sb.Append("COD_CHECKLIST_GRUPO_TIPO, CAST(COD_CHECKLIST_GRUPO AS VARCHAR(11)) + ' - ' + CAST(COD_CHECKLIST_TIPO AS VARCHAR(11)) ")
                     sb.Append("FROM	CHECKLIST_GRUPOS_TIPOS AS P ")
                     ' The filters go in before the exception list, which relies on bWhere to pick
                     ' WHERE or AND.
@@ -260,7 +260,7 @@ Namespace Checklist
 						sb.Append(" ) ")
 					End If
 
-					sb.Append("ORDER BY NOME ")
+					sb.Append("ORDER BY COD_CHECKLIST_GRUPO, COD_CHECKLIST_TIPO ")
 
 					oCmd.CommandText = sb.ToString()
 					oCmd.Connection = cnt
@@ -357,7 +357,7 @@ Namespace Checklist
                         sb.Append(" ) ")
                     End If
 
-                    sb.Append("ORDER BY NOME ")
+                    sb.Append("ORDER BY COD_CHECKLIST_TIPO, ORDEM ")
 
                     oCmd.CommandText = sb.ToString()
                     oCmd.Connection = cnt

@@ -477,7 +477,7 @@ Public Class DBChecklistPermissaoEquipe
 						sb.Append("	,COD_TIPO_EQUIPE = @COD_TIPO_EQUIPE ")
 						sb.Append("WHERE	COD_CHECKLIST_PERMISSAO_EQUIPE = @COD_CHECKLIST_PERMISSAO_EQUIPE ")
 						' The update matches only while the stored TSTAMP still equals the value
-						' read at load, which CarregaDR kept as an INT. If the row was changed or
+						' read at load or by the last Salva, kept as an INT. If the row was changed or
 						' deleted since then, no row matches and the check below reports a
 						' conflict.
 						sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
@@ -510,6 +510,13 @@ Public Class DBChecklistPermissaoEquipe
 						cm.CommandText = "SELECT @@IDENTITY"
 						obj._CodChecklistPermissaoEquipe = CType(cm.ExecuteScalar, Integer)
 					End If
+
+					' The stored TSTAMP is read back in the same INT form SqlSelect returns, so the
+					' next update of this object compares against the current value.
+					cm.Parameters.Clear()
+					cm.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_PERMISSOES_EQUIPES WHERE COD_CHECKLIST_PERMISSAO_EQUIPE = @COD_CHECKLIST_PERMISSAO_EQUIPE"
+					cm.Parameters.AddWithValue("@COD_CHECKLIST_PERMISSAO_EQUIPE", obj._CodChecklistPermissaoEquipe.Value)
+					obj._Tstamp = CType(cm.ExecuteScalar, Integer)
 				End With
 			End Using
 

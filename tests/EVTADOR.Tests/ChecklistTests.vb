@@ -154,4 +154,17 @@ Public Class ChecklistTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub QuestaoSalvaDeNovoSemRecarregar()
+        Banco.Inicializa()
+        Dim questao As New BOChecklistQuestao With {.Nome = "Vistoria Extintor", .TipoQuestao = eChecklistTipoQuestao.SelecaoSimples,
+            .Obrigatorio = True, .UltimoValor = False, .Ativo = False}
+        questao.Salva()
+        Call New BOChecklistValorLista With {.CodChecklistQuestao = questao.CodChecklistQuestao, .Valor = "Carregado", .Conforme = True}.Salva()
+        ' The same object, just inserted, is activated and saved again.
+        questao.Ativo = True
+        questao.Salva()
+        Assert.True(questao.Carrega(questao.CodChecklistQuestao.Value) AndAlso questao.Ativo)
+    End Sub
+
 End Class

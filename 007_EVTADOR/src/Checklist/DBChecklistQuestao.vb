@@ -429,8 +429,8 @@ Nome As String, _
 
 
 	''' <summary>
-	''' Inserts when obj has no id and updates otherwise. obj._Tstamp is not refreshed here, so a
-	''' later Salva of the same object compares against the value read at load.
+	''' Inserts when obj has no id and updates otherwise. obj._Tstamp is refreshed after the
+	''' write, so a later Salva of the same object compares against the value just saved.
 	''' </summary>
 	Public Shared Sub Salva(ByRef obj As BOChecklistQuestao, Optional ByVal Trans As Object = Nothing)
 		Dim sConn As SqlClient.SqlConnection = Nothing
@@ -500,7 +500,7 @@ Nome As String, _
 						sSQL.Append("	,VALOR_PADRAO = @VALOR_PADRAO ")
 						sSQL.Append("WHERE	COD_CHECKLIST_QUESTAO = @COD_CHECKLIST_QUESTAO ")
 						' The row is updated only if its TSTAMP still equals the value read by
-						' CarregaDR, which SqlSelect cast to INT; @TSTAMP is cast back to
+						' CarregaDR or by the last Salva, both as INT; @TSTAMP is cast back to
 						' TIMESTAMP for the comparison. If another writer changed or deleted the
 						' row, no row is affected.
 						sSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
@@ -535,6 +535,11 @@ Nome As String, _
 					oCmd.CommandText = "SELECT @@IDENTITY"
 					obj._CodChecklistQuestao = CInt(oCmd.ExecuteScalar)
 				End If
+
+				oCmd.Parameters.Clear()
+				oCmd.Parameters.AddWithValue("@COD_CHECKLIST_QUESTAO", obj._CodChecklistQuestao.Value)
+				oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_QUESTOES WHERE COD_CHECKLIST_QUESTAO = @COD_CHECKLIST_QUESTAO"
+				obj._Tstamp = CInt(oCmd.ExecuteScalar)
 			End Using
 
 			If bTransInterno = False Then

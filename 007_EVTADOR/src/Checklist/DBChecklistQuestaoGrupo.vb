@@ -342,7 +342,7 @@ Public Class DBChecklistQuestaoGrupo
 					sql.Append(" ) ")
 				End If
 
-				sql.Append("ORDER BY NOME ")
+				sql.Append("ORDER BY COD_CHECKLIST_GRUPO, COD_CHECKLIST_QUESTAO ")
 
 				cmd.CommandText = sql.ToString()
 				cmd.Connection = cn
@@ -458,7 +458,7 @@ Public Class DBChecklistQuestaoGrupo
 					sql.Append(" ) ")
 				End If
 
-				sql.Append("ORDER BY NOME ")
+				sql.Append("ORDER BY COD_CHECKLIST_GRUPO, ORDEM ")
 				cmd.CommandText = sql.ToString()
 				cmd.Connection = cn
 				' Transacao?

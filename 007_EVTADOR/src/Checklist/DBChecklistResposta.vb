@@ -180,8 +180,8 @@ Public Class DBChecklistResposta
                 If nMaxReg > 0 Then
                     sb.AppendFormat("TOP {0} ", nMaxReg.ToString)
                 End If
-                sb.Append("COD_CHECKLIST_RESPOSTA, COD_CHECKLIST_QUESTAO + " & _
-               " COD_CHECKLIST_AVALIACAO_GRUPO ")
+                sb.Append("COD_CHECKLIST_RESPOSTA, CAST(COD_CHECKLIST_QUESTAO AS VARCHAR(11)) + ' - ' + " & _
+               " CAST(COD_CHECKLIST_AVALIACAO_GRUPO AS VARCHAR(11)) ")
                 sb.Append("FROM	CHECKLIST_RESPOSTAS AS P ")
 
                 ' MontaFiltros sets bWhere when it writes WHERE, so the exclusion clause below
@@ -210,7 +210,7 @@ Public Class DBChecklistResposta
                     sb.Append(oSB.ToString)
                     sb.Append(" ) ")
                 End If
-                sb.Append("ORDER BY NOME ")
+                sb.Append("ORDER BY COD_CHECKLIST_QUESTAO, COD_CHECKLIST_AVALIACAO_GRUPO ")
                 oCmd.CommandText = sb.ToString
                 oCmd.Connection = bConn
 

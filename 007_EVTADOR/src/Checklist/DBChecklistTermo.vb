@@ -499,15 +499,21 @@ Public Class DBChecklistTermo
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_TERMOSSingular")), exSql)
 			Else : ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_TERMOSSingular")), exSql)
 			End If
-			If Not bTransControl Then
-				Trans.Rollback()
+			If Not bTransControl AndAlso Trans IsNot Nothing Then
+				Try
+					Trans.Rollback()
+				Catch
+				End Try
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch erro As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_TERMOSSingular")), erro)
-			If Not bTransControl Then
-				Trans.Rollback()
+			If Not bTransControl AndAlso Trans IsNot Nothing Then
+				Try
+					Trans.Rollback()
+				Catch
+				End Try
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -720,9 +720,9 @@ PontoSaida:
 					Trans.Dispose()
 					Trans = Nothing
 				End If
+			Finally
+				If Not bHouveTransacao Then DBControl.ReleaseDBConnection(cn)
 			End Try
-
-			If Not bHouveTransacao Then DBControl.ReleaseDBConnection(cn)
 			If Not appEx Is Nothing Then
 				Throw appEx
 			End If

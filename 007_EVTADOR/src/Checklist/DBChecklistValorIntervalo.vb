@@ -636,14 +636,22 @@ Public Shared Sub Remove(ByRef obj As BOChecklistValorIntervalo, Optional ByVal 
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_VALORES_INTERVALOSSingular")), e)
 		End If
 		If Not WithTrans Then
-			Trans.Rollback()
+			' A failed rollback must not hide the original error or keep the connection.
+			Try
+				Trans.Rollback()
+			Catch
+			End Try
 			Trans.Dispose()
 			Trans = Nothing
 		End If
 	Catch e As Exception
 		ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_VALORES_INTERVALOSSingular")), e)
 		If Not WithTrans Then
-			Trans.Rollback()
+			' A failed rollback must not hide the original error or keep the connection.
+			Try
+				Trans.Rollback()
+			Catch
+			End Try
 			Trans.Dispose()
 			Trans = Nothing
 		End If

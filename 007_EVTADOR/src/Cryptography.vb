@@ -52,7 +52,7 @@ Public Class Cryptography
 
         Try
 
-            ClientOutFile = File.OpenWrite(OutputFileName)
+            ClientOutFile = File.Create(OutputFileName)
             ClientBinaryWriter = New BinaryWriter(ClientOutFile)
             Salt = SetEncKey(_SwordFish)
 
@@ -91,6 +91,12 @@ Public Class Cryptography
 
         Finally
 
+            If Not (ClientBinaryReader Is Nothing) Then
+                ClientBinaryReader.Close()
+            End If
+            If Not (ClientOutFile Is Nothing) Then
+                ClientOutFile.Close()
+            End If
             ClientOutFile = Nothing
             bytFileByte = Nothing
 
@@ -153,14 +159,14 @@ Public Class Cryptography
             ClientCryptoTransform = ClientDESCryptoServiceProvider.CreateDecryptor
             ClientCryptoStream = New CryptoStream(ClientInFile, ClientCryptoTransform, CryptoStreamMode.Read)
             ClientBinaryReader = New BinaryReader(ClientCryptoStream)
-            ClientBinaryWriter = New BinaryWriter(File.OpenWrite(OutputFileName))
+            ClientBinaryWriter = New BinaryWriter(File.Create(OutputFileName))
 
             Try
                 While True
                     bytFileByte = ClientBinaryReader.ReadByte
                     ClientBinaryWriter.Write(bytFileByte)
                 End While
-            Catch ex As Exception
+            Catch ex As EndOfStreamException
                 ex = Nothing
                 ClientBinaryWriter.Flush()
             End Try
@@ -174,6 +180,12 @@ Public Class Cryptography
             Throw ex
 
         Finally
+            If Not (ClientBinaryWriter Is Nothing) Then
+                ClientBinaryWriter.Close()
+            End If
+            If Not (ClientInFile Is Nothing) Then
+                ClientInFile.Close()
+            End If
             ClientInFile = Nothing
 
             If Not (ClientCryptoTransform Is Nothing) Then
@@ -231,12 +243,16 @@ Public Class Cryptography
 
             Dim DecryptedContent As New MemoryStream
             ClientCryptoStream.CopyTo(DecryptedContent)
+            ClientBinaryReader.Close()
             Return Encoding.Default.GetString(DecryptedContent.ToArray())
 
         Catch ex As Exception
             Throw ex
 
         Finally
+            If Not (ClientInFile Is Nothing) Then
+                ClientInFile.Close()
+            End If
             ClientInFile = Nothing
             ClientCryptoTransform = Nothing
 
@@ -263,6 +279,7 @@ Public Class Cryptography
         Try
             Salt = SetEncKey(_SwordFish)
             DstStream.Write(Salt, 0, 8)
+            InputStream.Position = 0
             SrcStream = New BinaryReader(InputStream)
             Dim CStream As New CryptoStream(DstStream, ClientDESCryptoServiceProvider.CreateEncryptor, CryptoStreamMode.Write)
             CStream.Write(SrcStream.ReadBytes(CInt(InputStream.Length)), 0, CInt(InputStream.Length))
@@ -439,7 +456,7 @@ Public Class Cryptography
             ClientDESCryptoServiceProvider.IV = PDB.GetBytes(ClientDESCryptoServiceProvider.BlockSize \ 8)
 
         Catch ex As Exception
-            ex = Nothing
+            Throw
 
         Finally
             PDB = Nothing

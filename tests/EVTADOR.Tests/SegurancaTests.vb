@@ -34,6 +34,24 @@ Public Class SegurancaTests
     End Sub
 
     <Fact>
+    Public Sub ArquivoCifradoPorCimaDeUmMaiorVoltaIgual()
+        Dim sPasta As String = Path.Combine(Path.GetTempPath(), "seguranca-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sPasta)
+        Try
+            Dim sOrigem As String = Path.Combine(sPasta, "a.txt"), sCifrada As String = Path.Combine(sPasta, "a.txt.TRUEAudio"), sVolta As String = Path.Combine(sPasta, "b.txt")
+            ' An earlier, longer run left both outputs behind.
+            File.WriteAllText(sCifrada, New String("x"c, 5000))
+            File.WriteAllText(sVolta, New String("y"c, 5000))
+            File.WriteAllText(sOrigem, "gravacao curta Seguranca")
+            BOSeguranca.EncriptaDecriptaArquivo(sOrigem, sCifrada, "chave seguranca", BOSeguranca.AcaoCriptografia.Encripta, False)
+            BOSeguranca.EncriptaDecriptaArquivo(sCifrada, sVolta, "chave seguranca", BOSeguranca.AcaoCriptografia.Decripta, False)
+            Assert.Equal("gravacao curta Seguranca", File.ReadAllText(sVolta))
+        Finally
+            Directory.Delete(sPasta, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub HasherValidaSoASenhaDoHash()
         Dim oHasher As New Hasher(24, 24, 1155)
         Dim aHash As Byte() = oHasher.ComputeHash("senha Seguranca", oHasher.GenerateSalt())

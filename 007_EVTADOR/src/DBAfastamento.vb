@@ -99,10 +99,11 @@ Public Class DBAfastamento
             Using oCmd As New SqlClient.SqlCommand
                 sSQL = New System.Text.StringBuilder()
                 sSQL.Append(SqlSelect)
+                sSQL.Append("LEFT JOIN PESSOAS X ON X.COD_PESSOA = P.COD_PESSOA ")
                 If nMaxReg > 0 Then
                     ' This runs before the filters are appended, so it only touches the leading
                     ' SELECT from SqlSelect. Example: nMaxReg 50 gives "SELECT TOP 50
-                    ' COD_AFASTAMENTO ...".
+                    ' P.COD_AFASTAMENTO ...".
                     sSQL.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                 End If
                 ' bExiste starts as False because SqlSelect has no WHERE. The first filter opens
@@ -350,7 +351,7 @@ Public Class DBAfastamento
                 Else
                     sb.Append(" AND ")
                 End If
-                sb.Append("	COD_AFASTAMENTO_TIPO = @CodAfastamentoTipo ")
+                sb.Append("	P.COD_AFASTAMENTO_TIPO = @CodAfastamentoTipo ")
                 oCmd.Parameters.AddWithValue("@CodAfastamentoTipo", Filtro.CodAfastamentoTipo.Value)
 			End If
 
@@ -361,7 +362,7 @@ Public Class DBAfastamento
                 Else
                     sb.Append(" AND ")
                 End If
-                sb.Append("	COD_AFASTAMENTO_TIPO >= @CodAfastamentoTipoI ")
+                sb.Append("	P.COD_AFASTAMENTO_TIPO >= @CodAfastamentoTipoI ")
                 oCmd.Parameters.AddWithValue("@CodAfastamentoTipoI", Filtro.CodAfastamentoTipoI.Value)
             End If
 
@@ -372,7 +373,7 @@ Public Class DBAfastamento
                 Else
                     sb.Append(" AND ")
                 End If
-                sb.Append("	COD_AFASTAMENTO_TIPO <= @CodAfastamentoTipoF ")
+                sb.Append("	P.COD_AFASTAMENTO_TIPO <= @CodAfastamentoTipoF ")
                 oCmd.Parameters.AddWithValue("@CodAfastamentoTipoF", Filtro.CodAfastamentoTipoF.Value)
             End If
 
@@ -386,7 +387,7 @@ Public Class DBAfastamento
                 Else
                     sb.Append(" AND ")
                 End If
-                sb.Append("	COD_CENTRAL = @CodCentral ")
+                sb.Append("	P.COD_CENTRAL = @CodCentral ")
                 oCmd.Parameters.AddWithValue("@CodCentral", Filtro.CodCentral.Value)
 			End If
 
@@ -397,7 +398,7 @@ Public Class DBAfastamento
                 Else
                     sb.Append(" AND ")
                 End If
-                sb.Append("	COD_CENTRAL >= @CodCentralI ")
+                sb.Append("	P.COD_CENTRAL >= @CodCentralI ")
                 oCmd.Parameters.AddWithValue("@CodCentralI", Filtro.CodCentralI.Value)
             End If
 
@@ -408,7 +409,7 @@ Public Class DBAfastamento
                 Else
                     sb.Append(" AND ")
                 End If
-                sb.Append("	COD_CENTRAL <= @CodCentralF ")
+                sb.Append("	P.COD_CENTRAL <= @CodCentralF ")
                 oCmd.Parameters.AddWithValue("@CodCentralF", Filtro.CodCentralF.Value)
             End If
 
@@ -422,8 +423,8 @@ Public Class DBAfastamento
                 Else
                     sb.Append(" AND ")
                 End If
-                ' The P. and X. prefixes refer to the aliases of the query in
-                ' CarregaListaAK1Excecao. SqlSelect defines neither alias.
+                ' The P. and X. prefixes refer to the aliases of the queries in
+                ' CarregaListaAK1Excecao and CarregaArray. SqlSelect defines the P alias.
                 sb.Append("	P.COD_PESSOA = @CodPessoa ")
                 oCmd.Parameters.AddWithValue("@CodPessoa", Filtro.CodPessoa.Value)
 			End If
@@ -545,10 +546,11 @@ Public Class DBAfastamento
                     sb.Append(" AND ")
                 End If
                 ' Conflict test: matches an existing leave whose period contains either the new
-                ' start or the new end. The period runs from DATA_INICIO to DATA_INICIO plus
-                ' DIAS_AFASTAMENTO, with both ends inclusive. Example: an existing start on day 8
-                ' with 3 days spans day 8 to day 11, so a new leave starting on day 10 matches.
-                sb.Append(" ( @DataInicioI BETWEEN DATA_INICIO AND DATEADD(day, DIAS_AFASTAMENTO,DATA_INICIO) OR @DataFim BETWEEN DATA_INICIO AND DATEADD(day, DIAS_AFASTAMENTO,DATA_INICIO) )")
+                ' start or the new end, or that starts inside the new period. The period runs from
+                ' DATA_INICIO to DATA_INICIO plus DIAS_AFASTAMENTO, with both ends inclusive.
+                ' Example: an existing start on day 8 with 3 days spans day 8 to day 11, so a new
+                ' leave starting on day 10 matches.
+                sb.Append(" ( @DataInicioI BETWEEN DATA_INICIO AND DATEADD(day, DIAS_AFASTAMENTO,DATA_INICIO) OR @DataFim BETWEEN DATA_INICIO AND DATEADD(day, DIAS_AFASTAMENTO,DATA_INICIO) OR DATA_INICIO BETWEEN @DataInicioI AND @DataFim )")
                 ' The new end is the start plus the days, so a start on day 10 with 5 days gives
                 ' day 15. CDbl is there because AddDays takes a Double.
                 oCmd.Parameters.AddWithValue("@DataFim",  Filtro.DataInicioI.Value.AddDays(CDbl( Filtro.DiasAfastamento.Value ))  )
@@ -590,13 +592,13 @@ Public Class DBAfastamento
 
         ' CarregaDR reads columns by name, so this list must include every column it reads, though
         ' the order does not matter.
-        sb.Append("SELECT	COD_AFASTAMENTO ")
-        sb.Append("	,COD_AFASTAMENTO_TIPO ")
-        sb.Append("	,COD_CENTRAL ")
-        sb.Append("	,COD_PESSOA ")
-        sb.Append("	,DATA_INICIO ")
-        sb.Append("	,DIAS_AFASTAMENTO ")
-        sb.Append("FROM	AFASTAMENTOS ")
+        sb.Append("SELECT	P.COD_AFASTAMENTO ")
+        sb.Append("	,P.COD_AFASTAMENTO_TIPO ")
+        sb.Append("	,P.COD_CENTRAL ")
+        sb.Append("	,P.COD_PESSOA ")
+        sb.Append("	,P.DATA_INICIO ")
+        sb.Append("	,P.DIAS_AFASTAMENTO ")
+        sb.Append("FROM	AFASTAMENTOS AS P ")
 
 		return sb.ToString
     End Function
@@ -664,6 +666,7 @@ Public Class DBAfastamento
         Using oCmd As New SqlClient.SqlCommand()
         	oCmd.Connection = oDBConn
         	oCmd.Transaction = Trans
+            Try
             Dim sSQL As New System.Text.StringBuilder
             oCmd.CommandText = "DELETE from ESCALAS_ALOCACAO where COD_PESSOA=@COD_PESSOA and COD_ESCALAS in "
             oCmd.CommandText &= "(select COD_ESCALAS "
@@ -690,8 +693,17 @@ Public Class DBAfastamento
                 Trans.Dispose
                 Trans = Nothing
             End If
+            Catch
+                If Trans IsNot Nothing Then
+                    Trans.Rollback
+                    Trans.Dispose
+                    Trans = Nothing
+                End If
+                Throw
+            Finally
+                DBControl.ReleaseDBConnection(oDBConn)
+            End Try
         End Using
-        DBControl.ReleaseDBConnection(oDBConn)
     End Sub
     ''' <summary>
     ''' Rotina que grava o objeto no banco de dados. 

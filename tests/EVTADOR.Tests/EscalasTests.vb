@@ -103,4 +103,22 @@ Public Class EscalasTests
                 .TipoTurno = BOTurno.enumTipoTurno.Turno_Horario_Dia, .CodTurnosHorarios = 1}.Salva())
     End Sub
 
+    <Fact>
+    Public Sub AfastamentosDaPessoaSaoListadosEOQueEnvolveOutroERecusado()
+        Banco.Inicializa()
+        Dim oTipo As New BOAfastamentoTipo With {.Ativo = True, .CodCentral = 1, .Motivo = "Escalas Licença"}
+        oTipo.Salva()
+        DBControl.ExecuteSQL("INSERT INTO PESSOAS (NOME, COD_FP, ATIVO) VALUES ('Escalas Licenciada', 33, 1)")
+        Dim nCodPessoa As Integer = CInt(DBControl.CarregaDT("SELECT COD_PESSOA FROM PESSOAS WHERE NOME = 'Escalas Licenciada'", Nothing).Rows(0)(0))
+        Call New BOAfastamento With {.CodAfastamentoTipo = oTipo.CodAfastamentoTipo, .CodCentral = 1, .CodPessoa = nCodPessoa, .DataInicio = #8/10/2031#, .DiasAfastamento = 2}.Salva()
+
+        Dim aDaPessoa = BOAfastamento.CarregaArray(New FiltroAfastamento With {.CodPessoa = nCodPessoa})
+        Assert.Equal(#8/10/2031#, aDaPessoa.Single().DataInicio.Value)
+
+        ' A leave from 8/5 to 8/15 takes in the one from 8/10 to 8/12.
+        Dim ex = Assert.Throws(Of ApplicationException)(
+            Sub() Call New BOAfastamento With {.CodAfastamentoTipo = oTipo.CodAfastamentoTipo, .CodCentral = 1, .CodPessoa = nCodPessoa, .DataInicio = #8/5/2031#, .DiasAfastamento = 10}.Salva())
+        Assert.StartsWith("Já existe um cadastro de afastamento", ex.Message)
+    End Sub
+
 End Class

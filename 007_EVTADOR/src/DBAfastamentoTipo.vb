@@ -449,7 +449,7 @@ Public Class DBAfastamentoTipo
         ' TSTAMP is cast to INT so it fits the Int32? field; Salva casts it back for the
         ' concurrency comparison.
         sql.Append(vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
-        sql.Append("FROM" & vbTab & "AFASTAMENTO_TIPOS ")
+        sql.Append("FROM" & vbTab & "AFASTAMENTO_TIPOS AS P ")
 
         Return sql.ToString
 

@@ -194,7 +194,9 @@ Public Class DBAlertaCerca
                 ' nMaxReg of 0 or less means no row limit; for example 20 gives "SELECT TOP 20
                 ' ".
                 If nMaxReg > 0 Then sb.AppendFormat("TOP {0} ", nMaxReg.ToString)
-                sb.Append("COD_AC, COD_DECISAO + COD_EQUIPE + COD_EVENTO + COD_LOCAL + DATAHORA + TIPO_ALERTA ")
+                sb.Append("COD_AC, ISNULL(CAST(COD_DECISAO AS VARCHAR(11)), '') + ' ' + ISNULL(CAST(COD_EQUIPE AS VARCHAR(11)), '') + ' ' ")
+                sb.Append("+ ISNULL(CAST(COD_EVENTO AS VARCHAR(11)), '') + ' ' + ISNULL(CAST(COD_LOCAL AS VARCHAR(11)), '') + ' ' ")
+                sb.Append("+ ISNULL(CONVERT(VARCHAR(19), DATAHORA, 120), '') + ' ' + ISNULL(CAST(TIPO_ALERTA AS VARCHAR(11)), '') ")
                 sb.Append("FROM	ALERTAS_CERCA AS P ")
                 '
                 '   Aplica filtros

@@ -142,7 +142,7 @@ Public Class DBAlertaCercaUsuario
                 ' TOP is added only for nMaxReg > 0. Zero or a negative value returns every
                 ' matching row.
                 sb.Append("SELECT	" & If(nMaxReg > 0, String.Format("TOP {0} ", nMaxReg.ToString()), ""))
-                sb.Append("COD_ACU, COD_AC + COD_USUARIO ")
+                sb.Append("COD_ACU, CAST(COD_AC AS VARCHAR(20)) + ' - ' + CAST(COD_USUARIO AS VARCHAR(20)) ")
                 sb.Append("FROM	ALERTAS_CERCA_USUARIOS AS P ")
                 ' Filtro
                 MontaFiltros(Filtro, sb, Gravacmd, bWhere)

@@ -551,7 +551,7 @@ Public Class DBAlertaTerceirizada
                 Trans = oConn.BeginTransaction
             End If
 
-            Dim alertas() As BOAlertaTerceirizada = BOAlertaTerceirizada.CarregaArray(New FiltroAlertaTerceirizada() With {.CodChamado = codChamado}, 0, eDatabases.Producao, Nothing)
+            Dim alertas() As BOAlertaTerceirizada = BOAlertaTerceirizada.CarregaArray(New FiltroAlertaTerceirizada() With {.CodChamado = codChamado}, 0, currentDB, Trans)
             For Each alerta In alertas
                 alerta.NaoPerturbar = naoPerturbar
                 ' Passing Trans keeps Salva from opening and committing its own transaction for

@@ -173,7 +173,7 @@ Public Class DBAmbulancia
 				oList.Items.Clear()
 				Do While oDR.Read
 					' Label (column 2) is passed first, code (column 1) second.
-					oList.Items.Add(New SyleNia.ListItem(CStr(oDR(1)), CStr(oDR(0))))
+					oList.Items.Add(New SyleNia.ListItem(If(oDR.IsDBNull(1), String.Empty, CStr(oDR(1))), CStr(oDR(0))))
 				Loop
 
 				oDR.Close()

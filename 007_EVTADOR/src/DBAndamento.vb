@@ -651,7 +651,7 @@ Public Class DBAndamento
                     Dim sMotivos As String = ParametrosMotivos(oCmd, Filtro.MotivosAndamento)
                     If Not bWhere Then sb.Append(" WHERE ") : bWhere = True Else sb.Append(" AND ")
                     sb.AppendFormat(" (P.SITUACAO<>{0} AND P.SITUACAO<>{1})", 5, 6)
-                    sb.AppendFormat(" AND (P.MOTIVO IN ({0}))", sMotivos)
+                    If sMotivos <> String.Empty Then sb.AppendFormat(" AND (P.MOTIVO IN ({0}))", sMotivos)
                 Else
                     ' The motive parameters are bound before the optional timestamp cut. The cut
                     ' goes straight into the SQL text and does not depend on them.
@@ -661,7 +661,7 @@ Public Class DBAndamento
                         sb.AppendFormat(" CAST(P.[TSTAMP] AS INT) > {0} AND ", Filtro.Timestamp)
                     End If
                     sb.AppendFormat(" (P.SITUACAO<>{0} )", 6)
-                    sb.AppendFormat(" AND (P.MOTIVO IN ({0}))", sMotivos)
+                    If sMotivos <> String.Empty Then sb.AppendFormat(" AND (P.MOTIVO IN ({0}))", sMotivos)
                     sb.Append(" AND (P.DATAHORA_PREVISTA <= Getdate() OR P.DATAHORA_PREVISTA IS NULL) ")       'não exibe os agendamentos para a Data/Hora Futura
                 End If
             Else
@@ -678,11 +678,13 @@ Public Class DBAndamento
                         ' the list. Situation 6 rows therefore come back only when COD_LIGACAO is
                         ' set.
                         sb.AppendFormat(" AND (( P.SITUACAO<>{0} ", 6)
-                        If Not Filtro.MotivosAndamento = String.Empty Then
+                        If sMotivos <> String.Empty Then
                             sb.AppendFormat(" AND P.MOTIVO IN ({0}) ) ", sMotivos)
+                            sb.AppendFormat("  OR (P.COD_LIGACAO IS NOT NULL) ")
+                            sb.AppendFormat("      AND P.MOTIVO IN ({0}) ) ", sMotivos)
+                        Else
+                            sb.Append(" ) OR (P.COD_LIGACAO IS NOT NULL) ) ")
                         End If
-                        sb.AppendFormat("  OR (P.COD_LIGACAO IS NOT NULL) ")
-                        sb.AppendFormat("      AND P.MOTIVO IN ({0}) ) ", sMotivos)
 
                     Else    'sem timestamp
                         '=> filtra por motivo e nao retorna as logicas.
@@ -714,7 +716,7 @@ Public Class DBAndamento
 
             If Not Filtro.DatahoraPrevistaI Is Nothing Then
                 If Not bWhere Then sb.Append(" WHERE ") : bWhere = True Else sb.Append(" AND ")
-                sb.Append("	((P.DATAHORA_PREVISTA <= @HoraPrevistaI OR P.DATAHORA_PREVISTA >= @HoraPrevistaI) OR (P.DATAHORA_PREVISTA IS NULL AND P.HORA_INICIO < @HoraPrevistaI2)) ")
+                sb.Append("	((P.DATAHORA_PREVISTA >= @HoraPrevistaI) OR (P.DATAHORA_PREVISTA IS NULL AND P.HORA_INICIO < @HoraPrevistaI2)) ")
                 ' Only the date part is used. A value at 14:30 on some day binds @HoraPrevistaI to
                 ' that day at 00:00 and @HoraPrevistaI2 to the next day at 00:00. Rows without a
                 ' forecast then need HORA_INICIO before the end of that day.
@@ -1516,6 +1518,7 @@ Public Class DBAndamento
             End Using
 
         Catch ex As System.Exception
+            FechaDataReader(oDR)
             exReturn = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteCargaDo"), TeldeRex.ML.Valor("TabANDAMENTOSSingular")), ex)
         End Try
 
@@ -1569,21 +1572,22 @@ Public Class DBAndamento
                 sbSQL.Append("	,A.DESCRICAO AS DESCRICAO ")
                 sbSQL.Append("	,ISNULL(LO.ENDERECO, '') AS ENDERECO, ISNULL(LO.NUMERAL, '') AS NUMERAL, B.NOME AS BAIRRO, C.NOME AS CIDADE  ")
                 sbSQL.Append("	,LO.INFO_GPS ")
-                sbSQL.Append(" ,P.NOME AS PACIENTE, P.COD_PACIENTE AS COD_PACIENTE ")
+                sbSQL.Append(" ,PA.NOME AS PACIENTE, PA.COD_PACIENTE AS COD_PACIENTE ")
                 sbSQL.Append(" ,D.COD_EQUIPE AS COD_EQUIPE ")
 
                 sbSQL.Append(" FROM	ANDAMENTOS A WITH(READPAST) ")
+                sbSQL.Append(" INNER JOIN ANDAMENTOS P WITH(READPAST) ON P.COD_ANDAMENTO = A.COD_ANDAMENTO ")
                 sbSQL.Append(" INNER JOIN LOCAIS LO ON LO.COD_LOCAL = A.COD_ORIGEM  ")
                 sbSQL.Append(" INNER JOIN BAIRROS B ON B.COD_BAIRRO = LO.COD_BAIRRO ")
                 sbSQL.Append(" INNER JOIN CIDADES C ON C.COD_CIDADE = B.COD_CIDADE ")
                 sbSQL.Append(" INNER JOIN ESTADOS E ON E.COD_ESTADO = C.COD_ESTADO ")
                 ' Inner join: records whose call has no patient are not listed. There is one row
                 ' per patient.
-                sbSQL.Append(" INNER JOIN PACIENTES P ON P.COD_CHAMADO = A.COD_CHAMADO ")
+                sbSQL.Append(" INNER JOIN PACIENTES PA ON PA.COD_CHAMADO = A.COD_CHAMADO ")
                 ' Only decisions with DECISAO 1 or 10 are joined. A patient with several such
                 ' decisions gives several rows; a patient with none still appears, with a null
                 ' COD_EQUIPE.
-                sbSQL.Append(" LEFT OUTER JOIN DECISOES D ON D.COD_PACIENTE = P.COD_PACIENTE AND (D.DECISAO = 10 OR D.DECISAO = 1)  ")
+                sbSQL.Append(" LEFT OUTER JOIN DECISOES D ON D.COD_PACIENTE = PA.COD_PACIENTE AND (D.DECISAO = 10 OR D.DECISAO = 1)  ")
                 sbSQL.Append(" LEFT JOIN EQUIPES EQ ON EQ.COD_EQUIPE = D.COD_EQUIPE ")
                 sbSQL.Append(" LEFT JOIN VEICULOS V ON V.COD_VEICULO = EQ.COD_VEICULO  ")
 
@@ -1673,8 +1677,8 @@ Public Class DBAndamento
                 ' Only a positive nMaxReg adds TOP.
                 If nMaxReg > 0 Then sbSQL.AppendFormat("TOP {0} ", nMaxReg.ToString)
                 sbSQL.Append("COD_ANDAMENTO, COD_CHAMADO ")
-                sbSQL.Append("FROM	ANDAMENTOS AS A ")
-                sbSQL.Append(" WHERE (A.SITUACAO = 1 OR A.SITUACAO = 2 OR A.SITUACAO = 3 OR A.SITUACAO = 7) ")
+                sbSQL.Append("FROM	ANDAMENTOS AS P ")
+                sbSQL.Append(" WHERE (P.SITUACAO = 1 OR P.SITUACAO = 2 OR P.SITUACAO = 3 OR P.SITUACAO = 7) ")
 
                 ' The fixed WHERE is already written, so both MontaFiltros and the exception list
                 ' continue with AND.

@@ -58,6 +58,18 @@ Public Class ChamadosTests
         Assert.Equal(0, BOAndamento.CarregaDT(filtro).Rows.Count)
     End Sub
 
+    ''' <summary>Showing the scheduled calls without choosing a reason lists the open calls of the region.</summary>
+    <Fact>
+    Public Sub QuadroComAgendadosSemMotivoListaOsChamadosDaRegiao()
+        Banco.Inicializa()
+        Dim c = CenarioOperacao.Novo("Agendados", eDireitos.AberturaChamadoSocorro)
+        Dim codigo = BOChamado.AbreChamado(c.DadosSocorro("Lia Agendados", "Falta de ar")).CodChamado.Value
+
+        Dim quadro = BOAndamento.CarregaDT(New FiltroAndamento With {.ExibirAgendados = True, .ListaRegioes = New List(Of Integer) From {c.Regiao.CodRegiao.Value}})
+
+        Assert.Equal(codigo, CInt(quadro.Rows.Cast(Of DataRow).Single()("COD_CHAMADO")))
+    End Sub
+
     <Fact>
     Public Sub RegraRecusadaDevolveSucessoFalsoComSuaMensagem()
         Banco.Inicializa()

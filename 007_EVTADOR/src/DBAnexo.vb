@@ -176,7 +176,7 @@ Public Class DBAnexo
 				If nMaxReg > 0 Then
 					sb.AppendFormat("TOP {0} ", nMaxReg.ToString)
 				End If
-				sb.Append("COD_ANEXO, COD_ANEXO + COD_CHAMADO ")
+				sb.Append("COD_ANEXO, ISNULL(MESSAGE_ID, '') + ' - ' + ISNULL(NOME_ANEXO, '') ")
 				sb.Append("FROM" & vbTab & "ANEXOS AS P ")
 				MontaFiltros(Filtro, sb, cmd, Filtrado)
 				If Not oExceptionList Is Nothing AndAlso oExceptionList.Items.Count > 0 Then

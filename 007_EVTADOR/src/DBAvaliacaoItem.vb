@@ -166,7 +166,7 @@ Public Class DBAvaliacaoItem
                 ' An nMaxReg of zero or less loads every row. The number is formatted from an
                 ' Integer, so only digits reach the SQL text.
                 If nMaxReg > 0 Then sb.AppendFormat("TOP {0} ", nMaxReg.ToString())
-                sb.Append("COD_AVALIACAO_ITEM, COD_AVALIACAO + COD_QUESTAO ")
+                sb.Append("COD_AVALIACAO_ITEM, CAST(COD_AVALIACAO AS VARCHAR(11)) + ' - ' + CAST(COD_QUESTAO AS VARCHAR(11)) ")
                 sb.Append("FROM	AVALIACOES_ITENS AS P ")
                 MontaFiltros(Filtro, sb, oCmd, bWhere)
                 ' NOT IN with an empty list is invalid SQL, so the clause is skipped when the
@@ -193,8 +193,8 @@ Public Class DBAvaliacaoItem
                     sb.Append(usql.ToString())
                     sb.Append(" ) ")
                 End If
-                ' Sorts by the second selected column, the one used as display text.
-                sb.Append("ORDER BY 2 ")
+                ' Sorts by the pair shown in the display text.
+                sb.Append("ORDER BY COD_AVALIACAO, COD_QUESTAO ")
 
                 oCmd.CommandText = sb.ToString()
                 oCmd.Connection = oConn

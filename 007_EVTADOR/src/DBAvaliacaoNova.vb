@@ -545,7 +545,7 @@ Public Class DBAvaliacaoNova
 		If Trans Is Nothing Then
 			bTransacLocal = False
 			Try
-				Conn = DBControl.GetDBConnection(eDatabases.Producao)
+				Conn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabAVALIACOES_NOVASSingular")), ex)
 			End Try
@@ -702,7 +702,7 @@ Public Class DBAvaliacaoNova
 		If Trans Is Nothing Then
 			bTransacLocal = False
 			Try
-				Conn = DBControl.GetDBConnection(eDatabases.Producao)
+				Conn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabAVALIACOES_NOVASSingular")), ex)
 			End Try

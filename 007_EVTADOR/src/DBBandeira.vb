@@ -471,6 +471,7 @@ Public Class DBBandeira
             Using dbCmd As New SqlCommand
                 sbSQL = New StringBuilder
                 sbSQL.Append(SqlSelect)
+                sbSQL.Append("AS P ")
 
                 If nMaxReg > 0 Then
                     sbSQL.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))

@@ -72,4 +72,16 @@ Public Class ClientesTests
         Assert.Contains("03/2024", BOLogImportacao.CarregaDTComboMesAno().Rows.Cast(Of DataRow).Select(Function(r) r("MES_ANO").ToString))
     End Sub
 
+    <Fact>
+    Public Sub BandeiraPesquisadaPeloNome()
+        Banco.Inicializa()
+        Dim oBandeira As New BOBandeira With {.Nome = "Clientes Prata", .Posicao = 9, .FlagOn = {1}}
+        oBandeira.Salva()
+        Try
+            Assert.Equal(oBandeira.CodBand, Assert.Single(BOBandeira.CarregaArray(New FiltroBandeira With {.Nome = "Clientes Prata"})).CodBand)
+        Finally
+            oBandeira.Remove()
+        End Try
+    End Sub
+
 End Class

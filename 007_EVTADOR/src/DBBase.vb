@@ -20,8 +20,7 @@ Public Class DBBase
     ''' <summary>
     ''' Returns a base's name from a shared cache that is filled on first use with every base, since
     ''' the filter is empty. An unknown code makes the dictionary indexer throw
-    ''' KeyNotFoundException. Nothing in this class resets Cache, so bases saved or removed after
-    ''' the first call are not reflected.
+    ''' KeyNotFoundException. Salva and Remove reset Cache, so the next call reloads it.
     ''' </summary>
     Public Shared Function Valor2Texto(ByVal Cod_Base As Integer) As String
         If Cache Is Nothing Then
@@ -641,10 +640,9 @@ Public Class DBBase
                         If obj.SaveAs Then
                             bInsert = False
                             ' With SaveAs the row is inserted under the caller's existing
-                            ' COD_BASE. bInsert goes back to False, so the history step below runs
-                            ' its UPDATE keyed by that code and never reads @@IDENTITY. The
-                            ' history table must already hold that code, or the zero-row check
-                            ' there fails the save. Replacing ",COD_REGIAO" changes only the
+                            ' COD_BASE. bInsert goes back to False, so the history step below
+                            ' never reads @@IDENTITY and inserts its row under that code.
+                            ' Replacing ",COD_REGIAO" changes only the
                             ' column list, and ",@COD_REGIAO" changes only the values list.
                             sql.Replace(",COD_REGIAO", ",COD_REGIAO ,COD_BASE ")
                             sql.Replace(",@COD_REGIAO", ",@COD_REGIAO ,@COD_BASE ")
@@ -698,14 +696,16 @@ Public Class DBBase
                         TabelaDW = String.Format("{0}.dbo.BASES", DBControl.UserDW)
                     End If
                     sql = New StringBuilder
-                    If bInsert Then
+                    If bInsert Or obj.SaveAs Then
                         oCmd.Parameters.Clear()
                         ' @@IDENTITY returns the last identity value made on this connection, so
                         ' this must stay the first statement after the INSERT into BASES.
                         ' Parameters are cleared first because ParametrosSqlCommand adds every
                         ' parameter again, and each name must be bound only once.
-                        oCmd.CommandText = "SELECT @@IDENTITY"
-                        obj._CodBase = CType(oCmd.ExecuteScalar, Integer)
+                        If bInsert Then
+                            oCmd.CommandText = "SELECT @@IDENTITY"
+                            obj._CodBase = CType(oCmd.ExecuteScalar, Integer)
+                        End If
                         sql.Append(String.Format("INSERT INTO {0}(COD_BAIRRO, COD_BASE, COD_REGIAO, ENDERECO, NOME, NUMERAL, INFO_GPS, ATIVO ", TabelaDW))
                         sql.Append(") VALUES ( ")
                         sql.Append("	@COD_BAIRRO ")
@@ -752,6 +752,7 @@ Public Class DBBase
                 Trans.Dispose()
                 Trans = Nothing
             End If
+            Cache = Nothing
         Catch ex As SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and a unique
             ' constraint. The message cites the name column as the one that cannot repeat.
@@ -844,6 +845,7 @@ Public Class DBBase
                 Trans.Dispose()
                 Trans = Nothing
             End If
+            Cache = Nothing
         Catch ex As SqlException
             If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDependenciaF"),

@@ -103,9 +103,9 @@ Public Class DBCategoriaAtencao
 
         If Trans Is Nothing Then
             Try
-                ' Without a transaction this always reads eDatabases.Producao, whereas Carrega
-                ' uses obj.CurrentDB.
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                ' Without a transaction this reads obj.CurrentDB, as Carrega
+                ' does.
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")), ex)
             End Try

@@ -926,6 +926,7 @@ Public Class DBCentral
                 Trans.Dispose()
                 Trans = Nothing
             End If
+            Cache = Nothing
 
         Catch ex As SqlException
             ' 2601 and 2627 are the SQL Server duplicate-key errors for a unique index and a
@@ -1129,6 +1130,7 @@ Public Class DBCentral
                 Trans.Dispose()
                 Trans = Nothing
             End If
+            Cache = Nothing
 
         Catch FKExc As SqlException
             ' 547 is the SQL Server constraint-conflict error, raised when other rows still

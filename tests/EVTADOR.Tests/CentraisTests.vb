@@ -103,4 +103,15 @@ Public Class CentraisTests
         Assert.Equal(oSingular.Nome, DBControl.CarregaDT(String.Format("SELECT NOME FROM SINGULARES WHERE COD_SINGULAR = {0}", oSingular.CodSingular), Nothing, eDatabases.DataWarehouse).Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub CentralSalvaDepoisDaCargaDosNomesTemSeuNome()
+        Banco.Inicializa()
+        Dim oPrimeira As New BOCentral With {.Nome = Unico("Central Centrais"), .Padrao = False, .Ativo = True}
+        oPrimeira.Salva()
+        Assert.Equal(oPrimeira.Nome, BOCentral.Valor2Texto(oPrimeira.CodCentral.Value))
+        Dim oNova As New BOCentral With {.Nome = Unico("Central Centrais"), .Padrao = False, .Ativo = True}
+        oNova.Salva()
+        Assert.Equal(oNova.Nome, BOCentral.Valor2Texto(oNova.CodCentral.Value))
+    End Sub
+
 End Class

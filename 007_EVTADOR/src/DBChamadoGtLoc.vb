@@ -411,7 +411,7 @@ Public Class DBChamadoGtLoc
                         Sql.Append("	,@LOGRADOURO ")
                         Sql.Append("	,@NUMERAL ")
                         Sql.Append(") ")
-                        If obj.SaveAs Then
+                        If obj.SaveAs AndAlso obj._CodChamadoGtLoc IsNot Nothing Then
                             Incluindo = False
                             ' SaveAs keeps the caller's key. The key column is inserted right
                             ' after LATITUDE and its value right after @LATITUDE, so the column
@@ -441,18 +441,18 @@ Public Class DBChamadoGtLoc
                         Sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
-                    ' The SaveAs insert refers to @COD_CHAMADO_GTLOC, but the parameter is added
-                    ' only when a key is present. The update path already added it.
+                    ' A SaveAs insert with a key refers to @COD_CHAMADO_GTLOC. The update path
+                    ' already added it.
                     If obj.SaveAs AndAlso obj._CodChamadoGtLoc IsNot Nothing Then
                         .Parameters.AddWithValue("@COD_CHAMADO_GTLOC", obj._CodChamadoGtLoc.Value)
                     End If
 
-                    .Parameters.AddWithValue("@COD_CHAMADO", obj._CodChamado)
-                    .Parameters.AddWithValue("@LATITUDE", obj._Latitude)
+                    .Parameters.AddWithValue("@COD_CHAMADO", If(CObj(obj._CodChamado), DBNull.Value))
+                    .Parameters.AddWithValue("@LATITUDE", If(CObj(obj._Latitude), DBNull.Value))
 
-                    .Parameters.AddWithValue("@LONGITUDE", obj._Longitude)
+                    .Parameters.AddWithValue("@LONGITUDE", If(CObj(obj._Longitude), DBNull.Value))
 
-                    .Parameters.AddWithValue("@RAIO", obj._Raio)
+                    .Parameters.AddWithValue("@RAIO", If(CObj(obj._Raio), DBNull.Value))
 
                     ' An empty string is stored as NULL, so the database never holds an empty text
                     ' value for these columns.

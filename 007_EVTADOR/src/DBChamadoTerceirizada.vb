@@ -543,7 +543,7 @@ Public Class DBChamadoTerceirizada
 
         Dim bExTrans As Boolean
         Dim oConn As SqlConnection = Nothing
-        If Trans Is Nothing Then bExTrans = False : Try : oConn = DBControl.GetDBConnection() : Catch exConn As Exception : Throw New ApplicationException("ChamadoTerceirizada: Erro durante a conexão com o banco de dados. ", exConn) : End Try Else bExTrans = True : oConn = Trans.Connection
+        If Trans Is Nothing Then bExTrans = False : Try : oConn = DBControl.GetDBConnection(obj.CurrentDB) : Catch exConn As Exception : Throw New ApplicationException("ChamadoTerceirizada: Erro durante a conexão com o banco de dados. ", exConn) : End Try Else bExTrans = True : oConn = Trans.Connection
 
         Dim sql As StringBuilder
         Dim ex As ApplicationException = Nothing

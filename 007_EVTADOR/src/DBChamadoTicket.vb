@@ -786,11 +786,12 @@ Public Class DBChamadoTicket
                 Trans = Nothing
             End If
 
-        End Try
+        Finally
+            If bNewTrans = False Then
+                DBControl.ReleaseDBConnection(oConn)
+            End If
 
-        If bNewTrans = False Then
-            DBControl.ReleaseDBConnection(oConn)
-        End If
+        End Try
 
         If oError IsNot Nothing Then
             Throw oError

@@ -345,8 +345,8 @@ Public Class DBCid10
                 oList.Items.Clear()
                 ' The blank entry with value 0 is added only when there is at least one row and
                 ' Filtro.bInserirVazioNoCombo is True, so an empty result gives an empty list.
-                ' Because of AndAlso, Filtro is read here only when rows exist.
-                If dtr.HasRows AndAlso Filtro.bInserirVazioNoCombo.HasValue AndAlso Filtro.bInserirVazioNoCombo.Value Then
+                ' A Nothing Filtro adds no blank entry.
+                If dtr.HasRows AndAlso Filtro IsNot Nothing AndAlso Filtro.bInserirVazioNoCombo.HasValue AndAlso Filtro.bInserirVazioNoCombo.Value Then
                     oList.Items.Add(New ListItem("", 0))
                 End If
                 While dtr.Read

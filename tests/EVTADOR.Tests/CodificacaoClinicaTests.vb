@@ -114,4 +114,14 @@ Public Class CodificacaoClinicaTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ListaDeCidsSemFiltro()
+        Banco.Inicializa()
+        Dim oCid = NovoCid("J11E10", "Influenza por vírus não identificado", Nothing)
+        Using oLista As New ListBox
+            BOCid10.CarregaListaAK1ExcecaoListBox(oLista, Nothing, Nothing)
+            Assert.Contains(oCid.Descricao, oLista.Items.Cast(Of SyleNia.ListItem)().Select(Function(i) i.Text))
+        End Using
+    End Sub
+
 End Class

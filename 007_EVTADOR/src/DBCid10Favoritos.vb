@@ -205,7 +205,7 @@ Public Class DBCid10Favoritos
     ''' reported as a save failure.
     ''' </summary>
     Public Shared Sub Salva(ByRef obj As BOCid10Favoritos, Optional ByVal Trans As Object = Nothing)
-        Dim isExternalTrans As Boolean = False
+        Dim isExternalTrans As Boolean = (Trans IsNot Nothing)
         Dim cn As SqlConnection = Nothing
         Dim cm As SqlCommand = Nothing
         Dim isInsert As Boolean = False
@@ -342,7 +342,7 @@ Encerra:
     ''' No matching rows is not an error. obj._CodCid10 must have a value.
     ''' </summary>
     Public Shared Sub Remove(ByRef obj As BOCid10Favoritos, Optional ByVal Trans As Object = Nothing)
-        Dim isExternalTrans As Boolean = False
+        Dim isExternalTrans As Boolean = (Trans IsNot Nothing)
         Dim cn As SqlConnection = Nothing
         Dim exp As ApplicationException = Nothing
 

@@ -282,7 +282,7 @@ Public Class DBCidade
                 Do While oDR.Read
 
                     ' The ListItem takes the text first and the value second.
-                    oList.Items.Add(New SyleNia.ListItem(CStr(oDR(1)), CStr(oDR(0))))
+                    oList.Items.Add(New SyleNia.ListItem(If(oDR.IsDBNull(1), String.Empty, CStr(oDR(1))), CStr(oDR(0))))
                 Loop
                 oDR.Close()
                 oDR = Nothing
@@ -523,6 +523,9 @@ Public Class DBCidade
                 Else
                     sb.Append(" AND ")
                 End If
+                If Not Filtro.ContemBairroAtivo.Value Then
+                    sb.Append(" NOT")
+                End If
                 sb.Append(" EXISTS (")
                 sb.Append("    SELECT 1 ")
                 sb.Append("    FROM BAIRROS B ")
@@ -537,6 +540,9 @@ Public Class DBCidade
                     bWhere = True
                 Else
                     sb.Append(" AND ")
+                End If
+                If Not Filtro.CidadeContemBairroValido.Value Then
+                    sb.Append(" NOT")
                 End If
                 sb.Append(" EXISTS (")
                 sb.Append("    SELECT 1 ")

@@ -239,7 +239,7 @@ Public Class DBClassificacao
                 While oDR.Read
                     ' Item text is NOME and item value is the key as a string, read by position
                     ' from the select above.
-                    oList.Items.Add(New SyleNia.ListItem(CStr(oDR(1)), CStr(oDR(0))))
+                    oList.Items.Add(New SyleNia.ListItem(If(oDR.IsDBNull(1), String.Empty, CStr(oDR(1))), CStr(oDR(0))))
                 End While
                 oDR.Close()
                 oDR = Nothing

@@ -202,7 +202,7 @@ Public Class DBClassificacaoChamado
 				sql.Append("SELECT	")
 				If nMaxReg > 0 Then sql.AppendFormat("TOP {0} ", nMaxReg.ToString)
 
-				sql.Append("COD_CLASS_CHAMADO, COD_CHAMADO + COD_CLASSIFICACAO ")
+				sql.Append("COD_CLASS_CHAMADO, CAST(COD_CHAMADO AS VARCHAR(11)) + ' - ' + CAST(COD_CLASSIFICACAO AS VARCHAR(11)) ")
 
 				'Tabelas
 				sql.Append("FROM	CLASSIFICACOES_CHAMADOS AS P ")
@@ -361,7 +361,7 @@ Public Class DBClassificacaoChamado
 				sql.Append("SELECT	")
 				If nMaxReg > 0 Then sql.AppendFormat("TOP {0} ", nMaxReg.ToString)
 
-				sql.Append("P.COD_CHAMADO, ")
+				sql.Append("P.COD_CHAMADO, P.COD_CHAMADO ")
 
 				'Tabelas
 				sql.Append("FROM	CHAMADOS P ")
@@ -373,7 +373,7 @@ Public Class DBClassificacaoChamado
 					sql.Append(" WHERE   P.COD_CHAMADO NOT IN ( ")
 					sql.Append("     SELECT  COD_CHAMADO ")
 					sql.Append("     FROM    CLASSIFICACOES_CHAMADOS ")
-					sql.Append("     WHERE   COD_CHAMADO = @CodClassificacao ")
+					sql.Append("     WHERE   COD_CLASSIFICACAO = @CodClassificacao ")
 					sql.Append(" ) ")
 					Cmd.Parameters.AddWithValue("@CodClassificacao", CodClassificacao)
 					bWhere = True
@@ -930,6 +930,7 @@ Final:
 			sql = New StringBuilder
 			sql.Append("insert into CLASSIFICACOES_CHAMADOS (COD_CHAMADO, cod_classificacao) ")
 			sql.Append("select top 1 c.cod_chamado, cl.cod_classificacao from chamados c, CLASSIFICACOES cl ")
+			sql.Append("where not exists (select 1 from CLASSIFICACOES_CHAMADOS x where x.cod_chamado = c.cod_chamado and x.cod_classificacao = cl.cod_classificacao) ")
 			Using oCmd As New SqlCommand
 				oCmd.Connection = cn
 				oCmd.Transaction = CType(Trans, SqlTransaction)
@@ -961,8 +962,7 @@ Final:
 	''' <remarks></remarks>
 	Public Shared Function CarregaArray(ByVal Filtro As FiltroClassificacaoChamado, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As BOClassificacaoChamado()
 
-		' Unlike CarregaDT, no TOP is applied and the query has no ORDER BY, so row order is not
-		' guaranteed.
+		' The query has no ORDER BY, so row order is not guaranteed.
 		Dim cn As SqlConnection = Nothing, sql As StringBuilder, excp As ApplicationException = Nothing, dr As SqlDataReader = Nothing, bWhere As Boolean = False, aList As New ArrayList
 		If Trans Is Nothing Then
 			Try : cn = GetDBConnection(UseDB)
@@ -975,6 +975,7 @@ Final:
 			Using Cmd As New SqlCommand
 				sql = New StringBuilder
 				sql.Append(SqlSelect)
+				If nMaxReg > 0 Then sql.Insert(7, String.Format("TOP {0} ", nMaxReg))
 				MontaFiltros(Filtro, sql, Cmd, bWhere)
 				Cmd.CommandText = sql.ToString
 				Cmd.Connection = cn
@@ -988,6 +989,7 @@ Final:
 				dr.Close() : dr = Nothing
 			End Using
 		Catch ex As Exception
+			FechaDataReader(dr)
 			excp = New ApplicationException(String.Format(Valor("WErroDuranteCargaDo"), Valor("TabCHAMADOSSingular")), ex)
 		End Try
 

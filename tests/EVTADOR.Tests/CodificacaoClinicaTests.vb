@@ -124,4 +124,22 @@ Public Class CodificacaoClinicaTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ChamadosDaClassificacao()
+        Banco.Inicializa()
+        Dim oClassificacao As New BOClassificacao With {.Nome = "Regulação Codificacao " & Guid.NewGuid.ToString("N").Substring(0, 8)}
+        oClassificacao.Salva()
+        Using oLista As New ListBox
+            For Each nChamado In {97020, 97021}
+                oLista.Items.Add(New SyleNia.ListItem(CStr(nChamado), CStr(nChamado)))
+            Next
+            ' The calls linked to the classification become those of the list.
+            BOClassificacaoChamado.SalvaListaCodClassificacao(oLista, oClassificacao.CodClassificacao)
+        End Using
+        Using oLista As New ListBox
+            BOClassificacaoChamado.CarregaListaAK1(oLista, New FiltroClassificacaoChamado With {.CodClassificacao = oClassificacao.CodClassificacao})
+            Assert.Equal({"97020 - " & oClassificacao.CodClassificacao, "97021 - " & oClassificacao.CodClassificacao}, oLista.Items.Cast(Of SyleNia.ListItem)().Select(Function(i) i.Text))
+        End Using
+    End Sub
+
 End Class

@@ -100,9 +100,12 @@ Public Class DBCliente
           sSQL.Append(SqlSelect())
           sSQL.Replace("CLIENTES", "CLIENTES P ")
 
-          ' A literal False is passed for bWhere because the rebuilt text has no WHERE yet. The
-          ' temporary copy VB makes for a literal ByRef argument is simply discarded.
-          MontaFiltros(Filtro, sSQL, oCmd, False)
+          ' bWhere starts False because the rebuilt text has no WHERE yet. The COD_CLIENTE
+          ' condition is appended again after the filters.
+          Dim bWhere As Boolean = False
+          MontaFiltros(Filtro, sSQL, oCmd, bWhere)
+          sSQL.Append(If(bWhere, " AND ", " WHERE "))
+          sSQL.Append("P.COD_CLIENTE = @COD_CLIENTE ")
         End If
 
         oCmd.CommandText = sSQL.ToString()
@@ -2912,9 +2915,10 @@ Public Class DBCliente
   End Function
 
   ''' <summary>
-  ''' Loads every matching client as a BOCliente object. It never returns Nothing; when nothing
-  ''' matches, it returns an empty array. UseDB chooses the database DBControl connects to when no
-  ''' Trans is given. With a Trans, that transaction's connection is used whatever UseDB says.
+  ''' Loads the matching clients as BOCliente objects, limited by TOP when nMaxReg is above zero.
+  ''' It never returns Nothing; when nothing matches, it returns an empty array. UseDB chooses the
+  ''' database DBControl connects to when no Trans is given. With a Trans, that transaction's
+  ''' connection is used whatever UseDB says.
   ''' </summary>
   Public Shared Function CarregaArray(Filtro As FiltroCliente, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As BOCliente()
     Dim oCon As SqlClient.SqlConnection = Nothing
@@ -2939,6 +2943,10 @@ Public Class DBCliente
 
         sSQL = New StringBuilder()
         sSQL.Append(SqlSelect())
+
+        If nMaxReg > 0 Then
+          sSQL.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
+        End If
 
         ' Adds the alias P, which the filters need.
         sSQL.Replace("CLIENTES", "CLIENTES P ")
@@ -3153,7 +3161,7 @@ Public Class DBCliente
         sSQL.Append(" where datepart(Year, C.data_atualizacao) = '2012' and C.cod_tipo_cl = 1 ")
         sSQL.Append(" group by tc.nome, tc.cod_tipo_cl ")
         sSQL.Append(" UNION ")
-        sSQL.Append(" select 'ASSOCIADOS NÃO 0048: '  + ' PACIENTES: ' as nome, count(P.COD_PACIENTE  ) as conta ")
+        sSQL.Append(" select 'ASSOCIADOS Atualizados 2012: '  + ' PACIENTES: ' as nome, count(P.COD_PACIENTE  ) as conta ")
         sSQL.Append(" from clientes c ")
         sSQL.Append(" inner join tipos_clientes tc on tc.cod_tipo_cl = c.cod_tipo_cl ")
         sSQL.Append(" INNER JOIN SAPH_DW.DBO.PACIENTES P ON P.COD_CLIENTE = C.COD_CLIENTE ")

@@ -578,6 +578,10 @@ Public Class DBClienteOLEDB
                     End If
                 End If
 
+                If Not bTemAtivoCodFiltro AndAlso Not (UsaAtivoOledb.HasValue AndAlso UsaAtivoOledb.Value) Then
+                    sb.Append(" 1 = 1 ")
+                End If
+
             End If
 
             ' The date parts cascade: the day flag also filters month and year, and the month flag
@@ -730,9 +734,9 @@ Public Class DBClienteOLEDB
         ' address columns into it.
         If Not oDR("COD_CLIENTE") Is DBNull.Value Then obj._CodCliente = oDR("COD_CLIENTE") Else obj._CodCliente = String.Empty
         If Not oDR("TIPO_ENDERECO") Is DBNull.Value Then
-            ' Only the text after the first character is compared. For example "XR" gives 1, while
-            ' "R" or "RES" give 2.
-            If oDR("TIPO_ENDERECO").ToString.Substring(1) = "R" Then
+            ' Only the first character is compared. For example "R" or "RES" give 1, while
+            ' "XR" gives 2.
+            If oDR("TIPO_ENDERECO").ToString.StartsWith("R") Then
                 obj._TipoEndereco = eTiposEnderecos.Residencial
             Else
                 obj._TipoEndereco = eTiposEnderecos.Comercial

@@ -94,8 +94,8 @@ Public Class DBConduta
 
     If Trans Is Nothing Then
       Try
-        ' Opens the production database regardless of obj.CurrentDB.
-        cn = DBControl.GetDBConnection(eDatabases.Producao)
+        ' Opens the database given by obj.CurrentDB, as Carrega does.
+        cn = DBControl.GetDBConnection(obj.CurrentDB)
       Catch excConn As Exception
         Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCONDUTASSingular")), excConn)
       End Try
@@ -645,6 +645,7 @@ Public Class DBConduta
         If cmd.ExecuteNonQuery = 0 Then
           oErro = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabCONDUTASSingular")))
           If Not boTransExterna Then
+            If boNovoRegistro Then obj._CodConduta = Nothing
             Trans.Rollback()
             Trans.Dispose()
             Trans = Nothing
@@ -671,6 +672,7 @@ Public Class DBConduta
           oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabCONDUTASSingular")), excSQL)
       End Select
       If Not boTransExterna Then
+        If boNovoRegistro Then obj._CodConduta = Nothing
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -680,6 +682,7 @@ Public Class DBConduta
     Catch ex As Exception
       oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabCONDUTASSingular")), ex)
       If Not boTransExterna Then
+        If boNovoRegistro Then obj._CodConduta = Nothing
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing

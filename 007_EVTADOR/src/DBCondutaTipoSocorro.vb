@@ -139,7 +139,7 @@ Public Class DBCondutaTipoSocorro
                 End If
 
                 dr = SqlCmd.ExecuteReader
-                Do While dr.Read()
+                Do While (nMaxReg <= 0 OrElse alT.Count < nMaxReg) AndAlso dr.Read()
                     obj = New BOCondutaTipoSocorro()
                     CarregaDR(dr, obj)
                     alT.Add(obj)
@@ -282,7 +282,7 @@ Public Class DBCondutaTipoSocorro
                 ' An nMaxReg of 0 or less means no limit. For example, 50 gives the first 50 rows
                 ' in ORDER BY order.
                 If (nMaxReg > 0) Then sqlString.AppendFormat("TOP {0} ", nMaxReg.ToString)
-                sqlString.Append("COD_CTS, COD_CONDUTA + COD_TS ")
+                sqlString.Append("COD_CTS, CAST(COD_CONDUTA AS VARCHAR(11)) + ' - ' + CAST(COD_TS AS VARCHAR(11)) ")
                 sqlString.Append("FROM	CONDUTAS_TIPOS_SOCORRO AS P ")
 
                 MontaFiltros(Filtro, sqlString, SqlCmd, bWhere)

@@ -50,7 +50,7 @@ Public Class DBConsultaChamadosFaturar
                 Else
                     sb.Append(" AND ")
                 End If
-                sb.Append("	CL.NOME LIKE @NomeCliente ")
+                sb.Append("	PC.NOME_CLIENTE LIKE @NomeCliente ")
                 oCmd.Parameters.AddWithValue("@NomeCliente", Filtro.NomeCliente)
             End If
             If Not Filtro.NomePaciente = String.Empty Then
@@ -132,8 +132,8 @@ Public Class DBConsultaChamadosFaturar
                 Else
                     sb.Append(" AND ")
                 End If
-                ' Matches on the client name stored in PACIENTES, unlike the NomeCliente filter,
-                ' which matches CL.NOME.
+                ' Matches on the client name stored in any patient of the same client, unlike the
+                ' NomeCliente filter, which matches PC.NOME_CLIENTE of the call's own patient row.
                 sb.AppendFormat("	PC.COD_CLIENTE IN (SELECT PA.COD_CLIENTE FROM {0}PACIENTES PA WHERE PA.NOME_CLIENTE LIKE @NomeClienteEmPaciente) ", sDatabaseLink)
                 oCmd.Parameters.AddWithValue("@NomeClienteEmPaciente", Filtro.NomeClienteEmPaciente)
             End If
@@ -237,9 +237,8 @@ Public Class DBConsultaChamadosFaturar
     Protected Shared Function BuscaChamadosFaturados(ByVal Filtro As FiltroConsultaChamadoFaturar) As List(Of Integer)
         Dim oReader As SqlDataReader = Nothing
         Dim ListaCodChamado As New List(Of Integer)
-        Dim oConn As SqlConnection
-        oConn = DBControl.GetDBConnection(eDatabases.Producao)
-        Using oCmd As New SqlCommand
+        ' Disposing the connection at End Using also closes the reader, on success or error.
+        Using oConn As SqlConnection = DBControl.GetDBConnection(eDatabases.Producao), oCmd As New SqlCommand
             Dim sb As New StringBuilder
             sb.Append("SELECT DISTINCT ITF.COD_CHAMADO ")
             sb.Append(" FROM ITENS_FATURAS ITF ")
@@ -362,7 +361,7 @@ Public Class DBConsultaChamadosFaturar
                     sSQL.AppendFormat("   WHERE D.COD_DECISAO = (SELECT MAX(X.COD_DECISAO) FROM {0}DECISOES X WITH (NOLOCK) WHERE X.COD_PACIENTE = PC.COD_PACIENTE AND X.TIPO_DECISAO = 2)) ", sDatabaseLink)
                 End If
                 sSQL.Append(" WHEN C.MOTIVO = 2 THEN ")
-                sSQL.AppendFormat("  (ISNULL((SELECT ISNULL(MT.NOME , '') FROM MOTIVOS_TRANSPORTE MT INNER JOIN DECISOES D ON D.COD_MOTIVO_TRANSPORTE = MT.COD_MOTRAN WHERE D.COD_DECISAO = (SELECT MAX(X.COD_DECISAO) FROM DECISOES X WITH (NOLOCK) WHERE X.COD_PACIENTE = PC.COD_PACIENTE)),'')) ", sDatabaseLink)
+                sSQL.AppendFormat("  (ISNULL((SELECT ISNULL(MT.NOME , '') FROM {0}MOTIVOS_TRANSPORTE MT INNER JOIN {0}DECISOES D ON D.COD_MOTIVO_TRANSPORTE = MT.COD_MOTRAN WHERE D.COD_DECISAO = (SELECT MAX(X.COD_DECISAO) FROM {0}DECISOES X WITH (NOLOCK) WHERE X.COD_PACIENTE = PC.COD_PACIENTE)),'')) ", sDatabaseLink)
                 sSQL.Append(" ELSE '' ")
                 sSQL.Append(" END AS MOTIVO_ATENDIMENTO, ")
                 sSQL.Append(" CASE ")

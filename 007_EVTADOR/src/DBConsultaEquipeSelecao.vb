@@ -78,9 +78,8 @@ Public Class DBConsultaEquipeSelecao
     Public Shared Function CarregaList(ByVal Filtro As BOConsultaEquipeSelecao.Filtro) As List(Of BOConsultaEquipeSelecao)
         Dim dr As SqlClient.SqlDataReader = Nothing
         Dim objlist As New List(Of BOConsultaEquipeSelecao)
-        Dim cn As SqlClient.SqlConnection = DBControl.GetDBConnection(eDatabases.Producao)
         Dim temWhere As Boolean = False
-        Using cmd As New SqlClient.SqlCommand
+        Using cn As SqlClient.SqlConnection = DBControl.GetDBConnection(eDatabases.Producao), cmd As New SqlClient.SqlCommand
             Dim sb As New System.Text.StringBuilder
             sb.AppendLine("SELECT	")
             sb.AppendLine("	B.NOME AS 'Base',")
@@ -111,9 +110,11 @@ Public Class DBConsultaEquipeSelecao
             cmd.CommandText = sb.ToString
             cmd.Connection = cn
             dr = cmd.ExecuteReader
-            While dr.Read
-                objlist.Add(CarregaDR(dr))
-            End While
+            Using dr
+                While dr.Read
+                    objlist.Add(CarregaDR(dr))
+                End While
+            End Using
         End Using
         Return objlist
     End Function

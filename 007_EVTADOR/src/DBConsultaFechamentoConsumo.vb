@@ -34,7 +34,7 @@ Public Class DBConsultaFechamentoConsumo
                         oCmd.Parameters.AddWithValue(nomeParametro, codPaciente)
                         indice += 1
                     Next
-                    sb.AppendFormat("	P.COD_PACIENTE IN ( {0} ) ", listCodPacientes.ToString.Substring(1))
+                    sb.AppendFormat("	ISNULL(F.COD_PACIENTE, P.COD_PACIENTE) IN ( {0} ) ", listCodPacientes.ToString.Substring(1))
                 Else
                     sb.Append(" 1= 0 ")
                 End If

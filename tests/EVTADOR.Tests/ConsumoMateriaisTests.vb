@@ -81,4 +81,18 @@ Public Class ConsumoMateriaisTests
         Assert.Equal("É necessário informar uma quantidade ou a marca de 'não utilizado'.", ex.Message)
     End Sub
 
+    <Fact>
+    Public Sub FechamentoSemPrescricaoEntraNaListaDoPaciente()
+        Banco.Inicializa()
+        Dim justificativa As New BOJustificativaChecagemPrescricao With {.Nome = "Consumo Sem Prescrição", .Ativo = True}
+        justificativa.Salva()
+        BOFechamentoConsumo.RegistraFechamentoChamado(
+            New BOFechamentoConsumo With {.CodPaciente = 29005, .CodJCP = justificativa.CodJcp, .CodUsuarioChecagem = 1, .DataChecagem = Now},
+            New List(Of BOMaterialConsumo))
+
+        Dim fechado = BOConsultaFechamentoConsumo.Consulta(New FiltroConsultaFechamentoConsumo With {.ListaCodPaciente = New List(Of Integer) From {29005}}).Single()
+        Assert.False(fechado.PossuiPrescricao)
+        Assert.Equal(justificativa.CodJcp, fechado.CodJCP)
+    End Sub
+
 End Class

@@ -245,6 +245,10 @@ Public Class DBConsultaImpressaoBoletim
             ' original exception stays as the inner exception.
             DBControl.FechaDataReader(oDR)
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaArray"), ML.Valor("TabIMPRESSOES_BOLETINSSingular")), ex)
+        Finally
+            If oCn IsNot Nothing Then
+                oCn.Dispose()
+            End If
         End Try
 
         If Not oEx Is Nothing Then

@@ -56,6 +56,7 @@ Public Class DBConsultaMaterialConsumo
 
         sb = New StringBuilder
         sb.Append("SELECT ")
+        If MaxReg > 0 Then sb.AppendFormat("TOP {0} ", MaxReg.ToString)
 
         sb.Append(" COD_MC, ")
         sb.Append(" DATAHORA_REGISTRO, ")

@@ -399,7 +399,7 @@ Public Class DBContaApropriacao
 		' TSTAMP is returned as INT so it fits the object's Integer? field. Salva casts it back to
 		' TIMESTAMP to compare it with the row.
 		sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
-		sb.Append("FROM	CONTAS_APROPRIACOES ")
+		sb.Append("FROM	CONTAS_APROPRIACOES AS P ")
 
 		Return sb.ToString()
 	End Function
@@ -849,7 +849,7 @@ Public Class DBContaApropriacao
 								.valorTotal = dt.Rows(i)("valortotal").ToString
 								.valorTotalSpecified = True
 								.valorUnitarioSpecified = True
-								.identificadorDespesa = New ct_tabela()
+								.identificadorDespesa = tabela
 								If Not String.IsNullOrEmpty(dt.Rows(i)("cod_insumo").ToString()) Then
 									.identificadorDespesa.codigo = dt.Rows(i)("cod_insumo").ToString()
 								End If

@@ -53,4 +53,13 @@ Public Class ContasTests
         Assert.Equal(String.Concat(bHash.Select(Function(b) b.ToString("X2"))), oDoc.SelectSingleNode("//ans:epilogo/ans:hash", oNs).InnerText)
     End Sub
 
+    <Fact>
+    Public Sub LotesListadosPeloFiltro()
+        Banco.Inicializa()
+        Dim oLote As New BOContaApropriacao With {.Data = #4/30/2031#, .Situacao = 1}
+        oLote.Salva(New BOLogInfo(38, eOperacoes.ApropriacaoInserir))
+        Dim aLotes = BOContaApropriacao.CarregaArray(New FiltroContaApropriacao With {.CodApropriacao = oLote.CodApropriacao})
+        Assert.Equal(#4/30/2031#, aLotes.Single().Data.Value)
+    End Sub
+
 End Class

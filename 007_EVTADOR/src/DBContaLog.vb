@@ -269,7 +269,7 @@ Public Class DBContaLog
 
 		If Trans Is Nothing Then
 			Try
-				cn = DBControl.GetDBConnection(obj.CurrentDB)
+				cn = DBControl.GetDBConnection(eDatabases.DataWarehouse)
 			Catch ex As Exception
 				Throw New ApplicationException("ContaLog: Erro durante a conexão com o banco de dados. ", ex)
 			End Try
@@ -584,14 +584,14 @@ Public Class DBContaLog
 	''' </summary>	
     Protected Shared Function SqlSelect() As String
         ' The text starts with "SELECT" so the TOP substitution can find it. It ends with "FROM
-        ' CONTAS_LOG " and a trailing space so callers can append WHERE directly.
+        ' CONTAS_LOG AS P " so callers can append WHERE directly.
         Dim sb As New StringBuilder
         sb.Append("SELECT	ACAO ")
         sb.Append("	,COD_CONTA ")
         sb.Append("	,COD_CONTA_LOG ")
         sb.Append("	,COD_USUARIO ")
         sb.Append("	,DATA ")
-        sb.Append("FROM	CONTAS_LOG ")
+        sb.Append("FROM	CONTAS_LOG AS P ")
 
         Return sb.ToString
     End Function

@@ -245,7 +245,7 @@ Public Class DBContaValor
                 Do While dr.Read
                     ' dr(1) is DESCRICAO and dr(0) is COD_VALOR, following the column order
                     ' selected above.
-                    oList.Items.Add(New ListItem(dr(1), dr(0)))
+                    oList.Items.Add(New ListItem(dr(1).ToString(), dr(0)))
                 Loop
                 dr.Close()
                 dr = Nothing
@@ -722,7 +722,7 @@ Public Class DBContaValor
     End Sub
 
     ''' <summary>
-    ''' Shared column list for the single-entry and filtered loads. It ends after the table name
+    ''' Shared column list for the single-entry and filtered loads. It ends after the table alias P
     ''' with a trailing space so that WHERE and filter text can be appended directly.
     ''' </summary>
     Protected Shared Function SqlSelect() As String
@@ -745,7 +745,7 @@ Public Class DBContaValor
         sb.Append("" & vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("" & vbTab & ",VALOR ")
         sb.Append("" & vbTab & ",COD_INSUMO ")
-        sb.Append("FROM" & vbTab & "CONTAS_VALORES ")
+        sb.Append("FROM" & vbTab & "CONTAS_VALORES AS P ")
 
         Return sb.ToString
     End Function

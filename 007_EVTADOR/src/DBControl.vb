@@ -518,8 +518,10 @@ Public Class DBControl
                         Case Else : Throw New NotImplementedException("DBControl: Tipo de parâmetro indefinido.")
                     End Select
 
-                    ' The typed parameter is created without assigning a Value.
-                    Return New SqlParameter(Me.Nome, DbType)
+                    ' The typed parameter is sent as DBNull.
+                    Dim oParam As New SqlParameter(Me.Nome, DbType)
+                    oParam.Value = DBNull.Value
+                    Return oParam
 
                 End If
 
@@ -640,22 +642,25 @@ Public Class DBControl
                 ' transaction no longer refers to it.
                 Dim oConn As SqlConnection = Trans.Connection
 
-                If Commit Then
-                    Trans.Commit()
-                Else
-                    Trans.Rollback()
-                End If
-                Trans.Dispose()
-                ' Trans is passed ByVal. This clears only the local copy, and the caller still
-                ' holds the disposed object.
-                Trans = Nothing
-
                 Try
-                    ' A failure while releasing the connection is ignored. The commit or rollback
-                    ' has already happened by this point.
-                    ReleaseDBConnection(oConn)
-                Catch ex As Exception
-                    'Evitando erro na exclusão de uma conexão que nao existe mais no server.
+                    If Commit Then
+                        Trans.Commit()
+                    Else
+                        Trans.Rollback()
+                    End If
+                Finally
+                    Trans.Dispose()
+                    ' Trans is passed ByVal. This clears only the local copy, and the caller still
+                    ' holds the disposed object.
+                    Trans = Nothing
+
+                    Try
+                        ' A failure while releasing the connection is ignored. The commit or rollback
+                        ' has already been attempted by this point.
+                        ReleaseDBConnection(oConn)
+                    Catch ex As Exception
+                        'Evitando erro na exclusão de uma conexão que nao existe mais no server.
+                    End Try
                 End Try
 
             End If
@@ -735,7 +740,7 @@ Public Class DBControl
                 ' Only a statement not already starting with "SELECT TOP" is rewritten. The first
                 ' six characters ("SELECT") are cut and replaced. With nMaxReg = 50, "select a
                 ' from t" becomes "SELECT TOP 50  a from t".
-                If Not sSql.ToUpper.StartsWith("SELECT TOP") And nMaxReg.HasValue Then
+                If Not sSql.ToUpper.StartsWith("SELECT TOP") And (nMaxReg.HasValue AndAlso nMaxReg.Value <> 0) Then
                     sSql = sSql.Substring(6)
                     sSql = String.Format("SELECT TOP {0} {1}", nMaxReg.Value.ToString, sSql)
                 End If

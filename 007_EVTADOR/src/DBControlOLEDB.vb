@@ -139,7 +139,7 @@ Public Class DBControlOLEDB
                 Dim ignoreList As New List(Of String)(ignore)
                 For Each pi As PropertyInfo In type1.GetProperties(BindingFlags.Public Or BindingFlags.Instance)
                     Valor = pi.Name
-                    If Not ignoreList.Contains(pi.Name) AndAlso Not type2.GetProperty(pi.Name) Is Nothing Then
+                    If Not ignoreList.Contains(pi.Name) AndAlso pi.CanWrite AndAlso Not type2.GetProperty(pi.Name) Is Nothing Then
                         Dim Valor1 = type2.GetProperty(pi.Name).GetValue(Classe2, Nothing)
                         Dim Valor2 = type1.GetProperty(pi.Name).GetValue(Classe1, Nothing)
                         ' In VB, "= Nothing" is also true for "", so a source string that is null

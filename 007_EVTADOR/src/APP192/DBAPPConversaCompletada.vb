@@ -653,10 +653,10 @@ Public Class DBAPPConversaCompletada
                         Exit Try
                     End If
                 End With
-                If Not obj._CodAPPConversaCompletada.HasValue Then
+                If obj.CurrentDB <> eDatabases.DataWarehouse Then
                     dbCmd.Parameters.Clear()
-                    ' This runs only when the record had no code, which on the DataWarehouse path
-                    ' cannot happen because the code is required there. It uses the same
+                    ' This runs on every insert outside the DataWarehouse, where the code is
+                    ' supplied, and replaces any code the record arrived with. It uses the same
                     ' connection and transaction as the insert, so it reads the identity generated
                     ' in that session. The parameters are cleared because the insert parameters do
                     ' not belong to this statement.

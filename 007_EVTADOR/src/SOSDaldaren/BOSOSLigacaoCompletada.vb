@@ -574,10 +574,10 @@ Namespace SOSDaldaren
                     SOSLigacao.CurrentDB = eDatabases.Producao
                     SOSLigacao.Remove(trans)
 
-                    ' Commits happen only after both the insert and the remove succeed. Production
-                    ' is committed first, then the warehouse.
-                    DBControl.FinalizaTransacao(trans, True)
+                    ' Commits happen only after both the insert and the remove succeed. The
+                    ' warehouse is committed first, then production.
                     DBControl.FinalizaTransacao(transDatawarehouse, True)
+                    DBControl.FinalizaTransacao(trans, True)
                 Catch ex As Exception
                     BOUtil.EventMsg(String.Format("MigraSOSLigacoesCompletadasSemChamado: {0}", ex.ToString), EventLogEntryType.Error)
                     DBControl.FinalizaTransacao(trans, False)

@@ -247,8 +247,8 @@ Namespace SAPHGestao
                         ' production and not to the archive.
                         Log.CurrentDB = eDatabases.Producao
                         Log.Remove(trans)
-                        DBControl.FinalizaTransacao(trans, True)
                         DBControl.FinalizaTransacao(transDW, True)
+                        DBControl.FinalizaTransacao(trans, True)
                     Catch ex As Exception
                         BOUtil.EventMsg($"BOSAPHGestaoLog.MigraLogs: {ex.ToString()}",
                                         EventLogEntryType.Error,

@@ -1186,7 +1186,7 @@ Public Class ManagerMigracaoChamadosWorker
 
 	''' <summary>
 	''' Migrates one call. The warehouse transaction is opened and filled before the production one
-	''' is opened, and production is committed first. Returns True only after a success that brings
+	''' is opened, and the warehouse is committed first. Returns True only after a success that brings
 	''' nMaxSucessos to 0. Every failure is logged into the logs parameter and returns False.
 	''' Example: nMaxSucessos = 1 returns True on the first success, while nMaxSucessos = 0 is
 	''' decremented to -1 and never returns True.
@@ -1221,8 +1221,8 @@ Public Class ManagerMigracaoChamadosWorker
 			'Salva a Observação das Bandeiras
 			SalvaObservacaoBandeiras(lstPacientes, BOBandeira.CarregaDicionario, _TransDW)
 
-			DBControl.FinalizaTransacao(_TransProd, True)
 			DBControl.FinalizaTransacao(_TransDW, True)
+			DBControl.FinalizaTransacao(_TransProd, True)
 
 			nMaxSucessos -= 1
 			If nMaxSucessos = 0 Then Return True

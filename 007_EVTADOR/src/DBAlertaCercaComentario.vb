@@ -153,7 +153,7 @@ Public Class DBAlertaCercaComentario
                     sSql = New System.Text.StringBuilder()
                     sSql.Append("SELECT	")
                     If nMaxReg > 0 Then sSql.AppendFormat("TOP {0} ", nMaxReg.ToString())
-                    sSql.Append("COD_ACC, COD_AC + COD_USUARIO + DATAHORA ")
+                    sSql.Append("COD_ACC, ISNULL(CAST(COD_AC AS VARCHAR(11)), '') + ' ' + ISNULL(CAST(COD_USUARIO AS VARCHAR(11)), '') + ' ' + ISNULL(CONVERT(VARCHAR(19), DATAHORA, 120), '') ")
                     sSql.Append("FROM	ALERTAS_CERCA_COMENTARIOS AS P ")
 
                     MontaFiltros(Filtro, sSql, oCommand, bWhere)

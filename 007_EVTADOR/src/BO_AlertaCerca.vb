@@ -448,6 +448,7 @@ Public Class BOAlertaCerca
     ''' type.
     ''' </summary>
     Public Function CarregaAK1(CodDecisao As Global.System.Nullable(Of Integer), CodEquipe As Global.System.Nullable(Of Integer), CodEvento As Global.System.Nullable(Of Integer), CodLocal As Global.System.Nullable(Of Integer), DataHora As Global.System.Nullable(Of DateTime), TipoAlerta As Global.System.Nullable(Of Integer), Optional ByVal Trans As Object = Nothing, Optional UseDB As eDatabases = eDatabases.Producao) As Boolean
+        If UseDB <> eDatabases.Producao Then Me._DefaultDB = UseDB
         Return DBAlertaCerca.CarregaAK1(Me, CodDecisao, CodEquipe, CodEvento, CodLocal, DataHora, TipoAlerta, Trans)
     End Function
 

@@ -226,7 +226,7 @@ Public Class DBServicoApoioCidade
                     End If
                 End If
 
-                sbSql.Append("ORDER BY NOME ")
+                sbSql.Append("ORDER BY 2 ")
 
                 oCmd.CommandText = sbSql.ToString
                 oCmd.Connection = oConn

@@ -404,7 +404,7 @@ Public Class DBInfoEquipeEquipamento
 				End If
 
 				' ORDER BY 2 sorts by this second, computed column.
-				sbSQL.Append("COD_INFO_EQ_EQUIPO, COD_DECISAO + NOME ")
+				sbSQL.Append("COD_INFO_EQ_EQUIPO, CAST(COD_DECISAO AS VARCHAR(12)) + NOME ")
 				sbSQL.Append("FROM	INFO_EQUIPES_EQUIPAMENTOS AS P ")
 				MontaFiltros(Filtro, sbSQL, Cmd, _ret)
 

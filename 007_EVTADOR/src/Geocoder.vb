@@ -313,22 +313,22 @@ Public Class GeocoderGoogle
         ' Parts are comma-joined and blank ones are skipped. The country is never included, and
         ' the key is added only when present.
         Dim sb As New Text.StringBuilder("http://maps.googleapis.com/maps/api/geocode/xml?address=")
-        sb.Append(Logradouro)
+        sb.Append(Uri.EscapeDataString(If(Logradouro, String.Empty)))
         If Not String.IsNullOrWhiteSpace(Numeral) Then
             sb.Append(",")
-            sb.Append(Numeral)
+            sb.Append(Uri.EscapeDataString(Numeral))
         End If
         If Not String.IsNullOrWhiteSpace(Bairro) Then
             sb.Append(",")
-            sb.Append(Bairro)
+            sb.Append(Uri.EscapeDataString(Bairro))
         End If
         If Not String.IsNullOrWhiteSpace(Cidade) Then
             sb.Append(",")
-            sb.Append(Cidade)
+            sb.Append(Uri.EscapeDataString(Cidade))
         End If
         If Not String.IsNullOrWhiteSpace(Estado) Then
             sb.Append(",")
-            sb.Append(Estado)
+            sb.Append(Uri.EscapeDataString(Estado))
         End If
         If Not String.IsNullOrWhiteSpace(key) Then
             sb.Append("&key=")

@@ -25,11 +25,11 @@ Public Class GeocoderGeocodefarmV3
   ''' </summary>
   Public Shared Function URL(ByVal Logradouro As String, ByVal Numeral As String, ByVal Bairro As String, ByVal Cidade As String, ByVal Estado As String, ByVal Pais As String, ByVal key As String) As String
     Dim s As New StringBuilder("https://www.geocode.farm/v3/xml/forward/?addr=")
-    s.Append(Logradouro)
-    If Not String.IsNullOrWhiteSpace(Numeral) Then s.Append(",").Append(Numeral)
-    If Not String.IsNullOrWhiteSpace(Bairro) Then s.Append(",").Append(Bairro)
-    If Not String.IsNullOrWhiteSpace(Cidade) Then s.Append(",").Append(Cidade)
-    If Not String.IsNullOrWhiteSpace(Estado) Then s.Append(",").Append(Estado)
+    s.Append(Uri.EscapeDataString(If(Logradouro, String.Empty)))
+    If Not String.IsNullOrWhiteSpace(Numeral) Then s.Append(",").Append(Uri.EscapeDataString(Numeral))
+    If Not String.IsNullOrWhiteSpace(Bairro) Then s.Append(",").Append(Uri.EscapeDataString(Bairro))
+    If Not String.IsNullOrWhiteSpace(Cidade) Then s.Append(",").Append(Uri.EscapeDataString(Cidade))
+    If Not String.IsNullOrWhiteSpace(Estado) Then s.Append(",").Append(Uri.EscapeDataString(Estado))
     If Not String.IsNullOrWhiteSpace(key) Then s.Append("&key=").Append(key)
     Return s.ToString
   End Function

@@ -25,22 +25,22 @@ Public Class GeocoderGeocodefarmV4
     ' Non-blank parts are appended comma-separated, and Pais is never sent. Example: Rua A, 10,
     ' blank district, Recife, PE gives addr=Rua A,10,Recife,PE.
     Dim sbUrl As New Text.StringBuilder(String.Format("https://api.geocode.farm/forward/?key={0}&addr=", key))
-    sbUrl.Append(endereco.Logradouro)
+    sbUrl.Append(Uri.EscapeDataString(If(endereco.Logradouro, String.Empty)))
     If Not String.IsNullOrWhiteSpace(endereco.Numeral) Then
       sbUrl.Append(",")
-      sbUrl.Append(endereco.Numeral)
+      sbUrl.Append(Uri.EscapeDataString(endereco.Numeral))
     End If
     If Not String.IsNullOrWhiteSpace(endereco.Bairro) Then
       sbUrl.Append(",")
-      sbUrl.Append(endereco.Bairro)
+      sbUrl.Append(Uri.EscapeDataString(endereco.Bairro))
     End If
     If Not String.IsNullOrWhiteSpace(endereco.Cidade) Then
       sbUrl.Append(",")
-      sbUrl.Append(endereco.Cidade)
+      sbUrl.Append(Uri.EscapeDataString(endereco.Cidade))
     End If
     If Not String.IsNullOrWhiteSpace(endereco.Estado) Then
       sbUrl.Append(",")
-      sbUrl.Append(endereco.Estado)
+      sbUrl.Append(Uri.EscapeDataString(endereco.Estado))
     End If
     Return sbUrl.ToString
   End Function

@@ -24,24 +24,24 @@ Public Class GeocoderHere
         sb.AppendFormat("app_id={0}", appID)
         sb.AppendFormat("&app_code={0}", appCode)
         sb.Append("&searchtext=")
-        sb.Append(Logradouro)
+        sb.Append(Uri.EscapeDataString(If(Logradouro, String.Empty)))
         ' Blank parts are skipped, so separators never double. Example: "Rua A", "10", "",
         ' "Campinas", "SP" gives "Rua A+10+Campinas+SP".
         If Not String.IsNullOrWhiteSpace(Numeral) Then
             sb.Append(sep)
-            sb.Append(Numeral)
+            sb.Append(Uri.EscapeDataString(Numeral))
         End If
         If Not String.IsNullOrWhiteSpace(Bairro) Then
             sb.Append(sep)
-            sb.Append(Bairro)
+            sb.Append(Uri.EscapeDataString(Bairro))
         End If
         If Not String.IsNullOrWhiteSpace(Cidade) Then
             sb.Append(sep)
-            sb.Append(Cidade)
+            sb.Append(Uri.EscapeDataString(Cidade))
         End If
         If Not String.IsNullOrWhiteSpace(Estado) Then
             sb.Append(sep)
-            sb.Append(Estado)
+            sb.Append(Uri.EscapeDataString(Estado))
         End If
         Return sb.ToString
 

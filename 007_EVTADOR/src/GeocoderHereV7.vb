@@ -4,24 +4,24 @@ Imports Newtonsoft.Json.Linq
 Public Class GeocoderHereV7
 
     Public Shared Function URL(Logradouro As String, Numeral As String, Bairro As String, Cidade As String, Estado As String, Pais As String, apiKey As String) As String
-        ' Parts are appended unencoded and only when non-blank. Logradouro is always included,
+        ' Parts are URL-encoded and appended only when non-blank. Logradouro is always included,
         ' even if empty.
-        Dim str As New System.Text.StringBuilder(String.Format("https://geocode.search.hereapi.com/v1/geocode?qq=street={0}", Logradouro))
+        Dim str As New System.Text.StringBuilder(String.Format("https://geocode.search.hereapi.com/v1/geocode?qq=street={0}", Uri.EscapeDataString(If(Logradouro, String.Empty))))
 
         If Not String.IsNullOrWhiteSpace(Numeral) Then
-            str.Append(String.Format(";houseNumber={0}", Numeral))
+            str.Append(String.Format(";houseNumber={0}", Uri.EscapeDataString(Numeral)))
         End If
 
         If Not String.IsNullOrWhiteSpace(Bairro) Then
-            str.Append(String.Format(";district={0}", Bairro))
+            str.Append(String.Format(";district={0}", Uri.EscapeDataString(Bairro)))
         End If
 
         If Not String.IsNullOrWhiteSpace(Cidade) Then
-            str.Append(String.Format(";city={0}", Cidade))
+            str.Append(String.Format(";city={0}", Uri.EscapeDataString(Cidade)))
         End If
 
         If Not String.IsNullOrWhiteSpace(Estado) Then
-            str.Append(String.Format(";state={0}", Estado))
+            str.Append(String.Format(";state={0}", Uri.EscapeDataString(Estado)))
         End If
 
         'Obriga o pais para otimizar o serviço, só estamos interessados no Brasil mesmo....

@@ -302,9 +302,9 @@ Public Class DBEspecialidadeSocorro
                     ' for example, 50 gives "TOP 50 ".
                     sb.AppendFormat("TOP {0} ", nMaxReg.ToString)
                 End If
-                ' The second column is the integer sum of the three codes, and ORDER BY 2 sorts on
-                ' it; for example, 120, 4 and 7 give 131.
-                sb.Append("COD_ESP_SOCORRO, COD_CID10 + COD_ESPECIALIDADE + COD_TS ")
+                ' The second column joins the three codes as text, an empty code as blank, and ORDER
+                ' BY 2 sorts on it; for example, 120, 4 and 7 give "120 - 4 - 7".
+                sb.Append("COD_ESP_SOCORRO, ISNULL(CAST(COD_CID10 AS VARCHAR(11)), '') + ' - ' + CAST(COD_ESPECIALIDADE AS VARCHAR(11)) + ' - ' + ISNULL(CAST(COD_TS AS VARCHAR(11)), '') ")
                 sb.Append("FROM	ESPECIALIDADES_SOCORROS AS P ")
                 MontaFiltros(Filtro, sb, oCmd, bWhere)
                 ' The NOT IN clause is added only when there are items, because an empty NOT IN (
@@ -346,7 +346,7 @@ Public Class DBEspecialidadeSocorro
                 ' previous items in place.
                 oList.Items.Clear()
                 Do While oDR.Read
-                    ' The sum column is passed first and COD_ESP_SOCORRO second, the same key the
+                    ' The text column is passed first and COD_ESP_SOCORRO second, the same key the
                     ' exception list is compared against.
                     oList.Items.Add(New ListItem(CStr(oDR.Item(1)), CStr(oDR.Item(0))))
                 Loop

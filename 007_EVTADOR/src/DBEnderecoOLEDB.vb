@@ -89,7 +89,7 @@ Public Class DBEnderecoOLEDB
         Dim o As New BOEndereco
 
         If dr("TIPO_ENDERECO") IsNot DBNull.Value Then
-            If dr("TIPO_ENDERECO").ToString.Substring(1) = "R" Then
+            If dr("TIPO_ENDERECO").ToString.StartsWith("R") Then
                 o._TipoEndereco = eTiposEnderecos.Residencial
             Else
                 o._TipoEndereco = eTiposEnderecos.Comercial

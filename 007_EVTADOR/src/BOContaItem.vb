@@ -328,7 +328,7 @@ Public Class BOContaItem
 		' never loaded or saved cannot be removed.
 		If Not _CodContaItem.HasValue Then Throw New ApplicationException("Esta contaitem ainda não foi salva no banco de dados para poder ser removida.")
 		If Not _Tstamp.HasValue Then Throw New ApplicationException("Esta contaitem ainda não foi salva no banco de dados para poder ser removida.")
-		DBContaItem.Remove(Me, Trans, Nothing)
+		DBContaItem.Remove(Me, Nothing, Trans)
 	End Sub
 
 #End Region

@@ -1594,7 +1594,6 @@ Public Class DBFatura
 		Dim codsChamados = String.Empty
 		Dim dataRead As SqlClient.SqlDataReader = Nothing
 		Dim dtRetorno As DataTable = oDT.Clone
-		Dim oCn = DBControl.GetDBConnection(eDatabases.Producao)
 
 		For Each dataRo In oDT.Rows
 			If String.IsNullOrEmpty(codsChamados) Then
@@ -1604,7 +1603,7 @@ Public Class DBFatura
 			End If
 		Next
 
-		Using oCmd As New SqlClient.SqlCommand
+		Using oCn As SqlClient.SqlConnection = DBControl.GetDBConnection(eDatabases.Producao), oCmd As New SqlClient.SqlCommand
 			Dim sbSql As New StringBuilder
 
 			sbSql.Append("SELECT ITF.COD_CHAMADO ")

@@ -157,6 +157,7 @@ Public Class BOAfastamentoTipo
    ''' Loads by Motivo text instead of by key.
    ''' </summary>
    Public Function CarregaAK1(ByVal FiltroMotivo As String, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As Boolean
+      _DefaultDB = UseDB
       CarregaAK1 = DBAfastamentoTipo.CarregaAK1(Me, FiltroMotivo, Trans)
 
    End Function

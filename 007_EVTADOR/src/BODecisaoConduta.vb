@@ -137,6 +137,7 @@ Public Class BODecisaoConduta
         Return Retorno
     End Function
     Public Function CarregaAK1(ByVal CodConduta As Integer?, ByVal CodDecisao As Integer?, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As Boolean
+		_DefaultDB = UseDB
 		Return DBDecisaoConduta.CarregaAK1(Me, CodConduta, CodDecisao, Trans)
 	End Function
 	Public Shared Sub CarregaListaAK1(ByVal oList As Object, ByVal Filtro As FiltroDecisaoConduta, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao)

@@ -142,7 +142,7 @@ Public Class BOTorviliaRestricao
         Return DBTorviliaRestricao.CarregaAK1(Me, CodEquipe, CodEvento, Trans)
     End Function
     Public Shared Function CarregaArray(ByVal Filtro As FiltroTorviliaRestricao, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As BOTorviliaRestricao()
-        Return DBTorviliaRestricao.CarregaArray(Filtro, nMaxReg, Trans, eDatabases.Producao)
+        Return DBTorviliaRestricao.CarregaArray(Filtro, nMaxReg, Trans, UseDB)
     End Function
 #End Region
 #Region " Metodos de Persistencia "

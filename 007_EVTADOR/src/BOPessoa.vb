@@ -995,7 +995,7 @@ Public Class BOPessoa
 
 	#Region "Métodos - Outras Funcionalidades"
 		Public Shared Function CarregaPessoasForaInfoEquipe(CodDecisao as Integer, FiltroNomePessoa as String, FiltroFuncao as Nullable(Of Integer), Optional Trans As Object = nothing) As List(Of Tuple(Of string, string, string))
-			return DBPessoa.CarregaPessoasForaInfoEquipe(CodDecisao, FiltroNomePessoa, FiltroFuncao, Nothing)
+			return DBPessoa.CarregaPessoasForaInfoEquipe(CodDecisao, FiltroNomePessoa, FiltroFuncao, Trans)
 		End Function
 		
 	#End Region

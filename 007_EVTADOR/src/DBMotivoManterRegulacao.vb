@@ -346,7 +346,7 @@ Public Class DBMotivoManterRegulacao
 		sb.Append("SELECT" & vbTab & "COD_MOTMREG ")
 		sb.Append(vbTab & ",NOME ")
 		sb.Append(vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
-		sb.Append("FROM" & vbTab & "MOTIVOS_MANTER_REGULACAO ")
+		sb.Append("FROM" & vbTab & "MOTIVOS_MANTER_REGULACAO AS P ")
 		Return sb.ToString
 	End Function
 	''' <summary>

@@ -325,7 +325,7 @@ Public Class DBTurnoHorario
         ' characters, "07:30", are used in pick lists.
         sb.Append("	,SUBSTRING(CAST(HORARIO_INICIO  AS VARCHAR(50)),1,5) AS HORARIO_INICIO_STR ")
         sb.Append("	,SUBSTRING(CAST(HORARIO_FINAL AS VARCHAR(50)),1,5) AS HORARIO_FINAL_STR ")
-        sb.Append("FROM	TURNOS_HORARIOS ")
+        sb.Append("FROM	TURNOS_HORARIOS AS P ")
 
         Return sb.ToString
     End Function

@@ -505,7 +505,7 @@ Public Class DBUnidade
         ' back for the concurrency check.
         oSql.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         oSql.Append("	,ULTIMA_ALTERACAO ")
-        oSql.Append("FROM	UNIDADES ")
+        oSql.Append("FROM	UNIDADES AS P ")
 
         Return oSql.ToString
     End Function

@@ -339,8 +339,8 @@ Friend BOTipoSocorro
                 oList.Items.Clear()
                 ' The blank item is added only when the query returned rows and
                 ' bInserirVazioNoCombo is True or unset, so an empty result leaves the list empty.
-                ' Filtro must not be Nothing here, although MontaFiltros accepts Nothing.
-                If DR.HasRows AndAlso ((Filtro.bInserirVazioNoCombo.HasValue AndAlso Filtro.bInserirVazioNoCombo.Value) Or Not Filtro.bInserirVazioNoCombo.HasValue) Then
+                ' A Nothing Filtro counts as unset.
+                If DR.HasRows AndAlso (Filtro Is Nothing OrElse (Filtro.bInserirVazioNoCombo.HasValue AndAlso Filtro.bInserirVazioNoCombo.Value) OrElse Not Filtro.bInserirVazioNoCombo.HasValue) Then
                     oList.Items.Add(New ListItem("", 0))
                 End If
                 

@@ -3547,6 +3547,7 @@ Public Class DBEquipe
                 Trans.Dispose()
                 Trans = Nothing
             End If
+            Cache = Nothing
 
         Catch eSqlI As SqlClient.SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors, for a unique index and a unique
@@ -3669,6 +3670,7 @@ Public Class DBEquipe
                 Trans.Dispose()
                 Trans = Nothing
             End If
+            Cache = Nothing
 
         Catch eSql As SqlClient.SqlException
             ' 547 is SQL Server's constraint-conflict error. A crew still referenced elsewhere is

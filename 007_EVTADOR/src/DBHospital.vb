@@ -14,7 +14,7 @@ Public Class DBHospital
 
     ''' <summary>
     ''' Turns a hospital code into its name. The first call loads every hospital into Cache; later
-    ''' calls read only from Cache. Saves and removals in this class do not refresh it.
+    ''' calls read only from Cache. Salva and Remove reset it, so the next call reloads it.
     ''' </summary>
     Public Shared Function Valor2Texto(ByVal Cod_Hospital As Integer) As String
         If Cache Is Nothing Then
@@ -1533,6 +1533,7 @@ Public Class DBHospital
                 Trans.Dispose()
                 Trans = Nothing
             End If
+            Cache = Nothing
         Catch ex As SqlException
             ' 2601 and 2627 are SQL Server's duplicate key errors. The constraint name in the
             ' message tells a user already linked to another hospital apart from a repeated
@@ -1639,6 +1640,7 @@ Public Class DBHospital
                 Trans.Dispose()
                 Trans = Nothing
             End If
+            Cache = Nothing
         Catch ex As SqlException
             ' 547 is SQL Server's constraint violation, reported as a dependency: other rows still
             ' refer to this hospital.

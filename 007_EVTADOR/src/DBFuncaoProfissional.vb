@@ -952,6 +952,7 @@ Public Class DBFuncaoProfissional
                 Trans.Dispose()
                 Trans = Nothing
             End If
+            Cache = Nothing
         Catch ex As SqlClient.SqlException
 
             ' SQL Server error 2601 (duplicate key in a unique index) and 2627 (unique or primary
@@ -1041,6 +1042,7 @@ Public Class DBFuncaoProfissional
                 Trans.Dispose()
                 Trans = Nothing
             End If
+            Cache = Nothing
         Catch ex As SqlClient.SqlException
             ' Error 547 is a constraint conflict, such as other rows still pointing at this role,
             ' and is reported as a dependency error.
@@ -1073,8 +1075,8 @@ Public Class DBFuncaoProfissional
     End Sub
 
 	''' <summary>
-	''' Filled once, from Producao, on the first Valor2Texto call. Later saves or removals show only
-	''' after Cache is set back to Nothing.
+	''' Filled from Producao on the first Valor2Texto call. Salva and Remove set it back to Nothing,
+	''' so the next call reloads it.
 	''' </summary>
 	Public Shared Cache As Dictionary(Of Int32, BOFuncaoProfissional) = Nothing
 	Public Shared Function Valor2Texto(ByVal Cod_FuncaoProfissional As Int32) As String

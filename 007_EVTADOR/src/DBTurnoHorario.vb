@@ -7,8 +7,7 @@ Imports TeldeRex
 Public Class DBTurnoHorario
     ''' <summary>
     ''' Shared by every caller and keyed by COD_TURNO_HORARIOS. It is filled on first use from all
-    ''' rows, active and inactive, and nothing in this class resets or updates it. Rows saved or
-    ''' removed afterwards are not reflected here.
+    ''' rows, active and inactive. Salva and Remove reset it, so the next use reloads it.
     ''' </summary>
     Public Shared Cache As Dictionary(Of Integer, BOTurnoHorario) = Nothing
 
@@ -30,8 +29,7 @@ Public Class DBTurnoHorario
             Return Valor2Texto(Cod_Horario, Modo)
         Else
             If Modo = BOTurnoHorario.enumTipoDescricao.Abreviada Then
-                ' Item throws KeyNotFoundException when the code is not in the cache, for example
-                ' a slot inserted after the cache was filled.
+                ' Item throws KeyNotFoundException when the code is not in the cache.
                 Return Cache.Item(Cod_Horario).Abreviatura
             Else
                 ' Requires both times to be set: a time of day such as 07:30:00 prints as
@@ -492,6 +490,7 @@ Public Class DBTurnoHorario
                 Trans.Dispose()
                 Trans = Nothing
             End If
+            Cache = Nothing
         Catch dbex As SqlClient.SqlException
             ' 2601 and 2627 are SQL Server's duplicate-key errors for a unique index and a unique
             ' or primary key constraint. They get the already-registered message, and any other
@@ -567,6 +566,7 @@ Public Class DBTurnoHorario
                 Trans.Dispose()
                 Trans = Nothing
             End If
+            Cache = Nothing
         Catch dbex As SqlClient.SqlException
             ' 547 is SQL Server's constraint-conflict error, raised when other rows still
             ' reference this slot. Unlike Salva, errors are stored and thrown only after the

@@ -11,8 +11,8 @@ Public Class DBRespostasRecepcao
 
     ''' <summary>
     ''' Returns the Nome for a code from a shared cache. The cache is filled on the first call from
-    ''' CarregaArray with an empty filter and is never refreshed here. Set Cache to Nothing to
-    ''' reload it. A code that is not in the cache throws KeyNotFoundException.
+    ''' CarregaArray with an empty filter. Salva and Remove set it back to Nothing, so the next
+    ''' call reloads it. A code that is not in the cache throws KeyNotFoundException.
     ''' </summary>
     Public Shared Function Valor2Texto(ByVal Cod_RespostasRecepcao As Integer) As String
         If Cache Is Nothing Then
@@ -798,6 +798,7 @@ Public Class DBRespostasRecepcao
                 Trans.Dispose()
                 Trans = Nothing
             End If
+            Cache = Nothing
 
         Catch sqlex As SqlException
 
@@ -903,6 +904,7 @@ Public Class DBRespostasRecepcao
                 Trans.Dispose()
                 Trans = Nothing
             End If
+            Cache = Nothing
 
         Catch sqlex As SqlException
             'Verifica violação de fk

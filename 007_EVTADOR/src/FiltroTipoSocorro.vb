@@ -20,8 +20,7 @@ Public Class FiltroTipoSocorro
 
 
   ''' <summary>
-  ''' Equal only when every compared field matches. CodEspecialidade and bInserirVazioNoCombo are
-  ''' not compared, so filters that differ only there count as equal.
+  ''' Equal only when every field matches.
   ''' </summary>
   Public Function EhIgual(ByVal Filtro As FiltroTipoSocorro) As Boolean
     If Filtro Is Nothing Then Return False
@@ -36,7 +35,9 @@ Public Class FiltroTipoSocorro
     If Mudou(Me.SelecionarRegTelefone, Filtro.SelecionarRegTelefone) Then Return False
     If Mudou(Me.VisualizarRegLocal, Filtro.VisualizarRegLocal) Then Return False
     If Mudou(Me.VisualizarRegTelefone, Filtro.VisualizarRegTelefone) Then Return False
+    If Mudou(Me.CodEspecialidade, Filtro.CodEspecialidade) Then Return False
     If Mudou(Me.CodPaiNull, Filtro.CodPaiNull) Then Return False
+    If Mudou(Me.bInserirVazioNoCombo, Filtro.bInserirVazioNoCombo) Then Return False
     If Mudou(Me.Timestamp, Filtro.Timestamp) Then Return False
     ' A Nothing list differs from an empty list.
     If (Me.ListaCodTs Is Nothing) <> (Filtro.ListaCodTs Is Nothing) Then Return False

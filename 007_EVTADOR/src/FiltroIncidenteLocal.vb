@@ -13,8 +13,7 @@ Public Class FiltroIncidenteLocal
     Public Timestamp As Integer?
 
     ''' <summary>
-    ''' Returns False for Nothing and stops at the first field Mudou flags. Timestamp is never
-    ''' compared, so two filters that differ only in Timestamp count as equal.
+    ''' Returns False for Nothing and stops at the first field Mudou flags.
     ''' </summary>
     Public Function EhIgual(Filtro As FiltroIncidenteLocal) As Boolean
         If Filtro Is Nothing Then
@@ -50,6 +49,10 @@ Public Class FiltroIncidenteLocal
             Exit Function
         End If
         If Mudou(Me.TipoCondutaF, Filtro.TipoCondutaF) Then
+            EhIgual = False
+            Exit Function
+        End If
+        If Mudou(Me.Timestamp, Filtro.Timestamp) Then
             EhIgual = False
             Exit Function
         End If

@@ -66,16 +66,22 @@ Partial Public Class DBDecisao
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabDECISOESSingular")), sqlException)
             End If
-            If Not ExtTrans Then
-                Trans.Rollback()
-                Trans.Dispose()
+            If Not ExtTrans AndAlso Trans IsNot Nothing Then
+                Try
+                    Trans.Rollback()
+                    Trans.Dispose()
+                Catch
+                End Try
                 Trans = Nothing
             End If
         Catch e As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabDECISOESSingular")), e)
-            If Not ExtTrans Then
-                Trans.Rollback()
-                Trans.Dispose()
+            If Not ExtTrans AndAlso Trans IsNot Nothing Then
+                Try
+                    Trans.Rollback()
+                    Trans.Dispose()
+                Catch
+                End Try
                 Trans = Nothing
             End If
         End Try

@@ -190,14 +190,14 @@ Partial Public Class DBDecisao
                     oSQLComm.Parameters.AddWithValue("@COD_TS ", TsCod)
                 End If
 
-                ' Only the first location list is joined with AND. Any later city or neighbourhood
-                ' list is joined with OR.
+                ' The first location list opens with "AND (". Any later city or neighbourhood
+                ' list is joined with OR inside that parenthesis.
                 If sRegList <> String.Empty Then
                     If bFirst = False Then
                         sSQL.Append(" WHERE ")
                         bFirst = True
                     ElseIf bFirstAnd = False Then
-                        sSQL.Append(" AND ")
+                        sSQL.Append(" AND ( ")
                         bFirstAnd = True
                     Else
                         sSQL.Append(" OR ")
@@ -210,7 +210,7 @@ Partial Public Class DBDecisao
                         sSQL.Append(" WHERE ")
                         bFirst = True
                     ElseIf bFirstAnd = False Then
-                        sSQL.Append(" AND ")
+                        sSQL.Append(" AND ( ")
                         bFirstAnd = True
                     Else
                         sSQL.Append(" OR ")
@@ -223,12 +223,16 @@ Partial Public Class DBDecisao
                         sSQL.Append(" WHERE ")
                         bFirst = True
                     ElseIf bFirstAnd = False Then
-                        sSQL.Append(" AND ")
+                        sSQL.Append(" AND ( ")
                         bFirstAnd = True
                     Else
                         sSQL.Append(" OR ")
                     End If
                     sSQL.AppendFormat(" B.COD_BAIRRO IN ( {0} )	", sBairroList)
+                End If
+
+                If bFirstAnd = True Then
+                    sSQL.Append(" ) ")
                 End If
 
                 '============================================================================================================================================
@@ -312,14 +316,15 @@ Partial Public Class DBDecisao
                 ' The checked type trees filter only the ungrouped dashboard-free query.
                 If TsCod = 0 Then
 
-                    ' Once a date block has been written, the flag is True and type filters are
-                    ' joined with OR.
+                    ' The flag is cleared so the first type list opens with "AND (" and the
+                    ' other joins with OR inside it.
+                    bFirstAnd = False
                     If sTuPaiList <> String.Empty Then
                         If bFirst = False Then
                             sSQL.Append(" WHERE ")
                             bFirst = True
                         ElseIf bFirstAnd = False Then
-                            sSQL.Append(" AND ")
+                            sSQL.Append(" AND ( ")
                             bFirstAnd = True
                         Else
                             sSQL.Append(" OR ")
@@ -332,12 +337,16 @@ Partial Public Class DBDecisao
                             sSQL.Append(" WHERE ")
                             bFirst = True
                         ElseIf bFirstAnd = False Then
-                            sSQL.Append(" AND ")
+                            sSQL.Append(" AND ( ")
                             bFirstAnd = True
                         Else
                             sSQL.Append(" OR ")
                         End If
                         sSQL.AppendFormat(" TS.COD_TS IN ( {0} )	", sTuList)
+                    End If
+
+                    If bFirstAnd = True Then
+                        sSQL.Append(" ) ")
                     End If
 
                 End If

@@ -216,7 +216,7 @@ Partial Public Class DBDecisao
                         sbSQL.Append(" WHERE ")
                         bExisteClausula = True
                     ElseIf Not (bNovaClausula) Then
-                        sbSQL.Append(" AND ")
+                        sbSQL.Append(" AND ( ")
                         bNovaClausula = True
                     Else
                         sbSQL.Append(" OR ")
@@ -229,7 +229,7 @@ Partial Public Class DBDecisao
                         sbSQL.Append(" WHERE ")
                         bExisteClausula = True
                     ElseIf Not (bNovaClausula) Then
-                        sbSQL.Append(" AND ")
+                        sbSQL.Append(" AND ( ")
                         bNovaClausula = True
                     Else
                         sbSQL.Append(" OR ")
@@ -242,12 +242,15 @@ Partial Public Class DBDecisao
                         sbSQL.Append(" WHERE ")
                         bExisteClausula = True
                     ElseIf Not (bNovaClausula) Then
-                        sbSQL.Append(" AND ")
+                        sbSQL.Append(" AND ( ")
                         bNovaClausula = True
                     Else
                         sbSQL.Append(" OR ")
                     End If
                     sbSQL.AppendFormat(" B.COD_BAIRRO IN ( {0} )	", sBairro)
+                End If
+                If bNovaClausula Then
+                    sbSQL.Append(" ) ")
                 End If
 
                 '
@@ -340,12 +343,13 @@ Partial Public Class DBDecisao
                     Throw New Exception(String.Format("{0}, Problemas com a seleção das Datas.", ML.Valor("TabDECISOESSingular")))
                 End Try
 
+                bNovaClausula = False
                 If (sTipoSocorroPai <> String.Empty) Then
                     If Not (bExisteClausula) Then
                         sbSQL.Append(" WHERE ")
                         bExisteClausula = True
                     ElseIf Not (bNovaClausula) Then
-                        sbSQL.Append(" AND ")
+                        sbSQL.Append(" AND ( ")
                         bNovaClausula = True
                     Else
                         sbSQL.Append(" OR ")
@@ -358,12 +362,15 @@ Partial Public Class DBDecisao
                         sbSQL.Append(" WHERE ")
                         bExisteClausula = True
                     ElseIf Not (bNovaClausula) Then
-                        sbSQL.Append(" AND ")
+                        sbSQL.Append(" AND ( ")
                         bNovaClausula = True
                     Else
                         sbSQL.Append(" OR ")
                     End If
                     sbSQL.AppendFormat(" D.COD_TS IN ( {0} )	", sTipoSocorro)
+                End If
+                If bNovaClausula Then
+                    sbSQL.Append(" ) ")
                 End If
 
                 ' ORDER BY 3 is VALOR, so the decision with the largest count comes first.

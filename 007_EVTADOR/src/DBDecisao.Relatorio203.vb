@@ -193,7 +193,7 @@ Partial Public Class DBDecisao
 
                 ' This condition keeps DBNull out of INFO_GPS, which CStr below depends on.
                 strSQL.Append("  AND L.INFO_GPS IS NOT NULL ")
-                blnAnd = True
+                blnAnd = False
 
                 If TsCod > 0 Then
                     strSQL.Append(" AND TS.COD_PAI = @COD_TS ")
@@ -206,7 +206,7 @@ Partial Public Class DBDecisao
                         blnWhere = True
                     Else
                         If Not blnAnd Then
-                            strSQL.Append(" AND ")
+                            strSQL.Append(" AND ( ")
                             blnAnd = True
                         Else
                             strSQL.Append(" OR ")
@@ -223,7 +223,7 @@ Partial Public Class DBDecisao
                         blnWhere = True
                     Else
                         If Not blnAnd Then
-                            strSQL.Append(" AND ")
+                            strSQL.Append(" AND ( ")
                             blnAnd = True
                         Else
                             strSQL.Append(" OR ")
@@ -239,7 +239,7 @@ Partial Public Class DBDecisao
                         blnWhere = True
                     Else
                         If Not blnAnd Then
-                            strSQL.Append(" AND ")
+                            strSQL.Append(" AND ( ")
                             blnAnd = True
                         Else
                             strSQL.Append(" OR ")
@@ -249,6 +249,10 @@ Partial Public Class DBDecisao
                     strSQL.AppendFormat(" B.COD_BAIRRO IN ( {0} )	", orBairros)
                 End If
 
+
+                If blnAnd Then
+                    strSQL.Append(" ) ")
+                End If
 
                 'Cria query montando com o que foi selecionado
                 Try
@@ -265,7 +269,7 @@ Partial Public Class DBDecisao
                                         blnWhere = True
                                     Else
                                         If Not blnAnd Then
-                                            strSQL.Append(" AND ")
+                                            strSQL.Append(" AND ( ")
                                             blnAnd = True
                                         Else
                                             strSQL.Append(" OR ")
@@ -283,7 +287,7 @@ Partial Public Class DBDecisao
                                                 blnWhere = True
                                             Else
                                                 If Not blnAnd Then
-                                                    strSQL.Append(" AND ")
+                                                    strSQL.Append(" AND ( ")
                                                     blnAnd = True
                                                 Else
                                                     strSQL.Append(" OR ")
@@ -303,7 +307,7 @@ Partial Public Class DBDecisao
                                                         blnWhere = True
                                                     Else
                                                         If Not blnAnd Then
-                                                            strSQL.Append(" AND ")
+                                                            strSQL.Append(" AND ( ")
                                                             blnAnd = True
                                                         Else
                                                             strSQL.Append(" OR ")
@@ -319,6 +323,9 @@ Partial Public Class DBDecisao
                                     Next
                                 End If
                             Next
+                            If blnAnd Then
+                                strSQL.Append(" ) ")
+                            End If
                         End If
                     End If
                 Catch ex As Exception
@@ -327,13 +334,14 @@ Partial Public Class DBDecisao
 
                 ' A TsCod above zero replaces the tree selection, so ticked parent and child types
                 ' are ignored.
+                blnAnd = False
                 If TsCod = 0 AndAlso orTipoPai <> String.Empty Then
                     If Not blnWhere Then
                         strSQL.Append(" WHERE ")
                         blnWhere = True
                     Else
                         If Not blnAnd Then
-                            strSQL.Append(" AND ")
+                            strSQL.Append(" AND ( ")
                             blnAnd = True
                         Else
                             strSQL.Append(" OR ")
@@ -348,7 +356,7 @@ Partial Public Class DBDecisao
                         blnWhere = True
                     Else
                         If Not blnAnd Then
-                            strSQL.Append(" AND ")
+                            strSQL.Append(" AND ( ")
                             blnAnd = True
                         Else
                             strSQL.Append(" OR ")
@@ -356,6 +364,10 @@ Partial Public Class DBDecisao
                     End If
 
                     strSQL.AppendFormat(" TS.COD_TS IN ( {0} )	", orTipo)
+                End If
+
+                If blnAnd Then
+                    strSQL.Append(" ) ")
                 End If
 
                 If Tipo = 0 Then

@@ -210,8 +210,8 @@ Partial Public Class DBDecisao
 
                 If (sRegioes <> String.Empty) Then
 
-                    ' The first filter after bAnd is cleared is joined with AND; later ones are
-                    ' joined with OR until bAnd is cleared again. Clearing it here and again
+                    ' The first filter after bAnd is cleared opens "AND ("; later ones are
+                    ' joined with OR inside it until it is closed. Clearing it here and again
                     ' before the dates decides which filters form one OR group.
                     bAnd = False
 
@@ -219,7 +219,7 @@ Partial Public Class DBDecisao
                         sSQL.Append(" WHERE ")
                         bWhere = True
                     ElseIf Not bAnd Then
-                        sSQL.Append(" AND ")
+                        sSQL.Append(" AND ( ")
                         bAnd = True
                     Else
                         sSQL.Append(" OR ")
@@ -235,7 +235,7 @@ Partial Public Class DBDecisao
                         sSQL.Append(" WHERE ")
                         bWhere = True
                     ElseIf Not bAnd Then
-                        sSQL.Append(" AND ")
+                        sSQL.Append(" AND ( ")
                         bAnd = True
                     Else
                         sSQL.Append(" OR ")
@@ -251,7 +251,7 @@ Partial Public Class DBDecisao
                         sSQL.Append(" WHERE ")
                         bWhere = True
                     ElseIf Not bAnd Then
-                        sSQL.Append(" AND ")
+                        sSQL.Append(" AND ( ")
                         bAnd = True
                     Else
                         sSQL.Append(" OR ")
@@ -260,12 +260,13 @@ Partial Public Class DBDecisao
                     sSQL.AppendFormat(" B.COD_BAIRRO IN ( {0} )	", sBairros)
 
                 End If
+                If bAnd Then sSQL.Append(" ) ")
                 Try
 
 
                     NODO = DirectCast(oNodoData, System.Windows.Forms.TreeNode)
-                    ' Clearing bAnd starts a new group: the first checked date is joined with AND,
-                    ' and the other checked dates are joined with OR.
+                    ' Clearing bAnd starts a new group: the first checked date opens "AND (",
+                    ' and the other checked dates are joined with OR inside it.
                     bAnd = False
 
                     For iY As Integer = 0 To NODO.Nodes.Count - 1
@@ -276,7 +277,7 @@ Partial Public Class DBDecisao
                                 sSQL.Append(" WHERE ")
                                 bWhere = True
                             ElseIf Not bAnd Then
-                                sSQL.Append(" AND ")
+                                sSQL.Append(" AND ( ")
                                 bAnd = True
                             Else
                                 sSQL.Append(" OR ")
@@ -298,7 +299,7 @@ Partial Public Class DBDecisao
                                     sSQL.Append(" WHERE ")
                                     bWhere = True
                                 ElseIf Not bAnd Then
-                                    sSQL.Append(" AND ")
+                                    sSQL.Append(" AND ( ")
                                     bAnd = True
                                 Else
                                     sSQL.Append(" OR ")
@@ -323,7 +324,7 @@ Partial Public Class DBDecisao
                                         sSQL.Append(" WHERE ")
                                         bWhere = True
                                     ElseIf Not bAnd Then
-                                        sSQL.Append(" AND ")
+                                        sSQL.Append(" AND ( ")
                                         bAnd = True
                                     Else
                                         sSQL.Append(" OR ")
@@ -340,6 +341,8 @@ Partial Public Class DBDecisao
                             Next iY2
                         Next iY1
                     Next iY
+                    If bAnd Then sSQL.Append(" ) ")
+                    bAnd = False
                 Catch ex As Exception
                     ' Any Tag that CDate cannot convert ends up here, and the inner exception is
                     ' dropped.
@@ -352,7 +355,7 @@ Partial Public Class DBDecisao
                         sSQL.Append(" WHERE ")
                         bWhere = True
                     ElseIf Not bAnd Then
-                        sSQL.Append(" AND ")
+                        sSQL.Append(" AND ( ")
                         bAnd = True
                     Else
                         sSQL.Append(" OR ")
@@ -368,7 +371,7 @@ Partial Public Class DBDecisao
                         sSQL.Append(" WHERE ")
                         bWhere = True
                     ElseIf Not bAnd Then
-                        sSQL.Append(" AND ")
+                        sSQL.Append(" AND ( ")
                         bAnd = True
                     Else
                         sSQL.Append(" OR ")
@@ -377,6 +380,7 @@ Partial Public Class DBDecisao
                     sSQL.AppendFormat(" D.COD_TS IN ( {0} )	", sTipoSocorro)
 
                 End If
+                If bAnd Then sSQL.Append(" ) ")
 
                 If Tipo = 0 Then
                     ' ORDER BY 3 is VALOR, the count column of the outer select.

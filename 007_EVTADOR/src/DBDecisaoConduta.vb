@@ -126,7 +126,7 @@ Public Class DBDecisaoConduta
         If nMaxReg > 0 Then
           sql.AppendFormat("TOP {0} ", nMaxReg.ToString)
         End If
-        sql.Append("COD_DC, COD_CONDUTA + COD_DECISAO ")
+        sql.Append("COD_DC, CAST(COD_CONDUTA AS VARCHAR(11)) + ' - ' + CAST(COD_DECISAO AS VARCHAR(11)) ")
         sql.Append("FROM	DECISOES_CONDUTAS AS P ")
         MontaFiltros(Filtro, sql, Cmd, bWhere)
         If oExceptionList Is Nothing = False AndAlso oExceptionList.Items.Count > 0 Then
@@ -186,7 +186,7 @@ Public Class DBDecisaoConduta
         If nMaxReg > 0 Then
           sql.AppendFormat("TOP {0} ", nMaxReg.ToString)
         End If
-        sql.Append("P.COD_DECISAO, ")
+        sql.Append("P.COD_DECISAO, P.COD_DECISAO ")
         sql.Append("FROM	DECISOES P ")
         If Dentro Then
           sql.Append(" INNER JOIN DECISOES_CONDUTAS F    ON P.COD_DECISAO = F.COD_DECISAO ")
@@ -194,7 +194,7 @@ Public Class DBDecisaoConduta
           sql.Append(" WHERE   P.COD_DECISAO NOT IN ( ")
           sql.Append("     SELECT  COD_DECISAO ")
           sql.Append("     FROM    DECISOES_CONDUTAS ")
-          sql.Append("     WHERE   COD_DECISAO = @CodConduta ")
+          sql.Append("     WHERE   COD_CONDUTA = @CodConduta ")
           sql.Append(" ) ")
           Cmd.Parameters.AddWithValue("@CodConduta", CodConduta)
           bWhere = True
@@ -399,9 +399,9 @@ Public Class DBDecisaoConduta
         End If
         nUI = nUI + 1
       End While
-      ' Database ids left past the last UI id are removed here. This happens only when the UI
-      ' list is shorter than the database list.
-      If aIDListaUI.Length < aIDListaBD.Length Then
+      ' Database ids left past the last UI id are removed here, whatever the lengths of the two
+      ' lists.
+      If nBD < aIDListaBD.Length Then
         While nBD < aIDListaBD.Length
           objPrincipal = New BODecisaoConduta
           If objPrincipal.CarregaAK1(CodConduta, aIDListaBD(nBD), Trans, eDatabases.Producao) Then objPrincipal.Remove(Trans)
@@ -545,7 +545,7 @@ Public Class DBDecisaoConduta
         End If
         nUI = nUI + 1
       End While
-      If aIDListaUI.Length < aIDListaBD.Length Then
+      If nBD < aIDListaBD.Length Then
         While nBD < aIDListaBD.Length
           objPrincipal = New BODecisaoConduta
           If objPrincipal.CarregaAK1(aIDListaBD(nBD), CodDecisao, Trans, eDatabases.Producao) Then objPrincipal.Remove(Trans)

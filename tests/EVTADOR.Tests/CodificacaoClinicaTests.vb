@@ -142,4 +142,27 @@ Public Class CodificacaoClinicaTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub DecisoesDaCondutaSalvasPelaListaDoMesmoTamanho()
+        Banco.Inicializa()
+        Dim sUnico = Guid.NewGuid.ToString("N").Substring(0, 8)
+        For n = 1 To 3
+            DBControl.ExecuteSQL(String.Format("INSERT INTO DECISOES (DECISAO, DESCRICAO) VALUES (1, 'Conduta {0}')", sUnico))
+        Next
+        Dim aDecisoes = DBControl.CarregaDT(String.Format("SELECT COD_DECISAO FROM DECISOES WHERE DESCRICAO = 'Conduta {0}' ORDER BY COD_DECISAO", sUnico), Nothing).Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))).ToList()
+        Dim oConduta As New BOConduta With {.Nome = "Protocolo Decisoes " & sUnico, .UrlHelp = "http://127.0.0.1/dec", .Ativo = True}
+        oConduta.Salva()
+        ' The second list is as long as the first, and its highest decision is below the stored one.
+        For Each aLista In {({aDecisoes(0), aDecisoes(2)}), ({aDecisoes(0), aDecisoes(1)})}
+            Using oLista As New ListBox
+                For Each nDecisao In aLista
+                    oLista.Items.Add(New SyleNia.ListItem(CStr(nDecisao), CStr(nDecisao)))
+                Next
+                BODecisaoConduta.SalvaListaCodConduta(oLista, oConduta.CodConduta)
+            End Using
+        Next
+        Dim ligacoes = BODecisaoConduta.CarregaArray(New FiltroDecisaoConduta With {.CodConduta = oConduta.CodConduta})
+        Assert.Equal({aDecisoes(0), aDecisoes(1)}, ligacoes.Select(Function(l) l.CodDecisao.Value).OrderBy(Function(n) n))
+    End Sub
+
 End Class

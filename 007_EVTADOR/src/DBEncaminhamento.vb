@@ -573,10 +573,12 @@ Public Class DBEncaminhamento
             ' The CAST drops the event's time, but @Data is sent as a datetime, so the day is
             ' compared with dtAux at its full time. dtAux should therefore be a date at midnight;
             ' with any other time, no row matches.
-            sb.AppendFormat("  AND Cast(e.datahora_evento AS DATE) = @Data  {0}", Environment.NewLine)
+            sb.AppendFormat("  {1} Cast(e.datahora_evento AS DATE) = @Data  {0}", Environment.NewLine, If(bDoFiltro, "AND", "WHERE"))
+            bDoFiltro = True
             oCmd.Parameters.AddWithValue("@Data", dtAux)
 
             sb.AppendFormat("  and h.ativo = 1 {0}", Environment.NewLine)
+            If nCodHospital = 0 Then sb.AppendFormat(") AS X {0}", Environment.NewLine)
 
             oCmd.CommandText = sb.ToString
             oCmd.Connection = Conn

@@ -1153,13 +1153,6 @@ Finaliza:
 				'Excecoes
 				If Not oExceptionList Is Nothing Then
 					If oExceptionList.Items.Count > 0 Then
-						If Not bFiltrado Then
-							sSQL.Append(" WHERE ")
-							bFiltrado = True
-						Else
-							sSQL.Append(" AND ")
-						End If
-						sSQL.Append(" COD_END NOT IN ( ")
 						Dim oStr As New StringBuilder
 						Dim nCodExcecao As Integer
 						For Each itmX As SyleNia.ListItem In oExceptionList.Items
@@ -1173,8 +1166,17 @@ Finaliza:
 								oStr.Append(nCodExcecao)
 							End If
 						Next
-						sSQL.Append(oStr.ToString)
-						sSQL.Append(" ) ")
+						If oStr.Length > 0 Then
+							If Not bFiltrado Then
+								sSQL.Append(" WHERE ")
+								bFiltrado = True
+							Else
+								sSQL.Append(" AND ")
+							End If
+							sSQL.Append(" COD_END NOT IN ( ")
+							sSQL.Append(oStr.ToString)
+							sSQL.Append(" ) ")
+						End If
 					End If
 				End If
 

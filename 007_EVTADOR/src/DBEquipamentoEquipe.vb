@@ -67,8 +67,8 @@ Inherits Object
 
 
 	''' <summary>
-	''' Looks up by NOME. If several rows match, only the first row read is loaded. The result
-	''' is a Boolean returned as Object.
+	''' Looks up by NOME, and by COD_EQUIPE when CodEquipe has a value. If several rows match,
+	''' only the first row read is loaded. The result is a Boolean returned as Object.
 	''' </summary>
 	Public Shared Function CarregaAK1(ByRef obj As BOEquipamentoEquipe, ByVal CodEquipe As Nullable(Of Integer), ByVal Nome As String, Optional ByVal Trans As Object = Nothing) As Object
 		Dim oConn As SqlClient.SqlConnection = Nothing
@@ -91,6 +91,10 @@ Inherits Object
 				sSQL.Append(SqlSelect)
 				sSQL.Append("WHERE  NOME = @NOME ")
 				oCmd.Parameters.AddWithValue("@NOME", Nome)
+				If CodEquipe.HasValue Then
+					sSQL.Append("AND    COD_EQUIPE = @COD_EQUIPE ")
+					oCmd.Parameters.AddWithValue("@COD_EQUIPE", CodEquipe.Value)
+				End If
 				oCmd.CommandText = sSQL.ToString
 				oCmd.Connection = oConn
 				If Not Trans Is Nothing Then
@@ -223,7 +227,7 @@ Inherits Object
 			Try
 				oConn = GetDBConnection(eDatabases.Producao)
 			Catch ex As Exception
-				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabEQUIPAMENTOS_EQUIPESingular")), ex)
+				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabEQUIPAMENTOS_EQUIPESSingular")), ex)
 			End Try
 		Else
 			oConn = Trans.Connection
@@ -250,7 +254,7 @@ Inherits Object
 			End Using
 		Catch ex As Exception
 			FechaDataReader(dr)
-			appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabEQUIPAMENTOS_EQUIPEPlural")), ex)
+			appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabEQUIPAMENTOS_EQUIPESPlural")), ex)
 		End Try
 		If Trans Is Nothing Then
 			ReleaseDBConnection(oConn)

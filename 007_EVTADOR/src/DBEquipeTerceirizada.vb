@@ -628,10 +628,12 @@ Public Class DBEquipeTerceirizada
                         '------ EXCLUI ITEM DA TABELA  
                         BOEquipeTerceirizada.PodeExcluirEquipe(ArrayListaExistente(nPosicao2), oTrans)
 
-                        BaseObject = New BOEquipeTerceirizada
-                        If (BaseObject.CarregaAK1(ArrayListaExistente(nPosicao2), oTrans, eDatabases.Producao)) Then
+                        Dim oFiltro As New FiltroEquipeTerceirizada
+                        oFiltro.CodEquipe = ArrayListaExistente(nPosicao2)
+                        oFiltro.CodTerceirizada = CodTerceirizada
+                        For Each BaseObject In CarregaArray(oFiltro, 0, oTrans)
                             BaseObject.Remove(oTrans)
-                        End If
+                        Next
 
 
                     End If
@@ -672,12 +674,14 @@ Public Class DBEquipeTerceirizada
                 BOEquipeTerceirizada.PodeExcluirEquipe(ArrayListaExistente(nPosicao2), oTrans)
 
 
-                BaseObject = New BOEquipeTerceirizada
-                ' When the load returns False, nothing is deleted for that code and the walk
+                Dim oFiltro As New FiltroEquipeTerceirizada
+                oFiltro.CodEquipe = ArrayListaExistente(nPosicao2)
+                oFiltro.CodTerceirizada = CodTerceirizada
+                ' When no link is found, nothing is deleted for that code and the walk
                 ' goes on.
-                If (BaseObject.CarregaAK1(ArrayListaExistente(nPosicao2), oTrans, eDatabases.Producao)) Then
+                For Each BaseObject In CarregaArray(oFiltro, 0, oTrans)
                     BaseObject.Remove(oTrans)
-                End If
+                Next
 
                 nPosicao2 += 1
             Loop

@@ -82,4 +82,27 @@ Public Class TerceirizadaTests
         Assert.Equal("Parceira Terceirizada", DBControl.CarregaDT("SELECT NOME FROM TERCEIRIZADAS WHERE COD_TERCEIRIZADA = " & nCod, Nothing, eDatabases.DataWarehouse).Rows(0)(0).ToString().Substring(0, 21))
     End Sub
 
+    <Fact>
+    Public Sub ParceiraQueDeixaAEquipeRemoveSoASuaLigacao()
+        Banco.Inicializa()
+        Dim sUnico = Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim oEquipe = EquipesTests.NovaEquipe("Eq Terc " & sUnico)
+        Dim oPrimeira As New BOTerceirizada With {.Nome = "Primeira Terceirizada " & sUnico, .Ativo = True}
+        oPrimeira.Salva()
+        Dim oSegunda As New BOTerceirizada With {.Nome = "Segunda Terceirizada " & sUnico, .Ativo = True}
+        oSegunda.Salva()
+        ' The team is linked to the second partner first, then to the first; the first then drops it.
+        For Each nParceira In {oSegunda.CodTerceirizada, oPrimeira.CodTerceirizada}
+            Using oLista As New ListBox
+                oLista.Items.Add(New SyleNia.ListItem(oEquipe.Nome, CStr(oEquipe.CodEquipe)))
+                BOEquipeTerceirizada.SalvaListaCodTerceirizada(oLista, nParceira)
+            End Using
+        Next
+        Using oLista As New ListBox
+            BOEquipeTerceirizada.SalvaListaCodTerceirizada(oLista, oPrimeira.CodTerceirizada)
+        End Using
+        Dim ligacoes = BOEquipeTerceirizada.CarregaArray(New FiltroEquipeTerceirizada With {.CodEquipe = oEquipe.CodEquipe})
+        Assert.Equal(oSegunda.CodTerceirizada, Assert.Single(ligacoes).CodTerceirizada)
+    End Sub
+
 End Class

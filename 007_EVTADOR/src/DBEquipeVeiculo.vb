@@ -208,7 +208,7 @@ Public Class DBEquipeVeiculo
         If Trans Is Nothing Then
             Try
                 'Criar e abrir a conexão com o banco de dados
-                cn = DBControl.GetDBConnection(eDatabases.Producao)
+                cn = DBControl.GetDBConnection(UseDB)
             Catch ex2 As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabEQUIPES_VEICULOSSingular")), ex2)
             End Try

@@ -556,6 +556,7 @@ Public Class DBEscala
 			DBConn = DBControl.GetDBConnection
 			Trans = DBConn.BeginTransaction
 		Catch ex As Exception
+			If DBConn IsNot Nothing Then DBControl.ReleaseDBConnection(DBConn)
 			Throw New ApplicationException( _
 				String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabESCALASSingular")), ex)
 		End Try
@@ -651,6 +652,7 @@ Public Class DBEscala
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
+							Exit Try
 						End If
 
 					End With
@@ -959,7 +961,7 @@ Public Class DBEscala
 				oError = New ApplicationException( _
 					String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALASSingular")), ex)
 			End If
-			If Not blnTransInterna Then
+			If Not blnTransInterna AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -967,7 +969,7 @@ Public Class DBEscala
 		Catch ex As Exception
 			oError = New ApplicationException( _
 				String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALASSingular")), ex)
-			If Not blnTransInterna Then
+			If Not blnTransInterna AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -1029,15 +1031,19 @@ Public Class DBEscala
 				oError = New ApplicationException( _
 					String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALASSingular")), ex)
 			End If
-			Trans.Rollback()
-			Trans.Dispose()
-			Trans = Nothing
+			If Trans IsNot Nothing Then
+				Trans.Rollback()
+				Trans.Dispose()
+				Trans = Nothing
+			End If
 
 		Catch ex As Exception
 			oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALASSingular")), ex)
-			Trans.Rollback()
-			Trans.Dispose()
-			Trans = Nothing
+			If Trans IsNot Nothing Then
+				Trans.Rollback()
+				Trans.Dispose()
+				Trans = Nothing
+			End If
 		End Try
 
 		DBControl.ReleaseDBConnection(DBConn)

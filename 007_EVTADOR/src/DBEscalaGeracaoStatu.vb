@@ -291,6 +291,8 @@ Public Class DBEscalaGeracaoStatu
                         sb.Append("	@COD_STATUS_GERACAO ")
                         sb.Append("	,@DESCRICAO ")
                         sb.Append(") ")
+                        .Parameters.Add("@COD_STATUS_GERACAO", SqlDbType.Int)
+                        .Parameters("@COD_STATUS_GERACAO").Value = DBNull.Value
                     Else
                         sb.Append("UPDATE ESCALAS_GERACAO_STATUS SET ")
                         sb.Append("	DESCRICAO = @DESCRICAO ")
@@ -422,14 +424,14 @@ Public Class DBEscalaGeracaoStatu
             Else
                 appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_GERACAO_STATUSSingular")), ex)
             End If
-            If Not bLocalTrans Then
+            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_GERACAO_STATUSSingular")), ex)
-            If Not bLocalTrans Then
+            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

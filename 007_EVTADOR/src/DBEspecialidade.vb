@@ -320,7 +320,7 @@ Public Class DBEspecialidade
 
     sbSql.Append("SELECT	COD_ESPECIALIDADE ")
     sbSql.Append("	,NOME ")
-    ' Read as INT so the object holds a number. Salva casts it back to TIMESTAMP for the
+    ' Read as INT so the object holds a number. Salva casts the column the same way for the
     ' comparison.
     sbSql.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
     sbSql.Append("FROM	ESPECIALIDADES P ")
@@ -399,10 +399,10 @@ Public Class DBEspecialidade
           strSQL.Append("UPDATE ESPECIALIDADES SET ")
           strSQL.Append("	NOME = @NOME ")
           strSQL.Append("WHERE	COD_ESPECIALIDADE = @COD_ESPECIALIDADE ")
-          ' Optimistic concurrency. SqlSelect reads TSTAMP as INT and it is cast back here, so the
-          ' row is updated only if it still carries the stamp read at load time; otherwise no row
-          ' matches.
-          strSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+          ' Optimistic concurrency. SqlSelect reads TSTAMP as INT and the column is cast the same
+          ' way here, so the row is updated only if it still carries the stamp read at load time;
+          ' otherwise no row matches.
+          strSQL.Append("AND	CAST([TSTAMP] AS INT) = @TSTAMP ")
           cm.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
         End If
         ParametrosSqlCommand(cm, obj)

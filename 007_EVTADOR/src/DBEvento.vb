@@ -821,9 +821,9 @@ Public Class DBEvento
             Else
                 sb.Append(" AND ")
             End If
-            sb.Append(" P.COD_EVENTO = (SELECT COD_EVENTO FROM EVENTOS WITH (NOLOCK) " & _
-                      "INNER JOIN EQUIPES E ON P.COD_EVENTO = E.COD_EVENTO WHERE E.COD_EQUIPE = @CodEquipe)")
-            oCmd.Parameters.AddWithValue("@CodEquipe", Filtro.CodEquipe)
+            sb.Append(" P.COD_EVENTO = (SELECT EV.COD_EVENTO FROM EVENTOS EV WITH (NOLOCK) " & _
+                      "INNER JOIN EQUIPES E ON EV.COD_EVENTO = E.COD_EVENTO WHERE E.COD_EQUIPE = @CodEquipeUE)")
+            oCmd.Parameters.Add("@CodEquipeUE", SqlDbType.Int).Value = If(Filtro.CodEquipe IsNot Nothing, CObj(Filtro.CodEquipe.Value), DBNull.Value)
         End If
 
         If Filtro.EEC IsNot Nothing Then
@@ -835,12 +835,12 @@ Public Class DBEvento
             End If
             sb.Append(" P.COD_DECISAO IN (SELECT COD_DECISAO FROM DECISOES WITH (NOLOCK) " & _
                 "WHERE COD_LOCAL IN (SELECT COD_LOCAL FROM LOCAIS WITH (NOLOCK) " & _
-                "WHERE COD_CHAMADO = @CodChamado))")
+                "WHERE COD_CHAMADO = @CodChamadoEEC))")
             ' EEC restricts the events to both the call, through DECISOES and LOCAIS, and the team
             ' held in the EEC object.
-            sb.Append("AND P.COD_EQUIPE = @CodEquipe ")
-            oCmd.Parameters.AddWithValue("@CodEquipe", Filtro.EEC.codequipe)
-            oCmd.Parameters.AddWithValue("@CodChamado", Filtro.EEC.codchamado)
+            sb.Append("AND P.COD_EQUIPE = @CodEquipeEEC ")
+            oCmd.Parameters.AddWithValue("@CodEquipeEEC", Filtro.EEC.codequipe)
+            oCmd.Parameters.AddWithValue("@CodChamadoEEC", Filtro.EEC.codchamado)
         End If
 
         If Filtro.UEP IsNot Nothing Then
@@ -1745,6 +1745,7 @@ Termina:
                 DR = sqlComm.ExecuteReader()
 
                 Do While (DR.Read())
+                    If DR.IsDBNull(0) Then Continue Do
                     myArray.Add(DR(0))
                 Loop
                 DR.Close()
@@ -2026,14 +2027,14 @@ Termina:
 
             End Using
 
-            If Trans Is Nothing Then
-                DBControl.ReleaseDBConnection(Conn)
-            End If
-
         Catch ex As Exception
             myException = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), _
                 ML.Valor("TabEVENTOSSingular")), ex)
         End Try
+
+        If Trans Is Nothing Then
+            DBControl.ReleaseDBConnection(Conn)
+        End If
 
         If Not myException Is Nothing Then Throw myException
 

@@ -93,4 +93,15 @@ Public Class EventosTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub DecisoesDosEventosDaEquipeDeixamDeForaOEventoSemDecisao()
+        Banco.Inicializa()
+        Dim equipe = EquipesTests.NovaEquipe("Ev Decisao " & Guid.NewGuid().ToString("N").Substring(0, 6))
+        For Each nDecisao In {Nothing, CType(97301, Integer?)}
+            Dim oEvento As New BOEvento With {.CodEquipe = equipe.CodEquipe, .CodUsuario = 5001, .Datahora = Date.Now, .Evento = eEventos.NoLocal, .CodDecisao = nDecisao}
+            oEvento.Salva()
+        Next
+        Assert.Equal({97301}, BOEvento.CarregaArrayCodDecisao(New FiltroEvento With {.CodEquipe = equipe.CodEquipe}))
+    End Sub
+
 End Class

@@ -368,19 +368,20 @@ Public Class DBEventoGPS
 
     ''' <summary>
     ''' Columns are read by name, so the reader must carry every column that SqlSelect lists. Dates
-    ''' and coordinates pass through their text form and back, using the current culture both ways.
+    ''' are read as stored. Coordinates pass through their text form and back, using the current
+    ''' culture both ways.
     ''' NULL becomes Nothing for dates and numbers and String.Empty for the two GPS_ID columns.
     ''' </summary>
     Protected Shared Sub CarregaDR(ByVal oDR As Object, ByRef obj As BOEventoGPS)
         If oDR("COD_EVENTO_GPS") IsNot DBNull.Value Then obj._CodEventoGPS = CType(oDR("COD_EVENTO_GPS"), Integer?) Else obj._CodEventoGPS = Nothing
         If oDR("COD_EVENTO") IsNot DBNull.Value Then obj._CodEvento = CType(oDR("COD_EVENTO"), Integer?) Else obj._CodEvento = Nothing
-        If oDR("DATAHORA_VEICULO") IsNot DBNull.Value Then obj._DatahoraVeiculo = DateTime.Parse(oDR("DATAHORA_VEICULO").ToString()) Else obj._DatahoraVeiculo = Nothing
+        If oDR("DATAHORA_VEICULO") IsNot DBNull.Value Then obj._DatahoraVeiculo = CType(oDR("DATAHORA_VEICULO"), DateTime?) Else obj._DatahoraVeiculo = Nothing
         If oDR("GPS_ID_VEICULO") IsNot DBNull.Value Then obj._GpsIdVeiculo = oDR("GPS_ID_VEICULO").ToString() Else obj._GpsIdVeiculo = String.Empty
         ' Coordinates are kept as Single, about seven significant digits. A value such as
         ' -46.633308 comes back as roughly -46.63331.
         If oDR("GPS_LAT_VEICULO") IsNot DBNull.Value Then obj._GpsLatVeiculo = Single.Parse(oDR("GPS_LAT_VEICULO").ToString()) Else obj._GpsLatVeiculo = Nothing
         If oDR("GPS_LONG_VEICULO") IsNot DBNull.Value Then obj._GpsLongVeiculo = Single.Parse(oDR("GPS_LONG_VEICULO").ToString()) Else obj._GpsLongVeiculo = Nothing
-        If oDR("DATAHORA_EQUIPE") IsNot DBNull.Value Then obj._DatahoraEquipe = DateTime.Parse(oDR("DATAHORA_EQUIPE").ToString()) Else obj._DatahoraEquipe = Nothing
+        If oDR("DATAHORA_EQUIPE") IsNot DBNull.Value Then obj._DatahoraEquipe = CType(oDR("DATAHORA_EQUIPE"), DateTime?) Else obj._DatahoraEquipe = Nothing
         If oDR("GPS_ID_EQUIPE") IsNot DBNull.Value Then obj._GpsIdEquipe = oDR("GPS_ID_EQUIPE").ToString() Else obj._GpsIdEquipe = String.Empty
         If oDR("GPS_LAT_EQUIPE") IsNot DBNull.Value Then obj._GpsLatEquipe = Single.Parse(oDR("GPS_LAT_EQUIPE").ToString()) Else obj._GpsLatEquipe = Nothing
         If oDR("GPS_LONG_EQUIPE") IsNot DBNull.Value Then obj._GpsLongEquipe = Single.Parse(oDR("GPS_LONG_EQUIPE").ToString()) Else obj._GpsLongEquipe = Nothing

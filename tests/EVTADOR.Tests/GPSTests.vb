@@ -143,4 +143,16 @@ Public Class GPSTests
         Assert.Null(aRegistros.Single.DatahoraEquipe)
     End Sub
 
+    <Fact>
+    Public Sub EventoGPSGuardaOsMilissegundosDaLeitura()
+        Banco.Inicializa()
+        Dim T = New Date(2031, 5, 6, 10, 20, 30, 500)
+        Dim oEvento = EventoNoDW(EquipesTests.NovaEquipe("Evento Equipe Ms").CodEquipe, T)
+        Dim oEventoGPS As New BOEventoGPS With {.CodEvento = oEvento.CodEvento, .DatahoraEquipe = T, .GpsIdEquipe = "Evento-GPS-MS", .DatahoraVeiculo = T.AddSeconds(1)}
+        oEventoGPS.Salva()
+        Dim oLido = BOEventoGPS.CarregaList(New FiltroEventoGPS With {.CodEvento = oEvento.CodEvento}).Single
+        Assert.Equal(T, oLido.DatahoraEquipe.Value)
+        Assert.Equal(T.AddSeconds(1), oLido.DatahoraVeiculo.Value)
+    End Sub
+
 End Class

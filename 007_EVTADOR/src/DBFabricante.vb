@@ -389,9 +389,9 @@ Public Class DBFabricante
                         sb.Append("WHERE	COD_FABRICANTE = @COD_FABRICANTE ")
                         .Parameters.AddWithValue("@COD_FABRICANTE", obj._CodFabricante.Value)
                         ' The row is updated only if its rowversion still equals the one loaded
-                        ' earlier. _Tstamp holds TSTAMP as cast to INT by SqlSelect, and casting
-                        ' it back to TIMESTAMP restores the same value for the comparison.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        ' earlier. _Tstamp holds TSTAMP as cast to INT by SqlSelect, so the
+                        ' column is cast to INT the same way for the comparison.
+                        sb.Append("AND	CAST([TSTAMP] AS INT) = @TSTAMP ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     If obj._Ativo.HasValue Then

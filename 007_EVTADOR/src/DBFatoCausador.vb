@@ -438,7 +438,7 @@ Public Class DBFatoCausador
         sbSql.Append(vbTab & ",COD_CID10 ")
         sbSql.Append(vbTab & ",GRAVIDADE ")
         ' TSTAMP is a rowversion. It is cast to INT so it fits the object's Integer? field, and
-        ' Salva casts it back to TIMESTAMP to compare.
+        ' Salva casts the column the same way to compare.
         sbSql.Append(vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sbSql.Append(vbTab & ",COD_TIPOS_TRANSPORTE ")
         sbSql.Append(vbTab & ",COD_MOTIVOS_TRANSPORTE ")
@@ -587,7 +587,7 @@ Public Class DBFatoCausador
                     ' Optimistic concurrency. The update only matches while the row's rowversion
                     ' still equals the one read at load time, so a row changed or deleted since
                     ' then updates zero rows.
-                    sbSql.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                    sbSql.Append("AND" & vbTab & "CAST([TSTAMP] AS INT) = @TSTAMP ")
                     oCmd.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                 End If
                 ParametrosSqlCommand(oCmd, obj)

@@ -79,7 +79,7 @@ Public Class DBFechamento
 				sql.Append(SqlSelect)
 				sql.Append("WHERE  COD_SINGULAR = @COD_SINGULAR ")
 				cmd.Parameters.AddWithValue("@COD_SINGULAR", CodSingular.Value)
-				sql.Append("AND  DATA_BASE = @DATA_BASE ")
+				sql.Append("AND  DATA = @DATA_BASE ")
 				cmd.Parameters.AddWithValue("@DATA_BASE", DataBase.Value)
 				cmd.CommandText = sql.ToString
 				cmd.Connection = cn
@@ -718,7 +718,7 @@ Public Class DBFechamento
 				' Format slots {3}-{2} take the next month's year and month, so December rolls
 				' into the next year. For base month 12 of year Y the range is 'Y-12-01' to
 				' '(Y+1)-1-01'.
-				sql.AppendFormat(" AND C.DATA_INCLUSAO BETWEEN '{0}-{1}-01' AND '{3}-{2}-01' ", obj.DataBase.Value.Year, obj.DataBase.Value.Month, obj.DataBase.Value.AddMonths(1).Month, obj.DataBase.Value.AddMonths(1).Year)
+				sql.AppendFormat(" AND C.DATA_INCLUSAO >= '{0}-{1}-01' AND C.DATA_INCLUSAO < '{3}-{2}-01' ", obj.DataBase.Value.Year, obj.DataBase.Value.Month, obj.DataBase.Value.AddMonths(1).Month, obj.DataBase.Value.AddMonths(1).Year)
 				cmd.CommandText = sql.ToString
 				oVal = cmd.ExecuteScalar
 				If oVal IsNot Nothing Then
@@ -730,7 +730,7 @@ Public Class DBFechamento
 				sql.Append("  FROM CLIENTES C INNER JOIN ")
 				sql.Append("       SINGULARES S ON C.CAMPO3 = S.COD_EXTERNO")
 				sql.Append(" WHERE S.COD_SINGULAR = @CodSingular ")
-				sql.AppendFormat(" AND C.DATA_EXCLUSAO BETWEEN '{0}-{1}-01' AND '{3}-{2}-01' ", obj.DataBase.Value.Year, obj.DataBase.Value.Month, obj.DataBase.Value.AddMonths(1).Month, obj.DataBase.Value.AddMonths(1).Year)
+				sql.AppendFormat(" AND C.DATA_EXCLUSAO >= '{0}-{1}-01' AND C.DATA_EXCLUSAO < '{3}-{2}-01' ", obj.DataBase.Value.Year, obj.DataBase.Value.Month, obj.DataBase.Value.AddMonths(1).Month, obj.DataBase.Value.AddMonths(1).Year)
 				cmd.CommandText = sql.ToString
 				oVal = cmd.ExecuteScalar
 				If oVal IsNot Nothing Then

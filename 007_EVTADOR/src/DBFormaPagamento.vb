@@ -72,8 +72,8 @@ Public Class DBFormaPagamento
 
         If Trans Is Nothing Then
             Try
-                ' This always reads from eDatabases.Producao, whereas Carrega uses obj.CurrentDB.
-                oCon = GetDBConnection(eDatabases.Producao)
+                ' This reads from obj.CurrentDB, as Carrega does.
+                oCon = GetDBConnection(obj.CurrentDB)
             Catch exc As Exception
                 Throw New ApplicationException(String.Format(Valor("WErroDeConexaoBD"), Valor("TabFormaPagamentoSingular")), exc)
             End Try

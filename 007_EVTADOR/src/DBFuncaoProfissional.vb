@@ -319,7 +319,7 @@ Public Class DBFuncaoProfissional
                 Do While DR.Read()
                     ' The text is the name and the value is COD_FP, which matches what the
                     ' exception list's Value is compared with.
-                    oList.Items.Add(New ListItem(CType(DR(1), String), CType(DR(0), String)))
+                    oList.Items.Add(New ListItem(DR(1).ToString(), CType(DR(0), String)))
                 Loop
                 DR.Close()
                 DR = Nothing
@@ -401,7 +401,7 @@ Public Class DBFuncaoProfissional
 
                 oList.Items.Clear()
                 Do While DR.Read()
-                    oList.Items.Add(New ListItem(CType(DR(1), String), CType(DR(0), String)))
+                    oList.Items.Add(New ListItem(DR(1).ToString(), CType(DR(0), String)))
                 Loop
                 DR.Close()
                 DR = Nothing
@@ -737,6 +737,8 @@ Public Class DBFuncaoProfissional
         Dim TException As ApplicationException = Nothing
         Dim bFound As Boolean = False
         Dim bTransExt As Boolean = False
+        Dim oldCodFp As System.Nullable(Of Int32) = obj._CodFp
+        Dim oldTstamp As System.Nullable(Of Int32) = obj._Tstamp
 
         If Trans Is Nothing Then
             bTransExt = False
@@ -945,6 +947,13 @@ Public Class DBFuncaoProfissional
 
                 End With
 
+                With sqlCmd
+                    .Parameters.Clear()
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM FUNCOES_PROFISSIONAIS WHERE COD_FP = @COD_FP"
+                    .Parameters.AddWithValue("@COD_FP", obj._CodFp.Value)
+                    obj._Tstamp = CType(.ExecuteScalar, Int32)
+                End With
+
             End Using
 
             If Not bTransExt Then
@@ -978,6 +987,10 @@ Public Class DBFuncaoProfissional
             End If
             Throw TException
         Finally
+            If Not TException Is Nothing Then
+                obj._CodFp = oldCodFp
+                obj._Tstamp = oldTstamp
+            End If
             If Not bTransExt Then DBControl.ReleaseDBConnection(SQLConn)
         End Try
         ' Reached with an exception only through the two Exit Try paths, because both Catch blocks
@@ -1082,13 +1095,14 @@ Public Class DBFuncaoProfissional
 	Public Shared Function Valor2Texto(ByVal Cod_FuncaoProfissional As Int32) As String
 		If Cache Is Nothing Then
 			Dim arr As BOFuncaoProfissional() = CarregaArray(New FiltroFuncaoProfissional, 0, Nothing)
-			Cache = New Dictionary(Of Int32, BOFuncaoProfissional)
+			Dim dic As New Dictionary(Of Int32, BOFuncaoProfissional)
 			Dim c As Integer
 			Dim obj As BOFuncaoProfissional
 			For c = LBound(arr) To UBound(arr)
 				obj = arr(c)
-				Cache.Add(obj.CodFp, obj)
+				dic.Add(obj.CodFp, obj)
 			Next
+			Cache = dic
 			' Calls itself once more now that Cache is filled, so the lookup takes the Else
 			' branch.
 			Return Valor2Texto(Cod_FuncaoProfissional)

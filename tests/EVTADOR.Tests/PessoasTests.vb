@@ -55,4 +55,17 @@ Public Class PessoasTests
         Assert.Equal("Esta função é obrigatória no sistema e não pode ser alterada", ex.Message)
     End Sub
 
+    <Fact>
+    Public Sub FuncaoSalvaDeNovoSemRecarregar()
+        Banco.Inicializa()
+        Dim oFuncao = NovaFuncao("Pessoas Técnico", "PessoasTE")
+        oFuncao.Nome = "Pessoas Técnico de enfermagem"
+        oFuncao.Salva()
+        oFuncao.NomeCurto = "PessoasTN"
+        oFuncao.Salva()
+        Dim oLida As New BOFuncaoProfissional
+        oLida.Carrega(oFuncao.CodFp.Value)
+        Assert.Equal("PessoasTN", oLida.NomeCurto)
+    End Sub
+
 End Class

@@ -377,7 +377,7 @@ Public Class DBGPSDado
       ' cria o comando
       Using cmd As New SqlCommand
         sbSQL = New StringBuilder()
-        sbSQL.Append(" SELECT T.COD, T.GPS_CURSO, T.GPS_DH, T.GPS_ID, T.GPS_LAT, T.GPS_LONG ")
+        sbSQL.Append(" SELECT T.COD, T.GPS_CURSO, T.GPS_DH, T.GPS_ID, T.GPS_LAT, T.GPS_LONG, T.GPS_VEL ")
         sbSQL.Append(" FROM GPS_DADOS_PRINCIPAL T ")
         sbSQL.Append(" WHERE T.COD IN ( ")
         ' For each GPS_ID, the correlated subquery keeps only that vehicle's nMaxReg highest CODs.
@@ -783,7 +783,7 @@ Public Class DBGPSDado
 
 
           If cls.GpsInicio.HasValue Then
-            If bWhere Then
+            If cls.GpsId <> String.Empty Then
               sb.Append(" AND ")
             End If
 
@@ -793,7 +793,7 @@ Public Class DBGPSDado
           End If
 
           If cls.GpsFim.HasValue Then
-            If bWhere Then
+            If cls.GpsId <> String.Empty OrElse cls.GpsInicio.HasValue Then
               sb.Append(" AND ")
             End If
 
@@ -885,8 +885,8 @@ Public Class DBGPSDado
   End Function
 
   ''' <summary>
-  ''' Reads columns by name, so the query must include all seven. Numbers and dates pass through
-  ''' ToString and Parse under the current culture. NULL becomes Nothing, or String.Empty for
+  ''' Reads columns by name, so the query must include all seven. Numbers pass through ToString
+  ''' and Parse under the current culture; dates are read directly. NULL becomes Nothing, or String.Empty for
   ''' GPS_ID.
   ''' </summary>
   Protected Shared Sub CarregaDR(ByVal oDR As Object, ByRef obj As BOGPSDado)
@@ -903,7 +903,7 @@ Public Class DBGPSDado
     End If
 
     If oDR("GPS_DH") IsNot DBNull.Value Then
-      obj._GpsDh = DateTime.Parse(oDR("GPS_DH").ToString())
+      obj._GpsDh = CType(oDR("GPS_DH"), DateTime)
     Else
       obj._GpsDh = Nothing
     End If

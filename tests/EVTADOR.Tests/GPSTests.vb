@@ -155,4 +155,16 @@ Public Class GPSTests
         Assert.Equal(T.AddSeconds(1), oLido.DatahoraVeiculo.Value)
     End Sub
 
+    <Fact>
+    Public Sub UltimasLeiturasDeCadaRastreadorComVelocidade()
+        Banco.Inicializa()
+        Dim T = Today.AddHours(-2)
+        For nMinuto = 0 To 2
+            Leitura("Rastreio-GPS-C", T.AddMinutes(nMinuto))
+        Next
+        Dim aUltimas = BOGPSDado.CarregaArrayCache(New FiltroGPSDado, 2).Where(Function(d) d.GpsId = "Rastreio-GPS-C").ToArray
+        Assert.Equal({T.AddMinutes(2), T.AddMinutes(1)}, aUltimas.Select(Function(d) d.GpsDh.Value).ToArray)
+        Assert.Equal(40.0F, aUltimas(0).GpsVel.Value)
+    End Sub
+
 End Class

@@ -290,7 +290,7 @@ Public Class DBGPSIDEquipe
 				sb = New StringBuilder
 				sb.Append(SqlSelect)
 				If (nMaxReg > 0) Then
-					sb.Replace("SELECT ", String.Format("SELECT TOP {0} ", nMaxReg.ToString()))
+					sb.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString()))
 				End If
 				MontaFiltros(Filtro, sb, cmd, PrimeiroFiltro)
 				cmd.CommandText = sb.ToString()

@@ -298,7 +298,7 @@ Public Class DBGPSIDVeiculo
 				oList.Items.Clear()
 
 				While oDR.Read()
-					oList.Items.Add(New SyleNia.ListItem(CType(oDR.Item(1), String), CType(oDR.Item(0), String)))
+					oList.Items.Add(New SyleNia.ListItem(Convert.ToString(oDR.Item(1)), CType(oDR.Item(0), String)))
 				End While
 
 				oDR.Close()
@@ -350,7 +350,7 @@ Public Class DBGPSIDVeiculo
 				sb = New System.Text.StringBuilder
 				sb.Append(SqlSelect)
 				If nMaxReg > 0 Then
-					sb.Replace("SELECT ", String.Format("SELECT TOP {0} ", nMaxReg.ToString))
+					sb.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
 				End If
 
 				MontaFiltros(Filtro, sb, oCmd, bWhere)

@@ -255,7 +255,7 @@ Public Class DBGpsReferencia
                 While dr.Read
                     ' Columns are read by position, 1 for DESCRICAO and 0 for COD, matching
                     ' the SELECT built above. Changing one requires changing the other.
-                    oList.Items.Add(New SyleNia.ListItem(CStr(dr(1)), CStr(dr(0))))
+                    oList.Items.Add(New SyleNia.ListItem(Convert.ToString(dr(1)), CStr(dr(0))))
                 End While
 
                 dr.Close()

@@ -217,7 +217,7 @@ Public Class DBGpsUltLeitura
 				Do While oDR.Read
 
 					' The ListItem text is GPS_ID (column 1) and its value is COD (column 0).
-					oList.Items.Add(New SyleNia.ListItem(CStr(oDR.Item(1)), CStr(oDR.Item(0))))
+					oList.Items.Add(New SyleNia.ListItem(Convert.ToString(oDR.Item(1)), CStr(oDR.Item(0))))
 
 				Loop
 
@@ -397,6 +397,7 @@ Public Class DBGpsUltLeitura
 				sb = New StringBuilder
 
 				sb.Append(" SELECT" & vbTab)
+				If nMaxReg > 0 Then sb.AppendFormat("TOP {0} ", nMaxReg.ToString)
 				sb.Append(vbTab & " P.GPS_ID ")
 				sb.Append(vbTab & ",GD.GPS_LAT ")
 				sb.Append(vbTab & ",GD.GPS_LONG ")

@@ -299,7 +299,7 @@ Public Class DBHospital
                         ElseIf TypeOf oList Is SyleNia.TComboBox Then
                             oList.Items.Add(New SyleNia.ListItem(String.Format("{0} - {1}", oDR(1), oDR(2)), oDR(0)))
                         Else
-                            oList.Items.Add(New SyleNia.ListItem(oDR(1), oDR(0)))
+                            oList.Items.Add(New SyleNia.ListItem(oDR(2), oDR(0)))
                         End If
                     Else
                         oList.Items.Add(New SyleNia.ListItem(oDR(1), oDR(0)))
@@ -661,7 +661,7 @@ Public Class DBHospital
                 Else
                     sb.Append(" AND ")
                 End If
-                sb.Append("	P.COD_USUARIO < @CodUsuarioF ")
+                sb.Append("	P.COD_USUARIO <= @CodUsuarioF ")
                 oCmd.Parameters.AddWithValue("@CodUsuarioF", Filtro.CodUsuarioF.Value)
             End If
             If Filtro.Contador.HasValue Then

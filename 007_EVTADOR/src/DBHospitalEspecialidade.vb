@@ -179,7 +179,7 @@ Public Class DBHospitalEspecialidade
                 End If
 
                 sb.Append("COD_HOSP_ESPECIALIDADE, ")
-				sb.Append("COD_ESPECIALIDADE + COD_HOSPITAL ")
+				sb.Append("CAST(COD_ESPECIALIDADE AS VARCHAR(11)) + ' - ' + CAST(COD_HOSPITAL AS VARCHAR(11)) ")
 
                 sb.Append("FROM" & vbTab & "HOSPITAIS_ESPECIALIDADES AS P ")
 

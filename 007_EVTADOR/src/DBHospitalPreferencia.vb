@@ -503,7 +503,7 @@ Public Class DBHospitalPreferencia
             Else
                 sb.Append(" AND ")
             End If
-            sb.Append(" P.EQUIPAMENTO_HOSPITAL = '' ")
+            sb.Append(" (P.EQUIPAMENTO_HOSPITAL IS NULL OR P.EQUIPAMENTO_HOSPITAL = '') ")
         End If
         If Filtro.CidadeIsNull IsNot Nothing AndAlso Filtro.CidadeIsNull.Value Then
             If Not bWhere Then

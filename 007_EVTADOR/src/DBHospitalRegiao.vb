@@ -555,6 +555,12 @@ Public Class DBHospitalRegiao
 					obj._CodHosptailRegiao = New Integer?(CType(cmd.ExecuteScalar(), Integer))
 				End If
 
+				' Reler o TSTAMP gravado, no mesmo formato usado por SqlSelect
+				cmd.Parameters.Clear()
+				cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM HOSPITAIS_REGIOES WHERE COD_HOSPTAIL_REGIAO = @COD_HOSPTAIL_REGIAO"
+				cmd.Parameters.AddWithValue("@COD_HOSPTAIL_REGIAO", obj._CodHosptailRegiao.Value)
+				obj._Tstamp = CType(cmd.ExecuteScalar(), Integer)
+
 			End Using
 
 			' Commit da Transação

@@ -90,4 +90,18 @@ Public Class HospitaisTests
         Assert.Equal(3, DBControl.CarregaDT(String.Format("SELECT LEITOS FROM INFO_HOSPITAIS_ESPECIALIDADE WHERE COD_HOSP_ESPECIALIDADE = {0}", oHospEspecialidade.CodHospEspecialidade), Nothing).Rows(0)(0))
     End Sub
 
+    <Fact>
+    Public Sub RegiaoDoHospitalPassaAReferenciaSemRecarregar()
+        Banco.Inicializa()
+        Dim oRegiao As New BORegiao With {.CodCentral = 1, .Nome = "Região Ref Hospitais"}
+        oRegiao.Salva()
+        Dim oHospitalRegiao As New BOHospitalRegiao With {.CodHospital = NovoHospital("Hospital Ref Hospitais", NovoBairro("Bairro Ref Hospitais").CodBairro.Value).CodHospital, .CodRegiao = oRegiao.CodRegiao, .Referencia = False}
+        oHospitalRegiao.Salva()
+        oHospitalRegiao.Referencia = True
+        oHospitalRegiao.Salva()
+        Dim oLida As New BOHospitalRegiao
+        Assert.True(oLida.Carrega(oHospitalRegiao.CodHosptailRegiao.Value))
+        Assert.True(oLida.Referencia.Value)
+    End Sub
+
 End Class

@@ -225,7 +225,7 @@ Public Class DBIncidente
 				oList.Items.Clear()
 				Do While Dr.Read
 					' Item text is NOME and item value is the code as a string.
-					oList.Items.Add(New SyleNia.ListItem(CType(Dr(1), String), CType(Dr(0), String)))
+					oList.Items.Add(New SyleNia.ListItem(If(Dr(1) Is DBNull.Value, String.Empty, CType(Dr(1), String)), CType(Dr(0), String)))
 				Loop
 				Dr.Close()
 				Dr = Nothing
@@ -668,6 +668,7 @@ Public Class DBIncidente
 					'Desfaz a transação, se houver alguma
 					If bPostgre = False Then
 						Trans.Rollback()
+						If bInsert Then obj._CodIncidente = Nothing
 						Trans.Dispose()
 						Trans = Nothing
 					End If
@@ -695,6 +696,7 @@ Public Class DBIncidente
 			'Desfaz a transação, se houver alguma
 			If bPostgre = False Then
 				Trans.Rollback()
+				If bInsert Then obj._CodIncidente = Nothing
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -708,6 +710,7 @@ Public Class DBIncidente
 			'Desfaz a transação, se houver alguma
 			If bPostgre = False Then
 				Trans.Rollback()
+				If bInsert Then obj._CodIncidente = Nothing
 				Trans.Dispose()
 				Trans = Nothing
 			End If

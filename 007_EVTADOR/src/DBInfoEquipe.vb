@@ -135,7 +135,7 @@ Public Class DBInfoEquipe
 
                 oDR = oCmd.ExecuteReader
 
-                While oDR.Read()
+                While (nMaxReg <= 0 OrElse ary.Count < nMaxReg) AndAlso oDR.Read()
                     Dim obj As New BOInfoEquipe
                     CarregaDR(oDR, obj)
                     ary.Add(obj)
@@ -147,6 +147,7 @@ Public Class DBInfoEquipe
             End Using
 
         Catch ex As Exception
+            DBControl.FechaDataReader(oDR)
             oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCHAMADOSSingular")), ex)
         End Try
 
@@ -1079,13 +1080,13 @@ Public Class DBInfoEquipe
                 sb = New System.Text.StringBuilder
                 If CodDecisao <> 0 Then
                     sb.Append("SELECT	")
-                    sb.Append(" P.NOME_PESSOA as NOME, P.NOME_PESSOA + ' (' + FUNCAO + ')' as FUNCAO, P.COD_INFO_EQUIPE, P.FUNCAO ")
+                    sb.Append(" P.NOME_PESSOA as NOME, ISNULL(P.NOME_PESSOA + ' (' + FUNCAO + ')', P.NOME_PESSOA) as FUNCAO, P.COD_INFO_EQUIPE, P.FUNCAO ")
                     sb.Append("FROM	INFO_EQUIPES AS P ")
                     sb.Append("WHERE    P.COD_DECISAO = @CodDecisao ")
                     sb.Append("ORDER BY 2 ")
                     oCmd.Parameters.AddWithValue("@CodDecisao", CodDecisao)
                 Else
-                    sb.Append("SELECT	P.NOME, P.COD_FP AS FUNCAO, NULL ")
+                    sb.Append("SELECT	P.NOME, P.NOME, NULL, P.COD_FP AS FUNCAO ")
                     sb.Append(" FROM	INTEGRANTES AS I INNER JOIN PESSOAS P ON P.COD_PESSOA=I.COD_PESSOA ")
                     sb.Append("   WHERE(I.COD_EQUIPE = @CodEquipe) ")
                     sb.Append("ORDER BY 1")
@@ -1109,20 +1110,20 @@ Public Class DBInfoEquipe
                     Node = New System.Windows.Forms.TreeNode(CType(oDr.Item(1), String))
                     Node.Name = CType(oDr.Item(0), String)
                     ' Both branches pick the image by professional role code. For a decision the
-                    ' code is looked up from the role name; for a team it is read from column 1
+                    ' code is looked up from the role name; for a team it is read from column 3
                     ' (COD_FP).
                     If CodDecisao <> 0 Then
                         'Caso seja a equipe de decisao preenche o ícone do integrante com a função do combo
                         Dim BOFP As New BOFuncaoProfissional
                         ' When the role name is not found, the node keeps the tree's default
                         ' image.
-                        If BOFP.CarregaAK2(CType(oDr.Item(3), String), Nothing, eDatabases.Producao) Then
+                        If oDr.Item(3) IsNot System.DBNull.Value AndAlso BOFP.CarregaAK2(CType(oDr.Item(3), String), Nothing, eDatabases.Producao) Then
                             Node.ImageIndex = BOFP.CodFp.Value
                             Node.SelectedImageIndex = Node.ImageIndex
                         End If
                     Else
                         'Ele checa linha a linha o código da função para trazer a imagem de acordo
-                        Node.ImageIndex = CInt(oDr.Item(1))
+                        Node.ImageIndex = CInt(oDr.Item(3))
                         Node.SelectedImageIndex = Node.ImageIndex
                     End If
                     'Coloca a chave de INFO_EQUIPES em Tag para ser usada depois no menu de contexto
@@ -1196,7 +1197,7 @@ Public Class DBInfoEquipe
                 sb.Append("WHERE    P.NOME NOT IN ( ")
                 sb.Append("         SELECT  I2.NOME_PESSOA ")
                 sb.Append("         FROM    INFO_EQUIPES I2 ")
-                sb.Append("         WHERE   I2.COD_DECISAO = @CodDecisao ) ")
+                sb.Append("         WHERE   I2.COD_DECISAO = @CodDecisao AND I2.NOME_PESSOA IS NOT NULL ) ")
                 ' A given role restricts the list to that role code; otherwise only roles flagged
                 ' INTEGRANTE = 1 are shown.
                 If FiltroFuncao IsNot Nothing Then

@@ -105,7 +105,7 @@ Public Class DBInfoHospital
                     sSQL.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString()))
                 End If
 
-                If Filtro.ApenasUltimos Then
+                If Filtro IsNot Nothing AndAlso Filtro.ApenasUltimos Then
                     ' Keeps, per hospital, only the rows whose DATA_HORA equals that hospital's
                     ' latest. Rows tied at the maximum are all returned. The maximum is taken over
                     ' the whole table before any filter. So with a DataHoraF earlier than a

@@ -1206,7 +1206,7 @@ Partial Public Class DBIntegrante
 
 				oList.Items.Clear()
 				While DR.Read
-					oList.Items.Add(New SyleNia.ListItem(CStr(DR(0)), CStr(DR(0))))
+					oList.Items.Add(New SyleNia.ListItem(Convert.ToString(DR(0)), Convert.ToString(DR(0))))
 				End While
 
 				DR.Close()

@@ -563,7 +563,7 @@ Fim:
 			
 		If Trans Is Nothing Then
 			Try
-				cn = DBControl.GetDBConnection(eDatabases.Producao)
+				cn = DBControl.GetDBConnection(UseDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabITENS_FATURASSingular")), ex)
 			End Try

@@ -161,7 +161,7 @@ Public Class DBJustificativaChecagemPrescricao
 				While (oDR.Read)
 					' Text is NOME and Value is COD_JCP, the same value the exception list
 					' compares against.
-					oList.Items.Add(New ListItem(CType(oDR(1), String), CType(oDR(0), String)))
+					oList.Items.Add(New ListItem(oDR(1).ToString(), CType(oDR(0), String)))
 				End While
 				oDR.Close()
 				oDR = Nothing

@@ -710,7 +710,7 @@ Public Class DBLigacao
                     Else
                         sb.Append(" AND ")
                     End If
-                    If (sb.ToString.Contains("CIDADES AS C") Or sb.ToString.Contains("CIDADES C")) Then
+                    If (sb.ToString.Contains("CIDADES AS C ") Or sb.ToString.Contains("CIDADES C ")) Then
                         sb.Append("	C.COD_ESTADO = @CodEstado ")
                     ElseIf (sb.ToString.Contains("BAIRROS AS B") Or sb.ToString.Contains("BAIRROS B")) Then
                         sb.Append("	B.COD_CIDADE IN ( ")
@@ -734,14 +734,14 @@ Public Class DBLigacao
                     End If
                     If (sb.ToString.Contains("ESTADOS AS E") Or sb.ToString.Contains("ESTADOS E")) Then
                         sb.Append("	E.COD_PAIS = @CodPais ")
-                    ElseIf (sb.ToString.Contains("CIDADES AS C") Or sb.ToString.Contains("CIDADES C")) Then
+                    ElseIf (sb.ToString.Contains("CIDADES AS C ") Or sb.ToString.Contains("CIDADES C ")) Then
                         sb.Append("	C.COD_ESTADO IN ( SELECT COD_ESTADO FROM ESTADOS WHERE COD_PAIS = @CodPais ) ")
                     ElseIf (sb.ToString.Contains("BAIRROS AS B") Or sb.ToString.Contains("BAIRROS B")) Then
                         sb.Append("	B.COD_CIDADE IN ( ")
-                        sb.Append("     SELECT CIDADE.COD_CIDADE ")
+                        sb.Append("     SELECT CIDADES.COD_CIDADE ")
                         sb.Append("     FROM CIDADES ")
-                        sb.Append("         INNER JOIN ESTADOS ON CIDADE.COD_ESTADO = CIDADE.COD_ESTADO ")
-                        sb.Append("     WHERE ESTADO.COD_PAIS = @CodPais ) ")
+                        sb.Append("         INNER JOIN ESTADOS ON CIDADES.COD_ESTADO = ESTADOS.COD_ESTADO ")
+                        sb.Append("     WHERE ESTADOS.COD_PAIS = @CodPais ) ")
                     Else
                         sb.Append("	P.COD_BAIRRO IN ( ")
                         sb.Append("     SELECT B1.COD_BAIRRO ")

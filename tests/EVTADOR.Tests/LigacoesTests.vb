@@ -41,4 +41,24 @@ Public Class LigacoesTests
         Assert.Equal(oNova.CodLigacao, oLida.CodLigacao)
     End Sub
 
+    ''' <summary>The opening screen with its cases, filtered by the state and by the country of the case's origin.</summary>
+    <Fact>
+    Public Sub AberturaComChamadoFiltradaPorEstadoEPais()
+        Banco.Inicializa()
+        Dim c = CenarioOperacao.Novo("LigacoesAbertura", eDireitos.AberturaChamadoSocorro)
+        Dim resposta = BOChamado.AbreChamado(c.DadosSocorro("Rita Abertura", "Dor no peito"))
+        Assert.True(resposta.Sucesso, CenarioOperacao.Texto(resposta.Mensagens))
+        Dim oLigacao As New BOLigacao With {.Classificacao = 1, .HoraInicio = Now, .Ramal = "2001", .Sentido = 1, .Telefone = "8133335555", .PrvCnn = "444000111", .CodChamado = resposta.CodChamado}
+        oLigacao.Salva()
+        Dim oCidade As New BOCidade
+        Assert.True(oCidade.Carrega(c.Bairro.CodCidade.Value))
+        Dim oEstado As New BOEstado
+        Assert.True(oEstado.Carrega(oCidade.CodEstado.Value))
+
+        For Each oFiltro In {New FiltroLigacao With {.CodEstado = oEstado.CodEstado}, New FiltroLigacao With {.CodPais = oEstado.CodPais}}
+            Dim dt = BOLigacao.CarregaDTAbertura(oFiltro, IncluiChamado:=True)
+            Assert.Equal(oLigacao.CodLigacao.Value, CInt(dt.Rows.Cast(Of DataRow).Single()("COD_LIGACAO")))
+        Next
+    End Sub
+
 End Class

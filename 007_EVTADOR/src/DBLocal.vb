@@ -114,6 +114,7 @@ Public Class DBLocal
                 oDR = Nothing
             End Using
         Catch ex As Exception
+            DBControl.FechaDataReader(oDR)
             appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabLOCAISSingular")), ex)
         End Try
         If Trans Is Nothing Then

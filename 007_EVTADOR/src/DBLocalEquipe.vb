@@ -205,7 +205,7 @@ Public Class DBLocalEquipe
                 End If
                 ' Column 0 is the key and column 1 is the display text, matching the item
                 ' built in the read loop below.
-                sb.Append("COD_LOCAL_EQUIPE, COD_EQUIPE + COD_LOCAL ")
+                sb.Append("COD_LOCAL_EQUIPE, CAST(COD_EQUIPE AS VARCHAR(11)) + ' - ' + CAST(COD_LOCAL AS VARCHAR(11)) ")
                 sb.Append("FROM	LOCAIS_EQUIPES AS P ")
 
                 MontaFiltros(Filtro, sb, cm, bWhere)
@@ -236,8 +236,8 @@ Public Class DBLocalEquipe
                     sb.Append(" ) ")
                 End If
 
-                ' Sorts by the second selected column, the display expression.
-                sb.Append("ORDER BY 2 ")
+                ' Sorts by the team and then the location shown in the display text.
+                sb.Append("ORDER BY COD_EQUIPE, COD_LOCAL ")
                 cm.CommandText = sb.ToString()
                 cm.Connection = cn
                 If Not Trans Is Nothing Then
@@ -457,10 +457,10 @@ Public Class DBLocalEquipe
                 cm.Parameters.Clear()
 
                 sb = New StringBuilder
-                sb.Append("SELECT COUNT(*) ")
+                sb.Append("SELECT COUNT(DISTINCT P.COD_LOCAL_EQUIPE) ")
                 sb.Append("  FROM LOCAIS_EQUIPES P INNER JOIN LOCAIS L ON P.COD_LOCAL=L.COD_LOCAL INNER JOIN ")
                 sb.Append("       DECISOES D ON D.COD_LOCAL=L.COD_LOCAL INNER JOIN ")
-                sb.Append("       EVENTOS E ON D.COD_DECISAO=E.COD_DECISAO AND P.COD_EQUIPE = E.COD_EQUIPE ")
+                sb.Append("       EVENTOS E ON D.COD_DECISAO=E.COD_DECISAO AND P.COD_EQUIPE = E.COD_EQUIPE AND P.EQUIPE_RESTRITA = 1 ")
                 ' bWhere is forced True, so every filter starts with AND. The filters then
                 ' extend the ON condition of the last join with EVENTOS instead of opening a
                 ' WHERE. The P.-qualified columns still resolve because LOCAIS_EQUIPES keeps
@@ -470,8 +470,8 @@ Public Class DBLocalEquipe
                 cm.CommandText = sb.ToString()
                 Dim nUtilizada As Integer = cm.ExecuteScalar()
 
-                ' The result is restricted links matching the filter, minus joined event rows.
-                ' For example, 5 restricted links and 2 matching event rows give 3.
+                ' The result is restricted links matching the filter, minus those with events.
+                ' For example, 5 restricted links of which 2 have events give 3.
                 nRet = nTotal - nUtilizada
             End Using
         Catch ex As Exception
@@ -751,7 +751,7 @@ Public Class DBLocalEquipe
                         sb.Append("	,@EQUIPE_RESTRITA ")
                         sb.Append(") ")
 
-                        If obj.SaveAs Then
+                        If obj.SaveAs AndAlso obj._CodLocalEquipe.HasValue Then
                             ' The key is supplied explicitly on this path, so the identity is
                             ' not read back afterwards.
                             bInsert = False

@@ -275,7 +275,7 @@ Public Class DBLogCSTA
             Else
                 oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabLOGPERFORMANCESingular")), ex)
             End If
-            If Not bTransAberta Then
+            If Not bTransAberta AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -283,7 +283,7 @@ Public Class DBLogCSTA
             Throw oErro
         Catch ex As Exception
             oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabLOGPERFORMANCESingular")), ex)
-            If Not bTransAberta Then
+            If Not bTransAberta AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -397,10 +397,10 @@ Public Class DBLogIntegracaoGTLoc
 
                         sb.Append(") ")
 
-                        If obj.SaveAs Then
+                        If obj.SaveAs AndAlso obj._CodLogIntegracao.HasValue Then
                             blnInsert = False
-                            sb.Replace(",COD_LIGACAO", ",COD_LIGACAO ,COD_LOG_INTEGRACAO ")
-                            sb.Replace(",@COD_LIGACAO", ",@COD_LIGACAO ,@COD_LOG_INTEGRACAO ")
+                            sb.Replace(vbTab & "COD_LIGACAO ", vbTab & "COD_LIGACAO ,COD_LOG_INTEGRACAO ")
+                            sb.Replace(vbTab & "@COD_LIGACAO ", vbTab & "@COD_LIGACAO ,@COD_LOG_INTEGRACAO ")
                         End If
                     Else
                         'Update
@@ -435,7 +435,12 @@ Public Class DBLogIntegracaoGTLoc
                     If obj.SaveAs AndAlso obj._CodLogIntegracao.HasValue Then
                         .Parameters.AddWithValue("@COD_LOG_INTEGRACAO", obj._CodLogIntegracao.Value)
                     End If
-                    .Parameters.AddWithValue("@COD_LIGACAO", obj._CodLigacao)
+                    If obj._CodLigacao.HasValue Then
+                        .Parameters.AddWithValue("@COD_LIGACAO", obj._CodLigacao.Value)
+                    Else
+                        .Parameters.Add("@COD_LIGACAO", SqlDbType.Int)
+                        .Parameters("@COD_LIGACAO").Value = DBNull.Value
+                    End If
                     ' Each missing value is sent as a typed DBNull parameter, so the column is
                     ' stored as NULL.
                     If obj._NumeroTentativa.HasValue Then

@@ -769,15 +769,21 @@ Public Class DBLogOperacao
             Else
                 eRet = New ApplicationException("Erro durante a remoção do log operação. ", ex)
             End If
-            If UseExtTrans = False Then
-                Trans.Rollback()
+            If UseExtTrans = False AndAlso Trans IsNot Nothing Then
+                Try
+                    Trans.Rollback()
+                Catch
+                End Try
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             eRet = New ApplicationException("Erro durante a remoção do log operação. ", ex)
-            If UseExtTrans = False Then
-                Trans.Rollback()
+            If UseExtTrans = False AndAlso Trans IsNot Nothing Then
+                Try
+                    Trans.Rollback()
+                Catch
+                End Try
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -96,9 +96,9 @@ Public Class DBLogradouro
                 sb.Append(SqlSelect())
                 sb.Append("WHERE  Nome = @Nome ")
                 Cmd.Parameters.AddWithValue("@Nome", Nome)
-                sb.Append("AND  Tipo = @Tipo ")
+                sb.Append("AND  (Tipo = @Tipo OR (Tipo IS NULL AND @Tipo = '')) ")
                 Cmd.Parameters.AddWithValue("@Tipo", Tipo)
-                sb.Append("AND  Titulos = @Titulos ")
+                sb.Append("AND  (Titulos = @Titulos OR (Titulos IS NULL AND @Titulos = '')) ")
                 Cmd.Parameters.AddWithValue("@Titulos", Titulos)
                 Cmd.CommandText = sb.ToString
                 Cmd.Connection = Cnt

@@ -104,4 +104,15 @@ Public Class EnderecosTests
         Assert.False(oRepetido.CodBairro.HasValue)
     End Sub
 
+    ''' <summary>A street saved without titles is found again by its name, type and empty titles.</summary>
+    <Fact>
+    Public Sub LogradouroSemTitulosEncontradoPelaChaveAlternativa()
+        Banco.Inicializa()
+        Dim oLogradouro As New BOLogradouro With {.Nome = "Sem Titulos Enderecos", .Tipo = "Rua", .Titulos = ""}
+        oLogradouro.Salva()
+        Dim oLido As New BOLogradouro
+        Assert.True(oLido.CarregaAK1("Sem Titulos Enderecos", "Rua", ""))
+        Assert.Equal(oLogradouro.CodLogra, oLido.CodLogra)
+    End Sub
+
 End Class

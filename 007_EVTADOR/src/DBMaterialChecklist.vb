@@ -165,7 +165,7 @@ Public Class DBMaterialChecklist
                 If (MaxReg > 0) Then
                     sb.AppendFormat("TOP {0} ", MaxReg.ToString)
                 End If
-                sb.Append("COD_MATERIAL_CHECKLIST, COD_CHECKLIST + COD_MATERIAL_ESTOQUE ")
+                sb.Append("COD_MATERIAL_CHECKLIST, ISNULL(CAST(COD_CHECKLIST AS VARCHAR(11)), '') + ' - ' + ISNULL(CAST(COD_MATERIAL_ESTOQUE AS VARCHAR(11)), '') ")
                 sb.Append("FROM	MATERIAIS_CHECKLIST AS P ")
 
                 MontaFiltros(Filtro, sb, oCmd, bWhere)

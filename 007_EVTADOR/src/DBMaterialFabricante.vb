@@ -188,7 +188,7 @@ Public Class DBMaterialFabricante
                 oList.Items.Clear()
                 Do While dr.Read
                     ' Column 1 (display text) and column 0 (key) are passed as strings.
-                    oList.Items.Add(New SyleNia.ListItem(CStr(dr.Item(1)), CStr(dr.Item(0))))
+                    oList.Items.Add(New SyleNia.ListItem(Convert.ToString(dr.Item(1)), CStr(dr.Item(0))))
                 Loop
                 dr.Close()
                 dr = Nothing
@@ -443,9 +443,8 @@ Public Class DBMaterialFabricante
         sb.Append("	,COD_MATERIAL_FABRICANTE ")
         sb.Append("	,COD_MT ")
         sb.Append("	,CODIGO ")
-        ' The rowversion is cast to INT so it fits the integer _Tstamp field. Salva casts it back
-        ' to TIMESTAMP to compare it, and the Timestamp filter compares against the same integer
-        ' form.
+        ' The rowversion is cast to INT so it fits the integer _Tstamp field. Salva and the
+        ' Timestamp filter compare against the same integer form.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	MATERIAIS_FABRICANTES P ")
 
@@ -520,7 +519,7 @@ Public Class DBMaterialFabricante
                         ' Optimistic concurrency check: the update matches only while the row's
                         ' rowversion still equals the value read at load time, so a row changed or
                         ' deleted since then updates zero rows.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     Else
                         bInsert = True

@@ -599,8 +599,9 @@ Public Class DBMotivoManterRegulacao
 				Trans.Dispose()
 				Trans = Nothing
 			End If
+		Finally
+			If Not bTransParam Then DBControl.ReleaseDBConnection(cnn)
 		End Try
-		If Not bTransParam Then DBControl.ReleaseDBConnection(cnn)
 		If Not oApplicationException Is Nothing Then Throw oApplicationException
 	End Sub
 	Private Shared Sub ParametrosSqlCommand(ByRef oCmd As SqlCommand, ByVal obj As BOMotivoManterRegulacao)

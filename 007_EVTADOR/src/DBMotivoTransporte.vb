@@ -89,9 +89,9 @@ Public Class DBMotivoTransporte
 
         If Trans Is Nothing Then
             Try
-                ' The lookup by name always reads the production database, unlike Carrega, which
-                ' follows obj.CurrentDB.
-                conn = DBControl.GetDBConnection(eDatabases.Producao)
+                ' The lookup by name reads the database given by obj.CurrentDB, as Carrega
+                ' does.
+                conn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch tex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabMOTIVOS_TRANSPORTESingular")), tex)
             End Try
@@ -230,7 +230,7 @@ Public Class DBMotivoTransporte
                     ' the code as value.
                     oList.Items().Clear()
                     While dr.Read
-                        oList.Items.Add(New SyleNia.ListItem(CStr(dr.Item(1)), CStr(dr.Item(0))))
+                        oList.Items.Add(New SyleNia.ListItem(dr.Item(1).ToString(), CStr(dr.Item(0))))
                     End While
                 End If
                 dr.Close()
@@ -330,7 +330,7 @@ Public Class DBMotivoTransporte
                 Else
                     oList.Items().Clear()
                     While dr.Read
-                        oList.Items.Add(New SyleNia.ListItem(CStr(dr.Item(1)), CStr(dr.Item(0))))
+                        oList.Items.Add(New SyleNia.ListItem(dr.Item(1).ToString(), CStr(dr.Item(0))))
                     End While
                 End If
                 dr.Close()

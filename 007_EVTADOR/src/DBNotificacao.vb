@@ -449,6 +449,7 @@ Public Class DBNotificacao
                     oEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabNotificacaoSSingular")))
                     If Not bTransControl Then
                         Trans.Rollback()
+                        If bInsert Then obj._CodNotificacao = Nothing
                         Trans.Dispose()
                         Trans = Nothing
                     End If
@@ -471,6 +472,7 @@ Public Class DBNotificacao
             End If
             If Not bTransControl Then
                 Trans.Rollback()
+                If bInsert Then obj._CodNotificacao = Nothing
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -479,6 +481,7 @@ Public Class DBNotificacao
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabNotificacaoSSingular")), ex)
             If Not bTransControl Then
                 Trans.Rollback()
+                If bInsert Then obj._CodNotificacao = Nothing
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -69,6 +69,8 @@ Public Class BOObrigatoriedadeAvaliacaoTipo
                 Dim oRole As New BOObrigatoriedadeAvaliacaoTipo
                 With oRole
                     For Each oCol As DataColumn In dt.Columns()
+                        ' A decision without an event for its team has no EVENTO: it stays Nothing.
+                        If row.IsNull(oCol) Then Continue For
                         ' Columns are matched by name without regard to case. Others, such as
                         ' NOME, are ignored.
                         If oCol.ColumnName.ToUpper = "COD_EQUIPE" Then

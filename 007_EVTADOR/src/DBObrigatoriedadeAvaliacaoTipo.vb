@@ -35,9 +35,9 @@ Public Class DBObrigatoriedadeAvaliacaoTipo
                 ' The TIPO_CONDUTA test in the ON clause leaves IL columns null for other
                 ' incidents, so the WHERE branch on IL.TIPO_CONDUTA only matches those incidents.
                 str.Append("LEFT JOIN INCIDENTES_LOCAIS IL on  D.COD_INCIDENTE_LOCAL = IL.COD_INCIDENTE_LOCAL And IL.TIPO_CONDUTA = 2  ")
-                ' The inner join keeps only decisions that have an event for the same team. A
-                ' decision without one never appears, even when DECISAO is 1.
-                str.Append("INNER JOIN EVENTOS EV ON D.COD_DECISAO = EV.COD_DECISAO AND D.COD_EQUIPE = EV.COD_EQUIPE ")
+                ' The left join keeps decisions without an event for the same team; for those,
+                ' EV columns are null and only the first two tests can match.
+                str.Append("LEFT JOIN EVENTOS EV ON D.COD_DECISAO = EV.COD_DECISAO AND D.COD_EQUIPE = EV.COD_EQUIPE ")
 
                 str.Append("WHERE D.COD_PACIENTE = @CodPaciente AND (D.DECISAO = 1 OR  (D.TIPO_DECISAO = 2 AND IL.TIPO_CONDUTA = 2) OR EV.EVENTO = 7) ")
                 objCmd.Parameters.AddWithValue("@CodPaciente", codPaciente)

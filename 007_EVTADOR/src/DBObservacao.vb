@@ -381,7 +381,7 @@ Public Class DBObservacao
 						sql.Append("WHERE	COD_OBS = @COD_OBS ")
 						.Parameters.AddWithValue("@COD_OBS", obj._CodObs.Value)
 						' Optimistic concurrency: the row is updated only if its TSTAMP still
-						' equals the value read at load time. SqlSelect cast that value to INT, so
+						' equals the value last read for this note. SqlSelect cast that value to INT, so
 						' it is cast back to TIMESTAMP here to compare with the column.
 						sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
@@ -454,6 +454,14 @@ Public Class DBObservacao
 						obj._CodObs = CInt((oCmd.ExecuteScalar))
 					Catch
 					End Try
+				End If
+				If (Not bInclusao) Or (bInclusao And Not obj.SaveAs And Not (obj.CurrentDB = eDatabases.DataWarehouse)) Then
+					If obj._CodObs.HasValue Then
+						oCmd.Parameters.Clear()
+						oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM OBSERVACOES WHERE COD_OBS = @COD_OBS"
+						oCmd.Parameters.AddWithValue("@COD_OBS", obj._CodObs.Value)
+						obj._Tstamp = CType(oCmd.ExecuteScalar, Integer?)
+					End If
 				End If
 			End Using
 
@@ -770,6 +778,7 @@ Public Class DBObservacao
 			End Using
 
 		Catch excecao As Exception
+			DBControl.FechaDataReader(oDR)
 			ExcecaoTratada = New ApplicationException( _
 				String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCHAMADOSSingular")), excecao)
 		End Try

@@ -147,4 +147,22 @@ Public Class ChamadosTests
         Assert.Equal(String.Format(ML.Valor("WCampoObrigatorioNaoPreenchido"), ML.Valor("frmObservacoesColOBS")), ex.Message)
     End Sub
 
+    ''' <summary>A note corrected twice after it was written: each save takes the row's new stamp.</summary>
+    <Fact>
+    Public Sub ObservacaoCorrigidaDuasVezes()
+        Banco.Inicializa()
+        Dim c = CenarioOperacao.Novo("ObsCorrigida", eDireitos.AberturaChamadoSocorro)
+        Dim resposta = BOChamado.AbreChamado(c.DadosSocorro("Luiza Observacao", "Febre alta"))
+        Assert.True(resposta.Sucesso, CenarioOperacao.Texto(resposta.Mensagens))
+        Dim oObs As New BOObservacao With {.CodChamado = resposta.CodChamado, .CodUsuario = c.Usuario.CodUsuario, .Datahora = Now, .Obs = "Primeira"}
+        oObs.Salva()
+        oObs.Obs = "Corrigida"
+        oObs.Salva()
+        oObs.Obs = "Corrigida de novo"
+        oObs.Salva()
+        Dim oLida As New BOObservacao
+        Assert.True(oLida.Carrega(oObs.CodObs.Value))
+        Assert.Equal("Corrigida de novo", oLida.Obs)
+    End Sub
+
 End Class

@@ -877,14 +877,20 @@ Sair:
                 excp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPACIENTESSingular")), ex)
             End If
             If Not bExt Then
-                Trans.Rollback()
+                Try
+                    Trans.Rollback()
+                Catch
+                End Try
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             excp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPACIENTESSingular")), ex)
             If Not bExt Then
-                Trans.Rollback()
+                Try
+                    Trans.Rollback()
+                Catch
+                End Try
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -207,7 +207,7 @@ Public Class DBPais
                 oList.Items.Clear()
                 While dr.Read
 
-                    oList.Items.Add(New ListItem(CStr(dr(1)), CStr(dr(0))))
+                    oList.Items.Add(New ListItem(dr(1).ToString(), CStr(dr(0))))
 
                 End While
                 dr.Close()
@@ -523,6 +523,9 @@ Public Class DBPais
             End If
             Throw oExc
         Finally
+            If bInsert AndAlso oExc IsNot Nothing Then
+                obj._CodPais = Nothing
+            End If
             If Not bExtTrans Then
                 DBControl.ReleaseDBConnection(oConn)
             End If

@@ -6,7 +6,8 @@ Imports TeldeRex
 ''' <summary>
 ''' Shared data access for rows of PARAMETROS_CC. Every public method takes an optional Trans.
 ''' With Trans, the method uses Trans.Connection and leaves commit, rollback and closing to the
-''' caller. Without it, the method opens a Producao connection and releases it itself.
+''' caller. Without it, the method opens a Producao connection (or the UseDB one, where offered)
+''' and releases it itself.
 ''' </summary>
 Public Class DBParamCC
     Friend BOCc As Object
@@ -413,8 +414,7 @@ Public Class DBParamCC
         End With
     End Sub
     ''' <summary>
-    ''' Copies one reader row into obj. NOME is not among the columns read here, so loading
-    ''' leaves obj.nome as it was.
+    ''' Copies one reader row into obj, NOME included.
     ''' </summary>
     Protected Shared Sub CarregaDR(ByVal oDR As SqlDataReader, ByRef obj As BOParametroscc)
         If oDR("COD_PARAMETRO_CC") IsNot DBNull.Value Then
@@ -433,6 +433,12 @@ Public Class DBParamCC
             obj.numero = CType(oDR("NUMERO"), Integer?)
         Else
             obj.numero = Nothing
+        End If
+
+        If oDR("NOME") IsNot DBNull.Value Then
+            obj.nome = CStr(oDR("NOME"))
+        Else
+            obj.nome = String.Empty
         End If
 
         ' An empty text column becomes String.Empty, matching how Salva writes empty text.
@@ -621,7 +627,7 @@ Public Class DBParamCC
 
         If Trans Is Nothing Then
             Try
-                cn = DBControl.GetDBConnection(eDatabases.Producao)
+                cn = DBControl.GetDBConnection(UseDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTIPOS_CLIENTESSingular")), ex)
             End Try
@@ -778,7 +784,7 @@ Public Class DBParamCC
 
         If Trans Is Nothing Then
             Try
-                cn = DBControl.GetDBConnection(eDatabases.Producao)
+                cn = DBControl.GetDBConnection(UseDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTIPOS_CLIENTESSingular")), ex)
             End Try

@@ -247,7 +247,7 @@ Public Class DBParametroEquipe
             Try
                 conn = DBControl.GetDBConnection(UseDB)
             Catch ex As Exception
-                Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPARAMETROS_EQUIPESingular")), ex)
+                Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPARAMETROS_EQUIPESSingular")), ex)
             End Try
         Else
             conn = CType(Trans.Connection, SqlConnection)
@@ -255,11 +255,11 @@ Public Class DBParametroEquipe
         Try
             Using cmd As New SqlCommand
                 sql = New StringBuilder
-                sql.Append("SELECT	")
+                sql.Append("SELECT	DISTINCT ")
                 If nMaxReg > 0 Then
                     sql.AppendFormat("TOP {0} ", nMaxReg.ToString)
                 End If
-                sql.Append(" DISTINCT COD_EQUIPE ")
+                sql.Append(" COD_EQUIPE ")
                 ' The alias P is required because MontaFiltros prefixes every column with P.
                 sql.Append("FROM	PARAMETROS_EQUIPES AS P ")
                 ' bWhere comes back True when a filter wrote WHERE, so the exclusion clause below

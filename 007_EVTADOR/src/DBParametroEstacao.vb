@@ -166,7 +166,7 @@ Public Class DBParametroEstacao
 				If nMaxReg > 0 Then
 				    SelectBuilder.AppendFormat("TOP {0} ", nMaxReg.ToString())
 				End If
-				SelectBuilder.Append("COD_PE, ESTACAO + TIPO_PARAMETRO ")
+				SelectBuilder.Append("COD_PE, ESTACAO + CAST(TIPO_PARAMETRO AS VARCHAR(11)) ")
 				SelectBuilder.Append("FROM	PARAMETROS_ESTACOES AS P ")
 				MontaFiltros(Filtro, SelectBuilder, Command, bWhere)
 				
@@ -258,11 +258,11 @@ Public Class DBParametroEstacao
 			With Command
 				
 				SelectBuilder = New Text.StringBuilder
-				SelectBuilder.Append("SELECT	")
+				SelectBuilder.Append("SELECT	DISTINCT ")
 				If nMaxReg > 0 Then
 				    SelectBuilder.AppendFormat("TOP {0} ", nMaxReg.ToString())
 				End If
-				SelectBuilder.Append(" DISTINCT ESTACAO ")
+				SelectBuilder.Append(" ESTACAO ")
 				SelectBuilder.Append("FROM	PARAMETROS_ESTACOES AS P ")
 				MontaFiltros(Filtro, SelectBuilder, Command, bWhere)
 				
@@ -297,7 +297,7 @@ Public Class DBParametroEstacao
 				DataReader = .ExecuteReader
 				
 				While DataReader.Read
-					Lista.Add(DataReader(0))
+					Lista.Add(If(DataReader.IsDBNull(0), Nothing, CStr(DataReader(0))))
 				End While
 				
 				DataReader.Close()

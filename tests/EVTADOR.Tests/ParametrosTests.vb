@@ -62,4 +62,18 @@ Public Class ParametrosTests
         Assert.StartsWith("Este valor de parâmetro já está cadastrado", ex.Message)
     End Sub
 
+    ''' <summary>The stations of a parameter, up to a maximum; the empty station is the global entry.</summary>
+    <Fact>
+    Public Sub ListaDeEstacoesLimitadaComEntradaGlobal()
+        Banco.Inicializa()
+        For Each sEstacao In {"Parametros-PC03", ""}
+            Dim oEstacao As New BOParametroEstacao With {.Estacao = sEstacao, .Nome = "Parametros Lista", .TipoParametro = 3404, .TipoValor = eTiposValorParametro.Inteiro, .Unico = False, .ValorInt = 1}
+            oEstacao.Salva()
+        Next
+        Using oLista As New ListBox
+            BOParametroEstacao.CarregaListaEstacoes(oLista, New FiltroParametroEstacao With {.TipoParametro = 3404}, 10)
+            Assert.Equal({ML.Valor("wPadroesGLobais"), "Parametros-PC03"}, oLista.Items.Cast(Of Object).Select(Function(i) i.ToString()))
+        End Using
+    End Sub
+
 End Class

@@ -247,7 +247,7 @@ Public Class DBPerfil
                     ' NOME (column 1) is passed first and COD_PERFIL (column 0) second, both as
                     ' String. The list is cleared only after the reader opens, so a failing query
                     ' keeps the old items, while a failure during reading leaves a partial list.
-                    oList.Items.Add(New SyleNia.ListItem(CType(dr.Item(1), String), CType(dr.Item(0), String)))
+                    oList.Items.Add(New SyleNia.ListItem(If(dr.IsDBNull(1), String.Empty, CType(dr.Item(1), String)), CType(dr.Item(0), String)))
                 End While
 
                 'Fecha o DataReader

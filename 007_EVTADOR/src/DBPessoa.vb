@@ -294,6 +294,12 @@ Public Class DBPessoa
             ReleaseDBConnection(Conn)
         Catch ex As Exception
             ex1 = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaF"), ML.Valor("TabPESSOASPlural")), ex)
+            Try
+                Trans.Rollback()
+            Catch
+            End Try
+            Trans.Dispose()
+            ReleaseDBConnection(Conn)
         End Try
         If ex1 IsNot Nothing Then Throw ex1
 

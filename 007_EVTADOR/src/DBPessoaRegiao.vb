@@ -238,7 +238,7 @@ Public Class DBPessoaRegiao
                 If nMaxReg > 0 Then
                     sql.AppendFormat("TOP {0} ", nMaxReg.ToString)
                 End If
-                sql.Append("COD_PESSOA_REGIAO, COD_PESSOA + COD_REGIAO ")
+                sql.Append("COD_PESSOA_REGIAO, CAST(COD_PESSOA AS VARCHAR(11)) + ' - ' + CAST(COD_REGIAO AS VARCHAR(11)) ")
                 sql.Append("FROM" & vbTab & "PESSOAS_REGIOES AS P ")
 
                 MontaFiltros(Filtro, sql, oCmd, bRet)
@@ -440,8 +440,8 @@ Public Class DBPessoaRegiao
                     Else
                         sql.Append(" AND ")
                     End If
-                    sql.Append(vbTab & "F.COD_REGIAO = @CodRegiao ")
-                    oCmd.Parameters.AddWithValue("@CodRegiao", CodRegiao)
+                    sql.Append(vbTab & "F.COD_REGIAO = @CodRegiaoDentro ")
+                    oCmd.Parameters.AddWithValue("@CodRegiaoDentro", CodRegiao)
                 End If
 
                 ' ORDER BY 2 sorts by person name.

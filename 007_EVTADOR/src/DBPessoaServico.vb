@@ -154,6 +154,7 @@ Public Class DBPessoaServico
             Using oCmd As New SqlClient.SqlCommand
                 sb = New System.Text.StringBuilder
                 sb.Append(SqlSelect)
+                If nMaxReg > 0 Then sb.Insert(6, String.Format(" TOP {0}", nMaxReg))
                 MontaFiltros(Filtro, sb, oCmd, bFirst)
                 oCmd.CommandText = sb.ToString
                 oCmd.Connection = cn
@@ -454,7 +455,7 @@ Public Class DBPessoaServico
                 sb = New System.Text.StringBuilder
                 sb.Append("SELECT	")
                 If nMaxReg > 0 Then sb.AppendFormat("TOP {0} ", nMaxReg.ToString)
-                sb.Append(" P.COD_PESSOA, P1.NOME, P1.COD_FP AS FUNCAO, FP.NOME_CURTO AS NOMEFUNCAO, P1.ATIVO ")
+                sb.Append(" P1.COD_PESSOA, P1.NOME, P1.COD_FP AS FUNCAO, FP.NOME_CURTO AS NOMEFUNCAO, P1.ATIVO ")
                 sb.AppendFormat("FROM	{0} ", cTabelaPessoa)
                 ' Inner join, so a person whose COD_FP has no row in FUNCOES_PROFISSIONAIS never
                 ' appears.

@@ -68,4 +68,14 @@ Public Class PessoasTests
         Assert.Equal("PessoasTN", oLida.NomeCurto)
     End Sub
 
+    <Fact>
+    Public Sub PessoaForaDoServicoApareceNaLista()
+        Banco.Inicializa()
+        Dim oPessoa As New BOPessoa With {.Nome = "Pessoas Elisa", .CodFP = NovaFuncao("Pessoas Socorrista", "PessoasSC").CodFp, .CodCentral = 1, .NumRegistro = "98765432100", .Ativo = True}
+        oPessoa.Salva(Nothing)
+        Dim oLista As New ListBox
+        BOPessoaServico.CarregaListaFKCodServico(oLista, 3202, False, Nothing)
+        Assert.Contains(oPessoa.CodPessoa.ToString, oLista.Items.Cast(Of SyleNia.ListItem).Select(Function(i) i.Value))
+    End Sub
+
 End Class

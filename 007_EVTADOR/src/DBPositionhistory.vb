@@ -61,8 +61,8 @@ Public Class DBPositionhistory
     End Function
 
     ''' <summary>
-    ''' Loads a row by device address. If several rows share the address, only the first one read is
-    ''' loaded, and the rest are ignored.
+    ''' Loads a row by device address. If several rows share the address, only the latest one by
+    ''' position time, then by id, is loaded, and the rest are ignored.
     ''' </summary>
     Public Shared Function CarregaUltima(ByRef obj As BOPositionhistory, ByVal IiposMctaddress As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
         Dim oConn As SqlClient.SqlConnection = Nothing
@@ -83,6 +83,7 @@ Public Class DBPositionhistory
             sSQL = New System.Text.StringBuilder
             sSQL.Append(SqlSelect())
             sSQL.Append(    "WHERE  IIPOS_Mctaddress = @IiposMctaddress ")
+            sSQL.Append(    "ORDER BY IIPOS_TimePosition DESC, IIPOS_ID DESC ")
             Using oCmd As New SqlClient.SqlCommand(sSQL.ToString, oConn)
                 oCmd.Parameters.AddWithValue("@IiposMctaddress", IiposMctaddress)
                 If Not Trans Is Nothing Then

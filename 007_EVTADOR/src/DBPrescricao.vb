@@ -776,6 +776,7 @@ Public Class DBPrescricao
                     ' method.
                     If Opcoes.ExecutaNonQuery(oCmd, sSQL.ToString) = 0 Then
                         oExce = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                        If Not bTransInterna Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
                 End With

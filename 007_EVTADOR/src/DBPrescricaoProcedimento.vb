@@ -716,6 +716,12 @@ Public Class DBPrescricaoProcedimento
                        ' instance takes the UPDATE branch instead of inserting again.
                        obj._CodPrescricaoProcedimento = CInt(sCmd.ExecuteScalar)
                    End If
+                   ' The new timestamp is read back in the same transaction, so a later Salva on
+                   ' this instance sends the current value.
+                   sCmd.Parameters.Clear()
+                   sCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PRESCRICOES_PROCEDIMENTOS WHERE COD_PRESCRICAO_PROCEDIMENTO = @COD_PRESCRICAO_PROCEDIMENTO"
+                   sCmd.Parameters.AddWithValue("@COD_PRESCRICAO_PROCEDIMENTO", obj._CodPrescricaoProcedimento.Value)
+                   obj._Tstamp = sCmd.ExecuteScalar
                End Using
                If bTExterna = False Then Opcoes.CommitTransacao(True)
            Catch ex As Exception

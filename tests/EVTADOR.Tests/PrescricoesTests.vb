@@ -73,4 +73,16 @@ Public Class PrescricoesTests
         Assert.StartsWith("Este procedimento já está cadastrado no sistema.", ex.Message)
     End Sub
 
+    <Fact>
+    Public Sub ProcedimentoSalvoDeNovoGuardaAAlteracao()
+        Banco.Inicializa()
+        Dim tipo As New BOProcedimentoTipo With {.Nome = "Prescricoes Sondagem", .Ativo = True}
+        tipo.Salva()
+        Dim procedimento As New BOPrescricaoProcedimento With {.CodPaciente = 27003, .CodProcedimentoTipo = tipo.CodProcedimentoTipo, .Observacoes = "Sonda"}
+        procedimento.Salva()
+        procedimento.Observacoes = "Sonda vesical"
+        procedimento.Salva()
+        Assert.Equal("Sonda vesical", BOPrescricaoProcedimento.CarregaArray(New FiltroPrescricaoProcedimento With {.CodPaciente = 27003}).Single.Observacoes)
+    End Sub
+
 End Class

@@ -673,6 +673,13 @@ Public Class DBPrescricoesNovas
                     obj._CodPrescricaoNovas = CInt(oCmd.ExecuteScalar())
                 End If
 
+                ' Reads the row's current TSTAMP back into obj, so the next Salva on the same
+                ' object compares against the value just written.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PRESCRICOES_NOVAS WHERE COD_PRESCRICAO_NOVAS = @COD_PRESCRICAO_NOVAS"
+                oCmd.Parameters.AddWithValue("@COD_PRESCRICAO_NOVAS", obj._CodPrescricaoNovas.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
+
             End Using
 
             'Se não estamos usando transação commita o SQL

@@ -235,7 +235,7 @@ Public Class DBProcesso
         sql.Append("SELECT	Cod ")
         sql.Append("	,Descricao ")
         sql.Append("	,Logar ")
-        sql.Append("	,TS ")
+        sql.Append("	,CAST(TS AS INT) AS TS ")
         sql.Append("FROM	PROCESSOS P ")
         Return sql.ToString
     End Function
@@ -261,6 +261,12 @@ Public Class DBProcesso
             obj._Logar = oDR("Logar")
         Else
             obj._Logar = Nothing
+        End If
+
+        If oDR("TS") IsNot DBNull.Value Then
+            obj._Ts = oDR("TS")
+        Else
+            obj._Ts = Nothing
         End If
 
     End Sub

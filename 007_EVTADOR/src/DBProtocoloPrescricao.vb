@@ -201,7 +201,7 @@ Public Class DBProtocoloPrescricao
 		If (Opcoes Is Nothing) Then
 			Opcoes = BOOpcoes.InicializaMAT
 		End If
-		Opcoes.InicializaConnection(ML.Valor("TabMateriaisTiposSingular"), eGenero.Masculino)
+		Opcoes.InicializaConnection(ML.Valor("TabProtocoloPrescricaoSingular"), eGenero.Masculino)
 
 		Try
 			Using oCmd As New SqlCommand

@@ -985,7 +985,7 @@ Public Class DBQuestao
       ' 2601 and 2627 are SQL Server's unique index and unique/primary key violations. The message
       ' tells the user that group plus name may not repeat.
       If SqlExc.Number = SQL_CHAVE_DUPLICADA Or SqlExc.Number = SQL_CHAVE_INDICE_DUPLICADA Then 'erro de chave duplicada, agora pode ocorrer dfora da base do modelo quando existir uma restrição UNIQUE.
-        oExc = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabQUESTOESSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmQuestoesColCOD_QUESTAO_GRUPO"), ML.Valor("frmQuestoesColNOME"))), SqlExc)
+        oExc = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoF"), ML.Valor("TabQUESTOESSingular"), String.Format("{0} {1}, {2}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmQuestoesColCOD_QUESTAO_GRUPO"), ML.Valor("frmQuestoesColNOME"))), SqlExc)
       Else
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOESSingular")), SqlExc)
       End If

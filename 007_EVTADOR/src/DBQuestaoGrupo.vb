@@ -909,6 +909,11 @@ Public Class DBQuestaoGrupo
             Throw oAE
 
         Finally
+            ' A new group that failed to save does not keep the key read before the failure.
+            If bInsert AndAlso oAE IsNot Nothing Then
+                obj._CodQuestaoGrupo = Nothing
+            End If
+
             ' Runs on success and after the rethrows in the Catch blocks, so a connection this
             ' method opened is always released.
             If Not bDefTrans Then

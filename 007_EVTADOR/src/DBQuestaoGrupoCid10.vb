@@ -155,7 +155,7 @@ Public Class DBQuestaoGrupoCid10
 				If nMaxReg > 0 Then sb.AppendFormat("TOP {0} ", nMaxReg.ToString)
 				' The second column becomes the item text and the sort key for ORDER BY 2, and the
 				' id becomes the item value.
-				sb.Append("COD_QUESTAO_GRUPO_CID10, COD_CID10 + COD_QUESTAO_GRUPO + DECISAO ")
+				sb.Append("COD_QUESTAO_GRUPO_CID10, CONVERT(VARCHAR(11), COD_CID10) + ' - ' + CONVERT(VARCHAR(11), COD_QUESTAO_GRUPO) + ' - ' + CONVERT(VARCHAR(11), DECISAO) ")
 				sb.Append("FROM" + vbTab + "QUESTOES_GRUPOS_CID10 AS P ")
 				MontaFiltros(Filtro, sb, dbcmd, bWhere)
 				' Each excluded id gets its own numbered parameter, @Excecao0, @Excecao1, and so

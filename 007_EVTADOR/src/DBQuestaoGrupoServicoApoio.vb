@@ -163,7 +163,7 @@ Public Class DBQuestaoGrupoServicoApoio
                 sb.Append("SELECT	")
                 ' nMaxReg is an Integer, so only its digits are written into the TOP clause.
                 If nMaxReg > 0 Then sb.AppendFormat("TOP {0} ", nMaxReg.ToString)
-                sb.Append("COD_QUESTAO_GRUPO_SERVICO_APOIO, COD_QUESTAO_GRUPO + COD_SERVICO + DECISAO ")
+                sb.Append("COD_QUESTAO_GRUPO_SERVICO_APOIO, CAST(COD_QUESTAO_GRUPO AS VARCHAR(10)) + ' - ' + CAST(COD_SERVICO AS VARCHAR(10)) ")
                 sb.Append("FROM	QUESTOES_GRUPOS_SERVICOS_APOIO AS P ")
                 ' MontaFiltros qualifies columns with the alias P, so the FROM clause must keep
                 ' that alias.
@@ -604,9 +604,11 @@ Public Class DBQuestaoGrupoServicoApoio
                     ' @@IDENTITY returns the last identity produced on this connection in any
                     ' scope. An insert made by a trigger would change the value read here.
                     oCmd.CommandText = "SELECT @@IDENTITY"
-                    ' Only the key is written back. _Tstamp keeps the value it had before the
-                    ' save.
+                    ' The key is written back, then the stored TSTAMP is read into _Tstamp.
                     obj._CodQuestaoGrupoServicoApoio = CInt(oCmd.ExecuteScalar)
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTOES_GRUPOS_SERVICOS_APOIO WHERE COD_QUESTAO_GRUPO_SERVICO_APOIO = @COD_QUESTAO_GRUPO_SERVICO_APOIO"
+                    oCmd.Parameters.AddWithValue("@COD_QUESTAO_GRUPO_SERVICO_APOIO", obj._CodQuestaoGrupoServicoApoio.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar)
                 End If
             End Using
 

@@ -166,7 +166,7 @@ Public Class DBQuestaoGrupoTipoEquipe
                 If nMaxReg > 0 Then
                     sbSQL.AppendFormat("TOP {0} ", nMaxReg.ToString())
                 End If
-                sbSQL.Append("COD_QUESTAO_GRUPO_TIPO_EQUIPE, COD_QUESTAO_GRUPO + COD_TIPO_EQUIPE + DECISAO ")
+                sbSQL.Append("COD_QUESTAO_GRUPO_TIPO_EQUIPE, CAST(COD_QUESTAO_GRUPO AS VARCHAR(11)) + ' - ' + CAST(COD_TIPO_EQUIPE AS VARCHAR(11)) ")
                 sbSQL.Append("FROM" & vbTab & "QUESTOES_GRUPOS_TIPOS_EQUIPES AS P ")
 
                 ' Monta os filtros da lista

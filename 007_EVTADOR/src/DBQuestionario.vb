@@ -706,6 +706,9 @@ Public Class DBQuestionario
                     End If
                     Exit Try
                 End If
+
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTIONARIOS WHERE COD_QUESTIONARIO = @COD_QUESTIONARIO"
+                obj._Tstamp = CInt(oCmd.ExecuteScalar)
             End Using
             'Se não existir transação efetua o commit.
             If Not blnInTransaction Then

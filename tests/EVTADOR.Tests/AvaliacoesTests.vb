@@ -128,4 +128,16 @@ Public Class AvaliacoesTests
         Assert.Equal(questionario.CodQuestionario.ToString, CType(lista.Items(0), SyleNia.ListItem).Value.ToString)
     End Sub
 
+    <Fact>
+    Public Sub QuestionarioSalvoDeNovoGuardaAAlteracao()
+        Banco.Inicializa()
+        Dim questionario As New BOQuestionario With {.Nome = "Avaliacoes Circulação", .Tipo = 26, .Ordem = 1, .Ativo = True}
+        questionario.Salva()
+        questionario.Ordem = 2
+        questionario.Salva()
+        Dim lido As New BOQuestionario
+        Assert.True(lido.Carrega(questionario.CodQuestionario.Value))
+        Assert.Equal(2, lido.Ordem)
+    End Sub
+
 End Class

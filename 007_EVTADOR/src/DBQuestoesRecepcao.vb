@@ -377,7 +377,7 @@ Partial Public Class DBQuestoesRecepcao
 
         oList.Items.Clear()
         While dr.Read()
-          oList.Items.Add(New SyleNia.ListItem(CType(dr.Item(1), String), CType(dr.Item(0), String), CType(dr.Item(2), Integer?)))
+          oList.Items.Add(New SyleNia.ListItem(CType(dr.Item(1), String), CType(dr.Item(0), String), If(dr.IsDBNull(2), CType(Nothing, Integer?), CType(dr.Item(2), Integer?))))
         End While
         dr.Close()
         dr = Nothing

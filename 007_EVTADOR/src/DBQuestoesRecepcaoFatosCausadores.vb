@@ -728,8 +728,8 @@ Public Class DBQuestoesRecepcaoFatosCausadores
                             ' No Save As, o novo objeto ganha do objeto origina, a chave primária,
                             ' e não o inverso. O objeto original permanece integro.
                             bInsert = False
-                            sb.Replace("COD_QUESTAO_RECEPCAO", "COD_QUESTAO_RECEPCAO_FATOS_CAUSADORES , COD_QUESTAO_RECEPCAO ")
-                            sb.Replace("@COD_QUESTAO_RECEPCAO", ",@COD_QUESTAO_RECEPCAO_FATOS_CAUSADORES , @COD_QUESTAO_RECEPCAO ")
+                            sb.Replace(vbTab & "COD_QUESTAO_RECEPCAO ", vbTab & "COD_QUESTAO_RECEPCAO_FATOS_CAUSADORES , COD_QUESTAO_RECEPCAO ")
+                            sb.Replace(vbTab & "@COD_QUESTAO_RECEPCAO ", vbTab & "@COD_QUESTAO_RECEPCAO_FATOS_CAUSADORES , @COD_QUESTAO_RECEPCAO ")
                         End If
                     Else
                         ' comando Update

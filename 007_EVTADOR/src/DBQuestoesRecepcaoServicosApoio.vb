@@ -504,8 +504,8 @@ Public Class DBQuestoesRecepcaoServicosApoio
                         ' reading back a generated identity.
                         If obj.SaveAs Then
                             bInsert = False
-                            sb.Replace("COD_QUESTAO_RECEPCAO", "COD_QUESTAO_RECEPCAO_SERVICOS_APOIO , COD_QUESTAO_RECEPCAO ")
-                            sb.Replace("@COD_QUESTAO_RECEPCAO", ",@COD_QUESTAO_RECEPCAO_SERVICOS_APOIO , @COD_QUESTAO_RECEPCAO ")
+                            sb.Replace(vbTab & "COD_QUESTAO_RECEPCAO ", vbTab & "COD_QUESTAO_RECEPCAO_SERVICOS_APOIO , COD_QUESTAO_RECEPCAO ")
+                            sb.Replace(vbTab & "@COD_QUESTAO_RECEPCAO ", vbTab & "@COD_QUESTAO_RECEPCAO_SERVICOS_APOIO , @COD_QUESTAO_RECEPCAO ")
                         End If
                     Else
                         sb.Append("UPDATE QUESTOES_RECEPCAO_SERVICOS_APOIO SET ")

@@ -65,7 +65,7 @@ Partial Public Class DBQuestoesRecepcao
           ' UPDATE branch.
           If obj.SaveAs Then
             bSaveDW = False
-            sqlSAVE.Replace("NOME", "NOME , COD_QUESTAO_RECEPCAO ")
+            sqlSAVE.Replace(vbTab & "NOME ", vbTab & "NOME , COD_QUESTAO_RECEPCAO ")
             sqlSAVE.Replace("@NOME", "@NOME , @COD_QUESTAO_RECEPCAO ")
           End If
 
@@ -284,9 +284,9 @@ Partial Public Class DBQuestoesRecepcao
         Trans.Dispose()
         Trans = Nothing
       End If
+    Finally
+      If Not bUseExternalTransaction Then ReleaseDBConnection(oConn)
     End Try
-
-    If Not bUseExternalTransaction Then ReleaseDBConnection(oConn)
 
     If Not (appException Is Nothing) Then
       Throw appException

@@ -871,15 +871,16 @@ Public Class DBRegiaoLocal
         If filtro.CodEstado.HasValue Then
             ResolveWhere(stringBuilder, existeWhere)
             ' When the query already joins CIDADES as C, the state is tested on C directly.
-            ' Otherwise it goes through a subquery of the cities in that state.
+            ' Otherwise it goes through a subquery of the neighbourhoods in that state.
             If stringBuilder.ToString.Contains("CIDADES AS C") Or stringBuilder.ToString.Contains("CIDADES C") Then
                 stringBuilder.Append("	C.COD_ESTADO = @CodEstado ")
             Else
                 stringBuilder.Append("
-                    C.COD_CIDADE IN ( 
-                         SELECT COD_CIDADE 
-                         FROM CIDADES 
-                         WHERE COD_ESTADO = @CodEstado ) ")
+                    P.COD_BAIRRO IN ( 
+                         SELECT BAIRROS.COD_BAIRRO 
+                         FROM BAIRROS 
+                             INNER JOIN CIDADES ON BAIRROS.COD_CIDADE = CIDADES.COD_CIDADE 
+                         WHERE CIDADES.COD_ESTADO = @CodEstado ) ")
             End If
             command.Parameters.AddWithValue("@CodEstado", filtro.CodEstado.Value)
             Return
@@ -895,11 +896,12 @@ Public Class DBRegiaoLocal
                 stringBuilder.Append("	C.COD_ESTADO IN ( SELECT COD_ESTADO FROM ESTADOS WHERE COD_PAIS = @CodPais ) ")
             Else
                 stringBuilder.Append("
-                    P.COD_CIDADE IN ( 
-                         SELECT CIDADE.COD_CIDADE 
-                         FROM CIDADES 
-                             INNER JOIN ESTADOS ON CIDADE.COD_ESTADO = CIDADE.COD_ESTADO 
-                         WHERE ESTADO.COD_PAIS = @CodPais ) ")
+                    P.COD_BAIRRO IN ( 
+                         SELECT BAIRROS.COD_BAIRRO 
+                         FROM BAIRROS 
+                             INNER JOIN CIDADES ON BAIRROS.COD_CIDADE = CIDADES.COD_CIDADE 
+                             INNER JOIN ESTADOS ON CIDADES.COD_ESTADO = ESTADOS.COD_ESTADO 
+                         WHERE ESTADOS.COD_PAIS = @CodPais ) ")
             End If
             command.Parameters.AddWithValue("@CodPais", filtro.CodPais.Value)
         End If
@@ -973,6 +975,7 @@ Public Class DBRegiaoLocal
         End Try
 
         If Not nivel.HasValue Then
+            DBControl.ReleaseDBConnection(myConnection)
             Throw New Exception($"{ML.Valor("TabREGIOES_LOCAISSingular")}, Nível do Nodo não informado. ")
         End If
 

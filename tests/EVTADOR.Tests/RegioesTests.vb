@@ -100,4 +100,16 @@ Public Class RegioesTests
         Assert.InRange(Quadrado().DistanciaDeUmPonto(New BOGPSCoordenada(-8.05, -34.91)), 540, 565)
     End Sub
 
+    <Fact>
+    Public Sub LigacoesDaRegiaoFiltradasPorEstado()
+        Banco.Inicializa()
+        Dim oBairro = NovoBairro("Pina Regioes")
+        Dim oRegiao = NovaRegiao("Leste Regioes " & Guid.NewGuid.ToString("N").Substring(0, 8))
+        BORegiaoLocal.SalvaListaCodBairro(New List(Of Integer) From {oRegiao.CodRegiao.Value}, oBairro.CodBairro.Value)
+
+        ' The list of links has no cities join, so the state goes through the neighbourhoods.
+        Dim oLigacao = Assert.Single(BORegiaoLocal.CarregaLista(New FiltroRegiaoLocal With {.CodEstado = oBairro.Cidade.CodEstado}))
+        Assert.Equal(oBairro.CodBairro, oLigacao.CodBairro)
+    End Sub
+
 End Class

@@ -199,7 +199,13 @@ Public Class DBRegiaoMapa
                 ' Rewind after Write, or decompression would start at the end of the stream.
                 compressedStream.Position = 0
                 Using zipStream As New System.IO.Compression.GZipStream(compressedStream, IO.Compression.CompressionMode.Decompress)
-                    zipStream.Read(bufferString, 0, bufferString.Length)
+                    Dim iLido As Integer = 0
+                    Dim iBytes As Integer
+                    Do While iLido < bufferString.Length
+                        iBytes = zipStream.Read(bufferString, iLido, bufferString.Length - iLido)
+                        If iBytes = 0 Then Exit Do
+                        iLido += iBytes
+                    Loop
                 End Using
                 ' Decoded as UTF-16 to match the Encoding.Unicode used when saving.
                 obj._InfoGPS = BOInfoGPS.Deserialize(Text.Encoding.Unicode.GetString(bufferString, 0, bufferString.Length))

@@ -333,7 +333,7 @@ Partial Public Class DBReports
                     ' TipoSocorroCID is TipoSocorro, otherwise "Descrição CID". Consumers must not expect a
                     ' fixed column.
                     If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
-                        oSQL.Append(" , ISNULL((SELECT ISNULL(TS.DESCRICAO+'/', '')+TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) LEFT OUTER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS1.COD_TS = TS.COD_PAI WHERE TS.COD_TS = D.COD_TS), 'Não Registrado') AS ""Descrição Tipo Socorro""  ")
+                        oSQL.Append(" , ISNULL((SELECT ISNULL(TS.DESCRICAO+'/', '')+TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) LEFT OUTER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS.COD_TS = TS1.COD_PAI WHERE TS1.COD_TS = D.COD_TS), 'Não Registrado') AS ""Descrição Tipo Socorro""  ")
                     Else
                         oSQL.Append(" , ISNULL((SELECT CODIGO+'/'+DESCRICAO FROM CID10 WITH (NOLOCK) WHERE CID10.COD_CID10 = D.COD_CID10), 'Não Registrado') AS ""Descrição CID"" ")
                     End If

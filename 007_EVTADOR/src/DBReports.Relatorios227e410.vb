@@ -82,9 +82,10 @@ Partial Public Class DBReports
                ' The column name changes with the option, so consumers must accept either
                ' "Descrição Tipo Socorro" or "Descrição CID".
                If oRelatorio.TipoSocorroCID = Relatorio.TipoClientesRelatorio.TipoSocorro Then
-                  ' Shows the decision's rescue type followed by its parent's description, as
-                  ' 'type/parent'. When no row matches, it falls back to 'Não Registrado'.
-                  sSQL.Append(" , ISNULL((SELECT ISNULL(TS.DESCRICAO+'/', '')+TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) LEFT OUTER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS1.COD_TS = TS.COD_PAI WHERE TS.COD_TS = D.COD_TS), 'Não Registrado') AS ""Descrição Tipo Socorro""  ")
+                  ' Shows the parent's description followed by the decision's rescue type, as
+                  ' 'parent/type', or the type alone when it has no parent. When the decision has
+                  ' no type, it falls back to 'Não Registrado'.
+                  sSQL.Append(" , ISNULL((SELECT ISNULL(TS.DESCRICAO+'/', '')+TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) LEFT OUTER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS.COD_TS = TS1.COD_PAI WHERE TS1.COD_TS = D.COD_TS), 'Não Registrado') AS ""Descrição Tipo Socorro""  ")
                Else
                   ' If CODIGO or DESCRICAO is NULL, the concatenation is NULL and the text falls
                   ' back to 'Não Registrado'.

@@ -116,7 +116,7 @@ Partial Public Class DBReports
                     SB.Append("  (SELECT ISNULL(MT.NOME, '') FROM MOTIVOS_TRANSPORTE MT WITH (NOLOCK) WHERE MT.COD_MOTRAN = D.COD_MOTIVO_TRANSPORTE) AS ""Motivo Transporte"",  ")
                     SB.Append("  (SELECT ISNULL(TT.NOME, '') FROM TIPOS_TRANSPORTE TT WITH (NOLOCK) WHERE TT.COD_TPTRAN = D.COD_TPTRAN ) AS ""Tipo Transporte"", ")
 
-                    SB.Append(" (SELECT ISNULL(HO.NOME, 'Não registrado') FROM HOSPITAIS HO WITH (NOLOCK) WHERE HO.COD_HOSPITAL = L.COD_HOSPITAL) AS ""Hospital Origem"", ")
+                    SB.Append(" ISNULL((SELECT HO.NOME FROM HOSPITAIS HO WITH (NOLOCK) WHERE HO.COD_HOSPITAL = L.COD_HOSPITAL), 'Não registrado') AS ""Hospital Origem"", ")
 
 
                     SB.Append(" ISNULL(L.ENDERECO, '') + ' ' + ISNULL(L.NUMERAL, '') AS ""Endereço Origem"", ")

@@ -218,17 +218,18 @@ Partial Public Class DBReports
 
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         Sql.Append(" SELECT  TE.COD_TIPO_EQUIPE AS ""Código"", TE.NOME AS ""Descrição"",  ")
-                        ' SUM skips NULL times but COUNT(*) counts every row, so a NULL weighs as
-                        ' zero: 60, 120 and NULL give 180 / 3 = 60, not 90. If the column is an
+                        ' SUM and COUNT both skip NULL times, so a NULL is left out of the average:
+                        ' 60, 120 and NULL give 180 / 2 = 90, and a group of NULL times only gives
+                        ' NULL. If the column is an
                         ' integer type, the division also truncates before ROUND, e.g. 7 / 2 = 3.
-                        Sql.Append("  CAST( ROUND(  (SUM(D1.TEMPO_ACIONAMENTO) / COUNT(*)), 0) AS INT) AS ""Valor"" ")
+                        Sql.Append("  CAST( ROUND(  (SUM(D1.TEMPO_ACIONAMENTO) / NULLIF(COUNT(D1.TEMPO_ACIONAMENTO), 0)), 0) AS INT) AS ""Valor"" ")
                         ' Counts only rows with a non-NULL team type, so the group of rows without
                         ' a team type shows 0 missions while Valor still averages over all of its
                         ' rows.
                         Sql.Append("  , COUNT(TE.COD_TIPO_EQUIPE) AS ""Missões"" ")
                     Else
                         Sql.Append(" SELECT  E.COD_EQUIPE AS ""Código"", E.NOME AS ""Descrição"",  ")
-                        Sql.Append("  CAST( ROUND(  (SUM(D1.TEMPO_ACIONAMENTO) / COUNT(*)), 0) AS INT) AS ""Valor"" ")
+                        Sql.Append("  CAST( ROUND(  (SUM(D1.TEMPO_ACIONAMENTO) / NULLIF(COUNT(D1.TEMPO_ACIONAMENTO), 0)), 0) AS INT) AS ""Valor"" ")
                         Sql.Append("  , COUNT(E.COD_EQUIPE) AS ""Missões"" ")
                     End If
 
@@ -332,8 +333,8 @@ Partial Public Class DBReports
 
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         Sql.Append(" SELECT  TE.COD_TIPO_EQUIPE AS ""Código"", TE.NOME AS ""Descrição"",  ")
-                        ' Same shape as report 510; only the averaged column differs, and the same
-                        ' NULL-as-zero and truncation rules apply.
+                        ' Same shape as report 510; the averaged column differs, NULL times weigh
+                        ' as zero here, and the same truncation rule applies.
                         Sql.Append("  CAST( ROUND(  (SUM(D1.TEMPO_PARTIDA) / COUNT(*)), 0) AS INT) AS ""Valor"" ")
                         Sql.Append("  , COUNT(TE.COD_TIPO_EQUIPE) AS ""Missões"" ")
                     Else
@@ -434,8 +435,8 @@ Partial Public Class DBReports
 
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         Sql.Append(" SELECT  TE.COD_TIPO_EQUIPE AS ""Código"", TE.NOME AS ""Descrição"",  ")
-                        ' Same shape as report 510; only the averaged column differs, and the same
-                        ' NULL-as-zero and truncation rules apply.
+                        ' Same shape as report 510; the averaged column differs, NULL times weigh
+                        ' as zero here, and the same truncation rule applies.
                         Sql.Append("  CAST( ROUND(  (SUM(D1.TEMPO_RESPOSTA) / COUNT(*)), 0) AS INT) AS ""Valor"" ")
                         Sql.Append("  , COUNT(TE.COD_TIPO_EQUIPE) AS ""Missões"" ")
                     Else

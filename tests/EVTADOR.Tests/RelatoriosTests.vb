@@ -73,4 +73,24 @@ Public Class RelatoriosTests
         Assert.Equal({600, 601}, RelatorioOutros.GeraListaRelatorios(True).Select(Function(r) r.Tipo))
     End Sub
 
+    <Fact>
+    Public Sub Relatorio510MediaSemOsTemposNaoRegistrados()
+        Banco.Inicializa()
+        ' One team, two calls of 2035: one activation of 90 s and one with no time recorded.
+        DBControl.ExecuteSQL("INSERT INTO TIPOS_EQUIPES (COD_TIPO_EQUIPE, NOME) VALUES (363001, 'Rel510 Tipo')", eDatabases.Producao)
+        DBControl.ExecuteSQL("INSERT INTO EQUIPES (COD_EQUIPE, NOME, COD_TIPO_EQUIPE) VALUES (363001, 'Rel510 Equipe', 363001)", eDatabases.Producao)
+        DBControl.ExecuteSQL("INSERT INTO LOCAIS (COD_LOCAL, ENDERECO) VALUES (363001, 'Rua Rel510')", eDatabases.Producao)
+        For Each oMissao In {(363001, "90"), (363002, "NULL")}
+            For Each sSQL In {"INSERT INTO CHAMADOS (COD_CHAMADO, HORA_INICIO, MOTIVO, COD_ORIGEM) VALUES ({0}, '2035-06-01 09:00', 1, 363001)",
+                              "INSERT INTO PACIENTES (COD_PACIENTE, COD_CHAMADO, NOME) VALUES ({0}, {0}, 'Rel510 Paciente')",
+                              "INSERT INTO DECISOES (COD_DECISAO, COD_PACIENTE, COD_EQUIPE, TIPO_DECISAO, DECISAO, TEMPO_ACIONAMENTO) VALUES ({0}, {0}, 363001, 1, 1, {1})"}
+                DBControl.ExecuteSQL(String.Format(sSQL, oMissao.Item1, oMissao.Item2), eDatabases.Producao)
+            Next
+        Next
+        Dim oDias = MetodosCheckInterfaceReports.CheckFiltroPorDatas(New List(Of TreeNode) From {New TreeNode With {.Tag = "2035/06/01"}})
+        Dim dt = BOReports.ExecutaRelatorio(New FiltroReports With {.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados, .FiltroDatas = oDias, .UseDB = eDatabases.Producao},
+                                            RelatorioAPHPrimario.GeraListaRelatorios().Single(Function(r) r.Tipo = 510))
+        Assert.Equal({90}, dt.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("Valor"))))
+    End Sub
+
 End Class

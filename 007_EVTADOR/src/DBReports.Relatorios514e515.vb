@@ -37,9 +37,9 @@ Partial Public Class DBReports
                 If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
 
                     SQL.Append(" SELECT CODIGO as ""Código"", TIPO_EQUIPE AS ""Descrição"",  ")
-                    ' DATEDIFF yields INT, so this is integer division and ROUND has nothing left
-                    ' to round: totals of 100 and 51 seconds over 2 missions give 75, not 76.
-                    SQL.Append("  CAST(  ROUND(   (SUM(TOTAL) / COUNT(CODIGO))  , 0) AS INT) AS Valor ")
+                    ' DATEDIFF yields INT, so the sum is made decimal before dividing and ROUND
+                    ' rounds the average: totals of 100 and 51 seconds over 2 missions give 76.
+                    SQL.Append("  CAST(  ROUND(   (SUM(TOTAL) * 1.0 / COUNT(CODIGO))  , 0) AS INT) AS Valor ")
                     SQL.Append("  , COUNT(CODIGO) AS ""Missões"" ")
                     SQL.Append(" FROM ( ")
 
@@ -148,7 +148,7 @@ Partial Public Class DBReports
                 If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
 
                     SQL.Append(" SELECT CODIGO as ""Código"", TIPO_EQUIPE AS ""Descrição"",  ")
-                    SQL.Append("  CAST(  ROUND(   (SUM(TOTAL) / COUNT(CODIGO))  , 0) AS INT) AS Valor ")
+                    SQL.Append("  CAST(  ROUND(   (SUM(TOTAL) * 1.0 / COUNT(CODIGO))  , 0) AS INT) AS Valor ")
                     SQL.Append("  , COUNT(CODIGO) AS ""Missões"" ")
                     SQL.Append(" FROM ( ")
 

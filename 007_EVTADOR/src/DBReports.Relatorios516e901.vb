@@ -121,9 +121,9 @@ Partial Public Class DBReports
 
                 texto.Append(" LEFT OUTER JOIN INCIDENTES_LOCAIS IL WITH (NOLOCK) ON D.COD_INCIDENTE_LOCAL = IL.COD_INCIDENTE_LOCAL ")
 
-                ' This join is not limited to one row, so each matching call of the case adds its
-                ' own row, which feeds SUM and COUNT.
-                texto.Append(" LEFT OUTER JOIN LIGACOES LT WITH (NOLOCK) ON LT.COD_CHAMADO = CH.COD_CHAMADO	AND LT.CLASSIFICACAO = 9 AND LT.SENTIDO = 1 ")
+                ' TOP 1 keeps at most one such call per case, so this join never multiplies the
+                ' rows that feed SUM and COUNT.
+                texto.Append(" LEFT OUTER JOIN LIGACOES LT WITH (NOLOCK) ON LT.COD_LIGACAO = (SELECT TOP 1 COD_LIGACAO FROM LIGACOES L2 WITH (NOLOCK) WHERE L2.COD_CHAMADO = CH.COD_CHAMADO AND L2.CLASSIFICACAO = 9 AND L2.SENTIDO = 1) ")
                 ' TOP 1 keeps at most one such call per case, so this join never multiplies the
                 ' rows.
                 texto.Append(" LEFT OUTER JOIN LIGACOES LMR WITH (NOLOCK) ON LMR.COD_LIGACAO = (SELECT TOP 1 COD_LIGACAO FROM LIGACOES L1 WITH (NOLOCK) WHERE L1.COD_CHAMADO = CH.COD_CHAMADO AND L1.CLASSIFICACAO = 16 AND L1.SENTIDO = 1) ")

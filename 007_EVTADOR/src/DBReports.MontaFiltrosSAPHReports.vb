@@ -422,7 +422,8 @@ Partial Public Class DBReports
 
             If Filtro.TipoClienteCod.HasValue AndAlso Filtro.TipoClienteCod.Value > 0 Then
 
-                sb.Append(" AND TC.COD_TIPO_CL = @TipoClienteCod ")
+                sb.Append(DBUtil.WhereAnd(bWhere))
+                sb.Append(" TC.COD_TIPO_CL = @TipoClienteCod ")
 
                 oCmd.Parameters.AddWithValue("@TipoClienteCod ", Filtro.TipoClienteCod.Value)
 
@@ -440,7 +441,10 @@ Partial Public Class DBReports
                     ' integers joined by "-", e.g. "60-300". A missing part makes the index throw,
                     ' and a non-numeric part makes CInt throw.
                     If ValorMargem <> String.Empty AndAlso ValorMargem <> "0" Then
+                        Dim tamanhoSb As Integer = sb.Length
+                        Dim bWhereAnterior As Boolean = bWhere
                         sb.Append(DBUtil.WhereAnd(bWhere))
+                        Dim tamanhoCondicao As Integer = sb.Length
                         Dim slpit() As String = Split(ValorMargem, "-")
                         ValorMargem1 = CInt(slpit(0))
                         ValorMargem2 = CInt(slpit(1))
@@ -486,6 +490,10 @@ Partial Public Class DBReports
 
                             End If
 
+                        End If
+                        If sb.Length = tamanhoCondicao Then
+                            sb.Length = tamanhoSb
+                            bWhere = bWhereAnterior
                         End If
                     End If
 

@@ -93,4 +93,14 @@ Public Class RelatoriosTests
         Assert.Equal({90}, dt.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("Valor"))))
     End Sub
 
+    <Fact>
+    Public Sub Relatorio510ComMargemDeConfianca()
+        Banco.Inicializa()
+        ' The margin the screen offers for report 510; the report still runs and gives its table.
+        Dim oFiltro As New FiltroReports With {.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados, .UseDB = eDatabases.Producao,
+            .MargemDeConfianca = New MargemDeConfianca With {.IdadeMinima = 60, .IdadeMaxima = 300}}
+        Dim dt = BOReports.ExecutaRelatorio(oFiltro, RelatorioAPHPrimario.GeraListaRelatorios().Single(Function(r) r.Tipo = 510))
+        Assert.Equal({"Código", "Descrição", "Valor", "Missões"}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+    End Sub
+
 End Class

@@ -90,7 +90,7 @@ Partial Public Class DBReports
         Str.Append("   ,ISNULL((SELECT top 1  CAST(ROUND(D2.TEMPO_ATENDIMENTO_LOCAL , 0) AS INT) ")
         Str.Append("            FROM PACIENTES P2  WITH (NOLOCK) ")
         Str.Append("                 INNER JOIN DECISOES D2 WITH (NOLOCK) ON D2.COD_PACIENTE = P2.COD_PACIENTE AND (D2.DECISAO = 6 AND D2.TIPO_DECISAO = 2) ")
-        Str.Append("                       AND D2.COD_DECISAO = (SELECT MAX(COD_DECISAO) FROM DECISOES WHERE COD_PACIENTE = D2.COD_PACIENTE AND (D2.DECISAO = 6 AND D2.TIPO_DECISAO = 2)) ")
+        Str.Append("                       AND D2.COD_DECISAO = (SELECT MAX(COD_DECISAO) FROM DECISOES WHERE COD_PACIENTE = D2.COD_PACIENTE AND (DECISAO = 6 AND TIPO_DECISAO = 2)) ")
         Str.Append("            WHERE P2.COD_PACIENTE = P.COD_PACIENTE ")
         Str.Append("         ), ")
         Str.Append("         ISNULL(DATEDIFF(S, EV3.DATAHORA, EV2.DATAHORA), '0') ")
@@ -107,7 +107,7 @@ Partial Public Class DBReports
         Str.Append("   ,ISNULL((SELECT top 1 CAST(ROUND(D2.TEMPO_DESLOCAMENTO, 0) AS INT) ")
         Str.Append("            FROM PACIENTES P2  WITH (NOLOCK) ")
         Str.Append("                 INNER JOIN DECISOES D2 WITH (NOLOCK) ON D2.COD_PACIENTE = P2.COD_PACIENTE AND (D2.DECISAO = 6 AND D2.TIPO_DECISAO = 2) ")
-        Str.Append("                       AND D2.COD_DECISAO = (SELECT MAX(COD_DECISAO) FROM DECISOES WHERE COD_PACIENTE = D2.COD_PACIENTE AND (D2.DECISAO = 6 AND D2.TIPO_DECISAO = 2)) ")
+        Str.Append("                       AND D2.COD_DECISAO = (SELECT MAX(COD_DECISAO) FROM DECISOES WHERE COD_PACIENTE = D2.COD_PACIENTE AND (DECISAO = 6 AND TIPO_DECISAO = 2)) ")
         Str.Append("            WHERE P2.COD_PACIENTE = P.COD_PACIENTE ")
         Str.Append("         ), 0) AS 'Tempo de Deslocamento Destino' ")
 
@@ -135,7 +135,7 @@ Partial Public Class DBReports
         Str.Append("   + ISNULL((SELECT top 1 CAST(ROUND(D2.TEMPO_ATENDIMENTO_LOCAL, 0) AS INT) ")
         Str.Append("             FROM PACIENTES P2  WITH (NOLOCK) ")
         Str.Append("                  INNER JOIN DECISOES D2 WITH (NOLOCK) ON D2.COD_PACIENTE = P2.COD_PACIENTE AND (D2.DECISAO = 6 AND D2.TIPO_DECISAO = 2) ")
-        Str.Append("                         AND D2.COD_DECISAO = (SELECT MAX(COD_DECISAO) FROM DECISOES WHERE COD_PACIENTE = D2.COD_PACIENTE AND (D2.DECISAO = 6 AND D2.TIPO_DECISAO = 2)) ")
+        Str.Append("                         AND D2.COD_DECISAO = (SELECT MAX(COD_DECISAO) FROM DECISOES WHERE COD_PACIENTE = D2.COD_PACIENTE AND (DECISAO = 6 AND TIPO_DECISAO = 2)) ")
         Str.Append("             WHERE P2.COD_PACIENTE = P.COD_PACIENTE ")
         Str.Append("   ), ")
         Str.Append("   ISNULL(DATEDIFF(S, EV3.DATAHORA, EV2.DATAHORA), '0') ")
@@ -143,7 +143,7 @@ Partial Public Class DBReports
         Str.Append("   + ISNULL((SELECT top 1 CAST(ROUND(D2.TEMPO_DESLOCAMENTO, 0) AS INT) ")
         Str.Append("             FROM PACIENTES P2  WITH (NOLOCK) ")
         Str.Append("                  INNER JOIN DECISOES D2 WITH (NOLOCK) ON D2.COD_PACIENTE = P2.COD_PACIENTE AND (D2.DECISAO = 6 AND D2.TIPO_DECISAO = 2) ")
-        Str.Append("                         AND D2.COD_DECISAO = (SELECT MAX(COD_DECISAO) FROM DECISOES WHERE COD_PACIENTE = D2.COD_PACIENTE AND (D2.DECISAO = 6 AND D2.TIPO_DECISAO = 2)) ")
+        Str.Append("                         AND D2.COD_DECISAO = (SELECT MAX(COD_DECISAO) FROM DECISOES WHERE COD_PACIENTE = D2.COD_PACIENTE AND (DECISAO = 6 AND TIPO_DECISAO = 2)) ")
         Str.Append("             WHERE P2.COD_PACIENTE = P.COD_PACIENTE ")
         Str.Append("   ), 0) ")
         Str.Append("   + ISNULL(DATEDIFF(S, EV1.DATAHORA, EV2.DATAHORA), '0') ")
@@ -290,7 +290,7 @@ Partial Public Class DBReports
                     SQL.Append(" ORDER BY 3 DESC	")
                 Else
                     SQL.Append(" ) AS X 	")
-                    SQL.Append(" ORDER BY convert(varchar, HORA_INICIO,103), convert(varchar(5), HORA_INICIO,14) ")
+                    SQL.Append(" ORDER BY HORA_INICIO ")
                 End If
 
                 oCmd.CommandText = SQL.ToString

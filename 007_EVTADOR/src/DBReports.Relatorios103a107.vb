@@ -198,9 +198,11 @@ Partial Public Class DBReports
                 str.Append("         WHERE  LI.SENTIDO = 1 ")
                 ' 9 is the code the other reports' lists label 'Regulação'.
                 str.Append("         AND P.COD_FP = 2 AND LI.CLASSIFICACAO = 9 ")
-                ' A NULL HORA_FIM makes the duration NULL. SUM skips it while COUNT(*) still
-                ' counts the row, so this condition keeps both over the same rows.
+                ' A NULL HORA_FIM or TEMPO_ESPERA makes the handling time NULL. SUM skips it
+                ' while COUNT(*) still counts the row, so these conditions keep both over the
+                ' same rows.
                 str.Append("         AND LI.HORA_FIM IS NOT NULL ")
+                str.Append("         AND LI.TEMPO_ESPERA IS NOT NULL ")
 
                 AddAND = True
                 MontaFiltrosSAPHReports(Filtro, oRelatorio, str, Cmd, AddAND)

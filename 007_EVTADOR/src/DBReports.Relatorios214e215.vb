@@ -60,11 +60,11 @@ Partial Public Class DBReports
                     If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                         ' This is the parent type of the decision's emergency type, or 0 when it
                         ' has none.
-                        sSQL.Append(" ISNULL((SELECT TS1.COD_PAI FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) WHERE TS1.COD_TS = D.COD_TS), 0) AS ""Código"", ")
+                        sSQL.Append(" ISNULL(TS.COD_PAI, 0) AS ""Código"", ")
                     End If
                     ' The parent type's description is shown, or 'Não Registrado' when there is no
                     ' parent.
-                    sSQL.Append(" ISNULL((SELECT TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) LEFT OUTER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS1.COD_TS = TS.COD_PAI WHERE TS.COD_TS = D.COD_TS), 'Não Registrado') AS ""Descrição"", ")
+                    sSQL.Append(" ISNULL((SELECT TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) WHERE TS1.COD_TS = TS.COD_PAI), 'Não Registrado') AS ""Descrição"", ")
                 Else
                     If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
                         sSQL.Append(" ISNULL(D.COD_CID10, 0) AS ""Código"", ")

@@ -317,7 +317,9 @@ Partial Public Class DBReports
                 End If
 
                 'monta dinamicamente
-                PreparaFaixasEtarias(Filtro.FaixaEtariaList, SqlBuilder, oCmd, Filtro.TipoDadosConsulta, eComando.cmdSelect)
+                ' In count mode the band is named FX_ETARIA, the name the outer query selects and
+                ' groups by.
+                PreparaFaixasEtarias(Filtro.FaixaEtariaList, SqlBuilder, oCmd, If(Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados, eTipoDadosConsultaSaphReports.SubTabBaseLogsDistinct, Filtro.TipoDadosConsulta), eComando.cmdSelect)
 
                 ' The age band text appended just above is followed by these columns with no
                 ' leading comma. In both modes, the text PreparaFaixasEtarias appends must
@@ -331,18 +333,18 @@ Partial Public Class DBReports
                             ' In parent mode, code and description are those of the parent type.
                             ' They fall back to 0 and 'Não Registrado' when the type has no parent
                             ' or the decision has no type.
-                            SqlBuilder.Append(" ISNULL((SELECT TS1.COD_PAI FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) WHERE TS1.COD_TS = D.COD_TS), 0) AS ""Código"", ")
+                            SqlBuilder.Append(" ISNULL((SELECT TS1.COD_PAI FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) WHERE TS1.COD_TS = D.COD_TS), 0) AS CODIGO, ")
                             SqlBuilder.Append(" ISNULL( (SELECT TS1.DESCRICAO FROM TIPOS_SOCORRO TS1 WITH (NOLOCK) LEFT OUTER JOIN TIPOS_SOCORRO TS WITH (NOLOCK) ON TS1.COD_TS = TS.COD_PAI WHERE TS.COD_TS = D.COD_TS), 'Não Registrado') AS TS ")
                         End If
                     Else
                         If Filtro.TipoSocorroFilho Then
                             If (Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados) Then
-                                SqlBuilder.Append(" ISNULL(CID.COD_CID10,0) AS ""Código"", ")
+                                SqlBuilder.Append(" ISNULL(CID.COD_CID10,0) AS CODIGO, ")
                             End If
                             SqlBuilder.Append(" ISNULL(CID.DESCRICAO, 'Não Registrado') AS TS ")
                         Else
                             If (Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados) Then
-                                SqlBuilder.Append(" ISNULL(CID.COD,0) AS ""Código"", ")
+                                SqlBuilder.Append(" ISNULL(CID.COD,0) AS CODIGO, ")
                             End If
 
                             SqlBuilder.Append("  ISNULL(CID.DESCRICAO, 'Não Registrado') AS TS ")

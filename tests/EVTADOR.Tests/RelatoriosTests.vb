@@ -103,4 +103,24 @@ Public Class RelatoriosTests
         Assert.Equal({"Código", "Descrição", "Valor", "Missões"}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
     End Sub
 
+    <Fact>
+    Public Sub Relatorio217ContaPorAfeccaoMaeEFaixaEtaria()
+        Banco.Inicializa()
+        ' A decision of 2033 whose ICD-10 code is a child of another; report 217 counts it under the parent.
+        For Each sSQL In {"INSERT INTO CID10 (COD_CID10, COD_PAI, CODIGO, DESCRICAO, SELECIONAR_REG_LOCAL, SELECIONAR_REG_TELEFONE, SELECIONAR_TRANSPORTE, VISUALIZAR_REG_LOCAL, VISUALIZAR_REG_TELEFONE, VISUALIZAR_TRANSPORTE) VALUES (361001, NULL, 'R217', 'Rel217 Mae', 1, 1, 1, 1, 1, 1)",
+                          "INSERT INTO CID10 (COD_CID10, COD_PAI, CODIGO, DESCRICAO, SELECIONAR_REG_LOCAL, SELECIONAR_REG_TELEFONE, SELECIONAR_TRANSPORTE, VISUALIZAR_REG_LOCAL, VISUALIZAR_REG_TELEFONE, VISUALIZAR_TRANSPORTE) VALUES (361002, 361001, 'R217.1', 'Rel217 Filha', 1, 1, 1, 1, 1, 1)",
+                          "INSERT INTO LOCAIS (COD_LOCAL, ENDERECO) VALUES (361001, 'Rua Rel217')",
+                          "INSERT INTO CHAMADOS (COD_CHAMADO, HORA_INICIO, MOTIVO, COD_ORIGEM) VALUES (361001, '2033-06-01 10:00', 1, 361001)",
+                          "INSERT INTO PACIENTES (COD_PACIENTE, COD_CHAMADO, NOME, IDADE) VALUES (361001, 361001, 'Rel217 Paciente', 30)",
+                          "INSERT INTO EQUIPES (COD_EQUIPE, NOME) VALUES (361001, 'Rel217 Equipe')",
+                          "INSERT INTO DECISOES (COD_DECISAO, COD_PACIENTE, COD_EQUIPE, TIPO_DECISAO, DECISAO, COD_CID10) VALUES (361001, 361001, 361001, 2, 1, 361002)"}
+            DBControl.ExecuteSQL(sSQL, eDatabases.Producao)
+        Next
+        Dim oDias = MetodosCheckInterfaceReports.CheckFiltroPorDatas(New List(Of TreeNode) From {New TreeNode With {.Tag = "2033/06/01"}})
+        Dim dt = BOReports.ExecutaRelatorio(New FiltroReports With {.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados, .FiltroDatas = oDias, .UseDB = eDatabases.Producao},
+                                            RelatorioAPHPrimario.GeraListaRelatorios().Single(Function(r) r.Tipo = 217))
+        Assert.Equal({361001}, dt.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("Código"))))
+        Assert.Equal({1}, dt.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("Valor"))))
+    End Sub
+
 End Class

@@ -104,8 +104,8 @@ Partial Public Class DBReports
 
                             If comando = eComando.cmdWhere Then
                                 ' This compares minutes since midnight with whole hours. "7-12"
-                                ' gives BETWEEN 420 AND 720, so 12:00 matches but 12:30 does not.
-                                sb.AppendFormat("  DatePart(Hour, {2}.HORA_INICIO) * 60 + DatePart(minute, {2}.HORA_INICIO) between (Select {0} * 60) and (Select {1} * 60 ) ", h_inicio, h_fim, sAliasTabela)
+                                ' gives BETWEEN 420 AND 779, so every time from 07:00 through 12:59 matches.
+                                sb.AppendFormat("  DatePart(Hour, {2}.HORA_INICIO) * 60 + DatePart(minute, {2}.HORA_INICIO) between (Select {0} * 60) and (Select {1} * 60 + 59 ) ", h_inicio, h_fim, sAliasTabela)
                             Else
                                 ' Only the hour digits are compared here, so "7-12" labels every
                                 ' time from 07:00 through 12:59 as '7-12'.
@@ -283,15 +283,15 @@ Partial Public Class DBReports
         End Try
 
         If MontaSQL Then
-            ' The three lists share bTemOR. Starting without WHERE, the first list opens it, the
-            ' second is joined with AND and the third with OR. Starting with a WHERE, the first
-            ' list is joined with AND and later ones with OR.
+            ' The three lists share bTemOR. The first list opens one group, with WHERE or, after an
+            ' existing WHERE, with AND. Later lists are joined inside that group with OR.
             If sListaRegioes <> String.Empty Then
                 If Not bWhere Then
-                    sb.Append(" WHERE ( ")
+                    sb.Append(" WHERE ( ( ")
                     bWhere = True
+                    bTemOR = True
                 ElseIf Not bTemOR Then
-                    sb.Append(" AND ( ")
+                    sb.Append(" AND ( ( ")
                     bTemOR = True
                 Else
                     sb.Append(" OR ( ")
@@ -313,10 +313,11 @@ Partial Public Class DBReports
 
             If sListaCidades <> String.Empty Then
                 If Not bWhere Then
-                    sb.Append(" WHERE ( ")
+                    sb.Append(" WHERE ( ( ")
                     bWhere = True
+                    bTemOR = True
                 ElseIf Not bTemOR Then
-                    sb.Append(" AND ( ")
+                    sb.Append(" AND ( ( ")
                     bTemOR = True
                 Else
                     sb.Append(" OR ( ")
@@ -332,10 +333,11 @@ Partial Public Class DBReports
 
             If sListaBairros <> String.Empty Then
                 If Not bWhere Then
-                    sb.Append(" WHERE (")
+                    sb.Append(" WHERE ( (")
                     bWhere = True
+                    bTemOR = True
                 ElseIf Not bTemOR Then
-                    sb.Append(" AND ( ")
+                    sb.Append(" AND ( ( ")
                     bTemOR = True
                 Else
                     sb.Append(" OR ( ")
@@ -345,6 +347,10 @@ Partial Public Class DBReports
                 sb.Append("         FROM LOCAIS L WITH (NOLOCK) ")
                 sb.Append("         INNER JOIN BAIRROS B WITH (NOLOCK) ON B.COD_BAIRRO = L.COD_BAIRRO ")
                 sb.AppendFormat("         WHERE B.COD_BAIRRO IN ( {0} ) )" & vbTab, sListaBairros)
+                sb.Append(" ) ")
+            End If
+
+            If bTemOR Then
                 sb.Append(" ) ")
             End If
 
@@ -775,7 +781,7 @@ Partial Public Class DBReports
 
                                     Case eTipoRelatorioEstatistica.PorTempoChegada
 
-                                        sb.AppendFormat(" WHEN P.IDADE >= {0} THEN '>={1}' ", i_idade_inicio, h_inicio)
+                                        sb.AppendFormat(" WHEN D1.TEMPO_ACIONAMENTO >= {0} THEN '>={1}' ", i_idade_inicio, h_inicio)
 
                                 End Select
 
@@ -803,7 +809,7 @@ Partial Public Class DBReports
 
                                 Case eTipoRelatorioEstatistica.PorTempoChegada
 
-                                    sb.AppendFormat(" WHEN P.IDADE >= {0} AND P.IDADE <= {1} THEN '{2}' ", i_idade_inicio, ifim, sNomeFaixa)
+                                    sb.AppendFormat(" WHEN D1.TEMPO_ACIONAMENTO >= {0} AND D1.TEMPO_ACIONAMENTO <= {1} THEN '{2}' ", i_idade_inicio, ifim, sNomeFaixa)
 
                             End Select
 

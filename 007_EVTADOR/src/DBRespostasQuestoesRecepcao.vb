@@ -271,7 +271,7 @@ Public Class DBRespostasQuestoesRecepcao
                 sb.Append(SqlSelect())
 
                 If nMaxReg > 0 Then
-                    sb.Replace("SELECT ", String.Format("SELECT TOP {0} ", nMaxReg.ToString()))
+                    sb.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString()))
                 End If
                 MontaFiltros(Filtro, sb, oCmd, bWhere)
 

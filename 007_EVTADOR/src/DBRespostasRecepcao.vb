@@ -17,13 +17,14 @@ Public Class DBRespostasRecepcao
     Public Shared Function Valor2Texto(ByVal Cod_RespostasRecepcao As Integer) As String
         If Cache Is Nothing Then
             Dim arr As Array = CarregaArray(New FiltroRespostasRecepcao)
-            Cache = New Dictionary(Of Integer, BORespostasRecepcao)
+            Dim oCache As New Dictionary(Of Integer, BORespostasRecepcao)
             For i = LBound(arr) To UBound(arr)
                 Dim Obj As BORespostasRecepcao = arr(i)
-                ' A row with a repeated code makes Add throw and leaves Cache assigned but partly
-                ' filled. A row with a NULL code makes Value throw.
-                Cache.Add(Obj._CodRespostaRecepcao.Value, Obj)
+                ' A row with a repeated code makes Add throw and leaves Cache as Nothing. A row
+                ' with a NULL code makes Value throw.
+                oCache.Add(Obj._CodRespostaRecepcao.Value, Obj)
             Next
+            Cache = oCache
 
             ' The recursive call runs only once, because Cache is no longer Nothing and the Else
             ' branch answers it.
@@ -403,7 +404,7 @@ Public Class DBRespostasRecepcao
 
                 oList.Items.Clear()
                 Do While dr.Read
-                    oList.Items.Add(New SyleNia.ListItem(CType(dr(1), String), CType(dr(0), String), CType(dr(2), Integer?)))
+                    oList.Items.Add(New SyleNia.ListItem(CType(dr(1), String), CType(dr(0), String), If(dr.IsDBNull(2), CType(Nothing, Integer?), CType(dr(2), Integer?))))
                 Loop
                 dr.Close()
                 dr = Nothing
@@ -669,8 +670,8 @@ Public Class DBRespostasRecepcao
                         ' then keeps obj's code instead of reading @@IDENTITY.
                         If obj.SaveAs = True Then
                             bInserting = False
-                            sql.Replace("COD_QUESTAO_RECEPCAO", "COD_QUESTAO_RECEPCAO , COD_RESPOSTA_RECEPCAO ")
-                            sql.Replace("@COD_QUESTAO_RECEPCAO", ",@COD_QUESTAO_RECEPCAO , @COD_RESPOSTA_RECEPCAO ")
+                            sql.Replace(vbTab & "COD_QUESTAO_RECEPCAO", vbTab & "COD_QUESTAO_RECEPCAO , COD_RESPOSTA_RECEPCAO ")
+                            sql.Replace("@COD_QUESTAO_RECEPCAO", "@COD_QUESTAO_RECEPCAO , @COD_RESPOSTA_RECEPCAO ")
                         End If
 
                     Else

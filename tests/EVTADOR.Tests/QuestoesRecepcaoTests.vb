@@ -65,4 +65,15 @@ Public Class QuestoesRecepcaoTests
         Assert.Empty(BORespostasQuestoesRecepcao.CarregaArray(New FiltroRespostasQuestoesRecepcao With {.CodChamado = 2602}))
     End Sub
 
+    <Fact>
+    Public Sub RespostaCopiadaParaOHistoricoMantemOCodigo()
+        Banco.Inicializa()
+        Dim questao = NovaQuestao("Copia Consciente?", "1;1;1")
+        ' As the migration copies a row: the answer keeps its code in the DataWarehouse.
+        Dim r As New BORespostasRecepcao With {.CodRespostaRecepcao = 390001, .CodQuestaoRecepcao = questao.CodQuestaoRecepcao, .Nome = "Copia Sim",
+            .Ordem = 1, .Peso = 1, .Ativo = True, .CurrentDB = eDatabases.DataWarehouse, .SaveAs = True}
+        r.Salva()
+        Assert.Equal("Copia Sim", DBControl.CarregaDT("SELECT NOME FROM RESPOSTAS_RECEPCAO WHERE COD_RESPOSTA_RECEPCAO = 390001", Nothing, eDatabases.DataWarehouse).Rows(0)(0))
+    End Sub
+
 End Class

@@ -655,8 +655,8 @@ Public Class DBReturnmessage
 
 				With oCmd
 					' A row with no account number is inserted. A row with an account number
-					' updates the row with that number, which is the only column in the WHERE
-					' clause.
+					' updates the row with that number, GRMN and MctAddres, the three columns in
+					' the WHERE clause.
 					If Not obj._IirtnAccountnumber.HasValue Then
 						sb.Append("INSERT INTO ReturnMessage_IIRTN( ")
 						sb.Append("	IIRTN_AccountNumber ")
@@ -693,6 +693,8 @@ Public Class DBReturnmessage
 						sb.Append("	,@IIRTN_Text ")
 						sb.Append("	,@IIRTN_VehicleIgnition ")
 						sb.Append(") ")
+						oCmd.Parameters.Add("@IIRTN_AccountNumber", SqlDbType.Int)
+						oCmd.Parameters("@IIRTN_AccountNumber").Value = System.DBNull.Value
 
 					Else
 						sb.Append("UPDATE ReturnMessage_IIRTN SET ")
@@ -710,7 +712,23 @@ Public Class DBReturnmessage
 						sb.Append("	,IIRTN_Text = @IIRTN_Text ")
 						sb.Append("	,IIRTN_VehicleIgnition = @IIRTN_VehicleIgnition ")
 						sb.Append("WHERE	IIRTN_AccountNumber = @IIRTN_AccountNumber ")
+						sb.Append("AND	IIRTN_GRMN = @IIRTN_GRMN ")
+						sb.Append("AND	IIRTN_MctAddres = @IIRTN_MctAddres ")
 						oCmd.Parameters.AddWithValue("@IIRTN_AccountNumber", obj._IirtnAccountnumber.Value)
+					End If
+
+					If obj._IirtnGrmn.HasValue Then
+						oCmd.Parameters.AddWithValue("@IIRTN_GRMN", obj._IirtnGrmn.Value)
+					Else
+						oCmd.Parameters.Add("@IIRTN_GRMN", SqlDbType.Int)
+						oCmd.Parameters("@IIRTN_GRMN").Value = System.DBNull.Value
+					End If
+
+					If obj._IirtnMctaddres.HasValue Then
+						oCmd.Parameters.AddWithValue("@IIRTN_MctAddres", obj._IirtnMctaddres.Value)
+					Else
+						oCmd.Parameters.Add("@IIRTN_MctAddres", SqlDbType.Int)
+						oCmd.Parameters("@IIRTN_MctAddres").Value = System.DBNull.Value
 					End If
 
 					If obj._IirtnBinarydatatype.HasValue Then
@@ -811,7 +829,7 @@ Public Class DBReturnmessage
 
 					.CommandText = sb.ToString
 
-					' Zero affected rows means the UPDATE found no row with this account number.
+					' Zero affected rows means the UPDATE found no row with these key values.
 					' The error is kept and raised after the connection is released, and only a
 					' transaction opened here is rolled back.
 					If .ExecuteNonQuery = 0 Then
@@ -878,7 +896,7 @@ Public Class DBReturnmessage
 		End If
 	End Sub
 	''' <summary>
-	''' Deletes the row with obj's account number. The affected row count is not checked, so
+	''' Deletes the row with obj's account number, GRMN and MctAddres. The affected row count is not checked, so
 	''' deleting a row that no longer exists raises no error. An obj without an account number fails
 	''' on .Value and is reported as a removal error.
 	''' </summary>
@@ -916,7 +934,11 @@ Public Class DBReturnmessage
 					sb = New StringBuilder
 					sb.Append("DELETE FROM ReturnMessage_IIRTN ")
 					sb.Append("WHERE	IIRTN_AccountNumber = @IIRTN_AccountNumber ")
+					sb.Append("AND	IIRTN_GRMN = @IIRTN_GRMN ")
+					sb.Append("AND	IIRTN_MctAddres = @IIRTN_MctAddres ")
 					.Parameters.AddWithValue("@IIRTN_AccountNumber", obj._IirtnAccountnumber.Value)
+					.Parameters.AddWithValue("@IIRTN_GRMN", obj._IirtnGrmn.Value)
+					.Parameters.AddWithValue("@IIRTN_MctAddres", obj._IirtnMctaddres.Value)
 
 					.CommandText = sb.ToString
 					.ExecuteNonQuery()
@@ -1062,6 +1084,10 @@ Public Class DBReturnmessage
 
 			Using oCmd As New SqlCommand
 				oCmd.Connection = cn
+
+				If (Not Trans Is Nothing) Then
+					oCmd.Transaction = Trans
+				End If
 
 				With oCmd
 					sb = New StringBuilder

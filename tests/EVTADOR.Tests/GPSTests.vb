@@ -167,4 +167,23 @@ Public Class GPSTests
         Assert.Equal(40.0F, aUltimas(0).GpsVel.Value)
     End Sub
 
+    <Fact>
+    Public Sub RespostaAlteradaERemovidaSemTocarAsOutrasDaConta()
+        Banco.Inicializa()
+        For Each Grmn In {1, 2}
+            DBControl.ExecuteSQL($"INSERT INTO ReturnMessage_IIRTN (IIRTN_AccountNumber, IIRTN_GRMN, IIRTN_MctAddres, IIRTN_Text) VALUES (2203, {Grmn}, 2201, 'Resposta {Grmn}')", eDatabases.AutotrackIntegra)
+        Next
+        Dim oPrimeira As New BOReturnmessage
+        Assert.True(oPrimeira.Carrega(2203, 1, 2201))
+        oPrimeira.IirtnText = "Resposta lida"
+        oPrimeira.Salva()
+        Dim oSegunda As New BOReturnmessage
+        Assert.True(oSegunda.Carrega(2203, 2, 2201))
+        Assert.Equal("Resposta 2", oSegunda.IirtnText)
+
+        oPrimeira.Remove()
+        Assert.False(New BOReturnmessage().Carrega(2203, 1, 2201))
+        Assert.True(New BOReturnmessage().Carrega(2203, 2, 2201))
+    End Sub
+
 End Class

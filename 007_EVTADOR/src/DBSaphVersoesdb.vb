@@ -479,9 +479,11 @@ Public Class DBSaphVersoesdb
                     .Connection = oCon
                     .Transaction = Trans
                     sSQL = New StringBuilder
-                    ' There is no WHERE clause, so every row of SAPH_VersoesDB is deleted, as one
+                    ' Only the row whose Versao matches the passed record is deleted, as one
                     ' statement inside the transaction.
                     sSQL.Append("DELETE FROM SAPH_VersoesDB ")
+                    sSQL.Append(" where Versao = @Versao ")
+                    .Parameters.AddWithValue("@Versao", If(obj._Versao, String.Empty))
                     .CommandText = sSQL.ToString
                     .ExecuteNonQuery()
                 End With

@@ -66,4 +66,17 @@ Public Class DiagnosticoTests
         Assert.True(oVersoes(0).Dh.HasValue)
     End Sub
 
+    <Fact>
+    Public Sub VersaoRemovidaSemApagarAsOutras()
+        Banco.Inicializa()
+        For Each sVersao In {"Remocao.1", "Remocao.2"}
+            DBControl.ExecuteSQL($"INSERT INTO SAPH_VERSOESDB (Versao, arquivo) VALUES ('{sVersao}', 'Remocao.sql')", eDatabases.Producao)
+        Next
+        Dim oVersao As New BOSaphVersoesdb
+        Assert.True(oVersao.Carrega("Remocao.1"))
+        oVersao.Remove()
+        Dim oRestantes = DBSaphVersoesdb.CarregaArray(New FiltroSaphVersoesdb With {.Versao = "Remocao.%"})
+        Assert.Equal("Remocao.2", oRestantes.Single().Versao)
+    End Sub
+
 End Class

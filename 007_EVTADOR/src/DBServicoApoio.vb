@@ -300,15 +300,19 @@ Public Class DBServicoApoio
                     oCmd.Transaction = CType(Trans, SqlTransaction)
                 End If
                 oDR = oCmd.ExecuteReader()
+                Dim lstCodigos As New List(Of Integer)
                 While oDR.Read()
-                    Dim oServico As New BOServicoApoio()
-                    ' Each full record is loaded through the business object by its code, not
-                    ' from this reader, which returns only code and name.
-                    oServico.Carrega(CInt(oDR(0)), Trans)
-                    lstServicos.Add(oServico)
+                    lstCodigos.Add(CInt(oDR(0)))
                 End While
                 oDR.Close()
                 oDR = Nothing
+                For Each nCodigo As Integer In lstCodigos
+                    Dim oServico As New BOServicoApoio()
+                    ' Each full record is loaded through the business object by its code, not
+                    ' from this reader, which returns only code and name.
+                    oServico.Carrega(nCodigo, Trans)
+                    lstServicos.Add(oServico)
+                Next
             End Using
         Catch ex As Exception
             DBControl.FechaDataReader(oDR)
@@ -368,7 +372,7 @@ Public Class DBServicoApoio
                 oDR = oCmd.ExecuteReader()
                 oList.Items.Clear()
                 While oDR.Read()
-                    oList.Items.Add(New ListItem(CStr(oDR(1)), CStr(oDR(0))))
+                    oList.Items.Add(New ListItem(CStr(oDR(1)), If(oDR.IsDBNull(0), String.Empty, CStr(oDR(0)))))
                 End While
                 oDR.Close()
                 oDR = Nothing
@@ -1126,6 +1130,9 @@ Public Class DBServicoApoio
             End If
             Throw oErro
         Finally
+            If bInclusao AndAlso oErro IsNot Nothing Then
+                obj._CodServico = Nothing
+            End If
             ' Only a connection opened here is released; one taken from a caller's transaction
             ' stays with the caller.
             If Not bTransExterna Then

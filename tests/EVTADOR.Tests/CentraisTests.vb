@@ -114,4 +114,20 @@ Public Class CentraisTests
         Assert.Equal(oNova.Nome, BOCentral.Valor2Texto(oNova.CodCentral.Value))
     End Sub
 
+    <Fact>
+    Public Sub ServicosComEquipesDentroDeUmaTransacao()
+        Banco.Inicializa()
+        Dim oBairro = NovoBairro("Bairro Centrais")
+        Dim oServico As New BOServicoApoio With {.Nome = Unico("Serviço Centrais"), .CodBairro = oBairro.CodBairro, .Endereco = "Rua Centrais", .Numeral = "8", .Telefone = "8133334444", .Ativo = True}
+        oServico.Salva()
+        Dim oEquipe = EquipesTests.NovaEquipe(Unico("Centrais"))
+        oEquipe.CodServicoApoio = oServico.CodServico
+        oEquipe.Salva()
+
+        Dim Trans As Object = DBControl.CriaTransacao(eDatabases.Producao)
+        Dim lstServicos = BOServicoApoio.CarregaListaServicosComEquipes(New FiltroServicoApoio With {.Nome = oServico.Nome}, 0, Trans)
+        DBControl.FinalizaTransacao(Trans, True)
+        Assert.Equal(oServico.CodServico, lstServicos.Single().CodServico)
+    End Sub
+
 End Class

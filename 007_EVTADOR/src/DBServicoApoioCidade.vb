@@ -189,7 +189,7 @@ Public Class DBServicoApoioCidade
                     sbSql.AppendFormat("TOP {0} ", nMaxReg.ToString)
                 End If
 
-                sbSql.Append("COD_SERVICO_APOIO_CIDADE, COD_SERVICO +  COD_CIDADE ")
+                sbSql.Append("COD_SERVICO_APOIO_CIDADE, CAST(COD_SERVICO AS VARCHAR(11)) + ' - ' + CAST(COD_CIDADE AS VARCHAR(11)) ")
 
                 sbSql.Append("FROM	SERVICOS_APOIO_CIDADES AS P ")
 

@@ -65,7 +65,7 @@ Public Class DBServicoSolicitante
         Dim oDR As SqlDataReader = Nothing
         Dim bRet As Boolean = False
 
-        Opcoes.InicializaConnection(ML.Valor("TabHospitaisPreferenciaSingular"), eGenero.Masculino)
+        Opcoes.InicializaConnection(ML.Valor("TabSERVICOS_SOLICITANTESSingular"), eGenero.Masculino)
 
         Try
             Using oCmd As New SqlClient.SqlCommand
@@ -87,6 +87,7 @@ Public Class DBServicoSolicitante
             DBControl.FechaDataReader(oDR)
             oApplicationException = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
         End Try
+        Opcoes.FinalizaConnection(False)
         If oApplicationException IsNot Nothing Then Throw oApplicationException
 
         Return bRet

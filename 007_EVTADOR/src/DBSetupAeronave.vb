@@ -117,7 +117,7 @@ Public Class DBSetupAeronave
                 ' and otherwise "carrier\aircraft\setup". The joins stay in every branch
                 ' because MontaFiltros may filter on TA.
                 If Filtro.CodNave.HasValue Then
-                    sSQL.Append("P.COD_SETUP, P.NOME, P.COD_NAVE ")
+                    sSQL.Append("P.COD_SETUP, ISNULL(P.NOME, ''), P.COD_NAVE ")
                     sSQL.Append("FROM	SETUP_AERONAVES AS P ")
                     sSQL.Append(" INNER JOIN AERONAVES A ")
                     sSQL.Append("   ON P.COD_NAVE = A.COD_NAVE ")
@@ -125,7 +125,7 @@ Public Class DBSetupAeronave
                     sSQL.Append("   ON TA.COD_TRANSP_AEREO = A.COD_TRANSP_AEREO ")
 
                 ElseIf Filtro.COD_TRANS_AEREO.HasValue Then
-                    sSQL.Append("P.COD_SETUP, A.NOME + '\' + P.NOME, P.COD_NAVE ")
+                    sSQL.Append("P.COD_SETUP, A.NOME + '\' + ISNULL(P.NOME, ''), P.COD_NAVE ")
                     sSQL.Append("FROM	SETUP_AERONAVES AS P ")
                     sSQL.Append(" INNER JOIN AERONAVES A ")
                     sSQL.Append("   ON P.COD_NAVE = A.COD_NAVE ")
@@ -133,7 +133,7 @@ Public Class DBSetupAeronave
                     sSQL.Append("   ON TA.COD_TRANSP_AEREO = A.COD_TRANSP_AEREO ")
 
                 Else
-                    sSQL.Append("P.COD_SETUP, TA.NOME + '\' + A.NOME + '\' + P.NOME, P.COD_NAVE ")
+                    sSQL.Append("P.COD_SETUP, TA.NOME + '\' + A.NOME + '\' + ISNULL(P.NOME, ''), P.COD_NAVE ")
                     sSQL.Append("FROM	SETUP_AERONAVES AS P ")
                     sSQL.Append(" INNER JOIN AERONAVES A ")
                     sSQL.Append("   ON P.COD_NAVE = A.COD_NAVE ")

@@ -40,8 +40,8 @@ Public Class DBSolicitanteTelefone
 				sqlStr.Append(" FROM ANDAMENTOS a ")
 				sqlStr.Append(" INNER JOIN CHAMADOS c ON c.COD_CHAMADO = a.COD_CHAMADO ")
 				' The inner join keeps only numbers present in SOLICITANTES_TELEFONES, and each
-				' matching row there repeats the result row.
-				sqlStr.Append(" INNER JOIN SOLICITANTES_TELEFONES s ON s.TELEFONE = c.TELEFONE ")
+				' number there is matched once however many requesters share it.
+				sqlStr.Append(" INNER JOIN (SELECT DISTINCT TELEFONE FROM SOLICITANTES_TELEFONES) s ON s.TELEFONE = c.TELEFONE ")
 
                 sqlStr.Append(" WHERE c.TELEFONE = @TELEFONE AND a.COD_LIGACAO IS NULL ")
                 ' A Nothing parameter value would not be sent, so a missing number becomes an

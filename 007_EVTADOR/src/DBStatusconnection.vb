@@ -286,6 +286,9 @@ Public Class DBStatusconnection
                         Cmd.Append("	,@IICON_TimeStatus ")
                         Cmd.Append(") ")
 
+                        .Parameters.Add("@IICON_AccountNumber", System.Data.SqlDbType.Int)
+                        .Parameters("@IICON_AccountNumber").Value = DBNull.Value
+
                     Else
                         Cmd.Append("UPDATE StatusConnection_IICON SET ")
                         Cmd.Append("	IICON_StatusConnection = @IICON_StatusConnection ")
@@ -357,7 +360,7 @@ Public Class DBStatusconnection
         Catch ex As System.Exception
             AppEx = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabStatusConnection_IICONSingular")), ex)
 
-            If Not InternTrans Then
+            If Not InternTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -447,11 +450,11 @@ Public Class DBStatusconnection
                 Trans.Dispose()
                 Trans = Nothing
             End If
+        Finally
+            If Not InternTrans Then
+                DBControl.ReleaseDBConnection(DBConnection)
+            End If
         End Try
-
-        If Not InternTrans Then
-            DBControl.ReleaseDBConnection(DBConnection)
-        End If
 
         If AppEx IsNot Nothing Then Throw AppEx
     End Sub

@@ -51,7 +51,7 @@ Public Class DBTelefoneOLEDB
                 End Using
             End Using
         Catch ex As Exception
-            aex = New ApplicationException(String.Format("Erro durante a carga da lista de TelefoneOLEDB.{0}{2}{0}{1} ", vbNewLine, CmdTxt.ToString, Filtro.CodCliente), ex)
+            aex = New ApplicationException(String.Format("Erro durante a carga da lista de TelefoneOLEDB.{0}{2}{0}{1} ", vbNewLine, CmdTxt.ToString, If(Filtro Is Nothing, Nothing, Filtro.CodCliente)), ex)
         End Try
         ' Always runs before an error is rethrown, so the connection is never left open.
         DBControlOLEDB.ReleaseDBConnection(Conn)

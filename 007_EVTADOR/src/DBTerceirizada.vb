@@ -442,6 +442,8 @@ Public Class DBTerceirizada
                         ' left to the caller.
                         Exit Try
                     End If
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TERCEIRIZADAS WHERE COD_TERCEIRIZADA = " & If(bNovo, "@@IDENTITY", "@COD_TERCEIRIZADA")
+                    obj._Tstamp = CInt(.ExecuteScalar)
                 End With
 
                 ' History is mirrored only when the current database name does not contain DW. The

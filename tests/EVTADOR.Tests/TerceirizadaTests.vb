@@ -105,4 +105,18 @@ Public Class TerceirizadaTests
         Assert.Equal(oSegunda.CodTerceirizada, Assert.Single(ligacoes).CodTerceirizada)
     End Sub
 
+    <Fact>
+    Public Sub TerceirizadaSalvaDuasVezesSemRecarregar()
+        Banco.Inicializa()
+        Dim oParceira As New BOTerceirizada With {.Nome = "Parceira Salva " & Guid.NewGuid().ToString("N").Substring(0, 6), .Ativo = True}
+        oParceira.Salva()
+        oParceira.Ativo = False
+        oParceira.Salva()
+        oParceira.Ativo = True
+        oParceira.Salva()
+        Dim oLida As New BOTerceirizada
+        Assert.True(oLida.Carrega(oParceira.CodTerceirizada.Value))
+        Assert.True(oLida.Ativo)
+    End Sub
+
 End Class

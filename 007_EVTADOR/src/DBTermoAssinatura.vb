@@ -754,8 +754,8 @@ Public Class DBTermoAssinatura
         If Trans Is Nothing Then
             bInternalTrans = False
             Try
-                ' Always connects to Producao, whatever obj.CurrentDB holds.
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                ' The connection comes from obj.CurrentDB.
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), _
                                                              ML.Valor("TabTERMOS_ASSINATURASSingular")), ex)

@@ -629,6 +629,10 @@ Public Class DBTermoBoletim
                         End If
                         Exit Try
                     End If
+                ElseIf boolNovo Then
+                    cmd.Parameters.Clear()
+                    cmd.CommandText = "SELECT @@IDENTITY"
+                    obj._CodTermoBoletim = CInt(cmd.ExecuteScalar)
                 End If
 
             End Using

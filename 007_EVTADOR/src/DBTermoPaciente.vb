@@ -778,9 +778,8 @@ Public Class DBTermoPaciente
         If Trans Is Nothing Then
             bInternalTrans = False
             Try
-                ' This uses DBControl's default database, not obj.CurrentDB as Salva and
-                ' Carrega do.
-                oCn = DBControl.GetDBConnection()
+                ' This uses obj.CurrentDB, as Salva and Carrega do.
+                oCn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTERMOS_PACIENTESSingular")), ex)
             End Try

@@ -201,7 +201,7 @@ Public Class DBTipoCliente
                     MontaFiltros(Filtro, _
                       sSQL, oCmd, bFound)
                 End If
-                oCmd.Parameters.AddWithValue("@COD_SOLICITANTE ", CodSolicitante)
+                If (restricao = False) Then oCmd.Parameters.AddWithValue("@COD_SOLICITANTE ", CodSolicitante)
                 ' Column 2 is the name, so lists come out sorted by name.
                 sSQL.Append("ORDER BY 2 ")
 

@@ -880,7 +880,7 @@ Public Class DBTipoLayout
     '
     Protected Shared Function SqlSelect() As String
         ' Column names here are what CarregaDR reads by name. Each piece ends with a space, so
-        ' callers append WHERE or filters directly. The table carries no alias.
+        ' callers append WHERE or filters directly. The table carries the alias P used by MontaFiltros.
         Dim sb As New StringBuilder()
 
         sb.Append("SELECT" & Chr(9) & "ATIVO ")
@@ -891,7 +891,7 @@ Public Class DBTipoLayout
         ' matches.
         sb.Append(Chr(9) & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append(Chr(9) & ",ULTIMA_ALTERACAO ")
-        sb.Append("FROM" & Chr(9) & "TIPOS_LAYOUT ")
+        sb.Append("FROM" & Chr(9) & "TIPOS_LAYOUT AS P ")
 
         Return sb.ToString
     End Function
@@ -905,7 +905,7 @@ Public Class DBTipoLayout
         '
         If oDR.Item("ATIVO") IsNot DBNull.Value Then
             ' A NULL ATIVO loads as False, so a load always gives _Ativo a value.
-            If oDR.Item("ATIVO") = 1 Then
+            If CBool(oDR.Item("ATIVO")) Then
                 obj._Ativo = True
             Else
                 obj._Ativo = False

@@ -221,7 +221,7 @@ Public Class DBTipoOrcamento
                 Do While drObj.Read
                     ' Column 1 (NOME) is the text and column 0 (COD_ORCAMENTO) is the value, the
                     ' same Value that a later call reads back from oExceptionList.
-                    oList.Items.Add(New SyleNia.ListItem(CStr(drObj.Item(1)), CStr(drObj.Item(0))))
+                    oList.Items.Add(New SyleNia.ListItem(drObj.Item(1).ToString(), CStr(drObj.Item(0))))
                 Loop
                 drObj.Close()
                 drObj = Nothing
@@ -560,6 +560,8 @@ Public Class DBTipoOrcamento
 
             Throw errException
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code.
+            If bInsert AndAlso errException IsNot Nothing Then obj._CodOrcamento = Nothing
             'Fecha a conexão com o banco de dados
             If bTransExt = False Then DBControl.ReleaseDBConnection(Connection)
         End Try

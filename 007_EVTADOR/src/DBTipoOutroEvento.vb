@@ -86,7 +86,7 @@ Public Class DBTipoOutroEvento
 
         If Trans Is Nothing Then
             Try
-                Cn = DBControl.GetDBConnection()
+                Cn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), _
                     ML.Valor("TabTIPOS_OUTRO_EVENTOSingular")), ex)
@@ -210,7 +210,7 @@ Public Class DBTipoOutroEvento
                 oList.Items.Clear()
                 Do While oDR.Read
                     ' Item text is NOME and item value is COD_TPOE.
-                    oList.Items.Add(New ListItem(CStr(oDR(1)), CStr(oDR(0))))
+                    oList.Items.Add(New ListItem(If(oDR(1) Is DBNull.Value, String.Empty, CStr(oDR(1))), CStr(oDR(0))))
                 Loop
                 oDR.Close()
 

@@ -385,11 +385,15 @@ Friend BOTipoSocorro
         Dim bWhere As Boolean = False
 
         ' Obtem conexão ao BD
-        Try
-            Conn = DBControl.GetDBConnection(eDatabases.Producao)
-        Catch exp As Exception
-            Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTIPOS_SOCORROSingular")), exp)
-        End Try
+        If Trans Is Nothing Then
+            Try
+                Conn = DBControl.GetDBConnection(eDatabases.Producao)
+            Catch exp As Exception
+                Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTIPOS_SOCORROSingular")), exp)
+            End Try
+        Else
+            Conn = Trans.Connection
+        End If
 
         Try
             ' monta a instrução SELECT

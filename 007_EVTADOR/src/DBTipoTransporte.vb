@@ -75,8 +75,8 @@ Public Class DBTipoTransporte
        If Trans Is Nothing Then
            'Conecta com o BD
            Try
-               ' This lookup always reads the production database, whatever obj.CurrentDB holds.
-               DBConn = GetDBConnection(eDatabases.Producao)
+               ' This lookup reads the database that obj.CurrentDB holds.
+               DBConn = GetDBConnection(obj.CurrentDB)
            Catch exCON As Exception
                Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTIPOS_TRANSPORTESingular")), exCON)
            End Try

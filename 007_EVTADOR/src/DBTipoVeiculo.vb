@@ -143,9 +143,8 @@ Public Class DBTipoVeiculo
 
         If Trans Is Nothing Then
             Try
-                ' Always connects to eDatabases.Producao, unlike Carrega, which uses
-                ' obj.CurrentDB.
-                cn = DBControl.GetDBConnection(eDatabases.Producao)
+                ' Connects to obj.CurrentDB, as Carrega does.
+                cn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTIPOS_VEICULOSSingular")), ex)
             End Try

@@ -205,7 +205,7 @@ Public Class DBTipoVeiculoTipoEquipe
 				_sSQL = New StringBuilder
 				_sSQL.Append("SELECT" & vbTab)
 				If nMaxReg > 0 Then _sSQL.AppendFormat("TOP {0} ", nMaxReg.ToString)
-				_sSQL.Append("COD_TVTE, COD_TIPO_VEICULO + COD_TIPO_EQUIPE ")
+				_sSQL.Append("COD_TVTE, CAST(COD_TIPO_VEICULO AS VARCHAR(10)) + ', ' + CAST(COD_TIPO_EQUIPE AS VARCHAR(10)) ")
 				_sSQL.Append("FROM" & vbTab & "TIPOS_VEICULOS_TIPOS_EQUIPES AS P ")
 				' MontaFiltros sets _bFound when it writes WHERE, so the exclusion below knows
 				' whether to start with WHERE or AND.
@@ -287,7 +287,7 @@ Public Class DBTipoVeiculoTipoEquipe
 				_sSQL.Append("SELECT" & vbTab)
 				If nMaxReg > 0 Then _sSQL.AppendFormat("TOP {0} ", nMaxReg.ToString)
 				_sSQL.Append("P.COD_TIPO_EQUIPE, P.NOME ")
-				_sSQL.Append("FROM" & vbTab & "TIPOS_VEICULOS P ")
+				_sSQL.Append("FROM" & vbTab & "TIPOS_EQUIPES P ")
 				If Dentro Then
 					_sSQL.Append(" INNER JOIN TIPOS_VEICULOS_TIPOS_EQUIPES F " & _
 						"   ON P.COD_TIPO_EQUIPE = F.COD_TIPO_EQUIPE ")

@@ -117,4 +117,21 @@ Public Class EquipesTests
         Assert.Empty(oLista.Items)
     End Sub
 
+    <Fact>
+    Public Sub TiposDeEquipeAceitosPeloTipoDeVeiculoSaoSalvos()
+        Banco.Inicializa()
+        Dim oTipoVeiculo As New BOTipoVeiculo With {.Nome = "Equipes Furgão Simples"}
+        oTipoVeiculo.Salva()
+        Dim oBasico As New BOTipoEquipe With {.Nome = "Equipes Suporte básico", .Ativo = True}
+        oBasico.Salva()
+        Dim oAvancado As New BOTipoEquipe With {.Nome = "Equipes Suporte avançado II", .Ativo = True}
+        oAvancado.Salva()
+        Dim oTiposAceitos As New ListBox
+        oTiposAceitos.Items.Add(New SyleNia.ListItem(oBasico.Nome, CStr(oBasico.CodTipoEquipe)))
+        oTiposAceitos.Items.Add(New SyleNia.ListItem(oAvancado.Nome, CStr(oAvancado.CodTipoEquipe)))
+        BOTipoVeiculoTipoEquipe.SalvaListaCodTipoVeiculo(oTiposAceitos, oTipoVeiculo.CodTipoVeiculo)
+        Dim aSalvos = BOTipoVeiculoTipoEquipe.CarregaArray(New FiltroTipoVeiculoTipoEquipe With {.CodTipoVeiculo = oTipoVeiculo.CodTipoVeiculo})
+        Assert.Equal({oBasico.CodTipoEquipe, oAvancado.CodTipoEquipe}, aSalvos.Select(Function(x) x.CodTipoEquipe).OrderBy(Function(x) x))
+    End Sub
+
 End Class

@@ -97,7 +97,7 @@ Public Class DBTransporteAereo
 
         If Trans Is Nothing Then
             Try
-                DB = GetDBConnection(eDatabases.Producao)
+                DB = GetDBConnection(obj.CurrentDB)
             Catch erdb As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTRANSPORTES_AEREOSSingular")), erdb)
             End Try

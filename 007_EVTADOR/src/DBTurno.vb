@@ -34,7 +34,8 @@ Public Class DBTurno
 
             Using oCmd As New SqlClient.SqlCommand(sql.ToString, cn)
 
-                MontaFiltros(Filtros, sql, oCmd, bWhere:=True)
+                MontaFiltros(Filtros, sql, oCmd, bWhere:=False)
+                oCmd.CommandText = sql.ToString
 
                 dr = oCmd.ExecuteReader
 
@@ -300,6 +301,7 @@ Public Class DBTurno
             End Using
 
         Catch ex As Exception
+            DBControl.FechaDataReader(dr)
             MyEX = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabAFASTAMENTOSPlural")), ex)
         End Try
 
@@ -416,39 +418,39 @@ Public Class DBTurno
 
                     ' Type 0 shows the schedule's short description and the checked weekdays. Type
                     ' 1 shows the duration and rest hours. Other types show neither.
-                    If dr("cod_tipo_turno") = 0 Then
+                    If dr("cod_tipo_turno") IsNot DBNull.Value AndAlso dr("cod_tipo_turno") = 0 Then
                         sTexto += DBTurnoHorario.Valor2Texto(dr("COD_TURNOS_HORARIOS"), BOTurnoHorario.enumTipoDescricao.Abreviada) + ", "
 
-                        If dr("segunda") = True Then
+                        If dr("segunda") IsNot DBNull.Value AndAlso dr("segunda") = True Then
                             sTexto += DescricaoDiaSemana(1) + ", "
                         End If
 
-                        If dr("terca") = True Then
+                        If dr("terca") IsNot DBNull.Value AndAlso dr("terca") = True Then
                             sTexto += DescricaoDiaSemana(2) + ", "
                         End If
 
-                        If dr("quarta") = True Then
+                        If dr("quarta") IsNot DBNull.Value AndAlso dr("quarta") = True Then
                             sTexto += DescricaoDiaSemana(3) + ", "
                         End If
 
-                        If dr("quinta") = True Then
+                        If dr("quinta") IsNot DBNull.Value AndAlso dr("quinta") = True Then
                             sTexto += DescricaoDiaSemana(4) + ", "
                         End If
 
-                        If dr("sexta") = True Then
+                        If dr("sexta") IsNot DBNull.Value AndAlso dr("sexta") = True Then
                             sTexto += DescricaoDiaSemana(5) + ", "
                         End If
 
-                        If dr("sabado") = True Then
+                        If dr("sabado") IsNot DBNull.Value AndAlso dr("sabado") = True Then
                             sTexto += DescricaoDiaSemana(6) + ", "
                         End If
 
-                        If dr("domingo") = True Then
+                        If dr("domingo") IsNot DBNull.Value AndAlso dr("domingo") = True Then
                             sTexto += DescricaoDiaSemana(7) + ", "
                         End If
                     End If
 
-                    If dr("cod_tipo_turno") = 1 Then
+                    If dr("cod_tipo_turno") IsNot DBNull.Value AndAlso dr("cod_tipo_turno") = 1 Then
                         sTexto += dr("DURACAO").ToString() + "hrs/"
                         sTexto += dr("TEMPO_DESCANSO").ToString() + "hrs, "
                     End If
@@ -516,7 +518,7 @@ Public Class DBTurno
                     sb.Append(" WHERE ")
                     bWhere = True
                 End If
-                sb.Append(vbTab & "COD_FP = @CodFp ")
+                sb.Append(vbTab & "P.COD_FP = @CodFp ")
                 oCmd.Parameters.AddWithValue("@CodFp", Filtro.CodFp.Value)
             End If
             If Filtro.CodFpI.HasValue Then
@@ -526,7 +528,7 @@ Public Class DBTurno
                     sb.Append(" WHERE ")
                     bWhere = True
                 End If
-                sb.Append(vbTab & "COD_FP >= @CodFpI ")
+                sb.Append(vbTab & "P.COD_FP >= @CodFpI ")
                 oCmd.Parameters.AddWithValue("@CodFpI", Filtro.CodFpI.Value)
             End If
             If Filtro.CodFpF.HasValue Then
@@ -536,7 +538,7 @@ Public Class DBTurno
                     sb.Append(" WHERE ")
                     bWhere = True
                 End If
-                sb.Append(vbTab & "COD_FP <= @CodFpF ")
+                sb.Append(vbTab & "P.COD_FP <= @CodFpF ")
                 oCmd.Parameters.AddWithValue("@CodFpF", Filtro.CodFpF.Value)
             End If
             If Filtro.CodTurno.HasValue Then

@@ -121,4 +121,17 @@ Public Class EscalasTests
         Assert.StartsWith("Já existe um cadastro de afastamento", ex.Message)
     End Sub
 
+    <Fact>
+    Public Sub TurnosListadosPelaFuncao()
+        Banco.Inicializa()
+        Dim CodFP = EncaminhamentosTests.Insere("FUNCOES_PROFISSIONAIS", "COD_FP", "NOME, NOME_CURTO", "'Escalas Socorrista', 'SOC'")
+        Dim oCentral As New BOCentral With {.Nome = "Central Escalas", .Padrao = False, .Ativo = True}
+        oCentral.Salva()
+        Call New BOTurno(BOEscalaGeracao.LatestEscala) With {.LotacaoCodCentral = oCentral.CodCentral, .CodCentral = 1, .CodFp = CodFP, .Ativo = True, .QtdProf = 1,
+            .TipoTurno = BOTurno.enumTipoTurno.Turno_Horas_Corridos, .DuracaoTurno = 6, .TempoDescanso = 18, .Observacoes = "Noite"}.Salva()
+        Dim oLista As New ListBox
+        BOTurno.CarregaFiltro(oLista, New FiltroTurno With {.CodFp = CodFP})
+        Assert.Equal("SOC, Central Escalas(1), 6hrs/18hrs, Noite", Assert.Single(oLista.Items.Cast(Of SyleNia.ListItem)).Text)
+    End Sub
+
 End Class

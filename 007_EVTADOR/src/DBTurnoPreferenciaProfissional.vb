@@ -306,7 +306,7 @@ Public Class DBTurnoPreferenciaProfissional
                 If nMaxReg > 0 Then sql.AppendFormat("TOP {0} ", nMaxReg.ToString)
                 ' Column 0 is the key used as each item's value and column 1 the text shown. The
                 ' reader below reads them by position, so this order must stay.
-                sql.Append("COD_TPP, COD_PESSOA + COD_TURNO ")
+                sql.Append("COD_TPP, CAST(COD_PESSOA AS VARCHAR(12)) + ' - ' + CAST(COD_TURNO AS VARCHAR(12)) ")
                 sql.Append("FROM" & vbTab & "TURNOS_PREFERENCIA_PROFISSIONAIS AS P ")
                 ' After MontaFiltros, bCarregou tells whether a WHERE was already written, so the
                 ' exclusion clause below picks WHERE or AND correctly.

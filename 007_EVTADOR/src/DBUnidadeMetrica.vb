@@ -824,6 +824,13 @@ Public Class DBUnidadeMetrica
 					oCMD.CommandText = "SELECT @@IDENTITY"
 					obj._CodUM = CInt(oCMD.ExecuteScalar())
 				End If
+
+				' The stored TSTAMP is read back, cast as in SqlSelect, so a later save of the
+				' same object sends the current value.
+				oCMD.Parameters.Clear()
+				oCMD.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM UNIDADES_METRICAS WHERE COD_UM = @COD_UM"
+				oCMD.Parameters.AddWithValue("@COD_UM", obj._CodUM.Value)
+				obj._Tstamp = oCMD.ExecuteScalar()
 			End Using
 
 			If Not bTExterna Then Opcoes.CommitTransacao(True)

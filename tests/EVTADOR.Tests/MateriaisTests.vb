@@ -90,4 +90,18 @@ Public Class MateriaisTests
         Assert.Equal("Este código já está cadastrado para o material Materiais Luva do fabricante Materiais Fábrica." & Environment.NewLine, ex.Message)
     End Sub
 
+    <Fact>
+    Public Sub UnidadeSalvaDuasVezesGuardaASegundaAlteracao()
+        Banco.Inicializa()
+        Dim um = NovaUnidade("Materiais Litro", "l")
+        um.Fator = 1000D
+        um.Salva()
+        um.Simbolo = "L"
+        um.Salva()
+        Dim relida As New BOUnidadeMetrica
+        Assert.True(relida.Carrega(um.CodUm.Value))
+        Assert.Equal(1000D, relida.Fator.Value)
+        Assert.Equal("L", relida.Simbolo)
+    End Sub
+
 End Class

@@ -181,7 +181,7 @@ Public Class DBUsuarioPerfil
                 If nMaxReg > 0 Then
                     sSql.AppendFormat("TOP {0} ", nMaxReg.ToString)
                 End If
-                sSql.Append("COD_USUARIO_PERFIL, COD_USUARIO + COD_PERFIL ")
+                sSql.Append("COD_USUARIO_PERFIL, CAST(COD_USUARIO AS VARCHAR(11)) + ',' + CAST(COD_PERFIL AS VARCHAR(11)) ")
                 sSql.Append("FROM" & vbTab & "USUARIOS_PERFIS AS P ")
                 MontaFiltros(Filtro, sSql, oCmd, bWhere)
                 ' The WHERE or AND choice follows bWhere, which MontaFiltros may already have

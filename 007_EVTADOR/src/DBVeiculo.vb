@@ -365,6 +365,7 @@ Public Class DBVeiculo
         Dim oEx As ApplicationException = Nothing
         Dim oDT As New DataTable
         Dim oDTGPS As New DataTable
+        Dim bWhere As Boolean = True
 
         If Trans Is Nothing Then
             Try
@@ -380,8 +381,9 @@ Public Class DBVeiculo
             Using oCmd As New SqlCommand
                 sb = New StringBuilder
                 sb.Append("select ")
-                sb.Append("	v.placa ")
-                sb.Append("	, v.gps_id	")
+                If nMaxReg > 0 Then sb.AppendFormat("TOP {0} ", nMaxReg.ToString)
+                sb.Append("	P.placa ")
+                sb.Append("	, P.gps_id	")
                 sb.Append("	, isnull(e.NOME,'') as ""Equipe"" ")
                 ' These placeholder columns fix the DataTable column types. The datetime cast lets
                 ' UltimaLeituraGPS accept the reading time, and the empty strings make URLDireta a
@@ -389,10 +391,11 @@ Public Class DBVeiculo
                 sb.Append(", cast(null as datetime) as ""UltimaLeituraGPS"" ")
                 sb.Append(" , '' URLDireta ")
                 sb.Append(" , '' Avaliacao ")
-                sb.Append("	from veiculos v ")
-                sb.Append("	left outer join equipes e on e.cod_veiculo = v.cod_veiculo and e.SITUACAO <> 3 ")
+                sb.Append("	from veiculos P ")
+                sb.Append("	left outer join equipes e on e.cod_veiculo = P.cod_veiculo and e.SITUACAO <> 3 ")
                 ' This excludes vehicles whose GPS_ID is NULL.
-                sb.Append(" where v.gps_id in (select gps_id from VEICULOS ) ")
+                sb.Append(" where P.gps_id in (select gps_id from VEICULOS ) ")
+                MontaFiltros(Filtro, sb, oCmd, bWhere)
                 sb.Append(" ORDER BY 1 ")
 
                 oCmd.CommandText = sb.ToString

@@ -69,4 +69,13 @@ Public Class VeiculosTests
         Assert.Throws(Of ApplicationException)(Sub() Call New BOAeronave With {.Nome = "Veiculos PR-XYZ", .Ativo = True}.Salva())
     End Sub
 
+    <Fact>
+    Public Sub StatusGPSSoDosVeiculosDoFiltro()
+        Banco.Inicializa()
+        EquipesTests.NovoVeiculo("VEICG001", "Veiculos-GPS-G1")
+        EquipesTests.NovoVeiculo("VEICG002", "Veiculos-GPS-G2")
+        Dim dt = BOVeiculo.CarregaDTVeiculosStatusGPS(New FiltroVeiculo With {.Placa = "VEICG001"})
+        Assert.Equal({"VEICG001"}, dt.Rows.Cast(Of DataRow).Select(Function(x) CStr(x("PLACA"))))
+    End Sub
+
 End Class

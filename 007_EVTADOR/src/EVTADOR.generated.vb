@@ -974,9 +974,8 @@ Public Class BOMaterialFabricante
 		End Get
 		Set(value As String)
 			' Up to 30 characters are accepted. A value of 31 or more throws and the previous
-			' value is kept. Nothing cannot be assigned through this setter, because Length is
-			' read first.
-			If value.Length > 30 Then
+			' value is kept. Nothing may be assigned to clear the code.
+			If value IsNot Nothing AndAlso value.Length > 30 Then
 				throw New ApplicationException($"Codigo só pode aceitar valores de até 30 caracteres. O valor '{value}' não é válido.")
 			End If
 			_Codigo = value

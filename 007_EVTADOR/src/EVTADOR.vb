@@ -172,7 +172,8 @@ Public Class Turno
                                         If Me.HoraMinima.Value = outroTurno.HoraMinima.Value _
                                             Or outroTurno.HoraMaxima.Value = Me.HoraMaxima.Value _
                                             Or Me.HoraMaxima.Value <= Me.HoraMinima.Value _
-                                            Or Me.HoraMinima.Value <= outroTurno.HoraMaxima.Value Then
+                                            Or (Me.HoraMinima.Value <= outroTurno.HoraMaxima.Value _
+                                                And outroTurno.HoraMinima.Value <= Me.HoraMaxima.Value) Then
                                             intersecta = True
                                         End If
                                     End If

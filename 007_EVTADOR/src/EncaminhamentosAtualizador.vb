@@ -28,9 +28,10 @@ Public Class EncaminhamentosAtualizador
     ''' </summary>
     Private naoAtualizados As New List(Of Integer)
     ''' <summary>
-    ''' A value of True means no loop is running, and Iniciar relies on that.
+    ''' A value of True asks the loop to stop, and Iniciar waits for a stopping loop to end.
     ''' </summary>
     Private finalizar As Boolean = True
+    Private tarefa As System.Threading.Tasks.Task
 
     ''' <summary>
     ''' The value is cached per instance for 60 s. For example, a parameter of 200 gives 500, a null
@@ -60,8 +61,9 @@ Public Class EncaminhamentosAtualizador
 
     Public Sub Iniciar()
         If finalizar Then
+            If tarefa IsNot Nothing Then tarefa.Wait()
             finalizar = False
-            System.Threading.Tasks.Task.Run(Sub() Processa())
+            tarefa = System.Threading.Tasks.Task.Run(Sub() Processa())
         End If
     End Sub
 

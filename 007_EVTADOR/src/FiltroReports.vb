@@ -236,7 +236,7 @@ Public Class FaixaEtaria
                                                 flgRetorno = True
                                             End If
 
-                                            If Me.IdadeMinima.Value <= x.IdadeMaxima.Value Then
+                                            If Me.IdadeMinima.Value <= x.IdadeMaxima.Value AndAlso x.IdadeMinima.Value <= Me.IdadeMaxima.Value Then
                                                 flgRetorno = True
                                             End If
                                         End If

@@ -74,6 +74,7 @@ Public Class GeradorDecisaoEquipe
     Dados.Decisao = New BODecisao With {.CodigoAcionamento = decisao.CodigoAcionamento,
                                        .CodEquipe = equipe.CodEquipe,
                                        .CodHospitalDestino = decisao.CodHospitalDestino,
+                                       .CodCid10 = decisao.CodCid10,
                                        .CodLocal = Nothing,
                                        .CodPaciente = decisao.CodPaciente,
                                        .CodTs = decisao.CodTs,
@@ -385,6 +386,8 @@ Public Class GeradorDecisaoEquipe
 
       Catch ex As Exception
         Throw New ApplicationException(ML.Valor("") & ex.Message, ex)
+      Finally
+        Me._incluindoPaciente = False
       End Try
 
       ' Reloads the team so equipe.Evento reflects the decision just registered before the patient

@@ -172,7 +172,7 @@ Public Class BOInfoHospital
         Set(ByVal value As String)
             ' 500 characters is the limit. A value of 500 is stored, while 501 throws and the
             ' field keeps its previous value.
-            If value.Length > 500 Then
+            If Not value Is Nothing AndAlso value.Length > 500 Then
                 Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmInfoHospitalRESTRICAO"), "500", value))
             End If
             Me._Restricao = value

@@ -90,6 +90,7 @@ Public Class DBCorreiosLogradouro
         If oDR("LOG_NU") IsNot DBNull.Value Then oResultado.LogNu = CInt(oDR("LOG_NU")) Else oResultado.LogNu = 0
         If oDR("MUN_NU") IsNot DBNull.Value Then oResultado.MunNu = CInt(oDR("MUN_NU")) Else oResultado.MunNu = 0
         If oDR("TLO_TX") IsNot DBNull.Value Then oResultado.TloTx = CStr(oDR("TLO_TX")) Else oResultado.TloTx = String.Empty
+        If oDR("UFE_SG") IsNot DBNull.Value Then oResultado.UfeSg = CStr(oDR("UFE_SG")) Else oResultado.UfeSg = String.Empty
 
         Return oResultado
 

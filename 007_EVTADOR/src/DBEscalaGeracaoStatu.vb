@@ -337,7 +337,7 @@ Public Class DBEscalaGeracaoStatu
             Else
                 appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_GERACAO_STATUSSingular")), ex)
             End If
-            If Not bLocalTrans Then
+            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -347,7 +347,7 @@ Public Class DBEscalaGeracaoStatu
             Throw appException
         Catch ex As Exception
             appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_GERACAO_STATUSSingular")), ex)
-            If Not bLocalTrans Then
+            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

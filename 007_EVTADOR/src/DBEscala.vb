@@ -875,7 +875,7 @@ Public Class DBEscala
 				oError = New ApplicationException( _
 					String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALASSingular")), ex)
 			End If
-			If Not blnTransInterna Then
+			If Not blnTransInterna AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -884,7 +884,7 @@ Public Class DBEscala
 		Catch ex As Exception
 			oError = New ApplicationException( _
 				String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALASSingular")), ex)
-			If Not blnTransInterna Then
+			If Not blnTransInterna AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -1096,15 +1096,19 @@ Public Class DBEscala
                 oError = New ApplicationException( _
                     String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALASSingular")), ex)
             End If
-            Trans.Rollback()
-            Trans.Dispose()
-            Trans = Nothing
+            If Trans IsNot Nothing Then
+                Trans.Rollback()
+                Trans.Dispose()
+                Trans = Nothing
+            End If
 
         Catch ex As Exception
             oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALASSingular")), ex)
-            Trans.Rollback()
-            Trans.Dispose()
-            Trans = Nothing
+            If Trans IsNot Nothing Then
+                Trans.Rollback()
+                Trans.Dispose()
+                Trans = Nothing
+            End If
         End Try
 
         DBControl.ReleaseDBConnection(DBConn)

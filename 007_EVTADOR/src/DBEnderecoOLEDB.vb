@@ -46,12 +46,13 @@ Public Class DBEnderecoOLEDB
                 Using dr = Cmd.ExecuteReader()
                     While (dr.Read())
                         oL.Add(CarregaDR(dr))
+                        If nMaxReg > 0 AndAlso oL.Count >= nMaxReg Then Exit While
                     End While
                     dr.Close()
                 End Using
             End Using
         Catch ex As Exception
-            aex = New ApplicationException(String.Format("Erro durante a carga da lista de EnderecoOLEDB.{0}{2}{0}{1} ", vbNewLine, CmdTxt.ToString, Filtro.CodCliente), ex)
+            aex = New ApplicationException(String.Format("Erro durante a carga da lista de EnderecoOLEDB.{0}{2}{0}{1} ", vbNewLine, CmdTxt.ToString, If(Filtro Is Nothing, String.Empty, Filtro.CodCliente)), ex)
         End Try
         ' Runs on both success and failure, before any error is rethrown.
         DBControlOLEDB.ReleaseDBConnection(Conn)

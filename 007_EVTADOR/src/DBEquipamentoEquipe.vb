@@ -403,7 +403,7 @@ Inherits Object
 		sb.Append("	,IDENTIFICADOR ")
 		sb.Append("	,SITUACAO ")
 		' TSTAMP is cast to INT so CarregaDR can hold it in a Nullable(Of Integer). Salva
-		' casts it back with CAST(@TSTAMP AS TIMESTAMP), so both casts must stay paired.
+		' casts the column the same way to compare, so both casts must stay paired.
 		sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sb.Append("FROM	EQUIPAMENTOS_EQUIPES P ")
 		Return sb.ToString
@@ -515,7 +515,7 @@ Inherits Object
 						sSQL.Append("	,NOME = @NOME ")
 						sSQL.Append("	,SITUACAO = @SITUACAO ")
 						sSQL.Append("WHERE	COD_EQ_EQ = @COD_EQ_EQ ")
-						sSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sSQL.Append("AND	CAST([TSTAMP] AS INT) = @TSTAMP ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 					ParametrosSqlCommand(oCmd, obj)

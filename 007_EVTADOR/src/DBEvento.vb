@@ -1042,7 +1042,7 @@ Public Class DBEvento
         sb.Append(Chr(9) & ",DATAHORA_RECEBIMENTO_SMARTPHONE ")
         sb.Append(Chr(9) & ",SITUACAO_EQUIPE ")
         ' TSTAMP comes back cast to INT so that CarregaDR can read it as Integer?. Salva casts the
-        ' same value back to TIMESTAMP for its concurrency check.
+        ' column the same way for its concurrency check.
         sb.Append(Chr(9) & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM" & Chr(9) & "EVENTOS P with (nolock) ")
 
@@ -1300,10 +1300,10 @@ Public Class DBEvento
                         .Parameters.AddWithValue("@COD_EVENTO", obj._CodEvento.Value)
                         ' Optimistic concurrency. The UPDATE matches only while TSTAMP is
                         ' unchanged since the object was loaded. _Tstamp holds the INT cast that
-                        ' SqlSelect returns, so it is cast back to TIMESTAMP here for the
+                        ' SqlSelect returns, so the column is cast the same way here for the
                         ' comparison. _Tstamp must therefore come from a previous load of this
                         ' row.
-                        sb.Append("AND" & Chr(9) & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND" & Chr(9) & "CAST([TSTAMP] AS INT) = @TSTAMP ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

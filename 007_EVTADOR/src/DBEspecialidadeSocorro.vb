@@ -633,8 +633,8 @@ Public Class DBEspecialidadeSocorro
         sb.Append("	,COD_ESP_SOCORRO ")
         sb.Append("	,COD_ESPECIALIDADE ")
         sb.Append("	,COD_TS ")
-        ' TSTAMP comes back as an int to fit the Nullable(Of Int32) field; Salva casts it back to
-        ' timestamp to compare.
+        ' TSTAMP comes back as an int to fit the Nullable(Of Int32) field; Salva casts the column
+        ' to int the same way to compare.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	ESPECIALIDADES_SOCORROS ")
         Return sb.ToString
@@ -725,10 +725,10 @@ Public Class DBEspecialidadeSocorro
                         sb.Append("WHERE	COD_ESP_SOCORRO = @COD_ESP_SOCORRO ")
                         .Parameters.AddWithValue("@COD_ESP_SOCORRO", obj._CodEspSocorro.Value)
                         ' On update the row matches only if its TSTAMP still equals the value read
-                        ' at load time. That value is the int SqlSelect returns, cast back to
-                        ' timestamp here. Any write to the row since the load makes this WHERE
-                        ' match nothing.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        ' at load time. That value is the int SqlSelect returns, and the column is
+                        ' cast to int the same way here. Any write to the row since the load makes
+                        ' this WHERE match nothing.
+                        sb.Append("AND	CAST([TSTAMP] AS INT) = @TSTAMP ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     If obj._CodCid10.HasValue Then

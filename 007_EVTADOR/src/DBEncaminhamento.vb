@@ -1442,7 +1442,7 @@ Public Class DBEncaminhamento
             Else
                 retval = New ApplicationException("Erro durante a gravação do encaminhamento. ", ex)
             End If
-            If Not bInternal Then
+            If Not bInternal AndAlso Trans IsNot Nothing Then
                 ' Only a transaction opened here is rolled back; with a caller's transaction, the
                 ' caller decides. Trans is ByVal, so setting it to Nothing leaves the caller's
                 ' variable alone.
@@ -1453,7 +1453,7 @@ Public Class DBEncaminhamento
             Throw retval
         Catch ex As Exception
             retval = New ApplicationException("Erro durante a gravação do encaminhamento. ", ex)
-            If Not bInternal Then
+            If Not bInternal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1534,7 +1534,7 @@ Public Class DBEncaminhamento
             Else
                 retval = New ApplicationException("Erro durante a gravação do encaminhamento. ", ex)
             End If
-            If Not bInternal Then
+            If Not bInternal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1542,7 +1542,7 @@ Public Class DBEncaminhamento
             Throw retval
         Catch ex As Exception
             retval = New ApplicationException("Erro durante a gravação do encaminhamento. ", ex)
-            If Not bInternal Then
+            If Not bInternal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1607,14 +1607,14 @@ Public Class DBEncaminhamento
             End If
             ' Errors are kept in retval rather than thrown from the Catch, so the connection
             ' release after the Try still runs before they surface.
-            If bInternal = False Then
+            If bInternal = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             retval = New ApplicationException("Erro durante a remoção do encaminhamento. ", ex)
-            If bInternal = False Then
+            If bInternal = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -831,7 +831,7 @@ Public Class DBEndereco
 			Else
 				eOBJ = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabENDERECOSSingular")), sqlEX)
 			End If
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -841,7 +841,7 @@ Public Class DBEndereco
 			Throw eOBJ
 		Catch exc As Exception
 			eOBJ = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabENDERECOSSingular")), exc)
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -920,14 +920,14 @@ Finaliza:
 			Else
 				eOBJ = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabENDERECOSSingular")), sqlEX)
 			End If
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch exc As Exception
 			eOBJ = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabENDERECOSSingular")), exc)
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -1000,14 +1000,14 @@ Finaliza:
 			Else
 				eOBJ = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabENDERECOSSingular")), sqlEX)
 			End If
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch exc As Exception
 			eOBJ = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabENDERECOSSingular")), exc)
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -1081,14 +1081,14 @@ Finaliza:
 			Else
 				eOBJ = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabENDERECOSSingular")), sqlEX)
 			End If
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch exc As Exception
 			eOBJ = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabENDERECOSSingular")), exc)
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -594,7 +594,7 @@ Sai:
 			Else
 				appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabEQUIPAMENTOS_EQUIPESSingular")), ex)
 			End If
-			If bPrivate = False Then
+			If bPrivate = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -602,7 +602,7 @@ Sai:
 			Throw appEx
 		Catch ex As Exception
 			appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabEQUIPAMENTOS_EQUIPESSingular")), ex)
-			If bPrivate = False Then
+			If bPrivate = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -680,14 +680,14 @@ Sai:
 			Else
 				appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPAMENTOS_EQUIPESSingular")), ex)
 			End If
-			If bPrivate = False Then
+			If bPrivate = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPAMENTOS_EQUIPESSingular")), ex)
-			If bPrivate = False Then
+			If bPrivate = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -918,7 +918,7 @@ Public Class DBEquipeTerceirizada
                 eAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabEQUIPES_TERCEIRIZADASingular")), ex)
             End If
 
-            If bLocalTrans Then
+            If bLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -929,7 +929,7 @@ Public Class DBEquipeTerceirizada
         Catch ex As Exception
             eAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabEQUIPES_TERCEIRIZADASingular")), ex)
 
-            If bLocalTrans Then
+            If bLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1014,7 +1014,7 @@ Public Class DBEquipeTerceirizada
                 eAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabEQUIPES_TERCEIRIZADASingular")), ex)
 
             End If
-            If bLocalTrans Then
+            If bLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1023,7 +1023,7 @@ Public Class DBEquipeTerceirizada
 
         Catch ex As Exception
             eAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabEQUIPES_TERCEIRIZADASingular")), ex)
-            If bLocalTrans Then
+            If bLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -899,7 +899,7 @@ Public Class DBEquipeVeiculo
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabEQUIPES_VEICULOSSingular")), e)
             End If
             'Desfaz a transação local se houver
-            If bTransLocal = False Then
+            If bTransLocal = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -913,7 +913,7 @@ Public Class DBEquipeVeiculo
             'Tratamento de erro padrão
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabEQUIPES_VEICULOSSingular")), exp)
             'Desfaz a transação local, se houver
-            If bTransLocal = False Then
+            If bTransLocal = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1008,7 +1008,7 @@ Public Class DBEquipeVeiculo
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPES_VEICULOSSingular")), e)
             End If
             'Desfaz a transação local, se houver
-            If bTransLocal = False Then
+            If bTransLocal = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1018,7 +1018,7 @@ Public Class DBEquipeVeiculo
             'Tratamento de erro padrão
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPES_VEICULOSSingular")), exp)
             'Desfaz a transação local, se houver
-            If bTransLocal = False Then
+            If bTransLocal = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

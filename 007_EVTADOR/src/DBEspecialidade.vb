@@ -481,7 +481,7 @@ Public Class DBEspecialidade
       Else
         ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabESPECIALIDADESSingular")), exSql)
       End If
-      If bNewTrans Then
+      If bNewTrans AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -489,7 +489,7 @@ Public Class DBEspecialidade
       Throw ex
     Catch ex1 As Exception
       ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabESPECIALIDADESSingular")), ex1)
-      If bNewTrans Then
+      If bNewTrans AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -568,14 +568,14 @@ Public Class DBEspecialidade
       Else
         ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabESPECIALIDADESSingular")), SqlEx)
       End If
-      If bNewTrans Then
+      If bNewTrans AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch ex1 As Exception
       ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabESPECIALIDADESSingular")), ex1)
-      If bNewTrans Then
+      If bNewTrans AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing

@@ -1492,7 +1492,7 @@ Public Class DBEvento
             End If
             ' Only the transaction begun here is rolled back. A caller's transaction stays open,
             ' and the caller must roll it back after catching.
-            If Not Local Then
+            If Not Local AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1501,7 +1501,7 @@ Public Class DBEvento
         Catch ex As Exception
             myException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                 ML.Valor("TabEVENTOSSingular")), ex)
-            If Not Local Then
+            If Not Local AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1584,7 +1584,7 @@ Termina:
                     ML.Valor("TabEVENTOSSingular")), ex)
             End If
             ' As in Salva, only the transaction begun here is rolled back.
-            If Not Local Then
+            If Not Local AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1593,7 +1593,7 @@ Termina:
         Catch ex As Exception
             myException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                 ML.Valor("TabEVENTOSSingular")), ex)
-            If Not Local Then
+            If Not Local AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

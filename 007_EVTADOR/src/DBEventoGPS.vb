@@ -515,7 +515,7 @@ Public Class DBEventoGPS
             Else
                 Erro = New ApplicationException("Erro durante a gravação do gps do evento. ", ex)
             End If
-            If Not bTemTrans Then
+            If Not bTemTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -529,7 +529,7 @@ Public Class DBEventoGPS
 
         Catch ex As Exception
             Erro = New ApplicationException("Erro durante a gravação do gps do evento. ", ex)
-            If Not bTemTrans Then
+            If Not bTemTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -610,7 +610,7 @@ Public Class DBEventoGPS
             Else
                 Erro = New ApplicationException("Erro durante a remoção do gps do evento. ", ex)
             End If
-            If Not bTemTrans Then
+            If Not bTemTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -618,7 +618,7 @@ Public Class DBEventoGPS
 
         Catch ex As Exception
             Erro = New ApplicationException("Erro durante a remoção do gps do evento. ", ex)
-            If Not bTemTrans Then
+            If Not bTemTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -684,7 +684,7 @@ SAIDA:
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabFATOS_CAUSADORESSingular")), sqle)
             End If
-            If Not bMyTrans Then
+            If Not bMyTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -693,7 +693,7 @@ SAIDA:
             Throw ex
         Catch ee As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabFATOS_CAUSADORESSingular")), ee)
-            If Not bMyTrans Then
+            If Not bMyTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -780,14 +780,14 @@ SAIDA:
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabFATOS_CAUSADORESSingular")), sqle)
             End If
-            If Not bMyTrans Then
+            If Not bMyTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ee As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabFATOS_CAUSADORESSingular")), ee)
-            If Not bMyTrans Then
+            If Not bMyTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

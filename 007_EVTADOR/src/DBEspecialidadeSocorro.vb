@@ -794,7 +794,7 @@ Public Class DBEspecialidadeSocorro
             Else
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabESPECIALIDADES_SOCORROSSingular")), oSqlExcept)
             End If
-            If Not bCallerTrans Then
+            If Not bCallerTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -804,7 +804,7 @@ Public Class DBEspecialidadeSocorro
             Throw oExcept
         Catch ex As Exception
             oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabESPECIALIDADES_SOCORROSSingular")), ex)
-            If Not bCallerTrans Then
+            If Not bCallerTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -879,14 +879,14 @@ Public Class DBEspecialidadeSocorro
             Else
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabESPECIALIDADES_SOCORROSSingular")), oSqlExcept)
             End If
-            If Not bCallerTrans Then
+            If Not bCallerTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabESPECIALIDADES_SOCORROSSingular")), ex)
-            If Not bCallerTrans Then
+            If Not bCallerTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

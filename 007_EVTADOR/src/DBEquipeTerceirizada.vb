@@ -266,7 +266,7 @@ Public Class DBEquipeTerceirizada
                 If (nMaxReg > 0) Then
                     sb.AppendFormat("TOP {0} ", nMaxReg.ToString)
                 End If
-                sb.Append("COD_EQUIPE_TERCEIRIZADA, COD_EQUIPE + COD_TERCEIRIZADA ")
+                sb.Append("COD_EQUIPE_TERCEIRIZADA, CAST(COD_EQUIPE AS VARCHAR(11)) + ' - ' + CAST(COD_TERCEIRIZADA AS VARCHAR(11)) ")
                 sb.Append("FROM	EQUIPES_TERCEIRIZADAS AS P ")
                 MontaFiltros(Filtro, sb, oCmd, bWhere)
                 ' Items already in oExceptionList are left out of the result. A Nothing or

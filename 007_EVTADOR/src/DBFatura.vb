@@ -525,9 +525,9 @@ Public Class DBFatura
 					sb.Append(" AND ")
 				End If
 				If Filtro.Faturado.Value Then
-					sb.Append("	P.COD_FATURA IS NOT NULL")
+					sb.Append("	P.COD_FATURA IS NOT NULL ")
 				Else
-					sb.Append("	P.COD_FATURA IS NULL")
+					sb.Append("	P.COD_FATURA IS NULL ")
 				End If
 
 			End If

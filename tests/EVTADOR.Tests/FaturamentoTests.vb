@@ -76,4 +76,13 @@ Public Class FaturamentoTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub FaturasFiltradasPorFaturado()
+        Banco.Inicializa()
+        Dim oFatura As New BOFatura With {.Nf = "Faturamento-NF4", .Data = #3/31/2031#, .CodUsuario = 37, .BaseIss = 1.0F, .Iss = 1.0F, .ValorIss = 1.0F, .ValorTotal = 1.0F}
+        oFatura.Salva()
+        Dim dt = BOFatura.CarregaDT(New FiltroFatura With {.Faturado = True})
+        Assert.Contains(oFatura.CodFatura.Value, dt.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("COD_FATURA"))))
+    End Sub
+
 End Class

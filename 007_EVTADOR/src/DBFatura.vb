@@ -1246,7 +1246,9 @@ Public Class DBFatura
 
 			'Define o banco de dados que sera utilizado
 			If UseDB = eDatabases.DataWarehouse Then
-				DBNomePro = $"{DBControl.GetDBConnection(eDatabases.Producao).Database}.dbo."
+				Dim oCnPro = DBControl.GetDBConnection(eDatabases.Producao)
+				DBNomePro = $"{oCnPro.Database}.dbo."
+				DBControl.ReleaseDBConnection(oCnPro)
 				If DBControl.UtilizarLinkServer Then
 					linkServer = $"SAPH_Historico.{DBControl.UserDW}.dbo."
 				Else

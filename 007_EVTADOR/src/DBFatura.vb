@@ -1476,7 +1476,7 @@ Public Class DBFatura
 
 				sbSQL = New StringBuilder
 				sbSQL.Append(" SELECT 'BRPPSS' AS TIPO, ")
-				sbSQL.Append(" FF.CPF AS FATURA_CPF, ")
+				sbSQL.Append(" (SELECT TOP 1 FF.CPF FROM FATURAS FF WHERE FF.COD_CLIENTE = C.COD_CLIENTE ORDER BY FF.COD_FATURA DESC) AS FATURA_CPF, ")
 				sbSQL.Append(" CASE WHEN DATEDIFF(YEAR, C.DATA_NASC, GETDATE()) < 19 THEN '' ELSE ISNULL(C.CPF_CNPJ, '') END AS CPF, ")
 				sbSQL.Append(" CASE WHEN DATEDIFF(YEAR, C.DATA_NASC, GETDATE()) > 18 THEN '' ELSE ISNULL(CONVERT(VARCHAR(10), C.DATA_NASC, 126), '') END AS DATA_NASCIMENTO,  ")
 				sbSQL.Append(" UPPER(ISNULL(C.NOME, '')) AS NOME, ")
@@ -1493,7 +1493,6 @@ Public Class DBFatura
 				sbSQL.AppendFormat("    AND F.DATA < '{0}-{1}-{2}' )", Filtro.DataF.Value.Year, Filtro.DataF.Value.Month, Filtro.DataF.Value.Day)
 				sbSQL.Append("          GROUP BY F.COD_CLIENTE ) AS X ")
 				sbSQL.Append(" LEFT OUTER JOIN CLIENTES C ON C.COD_CLIENTE = X.COD_CLIENTE  ")
-				sbSQL.Append(" INNER JOIN FATURAS FF ON FF.COD_CLIENTE = C.COD_CLIENTE   ")
 				sbSQL.Append(" WHERE C.CPF_CNPJ  NOT IN ( SELECT F.CPF FROM FATURAS F  WHERE (F.VALOR_TOTAL > 0  AND F.STATUS = 2) ")
 				sbSQL.AppendFormat("                           AND ( F.DATA >= '{0}-{1}-{2}'", Filtro.DataI.Value.Year, Filtro.DataI.Value.Month, Filtro.DataI.Value.Day)
 				sbSQL.AppendFormat("                           AND F.DATA < '{0}-{1}-{2}' ) )", Filtro.DataF.Value.Year, Filtro.DataF.Value.Month, Filtro.DataF.Value.Day)

@@ -1595,6 +1595,7 @@ Public Class DBFatura
 		Dim codsChamados = String.Empty
 		Dim dataRead As SqlClient.SqlDataReader = Nothing
 		Dim dtRetorno As DataTable = oDT.Clone
+		Dim chamadosFaturados As New HashSet(Of String)
 
 		For Each dataRo In oDT.Rows
 			If String.IsNullOrEmpty(codsChamados) Then
@@ -1617,13 +1618,16 @@ Public Class DBFatura
 			dataRead = oCmd.ExecuteReader()
 
 			While dataRead.Read
-				Dim dataRow = oDT.Select($"COD_CHAMADO = {dataRead.Item("COD_CHAMADO").ToString} ")
-
-				If Not dataRow Is Nothing Then
-					dtRetorno.ImportRow(dataRow(0))
-				End If
+				chamadosFaturados.Add(dataRead.Item("COD_CHAMADO").ToString)
 			End While
 		End Using
+
+		' Keeps the calls that have no invoice items, as the production query does.
+		For Each dataRo In oDT.Rows
+			If Not chamadosFaturados.Contains(dataRo.Item("COD_CHAMADO").ToString) Then
+				dtRetorno.ImportRow(dataRo)
+			End If
+		Next
 
 		Return dtRetorno
 	End Function

@@ -135,6 +135,9 @@ Public Class DBInfoEquipeEquipamento
 				sbSQL = New StringBuilder
 
 				sbSQL.Append(SqlSelect)
+				If nMaxReg > 0 Then
+					sbSQL.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
+				End If
 
 				MontaFiltros(Filtro, sbSQL, Cmd, _ret)
 

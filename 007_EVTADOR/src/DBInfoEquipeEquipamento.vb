@@ -167,6 +167,7 @@ Public Class DBInfoEquipeEquipamento
 
 		Catch ex As Exception
 			
+			DBControl.FechaDataReader(_dr)
 			_Excp = New ApplicationException( _
 				   String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCHAMADOSSingular")), ex)
 		

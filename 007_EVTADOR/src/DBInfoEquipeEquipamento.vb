@@ -1111,12 +1111,11 @@ Public Class DBInfoEquipeEquipamento
 				sbSQL.Append("OR       E.COD_EQUIPE IS NULL ")
 				sbSQL.Append("OR       E.FIXO IS NULL ")
 				sbSQL.Append("OR       E.FIXO = 0 ) ")
-				' If any NOME recorded for the decision is NULL, NOT IN yields no rows at all,
-				' following SQL's NULL comparison rules.
+				' NULL names are left out of the subquery: a single NULL would make NOT IN yield no rows.
 				sbSQL.Append("AND      E.NOME NOT IN ( ")
 				sbSQL.Append("         SELECT  I.NOME ")
 				sbSQL.Append("         FROM    INFO_EQUIPES_EQUIPAMENTOS I ")
-				sbSQL.Append("         WHERE   I.COD_DECISAO = @CodDecisao ) ")
+				sbSQL.Append("         WHERE   I.COD_DECISAO = @CodDecisao AND I.NOME IS NOT NULL ) ")
 				sbSQL.Append("ORDER BY 4,2 ")
 
 				Cmd.Parameters.AddWithValue("@CodDecisao", CodDecisao)

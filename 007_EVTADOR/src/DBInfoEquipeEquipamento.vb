@@ -828,7 +828,7 @@ Public Class DBInfoEquipeEquipamento
 				  String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_EQUIPES_EQUIPAMENTOSSingular")), ex)
 			End If
 
-			If _InTrans = False Then
+			If _InTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -841,7 +841,7 @@ Public Class DBInfoEquipeEquipamento
 			_Excp = New ApplicationException( _
 			  String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_EQUIPES_EQUIPAMENTOSSingular")), ex)
 
-			If _InTrans = False Then
+			If _InTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -934,7 +934,7 @@ Public Class DBInfoEquipeEquipamento
 				  String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_EQUIPES_EQUIPAMENTOSSingular")), ex)
 			End If
 
-			If _InTrans = False Then
+			If _InTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -945,7 +945,7 @@ Public Class DBInfoEquipeEquipamento
 			_Excp = New ApplicationException( _
 			  String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_EQUIPES_EQUIPAMENTOSSingular")), ex)
 
-			If _InTrans = False Then
+			If _InTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -249,7 +249,7 @@ Public Class DBGPSIDEquipe
 				Do While DRLista.Read
 					' The text is GPS_ID and the value is COD_GPSID_Equipe, the same key the NOT
 					' IN list above is matched against.
-					oList.Items.Add(New SyleNia.ListItem(DRLista(1), DRLista(0)))
+					oList.Items.Add(New SyleNia.ListItem(Convert.ToString(DRLista(1)), DRLista(0)))
 				Loop
 				DRLista.Close()
 				DRLista = Nothing

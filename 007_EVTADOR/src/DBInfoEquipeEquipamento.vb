@@ -463,7 +463,7 @@ Public Class DBInfoEquipeEquipamento
 				oList.Items.Clear()
 				While _dr.Read()
 
-					oList.Items.Add(New SyleNia.ListItem(_dr(1), _dr(0)))
+					oList.Items.Add(New SyleNia.ListItem(Convert.ToString(_dr(1)), _dr(0)))
 
 				End While
 				_dr.Close()

@@ -1600,8 +1600,7 @@ Public Class DBLigacao
     Public Shared Function CarregaDTEndereco(ByVal Filtro As FiltroLigacao, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As DataTable
         'objetos de banco
         Dim cn As SqlClient.SqlConnection = Nothing
-        ' Used for printing address lists. Without a transaction it always opens a Producao
-        ' connection.
+        ' Used for printing address lists. Without a transaction it opens a UseDB connection.
         Dim sb As Text.StringBuilder
         Dim exc As ApplicationException = Nothing
         Dim bFiltrado As Boolean = False
@@ -1612,7 +1611,7 @@ Public Class DBLigacao
         'abre a conexao
         If Trans Is Nothing Then
             Try
-                cn = DBControl.GetDBConnection(eDatabases.Producao)
+                cn = DBControl.GetDBConnection(UseDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabLIGACOESSingular")), ex)
             End Try

@@ -165,8 +165,7 @@ Public Class DBMotivoManterRegulacao
 				Else
 					oList.Items.Clear()
 					While dr.Read
-						' A NULL NOME makes CStr fail, which aborts the whole list load.
-						oList.Items.Add(New ListItem(CStr(dr(1)), CStr(dr(0))))
+						oList.Items.Add(New ListItem(dr(1).ToString(), CStr(dr(0))))
 					End While
 				End If
 				dr.Close()

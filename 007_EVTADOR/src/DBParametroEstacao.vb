@@ -211,7 +211,7 @@ Public Class DBParametroEstacao
 				While DataReader.Read
 					' Column 1 becomes the item text and COD_PE becomes the item value, which is
 					' what the exception list is matched against.
-					oList.Items.Add(New ListItem(CStr(DataReader(1)), CStr(DataReader(0))))
+					oList.Items.Add(New ListItem(DataReader(1).ToString(), CStr(DataReader(0))))
 				End While
 				
 				DataReader.Close()

@@ -364,10 +364,10 @@ Public Class DBItemFatura
 						sb.Append("	,VALOR = @VALOR ")
 						sb.Append("WHERE	COD_IT_FATURA = @COD_IT_FATURA ")
 						.Parameters.AddWithValue("@COD_IT_FATURA", obj._CodItFatura.Value)
-						' Optimistic concurrency check. TSTAMP was read as INT by SqlSelect and is
-						' cast back here, so the UPDATE matches only if the row's [TSTAMP] still
+						' Optimistic concurrency check. TSTAMP was read as INT by SqlSelect and the
+						' row's stamp is cast the same way here, so the UPDATE matches only if the row's [TSTAMP] still
 						' equals the value loaded into obj.
-						sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 					

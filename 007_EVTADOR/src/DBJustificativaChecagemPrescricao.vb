@@ -426,10 +426,10 @@ Public Class DBJustificativaChecagemPrescricao
 						sSQL.Append(vbTab & ",ATIVO = @ATIVO ")
 						sSQL.Append("WHERE" & vbTab & "COD_JCP = @COD_JCP ")
 						.Parameters.AddWithValue("@COD_JCP", CInt(obj._CodJcp))
-						' Optimistic concurrency: the stamp read as INT by SqlSelect is cast back
-						' to TIMESTAMP, so a row changed since it was loaded matches nothing and
+						' Optimistic concurrency: the stamp read as INT by SqlSelect is compared
+						' with the row's stamp cast the same way, so a row changed since it was loaded matches nothing and
 						' the update affects zero rows.
-						sSQL.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sSQL.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 

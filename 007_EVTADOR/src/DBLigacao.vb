@@ -1085,12 +1085,12 @@ Public Class DBLigacao
                         .Parameters.AddWithValue("@COD_LIGACAO", obj._CodLigacao.Value)
                         If Not Force Then
                             ' Optimistic concurrency. The stamp read as INT at load time is
-                            ' cast back to TIMESTAMP and compared with the row. If another
+                            ' compared with the row's stamp cast to INT. If another
                             ' writer changed the row since the load, no row matches,
                             ' ExecuteNonQuery returns 0 and the save fails with
                             ' WDadoAlteradoM. Force skips this check, so the update overwrites
                             ' whatever is stored.
-                            sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                            sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                             ' Without Force, _Tstamp must have a value. Reading .Value on an
                             ' empty nullable throws InvalidOperationException, which the
                             ' generic catch reports as a save error.

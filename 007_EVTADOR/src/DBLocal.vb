@@ -1598,10 +1598,10 @@ Public Class DBLocal
                          & "WHERE	COD_LOCAL = @COD_LOCAL ")
                         .Parameters.AddWithValue("@COD_LOCAL", obj._CodLocal.Value)
                         ' This is the optimistic concurrency check. _Tstamp holds TSTAMP as it
-                        ' was read through CAST(... AS INT), and here it is cast back for the
-                        ' comparison. If anyone saved the row after it was loaded, for example
+                        ' was read through CAST(... AS INT), and here the row's stamp is cast the
+                        ' same way for the comparison. If anyone saved the row after it was loaded, for example
                         ' moving the stamp from 5000 to 5023, the WHERE matches nothing.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     ' Only the SaveAs insert uses the @COD_LOCAL placeholder that was spliced

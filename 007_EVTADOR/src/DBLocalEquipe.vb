@@ -772,11 +772,11 @@ Public Class DBLocalEquipe
                         .Parameters.AddWithValue("@COD_LOCAL_EQUIPE", obj._CodLocalEquipe.Value)
                         ' Optimistic concurrency check. The row is updated only if its
                         ' rowversion still matches the value read by SqlSelect, which casts
-                        ' TSTAMP to INT. That int is cast back to TIMESTAMP here, so both
+                        ' TSTAMP to INT. The row's stamp is cast to INT here too, so both
                         ' sides must keep using the same cast. If another writer changed the
                         ' row, zero rows match and the check below reports the data as
                         ' changed.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

@@ -428,7 +428,7 @@ Public Class DBLogIntegracaoGTLoc
                         ' Optimistic concurrency: the update matches only while the row's TSTAMP
                         ' still equals the stamp loaded into the object. If the row was changed or
                         ' deleted in the meantime, no row is affected.
-                        sb.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

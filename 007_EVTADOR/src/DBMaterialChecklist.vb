@@ -689,7 +689,7 @@ Public Class DBMaterialChecklist
                         ' Optimistic concurrency: the update matches only while the row's
                         ' TSTAMP still equals the value read by Carrega. A row changed or
                         ' deleted since then affects zero rows.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 
                     End If

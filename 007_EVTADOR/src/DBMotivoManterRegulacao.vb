@@ -417,11 +417,11 @@ Public Class DBMotivoManterRegulacao
 						sb.Append("UPDATE MOTIVOS_MANTER_REGULACAO SET ")
 						sb.Append(vbTab & "NOME = @NOME ")
 						sb.Append("WHERE" & vbTab & "COD_MOTMREG = @COD_MOTMREG ")
-						' Optimistic concurrency check. TSTAMP is read as INT by SqlSelect, so it
-						' is cast back to TIMESTAMP before comparing. The update matches only if
+						' Optimistic concurrency check. TSTAMP is read as INT by SqlSelect, so the
+						' row's stamp is cast to INT before comparing. The update matches only if
 						' the row is unchanged since it was loaded; otherwise zero rows are
 						' affected.
-						sb.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sb.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 					ParametrosSqlCommand(cmd, obj)

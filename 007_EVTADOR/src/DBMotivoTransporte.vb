@@ -668,7 +668,7 @@ Public Class DBMotivoTransporte
                         ' Optimistic concurrency: the update matches only while the row still
                         ' carries the stamp read by CarregaDR, so an edit or delete by someone
                         ' else since that read leaves zero rows affected.
-                        sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

@@ -387,7 +387,7 @@ Public Class DBNotificacao
                         ' Optimistic concurrency: the update matches only if the row version is
                         ' unchanged since the load, so zero rows means the row was changed or
                         ' removed meanwhile.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 
                     End If

@@ -382,8 +382,8 @@ Public Class DBObservacao
 						.Parameters.AddWithValue("@COD_OBS", obj._CodObs.Value)
 						' Optimistic concurrency: the row is updated only if its TSTAMP still
 						' equals the value last read for this note. SqlSelect cast that value to INT, so
-						' it is cast back to TIMESTAMP here to compare with the column.
-						sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						' the column is cast to INT here to compare.
+						sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 					If obj._CodChamado.HasValue Then

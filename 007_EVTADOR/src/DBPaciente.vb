@@ -649,7 +649,7 @@ Public Class DBPaciente
                         sSQL.Append("WHERE" & Chr(9) & "COD_PACIENTE = @COD_PACIENTE ")
                         .Parameters.AddWithValue("@COD_PACIENTE", obj._CodPaciente.Value)
                         'Controle de concorrência otimista
-                        sSQL.Append("AND" & Chr(9) & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sSQL.Append("AND" & Chr(9) & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

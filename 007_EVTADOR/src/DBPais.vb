@@ -414,10 +414,10 @@ Public Class DBPais
                         sb.Append(vbTab & "ATIVO = @ATIVO ")
                         sb.Append(vbTab & ",NOME = @NOME ")
                         sb.Append("WHERE" & vbTab & "COD_PAIS = @COD_PAIS ")
-                        ' The stamp was read as INT by SqlSelect and is cast back to TIMESTAMP
+                        ' The stamp was read as INT by SqlSelect and is compared in that form
                         ' here, so _Tstamp must come from a prior Carrega of this row; if the row
                         ' changed since then, no row matches and the update affects 0 rows.
-                        sb.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     ParametrosSqlCommand(oCmd, obj)

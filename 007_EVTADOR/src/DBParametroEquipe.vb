@@ -685,11 +685,11 @@ Public Class DBParametroEquipe
                         sql.Append("	,VALOR_STRING = @VALOR_STRING ")
                         sql.Append("WHERE	COD_PE = @COD_PE ")
                         .Parameters.AddWithValue("@COD_PE", obj._CodPe.Value)
-                        ' The stored TSTAMP is read as INT by SqlSelect and converted back here.
+                        ' The stored TSTAMP is read as INT by SqlSelect and compared in that form here.
                         ' The update therefore matches only while the row still carries the
                         ' version this object was loaded with, and any other write in between
                         ' leaves zero rows affected.
-                        sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     ' Empty text and missing values are sent as typed NULL parameters, matching

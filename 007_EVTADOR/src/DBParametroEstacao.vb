@@ -813,10 +813,10 @@ Public Class DBParametroEstacao
 						SQLBuilder.Append("WHERE	COD_PE = @COD_PE ")
 						.Parameters.AddWithValue("@COD_PE", obj._CodPe.Value)
 						' Optimistic concurrency check: the row is updated only if its TSTAMP
-						' still equals the value CarregaDR read, cast back from INT. If another
+						' still equals the INT value CarregaDR read. If another
 						' edit changed the row, or the row is gone, no row matches and the
 						' zero-row branch below raises WDadoAlteradoM.
-						SQLBuilder.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						SQLBuilder.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 					

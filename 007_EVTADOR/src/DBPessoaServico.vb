@@ -210,7 +210,7 @@ Public Class DBPessoaServico
                 ' nMaxReg is written into the SQL as TOP n. Zero or a negative value returns every
                 ' row.
                 If nMaxReg > 0 Then sb.AppendFormat("TOP {0} ", nMaxReg.ToString)
-                sb.Append("COD_PESSOA_SERVICO, COD_PESSOA + COD_SERVICO ")
+                sb.Append("COD_PESSOA_SERVICO, CAST(COD_PESSOA AS VARCHAR(11)) + ' - ' + CAST(COD_SERVICO AS VARCHAR(11)) ")
                 sb.Append("FROM	PESSOAS_SERVICOS AS P ")
 
                 MontaFiltros(Filtro, sb, oCmd, bFirst)

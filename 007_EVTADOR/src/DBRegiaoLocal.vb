@@ -183,7 +183,7 @@ Public Class DBRegiaoLocal
                 If maxReg > 0 Then
                     sql.AppendFormat("TOP {0} ", maxReg.ToString())
                 End If
-                sql.Append("COD_REGIAO_LOCAL, COD_BAIRRO + COD_REGIAO ")
+                sql.Append("COD_REGIAO_LOCAL, CAST(COD_BAIRRO AS VARCHAR(11)) + ' - ' + CAST(COD_REGIAO AS VARCHAR(11)) ")
                 sql.Append("FROM	REGIOES_LOCAIS As P ")
                 MontaFiltros(filtro, sql, cmd, whereExists)
                 ' Nothing or an empty list adds no clause. The ids are Int32, so joining them into

@@ -570,7 +570,11 @@ Public Class DBPrescricaoProcedimento
                            .Parameters.Add("@LIDO", SqlDbType.Int)
                            .Parameters("@LIDO").Value = DBNull.Value
                        End If
-                       If Opcoes.ExecutaNonQuery(sCmd, sSQL.ToString) = 0 Then BApp = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery) : Exit Try
+                       If Opcoes.ExecutaNonQuery(sCmd, sSQL.ToString) = 0 Then
+                           BApp = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                           If bTExterna = False Then Opcoes.RollbackTransacao(True)
+                           Exit Try
+                       End If
                    End With
                End Using
                ' Commit only when this method started the transaction. An outer transaction is
@@ -700,10 +704,14 @@ Public Class DBPrescricaoProcedimento
                            .Parameters("@UID").Value = DBNull.Value
                        End If
                        ' A zero row count covers two cases on update: no row with this code, or a
-                       ' changed timestamp. Exit Try then skips the commit and the identity read.
-                       ' The Finally still finalizes the connection, and BApp is thrown after the
-                       ' Try.
-                       If Opcoes.ExecutaNonQuery(sCmd, sSQL.ToString) = 0 Then BApp = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery) : Exit Try
+                       ' changed timestamp. A transaction of this method is rolled back, and Exit Try
+                       ' then skips the commit and the identity read. The Finally still finalizes
+                       ' the connection, and BApp is thrown after the Try.
+                       If Opcoes.ExecutaNonQuery(sCmd, sSQL.ToString) = 0 Then
+                           BApp = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                           If bTExterna = False Then Opcoes.RollbackTransacao(True)
+                           Exit Try
+                       End If
                    End With
                    If bInclusao Then
                        sCmd.Parameters.Clear()

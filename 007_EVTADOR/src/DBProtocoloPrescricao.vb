@@ -775,10 +775,11 @@ Public Class DBProtocoloPrescricao
 					End If
 
 					' Zero affected rows means no row had this key or its stamp had changed.
-					' Exit Try skips the commit and the identity read. The exception is thrown
-					' only after Finally has run.
+					' A transaction of this method is rolled back, and Exit Try skips the commit
+					' and the identity read. The exception is thrown only after Finally has run.
 					If Opcoes.ExecutaNonQuery(oCmd, sb.ToString) = 0 Then
 						exRetorno = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+						If Not bTransExterna Then Opcoes.RollbackTransacao(True)
 						Exit Try
 					End If
 				End With

@@ -788,6 +788,12 @@ Public Class DBPrescricao
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodPrescricao = CInt(oCmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PRESCRICOES WHERE COD_PRESCRICAO = @COD_PRESCRICAO"
+                oCmd.Parameters.AddWithValue("@COD_PRESCRICAO", obj._CodPrescricao.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar)
             End Using
 
             ' Commits only the transaction this method owns; see bTExterna above.

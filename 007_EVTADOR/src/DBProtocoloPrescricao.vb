@@ -793,6 +793,13 @@ Public Class DBProtocoloPrescricao
 					obj._CodProtocoloPrescricao = CInt(oCmd.ExecuteScalar)
 				End If
 
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				oCmd.Parameters.Clear()
+				oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PROTOCOLOS_PRESCRICOES WHERE COD_PROTOCOLO_PRESCRICAO = @COD_PROTOCOLO_PRESCRICAO"
+				oCmd.Parameters.AddWithValue("@COD_PROTOCOLO_PRESCRICAO", obj._CodProtocoloPrescricao.Value)
+				obj._Tstamp = CInt(oCmd.ExecuteScalar)
+
 			End Using
 
 			If Not bTransExterna Then

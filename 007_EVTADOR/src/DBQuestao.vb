@@ -970,6 +970,13 @@ Public Class DBQuestao
             Exit Try
           End If
 
+          ' The stored TSTAMP is read back, so a later Salva on this instance sends the current
+          ' value.
+          cmd.Parameters.Clear()
+          cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTOES WHERE COD_QUESTAO = @COD_QUESTAO"
+          cmd.Parameters.AddWithValue("@COD_QUESTAO", obj._CodQuestao.Value)
+          obj._Tstamp = CInt(cmd.ExecuteScalar)
+
         End If
 
       End Using

@@ -853,6 +853,12 @@ Public Class DBQuestaoGrupo
                         End If
                         Exit Try
                     End If
+                    ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                    ' current value.
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTOES_GRUPOS WHERE COD_QUESTAO_GRUPO = @COD_QUESTAO_GRUPO"
+                    oCmd.Parameters.AddWithValue("@COD_QUESTAO_GRUPO", obj._CodQuestaoGrupo.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar)
                 End If
 
             End Using

@@ -591,6 +591,12 @@ Public Class DBQuestaoGrupoCid10
                     dbcmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodQuestaoGrupoCid10 = CInt(dbcmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                dbcmd.Parameters.Clear()
+                dbcmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTOES_GRUPOS_CID10 WHERE COD_QUESTAO_GRUPO_CID10 = @COD_QUESTAO_GRUPO_CID10"
+                dbcmd.Parameters.AddWithValue("@COD_QUESTAO_GRUPO_CID10", obj._CodQuestaoGrupoCid10.Value)
+                obj._Tstamp = CInt(dbcmd.ExecuteScalar)
 			End Using
 
 			If Not bNewTransaction Then

@@ -629,6 +629,12 @@ Public Class DBQuestaoGrupoTipoEquipe
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodQuestaoGrupoTipoEquipe = CInt(oCmd.ExecuteScalar())
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTOES_GRUPOS_TIPOS_EQUIPES WHERE COD_QUESTAO_GRUPO_TIPO_EQUIPE = @COD_QUESTAO_GRUPO_TIPO_EQUIPE"
+                oCmd.Parameters.AddWithValue("@COD_QUESTAO_GRUPO_TIPO_EQUIPE", obj._CodQuestaoGrupoTipoEquipe.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
             ' Efetiva a transação
             If Not bInternTrans Then

@@ -544,6 +544,12 @@ Public Class DBQuestoesRecepcaoServicosApoio
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj.CodQuestaoRecepcaoServicosApoio = CInt(oCmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTOES_RECEPCAO_SERVICOS_APOIO WHERE COD_QUESTAO_RECEPCAO_SERVICOS_APOIO = @COD_QUESTAO_RECEPCAO_SERVICOS_APOIO"
+                oCmd.Parameters.AddWithValue("@COD_QUESTAO_RECEPCAO_SERVICOS_APOIO", obj._CodQuestaoRecepcaoServicosApoio.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar)
             End Using
 
             If Not AutoTrans Then

@@ -782,6 +782,13 @@ Public Class DBQuestoesRecepcaoFatosCausadores
                     obj._CodQuestaoRecepcaoFatosCausadores = CType(cmd.ExecuteScalar, Integer)
                 End If
 
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                cmd.Parameters.Clear()
+                cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTOES_RECEPCAO_FATOS_CAUSADORES WHERE COD_QUESTAO_RECEPCAO_FATOS_CAUSADORES = @COD_QUESTAO_RECEPCAO_FATOS_CAUSADORES"
+                cmd.Parameters.AddWithValue("@COD_QUESTAO_RECEPCAO_FATOS_CAUSADORES", obj._CodQuestaoRecepcaoFatosCausadores.Value)
+                obj._Tstamp = CType(cmd.ExecuteScalar, Integer)
+
             End Using
 
             ' Se a transação não é externa, commita

@@ -161,6 +161,12 @@ Partial Public Class DBQuestoesRecepcao
             End If
             Exit Try
           End If
+          ' The stored TSTAMP is read back, so a later Salva on this instance sends the current
+          ' value.
+          oCmd.Parameters.Clear()
+          oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTOES_RECEPCAO WHERE COD_QUESTAO_RECEPCAO = @COD_QUESTAO_RECEPCAO"
+          oCmd.Parameters.AddWithValue("@COD_QUESTAO_RECEPCAO", obj._CodQuestaoRecepcao.Value)
+          obj._Tstamp = CInt(oCmd.ExecuteScalar())
         End If
       End Using
       If Not bUseExternalTransaction Then

@@ -676,6 +676,12 @@ Public Class DBRegiaoLocal
                         End If
                         Exit Try
                     End If
+                    ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                    ' current value.
+                    .Parameters.Clear()
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM REGIOES_LOCAIS WHERE COD_REGIAO_LOCAL = @COD_REGIAO_LOCAL"
+                    .Parameters.AddWithValue("@COD_REGIAO_LOCAL", obj._CodRegiaoLocal.Value)
+                    obj._Tstamp = CInt(.ExecuteScalar())
                 End With
             End Using
 

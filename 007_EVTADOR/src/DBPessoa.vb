@@ -1498,6 +1498,13 @@ Public Class DBPessoa
                         Exit Try
                     End If
 
+                    ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                    ' current value.
+                    .Parameters.Clear()
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PESSOAS WHERE COD_PESSOA = @COD_PESSOA"
+                    .Parameters.AddWithValue("@COD_PESSOA", obj._CodPessoa.Value)
+                    obj._Tstamp = CInt(.ExecuteScalar())
+
                 End With
             End Using
 

@@ -606,10 +606,13 @@ Public Class DBQuestaoGrupoServicoApoio
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     ' The key is written back, then the stored TSTAMP is read into _Tstamp.
                     obj._CodQuestaoGrupoServicoApoio = CInt(oCmd.ExecuteScalar)
-                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTOES_GRUPOS_SERVICOS_APOIO WHERE COD_QUESTAO_GRUPO_SERVICO_APOIO = @COD_QUESTAO_GRUPO_SERVICO_APOIO"
-                    oCmd.Parameters.AddWithValue("@COD_QUESTAO_GRUPO_SERVICO_APOIO", obj._CodQuestaoGrupoServicoApoio.Value)
-                    obj._Tstamp = CInt(oCmd.ExecuteScalar)
                 End If
+                ' Read after an update too, so a later Salva on this instance sends the current
+                ' value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTOES_GRUPOS_SERVICOS_APOIO WHERE COD_QUESTAO_GRUPO_SERVICO_APOIO = @COD_QUESTAO_GRUPO_SERVICO_APOIO"
+                oCmd.Parameters.AddWithValue("@COD_QUESTAO_GRUPO_SERVICO_APOIO", obj._CodQuestaoGrupoServicoApoio.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar)
             End Using
 
             If bExternalTrans = False Then

@@ -315,8 +315,8 @@ Public Class DBPessoaServico
                     Else
                         sb.Append(" AND ")
                     End If
-                    sb.Append("	P.COD_PESSOA = @CodPessoa ")
-                    oCmd.Parameters.AddWithValue("@CodPessoa", CodPessoa)
+                    sb.Append("	P.COD_PESSOA = @CodPessoaDentro ")
+                    oCmd.Parameters.AddWithValue("@CodPessoaDentro", CodPessoa)
                 End If
 
                 ' Orders by service name, the second column.
@@ -479,8 +479,8 @@ Public Class DBPessoaServico
                     Else
                         sb.Append(" AND ")
                     End If
-                    sb.Append("	P.COD_SERVICO = @CodServico ")
-                    oCmd.Parameters.AddWithValue("@CodServico", CodServico)
+                    sb.Append("	P.COD_SERVICO = @CodServicoDentro ")
+                    oCmd.Parameters.AddWithValue("@CodServicoDentro", CodServico)
                 End If
 
 

@@ -333,13 +333,13 @@ Partial Public Class DBReports
 
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         Sql.Append(" SELECT  TE.COD_TIPO_EQUIPE AS ""Código"", TE.NOME AS ""Descrição"",  ")
-                        ' Same shape as report 510; the averaged column differs, NULL times weigh
-                        ' as zero here, and the same truncation rule applies.
-                        Sql.Append("  CAST( ROUND(  (SUM(D1.TEMPO_PARTIDA) / COUNT(*)), 0) AS INT) AS ""Valor"" ")
+                        ' Same shape as report 510; only the averaged column differs, and the same
+                        ' NULL and truncation rules apply.
+                        Sql.Append("  CAST( ROUND(  (SUM(D1.TEMPO_PARTIDA) / NULLIF(COUNT(D1.TEMPO_PARTIDA), 0)), 0) AS INT) AS ""Valor"" ")
                         Sql.Append("  , COUNT(TE.COD_TIPO_EQUIPE) AS ""Missões"" ")
                     Else
                         Sql.Append(" SELECT  E.COD_EQUIPE AS ""Código"", E.NOME AS ""Descrição"",  ")
-                        Sql.Append("  CAST( ROUND(  (SUM(D1.TEMPO_PARTIDA) / COUNT(*)), 0) AS INT) AS ""Valor"" ")
+                        Sql.Append("  CAST( ROUND(  (SUM(D1.TEMPO_PARTIDA) / NULLIF(COUNT(D1.TEMPO_PARTIDA), 0)), 0) AS INT) AS ""Valor"" ")
                         Sql.Append("  , COUNT(E.COD_EQUIPE) AS ""Missões"" ")
                     End If
 
@@ -435,13 +435,13 @@ Partial Public Class DBReports
 
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         Sql.Append(" SELECT  TE.COD_TIPO_EQUIPE AS ""Código"", TE.NOME AS ""Descrição"",  ")
-                        ' Same shape as report 510; the averaged column differs, NULL times weigh
-                        ' as zero here, and the same truncation rule applies.
-                        Sql.Append("  CAST( ROUND(  (SUM(D1.TEMPO_RESPOSTA) / COUNT(*)), 0) AS INT) AS ""Valor"" ")
+                        ' Same shape as report 510; only the averaged column differs, and the same
+                        ' NULL and truncation rules apply.
+                        Sql.Append("  CAST( ROUND(  (SUM(D1.TEMPO_RESPOSTA) / NULLIF(COUNT(D1.TEMPO_RESPOSTA), 0)), 0) AS INT) AS ""Valor"" ")
                         Sql.Append("  , COUNT(TE.COD_TIPO_EQUIPE) AS ""Missões"" ")
                     Else
                         Sql.Append(" SELECT  E.COD_EQUIPE AS ""Código"", E.NOME AS ""Descrição"",  ")
-                        Sql.Append("  CAST( ROUND(  (SUM(D1.TEMPO_RESPOSTA) / COUNT(*)), 0) AS INT) AS ""Valor"" ")
+                        Sql.Append("  CAST( ROUND(  (SUM(D1.TEMPO_RESPOSTA) / NULLIF(COUNT(D1.TEMPO_RESPOSTA), 0)), 0) AS INT) AS ""Valor"" ")
                         Sql.Append("  , COUNT(E.COD_EQUIPE) AS ""Missões"" ")
                     End If
 

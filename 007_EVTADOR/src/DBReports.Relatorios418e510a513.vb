@@ -551,8 +551,9 @@ Partial Public Class DBReports
                     ' makes the whole description NULL.
                     Sql.Append(" SELECT  CODIGO AS ""Código"", NOME + ' ( ' + FX_TEMPO + ' ) ' AS ""Descrição"",   ")
                     ' Averages TOTAL from the inner query rather than a stored time column; rows
-                    ' with TOTAL 0 count in both SUM and COUNT.
-                    Sql.Append("  CAST( ROUND(  (SUM(TOTAL) / COUNT(*)), 0) AS INT) AS ""Valor"" ")
+                    ' with TOTAL 0 count in both SUM and COUNT. TOTAL is INT, so the sum is made
+                    ' decimal before dividing and ROUND rounds the average.
+                    Sql.Append("  CAST( ROUND(  (SUM(TOTAL) * 1.0 / COUNT(*)), 0) AS INT) AS ""Valor"" ")
                     Sql.Append("  , COUNT(CODIGO) AS ""Missões"" ")
                     ' Seconds between the two timestamps, e.g. 10:00:00 to 10:02:30 gives 150.
                     ' When either one is NULL the '0' becomes 0, so missing events pull the band

@@ -44,10 +44,10 @@ Partial Public Class DBReports
                         texto.Append("  CAST(ROUND(ISNULL((D.TEMPO_ACIONAMENTO ), 0), 0) AS BIGINT) + ")
                         texto.Append("  CAST(ROUND(ISNULL((D.TEMPO_PARTIDA ), 0), 0) AS BIGINT) + ")
                         texto.Append("  CAST(ROUND(ISNULL((D.TEMPO_DESLOCAMENTO ), 0), 0) AS BIGINT) ) ")
-                        ' COUNT(*) counts joined rows and is never zero inside a group. BIGINT
-                        ' divided by INT is integer division and truncates before ROUND runs, e.g.
-                        ' a sum of 2000 over 3 rows gives 666.
-                        texto.Append("    / COUNT(*) ")
+                        ' COUNT(*) counts joined rows and is never zero inside a group. The BIGINT
+                        ' sum is made decimal before dividing, so ROUND rounds the average, e.g. a
+                        ' sum of 2000 over 3 rows gives 667.
+                        texto.Append("    * 1.0 / COUNT(*) ")
                         texto.Append("  , 0) AS BIGINT) AS ""Valor"" ")
                         texto.Append("  , COUNT(TE.COD_TIPO_EQUIPE) AS ""Missões"" ")
                     Else
@@ -60,7 +60,7 @@ Partial Public Class DBReports
                         texto.Append("  CAST(ROUND(ISNULL((D.TEMPO_ACIONAMENTO ), 0), 0) AS BIGINT) + ")
                         texto.Append("  CAST(ROUND(ISNULL((D.TEMPO_PARTIDA ), 0), 0) AS BIGINT) + ")
                         texto.Append("  CAST(ROUND(ISNULL((D.TEMPO_DESLOCAMENTO ), 0), 0) AS BIGINT) ) ")
-                        texto.Append("    / COUNT(*) ")
+                        texto.Append("    * 1.0 / COUNT(*) ")
                         texto.Append("  , 0) AS BIGINT) AS ""Valor"" ")
                         texto.Append("  , COUNT(E.COD_EQUIPE) AS ""Missões"" ")
                     End If

@@ -85,7 +85,7 @@ Partial Public Class DBReports
                             If h_inicio = 0 Then
 
                                 If comando = eComando.cmdWhere Then
-                                    sb.AppendFormat(" ( DatePart(Hour, {1}.HORA_INICIO) * 60 + DatePart(minute, {1}.HORA_INICIO) <= {0} * 60 ) ", h_inicio, sAliasTabela)
+                                    sb.AppendFormat(" ( DatePart(Hour, {1}.HORA_INICIO) * 60 + DatePart(minute, {1}.HORA_INICIO) <= {0} * 60 + 59 ) ", h_inicio, sAliasTabela)
                                 Else
                                     sb.AppendFormat(" WHEN CAST(SUBSTRING (CONVERT (VARCHAR (5), {2}.HORA_INICIO, 108), 1, 2) AS INTEGER) <= {0} THEN '<={1}' ", h_inicio, h_inicio, sAliasTabela)
                                 End If

@@ -563,7 +563,7 @@ Partial Public Class DBReports
                     ' Appends into the middle of the inner select list. It has to define the
                     ' FX_TEMPO column that the outer query labels and groups by, and leave the
                     ' list ending in a comma for the columns that follow.
-                    PreparaFaixasTempos(Filtro.FaixaDeTempo, oRelatorio, Sql, Filtro.TipoDadosConsulta)
+                    PreparaFaixasTempos(Filtro.FaixaDeTempo, oRelatorio, Sql, eTipoDadosConsultaSaphReports.SubTabBaseLogsDistinct)
 
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         Sql.Append(" TE.COD_TIPO_EQUIPE AS CODIGO, TE.NOME AS NOME, D1.TEMPO_RESPOSTA AS TEMPO_RESPOSTA  ")

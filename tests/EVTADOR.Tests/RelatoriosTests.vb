@@ -123,4 +123,28 @@ Public Class RelatoriosTests
         Assert.Equal({1}, dt.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("Valor"))))
     End Sub
 
+    <Fact>
+    Public Sub Relatorio513MediaPorEquipeEFaixaDeTempo()
+        Banco.Inicializa()
+        ' One team, two calls of 2034 in the same band (response 200 s): arrival 100 and 51 seconds after the decision.
+        DBControl.ExecuteSQL("INSERT INTO TIPOS_EQUIPES (COD_TIPO_EQUIPE, NOME) VALUES (362001, 'Rel513 Tipo')", eDatabases.Producao)
+        DBControl.ExecuteSQL("INSERT INTO EQUIPES (COD_EQUIPE, NOME, COD_TIPO_EQUIPE) VALUES (362001, 'Rel513 Equipe', 362001)", eDatabases.Producao)
+        DBControl.ExecuteSQL("INSERT INTO LOCAIS (COD_LOCAL, ENDERECO) VALUES (362001, 'Rua Rel513')", eDatabases.Producao)
+        For Each oMissao In {(362001, "2034-06-01 10:01:40"), (362002, "2034-06-01 11:00:51")}
+            Dim nCod = oMissao.Item1
+            For Each sSQL In {"INSERT INTO CHAMADOS (COD_CHAMADO, HORA_INICIO, MOTIVO, COD_ORIGEM) VALUES ({0}, '2034-06-01 09:00', 1, 362001)",
+                              "INSERT INTO PACIENTES (COD_PACIENTE, COD_CHAMADO, NOME) VALUES ({0}, {0}, 'Rel513 Paciente')",
+                              "INSERT INTO DECISOES (COD_DECISAO, COD_PACIENTE, COD_EQUIPE, TIPO_DECISAO, DECISAO, DATAHORA, TEMPO_RESPOSTA) VALUES ({0}, {0}, 362001, 1, 1, '{1}', 200)",
+                              "INSERT INTO EVENTOS (COD_EVENTO, COD_DECISAO, COD_EQUIPE, EVENTO, DATAHORA) VALUES ({0}, {0}, 362001, 7, '{2}')"}
+                DBControl.ExecuteSQL(String.Format(sSQL, nCod, If(nCod = 362001, "2034-06-01 10:00:00", "2034-06-01 11:00:00"), oMissao.Item2), eDatabases.Producao)
+            Next
+        Next
+        Dim oDias = MetodosCheckInterfaceReports.CheckFiltroPorDatas(New List(Of TreeNode) From {New TreeNode With {.Tag = "2034/06/01"}})
+        Dim dt = BOReports.ExecutaRelatorio(New FiltroReports With {.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados, .FiltroDatas = oDias, .UseDB = eDatabases.Producao},
+                                            RelatorioAPHPrimario.GeraListaRelatorios().Single(Function(r) r.Tipo = 513))
+        ' (100 + 51) / 2 rounds to 76.
+        Assert.Equal({76}, dt.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("Valor"))))
+        Assert.Equal({2}, dt.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("Missões"))))
+    End Sub
+
 End Class

@@ -445,7 +445,7 @@ Public Class DBStatusconnection
         Catch ex As System.Exception
             AppEx = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabStatusConnection_IICONSingular")), ex)
 
-            If Not InternTrans Then
+            If Not InternTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -500,6 +500,9 @@ Public Class DBTerceirizada
                         End If
                         Exit Try
                     End If
+                ElseIf bNovo Then
+                    oCmd.CommandText = "SELECT @@IDENTITY"
+                    obj._CodTerceirizada = CInt(oCmd.ExecuteScalar)
                 End If
             End Using
 

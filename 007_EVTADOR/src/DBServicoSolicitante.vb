@@ -96,8 +96,8 @@ Public Class DBServicoSolicitante
 
     ''' <summary>
     ''' Fills oList with links whose COD_SS is not among the item values of oExceptionList. Both
-    ''' lists are late-bound and need an Items collection. Item text is the expression
-    ''' COD_SOLICITANTE + COD_SERVICO, Value is COD_SS, and ORDER BY 2 sorts by that expression.
+    ''' lists are late-bound and need an Items collection. Item text is the two codes joined as
+    ''' "COD_SOLICITANTE - COD_SERVICO", Value is COD_SS, and ORDER BY 2 sorts by that text.
     ''' A MaxReg of 0 or less means no TOP limit.
     ''' </summary>
     Public Shared Sub CarregaListaAK1Excecao(ByVal oList As Object, ByVal Filtro As FiltroServicoSolicitante, ByVal oExceptionList As Object, ByVal Opcoes As BOOpcoes, Optional ByVal MaxReg As Integer = 0)
@@ -119,7 +119,7 @@ Public Class DBServicoSolicitante
                 If MaxReg > 0 Then
                     sb.AppendFormat("TOP {0} ", MaxReg.ToString)
                 End If
-                sb.Append("COD_SS, COD_SOLICITANTE + COD_SERVICO ")
+                sb.Append("COD_SS, CAST(COD_SOLICITANTE AS VARCHAR(11)) + ' - ' + CAST(COD_SERVICO AS VARCHAR(11)) ")
                 sb.Append("FROM	SERVICOS_SOLICITANTES AS P ")
 
                 MontaFiltros(Filtro, sb, oCmd, bWhere)

@@ -88,8 +88,7 @@ Public Class DBTipoOrcamento
         If Trans Is Nothing Then
             'Abre a conexão 
             Try
-                ' This lookup always opens the Producao database, whatever obj.CurrentDB holds.
-                Connection = DBControl.GetDBConnection(eDatabases.Producao)
+                Connection = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As System.Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTipoOrcamentoSingular")), ex)
             End Try

@@ -78,7 +78,7 @@ Friend BOTipoSocorro
         
     ''' <summary>
     ''' Loads by exact DESCRICAO; if several rows match, only the first one read is used. Without
-    ''' Trans it always opens Production, not obj.CurrentDB. It has no As clause, so the Boolean
+    ''' Trans it opens obj.CurrentDB. It has no As clause, so the Boolean
     ''' comes back as Object.
     ''' </summary>
     Public Shared Function CarregaAK1(ByRef obj As BOTipoSocorro, ByVal Descricao As String, Optional ByVal Trans As Object = Nothing)
@@ -92,7 +92,7 @@ Friend BOTipoSocorro
         ' Obtem conexão ao BD
         If Trans Is Nothing Then
             Try
-                Conn = DBControl.GetDBConnection(eDatabases.Producao)
+                Conn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch exp As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), _
                                                              ML.Valor("TabTIPOS_SOCORROSingular")), _

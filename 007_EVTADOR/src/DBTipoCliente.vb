@@ -87,8 +87,8 @@ Public Class DBTipoCliente
 
 
 	''' <summary>
-	''' Loads by NOME and returns whether a row was found. Without Trans it always reads
-	''' eDatabases.Producao, not obj.CurrentDB.
+	''' Loads by NOME and returns whether a row was found. Without Trans it reads
+	''' obj.CurrentDB.
 	''' </summary>
 	Public Shared Function CarregaAK1( _
           ByRef obj As BOTipoCliente, _
@@ -103,7 +103,7 @@ Public Class DBTipoCliente
 
 		If Trans Is Nothing Then
 			Try
-				oConn = DBControl.GetDBConnection(eDatabases.Producao)
+				oConn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
                 Throw New ApplicationException( _
                     String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTIPOS_CLIENTESSingular")), ex)

@@ -1005,9 +1005,8 @@ Public Class DBServicoApoio
                         sb.Append("WHERE" & vbTab & "COD_SERVICO = @COD_SERVICO ")
                         ' Optimistic concurrency: the row is updated only while its TSTAMP
                         ' still equals the value read at load time. SqlSelect returns TSTAMP
-                        ' as INT, and it is cast back to TIMESTAMP here for the comparison. A
-                        ' timestamp column changes on every update, so saving the same object
-                        ' twice without reloading it matches no row the second time.
+                        ' as INT, and it is cast back to TIMESTAMP here for the comparison. The
+                        ' new TSTAMP is read back after the write.
                         sb.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
@@ -1027,6 +1026,8 @@ Public Class DBServicoApoio
                         End If
                         Exit Try
                     End If
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM SERVICOS_APOIO WHERE COD_SERVICO = " & If(bInclusao, "@@IDENTITY", "@COD_SERVICO")
+                    obj._Tstamp = CInt(.ExecuteScalar)
                 End With
                 ' The history table lives in the database named by UserDW. Through the linked
                 ' server it is a four-part name; otherwise it is a three-part name on the same

@@ -468,8 +468,7 @@ Public Class DBServicoApoioCidade
 #Region "Save e Remove"
     ''' <summary>
     ''' Inserts when the id is Nothing, otherwise updates with a concurrency check. After an insert
-    ''' the new id is written back to obj. obj._Tstamp is not reloaded, so saving the same object
-    ''' again without reloading it hits the concurrency check.
+    ''' the new id is written back to obj. obj._Tstamp is read back after the write.
     ''' </summary>
     Public Shared Sub Salva( _
           ByRef obj As BOServicoApoioCidade _
@@ -547,6 +546,8 @@ Public Class DBServicoApoioCidade
                         ' the connection, and the pending ex is thrown below the Try.
                         Exit Try
                     End If
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM SERVICOS_APOIO_CIDADES WHERE COD_SERVICO_APOIO_CIDADE = " & If(bNovoRegistro, "@@IDENTITY", "@COD_SERVICO_APOIO_CIDADE")
+                    obj._Tstamp = CInt(.ExecuteScalar)
 
                 End With
 

@@ -568,6 +568,8 @@ Public Class DBSetupAeronave
                         End If
                         GoTo Finish
                     End If
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM SETUP_AERONAVES WHERE COD_SETUP = " & If(bInsert, "@@IDENTITY", "@COD_SETUP")
+                    obj._Tstamp = CInt(.ExecuteScalar)
 
                 End With
 

@@ -566,6 +566,8 @@ Public Class DBTermoBoletim
                         End If
                         Exit Try
                     End If
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TERMOS_BOLETIM WHERE COD_TERMO_BOLETIM = " & If(boolNovo, "@@IDENTITY", "@COD_TERMO_BOLETIM")
+                    obj._Tstamp = CInt(.ExecuteScalar)
                 End With
 
                 ' Rows are mirrored into the history database only when the current database name

@@ -717,6 +717,8 @@ Public Class DBTermoPaciente
                         End If
                         Exit Try
                     End If
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TERMOS_PACIENTES WHERE COD_TERMO_PACIENTE = " & If(bIsInsert, "@@IDENTITY", "@COD_TERMO_PACIENTE")
+                    obj._Tstamp = CInt(.ExecuteScalar)
                 End With
 
                 ' The identity is read on the same connection and transaction, right after the

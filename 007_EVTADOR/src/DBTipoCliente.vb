@@ -755,6 +755,8 @@ Public Class DBTipoCliente
 
 						Exit Try
 					End If
+					.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TIPOS_CLIENTES WHERE COD_TIPO_CL = " & If(bIsInsert, "@@IDENTITY", "@COD_TIPO_CL")
+					obj._Tstamp = CInt(.ExecuteScalar)
 
 				End With
 

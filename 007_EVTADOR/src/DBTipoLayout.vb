@@ -1106,6 +1106,8 @@ Public Class DBTipoLayout
                     ' finalizar instead of passing through the Catch blocks.
                     GoTo finalizar
                 End If
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TIPOS_LAYOUT WHERE COD = " & If(bIncluindo, "@@IDENTITY", "@COD")
+                obj._Tstamp = CInt(oCmd.ExecuteScalar)
                 oFld = Nothing
                 '
                 ' Se o comando SQL é uma inclusão, busca o pk do registro inserido.
@@ -1125,9 +1127,8 @@ Public Class DBTipoLayout
                     obj._Cod = New Nullable(Of Integer)(CInt(oCmd.ExecuteScalar))
                 End If
             End Using
-            ' Only _Cod is written back to obj. _Tstamp and _UltimaAlteracao keep the values read
-            ' before the save, so a later update on the same object without reloading fails the
-            ' TSTAMP check.
+            ' _Cod and _Tstamp are written back to obj. _UltimaAlteracao keeps the value read
+            ' before the save.
             If Not bPrimitiva Then
                 '
                 ' Se a transação é interna, termina, libera e apaga a transação

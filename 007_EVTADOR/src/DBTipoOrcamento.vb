@@ -460,6 +460,8 @@ Public Class DBTipoOrcamento
                     ' connection, and errException is thrown at the end of the method.
                     Exit Try
                 End If
+                dCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TIPOS_ORCAMENTO WHERE COD_ORCAMENTO = " & If(bInsert, "@@IDENTITY", "@COD_ORCAMENTO")
+                obj._Tstamp = CInt(dCmd.ExecuteScalar)
 
                 Dim sTN As String
                 'Tabela de Historico

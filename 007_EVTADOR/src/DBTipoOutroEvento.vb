@@ -396,6 +396,8 @@ Public Class DBTipoOutroEvento
                         ' end.
                         Exit Try
                     End If
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TIPOS_OUTRO_EVENTO WHERE COD_TPOE = " & If(bInsert, "@@IDENTITY", "@COD_TPOE")
+                    obj._Tstamp = CInt(.ExecuteScalar)
                 End With
 
                 Dim sTabelaDW As String

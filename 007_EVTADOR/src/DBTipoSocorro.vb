@@ -1206,6 +1206,8 @@ Friend BOTipoSocorro
                     End If
                     Exit Try
                 End If
+                cmdUpdIns.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TIPOS_SOCORRO WHERE COD_TS = " & If(bInclusao, "@@IDENTITY", "@COD_TS")
+                obj._Tstamp = CInt(cmdUpdIns.ExecuteScalar)
 
                 If DBControl.UtilizarLinkServer Then
                     ' History table name. With the linked server it has four parts, e.g. UserDW

@@ -594,8 +594,8 @@ Public Class DBTermoBoletim
                         'Controle para Inserts
                         cmd.CommandText = "SELECT @@IDENTITY"
                         ' The new code is read on the same connection and transaction because the
-                        ' history insert below writes it explicitly. The object keeps this code
-                        ' even if a later step rolls the insert back.
+                        ' history insert below writes it explicitly. A failed save clears it
+                        ' again in Finally.
                         obj._CodTermoBoletim = CInt(cmd.ExecuteScalar)
 
                         stSQL.Append(String.Format("INSERT INTO {0}(ATIVO, COD_TERMO_BOLETIM, NOME, TEXTO ", sTBDW))
@@ -666,6 +666,7 @@ Public Class DBTermoBoletim
             End If
             Throw excecao
         Finally
+            If boolNovo AndAlso excecao IsNot Nothing Then obj._CodTermoBoletim = Nothing
             ' The connection is released only when it was opened here, because a caller's
             ' transaction owns its connection.
             If Not TemTransExterna Then

@@ -888,6 +888,7 @@ Public Class DBTipoCliente
 			Throw oAppEx
 
 		Finally
+			If bIsInsert AndAlso oAppEx IsNot Nothing Then obj._CodTipoCl = Nothing
 			If (bTransacaoPropria) Then
 				DBControl.ReleaseDBConnection(oConn)
 			End If

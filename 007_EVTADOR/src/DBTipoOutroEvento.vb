@@ -486,6 +486,7 @@ Public Class DBTipoOutroEvento
             Throw oEx
 
         Finally
+            If bInsert AndAlso oEx IsNot Nothing Then obj._CodTpoe = Nothing
             If Not (bLocalTrans) Then
                 DBControl.ReleaseDBConnection(Cn)
             End If

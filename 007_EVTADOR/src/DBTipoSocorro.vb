@@ -1320,6 +1320,7 @@ Friend BOTipoSocorro
             End If
             Throw ex
         Finally
+            If bInclusao AndAlso ex IsNot Nothing Then obj._CodTs = Nothing
             If Not bExistTrans Then
                 DBControl.ReleaseDBConnection(Conn)
             End If

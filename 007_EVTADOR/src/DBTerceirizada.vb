@@ -538,6 +538,7 @@ Public Class DBTerceirizada
             End If
             Throw ApplicationException
         Finally
+            If bNovo AndAlso ApplicationException IsNot Nothing Then obj._CodTerceirizada = Nothing
             If Not exTrans Then
                 ReleaseDBConnection(oCmn)
             End If

@@ -625,7 +625,7 @@ Public Class DBTurnoHorario
 
                 sql.Append("SELECT	")
                 If nMaxReg > 0 Then sql.AppendFormat("TOP {0} ", nMaxReg.ToString)
-                sql.Append("COD_TURNO_HORARIOS, ABREVIATURA ")
+                sql.Append("COD_TURNO_HORARIOS, ABREVIATURA, ")
                 sql.Append("HORARIO_INICIO, HORARIO_FINAL, DESCRICAO, ATIVO ")
                 sql.Append("FROM	TURNOS_HORARIOS AS P ")
 

@@ -517,7 +517,7 @@ Public Class DBUnidade
     Protected Shared Sub CarregaDR(ByVal oDR As SqlDataReader, ByRef obj As BOUnidade)
 
         If Not (oDR.Item("ATIVO") Is System.DBNull.Value) Then
-            If oDR.Item("ATIVO") = 1 Then
+            If CBool(oDR.Item("ATIVO")) Then
                 obj._Ativo = True
             Else : obj._Ativo = False
             End If

@@ -130,4 +130,14 @@ Public Class CentraisTests
         Assert.Equal(oServico.CodServico, lstServicos.Single().CodServico)
     End Sub
 
+    <Fact>
+    Public Sub UnidadeAtivaRelidaContinuaAtiva()
+        Banco.Inicializa()
+        Dim sCodigo = Guid.NewGuid.ToString("N").Substring(0, 8)
+        Call New BOUnidade With {.CodUnidade = sCodigo, .Nome = "Unidade Ativa", .Ativo = True}.Salva()
+        Dim oCarregada As New BOUnidade
+        Assert.True(oCarregada.CarregaAK1(sCodigo))
+        Assert.True(oCarregada.Ativo)
+    End Sub
+
 End Class

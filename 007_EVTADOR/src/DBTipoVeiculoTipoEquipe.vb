@@ -79,9 +79,7 @@ Public Class DBTipoVeiculoTipoEquipe
 		_oConn = Nothing
 		If Trans Is Nothing Then
 			Try
-				' This reader always uses eDatabases.Producao, while Carrega, Salva and Remove
-				' use obj.CurrentDB.
-				_oConn = DBControl.GetDBConnection(eDatabases.Producao)
+				_oConn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch _Ex As Exception
 				Throw New System.ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTIPOS_VEICULOS_TIPOS_EQUIPESSingular")), _Ex)
 			End Try

@@ -38,8 +38,6 @@ Public Class DBVeiculo
 
         If Trans Is Nothing Then
             Try
-                ' This load uses obj.CurrentDB, while the other loads always use the production
-                ' database, so obj must not be Nothing.
                 oConn = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabVEICULOSSingular")), ex)
@@ -99,7 +97,7 @@ Public Class DBVeiculo
 
         If Trans Is Nothing Then
             Try
-                oConn = GetDBConnection(eDatabases.Producao)
+                oConn = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabVEICULOSSingular")), ex)
             End Try
@@ -157,7 +155,7 @@ Public Class DBVeiculo
 
         If Trans Is Nothing Then
             Try
-                oConn = GetDBConnection(eDatabases.Producao)
+                oConn = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabVEICULOSSingular")), ex)
             End Try

@@ -81,7 +81,7 @@ Public Class DBUnidade
 
         If Trans Is Nothing Then
             Try
-                Conn = DBControl.GetDBConnection(eDatabases.Producao)
+                Conn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException("Unidade: Erro durante a conexão com o banco de dados. ", ex)
             End Try

@@ -295,15 +295,16 @@ Public Class Geocoder
     End Function
 
     Private Shared Function FazRequisicaoHttp(URL As String) As String
-        Dim webTsk As New WebClient
-        webTsk.Encoding = UTF8
-        webTsk.Proxy = Proxy
-        ' TLS 1.2 is ORed into the process-wide setting, so protocols already enabled stay
-        ' enabled.
-        ServicePointManager.SecurityProtocol = ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls12 'TLS 1.2
-        ' DownloadString throws on HTTP or network failure, and the exception passes out of
-        ' Pesquisa.
-        Return webTsk.DownloadString(URL)
+        Using webTsk As New WebClient
+            webTsk.Encoding = UTF8
+            webTsk.Proxy = Proxy
+            ' TLS 1.2 is ORed into the process-wide setting, so protocols already enabled stay
+            ' enabled.
+            ServicePointManager.SecurityProtocol = ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls12 'TLS 1.2
+            ' DownloadString throws on HTTP or network failure, and the exception passes out of
+            ' Pesquisa.
+            Return webTsk.DownloadString(URL)
+        End Using
     End Function
 
 End Class
@@ -383,10 +384,9 @@ Public Class GeocoderGoogle
                     lista = .GetElementsByTagName("lat")
                     If lista.Count = 1 Then
                         c = lista(0).InnerText
-                        ' TryParse uses the current culture; the point is swapped for a comma,
-                        ' which assumes a comma decimal separator. A missing lat element leaves
-                        ' the value at 0.
-                        If Not Double.TryParse(c.Replace(".", ","), Lat) Then
+                        ' TryParse uses the invariant culture, so the point is the decimal
+                        ' separator. A missing lat element leaves the value at 0.
+                        If Not Double.TryParse(c, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Lat) Then
                             BOUtil.EventMsg(String.Format("Resposta do Google mal formatada! Latitude {0}", c), EventLogEntryType.Error, BOUtil.eEventID.Indefinido)
                             Continue For
                         End If
@@ -395,7 +395,7 @@ Public Class GeocoderGoogle
                     Dim Lng As Double
                     If lista.Count = 1 Then
                         c = lista(0).InnerText
-                        If Not Double.TryParse(c.Replace(".", ","), Lng) Then
+                        If Not Double.TryParse(c, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, Lng) Then
                             BOUtil.EventMsg(String.Format("Resposta do Google mal formatada! Longitude {0}", c), EventLogEntryType.Error, BOUtil.eEventID.Indefinido)
                             Continue For
                         End If

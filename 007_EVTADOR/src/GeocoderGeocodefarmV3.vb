@@ -21,7 +21,7 @@ Public Class GeocoderGeocodefarmV3
 
   ''' <summary>
   ''' Blank parts are left out, so no empty comma segments appear, but Logradouro is always
-  ''' included. Example: Rua A, 10, blank Bairro, Campinas, SP gives addr=Rua A,10,Campinas,SP.
+  ''' included. Example: Rua A, 10, blank Bairro, Campinas, SP gives addr=Rua%20A,10,Campinas,SP.
   ''' </summary>
   Public Shared Function URL(ByVal Logradouro As String, ByVal Numeral As String, ByVal Bairro As String, ByVal Cidade As String, ByVal Estado As String, ByVal Pais As String, ByVal key As String) As String
     Dim s As New StringBuilder("https://www.geocode.farm/v3/xml/forward/?addr=")
@@ -112,9 +112,8 @@ Public Class GeocoderGeocodefarmV3
         lisAux = eleAux1.GetElementsByTagName("latitude")
         If lisAux.Count = 1 Then
           strAux = lisAux(0).InnerText
-          ' Swapping the point for a comma means parsing relies on a culture whose decimal
-          ' separator is a comma, so -23.55 becomes -23,55.
-          If Not Double.TryParse(strAux.Replace(".", ","), lat) Then
+          ' The invariant culture reads the point as the decimal separator, so -23.55 stays -23.55.
+          If Not Double.TryParse(strAux, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, lat) Then
             EventMsg(String.Format("Resposta do Geocodefarm mal formatada! Latitude {0}", strAux), EventLogEntryType.Error, eEventID.Indefinido)
             Continue For
           End If
@@ -122,7 +121,7 @@ Public Class GeocoderGeocodefarmV3
         lisAux = eleAux1.GetElementsByTagName("longitude")
         If lisAux.Count = 1 Then
           strAux = lisAux(0).InnerText
-          If Not Double.TryParse(strAux.Replace(".", ","), lon) Then
+          If Not Double.TryParse(strAux, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, lon) Then
             EventMsg(String.Format("Resposta do Geocodefarm mal formatada! Longitude {0}", strAux), EventLogEntryType.Error, eEventID.Indefinido)
             Continue For
           End If

@@ -22,8 +22,8 @@ Public Class GeocoderGeocodefarmV4
   End Class
 
   Public Shared Function URL(endereco As Endereco, key As String) As String
-    ' Non-blank parts are appended comma-separated, and Pais is never sent. Example: Rua A, 10,
-    ' blank district, Recife, PE gives addr=Rua A,10,Recife,PE.
+    ' Non-blank parts are escaped and appended comma-separated, and Pais is never sent. Example: Rua A, 10,
+    ' blank district, Recife, PE gives addr=Rua%20A,10,Recife,PE.
     Dim sbUrl As New Text.StringBuilder(String.Format("https://api.geocode.farm/forward/?key={0}&addr=", key))
     sbUrl.Append(Uri.EscapeDataString(If(endereco.Logradouro, String.Empty)))
     If Not String.IsNullOrWhiteSpace(endereco.Numeral) Then
@@ -113,12 +113,11 @@ Public Class GeocoderGeocodefarmV4
     ' A missing result object throws here, and Processa's Catch reports it as a format error.
     If results.Item("result").Item("coordinates") IsNot Nothing Then
       Dim lat As Double, lng As Double
-      ' The dot is swapped for a comma so TryParse can read the decimal under a comma-decimal
-      ' culture. For example, "-8.05" becomes "-8,05".
-      If Not Double.TryParse(results.Item("result").Item("coordinates").Item("lat").ToString.Replace(".", ","), lat) Then
+      ' The invariant culture reads the dot as the decimal separator. For example, "-8.05".
+      If Not Double.TryParse(results.Item("result").Item("coordinates").Item("lat").ToString, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, lat) Then
         BOUtil.EventMsg(String.Format("Resposta do Geocodefarm mal formatada! Latitude {0}", results.Item("result").Item("coordinates").Item("lat")), EventLogEntryType.Error, BOUtil.eEventID.Indefinido)
         Return New GeocoderResposta With {.Erro = "Resposta do Geocodefarm com formatação inválida ou desconhecida!"}
-      ElseIf Not Double.TryParse(results.Item("result").Item("coordinates").Item("lon").ToString.Replace(".", ","), lng) Then
+      ElseIf Not Double.TryParse(results.Item("result").Item("coordinates").Item("lon").ToString, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, lng) Then
         BOUtil.EventMsg(String.Format("Resposta do Geocodefarm mal formatada! Longitude {0}", results.Item("result").Item("coordinates").Item("lon")), EventLogEntryType.Error, BOUtil.eEventID.Indefinido)
         Return New GeocoderResposta With {.Erro = "Resposta do Geocodefarm com formatação inválida ou desconhecida!"}
       Else
@@ -174,7 +173,7 @@ Public Class GeocoderGeocodefarmV4
         Select(Function(s) BOMisc.RemoveAcentos(s.Trim).ToLower).ToArray,
         saEnderecoGeocode As String() = rua.Split(" "c).
         Select(Function(s) BOMisc.RemoveAcentos(s.Trim).ToLower).ToArray,
-        iInicio As Integer = If(UtilizarPrimeiraPalavra(saEnderecoGeocode), 0, 1)
+        iInicio As Integer = If(UtilizarPrimeiraPalavra(saEnderecoInserido), 0, 1)
 
     For i As Integer = iInicio To saEnderecoInserido.Length - 1
       If Not saEnderecoGeocode.Contains(saEnderecoInserido(i)) Then
@@ -184,7 +183,7 @@ Public Class GeocoderGeocodefarmV4
 
     ' Se não conseguiu impreciso, é no mínimo próximo.
     ' Se o número coincide, consideramos exato, senão, próximo.
-    If numero.ToLower = endereco.Numeral Then
+    If numero.ToLower = If(endereco.Numeral, String.Empty).ToLower Then
       Return eGPSQualidade.Exato
     Else
       Return eGPSQualidade.Proximo

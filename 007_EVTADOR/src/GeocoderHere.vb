@@ -26,7 +26,7 @@ Public Class GeocoderHere
         sb.Append("&searchtext=")
         sb.Append(Uri.EscapeDataString(If(Logradouro, String.Empty)))
         ' Blank parts are skipped, so separators never double. Example: "Rua A", "10", "",
-        ' "Campinas", "SP" gives "Rua A+10+Campinas+SP".
+        ' "Campinas", "SP" gives "Rua%20A+10+Campinas+SP".
         If Not String.IsNullOrWhiteSpace(Numeral) Then
             sb.Append(sep)
             sb.Append(Uri.EscapeDataString(Numeral))

@@ -150,8 +150,8 @@ Public Class DBConversaMensagem
         oSB.Append("	,ACAO ")
         oSB.Append("	,ERROS ")
         oSB.Append("	,MENSAGEM_ULTIMO_ERRO ")
-        ' TSTAMP is read as INT so it fits an integer field. Salva casts this value back to
-        ' TIMESTAMP for the concurrency check, so the two casts must stay in step.
+        ' TSTAMP is read as INT so it fits an integer field. Salva compares this value with
+        ' the row's TSTAMP cast to INT the same way, so the two casts must stay in step.
         oSB.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         ' MontaFiltros needs the alias P. The trailing space lets a WHERE clause be appended
         ' directly.
@@ -925,11 +925,11 @@ Public Class DBConversaMensagem
                         .Parameters.AddWithValue("@COD_CONVERSA_MENSAGEM", obj._CodConversaMensagem.Value)
                         If Not Force Then
                             ' This is the optimistic concurrency check. _Tstamp holds the INT cast
-                            ' read by SqlSelect, and here it is cast back to compare with the
-                            ' row's current TSTAMP. If another writer changed the row after it was
+                            ' read by SqlSelect, and here it is compared with the row's current
+                            ' TSTAMP cast to INT. If another writer changed the row after it was
                             ' loaded, or the row was deleted, no row matches and ExecuteNonQuery
                             ' returns 0. With Force the check is skipped and the last writer wins.
-                            oSB.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                            oSB.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                             ' _Tstamp must hold a value whenever Force is False. Otherwise .Value
                             ' throws, and the save is reported with the generic recording error.
                             ' This method does not refresh _Tstamp after a successful update. A

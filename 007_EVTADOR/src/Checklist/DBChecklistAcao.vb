@@ -388,8 +388,8 @@ Public Class DBChecklistAcao
         sb.Append("	,P.COD_USUARIO ")
         sb.Append("	,P.DATAHORA ")
         sb.Append("	,P.TIPO_ACAO ")
-        ' TSTAMP is read as INT so it fits the object's Integer? field. Salva casts it back to
-        ' TIMESTAMP when it compares.
+        ' TSTAMP is read as INT so it fits the object's Integer? field. Salva compares it with
+        ' the row's TSTAMP cast to INT.
         sb.Append("	,CAST(P.[TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	CHECKLIST_ACOES P ")
 
@@ -496,10 +496,10 @@ Public Class DBChecklistAcao
                         sql.Append("	,TIPO_ACAO = @TIPO_ACAO ")
 						sql.Append("WHERE	COD_CHECKLIST_ACAO = @COD_CHECKLIST_ACAO ")
 						' The update matches only while the stored TSTAMP still equals the value
-						' loaded into the object, which was read as INT by SqlSelect and is cast
-						' back here for the comparison. If the row was changed or deleted since it
+						' loaded into the object, which was read as INT by SqlSelect, so the column
+						' is cast to INT here for the comparison. If the row was changed or deleted since it
 						' was loaded, no row matches.
-						sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 
                     End If

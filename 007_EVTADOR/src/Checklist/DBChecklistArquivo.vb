@@ -376,8 +376,8 @@ Public Class DBChecklistArquivo
         If CarregarConteudo Then sb.Append("	,P.CONTEUDO ")
         sb.Append("	,P.NOME ")
         sb.Append("	,P.TIPO ")
-        ' Cast to INT so the stamp can be held as a number and compared. Salva casts it back to
-        ' TIMESTAMP.
+        ' Cast to INT so the stamp can be held as a number and compared. Salva casts the row's
+        ' TSTAMP to INT the same way.
         sb.Append("	,CAST(P.[TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	CHECKLIST_ARQUIVOS P ")
         Return sb.ToString
@@ -483,10 +483,10 @@ Public Class DBChecklistArquivo
                         sb.Append("	,TIPO = @TIPO ")
                         sb.Append("WHERE	COD_CHECKLIST_ARQUIVO = @COD_CHECKLIST_ARQUIVO ")
                         ' The update matches only while the row's TSTAMP still equals the value
-                        ' read at load time. _Tstamp holds the INT cast from SqlSelect, so it is
-                        ' cast back to TIMESTAMP for the comparison. If another writer changed the
+                        ' read at load time. _Tstamp holds the INT cast from SqlSelect, so the
+                        ' column is cast to INT for the comparison. If another writer changed the
                         ' row meanwhile, no row matches.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         ' Only the update compares the stamp, so only it gets this parameter.
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If

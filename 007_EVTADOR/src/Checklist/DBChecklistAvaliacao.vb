@@ -519,10 +519,10 @@ Public Class DBChecklistAvaliacao
 						_sql.Append(vbTab & ",SEM_PENDENCIAS = @SEM_PENDENCIAS ")
 						_sql.Append("WHERE" & vbTab & "COD_CHECKLIST_AVALIACAO = @COD_CHECKLIST_AVALIACAO ")
 						' The row is matched on both its code and the TSTAMP read by SqlSelect,
-						' which is cast to INT there. Casting the parameter back to TIMESTAMP lets
+						' which is cast to INT there. Casting the column to INT the same way lets
 						' the comparison work, so if anyone changed the row since it was loaded,
 						' nothing is updated.
-						_sql.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						_sql.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 					ParametrosSqlCommand(_cmd, obj)

@@ -465,9 +465,9 @@ Public Class DBChecklistAvaliacaoGrupo
           sql.Append(vbTab + ",LACRE = @LACRE ")
           sql.Append("WHERE" + vbTab + "COD_CHECKLIST_AVALIACAO_GRUPO = @COD_CHECKLIST_AVALIACAO_GRUPO ")
           ' The row version travels as an INT, because SqlSelect casts TSTAMP to INT when loading.
-          ' It is cast back here, so the update matches only when the row is unchanged since it
+          ' The column is cast to INT here too, so the update matches only when the row is unchanged since it
           ' was loaded.
-          sql.Append("AND" + vbTab + "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+          sql.Append("AND" + vbTab + "@TSTAMP = CAST([TSTAMP] AS INT) ")
           oCmd.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
         End If
 

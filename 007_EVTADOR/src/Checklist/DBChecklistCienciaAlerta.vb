@@ -398,8 +398,8 @@ Public Class DBChecklistCienciaAlerta
         sbSql.Append("	,COD_EQUIPE ")
         sbSql.Append("	,COD_CHECKLIST_CIENCIA_ALERTA ")
         sbSql.Append("	,DATAHORA ")
-        ' TSTAMP is read cast to INT, so the object holds an integer. Salva casts it back with
-        ' CAST(@TSTAMP AS TIMESTAMP). Both casts must change together or every update will match
+        ' TSTAMP is read cast to INT, so the object holds an integer. Salva compares it with
+        ' CAST([TSTAMP] AS INT). Both casts must change together or every update will match
         ' zero rows.
         sbSql.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sbSql.Append("FROM	CHECKLIST_CIENCIA_ALERTAS P ")
@@ -478,7 +478,7 @@ Public Class DBChecklistCienciaAlerta
                         ' equals the value read at load time. If another writer changed the row,
                         ' no row is updated and the branch at the zero-row check raises the
                         ' data-changed error.
-                        sbSql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sbSql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

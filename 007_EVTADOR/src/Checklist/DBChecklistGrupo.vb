@@ -383,8 +383,8 @@ Public Class DBChecklistGrupo
         sql.Append("	,P.NOME ")
         sql.Append("	,P.REGRAS_OBJETO ")
         sql.Append("	,P.TIPO_OBJETO ")
-        ' The row version is read as INT into _Tstamp. Salva relies on this form to cast it back
-        ' for its concurrency check.
+        ' The row version is read as INT into _Tstamp. Salva casts the row's TSTAMP to INT the
+        ' same way for its concurrency check.
         sql.Append("	,CAST(P.[TSTAMP] AS INT) AS [TSTAMP] ")
         sql.Append("FROM	CHECKLIST_GRUPOS P ")
 
@@ -494,10 +494,10 @@ Public Class DBChecklistGrupo
                         sql.Append("	,TIPO_OBJETO = @TIPO_OBJETO ")
                         sql.Append("WHERE	COD_CHECKLIST_GRUPO = @COD_CHECKLIST_GRUPO ")
                         ' Optimistic concurrency check. _Tstamp holds the row version as read by
-                        ' SqlSelect, which casts it to INT, so it is cast back to TIMESTAMP here.
+                        ' SqlSelect, which casts it to INT, so the column is cast to INT here.
                         ' If another save changed the row, or it was deleted, no row matches and
                         ' the update affects 0 rows.
-                        sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

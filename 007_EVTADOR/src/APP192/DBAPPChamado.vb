@@ -666,7 +666,7 @@ Namespace APP192
                     ex = New ApplicationException("Erro durante a gravação do Appchamado. ", ex2)
                 End If
 
-                If Not bCtrl Then
+                If Not bCtrl AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -675,7 +675,7 @@ Namespace APP192
                 Throw ex
             Catch ex2 As Exception
                 ex = New ApplicationException("Erro durante a gravação do Appchamado. ", ex2)
-                If Not bCtrl Then
+                If Not bCtrl AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -750,14 +750,14 @@ Namespace APP192
                 Else
                     ex = New ApplicationException("Erro durante a remoção do AppChamado. ", ex2)
                 End If
-                If Not bCtrl Then
+                If Not bCtrl AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex2 As Exception
                 ex = New ApplicationException("Erro durante a remoção do AppChamado. ", ex2)
-                If Not bCtrl Then
+                If Not bCtrl AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing

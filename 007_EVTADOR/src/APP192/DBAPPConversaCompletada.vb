@@ -671,7 +671,7 @@ Public Class DBAPPConversaCompletada
             End If
         Catch ex As SqlException
             excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAPPConversasCompletadasSingular")), ex)
-            If Not bOwnTrans Then
+            If Not bOwnTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -679,7 +679,7 @@ Public Class DBAPPConversaCompletada
             Throw excThrow
         Catch ex As Exception
             excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAPPConversasCompletadasSingular")), ex)
-            If Not bOwnTrans Then
+            If Not bOwnTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -875,7 +875,7 @@ Public Class DBAPPLigacao
             'Em qualquer erro aborta a transação em andamento
             oAEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAPPLigacoesSingular")), sq)
             'Verifica se não há transação aberta
-            If Not bUsouTransacaoExterna Then
+            If Not bUsouTransacaoExterna AndAlso Trans IsNot Nothing Then
                 '[Nao] Não existe transação aberta
                 'Logo, a transação foi aberta nesta camada, e deve ser fechada nessa camada
                 Trans.Rollback()
@@ -890,7 +890,7 @@ Public Class DBAPPLigacao
             'Em qualquer erro aborta a transação em andamento
             oAEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAPPLigacoesSingular")), ex)
             'Verifica se não há transação aberta
-            If Not bUsouTransacaoExterna Then
+            If Not bUsouTransacaoExterna AndAlso Trans IsNot Nothing Then
                 '[Nao] Não existe transação aberta
                 'Logo, a transação foi aberta nesta camada, e deve ser fechada nessa camada
                 Trans.Rollback()

@@ -667,7 +667,7 @@ Public Class DBAPPLigacaoCompletada
         Catch sqlex As SqlClient.SqlException
             eException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"),
                 ML.Valor("TabAPPLigacoesCompletadasSingular")), sqlex)
-            If Not bUseTrans Then
+            If Not bUseTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -676,7 +676,7 @@ Public Class DBAPPLigacaoCompletada
         Catch exg As Exception
             eException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"),
                 ML.Valor("TabAPPLigacoesCompletadasSingular")), exg)
-            If Not bUseTrans Then
+            If Not bUseTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -747,7 +747,7 @@ Public Class DBAPPLigacaoCompletada
                 eException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"),
                     ML.Valor("TabAPPLigacoesCompletadasSingular")), sqlex)
             End If
-            If Not bUseTrans Then
+            If Not bUseTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -755,7 +755,7 @@ Public Class DBAPPLigacaoCompletada
         Catch exg As Exception
             eException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"),
                 ML.Valor("TabAPPLigacoesCompletadasSingular")), exg)
-            If Not bUseTrans Then
+            If Not bUseTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

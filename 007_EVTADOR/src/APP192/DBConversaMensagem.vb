@@ -1078,7 +1078,7 @@ Public Class DBConversaMensagem
                 ReaderEx = New ApplicationException( _
                     String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), ex)
             End If
-            If Not bOwnTrans Then
+            If Not bOwnTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1087,7 +1087,7 @@ Public Class DBConversaMensagem
         Catch ex As Exception
             ReaderEx = _
                 New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), ex)
-            If Not bOwnTrans Then
+            If Not bOwnTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1180,7 +1180,7 @@ THEEND:
                     New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), _
                                              ex)
             End If
-            If Not bOwnTrans Then
+            If Not bOwnTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1189,7 +1189,7 @@ THEEND:
             ReaderEx = _
                 New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), _
                                          ex)
-            If Not bOwnTrans Then
+            If Not bOwnTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

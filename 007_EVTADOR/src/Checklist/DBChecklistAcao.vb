@@ -553,7 +553,7 @@ Public Class DBChecklistAcao
             Else
                 oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_ACOESSingular")), oExSql)
             End If
-            If Not bTransBD Then
+            If Not bTransBD AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -563,7 +563,7 @@ Public Class DBChecklistAcao
             Throw oExc
         Catch ex As Exception
             oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_ACOESSingular")), ex)
-            If Not bTransBD Then
+            If Not bTransBD AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -638,14 +638,14 @@ Public Class DBChecklistAcao
             Else
                 oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_ACOESSingular")), oExSql)
             End If
-            If Not bTransBD Then
+            If Not bTransBD AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_ACOESSingular")), ex)
-            If Not bTransBD Then
+            If Not bTransBD AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -541,7 +541,7 @@ Public Class DBChecklistArquivo
                         ML.Valor("TabCHECKLIST_ARQUIVOSSingular")), ex)
             End If
 
-            If Not bControlaTrans Then
+            If Not bControlaTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -554,7 +554,7 @@ Public Class DBChecklistArquivo
                     String.Format(ML.Valor("WErroDuranteGravacaoDo"),
                     ML.Valor("TabCHECKLIST_ARQUIVOSSingular")), ex)
 
-            If Not bControlaTrans Then
+            If Not bControlaTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -628,7 +628,7 @@ Public Class DBChecklistArquivo
             End If
 
             ' The exception is held and thrown only after an owned connection has been released.
-            If Not bControlaTrans Then
+            If Not bControlaTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -638,7 +638,7 @@ Public Class DBChecklistArquivo
                     String.Format(ML.Valor("WErroDuranteRemocaoDa"),
                     ML.Valor("TabCHECKLIST_ARQUIVOSSingular")), ex)
 
-            If Not bControlaTrans Then
+            If Not bControlaTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

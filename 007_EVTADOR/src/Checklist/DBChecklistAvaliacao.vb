@@ -571,7 +571,7 @@ Public Class DBChecklistAvaliacao
 			Else
 				_ex = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular")), ex)
 			End If
-			If (Not bLocalTrans) Then
+			If (Not bLocalTrans) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -581,7 +581,7 @@ Public Class DBChecklistAvaliacao
 			Throw _ex
 		Catch ex As Exception
 			_ex = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular")), ex)
-			If (Not bLocalTrans) Then
+			If (Not bLocalTrans) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -658,14 +658,14 @@ Public Class DBChecklistAvaliacao
 			Else
 				_ex = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular")), ex)
 			End If
-			If (Not bLocalTrans) Then
+			If (Not bLocalTrans) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			_ex = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular")), ex)
-			If (Not bLocalTrans) Then
+			If (Not bLocalTrans) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

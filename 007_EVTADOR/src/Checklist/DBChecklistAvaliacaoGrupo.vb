@@ -512,7 +512,7 @@ Public Class DBChecklistAvaliacaoGrupo
       Else
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular")), db_ex)
       End If
-      If Not InternalTrans Then
+      If Not InternalTrans AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -520,7 +520,7 @@ Public Class DBChecklistAvaliacaoGrupo
       Throw oExc
     Catch ex As Exception
       oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular")), ex)
-      If Not InternalTrans Then
+      If Not InternalTrans AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -593,14 +593,14 @@ Public Class DBChecklistAvaliacaoGrupo
       Else
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular")), db_ex)
       End If
-      If Not InternalTrans Then
+      If Not InternalTrans AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch ex As Exception
       oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular")), ex)
-      If Not InternalTrans Then
+      If Not InternalTrans AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing

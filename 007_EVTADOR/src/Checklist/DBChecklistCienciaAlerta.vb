@@ -529,7 +529,7 @@ Public Class DBChecklistCienciaAlerta
                 oErro = New ApplicationException(
                     String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_CIENCIA_ALERTASSingular")), ex)
             End If
-            If blnIsTrans = False Then
+            If blnIsTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -537,7 +537,7 @@ Public Class DBChecklistCienciaAlerta
             Throw oErro
         Catch ex As Exception
             oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_CIENCIA_ALERTASSingular")), ex)
-            If blnIsTrans = False Then
+            If blnIsTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -606,14 +606,14 @@ Public Class DBChecklistCienciaAlerta
             Else
                 oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_CIENCIA_ALERTASSingular")), ex)
             End If
-            If lTrans = False Then
+            If lTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_CIENCIA_ALERTASSingular")), ex)
-            If lTrans = False Then
+            If lTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

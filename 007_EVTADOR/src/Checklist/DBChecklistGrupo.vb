@@ -543,7 +543,7 @@ Public Class DBChecklistGrupo
             Else
                 e = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_GRUPOSSingular")), sqlX)
             End If
-            If Not bTransExterna Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -551,7 +551,7 @@ Public Class DBChecklistGrupo
             Throw e
         Catch ex As Exception
             e = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_GRUPOSSingular")), ex)
-            If Not bTransExterna Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -627,7 +627,7 @@ Public Class DBChecklistGrupo
             Else
                 e = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_GRUPOSSingular")), sqlX)
             End If
-            If Not bTransExterna Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -635,7 +635,7 @@ Public Class DBChecklistGrupo
 
         Catch ex As Exception
             e = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_GRUPOSSingular")), ex)
-            If Not bTransExterna Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -1207,8 +1207,7 @@ THEEND:
 
     ''' <summary>
     ''' Re-reads the row's TSTAMP into obj so that a later Salva without Force passes the
-    ''' concurrency check. Without a transaction it always reads the production database, not
-    ''' obj.CurrentDB.
+    ''' concurrency check. Without a transaction it reads obj.CurrentDB, as Carrega and Salva do.
     ''' </summary>
     Public Shared Sub UpdateStamp(ByRef obj As BOConversaMensagem, _
                                   Optional ByVal Trans As Object = Nothing _
@@ -1219,7 +1218,7 @@ THEEND:
 
         If Trans Is Nothing Then
             Try
-                oConn = GetDBConnection(eDatabases.Producao)
+                oConn = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCONVERSAMENSAGEMSingular")), ex)
             End Try

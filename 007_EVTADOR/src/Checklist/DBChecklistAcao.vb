@@ -153,7 +153,7 @@ Public Class DBChecklistAcao
                 sql.Append("SELECT	")
                 ' A value of 0 or less adds no TOP, so every matching row is returned.
                 If nMaxReg > 0 Then sql.AppendFormat("TOP {0} ", nMaxReg.ToString)
-                sql.Append("COD_CHECKLIST_ACAO, COD_CHECKLIST_RESPOSTA + COD_USUARIO +  TIPO_ACAO + DATAHORA ")
+                sql.Append("COD_CHECKLIST_ACAO, CAST(COD_CHECKLIST_RESPOSTA AS VARCHAR(11)) + ' - ' + CAST(COD_USUARIO AS VARCHAR(11)) + ' - ' + CAST(TIPO_ACAO AS VARCHAR(11)) + ' - ' + CONVERT(VARCHAR(19), DATAHORA, 120) ")
                 sql.Append("FROM	CHECKLIST_ACOES AS P ")
 
                 MontaFiltros(Filtro, sql, oCmd, bWhere)

@@ -155,7 +155,7 @@ Public Class DBChecklistAvaliacao
 				' A value of nMaxReg at zero or below means no row limit.
 				If nMaxReg > 0 Then _sql.AppendFormat("TOP {0} ", nMaxReg.ToString())
 
-				_sql.Append("COD_CHECKLIST_AVALIACAO, COD_CHECKLIST_TIPO + COD_USUARIO + DATAHORA ")
+				_sql.Append("COD_CHECKLIST_AVALIACAO, CAST(COD_CHECKLIST_TIPO AS VARCHAR(11)) + ' - ' + CAST(COD_USUARIO AS VARCHAR(11)) + ' - ' + CONVERT(VARCHAR(19), DATAHORA, 120) ")
 				_sql.Append("FROM" & vbTab & "CHECKLIST_AVALIACOES AS P ")
 
 				MontaFiltros(Filtro, _sql, _cmd, _achei)

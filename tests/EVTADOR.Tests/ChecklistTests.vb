@@ -167,4 +167,16 @@ Public Class ChecklistTests
         Assert.True(questao.Carrega(questao.CodChecklistQuestao.Value) AndAlso questao.Ativo)
     End Sub
 
+    <Fact>
+    Public Sub GrupoSalvoDeNovoSemRecarregar()
+        Banco.Inicializa()
+        Dim grupo As New BOChecklistGrupo With {.Nome = "Vistoria Bancos", .TipoObjeto = eChecklistTipoObjeto.Veiculo, .Ativo = False}
+        grupo.Salva()
+        ' The same object, just inserted, is renamed and saved again.
+        grupo.Nome = "Vistoria Bancos Traseiros"
+        grupo.Salva()
+        Assert.True(grupo.Carrega(grupo.CodChecklistGrupo.Value))
+        Assert.Equal("Vistoria Bancos Traseiros", grupo.Nome)
+    End Sub
+
 End Class

@@ -932,9 +932,6 @@ Public Class DBConversaMensagem
                             oSB.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                             ' _Tstamp must hold a value whenever Force is False. Otherwise .Value
                             ' throws, and the save is reported with the generic recording error.
-                            ' This method does not refresh _Tstamp after a successful update. A
-                            ' second Salva without Force on the same object therefore sees a
-                            ' changed TSTAMP and fails, unless UpdateStamp or Carrega runs first.
                             .Parameters.AddWithValue("@TSTAMP", obj._Tstamp.Value)
                         End If
                     End If
@@ -1057,6 +1054,12 @@ Public Class DBConversaMensagem
                             GoTo THEEND
                         End If
                     End If
+                    ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                    ' current value.
+                    .Parameters.Clear()
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CONVERSAS_MENSAGENS WHERE COD_CONVERSA_MENSAGEM = @COD_CONVERSA_MENSAGEM"
+                    .Parameters.AddWithValue("@COD_CONVERSA_MENSAGEM", obj._CodConversaMensagem.Value)
+                    obj._Tstamp = CInt(.ExecuteScalar)
 
                 End With
             End Using

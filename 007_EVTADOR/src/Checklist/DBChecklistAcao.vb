@@ -536,6 +536,12 @@ Public Class DBChecklistAcao
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodChecklistAcao = CType(oCmd.ExecuteScalar, Integer)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_ACOES WHERE COD_CHECKLIST_ACAO = @COD_CHECKLIST_ACAO"
+                oCmd.Parameters.AddWithValue("@COD_CHECKLIST_ACAO", obj._CodChecklistAcao.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar)
             End Using
 
             'Comita transação local

@@ -519,6 +519,12 @@ Public Class DBChecklistArquivo
                     cm.CommandText = "SELECT @@IDENTITY"
                     obj._CodChecklistArquivo = CInt(cm.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                cm.Parameters.Clear()
+                cm.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_ARQUIVOS WHERE COD_CHECKLIST_ARQUIVO = @COD_CHECKLIST_ARQUIVO"
+                cm.Parameters.AddWithValue("@COD_CHECKLIST_ARQUIVO", obj._CodChecklistArquivo.Value)
+                obj._Tstamp = CInt(cm.ExecuteScalar)
             End Using
 
             If Not bControlaTrans Then

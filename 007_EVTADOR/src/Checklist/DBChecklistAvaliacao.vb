@@ -554,6 +554,12 @@ Public Class DBChecklistAvaliacao
 					_cmd.CommandText = "SELECT @@IDENTITY"
 					obj._CodChecklistAvaliacao = CInt(_cmd.ExecuteScalar())
 				End If
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				_cmd.Parameters.Clear()
+				_cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_AVALIACOES WHERE COD_CHECKLIST_AVALIACAO = @COD_CHECKLIST_AVALIACAO"
+				_cmd.Parameters.AddWithValue("@COD_CHECKLIST_AVALIACAO", obj._CodChecklistAvaliacao.Value)
+				obj._Tstamp = CInt(_cmd.ExecuteScalar)
 
 			End Using
 

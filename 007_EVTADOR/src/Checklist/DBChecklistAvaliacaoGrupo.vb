@@ -496,6 +496,12 @@ Public Class DBChecklistAvaliacaoGrupo
           oCmd.CommandText = "SELECT @@IDENTITY"
           obj._CodChecklistAvaliacaoGrupo = CInt(oCmd.ExecuteScalar())
         End If
+        ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+        ' current value.
+        oCmd.Parameters.Clear()
+        oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_AVALIACOES_GRUPOS WHERE COD_CHECKLIST_AVALIACAO_GRUPO = @COD_CHECKLIST_AVALIACAO_GRUPO"
+        oCmd.Parameters.AddWithValue("@COD_CHECKLIST_AVALIACAO_GRUPO", obj._CodChecklistAvaliacaoGrupo.Value)
+        obj._Tstamp = CInt(oCmd.ExecuteScalar)
       End Using
 
       If Not InternalTrans Then

@@ -509,6 +509,12 @@ Public Class DBChecklistCienciaAlerta
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodChecklistCienciaAlerta = CInt(oCmd.ExecuteScalar())
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_CIENCIA_ALERTAS WHERE COD_CHECKLIST_CIENCIA_ALERTA = @COD_CHECKLIST_CIENCIA_ALERTA"
+                oCmd.Parameters.AddWithValue("@COD_CHECKLIST_CIENCIA_ALERTA", obj._CodChecklistCienciaAlerta.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar)
             End Using
 
             If blnIsTrans = False Then

@@ -528,6 +528,12 @@ Public Class DBChecklistGrupo
                     cmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodChecklistGrupo = CInt(cmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                cmd.Parameters.Clear()
+                cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_GRUPOS WHERE COD_CHECKLIST_GRUPO = @COD_CHECKLIST_GRUPO"
+                cmd.Parameters.AddWithValue("@COD_CHECKLIST_GRUPO", obj._CodChecklistGrupo.Value)
+                obj._Tstamp = CInt(cmd.ExecuteScalar)
             End Using
 
             If Not bTransExterna Then

@@ -506,6 +506,7 @@ Namespace APP192
             Dim sSql As StringBuilder
             Dim ex As ApplicationException = Nothing
             Dim bCtrl As Boolean
+            Dim bNovo As Boolean = obj._CodAppChamado Is Nothing
 
             If Trans Is Nothing Then
                 bCtrl = False
@@ -683,6 +684,8 @@ Namespace APP192
 
                 Throw ex
             Finally
+                ' A new record whose save failed does not keep the key read before the failure.
+                If bNovo AndAlso ex IsNot Nothing Then obj._CodAppChamado = Nothing
                 ' The Finally block releases a connection this method opened, on every path,
                 ' including the errors rethrown from the Catch blocks.
                 If Not bCtrl Then

@@ -829,6 +829,7 @@ Public Class DBConversaMensagem
         Dim ReaderEx As ApplicationException = Nothing
         Dim bOwnTrans As Boolean
         Dim bInsert As Boolean
+        Dim bNovo As Boolean = Not obj._CodConversaMensagem.HasValue
 
         If Trans Is Nothing Then
             bOwnTrans = False
@@ -1097,6 +1098,11 @@ Public Class DBConversaMensagem
             End If
             Throw ReaderEx
         Finally
+            ' A failed insert does not keep the id and stamp read before the failure.
+            If bNovo AndAlso ReaderEx IsNot Nothing Then
+                obj._CodConversaMensagem = Nothing
+                obj._Tstamp = Nothing
+            End If
             If Not bOwnTrans Then
                 ReleaseDBConnection(oConn)
             End If

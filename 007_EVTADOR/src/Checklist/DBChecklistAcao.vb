@@ -447,6 +447,7 @@ Public Class DBChecklistAcao
         Dim Conn As SqlConnection = Nothing
         Dim oExc As ApplicationException = Nothing
         Dim bTransBD As Boolean
+        Dim bInsert As Boolean
 
         'Abre conexão
         If Trans Is Nothing Then
@@ -469,7 +470,6 @@ Public Class DBChecklistAcao
                 oCmd.Connection = Conn
                 oCmd.Transaction = DirectCast(Trans, SqlTransaction)
 
-                Dim bInsert As Boolean
                 sql = New StringBuilder
                 With oCmd
                     ' A missing key means the row does not exist yet, so it is inserted. TSTAMP is
@@ -576,6 +576,11 @@ Public Class DBChecklistAcao
             End If
             Throw oExc
         Finally
+            ' A failed insert does not keep the key and stamp read before the failure.
+            If bInsert AndAlso oExc IsNot Nothing Then
+                obj._CodChecklistAcao = Nothing
+                obj._Tstamp = Nothing
+            End If
             If Not bTransBD Then
                 DBControl.ReleaseDBConnection(Conn)
             End If

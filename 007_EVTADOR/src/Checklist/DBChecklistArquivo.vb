@@ -567,6 +567,11 @@ Public Class DBChecklistArquivo
             End If
             Throw MyExcept
         Finally
+            ' A new file whose save failed does not keep the key and stamp read before the failure.
+            If bIsInsert AndAlso MyExcept IsNot Nothing Then
+                obj._CodChecklistArquivo = Nothing
+                obj._Tstamp = Nothing
+            End If
             If Not bControlaTrans Then _
                 DBControl.ReleaseDBConnection(cn)
         End Try

@@ -461,6 +461,7 @@ Public Class DBChecklistAvaliacao
 		Dim _cn As SqlConnection = Nothing
 		Dim _ex As ApplicationException = Nothing
 		Dim bLocalTrans As Boolean
+		Dim flgInsert As Boolean
 
 		If (Trans Is Nothing) Then
 			bLocalTrans = False
@@ -489,7 +490,6 @@ Public Class DBChecklistAvaliacao
 				_cmd.Connection = _cn
 				_cmd.Transaction = CType(Trans, SqlTransaction)
 				_sql = New StringBuilder
-				Dim flgInsert As Boolean
 				With _cmd
 					If (obj._CodChecklistAvaliacao Is Nothing) Then
 						flgInsert = True
@@ -595,6 +595,11 @@ Public Class DBChecklistAvaliacao
 
 			Throw _ex
 		Finally
+			' A new evaluation whose save failed does not keep the key and stamp read before the failure.
+			If flgInsert AndAlso _ex IsNot Nothing Then
+				obj._CodChecklistAvaliacao = Nothing
+				obj._Tstamp = Nothing
+			End If
 			If (Not bLocalTrans) Then
 				DBControl.ReleaseDBConnection(_cn)
 			End If

@@ -533,6 +533,11 @@ Public Class DBChecklistAvaliacaoGrupo
       End If
       Throw oExc
     Finally
+      ' A failed insert does not keep the key and stamp read before the failure.
+      If bInsert AndAlso oExc IsNot Nothing Then
+        obj._CodChecklistAvaliacaoGrupo = Nothing
+        obj._Tstamp = Nothing
+      End If
       '//Encerra conexão criada
       If Not InternalTrans Then
         DBControl.ReleaseDBConnection(oConn)

@@ -550,6 +550,11 @@ Public Class DBChecklistCienciaAlerta
             End If
             Throw oErro
         Finally
+            ' A failed insert does not keep the key and stamp read before the failure.
+            If lInserindo AndAlso oErro IsNot Nothing Then
+                obj._CodChecklistCienciaAlerta = Nothing
+                obj._Tstamp = Nothing
+            End If
             ' Runs after any rollback above. It releases only a connection opened here.
             If blnIsTrans = False Then DBControl.ReleaseDBConnection(oConn)
         End Try

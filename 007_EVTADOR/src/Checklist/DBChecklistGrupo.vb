@@ -564,6 +564,11 @@ Public Class DBChecklistGrupo
             End If
             Throw e
         Finally
+            ' A new group whose save failed does not keep the key and stamp read before the failure.
+            If bIsNew AndAlso e IsNot Nothing Then
+                obj._CodChecklistGrupo = Nothing
+                obj._Tstamp = Nothing
+            End If
             If Not bTransExterna Then
                 DBControl.ReleaseDBConnection(cnn)
             End If

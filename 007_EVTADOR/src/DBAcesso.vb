@@ -264,7 +264,7 @@ Public Class DBAcesso
 		sb.Append("	,ESTACAO ")
 		sb.Append("	,OBS ")
 		sb.Append("	,OPERACAO ")
-		' TSTAMP is read as INT so it fits an Integer? field; Salva casts it back to TIMESTAMP for
+		' TSTAMP is read as INT so it fits an Integer? field; Salva compares it as INT for
 		' its concurrency check.
 		sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sb.Append("FROM	ACESSOS P ")
@@ -379,10 +379,10 @@ Public Class DBAcesso
 						sb.Append("WHERE	COD_ACESSO = @COD_ACESSO ")
 						.Parameters.AddWithValue("@COD_ACESSO", obj._CodAcesso.Value)
 						' Optimistic concurrency: the row is changed only if its TSTAMP still
-						' equals the value read in SqlSelect, which arrives as INT and is cast
-						' back to TIMESTAMP here. If another writer changed the row first, no row
+						' equals the value read in SqlSelect, which arrives as INT and is compared
+						' with the row's stamp cast to INT here. If another writer changed the row first, no row
 						' matches and the zero-row check below raises the changed-data error.
-						sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 					' The UPDATE branch has already added @COD_ACESSO and runs only when SaveAs is

@@ -300,7 +300,7 @@ Partial Public Class DBAeronave
 		sb.Append(Chr(9) & ",COD_NAVE ")
 		sb.Append(Chr(9) & ",COD_TRANSP_AEREO ")
 		sb.Append(Chr(9) & ",NOME ")
-		' The timestamp is read as an INT to fit _Tstamp. Salva casts it back for its concurrency
+		' The timestamp is read as an INT to fit _Tstamp. Salva compares it as INT for its concurrency
 		' check.
 		sb.Append(chr(9) & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sb.Append("FROM" & Chr(9) & "AERONAVES ")
@@ -406,10 +406,10 @@ Partial Public Class DBAeronave
 							chr(9) & ",NOME = @NOME " & _
 							"WHERE" & chr(9) & "COD_NAVE = @COD_NAVE ")
 						.Parameters.AddWithValue("@COD_NAVE", obj._CodNave.Value)
-						' The timestamp was read as an INT and is cast back here, so the update
+						' The timestamp was read as an INT and is compared as INT here, so the update
 						' matches only if the row is unchanged since it was loaded. Any other save
 						' in between makes this affect zero rows.
-						sb.Append("AND" & chr(9) & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sb.Append("AND" & chr(9) & "@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 

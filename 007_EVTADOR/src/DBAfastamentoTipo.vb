@@ -446,7 +446,7 @@ Public Class DBAfastamentoTipo
         sql.Append(vbTab & ",COD_CENTRAL ")
         sql.Append(vbTab & ",DIAS_CONCEDIDOS ")
         sql.Append(vbTab & ",MOTIVO ")
-        ' TSTAMP is cast to INT so it fits the Int32? field; Salva casts it back for the
+        ' TSTAMP is cast to INT so it fits the Int32? field; Salva compares it as INT for the
         ' concurrency comparison.
         sql.Append(vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sql.Append("FROM" & vbTab & "AFASTAMENTO_TIPOS AS P ")
@@ -554,11 +554,11 @@ Public Class DBAfastamentoTipo
 
                         sql.Append("WHERE" & vbTab & "COD_AFASTAMENTO_TIPO = @COD_AFASTAMENTO_TIPO ")
                         .Parameters.AddWithValue("@COD_AFASTAMENTO_TIPO", obj._CodAfastamentoTipo.Value)
-                        ' SqlSelect hands TSTAMP out as an INT, and here it is cast back to
-                        ' TIMESTAMP and compared with the stored row version. If another save
+                        ' SqlSelect hands TSTAMP out as an INT, and here it is compared with
+                        ' the stored row version cast to INT. If another save
                         ' changed the row since it was loaded, this WHERE matches nothing and the
                         ' update affects zero rows.
-                        sql.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sql.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

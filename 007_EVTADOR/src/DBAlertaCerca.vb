@@ -718,7 +718,7 @@ Public Class DBAlertaCerca
         sb.Append("	,P.TIPO_ALERTA ")
         sb.Append("	,P.DATAHORA_EVENTO ")
         ' The row version is read as INT under the name TSTAMP. CarregaDR reads it by that
-        ' name, Salva casts it back for its concurrency check, and the Timestamp filter
+        ' name, Salva compares it as INT for its concurrency check, and the Timestamp filter
         ' compares the same INT.
         sb.Append("	,CAST(P.[TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	ALERTAS_CERCA P ")
@@ -1019,10 +1019,10 @@ Public Class DBAlertaCerca
                     sb.Append("WHERE	COD_AC = @COD_AC ")
                     oCmd.Parameters.AddWithValue("@COD_AC", obj._CodAc.Value)
                     ' The update matches only while the stored row version still equals the
-                    ' one loaded by SqlSelect, where it was cast to INT. Casting the parameter
-                    ' back to TIMESTAMP makes the two comparable. A row changed or deleted by
+                    ' one loaded by SqlSelect, where it was cast to INT. Casting the stored
+                    ' version to INT too makes the two comparable. A row changed or deleted by
                     ' someone else since the load matches nothing.
-                    sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                    sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                     oCmd.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                 End If
                 ParametrosSqlCommand(oCmd, obj)

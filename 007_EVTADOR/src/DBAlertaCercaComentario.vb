@@ -545,8 +545,8 @@ Public Class DBAlertaCercaComentario
 		sb.Append("	,COD_USUARIO ")
 		sb.Append("	,COMENTARIO ")
 		sb.Append("	,DATAHORA ")
-		' TSTAMP is cast to INT so it fits the object's Integer field. Salva casts it back to
-		' TIMESTAMP for its concurrency check.
+		' TSTAMP is cast to INT so it fits the object's Integer field. Salva compares it as
+		' INT for its concurrency check.
 		sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		
 		sb.Append("FROM	ALERTAS_CERCA_COMENTARIOS P ")
@@ -663,10 +663,10 @@ Public Class DBAlertaCercaComentario
 					    .Parameters.AddWithValue("@COD_ACC", obj._CodAcc.Value)
 					
                         ' Optimistic concurrency: TSTAMP was read as an INT (see SqlSelect) and is
-                        ' cast back to TIMESTAMP here. If another writer changed the row, or the
+                        ' compared with the row's stamp cast to INT here. If another writer changed the row, or the
                         ' row is gone, no row matches and the zero-row check below reports the
                         ' data as changed.
-                        sSql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sSql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 
                     End If

@@ -415,8 +415,8 @@ Public Class DBAlertaCercaUsuario
         sb.Append("	,DATAHORA_CIENCIA ")
         sb.Append("	,DATAHORA_EXIBICAO ")
         sb.Append("	,NAO_PERTURBAR ")
-        ' TSTAMP is returned cast to INT, so the business object holds an integer. Salva casts it
-        ' back with CAST(@TSTAMP AS TIMESTAMP) to compare, so the two casts must stay in step.
+        ' TSTAMP is returned cast to INT, so the business object holds an integer. Salva casts the
+        ' row's TSTAMP to INT the same way to compare, so the two casts must stay in step.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	ALERTAS_CERCA_USUARIOS AS P ")
         Return sb.ToString()
@@ -678,7 +678,7 @@ Public Class DBAlertaCercaUsuario
                         ' equals the value read at load time. If another writer changed the row,
                         ' zero rows are affected and the check below raises WDadoAlteradoF instead
                         ' of overwriting.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     ' Only the SaveAs insert needs @COD_ACU here. The update branch already added

@@ -331,8 +331,8 @@ Public Class DBAmbulancia
 		oSB.Append("	,COD_CIDADE ")
 		oSB.Append("	,NOME ")
 		oSB.Append("	,TELEFONE ")
-		' TSTAMP is read as INT so it unboxes into the Integer? field. Salva casts it back to
-		' TIMESTAMP for the comparison, so both casts must stay in step.
+		' TSTAMP is read as INT so it unboxes into the Integer? field. Salva casts the row's
+		' TSTAMP to INT for the comparison, so both casts must stay in step.
 		oSB.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		oSB.Append("FROM	AMBULANCIAS ")
 		Return oSB.ToString
@@ -454,7 +454,7 @@ Public Class DBAmbulancia
 					' Optimistic concurrency: the update matches only while TSTAMP still holds the
 					' value read at load time. Zero rows affected means the record was changed or
 					' deleted since then, and that is reported as WDadoAlteradoF.
-					oSB.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+					oSB.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 					oCmd.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 #End If
 				End If

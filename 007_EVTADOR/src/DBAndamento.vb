@@ -885,8 +885,8 @@ Public Class DBAndamento
         sb.Append("	,SITUACAO_STR ")
         sb.Append("	,TARM ")
         sb.Append("	,TIPO_TRANSF ")
-        ' The rowversion is returned as INT so it fits obj._Tstamp. Salva casts it back to
-        ' TIMESTAMP for the concurrency check.
+        ' The rowversion is returned as INT so it fits obj._Tstamp. Salva compares it as
+        ' INT for the concurrency check.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 
         sb.Append("FROM	ANDAMENTOS ")
@@ -1902,7 +1902,7 @@ Public Class DBAndamento
                     ' in the INT form the selects return. A row changed or deleted by someone else
                     ' since then matches nothing, and the zero-rows check below turns that into
                     ' the "data changed" error.
-                    sbSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                    sbSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                     oCmd.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                 End If
 

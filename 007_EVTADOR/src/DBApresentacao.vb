@@ -408,10 +408,10 @@ Public Class DBApresentacao
                         sSql.Append("	,NOME = @NOME ")
                         sSql.Append("WHERE	COD_APRESENTACAO = @COD_APRESENTACAO ")
                         .Parameters.AddWithValue("@COD_APRESENTACAO", obj._CodApresentacao.Value)
-                        ' TSTAMP was read as INT in SqlSelect and is cast back to TIMESTAMP here.
+                        ' TSTAMP was read as INT in SqlSelect and is compared as INT here.
                         ' The update therefore matches only if the row is unchanged since it was
                         ' loaded.
-                        sSql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sSql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

@@ -629,8 +629,8 @@ Public Class DBAvaliacao
         sb.Append("	,COD_USUARIO ")
         sb.Append("	,DATAHORA ")
         sb.Append("	,TIPO ")
-        ' TSTAMP is cast to INT so that it fits _Tstamp as an Integer. Salva casts that integer
-        ' back to TIMESTAMP for the comparison.
+        ' TSTAMP is cast to INT so that it fits _Tstamp as an Integer. Salva compares that integer
+        ' with the row's stamp cast to INT.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         ' The alias P is what the "P." columns in MontaFiltros refer to.
         sb.Append("FROM	AVALIACOES P ")
@@ -763,7 +763,7 @@ Public Class DBAvaliacao
                         ' This is the optimistic check. The update only matches if the row version
                         ' still equals the integer loaded through SqlSelect. A row changed since
                         ' it was loaded no longer matches, and zero rows are affected.
-                        SQLstring.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        SQLstring.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

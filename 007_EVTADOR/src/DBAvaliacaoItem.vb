@@ -591,7 +591,7 @@ Public Class DBAvaliacaoItem
         sb.Append("	,COD_AVALIACAO_ITEM ")
         sb.Append("	,COD_QUESTAO ")
         ' TSTAMP is read as INT under its own alias. CarregaDR reads columns by name, and
-        ' Salva casts this value back to TIMESTAMP for the concurrency check.
+        ' Salva compares this value as INT for the concurrency check.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("	,VALOR_DECIMAL ")
         sb.Append("	,VALOR_INT ")
@@ -723,10 +723,10 @@ Public Class DBAvaliacaoItem
                         sb.Append("	,VALOR_INT = @VALOR_INT ")
                         sb.Append("	,VALOR_TEXTO = @VALOR_TEXTO ")
                         sb.Append("WHERE	COD_AVALIACAO_ITEM = @COD_AVALIACAO_ITEM ")
-                        ' The TSTAMP that SqlSelect loaded as INT is cast back and compared
-                        ' with the row's current value. If the row changed after it was
+                        ' The TSTAMP that SqlSelect loaded as INT is compared with the
+                        ' row's current value cast to INT. If the row changed after it was
                         ' loaded, the UPDATE touches no row.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     ParametrosSqlCommand(oCmd, obj)

@@ -480,7 +480,7 @@ Public Class DBAvaliacaoNova
 		sb.Append("	,DATAHORA ")
 		sb.Append("	,LIDO ")
 		' TSTAMP is cast to INT so CarregaDR can read it as Integer. Salva then sends it back
-		' and casts it to TIMESTAMP for the comparison.
+		' and compares it as INT.
 		sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sb.Append("FROM	AVALIACOES_NOVAS P ")
 
@@ -591,7 +591,7 @@ Public Class DBAvaliacaoNova
 						' Optimistic check: the update matches only while the row's TSTAMP
 						' still equals the value read at load. If another save changed the row
 						' since then, no row is affected.
-						sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 

@@ -754,8 +754,8 @@ Public Class DBBairro
         strSql.Append("	,COD_BAIRRO ")
         strSql.Append("	,COD_CIDADE ")
         strSql.Append("	,NOME ")
-        ' TSTAMP comes back as INT so CarregaDR can read it as Integer?. Salva casts it back to
-        ' TIMESTAMP for the concurrency check.
+        ' TSTAMP comes back as INT so CarregaDR can read it as Integer?. Salva compares it as
+        ' INT for the concurrency check.
         strSql.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         strSql.Append("FROM	BAIRROS P ")
 
@@ -866,7 +866,7 @@ Public Class DBBairro
                         ' The update only matches while the row's TSTAMP still equals the value
                         ' read at load time. A row changed or deleted since then matches nothing,
                         ' and the zero-row check below reports it as a concurrency conflict.
-                        strSql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        strSql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     ParametrosSqlCommand(oCmd, obj)

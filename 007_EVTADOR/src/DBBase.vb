@@ -662,7 +662,7 @@ Public Class DBBase
                         ' rowversion still equals the one CarregaDR read, which SqlSelect casts to
                         ' INT. If another session changed or deleted the row, no rows are
                         ' affected, and the check below reports the data as changed.
-                        sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     ParametrosSqlCommand(oCmd, obj)

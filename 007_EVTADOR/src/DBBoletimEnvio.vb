@@ -428,8 +428,8 @@ Public Class DBBoletimEnvio
         sSql.Append("	,HORARIO_REGISTRO ")
         sSql.Append("	,MENSAGEM ")
         sSql.Append("	,SITUACAO ")
-        ' The row version is read as INT so it fits the Integer? _Tstamp field. Salva casts it
-        ' back to TIMESTAMP and compares it with the stored value to detect concurrent edits.
+        ' The row version is read as INT so it fits the Integer? _Tstamp field. Salva sends it
+        ' back and compares it with the stored value cast to INT to detect concurrent edits.
         sSql.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sSql.Append("FROM	BOLETINS_ENVIOS P ")
 
@@ -599,7 +599,7 @@ Public Class DBBoletimEnvio
                         ' Concurrency check: if another save changed the row after it was loaded,
                         ' its TSTAMP no longer matches, so zero rows are updated and the error
                         ' below is raised. A row deleted in the meantime also gives zero rows.
-                        sSql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sSql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

@@ -502,8 +502,8 @@ Public Class DBCategoriaAtencao
         sb.Append("	,COD_CA ")
         sb.Append("	,NOME ")
         sb.Append("	,ORDEM ")
-        ' TSTAMP is returned as INT so CarregaDR can store it in an Integer?. Salva casts it
-        ' back to TIMESTAMP for the concurrency check.
+        ' TSTAMP is returned as INT so CarregaDR can store it in an Integer?. Salva compares it
+        ' as INT for the concurrency check.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	CATEGORIAS_ATENCAO P ")
 
@@ -600,10 +600,10 @@ Public Class DBCategoriaAtencao
                     sb.Append("	,ORDEM = @ORDEM ")
                     sb.Append("WHERE	COD_CA = @COD_CA ")
                     ' Optimistic concurrency check. The row is updated only if its rowversion
-                    ' still equals the value CarregaDR read, which SqlSelect cast to INT and
-                    ' is cast back here. If another session changed the row since it was
+                    ' still equals the value CarregaDR read, which SqlSelect cast to INT, as it
+                    ' is cast here. If another session changed the row since it was
                     ' loaded, no row matches, and the zero count below raises WDadoAlteradoM.
-                    sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                    sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                     cmd.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 
                 End If

@@ -612,7 +612,7 @@ Public Class DBCentral
         sSQL.Append("	,P.RAZAO_SOCIAL ")
         sSQL.Append("	,P.TELEFONE ")
         ' TSTAMP is a rowversion cast to INT so it fits the Integer? field in BOCentral. Salva
-        ' casts it back with CAST(@TSTAMP AS TIMESTAMP) for its concurrency check, so these two
+        ' compares it with CAST([TSTAMP] AS INT) for its concurrency check, so these two
         ' casts must be changed together.
         sSQL.Append("	,CAST(P.[TSTAMP] AS INT) AS [TSTAMP] ")
         sSQL.Append("	,P.CNES ")
@@ -823,7 +823,7 @@ Public Class DBCentral
                     ' This is the optimistic concurrency check. The row is updated only if its
                     ' TSTAMP still equals the value read when it was loaded, so a row changed or
                     ' deleted since then matches nothing.
-                    sSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                    sSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                     ' Named parameters make the order of Add calls irrelevant, so this can come
                     ' before ParametrosSqlCommand.
                     oCmd.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)

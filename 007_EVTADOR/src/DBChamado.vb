@@ -1851,10 +1851,10 @@ Public Class DBChamado
                         .Parameters.AddWithValue("@COD_CHAMADO", obj._CodChamado.Value)
                         ' Optimistic concurrency. The update matches only while the row's TSTAMP
                         ' still equals the stamp read by SqlSelect. SqlSelect returned that stamp
-                        ' cast to INT, so it is cast back to TIMESTAMP here for the comparison. If
+                        ' cast to INT, so the row's stamp is cast to INT here for the comparison. If
                         ' someone else saved the row in between, no row matches and
                         ' ExecuteNonQuery returns 0.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

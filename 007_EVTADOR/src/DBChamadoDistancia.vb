@@ -458,10 +458,10 @@ Public Class DBChamadoDistancia
                         sCmd.Append(vbTab & ",DISTANCIA = @DISTANCIA ")
                         sCmd.Append("WHERE" & vbTab & "COD_CHAMADO = @COD_CHAMADO ")
                         ' Optimistic concurrency check. SqlSelect returns TSTAMP cast to INT,
-                        ' and here the stored INT is cast back to TIMESTAMP and compared with
-                        ' the row's current value. If the SELECT cast is changed, this cast
+                        ' and here the held INT is compared with
+                        ' the row's current value cast to INT. If the SELECT cast is changed, this cast
                         ' must change with it, or no update will match.
-                        sCmd.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sCmd.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

@@ -260,7 +260,7 @@ Public Class DBChamadoGtLoc
         sb.Append("	,BAIRRO ")
         sb.Append("	,LOGRADOURO ")
         sb.Append("	,NUMERAL ")
-        ' TSTAMP is returned as INT so it fits the Integer? field and can be cast back for the
+        ' TSTAMP is returned as INT so it fits the Integer? field and can be compared as INT for the
         ' concurrency check in Salva.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         ' NOLOCK lets reads skip waiting on writers, so they can return uncommitted rows. Callers
@@ -435,10 +435,10 @@ Public Class DBChamadoGtLoc
                         ' move a location to a different call.
                         Sql.Append("AND	COD_CHAMADO = @COD_CHAMADO ")
                         ' The update matches only while the row's rowversion still equals the
-                        ' stamp read at load time. SqlSelect casts TSTAMP to INT, so the stored
-                        ' Integer is cast back to TIMESTAMP here. Any write in between makes this
+                        ' stamp read at load time. SqlSelect casts TSTAMP to INT, so the row's
+                        ' stamp is cast to INT here too. Any write in between makes this
                         ' match zero rows.
-                        Sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        Sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     ' A SaveAs insert with a key refers to @COD_CHAMADO_GTLOC. The update path

@@ -438,8 +438,8 @@ Public Class DBChamadoTicket
         sb.Append("	,COD_USUARIO ")
         sb.Append("	,COD_PACIENTE ")
         sb.Append("	,TICKET ")
-        ' TSTAMP is read as INT so it fits the Integer? field. Salva casts it back to TIMESTAMP to
-        ' compare with the stored row version.
+        ' TSTAMP is read as INT so it fits the Integer? field. Salva compares it with
+        ' the stored row version cast to INT.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	CHAMADOS_TICKETS P ")
         Return sb.ToString
@@ -569,7 +569,7 @@ Public Class DBChamadoTicket
                         ' The update only matches while the row's TSTAMP still equals the value
                         ' read at load. If another writer changed the row since then, no row is
                         ' affected and the zero-row branch below raises WDadoAlteradoM.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

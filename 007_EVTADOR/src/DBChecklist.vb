@@ -353,10 +353,10 @@ Public Class DBChecklist
                            sb.Append("	,DATAHORA = @DATAHORA ")
                            sb.Append("WHERE	COD_CHECKLIST = @COD_CHECKLIST ")
                            .Parameters.AddWithValue("@COD_CHECKLIST", obj._CodChecklist.Value)
-                           ' Optimistic concurrency: the stamp read as INT in SqlSelect is cast
-                           ' back to TIMESTAMP here, so the UPDATE matches only if no one changed
+                           ' Optimistic concurrency: the stamp read as INT in SqlSelect is compared
+                           ' as INT here, so the UPDATE matches only if no one changed
                            ' the row since it was loaded.
-                           sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                           sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                            .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                        End If
                        If obj._CodEstoque.HasValue Then

@@ -704,9 +704,9 @@ Public Class DBCidade
                         strSQL.Append("	,NOME = @NOME ")
                         strSQL.Append("WHERE	COD_CIDADE = @COD_CIDADE ")
                         ' Optimistic concurrency. The row is updated only if its rowversion still
-                        ' equals the INT value read at load, cast back to TIMESTAMP. Any save in
+                        ' equals the INT value read at load, once cast to INT. Any save in
                         ' between changes the rowversion, so no row matches.
-                        strSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        strSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

@@ -422,7 +422,7 @@ Public Class DBClassificacao
         sSql.Append("SELECT" & vbTab & "COD_CLASSIFICACAO ")
         sSql.Append(vbTab & ",NOME ")
         sSql.Append(vbTab & ",OCORRENCIA ")
-        ' The rowversion is read as INT, and Salva casts it back with CAST(@TSTAMP AS TIMESTAMP).
+        ' The rowversion is read as INT, and Salva compares it with CAST([TSTAMP] AS INT).
         ' Both sides must use the same casts for the concurrency check to match.
         sSql.Append(vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         ' The alias P is required because the WHERE clauses built elsewhere qualify columns as P.
@@ -543,7 +543,7 @@ Public Class DBClassificacao
                         ' If another writer changed the row since it was loaded, its rowversion
                         ' differs, no row matches, and the zero count below reports the data as
                         ' changed.
-                        sSql.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sSql.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._TStamp)
                     End If
                     'Parâmetros

@@ -558,7 +558,7 @@ Namespace Checklist
             sb.Append("	,COD_CHECKLIST_GRUPO_TIPO ")
             sb.Append("	,COD_CHECKLIST_TIPO ")
             sb.Append("	,ORDEM ")
-            ' TSTAMP is cast to INT so it fits the Integer? field in CarregaDR. Salva casts it
+            ' TSTAMP is cast to INT so it fits the Integer? field in CarregaDR. Salva sends it
             ' back for the concurrency check, and the Timestamp filter compares against it as a
             ' number.
             sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
@@ -663,8 +663,8 @@ Namespace Checklist
                             sb.Append("WHERE	COD_CHECKLIST_GRUPO_TIPO = @COD_CHECKLIST_GRUPO_TIPO ")
                             ' The update only matches while the row still carries the timestamp
                             ' read at load time. The value travels as the INT read in SqlSelect
-                            ' and is cast back to TIMESTAMP for the comparison.
-                            sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                            ' and is compared with the row's stamp in that INT form.
+                            sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                             ' The timestamp parameter exists only for the update, because the
                             ' insert text does not reference it.
                             .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)

@@ -485,9 +485,9 @@ Public Class DBChecklistPermissao
                         sql.Append("WHERE" & ControlChars.Tab & "COD_CHECKLIST_PERMISSAO = @COD_CHECKLIST_PERMISSAO ")
                         ' Optimistic concurrency check: the row is updated only if its TSTAMP
                         ' still equals the value CarregaDR read. SqlSelect returned that value
-                        ' cast to INT, and casting the integer back to TIMESTAMP lets the two
+                        ' cast to INT, so the row's stamp is cast to INT too for the
                         ' compare.
-                        sql.Append("AND" & ControlChars.Tab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sql.Append("AND" & ControlChars.Tab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
 
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If

@@ -381,7 +381,7 @@ Public Class DBChecklistPermissaoEquipe
 		sb.Append("	,COD_CHECKLIST_PERMISSAO_EQUIPE ")
 		sb.Append("	,COD_CHECKLIST_PERMISSAO ")
 		sb.Append("	,COD_TIPO_EQUIPE ")
-		' TSTAMP is returned as an INT so it fits obj._Tstamp. Salva casts it back to TIMESTAMP
+		' TSTAMP is returned as an INT so it fits obj._Tstamp. Salva compares it in that INT form
 		' for its change check.
 		sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sb.Append("FROM	CHECKLIST_PERMISSOES_EQUIPES P ")
@@ -480,7 +480,7 @@ Public Class DBChecklistPermissaoEquipe
 						' read at load or by the last Salva, kept as an INT. If the row was changed or
 						' deleted since then, no row matches and the check below reports a
 						' conflict.
-						sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 

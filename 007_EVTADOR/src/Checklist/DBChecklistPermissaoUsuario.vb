@@ -581,7 +581,7 @@ Namespace Checklist
               sbSQL.Append("WHERE	COD_CHECKLIST_PERMISSAO_USUARIO = @COD_CHECKLIST_PERMISSAO_USUARIO ")
               ' The update matches only if the row still has the TSTAMP read at load time. If
               ' another save changed the row, or it was deleted, zero rows are affected.
-              sbSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+              sbSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
               .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
             End If
             ParametrosSqlCommand(oCmd, obj)

@@ -359,7 +359,7 @@ Nome As String, _
 		sb.Append("	,TIPO_QUESTAO ")
 		sb.Append("	,ULTIMO_VALOR ")
 		sb.Append("	,VALOR_PADRAO ")
-		' TSTAMP is cast to INT so it fits obj._Tstamp. Salva casts it back for the concurrency
+		' TSTAMP is cast to INT so it fits obj._Tstamp. Salva compares it as INT for the concurrency
 		' check.
 		sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sb.Append("FROM	CHECKLIST_QUESTOES P ")
@@ -500,10 +500,10 @@ Nome As String, _
 						sSQL.Append("	,VALOR_PADRAO = @VALOR_PADRAO ")
 						sSQL.Append("WHERE	COD_CHECKLIST_QUESTAO = @COD_CHECKLIST_QUESTAO ")
 						' The row is updated only if its TSTAMP still equals the value read by
-						' CarregaDR or by the last Salva, both as INT; @TSTAMP is cast back to
-						' TIMESTAMP for the comparison. If another writer changed or deleted the
+						' CarregaDR or by the last Salva, both as INT; the row's TSTAMP is cast to
+						' INT for the comparison. If another writer changed or deleted the
 						' row, no row is affected.
-						sSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 
 						oCmd.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If

@@ -718,7 +718,7 @@ Public Class DBChecklistQuestaoGrupo
 		sql.Append("	,COD_CHECKLIST_QUESTAO_GRUPO ")
 		sql.Append("	,COD_CHECKLIST_QUESTAO ")
 		sql.Append("	,ORDEM ")
-		' TSTAMP comes back as INT to fill obj._Tstamp. Salva casts it back to TIMESTAMP for the
+		' TSTAMP comes back as INT to fill obj._Tstamp. Salva casts the row's TSTAMP to INT for the
 		' concurrency check, so both casts must change together.
 		sql.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sql.Append("FROM	CHECKLIST_QUESTOES_GRUPOS P ")
@@ -849,10 +849,10 @@ Public Class DBChecklistQuestaoGrupo
 						sql.Append("	,ORDEM = @ORDEM ")
 						sql.Append("WHERE	COD_CHECKLIST_QUESTAO_GRUPO = @COD_CHECKLIST_QUESTAO_GRUPO ")
 						' Optimistic concurrency: the row is updated only while its TSTAMP still
-						' equals the value CarregaDR read. SqlSelect returns it cast to INT, so it
-						' is cast back here. If another save changed the row, or it was deleted,
+						' equals the value CarregaDR read. SqlSelect returns it cast to INT, so the
+						' row's stamp is cast the same way here. If another save changed the row, or it was deleted,
 						' no row matches and ExecuteNonQuery returns 0.
-						sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 

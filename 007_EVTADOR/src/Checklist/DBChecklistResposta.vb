@@ -586,10 +586,10 @@ Public Class DBChecklistResposta
                         sb.Append("	,RESPOSTA_NUMERO = @RESPOSTA_NUMERO ")
                         sb.Append("	,RESPOSTA_TEXTO = @RESPOSTA_TEXTO ")
                         sb.Append("WHERE	COD_CHECKLIST_RESPOSTA = @COD_CHECKLIST_RESPOSTA ")
-                        ' The TSTAMP read by SqlSelect is cast to INT, so it is cast back here to
-                        ' compare with the row's current stamp. If the row was changed or deleted
+                        ' The TSTAMP read by SqlSelect is cast to INT, so it is compared here with
+                        ' the row's current stamp cast the same way. If the row was changed or deleted
                         ' since it was loaded, nothing matches and no row is updated.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

@@ -393,10 +393,10 @@ Public Class DBChecklistTermo
 						sb.Append("	,TITULO = @TITULO ")
 						sb.Append("WHERE	COD_CHECKLIST_TERMO = @COD_CHECKLIST_TERMO ")
 						' The row is updated only if TSTAMP still matches the value read at load
-						' time. SqlSelect returns it as INT, and it is cast back to TIMESTAMP
+						' time. SqlSelect returns it as INT, and the row's stamp is cast to INT
 						' here. If another writer changed or deleted the row in the meantime, no
 						' row matches and zero rows are affected.
-						sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 					ParametrosSqlCommand(oCmd, obj)

@@ -452,8 +452,8 @@ Namespace Checklist
 			sb.Append("	,COD_CHECKLIST_TERMO ")
 			sb.Append("	,COD_CHECKLIST_TERMO_ACEITO ")
 			sb.Append("	,DATAHORA ")
-			' TSTAMP is read as INT so CarregaDR can store it as Int32. Salva casts it back to
-			' TIMESTAMP for the concurrency check.
+			' TSTAMP is read as INT so CarregaDR can store it as Int32. Salva compares it as
+			' INT for the concurrency check.
 			sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 			sb.Append("FROM	CHECKLIST_TERMOS_ACEITOS P ")
 
@@ -559,7 +559,7 @@ Namespace Checklist
 							' Optimistic concurrency: the update matches only if the row still has
 							' the stamp read at load time. If another save or a delete happened
 							' since then, no row is affected.
-							sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+							sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 							.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 						End If
 

@@ -384,8 +384,8 @@ Public Class DBChecklistTipo
         sb.Append("	,P.COD_CHECKLIST_TIPO ")
         sb.Append("	,P.NOME ")
         sb.Append("	,P.TIPO_OBJETO ")
-        ' TSTAMP is returned as an INT so it fits the object's Integer? field and can be cast back
-        ' on update.
+        ' TSTAMP is returned as an INT so it fits the object's Integer? field and can be compared
+        ' as INT on update.
         sb.Append("	,CAST(P.[TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	CHECKLIST_TIPOS P ")
 
@@ -495,10 +495,10 @@ Public Class DBChecklistTipo
                         sb.Append("	,NOME = @NOME ")
                         sb.Append("	,TIPO_OBJETO = @TIPO_OBJETO ")
                         sb.Append("WHERE	COD_CHECKLIST_TIPO = @COD_CHECKLIST_TIPO ")
-                        ' The TSTAMP read by SqlSelect as an INT is turned back into a timestamp
+                        ' The TSTAMP read by SqlSelect as an INT is compared with the row's INT stamp
                         ' here, so the update only matches if the row is unchanged since it was
                         ' loaded; otherwise no row is affected.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

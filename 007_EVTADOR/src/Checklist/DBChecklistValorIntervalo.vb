@@ -515,9 +515,9 @@ Public Shared Sub Salva(ByRef obj As BOChecklistValorIntervalo, Optional ByVal T
 					sb.Append(vbTab & ",ORIENTACAO = @ORIENTACAO ")
 					sb.Append("WHERE" & vbTab & "COD_CHECKLIST_VALOR_INTERVALO = @COD_CHECKLIST_VALOR_INTERVALO ")
 					' The row is updated only if its TSTAMP still equals the value read by
-					' CarregaDR. SqlSelect cast it to INT, and it is cast back here for the
-					' comparison.
-					sb.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+					' CarregaDR. SqlSelect cast it to INT, and the row's stamp is cast the same way
+					' for the comparison.
+					sb.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
 					.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 				End If
 				ParametrosSqlCommand(cm, obj)

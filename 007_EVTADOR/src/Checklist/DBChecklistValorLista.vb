@@ -390,7 +390,7 @@ Public Class DBChecklistValorLista
         sbSelect.Append("	,COD_CHECKLIST_VALOR_LISTA ")
         sbSelect.Append("	,ORIENTACAO ")
         sbSelect.Append("	,VALOR ")
-        ' TSTAMP is cast to INT so CarregaDR can read it with CInt. Salva casts it back for the
+        ' TSTAMP is cast to INT so CarregaDR can read it with CInt. Salva compares it as INT for the
         ' concurrency check.
         sbSelect.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sbSelect.Append("FROM" & vbTab & "CHECKLIST_VALORES_LISTAS P ")
@@ -504,7 +504,7 @@ Public Class DBChecklistValorLista
                         sqlSql.Append("WHERE	COD_CHECKLIST_VALOR_LISTA = @COD_CHECKLIST_VALOR_LISTA ")
 
                         ' ** Tratamento específico de coluna: Timestamp
-                        sqlSql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sqlSql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     ParametrosSqlCommand(objCmd, obj)

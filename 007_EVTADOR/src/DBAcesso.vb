@@ -457,7 +457,7 @@ Public Class DBAcesso
 			Else
 				erro = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
 			End If
-			If bTransExterna = False Then
+			If bTransExterna = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
@@ -465,7 +465,7 @@ Public Class DBAcesso
 			Throw erro
 		Catch ex As Exception
 			erro = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
-			If bTransExterna = False Then
+			If bTransExterna = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
@@ -527,14 +527,14 @@ Public Class DBAcesso
 			Else
 				erro = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
 			End If
-			If bTransExterna = False Then
+			If bTransExterna = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			erro = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
-			If bTransExterna = False Then
+			If bTransExterna = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing

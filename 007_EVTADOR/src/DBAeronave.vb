@@ -481,7 +481,7 @@ Partial Public Class DBAeronave
 				oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAERONAVESSingular")), ex)
 			End If
 
-			If Not bTransControl Then
+			If Not bTransControl AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -492,7 +492,7 @@ Partial Public Class DBAeronave
 		Catch ex As Exception
 			oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAERONAVESSingular")), ex)
 
-			If Not bTransControl Then
+			If Not bTransControl AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -565,14 +565,14 @@ FIM:
 			Else
 				oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAERONAVESSingular")), ex)
 			End If
-			If Not bTransControl Then
+			If Not bTransControl AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				trans = nothing
 			End If
 		Catch ex As Exception
 			oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAERONAVESSingular")), ex)
-			If Not bTransControl Then
+			If Not bTransControl AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				trans = nothing

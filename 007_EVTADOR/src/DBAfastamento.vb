@@ -852,7 +852,7 @@ Public Class DBAfastamento
                 oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAFASTAMENTOSSingular")), ex)
             End If
 
-            If Not bControlaTransacao Then
+            If Not bControlaTransacao AndAlso Trans IsNot Nothing Then
                 Trans.Rollback
                 Trans.Dispose
                 Trans = Nothing
@@ -862,7 +862,7 @@ Public Class DBAfastamento
         Catch ex As Exception
             oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAFASTAMENTOSSingular")), ex)
 
-            If Not bControlaTransacao Then
+            If Not bControlaTransacao AndAlso Trans IsNot Nothing Then
                 Trans.Rollback
                 Trans.Dispose
                 Trans = Nothing
@@ -936,7 +936,7 @@ Public Class DBAfastamento
             Else
                 oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAFASTAMENTOSSingular")), ex)
             End If
-            If Not bControlaTransacao Then
+            If Not bControlaTransacao AndAlso Trans IsNot Nothing Then
                 Trans.Rollback
                 Trans.Dispose
                 Trans = Nothing
@@ -945,7 +945,7 @@ Public Class DBAfastamento
         Catch ex As Exception
             oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAFASTAMENTOSSingular")), ex)
 
-            If Not bControlaTransacao Then
+            If Not bControlaTransacao AndAlso Trans IsNot Nothing Then
                 Trans.Rollback
                 Trans.Dispose
                 Trans = Nothing

@@ -633,7 +633,7 @@ RELEASE_OBJECTS:
             Else
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAFASTAMENTO_TIPOSSingular")), oSQLEx)
             End If
-            If Not oLocalTrans Then
+            If Not oLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -641,7 +641,7 @@ RELEASE_OBJECTS:
             Throw oAppEx
         Catch ex As Exception
             oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAFASTAMENTO_TIPOSSingular")), ex)
-            If Not oLocalTrans Then
+            If Not oLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -716,14 +716,14 @@ RELEASE_OBJECTS:
             Else
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAFASTAMENTO_TIPOSSingular")), sqlEx)
             End If
-            If Not oLocalTrans Then
+            If Not oLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAFASTAMENTO_TIPOSSingular")), ex)
-            If Not oLocalTrans Then
+            If Not oLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

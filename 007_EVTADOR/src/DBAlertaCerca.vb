@@ -1080,7 +1080,7 @@ Public Class DBAlertaCerca
                 oExc = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), _
                                                               TeldeRex.ML.Valor("TabALERTAS_CERCASingular")), ex)
             End If
-            If Not bExternalTransaction Then
+            If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1091,7 +1091,7 @@ Public Class DBAlertaCerca
         Catch ex As Exception
             oExc = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), _
                                                           TeldeRex.ML.Valor("TabALERTAS_CERCASingular")), ex)
-            If Not bExternalTransaction Then
+            If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1216,14 +1216,14 @@ Public Class DBAlertaCerca
                 oExc = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabALERTAS_CERCASingular")), ex)
             End If
             ' The error is kept and thrown only after an own connection is released below.
-            If Not bExternalTransaction Then
+            If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oExc = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabALERTAS_CERCASingular")), ex)
-            If Not bExternalTransaction Then
+            If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -751,7 +751,7 @@ Public Class DBAlertaCercaComentario
 			Else
                 oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabALERTAS_CERCA_COMENTARIOSSingular")), oExc)
 			End If
-			If Not bExternalTrans Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -761,7 +761,7 @@ Public Class DBAlertaCercaComentario
 			Throw oException
 		Catch ex As Exception
             oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabALERTAS_CERCA_COMENTARIOSSingular")), ex)
-			If Not bExternalTrans Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -830,14 +830,14 @@ Public Class DBAlertaCercaComentario
 			End If
 			' Errors are not rethrown inside Catch. The connection is released first and the
 			' stored exception is thrown at the end.
-			If Not bExternalTrans Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
             oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabALERTAS_CERCA_COMENTARIOSSingular")), ex)
-			If Not bExternalTrans Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

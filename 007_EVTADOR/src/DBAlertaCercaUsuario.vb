@@ -752,7 +752,7 @@ Public Class DBAlertaCercaUsuario
             Else
                 errConstraint = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")), ex)
             End If
-            If Not nTransLocal Then
+            If Not nTransLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
             ' Finally still runs before this exception leaves, so an own connection is always
@@ -760,7 +760,7 @@ Public Class DBAlertaCercaUsuario
             Throw errConstraint
         Catch ex As Exception
             errConstraint = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")), ex)
-            If Not nTransLocal Then
+            If Not nTransLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
             Throw errConstraint
@@ -824,12 +824,12 @@ Public Class DBAlertaCercaUsuario
             Else
                 errConstraint = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")), ex)
             End If
-            If Not nTransLocal Then
+            If Not nTransLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
         Catch ex As Exception
             errConstraint = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")), ex)
-            If Not nTransLocal Then
+            If Not nTransLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
         End Try

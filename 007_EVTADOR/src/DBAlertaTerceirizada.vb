@@ -496,7 +496,7 @@ Public Class DBAlertaTerceirizada
                 exc = New ApplicationException("Erro durante a gravação do chamado terceirizada. ", ex)
             End If
 
-            If bTransManual = False Then
+            If bTransManual = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -505,7 +505,7 @@ Public Class DBAlertaTerceirizada
         Catch ex As Exception
             exc = New ApplicationException("Erro durante a gravação do chamado terceirizada. ", ex)
 
-            If bTransManual = False Then
+            If bTransManual = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -571,7 +571,7 @@ Public Class DBAlertaTerceirizada
                 exc = New ApplicationException("Erro durante a gravação do chamado terceirizada. ", ex)
             End If
 
-            If bTransManual = False Then
+            If bTransManual = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -580,7 +580,7 @@ Public Class DBAlertaTerceirizada
         Catch ex As Exception
             exc = New ApplicationException("Erro durante a gravação do chamado terceirizada. ", ex)
 
-            If bTransManual = False Then
+            If bTransManual = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -655,7 +655,7 @@ Public Class DBAlertaTerceirizada
                 exc = New ApplicationException("Erro durante a remoção do chamado terceirizada. ", ex)
             End If
 
-            If bTransManual = False Then
+            If bTransManual = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -663,7 +663,7 @@ Public Class DBAlertaTerceirizada
         Catch ex As Exception
             exc = New ApplicationException("Erro durante a remoção do chamado terceirizada. ", ex)
 
-            If bTransManual = False Then
+            If bTransManual = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

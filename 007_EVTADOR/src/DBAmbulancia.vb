@@ -548,7 +548,7 @@ Public Class DBAmbulancia
 			Else
 				AppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabAMBULANCIASSingular")), ex2)
 			End If
-			If bTransPaternize = False Then
+			If bTransPaternize = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -556,7 +556,7 @@ Public Class DBAmbulancia
 			Throw AppEx
 		Catch ex As Exception
 			AppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabAMBULANCIASSingular")), ex)
-			If bTransPaternize = False Then
+			If bTransPaternize = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -647,14 +647,14 @@ Public Class DBAmbulancia
 			Else
 				AppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabAMBULANCIASSingular")), ex2)
 			End If
-			If bTransPaternize = False Then
+			If bTransPaternize = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			AppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabAMBULANCIASSingular")), ex)
-			If bTransPaternize = False Then
+			If bTransPaternize = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

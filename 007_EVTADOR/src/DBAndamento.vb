@@ -2197,7 +2197,7 @@ Public Class DBAndamento
 
             ' Only a transaction started here is rolled back; a caller's transaction is left for
             ' the caller.
-            If Not bAuxTrans Then
+            If Not bAuxTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2206,7 +2206,7 @@ Public Class DBAndamento
         Catch ex As System.Exception
             exReturn = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabANDAMENTOSSingular")), ex)
 
-            If Not bAuxTrans Then
+            If Not bAuxTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2286,7 +2286,7 @@ Public Class DBAndamento
                 exReturn = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabANDAMENTOSSingular")), ex)
             End If
 
-            If Not bAuxTrans Then
+            If Not bAuxTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2294,7 +2294,7 @@ Public Class DBAndamento
         Catch ex As System.Exception
             exReturn = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabANDAMENTOSSingular")), ex)
 
-            If Not bAuxTrans Then
+            If Not bAuxTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

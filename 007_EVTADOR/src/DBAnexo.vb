@@ -854,7 +854,7 @@ Public Class DBAnexo
 			Else
 				appExp = New ApplicationException("Erro durante a gravação do anexo. ", sqlEX)
 			End If
-			If Not bLocalTrans  Then
+			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
@@ -862,7 +862,7 @@ Public Class DBAnexo
             Throw appExp
 		Catch ex As Exception
 			appExp = New ApplicationException("Erro durante a gravação do anexo. ", ex)
-			If Not bLocalTrans  Then
+			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
@@ -921,14 +921,14 @@ Final:
 			Else
 				appExp = New ApplicationException("Erro durante a remoção do anexo. ", SqlEx)
 			End If
-			If Not bLocalTrans  Then
+			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			appExp = New ApplicationException("Erro durante a remoção do anexo. ", ex)
-			If Not bLocalTrans  Then
+			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing

@@ -825,7 +825,7 @@ Public Class DBAvaliacao
                 Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabAVALIACOESSingular")), exSql)
             End If
             '
-            If Not bTransInScope Then
+            If Not bTransInScope AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -835,7 +835,7 @@ Public Class DBAvaliacao
             '
         Catch exp As Exception
             Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabAVALIACOESSingular")), exp)
-            If Not bTransInScope Then
+            If Not bTransInScope AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -917,14 +917,14 @@ Public Class DBAvaliacao
 
                 Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabAVALIACOESSingular")), exSql)
             End If
-            If Not bTransInScope Then
+            If Not bTransInScope AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch exp As Exception
             Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabAVALIACOESSingular")), exp)
-            If Not bTransInScope Then
+            If Not bTransInScope AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

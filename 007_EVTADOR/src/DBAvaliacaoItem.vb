@@ -775,7 +775,7 @@ Public Class DBAvaliacaoItem
 
             ' Only a transaction opened by this method is rolled back; a caller's transaction
             ' stays open for the caller to handle.
-            If (bInTrans = False) Then
+            If (bInTrans = False AndAlso Trans IsNot Nothing) Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -783,7 +783,7 @@ Public Class DBAvaliacaoItem
             Throw ae
         Catch ex As Exception
             ae = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabAVALIACOES_ITENSSingular")), ex)
-            If (bInTrans = False) Then
+            If (bInTrans = False AndAlso Trans IsNot Nothing) Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -858,14 +858,14 @@ Public Class DBAvaliacaoItem
             Else
                 ae = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabAVALIACOES_ITENSSingular")), ex)
             End If
-            If bInTrans = False Then
+            If bInTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             ae = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabAVALIACOES_ITENSSingular")), ex)
-            If bInTrans = False Then
+            If bInTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -665,7 +665,7 @@ Public Class DBAvaliacaoNova
 			Else
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabAVALIACOES_NOVASSingular")), ex)
 			End If
-			If Not bTransacLocal Then
+			If Not bTransacLocal AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -674,7 +674,7 @@ Public Class DBAvaliacaoNova
 			Throw oEx
 		Catch ex As Exception
 			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabAVALIACOES_NOVASSingular")), ex)
-			If Not bTransacLocal Then
+			If Not bTransacLocal AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -746,14 +746,14 @@ Public Class DBAvaliacaoNova
 			Else
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabAVALIACOES_NOVASSingular")), ex)
 			End If
-			If Not bTransacLocal Then
+			If Not bTransacLocal AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabAVALIACOES_NOVASSingular")), ex)
-			If Not bTransacLocal Then
+			If Not bTransacLocal AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -975,7 +975,7 @@ Public Class DBBairro
             Else
                 exResult = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabBAIRROSSingular")), ex)
             End If
-            If Not bUsaTrans Then
+            If Not bUsaTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -983,7 +983,7 @@ Public Class DBBairro
             Throw exResult
         Catch ex As Exception
             exResult = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabBAIRROSSingular")), ex)
-            If Not bUsaTrans Then
+            If Not bUsaTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1099,14 +1099,14 @@ Public Class DBBairro
             Else
                 exResult = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabBAIRROSSingular")), ex)
             End If
-            If Not bUsaTrans Then
+            If Not bUsaTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             exResult = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabBAIRROSSingular")), ex)
-            If Not bUsaTrans Then
+            If Not bUsaTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -898,7 +898,7 @@ Public Class DBBandeira
                 ApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabBANDEIRASSingular")), ex)
             End If
 
-            If Not TransExterna Then
+            If Not TransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -908,7 +908,7 @@ Public Class DBBandeira
             Throw ApplicationException
         Catch ex As Exception
             ApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabBANDEIRASSingular")), ex)
-            If Not TransExterna Then
+            If Not TransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -998,14 +998,14 @@ EndFinally:
             End If
             ' Unlike Salva, Remove keeps the exception and throws only after the connection is
             ' released below.
-            If Not TransExterna Then
+            If Not TransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             ApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabBANDEIRASSingular")), ex)
-            If Not TransExterna Then
+            If Not TransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -763,7 +763,7 @@ Public Class DBBase
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"),
                                                              ML.Valor("TabBASESSingular")), ex)
             End If
-            If Not bConnOpened Then
+            If Not bConnOpened AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -772,7 +772,7 @@ Public Class DBBase
         Catch ex As Exception
             oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"),
                                                              ML.Valor("TabBASESSingular")), ex)
-            If Not bConnOpened Then
+            If Not bConnOpened AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -854,7 +854,7 @@ Public Class DBBase
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"),
                                                                  ML.Valor("TabBASESSingular")), ex)
             End If
-            If Not bConnOpened Then
+            If Not bConnOpened AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -862,7 +862,7 @@ Public Class DBBase
         Catch ex As Exception
             oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"),
                                              ML.Valor("TabBASESSingular")), ex)
-            If Not bConnOpened Then
+            If Not bConnOpened AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -920,7 +920,7 @@ Public Class DBBase
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"),
                                                                  ML.Valor("TabBASESSingular")), ex)
             End If
-            If Not bConnOpened Then
+            If Not bConnOpened AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -928,7 +928,7 @@ Public Class DBBase
         Catch ex As Exception
             oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"),
                                              ML.Valor("TabBASESSingular")), ex)
-            If Not bConnOpened Then
+            If Not bConnOpened AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

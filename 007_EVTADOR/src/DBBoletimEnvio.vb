@@ -716,7 +716,7 @@ Public Class DBBoletimEnvio
             Else
                 oEx = New ApplicationException("Erro durante a gravação da boletim envio. ", ex)
             End If
-            If Not CloseConnection Then
+            If Not CloseConnection AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -725,7 +725,7 @@ Public Class DBBoletimEnvio
             Throw oEx
         Catch ex As Exception
             oEx = New ApplicationException("Erro durante a gravação da boletim envio. ", ex)
-            If Not CloseConnection Then
+            If Not CloseConnection AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -797,14 +797,14 @@ Public Class DBBoletimEnvio
             Else
                 oEx = New ApplicationException("Erro durante a remoção da boletim envio. ", ex)
             End If
-            If Not CloseConnection Then
+            If Not CloseConnection AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oEx = New ApplicationException("Erro durante a remoção da boletim envio. ", ex)
-            If Not CloseConnection Then
+            If Not CloseConnection AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

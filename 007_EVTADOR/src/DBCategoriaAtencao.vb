@@ -713,7 +713,7 @@ Public Class DBCategoriaAtencao
                     String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")), err)
             End If
 
-            If Not bTransLocal Then
+            If Not bTransLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -726,7 +726,7 @@ Public Class DBCategoriaAtencao
             objException = New Global.System.ApplicationException( _
                 String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")), ex)
 
-            If Not bTransLocal Then
+            If Not bTransLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -842,7 +842,7 @@ Public Class DBCategoriaAtencao
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")), err)
             End If
-            If Not bTransLocal Then
+            If Not bTransLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -851,7 +851,7 @@ Public Class DBCategoriaAtencao
         Catch ex As Exception
 
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")), ex)
-            If Not bTransLocal Then
+            If Not bTransLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

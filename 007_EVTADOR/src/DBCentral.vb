@@ -936,7 +936,7 @@ Public Class DBCentral
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCENTRAISSingular")), ex)
             End If
-            If Not bInternTrans Then
+            If Not bInternTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -944,7 +944,7 @@ Public Class DBCentral
             Throw objException
         Catch ex As Exception
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCENTRAISSingular")), ex)
-            If Not bInternTrans Then
+            If Not bInternTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1140,14 +1140,14 @@ Public Class DBCentral
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCENTRAISSingular")), FKExc)
             End If
-            If Not bInternTrans Then
+            If Not bInternTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch Exc As Exception
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCENTRAISSingular")), Exc)
-            If Not bInternTrans Then
+            If Not bInternTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -2119,7 +2119,7 @@ Public Class DBChamado
                                     ML.Valor("TabCHAMADOSSingular")), ex)
             End If
 
-            If Not bNewCon Then
+            If Not bNewCon AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2131,7 +2131,7 @@ Public Class DBChamado
                 String.Format(ML.Valor("WErroDuranteGravacaoDo"),
                                 ML.Valor("TabCHAMADOSSingular")), ex)
 
-            If Not bNewCon Then
+            If Not bNewCon AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2223,7 +2223,7 @@ Public Class DBChamado
                         ML.Valor("TabCHAMADOSSingular")), ex)
             End If
 
-            If Not bNewCon Then
+            If Not bNewCon AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2233,7 +2233,7 @@ Public Class DBChamado
                 String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                     ML.Valor("TabCHAMADOSSingular")), ex)
 
-            If Not bNewCon Then
+            If Not bNewCon AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2728,7 +2728,7 @@ Public Class DBChamado
                         ML.Valor("TabCHAMADOSSingular")), ex)
             End If
 
-            If Not bNewCon Then
+            If Not bNewCon AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2740,7 +2740,7 @@ Public Class DBChamado
                 String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                     ML.Valor("TabCHAMADOSSingular")), ex)
 
-            If Not bNewCon Then
+            If Not bNewCon AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

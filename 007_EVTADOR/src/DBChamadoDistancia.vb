@@ -555,7 +555,7 @@ Public Class DBChamadoDistancia
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHAMADOS_DISTANCIASingular")), ex)
             End If
-            If Not bNestedTrans Then
+            If Not bNestedTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -565,7 +565,7 @@ Public Class DBChamadoDistancia
             Throw oEx
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHAMADOS_DISTANCIASingular")), ex)
-            If Not bNestedTrans Then
+            If Not bNestedTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -638,14 +638,14 @@ Public Class DBChamadoDistancia
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHAMADOS_DISTANCIASingular")), ex)
             End If
-            If Not bNestedTrans Then
+            If Not bNestedTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHAMADOS_DISTANCIASingular")), ex)
-            If Not bNestedTrans Then
+            If Not bNestedTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -526,7 +526,7 @@ Public Class DBChamadoGtLoc
             Else
                 Err = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHAMADOSGtLocSingular")), ex)
             End If
-            If VemDeFora = False Then
+            If VemDeFora = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -535,7 +535,7 @@ Public Class DBChamadoGtLoc
         Catch ex As Exception
             Err = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHAMADOSGtLocSingular")), ex)
 
-            If VemDeFora = False Then
+            If VemDeFora = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -613,7 +613,7 @@ Public Class DBChamadoGtLoc
             End If
             ' Unlike Salva, the error is not thrown inside the catch. It is thrown at the end,
             ' after the connection has been released.
-            If VemDeFora = False Then
+            If VemDeFora = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -622,7 +622,7 @@ Public Class DBChamadoGtLoc
         Catch ex As Exception
             Err = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHAMADOSGtLocSingular")), ex)
 
-            If VemDeFora = False Then
+            If VemDeFora = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -510,7 +510,7 @@ Public Class DBChamadoTerceirizada
             Else
                 ex = New ApplicationException("Erro durante a gravação do chamado terceirizada. ", exsql)
             End If
-            If Not bExTrans Then
+            If Not bExTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -519,7 +519,7 @@ Public Class DBChamadoTerceirizada
             Throw (ex)
         Catch e As Exception
             ex = New ApplicationException("Erro durante a gravação do chamado terceirizada. ", e)
-            If Not bExTrans Then
+            If Not bExTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -587,14 +587,14 @@ Public Class DBChamadoTerceirizada
             Else
                 ex = New ApplicationException("Erro durante a remoção do chamado terceirizada. ", exSql)
             End If
-            If Not bExTrans Then
+            If Not bExTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch e As Exception
             ex = New ApplicationException("Erro durante a remoção do chamado terceirizada. ", e)
-            If Not bExTrans Then
+            If Not bExTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -651,7 +651,7 @@ Public Class DBChamadoTicket
             End If
 
 
-            If bNewTrans = False Then
+            If bNewTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -666,7 +666,7 @@ Public Class DBChamadoTicket
             oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                                                            ML.Valor("TabCHAMADOS_TICKETSSingular")), ex)
 
-            If bNewTrans = False Then
+            If bNewTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -769,7 +769,7 @@ Public Class DBChamadoTicket
             End If
 
 
-            If bNewTrans = False Then
+            If bNewTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -780,7 +780,7 @@ Public Class DBChamadoTicket
             oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                        ML.Valor("TabCHAMADOS_TICKETSSingular")), ex)
 
-            If bNewTrans = False Then
+            If bNewTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -1103,7 +1103,7 @@ Public Class DBCid10
             Else
                 owhatHappened = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabCID10Singular")), ex)
             End If
-            If Not bNaoGerenciaTrans Then
+            If Not bNaoGerenciaTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1113,7 +1113,7 @@ Public Class DBCid10
             Throw owhatHappened
         Catch ex As Exception
             owhatHappened = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabCID10Singular")), ex)
-            If Not bNaoGerenciaTrans Then
+            If Not bNaoGerenciaTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1196,14 +1196,14 @@ EndMethod:
             Else
                 owhatHappened = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCID10Singular")), ex)
             End If
-            If Not bNaoGerenciaTrans Then
+            If Not bNaoGerenciaTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             owhatHappened = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCID10Singular")), ex)
-            If Not bNaoGerenciaTrans Then
+            If Not bNaoGerenciaTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -800,7 +800,7 @@ Public Class DBCidade
                 oErrFinal = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCIDADESSingular")), err)
 
             End If
-            If Not bSubTrans Then
+            If Not bSubTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -809,7 +809,7 @@ Public Class DBCidade
             Throw oErrFinal
         Catch err As Exception
             oErrFinal = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCIDADESSingular")), err)
-            If Not bSubTrans Then
+            If Not bSubTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -920,14 +920,14 @@ Public Class DBCidade
             Else
                 oErrFinal = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCIDADESSingular")), err)
             End If
-            If bSubTrans = False Then
+            If bSubTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch err As Exception
             oErrFinal = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCIDADESSingular")), err)
-            If bSubTrans = False Then
+            If bSubTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

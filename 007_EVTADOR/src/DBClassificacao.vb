@@ -633,7 +633,7 @@ Public Class DBClassificacao
                 oAppEx = New ApplicationException( _
                  String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCLASSIFICACOESSingular")), ex)
             End If
-            If Not bNewTrans Then
+            If Not bNewTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -644,7 +644,7 @@ Public Class DBClassificacao
         Catch ex As Exception
             oAppEx = New ApplicationException( _
              String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCLASSIFICACOESSingular")), ex)
-            If Not bNewTrans Then
+            If Not bNewTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -751,7 +751,7 @@ Ending:
                 oAppEx = New ApplicationException( _
                  String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCLASSIFICACOESSingular")), ex)
             End If
-            If Not bNewTrans Then
+            If Not bNewTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -760,7 +760,7 @@ Ending:
         Catch ex As Exception
             oAppEx = New ApplicationException( _
              String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCLASSIFICACOESSingular")), ex)
-            If Not bNewTrans Then
+            If Not bNewTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -719,7 +719,7 @@ Namespace Checklist
                 Else
                     ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_GRUPOS_TIPOSSingular")), ex1)
                 End If
-                If Not bTransFromOutside Then
+                If Not bTransFromOutside AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -730,7 +730,7 @@ Namespace Checklist
             Catch ex1 As Exception
                 'erro de outra natureza
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_GRUPOS_TIPOSSingular")), ex1)
-                If Not bTransFromOutside Then
+                If Not bTransFromOutside AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -811,14 +811,14 @@ Namespace Checklist
                 Else
                     ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_GRUPOS_TIPOSSingular")), ex1)
                 End If
-                If Not bTransFromOutside Then
+                If Not bTransFromOutside AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex1 As Exception
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_GRUPOS_TIPOSSingular")), ex1)
-                If Not bTransFromOutside Then
+                If Not bTransFromOutside AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing

@@ -542,7 +542,7 @@ Public Class DBChecklistPermissao
             Else
                 erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabCHECKLIST_PERMISSOESSingular")), ex)
             End If
-            If Not bReusaTrans Then
+            If Not bReusaTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -551,7 +551,7 @@ Public Class DBChecklistPermissao
 
         Catch ex As Exception
             erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_PERMISSOESSingular")), ex)
-            If Not bReusaTrans Then
+            If Not bReusaTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -638,7 +638,7 @@ Public Class DBChecklistPermissao
             End If
 
             ' Desfaz a transação se ela foi aberta nesta classe
-            If Not bReusaTrans Then
+            If Not bReusaTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -649,7 +649,7 @@ Public Class DBChecklistPermissao
             erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_PERMISSOESSingular")), ex)
 
             ' Desfaz a transação se ela foi aberta nesta classe
-            If Not bReusaTrans Then
+            If Not bReusaTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

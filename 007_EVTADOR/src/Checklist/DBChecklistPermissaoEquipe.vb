@@ -535,7 +535,7 @@ Public Class DBChecklistPermissaoEquipe
 			Else
 				er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")), ex)
 			End If
-			If Not bSemTrans Then
+			If Not bSemTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -543,7 +543,7 @@ Public Class DBChecklistPermissaoEquipe
 			Throw er
 		Catch ex As Exception
 			er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")), ex)
-			If Not bSemTrans Then
+			If Not bSemTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -617,14 +617,14 @@ Public Class DBChecklistPermissaoEquipe
 			Else
 				er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")), ex)
 			End If
-			If Not bSemTrans Then
+			If Not bSemTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")), ex)
-			If Not bSemTrans Then
+			If Not bSemTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -621,7 +621,7 @@ Namespace Checklist
         Else
           bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), expSql)
         End If
-        If Not bTransExterna Then
+        If Not bTransExterna AndAlso Trans IsNot Nothing Then
           Trans.Rollback()
           Trans.Dispose()
           Trans = Nothing
@@ -629,7 +629,7 @@ Namespace Checklist
         Throw bdE
       Catch exp As System.Exception
         bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), exp)
-        If Not bTransExterna Then
+        If Not bTransExterna AndAlso Trans IsNot Nothing Then
           Trans.Rollback()
           Trans.Dispose()
           Trans = Nothing
@@ -705,14 +705,14 @@ Namespace Checklist
         End If
         ' Errors are not rethrown here. The connection is released first, and bdE is thrown at the
         ' end.
-        If Not bTransExterna Then
+        If Not bTransExterna AndAlso Trans IsNot Nothing Then
           Trans.Rollback()
           Trans.Dispose()
           Trans = Nothing
         End If
       Catch exp As Exception
         bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), exp)
-        If Not bTransExterna Then
+        If Not bTransExterna AndAlso Trans IsNot Nothing Then
           Trans.Rollback()
           Trans.Dispose()
           Trans = Nothing

@@ -555,7 +555,7 @@ Nome As String, _
 			Else
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
 			End If
-			If bTransInterno = False Then
+			If bTransInterno = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -565,7 +565,7 @@ Nome As String, _
 			Throw exc
 		Catch ex As Exception
 			exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
-			If bTransInterno = False Then
+			If bTransInterno = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -637,14 +637,14 @@ Nome As String, _
 			Else
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
 			End If
-			If bTransInterno = False Then
+			If bTransInterno = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
-			If bTransInterno = False Then
+			If bTransInterno = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -907,7 +907,7 @@ Public Class DBChecklistQuestaoGrupo
 			Else
 				ExcRet = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")), ex)
 			End If
-			If Not bLocalTrans Then
+			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -917,7 +917,7 @@ Public Class DBChecklistQuestaoGrupo
 			Throw ExcRet
 		Catch ex As Exception
 			ExcRet = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")), ex)
-			If Not bLocalTrans Then
+			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -1012,14 +1012,14 @@ Public Class DBChecklistQuestaoGrupo
 			Else
 				ExcRet = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")), ex)
 			End If
-			If Not bLocalTrans Then
+			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			ExcRet = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")), ex)
-			If Not bLocalTrans Then
+			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

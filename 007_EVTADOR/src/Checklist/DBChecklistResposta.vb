@@ -643,7 +643,7 @@ Public Class DBChecklistResposta
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_RESPOSTASSingular")), exSQL)
             End If
 
-            If Not bTransExterna Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -654,7 +654,7 @@ Public Class DBChecklistResposta
         Catch exSQL As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_RESPOSTASSingular")), exSQL)
 
-            If Not bTransExterna Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -745,7 +745,7 @@ Public Class DBChecklistResposta
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_RESPOSTASSingular")), exSQL)
             End If
 
-            If Not bTransExterna Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -754,7 +754,7 @@ Public Class DBChecklistResposta
         Catch exSQL As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_RESPOSTASSingular")), exSQL)
 
-			If Not bTransExterna Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -436,7 +436,7 @@ Public Class DBChecklistTermo
 				ex = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHECKLIST_TERMOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmChecklistTermosColNOME"))), exSql)
 			Else : ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TERMOSSingular")), exSql)
 			End If
-			If Not bTransControl Then
+			If Not bTransControl AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -444,7 +444,7 @@ Public Class DBChecklistTermo
 			Throw ex
 		Catch erro As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TERMOSSingular")), erro)
-			If Not bTransControl Then
+			If Not bTransControl AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -617,7 +617,7 @@ Namespace Checklist
 					appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TERMOS_ACEITOSSingular")), sqlExp)
 				End If
 
-				If Not bHouveTransacao Then
+				If Not bHouveTransacao AndAlso Trans IsNot Nothing Then
 					Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
@@ -628,7 +628,7 @@ Namespace Checklist
 			Catch exp As Exception
 				appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TERMOS_ACEITOSSingular")), exp)
 
-				If Not bHouveTransacao Then
+				If Not bHouveTransacao AndAlso Trans IsNot Nothing Then
 					Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
@@ -706,7 +706,7 @@ PontoSaida:
 					appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_TERMOS_ACEITOSSingular")), sqlExp)
 				End If
 
-				If Not bHouveTransacao Then
+				If Not bHouveTransacao AndAlso Trans IsNot Nothing Then
 					Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
@@ -715,7 +715,7 @@ PontoSaida:
 			Catch exp As Exception
 				appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_TERMOS_ACEITOSSingular")), exp)
 
-				If Not bHouveTransacao Then
+				If Not bHouveTransacao AndAlso Trans IsNot Nothing Then
 					Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing

@@ -548,7 +548,7 @@ Public Class DBChecklistTipo
             Else
                 objT = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), objSQLE)
             End If
-            If Not bTransBlock Then
+            If Not bTransBlock AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -556,7 +556,7 @@ Public Class DBChecklistTipo
             Throw objT
         Catch ex As Exception
             objT = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
-            If Not bTransBlock Then
+            If Not bTransBlock AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -638,14 +638,14 @@ Public Class DBChecklistTipo
             Else
                 objT = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), objSQLE)
             End If
-            If Not bTransBlock Then
+            If Not bTransBlock AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             objT = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
-            If Not bTransBlock Then
+            If Not bTransBlock AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

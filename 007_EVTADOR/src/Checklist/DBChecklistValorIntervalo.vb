@@ -558,7 +558,7 @@ Public Shared Sub Salva(ByRef obj As BOChecklistValorIntervalo, Optional ByVal T
 		Else
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_VALORES_INTERVALOSSingular")), e)
 		End If
-		If Not WithTrans Then
+		If Not WithTrans AndAlso Trans IsNot Nothing Then
 			Trans.Rollback()
 			Trans.Dispose()
 			Trans = Nothing
@@ -566,7 +566,7 @@ Public Shared Sub Salva(ByRef obj As BOChecklistValorIntervalo, Optional ByVal T
 		Throw ex
 	Catch e As Exception
 		ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_VALORES_INTERVALOSSingular")), e)
-		If Not WithTrans Then
+		If Not WithTrans AndAlso Trans IsNot Nothing Then
 			Trans.Rollback()
 			Trans.Dispose()
 			Trans = Nothing

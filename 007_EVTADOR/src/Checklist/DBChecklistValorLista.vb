@@ -545,7 +545,7 @@ Public Class DBChecklistValorLista
                 Case Else
                     aex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_VALORES_LISTASSingular")), ex)
             End Select
-            If Not bExterno Then
+            If Not bExterno AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -553,7 +553,7 @@ Public Class DBChecklistValorLista
             Throw aex
         Catch ex As Exception
             aex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_VALORES_LISTASSingular")), ex)
-            If Not bExterno Then
+            If Not bExterno AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -617,14 +617,14 @@ Public Class DBChecklistValorLista
                 Case Else
                     aex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_VALORES_LISTASSingular")), ex)
             End Select
-            If Not bExterno Then
+            If Not bExterno AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             aex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_VALORES_LISTASSingular")), ex)
-            If Not bExterno Then
+            If Not bExterno AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

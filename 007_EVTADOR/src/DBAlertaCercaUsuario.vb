@@ -181,7 +181,7 @@ Public Class DBAlertaCercaUsuario
                 While dr.Read
                     ' The item value is COD_ACU, which is the same value the exception list is
                     ' matched against.
-                    oList.Items.Add(New ListItem(dr(1), dr(0)))
+                    oList.Items.Add(New ListItem(Convert.ToString(dr(1)), dr(0)))
                 End While
                 dr.Close()
                 dr = Nothing

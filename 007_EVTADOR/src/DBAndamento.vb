@@ -1728,7 +1728,7 @@ Public Class DBAndamento
                 oList.Items.Clear()
                 While oDR.Read
                     ' Built from COD_CHAMADO (ordinal 1) followed by COD_ANDAMENTO (ordinal 0).
-                    oList.Items.Add(New SyleNia.ListItem(CType(oDR(1), String), CType(oDR(0), String)))
+                    oList.Items.Add(New SyleNia.ListItem(If(oDR.IsDBNull(1), String.Empty, CType(oDR(1), String)), CType(oDR(0), String)))
                 End While
                 oDR.Close()
                 oDR = Nothing

@@ -212,7 +212,7 @@ Public Class DBAvaliacaoItem
                 Do While oDR.Read()
                     ' The second column becomes the item text and COD_AVALIACAO_ITEM the item
                     ' value.
-                    oList.Items.Add(New ListItem(CStr(oDR(1)), CStr(oDR(0))))
+                    oList.Items.Add(New ListItem(oDR(1).ToString(), CStr(oDR(0))))
                 Loop
                 oDR.Close()
                 oDR = Nothing

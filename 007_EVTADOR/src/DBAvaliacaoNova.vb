@@ -192,7 +192,7 @@ Public Class DBAvaliacaoNova
 				Do While dr.Read()
 					' The first argument is COD_PACIENTE (column 1) and the second is
 					' COD_AVALIACAO_NOVA (column 0).
-					oList.Items.Add( New SyleNia.ListItem(CStr(dr(1)), CStr(dr(0))))
+					oList.Items.Add( New SyleNia.ListItem(dr(1).ToString(), CStr(dr(0))))
 				Loop
 
 				dr.Close()

@@ -317,7 +317,7 @@ Public Class DBBandeira
                 Do While _DR.Read
                     ' ListItem takes text then value: column 1 is the display text and column
                     ' 0, COD_BAND, is the value.
-                    oList.Items.Add(New ListItem(_DR.Item(1), _DR.Item(0)))
+                    oList.Items.Add(New ListItem(Convert.ToString(_DR.Item(1)), _DR.Item(0)))
                 Loop
                 _DR.Close()
                 _DR = Nothing
@@ -416,7 +416,7 @@ Public Class DBBandeira
                 _DR = dbCmd.ExecuteReader
                 oList.Items.Clear()
                 Do While _DR.Read
-                    oList.Items.Add(New ListItem(_DR.Item(1), _DR.Item(0)))
+                    oList.Items.Add(New ListItem(Convert.ToString(_DR.Item(1)), _DR.Item(0)))
                 Loop
                 _DR.Close()
                 _DR = Nothing

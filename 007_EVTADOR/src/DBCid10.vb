@@ -350,7 +350,7 @@ Public Class DBCid10
                     oList.Items.Add(New ListItem("", 0))
                 End If
                 While dtr.Read
-                    oList.Items.Add(New ListItem(dtr(1), dtr(0)))
+                    oList.Items.Add(New ListItem(Convert.ToString(dtr(1)), dtr(0)))
                 End While
                 ' Fechando Reader
                 dtr.Close()

@@ -229,7 +229,7 @@ Namespace Checklist
           ' its previous items.
           oList.Items.Clear()
           Do While dr.Read
-            oList.Items.Add(New SyleNia.ListItem(dr(1), dr(0)))
+            oList.Items.Add(New SyleNia.ListItem(Convert.ToString(dr(1)), dr(0)))
           Loop
           dr.Close()
           dr = Nothing

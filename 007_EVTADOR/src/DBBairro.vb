@@ -221,7 +221,7 @@ Public Class DBBairro
 
         If Trans Is Nothing Then
             Try
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabBAIRROSSingular")), ex)
             End Try
@@ -288,7 +288,7 @@ Public Class DBBairro
 
         If Trans Is Nothing Then
             Try
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabBAIRROSSingular")), ex)
             End Try

@@ -105,8 +105,8 @@ Public Class DBBandeira
         ' If transaction was not supplied, opens a new connection
         If Trans Is Nothing Then
             Try
-                ' Without a transaction, this reads from Producao, not from obj.CurrentDB.
-                dbCon = DBControl.GetDBConnection(eDatabases.Producao)
+                ' Without a transaction, this reads from obj.CurrentDB.
+                dbCon = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabBANDEIRASSingular")), ex)
             End Try
@@ -177,7 +177,7 @@ Public Class DBBandeira
         ' If transaction was not supplied, opens a new connection
         If Trans Is Nothing Then
             Try
-                dbCon = DBControl.GetDBConnection(eDatabases.Producao)
+                dbCon = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabBANDEIRASSingular")), ex)
             End Try

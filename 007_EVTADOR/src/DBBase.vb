@@ -143,7 +143,7 @@ Public Class DBBase
     End Function
 
     ''' <summary>
-    ''' Works like Carrega but looks the base up by NOME on the production database, and reads only
+    ''' Works like Carrega but looks the base up by NOME on obj.CurrentDB, and reads only
     ''' the first matching row. It is declared without a return type, so the Boolean comes back as
     ''' Object.
     ''' </summary>
@@ -156,7 +156,7 @@ Public Class DBBase
         Dim bResult As Boolean = False
         If Trans Is Nothing Then
             Try
-                DBConnection = DBControl.GetDBConnection(eDatabases.Producao)
+                DBConnection = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"),
                 ML.Valor("TabBASESSingular")), ex)

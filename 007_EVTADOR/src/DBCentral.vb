@@ -190,7 +190,7 @@ Public Class DBCentral
         'Obtem objeto de conexao
         If Trans Is Nothing Then
             Try
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCENTRAISSingular")), ex)
             End Try
@@ -251,7 +251,7 @@ Public Class DBCentral
         'Obtem objeto de conexao
         If Trans Is Nothing Then
             Try
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCENTRAISSingular")), ex)
             End Try

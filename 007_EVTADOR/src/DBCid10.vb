@@ -106,8 +106,8 @@ Public Class DBCid10
 
         If Trans Is Nothing Then
             Try
-                ' Always reads the Producao database, unlike Carrega, which uses obj.CurrentDB.
-                oCnnX = GetDBConnection(eDatabases.Producao)
+                ' Reads obj.CurrentDB, as Carrega does.
+                oCnnX = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New System.ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCID10Singular")), ex)
             End Try

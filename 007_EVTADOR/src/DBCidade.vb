@@ -35,7 +35,7 @@ Public Class DBCidade
             'Nao - Cria uma conexao local
             Try
                 ' The connection comes from obj.CurrentDB, so obj must already be an instance.
-                ' CarregaAK1 and CarregaArray always use eDatabases.Producao instead.
+                ' CarregaArray, which has no object, always uses eDatabases.Producao.
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch err As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCIDADESSingular")), err)
@@ -113,7 +113,7 @@ Public Class DBCidade
         If Trans Is Nothing Then
             'Não - Cria uma conexão local
             Try
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch err As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCIDADESSingular")), err)
             End Try

@@ -99,9 +99,8 @@ Public Class DBClassificacao
 
         If Trans Is Nothing Then
             Try
-                ' Without a transaction this always connects to eDatabases.Producao. It does not
-                ' use obj.CurrentDB.
-                DB = DBControl.GetDBConnection(eDatabases.Producao)
+                ' Without a transaction this connects to obj.CurrentDB.
+                DB = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException( _
                  String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCLASSIFICACOESSingular")), ex)

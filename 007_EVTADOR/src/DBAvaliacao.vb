@@ -188,7 +188,7 @@ Public Class DBAvaliacao
                 ' Column 0 is the code and column 1 is the item text. ORDER BY 2 sorts by that
                 ' text. The alias P is required because MontaFiltros qualifies every column with
                 ' "P.".
-                SQLstring.Append("COD_AVALIACAO, COD_PACIENTE + DATAHORA + TIPO ")
+                SQLstring.Append("COD_AVALIACAO, ISNULL(CAST(COD_PACIENTE AS VARCHAR(11)), '') + ' - ' + ISNULL(CONVERT(VARCHAR(19), DATAHORA, 120), '') + ' - ' + ISNULL(CAST(TIPO AS VARCHAR(11)), '') ")
                 SQLstring.Append("FROM	AVALIACOES AS P ")
                 MontaFiltros(Filtro, SQLstring, oCmd, bWhere)
                 '-- monta exceções

@@ -186,7 +186,7 @@ Namespace Checklist
           sbSQL.Append("SELECT	")
           If nMaxReg > 0 Then sbSQL.AppendFormat("TOP {0} ", nMaxReg.ToString)
           ' Column 2 is what ORDER BY 2 below sorts on.
-          sbSQL.Append("COD_CHECKLIST_PERMISSAO_USUARIO, COD_USUARIO + COD_CHECKLIST_PERMISSAO + COD_REGIAO + INTEGRANTE ")
+          sbSQL.Append("COD_CHECKLIST_PERMISSAO_USUARIO, ISNULL(CAST(COD_USUARIO AS VARCHAR(11)), '') + ' - ' + CAST(COD_CHECKLIST_PERMISSAO AS VARCHAR(11)) + ' - ' + ISNULL(CAST(COD_REGIAO AS VARCHAR(11)), '') + ' - ' + ISNULL(CAST(INTEGRANTE AS VARCHAR(1)), '') ")
           ' The alias P is required, because MontaFiltros writes every condition as P.column.
           sbSQL.Append("FROM	CHECKLIST_PERMISSOES_USUARIOS AS P ")
           MontaFiltros(Filtro, sbSQL, oCmd, bWhere)

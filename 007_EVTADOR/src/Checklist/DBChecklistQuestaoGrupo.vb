@@ -268,7 +268,7 @@ Public Class DBChecklistQuestaoGrupo
 	''' <param name="Trans">Transação (opcional)</param>
 	''' <remarks>
 	''' Retorna registros com campos
-	'''		Text = COD_CHECKLIST_GRUPO + COD_CHECKLIST_QUESTAO, 
+	'''		Text = COD_CHECKLIST_GRUPO - COD_CHECKLIST_QUESTAO, 
 	'''		Value = codChecklistQuestaoGrupo
 	''' </remarks>
 	''' --------------------------------------------------------------------------------
@@ -310,7 +310,7 @@ Public Class DBChecklistQuestaoGrupo
 					' value means no limit.
 					sql.AppendFormat("TOP {0} ", nMaxReg.ToString())
 				End If
-				sql.Append("COD_CHECKLIST_QUESTAO_GRUPO, COD_CHECKLIST_GRUPO +  COD_CHECKLIST_QUESTAO ")
+				sql.Append("COD_CHECKLIST_QUESTAO_GRUPO, CAST(COD_CHECKLIST_GRUPO AS VARCHAR(11)) + ' - ' + CAST(COD_CHECKLIST_QUESTAO AS VARCHAR(11)) ")
 				sql.Append("FROM	CHECKLIST_QUESTOES_GRUPOS AS P ")
 				MontaFiltros(Filtro, sql, cmd, bWhere)
 

@@ -25,13 +25,14 @@ Public Class DBBase
     Public Shared Function Valor2Texto(ByVal Cod_Base As Integer) As String
         If Cache Is Nothing Then
             Dim oCol As Array = CarregaArray(New FiltroBase)
-            Cache = New Dictionary(Of Integer, BOBase)
+            Dim oCache As New Dictionary(Of Integer, BOBase)
             For i As Integer = LBound(oCol) To UBound(oCol)
                 Dim obj As BOBase = oCol(i)
                 ' A row with no COD_BASE throws on .Value, and a repeated code throws in Add.
-                ' Either way Cache is left set but only partly filled.
-                Cache.Add(obj.CodBase.Value, obj)
+                ' Either way Cache is left as Nothing.
+                oCache.Add(obj.CodBase.Value, obj)
             Next
+            Cache = oCache
             ' Recursing once, now that Cache is set, takes the lookup branch.
             Return Valor2Texto(Cod_Base)
         Else

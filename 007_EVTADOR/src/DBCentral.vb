@@ -25,16 +25,16 @@ Public Class DBCentral
     Public Shared Function Valor2Texto(ByVal Cod_Central As Integer) As String
         If Cache Is Nothing Then
             Dim aItens As Array = DBCentral.CarregaArray(New FiltroCentral)
-            Cache = New Dictionary(Of Integer, BOCentral)
+            Dim oCache As New Dictionary(Of Integer, BOCentral)
             ' An empty result gives LBound 0 and UBound -1, so the loop does not run and the cache
             ' stays empty.
             For i As Integer = LBound(aItens, 1) To UBound(aItens, 1)
                 Dim item As BOCentral = aItens(i)
                 ' Value throws when a row has no COD_CENTRAL, and Add throws on a repeated code.
-                ' Cache is already assigned by then, so if either throws, later calls use a partly
-                ' filled cache.
-                Cache.Add(item.CodCentral.Value, item)
+                ' Either way Cache stays Nothing and the next call tries again.
+                oCache.Add(item.CodCentral.Value, item)
             Next
+            Cache = oCache
 
             ' The recursion goes only one level deep, because Cache is no longer Nothing. An
             ' unknown code makes Cache.Item throw KeyNotFoundException, and so does any code when

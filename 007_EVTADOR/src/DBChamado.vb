@@ -2452,6 +2452,7 @@ Public Class DBChamado
             End Using
 
         Catch ex As System.Exception
+            DBControl.FechaDataReader(oDR)
             Excecao = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCHAMADOSSingular")), ex)
         End Try
 
@@ -3114,6 +3115,7 @@ Public Class DBChamado
                 RetDR = Nothing
             End Using
         Catch ex As System.Exception
+            DBControl.FechaDataReader(RetDR)
             Excecao = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("RetornaEquipesEmMissaoVinculadosAoChamado")), ex)
         End Try
 

@@ -433,9 +433,11 @@ Public Class DBApresentacao
                     End If
 
                     ' Zero rows affected means no row had this code with the loaded TSTAMP. The
-                    ' error is kept and GoTo skips the commit, then it is thrown after Finally.
+                    ' error is kept, a transaction of this method is rolled back and GoTo skips
+                    ' the commit, then it is thrown after Finally.
                     If Opcoes.ExecutaNonQuery(oCmd, sSql.ToString) = 0 Then
                         oException = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                        If Not bTransExterna Then Opcoes.RollbackTransacao(True)
                         GoTo Ending
                     End If
                 End With

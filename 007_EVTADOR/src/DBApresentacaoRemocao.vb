@@ -274,10 +274,12 @@ Public Class DBApresentacaoRemocao
 					sSql.Append(") ")
 					' obj must have a code before saving.
 					.Parameters.AddWithValue("@COD_APRESENTACAO", obj._CodApresentacao.Value)
-					' If no row is inserted, that counts as a failure. Exit Try skips the commit,
-					' and the error is thrown after the connection is finished.
+					' If no row is inserted, that counts as a failure. A transaction of this method
+					' is rolled back, Exit Try skips the commit, and the error is thrown after the
+					' connection is finished.
 					If Opcoes.ExecutaNonQuery(oComm, sSql.ToString) = 0 Then
 						eReturn = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+						If Not bTExterna Then Opcoes.RollbackTransacao(True)
 						Exit Try
 					End If
 				End With

@@ -380,10 +380,11 @@ Public Class DBChecklist
                            .Parameters("@DATAHORA").Value = DBNull.Value
                        End If
                        ' Zero affected rows means the stamp no longer matched or the row is gone.
-                       ' Exit Try skips the commit, and the exception is thrown after the
-                       ' connection is finalized.
+                       ' A transaction of this method is rolled back, Exit Try skips the commit,
+                       ' and the exception is thrown after the connection is finalized.
                        If Opcoes.ExecutaNonQuery(oCmd, sb.ToString) = 0 Then
                            oExc = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                           If Not bTExterna Then Opcoes.RollbackTransacao(True)
                            Exit Try
                        End If
                    End With

@@ -343,9 +343,14 @@ Public Class DBChecklistRemocao
                 ' reported through ExceptionInSalva.
                 oCmd.Parameters.AddWithValue("@COD_CHECKLIST", obj._CodChecklist.Value)
 
-                ' Zero affected rows counts as a failure. Exit Try skips the commit, and the
-                ' exception is thrown after the Finally releases the connection.
-                If Opcoes.ExecutaNonQuery(oCmd, sb.ToString) = 0 Then appException = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery) : Exit Try
+                ' Zero affected rows counts as a failure. A transaction of this method is rolled
+                ' back, Exit Try skips the commit, and the exception is thrown after the Finally
+                ' releases the connection.
+                If Opcoes.ExecutaNonQuery(oCmd, sb.ToString) = 0 Then
+                    appException = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                    If Not bInTransaction Then Opcoes.RollbackTransacao(True)
+                    Exit Try
+                End If
             End Using
 
             If Not bInTransaction Then Opcoes.CommitTransacao(True)

@@ -443,6 +443,14 @@ Public Class DBAcesso
 					cmd.CommandText = "SELECT @@IDENTITY"
 					obj._CodAcesso = CInt(cmd.ExecuteScalar)
 				End If
+				' The stored TSTAMP is read back in its INT form, so the next update of this
+				' object compares against the current value. A SaveAs copy keeps its source's stamp.
+				If Not obj.SaveAs Then
+					cmd.Parameters.Clear()
+					cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM ACESSOS WHERE COD_ACESSO = @COD_ACESSO"
+					cmd.Parameters.AddWithValue("@COD_ACESSO", obj._CodAcesso.Value)
+					obj._Tstamp = CInt(cmd.ExecuteScalar())
+				End If
 			End Using
 			If bTransExterna = False Then
 				Trans.Commit()

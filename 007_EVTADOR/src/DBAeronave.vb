@@ -463,6 +463,12 @@ Partial Public Class DBAeronave
 					oCmd.CommandText = "SELECT @@IDENTITY"
 					obj._CodNave = CInt(oCmd.ExecuteScalar)
 				End If
+				' The stored TSTAMP is read back in its INT form, so the next update of this
+				' object compares against the current value.
+				oCmd.Parameters.Clear()
+				oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM AERONAVES WHERE COD_NAVE = @COD_NAVE"
+				oCmd.Parameters.AddWithValue("@COD_NAVE", obj._CodNave.Value)
+				obj._Tstamp = CInt(oCmd.ExecuteScalar())
 			End Using
 
 			If Not bTransControl Then

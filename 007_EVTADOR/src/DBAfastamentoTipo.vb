@@ -614,6 +614,12 @@ Public Class DBAfastamentoTipo
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodAfastamentoTipo = CInt(oCmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM AFASTAMENTO_TIPOS WHERE COD_AFASTAMENTO_TIPO = @COD_AFASTAMENTO_TIPO"
+                oCmd.Parameters.AddWithValue("@COD_AFASTAMENTO_TIPO", obj._CodAfastamentoTipo.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             If Not oLocalTrans Then

@@ -1053,6 +1053,14 @@ Public Class DBAlertaCerca
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodAc = CInt(oCmd.ExecuteScalar())
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM ALERTAS_CERCA WHERE COD_AC = @COD_AC"
+                    oCmd.Parameters.AddWithValue("@COD_AC", obj._CodAc.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar())
+                End If
             End Using
             '
             '   Aplica as alterações e encerra a transação

@@ -730,6 +730,14 @@ Public Class DBAlertaCercaComentario
 					    oCommand.CommandText = "SELECT @@IDENTITY"
 					    obj._CodAcc = CType(oCommand.ExecuteScalar, Integer)
 				    End If
+				    ' The stored TSTAMP is read back in its INT form, so the next update of this
+				    ' object compares against the current value. A SaveAs copy keeps its source's stamp.
+				    If Not obj.SaveAs Then
+					    oCommand.Parameters.Clear()
+					    oCommand.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM ALERTAS_CERCA_COMENTARIOS WHERE COD_ACC = @COD_ACC"
+					    oCommand.Parameters.AddWithValue("@COD_ACC", obj._CodAcc.Value)
+					    obj._Tstamp = CInt(oCommand.ExecuteScalar())
+				    End If
 			    End With
             End Using
 			

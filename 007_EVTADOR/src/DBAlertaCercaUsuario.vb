@@ -740,6 +740,14 @@ Public Class DBAlertaCercaUsuario
                     Gravacmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodAcu = CInt(Gravacmd.ExecuteScalar())
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    Gravacmd.Parameters.Clear()
+                    Gravacmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM ALERTAS_CERCA_USUARIOS WHERE COD_ACU = @COD_ACU"
+                    Gravacmd.Parameters.AddWithValue("@COD_ACU", obj._CodAcu.Value)
+                    obj._Tstamp = CInt(Gravacmd.ExecuteScalar())
+                End If
             End Using
             If Not nTransLocal Then
                 Trans.Commit() : Trans.Dispose() : Trans = Nothing

@@ -528,6 +528,12 @@ Public Class DBAmbulancia
 					End If
 					Exit Try
 				End If
+				' The stored TSTAMP is read back in its INT form, so the next update of this
+				' object compares against the current value.
+				oCmd.Parameters.Clear()
+				oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM AMBULANCIAS WHERE COD_AMB = @COD_AMB"
+				oCmd.Parameters.AddWithValue("@COD_AMB", obj._CodAmb.Value)
+				obj._Tstamp = CInt(oCmd.ExecuteScalar())
 
 #End If
 			End Using

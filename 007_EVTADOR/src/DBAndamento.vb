@@ -2178,6 +2178,12 @@ Public Class DBAndamento
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodAndamento = CInt(oCmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM ANDAMENTOS WHERE COD_ANDAMENTO = @COD_ANDAMENTO"
+                oCmd.Parameters.AddWithValue("@COD_ANDAMENTO", obj._CodAndamento.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             If Not bAuxTrans Then

@@ -450,6 +450,12 @@ Public Class DBApresentacao
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodApresentacao = CInt(oCmd.ExecuteScalar())
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM APRESENTACOES WHERE COD_APRESENTACAO = @COD_APRESENTACAO"
+                oCmd.Parameters.AddWithValue("@COD_APRESENTACAO", obj._CodApresentacao.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
 
             End Using
 

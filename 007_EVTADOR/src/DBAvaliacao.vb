@@ -797,6 +797,14 @@ Public Class DBAvaliacao
                         oCmd.CommandText = "SELECT @@IDENTITY"
                         obj._CodAvaliacao = CType(oCmd.ExecuteScalar, Integer)
                     End If
+                    ' The stored TSTAMP is read back in its INT form, so the next update of this
+                    ' object compares against the current value. A SaveAs copy keeps its source's stamp.
+                    If Not obj.SaveAs Then
+                        oCmd.Parameters.Clear()
+                        oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM AVALIACOES WHERE COD_AVALIACAO = @COD_AVALIACAO"
+                        oCmd.Parameters.AddWithValue("@COD_AVALIACAO", obj._CodAvaliacao.Value)
+                        obj._Tstamp = CInt(oCmd.ExecuteScalar())
+                    End If
                     '
                 End With
             End Using

@@ -756,6 +756,14 @@ Public Class DBAvaliacaoItem
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodAvaliacaoItem = CInt(oCmd.ExecuteScalar())
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM AVALIACOES_ITENS WHERE COD_AVALIACAO_ITEM = @COD_AVALIACAO_ITEM"
+                    oCmd.Parameters.AddWithValue("@COD_AVALIACAO_ITEM", obj._CodAvaliacaoItem.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar())
+                End If
             End Using
 
             If bInTrans = False Then

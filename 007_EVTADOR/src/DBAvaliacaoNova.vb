@@ -649,6 +649,12 @@ Public Class DBAvaliacaoNova
 					oCmd.CommandText = "SELECT @@IDENTITY"
 					obj._CodAvaliacaoNova = CInt(oCmd.ExecuteScalar())
 				End If
+				' The stored TSTAMP is read back in its INT form, so the next update of this
+				' object compares against the current value.
+				oCmd.Parameters.Clear()
+				oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM AVALIACOES_NOVAS WHERE COD_AVALIACAO_NOVA = @COD_AVALIACAO_NOVA"
+				oCmd.Parameters.AddWithValue("@COD_AVALIACAO_NOVA", obj._CodAvaliacaoNova.Value)
+				obj._Tstamp = CInt(oCmd.ExecuteScalar())
 			End Using
 
 			If Not bTransacLocal Then

@@ -941,6 +941,12 @@ Public Class DBBairro
                     End If
                     Exit Try
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM BAIRROS WHERE COD_BAIRRO = @COD_BAIRRO"
+                oCmd.Parameters.AddWithValue("@COD_BAIRRO", obj._CodBairro.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using 'oCmd
 
             ' Region links change only when CodRegiao is set. Otherwise the existing links are

@@ -746,6 +746,12 @@ Public Class DBBase
                         End If
                         Exit Try
                     End If
+                    ' The stored TSTAMP is read back in its INT form, so the next update of this
+                    ' object compares against the current value.
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM BASES WHERE COD_BASE = @COD_BASE"
+                    oCmd.Parameters.AddWithValue("@COD_BASE", obj._CodBase.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar())
                 End If
             End Using
             If Not bConnOpened Then

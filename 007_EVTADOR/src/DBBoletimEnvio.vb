@@ -698,6 +698,14 @@ Public Class DBBoletimEnvio
 
                     obj._CodBoletimEnvio = CInt(oCmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM BOLETINS_ENVIOS WHERE COD_BOLETIM_ENVIO = @COD_BOLETIM_ENVIO"
+                    oCmd.Parameters.AddWithValue("@COD_BOLETIM_ENVIO", obj._CodBoletimEnvio.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar())
+                End If
 
             End Using
 

@@ -691,6 +691,12 @@ Public Class DBCategoriaAtencao
                     End If
                     Exit Try
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value.
+                cmd.Parameters.Clear()
+                cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CATEGORIAS_ATENCAO WHERE COD_CA = @COD_CA"
+                cmd.Parameters.AddWithValue("@COD_CA", obj._CodCA.Value)
+                obj._Tstamp = CInt(cmd.ExecuteScalar())
 
             End Using
 

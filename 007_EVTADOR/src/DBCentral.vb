@@ -918,6 +918,12 @@ Public Class DBCentral
                     End If
                     Exit Try
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CENTRAIS WHERE COD_CENTRAL = @COD_CENTRAL"
+                oCmd.Parameters.AddWithValue("@COD_CENTRAL", obj._CodCentral.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             ' Only a transaction started here is committed. A caller's transaction is left open.

@@ -2096,6 +2096,14 @@ Public Class DBChamado
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodChamado = CType(oCmd.ExecuteScalar, Integer)
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHAMADOS WHERE COD_CHAMADO = @COD_CHAMADO"
+                    oCmd.Parameters.AddWithValue("@COD_CHAMADO", obj._CodChamado.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar())
+                End If
             End Using
 
             If Not bNewCon Then

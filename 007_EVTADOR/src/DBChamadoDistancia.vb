@@ -539,6 +539,15 @@ Public Class DBChamadoDistancia
                         End If
                         Exit Try
                     End If
+                    ' The stored TSTAMP is read back in its INT form, so the next update of this
+                    ' object compares against the current value. The warehouse copy made by the
+                    ' migration keeps the stamp that the migration puts back.
+                    If Not oConn.Database.ToUpper.Contains("DW") Then
+                        oCmd.Parameters.Clear()
+                        oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHAMADOS_DISTANCIA WHERE COD_CHAMADO = @COD_CHAMADO"
+                        oCmd.Parameters.AddWithValue("@COD_CHAMADO", obj._CodChamado.Value)
+                        obj._Tstamp = CInt(oCmd.ExecuteScalar())
+                    End If
                 End With
             End Using
 

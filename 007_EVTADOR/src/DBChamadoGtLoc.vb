@@ -511,6 +511,14 @@ Public Class DBChamadoGtLoc
                     Cmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodChamadoGtLoc = CInt(Cmd.ExecuteScalar())
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    Cmd.Parameters.Clear()
+                    Cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHAMADOS_GTLOC WHERE COD_CHAMADO_GTLOC = @COD_CHAMADO_GTLOC"
+                    Cmd.Parameters.AddWithValue("@COD_CHAMADO_GTLOC", obj._CodChamadoGtLoc.Value)
+                    obj._Tstamp = CInt(Cmd.ExecuteScalar())
+                End If
             End Using
 
             If VemDeFora = False Then

@@ -627,6 +627,12 @@ Public Class DBChamadoTicket
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodCt = CType(oCmd.ExecuteScalar, Integer)
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHAMADOS_TICKETS WHERE COD_CT = @COD_CT"
+                oCmd.Parameters.AddWithValue("@COD_CT", obj._CodCt.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
 
             End Using
 

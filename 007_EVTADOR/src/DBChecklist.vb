@@ -316,8 +316,7 @@ Public Class DBChecklist
 #Region "Métodos de manutenção"
        ''' <summary>
        ''' Inserts when obj has no code, otherwise updates. After an insert, obj receives the
-       ''' generated code. After an update, obj._Tstamp still holds the old stamp, so obj must be
-       ''' reloaded before it is saved again.
+       ''' generated code. Either way obj._Tstamp is read back, so obj can be saved again.
        ''' </summary>
        Public Shared Sub Salva(ByRef obj As BOChecklist,
                               Optional ByVal Opcoes As BOOpcoes = Nothing)
@@ -397,6 +396,12 @@ Public Class DBChecklist
                        obj._CodChecklist = CInt(oCmd.ExecuteScalar)
 
                    End If
+                   ' The stored TSTAMP is read back in its INT form, so the next update of this
+                   ' object compares against the current value.
+                   oCmd.Parameters.Clear()
+                   oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLISTS WHERE COD_CHECKLIST = @COD_CHECKLIST"
+                   oCmd.Parameters.AddWithValue("@COD_CHECKLIST", obj._CodChecklist.Value)
+                   obj._Tstamp = CInt(oCmd.ExecuteScalar())
                End Using
                If Not bTExterna Then Opcoes.CommitTransacao(True)
            Catch ex As Exception

@@ -780,6 +780,12 @@ Public Class DBCidade
                     End If
                     Exit Try
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CIDADES WHERE COD_CIDADE = @COD_CIDADE"
+                oCmd.Parameters.AddWithValue("@COD_CIDADE", obj._CodCidade.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             'Executa o Commit das alterações.

@@ -613,6 +613,12 @@ Public Class DBClassificacao
                     End If
                     GoTo Ending
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CLASSIFICACOES WHERE COD_CLASSIFICACAO = @COD_CLASSIFICACAO"
+                oCmd.Parameters.AddWithValue("@COD_CLASSIFICACAO", obj._CodClassificacao.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             If Not bNewTrans Then

@@ -165,4 +165,22 @@ Public Class ChamadosTests
         Assert.Equal("Corrigida de novo", oLida.Obs)
     End Sub
 
+    ''' <summary>A call loaded once and saved twice: each save takes the row's new stamp.</summary>
+    <Fact>
+    Public Sub ChamadoSalvoDuasVezesSemRecarregar()
+        Banco.Inicializa()
+        Dim c = CenarioOperacao.Novo("ChamadoDuasVezes", eDireitos.AberturaChamadoSocorro)
+        Dim resposta = BOChamado.AbreChamado(c.DadosSocorro("Rita Chamado", "Tontura"))
+        Assert.True(resposta.Sucesso, CenarioOperacao.Texto(resposta.Mensagens))
+        Dim oChamado As New BOChamado
+        Assert.True(oChamado.Carrega(resposta.CodChamado))
+        oChamado.Descricao = "Tontura forte"
+        oChamado.Salva()
+        oChamado.Descricao = "Tontura e queda"
+        oChamado.Salva()
+        Dim oLido As New BOChamado
+        Assert.True(oLido.Carrega(resposta.CodChamado))
+        Assert.Equal("Tontura e queda", oLido.Descricao)
+    End Sub
+
 End Class

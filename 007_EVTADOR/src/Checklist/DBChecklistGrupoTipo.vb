@@ -701,6 +701,12 @@ Namespace Checklist
 
                         obj._CodChecklistGrupoTipo = CInt(oCmd.ExecuteScalar())
                     End If
+                    ' The stored TSTAMP is read back in its INT form, so the next update of this
+                    ' object compares against the current value.
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_GRUPOS_TIPOS WHERE COD_CHECKLIST_GRUPO_TIPO = @COD_CHECKLIST_GRUPO_TIPO"
+                    oCmd.Parameters.AddWithValue("@COD_CHECKLIST_GRUPO_TIPO", obj._CodChecklistGrupoTipo.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar())
                 End Using
 
                 'sucesso, faz commit

@@ -520,6 +520,12 @@ Public Class DBChecklistPermissao
                     cmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodChecklistPermissao = CType(cmd.ExecuteScalar(), Integer)
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value.
+                cmd.Parameters.Clear()
+                cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_PERMISSOES WHERE COD_CHECKLIST_PERMISSAO = @COD_CHECKLIST_PERMISSAO"
+                cmd.Parameters.AddWithValue("@COD_CHECKLIST_PERMISSAO", obj._CodChecklistPermissao.Value)
+                obj._Tstamp = CInt(cmd.ExecuteScalar())
 
             End Using
 

@@ -607,6 +607,12 @@ Namespace Checklist
             oCmd.CommandText = "SELECT @@IDENTITY"
             obj._CodChecklistPermissaoUsuario = CInt(oCmd.ExecuteScalar())
           End If
+          ' The stored TSTAMP is read back in its INT form, so the next update of this
+          ' object compares against the current value.
+          oCmd.Parameters.Clear()
+          oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_PERMISSOES_USUARIOS WHERE COD_CHECKLIST_PERMISSAO_USUARIO = @COD_CHECKLIST_PERMISSAO_USUARIO"
+          oCmd.Parameters.AddWithValue("@COD_CHECKLIST_PERMISSAO_USUARIO", obj._CodChecklistPermissaoUsuario.Value)
+          obj._Tstamp = CInt(oCmd.ExecuteScalar())
         End Using
         If Not bTransExterna Then
           Trans.Commit()

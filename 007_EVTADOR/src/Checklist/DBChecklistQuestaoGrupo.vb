@@ -886,6 +886,12 @@ Public Class DBChecklistQuestaoGrupo
 					cmd.CommandText = "SELECT @@IDENTITY"
 					obj._CodChecklistQuestaoGrupo = CInt(cmd.ExecuteScalar())
 				End If
+				' The stored TSTAMP is read back in its INT form, so the next update of this
+				' object compares against the current value.
+				cmd.Parameters.Clear()
+				cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_QUESTOES_GRUPOS WHERE COD_CHECKLIST_QUESTAO_GRUPO = @COD_CHECKLIST_QUESTAO_GRUPO"
+				cmd.Parameters.AddWithValue("@COD_CHECKLIST_QUESTAO_GRUPO", obj._CodChecklistQuestaoGrupo.Value)
+				obj._Tstamp = CInt(cmd.ExecuteScalar())
 
 
 			End Using

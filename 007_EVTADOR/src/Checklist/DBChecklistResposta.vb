@@ -623,6 +623,12 @@ Public Class DBChecklistResposta
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodChecklistResposta = CInt(oCmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_RESPOSTAS WHERE COD_CHECKLIST_RESPOSTA = @COD_CHECKLIST_RESPOSTA"
+                oCmd.Parameters.AddWithValue("@COD_CHECKLIST_RESPOSTA", obj._CodChecklistResposta.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             ' A caller's transaction is neither committed nor disposed here. Only a transaction

@@ -422,6 +422,12 @@ Public Class DBChecklistTermo
 						oCmd.CommandText = "SELECT @@IDENTITY"
 						obj._CodChecklistTermo = CType(oCmd.ExecuteScalar, Integer)
 					End If
+					' The stored TSTAMP is read back in its INT form, so the next update of this
+					' object compares against the current value.
+					oCmd.Parameters.Clear()
+					oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_TERMOS WHERE COD_CHECKLIST_TERMO = @COD_CHECKLIST_TERMO"
+					oCmd.Parameters.AddWithValue("@COD_CHECKLIST_TERMO", obj._CodChecklistTermo.Value)
+					obj._Tstamp = CInt(oCmd.ExecuteScalar())
 				End With
 			End Using
 			If Not bTransControl Then

@@ -585,9 +585,8 @@ Namespace Checklist
 						End If
 					End With
 
-					' Only the new id is written back to obj. _Tstamp keeps its old value, so the
-					' object must be reloaded before it is saved again, or the stamp check finds
-					' no row.
+					' The new id and then the stored TSTAMP are written back to obj, so it can be
+					' saved again without reloading.
 					If bINCLUSAO Then
 						cm.Parameters.Clear()
 						' Runs on the same connection and transaction as the INSERT, so it reads
@@ -596,6 +595,12 @@ Namespace Checklist
 						cm.CommandText = "SELECT @@IDENTITY"
 						obj._CodChecklistTermoAceito = CInt(cm.ExecuteScalar)
 					End If
+					' The stored TSTAMP is read back in its INT form, so the next update of this
+					' object compares against the current value.
+					cm.Parameters.Clear()
+					cm.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_TERMOS_ACEITOS WHERE COD_CHECKLIST_TERMO_ACEITO = @COD_CHECKLIST_TERMO_ACEITO"
+					cm.Parameters.AddWithValue("@COD_CHECKLIST_TERMO_ACEITO", obj._CodChecklistTermoAceito.Value)
+					obj._Tstamp = CInt(cm.ExecuteScalar())
 
 				Finally
 					If Not cm Is Nothing Then cm.Dispose()

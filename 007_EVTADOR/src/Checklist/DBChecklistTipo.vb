@@ -531,6 +531,12 @@ Public Class DBChecklistTipo
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodChecklistTipo = CInt(oCmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_TIPOS WHERE COD_CHECKLIST_TIPO = @COD_CHECKLIST_TIPO"
+                oCmd.Parameters.AddWithValue("@COD_CHECKLIST_TIPO", obj._CodChecklistTipo.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
 
             End Using
 

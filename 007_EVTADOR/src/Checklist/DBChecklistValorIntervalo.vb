@@ -545,6 +545,12 @@ Public Shared Sub Salva(ByRef obj As BOChecklistValorIntervalo, Optional ByVal T
 				cm.CommandText = "SELECT @@IDENTITY"
 				obj._CodChecklistValorIntervalo = CType(cm.ExecuteScalar(), Int32)
 			End If
+			' The stored TSTAMP is read back in its INT form, so the next update of this
+			' object compares against the current value.
+			cm.Parameters.Clear()
+			cm.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_VALORES_INTERVALOS WHERE COD_CHECKLIST_VALOR_INTERVALO = @COD_CHECKLIST_VALOR_INTERVALO"
+			cm.Parameters.AddWithValue("@COD_CHECKLIST_VALOR_INTERVALO", obj._CodChecklistValorIntervalo.Value)
+			obj._Tstamp = CInt(cm.ExecuteScalar())
 		End Using
 		If Not WithTrans Then
 			Trans.Commit()

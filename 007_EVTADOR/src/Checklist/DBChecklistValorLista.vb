@@ -530,6 +530,12 @@ Public Class DBChecklistValorLista
                     objCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodChecklistValorLista = CInt(objCmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back in its INT form, so the next update of this
+                ' object compares against the current value.
+                objCmd.Parameters.Clear()
+                objCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CHECKLIST_VALORES_LISTAS WHERE COD_CHECKLIST_VALOR_LISTA = @COD_CHECKLIST_VALOR_LISTA"
+                objCmd.Parameters.AddWithValue("@COD_CHECKLIST_VALOR_LISTA", obj._CodChecklistValorLista.Value)
+                obj._Tstamp = CInt(objCmd.ExecuteScalar())
             End Using
             If Not bExterno Then
                 Trans.Commit()

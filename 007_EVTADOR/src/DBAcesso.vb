@@ -480,6 +480,8 @@ Public Class DBAcesso
 			End If
 			Throw erro
 		Finally
+			' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+			If lteminsert AndAlso erro IsNot Nothing Then obj._CodAcesso = Nothing : obj._Tstamp = Nothing
 			If bTransExterna = False Then
 				DBControl.ReleaseDBConnection(sqlcon)
 			End If

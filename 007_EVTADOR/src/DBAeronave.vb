@@ -507,6 +507,8 @@ Partial Public Class DBAeronave
 			Throw oExcp
 
 		Finally
+			' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+			If bNovo AndAlso oExcp IsNot Nothing Then obj._CodNave = Nothing : obj._Tstamp = Nothing
 			If Not bTransControl Then _
 				DBControl.ReleaseDBConnection( oConn )
 

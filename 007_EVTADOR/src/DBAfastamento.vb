@@ -870,6 +870,8 @@ Public Class DBAfastamento
             throw oError
 
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code.
+            If bIsInsert AndAlso oError IsNot Nothing Then obj._CodAfastamento = Nothing
             ' The connection is released only when this method opened it.
             If Not bControlaTransacao Then DBControl.ReleaseDBConnection(oDBConn)
         End Try

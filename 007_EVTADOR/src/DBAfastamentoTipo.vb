@@ -654,6 +654,8 @@ RELEASE_OBJECTS:
             End If
             Throw oAppEx
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bInsert AndAlso oAppEx IsNot Nothing Then obj._CodAfastamentoTipo = Nothing : obj._Tstamp = Nothing
             If Not oLocalTrans Then
                 DBControl.ReleaseDBConnection(Conn)
             End If

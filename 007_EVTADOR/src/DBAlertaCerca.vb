@@ -1106,6 +1106,8 @@ Public Class DBAlertaCerca
             End If
             Throw oExc
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bSaveAs AndAlso oExc IsNot Nothing Then obj._CodAc = Nothing : obj._Tstamp = Nothing
             '
             '   Libera a conexão
             If Not bExternalTransaction Then DBControl.ReleaseDBConnection(oCn)

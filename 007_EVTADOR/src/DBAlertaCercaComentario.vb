@@ -776,6 +776,8 @@ Public Class DBAlertaCercaComentario
 			End If
 			Throw oException
 		Finally
+			' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+			If bInclusao AndAlso oException IsNot Nothing Then obj._CodAcc = Nothing : obj._Tstamp = Nothing
 			If Not bExternalTrans Then DBControl.ReleaseDBConnection(oCn)
 		End Try
 		

@@ -773,6 +773,8 @@ Public Class DBAlertaCercaUsuario
             End If
             Throw errConstraint
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If Insert AndAlso errConstraint IsNot Nothing Then obj._CodAcu = Nothing : obj._Tstamp = Nothing
             If Not nTransLocal Then
                 DBControl.ReleaseDBConnection(dbconn)
             End If

@@ -343,6 +343,7 @@ Public Class DBAlertaTerceirizada
         Dim oConn As SqlConnection = Nothing
         Dim sblSql As StringBuilder
         Dim exc As ApplicationException = Nothing
+        Dim bNovo As Boolean = obj._CodAlertaTerceirizada Is Nothing
         Dim bTransManual As Boolean
 
         If Trans Is Nothing Then
@@ -512,6 +513,8 @@ Public Class DBAlertaTerceirizada
             End If
             Throw exc
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code.
+            If bNovo AndAlso exc IsNot Nothing Then obj._CodAlertaTerceirizada = Nothing
             ' Releases a connection opened here on every path, including the rethrows above.
             If bTransManual = False Then
                 DBControl.ReleaseDBConnection(oConn)

@@ -569,6 +569,8 @@ Public Class DBAmbulancia
 			End If
 			Throw AppEx
 		Finally
+			' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+			If bInsert AndAlso AppEx IsNot Nothing Then obj._CodAmb = Nothing : obj._Tstamp = Nothing
 			' Only a connection obtained here is released. The catch blocks rethrow, so the check
 			' after the Try is reached only through Exit Try.
 			If bTransPaternize = False Then DBControl.ReleaseDBConnection(oConnection)

@@ -2219,6 +2219,8 @@ Public Class DBAndamento
             End If
             Throw exReturn
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bIsInsert AndAlso exReturn IsNot Nothing Then obj._CodAndamento = Nothing : obj._Tstamp = Nothing
             ' Finally runs for the zero-rows exit and for the rethrowing catches alike, so an
             ' owned connection is always released.
             If Not bAuxTrans Then

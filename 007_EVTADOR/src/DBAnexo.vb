@@ -869,6 +869,8 @@ Public Class DBAnexo
 			End If
             Throw appExp
 		Finally
+			' A failed insert leaves no row behind, so the object goes back to having no code.
+			If bNova AndAlso obj.CurrentDB <> eDatabases.DataWarehouse AndAlso appExp IsNot Nothing Then obj._CodAnexo = Nothing
 			If Not bLocalTrans  Then DBControl.ReleaseDBConnection(Conn)
 		End Try
 Final:

@@ -470,6 +470,8 @@ Ending:
             ' path.
             Throw oException
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bInsert AndAlso oException IsNot Nothing Then obj._CodApresentacao = Nothing : obj._Tstamp = Nothing
             Opcoes.FinalizaConnection(True)
         End Try
         If Not oException Is Nothing Then Throw oException

@@ -851,6 +851,8 @@ Public Class DBAvaliacao
             Throw Ex
             '
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bInsert AndAlso Ex IsNot Nothing Then obj._CodAvaliacao = Nothing : obj._Tstamp = Nothing
             '-- fecha conexao
             If Not bTransInScope Then
                 DBControl.ReleaseDBConnection(sCon)

@@ -798,6 +798,8 @@ Public Class DBAvaliacaoItem
             End If
             Throw ae
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bNewItem AndAlso ae IsNot Nothing Then obj._CodAvaliacaoItem = Nothing : obj._Tstamp = Nothing
             If bInTrans = False Then ReleaseDBConnection(oConn)
         End Try
         ' Raises the concurrency error stored before Exit Try, after Finally has released the

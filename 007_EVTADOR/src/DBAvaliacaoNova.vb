@@ -687,6 +687,8 @@ Public Class DBAvaliacaoNova
 			End If
 			Throw oEx
 		Finally
+			' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+			If bInsert AndAlso oEx IsNot Nothing Then obj._CodAvaliacaoNova = Nothing : obj._Tstamp = Nothing
 			If Not bTransacLocal Then
 				DBControl.ReleaseDBConnection(Conn)
 			End If

@@ -996,6 +996,8 @@ Public Class DBBairro
             End If
             Throw exResult
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bNovo AndAlso exResult IsNot Nothing Then obj._CodBairro = Nothing : obj._Tstamp = Nothing
             If Not bUsaTrans Then DBControl.ReleaseDBConnection(oConn)
         End Try
 

@@ -915,6 +915,8 @@ Public Class DBBandeira
             End If
             Throw ApplicationException
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code.
+            If bIsInsert AndAlso ApplicationException IsNot Nothing Then obj._CodBand = Nothing
             If Not TransExterna Then
                 ' This releases the connection on every exit path: success, rethrow from a
                 ' Catch, or the GoTo EndFinally.

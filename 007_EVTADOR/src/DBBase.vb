@@ -786,6 +786,8 @@ Public Class DBBase
             End If
             Throw oExcept
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bInsert AndAlso oExcept IsNot Nothing Then obj._CodBase = Nothing : obj._Tstamp = Nothing
             If Not bConnOpened Then DBControl.ReleaseDBConnection(DBConnection)
         End Try
         If oExcept IsNot Nothing Then Throw oExcept

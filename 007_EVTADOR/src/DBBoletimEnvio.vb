@@ -519,6 +519,7 @@ Public Class DBBoletimEnvio
         ' connection.
         Dim CloseConnection As Boolean
         Dim oEx As ApplicationException = Nothing
+        Dim bNovo As Boolean = Not obj._CodBoletimEnvio.HasValue
 
         If Trans Is Nothing Then
             CloseConnection = False
@@ -740,6 +741,8 @@ Public Class DBBoletimEnvio
             End If
             Throw oEx
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bNovo AndAlso oEx IsNot Nothing Then obj._CodBoletimEnvio = Nothing : obj._Tstamp = Nothing
             If Not CloseConnection Then DBControl.ReleaseDBConnection(oConn)
         End Try
 

@@ -741,6 +741,8 @@ Public Class DBCategoriaAtencao
             Throw objException
 
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bInsert AndAlso objException IsNot Nothing Then obj._CodCA = Nothing : obj._Tstamp = Nothing
             If Not bTransLocal Then
                 DBControl.ReleaseDBConnection(oConn)
             End If

@@ -957,6 +957,8 @@ Public Class DBCentral
             End If
             Throw objException
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bInsert AndAlso objException IsNot Nothing Then obj._CodCentral = Nothing : obj._Tstamp = Nothing
             ' Runs on every path, including Exit Try and the rethrows above.
             If Not bInternTrans Then DBControl.ReleaseDBConnection(oConn)
         End Try

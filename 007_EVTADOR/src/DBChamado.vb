@@ -2146,6 +2146,8 @@ Public Class DBChamado
             End If
             Throw Excecao
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bInsert AndAlso Excecao IsNot Nothing Then obj._CodChamado = Nothing : obj._Tstamp = Nothing
             If Not bNewCon Then
                 DBControl.ReleaseDBConnection(Conn)
             End If

@@ -394,6 +394,7 @@ Public Class DBChamadoDistancia
         Dim oConn As SqlConnection = Nothing
         Dim sCmd As StringBuilder
         Dim oEx As ApplicationException = Nothing
+        Dim bNovo As Boolean = obj._Tstamp Is Nothing
         Dim bNestedTrans As Boolean
 
         If Trans Is Nothing Then
@@ -581,6 +582,8 @@ Public Class DBChamadoDistancia
             End If
             Throw oEx
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no stamp.
+            If bNovo AndAlso oEx IsNot Nothing Then obj._Tstamp = Nothing
             If Not bNestedTrans Then DBControl.ReleaseDBConnection(oConn)
         End Try
 

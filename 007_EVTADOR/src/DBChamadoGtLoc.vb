@@ -550,6 +550,8 @@ Public Class DBChamadoGtLoc
             End If
             Throw Err
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If Incluindo AndAlso Err IsNot Nothing Then obj._CodChamadoGtLoc = Nothing : obj._Tstamp = Nothing
             ' The connection is released only when it was obtained here. This runs on success, on
             ' concurrency failure and on exceptions.
             If VemDeFora = False Then

@@ -408,6 +408,7 @@ Public Class DBChamadoTerceirizada
 
         Dim sql As StringBuilder
         Dim ex As ApplicationException = Nothing
+        Dim bNovo As Boolean = Not obj._CodChamadoTerceirizada.HasValue
 
         Try
 
@@ -526,6 +527,8 @@ Public Class DBChamadoTerceirizada
             End If
             Throw (ex)
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code.
+            If bNovo AndAlso ex IsNot Nothing Then obj._CodChamadoTerceirizada = Nothing
             If Not bExTrans Then
                 DBControl.ReleaseDBConnection(oConn)
             End If

@@ -681,6 +681,8 @@ Public Class DBChamadoTicket
             Throw oError
 
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bIsNew AndAlso oError IsNot Nothing Then obj._CodCt = Nothing : obj._Tstamp = Nothing
             ' This runs on every exit path, including the zero-row branch and both catches.
             If bNewTrans = False Then
                 DBControl.ReleaseDBConnection(oConn)

@@ -411,6 +411,8 @@ Public Class DBChecklist
                If Not bTExterna Then Opcoes.RollbackTransacao(True)
                Throw oExc
            Finally
+               ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+               If bInsert AndAlso oExc IsNot Nothing Then obj._CodChecklist = Nothing : obj._Tstamp = Nothing
                Opcoes.FinalizaConnection(True)
            End Try
            If oExc IsNot Nothing Then Throw oExc

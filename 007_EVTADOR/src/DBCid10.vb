@@ -1120,6 +1120,8 @@ Public Class DBCid10
             End If
             Throw owhatHappened
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code.
+            If bInclusao AndAlso owhatHappened IsNot Nothing Then obj._CodCid10 = Nothing
             ' Regras para gerenciamento de transação,
             ' Liberando conexão, etc...
             If Not bNaoGerenciaTrans Then

@@ -280,6 +280,8 @@ Public Class DBCid10Favoritos
                 End Try
 
             Finally
+                ' A failed insert leaves no row behind, so the object goes back to having no code.
+                If isInsert AndAlso exp IsNot Nothing Then obj._CodCid10Favorito = Nothing
                 If isExternalTrans = False Then
                     ReleaseDBConnection(cn)
                 End If

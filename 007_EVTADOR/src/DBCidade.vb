@@ -822,6 +822,8 @@ Public Class DBCidade
             End If
             Throw oErrFinal
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bIsInsert AndAlso oErrFinal IsNot Nothing Then obj._CodCidade = Nothing : obj._Tstamp = Nothing
             'Fecha a conexão, caso ela tenha sido aberta localmente
             If bSubTrans = False Then
                 DBControl.ReleaseDBConnection(oConn)

@@ -658,6 +658,8 @@ Public Class DBClassificacao
             Throw oAppEx
 
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bIsInsert AndAlso oAppEx IsNot Nothing Then obj._CodClassificacao = Nothing : obj._Tstamp = Nothing
             ' Runs on every exit, including the GoTo and the rethrows above, so an owned
             ' connection is always released.
             If Not bNewTrans Then

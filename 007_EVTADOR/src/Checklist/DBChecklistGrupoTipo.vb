@@ -743,6 +743,8 @@ Namespace Checklist
                 End If
                 Throw ex
             Finally
+                ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+                If bNovoRegistro AndAlso ex IsNot Nothing Then obj._CodChecklistGrupoTipo = Nothing : obj._Tstamp = Nothing
                 ' Only a connection opened here is released. A caller's connection stays open for
                 ' its transaction.
                 If Not bTransFromOutside Then

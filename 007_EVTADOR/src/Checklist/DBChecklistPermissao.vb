@@ -564,6 +564,8 @@ Public Class DBChecklistPermissao
             End If
             Throw erro
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bNew AndAlso erro IsNot Nothing Then obj._CodChecklistPermissao = Nothing : obj._Tstamp = Nothing
             ' The connection is released in Finally on every path, including the Throw statements
             ' in the catches.
             If Not bReusaTrans Then DBControl.ReleaseDBConnection(cn)

@@ -433,6 +433,7 @@ Public Class DBChecklistPermissaoEquipe
 		Dim sb As StringBuilder
 		Dim er As ApplicationException = Nothing
 		Dim bSemTrans As Boolean
+		Dim bInclusao As Boolean
 
 		'Abre a conexão com o banco de dados
 		If Trans Is Nothing Then
@@ -458,7 +459,6 @@ Public Class DBChecklistPermissaoEquipe
 				cm.Transaction = CType(Trans, SqlClient.SqlTransaction)
 				sb = New StringBuilder
 				With cm
-					Dim bInclusao As Boolean
 					If obj._CodChecklistPermissaoEquipe Is Nothing Then
 						bInclusao = True
 						sb.Append("INSERT INTO CHECKLIST_PERMISSOES_EQUIPES( ")
@@ -550,6 +550,8 @@ Public Class DBChecklistPermissaoEquipe
 			End If
 			Throw er
 		Finally
+			' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+			If bInclusao AndAlso er IsNot Nothing Then obj._CodChecklistPermissaoEquipe = Nothing : obj._Tstamp = Nothing
 			' This runs on success, on the conflict exit and on every catch, so a connection this
 			' method opened is always released.
 			If Not bSemTrans Then DBControl.ReleaseDBConnection(cn)

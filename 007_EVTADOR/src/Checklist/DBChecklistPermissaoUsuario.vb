@@ -642,6 +642,8 @@ Namespace Checklist
         End If
         Throw bdE
       Finally
+        ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+        If bInsert AndAlso bdE IsNot Nothing Then obj._CodChecklistPermissaoUsuario = Nothing : obj._Tstamp = Nothing
         If Not bTransExterna Then
           DBControl.ReleaseDBConnection(Connection)
         End If

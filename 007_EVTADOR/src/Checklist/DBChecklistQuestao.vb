@@ -572,6 +572,8 @@ Nome As String, _
 			End If
 			Throw exc
 		Finally
+			' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+			If bInsert AndAlso exc IsNot Nothing Then obj._CodChecklistQuestao = Nothing : obj._Tstamp = Nothing
 			If bTransInterno = False Then
 				DBControl.ReleaseDBConnection(sConn)
 			End If

@@ -930,6 +930,8 @@ Public Class DBChecklistQuestaoGrupo
 			End If
 			Throw ExcRet
 		Finally
+			' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+			If bInsert AndAlso ExcRet IsNot Nothing Then obj._CodChecklistQuestaoGrupo = Nothing : obj._Tstamp = Nothing
 			' Libera conexao
 			If Not bLocalTrans Then
 				DBControl.ReleaseDBConnection(cn)

@@ -669,6 +669,8 @@ Public Class DBChecklistResposta
             Throw ex
 
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bInsert AndAlso ex IsNot Nothing Then obj._CodChecklistResposta = Nothing : obj._Tstamp = Nothing
             ' The connection is released only when this method opened it. A caller's connection
             ' stays open for its transaction.
             If Not bTransExterna Then

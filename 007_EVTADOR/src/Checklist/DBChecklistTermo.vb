@@ -344,6 +344,7 @@ Public Class DBChecklistTermo
 		Dim sb As System.Text.StringBuilder
 		Dim ex As ApplicationException = Nothing
 		Dim bTransControl As Boolean
+		Dim bInsert As Boolean
 		If (Trans Is Nothing) Then
 			bTransControl = False
 			Try
@@ -365,7 +366,6 @@ Public Class DBChecklistTermo
 				oCmd.Transaction = Trans
 				sb = New System.Text.StringBuilder
 				With oCmd
-					Dim bInsert As Boolean
 					' A key of Nothing marks a new row (INSERT); otherwise the row is updated by
 					' key.
 					If obj._CodChecklistTermo Is Nothing Then
@@ -457,6 +457,8 @@ Public Class DBChecklistTermo
 			End If
 			Throw ex
 		Finally
+			' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+			If bInsert AndAlso ex IsNot Nothing Then obj._CodChecklistTermo = Nothing : obj._Tstamp = Nothing
 			If Not bTransControl Then DBControl.ReleaseDBConnection(gConex)
 		End Try
 		If Not (ex Is Nothing) Then Throw ex

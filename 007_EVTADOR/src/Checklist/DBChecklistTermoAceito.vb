@@ -641,6 +641,8 @@ Namespace Checklist
 
 				Throw appEx
 			Finally
+				' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+				If bINCLUSAO AndAlso appEx IsNot Nothing Then obj._CodChecklistTermoAceito = Nothing : obj._Tstamp = Nothing
 				If Not bHouveTransacao Then DBControl.ReleaseDBConnection(cn)
 			End Try
 

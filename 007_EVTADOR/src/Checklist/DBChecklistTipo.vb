@@ -569,6 +569,8 @@ Public Class DBChecklistTipo
             End If
             Throw objT
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bInsert AndAlso objT IsNot Nothing Then obj._CodChecklistTipo = Nothing : obj._Tstamp = Nothing
             If Not bTransBlock Then
                 Call DBControl.ReleaseDBConnection(conn)
             End If

@@ -579,6 +579,8 @@ Public Shared Sub Salva(ByRef obj As BOChecklistValorIntervalo, Optional ByVal T
 		End If
 		Throw ex
 	Finally
+		' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+		If bInsert AndAlso ex IsNot Nothing Then obj._CodChecklistValorIntervalo = Nothing : obj._Tstamp = Nothing
 		If Not WithTrans Then
 			DBControl.ReleaseDBConnection(cn)
 		End If

@@ -566,6 +566,8 @@ Public Class DBChecklistValorLista
             End If
             Throw aex
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
+            If bInsert AndAlso aex IsNot Nothing Then obj._CodChecklistValorLista = Nothing : obj._Tstamp = Nothing
             ' This runs on every path, including the throws above, but only for a connection
             ' opened here.
             If Not bExterno Then DBControl.ReleaseDBConnection(objConn)

@@ -359,7 +359,7 @@ Public Class DBClassificacaoOcorrencia
 						' CarregaDR, which SqlSelect returned cast to INT. If another session
 						' changed or deleted the row, no row matches and the "data changed"
 						' message below is raised.
-						sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._TStamp)
 					End If
 					ParametrosSqlCommand(oCmd, obj)

@@ -494,8 +494,8 @@ Public Class DBConduta
     sql.Append("SELECT	ATIVO ")
     sql.Append("	,COD_CONDUTA ")
     sql.Append("	,NOME ")
-    ' The rowversion is cast to INT so it fits the Integer? field _Tstamp. Salva casts it back to
-    ' TIMESTAMP for the concurrency check.
+    ' The rowversion is cast to INT so it fits the Integer? field _Tstamp. Salva compares it in this
+    ' INT form for the concurrency check.
     sql.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
     sql.Append("	,URL_HELP ")
     sql.Append("FROM	CONDUTAS P ")
@@ -580,10 +580,10 @@ Public Class DBConduta
             sql.Append("	,URL_HELP = @URL_HELP ")
             sql.Append("WHERE	COD_CONDUTA = @COD_CONDUTA ")
             ' Optimistic concurrency check. The row is updated only if its TSTAMP still equals the
-            ' value read at load time. It is cast back to TIMESTAMP because SqlSelect hands it out
+            ' value read at load time. The column is cast to INT because SqlSelect hands it out
             ' as INT. If someone else saved in between, no row matches and the check below reports
             ' it.
-            sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+            sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
             .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
           End If
           ParametrosSqlCommand(cmd, obj)

@@ -487,8 +487,8 @@ Public Class DBConta
 		sb.Append("	,COD_PACIENTE ")
 		sb.Append("	,COD_TIPO_CL ")
 		sb.Append("	,NOME ")
-		' TSTAMP is read as INT so it fits the Integer? _Tstamp field. Salva casts it back to
-		' TIMESTAMP when it compares.
+		' TSTAMP is read as INT so it fits the Integer? _Tstamp field. Salva compares it in
+		' that INT form.
 		sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sb.Append("FROM	CONTAS P ")
 
@@ -602,9 +602,9 @@ Public Class DBConta
 						.Parameters.AddWithValue("@COD_CONTA", obj._CodConta.Value)
 						' Optimistic concurrency check: the row is updated only if its TSTAMP
 						' still equals the value read by SqlSelect, which returns it cast to INT,
-						' so it is cast back here for the comparison. If another save has changed
+						' so the column is cast to INT here for the comparison. If another save has changed
 						' the row, zero rows are affected.
-						sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 
 					End If

@@ -396,8 +396,8 @@ Public Class DBContaApropriacao
 		sb.Append("SELECT	COD_APROPRIACAO ")
 		sb.Append("	,DATA ")
 		sb.Append("	,SITUACAO ")
-		' TSTAMP is returned as INT so it fits the object's Integer? field. Salva casts it back to
-		' TIMESTAMP to compare it with the row.
+		' TSTAMP is returned as INT so it fits the object's Integer? field. Salva compares it with
+		' the row's TSTAMP cast to INT the same way.
 		sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sb.Append("FROM	CONTAS_APROPRIACOES AS P ")
 
@@ -481,7 +481,7 @@ Public Class DBContaApropriacao
 						' Optimistic concurrency check. The stamp the object was loaded with is
 						' compared with the row's current TSTAMP. If another save changed the row,
 						' no row matches and nReg is 0.
-						sqlCmd.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sqlCmd.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 					If obj._Data.HasValue Then

@@ -690,9 +690,9 @@ Public Class DBContaItem
                         sb.Append("WHERE" & vbTab & "COD_CONTA_ITEM = @COD_CONTA_ITEM ")
                         .Parameters.AddWithValue("@COD_CONTA_ITEM", obj._CodContaItem.Value)
                         ' The row is updated only if its TSTAMP still equals the value read at
-                        ' load time. SqlSelect reads it cast to INT and this casts it back, so the
-                        ' two casts must stay paired.
-                        sb.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        ' load time. SqlSelect reads it cast to INT and this casts the column the same way, so
+                        ' the two casts must stay paired.
+                        sb.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

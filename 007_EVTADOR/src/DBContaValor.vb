@@ -740,7 +740,7 @@ Public Class DBContaValor
         sb.Append("" & vbTab & ",DESCRICAO ")
         sb.Append("" & vbTab & ",TIPO_INSUMO ")
         ' The row version is read as INT so that CarregaDR can store it in the Integer?
-        ' _Tstamp. Salva depends on this exact conversion to rebuild the value for its WHERE
+        ' _Tstamp. Salva casts the column the same way to compare it in its WHERE
         ' clause.
         sb.Append("" & vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("" & vbTab & ",VALOR ")
@@ -917,12 +917,12 @@ Public Class DBContaValor
                         sb.Append("WHERE" & vbTab & "COD_VALOR = @COD_VALOR ")
                         .Parameters.AddWithValue("@COD_VALOR", obj._CodValor.Value)
                         ' Optimistic concurrency check. @TSTAMP holds the INT form that
-                        ' SqlSelect produced from the row version, and it is converted back
-                        ' here for the comparison. If the row changed after it was loaded, or
+                        ' SqlSelect produced from the row version, and the column is cast the
+                        ' same way here for the comparison. If the row changed after it was loaded, or
                         ' was deleted, no row matches, nothing is updated and the zero-row
                         ' branch below raises WDadoAlteradoM. Any change to the cast in
                         ' SqlSelect must be matched here.
-                        sb.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     If obj._CodCentral.HasValue Then

@@ -188,7 +188,7 @@ Partial Public Class DBDecisao
                         ' Optimistic concurrency check. If the row was changed or deleted since
                         ' _Tstamp was read, no row matches, and this is caught by the zero-rows
                         ' test below.
-                        SQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        SQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

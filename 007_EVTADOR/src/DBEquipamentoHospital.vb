@@ -375,8 +375,8 @@ Public Class DBEquipamentoHospital
         sb.Append("SELECT" & vbTab & "COD_EQ_HOSP ")
         sb.Append(vbTab & ",COD_HOSPITAL ")
         sb.Append(vbTab & ",NOME ")
-        ' The rowversion is read as INT so CarregaDR can unbox it to Int32?. Salva casts it back
-        ' for its concurrency check.
+        ' The rowversion is read as INT so CarregaDR can unbox it to Int32?. Salva compares it in
+        ' that INT form for its concurrency check.
         sb.Append(vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM" & vbTab & "EQUIPAMENTOS_HOSPITAIS P ")
         Return sb.ToString
@@ -463,7 +463,7 @@ Public Class DBEquipamentoHospital
                         ' Optimistic concurrency: the update matches only if the row is unchanged
                         ' since it was loaded. If another user changed or deleted it, zero rows
                         ' are affected.
-                        sbSQL.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sbSQL.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

@@ -3374,11 +3374,11 @@ Public Class DBEquipe
                         sql.Append("WHERE	COD_EQUIPE = @COD_EQUIPE ")
 
                         If Not obj.SaveAs Then
-                            ' The INT read from TSTAMP at load time is cast back to TIMESTAMP and
-                            ' compared with the row. If the row was changed or removed since the
+                            ' The INT read from TSTAMP at load time is compared with the row's
+                            ' TSTAMP cast to INT. If the row was changed or removed since the
                             ' load, the UPDATE touches 0 rows and the save fails with
                             ' WDadoAlteradoF. SaveAs skips this check.
-                            sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                            sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                             .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                         End If
 

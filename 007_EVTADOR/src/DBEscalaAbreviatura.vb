@@ -489,8 +489,8 @@ Public Class DBEscalaAbreviatura
 		sb.Append("	,COD_EAB ")
 		sb.Append("	,NOME ")
 		sb.Append("	,TURNO_PLANTAO ")
-		' TSTAMP is returned as INT, and Salva casts that value back to TIMESTAMP to compare
-		' it, so the two casts must stay in step.
+		' TSTAMP is returned as INT, and Salva compares that value with the column cast
+		' to INT, so the two casts must stay in step.
 		sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 
 		sb.Append("FROM	ESCALAS_ABREVIATURAS P ")
@@ -613,7 +613,7 @@ Public Class DBEscalaAbreviatura
 						' If another save changed or removed the row after it was loaded, the
 						' stamp no longer matches, no row is updated and ExecuteNonQuery
 						' returns 0.
-						sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 

@@ -398,7 +398,7 @@ Public Class DBClassificacaoOcorrencia
 			Else
 						oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabCLASSIFICACOES_OCORRENCIASSingular")), ex)
 			End If
-			If Not InTrans Then
+			If Not InTrans AndAlso Trans IsNot Nothing Then
 					Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
@@ -406,7 +406,7 @@ Public Class DBClassificacaoOcorrencia
 			Throw oEx
 		Catch ex As Exception
 			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabCLASSIFICACOES_OCORRENCIASSingular")), ex)
-			If Not InTrans Then
+			If Not InTrans AndAlso Trans IsNot Nothing Then
 					Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
@@ -471,14 +471,14 @@ Public Class DBClassificacaoOcorrencia
 			Else
 						oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCLASSIFICACOES_OCORRENCIASSingular")), ex)
 			End If
-			If Not InTrans Then
+			If Not InTrans AndAlso Trans IsNot Nothing Then
 					Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 			End If
 		Catch ex As Exception
 			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCLASSIFICACOES_OCORRENCIASSingular")), ex)
-			If Not InTrans Then
+			If Not InTrans AndAlso Trans IsNot Nothing Then
 					Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing

@@ -2573,7 +2573,7 @@ Public Class DBCliente
         eX = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabCLIENTESSingular")), SqlEx)
       End If
 
-      If Not bControlaTrans Then
+      If Not bControlaTrans AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -2585,7 +2585,7 @@ Public Class DBCliente
     Catch exc As Exception
       eX = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabCLIENTESSingular")), exc)
 
-      If Not bControlaTrans Then
+      If Not bControlaTrans AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -2661,7 +2661,7 @@ Public Class DBCliente
         eX = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCLIENTESSingular")), SqlEx)
       End If
 
-      If Not bControlaTrans Then
+      If Not bControlaTrans AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -2670,7 +2670,7 @@ Public Class DBCliente
     Catch exc As Exception
       eX = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCLIENTESSingular")), exc)
 
-      If Not bControlaTrans Then
+      If Not bControlaTrans AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing

@@ -671,7 +671,7 @@ Public Class DBConduta
         Case Else
           oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabCONDUTASSingular")), excSQL)
       End Select
-      If Not boTransExterna Then
+      If Not boTransExterna AndAlso Trans IsNot Nothing Then
         If boNovoRegistro Then obj._CodConduta = Nothing
         Trans.Rollback()
         Trans.Dispose()
@@ -681,7 +681,7 @@ Public Class DBConduta
 
     Catch ex As Exception
       oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabCONDUTASSingular")), ex)
-      If Not boTransExterna Then
+      If Not boTransExterna AndAlso Trans IsNot Nothing Then
         If boNovoRegistro Then obj._CodConduta = Nothing
         Trans.Rollback()
         Trans.Dispose()
@@ -766,7 +766,7 @@ Public Class DBConduta
         Case Else
           oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCONDUTASSingular")), excSQL)
       End Select
-      If Not boTransExterna Then
+      If Not boTransExterna AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -774,7 +774,7 @@ Public Class DBConduta
 
     Catch ex As Exception
       oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCONDUTASSingular")), ex)
-      If Not boTransExterna Then
+      If Not boTransExterna AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing

@@ -1091,7 +1091,7 @@ Public Class DBCondutaTipoSocorro
                     , ML.Valor("TabCONDUTAS_TIPOS_SOCORROSingular")), e)
             End If
 
-            If Not bNewTrans Then
+            If Not bNewTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
             ' Throwing here still runs Finally, which releases a connection this method opened.
@@ -1100,7 +1100,7 @@ Public Class DBCondutaTipoSocorro
             Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa") _
                 , ML.Valor("TabCONDUTAS_TIPOS_SOCORROSingular")), e)
 
-            If Not bNewTrans Then
+            If Not bNewTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
             Throw Ex
@@ -1174,13 +1174,13 @@ Public Class DBCondutaTipoSocorro
                 Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa") _
                     , ML.Valor("TabCONDUTAS_TIPOS_SOCORROSingular")), e)
             End If
-            If Not bNewTrans Then
+            If Not bNewTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
         Catch e As Exception
             Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa") _
                 , ML.Valor("TabCONDUTAS_TIPOS_SOCORROSingular")), e)
-            If Not bNewTrans Then
+            If Not bNewTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
         End Try

@@ -692,7 +692,7 @@ fim:
 			Else
 				ex = New ApplicationException("Erro durante a gravação da conta. ", e)
 			End If
-			If Not (bTransExt) Then
+			If Not (bTransExt) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -700,7 +700,7 @@ fim:
 			Throw ex
 		Catch e As Exception
 			ex = New ApplicationException("Erro durante a gravação da conta. ", e)
-			If Not (bTransExt) Then
+			If Not (bTransExt) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -766,14 +766,14 @@ fim:
 			Else
 				ex = New ApplicationException("Erro durante a remoção da conta. ", e)
 			End If
-			If Not (bTransExt) Then
+			If Not (bTransExt) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch e As Exception
 			ex = New ApplicationException("Erro durante a remoção da conta. ", e)
-			If Not (bTransExt) Then
+			If Not (bTransExt) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -539,7 +539,7 @@ Public Class DBContaApropriacao
 			Else
 				objException = New ApplicationException("Erro durante a gravação da contaapropriacao. ", e)
 			End If
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -547,7 +547,7 @@ Public Class DBContaApropriacao
 			Throw objException
 		Catch e As Exception
 			objException = New ApplicationException("Erro durante a gravação da contaapropriacao. ", e)
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -637,14 +637,14 @@ Public Class DBContaApropriacao
 			Else
 				objException = New ApplicationException("Erro durante a remoção da contaapropriacao. ", Ex)
 			End If
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch Ex As Exception
 			objException = New ApplicationException("Erro durante a remoção da contaapropriacao. ", Ex)
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -786,7 +786,7 @@ Public Class DBContaItem
             Else
                 eDB = New ApplicationException("Erro durante a gravação da contaitem. ", eSql)
             End If
-            If Not bLocalTrans Then
+            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -794,7 +794,7 @@ Public Class DBContaItem
             Throw eDB
         Catch ex As Exception
             eDB = New ApplicationException("Erro durante a gravação da contaitem. ", ex)
-            If Not bLocalTrans Then
+            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -868,14 +868,14 @@ Public Class DBContaItem
             Else
                 eDB = New ApplicationException("Erro durante a remoção da contaitem. ", eSql)
             End If
-            If Not bLocalTrans Then
+            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             eDB = New ApplicationException("Erro durante a remoção da contaitem. ", ex)
-            If Not bLocalTrans Then
+            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -791,7 +791,7 @@ Public Class DBContaLog
 				ex = New ApplicationException("Erro durante a gravação da contalog. ", sqle)
 			End If
 
-			If Not overTrans Then
+			If Not overTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -804,7 +804,7 @@ Public Class DBContaLog
 
 			ex = New ApplicationException("Erro durante a gravação da contalog. ", exc)
 
-			If Not overTrans Then
+			If Not overTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -883,7 +883,7 @@ Public Class DBContaLog
 				ex = New ApplicationException("Erro durante a remoção da contalog. ", sql)
 			End If
 
-			If Not overTrans Then
+			If Not overTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -893,7 +893,7 @@ Public Class DBContaLog
 
 			ex = New ApplicationException("Erro durante a remoção da contalog. ", exc)
 
-			If Not overTrans Then
+			If Not overTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -1042,7 +1042,7 @@ Public Class DBContaValor
             Else
                 oex = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabCONTASVALORESSingular")), ex)
             End If
-            If Not bNewTrans Then
+            If Not bNewTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1051,7 +1051,7 @@ Public Class DBContaValor
             Throw oex
         Catch ex As Exception
             oex = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabCONTASVALORESSingular")), ex)
-            If Not bNewTrans Then
+            If Not bNewTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1128,14 +1128,14 @@ Public Class DBContaValor
             Else
                 oex = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCONTASVALORESSingular")), ex)
             End If
-            If Not bNewTrans Then
+            If Not bNewTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oex = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCONTASVALORESSingular")), ex)
-            If Not bNewTrans Then
+            If Not bNewTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -472,7 +472,7 @@ Partial Public Class DBDecisao
             End If
             ' Rolling back here keeps a failed save from leaving partial work in a transaction
             ' this method opened.
-            If Not ExtTrans Then
+            If Not ExtTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -483,7 +483,7 @@ Partial Public Class DBDecisao
             Throw ex
         Catch ex2 As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabDECISOESSingular")), ex2)
-            If Not ExtTrans Then
+            If Not ExtTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

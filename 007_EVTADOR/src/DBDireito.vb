@@ -391,7 +391,7 @@ Public Class DBDireito
             Else
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabDIREITOSSingular")), odbEX)
             End If
-            If bExistingTransaction = False Then
+            If bExistingTransaction = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -400,7 +400,7 @@ Public Class DBDireito
 
         Catch e As Exception
             oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabDIREITOSSingular")), e)
-            If bExistingTransaction = False Then
+            If bExistingTransaction = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -466,7 +466,7 @@ Finaliza:
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabDIREITOSSingular")), odbEX)
             End If
 
-            If bExistingTransaction = False Then
+            If bExistingTransaction = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -474,7 +474,7 @@ Finaliza:
 
         Catch e As Exception
             oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabDIREITOSSingular")), e)
-            If bExistingTransaction = False Then
+            If bExistingTransaction = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -1234,7 +1234,7 @@ Public Class DBDireitoPerfil
                                             ML.Valor("TabDIREITOS_PERFISSingular")), _
                             SqlEx)
             End If
-            If Not bExterno Then
+            If Not bExterno AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1247,7 +1247,7 @@ Public Class DBDireitoPerfil
                     (String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                                     ML.Valor("TabDIREITOS_PERFISSingular")), _
                     Ex)
-            If Not bExterno Then
+            If Not bExterno AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1344,7 +1344,7 @@ FechaConexaoTrans:
                                             ML.Valor("TabDIREITOS_PERFISSingular")), _
                             sqlex)
             End If
-            If Not bExterno Then
+            If Not bExterno AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1355,7 +1355,7 @@ FechaConexaoTrans:
                     (String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                                     ML.Valor("TabDIREITOS_PERFISSingular")), _
                     Ex)
-            If Not bExterno Then
+            If Not bExterno AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

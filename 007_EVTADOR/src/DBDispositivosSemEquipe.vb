@@ -422,7 +422,7 @@ Public Class DBDispositivosSemEquipe
       Else
         ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabDISPOSITIVOS_SEM_EQUIPESingular")), oSqlEx)
       End If
-      If Not bTemTrans Then
+      If Not bTemTrans AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -430,7 +430,7 @@ Public Class DBDispositivosSemEquipe
       Throw ex
     Catch oEx As Exception
       ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabDISPOSITIVOS_SEM_EQUIPESingular")), oEx)
-      If Not bTemTrans Then
+      If Not bTemTrans AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -504,14 +504,14 @@ Public Class DBDispositivosSemEquipe
       Else
         ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabDISPOSITIVOS_SEM_EQUIPESingular")), oEx)
       End If
-      If Not bTemTrans Then
+      If Not bTemTrans AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch oEx As Exception
       ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabDISPOSITIVOS_SEM_EQUIPESingular")), oEx)
-      If Not bTemTrans Then
+      If Not bTemTrans AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing

@@ -548,7 +548,7 @@ Public Class DBEquipamentoHospital
             Else
                 exception = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)
             End If
-            If (Not bTransactionLess) Then
+            If (Not bTransactionLess) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -557,7 +557,7 @@ Public Class DBEquipamentoHospital
             Throw exception
         Catch excpt As Exception
             exception = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)
-            If (Not bTransactionLess) Then
+            If (Not bTransactionLess) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -638,14 +638,14 @@ Public Class DBEquipamentoHospital
             Else
                 exception = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)
             End If
-            If (Not bTransactionLess) Then
+            If (Not bTransactionLess) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch excpt As Exception
             exception = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)
-            If (Not bTransactionLess) Then
+            If (Not bTransactionLess) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -3565,7 +3565,7 @@ Public Class DBEquipe
                 oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabEQUIPESSingular")), eSqlI)
             End If
 
-            If Not accessLocal Then
+            If Not accessLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -3575,7 +3575,7 @@ Public Class DBEquipe
         Catch exc As Exception
             oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabEQUIPESSingular")), exc)
 
-            If Not accessLocal Then
+            If Not accessLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -3683,7 +3683,7 @@ Public Class DBEquipe
 
             ' Unlike Salva, errors here are stored and thrown only after the connection has been
             ' released below.
-            If Not accessLocal Then
+            If Not accessLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -3692,7 +3692,7 @@ Public Class DBEquipe
         Catch eGen As Exception
             oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabEQUIPESSingular")), eGen)
 
-            If Not accessLocal Then
+            If Not accessLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -3784,7 +3784,7 @@ Public Class DBEquipe
                 oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabEQUIPESSingular")), eSqlI)
             End If
 
-            If Not bAccessLocal Then
+            If Not bAccessLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -3794,7 +3794,7 @@ Public Class DBEquipe
         Catch exc As Exception
             oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabEQUIPESSingular")), exc)
 
-            If Not bAccessLocal Then
+            If Not bAccessLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -695,7 +695,7 @@ Public Class DBEscalaAbreviatura
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_ABREVIATURASSingular")), s)
 			End If
 
-			If Not local_Trans Then
+			If Not local_Trans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -705,7 +705,7 @@ Public Class DBEscalaAbreviatura
 		Catch e As Exception
 			'se não for transação iniciada externamente, realiza o rollback.
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_ABREVIATURASSingular")), e)
-			If Not local_Trans Then
+			If Not local_Trans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -793,7 +793,7 @@ Public Class DBEscalaAbreviatura
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_ABREVIATURASSingular")), s)
 			End If
 			'se não for transação iniciada externamente, realiza o rollback.
-			If Not local_Trans Then
+			If Not local_Trans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -802,7 +802,7 @@ Public Class DBEscalaAbreviatura
 		Catch e As Exception
 			'se não for transação iniciada externamente, realiza o rollback.
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_ABREVIATURASSingular")), e)
-			If Not local_Trans Then
+			If Not local_Trans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

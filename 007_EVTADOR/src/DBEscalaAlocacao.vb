@@ -502,15 +502,19 @@ Public Class DBEscalaAlocacao
 			Else
 				eApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_ALOCACAOSingular")), sqle)
 			End If
-			oTrans.Rollback()
-			oTrans.Dispose()
-			oTrans = Nothing
+			If oTrans IsNot Nothing Then
+				oTrans.Rollback()
+				oTrans.Dispose()
+				oTrans = Nothing
+			End If
 			Throw eApp
 		Catch e As Exception
 			eApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_ALOCACAOSingular")), e)
-			oTrans.Rollback()
-			oTrans.Dispose()
-			oTrans = Nothing
+			If oTrans IsNot Nothing Then
+				oTrans.Rollback()
+				oTrans.Dispose()
+				oTrans = Nothing
+			End If
 			Throw eApp
 		Finally
 			'   ----------
@@ -662,7 +666,7 @@ Public Class DBEscalaAlocacao
 			Else
 				eApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_ALOCACAOSingular")), sqle)
 			End If
-			If bTransImportada = False Then
+			If bTransImportada = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -670,7 +674,7 @@ Public Class DBEscalaAlocacao
 			Throw eApp
 		Catch e As Exception
 			eApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_ALOCACAOSingular")), e)
-			If bTransImportada = False Then
+			If bTransImportada = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -754,14 +758,14 @@ Public Class DBEscalaAlocacao
 			Else
                 eApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_ALOCACAOSingular")), sqle)
 			End If
-			If bTransImportada = False Then
+			If bTransImportada = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch e As Exception
             eApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_ALOCACAOSingular")), e)
-			If bTransImportada = False Then
+			If bTransImportada = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

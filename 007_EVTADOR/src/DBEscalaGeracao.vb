@@ -643,7 +643,7 @@ Public Class DBEscalaGeracao
             Else
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_GERACAOSingular")), ex)
             End If
-            If Not bNeedTrans Then
+            If Not bNeedTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -651,7 +651,7 @@ Public Class DBEscalaGeracao
             Throw oException
         Catch dbex As Exception
             oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_GERACAOSingular")), dbex)
-            If Not bNeedTrans Then
+            If Not bNeedTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -765,7 +765,7 @@ Public Class DBEscalaGeracao
             Else
                 theException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_GERACAOSingular")), ex)
             End If
-            If Not bNeedTrans Then
+            If Not bNeedTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -773,7 +773,7 @@ Public Class DBEscalaGeracao
         Catch ex As Exception
             theException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_GERACAOSingular")), ex)
 
-            If Not bNeedTrans Then
+            If Not bNeedTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

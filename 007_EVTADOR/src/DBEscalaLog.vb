@@ -704,7 +704,7 @@ Public Class DBEscalaLog
             Else
                 err = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabESCALAS_LOGSingular")), ex)
             End If
-            If Not bLocalTrans Then
+            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 'Desfaz a transaction.
                 Trans.Dispose()
@@ -714,7 +714,7 @@ Public Class DBEscalaLog
             Throw err
         Catch ex As Exception
             err = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabESCALAS_LOGSingular")), ex)
-            If Not bLocalTrans Then
+            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 'Desfaz a transaction.
                 Trans.Dispose()
@@ -801,7 +801,7 @@ Public Class DBEscalaLog
             Else
                 err = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabESCALAS_LOGSingular")), ex)
             End If
-            If Not bLocalTrans Then
+            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 'Desfaz a transaction.
                 Trans.Dispose()
@@ -810,7 +810,7 @@ Public Class DBEscalaLog
             End If
         Catch ex As Exception
             err = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabESCALAS_LOGSingular")), ex)
-            If Not bLocalTrans Then
+            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 'Desfaz a transaction.
                 Trans.Dispose()

@@ -446,7 +446,7 @@ Public Class DBEscalaObservacao
             Else
                 oAplEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabESCALAS_OBSERVACOESSingular")), ex)
             End If
-            If bSemTrans = False Then
+            If bSemTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -456,7 +456,7 @@ Public Class DBEscalaObservacao
             Throw oAplEx
         Catch ex As Exception
             oAplEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabESCALAS_OBSERVACOESSingular")), ex)
-            If bSemTrans = False Then
+            If bSemTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -537,14 +537,14 @@ Public Class DBEscalaObservacao
 			Else
 				oAplEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabESCALAS_OBSERVACOESSingular")), ex)
 			End If
-			If bSemTrans = False Then
+			If bSemTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oAplEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabESCALAS_OBSERVACOESSingular")), ex)
-			If bSemTrans = False Then
+			If bSemTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

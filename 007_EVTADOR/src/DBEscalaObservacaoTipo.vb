@@ -333,7 +333,7 @@ Public Class DBEscalaObservacaoTipo
 				er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_OBSERVACOES_TIPOSSingular")), ex)
 			End If
 
-			If Not bDentroTrans Then
+			If Not bDentroTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -342,7 +342,7 @@ Public Class DBEscalaObservacaoTipo
 		Catch ex As Exception
 			er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_OBSERVACOES_TIPOSSingular")), ex)
 
-			If Not bDentroTrans Then
+			If Not bDentroTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -411,14 +411,14 @@ Public Class DBEscalaObservacaoTipo
 			Else
 				er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_OBSERVACOES_TIPOSSingular")), ex)
 			End If
-			If Not bDentroTrans Then
+			If Not bDentroTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_OBSERVACOES_TIPOSSingular")), ex)
-			If Not bDentroTrans Then
+			If Not bDentroTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

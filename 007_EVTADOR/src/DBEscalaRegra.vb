@@ -738,7 +738,7 @@ Public Class DBEscalaRegra
             Else
                 ErrException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_REGRASSingular")), ex)
             End If
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -748,7 +748,7 @@ Public Class DBEscalaRegra
             Throw ErrException
         Catch ex As Exception
             ErrException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_REGRASSingular")), ex)
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -828,14 +828,14 @@ Public Class DBEscalaRegra
             Else
                 ErrException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_REGRASSingular")), ex)
             End If
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             ErrException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_REGRASSingular")), ex)
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

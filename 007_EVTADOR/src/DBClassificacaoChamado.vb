@@ -239,7 +239,7 @@ Public Class DBClassificacaoChamado
 				' previous items in place.
 				oList.Items.Clear()
 				While dr.Read
-					oList.Items.Add(New ListItem(dr(1), dr(0)))
+					oList.Items.Add(New ListItem(Convert.ToString(dr(1)), dr(0)))
 				End While
 				dr.Close() : dr = Nothing
 			End Using

@@ -282,9 +282,7 @@ Public Class DBCliente
         ' previous items in place.
         oList.Items.Clear()
         Do While oDR.Read()
-          ' A NULL in either column cannot be converted to String, and it ends the load with the
-          ' list error.
-          oList.Items.Add(New SyleNia.ListItem(CType(oDR.Item(1), String), CType(oDR.Item(0), String)))
+          oList.Items.Add(New SyleNia.ListItem(If(oDR.IsDBNull(1), String.Empty, CType(oDR.Item(1), String)), CType(oDR.Item(0), String)))
         Loop
         oDR.Close()
         oDR = Nothing

@@ -432,7 +432,7 @@ Public Class DBCondutaTipoSocorro
                 dr = SqlCmd.ExecuteReader
                 oList.Items.Clear()
                 Do While dr.Read
-                    oList.Items.Add(New ListItem(dr.Item(1), dr.Item(0)))
+                    oList.Items.Add(New ListItem(Convert.ToString(dr.Item(1)), dr.Item(0)))
                 Loop
 
                 dr.Close() : dr = Nothing

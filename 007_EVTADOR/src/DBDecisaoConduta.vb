@@ -152,7 +152,7 @@ Public Class DBDecisaoConduta
         Dr = Cmd.ExecuteReader()
         oList.Items.Clear()
         While Dr.Read()
-          oList.Items.Add(New SyleNia.ListItem(Dr(1), Dr(0)))
+          oList.Items.Add(New SyleNia.ListItem(Convert.ToString(Dr(1)), Dr(0)))
         End While
         Dr.Close()
         Dr = Nothing

@@ -1549,7 +1549,7 @@ Public Class DBEquipe
                         objBOEquipe.Carrega(oDR.Item(0), Trans)
                         oList.Items.Add(New ListItem(objBOEquipe.ToString, oDR.Item(0)))
                     Else
-                        oList.Items.Add(New ListItem(oDR.Item(1), oDR.Item(0)))
+                        oList.Items.Add(New ListItem(Convert.ToString(oDR.Item(1)), oDR.Item(0)))
                     End If
 
                 End While

@@ -420,7 +420,7 @@ Public Class DBEquipeTerceirizada
                 ' Cleared only after the query succeeds; a failure keeps the old items.
                 oList.Items.Clear()
                 Do While oDR.Read
-                    oList.Items.Add(New SyleNia.ListItem(oDR(1), oDR(0)))
+                    oList.Items.Add(New SyleNia.ListItem(Convert.ToString(oDR(1)), oDR(0)))
                 Loop
                 oDR.Close()
                 oDR = Nothing
@@ -526,7 +526,7 @@ Public Class DBEquipeTerceirizada
                 oDR = oCmd.ExecuteReader
                 oList.Items.Clear()
                 Do While oDR.Read
-                    oList.Items.Add(New SyleNia.ListItem(oDR(1), oDR(0)))
+                    oList.Items.Add(New SyleNia.ListItem(Convert.ToString(oDR(1)), oDR(0)))
                 Loop
                 oDR.Close()
                 oDR = Nothing

@@ -98,7 +98,7 @@ Public Class DBDireitoPerfil
 
         If Trans Is Nothing Then
             Try
-                myConn = DBControl.GetDBConnection(eDatabases.Producao)
+                myConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch Ex As Exception
                 Throw New ApplicationException _
                         (String.Format(ML.Valor("WErroDeConexaoBD"), _

@@ -81,8 +81,7 @@ Public Class DBDispositivosSemEquipe
 
     If Trans Is Nothing Then
       Try
-        ' This opens the Producao database regardless of obj.CurrentDB, unlike Carrega.
-        oCn = DBControl.GetDBConnection(eDatabases.Producao)
+        oCn = DBControl.GetDBConnection(obj.CurrentDB)
       Catch oExRunTime As Exception
         Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabDIREITOSSingular")), oExRunTime)
       End Try

@@ -78,7 +78,7 @@ Inherits Object
 		Dim bRet As Boolean = False
 		If Trans Is Nothing Then
 			Try
-				oConn = GetDBConnection(eDatabases.Producao)
+				oConn = GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabEQUIPAMENTOS_EQUIPESSingular")), ex)
 			End Try

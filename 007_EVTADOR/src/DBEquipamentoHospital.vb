@@ -58,8 +58,8 @@ Public Class DBEquipamentoHospital
     End Function
 
     ''' <summary>
-    ''' Returns True when the hospital and name pair matched a row, False otherwise. It always reads
-    ''' Producao, unlike Carrega, which uses obj.CurrentDB.
+    ''' Returns True when the hospital and name pair matched a row, False otherwise. Like Carrega, it
+    ''' reads the database that obj.CurrentDB holds.
     ''' </summary>
     Public Shared Function CarregaAK1(ByRef obj As BOEquipamentoHospital, ByVal CodHospital As Int32?, ByVal Nome As String, Optional ByVal Trans As Object = Nothing)
         Dim oConn As SqlClient.SqlConnection = Nothing
@@ -70,7 +70,7 @@ Public Class DBEquipamentoHospital
 
         If (Trans Is Nothing) Then
             Try
-                oConn = GetDBConnection(eDatabases.Producao)
+                oConn = GetDBConnection(obj.CurrentDB)
             Catch excpt As Exception
                 Throw New System.ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)
             End Try

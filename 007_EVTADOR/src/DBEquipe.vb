@@ -114,8 +114,8 @@ Public Class DBEquipe
     End Function
 
     ''' <summary>
-    ''' Loads the first row matching Filtro into obj, always from Producao whatever obj.CurrentDB
-    ''' says. There is no ORDER BY, so when several rows match, SQL Server decides which one is
+    ''' Loads the first row matching Filtro into obj, from the database that obj.CurrentDB
+    ''' holds. There is no ORDER BY, so when several rows match, SQL Server decides which one is
     ''' loaded. A Nothing Filtro adds no WHERE.
     ''' </summary>
     Public Shared Function CarregaFiltrado(ByRef obj As BOEquipe, _
@@ -132,7 +132,7 @@ Public Class DBEquipe
 
         If Trans Is Nothing Then
             Try
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch eConn As Exception
                 Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabEQUIPESSingular")), eConn)
             End Try
@@ -359,7 +359,7 @@ Public Class DBEquipe
     End Function
 
     ''' <summary>
-    ''' Loads by the crew's own GPS_ID on Producao. With no declared return type, the Boolean result
+    ''' Loads by the crew's own GPS_ID on obj.CurrentDB. With no declared return type, the Boolean result
     ''' comes back as Object.
     ''' </summary>
     Public Shared Function CarregaAK2(ByRef obj As BOEquipe, _
@@ -375,7 +375,7 @@ Public Class DBEquipe
 
         If Trans Is Nothing Then
             Try
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch eConn As Exception
                 Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabEQUIPESSingular")), eConn)
             End Try
@@ -1378,7 +1378,7 @@ Public Class DBEquipe
 
 
     ''' <summary>
-    ''' Loads the crew whose NOME equals the argument, always on Producao. The Boolean result comes
+    ''' Loads the crew whose NOME equals the argument, on obj.CurrentDB. The Boolean result comes
     ''' back as Object.
     ''' </summary>
     Public Shared Function CarregaAK1(ByRef obj As BOEquipe, _
@@ -1394,7 +1394,7 @@ Public Class DBEquipe
 
         If Trans Is Nothing Then
             Try
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch eConn As Exception
                 Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabEQUIPESSingular")), eConn)
             End Try

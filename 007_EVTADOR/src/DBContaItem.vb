@@ -165,7 +165,7 @@ Public Class DBContaItem
                     sb.AppendFormat("TOP {0} ", nMaxReg.ToString())
                 End If
 
-                sb.Append("COD_CONTA_ITEM, COD_CONTA_ITEM + COD_CONTA ")
+                sb.Append("COD_CONTA_ITEM, CAST(COD_CONTA_ITEM AS VARCHAR(11)) + ' - ' + CAST(COD_CONTA AS VARCHAR(11)) ")
                 sb.Append("FROM" & vbTab & "CONTAS_ITENS AS P ")
                 ' bResult comes back True if a WHERE was written, so the exception clause below
                 ' knows whether to start with WHERE or AND.
@@ -199,8 +199,7 @@ Public Class DBContaItem
                     sb.Append(" ) ")
                 End If
 
-                ' Rows are sorted by the second column, the sum COD_CONTA_ITEM + COD_CONTA, not by
-                ' the item code. Item 5 of account 12 sorts as 17.
+                ' Rows are sorted by the second column, the text "COD_CONTA_ITEM - COD_CONTA".
                 sb.Append("ORDER BY 2 ")
                 oCmd.CommandText = sb.ToString
                 oCmd.Connection = Connection
@@ -211,7 +210,7 @@ Public Class DBContaItem
                 oList.Items.Clear()
 
                 While oDR.Read
-                    ' Each entry is built from the sum column first and the item code second.
+                    ' Each entry is built from the text column first and the item code second.
                     oList.Items.Add(New SyleNia.ListItem(CStr(oDR(1)), CStr(oDR(0))))
                 End While
 

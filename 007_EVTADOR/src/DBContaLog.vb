@@ -184,7 +184,7 @@ Public Class DBContaLog
 
 				If (nMaxReg > 0) Then sb.AppendFormat("TOP {0} ", nMaxReg.ToString())
 
-				sb.Append("COD_CONTA_LOG, COD_CONTA + COD_CONTA_LOG ")
+				sb.Append("COD_CONTA_LOG, CAST(COD_CONTA AS VARCHAR(11)) + ' - ' + CAST(COD_CONTA_LOG AS VARCHAR(11)) ")
 				sb.Append("FROM	CONTAS_LOG AS P ")
 
 				'*******************************

@@ -202,7 +202,7 @@ Public Class DBDireitoPerfil
                 If nMaxReg > 0 Then
                     mySB.AppendFormat("TOP {0} ", nMaxReg.ToString)
                 End If
-                mySB.Append("COD_DP, COD_DIREITO + COD_PERFIL ")
+                mySB.Append("COD_DP, CAST(COD_DIREITO AS VARCHAR(11)) + ' - ' + CAST(COD_PERFIL AS VARCHAR(11)) ")
                 mySB.Append("FROM	DIREITOS_PERFIS AS P ")
 
                 MontaFiltros(Filtro, mySB, myCmd, bWhere)

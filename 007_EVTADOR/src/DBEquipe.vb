@@ -24,16 +24,15 @@ Public Class DBEquipe
 
         If Cache Is Nothing Then
             ' The first call loads every crew with an empty filter and no row limit. Cache is
-            ' assigned only after CarregaArray returns, so a failed load is retried on the next
-            ' call. An exception from Cache.Add, such as on a repeated COD_EQUIPE, leaves a partly
-            ' filled dictionary in place.
+            ' assigned only once it is filled, so a failed load is retried on the next call.
             Dim aList = CarregaArray(New FiltroEquipe())
-            Cache = New Dictionary(Of Integer, BOEquipe)
+            Dim dic As New Dictionary(Of Integer, BOEquipe)
 
             For i = LBound(aList) To UBound(aList)
                 Dim item = aList(i)
-                Cache.Add(item.CodEquipe, item)
+                dic.Add(item.CodEquipe, item)
             Next
+            Cache = dic
 
             ' After filling, the recursive call takes the Else branch; it recurses only once.
             Return Valor2Texto(Cod_Equipe)

@@ -2969,6 +2969,7 @@ Public Class DBCliente
       End Using
 
     Catch exc As Exception
+      DBControl.FechaDataReader(oDR)
       eX = New ApplicationException(String.Format(Valor("WErroDuranteCargaDo"), Valor("TabCLIENTESSingular")), exc)
     End Try
 

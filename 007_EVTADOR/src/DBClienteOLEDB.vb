@@ -252,6 +252,7 @@ Public Class DBClienteOLEDB
                 End Using
 
             Catch exSql As Exception
+                DBControlOLEDB.FechaDataReader(oDR)
                 oErr = New ApplicationException(String.Format("Erro durante a carga do data table do ClienteOLEDB.{0}Filtro Telefone:({2}) - CodCliente:({3}){1} ", vbCrLf, sSQL.ToString, Filtro.Telefone, Filtro.sCodCliente), exSql)
             End Try
         End If
@@ -320,6 +321,7 @@ Public Class DBClienteOLEDB
             oCmd = Nothing
 
         Catch ex As Exception
+            DBControlOLEDB.FechaDataReader(oDR)
             oErr = New ApplicationException(String.Format("Erro durante a carga do data table do ClienteOLEDB.{0}{2}{0}{1} ", vbCrLf, sSQL.ToString, Filtro.Nome), ex)
         End Try
 

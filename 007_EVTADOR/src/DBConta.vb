@@ -707,6 +707,7 @@ fim:
 			End If
 			Throw ex
 		Finally
+			If bInsert AndAlso ex IsNot Nothing Then obj._CodConta = Nothing
 			If Not (bTransExt) Then
 				DBControl.ReleaseDBConnection(Conn)
 			End If

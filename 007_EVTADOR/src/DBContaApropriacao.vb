@@ -436,6 +436,7 @@ Public Class DBContaApropriacao
 		Dim sqlCmd As StringBuilder
 		Dim objException As ApplicationException = Nothing
 		Dim bInTrans As Boolean
+		Dim bInsert As Boolean
 		If Trans Is Nothing Then
 			bInTrans = False
 			Try
@@ -453,7 +454,6 @@ Public Class DBContaApropriacao
 			' is never committed or rolled back here.
 			If Not bInTrans Then Trans = dbConn.BeginTransaction()
 			Using oCmd As New SqlCommand()
-				Dim bInsert As Boolean
 				oCmd.Connection = dbConn
 				oCmd.Transaction = CType(Trans, SqlTransaction)
 				sqlCmd = New StringBuilder()
@@ -554,6 +554,7 @@ Public Class DBContaApropriacao
 			End If
 			Throw objException
 		Finally
+			If bInsert AndAlso objException IsNot Nothing Then obj._CodApropriacao = Nothing
 			If Not bInTrans Then DBControl.ReleaseDBConnection(dbConn)
 		End Try
 		If Not objException Is Nothing Then

@@ -800,6 +800,7 @@ Public Class DBContaItem
             End If
             Throw eDB
         Finally
+            If bInsert AndAlso eDB IsNot Nothing Then obj._CodContaItem = Nothing
             If Not bLocalTrans Then
                 Call DBControl.ReleaseDBConnection(Connection)
             End If

@@ -609,6 +609,7 @@ Sai:
 			End If
 			Throw appEx
 		Finally
+			If bInclusao AndAlso appEx IsNot Nothing Then obj._CodEqEq = Nothing
 			If bPrivate = False Then
 				ReleaseDBConnection(oConn)
 			End If

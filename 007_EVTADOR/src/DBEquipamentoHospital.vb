@@ -564,6 +564,7 @@ Public Class DBEquipamentoHospital
             End If
             Throw exception
         Finally
+            If bInsert AndAlso exception IsNot Nothing Then obj._CodEqHosp = Nothing
             If (Not bTransactionLess) Then
                 ReleaseDBConnection(oConn)
             End If

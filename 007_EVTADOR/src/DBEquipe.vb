@@ -3582,6 +3582,7 @@ Public Class DBEquipe
 
             Throw oException
         Finally
+            If bNovo AndAlso oException IsNot Nothing Then obj._CodEquipe = Nothing
             ' Only a connection taken by this method is released. A caller's connection stays
             ' open.
             If Not accessLocal Then

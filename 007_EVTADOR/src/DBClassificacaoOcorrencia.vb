@@ -384,6 +384,12 @@ Public Class DBClassificacaoOcorrencia
 					oCmd.CommandText = "SELECT @@IDENTITY"
 					obj._CodClassificacaoOcorrencia = CInt(oCmd.ExecuteScalar)
 				End If
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				oCmd.Parameters.Clear()
+				oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CLASSIFICACOES_OCORRENCIAS WHERE COD_CLASSIFICACAO_OCORRENCIA = @COD_CLASSIFICACAO_OCORRENCIA"
+				oCmd.Parameters.AddWithValue("@COD_CLASSIFICACAO_OCORRENCIA", obj._CodClassificacaoOcorrencia.Value)
+				obj._TStamp = CInt(oCmd.ExecuteScalar)
 			End Using
 			If Not InTrans Then
 					Trans.Commit()

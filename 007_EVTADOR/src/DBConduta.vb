@@ -653,6 +653,12 @@ Public Class DBConduta
           Exit Try
         End If
 
+        ' The stored TSTAMP is read back, so a later Salva on this instance sends the current value.
+        cmd.Parameters.Clear()
+        cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CONDUTAS WHERE COD_CONDUTA = @COD_CONDUTA"
+        cmd.Parameters.AddWithValue("@COD_CONDUTA", obj._CodConduta.Value)
+        obj._Tstamp = CInt(cmd.ExecuteScalar())
+
       End Using
 
       If Not boTransExterna Then

@@ -670,6 +670,12 @@ Public Class DBConta
 					Cm.CommandText = "SELECT @@IDENTITY"
 					obj._CodConta = CInt(Cm.ExecuteScalar())
 				End If
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				Cm.Parameters.Clear()
+				Cm.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CONTAS WHERE COD_CONTA = @COD_CONTA"
+				Cm.Parameters.AddWithValue("@COD_CONTA", obj._CodConta.Value)
+				obj._Tstamp = CInt(Cm.ExecuteScalar())
 			End Using
 
 			' Written inside the same transaction, so the audit log and the change commit or roll

@@ -522,6 +522,12 @@ Public Class DBContaApropriacao
 					oCmd.CommandText = "SELECT @@IDENTITY"
 					obj._CodApropriacao = CType(oCmd.ExecuteScalar(), Integer)
 				End If
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				oCmd.Parameters.Clear()
+				oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CONTAS_APROPRIACOES WHERE COD_APROPRIACAO = @COD_APROPRIACAO"
+				oCmd.Parameters.AddWithValue("@COD_APROPRIACAO", obj._CodApropriacao.Value)
+				obj._Tstamp = CType(oCmd.ExecuteScalar(), Integer)
 			End Using
 
 			obj.SalvaLog(oLog, False, Trans)

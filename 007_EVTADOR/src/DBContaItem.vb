@@ -764,6 +764,14 @@ Public Class DBContaItem
                         obj._CodContaItem = CType(.ExecuteScalar(), Integer)
                     End With 'oCmd
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                With oCmd
+                    .Parameters.Clear()
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CONTAS_ITENS WHERE COD_CONTA_ITEM = @COD_CONTA_ITEM"
+                    .Parameters.AddWithValue("@COD_CONTA_ITEM", obj._CodContaItem.Value)
+                    obj._Tstamp = CType(.ExecuteScalar(), Integer)
+                End With 'oCmd
 
             End Using 'oCmd
 

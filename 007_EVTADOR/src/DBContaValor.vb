@@ -1025,6 +1025,12 @@ Public Class DBContaValor
                     cm.CommandText = "SELECT @@IDENTITY"
                     obj._CodValor = CType(cm.ExecuteScalar, Integer)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                cm.Parameters.Clear()
+                cm.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CONTAS_VALORES WHERE COD_VALOR = @COD_VALOR"
+                cm.Parameters.AddWithValue("@COD_VALOR", obj._CodValor.Value)
+                obj._Tstamp = CType(cm.ExecuteScalar, Integer)
             End Using
 
             If Not bNewTrans Then

@@ -453,6 +453,12 @@ Partial Public Class DBDecisao
                     ' take the UPDATE branch.
                     obj._CodDecisao = CInt(cmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                cmd.Parameters.Clear()
+                cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM DECISOES WHERE COD_DECISAO = @COD_DECISAO"
+                cmd.Parameters.AddWithValue("@COD_DECISAO", obj._CodDecisao.Value)
+                obj._Tstamp = CInt(cmd.ExecuteScalar)
             End Using
             ' A caller's transaction is never committed here. Its outcome stays with the caller.
             If Not ExtTrans Then

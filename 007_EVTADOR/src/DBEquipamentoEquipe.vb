@@ -576,6 +576,12 @@ Inherits Object
 					End If
 					GoTo Sai
 				End If
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				oCmd.Parameters.Clear()
+				oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM EQUIPAMENTOS_EQUIPES WHERE COD_EQ_EQ = @COD_EQ_EQ"
+				oCmd.Parameters.AddWithValue("@COD_EQ_EQ", obj._CodEqEq.Value)
+				obj._Tstamp = CInt(oCmd.ExecuteScalar())
 			End Using
 			If bPrivate = False Then
 				Trans.Commit()

@@ -534,6 +534,12 @@ Public Class DBEquipamentoHospital
                     End If
                     Exit Try
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM EQUIPAMENTOS_HOSPITAIS WHERE COD_EQ_HOSP = @COD_EQ_HOSP"
+                oCmd.Parameters.AddWithValue("@COD_EQ_HOSP", obj._CodEqHosp.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar)
             End Using
             If Not bTransactionLess Then
                 Trans.Commit()

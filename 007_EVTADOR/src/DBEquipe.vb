@@ -3414,6 +3414,14 @@ Public Class DBEquipe
                     obj._CodEquipe = CInt(oCmd.ExecuteScalar)
                     objGPSID._CodEquipe = obj._CodEquipe
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value. The DataWarehouse copy of EQUIPES has no TSTAMP.
+                If Not oConn.Database.ToUpper.Contains("DW") Then
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM EQUIPES WHERE COD_EQUIPE = @COD_EQUIPE"
+                    oCmd.Parameters.AddWithValue("@COD_EQUIPE", obj._CodEquipe.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar)
+                End If
 
 
                 ' The history copy is skipped when the connected database's name contains DW.

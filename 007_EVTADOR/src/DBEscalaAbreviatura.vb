@@ -672,6 +672,12 @@ Public Class DBEscalaAbreviatura
 					cmd.CommandText = "SELECT @@IDENTITY"
 					obj._CodEab = CInt(cmd.ExecuteScalar)
 				End If
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				cmd.Parameters.Clear()
+				cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM ESCALAS_ABREVIATURAS WHERE COD_EAB = @COD_EAB"
+				cmd.Parameters.AddWithValue("@COD_EAB", obj._CodEab.Value)
+				obj._Tstamp = CInt(cmd.ExecuteScalar)
 			End Using
 
 			If Not local_Trans Then

@@ -134,4 +134,16 @@ Public Class EquipesTests
         Assert.Equal({oBasico.CodTipoEquipe, oAvancado.CodTipoEquipe}, aSalvos.Select(Function(x) x.CodTipoEquipe).OrderBy(Function(x) x))
     End Sub
 
+    <Fact>
+    Public Sub EquipeSalvaDeNovoSemRecarregar()
+        Banco.Inicializa()
+        Dim oEquipe As New BOEquipe With {.Nome = "Equipes Duas Vezes", .CodTipoEquipe = 1, .CodCentral = 1, .CodBase = 1, .Situacao = eSituacaoEquipe.Inativa}
+        oEquipe.Salva()
+        oEquipe.Nome = "Equipes Duas Vezes B"
+        oEquipe.Salva()
+        Dim oLida As New BOEquipe
+        oLida.Carrega(oEquipe.CodEquipe.Value)
+        Assert.Equal("Equipes Duas Vezes B", oLida.Nome)
+    End Sub
+
 End Class

@@ -3879,7 +3879,7 @@ Public Class DBEquipe
 
                 While oDR.Read
 
-                    oNodo = oNodoPai.Nodes.Add(oDR.Item("CODIGO"), oDR.Item("DESCRICAO"))
+                    oNodo = oNodoPai.Nodes.Add(oDR.Item("CODIGO"), Convert.ToString(oDR.Item("DESCRICAO")))
                     oNodo.Tag = oDR.Item("CODIGO")
                     oNodo.Name = oDR.Item("CODIGO")
 

@@ -307,8 +307,8 @@ Public Class DBMaterial
 		Dim sb As New StringBuilder
 		sb.Append("SELECT	COD_MATERIAL ")
 		sb.Append("	,DESCRICAO ")
-		' The row version is returned as INT so it fits the Integer? _Tstamp. Salva casts it
-		' back to TIMESTAMP for the concurrency check.
+		' The row version is returned as INT so it fits the Integer? _Tstamp. Salva casts the
+		' column to INT the same way for the concurrency check.
 		sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		' The trailing space lets callers append WHERE directly.
 		sb.Append("FROM	MATERIAIS P ")
@@ -377,10 +377,10 @@ Public Class DBMaterial
 						sb.Append("WHERE	COD_MATERIAL = @COD_MATERIAL ")
 						.Parameters.AddWithValue("@COD_MATERIAL", obj._CodMaterial.Value)
 						' The update only matches while the stored row version still equals
-						' the TSTAMP read at load time, cast back from INT to TIMESTAMP for
+						' the TSTAMP read at load time, the column cast to INT the same way for
 						' the comparison. A change by someone else since the load leaves zero
 						' rows affected.
-						sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 					' An empty description is stored as NULL; CarregaDR turns NULL back into

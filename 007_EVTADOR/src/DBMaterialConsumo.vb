@@ -423,7 +423,7 @@ Public Class DBMaterialConsumo
     oSQL.Append(vbTab & ",DATA_VALIDADE ")
     oSQL.Append(vbTab & ",NAO_UTILIZADO ")
     ' The rowversion is read as INT so CarregaDR can store it in the Integer? _Tstamp. Salva
-    ' casts it back to TIMESTAMP for its WHERE, and MontaFiltros compares it in this same INT
+    ' casts the column to INT for its WHERE, and MontaFiltros compares it in this same INT
     ' form.
     oSQL.Append(vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
     oSQL.Append(vbTab & ",UID ")
@@ -538,10 +538,10 @@ Public Class DBMaterialConsumo
             oSQL.Append(" WHERE COD_MC = @COD_MC ")
             .Parameters.AddWithValue("@COD_MC", obj._CodMc.Value)
             ' Optimistic concurrency: the update matches only while the row's TSTAMP still
-            ' equals the value read at load time, turned back from the INT that SqlSelect
+            ' equals the value read at load time, compared in the INT form that SqlSelect
             ' produced. If another writer changed or deleted the row, no rows are affected, and
             ' the check below reports it.
-            oSQL.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+            oSQL.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
             .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
           End If
 

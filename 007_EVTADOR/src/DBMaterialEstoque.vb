@@ -659,8 +659,8 @@ Public Class DBMaterialEstoque
         sql.Append("	,ESTOQUE_MINIMO ")
         sql.Append("	,PONTO_REPOSICAO ")
         sql.Append("	,TIPO_CHECKLIST ")
-        ' The row stamp is carried as an integer. Salva casts it back to TIMESTAMP to compare it
-        ' with the stored value.
+        ' The row stamp is carried as an integer. Salva compares it with the stored value cast
+        ' to INT the same way.
         sql.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sql.Append("FROM	MATERIAIS_ESTOQUES P ")
         Return sql.ToString
@@ -780,7 +780,7 @@ Public Class DBMaterialEstoque
                         ' The update matches only when the stored stamp still equals the one
                         ' loaded into obj. If the row changed or was removed since the load, zero
                         ' rows are affected. This method leaves obj._Tstamp as it was loaded.
-                        SQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        SQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     If obj._Ativo.HasValue Then

@@ -498,8 +498,8 @@ Public Class DBMaterialInsumo
     sb.Append("	,COD_MT_INSUMO ")
     sb.Append("	,COD_UM ")
     sb.Append("	,QUANTIDADE ")
-    ' TSTAMP is read as INT so it fits in _Tstamp. Salva casts it back to TIMESTAMP for the
-    ' comparison, and the Timestamp filter compares the same INT form.
+    ' TSTAMP is read as INT so it fits in _Tstamp. Salva casts the column to INT the same way for
+    ' the comparison, and the Timestamp filter compares the same INT form.
     sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
     sb.Append("FROM	MATERIAIS_INSUMOS P ")
     Return sb.ToString()
@@ -594,7 +594,7 @@ Public Class DBMaterialInsumo
             ' Optimistic concurrency: the UPDATE only matches while the row's TSTAMP still equals
             ' the stamp read at load time. If another save changed the row, or the row is gone,
             ' zero rows are affected.
-            SQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+            SQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
             .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 
           End If

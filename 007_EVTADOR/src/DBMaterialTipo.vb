@@ -660,8 +660,8 @@ Public Class DBMaterialTipo
         sb.Append(vbTab & ",TIPO ")
         sb.Append(vbTab & ",TIPO_CONSUMO ")
         ' TSTAMP is returned as INT under its own column name, so CarregaDR can read it into a
-        ' Nullable(Of Integer). Salva casts the same value back to TIMESTAMP when it compares
-        ' rows.
+        ' Nullable(Of Integer). Salva compares it with the column cast to INT the same
+        ' way.
         sb.Append(vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append(vbTab & ",USO_ATENDIMENTO ")
         sb.Append(vbTab & ",USO_PRESCRITO ")
@@ -870,7 +870,7 @@ Public Class DBMaterialTipo
                         .Parameters.AddWithValue("@COD_MT", obj._CodMt.Value)
 
                         ' altera um registro, portanto, inclui o TIMESTAMP no WHERE
-                        sb.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         ' Together with the WHERE above, this makes the update touch zero rows
                         ' when the row was changed after obj was loaded. The zero count is
                         ' handled after ExecutaNonQuery below.

@@ -641,11 +641,11 @@ Public Class DBMaterialTipoComposicao
                         sSQL.Append("WHERE	COD_MTC = @COD_MTC ")
                         .Parameters.AddWithValue("@COD_MTC", obj._CodMtc.Value)
                         ' Optimistic concurrency: Tstamp holds the rowversion as read through
-                        ' SqlSelect's CAST to INT, and it is cast back here for the comparison. If
+                        ' SqlSelect's CAST to INT, and the column is cast the same way here. If
                         ' another write changed the row after it was loaded, no row matches,
                         ' ExecutaNonQuery returns 0 and the check below raises. Changing either
                         ' cast without the other makes every update miss.
-                        sSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

@@ -445,7 +445,7 @@ Public Class DBMaterialTipoPrimario
         sb.Append("	,NOME ")
         sb.Append("	,TIPO ")
         ' TSTAMP is returned as an INT so that CarregaDR can read it as Integer?. Salva casts
-        ' it back to TIMESTAMP for the concurrency check.
+        ' the column to INT the same way for the concurrency check.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         ' The text ends with a space so callers can append WHERE or ORDER BY directly.
         sb.Append("FROM	MATERIAIS_TIPOS_PRIMARIOS P ")
@@ -554,9 +554,9 @@ Public Class DBMaterialTipoPrimario
                         .Parameters.AddWithValue("@COD_MTP", obj._CodMtp.Value)
 
                         ' The timestamp check makes the update fail when the row changed after
-                        ' it was read: TSTAMP travels as an INT (see SqlSelect) and is cast
-                        ' back to TIMESTAMP to compare with the stored rowversion.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        ' it was read: TSTAMP travels as an INT (see SqlSelect) and the
+                        ' stored rowversion is cast to INT the same way to compare.
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

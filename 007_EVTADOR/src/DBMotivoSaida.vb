@@ -346,8 +346,8 @@ Public Class DBMotivoSaida
 		strSQL.Append("SELECT	COD_MS ")
 		strSQL.Append("	,COD_PERFIL ")
 		strSQL.Append("	,MOTIVOS ")
-		' TSTAMP is read as INT to fit the Int32 _Tstamp. Salva casts it back to TIMESTAMP for its
-		' concurrency check.
+		' TSTAMP is read as INT to fit the Int32 _Tstamp. Salva casts the column to INT the same way
+		' for its concurrency check.
 		strSQL.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		strSQL.Append("FROM	MOTIVOS_SAIDA P ")
 
@@ -512,7 +512,7 @@ Public Class DBMotivoSaida
 
 					' The update hits the row only if its timestamp is unchanged since it was
 					' loaded.
-					strSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+					strSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 					comando.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 				End If
 

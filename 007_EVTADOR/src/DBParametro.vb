@@ -433,8 +433,8 @@ Public Class DBParametro
         sb.Append("	,VALOR_STRING ")
         sb.Append("	,VALOR_TEXT ")
         sb.Append("	,VALOR_IMAGE ")
-        ' TSTAMP is cast to INT so BOParametro can hold it as an Int32. Salva casts it back to
-        ' TIMESTAMP to compare it with the stored row version.
+        ' TSTAMP is cast to INT so BOParametro can hold it as an Int32. Salva compares it
+        ' with the stored row version cast to INT the same way.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	PARAMETROS ")
 
@@ -618,7 +618,7 @@ Public Class DBParametro
                         .Parameters.AddWithValue("@COD_PARAMETRO", obj._CodParametro.Value)
                         ' Optimistic concurrency check. If anyone saved the row after obj was
                         ' loaded, its TSTAMP has changed and the UPDATE affects zero rows.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

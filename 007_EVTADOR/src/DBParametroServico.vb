@@ -629,8 +629,8 @@ Public Class DBParametroServico
     sb.Append("	,P.VALOR_DECIMAL ")
     sb.Append("	,P.VALOR_INT ")
     sb.Append("	,P.VALOR_STRING ")
-    ' The row version is read back as INT so it fits _Tstamp. Salva casts it back to TIMESTAMP to
-    ' compare it with [TSTAMP], so this cast and the one in Salva's UPDATE must be kept in step.
+    ' The row version is read back as INT so it fits _Tstamp. Salva compares it with [TSTAMP] cast
+    ' to INT, so this cast and the one in Salva's UPDATE must be kept in step.
     sb.Append("	,CAST(P.[TSTAMP] AS INT) AS [TSTAMP] ")
     sb.Append("FROM	PARAMETROS_SERVICOS P ")
 
@@ -808,7 +808,7 @@ Public Class DBParametroServico
           ' Optimistic concurrency check. The update only matches if the row still has the version
           ' that was read into _Tstamp. If another save changed the row, or it was deleted, in the
           ' meantime, no row is affected and the zero-row branch below raises WDadoAlteradoM.
-          sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+          sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
           cmd.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 
         End If

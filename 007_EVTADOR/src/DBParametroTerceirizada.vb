@@ -598,7 +598,7 @@ Public Class DBParametroTerceirizada
 		sb.Append("	,P.VALOR_INT ")
 		sb.Append("	,P.VALOR_STRING ")
 		' The row version is exposed as an INT so it fits the Integer field _Tstamp. Salva
-		' compares it back against [TSTAMP].
+		' compares it against [TSTAMP] cast to INT the same way.
 		sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sb.Append(" FROM	PARAMETROS_TERCEIRIZADAS P ")
 		Return sb.ToString
@@ -769,10 +769,10 @@ Public Class DBParametroTerceirizada
 						sbSQL.Append("	,VALOR_STRING = @VALOR_STRING ")
 						sbSQL.Append("WHERE	COD_PT = @COD_PT ")
 						.Parameters.AddWithValue("@COD_PT", obj._CodPT.Value)
-						' The row version is read as CAST(TSTAMP AS INT) in SqlSelect and cast
-						' back here, so this update only matches if nobody changed the row since
-						' it was loaded. Both casts must change together.
-						sbSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						' The row version is read as CAST(TSTAMP AS INT) in SqlSelect and the
+						' column is cast the same way here, so this update only matches if nobody
+						' changed the row since it was loaded. Both casts must change together.
+						sbSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 					' An empty string is saved as NULL, not as an empty value.

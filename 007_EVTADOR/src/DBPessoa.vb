@@ -973,7 +973,7 @@ Public Class DBPessoa
 
     ''' <summary>
     ''' CarregaDR reads these columns by name, so every column it reads must stay here. TSTAMP is
-    ''' cast to INT to fit the Integer? field, and Salva casts it back when comparing. MontaFiltros
+    ''' cast to INT to fit the Integer? field, and Salva casts the column alike when comparing. MontaFiltros
     ''' requires the alias P.
     ''' </summary>
     Protected Shared Function SqlSelect() As String
@@ -1383,10 +1383,10 @@ Public Class DBPessoa
                         SqlAux.Append("WHERE	COD_PESSOA = @COD_PESSOA ")
                         ' Optimistic concurrency. The row is updated only while its stamp still
                         ' equals the one read into _Tstamp. That stamp is held as the INT that
-                        ' SqlSelect produces and is cast back here for the comparison. If another
+                        ' SqlSelect produces, and the column is cast the same way here. If another
                         ' save changed the row, or the row was removed, nothing matches and the
                         ' zero-count check below reports WDadoAlteradoF.
-                        SqlAux.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        SqlAux.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

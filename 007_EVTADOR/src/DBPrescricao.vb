@@ -701,9 +701,9 @@ Public Class DBPrescricao
                         .Parameters.AddWithValue("@COD_PRESCRICAO", obj._CodPrescricao.Value)
                         ' Optimistic concurrency: the UPDATE touches the row only if its TSTAMP
                         ' still equals the value read at load time. _Tstamp holds the INT form
-                        ' produced by SqlSelect, so it is cast back to TIMESTAMP here to compare.
+                        ' produced by SqlSelect, so the column is cast to INT here to compare.
                         ' If another save changed the row since, no row matches.
-                        sSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     If obj._CodApresentacao.HasValue Then

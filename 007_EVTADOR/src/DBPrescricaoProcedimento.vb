@@ -644,7 +644,7 @@ Public Class DBPrescricaoProcedimento
                            sSQL.Append("	,UID = @UID ")
                            sSQL.Append("WHERE	COD_PRESCRICAO_PROCEDIMENTO = @COD_PRESCRICAO_PROCEDIMENTO ")
                            .Parameters.AddWithValue("@COD_PRESCRICAO_PROCEDIMENTO", obj._CodPrescricaoProcedimento.Value)
-                           sSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                           sSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                            .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                        End If
 

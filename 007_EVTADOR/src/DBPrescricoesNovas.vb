@@ -608,9 +608,9 @@ Public Class DBPrescricoesNovas
                         .Parameters.AddWithValue("@COD_PRESCRICAO_NOVAS", obj._CodPrescricaoNovas.Value)
                         ' Optimistic concurrency: the UPDATE matches only while the row's TSTAMP
                         ' still equals the value read at load time. SqlSelect hands TSTAMP out as
-                        ' INT, so it is cast back to TIMESTAMP here for the comparison. If another
+                        ' INT, so the column is cast to INT here for the comparison. If another
                         ' writer changed the row in between, no row matches.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     'Campos da tabela

@@ -490,10 +490,9 @@ Public Class DBProcedimento
                         sql.Append("	DESCRICAO = @DESCRICAO ")
                         sql.Append("WHERE	COD_PROCEDIMENTO = @COD_PROCEDIMENTO ")
                         .Parameters.AddWithValue("@COD_PROCEDIMENTO", obj._CodProcedimento.Value)
-                        ' The TSTAMP value that SqlSelect read as INT is cast back to TIMESTAMP
-                        ' for the comparison. The stored token therefore has to round-trip through
-                        ' those two casts for the update to match.
-                        sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        ' The TSTAMP value that SqlSelect read as INT is compared with the column
+                        ' cast to INT the same way.
+                        sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

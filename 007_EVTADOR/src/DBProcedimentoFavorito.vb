@@ -422,8 +422,8 @@ Public Class DBProcedimentoFavorito
 		sb.Append("	,COD_PROTOCOLO_PROCEDIMENTO ")
 		sb.Append("	,COD_USUARIO ")
 		sb.Append("	,FAVORITO ")
-		' This TSTAMP value is what Salva later sends back and compares through CAST(@TSTAMP AS
-		' TIMESTAMP).
+		' This TSTAMP value is what Salva later sends back and compares with CAST([TSTAMP] AS
+		' INT).
 		sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sb.Append("FROM	PROCEDIMENTOS_FAVORITOS P ")
 
@@ -522,7 +522,7 @@ Public Class DBProcedimentoFavorito
 						.Parameters.AddWithValue("@COD_PROCEDIMENTO_FAVORITO", obj._CodProcedimentoFavorito.Value)
 						' The update only matches while the row still has the TSTAMP read when it
 						' was loaded; a changed or deleted row affects zero rows.
-						sSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 

@@ -385,7 +385,7 @@ Public Class DBProcedimentoTipo
                         ' The TSTAMP match makes this an optimistic concurrency check: if the
                         ' row was changed or deleted since it was loaded, no row matches and
                         ' zero rows are affected.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     If obj._Ativo IsNot Nothing Then

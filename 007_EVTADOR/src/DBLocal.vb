@@ -1939,7 +1939,7 @@ Public Class DBLocal
             Else
                 appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabLOCAISSingular")), ex)
             End If
-            If Not LocalTrans Then
+            If Not LocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1947,7 +1947,7 @@ Public Class DBLocal
             Throw appEx
         Catch ex As Exception
             appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabLOCAISSingular")), ex)
-            If Not LocalTrans Then
+            If Not LocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2021,14 +2021,14 @@ Saida:
                 appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabLOCAISSingular")), ex)
             End If
 
-            If Not LocalTrans Then
+            If Not LocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabLOCAISSingular")), ex)
-            If Not LocalTrans Then
+            If Not LocalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

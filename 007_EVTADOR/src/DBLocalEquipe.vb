@@ -854,7 +854,7 @@ Public Class DBLocalEquipe
                 String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                               ML.Valor("TabLOCAIS_EQUIPESSingular")), ex)
             End If
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -864,7 +864,7 @@ Public Class DBLocalEquipe
             appException = New ApplicationException( _
                 String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                               ML.Valor("TabLOCAIS_EQUIPESSingular")), ex)
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -949,7 +949,7 @@ exit_function:
                 appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                                                                       ML.Valor("TabLOCAIS_EQUIPESSingular")), ex)
             End If
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -957,7 +957,7 @@ exit_function:
         Catch ex As Exception
             appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                                                                   ML.Valor("TabLOCAIS_EQUIPESSingular")), ex)
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1041,7 +1041,7 @@ exit_function:
                 appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                                                                       ML.Valor("TabLOCAIS_EQUIPESSingular")), ex)
             End If
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1049,7 +1049,7 @@ exit_function:
         Catch ex As Exception
             appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                                                                   ML.Valor("TabLOCAIS_EQUIPESSingular")), ex)
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

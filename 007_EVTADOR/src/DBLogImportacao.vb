@@ -372,7 +372,7 @@ Public Class DBLogImportacao
 			Else
 				oExption = New ApplicationException("Erro durante a gravação do Log de Importação. ", sqlex)
 			End If
-			If Not bTransBegin Then
+			If Not bTransBegin AndAlso Trans IsNot Nothing Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
@@ -381,7 +381,7 @@ Public Class DBLogImportacao
 
 		Catch ex As Exception
 			oExption = New ApplicationException("Erro durante a gravação do Log de Importação. ", ex)
-			If Not bTransBegin Then
+			If Not bTransBegin AndAlso Trans IsNot Nothing Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
@@ -453,14 +453,14 @@ Public Class DBLogImportacao
 			Else
 				oExption = New ApplicationException("Erro durante a remoção do Log de Importação. ", sqlex)
 			End If
-			If Not bTransBegin Then
+			If Not bTransBegin AndAlso Trans IsNot Nothing Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oExption = New ApplicationException("Erro durante a remoção do Log de Importação. ", ex)
-			If Not bTransBegin Then
+			If Not bTransBegin AndAlso Trans IsNot Nothing Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing

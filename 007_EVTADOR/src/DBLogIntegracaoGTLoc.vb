@@ -578,7 +578,7 @@ Public Class DBLogIntegracaoGTLoc
             End If
             ' An owned transaction is rolled back before throwing. Finally still releases the
             ' connection.
-            If Not bAutoCommit Then
+            If Not bAutoCommit AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -586,7 +586,7 @@ Public Class DBLogIntegracaoGTLoc
             Throw oErr
         Catch ex As Exception
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), "Log de Integração"), ex)
-            If Not bAutoCommit Then
+            If Not bAutoCommit AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -672,14 +672,14 @@ Public Class DBLogIntegracaoGTLoc
             Else
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), "Log de Integração"), ex)
             End If
-            If Not bAutoCommit Then
+            If Not bAutoCommit AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), "Log de Integração"), ex)
-            If Not bAutoCommit Then
+            If Not bAutoCommit AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

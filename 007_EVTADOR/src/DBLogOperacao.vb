@@ -694,7 +694,7 @@ Public Class DBLogOperacao
             End If
             ' Only a transaction opened here is rolled back. A caller's transaction is left for
             ' the caller to end.
-            If UseExtTrans = False Then
+            If UseExtTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -702,7 +702,7 @@ Public Class DBLogOperacao
             Throw eRet
         Catch ex As Exception
             eRet = New ApplicationException("Erro durante a gravação do log operação. ", ex)
-            If UseExtTrans = False Then
+            If UseExtTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

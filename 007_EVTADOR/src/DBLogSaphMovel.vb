@@ -803,7 +803,7 @@ Public Class DBLogSaphMovel
                 oApplicationException = New ApplicationException("Erro durante a gravação do logsaphmovel. ", exSql)
             End If
 
-            If Not bTransLocal Then
+            If Not bTransLocal AndAlso Trans IsNot Nothing Then
                 Call Trans.Rollback()
                 Call Trans.Dispose()
                 Trans = Nothing
@@ -813,7 +813,7 @@ Public Class DBLogSaphMovel
         Catch ex As Exception
             oApplicationException = New ApplicationException("Erro durante a gravação do logsaphmovel. ", ex)
 
-            If Not bTransLocal Then
+            If Not bTransLocal AndAlso Trans IsNot Nothing Then
                 Call Trans.Rollback()
                 Call Trans.Dispose()
                 Trans = Nothing
@@ -894,7 +894,7 @@ Public Class DBLogSaphMovel
                 oApplicationException = New ApplicationException("Erro durante a remoção do logsaphmovel. ", exSql)
             End If
 
-            If Not bTransLocal Then
+            If Not bTransLocal AndAlso Trans IsNot Nothing Then
                 Call Trans.Rollback()
                 Call Trans.Dispose()
                 Trans = Nothing
@@ -903,7 +903,7 @@ Public Class DBLogSaphMovel
         Catch ex As Exception
             oApplicationException = New ApplicationException("Erro durante a remoção do logsaphmovel. ", ex)
 
-            If Not bTransLocal Then
+            If Not bTransLocal AndAlso Trans IsNot Nothing Then
                 Call Trans.Rollback()
                 Call Trans.Dispose()
                 Trans = Nothing

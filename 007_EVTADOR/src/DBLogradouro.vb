@@ -471,7 +471,7 @@ Public Class DBLogradouro
             Else
                 oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabLOGRADOUROSSingular")), ex)
             End If
-            If Not bMasterTrans Then
+            If Not bMasterTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -479,7 +479,7 @@ Public Class DBLogradouro
             Throw oAppException
         Catch ex As Exception
             oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabLOGRADOUROSSingular")), ex)
-            If Not bMasterTrans Then
+            If Not bMasterTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -554,14 +554,14 @@ Public Class DBLogradouro
             Else
                 oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabLOGRADOUROSSingular")), ex)
             End If
-            If Not bMasterTrans Then
+            If Not bMasterTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabLOGRADOUROSSingular")), ex)
-            If Not bMasterTrans Then
+            If Not bMasterTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

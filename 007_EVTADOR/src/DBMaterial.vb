@@ -426,7 +426,7 @@ Public Class DBMaterial
 			Else
 				exApp = New ApplicationException("Erro durante a gravação do material. ", ex)
 			End If
-			If Not InTrans Then
+			If Not InTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -434,7 +434,7 @@ Public Class DBMaterial
 			Throw exApp
 		Catch ex As Exception
 			exApp = New ApplicationException("Erro durante a gravação do material. ", ex)
-			If Not InTrans Then
+			If Not InTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -495,14 +495,14 @@ Public Class DBMaterial
 			Else
 				exApp = New ApplicationException("Erro durante a remoção do material. ", ex)
 			End If
-			If Not InTrans Then
+			If Not InTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			exApp = New ApplicationException("Erro durante a remoção do material. ", ex)
-			If Not InTrans Then
+			If Not InTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

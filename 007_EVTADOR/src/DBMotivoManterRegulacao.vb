@@ -501,7 +501,7 @@ Public Class DBMotivoManterRegulacao
 			Else
 				oApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabMOTIVOS_MANTER_REGULACAOSingular")), ex)
 			End If
-			If Not bTransParam Then
+			If Not bTransParam AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -509,7 +509,7 @@ Public Class DBMotivoManterRegulacao
 			Throw oApplicationException
 		Catch ex As Exception
 			oApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabMOTIVOS_MANTER_REGULACAOSingular")), ex)
-			If Not bTransParam Then
+			If Not bTransParam AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -586,14 +586,14 @@ Public Class DBMotivoManterRegulacao
 			Else
 				oApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabMOTIVOS_MANTER_REGULACAOSingular")), ex)
 			End If
-			If Not bTransParam Then
+			If Not bTransParam AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabMOTIVOS_MANTER_REGULACAOSingular")), ex)
-			If Not bTransParam Then
+			If Not bTransParam AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

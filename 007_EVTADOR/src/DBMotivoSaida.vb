@@ -567,14 +567,14 @@ Public Class DBMotivoSaida
 			Else
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabMOTIVOS_SAIDASingular")), sqle)
 			End If
-			If (Not bNoTrans) Then
+			If (Not bNoTrans) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose() : Trans = Nothing
 			End If
 			Throw ex
 		Catch e As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabMOTIVOS_SAIDASingular")), e)
-			If (Not bNoTrans) Then
+			If (Not bNoTrans) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose() : Trans = Nothing
 			End If
@@ -647,13 +647,13 @@ Public Class DBMotivoSaida
 			Else
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabMOTIVOS_SAIDASingular")), sqle)
 			End If
-			If (Not bNoTrans) Then
+			If (Not bNoTrans) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose() : Trans = Nothing
 			End If
 		Catch e As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabMOTIVOS_SAIDASingular")), e)
-			If (Not bNoTrans) Then
+			If (Not bNoTrans) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose() : Trans = Nothing
 			End If

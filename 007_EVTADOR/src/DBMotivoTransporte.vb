@@ -762,7 +762,7 @@ Public Class DBMotivoTransporte
             End If
             ' Rollback only when this method began the transaction. With a caller's transaction,
             ' the caller decides whether to roll back.
-            If Not bInner Then
+            If Not bInner AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -770,7 +770,7 @@ Public Class DBMotivoTransporte
             Throw ex
         Catch e As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabMOTIVOS_TRANSPORTESingular")), e)
-            If Not bInner Then
+            If Not bInner AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -866,7 +866,7 @@ Public Class DBMotivoTransporte
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabMOTIVOS_TRANSPORTESingular")), dbex)
             End If
-            If trPrincipal Then
+            If trPrincipal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -874,7 +874,7 @@ Public Class DBMotivoTransporte
 
         Catch e As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabMOTIVOS_TRANSPORTESingular")), e)
-            If trPrincipal Then
+            If trPrincipal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

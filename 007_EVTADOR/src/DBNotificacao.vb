@@ -470,7 +470,7 @@ Public Class DBNotificacao
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabNotificacaoSSingular")), ex)
             End If
-            If Not bTransControl Then
+            If Not bTransControl AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 If bInsert Then obj._CodNotificacao = Nothing
                 Trans.Dispose()
@@ -479,7 +479,7 @@ Public Class DBNotificacao
             Throw oEx
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabNotificacaoSSingular")), ex)
-            If Not bTransControl Then
+            If Not bTransControl AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 If bInsert Then obj._CodNotificacao = Nothing
                 Trans.Dispose()
@@ -571,14 +571,14 @@ Public Class DBNotificacao
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabNotificacaoSSingular")), ex)
             End If
-            If Not bTransControl Then
+            If Not bTransControl AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabNotificacaoSSingular")), ex)
-            If Not bTransControl Then
+            If Not bTransControl AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -481,7 +481,7 @@ Public Class DBObservacao
 				ExcecaoTratada = New ApplicationException( _
 					String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabOBSERVACOESSingular")), excecao)
 			End If
-			If Not iTrans Then
+			If Not iTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -492,7 +492,7 @@ Public Class DBObservacao
 		Catch excecao As Exception
 			ExcecaoTratada = New ApplicationException( _
 				String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabOBSERVACOESSingular")), excecao)
-			If Not iTrans Then
+			If Not iTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -581,7 +581,7 @@ Public Class DBObservacao
 				ExcecaoTratada = New ApplicationException( _
 					String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabOBSERVACOESSingular")), excecao)
 			End If
-			If Not iTrans Then
+			If Not iTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -589,7 +589,7 @@ Public Class DBObservacao
 		Catch excecao As Exception
 			ExcecaoTratada = New ApplicationException( _
 				String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabOBSERVACOESSingular")), excecao)
-			If Not iTrans Then
+			If Not iTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

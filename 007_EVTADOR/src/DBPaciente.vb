@@ -798,7 +798,7 @@ Public Class DBPaciente
             Else
                 excp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPACIENTESSingular")), ex)
             End If
-            If Not bExt Then
+            If Not bExt AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -806,7 +806,7 @@ Public Class DBPaciente
             Throw excp
         Catch ex As Exception
             excp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPACIENTESSingular")), ex)
-            If Not bExt Then
+            If Not bExt AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

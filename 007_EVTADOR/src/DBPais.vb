@@ -508,7 +508,7 @@ Public Class DBPais
             Else
                 oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPAISESSingular")), exSql)
             End If
-            If Not bExtTrans Then
+            If Not bExtTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -516,7 +516,7 @@ Public Class DBPais
             Throw oExc
         Catch ex As Exception
             oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPAISESSingular")), ex)
-            If Not bExtTrans Then
+            If Not bExtTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -616,14 +616,14 @@ Fim:
             Else
                 oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPAISESSingular")), exSql)
             End If
-            If Not bExtTrans Then
+            If Not bExtTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPAISESSingular")), ex)
-            If Not bExtTrans Then
+            If Not bExtTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -253,7 +253,7 @@ Public Class DBParamCC
             Else
                 excp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabACESSOSSingular")), sqlEx)
             End If
-            If Not bTemTrans Then
+            If Not bTemTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -261,7 +261,7 @@ Public Class DBParamCC
             Throw excp
         Catch Ex As Exception
             excp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabACESSOSSingular")), Ex)
-            If Not bTemTrans Then
+            If Not bTemTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -341,14 +341,14 @@ Public Class DBParamCC
             Else
                 excp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabACESSOSSingular")), SqlExc)
             End If
-            If Not bTemTrans Then
+            If Not bTemTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch Ex As Exception
             excp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabACESSOSSingular")), Ex)
-            If Not bTemTrans Then
+            If Not bTemTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -762,7 +762,7 @@ Public Class DBParametro
             Else
                 appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROSSingular")), ex)
             End If
-            If Not fTrans Then
+            If Not fTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -773,7 +773,7 @@ Public Class DBParametro
 
         Catch ex As Exception
             appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROSSingular")), ex)
-            If Not fTrans Then
+            If Not fTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -854,7 +854,7 @@ Public Class DBParametro
             Else
                 appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROSSingular")), ex)
             End If
-            If Not fTrans Then
+            If Not fTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -862,7 +862,7 @@ Public Class DBParametro
 
         Catch ex As Exception
             appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROSSingular")), ex)
-            If Not fTrans Then
+            If Not fTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -941,7 +941,7 @@ Public Class DBParametro
 
         Catch ex As Exception
             appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROSSingular")), ex)
-            If Not fTrans Then
+            If Not fTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -798,7 +798,7 @@ Public Class DBParametroEquipe
             Else
                 RestoreException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROS_EQUIPESSingular")), ex)
             End If
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -807,7 +807,7 @@ Public Class DBParametroEquipe
             Throw RestoreException
         Catch ex As Exception
             RestoreException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROS_EQUIPESSingular")), ex)
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -875,14 +875,14 @@ Public Class DBParametroEquipe
             Else
                 RestoreException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROS_EQUIPESSingular")), ex)
             End If
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             RestoreException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROS_EQUIPESSingular")), ex)
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

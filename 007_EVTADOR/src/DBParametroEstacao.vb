@@ -938,7 +938,7 @@ Public Class DBParametroEstacao
 			End If
 			' Only a transaction this method began is rolled back. A caller's transaction is left
 			' for the caller to roll back.
-			If Not SQLTrans Then
+			If Not SQLTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
@@ -946,7 +946,7 @@ Public Class DBParametroEstacao
 			Throw AppException
 		Catch ex As Exception
 			AppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROS_ESTACOESSingular")), ex)
-			If Not SQLTrans Then
+			If Not SQLTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
@@ -1015,14 +1015,14 @@ Public Class DBParametroEstacao
 			Else
 				AppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROS_ESTACOESSingular")), ex)
 			End If
-			If Not SQLTrans Then
+			If Not SQLTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			AppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROS_ESTACOESSingular")), ex)
-			If Not SQLTrans Then
+			If Not SQLTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing

@@ -933,7 +933,7 @@ Public Class DBParametroServico
       Else
         E = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROS_SERVICOSSingular")), ex)
       End If
-      If fTrans = False Then
+      If fTrans = False AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -941,7 +941,7 @@ Public Class DBParametroServico
       Throw E
     Catch ex As Exception
       E = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROS_SERVICOSSingular")), ex)
-      If fTrans = False Then
+      If fTrans = False AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -1016,14 +1016,14 @@ Public Class DBParametroServico
       Else
         E = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROS_SERVICOSSingular")), ex)
       End If
-      If fTrans = False Then
+      If fTrans = False AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch ex As Exception
       E = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROS_SERVICOSSingular")), ex)
-      If fTrans = False Then
+      If fTrans = False AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing

@@ -889,7 +889,7 @@ Public Class DBParametroTerceirizada
 				' Erro durante a gravação do registro
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROS_TERCEIRIZADASSingular")), exSQL)
 			End If
-			If Not bCommit Then
+			If Not bCommit AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -898,7 +898,7 @@ Public Class DBParametroTerceirizada
 		Catch exSQL As Exception
 			' Erro durante a gravação do(a) ParametroTerceirizada
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROS_TERCEIRIZADASSingular")), exSQL)
-			If Not bCommit Then
+			If Not bCommit AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -981,7 +981,7 @@ Public Class DBParametroTerceirizada
 				' Erro durante a remoção do registro.
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROS_TERCEIRIZADASSingular")), exSQL)
 			End If
-			If Not bCommit Then
+			If Not bCommit AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -990,7 +990,7 @@ Public Class DBParametroTerceirizada
 		Catch exSQL As Exception
 			' Erro durante a remoção do registro.
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROS_TERCEIRIZADASSingular")), exSQL)
-			If Not bCommit Then
+			If Not bCommit AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -502,7 +502,7 @@ Public Class DBPerfil
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPERFISSingular")), ex2)
             End If
             'Voltando às alterações feitas no Banco de Dados
-            If bTransBD = False Then
+            If bTransBD = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -512,7 +512,7 @@ Public Class DBPerfil
         Catch ex2 As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPERFISSingular")), ex2)
             'Voltando às alterações feitas no Banco de Dados
-            If bTransBD = False Then
+            If bTransBD = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -600,7 +600,7 @@ Public Class DBPerfil
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPERFISSingular")), ex2)
             End If
             'Voltando às alterações feitas no Banco de Dados
-            If bTransBD = False Then
+            If bTransBD = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -608,7 +608,7 @@ Public Class DBPerfil
         Catch ex2 As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPERFISSingular")), ex2)
             'Voltando às alterações feitas no Banco de Dados
-            If bTransBD = False Then
+            If bTransBD = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

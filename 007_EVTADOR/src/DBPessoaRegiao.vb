@@ -947,7 +947,7 @@ Public Class DBPessoaRegiao
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabPESSOAS_REGIOESSingular")), ex)
             End If
-            If Not bTransInterna Then
+            If Not bTransInterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -957,7 +957,7 @@ Public Class DBPessoaRegiao
             Throw objException
         Catch ex As Exception
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabPESSOAS_REGIOESSingular")), ex)
-            If Not bTransInterna Then
+            If Not bTransInterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1031,14 +1031,14 @@ Public Class DBPessoaRegiao
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPESSOAS_REGIOESSingular")), ex)
             End If
-            If Not bTransInterna Then
+            If Not bTransInterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPESSOAS_REGIOESSingular")), ex)
-            If Not bTransInterna Then
+            If Not bTransInterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

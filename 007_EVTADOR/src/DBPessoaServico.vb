@@ -958,7 +958,7 @@ Public Class DBPessoaServico
             Else
                 e = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabPESSOAS_SERVICOSSingular")), ex)
             End If
-            If Not bExternTransaction Then
+            If Not bExternTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -966,7 +966,7 @@ Public Class DBPessoaServico
             Throw e
         Catch ex As Exception
             e = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabPESSOAS_SERVICOSSingular")), ex)
-            If Not bExternTransaction Then
+            If Not bExternTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1033,14 +1033,14 @@ Public Class DBPessoaServico
             Else
                 e = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPESSOAS_SERVICOSSingular")), ex)
             End If
-            If Not bExternTransaction Then
+            If Not bExternTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             e = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPESSOAS_SERVICOSSingular")), ex)
-            If Not bExternTransaction Then
+            If Not bExternTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

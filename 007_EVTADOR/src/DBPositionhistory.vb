@@ -540,7 +540,7 @@ Public Class DBPositionhistory
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPositionHistory_IIPOSSingular")), ex)
             End If
-            If Not bTransAux Then
+            If Not bTransAux AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -548,7 +548,7 @@ Public Class DBPositionhistory
             Throw objException
         Catch ex As Exception
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPositionHistory_IIPOSSingular")), ex)
-            If Not bTransAux Then
+            If Not bTransAux AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -620,14 +620,14 @@ TrataExit:
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPositionHistory_IIPOSSingular")), ex)
             End If
-            If Not bTransAux Then
+            If Not bTransAux AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPositionHistory_IIPOSSingular")), ex)
-            If Not bTransAux Then
+            If Not bTransAux AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

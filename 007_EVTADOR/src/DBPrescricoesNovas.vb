@@ -696,7 +696,7 @@ Public Class DBPrescricoesNovas
             Else
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabPRESCRICOES_NOVASSingular")), ex)
             End If
-            If Not boTransControl Then
+            If Not boTransControl AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -705,7 +705,7 @@ Public Class DBPrescricoesNovas
 
         Catch ex As Exception
             oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabPRESCRICOES_NOVASSingular")), ex)
-            If Not boTransControl Then
+            If Not boTransControl AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -795,7 +795,7 @@ Public Class DBPrescricoesNovas
             Else
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPRESCRICOES_NOVASSingular")), ex)
             End If
-            If Not boTransControl Then
+            If Not boTransControl AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -803,7 +803,7 @@ Public Class DBPrescricoesNovas
 
         Catch ex As Exception
             oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPRESCRICOES_NOVASSingular")), ex)
-            If Not boTransControl Then
+            If Not boTransControl AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -551,7 +551,7 @@ Public Class DBProcedimento
                 oErro = New ApplicationException("Erro durante a gravação do procedimento. ", exSql)
             End If
 
-            If bInheredTrans = False Then
+            If bInheredTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -560,7 +560,7 @@ Public Class DBProcedimento
 
         Catch ex As Exception
             oErro = New ApplicationException("Erro durante a gravação do procedimento. ", ex)
-            If bInheredTrans = False Then
+            If bInheredTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -639,14 +639,14 @@ Public Class DBProcedimento
                 oErro = New ApplicationException("Erro durante a remoção do procedimento. ", exSql)
             End If
 
-            If bInheredTrans = False Then
+            If bInheredTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oErro = New ApplicationException("Erro durante a remoção do procedimento. ", ex)
-            If bInheredTrans = False Then
+            If bInheredTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -248,7 +248,7 @@ Public Class DBLocalEquipe
                 ' items already in oList are kept.
                 oList.Items.Clear()
                 Do While rd.Read
-                    oList.Items.Add(New SyleNia.ListItem(CStr(rd.Item(1)), CStr(rd.Item(0))))
+                    oList.Items.Add(New SyleNia.ListItem(rd.Item(1).ToString(), CStr(rd.Item(0))))
                 Loop
                 rd.Close()
                 rd = Nothing

@@ -214,8 +214,7 @@ Public Class DBMotivoSaida
 				' previous items in place.
 				oList.Items.Clear()
 				Do While (dr.Read)
-					' A NULL COD_PERFIL makes CStr throw, which surfaces as the list-load error.
-					oList.Items.Add(New ListItem(CStr(dr(1)), CStr(dr(0))))
+					oList.Items.Add(New ListItem(dr(1).ToString(), CStr(dr(0))))
 				Loop
 
 				dr.Close() : dr = Nothing

@@ -200,7 +200,7 @@ Public Class DBNotificacao
                 ' contents in place.
                 oList.Items.Clear()
                 Do While oDR.Read
-                    oList.Items.Add(New ListItem(oDR.Item(1), oDR.Item(0)))
+                    oList.Items.Add(New ListItem(oDR.Item(1).ToString(), oDR.Item(0)))
                 Loop
                 oDR.Close()
                 oDR = Nothing

@@ -253,7 +253,7 @@ Public Class DBParametro
                 oList.Items.Clear()
                 Do While dr.Read
                     ' usa a add do ArrayList
-                    oList.Items.Add(New ListItem(CType(dr.Item(1), String), CType(dr.Item(0), String)))
+                    oList.Items.Add(New ListItem(dr.Item(1).ToString(), CType(dr.Item(0), String)))
                 Loop
                 ' Fecha o Objeto de Consulta
                 dr.Close()
@@ -315,7 +315,7 @@ Public Class DBParametro
                 oList.Items.Clear()
                 Do While dr.Read
                     ' usa a add do ArrayList
-                    oList.Items.Add(New ListItem(CType(dr.Item(1), String), CType(dr.Item(0), String)))
+                    oList.Items.Add(New ListItem(dr.Item(1).ToString(), CType(dr.Item(0), String)))
                 Loop
                 ' Fecha o Objeto de Consulta
                 dr.Close()

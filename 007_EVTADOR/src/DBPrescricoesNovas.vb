@@ -238,9 +238,8 @@ Public Class DBPrescricoesNovas
                 oList.Items.Clear()
 
                 Do While oDR.Read
-                    ' Column 1 is COD_PACIENTE and column 0 is COD_PRESCRICAO_NOVAS. CStr throws
-                    ' if either is NULL, and the error surfaces as the list-load error.
-                    oList.Items.Add(New SyleNia.ListItem(CStr(oDR(1)), CStr(oDR(0))))
+                    ' Column 1 is COD_PACIENTE, empty when NULL, and column 0 is COD_PRESCRICAO_NOVAS.
+                    oList.Items.Add(New SyleNia.ListItem(oDR(1).ToString(), CStr(oDR(0))))
                 Loop
 
                 oDR.Close()

@@ -108,7 +108,7 @@ Public Class DBLocalEquipe
 
         If Trans Is Nothing Then
             Try
-                cn = DBControl.GetDBConnection(eDatabases.Producao)
+                cn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException( _
                    String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabLOCAIS_EQUIPESSingular")), ex)

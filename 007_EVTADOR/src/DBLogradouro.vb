@@ -69,7 +69,7 @@ Public Class DBLogradouro
 
     ''' <summary>
     ''' Looks up by the full Nome, Tipo and Titulos combination, the same trio whose repetition
-    ''' Salva reports as a duplicate. Always uses the production database, not obj.CurrentDB.
+    ''' Salva reports as a duplicate. Reads obj.CurrentDB.
     ''' Returns True when a row is found.
     ''' </summary>
     Public Shared Function CarregaAK1(ByRef obj As BOLogradouro, ByVal Nome As String, ByVal Tipo As String, ByVal Titulos As String, Optional ByVal Trans As Object = Nothing)
@@ -82,7 +82,7 @@ Public Class DBLogradouro
         If Trans Is Nothing Then
             Try
                 'Abre a conexão
-                Cnt = GetDBConnection(eDatabases.Producao)
+                Cnt = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabLOGRADOUROSSingular")), ex)
             End Try

@@ -55,13 +55,13 @@ Public Class DBMotivoManterRegulacao
 		Return bEncontrado
 	End Function
 	''' <summary>
-	''' Looks up by exact NOME and loads the first row only. Without Trans it always reads Producao.
+	''' Looks up by exact NOME and loads the first row only. Without Trans it reads obj.CurrentDB.
 	''' </summary>
 	Public Shared Function CarregaAK1(ByRef obj As BOMotivoManterRegulacao, ByVal Nome As String, Optional ByVal Trans As Object = Nothing)
 		Dim cnn As SqlConnection = Nothing
 		If Trans Is Nothing Then
 			Try
-				cnn = DBControl.GetDBConnection(eDatabases.Producao)
+				cnn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabMOTIVOS_MANTER_REGULACAOSingular")), ex)
 			End Try

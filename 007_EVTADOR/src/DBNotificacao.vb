@@ -65,7 +65,7 @@ Public Class DBNotificacao
     End Function
 
     ''' <summary>
-    ''' Without a transaction this always connects to Producao, whatever obj.CurrentDB holds.
+    ''' Without a transaction this connects to obj.CurrentDB.
     ''' </summary>
     Public Shared Function CarregaAK1(ByRef obj As BONotificacao, ByVal CodCliente As String, Optional ByVal Trans As Object = Nothing)
         Dim oConn As SqlConnection = Nothing
@@ -77,7 +77,7 @@ Public Class DBNotificacao
 
         If Trans Is Nothing Then
             Try
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabNotificacaoSSingular")), ex)
             End Try

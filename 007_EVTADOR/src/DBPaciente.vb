@@ -1163,7 +1163,7 @@ Sair:
         'Determina a conexão com o banco de dados.
         If Trans Is Nothing Then
             Try
-                oConn = GetDBConnection(eDatabases.DataWarehouse)
+                oConn = GetDBConnection(UseDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabDECISOESSingular")), ex)
             End Try
@@ -1323,7 +1323,7 @@ Sair:
         'Determina a conexão com o banco de dados.
         If Trans Is Nothing Then
             Try
-                oConn = GetDBConnection(eDatabases.DataWarehouse)
+                oConn = GetDBConnection(UseDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabDECISOESSingular")), ex)
             End Try

@@ -73,8 +73,7 @@ Public Class DBPais
     End Function
 
     ''' <summary>
-    ''' Looks up by NOME and always reads from the production database, unlike Carrega, which uses
-    ''' obj.CurrentDB.
+    ''' Looks up by NOME and reads from obj.CurrentDB, as Carrega does.
     ''' </summary>
     Public Shared Function CarregaAK1(ByRef obj As BOPais, ByVal Nome As String, Optional ByVal Trans As Object = Nothing)
         Dim oConn As SqlConnection = Nothing
@@ -84,7 +83,7 @@ Public Class DBPais
         Dim bRet As Boolean = False
         If Trans Is Nothing Then
             Try
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Dim msg As String = String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPAISESSingular"))
                 Throw New ApplicationException(msg, ex)

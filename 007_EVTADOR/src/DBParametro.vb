@@ -91,8 +91,7 @@ Public Class DBParametro
         ' Se está fora de uma transação, conecta com o banco, se não, usa a conexão da transação
         If Trans Is Nothing Then
             Try
-                ' Always reads from Producao, whatever obj.CurrentDB holds.
-                Cnx = DBControl.GetDBConnection(eDatabases.Producao)
+                Cnx = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPARAMETROSSingular")), ex)
             End Try

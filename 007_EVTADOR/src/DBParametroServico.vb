@@ -85,9 +85,7 @@ Public Class DBParametroServico
 
     If IsNothing(Trans) Then
       Try
-        ' Without a transaction, this method always reads from eDatabases.Producao, not from
-        ' obj.CurrentDB.
-        cnn = DBControl.GetDBConnection(eDatabases.Producao)
+        cnn = DBControl.GetDBConnection(obj.CurrentDB)
       Catch ex As Exception
         Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPARAMETROS_SERVICOSSingular")), ex)
       End Try

@@ -24,8 +24,8 @@ Public Class DBPerfil
         'Conexao com o banco de dados
         If IsNothing(Trans) = True Then
             Try
-                ' The database comes from the profile's CurrentDB, whereas CarregaAK1 and the list
-                ' always use eDatabases.Producao.
+                ' The database comes from the profile's CurrentDB, as in CarregaAK1, whereas the
+                ' list always uses eDatabases.Producao.
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex2 As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPERFISSingular")), ex2)
@@ -96,7 +96,7 @@ Public Class DBPerfil
         'Conexao com o banco de dados
         If IsNothing(Trans) = True Then
             Try
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex2 As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPERFISSingular")), ex2)
             End Try

@@ -156,7 +156,7 @@ Public Class DBPessoa
 
         If Trans Is Nothing Then
             Try
-                Conn = GetDBConnection(eDatabases.Producao)
+                Conn = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPESSOASSingular")), ex)
             End Try
@@ -213,7 +213,7 @@ Public Class DBPessoa
 
         If Trans Is Nothing Then
             Try
-                Conn = GetDBConnection(eDatabases.Producao)
+                Conn = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPESSOASSingular")), ex)
             End Try

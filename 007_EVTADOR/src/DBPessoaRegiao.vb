@@ -82,8 +82,7 @@ Public Class DBPessoaRegiao
 
     ''' <summary>
     ''' Looks up by the person/region pair. A code of Nothing makes .Value throw, and that is
-    ''' wrapped as a load error. The connection is always opened on eDatabases.Producao,
-    ''' whatever obj.CurrentDB holds.
+    ''' wrapped as a load error. The connection is opened on obj.CurrentDB.
     ''' </summary>
     Public Shared Function CarregaAK1(ByRef obj As BOPessoaRegiao, ByVal CodPessoa As Integer?, ByVal CodRegiao As Integer?, Optional ByVal Trans As Object = Nothing)
 
@@ -95,7 +94,7 @@ Public Class DBPessoaRegiao
 
         If Trans Is Nothing Then
             Try
-                oConn = GetDBConnection(eDatabases.Producao)
+                oConn = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPESSOAS_REGIOESSingular")), ex)
             End Try

@@ -88,7 +88,7 @@ Public Class DBPessoaServico
 
         If Trans Is Nothing Then
             Try
-                cn = DBControl.GetDBConnection(eDatabases.Producao)
+                cn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPESSOAS_SERVICOSSingular")), ex)
             End Try

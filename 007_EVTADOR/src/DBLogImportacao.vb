@@ -101,7 +101,7 @@ Public Class DBLogImportacao
 				If nMaxReg > 0 Then
 					sb.AppendFormat("TOP {0} ", nMaxReg.ToString)
 				End If
-				sb.Append("COD, COD_SINGULAR + COD_UNIDADE + DATA_HORA + MES_ANO ")
+				sb.Append("COD, CAST(COD_SINGULAR AS VARCHAR(11)) + ' - ' + CAST(COD_UNIDADE AS VARCHAR(11)) + ' - ' + ISNULL(CONVERT(VARCHAR(19), DATA_HORA, 120), '') + ' - ' + CONVERT(VARCHAR(19), MES_ANO, 120) ")
 				sb.Append("FROM	LOGS_IMPORTACAO AS P ")
 				MontaFiltros(Filtro, sb, oCmd, bWhere)
 				If Not oExceptionList Is Nothing Then

@@ -137,7 +137,7 @@ Public Class DBProcedimentoFavorito
 					sSQL.AppendFormat("TOP {0} ", MaxReg.ToString)
 				End If
 
-				sSQL.Append("COD_PROCEDIMENTO_FAVORITO, COD_PROTOCOLO_PROCEDIMENTO + COD_USUARIO ")
+				sSQL.Append("COD_PROCEDIMENTO_FAVORITO, CAST(COD_PROTOCOLO_PROCEDIMENTO AS VARCHAR(11)) + ' - ' + CAST(COD_USUARIO AS VARCHAR(11)) ")
 				sSQL.Append("FROM	PROCEDIMENTOS_FAVORITOS AS P ")
 
 				' Filters use the alias P, which the FROM line above must keep.

@@ -754,6 +754,7 @@ Public Class DBObservacao
 
 				sql = New StringBuilder
 				sql.Append(SqlSelect)
+				If nMaxReg > 0 Then sql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
 				MontaFiltros(Filtro, sql, oCmd, bWhere)
 
 				With oCmd

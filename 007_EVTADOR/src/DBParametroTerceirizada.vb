@@ -251,12 +251,12 @@ Public Class DBParametroTerceirizada
 		Try
 			Using oCmd As New SqlClient.SqlCommand
 				sbSQL = New Text.StringBuilder
-				sbSQL.Append("SELECT	")
+				sbSQL.Append("SELECT	DISTINCT ")
 				' nMaxReg limits how many contractor codes come back.
 				If nMaxReg > 0 Then
 					sbSQL.AppendFormat("TOP {0} ", nMaxReg.ToString)
 				End If
-				sbSQL.Append(" DISTINCT COD_TERCEIRIZADA ")
+				sbSQL.Append(" COD_TERCEIRIZADA ")
 				' The alias P is required because every condition added by MontaFiltros is written
 				' as P.column.
 				sbSQL.Append("FROM	PARAMETROS_TERCEIRIZADAS AS P ")

@@ -516,6 +516,7 @@ Public Class DBMotivoManterRegulacao
 			End If
 			Throw oApplicationException
 		Finally
+			If bIns AndAlso oApplicationException IsNot Nothing Then obj._CodMotMReg = Nothing
 			' Runs for rethrown exceptions too, so the connection opened here is always released.
 			If Not bTransParam Then DBControl.ReleaseDBConnection(cnn)
 		End Try

@@ -777,6 +777,7 @@ Public Class DBMotivoTransporte
             End If
             Throw ex
         Finally
+            If bInsert AndAlso ex IsNot Nothing Then obj._CodMotran = Nothing
             ' The connection is released only when it was opened here. A connection that came with
             ' Trans belongs to its owner.
             If Not bInner Then DBControl.ReleaseDBConnection(conn)

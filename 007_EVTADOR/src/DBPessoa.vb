@@ -1531,6 +1531,7 @@ Public Class DBPessoa
             If Not bInTrans AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             Throw ex1
         Finally
+            If bInsProfissional AndAlso ex1 IsNot Nothing Then obj._CodPessoa = Nothing : obj._Tstamp = Nothing
             If Not bInTrans Then ReleaseDBConnection(Conn)
         End Try
         If ex1 IsNot Nothing Then Throw ex1

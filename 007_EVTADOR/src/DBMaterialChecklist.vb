@@ -730,6 +730,7 @@ Public Class DBMaterialChecklist
                     ' Finally block. Exit Try also skips the identity read and the commit.
                     If (Opcoes.ExecutaNonQuery(oCmd, sb.ToString()) = 0) Then
                         oException = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                        If Not (bTransacaoExterna) Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
 

@@ -284,6 +284,7 @@ Public Class DBMaterialChecklistRemocao
 				' releases the connection, and the error is thrown below.
 				If Opcoes.ExecutaNonQuery(oCmd, sSql.ToString) = 0 Then
           eAux = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+          If Not bTExtern Then Opcoes.RollbackTransacao(True)
           Exit Try
         End If
 			End Using

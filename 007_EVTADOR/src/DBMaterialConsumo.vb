@@ -636,6 +636,7 @@ Public Class DBMaterialConsumo
           ' Executa o SQL
           If Opcoes.ExecutaNonQuery(oCmd, oSQL.ToString) = 0 Then
             oExcec = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+            If Not bExTran Then Opcoes.RollbackTransacao(True)
             Exit Try
           End If
         End With

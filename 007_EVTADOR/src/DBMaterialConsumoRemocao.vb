@@ -279,6 +279,7 @@ Public Class DBMaterialConsumoRemocao
 				' exception is thrown after Finally.
 				If Opcoes.ExecutaNonQuery(oCmd, strSql.ToString()) = 0 Then
 					Excecao = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+					If Not bTransExterna Then Opcoes.RollbackTransacao(True)
 					Exit Try
 				End If
 			End Using

@@ -840,6 +840,7 @@ Public Class DBMaterialEstoque
                         oExcept = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
                         ' Exit Try skips both the identity read and the commit. Finally still
                         ' finalizes the connection, and the stored exception is thrown after it.
+                        If Not transExterna Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
                 End With

@@ -565,6 +565,7 @@ Public Class DBMaterialFabricante
                     ' exception is thrown after Finally.
                     If Opcoes.ExecutaNonQuery(oCmd, sb.ToString) = 0 Then
                         myExc = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                        If Not bExt Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
 

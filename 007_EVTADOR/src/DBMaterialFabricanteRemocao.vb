@@ -297,6 +297,7 @@ Public Class DBMaterialFabricanteRemocao
           ' finalizes the connection, and Ex is thrown after the Try.
           If Opcoes.ExecutaNonQuery(oCmd, strSQL.ToString) = 0 Then
             Ex = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+            If bTransExterna = False Then Opcoes.RollbackTransacao(True)
             Exit Try
           End If
         End With

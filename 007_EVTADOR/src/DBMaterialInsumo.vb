@@ -631,6 +631,7 @@ Public Class DBMaterialInsumo
           ' connection is finalized.
           If Opcoes.ExecutaNonQuery(oCmd, SQL.ToString) = 0 Then
             oEX = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+            If Not bTExterna Then Opcoes.RollbackTransacao(True)
             Exit Try
           End If
 

@@ -246,6 +246,7 @@ Public Class DBMaterialInsumoRemocao
         ' the exception is thrown only after Finally has closed the connection.
         If Opcoes.ExecutaNonQuery(oCmd, sb.ToString) = 0 Then
           oAppException = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+          If Not bTransacaoLocal Then Opcoes.RollbackTransacao(True)
           Exit Try
         End If
 

@@ -988,6 +988,7 @@ Public Class DBMaterialTipo
                     ' Finally block has closed the connection.
                     If (Opcoes.ExecutaNonQuery(oCmd, sb.ToString) = 0) Then
                         oEX = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                        If (bTransExt = False) Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
                 End With

@@ -682,6 +682,7 @@ Public Class DBMaterialTipoComposicao
                     ' finalizes the connection, and the exception is thrown after End Try.
                     If Opcoes.ExecutaNonQuery(oCmd, sSQL.ToString()) = 0 Then
                         Excecao = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                        If Not bIsTransExterna Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
 

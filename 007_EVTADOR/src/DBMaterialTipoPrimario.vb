@@ -605,6 +605,7 @@ Public Class DBMaterialTipoPrimario
                     ' connection.
                     If Opcoes.ExecutaNonQuery(oCmd, sb.ToString()) = 0 Then
                         oBO = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                        If Not bIniciouTransacao Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
 

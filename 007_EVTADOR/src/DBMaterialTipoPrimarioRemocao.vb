@@ -360,6 +360,7 @@ Public Class DBMaterialTipoPrimarioRemocao
                         ' Finally closes the connection, and the kept exception is thrown at the
                         ' end.
                         Excecao = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                        If Not bTransExt Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
                     '

@@ -355,6 +355,7 @@ Public Class DBMaterialTipoRemocao
                         ' No row inserted counts as failure. Exit Try skips the commit, Finally
                         ' closes the connection, and the stored exception is thrown afterwards.
                         Excecao = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                        If Not bTransExt Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
                     '

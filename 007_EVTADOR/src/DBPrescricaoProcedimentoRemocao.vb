@@ -355,6 +355,7 @@ Public Class DBPrescricaoProcedimentoRemocao
                 ' the commit; Finally still runs and the exception is thrown after it.
                 If Opcoes.ExecutaNonQuery(oCmd1, sSql.ToString) = 0 Then
                     oException = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                    If Not bTransacao Then Opcoes.RollbackTransacao(True)
                     Exit Try
                 End If
             End Using

@@ -347,6 +347,7 @@ Public Class DBPrescricaoRemocao
                 ' exception is thrown after Finally closes the connection.
                 If Opcoes.ExecutaNonQuery(oCmd1, sSql.ToString) = 0 Then
                     oException = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                    If Not bTransacao Then Opcoes.RollbackTransacao(True)
                     Exit Try
                 End If
             End Using

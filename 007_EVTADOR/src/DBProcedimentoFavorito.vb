@@ -555,6 +555,7 @@ Public Class DBProcedimentoFavorito
 					' the commit; the exception is thrown after Finally.
 					If Opcoes.ExecutaNonQuery(oCmd, sSQL.ToString) = 0 Then
 						oExc = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+						If bTExternaAtual = False Then Opcoes.RollbackTransacao(True)
 						Exit Try
 					End If
 

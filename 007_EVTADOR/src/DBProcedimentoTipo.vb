@@ -410,6 +410,7 @@ Public Class DBProcedimentoTipo
                     ' connection.
                     If Opcoes.ExecutaNonQuery(oCmd, sb.ToString) = 0 Then
                         msEr = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                        If Not oldTransOut Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
                 End With

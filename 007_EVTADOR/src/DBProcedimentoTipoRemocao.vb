@@ -282,6 +282,7 @@ Friend BOProcedimentoTipoRemocao As Object
                     ' connection.
                     If Opcoes.ExecutaNonQuery(oCmd, sb.ToString) = 0 Then
                         oApplicationException = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                        If Not InTran Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
                 End With

@@ -833,6 +833,12 @@ Public Class DBLocalEquipe
                     End With
                 End If
                 'Descarrega o command
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                cm.Parameters.Clear()
+                cm.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM LOCAIS_EQUIPES WHERE COD_LOCAL_EQUIPE = @COD_LOCAL_EQUIPE"
+                cm.Parameters.AddWithValue("@COD_LOCAL_EQUIPE", obj._CodLocalEquipe.Value)
+                obj._Tstamp = CInt(cm.ExecuteScalar())
             End Using
 
             If Not bExternalTrans Then

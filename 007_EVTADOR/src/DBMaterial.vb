@@ -412,6 +412,12 @@ Public Class DBMaterial
 					oCmd.CommandText = "SELECT @@IDENTITY"
 					obj._CodMaterial = CType(oCmd.ExecuteScalar(), Integer)
 				End If
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				oCmd.Parameters.Clear()
+				oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM MATERIAIS WHERE COD_MATERIAL = @COD_MATERIAL"
+				oCmd.Parameters.AddWithValue("@COD_MATERIAL", obj._CodMaterial.Value)
+				obj._Tstamp = CInt(oCmd.ExecuteScalar())
 			End Using
 			If Not InTrans Then
 				Trans.Commit()

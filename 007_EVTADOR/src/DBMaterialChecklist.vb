@@ -744,6 +744,12 @@ Public Class DBMaterialChecklist
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodMaterialChecklist = CInt(oCmd.ExecuteScalar())
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM MATERIAIS_CHECKLIST WHERE COD_MATERIAL_CHECKLIST = @COD_MATERIAL_CHECKLIST"
+                oCmd.Parameters.AddWithValue("@COD_MATERIAL_CHECKLIST", obj._CodMaterialChecklist.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             If Not (bTransacaoExterna) Then

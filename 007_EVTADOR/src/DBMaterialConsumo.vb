@@ -652,6 +652,12 @@ Public Class DBMaterialConsumo
           obj._CodMc = CInt(oCmd.ExecuteScalar)
         End If
 
+        ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+        ' current value.
+        oCmd.Parameters.Clear()
+        oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM MATERIAIS_CONSUMO WHERE COD_MC = @COD_MC"
+        oCmd.Parameters.AddWithValue("@COD_MC", obj._CodMc.Value)
+        obj._Tstamp = CInt(oCmd.ExecuteScalar())
       End Using
       ' The commit is skipped on the Exit Try path because that path leaves the Try block before
       ' reaching it.

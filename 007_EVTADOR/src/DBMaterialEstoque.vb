@@ -779,7 +779,7 @@ Public Class DBMaterialEstoque
                         .Parameters.AddWithValue("@COD_MATERIAL_ESTOQUE", obj._CodMaterialEstoque.Value)
                         ' The update matches only when the stored stamp still equals the one
                         ' loaded into obj. If the row changed or was removed since the load, zero
-                        ' rows are affected. This method leaves obj._Tstamp as it was loaded.
+                        ' rows are affected. The new stamp is read back into obj._Tstamp below.
                         SQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
@@ -851,6 +851,12 @@ Public Class DBMaterialEstoque
                     comm.CommandText = "SELECT @@IDENTITY"
                     obj._CodMaterialEstoque = CInt(comm.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                comm.Parameters.Clear()
+                comm.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM MATERIAIS_ESTOQUES WHERE COD_MATERIAL_ESTOQUE = @COD_MATERIAL_ESTOQUE"
+                comm.Parameters.AddWithValue("@COD_MATERIAL_ESTOQUE", obj._CodMaterialEstoque.Value)
+                obj._Tstamp = CInt(comm.ExecuteScalar())
             End Using
             ' The commit happens only after the statement and, for an insert, the key read have
             ' both succeeded.

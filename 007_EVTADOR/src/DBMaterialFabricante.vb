@@ -582,6 +582,12 @@ Public Class DBMaterialFabricante
                     obj._CodMaterialFabricante = CInt(oCmd.ExecuteScalar())
                 End If
 
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM MATERIAIS_FABRICANTES WHERE COD_MATERIAL_FABRICANTE = @COD_MATERIAL_FABRICANTE"
+                oCmd.Parameters.AddWithValue("@COD_MATERIAL_FABRICANTE", obj._CodMaterialFabricante.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             If Not bExt Then

@@ -544,7 +544,7 @@ Public Class DBMaterialInsumo
 
   ''' <summary>
   ''' An empty _CodMi means INSERT and a set one means UPDATE. After an insert, obj carries the new
-  ''' key. _Tstamp is not refreshed here.
+  ''' key, and _Tstamp the stored stamp.
   ''' </summary>
   Public Shared Sub Salva(ByRef obj As BOMaterialInsumo, Optional ByVal Opcoes As BOOpcoes = Nothing)
     Dim bInsert As Boolean
@@ -646,6 +646,12 @@ Public Class DBMaterialInsumo
           obj._CodMi = CInt(oCmd.ExecuteScalar())
         End If
 
+        ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+        ' current value.
+        oCmd.Parameters.Clear()
+        oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM MATERIAIS_INSUMOS WHERE COD_MI = @COD_MI"
+        oCmd.Parameters.AddWithValue("@COD_MI", obj._CodMi.Value)
+        obj._Tstamp = CInt(oCmd.ExecuteScalar())
       End Using
 
       If Not bTExterna Then

@@ -1004,6 +1004,12 @@ Public Class DBMaterialTipo
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodMt = CInt(oCmd.ExecuteScalar())
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM MATERIAIS_TIPOS WHERE COD_MT = @COD_MT"
+                oCmd.Parameters.AddWithValue("@COD_MT", obj._CodMt.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             If (bTransExt = False) Then

@@ -698,6 +698,12 @@ Public Class DBMaterialTipoComposicao
                     obj._CodMtc = CInt(oCmd.ExecuteScalar())
                 End If
 
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM MATERIAIS_TIPOS_COMPOSICAO WHERE COD_MTC = @COD_MTC"
+                oCmd.Parameters.AddWithValue("@COD_MTC", obj._CodMtc.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             If Not bIsTransExterna Then Opcoes.CommitTransacao(True)

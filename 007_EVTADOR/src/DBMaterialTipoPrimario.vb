@@ -618,6 +618,12 @@ Public Class DBMaterialTipoPrimario
                         obj._CodMtp = CInt(.ExecuteScalar())
                     End If
                 End With
+                    ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                    ' current value.
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM MATERIAIS_TIPOS_PRIMARIOS WHERE COD_MTP = @COD_MTP"
+                    oCmd.Parameters.AddWithValue("@COD_MTP", obj._CodMtp.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             If Not bIniciouTransacao Then Opcoes.CommitTransacao(True)

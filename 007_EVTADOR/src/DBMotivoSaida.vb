@@ -551,6 +551,12 @@ Public Class DBMotivoSaida
 					comando.CommandText = "SELECT @@IDENTITY"
 					obj._CodMs = CType(comando.ExecuteScalar, System.Int32)
 				End If
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				comando.Parameters.Clear()
+				comando.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM MOTIVOS_SAIDA WHERE COD_MS = @COD_MS"
+				comando.Parameters.AddWithValue("@COD_MS", obj._CodMs.Value)
+				obj._Tstamp = CInt(comando.ExecuteScalar())
 			End Using
 
 			If (Not bNoTrans) Then

@@ -785,6 +785,12 @@ Public Class DBPaciente
                     cmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodPaciente = CInt(cmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                cmd.Parameters.Clear()
+                cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PACIENTES WHERE COD_PACIENTE = @COD_PACIENTE"
+                cmd.Parameters.AddWithValue("@COD_PACIENTE", obj._CodPaciente.Value)
+                obj._Tstamp = CInt(cmd.ExecuteScalar())
             End Using
             If Not bExt Then
                 Trans.Commit()

@@ -745,6 +745,12 @@ Public Class DBParametro
                     obj._CodParametro = CType(oCmd.ExecuteScalar(), Int32)
                 End If
 
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PARAMETROS WHERE COD_PARAMETRO = @COD_PARAMETRO"
+                oCmd.Parameters.AddWithValue("@COD_PARAMETRO", obj._CodParametro.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
             ' The local transaction is committed only after both the write and the identity
             ' read have succeeded.

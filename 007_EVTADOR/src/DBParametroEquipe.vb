@@ -784,6 +784,12 @@ Public Class DBParametroEquipe
                     cmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodPe = CInt(cmd.ExecuteScalar())
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                cmd.Parameters.Clear()
+                cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PARAMETROS_EQUIPES WHERE COD_PE = @COD_PE"
+                cmd.Parameters.AddWithValue("@COD_PE", obj._CodPe.Value)
+                obj._Tstamp = CInt(cmd.ExecuteScalar())
             End Using
             If Not bExternalTrans Then
                 Trans.Commit()

@@ -920,6 +920,12 @@ Public Class DBParametroEstacao
 					Command.CommandText = "SELECT @@IDENTITY"
 					obj._CodPe = CType(Command.ExecuteScalar, Integer)
 				End If
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				Command.Parameters.Clear()
+				Command.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PARAMETROS_ESTACOES WHERE COD_PE = @COD_PE"
+				Command.Parameters.AddWithValue("@COD_PE", obj._CodPe.Value)
+				obj._Tstamp = CInt(Command.ExecuteScalar())
 			End Using
 			
 			If Not SQLTrans Then

@@ -914,6 +914,12 @@ Public Class DBParametroServico
           obj._CodPS = CInt(cmd.ExecuteScalar)
         End If
 
+        ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+        ' current value.
+        cmd.Parameters.Clear()
+        cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PARAMETROS_SERVICOS WHERE COD_PS = @COD_PS"
+        cmd.Parameters.AddWithValue("@COD_PS", obj._CodPS.Value)
+        obj._Tstamp = CInt(cmd.ExecuteScalar())
       End Using
 
       If fTrans = False Then

@@ -870,6 +870,12 @@ Public Class DBParametroTerceirizada
 					oCmd.CommandText = "SELECT @@IDENTITY"
 					obj._CodPT = CInt(oCmd.ExecuteScalar)
 				End If
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				oCmd.Parameters.Clear()
+				oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PARAMETROS_TERCEIRIZADAS WHERE COD_PT = @COD_PT"
+				oCmd.Parameters.AddWithValue("@COD_PT", obj._CodPT.Value)
+				obj._Tstamp = CInt(oCmd.ExecuteScalar())
 			End Using
 
 			If Not bCommit Then

@@ -534,6 +534,12 @@ Public Class DBProcedimento
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodProcedimento = CInt(oCmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PROCEDIMENTOS WHERE COD_PROCEDIMENTO = @COD_PROCEDIMENTO"
+                oCmd.Parameters.AddWithValue("@COD_PROCEDIMENTO", obj._CodProcedimento.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             If bInheredTrans = False Then

@@ -568,6 +568,12 @@ Public Class DBProcedimentoFavorito
 					oCmd.CommandText = "SELECT @@IDENTITY"
 					obj._CodProcedimentoFavorito = CInt(oCmd.ExecuteScalar())
 				End If
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				oCmd.Parameters.Clear()
+				oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PROCEDIMENTOS_FAVORITOS WHERE COD_PROCEDIMENTO_FAVORITO = @COD_PROCEDIMENTO_FAVORITO"
+				oCmd.Parameters.AddWithValue("@COD_PROCEDIMENTO_FAVORITO", obj._CodProcedimentoFavorito.Value)
+				obj._Tstamp = CInt(oCmd.ExecuteScalar())
 			End Using
 
 			If bTExternaAtual = False Then

@@ -422,6 +422,12 @@ Public Class DBProcedimentoTipo
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodProcedimentoTipo = CInt(oCmd.ExecuteScalar())
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PROCEDIMENTOS_TIPOS WHERE COD_PROCEDIMENTO_TIPO = @COD_PROCEDIMENTO_TIPO"
+                oCmd.Parameters.AddWithValue("@COD_PROCEDIMENTO_TIPO", obj._CodProcedimentoTipo.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             If Not oldTransOut Then Opcoes.CommitTransacao(True)

@@ -487,6 +487,12 @@ Public Class DBMotivoManterRegulacao
 					End If
 					Exit Try
 				End If
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				cmd.Parameters.Clear()
+				cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM MOTIVOS_MANTER_REGULACAO WHERE COD_MOTMREG = @COD_MOTMREG"
+				cmd.Parameters.AddWithValue("@COD_MOTMREG", obj._CodMotMReg.Value)
+				obj._Tstamp = CInt(cmd.ExecuteScalar())
 			End Using
 			If Not bTransParam Then
 				Trans.Commit()

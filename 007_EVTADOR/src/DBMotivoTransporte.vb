@@ -743,6 +743,12 @@ Public Class DBMotivoTransporte
                         Exit Try
                     End If
                 End With
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                comm.Parameters.Clear()
+                comm.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM MOTIVOS_TRANSPORTE WHERE COD_MOTRAN = @COD_MOTRAN"
+                comm.Parameters.AddWithValue("@COD_MOTRAN", obj._CodMotran.Value)
+                obj._Tstamp = CInt(comm.ExecuteScalar())
             End Using
 
             ' Commit happens only when both tables were written. A caller's transaction is left

@@ -455,6 +455,12 @@ Public Class DBNotificacao
                     End If
                     Exit Try
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM Notificacoes WHERE Cod_Notificacao = @Cod_Notificacao"
+                oCmd.Parameters.AddWithValue("@Cod_Notificacao", obj._CodNotificacao.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
             If Not bTransControl Then
                 Trans.Commit()

@@ -491,6 +491,12 @@ Public Class DBPais
                     End If
                     GoTo Fim
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PAISES WHERE COD_PAIS = @COD_PAIS"
+                oCmd.Parameters.AddWithValue("@COD_PAIS", obj._CodPais.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             If Not bExtTrans Then

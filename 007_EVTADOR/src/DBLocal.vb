@@ -1960,6 +1960,7 @@ Public Class DBLocal
             End If
             Throw appEx
         Finally
+            If Incluso AndAlso appEx IsNot Nothing Then obj._CodLocal = Nothing
             ' Finally also runs on the GoTo and Throw paths. A connection this method opened
             ' is therefore released whether the save succeeds, finds a changed row or fails.
             If Not LocalTrans Then

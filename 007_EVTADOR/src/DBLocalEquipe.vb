@@ -877,6 +877,7 @@ Public Class DBLocalEquipe
             End If
             Throw appException
         Finally
+            If bInsert AndAlso appException IsNot Nothing Then obj._CodLocalEquipe = Nothing
             ' The connection is released only when it was obtained here, on every path
             ' including the GoTo exit.
             If Not bExternalTrans Then

@@ -388,6 +388,7 @@ Public Class DBLogImportacao
 			End If
 			Throw oExption
 		Finally
+			If bIsInsert AndAlso oExption IsNot Nothing Then obj._Cod = Nothing
 			If Not bTransBegin Then DBControl.ReleaseDBConnection(oConn)
 		End Try
 

@@ -599,6 +599,7 @@ Public Class DBLogIntegracaoGTLoc
             End If
             Throw oErr
         Finally
+            If blnInsert AndAlso oErr IsNot Nothing Then obj._CodLogIntegracao = Nothing
             If Not bAutoCommit Then
                 DBControl.ReleaseDBConnection(oConn)
             End If

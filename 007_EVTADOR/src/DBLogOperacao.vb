@@ -709,6 +709,7 @@ Public Class DBLogOperacao
             End If
             Throw eRet
         Finally
+            If insertPK AndAlso eRet IsNot Nothing Then obj._CodLo = Nothing
             ' Finally releases the owned connection on every path, including the throws in the
             ' catch blocks and the Exit Try above.
             If UseExtTrans = False Then DBControl.ReleaseDBConnection(oCon)

@@ -821,6 +821,7 @@ Public Class DBLogSaphMovel
             Throw oApplicationException
 
         Finally
+            If bInsert AndAlso oApplicationException IsNot Nothing Then obj._Cod = Nothing
             ' This runs on every path, including the rethrows in the Catch blocks above. With a
             ' caller transaction the connection is left open.
             If Not bTransLocal Then

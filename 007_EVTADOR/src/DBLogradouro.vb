@@ -486,6 +486,7 @@ Public Class DBLogradouro
             End If
             Throw oAppException
         Finally
+            If bIncluir AndAlso oAppException IsNot Nothing Then obj._CodLogra = Nothing
             ' Runs also after the Throw in the Catch blocks, so an owned connection is returned on
             ' every path.
             If bMasterTrans = False Then

@@ -766,6 +766,7 @@ Public Class DBMaterialChecklist
             End If
             Throw oException
         Finally
+            If bInsert AndAlso oException IsNot Nothing Then obj._CodMaterialChecklist = Nothing
             Opcoes.FinalizaConnection(True)
         End Try
 

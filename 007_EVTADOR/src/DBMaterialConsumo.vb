@@ -674,6 +674,7 @@ Public Class DBMaterialConsumo
       ' through the Exit Try path.
       Throw oExcec
     Finally
+      If bInsert AndAlso oExcec IsNot Nothing Then obj._CodMc = Nothing
       Opcoes.FinalizaConnection(True)
     End Try
 

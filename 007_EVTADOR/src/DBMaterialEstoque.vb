@@ -873,6 +873,7 @@ Public Class DBMaterialEstoque
             ' zero-rows path.
             Throw oExcept
         Finally
+            If insert AndAlso oExcept IsNot Nothing Then obj._CodMaterialEstoque = Nothing
             Opcoes.FinalizaConnection(True)
         End Try
         ' Thrown outside the Try so that it is not caught and wrapped a second time.

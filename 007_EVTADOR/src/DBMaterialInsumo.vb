@@ -666,6 +666,7 @@ Public Class DBMaterialInsumo
       Throw oEX
 
     Finally
+      If bInsert AndAlso oEX IsNot Nothing Then obj._CodMi = Nothing
       Opcoes.FinalizaConnection(True)
     End Try
 

@@ -1027,6 +1027,7 @@ Public Class DBMaterialTipo
             ' connection before the exception leaves.
             Throw oEX
         Finally
+            If bInseriu AndAlso oEX IsNot Nothing Then obj._CodMt = Nothing
             ' fecha a conexao
             Call Opcoes.FinalizaConnection(True)
         End Try

@@ -715,6 +715,7 @@ Public Class DBMaterialTipoComposicao
             ' check after End Try is reached only through the Exit Try path.
             Throw Excecao
         Finally
+            If bInserindo AndAlso Excecao IsNot Nothing Then obj._CodMtc = Nothing
             Opcoes.FinalizaConnection(True)
         End Try
 

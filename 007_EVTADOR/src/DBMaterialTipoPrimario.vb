@@ -632,6 +632,7 @@ Public Class DBMaterialTipoPrimario
             If Not bIniciouTransacao Then Opcoes.RollbackTransacao(True)
             Throw oBO
         Finally
+            If bInsert AndAlso oBO IsNot Nothing Then obj._CodMtp = Nothing
             Opcoes.FinalizaConnection(True)
         End Try
 

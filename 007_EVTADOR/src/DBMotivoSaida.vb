@@ -585,6 +585,7 @@ Public Class DBMotivoSaida
 			End If
 			Throw ex
 		Finally
+			If bInc AndAlso ex IsNot Nothing Then obj._CodMs = Nothing
 			' Runs on every exit, including Exit Try and the rethrows above.
 			If (Not bNoTrans) Then
 				DBControl.ReleaseDBConnection(cn)

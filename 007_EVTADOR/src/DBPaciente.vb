@@ -819,6 +819,7 @@ Public Class DBPaciente
             End If
             Throw excp
         Finally
+            If bInsert AndAlso excp IsNot Nothing Then obj._CodPaciente = Nothing
             If Not bExt Then
                 ReleaseDBConnection(oConn)
             End If

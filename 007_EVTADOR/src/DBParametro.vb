@@ -785,6 +785,7 @@ Public Class DBParametro
             End If
             Throw appEx
         Finally
+            If InsMode AndAlso appEx IsNot Nothing Then obj._CodParametro = Nothing
             ' Devolve a conexao
             If Not fTrans Then
                 ReleaseDBConnection(Cnx)

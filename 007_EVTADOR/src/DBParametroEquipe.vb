@@ -820,6 +820,7 @@ Public Class DBParametroEquipe
             End If
             Throw RestoreException
         Finally
+            If bInsert AndAlso RestoreException IsNot Nothing Then obj._CodPe = Nothing
             If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(conn)
             End If

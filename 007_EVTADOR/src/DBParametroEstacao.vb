@@ -959,6 +959,7 @@ Public Class DBParametroEstacao
 			End If
 			Throw AppException
 		Finally
+			If IsInsert AndAlso AppException IsNot Nothing Then obj._CodPe = Nothing
 			If Not SQLTrans Then DBControl.ReleaseDBConnection(Connection)
 		End Try
 		

@@ -952,6 +952,7 @@ Public Class DBParametroServico
       End If
       Throw E
     Finally
+      If bInsert AndAlso E IsNot Nothing Then obj._CodPS = Nothing
       If fTrans = False Then
         DBControl.ReleaseDBConnection(cnn)
       End If

@@ -911,6 +911,7 @@ Public Class DBParametroTerceirizada
 			End If
 			Throw ex
 		Finally
+			If bIsInsert AndAlso ex IsNot Nothing Then obj._CodPT = Nothing
 			' This runs on every exit, including the rethrows above. Only a connection this method
 			' opened is released.
 			If Not bCommit Then

@@ -963,6 +963,7 @@ Public Class DBPessoaRegiao
             End If
             Throw objException
         Finally
+            If bCampoChave AndAlso objException IsNot Nothing Then obj._CodPessoaRegiao = Nothing
             If Not bTransInterna Then
                 ReleaseDBConnection(oConn)
             End If

@@ -973,6 +973,7 @@ Public Class DBPessoaServico
             End If
             Throw e
         Finally
+            If bInsert AndAlso e IsNot Nothing Then obj._CodPessoaServico = Nothing
             ' Only a connection opened here is released; a caller's connection stays open.
             If Not bExternTransaction Then DBControl.ReleaseDBConnection(cn)
         End Try

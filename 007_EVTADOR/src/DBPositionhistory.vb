@@ -555,6 +555,7 @@ Public Class DBPositionhistory
             End If
             Throw objException
         Finally
+            If bInsert AndAlso objException IsNot Nothing Then obj._IiposId = Nothing
             ' Only a connection opened here is released; this runs before any exception leaves the
             ' method.
             If Not bTransAux Then

@@ -806,6 +806,7 @@ Public Class DBPrescricao
             If Not bTransInterna Then Opcoes.RollbackTransacao(True)
             Throw oExce
         Finally
+            If bInsert AndAlso oExce IsNot Nothing Then obj._CodPrescricao = Nothing
             Opcoes.FinalizaConnection(True)
         End Try
 

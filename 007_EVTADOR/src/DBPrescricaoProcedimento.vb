@@ -737,6 +737,7 @@ Public Class DBPrescricaoProcedimento
                If bTExterna = False Then Opcoes.RollbackTransacao(True)
                Throw BApp
            Finally
+               If bInclusao AndAlso BApp IsNot Nothing Then obj._CodPrescricaoProcedimento = Nothing
                Opcoes.FinalizaConnection(True)
            End Try
 

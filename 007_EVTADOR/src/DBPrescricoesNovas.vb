@@ -712,6 +712,7 @@ Public Class DBPrescricoesNovas
             Throw oException
 
         Finally
+            If bInsert AndAlso oException IsNot Nothing Then obj._CodPrescricaoNovas = Nothing
             ' Runs on every exit, including the rethrows above, so a connection opened here is
             ' always released.
             If Not boTransControl Then

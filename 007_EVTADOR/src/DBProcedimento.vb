@@ -574,6 +574,7 @@ Public Class DBProcedimento
 
             Throw oErro
         Finally
+            If bInsert AndAlso oErro IsNot Nothing Then obj._CodProcedimento = Nothing
             If bInheredTrans = False Then DBControl.ReleaseDBConnection(insTrans)
         End Try
 

@@ -587,6 +587,7 @@ Public Class DBProcedimentoFavorito
 			' Thrown from the Catch after rollback; Finally still closes the connection.
 			Throw oExc
 		Finally
+			If bInsert AndAlso oExc IsNot Nothing Then obj._CodProcedimentoFavorito = Nothing
 			Opcoes.FinalizaConnection(True)
 		End Try
 

@@ -439,6 +439,7 @@ Public Class DBProcedimentoTipo
             If Not oldTransOut Then Opcoes.RollbackTransacao(True)
             Throw msEr
         Finally
+            If bInclusao AndAlso msEr IsNot Nothing Then obj._CodProcedimentoTipo = Nothing
             Opcoes.FinalizaConnection(True)
         End Try
         If msEr IsNot Nothing Then Throw msEr

@@ -570,7 +570,7 @@ Public Class DBProtocoloPrescricao
 		sb.Append(vbTab & ",COD_UM_PRESCRICAO ")
 		sb.Append(vbTab & ",QUANTIDADE ")
 		sb.Append(vbTab & ",QUANTIDADE_SUGERIDA ")
-		' TSTAMP is returned as INT, and that is the form Salva later casts back for its
+		' TSTAMP is returned as INT, and that is the form Salva later compares in for its
 		' concurrency check.
 		sb.Append(vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sb.Append("FROM" & vbTab & "PROTOCOLOS_PRESCRICOES P ")
@@ -707,10 +707,10 @@ Public Class DBProtocoloPrescricao
 						sb.Append("WHERE" & vbTab & "COD_PROTOCOLO_PRESCRICAO = @COD_PROTOCOLO_PRESCRICAO ")
 						.Parameters.AddWithValue("@COD_PROTOCOLO_PRESCRICAO", obj._CodProtocoloPrescricao.Value)
 						' The concurrency check compares the stamp read by SqlSelect as INT,
-						' cast back to TIMESTAMP. If another save has changed the row since it
+						' in that INT form. If another save has changed the row since it
 						' was loaded, no row matches and the update affects zero rows. The INT
 						' cast here and in SqlSelect must stay consistent.
-						sb.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sb.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 

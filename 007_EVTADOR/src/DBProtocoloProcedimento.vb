@@ -410,10 +410,10 @@ Public Class DBProtocoloProcedimento
                         sbSQL.Append("WHERE	COD_PROTOCOLO_PROCEDIMENTO = @COD_PROTOCOLO_PROCEDIMENTO ")
                         .Parameters.AddWithValue("@COD_PROTOCOLO_PROCEDIMENTO", obj._CodProtocoloProcedimento.Value)
                         ' Optimistic concurrency check. CarregaDR reads TSTAMP as INT, and here
-                        ' that value is cast back to TIMESTAMP. If the row changed since it was
+                        ' that value is compared in that INT form. If the row changed since it was
                         ' loaded, nothing matches, no row is updated, and the zero-row branch
                         ' below raises the error.
-                        sbSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sbSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     If (obj._CodConduta IsNot Nothing) Then

@@ -650,7 +650,7 @@ Public Class DBQuestao
     sql.Append("	,SIM_OBRIGATORIO ")
     sql.Append("	,SIM_TITULO ")
     sql.Append("	,TIPO ")
-    ' The row version is read as INT so it fits _Tstamp. Salva casts it back to TIMESTAMP for its
+    ' The row version is read as INT so it fits _Tstamp. Salva compares it in that form for its
     ' concurrency check, so this column must stay in the list and keep this alias.
     sql.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
     sql.Append("	,VALORES_ACEITOS ")
@@ -856,7 +856,7 @@ Public Class DBQuestao
             ' The update only matches while the row still carries the version read at load time.
             ' If another save or a delete happened in between, no row matches, ExecuteNonQuery
             ' returns 0 and the change is rejected below.
-            sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+            sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 
             .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 

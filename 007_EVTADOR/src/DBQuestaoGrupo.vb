@@ -591,7 +591,7 @@ Public Class DBQuestaoGrupo
     Protected Shared Function SqlSelect() As String
 
         ' CarregaDR reads these columns by name, so every column it reads must be listed here.
-        ' TSTAMP is cast to INT to fit obj._Tstamp, and Salva casts it back to compare.
+        ' TSTAMP is cast to INT to fit obj._Tstamp, and Salva compares it in that form.
         Dim sql As New StringBuilder()
 
         sql.Append("SELECT	ATIVO ")
@@ -733,9 +733,9 @@ Public Class DBQuestaoGrupo
                         sSQL.Append("	,TIPO_SOCORRO_2 = @TIPO_SOCORRO_2 ")
                         sSQL.Append("	,TIPOS_AVALIACOES = @TIPOS_AVALIACOES ")
                         sSQL.Append("WHERE	COD_QUESTAO_GRUPO = @COD_QUESTAO_GRUPO ")
-                        sSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         ' Optimistic concurrency: the row is updated only if its TSTAMP still
-                        ' equals the value SqlSelect read as INT, which is cast back here. Any
+                        ' equals the value SqlSelect read as INT, compared in that form. Any
                         ' change since loading makes ExecuteNonQuery return 0. @TSTAMP is bound
                         ' only on this path, because the INSERT has no such check.
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)

@@ -538,10 +538,10 @@ Public Class DBQuestaoGrupoCid10
 						sb.Append("WHERE" + vbTab + "COD_QUESTAO_GRUPO_CID10 = @COD_QUESTAO_GRUPO_CID10 ")
 						.Parameters.AddWithValue("@COD_QUESTAO_GRUPO_CID10", obj._CodQuestaoGrupoCid10.Value)
 						' Optimistic concurrency check: SqlSelect reads TSTAMP as INT, and it is
-						' cast back to TIMESTAMP here to compare with the stored row. If the row
+						' compared in that INT form with the stored row. If the row
 						' was changed or deleted since it was loaded, no row matches and the
 						' update affects 0 rows.
-						sb.Append("AND" + vbTab + "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sb.Append("AND" + vbTab + "@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

@@ -461,8 +461,8 @@ Public Class DBQuestaoGrupoServicoApoio
         sb.Append("SELECT	COD_QUESTAO_GRUPO ")
         sb.Append("	,COD_QUESTAO_GRUPO_SERVICO_APOIO ")
         sb.Append("	,COD_SERVICO ")
-        ' The rowversion is cast to INT so it reads into the Integer? _Tstamp. Salva casts it back
-        ' to TIMESTAMP for the concurrency check, so the two casts must stay matched.
+        ' The rowversion is cast to INT so it reads into the Integer? _Tstamp. Salva compares it
+        ' in that form for the concurrency check, so the two casts must stay matched.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	QUESTOES_GRUPOS_SERVICOS_APOIO P ")
 
@@ -564,7 +564,7 @@ Public Class DBQuestaoGrupoServicoApoio
                         ' Optimistic concurrency: the update matches only while the stored TSTAMP
                         ' equals the one loaded. Otherwise no row is affected and the check below
                         ' fires.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

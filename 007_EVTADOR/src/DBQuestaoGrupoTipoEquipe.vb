@@ -486,7 +486,7 @@ Public Class DBQuestaoGrupoTipoEquipe
         sb.Append("SELECT" & vbTab & "COD_QUESTAO_GRUPO ")
         sb.Append(vbTab & ",COD_QUESTAO_GRUPO_TIPO_EQUIPE ")
         sb.Append(vbTab & ",COD_TIPO_EQUIPE ")
-        ' The stamp is cast to INT so CarregaDR can read it as an Integer. Salva casts it back for
+        ' The stamp is cast to INT so CarregaDR can read it as an Integer. Salva compares it as INT for
         ' the concurrency check.
         sb.Append(vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         ' The trailing space lets callers append WHERE directly. CarregaDR reads these columns by
@@ -581,10 +581,10 @@ Public Class DBQuestaoGrupoTipoEquipe
                         sbSQL.Append(vbTab & ",COD_TIPO_EQUIPE = @COD_TIPO_EQUIPE ")
                         sbSQL.Append("WHERE" & vbTab & "COD_QUESTAO_GRUPO_TIPO_EQUIPE = @COD_QUESTAO_GRUPO_TIPO_EQUIPE ")
                         .Parameters.AddWithValue("@COD_QUESTAO_GRUPO_TIPO_EQUIPE", obj._CodQuestaoGrupoTipoEquipe.Value)
-                        ' The stamp was read as INT by SqlSelect, so it is cast back to TIMESTAMP
-                        ' here to compare it with the column. If another save changed the row
+                        ' The stamp was read as INT by SqlSelect, so the column is cast to INT
+                        ' here to compare it with the stamp. If another save changed the row
                         ' after it was loaded, no row matches and the update affects zero rows.
-                        sbSQL.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sbSQL.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

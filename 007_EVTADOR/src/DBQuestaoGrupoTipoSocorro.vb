@@ -528,10 +528,10 @@ Public Class DBQuestaoGrupoTipoSocorro
                         .Parameters.AddWithValue("@COD_QUESTAO_GRUPO_TIPO_SOCORRO", obj._CodQuestaoGrupoTipoSocorro.Value)
                         ' Optimistic concurrency check. The row is updated only if its TSTAMP
                         ' still equals the value read at load time, which SqlSelect carried as an
-                        ' INT and is cast back here. If another save changed the row in between,
+                        ' INT and is compared in that form here. If another save changed the row in between,
                         ' no row matches, and the zero count below raises the "data altered"
                         ' error.
-                        sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     If obj._CodQuestaoGrupo.HasValue Then

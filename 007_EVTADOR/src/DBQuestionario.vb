@@ -629,7 +629,7 @@ Public Class DBQuestionario
                         sql.Append(vbTab & ",PESO_GRAVIDADE = @PESO_GRAVIDADE ")
                         sql.Append(vbTab & ",FUNCAO = @FUNCAO ")
                         sql.Append("WHERE" & vbTab & "COD_QUESTIONARIO = @COD_QUESTIONARIO ")
-                        sql.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sql.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

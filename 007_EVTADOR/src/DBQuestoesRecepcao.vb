@@ -498,7 +498,7 @@ Partial Public Class DBQuestoesRecepcao
     sql.Append(vbTab & ",P.ORDEM ")
     sql.Append(vbTab & ",P.ATIVO ")
     sql.Append(vbTab & ",P.MOTIVOS_CH_EXIBIR ")
-    ' TSTAMP comes back as INT to fit the Integer? property. Salva casts it back to TIMESTAMP for
+    ' TSTAMP comes back as INT to fit the Integer? property. Salva compares it in that form for
     ' its concurrency check.
     sql.Append(vbTab & ",CAST(P.TSTAMP AS INT) AS [TSTAMP] ")
     ' Alias P and the trailing space are relied on by MontaFiltros and by callers that append

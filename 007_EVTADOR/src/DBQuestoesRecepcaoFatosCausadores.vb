@@ -741,9 +741,9 @@ Public Class DBQuestoesRecepcaoFatosCausadores
                         sb.Append("WHERE	COD_QUESTAO_RECEPCAO_FATOS_CAUSADORES = @COD_QUESTAO_RECEPCAO_FATOS_CAUSADORES ")
                         ' Optimistic concurrency: the row is updated only if its rowversion still
                         ' equals the one read by CarregaDR. SqlSelect reads it cast to INT and
-                        ' this line casts it back to TIMESTAMP. If the row was changed or deleted
+                        ' this line compares it in that form. If the row was changed or deleted
                         ' since it was read, no row matches.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 

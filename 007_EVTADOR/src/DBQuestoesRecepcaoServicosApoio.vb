@@ -516,7 +516,7 @@ Public Class DBQuestoesRecepcaoServicosApoio
                         ' The update matches only while the row's TSTAMP still equals the value
                         ' read earlier. A row changed or deleted since then gives zero affected
                         ' rows.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

@@ -78,7 +78,7 @@ Partial Public Class DBQuestoesRecepcao
           sqlSAVE.Append("WHERE" & vbTab & "COD_QUESTAO_RECEPCAO = @COD_QUESTAO_RECEPCAO ")
           ' Concurrency check: the row is updated only while its TSTAMP still equals the loaded
           ' one. A changed or deleted row gives 0 rows.
-          sqlSAVE.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+          sqlSAVE.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
 
           .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
         End If

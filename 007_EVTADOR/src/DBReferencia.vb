@@ -560,10 +560,10 @@ Public Class DBReferencia
                         sb.Append("" & vbTab & ",ATIVO = @ATIVO ")
                         sb.Append("WHERE" & vbTab & "COD_REFERENCIA = @COD_REFERENCIA ")
                         ' Optimistic concurrency check. SqlSelect hands TSTAMP out as an INT, and
-                        ' here it is cast back to TIMESTAMP to compare with the stored row
+                        ' here it is compared in that form with the stored row
                         ' version. If the row was changed or deleted since it was loaded, nothing
                         ' matches and zero rows are affected.
-                        sb.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     ParametrosSqlCommand(oCmd, obj)

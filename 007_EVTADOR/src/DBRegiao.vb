@@ -190,7 +190,7 @@ Public Class DBRegiao
                 If Not regiao._CodRegiao.HasValue Then
                     cmd.CommandText = "INSERT INTO REGIOES (COD_CENTRAL, NOME) VALUES (@COD_CENTRAL, @NOME)"
                 Else
-                    cmd.CommandText = "UPDATE REGIOES SET COD_CENTRAL = @COD_CENTRAL, NOME = @NOME WHERE COD_REGIAO = @COD_REGIAO AND CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP]"
+                    cmd.CommandText = "UPDATE REGIOES SET COD_CENTRAL = @COD_CENTRAL, NOME = @NOME WHERE COD_REGIAO = @COD_REGIAO AND @TSTAMP = CAST([TSTAMP] AS INT)"
                     cmd.Parameters.AddWithValue("@COD_REGIAO", regiao._CodRegiao.Value)
                     cmd.Parameters.AddWithValue("@TSTAMP", regiao._Tstamp.Value)
                 End If

@@ -601,7 +601,7 @@ Public Class DBRegiaoLocal
                         ) "
                     Else
                         ' The update only matches while TSTAMP still holds the value that was
-                        ' loaded. TSTAMP is read as CAST(... AS INT) and cast back here, so both
+                        ' loaded. TSTAMP is read as CAST(... AS INT) and compared in that form here, so both
                         ' casts must stay in step.
                         sql = "
                         UPDATE 
@@ -610,7 +610,7 @@ Public Class DBRegiaoLocal
                             COD_BAIRRO = @COD_BAIRRO 
                             ,COD_REGIAO = @COD_REGIAO 
                         WHERE	COD_REGIAO_LOCAL = @COD_REGIAO_LOCAL 
-                        AND	    CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] "
+                        AND	    @TSTAMP = CAST([TSTAMP] AS INT) "
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

@@ -147,7 +147,7 @@ Public Class DBRegiaoMapa
     ''' -----------------------------------------------------------------------------
     Protected Shared Function SqlSelect() As String
 		' No WHERE is included, so callers append one, and filters refer to the alias P. TSTAMP is
-		' cast to INT so it reads as an Integer; Salva casts it back for its concurrency check.
+		' cast to INT so it reads as an Integer; Salva compares it in that form for its concurrency check.
 		Dim sb As New Text.StringBuilder
             sb.Append("SELECT	COD_RM ")
             sb.Append("	,COD_REGIAO ")
@@ -273,8 +273,8 @@ Public Class DBRegiaoMapa
                         sb.Append("	COD_REGIAO = @COD_REGIAO ")
                         sb.Append("	,INFO_GPS = @INFO_GPS ")
                         sb.Append("WHERE	COD_RM = @COD_RM ")
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
-						' _Tstamp holds the INT read by SqlSelect and is cast back to TIMESTAMP
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
+						' _Tstamp holds the INT read by SqlSelect and is compared in that form
 						' here. If another save changed the row, or the row was deleted, no row
 						' matches.
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)

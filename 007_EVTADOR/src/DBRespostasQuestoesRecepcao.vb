@@ -370,10 +370,10 @@ Public Class DBRespostasQuestoesRecepcao
                         sb.Append("	,COD_CHAMADO = @COD_CHAMADO ")
                         sb.Append("WHERE	COD_RESPOSTA_QUESTAO_RECEPCAO = @COD_RESPOSTA_QUESTAO_RECEPCAO ")
                         ' The row matches only while its stored TSTAMP still equals the value read
-                        ' at load, which SqlSelect cast to INT and which is cast back to TIMESTAMP
+                        ' at load, which SqlSelect cast to INT and which is compared in that form
                         ' here. If another writer changed the row after it was loaded, no row is
                         ' updated.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If

@@ -511,7 +511,7 @@ Public Class DBRespostasRecepcao
 
     ''' <summary>
     ''' The base query for every loader that uses CarregaDR. TSTAMP is cast to INT so it can be
-    ''' stored in Tstamp. Salva casts it back to compare it.
+    ''' stored in Tstamp. Salva compares it in that form.
     ''' </summary>
     Protected Shared Function SqlSelect() As String
         Dim AS_SLQ As New Text.StringBuilder
@@ -683,10 +683,10 @@ Public Class DBRespostasRecepcao
                         sql.Append("	,ATIVO = @ATIVO ")
                         sql.Append("WHERE	COD_RESPOSTA_RECEPCAO = @COD_RESPOSTA_RECEPCAO ")
                         ' Optimistic concurrency check. The row is updated only if its TSTAMP
-                        ' still matches the value read by CarregaDR, cast back from the INT form
+                        ' still matches the value read by CarregaDR, compared in the INT form
                         ' that SqlSelect produces. If another session changed the row, zero rows
                         ' are affected and the check below reports WDadoAlteradoF.
-                        sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

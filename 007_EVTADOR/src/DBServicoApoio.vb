@@ -1005,9 +1005,9 @@ Public Class DBServicoApoio
                         sb.Append("WHERE" & vbTab & "COD_SERVICO = @COD_SERVICO ")
                         ' Optimistic concurrency: the row is updated only while its TSTAMP
                         ' still equals the value read at load time. SqlSelect returns TSTAMP
-                        ' as INT, and it is cast back to TIMESTAMP here for the comparison. The
+                        ' as INT, and it is compared in that form here. The
                         ' new TSTAMP is read back after the write.
-                        sb.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     ParametrosSqlCommand(oCmd, obj)

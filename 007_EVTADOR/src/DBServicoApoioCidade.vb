@@ -525,7 +525,7 @@ Public Class DBServicoApoioCidade
                         ' The row matches only if its TSTAMP still equals the value read at load
                         ' time. That value is the INT form made by SqlSelect, so both casts must
                         ' stay in step.
-                        sbSql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sbSql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)    'CONCORRENCIA
                     End If
 

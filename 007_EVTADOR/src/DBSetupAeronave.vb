@@ -511,10 +511,10 @@ Public Class DBSetupAeronave
                         sSQL.Append("WHERE	COD_SETUP = @COD_SETUP ")
                         .Parameters.AddWithValue("@COD_SETUP", obj._CodSetup.Value)
                         ' Optimistic concurrency check. [TSTAMP] is the row version read by
-                        ' Carrega, kept as INT in _Tstamp and cast back here. If another
+                        ' Carrega, kept as INT in _Tstamp and compared as INT here. If another
                         ' session changed or deleted the row since that load, the WHERE
                         ' matches nothing and no row is updated.
-                        sSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

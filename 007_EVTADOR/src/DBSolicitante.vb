@@ -390,7 +390,7 @@ Public Class DBSolicitante
         sb.Append("" & vbTab & ",NUMERAL ")
         sb.Append("" & vbTab & ",REFERENCIA ")
         sb.Append("" & vbTab & ",TRANSPORTE ")
-        ' TSTAMP is read as INT so CarregaDR can store it in an Integer?. Salva casts it back for
+        ' TSTAMP is read as INT so CarregaDR can store it in an Integer?. Salva compares it as INT for
         ' its concurrency check.
         sb.Append("" & vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("" & vbTab & ",ATIVO ")
@@ -489,11 +489,11 @@ Public Class DBSolicitante
                         sb.Append("" & vbTab & ",ATIVO = @ATIVO ")
                         sb.Append("" & vbTab & ",SEM_RESTRICAO_DE_TIPO_DE_CLIENTE = @SEM_RESTRICAO_DE_TIPO_DE_CLIENTE ")
                         sb.Append("WHERE" & vbTab & "COD_SOLICITANTE = @COD_SOLICITANTE ")
-                        ' The TSTAMP read as INT by SqlSelect is cast back to TIMESTAMP and
-                        ' compared with the row's current value. If the row was changed or deleted
+                        ' The TSTAMP read as INT by SqlSelect is compared in that form
+                        ' with the row's current value. If the row was changed or deleted
                         ' after it was loaded, no row matches and the check below reports it as
                         ' altered data.
-                        sb.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     ParametrosSqlCommand(oCmd, obj)

@@ -385,7 +385,7 @@ Public Class DBProcesso
             Else
                 Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPROCESSOSSingular")), ex1)
             End If
-            If Not bInterno Then
+            If Not bInterno AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -393,7 +393,7 @@ Public Class DBProcesso
             Throw Ex
         Catch ex2 As Exception
             Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPROCESSOSSingular")), ex2)
-            If Not bInterno Then
+            If Not bInterno AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -464,14 +464,14 @@ T:
                 Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPROCESSOSSingular")), Ex1)
             End If
 
-            If Not bInterno Then
+            If Not bInterno AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch Ex2 As Exception
             Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPROCESSOSSingular")), Ex2)
-            If Not bInterno Then
+            If Not bInterno AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

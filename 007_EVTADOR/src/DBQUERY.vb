@@ -178,7 +178,7 @@ Public Class DBQuery
 
             End If
 
-            If (Not bExistTrans) Then
+            If (Not bExistTrans) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -189,7 +189,7 @@ Public Class DBQuery
         Catch ex As Exception
 
             nErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabACESSOSSingular")), ex)
-            If Not bExistTrans Then
+            If Not bExistTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -289,14 +289,14 @@ Public Class DBQuery
             Else
                 nErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabACESSOSSingular")), ex)
             End If
-            If (Not bExistTrans) Then
+            If (Not bExistTrans) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             nErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabACESSOSSingular")), ex)
-            If (Not bExistTrans) Then
+            If (Not bExistTrans) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -997,7 +997,7 @@ Public Class DBQuestao
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOESSingular")), SqlExc)
       End If
 
-      If (Not TransIsNull) Then
+      If (Not TransIsNull) AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -1006,7 +1006,7 @@ Public Class DBQuestao
       Throw oExc
     Catch Exc As Exception
       oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOESSingular")), Exc)
-      If (Not TransIsNull) Then
+      If (Not TransIsNull) AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -1105,14 +1105,14 @@ Public Class DBQuestao
       Else
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOESSingular")), SqlExc)
       End If
-      If (Not TransIsNull) Then
+      If (Not TransIsNull) AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch Exc As Exception
       oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOESSingular")), Exc)
-      If (Not TransIsNull) Then
+      If (Not TransIsNull) AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing

@@ -890,7 +890,7 @@ Public Class DBQuestaoGrupo
 
             ' Only a transaction this method opened is rolled back; a caller's transaction is left
             ' to the caller.
-            If Not bDefTrans Then
+            If Not bDefTrans AndAlso Trans IsNot Nothing Then
                 'Aborta transacão com o BD
                 Trans.Rollback()
                 Trans.Dispose()
@@ -905,7 +905,7 @@ Public Class DBQuestaoGrupo
              String.Format(ML.Valor("WErroDuranteGravacaoDa"), _
               ML.Valor("TabQUESTOES_GRUPOSSingular")), Ex)
 
-            If Not bDefTrans Then
+            If Not bDefTrans AndAlso Trans IsNot Nothing Then
                 'Aborta transacão com o BD
                 Trans.Rollback()
                 Trans.Dispose()
@@ -1037,7 +1037,7 @@ Public Class DBQuestaoGrupo
                 oAE = New ApplicationException(
                  String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOSSingular")), SqlEx)
             End If
-            If Not bDefTrans Then
+            If Not bDefTrans AndAlso Trans IsNot Nothing Then
                 'Aborta transacão com o BD
                 Trans.Rollback()
                 Trans.Dispose()
@@ -1047,7 +1047,7 @@ Public Class DBQuestaoGrupo
             'Condição de Erro
             oAE = New ApplicationException(
              String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOSSingular")), Ex)
-            If Not bDefTrans Then
+            If Not bDefTrans AndAlso Trans IsNot Nothing Then
                 'Aborta transacão com o BD
                 Trans.Rollback()
                 Trans.Dispose()

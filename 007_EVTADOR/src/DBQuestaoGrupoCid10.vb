@@ -620,7 +620,7 @@ Public Class DBQuestaoGrupoCid10
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), _
 					ML.Valor("TabQUESTOES_GRUPOS_CID10Singular")), exs)
 			End If
-			If Not bNewTransaction Then
+			If Not bNewTransaction AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -630,7 +630,7 @@ Public Class DBQuestaoGrupoCid10
 		Catch exdb As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), _
 				ML.Valor("TabQUESTOES_GRUPOS_CID10Singular")), exdb)
-			If Not bNewTransaction Then
+			If Not bNewTransaction AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -710,7 +710,7 @@ Public Class DBQuestaoGrupoCid10
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), _
 					ML.Valor("TabQUESTOES_GRUPOS_CID10Singular")), exdb)
 			End If
-			If Not bNewTransaction Then
+			If Not bNewTransaction AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -719,7 +719,7 @@ Public Class DBQuestaoGrupoCid10
         Catch Expt As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), _
                 ML.Valor("TabQUESTOES_GRUPOS_CID10Singular")), Expt)
-            If Not bNewTransaction Then
+            If Not bNewTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -631,7 +631,7 @@ Public Class DBQuestaoGrupoServicoApoio
             Else
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_GRUPOS_SERVICOS_APOIOSingular")), sqlex)
             End If
-            If bExternalTrans = False Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -639,7 +639,7 @@ Public Class DBQuestaoGrupoServicoApoio
             Throw oAppEx
         Catch ex As Exception
             oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_GRUPOS_SERVICOS_APOIOSingular")), ex)
-            If bExternalTrans = False Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -717,14 +717,14 @@ Public Class DBQuestaoGrupoServicoApoio
             Else
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOS_SERVICOS_APOIOSingular")), sqlex)
             End If
-            If bExternalTrans = False Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOS_SERVICOS_APOIOSingular")), ex)
-            If bExternalTrans = False Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

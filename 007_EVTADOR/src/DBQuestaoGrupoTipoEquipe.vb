@@ -655,7 +655,7 @@ Public Class DBQuestaoGrupoTipoEquipe
             Else
                 oExcSave = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular")), oExcSql)
             End If
-            If Not bInternTrans Then
+            If Not bInternTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -665,7 +665,7 @@ Public Class DBQuestaoGrupoTipoEquipe
             Throw oExcSave
         Catch oExc As Exception
             oExcSave = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular")), oExc)
-            If Not bInternTrans Then
+            If Not bInternTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -738,14 +738,14 @@ Public Class DBQuestaoGrupoTipoEquipe
             Else
                 oExcRem = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular")), oExcSql)
             End If
-            If Not bInternTrans Then
+            If Not bInternTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch oExc As Exception
             oExcRem = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular")), oExc)
-            If Not bInternTrans Then
+            If Not bInternTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

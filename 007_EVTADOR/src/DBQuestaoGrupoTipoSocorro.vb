@@ -591,7 +591,7 @@ Public Class DBQuestaoGrupoTipoSocorro
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_SOCORROSingular")), es)
             End If
-            If bLocalTrans = False Then
+            If bLocalTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -599,7 +599,7 @@ Public Class DBQuestaoGrupoTipoSocorro
             Throw ex
         Catch e As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_SOCORROSingular")), e)
-            If bLocalTrans = False Then
+            If bLocalTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -661,14 +661,14 @@ Public Class DBQuestaoGrupoTipoSocorro
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_SOCORROSingular")), es)
             End If
-            If bLocalTrans = False Then
+            If bLocalTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch e As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_SOCORROSingular")), e)
-            If bLocalTrans = False Then
+            If bLocalTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -726,7 +726,7 @@ Public Class DBQuestionario
                 oApplicationException = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabQUESTIONARIOSSingular")), oErr)
             End If
 
-            If Not blnInTransaction Then
+            If Not blnInTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -735,7 +735,7 @@ Public Class DBQuestionario
             Throw oApplicationException
         Catch oErr As Exception
             oApplicationException = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabQUESTIONARIOSSingular")), oErr)
-            If Not blnInTransaction Then
+            If Not blnInTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -824,14 +824,14 @@ Public Class DBQuestionario
                 oApplicationException = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabQUESTIONARIOSSingular")), oErr)
             End If
 
-            If Not blnInTransaction Then
+            If Not blnInTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch oErr As Exception
             oApplicationException = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabQUESTIONARIOSSingular")), oErr)
-            If Not blnInTransaction Then
+            If Not blnInTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -808,7 +808,7 @@ Public Class DBQuestoesRecepcaoFatosCausadores
                 ex = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDa"), Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), oErroSql)
             End If
             ' caso a transação seja criada internamente, executa RollBack
-            If Not bTrans Then
+            If Not bTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -819,7 +819,7 @@ Public Class DBQuestoesRecepcaoFatosCausadores
         Catch e As Exception
             ex = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDa"), Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), e)
             ' caso a transação seja criada internamente, executa RollBack
-            If Not bTrans Then
+            If Not bTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -918,7 +918,7 @@ Public Class DBQuestoesRecepcaoFatosCausadores
                 ex = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDa"), Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), oErroSql)
             End If
             ' caso a transação seja criada internamente, executa RollBack
-            If Not bTrans Then
+            If Not bTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -926,7 +926,7 @@ Public Class DBQuestoesRecepcaoFatosCausadores
         Catch e As Exception
             ' caso a transação seja criada internamente, executa RollBack
             ex = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDa"), Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), e)
-            If Not bTrans Then
+            If Not bTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1032,7 +1032,7 @@ Public Class DBQuestoesRecepcaoFatosCausadores
                 ex = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDa"), Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), oErroSql)
             End If
             ' caso a transação seja criada internamente, executa RollBack
-            If Not bTrans Then
+            If Not bTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1040,7 +1040,7 @@ Public Class DBQuestoesRecepcaoFatosCausadores
         Catch e As Exception
             ' caso a transação seja criada internamente, executa RollBack
             ex = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDa"), Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), e)
-            If Not bTrans Then
+            If Not bTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

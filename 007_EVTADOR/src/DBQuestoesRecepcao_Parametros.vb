@@ -182,7 +182,7 @@ Partial Public Class DBQuestoesRecepcao
       Else
         appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_RECEPCAOSingular")), SqlExcpt)
       End If
-      If Not bUseExternalTransaction Then
+      If Not bUseExternalTransaction AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -190,7 +190,7 @@ Partial Public Class DBQuestoesRecepcao
       Throw appException
     Catch Excpt As Exception
       appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_RECEPCAOSingular")), Excpt)
-      If Not bUseExternalTransaction Then
+      If Not bUseExternalTransaction AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -278,14 +278,14 @@ Partial Public Class DBQuestoesRecepcao
       End If
       ' Not thrown here: the connection is released first and appException is thrown afterwards.
       ' With a caller's transaction, rolling back is left to the caller.
-      If Not bUseExternalTransaction Then
+      If Not bUseExternalTransaction AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch Excpt As Exception
       appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_RECEPCAOSingular")), Excpt)
-      If Not bUseExternalTransaction Then
+      If Not bUseExternalTransaction AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing

@@ -607,7 +607,7 @@ Public Class DBReferencia
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabREFERENCIASSingular")), SqlEx)
             End If
-            If Not bTransAberta Then
+            If Not bTransAberta AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -615,7 +615,7 @@ Public Class DBReferencia
             Throw oEx
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabREFERENCIASSingular")), ex)
-            If Not bTransAberta Then
+            If Not bTransAberta AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -686,14 +686,14 @@ Public Class DBReferencia
 			Else
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabREFERENCIASSingular")), sqlEx)
 			End If
-			If Not bTransAberta Then
+			If Not bTransAberta AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabREFERENCIASSingular")), ex)
-			If Not bTransAberta Then
+			If Not bTransAberta AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -759,14 +759,14 @@ Public Class DBReferencia
 			Else
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabREFERENCIASSingular")), sqlEx)
 			End If
-			If Not bTransAberta Then
+			If Not bTransAberta AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabREFERENCIASSingular")), ex)
-			If Not bTransAberta Then
+			If Not bTransAberta AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -699,7 +699,7 @@ Public Class DBRegiaoLocal
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabREGIOES_LOCAISSingular")), exsql)
             End If
-            If Not vemDeTransacao Then
+            If Not vemDeTransacao AndAlso trans IsNot Nothing Then
                 trans.Rollback()
                 trans.Dispose()
                 trans = Nothing
@@ -707,7 +707,7 @@ Public Class DBRegiaoLocal
             Throw ex
         Catch exp As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabREGIOES_LOCAISSingular")), exp)
-            If Not vemDeTransacao Then
+            If Not vemDeTransacao AndAlso trans IsNot Nothing Then
                 trans.Rollback()
                 trans.Dispose()
                 trans = Nothing
@@ -798,14 +798,14 @@ Public Class DBRegiaoLocal
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabREGIOES_LOCAISSingular")), exsql)
             End If
-            If Not vemDeTransacao Then
+            If Not vemDeTransacao AndAlso trans IsNot Nothing Then
                 trans.Rollback()
                 trans.Dispose()
                 trans = Nothing
             End If
         Catch exp As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabREGIOES_LOCAISSingular")), exp)
-            If Not vemDeTransacao Then
+            If Not vemDeTransacao AndAlso trans IsNot Nothing Then
                 trans.Rollback()
                 trans.Dispose()
                 trans = Nothing

@@ -307,7 +307,7 @@ Public Class DBRegiaoMapa
 			End If
 		Catch expSql As SqlClient.SqlException
             erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabREGIOES_MAPASSingular")), expSql)
-			If Not trn Then
+			If Not trn AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -315,7 +315,7 @@ Public Class DBRegiaoMapa
 			Throw erro
 		Catch ex As Exception
             erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabREGIOES_MAPASSingular")), ex)
-            If Not trn Then
+            If Not trn AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -393,14 +393,14 @@ Public Class DBRegiaoMapa
             Else
                 erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabREGIOES_MAPASSingular")), expSql)
             End If
-			If Not trn Then
+			If Not trn AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
             erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabREGIOES_MAPASSingular")), ex)
-            If Not trn Then
+            If Not trn AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -473,14 +473,14 @@ Public Class DBRegiaoMapa
             Else
                 erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabREGIOES_MAPASSingular")), expSql)
             End If
-            If Not trn Then
+            If Not trn AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabREGIOES_MAPASSingular")), ex)
-            If Not trn Then
+            If Not trn AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -420,7 +420,7 @@ Public Class DBRespostasQuestoesRecepcao
             Else
                 er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabRESPOSTAS_QUESTOES_RECEPCAOSingular")), sqlex)
             End If
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -429,7 +429,7 @@ Public Class DBRespostasQuestoesRecepcao
 
         Catch ex As Exception
             er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabRESPOSTAS_QUESTOES_RECEPCAOSingular")), ex)
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -509,14 +509,14 @@ Public Class DBRespostasQuestoesRecepcao
             Else
                 er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabRESPOSTAS_QUESTOES_RECEPCAOSingular")), sqlex)
             End If
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabRESPOSTAS_QUESTOES_RECEPCAOSingular")), ex)
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

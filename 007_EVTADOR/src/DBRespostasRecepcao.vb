@@ -813,7 +813,7 @@ Public Class DBRespostasRecepcao
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabRESPOSTAS_RECEPCAOSingular")), sqlex)
             End If
-            If Not bIntransaction Then
+            If Not bIntransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -824,7 +824,7 @@ Public Class DBRespostasRecepcao
         Catch e As Exception
             'Verifica se foi setada alguma exceção, caso contrário seta erro de gravação genérico
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabRESPOSTAS_RECEPCAOSingular")), e)
-            If Not bIntransaction Then
+            If Not bIntransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -914,7 +914,7 @@ Public Class DBRespostasRecepcao
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabRESPOSTAS_RECEPCAOSingular")), sqlex)
             End If
-            If Not bIntransaction Then
+            If Not bIntransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -923,7 +923,7 @@ Public Class DBRespostasRecepcao
         Catch e As Exception
             'Verifica se foi setada alguma exceção, caso contrário seta erro genérico de remoção
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabRESPOSTAS_RECEPCAOSingular")), e)
-            If Not bIntransaction Then
+            If Not bIntransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -863,7 +863,7 @@ Public Class DBReturnmessage
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
 			End If
 
-			If bMyTrans = False Then
+			If bMyTrans = False AndAlso Trans IsNot Nothing Then
 				Call Trans.Rollback()
 				Call Trans.Dispose()
 				Trans = Nothing
@@ -873,7 +873,7 @@ Public Class DBReturnmessage
 
 		Catch ex1 As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
-			If bMyTrans = False Then
+			If bMyTrans = False AndAlso Trans IsNot Nothing Then
 				Call Trans.Rollback()
 				Call Trans.Dispose()
 				Trans = Nothing
@@ -959,7 +959,7 @@ Public Class DBReturnmessage
 			Else
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
 			End If
-			If bMyTrans = False Then
+			If bMyTrans = False AndAlso Trans IsNot Nothing Then
 				Call Trans.Rollback()
 				Call Trans.Dispose()
 				Trans = Nothing
@@ -967,7 +967,7 @@ Public Class DBReturnmessage
 
 		Catch ex1 As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
-			If bMyTrans = False Then
+			If bMyTrans = False AndAlso Trans IsNot Nothing Then
 				Call Trans.Rollback()
 				Call Trans.Dispose()
 				Trans = Nothing

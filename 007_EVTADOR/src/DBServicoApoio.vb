@@ -1114,7 +1114,7 @@ Public Class DBServicoApoio
             Else
                 oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSERVICOS_APOIOSingular")), ex)
             End If
-            If Not bTransExterna Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1124,7 +1124,7 @@ Public Class DBServicoApoio
             Throw oErro
         Catch ex As Exception
             oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSERVICOS_APOIOSingular")), ex)
-            If Not bTransExterna Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1217,14 +1217,14 @@ Public Class DBServicoApoio
             Else
                 oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSERVICOS_APOIOSingular")), ex)
             End If
-            If Not bTransExterna Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSERVICOS_APOIOSingular")), ex)
-            If Not bTransExterna Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -577,7 +577,7 @@ Public Class DBServicoApoioCidade
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSERVICOS_APOIO_CIDADESSingular")), sqlEx)
             End If
 
-            If Not (bTransExterna) Then
+            If Not (bTransExterna) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -588,7 +588,7 @@ Public Class DBServicoApoioCidade
 
         Catch caEx As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSERVICOS_APOIO_CIDADESSingular")), caEx)
-            If Not (bTransExterna) Then
+            If Not (bTransExterna) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -675,7 +675,7 @@ Public Class DBServicoApoioCidade
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSERVICOS_APOIO_CIDADESSingular")), sqlEx)
             End If
 
-            If Not (bTransExterna) Then
+            If Not (bTransExterna) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -684,7 +684,7 @@ Public Class DBServicoApoioCidade
         Catch caEx As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabSERVICOS_APOIO_CIDADESSingular")), caEx)
 
-            If Not (bTransExterna) Then
+            If Not (bTransExterna) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

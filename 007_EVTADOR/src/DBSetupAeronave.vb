@@ -605,7 +605,7 @@ Public Class DBSetupAeronave
             Else
                 e1 = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSETUP_AERONAVESSingular")), ex)
             End If
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -614,7 +614,7 @@ Public Class DBSetupAeronave
 
         Catch ex As Exception
             e1 = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSETUP_AERONAVESSingular")), ex)
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -699,7 +699,7 @@ Finish:
             Else
                 e1 = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSETUP_AERONAVESSingular")), ex)
             End If
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -707,7 +707,7 @@ Finish:
 
         Catch ex As Exception
             e1 = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSETUP_AERONAVESSingular")), ex)
-            If Not bExternalTrans Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -595,7 +595,7 @@ Public Class DBSolicitante
             Else
                 Err = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSOLICITANTESSingular")), ex)
             End If
-            If Not bInTrans Then
+            If Not bInTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -605,7 +605,7 @@ Public Class DBSolicitante
             Throw Err
         Catch ex As Exception
             Err = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSOLICITANTESSingular")), ex)
-            If Not bInTrans Then
+            If Not bInTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -691,14 +691,14 @@ Public Class DBSolicitante
             End If
             ' With a caller-owned transaction, the error is only wrapped and thrown. Rolling back
             ' is left to the caller.
-            If Not bInTrans Then
+            If Not bInTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             Err = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSOLICITANTESSingular")), ex)
-            If Not bInTrans Then
+            If Not bInTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -772,7 +772,7 @@ Public Class DBSolicitantesTiposClientes
 			Else
 				e2 = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSOLICITANTESSingular")), ex)
 			End If
-			If Not bTransLink Then
+			If Not bTransLink AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -780,7 +780,7 @@ Public Class DBSolicitantesTiposClientes
 			Throw e2
 		Catch e As Exception
 			e2 = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSOLICITANTESSingular")), e)
-			If Not bTransLink Then
+			If Not bTransLink AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -859,14 +859,14 @@ FIM:
 			Else
 				e2 = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSOLICITANTESSingular")), ex)
 			End If
-			If Not bTransLink Then
+			If Not bTransLink AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			e2 = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSOLICITANTESSingular")), ex)
-			If Not bTransLink Then
+			If Not bTransLink AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -349,7 +349,7 @@ Public Class DBStatusconnection
                 AppEx = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabStatusConnection_IICONSingular")), ex)
             End If
 
-            If Not InternTrans Then
+            If Not InternTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -437,7 +437,7 @@ Public Class DBStatusconnection
 
             ' Unlike Salva, the error is kept in AppEx and thrown only after the connection
             ' release below.
-            If Not InternTrans Then
+            If Not InternTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -1134,7 +1134,7 @@ Public Class DBTelefone
             Else
                 exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTELEFONESSingular")), sqlex)
             End If
-            If (fLocalTrans = False) Then
+            If (fLocalTrans = False) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1144,7 +1144,7 @@ Public Class DBTelefone
             Throw exProd
         Catch ex As Exception
             exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTELEFONESSingular")), ex)
-            If (fLocalTrans = False) Then
+            If (fLocalTrans = False) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1213,14 +1213,14 @@ Public Class DBTelefone
             Else
                 exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTELEFONESSingular")), sqlex)
             End If
-            If (fLocalTrans = False) Then
+            If (fLocalTrans = False) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTELEFONESSingular")), ex)
-            If (fLocalTrans = False) Then
+            If (fLocalTrans = False) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1284,14 +1284,14 @@ Public Class DBTelefone
             Else
                 exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTELEFONESSingular")), sqlex)
             End If
-            If (fLocalTrans = False) Then
+            If (fLocalTrans = False) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTELEFONESSingular")), ex)
-            If (fLocalTrans = False) Then
+            If (fLocalTrans = False) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1354,14 +1354,14 @@ Public Class DBTelefone
             Else
                 exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTELEFONESSingular")), sqlex)
             End If
-            If (fLocalTrans = False) Then
+            If (fLocalTrans = False) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTELEFONESSingular")), ex)
-            If (fLocalTrans = False) Then
+            If (fLocalTrans = False) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -101,9 +101,8 @@ Public Class DBProtocoloProcedimento
                 Dim sValue As String = String.Empty
                 While oDR.Read
                     Dim oConduta As New BOConduta
-                    ' A NULL COD_CONDUTA makes Integer.Parse throw, which is reported as a query
-                    ' error.
-                    oConduta.Carrega(Integer.Parse(oDR(1).ToString), Nothing)
+                    ' A NULL COD_CONDUTA leaves the conduta name empty.
+                    If Not oDR.IsDBNull(1) Then oConduta.Carrega(Integer.Parse(oDR(1).ToString), Nothing)
                     ' Label rule: with both filters set or neither, "conduta - procedure type".
                     ' With only CodConduta set, every row shares it, so only the procedure type is
                     ' shown. With only CodProcedimentoTipo set, only the conduta name is shown.

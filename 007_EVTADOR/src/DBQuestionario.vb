@@ -200,7 +200,7 @@ Public Class DBQuestionario
                 Do While dr.Read
                     ' Filtro must not be Nothing here, even though MontaFiltros accepts Nothing.
                     If Filtro.Tipo.HasValue Then
-                        oList.Items.Add(New SyleNia.ListItem(dr(1), dr(0)))
+                        oList.Items.Add(New SyleNia.ListItem(dr(1).ToString(), dr(0)))
                     Else
                         oList.Items.Add(New SyleNia.ListItem(dr(1) & "/" & BOQuestionario_Tipo.Valor2Texto(dr(2)), dr(0)))
                     End If

@@ -161,7 +161,7 @@ Public Class DBTelefone
                 ' the previous items in place.
                 oList.Items.Clear()
                 Do While oDR.Read
-                    oList.Items.Add(New SyleNia.ListItem(oDR(1), oDR(0)))
+                    oList.Items.Add(New SyleNia.ListItem(Convert.ToString(oDR(1)), oDR(0)))
                 Loop
 
                 oDR.Close()

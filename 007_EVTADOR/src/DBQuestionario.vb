@@ -78,9 +78,8 @@ Public Class DBQuestionario
 
         If Trans Is Nothing Then
             Try
-                ' Without a transaction, this always opens Producao, unlike Carrega, which uses
-                ' obj.CurrentDB.
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                ' Without a transaction, this opens obj.CurrentDB, as Carrega does.
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch oErr As Exception
                 Throw New ApplicationException(String.Format(Valor("WErroDeConexaoBD"), Valor("TabQUESTIONARIOSSingular")), oErr)
             End Try

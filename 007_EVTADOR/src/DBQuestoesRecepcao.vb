@@ -173,7 +173,7 @@ Partial Public Class DBQuestoesRecepcao
 
     If Trans Is Nothing Then
       Try
-        oConn = GetDBConnection(eDatabases.Producao)
+        oConn = GetDBConnection(obj.CurrentDB)
       Catch Excpt As Exception
         Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabQUESTOES_RECEPCAOSingular")), Excpt)
       End Try

@@ -230,7 +230,7 @@ Public Class DBQuestoesRecepcaoFatosCausadores
         ' Estabelece a conexão com o banco de dados
         If Trans Is Nothing Then
             Try
-                cnProducao = GetDBConnection(eDatabases.Producao)
+                cnProducao = GetDBConnection(obj.CurrentDB)
             Catch e As Exception
                 Throw New ApplicationException(String.Format(Valor("WErroDeConexaoBD"), Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), e)
             End Try

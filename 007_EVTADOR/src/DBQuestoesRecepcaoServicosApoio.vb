@@ -141,7 +141,7 @@ Public Class DBQuestoesRecepcaoServicosApoio
 
         If Trans Is Nothing Then
             Try
-                oCn = DBControl.GetDBConnection(eDatabases.Producao)
+                oCn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabQUESTOES_RECEPCAO_SERVICOS_APOIOSingular")), ex)
             End Try

@@ -89,7 +89,7 @@ Public Class DBRegiaoLocal
     ''' <summary>
     ''' Looks up the link by its neighbourhood and region pair. Both arguments must have values; a
     ''' missing one makes .Value throw inside the Try, and it surfaces as a load error. Without
-    ''' trans it always reads Producao, whatever obj.Database holds.
+    ''' trans it reads the database that obj.Database holds.
     ''' </summary>
     Public Overloads Shared Function CarregaAK1(ByRef obj As BORegiaoLocal, ByVal codBairro As Int32?, ByVal codRegiao As Int32?, Optional ByVal Trans As Object = Nothing)
 
@@ -100,7 +100,7 @@ Public Class DBRegiaoLocal
 
         If Trans Is Nothing Then
             Try
-                cn = GetDBConnection(eDatabases.Producao)
+                cn = GetDBConnection(obj.Database)
             Catch excon As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabREGIOES_LOCAISSingular")), excon)
             End Try

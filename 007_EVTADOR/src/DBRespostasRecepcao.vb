@@ -184,7 +184,7 @@ Public Class DBRespostasRecepcao
 
         If Trans Is Nothing Then
             Try
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch e As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabRESPOSTAS_RECEPCAOSingular")), e)
             End Try

@@ -15,7 +15,7 @@ Public Class DBServicoApoio
 
     ''' <summary>
     ''' Loads one record by code into obj and returns True only when a row is found; otherwise
-    ''' obj is left unchanged. The read uses obj.CurrentDB, while the other readers always use
+    ''' obj is left unchanged. The read uses obj.CurrentDB, as CarregaAK1 does, while the list readers always use
     ''' the production database.
     ''' </summary>
     Public Shared Function Carrega(ByRef obj As BOServicoApoio, ByVal CodServico As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
@@ -82,7 +82,7 @@ Public Class DBServicoApoio
 
         If Trans Is Nothing Then
             Try
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabSERVICOS_APOIOSingular")), ex)
             End Try

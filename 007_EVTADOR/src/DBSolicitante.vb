@@ -61,8 +61,8 @@ Public Class DBSolicitante
     End Function
 
     ''' <summary>
-    ''' Looks a requester up by NOME and returns True when a row is found. Without Trans, it always
-    ''' opens eDatabases.Producao rather than obj.CurrentDB.
+    ''' Looks a requester up by NOME and returns True when a row is found. Without Trans, it
+    ''' opens obj.CurrentDB, as Carrega does.
     ''' </summary>
     Public Shared Function CarregaAK1(ByRef obj As BOSolicitante, ByVal Nome As String, Optional ByVal Trans As Object = Nothing)
         Dim oConn As SqlClient.SqlConnection = Nothing
@@ -73,7 +73,7 @@ Public Class DBSolicitante
 
         If Trans Is Nothing Then
             Try
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabSOLICITANTESSingular")), ex)
             End Try

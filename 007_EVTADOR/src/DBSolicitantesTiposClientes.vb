@@ -72,7 +72,7 @@ Public Class DBSolicitantesTiposClientes
 		Dim Carregou As Boolean = False
 		If Trans Is Nothing Then
 			Try
-				oCn = GetDBConnection(eDatabases.Producao)
+				oCn = GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabDIREITOS_PERFISSingular")), ex)
 			End Try

@@ -150,11 +150,10 @@ Public Class DBQuestaoGrupoTipoSocorro
                 If nMaxReg > 0 Then
                     sql.AppendFormat("TOP {0} ", nMaxReg.ToString)
                 End If
-                ' With integer columns, the second column is the arithmetic sum of the three
-                ' codes. For example, group 3, TS 5 and decision 1 give 9, and the sum is NULL if
-                ' any of them is NULL. It serves as the list text and as the sort key of ORDER BY
-                ' 2.
-                sql.Append("COD_QUESTAO_GRUPO_TIPO_SOCORRO, COD_QUESTAO_GRUPO + COD_TS + DECISAO ")
+                ' The second column joins the three codes as text. For example, group 3, TS 5 and
+                ' decision 1 give "3 - 5 - 1", and it is NULL if any of them is NULL. It serves as
+                ' the list text and as the sort key of ORDER BY 2.
+                sql.Append("COD_QUESTAO_GRUPO_TIPO_SOCORRO, CAST(COD_QUESTAO_GRUPO AS VARCHAR(11)) + ' - ' + CAST(COD_TS AS VARCHAR(11)) + ' - ' + CAST(DECISAO AS VARCHAR(11)) ")
                 sql.Append("FROM	QUESTOES_GRUPOS_TIPOS_SOCORRO AS P ")
                 ' bWhere comes back True if any filter wrote WHERE, so the exception clause below
                 ' joins with AND instead of a second WHERE.

@@ -19,13 +19,14 @@ Partial Public Class DBQuestoesRecepcao
     If (Cache Is  Nothing) Then
       ' nMaxReg 0 means no TOP clause, so every row the filter allows is loaded, ordered by ORDEM.
       Dim Cods() As BOQuestoesRecepcao = CarregaArray(New FiltroQuestoesRecepcao(), 0, Nothing)
-      Cache = New Dictionary(Of Integer, BOQuestoesRecepcao)
-      ' On an empty result UBound is -1, so the loop is skipped and Cache stays an empty
+      Dim oCache As New Dictionary(Of Integer, BOQuestoesRecepcao)
+      ' On an empty result UBound is -1, so the loop is skipped and Cache becomes an empty
       ' dictionary.
       For i As Integer = LBound(Cods) To UBound(Cods)
         Dim Obj As BOQuestoesRecepcao = Cods(i)
-        Cache.Add(Obj.CodQuestaoRecepcao.Value, Obj)
+        oCache.Add(Obj.CodQuestaoRecepcao.Value, Obj)
       Next
+      Cache = oCache
       ' Cache is set now, so this recursion goes straight to the lookup and recurses no further.
       Return Valor2Texto(Cod_QuestoesRecepcao)
     Else

@@ -241,10 +241,11 @@ Public Class DBProtocoloPrescricaoRemocao
 					' failure.
 					.Parameters.AddWithValue("@COD_PROTOCOLO_PRESCRICAO", obj._CodProtocoloPrescricao.Value)
 				End With
-				' An insert that affects no rows counts as a failure. The error is raised after
-				' Finally releases the connection.
+				' An insert that affects no rows counts as a failure: a transaction of this method is
+				' rolled back, and the error is raised after Finally releases the connection.
 				If Opcoes.ExecutaNonQuery(oCmd, sb.ToString) = 0 Then
 					oEx = Opcoes.ExceptionInExecuteNonQuery(New System.ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+					If Not bTExterna Then Opcoes.RollbackTransacao(True)
 					Exit Try
 				End If
 			End Using

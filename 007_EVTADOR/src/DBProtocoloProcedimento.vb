@@ -435,10 +435,11 @@ Public Class DBProtocoloProcedimento
                         .Parameters("@OBSERVACOES").Value = DBNull.Value
                     End If
                     ' Zero rows affected raises an error: either a stale TSTAMP on update or an
-                    ' insert that wrote nothing. Exit Try skips the commit, and the exception is
-                    ' thrown after Finally has closed the connection.
+                    ' insert that wrote nothing. A transaction of this method is rolled back, Exit Try
+                    ' skips the commit, and the exception is thrown after Finally has closed the connection.
                     If (Opcoes.ExecutaNonQuery(oCmd, sbSQL.ToString) = 0) Then
                         oExc = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                        If Not bUtilizaTranExterna Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
                 End With

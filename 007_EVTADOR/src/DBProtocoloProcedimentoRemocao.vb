@@ -269,10 +269,12 @@ Public Class DBProtocoloProcedimentoRemocao
                     ' obj must carry a code. Calling .Value on an empty one throws inside the Try,
                     ' so it is reported through ExceptionInSalva.
                     .Parameters.AddWithValue("@COD_PROTOCOLO_PROCEDIMENTO", obj._CodProtocoloProcedimento.Value)
-                    ' An insert that affects no row is turned into an error. Exit Try skips the
-                    ' commit, and the error is thrown after Finally has run.
+                    ' An insert that affects no row is turned into an error. A transaction of this
+                    ' method is rolled back, Exit Try skips the commit, and the error is thrown
+                    ' after Finally has run.
                     If Opcoes.ExecutaNonQuery(oCmd, sql.ToString) = 0 Then
                         ex = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                        If Not Transacao Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
                 End With

@@ -452,6 +452,12 @@ Public Class DBProtocoloProcedimento
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodProtocoloProcedimento = CType(oCmd.ExecuteScalar(), Integer)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PROTOCOLOS_PROCEDIMENTOS WHERE COD_PROTOCOLO_PROCEDIMENTO = @COD_PROTOCOLO_PROCEDIMENTO"
+                oCmd.Parameters.AddWithValue("@COD_PROTOCOLO_PROCEDIMENTO", obj._CodProtocoloProcedimento.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             If Not bUtilizaTranExterna Then Opcoes.CommitTransacao(True)

@@ -576,6 +576,12 @@ Public Class DBQuestaoGrupoTipoSocorro
                     dbCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodQuestaoGrupoTipoSocorro = CType(dbCmd.ExecuteScalar(), Integer)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                dbCmd.Parameters.Clear()
+                dbCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTOES_GRUPOS_TIPOS_SOCORRO WHERE COD_QUESTAO_GRUPO_TIPO_SOCORRO = @COD_QUESTAO_GRUPO_TIPO_SOCORRO"
+                dbCmd.Parameters.AddWithValue("@COD_QUESTAO_GRUPO_TIPO_SOCORRO", obj._CodQuestaoGrupoTipoSocorro.Value)
+                obj._Tstamp = CInt(dbCmd.ExecuteScalar())
             End Using
             If bLocalTrans = False Then
                 Trans.Commit()

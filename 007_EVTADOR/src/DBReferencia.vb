@@ -591,6 +591,12 @@ Public Class DBReferencia
                         oCmd.CommandText = "SELECT @@IDENTITY"
                         obj._CodReferencia = CInt(oCmd.ExecuteScalar)
                     End If
+                    ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                    ' current value.
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM REFERENCIAS WHERE COD_REFERENCIA = @COD_REFERENCIA"
+                    oCmd.Parameters.AddWithValue("@COD_REFERENCIA", obj._CodReferencia.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar)
                 End With
             End Using
             'Faz o commit da transação se não foi aberta do lado de fora

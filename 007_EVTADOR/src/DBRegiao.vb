@@ -203,6 +203,12 @@ Public Class DBRegiao
                     cmd.CommandText = "SELECT @@IDENTITY"
                     regiao._CodRegiao = CType(cmd.ExecuteScalar(), Int32)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                cmd.Parameters.Clear()
+                cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM REGIOES WHERE COD_REGIAO = @COD_REGIAO"
+                cmd.Parameters.AddWithValue("@COD_REGIAO", regiao._CodRegiao.Value)
+                regiao._Tstamp = CInt(cmd.ExecuteScalar())
             End Sub)
     End Sub
 

@@ -281,8 +281,8 @@ Public Class DBRegiaoMapa
 					End If
 
 					' @COD_RM is added only when _CodRM has a value, which means only for the
-					' update. After an insert, obj still has no _CodRM, and its _Tstamp is not
-					' refreshed here.
+					' update. After an insert, obj still has no _CodRM, so only an update reads
+					' its _Tstamp back below.
 					ParametrosSqlCommand(oCmd, obj)
 
 					.CommandText = sb.ToString
@@ -297,6 +297,10 @@ Public Class DBRegiaoMapa
 							Trans = Nothing
 						End If
 						Exit Try
+					End If
+					If obj._CodRM.HasValue Then
+						.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM REGIOES_MAPAS WHERE COD_RM = @COD_RM"
+						obj._Tstamp = CInt(.ExecuteScalar)
 					End If
 				End With
 			End Using

@@ -404,6 +404,12 @@ Public Class DBRespostasQuestoesRecepcao
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj.CodRespostaQuestaoRecepcao = CInt(oCmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM RESPOSTAS_QUESTOES_RECEPCAO WHERE COD_RESPOSTA_QUESTAO_RECEPCAO = @COD_RESPOSTA_QUESTAO_RECEPCAO"
+                oCmd.Parameters.AddWithValue("@COD_RESPOSTA_QUESTAO_RECEPCAO", obj.CodRespostaQuestaoRecepcao.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar)
             End Using
 
             If Not bExternalTrans Then

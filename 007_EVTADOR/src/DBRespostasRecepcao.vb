@@ -709,6 +709,12 @@ Public Class DBRespostasRecepcao
                         ' connection.
                         Exit Try
                     End If
+                    ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                    ' current value. The DataWarehouse copy has no TSTAMP.
+                    If obj.CurrentDB <> eDatabases.DataWarehouse Then
+                        .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM RESPOSTAS_RECEPCAO WHERE COD_RESPOSTA_RECEPCAO = " & If(bInserting, "@@IDENTITY", "@COD_RESPOSTA_RECEPCAO")
+                        obj._Tstamp = CInt(.ExecuteScalar)
+                    End If
                 End With
 
 #Region "Grava os dados no Data Warehouse"

@@ -511,6 +511,8 @@ Public Class DBSolicitante
                         End If
                         Exit Try
                     End If
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM SOLICITANTES WHERE COD_SOLICITANTE = " & If(bInsert, "@@IDENTITY", "@COD_SOLICITANTE")
+                    obj._Tstamp = CInt(.ExecuteScalar)
                 End With
 
                 Dim oTb As String

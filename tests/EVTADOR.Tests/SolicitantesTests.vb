@@ -69,4 +69,18 @@ Public Class SolicitantesTests
         Assert.Equal({"Solicitantes Hospital C"}, Textos(oLista))
     End Sub
 
+    <Fact>
+    Public Sub SolicitanteSalvoPodeSerAlteradoESalvoDeNovo()
+        Banco.Inicializa()
+        ' The same instance is edited and saved twice without reloading it.
+        Dim oSolicitante = NovoSolicitante("Solicitantes Posto Sul")
+        oSolicitante.Nome = "Solicitantes Posto Sul II"
+        oSolicitante.Salva()
+        oSolicitante.Numeral = "12"
+        oSolicitante.Salva()
+        Dim oLido As New BOSolicitante
+        Assert.True(oLido.Carrega(oSolicitante.CodSolicitante.Value))
+        Assert.Equal(("Solicitantes Posto Sul II", "12"), (oLido.Nome, oLido.Numeral))
+    End Sub
+
 End Class

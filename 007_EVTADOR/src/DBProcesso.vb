@@ -400,6 +400,7 @@ Public Class DBProcesso
             End If
             Throw Ex
         Finally
+            If bNovo AndAlso Ex IsNot Nothing Then obj._Cod = Nothing
             ' Runs on every path: commit, the GoTo and both rethrows. The connection is released
             ' only when this method acquired it.
             If Not bInterno Then

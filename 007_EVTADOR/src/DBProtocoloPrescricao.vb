@@ -814,6 +814,7 @@ Public Class DBProtocoloPrescricao
 			End If
 			Throw exRetorno
 		Finally
+			If bInclusao AndAlso exRetorno IsNot Nothing Then obj._CodProtocoloPrescricao = Nothing
 			Opcoes.FinalizaConnection(True)
 		End Try
 

@@ -467,6 +467,7 @@ Public Class DBProtocoloProcedimento
             ' Rethrown at once. Finally still runs before the exception leaves the method.
             Throw oExc
         Finally
+            If bInsercao AndAlso oExc IsNot Nothing Then obj._CodProtocoloProcedimento = Nothing
             Opcoes.FinalizaConnection(True)
         End Try
         If (oExc IsNot Nothing) Then Throw oExc

@@ -198,6 +198,7 @@ Public Class DBQuery
             Throw nErro
 
         Finally
+            If bInsert AndAlso nErro IsNot Nothing Then obj.CodQuery = Nothing
 
             ' Only a connection opened by this method is released; a caller's connection stays
             ' open with its transaction.

@@ -1013,6 +1013,7 @@ Public Class DBQuestao
       End If
       Throw oExc
     Finally
+      If Inserindo AndAlso oExc IsNot Nothing Then obj._CodQuestao = Nothing
       If (Not TransIsNull) Then
         ReleaseDBConnection(cn)
       End If

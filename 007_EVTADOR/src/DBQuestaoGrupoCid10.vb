@@ -638,6 +638,7 @@ Public Class DBQuestaoGrupoCid10
 			Throw ex
 
 		Finally
+			If bNewRecord AndAlso ex IsNot Nothing Then obj._CodQuestaoGrupoCid10 = Nothing
 			' This runs on every path, including Exit Try and the rethrows, but only for a
 			' connection this method opened.
 			If Not bNewTransaction Then DBControl.ReleaseDBConnection(dbcnn)

@@ -646,6 +646,7 @@ Public Class DBQuestaoGrupoServicoApoio
             End If
             Throw oAppEx
         Finally
+            If bNovo AndAlso oAppEx IsNot Nothing Then obj._CodQuestaoGrupoServicoApoio = Nothing
             ' Runs on every exit path, including Exit Try and the rethrows. It releases the
             ' connection only when this method opened it.
             If bExternalTrans = False Then DBControl.ReleaseDBConnection(oDB)

@@ -672,6 +672,7 @@ Public Class DBQuestaoGrupoTipoEquipe
             End If
             Throw oExcSave
         Finally
+            If bIncluiu AndAlso oExcSave IsNot Nothing Then obj._CodQuestaoGrupoTipoEquipe = Nothing
             If Not bInternTrans Then DBControl.ReleaseDBConnection(oDB)
         End Try
 

@@ -611,6 +611,7 @@ Public Class DBQuestaoGrupoTipoSocorro
             End If
             Throw ex
         Finally
+            If bInsert AndAlso ex IsNot Nothing Then obj._CodQuestaoGrupoTipoSocorro = Nothing
             If bLocalTrans = False Then DBControl.ReleaseDBConnection(dbConn)
         End Try
         If Not ex Is Nothing Then Throw ex

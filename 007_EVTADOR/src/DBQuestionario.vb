@@ -741,6 +741,7 @@ Public Class DBQuestionario
             End If
             Throw oApplicationException
         Finally
+            If blnInsert AndAlso oApplicationException IsNot Nothing Then obj._CodQuestionario = Nothing
             If Not blnInTransaction Then
                 DBControl.ReleaseDBConnection(oConn)
             End If

@@ -826,6 +826,7 @@ Public Class DBQuestoesRecepcaoFatosCausadores
             End If
             Throw ex
         Finally
+            If bInsert AndAlso ex IsNot Nothing Then obj._CodQuestaoRecepcaoFatosCausadores = Nothing
             ' fecha a conexão
             If Not bTrans Then ReleaseDBConnection(cnProducao)
         End Try

@@ -581,6 +581,7 @@ Public Class DBQuestoesRecepcaoServicosApoio
             End If
             Throw oErr
         Finally
+            If bInsert AndAlso oErr IsNot Nothing Then obj.CodQuestaoRecepcaoServicosApoio = Nothing
             ' Runs on success and on every rethrow, releasing only a connection this method
             ' opened.
             If Not AutoTrans Then DBControl.ReleaseDBConnection(oCn)

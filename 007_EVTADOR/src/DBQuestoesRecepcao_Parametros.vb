@@ -197,6 +197,7 @@ Partial Public Class DBQuestoesRecepcao
       End If
       Throw appException
     Finally
+      If bSaveDW AndAlso appException IsNot Nothing Then obj._CodQuestaoRecepcao = Nothing
       If Not bUseExternalTransaction Then ReleaseDBConnection(oConn)
     End Try
 

@@ -498,6 +498,7 @@ Public Class DBReferencia
 		Dim sb As Text.StringBuilder
 		Dim oEx As ApplicationException = Nothing
 		Dim bTransAberta As Boolean
+		Dim bInsert As Boolean = Not obj._CodReferencia.HasValue
 
 		'********************************************************
 		'Se não houver transação, abre conexão e inicia transação
@@ -628,6 +629,7 @@ Public Class DBReferencia
             End If
             Throw oEx
         Finally
+            If bInsert AndAlso oEx IsNot Nothing Then obj._CodReferencia = Nothing
             ' Both Catch blocks rethrow, so the connection this routine opened is released here on
             ' every path.
             If Not bTransAberta Then DBControl.ReleaseDBConnection(oConn)

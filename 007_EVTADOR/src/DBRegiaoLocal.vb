@@ -714,6 +714,7 @@ Public Class DBRegiaoLocal
             End If
             Throw ex
         Finally
+            If insert AndAlso ex IsNot Nothing Then obj._CodRegiaoLocal = Nothing
             If Not vemDeTransacao Then ReleaseDBConnection(cn)
         End Try
 

@@ -443,6 +443,7 @@ Public Class DBRespostasQuestoesRecepcao
             Throw er
 
         Finally
+            If bInclusao AndAlso er IsNot Nothing Then obj.CodRespostaQuestaoRecepcao = Nothing
             ' This runs on every path, including the rethrows above, so a connection opened here
             ' is always released.
             If Not bExternalTrans Then DBControl.ReleaseDBConnection(oConn)

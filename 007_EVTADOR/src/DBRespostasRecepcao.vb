@@ -838,6 +838,7 @@ Public Class DBRespostasRecepcao
             Throw ex
 
         Finally
+            If bInserting AndAlso ex IsNot Nothing Then obj._CodRespostaRecepcao = Nothing
             ' Finally still runs for the Throw statements in the Catch blocks, so an owned
             ' connection is released on every path.
             If Not bIntransaction Then DBControl.ReleaseDBConnection(oConn)

@@ -596,6 +596,7 @@ Public Class DBServicoApoioCidade
             Throw ex
 
         Finally
+            If bNovoRegistro AndAlso ex IsNot Nothing Then obj._CodServicoApoioCidade = Nothing
             If Not (bTransExterna) Then
                 DBControl.ReleaseDBConnection(oConn)
             End If

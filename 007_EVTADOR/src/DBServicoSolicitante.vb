@@ -775,6 +775,7 @@ Public Class DBServicoSolicitante
             oApplicationException = Opcoes.ExceptionInSalva(ex, eMetodoDaException.Manutencao, "frmServicosSolicitantes2COLCOD_SS")
             Throw oApplicationException
         Finally
+            If bInsert AndAlso oApplicationException IsNot Nothing Then obj._CodSs = Nothing
             If Not bTExterna Then
                 Opcoes.FinalizaConnection(True)
             End If

@@ -621,6 +621,7 @@ Public Class DBSetupAeronave
             End If
             Throw e1
         Finally
+            If bInsert AndAlso e1 IsNot Nothing Then obj._CodSetup = Nothing
             ' Runs on both throw paths and on the GoTo Finish path, so a connection acquired
             ' here is always released.
             If Not bExternalTrans Then

@@ -197,6 +197,7 @@ Public Class DBSlot
             Throw oExcept
 
         Finally
+            If InsertMode AndAlso oExcept IsNot Nothing Then obj.codslot = Nothing
 
             ' Only a connection opened by this method is released; a caller's connection stays
             ' open with its transaction.

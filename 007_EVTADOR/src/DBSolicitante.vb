@@ -614,6 +614,7 @@ Public Class DBSolicitante
             End If
             Throw Err
         Finally
+            If bInsert AndAlso Err IsNot Nothing Then obj._CodSolicitante = Nothing
             If Not bInTrans Then DBControl.ReleaseDBConnection(oConn)
         End Try
 

@@ -787,6 +787,7 @@ Public Class DBSolicitantesTiposClientes
 			End If
 			Throw e2
 		Finally
+			If bNew AndAlso e2 IsNot Nothing Then obj.CodStc = Nothing
 			If Not bTransLink Then
 				ReleaseDBConnection(oCn)
 			End If

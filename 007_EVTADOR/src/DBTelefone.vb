@@ -1151,6 +1151,7 @@ Public Class DBTelefone
             End If
             Throw exProd
         Finally
+            If bInsert AndAlso exProd IsNot Nothing Then obj._CodFone = Nothing
             If fLocalTrans = False Then DBControl.ReleaseDBConnection(dbConn)
         End Try
         If exProd IsNot Nothing Then

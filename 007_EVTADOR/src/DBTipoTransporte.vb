@@ -487,9 +487,9 @@ Public Class DBTipoTransporte
                        sql.Append("	,NOME = @NOME ")
                        sql.Append("WHERE	COD_TPTRAN = @COD_TPTRAN ")
                        ' Optimistic concurrency check. TSTAMP was read as INT by SqlSelect and is
-                       ' cast back here, so obj must come from Carrega, CarregaAK1 or
+                       ' compared in that form, so obj must come from Carrega, CarregaAK1 or
                        ' CarregaArray for the values to match.
-                       sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                       sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                        .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                    End If
                    ParametrosSqlCommand(oCmd, obj)

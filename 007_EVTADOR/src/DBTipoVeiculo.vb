@@ -40,8 +40,8 @@ Public Class DBTipoVeiculo
         Dim sb As New System.Text.StringBuilder
         sb.Append("SELECT" & vbTab & "COD_TIPO_VEICULO ")
         sb.Append(vbTab & ",NOME ")
-        ' The row version is read as INT so it fits the Integer? in CarregaDR. Salva casts it back
-        ' to TIMESTAMP for the concurrency check.
+        ' The row version is read as INT so it fits the Integer? in CarregaDR. Salva compares it
+        ' in that form for the concurrency check.
         sb.Append(vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM" & vbTab & "TIPOS_VEICULOS P ")
         Return sb.ToString
@@ -404,9 +404,9 @@ Public Class DBTipoVeiculo
                         sql.Append(vbTab & "NOME = @NOME ")
                         sql.Append("WHERE" & vbTab & "COD_TIPO_VEICULO = @COD_TIPO_VEICULO ")
                         ' Optimistic concurrency check. TSTAMP was read as INT (see SqlSelect) and
-                        ' is cast back here, so the update only matches while the row still
+                        ' is compared in that form, so the update only matches while the row still
                         ' carries the version the object was loaded with.
-                        sql.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sql.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     ' @COD_TIPO_VEICULO is only added when the object has a code, which is only on

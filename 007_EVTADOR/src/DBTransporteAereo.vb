@@ -377,7 +377,7 @@ Public Class DBTransporteAereo
         sb.Append("	,COD_TRANSP_AEREO ")
         sb.Append("	,NOME ")
         sb.Append("	,TELEFONE ")
-        ' TSTAMP is returned as INT so Salva can cast it back to TIMESTAMP for the concurrency
+        ' TSTAMP is returned as INT so Salva can compare it in that form for the concurrency
         ' check.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	TRANSPORTES_AEREOS ")
@@ -491,10 +491,10 @@ Public Class DBTransporteAereo
                         sb.Append("WHERE	COD_TRANSP_AEREO = @COD_TRANSP_AEREO ")
 
                         ' The row is updated only if its TSTAMP still equals the value read
-                        ' through SqlSelect (cast to INT there, cast back here). If another writer
+                        ' through SqlSelect (cast to INT there and here). If another writer
                         ' changed the row since it was loaded, no row matches and the save reports
                         ' changed data.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         ' @COD_TRANSP_AEREO for this WHERE comes from ParametrosSqlCommand. Only
                         ' @TSTAMP is added here.
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)

@@ -920,7 +920,7 @@ Public Class DBTurno
         sql.Append("P.[COD_EAB], ")
         sql.Append("P.[duracao] ")
         ' TSTAMP is cast to INT so the row version can travel in the object as a plain number.
-        ' Salva casts it back to TIMESTAMP in the UPDATE's WHERE clause, so the two casts must
+        ' Salva casts the column to INT in the UPDATE's WHERE clause, so the two casts must
         ' stay in step.
         sql.Append(vbTab & ",CAST(P.[TSTAMP] AS INT) AS [TSTAMP] ")
         sql.Append("FROM" & vbTab & "TURNOS P ")
@@ -1169,10 +1169,10 @@ Public Class DBTurno
                         sql.Append("WHERE" & vbTab & "COD_TURNO = @COD_TURNO ")
                         .Parameters.AddWithValue("@COD_TURNO", obj._CodTurno.Value)
                         ' Optimistic concurrency check. TSTAMP was read as INT by SqlSelect and is
-                        ' cast back to TIMESTAMP here. If another session changed or deleted the
+                        ' compared in that form here. If another session changed or deleted the
                         ' row after it was loaded, no row matches and ExecuteNonQuery returns 0.
                         ' The cast here and the one in SqlSelect must always change together.
-                        sql.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sql.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

@@ -597,7 +597,7 @@ Public Class DBTurnoPreferenciaProfissional
         sb.Append("	,LOTACAO_COD_TURNOS_HORARIOS ")
         sb.Append("	,PESO ")
         sb.Append("	,TIPO_LOTACAO ")
-        ' The timestamp is read as INT, and Salva casts it back to TIMESTAMP for its concurrency
+        ' The timestamp is read as INT, and Salva compares it in that form for its concurrency
         ' check, so both sides must change together.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	TURNOS_PREFERENCIA_PROFISSIONAIS ")
@@ -707,7 +707,7 @@ Public Class DBTurnoPreferenciaProfissional
                         ' Optimistic concurrency: the row is changed only if its timestamp still
                         ' equals the one read by CarregaDR. If the row was saved again since
                         ' loading, no row matches.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     If obj._CodPessoa IsNot Nothing Then

@@ -501,8 +501,8 @@ Public Class DBUnidade
         oSql.Append("	,COD_TIPO_LAYOUT ")
         oSql.Append("	,COD_UNIDADE ")
         oSql.Append("	,NOME ")
-        ' The rowversion is read as INT to fit the Nullable(Of Integer) _Tstamp. Salva casts it
-        ' back for the concurrency check.
+        ' The rowversion is read as INT to fit the Nullable(Of Integer) _Tstamp. Salva compares it
+        ' in that form for the concurrency check.
         oSql.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         oSql.Append("	,ULTIMA_ALTERACAO ")
         oSql.Append("FROM	UNIDADES AS P ")
@@ -627,9 +627,9 @@ Public Class DBUnidade
                         oSql.Append("WHERE	COD = @COD ")
                         ' Optimistic concurrency: the row is updated only if its TSTAMP still
                         ' matches the value read by CarregaDR. SqlSelect reads it through CAST(...
-                        ' AS INT) and this line converts it back, so the two casts must be changed
+                        ' AS INT) and this line casts the column the same way, so the two must be changed
                         ' together.
-                        oSql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        oSql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

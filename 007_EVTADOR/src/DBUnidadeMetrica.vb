@@ -760,9 +760,9 @@ Public Class DBUnidadeMetrica
 
 						' Optimistic concurrency: the update matches only while the row's
 						' TSTAMP still equals the value loaded through SqlSelect, where it was
-						' cast to INT. The value is cast back here for the comparison, so an
+						' cast to INT. The column is cast the same way here, so an
 						' edit made after another save or a removal touches no row.
-						sSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 
 					End If

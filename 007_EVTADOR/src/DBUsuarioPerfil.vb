@@ -380,7 +380,7 @@ Public Class DBUsuarioPerfil
         ret.Append("SELECT" & vbTab & "COD_USUARIO ")
         ret.Append(vbTab & ",COD_USUARIO_PERFIL ")
         ret.Append(vbTab & ",COD_PERFIL ")
-        ' TSTAMP is read as INT so it fits obj._Tstamp. Salva casts it back to TIMESTAMP for
+        ' TSTAMP is read as INT so it fits obj._Tstamp. Salva compares it in that form for
         ' its concurrency check.
         ret.Append(vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         ret.Append("FROM" & vbTab & "USUARIOS_PERFIS P ")
@@ -472,9 +472,9 @@ Public Class DBUsuarioPerfil
                         sSql.Append("WHERE" & vbTab & "COD_USUARIO_PERFIL = @COD_USUARIO_PERFIL ")
                         .Parameters.AddWithValue("@COD_USUARIO_PERFIL", obj._CodUsuarioPerfil.Value)
                         ' Optimistic concurrency: the timestamp was read as INT in SqlSelect
-                        ' and is cast back here. If the row changed or was deleted since
+                        ' and is compared in that form. If the row changed or was deleted since
                         ' loading, no row matches and the update reports zero rows.
-                        sSql.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sSql.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     If obj._CodUsuario.HasValue Then

@@ -659,7 +659,7 @@ Public Class DBVeiculo
                             ' save changed the row in between, or it was deleted, zero rows are
                             ' affected and the WDadoAlterado error follows. SaveAs skips this
                             ' check and overwrites.
-                            sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                            sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                             .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                         End If
                     End If

@@ -568,7 +568,7 @@ Public Class DBTipoTransporte
            Else
                exFault = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTIPOS_TRANSPORTESingular")), dbexFault)
            End If
-           If Not bExternalTrans Then
+           If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                Trans.Rollback()
                Trans.Dispose()
                Trans = Nothing
@@ -576,7 +576,7 @@ Public Class DBTipoTransporte
            Throw exFault
        Catch ex As Exception
            exFault = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTIPOS_TRANSPORTESingular")), ex)
-           If Not bExternalTrans Then
+           If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                Trans.Rollback()
                Trans.Dispose()
                Trans = Nothing
@@ -658,14 +658,14 @@ Public Class DBTipoTransporte
            Else
                exFault = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_TRANSPORTESingular")), dbexFault)
            End If
-           If Not bExternalTrans Then
+           If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                Trans.Rollback()
                Trans.Dispose()
                Trans = Nothing
            End If
        Catch ex As Exception
            exFault = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_TRANSPORTESingular")), ex)
-           If Not bExternalTrans Then
+           If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                Trans.Rollback()
                Trans.Dispose()
                Trans = Nothing

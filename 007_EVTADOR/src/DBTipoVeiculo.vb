@@ -457,7 +457,7 @@ Public Class DBTipoVeiculo
             End If
             ' Only a transaction opened by this method is rolled back. Throwing from the Catch
             ' still runs Finally, which releases the connection.
-            If Not bExternalTransaction Then
+            If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -465,7 +465,7 @@ Public Class DBTipoVeiculo
             Throw oEx
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTIPOS_VEICULOSSingular")), ex)
-            If Not bExternalTransaction Then
+            If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -535,14 +535,14 @@ Public Class DBTipoVeiculo
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_VEICULOSSingular")), ex)
             End If
-            If Not bExternalTransaction Then
+            If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_VEICULOSSingular")), ex)
-            If Not bExternalTransaction Then
+            If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -832,7 +832,7 @@ Public Class DBTipoVeiculoTipoEquipe
 			End If
 			' With a caller's transaction nothing is rolled back here, so the caller must roll
 			' back its own transaction after this throw.
-			If Not _bTransExterno Then
+			If Not _bTransExterno AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -840,7 +840,7 @@ Public Class DBTipoVeiculoTipoEquipe
 			Throw _oApplicationException
 		Catch _Ex As Exception
 			_oApplicationException = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabTIPOS_VEICULOS_TIPOS_EQUIPESSingular")), _Ex)
-			If Not _bTransExterno Then
+			If Not _bTransExterno AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -909,14 +909,14 @@ Public Class DBTipoVeiculoTipoEquipe
 			Else
 				_oApplicationException = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTIPOS_VEICULOS_TIPOS_EQUIPESSingular")), _ex)
 			End If
-			If Not _bTransExterno Then
+			If Not _bTransExterno AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch _Ex As Exception
 			_oApplicationException = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTIPOS_VEICULOS_TIPOS_EQUIPESSingular")), _Ex)
-			If Not _bTransExterno Then
+			If Not _bTransExterno AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

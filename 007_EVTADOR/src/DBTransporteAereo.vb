@@ -589,7 +589,7 @@ Public Class DBTransporteAereo
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTRANSPORTES_AEREOSSingular")), ex_sql)
             End If
-            If Not ExisteTrans Then
+            If Not ExisteTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -597,7 +597,7 @@ Public Class DBTransporteAereo
             Throw ex
         Catch ex1 As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTRANSPORTES_AEREOSSingular")), ex1)
-            If Not ExisteTrans Then
+            If Not ExisteTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -698,7 +698,7 @@ Public Class DBTransporteAereo
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTRANSPORTES_AEREOSSingular")), ex2)
             End If
 
-            If Not ExisteTrans Then
+            If Not ExisteTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -706,7 +706,7 @@ Public Class DBTransporteAereo
 
         Catch ex1 As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTRANSPORTES_AEREOSSingular")), ex1)
-            If Not ExisteTrans Then
+            If Not ExisteTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

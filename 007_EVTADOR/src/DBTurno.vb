@@ -1347,14 +1347,14 @@ Public Class DBTurno
             Else
                 MyEX = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTURNOSSingular")), ex)
             End If
-            If Not bInTransaction Then
+            If Not bInTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose() : Trans = Nothing
             End If
             Throw MyEX
         Catch ex As Exception
             MyEX = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTURNOSSingular")), ex)
-            If Not bInTransaction Then
+            If Not bInTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose() : Trans = Nothing
             End If
@@ -1461,13 +1461,13 @@ Public Class DBTurno
             Else
                 MyEX = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTURNOSSingular")), ex)
             End If
-            If Not bInTransaction Then
+            If Not bInTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose() : Trans = Nothing
             End If
         Catch ex As Exception
             MyEX = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTURNOSSingular")), ex)
-            If Not bInTransaction Then
+            If Not bInTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose() : Trans = Nothing
             End If

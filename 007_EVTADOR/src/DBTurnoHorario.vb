@@ -500,7 +500,7 @@ Public Class DBTurnoHorario
             Else
                 ExceptionSalva = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTURNOS_HORARIOSSingular")), dbex)
             End If
-            If Not Commited Then
+            If Not Commited AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -508,7 +508,7 @@ Public Class DBTurnoHorario
             Throw ExceptionSalva
         Catch ex As Exception
             ExceptionSalva = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTURNOS_HORARIOSSingular")), ex)
-            If Not Commited Then
+            If Not Commited AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -576,14 +576,14 @@ Public Class DBTurnoHorario
             Else
                 ExceptionRemove = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTURNOS_HORARIOSSingular")), dbex)
             End If
-            If Not Commited Then
+            If Not Commited AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             ExceptionRemove = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTURNOS_HORARIOSSingular")), ex)
-            If Not Commited Then
+            If Not Commited AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -815,7 +815,7 @@ Public Class DBTurnoPreferenciaProfissional
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTURNOS_PREFERENCIA_PROFISSIONAISSingular")), e)
             End If
-            If Not externalTrans Then
+            If Not externalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -825,7 +825,7 @@ Public Class DBTurnoPreferenciaProfissional
             Throw ex
         Catch e As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTURNOS_PREFERENCIA_PROFISSIONAISSingular")), e)
-            If Not externalTrans Then
+            If Not externalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -890,14 +890,14 @@ Public Class DBTurnoPreferenciaProfissional
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTURNOS_PREFERENCIA_PROFISSIONAISSingular")), e)
             End If
-            If Not externalTrans Then
+            If Not externalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch e As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTURNOS_PREFERENCIA_PROFISSIONAISSingular")), e)
-            If Not externalTrans Then
+            If Not externalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

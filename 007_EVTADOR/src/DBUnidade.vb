@@ -726,7 +726,7 @@ Public Class DBUnidade
             Else
                 oExcept = New ApplicationException("Erro durante a gravação da unidade. ", ex)
             End If
-            If Not bMyTrans Then
+            If Not bMyTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -736,7 +736,7 @@ Public Class DBUnidade
             Throw oExcept
         Catch ex As Exception
             oExcept = New ApplicationException("Erro durante a gravação do unidade. ", ex)
-            If Not bMyTrans Then
+            If Not bMyTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -826,14 +826,14 @@ Public Class DBUnidade
             Else
                 oExcept = New ApplicationException("Erro durante a remoção do unidade. ", ex)
             End If
-            If Not bMyTrans Then
+            If Not bMyTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oExcept = New ApplicationException("Erro durante a remoção do unidade. ", ex)
-            If Not bMyTrans Then
+            If Not bMyTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

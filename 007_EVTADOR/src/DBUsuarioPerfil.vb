@@ -539,7 +539,7 @@ Public Class DBUsuarioPerfil
             Else
                 oAE = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabUSUARIOS_PERFISSingular")), ex)
             End If
-            If Not bTransPronta Then
+            If Not bTransPronta AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -547,7 +547,7 @@ Public Class DBUsuarioPerfil
             Throw (oAE)
         Catch ex As Exception
             oAE = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabUSUARIOS_PERFISSingular")), ex)
-            If Not bTransPronta Then
+            If Not bTransPronta AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -630,14 +630,14 @@ Public Class DBUsuarioPerfil
                     String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                     ML.Valor("TabUSUARIOS_PERFISSingular")), ex)
             End If
-            If Not bTransPronta Then
+            If Not bTransPronta AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oAE = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabUSUARIOS_PERFISSingular")), ex)
-            If Not bTransPronta Then
+            If Not bTransPronta AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

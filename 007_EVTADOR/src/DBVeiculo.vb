@@ -787,7 +787,7 @@ Public Class DBVeiculo
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabVEICULOSSingular")), ex)
             End If
 
-            If Not bIsManagedTrans Then
+            If Not bIsManagedTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -795,7 +795,7 @@ Public Class DBVeiculo
             Throw oEx
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabVEICULOSSingular")), ex)
-            If Not bIsManagedTrans Then
+            If Not bIsManagedTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -900,14 +900,14 @@ SingleExit:
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabVEICULOSSingular")), ex)
             End If
-            If Not bIsManagedTrans Then
+            If Not bIsManagedTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabVEICULOSSingular")), ex)
-            If Not bIsManagedTrans Then
+            If Not bIsManagedTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -193,10 +193,9 @@ Public Class DBUnidadeMetrica
 					sSQL.AppendFormat("TOP {0} ", MaxReg.ToString)
 				End If
 
-				' The display text is "NOME (SIMBOLO)", for example "Metro (m)". Under SQL
-				' Server's default null handling, a NULL in either column makes the whole text
-				' NULL.
-				sSQL.Append("COD_UM, NOME + ' (' + simbolo + ')'  ")
+				' The display text is "NOME (SIMBOLO)", for example "Metro (m)", or NOME alone
+				' when SIMBOLO is NULL.
+				sSQL.Append("COD_UM, NOME + ISNULL(' (' + simbolo + ')', '')  ")
 
 				sSQL.Append("FROM	UNIDADES_METRICAS AS P ")
 
@@ -315,7 +314,7 @@ Public Class DBUnidadeMetrica
 				oList.Items.Clear()
 
 				Do While oDR.Read
-					oList.Items.Add(New ListItem(oDR(1), oDR(0)))
+					oList.Items.Add(New ListItem(Convert.ToString(oDR(1)), oDR(0)))
 				Loop
 
 				oDR.Close()

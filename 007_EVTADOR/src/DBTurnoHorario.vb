@@ -15,15 +15,16 @@ Public Class DBTurnoHorario
     Public Shared Function Valor2Texto(ByVal Cod_Horario As Integer, Optional Modo As BOTurnoHorario.enumTipoDescricao = BOTurnoHorario.enumTipoDescricao.Abreviada) As String
         If Cache Is Nothing Then
             Dim Lista As Array = CarregaArray(New FiltroTurnoHorario)
-            Cache = New Dictionary(Of Integer, BOTurnoHorario)
+            Dim oCache As New Dictionary(Of Integer, BOTurnoHorario)
             Dim i As Integer
             Dim obj As BOTurnoHorario
             For i = LBound(Lista) To UBound(Lista)
                 obj = Lista(i)
                 ' Add throws on a duplicate key, and .Value throws for a row with a NULL code.
-                ' Either case aborts the fill and leaves Cache assigned but only partly populated.
-                Cache.Add(obj.CodTurnoHorarios.Value, obj)
+                ' Either case aborts the fill and leaves Cache as Nothing.
+                oCache.Add(obj.CodTurnoHorarios.Value, obj)
             Next
+            Cache = oCache
             ' The second call finds Cache set and takes the lookup branch. It does not recurse
             ' again.
             Return Valor2Texto(Cod_Horario, Modo)
@@ -42,13 +43,14 @@ Public Class DBTurnoHorario
     Public Shared Function CarregaCache(ByVal Cod_Horario As Integer) As BOTurnoHorario
         If Cache Is Nothing Then
             Dim Lista As Array = CarregaArray(New FiltroTurnoHorario)
-            Cache = New Dictionary(Of Integer, BOTurnoHorario)
+            Dim oCache As New Dictionary(Of Integer, BOTurnoHorario)
             Dim i As Integer
             Dim obj As BOTurnoHorario
             For i = LBound(Lista) To UBound(Lista)
                 obj = Lista(i)
-                Cache.Add(obj.CodTurnoHorarios.Value, obj)
+                oCache.Add(obj.CodTurnoHorarios.Value, obj)
             Next
+            Cache = oCache
             Return CarregaCache(Cod_Horario)
         Else
             ' Throws KeyNotFoundException when the code is not cached. It never returns Nothing

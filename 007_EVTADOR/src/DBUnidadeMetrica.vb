@@ -807,10 +807,12 @@ Public Class DBUnidadeMetrica
 
 
 					' Zero affected rows means the key no longer exists or the TSTAMP check
-					' failed. The exception is stored and GoTo leaves the Try, which skips the
-					' commit. The Finally block still runs before Finaliza throws.
+					' failed. The exception is stored, a transaction of this method is rolled
+					' back, and GoTo leaves the Try, which skips the commit. The Finally block
+					' still runs before Finaliza throws.
 					If Opcoes.ExecutaNonQuery(oCMD, sSQL.ToString) = 0 Then
 						exRetorno = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+						If Not bTExterna Then Opcoes.RollbackTransacao(True)
 						GoTo Finaliza
 					End If
 				End With

@@ -552,6 +552,12 @@ Public Class DBTipoTransporte
                    End If
                    Exit Try
                End If
+               ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+               ' current value.
+               oCmd.Parameters.Clear()
+               oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TIPOS_TRANSPORTE WHERE COD_TPTRAN = @COD_TPTRAN"
+               oCmd.Parameters.AddWithValue("@COD_TPTRAN", obj._CodTptran.Value)
+               obj._Tstamp = CType(oCmd.ExecuteScalar, Integer)
 
            End Using
 

@@ -440,6 +440,12 @@ Public Class DBTipoVeiculo
                     DBCommand.CommandText = "SELECT @@IDENTITY"
                     obj._CodTipoVeiculo = CInt(DBCommand.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                DBCommand.Parameters.Clear()
+                DBCommand.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TIPOS_VEICULOS WHERE COD_TIPO_VEICULO = @COD_TIPO_VEICULO"
+                DBCommand.Parameters.AddWithValue("@COD_TIPO_VEICULO", obj._CodTipoVeiculo.Value)
+                obj._Tstamp = CInt(DBCommand.ExecuteScalar)
             End Using
             If Not bExternalTransaction Then
                 Trans.Commit()

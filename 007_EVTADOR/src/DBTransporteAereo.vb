@@ -572,6 +572,12 @@ Public Class DBTransporteAereo
                     End If
                     Exit Try
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                cmd.Parameters.Clear()
+                cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TRANSPORTES_AEREOS WHERE COD_TRANSP_AEREO = @COD_TRANSP_AEREO"
+                cmd.Parameters.AddWithValue("@COD_TRANSP_AEREO", obj._CodTranspAereo.Value)
+                obj._Tstamp = CInt(cmd.ExecuteScalar)
 
             End Using
 

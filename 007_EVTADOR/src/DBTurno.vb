@@ -1330,6 +1330,12 @@ Public Class DBTurno
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodTurno = CInt(oCmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TURNOS WHERE COD_TURNO = @COD_TURNO"
+                oCmd.Parameters.AddWithValue("@COD_TURNO", obj._CodTurno.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar)
 
             End Using
 

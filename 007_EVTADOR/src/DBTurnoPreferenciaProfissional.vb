@@ -801,6 +801,12 @@ Public Class DBTurnoPreferenciaProfissional
                     cmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodTpp = New Nullable(Of Integer)(CInt(cmd.ExecuteScalar))
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                cmd.Parameters.Clear()
+                cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TURNOS_PREFERENCIA_PROFISSIONAIS WHERE COD_TPP = @COD_TPP"
+                cmd.Parameters.AddWithValue("@COD_TPP", obj._CodTpp.Value)
+                obj._Tstamp = CInt(cmd.ExecuteScalar)
             End Using
             If Not externalTrans Then
                 Trans.Commit()

@@ -709,6 +709,12 @@ Public Class DBUnidade
                         Exit Try
                     End If
                 End With
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM UNIDADES WHERE COD = @COD"
+                oCmd.Parameters.AddWithValue("@COD", obj._Cod.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar)
             End Using
 
             If Not bMyTrans Then

@@ -519,6 +519,12 @@ Public Class DBUsuarioPerfil
                     ' object updates instead of inserting again.
                     obj._CodUsuarioPerfil = CInt(oCmd.ExecuteScalar())
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM USUARIOS_PERFIS WHERE COD_USUARIO_PERFIL = @COD_USUARIO_PERFIL"
+                oCmd.Parameters.AddWithValue("@COD_USUARIO_PERFIL", obj._CodUsuarioPerfil.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar)
             End Using
             If Not bTransPronta Then
                 Trans.Commit()

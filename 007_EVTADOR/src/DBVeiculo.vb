@@ -758,6 +758,12 @@ Public Class DBVeiculo
                         End If
                         GoTo SingleExit
                     End If
+                    ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                    ' current value.
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM VEICULOS WHERE COD_VEICULO = @COD_VEICULO"
+                    oCmd.Parameters.AddWithValue("@COD_VEICULO", obj._CodVeiculo.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar)
                 End If
 
             End Using

@@ -78,4 +78,19 @@ Public Class VeiculosTests
         Assert.Equal({"VEICG001"}, dt.Rows.Cast(Of DataRow).Select(Function(x) CStr(x("PLACA"))))
     End Sub
 
+    <Fact>
+    Public Sub VeiculoAlteradoDepoisDeSalvoOuCarregado()
+        Banco.Inicializa()
+        Dim oVeiculo = EquipesTests.NovoVeiculo("VEICS001")
+        oVeiculo.Modelo = "Sprinter"
+        oVeiculo.Salva()
+        Dim oLido As New BOVeiculo
+        Assert.True(oLido.CarregaAK1("VEICS001"))
+        Assert.Equal("Sprinter", oLido.Modelo)
+        oLido.Marca = "Mercedes"
+        oLido.Salva()
+        Assert.True(oVeiculo.Carrega(oLido.CodVeiculo.Value))
+        Assert.Equal("Mercedes", oVeiculo.Marca)
+    End Sub
+
 End Class

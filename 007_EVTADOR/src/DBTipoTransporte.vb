@@ -589,6 +589,8 @@ Public Class DBTipoTransporte
            End If
            Throw exFault
        Finally
+           ' A failed insert leaves no row behind, so the object goes back to having no code.
+           If bCriar AndAlso exFault IsNot Nothing Then obj._CodTptran = Nothing : obj._Tstamp = Nothing
            If Not bExternalTrans Then ReleaseDBConnection(DBConn)
        End Try
        ' Reached only after Exit Try. The catch blocks throw directly.

@@ -478,6 +478,8 @@ Public Class DBTipoVeiculo
             End If
             Throw oEx
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code.
+            If bInsert AndAlso oEx IsNot Nothing Then obj._CodTipoVeiculo = Nothing : obj._Tstamp = Nothing
             If Not bExternalTransaction Then
                 DBControl.ReleaseDBConnection(cn)
             End If

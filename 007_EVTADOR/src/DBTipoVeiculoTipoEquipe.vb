@@ -847,6 +847,8 @@ Public Class DBTipoVeiculoTipoEquipe
 			End If
 			Throw _oApplicationException
 		Finally
+			' A failed insert leaves no row behind, so the object goes back to having no code.
+			If _bInsert AndAlso _oApplicationException IsNot Nothing Then obj._CodTipoVeiculoTipoEquipe = Nothing
 			If Not _bTransExterno Then
 				DBControl.ReleaseDBConnection(_oConn)
 			End If

@@ -610,6 +610,8 @@ Public Class DBTransporteAereo
             End If
             Throw ex
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code.
+            If InsertSQL AndAlso ex IsNot Nothing Then obj._CodTranspAereo = Nothing : obj._Tstamp = Nothing
             If Not ExisteTrans Then
                 ReleaseDBConnection(DB)
             End If

@@ -1366,6 +1366,8 @@ Public Class DBTurno
             End If
             Throw MyEX
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code.
+            If bNovo AndAlso MyEX IsNot Nothing Then obj._CodTurno = Nothing : obj._Tstamp = Nothing
             If Not bInTransaction Then DBControl.ReleaseDBConnection(cn)
         End Try
 

@@ -517,6 +517,8 @@ Public Class DBTurnoHorario
             End If
             Throw ExceptionSalva
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code.
+            If bInsert AndAlso ExceptionSalva IsNot Nothing Then obj._CodTurnoHorarios = Nothing
             ' Runs on success and on every error path, including when the Catch blocks rethrow.
             If Not Commited Then DBControl.ReleaseDBConnection(cn)
         End Try

@@ -838,6 +838,8 @@ Public Class DBTurnoPreferenciaProfissional
             End If
             Throw ex
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code.
+            If insert AndAlso ex IsNot Nothing Then obj._CodTpp = Nothing : obj._Tstamp = Nothing
             ' This runs on every path, including the early Exit Try, and only for connections
             ' opened here.
             If Not externalTrans Then DBControl.ReleaseDBConnection(cn)

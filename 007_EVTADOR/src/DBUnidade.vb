@@ -749,6 +749,8 @@ Public Class DBUnidade
             End If
             Throw oExcept
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code.
+            If fInsert AndAlso oExcept IsNot Nothing Then obj._Cod = Nothing : obj._Tstamp = Nothing
             If Not bMyTrans Then
                 DBControl.ReleaseDBConnection(oConn)
             End If

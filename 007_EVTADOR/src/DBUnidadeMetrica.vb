@@ -844,6 +844,8 @@ Public Class DBUnidadeMetrica
 			' connection.
 			Throw exRetorno
 		Finally
+			' A failed insert leaves no row behind, so the object goes back to having no code.
+			If bInsert AndAlso exRetorno IsNot Nothing Then obj._CodUM = Nothing : obj._Tstamp = Nothing
 			Opcoes.FinalizaConnection(True)
 		End Try
 Finaliza:

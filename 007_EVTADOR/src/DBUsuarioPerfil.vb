@@ -430,6 +430,7 @@ Public Class DBUsuarioPerfil
         Dim sSql As Text.StringBuilder
         Dim oAE As ApplicationException = Nothing
         Dim bTransPronta As Boolean
+        Dim bInsere As Boolean
 
         If Trans Is Nothing Then
             bTransPronta = False
@@ -451,7 +452,6 @@ Public Class DBUsuarioPerfil
             Using oCmd As New SqlClient.SqlCommand
                 oCmd.Connection = oConn
                 oCmd.Transaction = Trans
-                Dim bInsere As Boolean
                 sSql = New Text.StringBuilder
                 With oCmd
                     ' No key yet means insert, otherwise update by key and timestamp. Only the
@@ -560,6 +560,8 @@ Public Class DBUsuarioPerfil
             End If
             Throw (oAE)
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code.
+            If bInsere AndAlso oAE IsNot Nothing Then obj._CodUsuarioPerfil = Nothing : obj._Tstamp = Nothing
             ' Releases only a connection opened here. A caller's connection belongs to its
             ' transaction.
             If Not bTransPronta Then

@@ -808,6 +808,8 @@ Public Class DBVeiculo
             End If
             Throw oEx
         Finally
+            ' A failed insert leaves no row behind, so the object goes back to having no code.
+            If bIsInsert AndAlso oEx IsNot Nothing Then obj._CodVeiculo = Nothing : obj._Tstamp = Nothing
             ' The connection is released only when this method opened it. A caller-supplied
             ' transaction keeps its connection open.
             If Not bIsManagedTrans Then DBControl.ReleaseDBConnection(oConn)

@@ -326,8 +326,8 @@ Public Class DBTerceirizada
         strSQL.Append("SELECT" & vbTab & "ATIVO ")
         strSQL.Append(vbTab & ",COD_TERCEIRIZADA ")
         strSQL.Append(vbTab & ",NOME ")
-        ' The timestamp is cast to INT so CarregaDR can read it as Integer?; Salva casts it back
-        ' to TIMESTAMP for the concurrency check.
+        ' The timestamp is cast to INT so CarregaDR can read it as Integer?; Salva compares it
+        ' in the same INT form for the concurrency check.
         strSQL.Append(vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         strSQL.Append("FROM" & vbTab & "TERCEIRIZADAS P ")
 
@@ -422,7 +422,7 @@ Public Class DBTerceirizada
                         ' The row matches only if its timestamp is unchanged since the load, so an
                         ' update made in between affects zero rows and is reported as changed
                         ' data.
-                        strSQL.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        strSQL.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     ParametrosSqlCommand(oCmd, obj)

@@ -505,7 +505,7 @@ Public Class DBTermoAssinatura
 
     ''' <summary>
     ''' Contains exactly one "SELECT", which the TOP replacement relies on. TSTAMP is cast to
-    ''' INT so CarregaDR reads it as Int32 and Salva can cast it back for the concurrency check.
+    ''' INT so CarregaDR reads it as Int32 and Salva compares it as INT for the concurrency check.
     ''' </summary>
     Protected Shared Function SqlSelect() As String
         Dim sbSql As New StringBuilder
@@ -650,10 +650,10 @@ Public Class DBTermoAssinatura
                     sbSql.Append("	,RESPONSAVEL = @RESPONSAVEL ")
                     sbSql.Append("	,TIPO_PESSOA = @TIPO_PESSOA ")
                     sbSql.Append("WHERE	COD_TERMO_ASSINATURA = @COD_TERMO_ASSINATURA ")
-                    ' Optimistic concurrency check. SqlSelect read TSTAMP as INT and it is
-                    ' cast back here, so the update matches only while the row is unchanged
+                    ' Optimistic concurrency check. SqlSelect read TSTAMP as INT and the
+                    ' column is cast to INT here too, so the update matches only while the row is unchanged
                     ' since it was loaded. No match means zero rows affected.
-                    sbSql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                    sbSql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                     oCmd.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                 End If
 

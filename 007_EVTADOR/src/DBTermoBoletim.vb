@@ -431,8 +431,8 @@ Public Class DBTermoBoletim
         sbSQL.Append("	,COD_TERMO_BOLETIM ")
         sbSQL.Append("	,NOME ")
         sbSQL.Append("	,TEXTO ")
-        ' TSTAMP is cast to INT so CarregaDR can read it as Int32. Salva casts it back to
-        ' TIMESTAMP for the concurrency check.
+        ' TSTAMP is cast to INT so CarregaDR can read it as Int32. Salva compares it in the
+        ' same INT form for the concurrency check.
         sbSQL.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         ' MontaFiltros qualifies its columns with the alias P, so it must stay.
         sbSQL.Append("FROM	TERMOS_BOLETIM P ")
@@ -538,11 +538,11 @@ Public Class DBTermoBoletim
                         stSQL.Append("	,NOME = @NOME ")
                         stSQL.Append("	,TEXTO = @TEXTO ")
                         stSQL.Append("WHERE	COD_TERMO_BOLETIM = @COD_TERMO_BOLETIM ")
-                        ' This is the concurrency check. SqlSelect reads TSTAMP as INT and it is
-                        ' cast back here, so the update only matches if nobody has saved the row
+                        ' This is the concurrency check. SqlSelect reads TSTAMP as INT and the
+                        ' column is cast to INT here too, so the update only matches if nobody has saved the row
                         ' since it was loaded. For example, a row loaded with TSTAMP 1500 and then
                         ' saved by another user no longer matches, and zero rows are affected.
-                        stSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        stSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 
                         ' This is added before ParametrosSqlCommand. The UPDATE gets
                         ' @COD_TERMO_BOLETIM from there because the code is set.

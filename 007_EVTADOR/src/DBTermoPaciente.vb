@@ -581,8 +581,8 @@ Public Class DBTermoPaciente
         sb.Append("	,COD_TERMO_BOLETIM ")
         sb.Append("	,COD_TERMO_PACIENTE ")
         sb.Append("	,DATAHORA ")
-        ' TSTAMP is cast to INT so it fits obj._Tstamp, which is an Integer. Salva casts it
-        ' back to TIMESTAMP for the optimistic-lock comparison.
+        ' TSTAMP is cast to INT so it fits obj._Tstamp, which is an Integer. Salva compares it
+        ' in the same INT form for the optimistic-lock comparison.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         ' Every filter in MontaFiltros refers to alias P, so this alias must stay as it is.
         sb.Append("FROM	TERMOS_PACIENTES P ")
@@ -693,9 +693,9 @@ Public Class DBTermoPaciente
                         sb.Append("	,DATAHORA = @DATAHORA ")
                         sb.Append("WHERE	COD_TERMO_PACIENTE = @COD_TERMO_PACIENTE ")
                         ' Optimistic lock: the row is updated only if its TSTAMP still equals
-                        ' the value read by SqlSelect. That value comes back as INT and is
-                        ' cast back here for the comparison.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        ' the value read by SqlSelect. That value comes back as INT, so the
+                        ' column is cast to INT here for the comparison.
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

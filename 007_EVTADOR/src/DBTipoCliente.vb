@@ -723,11 +723,11 @@ Public Class DBTipoCliente
                         sSQL.Append("	,HABILITA_ABA_FATURAMENTO = @HABILITA_ABA_FATURAMENTO ")
                         sSQL.Append("	,ENVIAR_TERMO = @ENVIAR_TERMO ")
                         sSQL.Append("WHERE	COD_TIPO_CL = @COD_TIPO_CL ")
-                        ' Optimistic concurrency: TSTAMP was read as INT by SqlSelect and is cast
-                        ' back to TIMESTAMP here, so the row matches only if nobody changed it
+                        ' Optimistic concurrency: TSTAMP was read as INT by SqlSelect and the column
+                        ' is cast to INT here too, so the row matches only if nobody changed it
                         ' since it was loaded. A concurrent change or delete makes the update hit
                         ' zero rows.
-                        sSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If

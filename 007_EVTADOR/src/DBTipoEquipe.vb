@@ -412,7 +412,7 @@ Public Class DBTipoEquipe
 		sql.Append("	,MEDICALIZADA ")
 		sql.Append("	,NOME ")
 		sql.Append(" , PCNES ")
-		' Cast to INT so the value fits _Tstamp; Salva casts it back for the concurrency check.
+		' Cast to INT so the value fits _Tstamp; Salva compares it as INT for the concurrency check.
 		sql.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sql.Append("FROM	TIPOS_EQUIPES P ")
 
@@ -541,9 +541,9 @@ Public Class DBTipoEquipe
 						sSQL.Append("WHERE	COD_TIPO_EQUIPE = @COD_TIPO_EQUIPE ")
 						' Optimistic concurrency check. The row is updated only if its TSTAMP
 						' still equals the value read by SqlSelect, which was cast to INT there
-						' and is cast back here. If another save changed the row since it was
+						' as the column is here. If another save changed the row since it was
 						' loaded, no row matches.
-						sSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 
 					End If

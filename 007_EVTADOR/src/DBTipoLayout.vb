@@ -886,7 +886,7 @@ Public Class DBTipoLayout
         sb.Append("SELECT" & Chr(9) & "ATIVO ")
         sb.Append(Chr(9) & ",COD ")
         sb.Append(Chr(9) & ",NOME ")
-        ' TSTAMP is read as INT and converted back with CAST(@TSTAMP AS TIMESTAMP) in the update
+        ' TSTAMP is read as INT and compared with CAST([TSTAMP] AS INT) in the update
         ' of Salva. The two casts must change together, or the concurrency check in Salva never
         ' matches.
         sb.Append(Chr(9) & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
@@ -1050,7 +1050,7 @@ Public Class DBTipoLayout
                     sb.Append(Chr(9)).Append(",ULTIMA_ALTERACAO = GETDATE() ")
                     sb.Append("WHERE").Append(Chr(9)).Append("COD = @COD ")
                     oFld.Parameters.AddWithValue("@COD", obj._Cod.Value)
-                    sb.Append("AND").Append(Chr(9)).Append("CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                    sb.Append("AND").Append(Chr(9)).Append("@TSTAMP = CAST([TSTAMP] AS INT) ")
                     oFld.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                 End If
 

@@ -325,7 +325,7 @@ Public Class DBTipoOrcamento
         sSql.Append(vbTab & "," & "P.NOME ")
         sSql.Append(vbTab & "," & "P.VALOR_ORCADO ")
         sSql.Append(vbTab & "," & "P.RESPONSAVEL_PGTO ")
-        ' The row version is read as INT and Salva casts it back to TIMESTAMP to compare it, so
+        ' The row version is read as INT and Salva compares it in that INT form, so
         ' _Tstamp must be kept as it was loaded.
         sSql.Append(vbTab & "," & "CAST(P.TSTAMP AS INT) AS [TSTAMP] ")
         sSql.Append("FROM" & vbTab & "TIPOS_ORCAMENTO P ")
@@ -440,7 +440,7 @@ Public Class DBTipoOrcamento
                     ' The update matches only if the row still has the version that was loaded.
                     ' Zero affected rows therefore means the row was changed or deleted since
                     ' then, and that is reported as WDadoAlteradoM.
-                    sSql.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                    sSql.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                     ' @TSTAMP is added before ParametrosSqlCommand and is not included in the
                     ' later Clear, so it belongs only to this statement.
                     dCmd.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)

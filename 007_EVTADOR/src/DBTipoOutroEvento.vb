@@ -290,7 +290,7 @@ Public Class DBTipoOutroEvento
 
         sb.Append("SELECT	COD_TPOE ")
         sb.Append("	,NOME ")
-        ' The value is returned as INT and cast back to TIMESTAMP by the update in Salva.
+        ' The value is returned as INT and compared as INT by the update in Salva.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	TIPOS_OUTRO_EVENTO ")
 
@@ -369,10 +369,10 @@ Public Class DBTipoOutroEvento
                         Sb.Append("UPDATE TIPOS_OUTRO_EVENTO SET ")
                         Sb.Append("	NOME = @NOME ")
                         Sb.Append("WHERE	COD_TPOE = @COD_TPOE ")
-                        ' TSTAMP was read as INT in SqlSelect and is cast back to TIMESTAMP
+                        ' TSTAMP was read as INT in SqlSelect and the column is cast to INT
                         ' here. The update matches only while the stored value still equals
                         ' the one loaded into obj.
-                        Sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        Sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If

@@ -1027,8 +1027,8 @@ Friend BOTipoSocorro
         sb.Append(vbTab & ", DESCRICAO ")
         sb.Append(vbTab & ", SELECIONAR_REG_LOCAL ")
         sb.Append(vbTab & ", SELECIONAR_REG_TELEFONE ")
-        ' TSTAMP is returned as INT so it fits the object's field. Salva casts it back to
-        ' TIMESTAMP for its concurrency check, and InfoDados and the Timestamp filter use the same
+        ' TSTAMP is returned as INT so it fits the object's field. Salva compares it as
+        ' INT for its concurrency check, and InfoDados and the Timestamp filter use the same
         ' cast.
         sb.Append(vbTab & ", CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append(vbTab & ", VISUALIZAR_REG_LOCAL ")
@@ -1179,11 +1179,11 @@ Friend BOTipoSocorro
                     SQL.Append(" , PCNES = @PCNES ")
                     SQL.Append("WHERE" & vbTab & "COD_TS = @COD_TS ")
                     ' Optimistic concurrency check. The UPDATE matches only if TSTAMP still equals
-                    ' the value CarregaDR read. SqlSelect returned that value cast to INT, so it
-                    ' is cast back to TIMESTAMP here. If another session changed the row since it
+                    ' the value CarregaDR read. SqlSelect returned that value cast to INT, so the
+                    ' column is cast to INT here too. If another session changed the row since it
                     ' was loaded, no row matches and the zero-count branch below reports
                     ' WDadoAlteradoM.
-                    SQL.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                    SQL.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                     cmdUpdIns.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                 End If
 

@@ -731,7 +731,7 @@ Public Class DBUsuario
                         sqlstr.Append("	,LOGIN = @LOGIN ")
                         sqlstr.Append("	,SENHA = @SENHA ")
                         sqlstr.Append("WHERE	COD_USUARIO = @COD_USUARIO ")
-                        sqlstr.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sqlstr.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         oCmd.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

@@ -485,7 +485,7 @@ Public Class DBUsuarioLogado
 
     ''' <summary>
     ''' The alias P is required by the P. prefixes in MontaFiltros. TSTAMP is cast to INT so that
-    ''' CarregaDR reads an Integer and Salva can cast it back.
+    ''' CarregaDR reads an Integer and Salva can compare it as INT.
     ''' </summary>
     Protected Shared Function SqlSelect() As String
         Dim sb As New System.Text.StringBuilder
@@ -583,10 +583,10 @@ Public Class DBUsuarioLogado
                         sql.Append("	,DATAHORA = @DATAHORA ")
                         sql.Append("WHERE	COD_USUARIO_LOGADO = @COD_USUARIO_LOGADO ")
                         .Parameters.AddWithValue("@COD_USUARIO_LOGADO", obj._CodUsuarioLogado.Value)
-                        ' Optimistic concurrency check. TSTAMP was read as INT by SqlSelect, so it
-                        ' is cast back here. If the row changed after it was loaded, the stamp no
+                        ' Optimistic concurrency check. TSTAMP was read as INT by SqlSelect, so the
+                        ' column is cast to INT here. If the row changed after it was loaded, the stamp no
                         ' longer matches and the UPDATE affects zero rows.
-                        sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     If obj._CodUsuario IsNot Nothing Then

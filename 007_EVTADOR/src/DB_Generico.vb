@@ -166,7 +166,7 @@ Public MustInherit Class DB_Generico
                     cmd.CommandText = $"UPDATE {NomeDaTabela} SET {String.Join(", ", colunas.Select(Function(c, i) $"{c} = {valores(i)}"))} WHERE {CampoChavePrimaria.Coluna} = @{CampoChavePrimaria.Propriedade}"
                     cmd.Parameters.AddWithValue("@" & CampoChavePrimaria.Propriedade, chave)
                     If CampoTimeStamp IsNot Nothing Then
-                        cmd.CommandText &= $" AND CAST(@{CampoTimeStamp.Propriedade} AS TIMESTAMP) = [{CampoTimeStamp.Coluna}]"
+                        cmd.CommandText &= $" AND @{CampoTimeStamp.Propriedade} = CAST([{CampoTimeStamp.Coluna}] AS INT)"
                         cmd.Parameters.AddWithValue("@" & CampoTimeStamp.Propriedade, If(ValorBO(bo, CampoTimeStamp), DBNull.Value))
                     End If
                 End If

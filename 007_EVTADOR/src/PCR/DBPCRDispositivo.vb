@@ -392,8 +392,8 @@ Namespace PCR
             sb.Append(", INSTALACAO")
             sb.Append(", IDENTIFICADOR")
             sb.Append(", FCM_REGISTRATION")
-            ' TSTAMP is exposed as INT so the business object can hold it. Salva casts it back for
-            ' the concurrency check.
+            ' TSTAMP is exposed as INT so the business object can hold it. Salva compares it as INT
+            ' for the concurrency check.
             sb.Append(", CAST([TSTAMP] AS INT) AS [TSTAMP] ")
             sb.Append("FROM	PCR_DISPOSITIVOS P ")
 
@@ -530,7 +530,7 @@ Namespace PCR
                             oSQL.Append(", IDENTIFICADOR = @IDENTIFICADOR")
                             oSQL.Append(", FCM_REGISTRATION = @FCM_REGISTRATION")
                             oSQL.Append(" WHERE	COD_PCR_DISPOSITIVO = @COD_PCR_DISPOSITIVO ")
-                            oSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                            oSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                             ' @TSTAMP is added only on the update path, before
                             ' ParametrosSqlCommand adds the column parameters. An insert sends no
                             ' timestamp and gets one from the server.

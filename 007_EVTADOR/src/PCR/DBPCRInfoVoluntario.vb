@@ -324,8 +324,8 @@ Public Class DBPCRInfoVoluntario
 		sb.Append(", NOME")
 		sb.Append(", NUMERO_CONSELHO")
 		sb.Append(", SITUACAO")
-		' The stamp is read as INT so it fits the object's field. Salva casts it back for its
-		' check.
+		' The stamp is read as INT so it fits the object's field. Salva compares it as INT
+		' for its check.
 		sb.Append(", CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sb.Append("FROM	PCR_INFO_VOLUNTARIOS P ")
 
@@ -486,9 +486,9 @@ Public Class DBPCRInfoVoluntario
 						Sql.Append(" WHERE	COD_PCR_INFO_VOLUNTARIO = @COD_PCR_INFO_VOLUNTARIO ")
 						' The timestamp guard makes the update touch zero rows when someone else
 						' changed or deleted the row since it was loaded. The stamp was read as
-						' INT by SqlSelect and is cast back here to compare it with the stored
-						' value.
-						Sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						' INT by SqlSelect and compared here with the stored value cast the
+						' same way.
+						Sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 					ParametrosSqlCommand(oCmd, obj)

@@ -269,7 +269,7 @@ Public Class DBPCRPacienteVoluntario
         sb.Append(", COD_PCR_VOLUNTARIO")
         sb.Append(", DATAHORA")
         sb.Append(", SITUACAO")
-        ' The stamp is read as INT so it fits the object's field. Salva casts it back to TIMESTAMP
+        ' The stamp is read as INT so it fits the object's field. Salva compares it as INT
         ' for its concurrency check.
         sb.Append(", CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	PCR_PACIENTES_VOLUNTARIOS P ")
@@ -344,7 +344,7 @@ Public Class DBPCRPacienteVoluntario
                         sb.Append(" WHERE	COD_PCR_PACIENTE_VOLUNTARIO = @COD_PCR_PACIENTE_VOLUNTARIO ")
                         ' Optimistic check: the update matches only while the row still carries
                         ' the stamp obj was loaded with.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If

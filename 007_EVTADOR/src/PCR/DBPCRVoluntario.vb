@@ -460,7 +460,7 @@ Public Class DBPCRVoluntario
 		sb.Append(", EMAIL")
 		sb.Append(", CONSELHO")
 		sb.Append(", NUMERO_CONSELHO")
-		' TSTAMP is carried as INT. Salva casts it back to TIMESTAMP for its concurrency check,
+		' TSTAMP is carried as INT. Salva compares it as INT for its concurrency check,
 		' and the Timestamp filter compares in the same INT form.
 		sb.Append(", CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sb.Append("FROM	PCR_VOLUNTARIOS P ")
@@ -613,7 +613,7 @@ Public Class DBPCRVoluntario
 						' Optimistic concurrency check. The UPDATE matches only while the row's
 						' TSTAMP still equals the INT form that SqlSelect loaded into _Tstamp. If
 						' anyone else saved the row in between, no row is updated.
-						sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 

@@ -500,9 +500,9 @@ Public Class DBSAPHGestaoAcesso
                         sql.Append("WHERE	COD_GESTAO_ACESSO = @COD_GESTAO_ACESSO ")
                         ' Optimistic concurrency: the row is updated only if its TSTAMP still
                         ' equals the value loaded through SqlSelect, which casts it to INT. The
-                        ' parameter is cast back to TIMESTAMP for this comparison, so both casts
+                        ' column is cast to INT the same way for this comparison, so both casts
                         ' must stay in step.
-                        sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@COD_GESTAO_ACESSO", obj._CodGestaoAcesso.Value)
                         ' _Tstamp is filled only by a load. On an object that was never loaded,
                         ' .Value throws; the error is wrapped and an owned transaction is rolled

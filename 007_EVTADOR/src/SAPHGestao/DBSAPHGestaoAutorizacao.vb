@@ -290,8 +290,8 @@ Public Class DBSAPHGestaoAutorizacao
 		sb.Append("	,DETALHES_AUTORIZACAO ")
 		sb.Append("	,INSTALACAO ")
 		sb.Append("	,SITUACAO ")
-		' TSTAMP is cast to INT so it fits the object's Integer? field. Salva casts it back to
-		' TIMESTAMP for the comparison, so both casts must stay in step.
+		' TSTAMP is cast to INT so it fits the object's Integer? field. Salva casts the column
+		' to INT too for the comparison, so both casts must stay in step.
 		sb.Append("	,CAST(P.[TSTAMP] AS INT) AS [TSTAMP] ")
 		sb.Append("FROM	GESTAO_AUTORIZACOES P ")
 		Return sb.ToString
@@ -406,10 +406,10 @@ Public Class DBSAPHGestaoAutorizacao
 						sb.Append("	,SITUACAO = @SITUACAO ")
 						sb.Append("WHERE	COD_GESTAO_AUTORIZACAO = @COD_GESTAO_AUTORIZACAO ")
 						' Optimistic concurrency: the row is updated only if its TSTAMP still
-						' matches the value read by SqlSelect, cast back from the INT the object
+						' matches, cast to INT, the value read by SqlSelect that the object
 						' holds. If another user changed or deleted the row meanwhile, no row
 						' matches and ExecuteNonQuery returns 0.
-						sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@COD_GESTAO_AUTORIZACAO", obj._CodGestaoAutorizacao.Value)
 						' The update path needs _Tstamp. An object just inserted by this method
 						' gets only its code, not a timestamp, so it must be reloaded before it

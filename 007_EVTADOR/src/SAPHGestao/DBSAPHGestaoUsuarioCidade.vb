@@ -352,7 +352,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 		sSQL.Append("SELECT	COD_USUARIO ")
 		sSQL.Append("	,COD_USUARIO_CIDADE ")
 		sSQL.Append("	,COD_CIDADE ")
-		' TSTAMP is read as INT to fit the object. Salva casts it back to TIMESTAMP in its UPDATE,
+		' TSTAMP is read as INT to fit the object. Salva casts the column to INT in its UPDATE,
 		' so both casts must change together.
 		sSQL.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sSQL.Append("FROM	GESTAO_USUARIOS_CIDADES P ")
@@ -444,7 +444,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 						.Parameters.AddWithValue("@COD_USUARIO_CIDADE", obj._CodUsuarioCidade.Value)
 						' Optimistic check: if the row was changed or removed since it was loaded,
 						' no row matches and zero rows are reported.
-						sSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 					' NULL is sent with an explicit Int type, since there is no value to infer the

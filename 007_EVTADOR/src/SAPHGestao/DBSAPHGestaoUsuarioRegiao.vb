@@ -320,8 +320,8 @@ Namespace SAPHGestao
             sb.Append("SELECT	COD_USUARIO ")
             sb.Append("	,COD_USUARIO_REGIAO ")
             sb.Append("	,COD_REGIAO ")
-            ' The rowversion is carried as an INT in the business object and turned back with
-            ' CAST(@TSTAMP AS TIMESTAMP) in Salva's UPDATE check.
+            ' The rowversion is carried as an INT in the business object and compared with
+            ' CAST([TSTAMP] AS INT) in Salva's UPDATE check.
             sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
             sb.Append("FROM	GESTAO_USUARIOS_REGIOES P ")
 
@@ -404,7 +404,7 @@ Namespace SAPHGestao
                             ' Optimistic concurrency: the update matches only while the row still
                             ' has the stamp that was loaded. A row changed or deleted by someone
                             ' else since then affects zero rows.
-                            sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                            sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                             .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                         End If
                         If obj._CodUsuario.HasValue Then

@@ -337,8 +337,8 @@ Namespace SAPHGestao
             sm.Append("SELECT	COD_USUARIO ")
             sm.Append("	,COD_USUARIO_SERVICO ")
             sm.Append("	,COD_SERVICO ")
-            ' TSTAMP is cast to INT so it fits the Integer _Tstamp, and Salva casts it back to
-            ' TIMESTAMP for its update check.
+            ' TSTAMP is cast to INT so it fits the Integer _Tstamp, and Salva compares it as
+            ' INT for its update check.
             sm.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
             sm.Append("FROM	GESTAO_USUARIOS_SERVICOS P ")
 
@@ -425,9 +425,9 @@ Namespace SAPHGestao
                             sm.Append("	,COD_SERVICO = @COD_SERVICO ")
                             sm.Append("WHERE	COD_USUARIO_SERVICO = @COD_USUARIO_SERVICO ")
                             .Parameters.AddWithValue("@COD_USUARIO_SERVICO", obj._CodUsuarioServico.Value)
-                            ' TSTAMP is read as INT in SqlSelect and cast back here, so the row is
+                            ' TSTAMP is read as INT in SqlSelect and compared as INT here, so the row is
                             ' updated only if it still carries the stamp that was loaded with it.
-                            sm.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                            sm.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                             .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                         End If
                         If Not obj._CodUsuario Is Nothing Then

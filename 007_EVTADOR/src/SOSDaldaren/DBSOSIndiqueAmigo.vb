@@ -61,8 +61,8 @@ Public Class DBSOSIndiqueAmigo
         sbReturn.Append("SELECT	COD_INDIQUE_AMIGO ")
         sbReturn.Append("	,IMAGEM ")
         sbReturn.Append("	,TEXTO ")
-        ' TSTAMP is the row version read as an int. Salva and Remove cast it back to TIMESTAMP to
-        ' compare it with the stored row.
+        ' TSTAMP is the row version read as an int. Salva and Remove compare it as INT
+        ' with with the stored row.
         sbReturn.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sbReturn.Append("FROM	SOS_INDIQUE_UM_AMIGO P ")
         Return sbReturn.ToString
@@ -145,7 +145,7 @@ Public Class DBSOSIndiqueAmigo
                         SQL.Append("	IMAGEM = @IMAGEM ")
                         SQL.Append("	,TEXTO = @TEXTO ")
                         SQL.Append("WHERE	COD_INDIQUE_AMIGO = @COD_INDIQUE_AMIGO ")
-                        SQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        SQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 
@@ -249,7 +249,7 @@ Public Class DBSOSIndiqueAmigo
                     SQL.Append("DELETE FROM SOS_INDIQUE_UM_AMIGO ")
                     SQL.Append("WHERE	COD_INDIQUE_AMIGO = @COD_INDIQUE_AMIGO ")
                     .Parameters.AddWithValue("@COD_INDIQUE_AMIGO", obj._CodIndiqueAmigo.Value)
-                    SQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                    SQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                     .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     .CommandText = SQL.ToString
                     .ExecuteNonQuery()

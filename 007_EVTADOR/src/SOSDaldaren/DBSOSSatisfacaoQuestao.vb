@@ -280,7 +280,7 @@ Public Class DBSOSSatisfacaoQuestao
         sb.Append("	,COD_SATISFACAO_QUESTAO ")
         sb.Append("	,NOME ")
         sb.Append("	,ORDEM ")
-        ' TSTAMP is cast to INT so it fits obj._Tstamp. Salva casts it back to TIMESTAMP for the
+        ' TSTAMP is cast to INT so it fits obj._Tstamp. Salva compares it as INT for the
         ' concurrency check.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	SOS_SATISFACAO_QUESTOES P ")
@@ -351,10 +351,10 @@ Public Class DBSOSSatisfacaoQuestao
                         SQL.Append("	,NOME = @NOME ")
                         SQL.Append("	,ORDEM = @ORDEM ")
                         SQL.Append("WHERE	COD_SATISFACAO_QUESTAO = @COD_SATISFACAO_QUESTAO ")
-                        ' Optimistic concurrency. TSTAMP was read as INT by SqlSelect and is cast
-                        ' back to TIMESTAMP here. If the row was changed since it was loaded, this
+                        ' Optimistic concurrency. TSTAMP was read as INT by SqlSelect and the column
+                        ' is cast to INT here too. If the row was changed since it was loaded, this
                         ' matches no row, and the zero-row check below raises WDadoAlteradoM.
-                        SQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        SQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     ParametrosSqlCommand(oCmd, obj)

@@ -427,8 +427,8 @@ Public Class DBSOSSatisfacaoResposta
         sb.Append(vbTab + ",COD_SATISFACAO_RESPOSTA ")
         sb.Append(vbTab + ",COMENTARIO ")
         sb.Append(vbTab + ",DATAHORA ")
-        ' TSTAMP is read as INT so it fits in _Tstamp. Salva casts that value back to TIMESTAMP
-        ' when it compares it in the UPDATE.
+        ' TSTAMP is read as INT so it fits in _Tstamp. Salva compares that value as INT
+        ' in the UPDATE.
         sb.Append(vbTab + ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM" + vbTab + "SOS_SATISFACAO_RESPOSTAS P ")
         Return sb.ToString
@@ -536,7 +536,7 @@ Public Class DBSOSSatisfacaoResposta
                         ' load time. If another save changed the row since, or the row was
                         ' deleted, no row is affected and the check below reports it as changed
                         ' data.
-                        sb.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

@@ -524,8 +524,8 @@ Namespace SOSDaldaren
             sb.Append("SELECT	COD_SATISFACAO_QUESTAO ")
             sb.Append("	,COD_SATISFACAO_RESPOSTA ")
             sb.Append("	,COD_SATISFACAO_RESPOSTA_ITEM ")
-            ' TSTAMP is returned as INT to fit obj._Tstamp, and Salva casts it back to TIMESTAMP
-            ' to compare.
+            ' TSTAMP is returned as INT to fit obj._Tstamp, and Salva compares it as INT
+            ' too.
             sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
             sb.Append("	,VALOR ")
             sb.Append("FROM	SOS_SATISFACAO_RESPOSTAS_ITENS P ")
@@ -627,11 +627,11 @@ Namespace SOSDaldaren
                             oSql.Append("	,VALOR = @VALOR ")
                             oSql.Append("WHERE	COD_SATISFACAO_RESPOSTA_ITEM = @COD_SATISFACAO_RESPOSTA_ITEM ")
                             .Parameters.AddWithValue("@COD_SATISFACAO_RESPOSTA_ITEM", obj._CodSatisfacaoRespostaItem.Value)
-                            ' The select returns TSTAMP cast to INT, so the loaded value is cast
-                            ' back to TIMESTAMP for this comparison. If the row was changed or
+                            ' The select returns TSTAMP cast to INT, so the column is cast to INT
+                            ' too for this comparison. If the row was changed or
                             ' deleted since it was loaded, no row matches and the zero-count
                             ' branch below reports it.
-                            oSql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                            oSql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                             .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                         End If
 

@@ -521,7 +521,7 @@ Public Class DBTerceirizada
                 Case Else
                     ApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabTERCEIRIZADASSingular")), ex)
             End Select
-            If Not exTrans Then
+            If Not exTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -531,7 +531,7 @@ Public Class DBTerceirizada
             Throw ApplicationException
         Catch ex As Exception
             ApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabTERCEIRIZADASSingular")), ex)
-            If Not exTrans Then
+            If Not exTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -625,14 +625,14 @@ Public Class DBTerceirizada
                 Case Else
                     ApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTERCEIRIZADASSingular")), ex)
             End Select
-            If Not exTrans Then
+            If Not exTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             ApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTERCEIRIZADASSingular")), ex)
-            If Not exTrans Then
+            If Not exTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -445,7 +445,7 @@ ByVal ValorLocal As String,
 			Else
 				oexcpt = New ApplicationException("Erro durante a gravação do item de tradutor terceirizada. ", ex)
 			End If
-			If bExternalTrans = False Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -453,7 +453,7 @@ ByVal ValorLocal As String,
 			Throw oexcpt
 		Catch ex As Exception
 			oexcpt = New ApplicationException("Erro durante a gravação do item de tradutor terceirizada. ", ex)
-			If bExternalTrans = False Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -522,14 +522,14 @@ ByVal ValorLocal As String,
 			Else
 				oexcpt = New ApplicationException("Erro durante a remoção do item de tradutor terceirizada. ", ex)
 			End If
-			If bExternalTrans = False Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oexcpt = New ApplicationException("Erro durante a remoção do item de tradutor terceirizada. ", ex)
-			If bExternalTrans = False Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -609,14 +609,14 @@ ByVal ValorLocal As String,
 			Else
 				oexcpt = New ApplicationException("Erro durante a remoção do item de tradutor terceirizada. ", ex)
 			End If
-			If bExternalTrans = False Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oexcpt = New ApplicationException("Erro durante a remoção do item de tradutor terceirizada. ", ex)
-			If bExternalTrans = False Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -710,7 +710,7 @@ Public Class DBTermoAssinatura
                                                                 ML.Valor("TabTERMOS_ASSINATURASSingular")), ex)
             End If
 
-            If Not bHasInTrans Then
+            If Not bHasInTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -723,7 +723,7 @@ Public Class DBTermoAssinatura
             e = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"),
                                                         ML.Valor("TabTERMOS_ASSINATURASSingular")), ex)
 
-            If Not bHasInTrans Then
+            If Not bHasInTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -808,7 +808,7 @@ Public Class DBTermoAssinatura
                                                            ML.Valor("TabTERMOS_ASSINATURASSingular")), ex)
             End If
 
-            If Not bInternalTrans Then
+            If Not bInternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -817,7 +817,7 @@ Public Class DBTermoAssinatura
         Catch ex As Exception
             e = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                                                        ML.Valor("TabTERMOS_ASSINATURASSingular")), ex)
-            If Not bInternalTrans Then
+            If Not bInternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -651,7 +651,7 @@ Public Class DBTermoBoletim
             Else
                 excecao = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTERMOS_BOLETIMSingular")), eSql)
             End If
-            If Not TemTransExterna Then
+            If Not TemTransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -659,7 +659,7 @@ Public Class DBTermoBoletim
             Throw excecao
         Catch excecao_Generica As Exception
             excecao = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTERMOS_BOLETIMSingular")), excecao_Generica)
-            If Not TemTransExterna Then
+            If Not TemTransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -763,14 +763,14 @@ Public Class DBTermoBoletim
             Else
                 excecao = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTERMOS_BOLETIMSingular")), eSql)
             End If
-            If Not TemTransExterna Then
+            If Not TemTransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch e As Exception
             excecao = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTERMOS_BOLETIMSingular")), e)
-            If Not TemTransExterna Then
+            If Not TemTransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -745,7 +745,7 @@ Public Class DBTermoPaciente
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTERMOS_PACIENTESSingular")), sqlex)
             End If
-            If Not bInternalTrans Then
+            If Not bInternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -753,7 +753,7 @@ Public Class DBTermoPaciente
             Throw oEx
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTERMOS_PACIENTESSingular")), ex)
-            If Not bInternalTrans Then
+            If Not bInternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -824,14 +824,14 @@ Public Class DBTermoPaciente
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTERMOS_PACIENTESSingular")), sqlex)
             End If
-            If Not bInternalTrans Then
+            If Not bInternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTERMOS_PACIENTESSingular")), ex)
-            If Not bInternalTrans Then
+            If Not bInternalTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

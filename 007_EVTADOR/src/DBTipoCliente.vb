@@ -865,7 +865,7 @@ Public Class DBTipoCliente
                                     ex)
 			End If
 
-			If (bTransacaoPropria) Then
+			If (bTransacaoPropria) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -879,7 +879,7 @@ Public Class DBTipoCliente
                                     String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTIPOS_CLIENTESSingular")),
                                     ex)
 
-			If (bTransacaoPropria) Then
+			If (bTransacaoPropria) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -991,7 +991,7 @@ Public Class DBTipoCliente
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_CLIENTESSingular")), ex)
             End If
 
-            If (bTransacaoPropria) Then
+            If (bTransacaoPropria) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1000,7 +1000,7 @@ Public Class DBTipoCliente
         Catch ex As Exception
             oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_CLIENTESSingular")), ex)
 
-            If (bTransacaoPropria) Then
+            If (bTransacaoPropria) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -646,7 +646,7 @@ Public Class DBTipoEquipe
 			Else
 				oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTIPOS_EQUIPESSingular")), ex)
 			End If
-			If Not bTransLocal Then
+			If Not bTransLocal AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -656,7 +656,7 @@ Public Class DBTipoEquipe
 
 		Catch ex As Exception
 			oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTIPOS_EQUIPESSingular")), ex)
-			If Not bTransLocal Then
+			If Not bTransLocal AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -750,14 +750,14 @@ Public Class DBTipoEquipe
 			Else
 				oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_EQUIPESSingular")), ex)
 			End If
-			If Not bTransLocal Then
+			If Not bTransLocal AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_EQUIPESSingular")), ex)
-			If Not bTransLocal Then
+			If Not bTransLocal AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

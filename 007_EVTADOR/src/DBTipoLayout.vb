@@ -1158,7 +1158,7 @@ Public Class DBTipoLayout
             ' SQL errors 2601 (duplicate key in a unique index) and 2627 (unique or primary key
             ' constraint) are reported as an already registered Nome. The internal transaction is
             ' rolled back in either case, and an external one is left to the caller.
-            If Not bPrimitiva Then
+            If Not bPrimitiva AndAlso Trans IsNot Nothing Then
                 '
                 ' Se a transação é interna, cancela, libera e apaga a transação
                 '
@@ -1175,7 +1175,7 @@ Public Class DBTipoLayout
             '
             oEx = New ApplicationException( _
                 "Erro durante a gravação do Layout. ", ex)
-            If Not bPrimitiva Then
+            If Not bPrimitiva AndAlso Trans IsNot Nothing Then
                 '
                 ' Se a transação é interna, cancela, libera e apaga a transação
                 '
@@ -1283,7 +1283,7 @@ finalizar:
             ' SQL error 547 is the error for a statement that conflicts with a constraint, which
             ' covers FOREIGN KEY and CHECK constraints. It is reported as the layout still being
             ' referenced.
-            If Not bPrimitiva Then
+            If Not bPrimitiva AndAlso Trans IsNot Nothing Then
                 '
                 ' Se a transação é interna, cancela, libera e apaga a transação
                 '
@@ -1297,7 +1297,7 @@ finalizar:
             '
             oEx = New ApplicationException( _
                 "Erro durante a remoção do Layout. ", ex)
-            If Not bPrimitiva Then
+            If Not bPrimitiva AndAlso Trans IsNot Nothing Then
                 '
                 ' Se a transação é interna, cancela, libera e apaga a transação
                 '

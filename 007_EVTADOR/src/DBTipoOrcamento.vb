@@ -540,7 +540,7 @@ Public Class DBTipoOrcamento
             End If
 
             'rollback
-            If bTransExt = False Then
+            If bTransExt = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -553,7 +553,7 @@ Public Class DBTipoOrcamento
             errException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTipoOrcamentoSingular")), ex)
 
             'rollback
-            If bTransExt = False Then
+            If bTransExt = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -649,7 +649,7 @@ Public Class DBTipoOrcamento
             End If
 
             'rollback
-            If bTransExt = False Then
+            If bTransExt = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -657,7 +657,7 @@ Public Class DBTipoOrcamento
         Catch ex As System.Exception
             errException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTipoOrcamentoSingular")), ex)
             'rollback
-            If bTransExt = False Then
+            If bTransExt = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -467,7 +467,7 @@ Public Class DBTipoOutroEvento
                     ML.Valor("TabTIPOS_OUTRO_EVENTOSingular")), ex)
             End If
 
-            If Not (bLocalTrans) Then
+            If Not (bLocalTrans) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -478,7 +478,7 @@ Public Class DBTipoOutroEvento
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                 ML.Valor("TabTIPOS_OUTRO_EVENTOSingular")), ex)
 
-            If Not (bLocalTrans) Then
+            If Not (bLocalTrans) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -569,7 +569,7 @@ Public Class DBTipoOutroEvento
                     ML.Valor("TabTIPOS_OUTRO_EVENTOSingular")), ex)
             End If
 
-            If Not (bLocalTrans) Then
+            If Not (bLocalTrans) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -580,7 +580,7 @@ Public Class DBTipoOutroEvento
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                 ML.Valor("TabTIPOS_OUTRO_EVENTOSingular")), ex)
 
-            If Not (bLocalTrans) Then
+            If Not (bLocalTrans) AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

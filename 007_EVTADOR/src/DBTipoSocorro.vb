@@ -1301,7 +1301,7 @@ Friend BOTipoSocorro
                                                             ML.Valor("TabTIPOS_SOCORROSingular")), _
                                               exp)
             End If
-            If Not bExistTrans Then
+            If Not bExistTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1313,7 +1313,7 @@ Friend BOTipoSocorro
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                                                         ML.Valor("TabTIPOS_SOCORROSingular")), _
                                           exp)
-            If Not bExistTrans Then
+            If Not bExistTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1411,14 +1411,14 @@ Friend BOTipoSocorro
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_SOCORROSingular")), exp)
             End If
-            If Not bExistTrans Then
+            If Not bExistTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch exp As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_SOCORROSingular")), exp)
-            If Not bExistTrans Then
+            If Not bExistTrans AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -812,7 +812,7 @@ Public Class DBUsuario
             Else
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabUSUARIOSSingular")), oE)
             End If
-            If blnUseTrans = False Then
+            If blnUseTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -822,7 +822,7 @@ Public Class DBUsuario
 
 		Catch exc As Exception
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabUSUARIOSSingular")), exc)
-            If blnUseTrans = False Then
+            If blnUseTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -907,14 +907,14 @@ FIM:
             Else
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabUSUARIOSSingular")), oE)
             End If
-            If blnUseTrans = False Then
+            If blnUseTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch exc As Exception
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabUSUARIOSSingular")), exc)
-            If blnUseTrans = False Then
+            If blnUseTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

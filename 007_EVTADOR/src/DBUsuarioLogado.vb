@@ -644,7 +644,7 @@ Public Class DBUsuarioLogado
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), _
                             ML.Valor("TabUSUARIOS_LOGADOSSingular")), exSQL)
             End If
-            If Not bTransLocal Then
+            If Not bTransLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -653,7 +653,7 @@ Public Class DBUsuarioLogado
         Catch exDB As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), _
                         ML.Valor("TabUSUARIOS_LOGADOSSingular")), exDB)
-            If Not bTransLocal Then
+            If Not bTransLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -729,7 +729,7 @@ Public Class DBUsuarioLogado
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), _
                             ML.Valor("TabUSUARIOS_LOGADOSSingular")), exSQL)
             End If
-            If Not bTransLocal Then
+            If Not bTransLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -737,7 +737,7 @@ Public Class DBUsuarioLogado
         Catch exDB As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), _
                         ML.Valor("TabUSUARIOS_LOGADOSSingular")), exDB)
-            If Not bTransLocal Then
+            If Not bTransLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

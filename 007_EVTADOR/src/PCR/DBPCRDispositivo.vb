@@ -570,7 +570,7 @@ Namespace PCR
                     oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPCR_DISPOSITIVOSSingular")), ex)
                 End If
 
-                If Not bInTrans Then
+                If Not bInTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -578,7 +578,7 @@ Namespace PCR
                 Throw oErr
             Catch ex As Exception
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPCR_DISPOSITIVOSSingular")), ex)
-                If Not bInTrans Then
+                If Not bInTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -657,14 +657,14 @@ Namespace PCR
                 Else
                     oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPCR_DISPOSITIVOSSingular")), ex)
                 End If
-                If Not bInTrans Then
+                If Not bInTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex As Exception
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPCR_DISPOSITIVOSSingular")), ex)
-                If Not bInTrans Then
+                If Not bInTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing

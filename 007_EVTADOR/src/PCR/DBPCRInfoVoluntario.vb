@@ -523,7 +523,7 @@ Public Class DBPCRInfoVoluntario
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPCR_INFO_VOLUNTARIOSSingular")), dbEx)
 			End If
 
-			If Not bShared Then
+			If Not bShared AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -531,7 +531,7 @@ Public Class DBPCRInfoVoluntario
 			Throw ex
 		Catch Exp As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPCR_INFO_VOLUNTARIOSSingular")), Exp)
-			If Not bShared Then
+			If Not bShared AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -598,14 +598,14 @@ Public Class DBPCRInfoVoluntario
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPCR_INFO_VOLUNTARIOSSingular")), DbEx)
 			End If
 
-			If Not bShared Then
+			If Not bShared AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch Exp As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPCR_INFO_VOLUNTARIOSSingular")), Exp)
-			If Not bShared Then
+			If Not bShared AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -380,7 +380,7 @@ Public Class DBPCRPacienteVoluntario
             Else
                 oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPCR_PACIENTES_VOLUNTARIOSSingular")), ex)
             End If
-            If Not RecursiveCall Then
+            If Not RecursiveCall AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -388,7 +388,7 @@ Public Class DBPCRPacienteVoluntario
             Throw (oExcp)
         Catch ex As Exception
             oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPCR_PACIENTES_VOLUNTARIOSSingular")), ex)
-            If Not RecursiveCall Then
+            If Not RecursiveCall AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -459,14 +459,14 @@ Public Class DBPCRPacienteVoluntario
             Else
                 oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPCR_PACIENTES_VOLUNTARIOSSingular")), ex)
             End If
-            If Not RecursiveCall Then
+            If Not RecursiveCall AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPCR_PACIENTES_VOLUNTARIOSSingular")), ex)
-            If Not RecursiveCall Then
+            If Not RecursiveCall AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

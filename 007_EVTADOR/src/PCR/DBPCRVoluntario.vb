@@ -665,7 +665,7 @@ Public Class DBPCRVoluntario
 			Else
 				ae = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPCR_VOLUNTARIOSSingular")), sqlex)
 			End If
-			If Not (bTransExterna) Then
+			If Not (bTransExterna) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -673,7 +673,7 @@ Public Class DBPCRVoluntario
 			Throw ae
 		Catch ex As Exception
 			ae = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPCR_VOLUNTARIOSSingular")), ex)
-			If Not (bTransExterna) Then
+			If Not (bTransExterna) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -758,14 +758,14 @@ Public Class DBPCRVoluntario
 				ae = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPCR_VOLUNTARIOSSingular")), sqlex)
 			End If
 			' Errors are held in ae and thrown only after the connection is released below.
-			If Not (bTransExterna) Then
+			If Not (bTransExterna) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			ae = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPCR_VOLUNTARIOSSingular")), ex)
-			If Not (bTransExterna) Then
+			If Not (bTransExterna) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

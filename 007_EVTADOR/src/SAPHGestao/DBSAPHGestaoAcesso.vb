@@ -558,7 +558,7 @@ Public Class DBSAPHGestaoAcesso
             End If
         Catch ex As SqlException
             bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
-            If Not TransOk Then
+            If Not TransOk AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -566,7 +566,7 @@ Public Class DBSAPHGestaoAcesso
             Throw bvException
         Catch ex As Exception
             bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
-            If Not TransOk Then
+            If Not TransOk AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -645,7 +645,7 @@ Public Class DBSAPHGestaoAcesso
                 bvException = New ApplicationException( _
                        "Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", ex)
             End If
-            If Not TransOk Then
+            If Not TransOk AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -653,7 +653,7 @@ Public Class DBSAPHGestaoAcesso
         Catch ex As Exception
             bvException = New ApplicationException( _
                    "Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", ex)
-            If Not TransOk Then
+            If Not TransOk AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -735,7 +735,7 @@ Public Class DBSAPHGestaoAcesso
             End If
         Catch ex As SqlException
             bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
-            If Not TransOk Then
+            If Not TransOk AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -743,7 +743,7 @@ Public Class DBSAPHGestaoAcesso
             Throw bvException
         Catch ex As Exception
             bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
-            If Not TransOk Then
+            If Not TransOk AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -814,7 +814,7 @@ Public Class DBSAPHGestaoAcesso
             End If
         Catch ex As SqlException
             bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
-            If Not TransOk Then
+            If Not TransOk AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -822,7 +822,7 @@ Public Class DBSAPHGestaoAcesso
             Throw bvException
         Catch ex As Exception
             bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
-            If Not TransOk Then
+            If Not TransOk AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

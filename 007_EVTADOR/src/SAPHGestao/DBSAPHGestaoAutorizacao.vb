@@ -461,7 +461,7 @@ Public Class DBSAPHGestaoAutorizacao
 			End If
 		Catch ex As SqlException
 			appEx = New ApplicationException("Erro durante a gravação em SAPHGestaoAutorizacao. ", ex)
-			If Not bMasterTrans Then
+			If Not bMasterTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -469,7 +469,7 @@ Public Class DBSAPHGestaoAutorizacao
 			Throw appEx
 		Catch ex As Exception
 			appEx = New ApplicationException("Erro durante a gravação em SAPHGestaoAutorizacao. ", ex)
-			If Not bMasterTrans Then
+			If Not bMasterTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -532,14 +532,14 @@ Public Class DBSAPHGestaoAutorizacao
 			Else
 				appEx = New ApplicationException("Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", ex)
 			End If
-			If Not bMasterTrans Then
+			If Not bMasterTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			appEx = New ApplicationException("Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", ex)
-			If Not bMasterTrans Then
+			If Not bMasterTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

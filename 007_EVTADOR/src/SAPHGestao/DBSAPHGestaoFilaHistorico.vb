@@ -549,7 +549,7 @@ Namespace SAPHGestao
 
             Catch DbEx As SqlException
                 oException = New ApplicationException("Erro durante a gravação em SAPHGestaoFilaHistorico. ", DbEx)
-                If Not NewTrans Then
+                If Not NewTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -560,7 +560,7 @@ Namespace SAPHGestao
                 Throw oException
             Catch ex As Exception
                 oException = New ApplicationException("Erro durante a gravação em SAPHGestaoFilaHistorico. ", ex)
-                If Not NewTrans Then
+                If Not NewTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -633,7 +633,7 @@ Namespace SAPHGestao
                 Else
                     oException = New ApplicationException("Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", DbEx)
                 End If
-                If Not NewTrans Then
+                If Not NewTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -641,7 +641,7 @@ Namespace SAPHGestao
                 End If
             Catch ex As Exception
                 oException = New ApplicationException("Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", ex)
-                If Not NewTrans Then
+                If Not NewTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing

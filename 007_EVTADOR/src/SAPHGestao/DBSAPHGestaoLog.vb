@@ -546,7 +546,7 @@ Namespace SAPHGestao
 
             Catch ex As SqlClient.SqlException
                 oException = New System.ApplicationException("Erro durante a gravação em SAPHGestaoLog. ", ex)
-                If (Not bTransControlada) Then
+                If (Not bTransControlada) AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -554,7 +554,7 @@ Namespace SAPHGestao
                 Throw oException
             Catch ex As System.Exception
                 oException = New System.ApplicationException("Erro durante a gravação em SAPHGestaoLog. ", ex)
-                If (Not bTransControlada) Then
+                If (Not bTransControlada) AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -646,14 +646,14 @@ Namespace SAPHGestao
                 Else
                     oException = New ApplicationException("Erro durante a remoção de registro em SAPHGestaoLogs. ", ex)
                 End If
-                If (Not bTransControlada) Then
+                If (Not bTransControlada) AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex As System.Exception
                 oException = New ApplicationException("Erro durante a remoção de registro em SAPHGestaoLogs. ", ex)
-                If (Not bTransControlada) Then
+                If (Not bTransControlada) AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing

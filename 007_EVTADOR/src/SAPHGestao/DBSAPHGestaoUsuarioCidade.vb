@@ -503,7 +503,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 			Else
 				oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), Exc)
 			End If
-			If bInLocalTrans = False Then
+			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -512,7 +512,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 			Throw oAppException
 		Catch Ex As Exception
 			oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), Ex)
-			If bInLocalTrans = False Then
+			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -582,7 +582,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 			Else
 				oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), exSAP)
 			End If
-			If bInLocalTrans = False Then
+			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -590,7 +590,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 
 		Catch ex As Exception
 			oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), ex)
-			If bInLocalTrans = False Then
+			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -658,7 +658,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 			Else
 				oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), exSAP)
 			End If
-			If bInLocalTrans = False Then
+			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -666,7 +666,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 
 		Catch ex As Exception
 			oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), ex)
-			If bInLocalTrans = False Then
+			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -464,7 +464,7 @@ Namespace SAPHGestao
                 Else
                     oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabGESTAO_USUARIOS_REGIOESSingular")), exSQL)
                 End If
-                If (Not bIsInTransaction) Then
+                If (Not bIsInTransaction) AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -472,7 +472,7 @@ Namespace SAPHGestao
                 Throw oException
             Catch ex As Exception
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabGESTAO_USUARIOS_REGIOESSingular")), ex)
-                If (Not bIsInTransaction) Then
+                If (Not bIsInTransaction) AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -536,14 +536,14 @@ Namespace SAPHGestao
                 Else
                     oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_REGIOESSingular")), exSQL)
                 End If
-                If Not bIsInTransaction Then
+                If Not bIsInTransaction AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex As Exception
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_REGIOESSingular")), ex)
-                If Not bIsInTransaction Then
+                If Not bIsInTransaction AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -604,14 +604,14 @@ Namespace SAPHGestao
                 Else
                     oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_REGIOESSingular")), exSQL)
                 End If
-                If Not bIsInTransaction Then
+                If Not bIsInTransaction AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex As Exception
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_REGIOESSingular")), ex)
-                If Not bIsInTransaction Then
+                If Not bIsInTransaction AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing

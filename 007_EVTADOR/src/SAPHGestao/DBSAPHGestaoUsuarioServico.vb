@@ -490,7 +490,7 @@ Namespace SAPHGestao
                         String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")), _
                         ex)
                 End If
-                If Not bLocalTrans Then
+                If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -500,7 +500,7 @@ Namespace SAPHGestao
                 oEx = New ApplicationException( _
                     String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")), _
                     ex)
-                If Not bLocalTrans Then
+                If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -574,7 +574,7 @@ Fim:
                         String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")), _
                         ex)
                 End If
-                If Not bLocalTrans Then
+                If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -583,7 +583,7 @@ Fim:
                 oEx = New ApplicationException( _
                     String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")), _
                     ex)
-                If Not bLocalTrans Then
+                If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -654,7 +654,7 @@ Fim:
                         String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")), _
                         ex)
                 End If
-                If Not bLocalTrans Then
+                If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -663,7 +663,7 @@ Fim:
                 oEx = New ApplicationException( _
                     String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")), _
                     ex)
-                If Not bLocalTrans Then
+                If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing

@@ -84,7 +84,7 @@ Public Class DBInformacaoTransporte
                 OutError = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTRANSPORTES_INFORMACOESSingular")), ex)
             End If
             'Rollback e erro geral.
-            If Not bTransStarted Then
+            If Not bTransStarted AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -92,7 +92,7 @@ Public Class DBInformacaoTransporte
         Catch ex As Exception
             OutError = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTRANSPORTES_INFORMACOESSingular")), ex)
             'Rollback e erro geral.
-            If Not bTransStarted Then
+            If Not bTransStarted AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -157,7 +157,7 @@ Public Class DBInformacaoTransporte
             Else
                 OutError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTRANSPORTES_INFORMACOESSingular")), ex)
             End If
-            If Not bTransStarted Then
+            If Not bTransStarted AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -165,7 +165,7 @@ Public Class DBInformacaoTransporte
         Catch ex As Exception
             OutError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTRANSPORTES_INFORMACOESSingular")), ex)
             'Rollback e erro geral.
-            If Not bTransStarted Then
+            If Not bTransStarted AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

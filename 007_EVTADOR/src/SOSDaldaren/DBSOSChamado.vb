@@ -773,7 +773,7 @@ Namespace SOSDaldaren
                     ex = New ApplicationException("Erro durante a gravação do soschamado. ", expsql)
                 End If
                 If bTransExterna Then
-                Else
+                ElseIf Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -784,7 +784,7 @@ Namespace SOSDaldaren
             Catch exp As Exception
                 ex = New ApplicationException("Erro durante a gravação do soschamado. ", exp)
                 If bTransExterna Then
-                Else
+                ElseIf Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -874,7 +874,7 @@ Namespace SOSDaldaren
                     ex = New ApplicationException("Erro durante a remoção do soschamado. ", expsql)
                 End If
                 If bTransExterna Then
-                Else
+                ElseIf Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -884,7 +884,7 @@ Namespace SOSDaldaren
                 ' after the connection is released.
                 ex = New ApplicationException("Erro durante a remoção do soschamado. ", exp)
                 If bTransExterna Then
-                Else
+                ElseIf Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing

@@ -127,7 +127,7 @@ Friend Class DBSOSFavoritoCidade
             Else
                 oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), "Favorito Cidade"), SQLex)
             End If
-            If bAchei = False Then
+            If bAchei = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -135,7 +135,7 @@ Friend Class DBSOSFavoritoCidade
             Throw oEx
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), "Favorito Cidade"), ex)
-            If bAchei = False Then
+            If bAchei = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -191,7 +191,7 @@ Public Class DBSOSIndiqueAmigo
             Else
                 oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabSOS_INDIQUE_UM_AMIGOSingular")), SQLex)
             End If
-            If bAchei = False Then
+            If bAchei = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -199,7 +199,7 @@ Public Class DBSOSIndiqueAmigo
             Throw oEx
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabSOS_INDIQUE_UM_AMIGOSingular")), ex)
-            If bAchei = False Then
+            If bAchei = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -268,14 +268,14 @@ Public Class DBSOSIndiqueAmigo
             Else
                 oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabSOS_INDIQUE_UM_AMIGOSingular")), SQLex)
             End If
-            If bAchei = False Then
+            If bAchei = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabSOS_INDIQUE_UM_AMIGOSingular")), ex)
-            If bAchei = False Then
+            If bAchei = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -1241,7 +1241,7 @@ Namespace SOSDaldaren
 				End If
 			Catch ex As SqlException
                 oEx = New ApplicationException("Erro durante a gravação em sos ligação. ", ex)
-				If Not bLocalTrans Then
+				If Not bLocalTrans AndAlso Trans IsNot Nothing Then
 					Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
@@ -1251,7 +1251,7 @@ Namespace SOSDaldaren
                 Throw oEx
 			Catch ex As Exception
                 oEx = New ApplicationException("Erro durante a gravação em sos ligação. ", ex)
-				If Not bLocalTrans Then
+				If Not bLocalTrans AndAlso Trans IsNot Nothing Then
 					Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
@@ -1319,14 +1319,14 @@ Namespace SOSDaldaren
 				Else
 					oEx = New ApplicationException("Erro durante a remoção de registro em sos ligação. ", ex)
 				End If
-				If Not bLocalTrans Then
+				If Not bLocalTrans AndAlso Trans IsNot Nothing Then
 					Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 				End If
 			Catch ex As Exception
 				oEx = New ApplicationException("Erro durante a remoção de registro em sos ligação. ", ex)
-				If Not bLocalTrans Then
+				If Not bLocalTrans AndAlso Trans IsNot Nothing Then
 					Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
@@ -1397,14 +1397,14 @@ Namespace SOSDaldaren
                 Else
                     oEx = New ApplicationException("Erro durante a remoção de registro em sos ligação. ", ex)
                 End If
-                If Not bLocalTrans Then
+                If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex As Exception
                 oEx = New ApplicationException("Erro durante a remoção de registro em sos ligação. ", ex)
-                If Not bLocalTrans Then
+                If Not bLocalTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing

@@ -1075,7 +1075,7 @@ Public Class DBSOSLigacaoCompletada
             End If
         Catch e As SqlException
             objErr = New ApplicationException("Erro durante a gravação em sos ligação. ", e)
-            If Not bTransControl Then
+            If Not bTransControl AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1083,7 +1083,7 @@ Public Class DBSOSLigacaoCompletada
             Throw objErr
         Catch e As Exception
             objErr = New ApplicationException("Erro durante a gravação em sos ligação. ", e)
-            If Not bTransControl Then
+            If Not bTransControl AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1145,14 +1145,14 @@ Public Class DBSOSLigacaoCompletada
             Else
                 objErr = New ApplicationException("Erro durante a remoção de registro em sos ligação. ", e)
             End If
-            If Not bTransControl Then
+            If Not bTransControl AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch e As Exception
             objErr = New ApplicationException("Erro durante a remoção de registro em sos ligação. ", e)
-            If Not bTransControl Then
+            If Not bTransControl AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

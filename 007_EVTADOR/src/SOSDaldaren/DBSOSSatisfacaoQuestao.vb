@@ -403,7 +403,7 @@ Public Class DBSOSSatisfacaoQuestao
             Else
                 erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabSOS_SATISFACAO_QUESTOESSingular")), ex)
             End If
-            If Not TransAberta Then
+            If Not TransAberta AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -411,7 +411,7 @@ Public Class DBSOSSatisfacaoQuestao
             Throw erro
         Catch ex As Exception
             erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabSOS_SATISFACAO_QUESTOESSingular")), ex)
-            If Not TransAberta Then
+            If Not TransAberta AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -482,14 +482,14 @@ Public Class DBSOSSatisfacaoQuestao
             Else
                 erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabSOS_SATISFACAO_QUESTOESSingular")), ex)
             End If
-            If Not TransAberta Then
+            If Not TransAberta AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabSOS_SATISFACAO_QUESTOESSingular")), ex)
-            If Not TransAberta Then
+            If Not TransAberta AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

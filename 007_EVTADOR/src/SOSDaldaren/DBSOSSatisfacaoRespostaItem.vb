@@ -715,7 +715,7 @@ Namespace SOSDaldaren
                                         Valor("TabSOS_SATISFACAO_RESPOSTAS_ITENSSingular"))
                 End If
                 oEx = New ApplicationException(Msg, ex)
-                If Not bExternTrans Then
+                If Not bExternTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -725,7 +725,7 @@ Namespace SOSDaldaren
                 oEx = New ApplicationException( _
                     String.Format(Valor("WErroDuranteGravacaoDo"), _
                                   Valor("TabSOS_SATISFACAO_RESPOSTAS_ITENSSingular")), ex)
-                If Not bExternTrans Then
+                If Not bExternTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -806,7 +806,7 @@ Namespace SOSDaldaren
                         String.Format(Valor("WErroDuranteRemocaoDo"), _
                                       Valor("TabSOS_SATISFACAO_RESPOSTAS_ITENSSingular")), ex)
                 End If
-                If Not bExternTrans Then
+                If Not bExternTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -815,7 +815,7 @@ Namespace SOSDaldaren
                 oEx = New ApplicationException( _
                     String.Format(Valor("WErroDuranteRemocaoDo"), _
                                   Valor("TabSOS_SATISFACAO_RESPOSTAS_ITENSSingular")), ex)
-                If Not bExternTrans Then
+                If Not bExternTrans AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing

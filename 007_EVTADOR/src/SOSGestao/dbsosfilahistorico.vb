@@ -450,7 +450,7 @@ Namespace SOSGestao
 				' The error is thrown at once after any rollback. Finally still releases an owned
 				' connection.
 				oEx = New ApplicationException("Erro durante a gravação em SOSFilaHistorico. ", ex)
-				If Not (bExternalTrans) Then
+				If Not (bExternalTrans) AndAlso Trans IsNot Nothing Then
 					Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
@@ -458,7 +458,7 @@ Namespace SOSGestao
 				Throw oEx
 			Catch ex As Exception
 				oEx = New ApplicationException("Erro durante a gravação em SOSFilaHistorico. ", ex)
-				If Not (bExternalTrans) Then
+				If Not (bExternalTrans) AndAlso Trans IsNot Nothing Then
 					Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
@@ -531,14 +531,14 @@ Namespace SOSGestao
 				Else
 					oEx = New ApplicationException("Erro durante a remoção de registro em SosFilaHistorico. ", ex)
 				End If
-				If Not (bExternalTrans) Then
+				If Not (bExternalTrans) AndAlso Trans IsNot Nothing Then
 					Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 				End If
 			Catch ex As Exception
 				oEx = New ApplicationException("Erro durante a remoção de registro em SosFilaHistorico. ", ex)
-				If Not (bExternalTrans) Then
+				If Not (bExternalTrans) AndAlso Trans IsNot Nothing Then
 					Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing

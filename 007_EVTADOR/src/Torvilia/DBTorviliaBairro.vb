@@ -388,7 +388,7 @@ Public Class DBTorviliaBairro
 			Else
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_BAIRROSSingular")), ex)
 			End If
-			If Not bCriouTrans Then
+			If Not bCriouTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -397,7 +397,7 @@ Public Class DBTorviliaBairro
 			Throw exc
 		Catch ex As Exception
 			exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_BAIRROSSingular")), ex)
-			If Not bCriouTrans Then
+			If Not bCriouTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -464,14 +464,14 @@ Public Class DBTorviliaBairro
 			Else
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_BAIRROSSingular")), ex)
 			End If
-			If Not bCriouTrans Then
+			If Not bCriouTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTORVILIA_BAIRROSSingular")), ex)
-			If Not bCriouTrans Then
+			If Not bCriouTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -262,7 +262,7 @@ Public Class DBTorviliaChamado
                 AppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_CHAMADOSSingular")), ex)
             End If
 
-            If Not bIndependente Then
+            If Not bIndependente AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -271,7 +271,7 @@ Public Class DBTorviliaChamado
             Throw AppException
         Catch ex As Exception
             AppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_CHAMADOSSingular")), ex)
-            If Not bIndependente Then
+            If Not bIndependente AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -348,14 +348,14 @@ Public Class DBTorviliaChamado
             Else
                 AppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_CHAMADOSSingular")), ex)
             End If
-            If Not bIndependente Then
+            If Not bIndependente AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             AppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTORVILIA_CHAMADOSSingular")), ex)
-            If Not bIndependente Then
+            If Not bIndependente AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

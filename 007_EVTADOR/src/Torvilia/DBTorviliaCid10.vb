@@ -580,7 +580,7 @@ Public Class DBTorviliaCid10
             Else
                 eReturn = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_CID10Singular")), ex)
             End If
-            If Not bTransLocal Then
+            If Not bTransLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -591,7 +591,7 @@ Public Class DBTorviliaCid10
             Throw eReturn
         Catch ex As Exception
             eReturn = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_CID10Singular")), ex)
-            If Not bTransLocal Then
+            If Not bTransLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -670,14 +670,14 @@ Public Class DBTorviliaCid10
             Else
                 eReturn = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_CID10Singular")), ex)
             End If
-            If Not bTransLocal Then
+            If Not bTransLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             eReturn = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTORVILIA_CID10Singular")), ex)
-            If Not bTransLocal Then
+            If Not bTransLocal AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

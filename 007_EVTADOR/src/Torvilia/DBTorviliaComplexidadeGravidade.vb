@@ -361,7 +361,7 @@ Public Class DBTorviliaComplexidadeGravidade
 			Else
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_COMPLEXIDADES_GRAVIDADESSingular")), exSql)
 			End If
-			If Not bTrans Then
+			If Not bTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -369,7 +369,7 @@ Public Class DBTorviliaComplexidadeGravidade
 			Throw exc
 		Catch ex As Exception
 			exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_COMPLEXIDADES_GRAVIDADESSingular")), ex)
-			If Not bTrans Then
+			If Not bTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -447,7 +447,7 @@ Sair:
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_COMPLEXIDADES_GRAVIDADESSingular")), exSql)
 			End If
 
-			If Not bTrans Then
+			If Not bTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -455,7 +455,7 @@ Sair:
 
 		Catch ex As Exception
 			exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTORVILIA_COMPLEXIDADES_GRAVIDADESSingular")), ex)
-			If Not bTrans Then
+			If Not bTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

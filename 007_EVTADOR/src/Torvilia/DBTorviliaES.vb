@@ -461,7 +461,7 @@ Public Class DBTorviliaES
                 objAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_ESSingular")), ex)
             End If
             ' With a caller's transaction, the rollback is left to the caller.
-            If Not TransIntegra Then
+            If Not TransIntegra AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -469,7 +469,7 @@ Public Class DBTorviliaES
             Throw objAppException
         Catch ex As Exception
             objAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_ESSingular")), ex)
-            If Not TransIntegra Then
+            If Not TransIntegra AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -543,14 +543,14 @@ sai:
             Else
                 objAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_ESSingular")), ex)
             End If
-            If Not TransIntegra Then
+            If Not TransIntegra AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             objAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTORVILIA_ESSingular")), ex)
-            If Not TransIntegra Then
+            If Not TransIntegra AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -591,7 +591,7 @@ Namespace Torvilia
                 Else
                     e = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_ENCAMINHAMENTOSSingular")), sqlex)
                 End If
-                If Not flgExecutaCMD Then
+                If Not flgExecutaCMD AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -601,7 +601,7 @@ Namespace Torvilia
                 Throw e
             Catch ex As Exception
                 e = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_ENCAMINHAMENTOSSingular")), ex)
-                If Not flgExecutaCMD Then
+                If Not flgExecutaCMD AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -673,14 +673,14 @@ Namespace Torvilia
                 Else
                     e = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_ENCAMINHAMENTOSSingular")), sqlex)
                 End If
-                If Not flgExecutaCMD Then
+                If Not flgExecutaCMD AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex As Exception
                 e = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTORVILIA_ENCAMINHAMENTOSSingular")), ex)
-                If Not flgExecutaCMD Then
+                If Not flgExecutaCMD AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing

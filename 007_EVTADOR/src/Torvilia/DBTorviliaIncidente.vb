@@ -497,7 +497,7 @@ Public Class DBTorviliaIncidente
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_INCIDENTESSingular")), sqlExp)
             End If
 
-            If bTrans = False Then
+            If bTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -506,7 +506,7 @@ Public Class DBTorviliaIncidente
         Catch Exp As Exception
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_INCIDENTESSingular")), Exp)
 
-            If bTrans = False Then
+            If bTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -586,7 +586,7 @@ Public Class DBTorviliaIncidente
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_INCIDENTESSingular")), sqlExp)
             End If
 
-            If bTrans = False Then
+            If bTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -594,7 +594,7 @@ Public Class DBTorviliaIncidente
         Catch Exp As Exception
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTORVILIA_INCIDENTESSingular")), Exp)
 
-            If bTrans = False Then
+            If bTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

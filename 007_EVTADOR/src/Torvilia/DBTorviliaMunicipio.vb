@@ -516,7 +516,7 @@ Namespace Torvilia
                                  String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                                  ML.Valor("TabTORVILIA_MUNICIPIOSSingular")), ex)
                 End If
-                If Not bInterno Then
+                If Not bInterno AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -526,7 +526,7 @@ Namespace Torvilia
                 oErr = New ApplicationException( _
                              String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                              ML.Valor("TabTORVILIA_MUNICIPIOSSingular")), ex)
-                If Not bInterno Then
+                If Not bInterno AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -615,7 +615,7 @@ Namespace Torvilia
                                 String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                                 ML.Valor("TabTORVILIA_MUNICIPIOSSingular")), ex)
                 End If
-                If Not bInterno Then
+                If Not bInterno AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -625,7 +625,7 @@ Namespace Torvilia
                 oErr = New ApplicationException( _
                             String.Format(ML.Valor("WErroDuranteRemocaoDa"), _
                             ML.Valor("TabTORVILIA_MUNICIPIOSSingular")), ex)
-                If Not bInterno Then
+                If Not bInterno AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing

@@ -342,7 +342,7 @@ Public Class DBTorviliaProcedimento
                 errReturn = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabTORVILIA_PROCEDIMENTOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmTorviliaProcedimentosColMOTIVO"))), ex)
             Else : errReturn = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_PROCEDIMENTOSSingular")), ex)
             End If
-            If Not bExterno Then
+            If Not bExterno AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -350,7 +350,7 @@ Public Class DBTorviliaProcedimento
             Throw errReturn
         Catch ex As Exception
             errReturn = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_PROCEDIMENTOSSingular")), ex)
-            If Not bExterno Then
+            If Not bExterno AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -419,14 +419,14 @@ Public Class DBTorviliaProcedimento
                 errReturn = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabTORVILIA_PROCEDIMENTOSSingular")), ex)
             Else : errReturn = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_PROCEDIMENTOSSingular")), ex)
             End If
-            If Not bExterno Then
+            If Not bExterno AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             errReturn = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTORVILIA_PROCEDIMENTOSSingular")), ex)
-            If Not bExterno Then
+            If Not bExterno AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

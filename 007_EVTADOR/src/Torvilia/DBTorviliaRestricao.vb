@@ -648,7 +648,7 @@ Namespace Torvilia
                 Else
                     oE = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_RESTRICOESSingular")), sqlEx)
                 End If
-                If Not bLocalTran Then
+                If Not bLocalTran AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -656,7 +656,7 @@ Namespace Torvilia
                 Throw oE
             Catch ex As Exception
                 oE = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_RESTRICOESSingular")), ex)
-                If Not bLocalTran Then
+                If Not bLocalTran AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -736,14 +736,14 @@ Namespace Torvilia
                 Else
                     oE = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_RESTRICOESSingular")), sqlEx)
                 End If
-                If Not bLocalTran Then
+                If Not bLocalTran AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex As Exception
                 oE = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTORVILIA_RESTRICOESSingular")), ex)
-                If Not bLocalTran Then
+                If Not bLocalTran AndAlso Trans IsNot Nothing Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing

@@ -202,7 +202,7 @@ Public Class DBTermoBoletim
                 Do While dr.Read()
                     ' The item text is the name and the value is the code, the same kind of value
                     ' that oExceptionList items carry.
-                    oList.Items.Add(New SyleNia.ListItem(CStr(dr(1)), CStr(dr(0))))
+                    oList.Items.Add(New SyleNia.ListItem(dr(1).ToString(), CStr(dr(0))))
                 Loop
 
                 dr.Close()

@@ -210,7 +210,7 @@ Public Class DBTermoPaciente
                     ' Column 1 (COD_PACIENTE) is the first argument and column 0
                     ' (COD_TERMO_PACIENTE) the second. The exception list is compared against
                     ' COD_TERMO_PACIENTE, so its items' Value must hold those codes.
-                    oList.Items.Add(New SyleNia.ListItem(oDR(1), oDR(0)))
+                    oList.Items.Add(New SyleNia.ListItem(oDR(1).ToString, oDR(0)))
                 Loop
 
                 oDR.Close()

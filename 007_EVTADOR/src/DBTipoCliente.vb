@@ -317,7 +317,7 @@ Public Class DBTipoCliente
                 Do While (oDr.Read)
                     oList.Items.Add( _
                         New ListItem( _
-                            CType(oDr.Item(1), String), _
+                            oDr.Item(1).ToString, _
                             CType(oDr.Item(0), String)))
 
                 Loop

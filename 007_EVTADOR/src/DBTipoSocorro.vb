@@ -234,7 +234,7 @@ Friend BOTipoSocorro
                 While DR.Read()
                     ' The ListItem gets the description as text and COD_TS as value, so the SELECT
                     ' must keep the column order COD_TS, DESCRICAO.
-                    oList.Items.Add(New ListItem(DR(1), DR(0)))
+                    oList.Items.Add(New ListItem(DR(1).ToString(), DR(0)))
                 End While
 
                 DR.Close()
@@ -345,7 +345,7 @@ Friend BOTipoSocorro
                 End If
                 
                 While (DR.Read())
-                    oList.Items.Add(New ListItem(DR(1), DR(0)))
+                    oList.Items.Add(New ListItem(DR(1).ToString(), DR(0)))
                 End While
 
                 DR.Close()
@@ -1475,7 +1475,7 @@ Friend BOTipoSocorro
                 ' counts only the items this call added, in no set order.
                 If oList Is Nothing Then oList = New List(Of ListItem)
                 Do While DR.Read()
-                    [li] = New ListItem(DR("DESCRICAO"), DR("COD_TS"))
+                    [li] = New ListItem(DR("DESCRICAO").ToString(), DR("COD_TS"))
                     oList.Add([li])
                     nCount += 1
                 Loop
@@ -1627,7 +1627,7 @@ Friend BOTipoSocorro
 
                 oList.Items.Clear()
                 While DR.Read()
-                    oList.Items.Add(New ListItem(DR(1), DR(0)))
+                    oList.Items.Add(New ListItem(DR(1).ToString(), DR(0)))
                 End While
 
                 DR.Close()

@@ -234,7 +234,7 @@ Public Class DBUsuario
                 dr = oCmd.ExecuteReader
                 oList.Items.Clear()
                 Do While dr.Read()
-                    oList.Items.Add(New SyleNia.ListItem(CStr(dr(1)), CStr(dr(0))))
+                    oList.Items.Add(New SyleNia.ListItem(dr(1).ToString, CStr(dr(0))))
                 Loop
 
                 dr.Close()

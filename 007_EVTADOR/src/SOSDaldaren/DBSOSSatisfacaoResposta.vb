@@ -210,7 +210,7 @@ Public Class DBSOSSatisfacaoResposta
                 While dr.Read
                     ' By the column order above, dr(1) is COD_CHAMADO and dr(0) is
                     ' COD_SATISFACAO_RESPOSTA.
-                    oList.Items.Add(New SyleNia.ListItem(dr(1), dr(0)))
+                    oList.Items.Add(New SyleNia.ListItem(dr(1).ToString, dr(0)))
                 End While
                 dr.Close()
 

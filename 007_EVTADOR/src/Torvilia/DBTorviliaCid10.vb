@@ -165,7 +165,7 @@ Public Class DBTorviliaCid10
                 Do While Dr.Read
                     ' Each item is built from the description (column 1) and the CID10 code
                     ' (column 0).
-                    oList.Items.Add(New ListItem(Dr(1), Dr(0)))
+                    oList.Items.Add(New ListItem(Dr(1).ToString, Dr(0)))
                 Loop
                 Dr.Close()
                 Dr = Nothing
@@ -220,7 +220,7 @@ Public Class DBTorviliaCid10
                 Dr = Cmd.ExecuteReader
                 oList.Items.Clear()
                 Do While Dr.Read
-                    oList.Items.Add(New ListItem(Dr(1), Dr(0)))
+                    oList.Items.Add(New ListItem(Dr(1).ToString, Dr(0)))
                 Loop
                 Dr.Close()
                 Dr = Nothing
@@ -275,7 +275,7 @@ Public Class DBTorviliaCid10
                 Dr = Cmd.ExecuteReader
                 oList.Items.Clear()
                 Do While Dr.Read
-                    oList.Items.Add(New ListItem(Dr(1), Dr(0)))
+                    oList.Items.Add(New ListItem(Dr(1).ToString, Dr(0)))
                 Loop
                 Dr.Close()
                 Dr = Nothing

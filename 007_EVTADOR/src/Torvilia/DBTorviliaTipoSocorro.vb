@@ -156,7 +156,7 @@ Public Class DBTorviliaTipoSocorro
                 Do While dr.Read
                     ' Column order matters. Index 1 (DESCRICAO) becomes the text and index 0
                     ' (COD_TS) becomes the value, as a string.
-                    oList.Items.Add(New ListItem(CType(dr.Item(1), String), CType(dr.Item(0), String)))
+                    oList.Items.Add(New ListItem(dr.Item(1).ToString, CType(dr.Item(0), String)))
                 Loop
                 dr.Close()
                 dr = Nothing
@@ -205,7 +205,7 @@ Public Class DBTorviliaTipoSocorro
                 dr = oCmd.ExecuteReader()
                 oList.Items.Clear()
                 Do While dr.Read
-                    oList.Items.Add(New ListItem(CType(dr.Item(1), String), CType(dr.Item(0), String)))
+                    oList.Items.Add(New ListItem(dr.Item(1).ToString, CType(dr.Item(0), String)))
                 Loop
                 dr.Close()
                 dr = Nothing
@@ -254,7 +254,7 @@ Public Class DBTorviliaTipoSocorro
                 dr = oCmd.ExecuteReader()
                 oList.Items.Clear()
                 Do While dr.Read
-                    oList.Items.Add(New ListItem(CType(dr.Item(1), String), CType(dr.Item(0), String)))
+                    oList.Items.Add(New ListItem(dr.Item(1).ToString, CType(dr.Item(0), String)))
                 Loop
                 dr.Close()
                 dr = Nothing

@@ -68,7 +68,7 @@ Public Class DBTipoEquipe
 
 
 	''' <summary>
-	''' Same as Carrega but by NOME, and always against Producao. Only the first row read is used.
+	''' Same as Carrega but by NOME, against obj.CurrentDB. Only the first row read is used.
 	''' </summary>
 	Public Shared Function CarregaAK1(ByRef obj As BOTipoEquipe, ByVal Nome As String, Optional ByVal Trans As Object = Nothing)
 		Dim oCon As SqlConnection = Nothing,
@@ -79,7 +79,7 @@ Public Class DBTipoEquipe
 
 		If Trans Is Nothing Then
 			Try
-				oCon = DBControl.GetDBConnection(eDatabases.Producao)
+				oCon = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTIPOS_EQUIPESSingular")), ex)
 			End Try

@@ -63,7 +63,7 @@ Public Class DBUsuario
 
 	    If Trans Is Nothing Then
 		    Try
-                cn = GetDBConnection(eDatabases.Producao)
+                cn = GetDBConnection(obj.CurrentDB)
             Catch exc As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabUSUARIOSSingular")), exc)
             End Try
@@ -121,7 +121,7 @@ Public Class DBUsuario
 
 		If Trans Is Nothing Then
 			Try
-				cn = GetDBConnection(eDatabases.Producao)
+				cn = GetDBConnection(obj.CurrentDB)
 			Catch exc As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabUSUARIOSSingular")), exc)
             End Try

@@ -185,7 +185,7 @@ Public Class DBTermoAssinatura
                 If nMaxReg > 0 Then
                     sbSql.AppendFormat("TOP {0} ", nMaxReg.ToString())
                 End If
-                sbSql.Append("COD_TERMO_ASSINATURA, COD_TERMO_PACIENTE + TIPO_PESSOA ")
+                sbSql.Append("COD_TERMO_ASSINATURA, CAST(COD_TERMO_PACIENTE AS VARCHAR(11)) + ' - ' + CAST(TIPO_PESSOA AS VARCHAR(11)) ")
                 ' The alias P is required by the conditions MontaFiltros appends.
                 sbSql.Append("FROM	TERMOS_ASSINATURAS AS P ")
 

@@ -168,7 +168,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 				If nMaxReg > 0 Then
 					sSQL.AppendFormat("TOP {0} ", nMaxReg.ToString)
 				End If
-				sSQL.Append("COD_USUARIO_CIDADE, COD_USUARIO + COD_CIDADE ")
+				sSQL.Append("COD_USUARIO_CIDADE, CAST(COD_USUARIO AS VARCHAR(11)) + ' - ' + CAST(COD_CIDADE AS VARCHAR(11)) ")
 				sSQL.Append("FROM	GESTAO_USUARIOS_CIDADES AS P ")
 				MontaFiltros(Filtro, sSQL, cmd, bWhere)
 

@@ -154,7 +154,7 @@ Namespace SAPHGestao
                     sb.Append("SELECT	")
                     If nMaxReg > 0 Then sb.AppendFormat("TOP {0} ", nMaxReg.ToString)
                     ' The second column is the sort key for ORDER BY 2.
-                    sb.Append("COD_USUARIO_REGIAO, COD_USUARIO + COD_REGIAO ")
+                    sb.Append("COD_USUARIO_REGIAO, CAST(COD_USUARIO AS VARCHAR(11)) + ' - ' + CAST(COD_REGIAO AS VARCHAR(11)) ")
                     sb.Append("FROM	GESTAO_USUARIOS_REGIOES AS P ")
                     ' bIsOk comes back True when MontaFiltros wrote a WHERE, so the exclusion
                     ' clause knows whether to open with WHERE or AND.

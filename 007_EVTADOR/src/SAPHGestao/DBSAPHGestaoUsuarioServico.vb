@@ -162,7 +162,7 @@ Namespace SAPHGestao
                     If nMaxReg > 0 Then
                         sm.AppendFormat("TOP {0} ", nMaxReg.ToString)
                     End If
-                    sm.Append("COD_USUARIO_SERVICO, COD_USUARIO + COD_SERVICO ")
+                    sm.Append("COD_USUARIO_SERVICO, CAST(COD_USUARIO AS VARCHAR(11)) + ' - ' + CAST(COD_SERVICO AS VARCHAR(11)) ")
                     sm.Append("FROM	GESTAO_USUARIOS_SERVICOS AS P ")
                     MontaFiltros(Filtro, sm, oCmd, bWhere)
 

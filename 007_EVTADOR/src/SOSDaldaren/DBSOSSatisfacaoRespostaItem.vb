@@ -196,7 +196,7 @@ Namespace SOSDaldaren
                     If nMaxReg > 0 Then
                         oSql.AppendFormat("TOP {0} ", nMaxReg.ToString)
                     End If
-                    oSql.Append("COD_SATISFACAO_RESPOSTA_ITEM, COD_SATISFACAO_QUESTAO + COD_SATISFACAO_RESPOSTA ")
+                    oSql.Append("COD_SATISFACAO_RESPOSTA_ITEM, CAST(COD_SATISFACAO_QUESTAO AS VARCHAR(11)) + ' - ' + CAST(COD_SATISFACAO_RESPOSTA AS VARCHAR(11)) ")
                     oSql.Append("FROM	SOS_SATISFACAO_RESPOSTAS_ITENS AS P ")
 
                     MontaFiltros(Filtro, oSql, oCmd, bWhere)

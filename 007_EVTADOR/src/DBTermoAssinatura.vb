@@ -234,7 +234,7 @@ Public Class DBTermoAssinatura
 
 
                 While oDR.Read()
-                    oList.Items.Add(New SyleNia.ListItem(oDR(1), oDR(0)))
+                    oList.Items.Add(New SyleNia.ListItem(oDR(1).ToString, oDR(0)))
                 End While
 
                 oDR.Close()

@@ -250,7 +250,7 @@ Namespace SOSDaldaren
                     Do While oDR.Read
                         ' oDR(1) is the sorted second column and oDR(0) is the item identifier
                         ' kept as the entry's value.
-                        oList.Items.Add(New ListItem(oDR(1), oDR(0)))
+                        oList.Items.Add(New ListItem(oDR(1).ToString, oDR(0)))
                     Loop
                     oDR.Close()
                     oDR = Nothing

@@ -46,6 +46,7 @@ Public Class DBTelefoneOLEDB
                 Using dr = Cmd.ExecuteReader()
                     While (dr.Read())
                         oL.Add(CarregaDR(dr))
+                        If nMaxReg > 0 AndAlso oL.Count >= nMaxReg Then Exit While
                     End While
                     dr.Close()
                 End Using

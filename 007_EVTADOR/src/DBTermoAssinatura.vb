@@ -596,8 +596,8 @@ Public Class DBTermoAssinatura
             oConn = Trans.Connection
         End If
 
+        Dim bInsertedObject As Boolean = False
         Try
-            Dim bInsertedObject As Boolean = False
 
             If Not bHasInTrans Then
                 ' Trans is ByVal, so the transaction begun here never reaches the caller's
@@ -732,6 +732,7 @@ Public Class DBTermoAssinatura
             Throw e
 
         Finally
+            If bInsertedObject AndAlso e IsNot Nothing Then obj._CodTermoAssinatura = Nothing
             If Not bHasInTrans Then
                 DBControl.ReleaseDBConnection(oConn)
             End If

@@ -760,6 +760,7 @@ Public Class DBTermoPaciente
             End If
             Throw oEx
         Finally
+            If bIsInsert AndAlso oEx IsNot Nothing Then obj._CodTermoPaciente = Nothing
             If Not bInternalTrans Then
                 DBControl.ReleaseDBConnection(oCn)
             End If

@@ -665,6 +665,7 @@ Public Class DBTipoEquipe
 			Throw oException
 
 		Finally
+			If bInsert AndAlso oException IsNot Nothing Then obj._CodTipoEquipe = Nothing
 
 			' Runs on every exit, including the rethrows in the Catch blocks and Exit Try.
 			If Not bTransLocal Then DBControl.ReleaseDBConnection(oCon)

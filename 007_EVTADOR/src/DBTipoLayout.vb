@@ -1185,6 +1185,7 @@ Public Class DBTipoLayout
             End If
             Throw oEx
         Finally
+            If bIncluindo AndAlso oEx IsNot Nothing Then obj._Cod = Nothing
             '
             ' Libera conexão, caso tenha sido aberta nesta rotina
             '

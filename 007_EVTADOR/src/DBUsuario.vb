@@ -694,6 +694,7 @@ Public Class DBUsuario
 			cn = Trans.Connection
 		End If
 
+		Dim bIsInsert As Boolean
 		Try
 			If blnUseTrans = False Then
 				Trans = cn.BeginTransaction
@@ -708,7 +709,6 @@ Public Class DBUsuario
                     oCmd.ExecuteNonQuery()
                 End If
 
-                Dim bIsInsert As Boolean
                 sqlstr = New System.Text.StringBuilder
                 With oCmd
                     If obj._CodUsuario Is Nothing Then
@@ -829,6 +829,7 @@ Public Class DBUsuario
             End If
             Throw oErr
         Finally
+            If bIsInsert AndAlso oErr IsNot Nothing Then obj._CodUsuario = Nothing
             If blnUseTrans = False Then
                 ReleaseDBConnection(cn)
             End If

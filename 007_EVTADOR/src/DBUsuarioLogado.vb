@@ -660,6 +660,7 @@ Public Class DBUsuarioLogado
             End If
             Throw ex
         Finally
+            If bInsert AndAlso ex IsNot Nothing Then obj._CodUsuarioLogado = Nothing
             ' Runs before the exception thrown in either Catch leaves the method, so an owned
             ' connection is released on every path.
             If Not bTransLocal Then

@@ -416,6 +416,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 			myConn = Trans.Connection
 		End If
 
+		Dim bInsert As Boolean
 		Try
 			If bInLocalTrans = False Then
 				Trans = myConn.BeginTransaction
@@ -425,7 +426,6 @@ Public Class DBSAPHGestaoUsuarioCidade
 				cmd.Connection = myConn
 				cmd.Transaction = Trans
 				Dim sSQL As New StringBuilder
-				Dim bInsert As Boolean
 				With cmd
 					If obj._CodUsuarioCidade Is Nothing Then
 						bInsert = True
@@ -520,6 +520,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 
 			Throw oAppException
 		Finally
+			If bInsert AndAlso oAppException IsNot Nothing Then obj._CodUsuarioCidade = Nothing
 			' Also runs after the Throw in either Catch, so the connection is released before the
 			' exception leaves.
 			If bInLocalTrans = False Then

@@ -479,6 +479,7 @@ Namespace SAPHGestao
                 End If
                 Throw oException
             Finally
+                If bWasNull AndAlso oException IsNot Nothing Then obj._CodUsuarioRegiao = Nothing
                 'release connection if not within a transaction
                 If (Not bIsInTransaction) Then DBControl.ReleaseDBConnection(oConnection)
             End Try

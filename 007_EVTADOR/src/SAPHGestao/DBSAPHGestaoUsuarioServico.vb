@@ -507,6 +507,7 @@ Namespace SAPHGestao
                 End If
                 Throw oEx
             Finally
+                If bNew AndAlso oEx IsNot Nothing Then obj._CodUsuarioServico = Nothing
                 If Not bLocalTrans Then DBControl.ReleaseDBConnection(oConn)
             End Try
 

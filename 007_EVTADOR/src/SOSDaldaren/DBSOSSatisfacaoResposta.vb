@@ -499,12 +499,12 @@ Public Class DBSOSSatisfacaoResposta
             cn = Trans.Connection
         End If
 
+        Dim cmdInsert As Boolean
         Try
             ' A transaction of its own is opened so that a failed or zero-row save can be rolled
             ' back.
             If Not bExternalTrans Then Trans = cn.BeginTransaction
 
-            Dim cmdInsert As Boolean
 
             Using cmd As New SqlClient.SqlCommand
                 cmd.Connection = cn
@@ -628,6 +628,7 @@ Public Class DBSOSSatisfacaoResposta
             Throw objException
 
         Finally
+            If cmdInsert AndAlso objException IsNot Nothing Then obj._CodSatisfacaoResposta = Nothing
             ' The connection is released only when it was opened here, on every exit path.
             If Not bExternalTrans Then DBControl.ReleaseDBConnection(cn)
 

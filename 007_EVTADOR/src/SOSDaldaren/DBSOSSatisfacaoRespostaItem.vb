@@ -734,6 +734,7 @@ Namespace SOSDaldaren
                 ' released.
                 Throw oEx
             Finally
+                If bNew AndAlso oEx IsNot Nothing Then obj._CodSatisfacaoRespostaItem = Nothing
                 ' Releases a connection opened here on every path, including Exit Try and the
                 ' rethrows above.
                 If Not bExternTrans Then

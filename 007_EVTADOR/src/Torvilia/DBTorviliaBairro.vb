@@ -404,6 +404,7 @@ Public Class DBTorviliaBairro
 			End If
 			Throw exc
 		Finally
+			If IsInsert AndAlso exc IsNot Nothing Then obj._CodTorviliaBairro = Nothing
 			If (Not bCriouTrans) Then DBControl.ReleaseDBConnection(oDB)
 		End Try
 

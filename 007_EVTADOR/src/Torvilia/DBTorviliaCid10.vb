@@ -502,6 +502,7 @@ Public Class DBTorviliaCid10
             Conn = Trans.Connection
         End If
 
+        Dim bInsert As Boolean
         Try
             If Not bTransLocal Then
                 Trans = Conn.BeginTransaction
@@ -513,7 +514,6 @@ Public Class DBTorviliaCid10
 
                 sSql = New StringBuilder
                 With Cmd
-                    Dim bInsert As Boolean
                     ' An object with no key is treated as new and inserted, and the database
                     ' generates COD_TORVILIA_CID10. An object with a key is updated in place.
                     If Not obj._CodTorviliaCid10.HasValue Then
@@ -599,6 +599,7 @@ Public Class DBTorviliaCid10
 
             Throw eReturn
         Finally
+            If bInsert AndAlso eReturn IsNot Nothing Then obj._CodTorviliaCid10 = Nothing
             If Not bTransLocal Then
                 Call DBControl.ReleaseDBConnection(Conn)
             End If

@@ -376,6 +376,7 @@ Public Class DBTorviliaComplexidadeGravidade
 			End If
 			Throw exc
 		Finally
+			If Insert AndAlso exc IsNot Nothing Then obj._CodTorviliaComplexidadeGravidade = Nothing
 			If Not bTrans Then
 				ReleaseDBConnection(cn)
 			End If

@@ -476,6 +476,7 @@ Public Class DBTorviliaES
             End If
             Throw objAppException
         Finally
+            If bIncluir AndAlso objAppException IsNot Nothing Then obj._CodTorviliaES = Nothing
             ' Runs on every path, including the rethrows and GoTo sai, so our own connection is
             ' always released.
             If Not TransIntegra Then

@@ -513,6 +513,7 @@ Public Class DBTorviliaIncidente
             End If
             Throw oErr
         Finally
+            If bInsert AndAlso oErr IsNot Nothing Then obj._CodTorviliaIncidente = Nothing
             ' Runs on every path, including the Throw in each Catch block and the Exit Try above.
             If bTrans = False Then
                 DBControl.ReleaseDBConnection(oConn)

@@ -533,6 +533,7 @@ Namespace Torvilia
                 End If
                 Throw oErr
             Finally
+                If bInclusao AndAlso oErr IsNot Nothing Then obj._CodTorviliaMunicipio = Nothing
                 ' The connection is released only when it was taken here. A connection reached
                 ' through the caller's transaction stays open for the caller.
                 If Not bInterno Then

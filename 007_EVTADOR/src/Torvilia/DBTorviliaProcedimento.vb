@@ -357,6 +357,7 @@ Public Class DBTorviliaProcedimento
             End If
             Throw errReturn
         Finally
+            If bInsert AndAlso errReturn IsNot Nothing Then obj._CodTorviliaProcedimento = Nothing
             ' Finally also runs when the Catch blocks rethrow, so a connection opened here is
             ' always released. A caller's connection is never released here, because the caller
             ' owns it.

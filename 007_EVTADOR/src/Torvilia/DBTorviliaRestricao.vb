@@ -538,6 +538,7 @@ Namespace Torvilia
                 oCn = DirectCast(Trans.Connection, SqlConnection)
             End If
 
+            Dim bNewRecord As Boolean
             Try
 
                 If Not bLocalTran Then
@@ -549,7 +550,6 @@ Namespace Torvilia
                     oCmd.Connection = oCn
                     oCmd.Transaction = DirectCast(Trans, SqlTransaction)
 
-                    Dim bNewRecord As Boolean
                     sb = New StringBuilder()
                     With oCmd
 
@@ -663,6 +663,7 @@ Namespace Torvilia
                 End If
                 Throw oE
             Finally
+                If bNewRecord AndAlso oE IsNot Nothing Then obj._CodTorviliaRestricao = Nothing
                 ' This runs on both the throw paths and the Exit Try path. A connection is
                 ' released only if it was opened here; a caller's connection is left open.
                 If Not bLocalTran Then DBControl.ReleaseDBConnection(oCn)

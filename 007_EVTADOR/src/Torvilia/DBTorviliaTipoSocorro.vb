@@ -516,6 +516,7 @@ Public Class DBTorviliaTipoSocorro
             If Not bOuterTrans AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             Throw oAppEx
         Finally
+            If bInsertMode AndAlso oAppEx IsNot Nothing Then obj._CodTorviliaTipoSocorro = Nothing
             If Not bOuterTrans Then DBControl.ReleaseDBConnection(cnx)
         End Try
         If Not oAppEx Is Nothing Then Throw oAppEx

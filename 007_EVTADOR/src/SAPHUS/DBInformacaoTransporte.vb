@@ -61,10 +61,11 @@ Public Class DBInformacaoTransporte
                     .Parameters.AddWithValue("@COD_CHAMADO", obj.CodChamado)
                     .Parameters.AddWithValue("@DATAHORA", obj.Datahora)
                     .CommandText = sbSql.ToString
-                    ' Zero affected rows is reported as a data-changed error; Exit Try skips the
-                    ' commit below.
+                    ' Zero affected rows is reported as a data-changed error; a transaction of this
+                    ' method is rolled back, and Exit Try skips the commit below.
                     If .ExecuteNonQuery = 0 Then
                         OutError = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabTRANSPORTES_INFORMACOESSingular")))
+                        If Not bTransStarted Then Trans.Rollback()
                         Exit Try
                     End If
                 End With

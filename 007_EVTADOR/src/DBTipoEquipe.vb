@@ -561,6 +561,8 @@ Public Class DBTipoEquipe
 						End If
 						Exit Try
 					End If
+					.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TIPOS_EQUIPES WHERE COD_TIPO_EQUIPE = " & If(obj._CodTipoEquipe.HasValue, "@COD_TIPO_EQUIPE", "@@IDENTITY")
+					obj._Tstamp = CInt(.ExecuteScalar)
 
 				End With
 

@@ -746,6 +746,8 @@ Public Class DBUsuario
                         End If
                         GoTo FIM
                     End If
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM USUARIOS WHERE COD_USUARIO = " & If(obj._CodUsuario.HasValue, "@COD_USUARIO", "@@IDENTITY")
+                    obj._Tstamp = CInt(.ExecuteScalar)
                 End With
 
                 Dim tabelaUsuarios As String

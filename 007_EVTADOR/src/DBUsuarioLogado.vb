@@ -618,6 +618,8 @@ Public Class DBUsuarioLogado
                         End If
                         Exit Try
                     End If
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM USUARIOS_LOGADOS WHERE COD_USUARIO_LOGADO = " & If(obj._CodUsuarioLogado.HasValue, "@COD_USUARIO_LOGADO", "@@IDENTITY")
+                    obj._Tstamp = CInt(.ExecuteScalar)
                 End With
                 If bInsert Then
                     oCmd.Parameters.Clear()

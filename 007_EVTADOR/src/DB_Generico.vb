@@ -136,7 +136,7 @@ Public MustInherit Class DB_Generico
 
     ''' <summary>
     ''' Inserts when the primary key is Nothing, and then sets it; otherwise updates the row while
-    ''' its TSTAMP is still the one loaded.
+    ''' its TSTAMP is still the one loaded. The new TSTAMP is then read back.
     ''' </summary>
     Public Sub Salva(Of TBO)(ByRef obj As TBO, Optional ByVal Trans As Object = Nothing)
         Dim bo As Object = obj
@@ -177,6 +177,12 @@ Public MustInherit Class DB_Generico
                     cmd.Parameters.Clear()
                     cmd.CommandText = "SELECT @@IDENTITY"
                     AtribuiBO(bo, CampoChavePrimaria, cmd.ExecuteScalar())
+                End If
+                If CampoTimeStamp IsNot Nothing Then
+                    cmd.Parameters.Clear()
+                    cmd.CommandText = $"SELECT CAST([{CampoTimeStamp.Coluna}] AS INT) FROM {NomeDaTabela} WHERE {CampoChavePrimaria.Coluna} = @{CampoChavePrimaria.Propriedade}"
+                    cmd.Parameters.AddWithValue("@" & CampoChavePrimaria.Propriedade, ValorBO(bo, CampoChavePrimaria))
+                    AtribuiBO(bo, CampoTimeStamp, cmd.ExecuteScalar())
                 End If
             End Sub)
     End Sub

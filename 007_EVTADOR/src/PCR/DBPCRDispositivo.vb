@@ -496,9 +496,8 @@ Namespace PCR
                     oSQL = New StringBuilder
                     With cmd
                         ' A Nothing key means insert, and any other key means update. The
-                        ' generated key is not read back, and neither is the new TSTAMP after an
-                        ' update. Reload the object before saving it again, or the second update
-                        ' will match no row.
+                        ' generated key is not read back, but the new TSTAMP is, so an updated
+                        ' object can be saved again.
                         If obj._CodPCRDispositivo Is Nothing Then
                             oSQL.Append("INSERT INTO PCR_DISPOSITIVOS( ")
                             oSQL.Append(" COD_PCR_VOLUNTARIO")
@@ -550,6 +549,8 @@ Namespace PCR
                             End If
                             Exit Try
                         End If
+                        .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PCR_DISPOSITIVOS WHERE COD_PCR_DISPOSITIVO = " & If(obj._CodPCRDispositivo.HasValue, "@COD_PCR_DISPOSITIVO", "@@IDENTITY")
+                        obj._Tstamp = CInt(.ExecuteScalar)
                     End With
                 End Using
 

@@ -440,9 +440,9 @@ Public Class DBPCRInfoVoluntario
 				oCmd.Transaction = Trans
 				Sql = New StringBuilder
 				With oCmd
-					' An object with no key is inserted, otherwise updated. The new key and stamp
-					' are not read back into obj. Saving the same object again inserts again, or
-					' fails the stamp check after an update.
+					' An object with no key is inserted, otherwise updated. The new key is not
+					' read back into obj, so saving the same object again inserts again; the new
+					' stamp is, so an updated object can be saved again.
 					If Not obj._CodPCRInfoVoluntario.HasValue Then
 						Sql.Append("INSERT INTO PCR_INFO_VOLUNTARIOS( ")
 
@@ -506,6 +506,8 @@ Public Class DBPCRInfoVoluntario
 						End If
 						Exit Try
 					End If
+					.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PCR_INFO_VOLUNTARIOS WHERE COD_PCR_INFO_VOLUNTARIO = " & If(obj._CodPCRInfoVoluntario.HasValue, "@COD_PCR_INFO_VOLUNTARIO", "@@IDENTITY")
+					obj._Tstamp = CInt(.ExecuteScalar)
 				End With
 			End Using
 

@@ -365,6 +365,8 @@ Public Class DBPCRPacienteVoluntario
                         ' and the stored error is thrown at the end.
                         Exit Try
                     End If
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PCR_PACIENTES_VOLUNTARIOS WHERE COD_PCR_PACIENTE_VOLUNTARIO = " & If(obj._CodPCRPacienteVoluntario.HasValue, "@COD_PCR_PACIENTE_VOLUNTARIO", "@@IDENTITY")
+                    obj._Tstamp = CInt(.ExecuteScalar)
                 End With
             End Using
             If Not RecursiveCall Then

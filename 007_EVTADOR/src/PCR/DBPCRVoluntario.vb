@@ -637,6 +637,8 @@ Public Class DBPCRVoluntario
 						' the connection, and the stored error is thrown after End Try.
 						Exit Try
 					End If
+					oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PCR_VOLUNTARIOS WHERE COD_PCR_VOLUNTARIO = " & If(obj._CodPCRVoluntario.HasValue, "@COD_PCR_VOLUNTARIO", "@@IDENTITY")
+					obj._Tstamp = CInt(oCmd.ExecuteScalar)
 
 					If Not (obj._CodPCRVoluntario.HasValue) Then
 						' Reads the new key on the same connection and transaction, right after

@@ -533,6 +533,8 @@ Public Class DBSAPHGestaoAcesso
                         End If
                         Exit Try
                     End If
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM GESTAO_ACESSOS WHERE COD_GESTAO_ACESSO = " & If(obj._CodGestaoAcesso.HasValue, "@COD_GESTAO_ACESSO", "@@IDENTITY")
+                    obj._Tstamp = CInt(.ExecuteScalar)
                 End With
 
                 'carrega as informacoes de identificacao do objeto

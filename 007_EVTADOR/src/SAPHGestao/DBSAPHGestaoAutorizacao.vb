@@ -444,6 +444,8 @@ Public Class DBSAPHGestaoAutorizacao
 						End If
 						Exit Try
 					End If
+					.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM GESTAO_AUTORIZACOES WHERE COD_GESTAO_AUTORIZACAO = " & If(obj._CodGestaoAutorizacao.HasValue, "@COD_GESTAO_AUTORIZACAO", "@@IDENTITY")
+					obj._Tstamp = CInt(.ExecuteScalar)
 				End With
 				If Not obj._CodGestaoAutorizacao.HasValue Then
 					' The INSERT parameters are removed because the identity query takes none.

@@ -477,6 +477,8 @@ Public Class DBSAPHGestaoUsuarioCidade
 						' the held exception is thrown at the end.
 						Exit Try
 					End If
+					.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM GESTAO_USUARIOS_CIDADES WHERE COD_USUARIO_CIDADE = " & If(obj._CodUsuarioCidade.HasValue, "@COD_USUARIO_CIDADE", "@@IDENTITY")
+					obj._Tstamp = CInt(.ExecuteScalar)
 				End With
 
 				If bInsert Then

@@ -439,6 +439,8 @@ Namespace SAPHGestao
                             ' end.
                             Exit Try
                         End If
+                        .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM GESTAO_USUARIOS_REGIOES WHERE COD_USUARIO_REGIAO = " & If(obj._CodUsuarioRegiao.HasValue, "@COD_USUARIO_REGIAO", "@@IDENTITY")
+                        obj._Tstamp = CInt(.ExecuteScalar)
 
                     End With
                     If bWasNull Then

@@ -459,6 +459,8 @@ Namespace SAPHGestao
                             ' is disposed and an own connection is released before Fim throws.
                             GoTo Fim
                         End If
+                        .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM GESTAO_USUARIOS_SERVICOS WHERE COD_USUARIO_SERVICO = " & If(obj._CodUsuarioServico.HasValue, "@COD_USUARIO_SERVICO", "@@IDENTITY")
+                        obj._Tstamp = CInt(.ExecuteScalar)
                     End With
 
                     If bNew Then

@@ -165,6 +165,8 @@ Public Class DBSOSIndiqueAmigo
                         End If
                         Exit Try
                     End If
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM SOS_INDIQUE_UM_AMIGO WHERE COD_INDIQUE_AMIGO = " & If(obj._CodIndiqueAmigo.HasValue, "@COD_INDIQUE_AMIGO", "@@IDENTITY")
+                    obj._Tstamp = CInt(.ExecuteScalar)
 
                     SQL = New StringBuilder
                     ' After an insert, the new identity is read on the same connection and

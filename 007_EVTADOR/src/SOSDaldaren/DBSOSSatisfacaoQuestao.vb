@@ -372,6 +372,8 @@ Public Class DBSOSSatisfacaoQuestao
                         End If
                         Exit Try
                     End If
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM SOS_SATISFACAO_QUESTOES WHERE COD_SATISFACAO_QUESTAO = " & If(obj._CodSatisfacaoQuestao.HasValue, "@COD_SATISFACAO_QUESTAO", "@@IDENTITY")
+                    obj._Tstamp = CInt(.ExecuteScalar)
 
                     SQL = New StringBuilder
                     If Not (obj._CodSatisfacaoQuestao.HasValue) Then

@@ -582,6 +582,8 @@ Public Class DBSOSSatisfacaoResposta
                         ' SaiRotina throws.
                         GoTo SaiRotina
                     End If
+                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM SOS_SATISFACAO_RESPOSTAS WHERE COD_SATISFACAO_RESPOSTA = " & If(obj._CodSatisfacaoResposta.HasValue, "@COD_SATISFACAO_RESPOSTA", "@@IDENTITY")
+                    obj._Tstamp = CInt(.ExecuteScalar)
                 End With
 
                 If cmdInsert Then

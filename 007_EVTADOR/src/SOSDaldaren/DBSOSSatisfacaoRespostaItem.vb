@@ -679,6 +679,8 @@ Namespace SOSDaldaren
                             End If
                             Exit Try
                         End If
+                        .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM SOS_SATISFACAO_RESPOSTAS_ITENS WHERE COD_SATISFACAO_RESPOSTA_ITEM = " & If(obj._CodSatisfacaoRespostaItem.HasValue, "@COD_SATISFACAO_RESPOSTA_ITEM", "@@IDENTITY")
+                        obj._Tstamp = CInt(.ExecuteScalar)
 
                     End With
 

@@ -327,6 +327,7 @@ ByVal ValorLocal As String,
 			DB = Trans.Connection
 		End If
 
+		Dim bInsere As Boolean = Not obj._CodTerceirizadaTradutor.HasValue
 		Try
 			If bExternalTrans = False Then
 				Trans = DB.BeginTransaction
@@ -460,6 +461,7 @@ ByVal ValorLocal As String,
 			End If
 			Throw oexcpt
 		Finally
+			If bInsere AndAlso oexcpt IsNot Nothing Then obj._CodTerceirizadaTradutor = Nothing
 			If bExternalTrans = False Then
 				DBControl.ReleaseDBConnection(DB)
 			End If

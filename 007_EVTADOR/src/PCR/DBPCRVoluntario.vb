@@ -562,6 +562,7 @@ Public Class DBPCRVoluntario
 			cn = Trans.Connection
 		End If
 
+		Dim bInsere As Boolean = Not obj._CodPCRVoluntario.HasValue
 		Try
 			If Not (bTransExterna) Then
 				' Own transaction, committed or rolled back in this method. Commit happens only
@@ -682,6 +683,7 @@ Public Class DBPCRVoluntario
 			End If
 			Throw ae
 		Finally
+			If bInsere AndAlso ae IsNot Nothing Then obj._CodPCRVoluntario = Nothing
 			' The connection is released only when this method opened it.
 			If Not (bTransExterna) Then
 				DBControl.ReleaseDBConnection(cn)

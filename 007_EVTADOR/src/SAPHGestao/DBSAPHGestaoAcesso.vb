@@ -458,6 +458,7 @@ Public Class DBSAPHGestaoAcesso
             cn = Trans.Connection
         End If
 
+        Dim bInsere As Boolean = Not obj._CodGestaoAcesso.HasValue
         Try
             'faz o begin da transacao
             If Not TransOk Then
@@ -575,6 +576,7 @@ Public Class DBSAPHGestaoAcesso
             End If
             Throw bvException
         Finally
+            If bInsere AndAlso bvException IsNot Nothing Then obj._CodGestaoAcesso = Nothing
             'rastreia e libera a conexao
             If Not TransOk Then
                 DBControl.ReleaseDBConnection(cn)

@@ -368,6 +368,7 @@ Public Class DBSAPHGestaoAutorizacao
 			bMasterTrans = True
 			oConn = Trans.Connection
 		End If
+		Dim bInsere As Boolean = Not obj._CodGestaoAutorizacao.HasValue
 		Try
 			' With a caller's transaction, bMasterTrans is True. Commit and rollback are then left
 			' to the caller, and the connection is not released.
@@ -478,6 +479,7 @@ Public Class DBSAPHGestaoAutorizacao
 			End If
 			Throw appEx
 		Finally
+			If bInsere AndAlso appEx IsNot Nothing Then obj._CodGestaoAutorizacao = Nothing
 			If Not bMasterTrans Then DBControl.ReleaseDBConnection(oConn)
 		End Try
 		If Not appEx Is Nothing Then

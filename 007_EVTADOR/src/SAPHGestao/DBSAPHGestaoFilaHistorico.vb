@@ -438,6 +438,7 @@ Namespace SAPHGestao
                 DB = Trans.Connection
             End If
 
+            Dim bInsere As Boolean = Not obj._CodSaphGestaoFilaHistorico.HasValue
             Try
                 If Not NewTrans Then Trans = DB.BeginTransaction()
                 Using oCmd As New SqlCommand
@@ -568,6 +569,7 @@ Namespace SAPHGestao
                 End If
                 Throw oException
             Finally
+                If bInsere AndAlso oException IsNot Nothing Then obj._CodSaphGestaoFilaHistorico = Nothing
                 If Not NewTrans Then DBControl.ReleaseDBConnection(DB)
             End Try
 

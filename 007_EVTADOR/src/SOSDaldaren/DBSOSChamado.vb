@@ -605,6 +605,7 @@ Namespace SOSDaldaren
                 bTransExterna = True
                 cn = Trans.Connection
             End If
+            Dim bInsere As Boolean = Not obj._CodSosChamado.HasValue
             Try
                 ' Cria a transação
                 If bTransExterna Then
@@ -791,6 +792,7 @@ Namespace SOSDaldaren
                 End If
                 Throw ex
             Finally
+                If bInsere AndAlso ex IsNot Nothing Then obj._CodSosChamado = Nothing
                 If Not bTransExterna Then
                     DBControl.ReleaseDBConnection(cn)
                 End If

@@ -121,6 +121,7 @@ Public Class DBSOSIndiqueAmigo
             conn = Trans.Connection
         End If
 
+        Dim bInsere As Boolean = Not obj._CodIndiqueAmigo.HasValue
         Try
             ' With bAchei False, the transaction and connection are owned here. With bAchei True,
             ' they belong to the caller and are never committed, rolled back or released here.
@@ -208,6 +209,7 @@ Public Class DBSOSIndiqueAmigo
             End If
             Throw oEx
         Finally
+            If bInsere AndAlso oEx IsNot Nothing Then obj._CodIndiqueAmigo = Nothing
             If bAchei = False Then DBControl.ReleaseDBConnection(conn)
         End Try
 

@@ -905,6 +905,7 @@ Namespace SOSDaldaren
 				oConn = Trans.Connection
 			End If
  
+			Dim bInsere As Boolean = Not obj._CodSosLigacao.HasValue
 			Try
 				' bLocalTrans is True when the caller passed Trans, so "Not bLocalTrans" marks the
 				' case where this method opened the transaction and must commit or roll it back
@@ -1258,6 +1259,7 @@ Namespace SOSDaldaren
 				End If
                 Throw oEx
 			Finally
+				If bInsere AndAlso oEx IsNot Nothing Then obj._CodSosLigacao = Nothing
 				If Not bLocalTrans Then
 					DBControl.ReleaseDBConnection(oConn)
 				End If

@@ -323,6 +323,7 @@ Public Class DBSOSSatisfacaoQuestao
             oConn = Trans.Connection
         End If
 
+        Dim bInsere As Boolean = Not obj._CodSatisfacaoQuestao.HasValue
         Try
             ' A transaction passed in by the caller is never committed, rolled back or disposed
             ' here, and its connection is not released. The caller owns all of that.
@@ -420,6 +421,7 @@ Public Class DBSOSSatisfacaoQuestao
             End If
             Throw erro
         Finally
+            If bInsere AndAlso erro IsNot Nothing Then obj._CodSatisfacaoQuestao = Nothing
             If Not TransAberta Then DBControl.ReleaseDBConnection(oConn)
         End Try
         If Not (erro Is Nothing) Then Throw erro

@@ -358,6 +358,7 @@ Namespace SOSGestao
 				oConn = CType(Trans.Connection, SqlConnection)
 			End If
 
+			Dim bInsere As Boolean = Not obj._CodSosFilaHistorico.HasValue
 			Try
 				If Not (bExternalTrans) Then
 					Trans = oConn.BeginTransaction
@@ -465,6 +466,7 @@ Namespace SOSGestao
 				End If
 				Throw oEx
 			Finally
+				If bInsere AndAlso oEx IsNot Nothing Then obj._CodSosFilaHistorico = Nothing
 				' Only a connection this method obtained is released. A caller's connection stays
 				' open for its transaction.
 				If Not (bExternalTrans) Then

@@ -460,6 +460,7 @@ Namespace SAPHGestao
                 cnn = CType(Trans.Connection, SqlClient.SqlConnection)
             End If
 
+            Dim bInsere As Boolean = Not obj._CodGestaoLog.HasValue
             Try
                 If (Not bTransControlada) Then
                     Trans = cnn.BeginTransaction
@@ -561,6 +562,7 @@ Namespace SAPHGestao
                 End If
                 Throw oException
             Finally
+                If bInsere AndAlso oException IsNot Nothing Then obj._CodGestaoLog = Nothing
                 If (Not bTransControlada) Then
                     ReleaseDBConnection(cnn)
                 End If

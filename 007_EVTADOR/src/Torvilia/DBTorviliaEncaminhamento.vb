@@ -608,7 +608,7 @@ Namespace Torvilia
                 End If
                 Throw e
             Finally
-                If flgNovo AndAlso e IsNot Nothing Then obj._CodTorviliaEncaminhamento = Nothing
+                If flgNovo AndAlso Not obj.SaveAs AndAlso e IsNot Nothing Then obj._CodTorviliaEncaminhamento = Nothing
                 If Not flgExecutaCMD Then
                     DBControl.ReleaseDBConnection(cn)
                 End If

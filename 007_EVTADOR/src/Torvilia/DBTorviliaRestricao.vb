@@ -663,7 +663,7 @@ Namespace Torvilia
                 End If
                 Throw oE
             Finally
-                If bNewRecord AndAlso oE IsNot Nothing Then obj._CodTorviliaRestricao = Nothing
+                If bNewRecord AndAlso Not obj.SaveAs AndAlso oE IsNot Nothing Then obj._CodTorviliaRestricao = Nothing
                 ' This runs on both the throw paths and the Exit Try path. A connection is
                 ' released only if it was opened here; a caller's connection is left open.
                 If Not bLocalTran Then DBControl.ReleaseDBConnection(oCn)

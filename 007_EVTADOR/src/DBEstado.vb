@@ -714,8 +714,8 @@ Public Class DBEstado
         sbSQL.Append("" & vbTab & ",COD_ESTADO ")
         sbSQL.Append("" & vbTab & ",COD_PAIS ")
         sbSQL.Append("" & vbTab & ",NOME ")
-        ' TSTAMP is cast to INT to fit _TStamp; Salva casts it back to TIMESTAMP for the version
-        ' check.
+        ' TSTAMP is cast to INT to fit _TStamp; Salva compares the row's stamp cast
+        ' the same way.
         sbSQL.Append("" & vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sbSQL.Append("" & vbTab & ",UF ")
         sbSQL.Append("FROM" & vbTab & "ESTADOS P ")
@@ -837,10 +837,10 @@ Public Class DBEstado
                         sSql.Append("" & vbTab & ",NOME = @NOME ")
                         sSql.Append("" & vbTab & ",UF = @UF ")
                         sSql.Append("WHERE" & vbTab & "COD_ESTADO = @COD_ESTADO ")
-                        ' The loaded TSTAMP arrives as INT (see SqlSelect) and is cast back to
-                        ' TIMESTAMP to compare with the stored row version. If the row was changed
+                        ' The loaded TSTAMP arrives as INT (see SqlSelect) and is compared with
+                        ' the stored row version cast to INT. If the row was changed
                         ' or deleted since the load, no row matches.
-                        sSql.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sSql.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
 
                         ' Passando Timestamp para a clausula WHERE.
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)

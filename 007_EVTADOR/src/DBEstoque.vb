@@ -711,7 +711,7 @@ Public Class DBEstoque
                         ' The update only applies if the row's stamp still matches the one
                         ' read with obj. The server changes the stamp on every update, so obj
                         ' must be reloaded before it is saved a second time.
-                        SB.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        SB.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

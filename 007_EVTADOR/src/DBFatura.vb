@@ -924,7 +924,7 @@ Public Class DBFatura
 						sbSQL.Append("	,VALOR_TOTAL = @VALOR_TOTAL ")
 						sbSQL.Append("WHERE	COD_FATURA = @COD_FATURA ")
 						.Parameters.AddWithValue("@COD_FATURA", obj._CodFatura.Value)
-						sbSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sbSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 					If Not obj._Bairro = String.Empty Then

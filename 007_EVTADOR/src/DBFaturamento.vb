@@ -320,8 +320,8 @@ Public Class DBFaturamento
     sbSQL.Append("	,P.COD_USUARIO ")
     sbSQL.Append("	,P.EMAIL_RESP ")
     sbSQL.Append("	,P.TELEFONE_RESP ")
-    ' TSTAMP is read as INT so it fits _Tstamp. Salva casts it back to compare it with the stored
-    ' value.
+    ' TSTAMP is read as INT so it fits _Tstamp. Salva compares it with the stored
+    ' value cast the same way.
     sbSQL.Append("	,CAST(P.TSTAMP AS INT) AS [TSTAMP] ")
     sbSQL.Append("FROM	FATURAMENTO P ")
 
@@ -575,7 +575,7 @@ Public Class DBFaturamento
             ' Optimistic concurrency. The UPDATE matches only if the row still carries the TSTAMP
             ' read at load time, which SqlSelect cast to INT. If another save has changed the row
             ' since, no row matches.
-            sbSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+            sbSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
             .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 
           End If

@@ -503,10 +503,10 @@ Public Class DBFechamento
 						sql.Append("	,TOTAL = @TOTAL ")
 						sql.Append("WHERE	COD_FECHAMENTO = @COD_FECHAMENTO ")
 						.Parameters.AddWithValue("@COD_FECHAMENTO", obj._CodFechamento.Value)
-						' TSTAMP was read as an INT by SqlSelect, so it is cast back to TIMESTAMP
+						' TSTAMP was read as an INT by SqlSelect, so the row's stamp is cast to INT
 						' here. The row version changes on every write, so a stale value makes the
 						' update match zero rows.
-						sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 					If obj._CodSingular IsNot Nothing Then

@@ -343,7 +343,7 @@ Public Class DBFechamentoConsumo
         sb.Append("	,COD_PACIENTE ")
         sb.Append("	,DATA_CHECAGEM ")
         ' TSTAMP is returned as INT so that CarregaDR can read it as Integer and Salva can
-        ' cast it back for the version check. Changing this cast breaks both.
+        ' compare it in the version check. Changing this cast breaks both.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	FECHAMENTO_CONSUMO P ")
         Return sb.ToString
@@ -432,10 +432,10 @@ Public Class DBFechamentoConsumo
                     sb.Append(" WHERE COD_FECHAMENTO_CONSUMO = @COD_FECHAMENTO_CONSUMO ")
                     oCmd.Parameters.AddWithValue("@COD_FECHAMENTO_CONSUMO", obj._CodFechamentoConsumo.Value)
                     ' The version check makes the update optimistic. TSTAMP was read as an INT
-                    ' by SqlSelect, so it is cast back to TIMESTAMP here before comparing. If
+                    ' by SqlSelect, so the row's stamp is cast to INT here before comparing. If
                     ' the row was changed or deleted since it was loaded, no row matches, and
                     ' the zero count below turns into an exception.
-                    sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                    sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                     oCmd.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                 End If
 

@@ -326,7 +326,7 @@ Public Class DBFormaPagamento
         sb.Append("SELECT" & vbTab & "P.ATIVO ")
         sb.Append(vbTab & ",P.COD_FP ")
         sb.Append(vbTab & ",P.NOME ")
-        ' TSTAMP is read as INT so the object can hold it in an Int32?. Salva casts it back for
+        ' TSTAMP is read as INT so the object can hold it in an Int32?. Salva compares it in
         ' the concurrency check.
         sb.Append(vbTab & ",CAST(P.TSTAMP AS INT) AS [TSTAMP] ")
         ' This ends without a WHERE. Callers append "WHERE ..." straight after, which relies on
@@ -429,10 +429,10 @@ Public Class DBFormaPagamento
                         sbSql.Append(vbTab & ",NOME = @NOME ")
                         'Update
                         sbSql.Append("WHERE" & vbTab & "COD_FP = @COD_FP ")
-                        ' Optimistic concurrency: TSTAMP was read cast to INT, so it is cast back
-                        ' to TIMESTAMP here. If another save changed the row since it was loaded,
+                        ' Optimistic concurrency: TSTAMP was read cast to INT, so the row's stamp
+                        ' is cast to INT here. If another save changed the row since it was loaded,
                         ' no row matches, and the zero count below reports the data as changed.
-                        sbSql.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sbSql.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

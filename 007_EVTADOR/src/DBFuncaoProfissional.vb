@@ -658,8 +658,8 @@ Public Class DBFuncaoProfissional
         sb.Append("	,NOME ")
         sb.Append("	,NOME_CURTO ")
         sb.Append("	,OBRIGATORIO ")
-        ' TSTAMP is returned as INT so it fits the Nullable(Of Int32) in _Tstamp and can be cast
-        ' back to TIMESTAMP in Salva.
+        ' TSTAMP is returned as INT so it fits the Nullable(Of Int32) in _Tstamp and can be compared
+        ' with the row's stamp cast to INT in Salva.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         ' The alias P is needed by the P.COD_FP and P.TSTAMP filters. The trailing space lets
         ' WHERE be appended directly.
@@ -799,9 +799,9 @@ Public Class DBFuncaoProfissional
                         sqlSB.Append("WHERE	COD_FP = @COD_FP ")
                         .Parameters.AddWithValue("@COD_FP", obj._CodFp.Value)
                         ' Optimistic concurrency: the UPDATE matches only if the row still has the
-                        ' TSTAMP read by CarregaDR. That value was cast to INT when read and is
-                        ' cast back here, so _Tstamp must come from a load, not be set by hand.
-                        sqlSB.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        ' TSTAMP read by CarregaDR. That value was cast to INT when read and the
+                        ' row's stamp is cast the same way here, so _Tstamp must come from a load, not be set by hand.
+                        sqlSB.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

@@ -572,7 +572,7 @@ Public Class DBGPSIDEquipe
 		sb.Append("	,P.DATA_INICIO ")
 		sb.Append("	,P.DATA_FIM ")
 		' TSTAMP is read as INT and stored as is in obj._Tstamp. Salva depends on this form when
-		' it casts it back for the update check.
+		' it compares it for the update check.
 		sb.Append("	,CAST(P.[TSTAMP] AS INT) AS [TSTAMP] ")
 		sb.Append("	,P.GPS_ID ")
 		sb.Append("FROM	GPS_ID_EQUIPES P ")
@@ -682,7 +682,7 @@ Public Class DBGPSIDEquipe
 						' Optimistic concurrency: the TSTAMP that SqlSelect reads as INT is cast
 						' back here and compared. If the record was changed or deleted since it
 						' was loaded, the update matches no row.
-						sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 					If obj._CodEquipe.HasValue Then

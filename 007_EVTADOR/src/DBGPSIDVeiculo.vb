@@ -622,8 +622,8 @@ Public Class DBGPSIDVeiculo
 		sb.Append("	,P.COD_VEICULO ")
 		sb.Append("	,P.DATA_INICIO ")
 		sb.Append("	,P.DATA_FIM ")
-		' TSTAMP is returned as INT so it fits an Integer property. Salva casts it back to
-		' TIMESTAMP for its concurrency check.
+		' TSTAMP is returned as INT so it fits an Integer property. Salva compares it with the
+		' row's stamp cast to INT for its concurrency check.
 		sb.Append("	,CAST(P.[TSTAMP] AS INT) AS [TSTAMP] ")
 		sb.Append("	,P.GPS_ID ")
 		' The alias P is required, because MontaFiltros qualifies every column with it.
@@ -732,11 +732,11 @@ Public Class DBGPSIDVeiculo
 						sb.Append("	,GPS_ID = @GPS_ID ")
 						sb.Append("WHERE	COD_GPSID_VEICULO = @COD_GPSID_VEICULO ")
 						.Parameters.AddWithValue("@COD_GPSID_VEICULO", obj._CodGpsIdVeiculo)
-						' Optimistic concurrency. TSTAMP is read as INT in SqlSelect and cast back
-						' here. If another save has changed the row since it was loaded, or the
+						' Optimistic concurrency. TSTAMP is read as INT in SqlSelect and compared
+						' here with the row's stamp cast the same way. If another save has changed the row since it was loaded, or the
 						' row is gone, the UPDATE matches no rows and is reported as a concurrent
 						' edit.
-						sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 
 					End If

@@ -174,8 +174,8 @@ Public Class DBGeocoderContador
     Sql.Append("	,DATA ")
     Sql.Append("	,PESQUISAS ")
     Sql.Append("	,PESQUISAS_DW ")
-    ' TSTAMP is read as INT so the object can keep it. Salva casts it back to TIMESTAMP and
-    ' matches it against the row, so a row changed since loading updates nothing.
+    ' TSTAMP is read as INT so the object can keep it. Salva matches it against the row's
+    ' stamp cast to INT, so a row changed since loading updates nothing.
     Sql.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
     Sql.Append("FROM	GEOCODER_CONTADOR P ")
     Return Sql.ToString
@@ -271,7 +271,7 @@ Public Class DBGeocoderContador
             .Parameters.AddWithValue("@COD_GC", obj._CodGC.Value)
             ' If another writer changed the row after it was loaded, its TSTAMP differs, this
             ' WHERE matches zero rows, and the check below reports the data as changed.
-            sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+            sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
             .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
           End If
           If obj._Data.HasValue Then

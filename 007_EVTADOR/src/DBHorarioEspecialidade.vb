@@ -302,8 +302,8 @@ Public Class DBHorarioEspecialidade
 		sql.Append("	,DIA_SEMANA ")
 		sql.Append("	,HORA_FIM ")
 		sql.Append("	,HORA_INICIO ")
-		' The row version is cast to INT so it fits the Int32? _Tstamp field. Salva casts it
-		' back for its concurrency check, so both casts must stay in step.
+		' The row version is cast to INT so it fits the Int32? _Tstamp field. Salva casts the
+		' row's stamp the same way for its concurrency check, so both casts must stay in step.
 		sql.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sql.Append("FROM	HORARIOS_ESPECIALIDADES P ")
 		Return sql.ToString()
@@ -403,10 +403,10 @@ Public Class DBHorarioEspecialidade
 						sql.Append("	,HORA_INICIO = @HORA_INICIO ")
 						sql.Append("WHERE	COD_HORARIO_ESPEC = @COD_HORARIO_ESPEC ")
 						.Parameters.AddWithValue("@COD_HORARIO_ESPEC", obj._CodHorarioEspec)
-						' TSTAMP was read as an INT, so it is cast back to TIMESTAMP to
+						' TSTAMP was read as an INT, so the row's stamp is cast to INT to
 						' compare. If the row changed or was deleted since it was loaded,
 						' nothing matches and the UPDATE affects zero rows.
-						sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 

@@ -1101,8 +1101,8 @@ Public Class DBHospital
         sb.Append("	,P.REFERENCIA ")
         sb.Append("	,P.SIGLA ")
         sb.Append("	,P.TIPO_HOSPITAL ")
-        ' TSTAMP comes back as INT. The same INT is compared by the Timestamp filter and cast back
-        ' to TIMESTAMP by the concurrency check in Salva.
+        ' TSTAMP comes back as INT. The same INT is compared by the Timestamp filter and by the
+        ' concurrency check in Salva.
         sb.Append("	,CAST(P.[TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("	,P.VAGAS_EMERGENCIA ")
         sb.Append("	,P.CNES ")
@@ -1421,9 +1421,9 @@ Public Class DBHospital
                         sSQL.Append("WHERE	COD_HOSPITAL = @COD_HOSPITAL ")
                         ' This is the optimistic concurrency check. The row is updated only if its
                         ' TSTAMP still equals the value read when obj was loaded, which arrives
-                        ' here as INT and is cast back. A change by anyone else in between leaves
+                        ' here as INT and is compared with the row's stamp cast to INT. A change by anyone else in between leaves
                         ' 0 rows affected, which is reported below as WDadoAlteradoM.
-                        sSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     ' Parameters for the main statement are added after the text is chosen.

@@ -448,8 +448,8 @@ Public Class DBHospitalEspecialidade
         sb.Append(vbTab & ",COD_HOSP_ESPECIALIDADE ")
         sb.Append(vbTab & ",COD_HOSPITAL ")
         sb.Append(vbTab & ",EH24HS ")
-        ' Read as INT to fit the Integer? _Tstamp field. Salva casts it back to TIMESTAMP for its
-        ' concurrency check.
+        ' Read as INT to fit the Integer? _Tstamp field. Salva compares it with the row's stamp cast
+        ' to INT for its concurrency check.
         sb.Append(vbTab & ",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         ' The alias P is required, because MontaFiltros qualifies every column with P.
         sb.Append("FROM" & vbTab & "HOSPITAIS_ESPECIALIDADES P ")
@@ -547,10 +547,10 @@ Public Class DBHospitalEspecialidade
                         sb.Append(vbTab & ",EH24HS = @EH24HS ")
 						sb.Append("WHERE" & vbTab & "COD_HOSP_ESPECIALIDADE = @COD_HOSP_ESPECIALIDADE ")
                         .Parameters.AddWithValue("@COD_HOSP_ESPECIALIDADE", obj._CodHospEspecialidade.Value)
-                        ' TSTAMP was read cast to INT (see SqlSelect). Casting it back here makes
+                        ' TSTAMP was read cast to INT (see SqlSelect). Casting the row's stamp to INT here makes
                         ' the UPDATE match only while the row's timestamp still equals the loaded
                         ' value.
-                        sb.Append("AND" & vbTab & "CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND" & vbTab & "@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

@@ -705,12 +705,12 @@ Public Class DBHospitalPreferencia
                         ' not name them.
                         .Parameters.AddWithValue("@COD_HP", obj._CodHospitalPreferencia.Value)
 
-                        ' The row stamp goes back as the INT that SqlSelect produced and is cast
-                        ' to TIMESTAMP for the comparison. The update therefore only matches while
+                        ' The row stamp goes back as the INT that SqlSelect produced and is compared
+                        ' with the row's stamp cast to INT. The update therefore only matches while
                         ' the row still carries the stamp it had when loaded. If another save
                         ' changed the row in between, or it was deleted, no row is affected and
                         ' the zero-row check below reports it.
-                        sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     If obj._CodRegiao IsNot Nothing Then

@@ -401,8 +401,8 @@ Public Class DBHospitalRegiao
 		sb.Append("	,COD_HOSPTAIL_REGIAO ")
 		sb.Append("	,COD_REGIAO ")
 		sb.Append("	,REFERENCIA ")
-		' Cast to INT to fit the Integer _Tstamp. Salva casts it back to TIMESTAMP for its
-		' concurrency check.
+		' Cast to INT to fit the Integer _Tstamp. Salva compares it with the row's stamp cast
+		' to INT for its concurrency check.
 		sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		' Ends with the bare table name and a trailing space so callers append WHERE directly.
 		' It has no alias P, so MontaFiltros conditions cannot follow it.
@@ -501,10 +501,10 @@ Public Class DBHospitalRegiao
 
 						sb.Append("WHERE	COD_HOSPTAIL_REGIAO = @COD_HOSPTAIL_REGIAO ")
 						.Parameters.AddWithValue("@COD_HOSPTAIL_REGIAO", obj._CodHosptailRegiao.Value)
-						' TSTAMP was read cast to INT by SqlSelect and is cast back here. If
+						' TSTAMP was read cast to INT by SqlSelect and the row's stamp is cast so here. If
 						' the row changed or was deleted since loading, no row matches and the
 						' count below is zero.
-						sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 					If obj._CodHospital.HasValue Then

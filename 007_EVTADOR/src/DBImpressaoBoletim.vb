@@ -859,8 +859,8 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
     sb.Append("	,P.SOLICITACAO_DOWNLOAD ")
     sb.Append("	,P.SOLICITACAO_EMAIL ")
     sb.Append("	,P.TIPO_PESSOA ")
-    ' Cast to INT so the stamp fits obj._Tstamp. Salva casts it back to TIMESTAMP for the
-    ' concurrency check.
+    ' Cast to INT so the stamp fits obj._Tstamp. Salva compares it with the row's stamp cast
+    ' to INT for the concurrency check.
     sb.Append("	,CAST(P.[TSTAMP] AS INT) AS [TSTAMP] ")
     ' cFrom ends with the alias P and a space, so WHERE clauses can be appended directly.
     sb.Append(cFrom)
@@ -1108,11 +1108,11 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
             sb.Append("	,SOLICITACAO_EMAIL = @SOLICITACAO_EMAIL ")
             sb.Append("	,TIPO_PESSOA = @TIPO_PESSOA ")
             sb.Append("WHERE	COD_IMPRESSAO_BOLETIM = @COD_IMPRESSAO_BOLETIM ")
-            ' The TSTAMP held by the object is the INT cast made in SqlSelect. It is cast back to
-            ' TIMESTAMP here, so the UPDATE matches only while the row still carries the stamp
+            ' The TSTAMP held by the object is the INT cast made in SqlSelect. The row's stamp is
+            ' cast to INT here, so the UPDATE matches only while the row still carries the stamp
             ' that was loaded. A row changed or deleted since then matches nothing, and the zero
             ' count below becomes the WDadoAlteradoM error.
-            sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+            sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
             .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 
           End If

@@ -592,10 +592,10 @@ Public Class DBIncidente
 						sb.Append("	,NOME = @NOME ")
 						sb.Append("WHERE	COD_INCIDENTE = @COD_INCIDENTE ")
 						' Optimistic concurrency check. TSTAMP is read as INT by SqlSelect and
-						' cast back here, so both casts must stay in step. If the row was changed
+						' the row's stamp is cast to INT here, so both casts must stay in step. If the row was changed
 						' or deleted since it was loaded, the UPDATE affects 0 rows and the
 						' concurrency branch below runs.
-						sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 

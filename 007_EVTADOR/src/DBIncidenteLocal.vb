@@ -654,7 +654,7 @@ Public Class DBIncidenteLocal
                         ' rowversion still equals the value read at load time. If another user
                         ' saved or deleted the row in between, no row matches and the count check
                         ' below reports it.
-                        sbSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sbSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

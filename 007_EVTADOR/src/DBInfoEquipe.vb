@@ -513,8 +513,8 @@ Public Class DBInfoEquipe
         sb.Append("	,COD_USUARIO ")
         sb.Append("	,NUM_REGISTRO ")
         sb.Append("	,ORGAO_EMISSOR ")
-        ' Cast to INT so it fits _Tstamp as Nullable(Of Integer); Salva casts it back to TIMESTAMP
-        ' for the concurrency check.
+        ' Cast to INT so it fits _Tstamp as Nullable(Of Integer); Salva compares the row's stamp cast
+        ' to INT for the concurrency check.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("FROM	INFO_EQUIPES P ")
 
@@ -711,10 +711,10 @@ Public Class DBInfoEquipe
                     sb.Append("WHERE	COD_INFO_EQUIPE = @COD_INFO_EQUIPE ")
                     oCmd.Parameters.AddWithValue("@COD_INFO_EQUIPE", obj._CodInfoEquipe.Value)
                     ' Optimistic concurrency: the update matches only while the row's TSTAMP still
-                    ' equals the value read at load time. SqlSelect returned it cast to INT, so it
-                    ' is cast back to TIMESTAMP here. If another save changed the row in between,
+                    ' equals the value read at load time. SqlSelect returned it cast to INT, so the
+                    ' row's stamp is cast to INT here. If another save changed the row in between,
                     ' no row is updated and the zero-count check below raises WDadoAlteradoM.
-                    sb.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                    sb.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                     oCmd.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                 End If
 

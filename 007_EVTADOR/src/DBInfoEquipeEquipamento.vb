@@ -632,7 +632,7 @@ Public Class DBInfoEquipeEquipamento
 		sbSQL.Append("SELECT	COD_DECISAO ")
 		sbSQL.Append("	,COD_INFO_EQ_EQUIPO ")
 		sbSQL.Append("	,NOME ")
-		' TSTAMP is returned as INT to fit the object's integer field. Salva casts it back for its
+		' TSTAMP is returned as INT to fit the object's integer field. Salva compares it in its
 		' concurrency check.
 		sbSQL.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sbSQL.Append("FROM	INFO_EQUIPES_EQUIPAMENTOS P ")
@@ -745,10 +745,10 @@ Public Class DBInfoEquipeEquipamento
 						.Parameters.AddWithValue("@COD_INFO_EQ_EQUIPO", obj._CodInfoEqEquipo.Value)
 
 						' Optimistic concurrency: the row is updated only if its TSTAMP still
-						' equals the value read by CarregaDR. That value was read as INT and is
-						' cast back here. A changed or deleted row matches nothing and is caught
+						' equals the value read by CarregaDR. That value was read as INT and the row's
+						' stamp is cast to INT here. A changed or deleted row matches nothing and is caught
 						' by the zero-row check below.
-						sbSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						sbSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 
 

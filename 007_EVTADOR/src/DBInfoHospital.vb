@@ -441,7 +441,7 @@ Public Class DBInfoHospital
         sSQL.Append("	,P.VALIDADE ")
         sSQL.Append("	,P.RESTRICAO ")
         ' TSTAMP is read as INT so it fits BOInfoHospital._Tstamp. Salva compares it with
-        ' CAST(@TSTAMP AS TIMESTAMP).
+        ' CAST([TSTAMP] AS INT).
         sSQL.Append("	,CAST(P.[TSTAMP] AS INT) AS [TSTAMP] ")
         sSQL.Append("FROM	INFO_HOSPITAIS AS P ")
 
@@ -559,7 +559,7 @@ Public Class DBInfoHospital
                         ' rowversion still equals the one read by SqlSelect, where it was cast to
                         ' INT. Change that cast and this one together. If anyone saved the row
                         ' since it was loaded, no row is updated.
-                        sSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 

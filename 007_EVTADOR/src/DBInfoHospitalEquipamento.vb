@@ -625,8 +625,8 @@ ByVal Datahora As Nullable(Of Date), _
         sql.Append("	,COD_RESPONSAVEL ")
         sql.Append("	,DATA_HORA ")
         sql.Append("	,SITUACAO ")
-        ' TSTAMP is read as INT so CarregaDR can keep it in _Tstamp. Salva casts it back to
-        ' TIMESTAMP in its WHERE clause to detect changes made elsewhere since this load.
+        ' TSTAMP is read as INT so CarregaDR can keep it in _Tstamp. Salva compares it with the
+        ' row's stamp cast to INT in its WHERE clause to detect changes made elsewhere since this load.
         sql.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sql.Append("FROM	INFO_HOSPITAIS_EQUIPAMENTOS P ")
 
@@ -758,10 +758,9 @@ ByVal Datahora As Nullable(Of Date), _
                         sql.Append("WHERE	COD_INFO_HOSP_EQ = @COD_INFO_HOSP_EQ ")
                         .Parameters.AddWithValue("@COD_INFO_HOSP_EQ", obj._CodInfoHospEq.Value)
                         ' The object holds TSTAMP as the INT produced by the CAST in
-                        ' SqlSelect, and casting it back to TIMESTAMP here lets it be compared
-                        ' with the column. Both casts must change together, or no UPDATE will
+                        ' SqlSelect, and casting the column to INT here lets them be compared. Both casts must change together, or no UPDATE will
                         ' ever match and every save will report a concurrent change.
-                        sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 
                     End If

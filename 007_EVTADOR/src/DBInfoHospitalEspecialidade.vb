@@ -739,11 +739,11 @@ Public Class DBInfoHospitalEspecialidade
 					sSQL.Append("	,VAGA_EMERGENCIA = @VAGA_EMERGENCIA ")
 					sSQL.Append("WHERE	COD_INFO_HOSP_ESPEC = @COD_INFO_HOSP_ESPEC ")
 					oCmd.Parameters.AddWithValue("@COD_INFO_HOSP_ESPEC", obj._CodInfoHospEspec.Value)
-					' The row version was read as an int by SqlSelect and is cast back to
-					' timestamp here, so both casts must stay matched. When another save has
+					' The row version was read as an int by SqlSelect and the row's is cast
+					' to int here, so both casts must stay matched. When another save has
 					' changed the row since it was loaded, the versions differ and the update
 					' touches zero rows.
-					sSQL.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+					sSQL.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
 					oCmd.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 				End If
 

@@ -733,8 +733,8 @@ Partial Public Class DBIntegrante
 		SQL.Append(vbTab)
 		SQL.Append(",CONFIGURACAO ")
 		SQL.Append(vbTab)
-		' TSTAMP is cast to INT so CarregaDR can read it as an Integer; Salva casts it back to
-		' TIMESTAMP to compare.
+		' TSTAMP is cast to INT so CarregaDR can read it as an Integer; Salva compares it with the
+		' row's stamp cast to INT.
 		SQL.Append(",CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		SQL.Append(vbTab)
 		SQL.Append(",DATAHORA ")
@@ -891,9 +891,9 @@ Partial Public Class DBIntegrante
 						SQL.Append(vbTab)
 						' TSTAMP gives optimistic concurrency. The update matches only while
 						' the row's rowversion still equals the value CarregaDR read, which
-						' SqlSelect cast to INT, so it is cast back to TIMESTAMP here for the
+						' SqlSelect cast to INT, so the row's is cast to INT here for the
 						' comparison.
-						SQL.Append("CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+						SQL.Append("@TSTAMP = CAST([TSTAMP] AS INT) ")
 						.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
 					End If
 

@@ -577,8 +577,8 @@ Public Class DBIntegranteHistorico
 		sql.Append("	,COD_FP ")
 		sql.Append("	,COD_USUARIO ")
 		sql.Append("	,DATAHORA ")
-		' TSTAMP is cast to INT so the row version fits in the Int32 _Tstamp field. Salva casts it
-		' back to TIMESTAMP when comparing, so both casts must be kept in step.
+		' TSTAMP is cast to INT so the row version fits in the Int32 _Tstamp field. Salva casts the
+		' row's stamp to INT when comparing, so both casts must be kept in step.
 		sql.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sql.Append("FROM	INTEGRANTES_HISTORICO P ")
 
@@ -731,7 +731,7 @@ Public Class DBIntegranteHistorico
                         ' row's version is still the one read when the object was loaded. A row
                         ' changed or deleted by another session since then leaves zero rows
                         ' affected.
-                        sql.Append("AND	CAST(@TSTAMP AS TIMESTAMP) = [TSTAMP] ")
+                        sql.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         oCmd.Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
                     ' The UPDATE branch has already added @COD_IH. The condition at the branch

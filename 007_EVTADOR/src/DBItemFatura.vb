@@ -246,8 +246,8 @@ Public Class DBItemFatura
 		sb.Append("	,DATAHORA ")
 		sb.Append("	,DESCRICAO ")
 		sb.Append("	,PACIENTE ")
-		' Read as INT so it fits obj._Tstamp. Salva casts it back to TIMESTAMP for the concurrency
-		' comparison.
+		' Read as INT so it fits obj._Tstamp. Salva compares it with the row's stamp cast to INT for the
+		' concurrency check.
 		sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 		sb.Append("	,VALOR ")
 		sb.Append("FROM	ITENS_FATURAS ")

@@ -845,7 +845,7 @@ Public Class DBLigacao
         sb.Append("	,TELEFONE ")
         sb.Append("	,TEMPO_ESPERA ")
         ' TSTAMP is the row version, cast to INT so it fits the integer field _Tstamp. Salva
-        ' casts it back for the concurrency check.
+        ' compares it in the concurrency check.
         sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
         sb.Append("	,COD_SERVICO ")
         ' Alias P is the one MontaFiltros and the callers' WHERE clauses refer to.

@@ -601,7 +601,7 @@ Public Class DBEscalaRegraEntidade
       Else
         oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular")), ex)
       End If
-      If Not bIsNovo Then
+      If Not bIsNovo AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -609,7 +609,7 @@ Public Class DBEscalaRegraEntidade
       Throw oEx
     Catch ex As Exception
       oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular")), ex)
-      If Not bIsNovo Then
+      If Not bIsNovo AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -679,14 +679,14 @@ Public Class DBEscalaRegraEntidade
       Else
         oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular")), ex)
       End If
-      If bIsNovo = False Then
+      If bIsNovo = False AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch ex As Exception
       oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular")), ex)
-      If bIsNovo = False Then
+      If bIsNovo = False AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing

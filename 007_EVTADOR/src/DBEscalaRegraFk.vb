@@ -391,7 +391,7 @@ Public Class DBEscalaRegraFk
 
             ' Only a transaction created here is rolled back; a caller's transaction is left for
             ' the caller to undo.
-            If Not bTransExterna Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 'desfaz transacao
                 Trans.Rollback()
                 Trans.Dispose()
@@ -404,7 +404,7 @@ Public Class DBEscalaRegraFk
 
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_REGRAS_FKSingular")), err)
 
-            If Not bTransExterna Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 'desfaz transacao
                 Trans.Rollback()
                 Trans.Dispose()
@@ -503,7 +503,7 @@ Public Class DBEscalaRegraFk
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_REGRAS_FKSingular")), SqlExc)
             End If
 
-            If Not bTransExterna Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -513,7 +513,7 @@ Public Class DBEscalaRegraFk
 
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_REGRAS_FKSingular")), err)
 
-            If Not bTransExterna Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -947,7 +947,7 @@ Public Class DBEstado
             End If
 
             ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
-            If Not bDoCommit Then
+            If Not bDoCommit AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -960,7 +960,7 @@ Public Class DBEstado
             bErrorSalva = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabESTADOSSingular")), exc0)
 
             ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
-            If Not bDoCommit Then
+            If Not bDoCommit AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1068,7 +1068,7 @@ Public Class DBEstado
             End If
 
             ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
-            If Not bDoCommit Then
+            If Not bDoCommit AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1077,7 +1077,7 @@ Public Class DBEstado
             bErrorRemove = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabESTADOSSingular")), exc0)
 
             ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
-            If Not bDoCommit Then
+            If Not bDoCommit AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

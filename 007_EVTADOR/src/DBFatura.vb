@@ -1117,7 +1117,7 @@ Public Class DBFatura
 			Else
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabFATURASSingular")), ex)
 			End If
-			If Not bLocalTrans Then
+			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -1125,7 +1125,7 @@ Public Class DBFatura
 			Throw oEx
 		Catch ex As Exception
 			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabFATURASSingular")), ex)
-			If Not bLocalTrans Then
+			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -1190,14 +1190,14 @@ Public Class DBFatura
 			Else
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabFATURASSingular")), ex)
 			End If
-			If Not bLocalTrans Then
+			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabFATURASSingular")), ex)
-			If Not bLocalTrans Then
+			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -579,7 +579,7 @@ Public Class DBFechamento
 			Else
 				exception = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabFECHAMENTOSSingular")), ex)
 			End If
-			If Not bPrimExec Then
+			If Not bPrimExec AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -587,7 +587,7 @@ Public Class DBFechamento
 			Throw exception
 		Catch ex As Exception
 			exception = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabFECHAMENTOSSingular")), ex)
-			If Not bPrimExec Then
+			If Not bPrimExec AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -651,14 +651,14 @@ Public Class DBFechamento
 			Else
 				exception = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabFECHAMENTOSSingular")), ex)
 			End If
-			If Not bPrimExec Then
+			If Not bPrimExec AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			exception = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabFECHAMENTOSSingular")), ex)
-			If Not bPrimExec Then
+			If Not bPrimExec AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

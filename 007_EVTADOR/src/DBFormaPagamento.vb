@@ -525,7 +525,7 @@ Public Class DBFormaPagamento
             Else
                 oException = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabFormaPagamentoSingular")), exSql)
             End If
-            If Not bTransacaoExterna Then
+            If Not bTransacaoExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -534,7 +534,7 @@ Public Class DBFormaPagamento
 
         Catch exc As Exception
             oException = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabFormaPagamentoSingular")), exc)
-            If Not bTransacaoExterna Then
+            If Not bTransacaoExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -638,7 +638,7 @@ Public Class DBFormaPagamento
                 oException = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabFormaPagamentoSingular")), exSql)
             End If
 
-            If Not bTransacaoExterna Then
+            If Not bTransacaoExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -646,7 +646,7 @@ Public Class DBFormaPagamento
         Catch exc As Exception
             oException = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabFormaPagamentoSingular")), exc)
 
-            If Not bTransacaoExterna Then
+            If Not bTransacaoExterna AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -1384,7 +1384,7 @@ Public Class DBForwardmessage
 				  ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabForwardMessage_IIFWDSingular")), excp)
 			End If
 			'Faz o Rollback da transacao
-			If bLocalTrans = False Then
+			If bLocalTrans = False AndAlso Trans IsNot Nothing Then
 				' This catch throws directly. Finally below still releases an owned connection
 				' before the exception leaves the method.
 				Trans.Rollback()
@@ -1399,7 +1399,7 @@ Public Class DBForwardmessage
 			oApplicationException = New ApplicationException(String.Format( _
 			  ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabForwardMessage_IIFWDSingular")), excp)
 			'Faz o Rollback da transacao
-			If bLocalTrans = False Then
+			If bLocalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing  'nao deve fazer o Dispose novamente no Finally
@@ -1500,7 +1500,7 @@ Public Class DBForwardmessage
 			End If
 
 			'Faz o Rollback da transacao
-			If bLocalTrans = False Then
+			If bLocalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing  'nao deve fazer o Dispose novamente no Finally
@@ -1510,7 +1510,7 @@ Public Class DBForwardmessage
 			oApplicationException = New ApplicationException(String.Format( _
 			  ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabForwardMessage_IIFWDSingular")), excp)
 			'Faz o Rollback da transacao
-			If bLocalTrans = False Then
+			If bLocalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing  'nao deve fazer o Dispose novamente no Finally

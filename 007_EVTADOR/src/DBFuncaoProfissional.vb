@@ -972,7 +972,7 @@ Public Class DBFuncaoProfissional
             Else
                 TException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabFUNCOES_PROFISSIONAISSingular")), ex)
             End If
-            If Not bTransExt Then
+            If Not bTransExt AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -980,7 +980,7 @@ Public Class DBFuncaoProfissional
             Throw TException
         Catch ex As Exception
             TException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabFUNCOES_PROFISSIONAISSingular")), ex)
-            If Not bTransExt Then
+            If Not bTransExt AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1064,14 +1064,14 @@ Public Class DBFuncaoProfissional
             Else
                 TException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabFUNCOES_PROFISSIONAISSingular")), ex)
             End If
-            If Not bTransExt Then
+            If Not bTransExt AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             TException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabFUNCOES_PROFISSIONAISSingular")), ex)
-            If Not bTransExt Then
+            If Not bTransExt AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

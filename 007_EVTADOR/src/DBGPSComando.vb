@@ -491,7 +491,7 @@ Public Class DBGPSComando
 			' The Finally block still releases a connection opened here before this exception
 			' leaves the method.
 			ex = New ApplicationException("Erro durante a gravação do GPSComando. ", SqlEx)
-			If Not bExternalTrans Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -502,7 +502,7 @@ Public Class DBGPSComando
 
 		Catch eErro As Exception
 			ex = New ApplicationException("Erro durante a gravação do GPSComando. ", eErro)
-			If Not bExternalTrans Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -571,7 +571,7 @@ FimTrans:
 			Else
 				ex = New ApplicationException("Erro durante a remoção do GPSComando. ", SqlEx)
 			End If
-			If bExternalTrans = False Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -579,7 +579,7 @@ FimTrans:
 
 		Catch eErro As Exception
 			ex = New ApplicationException("Erro durante a remoção do GPSComando. ", eErro)
-			If bExternalTrans = False Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -1086,7 +1086,7 @@ Public Class DBGPSDado
         ex1 = New ApplicationException("Erro durante a gravação do gpsdado. ", ex)
       End If
 
-      If Not bTransExterno Then
+      If Not bTransExterno AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -1098,7 +1098,7 @@ Public Class DBGPSDado
     Catch ex As Exception
       ex1 = New ApplicationException("Erro durante a gravação do gpsdado. ", ex)
 
-      If Not bTransExterno Then
+      If Not bTransExterno AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -1178,7 +1178,7 @@ Public Class DBGPSDado
         ex1 = New ApplicationException("Erro durante a remoção do gpsdado. ", ex)
       End If
 
-      If Not bTransExterno Then
+      If Not bTransExterno AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -1187,7 +1187,7 @@ Public Class DBGPSDado
     Catch ex As Exception
       ex1 = New ApplicationException("Erro durante a remoção do gpsdado. ", ex)
 
-      If Not bTransExterno Then
+      If Not bTransExterno AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing

@@ -407,7 +407,7 @@ Public Class DBGPSEnviar
 			End If
 		Catch ex As SqlClient.SqlException
 			err = New ApplicationException("Erro durante a gravação do gpsenviar. ", ex)
-			If Not bTransExt Then
+			If Not bTransExt AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -415,7 +415,7 @@ Public Class DBGPSEnviar
 			Throw err
 		Catch ex As System.Exception
 			err = New ApplicationException("Erro durante a gravação do gpsenviar. ", ex)
-			If Not bTransExt Then
+			If Not bTransExt AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -486,14 +486,14 @@ Public Class DBGPSEnviar
 			Else
 				err = New ApplicationException("Erro durante a remoção do gpsenviar. ", ex)
 			End If
-			If Not bTransExt Then
+			If Not bTransExt AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As System.Exception
 			err = New ApplicationException("Erro durante a remoção do gpsenviar. ", ex)
-			If Not bTransExt Then
+			If Not bTransExt AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -742,7 +742,7 @@ Public Class DBGPSIDEquipe
 			Else
 				eLast = New ApplicationException("Erro durante a gravação do gpsidEquipes. ", ex)
 			End If
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -752,7 +752,7 @@ Public Class DBGPSIDEquipe
 
 		Catch ex As Exception
 			eLast = New ApplicationException("Erro durante a gravação do gpsidEquipes. ", ex)
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -829,7 +829,7 @@ Public Class DBGPSIDEquipe
 			Else
 				eLast = New ApplicationException("Erro durante a remoção do gpsidEquipes. ", ex)
 			End If
-			If (Not bInTrans) Then
+			If (Not bInTrans) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -837,7 +837,7 @@ Public Class DBGPSIDEquipe
 
 		Catch ex As Exception
 			eLast = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), "GPS_ID_EQUIPES"), ex)
-			If (Not bInTrans) Then
+			If (Not bInTrans) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

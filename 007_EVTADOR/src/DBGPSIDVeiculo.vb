@@ -799,7 +799,7 @@ Public Class DBGPSIDVeiculo
 			Else
 				myError = New ApplicationException("Erro durante a gravação do gpsidveiculos. ", ex)
 			End If
-			If bExternalTrans = False Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -807,7 +807,7 @@ Public Class DBGPSIDVeiculo
 			Throw myError
 		Catch ex As Exception
 			myError = New ApplicationException("Erro durante a gravação do gpsidveiculos. ", ex)
-			If bExternalTrans = False Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -881,14 +881,14 @@ Public Class DBGPSIDVeiculo
 			Else
 				myError = New ApplicationException("Erro durante a remoção do gpsidveiculos. ", ex)
 			End If
-			If bExternalTrans = False Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			myError = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), "GPS_ID_VEICULOS"), ex)
-			If bExternalTrans = False Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -331,7 +331,7 @@ Public Class DBGeocoderContador
       Else
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabGEOCODER_CONTADORSingular")), ex)
       End If
-      If Not bTransLocal Then
+      If Not bTransLocal AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -339,7 +339,7 @@ Public Class DBGeocoderContador
       Throw oExc
     Catch ex As Exception
       oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabGEOCODER_CONTADORSingular")), ex)
-      If Not bTransLocal Then
+      If Not bTransLocal AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -407,14 +407,14 @@ Final:
       Else
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGEOCODER_CONTADORSingular")), ex)
       End If
-      If Not bTransLocal Then
+      If Not bTransLocal AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch ex As Exception
       oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGEOCODER_CONTADORSingular")), ex)
-      If Not bTransLocal Then
+      If Not bTransLocal AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing

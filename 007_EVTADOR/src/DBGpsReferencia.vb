@@ -757,7 +757,7 @@ exeExceptionHandler:
             End If
 
             ' --> controle de transação
-            If Not bTransWasNothing Then
+            If Not bTransWasNothing AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -768,7 +768,7 @@ exeExceptionHandler:
             oException = New ApplicationException("Erro durante a gravação do gpsreferencia. ", ex) ' rethrow
 
             ' --> controle de transação
-            If Not bTransWasNothing Then
+            If Not bTransWasNothing AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -856,7 +856,7 @@ exeExit:
                 oException = New ApplicationException("Erro durante a remoção do gpsreferencia. ", sqlex) ' rethrow
             End If
             ' --> controle de transação
-            If Not bTransWasNothing Then
+            If Not bTransWasNothing AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -864,7 +864,7 @@ exeExit:
         Catch ex As Exception
             oException = New ApplicationException("Erro durante a remoção do gpsreferencia. ", ex)
             ' --> controle de transação
-            If Not bTransWasNothing Then
+            If Not bTransWasNothing AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -817,7 +817,7 @@ Public Class DBGpsUltLeitura
 			Else
 				oExcept = New ApplicationException("Erro durante a gravação da gpsultleitura. ", ex)
 			End If
-			If Not bHasTrans Then
+			If Not bHasTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -825,7 +825,7 @@ Public Class DBGpsUltLeitura
 			Throw oExcept
 		Catch ex As Exception
 			oExcept = New ApplicationException("Erro durante a gravação da gpsultleitura. ", ex)
-			If Not bHasTrans Then
+			If Not bHasTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -900,14 +900,14 @@ Finaliza:
 			Else
 				oExcept = New ApplicationException("Erro durante a remoção da gpsultleitura. ", ex)
 			End If
-			If Not bHasTrans Then
+			If Not bHasTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oExcept = New ApplicationException("Erro durante a remoção da gpsultleitura. ", ex)
-			If Not bHasTrans Then
+			If Not bHasTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

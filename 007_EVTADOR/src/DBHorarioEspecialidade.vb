@@ -485,7 +485,7 @@ Public Class DBHorarioEspecialidade
 			Else
 				ErroGravacao = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHORARIOS_ESPECIALIDADESSingular")), dbEx)
 			End If
-			If Not ManterTrans Then
+			If Not ManterTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -493,7 +493,7 @@ Public Class DBHorarioEspecialidade
 			Throw ErroGravacao
 		Catch Ex As Exception
 			ErroGravacao = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHORARIOS_ESPECIALIDADESSingular")), Ex)
-			If Not ManterTrans Then
+			If Not ManterTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -565,14 +565,14 @@ Public Class DBHorarioEspecialidade
 			Else
 				ErroGravacao = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHORARIOS_ESPECIALIDADESSingular")), dbEx)
 			End If
-			If Not ManterTrans Then
+			If Not ManterTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch Ex As Exception
 			ErroGravacao = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHORARIOS_ESPECIALIDADESSingular")), Ex)
-			If Not ManterTrans Then
+			If Not ManterTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -640,14 +640,14 @@ Public Class DBHorarioEspecialidade
 			Else
 				ErroGravacao = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHORARIOS_ESPECIALIDADESSingular")), dbEx)
 			End If
-			If Not ManterTrans Then
+			If Not ManterTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch Ex As Exception
 			ErroGravacao = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHORARIOS_ESPECIALIDADESSingular")), Ex)
-			If Not ManterTrans Then
+			If Not ManterTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

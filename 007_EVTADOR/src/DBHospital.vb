@@ -1547,7 +1547,7 @@ Public Class DBHospital
             Else
                 ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAISSingular")), ex)
             End If
-            If Not bLocalTransation Then
+            If Not bLocalTransation AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1555,7 +1555,7 @@ Public Class DBHospital
             Throw ErrApp
         Catch ex As Exception
             ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAISSingular")), ex)
-            If Not bLocalTransation Then
+            If Not bLocalTransation AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1649,14 +1649,14 @@ Public Class DBHospital
             Else
                 ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHOSPITAISSingular")), ex)
             End If
-            If Not bLocalTransation Then
+            If Not bLocalTransation AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHOSPITAISSingular")), ex)
-            If Not bLocalTransation Then
+            If Not bLocalTransation AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1733,7 +1733,7 @@ Public Class DBHospital
             End If
         Catch ex As SqlException
             ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAISSingular")), ex)
-            If Not bLocalTransation Then
+            If Not bLocalTransation AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1741,7 +1741,7 @@ Public Class DBHospital
             Throw ErrApp
         Catch ex As Exception
             ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAISSingular")), ex)
-            If Not bLocalTransation Then
+            If Not bLocalTransation AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1811,14 +1811,14 @@ Public Class DBHospital
             Else
                 ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabLOCAISSingular")), ex)
             End If
-            If Not bLocalTransation Then
+            If Not bLocalTransation AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabLOCAISSingular")), ex)
-            If Not bLocalTransation Then
+            If Not bLocalTransation AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -628,7 +628,7 @@ Public Class DBHospitalEspecialidade
             Else
 				oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAIS_ESPECIALIDADESSingular")), ex)
             End If
-			If Not (bInTrans) Then
+			If Not (bInTrans) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -636,7 +636,7 @@ Public Class DBHospitalEspecialidade
 			Throw oExcept
 		Catch ex As Exception
 			oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAIS_ESPECIALIDADESSingular")), ex)
-			If Not (bInTrans) Then
+			If Not (bInTrans) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -718,14 +718,14 @@ Public Class DBHospitalEspecialidade
 			Else
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHOSPITAIS_ESPECIALIDADESSingular")), ex)
 			End If
-			If Not (bInTrans) Then
+			If Not (bInTrans) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHOSPITAIS_ESPECIALIDADESSingular")), ex)
-			If Not (bInTrans) Then
+			If Not (bInTrans) AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

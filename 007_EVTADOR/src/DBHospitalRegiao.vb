@@ -578,7 +578,7 @@ Public Class DBHospitalRegiao
 			Else
 				exVB = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAIS_REGIOESSingular")), exDB)
 			End If
-			If Not bInterno Then
+			If Not bInterno AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -586,7 +586,7 @@ Public Class DBHospitalRegiao
 			Throw exVB
 		Catch exDB As Exception
 			exVB = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAIS_REGIOESSingular")), exDB)
-			If Not bInterno Then
+			If Not bInterno AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -659,14 +659,14 @@ Public Class DBHospitalRegiao
 			End If
 		Catch exDB As SqlClient.SqlException When exDB.Number = SQL_POSSUI_DEPENDENCIAS
 			exVB = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabHOSPITAIS_REGIOESSingular")), exDB)
-			If Not bInterno Then
+			If Not bInterno AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch exDB As Exception
 			exVB = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHOSPITAIS_REGIOESSingular")), exDB)
-			If Not bInterno Then
+			If Not bInterno AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -1292,7 +1292,7 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
       Else
         oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabIMPRESSOES_BOLETINSSingular")), e)
       End If
-      If Not bMustCommit Then
+      If Not bMustCommit AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -1302,7 +1302,7 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
       Throw oExcept
     Catch e As Exception
       oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabIMPRESSOES_BOLETINSSingular")), e)
-      If Not bMustCommit Then
+      If Not bMustCommit AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -1398,14 +1398,14 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
       Else
         oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabIMPRESSOES_BOLETINSSingular")), e)
       End If
-      If Not bMustCommit Then
+      If Not bMustCommit AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch e As Exception
       oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabIMPRESSOES_BOLETINSSingular")), e)
-      If Not bMustCommit Then
+      If Not bMustCommit AndAlso Trans IsNot Nothing Then
         Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing

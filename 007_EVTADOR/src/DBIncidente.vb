@@ -694,7 +694,7 @@ Public Class DBIncidente
 				excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINCIDENTESSingular")), excSql)
 			End If
 			'Desfaz a transação, se houver alguma
-			If bPostgre = False Then
+			If bPostgre = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				If bInsert Then obj._CodIncidente = Nothing
 				Trans.Dispose()
@@ -708,7 +708,7 @@ Public Class DBIncidente
 			'erro durante carga dos dados
 			excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINCIDENTESSingular")), excDB)
 			'Desfaz a transação, se houver alguma
-			If bPostgre = False Then
+			If bPostgre = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				If bInsert Then obj._CodIncidente = Nothing
 				Trans.Dispose()
@@ -815,7 +815,7 @@ Public Class DBIncidente
 				excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINCIDENTESSingular")), sqlEx)
 			End If
 			'Desfaz a transação, se houver alguma
-			If bPostgre = False Then
+			If bPostgre = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -823,7 +823,7 @@ Public Class DBIncidente
 		Catch excDB As Exception
 			excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINCIDENTESSingular")), excDB)
 			'Desfaz a transação, se houver alguma
-			If bPostgre = False Then
+			If bPostgre = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

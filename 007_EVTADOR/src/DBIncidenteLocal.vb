@@ -753,7 +753,7 @@ Public Class DBIncidenteLocal
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                     ML.Valor("TabINCIDENTES_LOCAISSingular")), ex)
             End If
-            If Not bIsBatch Then
+            If Not bIsBatch AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -762,7 +762,7 @@ Public Class DBIncidenteLocal
         Catch ex As Exception
             oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                 ML.Valor("TabINCIDENTES_LOCAISSingular")), ex)
-            If Not bIsBatch Then
+            If Not bIsBatch AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -865,7 +865,7 @@ Public Class DBIncidenteLocal
             End If
             ' Unlike Salva, this catch does not throw right away. The connection is released first
             ' and oAppEx is thrown at the end.
-            If Not bIsBatch Then
+            If Not bIsBatch AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -873,7 +873,7 @@ Public Class DBIncidenteLocal
         Catch ex As Exception
             oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                 ML.Valor("TabINCIDENTES_LOCAISSingular")), ex)
-            If Not bIsBatch Then
+            If Not bIsBatch AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -849,7 +849,7 @@ Public Class DBInfoEquipe
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_EQUIPESSingular")), ex)
             End If
             'Roolback das atualizacoes
-            If bExternalTrans = False Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -860,7 +860,7 @@ Public Class DBInfoEquipe
         Catch ex As Exception
             oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_EQUIPESSingular")), ex)
             'Roolback das atualizacoes
-            If bExternalTrans = False Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -956,7 +956,7 @@ Public Class DBInfoEquipe
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_EQUIPESSingular")), ex)
             End If
             'Roolback das atualizacoes
-            If bExternalTrans = False Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -964,7 +964,7 @@ Public Class DBInfoEquipe
         Catch ex As Exception
             oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_EQUIPESSingular")), ex)
             'Roolback das atualizacoes
-            If bExternalTrans = False Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -645,7 +645,7 @@ Retorno:
             Else
                 oExcep = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_HOSPITAISSingular")), sqlex)
             End If
-            If Not bExt Then
+            If Not bExt AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -653,7 +653,7 @@ Retorno:
             Throw oExcep
         Catch ex As Exception
             oExcep = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_HOSPITAISSingular")), ex)
-            If Not bExt Then
+            If Not bExt AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -717,14 +717,14 @@ Retorno:
             Else
                 oExcep = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_HOSPITAISSingular")), sqlex)
             End If
-            If Not bExt Then
+            If Not bExt AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oExcep = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_HOSPITAISSingular")), ex)
-            If Not bExt Then
+            If Not bExt AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

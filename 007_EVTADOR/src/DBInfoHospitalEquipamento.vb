@@ -849,7 +849,7 @@ ByVal Datahora As Nullable(Of Date), _
                                     String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_HOSPITAIS_EQUIPAMENTOSSingular")), _
                                     exSql)
             End If
-            If Not bOutsideTransaction Then
+            If Not bOutsideTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -862,7 +862,7 @@ ByVal Datahora As Nullable(Of Date), _
             appException = New ApplicationException( _
                                 String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_HOSPITAIS_EQUIPAMENTOSSingular")), _
                                 ex)
-            If Not bOutsideTransaction Then
+            If Not bOutsideTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -952,7 +952,7 @@ ByVal Datahora As Nullable(Of Date), _
             Else
                 appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_HOSPITAIS_EQUIPAMENTOSSingular")), exSql)
             End If
-            If Not bOutsideTransaction Then
+            If Not bOutsideTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -960,7 +960,7 @@ ByVal Datahora As Nullable(Of Date), _
 
         Catch ex As Exception
             appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_HOSPITAIS_EQUIPAMENTOSSingular")), ex)
-            If Not bOutsideTransaction Then
+            If Not bOutsideTransaction AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -833,7 +833,7 @@ Public Class DBInfoHospitalEspecialidade
 			Else
 				oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_HOSPITAIS_ESPECIALIDADESingular")), ex)
 			End If
-			If Not bIsInternalTransaction Then
+			If Not bIsInternalTransaction AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -841,7 +841,7 @@ Public Class DBInfoHospitalEspecialidade
 			Throw oExcept
 		Catch ex As Exception
 			oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_HOSPITAIS_ESPECIALIDADESingular")), ex)
-			If Not bIsInternalTransaction Then
+			If Not bIsInternalTransaction AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -926,14 +926,14 @@ Public Class DBInfoHospitalEspecialidade
 			Else
 				oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_HOSPITAIS_ESPECIALIDADESingular")), ex)
 			End If
-			If Not bIsInternalTransaction Then
+			If Not bIsInternalTransaction AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_HOSPITAIS_ESPECIALIDADESingular")), ex)
-			If Not bIsInternalTransaction Then
+			If Not bIsInternalTransaction AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

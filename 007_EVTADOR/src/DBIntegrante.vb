@@ -986,7 +986,7 @@ Partial Public Class DBIntegrante
 			Else
 				appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINTEGRANTESSingular")), ex)
 			End If
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -994,7 +994,7 @@ Partial Public Class DBIntegrante
 			Throw appException
 		Catch ex As Exception
 			appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINTEGRANTESSingular")), ex)
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -1075,7 +1075,7 @@ Partial Public Class DBIntegrante
 
 			' In Remove the error is stored rather than thrown, so the connection is released
 			' before the exception leaves.
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -1083,7 +1083,7 @@ Partial Public Class DBIntegrante
 
 		Catch ex As Exception
 			appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINTEGRANTESSingular")), ex)
-			If Not bInTrans Then
+			If Not bInTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -822,7 +822,7 @@ Public Class DBIntegranteHistorico
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                     ML.Valor("TabINTEGRANTES_HISTORICOSingular")), SqlEx)
             End If
-            If bConnFromPool = False Then
+            If bConnFromPool = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -834,7 +834,7 @@ Public Class DBIntegranteHistorico
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                 ML.Valor("TabINTEGRANTES_HISTORICOSingular")), ex)
 
-            If bConnFromPool = False Then
+            If bConnFromPool = False AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -915,7 +915,7 @@ Public Class DBIntegranteHistorico
                     ML.Valor("TabINTEGRANTES_HISTORICOSingular")), SqlEx)
             End If
 
-            If Not bConnFromPool Then
+            If Not bConnFromPool AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -925,7 +925,7 @@ Public Class DBIntegranteHistorico
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                 ML.Valor("TabINTEGRANTES_HISTORICOSingular")), ex)
 
-            If Not bConnFromPool Then
+            If Not bConnFromPool AndAlso Trans IsNot Nothing Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing

@@ -458,7 +458,7 @@ Public Class DBItemFatura
 			Else
 				lAux = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabITENS_FATURASSingular")), ex)
 			End If
-			If Not GerTrans Then
+			If Not GerTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -466,7 +466,7 @@ Public Class DBItemFatura
 			Throw lAux
 		Catch ex As Exception
 			lAux = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabITENS_FATURASSingular")), ex)
-			If Not GerTrans Then
+			If Not GerTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -532,14 +532,14 @@ Fim:
 			Else
 				lAux = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabITENS_FATURASSingular")), ex)
 			End If
-			If Not GerTrans Then
+			If Not GerTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			lAux = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabITENS_FATURASSingular")), ex)
-			If Not GerTrans Then
+			If Not GerTrans AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing

@@ -1257,7 +1257,7 @@ Public Class DBLigacao
             Else
                 exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabLIGACOESSingular")), ex)
             End If
-            If Not bExternTrans Then
+            If Not bExternTrans AndAlso Trans IsNot Nothing Then
                 'faz o rolback
                 Trans.Rollback()
                 'descarta a transacao
@@ -1267,7 +1267,7 @@ Public Class DBLigacao
             Throw exc
         Catch ex As Exception
             exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabLIGACOESSingular")), ex)
-            If Not bExternTrans Then
+            If Not bExternTrans AndAlso Trans IsNot Nothing Then
                 'faz o rolback
                 Trans.Rollback()
                 'descarta a transacao
@@ -1369,7 +1369,7 @@ Public Class DBLigacao
             Else
                 exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabLIGACOESSingular")), ex)
             End If
-            If Not bExternTrans Then
+            If Not bExternTrans AndAlso Trans IsNot Nothing Then
                 'faz o rolback
                 Trans.Rollback()
                 'descarta a transacao
@@ -1378,7 +1378,7 @@ Public Class DBLigacao
             End If
         Catch ex As Exception
             exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabLIGACOESSingular")), ex)
-            If Not bExternTrans Then
+            If Not bExternTrans AndAlso Trans IsNot Nothing Then
                 'faz o rolback
                 Trans.Rollback()
                 'descarta a transacao

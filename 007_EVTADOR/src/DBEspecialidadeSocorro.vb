@@ -410,7 +410,7 @@ Public Class DBEspecialidadeSocorro
                 oCmd.Connection = oDB
                 oDR = oCmd.ExecuteReader
                 Do While oDR.Read
-                    alItens.Add(oDR.Item(0))
+                    If Not oDR.IsDBNull(0) Then alItens.Add(oDR.Item(0))
                 Loop
                 oDR.Close()
                 oDR = Nothing
@@ -470,7 +470,7 @@ Public Class DBEspecialidadeSocorro
                 oCmd.Connection = oDB
                 oDR = oCmd.ExecuteReader
                 Do While oDR.Read
-                    alItens.Add(oDR.Item(0))
+                    If Not oDR.IsDBNull(0) Then alItens.Add(oDR.Item(0))
                 Loop
                 oDR.Close()
                 oDR = Nothing

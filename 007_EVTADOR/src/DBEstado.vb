@@ -405,7 +405,7 @@ Public Class DBEstado
                 oList.Items.Clear()
 
                 While dr.Read
-                    oList.Items.Add(New SyleNia.ListItem(dr(1), dr(0)))
+                    oList.Items.Add(New SyleNia.ListItem(Convert.ToString(dr(1)), dr(0)))
                 End While
 
                 dr.Close()
@@ -456,7 +456,7 @@ Public Class DBEstado
                 oList.Items.Clear()
 
                 While dr.Read
-                    oList.Items.Add(New SyleNia.ListItem(dr(0), dr(0)))
+                    oList.Items.Add(New SyleNia.ListItem(Convert.ToString(dr(0)), Convert.ToString(dr(0))))
                 End While
 
                 dr.Close()

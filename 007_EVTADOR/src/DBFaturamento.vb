@@ -163,7 +163,7 @@ Public Class DBFaturamento
         ' old items in place.
         oList.Items.Clear()
         Do While oDR.Read
-          oList.Items.Add(New ListItem(oDR.Item(1), oDR.Item(0)))
+          oList.Items.Add(New ListItem(Convert.ToString(oDR.Item(1)), oDR.Item(0)))
         Loop
         oDR.Close()
         oDR = Nothing

@@ -265,7 +265,7 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
           ' Column 0 is COD_IMPRESSAO_BOLETIM and column 1 is COD_PACIENTE. Each item therefore
           ' shows the patient code as text and carries the record code as value. ORDER BY 2 above
           ' sorts on that same patient column, so reordering the SELECT list changes both.
-          oList.Items.Add(New SyleNia.ListItem(CStr(dr(1)), CStr(dr(0))))
+          oList.Items.Add(New SyleNia.ListItem(Convert.ToString(dr(1)), CStr(dr(0))))
         Loop
 
         dr.Close()

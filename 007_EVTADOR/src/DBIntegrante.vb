@@ -431,7 +431,7 @@ Partial Public Class DBIntegrante
 				oList.Items.Clear()
 				While DR.Read
 					' Each item shows the team name and its value is COD_EQUIPE.
-					oList.Items.Add(New SyleNia.ListItem(DR(1), DR(0)))
+					oList.Items.Add(New SyleNia.ListItem(Convert.ToString(DR(1)), DR(0)))
 				End While
 
 				DR.Close()
@@ -1394,7 +1394,7 @@ Partial Public Class DBIntegrante
 
 				DR = Cmd.ExecuteReader
 				While DR.Read
-					If DR("COD_EQUIPE") IsNot DBNull.Value AndAlso Not String.IsNullOrEmpty(DR("NOME")) Then
+					If DR("COD_EQUIPE") IsNot DBNull.Value AndAlso Not String.IsNullOrEmpty(Convert.ToString(DR("NOME"))) Then
 						itensequipes.Add(DR("NOME"))
 					End If
 				End While

@@ -65,8 +65,8 @@ Public Class DBEspecialidade
 
     If Trans Is Nothing Then
       Try
-        ' Always reads the production database, whatever database the object came from.
-        cn = DBControl.GetDBConnection(eDatabases.Producao)
+        ' Reads the database the object came from, as Carrega does.
+        cn = DBControl.GetDBConnection(obj.CurrentDB)
       Catch ex1 As Exception
         Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabESPECIALIDADESSingular")), ex1)
       End Try

@@ -205,8 +205,8 @@ Public Class DBEspecialidadeSocorro
 
         If Trans Is Nothing Then
             Try
-                ' This always uses the production database, not obj.CurrentDB.
-                oDB = DBControl.GetDBConnection(eDatabases.Producao)
+                ' This uses obj.CurrentDB, as Carrega does.
+                oDB = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabESPECIALIDADES_SOCORROSSingular")), ex)
             End Try

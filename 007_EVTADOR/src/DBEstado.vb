@@ -75,8 +75,8 @@ Public Class DBEstado
     End Function
 
     ''' <summary>
-    ''' Same as Carrega but matches NOME exactly. Without Trans it always uses the production
-    ''' database, not obj.CurrentDB. If several rows match, only the first one read is loaded.
+    ''' Same as Carrega but matches NOME exactly. Without Trans it uses obj.CurrentDB, as
+    ''' Carrega does. If several rows match, only the first one read is loaded.
     ''' </summary>
     Public Shared Function CarregaAK1(ByRef obj As BOEstado, ByVal Nome As String, Optional ByVal Trans As Object = Nothing)
         Dim bExecutado As Boolean = False
@@ -88,7 +88,7 @@ Public Class DBEstado
         ' Cria uma transação
         If Trans Is Nothing Then
             Try
-                ocn = DBControl.GetDBConnection(eDatabases.Producao)
+                ocn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch excdb As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabESTADOSSingular")), excdb)
             End Try
@@ -148,7 +148,7 @@ Public Class DBEstado
         ' Cria uma transação
         If Trans Is Nothing Then
             Try
-                ocn = DBControl.GetDBConnection(eDatabases.Producao)
+                ocn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch excdb As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabESTADOSSingular")), excdb)
             End Try

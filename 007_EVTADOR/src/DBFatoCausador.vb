@@ -61,8 +61,8 @@ Public Class DBFatoCausador
     End Function
 
     ''' <summary>
-    ''' Same as Carrega but matches on NOME, and always reads from eDatabases.Producao whatever
-    ''' obj.CurrentDB holds. Salva reports a duplicate-key error against NOME; if several rows
+    ''' Same as Carrega but matches on NOME, and reads from obj.CurrentDB as Carrega
+    ''' does. Salva reports a duplicate-key error against NOME; if several rows
     ''' matched, only the first row read is loaded.
     ''' </summary>
     Public Shared Function CarregaAK1(ByRef obj As BOFatoCausador, ByVal Nome As String, _
@@ -75,7 +75,7 @@ Public Class DBFatoCausador
         Dim dbcn As SqlClient.SqlConnection = Nothing
         If Trans Is Nothing Then
             Try
-                dbcn = DBControl.GetDBConnection(eDatabases.Producao)
+                dbcn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ee As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabFATOS_CAUSADORESSingular")), ee)
             End Try

@@ -78,7 +78,7 @@ Public Class DBGPSIDEquipe
 		CarregaAK1 = False
 		If (Trans Is Nothing) Then
 			Try
-				DB = DBControl.GetDBConnection(eDatabases.Producao)
+				DB = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch e As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), "GPS_ID_EQUIPES"), e)
 			End Try
@@ -131,7 +131,7 @@ Public Class DBGPSIDEquipe
 		CarregaAK2 = False
 		If (Trans Is Nothing) Then
 			Try
-				DB = DBControl.GetDBConnection(eDatabases.Producao)
+				DB = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch e As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), "GPS_ID_EQUIPES"), e)
 			End Try

@@ -98,7 +98,7 @@ Public Class DBGPSIDVeiculo
 
 		If Trans Is Nothing Then
 			Try
-				cn = GetDBConnection(eDatabases.Producao)
+				cn = GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), "GPS_ID_VEICULOS"), ex)
 			End Try
@@ -166,7 +166,7 @@ Public Class DBGPSIDVeiculo
 
 		If Trans Is Nothing Then
 			Try
-				cn = GetDBConnection(eDatabases.Producao)
+				cn = GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), "GPS_ID_VEICULOS"), ex)
 			End Try

@@ -172,7 +172,7 @@ Public Class DBHospital
 
         If Trans Is Nothing Then
             Try
-                oConn = GetDBConnection(eDatabases.Producao)
+                oConn = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(string.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabHOSPITAISSingular")), ex)
             End Try

@@ -73,7 +73,7 @@ Public Class DBHospitalEspecialidade
 #Region "Carrega AK1 - COD_ESPECIALIDADE and COD_HOSPITAL"
     ''' <summary>
     ''' Loads by the specialty and hospital pair, and both must have values. Calling .Value on an
-    ''' empty one throws, which surfaces as a load error. Without Trans it always reads the Producao
+    ''' empty one throws, which surfaces as a load error. Without Trans it reads the obj.CurrentDB
     ''' database.
     ''' </summary>
     Public Shared Function CarregaAK1( _
@@ -91,7 +91,7 @@ Public Class DBHospitalEspecialidade
 
         If Trans Is Nothing Then
             Try
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabHOSPITAIS_ESPECIALIDADESSingular")), ex)
             End Try

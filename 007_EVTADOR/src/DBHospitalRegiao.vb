@@ -24,7 +24,7 @@ Public Class DBHospitalRegiao
 		If Trans Is Nothing Then
 			' Sem transação
 			Try
-				' The database comes from obj.CurrentDB, while CarregaAK1 and the list loads
+				' The database comes from obj.CurrentDB, as in CarregaAK1, while the list loads
 				' always use eDatabases.Producao.
 				cn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch exConnect As Exception
@@ -98,7 +98,7 @@ Public Class DBHospitalRegiao
 		If Trans Is Nothing Then
 			' Sem transação
 			Try
-				cn = DBControl.GetDBConnection(eDatabases.Producao)
+				cn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch exConnect As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabHOSPITAIS_REGIOESSingular")), exConnect)
 			End Try

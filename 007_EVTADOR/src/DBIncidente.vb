@@ -94,7 +94,7 @@ Public Class DBIncidente
 		If Trans Is Nothing Then
 			Try
 				'Obtem uma conexão
-				Cn = DBControl.GetDBConnection(eDatabases.Producao)
+				Cn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch excDB As Exception
 				'erro na conexao com o BD
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabINCIDENTESSingular")), excDB)

@@ -77,8 +77,8 @@ Public Class DBIncidenteLocal
 
 
     ''' <summary>
-    ''' Looks up by NOME and fills obj from the first row read. Without Trans it always reads the
-    ''' production database, whatever obj.CurrentDB holds.
+    ''' Looks up by NOME and fills obj from the first row read. Without Trans it reads the
+    ''' database that obj.CurrentDB holds.
     ''' </summary>
     Public Shared Function CarregaAK1(ByRef obj As BOIncidenteLocal, _
         ByVal Nome As String, _
@@ -92,7 +92,7 @@ Public Class DBIncidenteLocal
 
         If Trans Is Nothing Then
             Try
-                oDB = DBControl.GetDBConnection(eDatabases.Producao)
+                oDB = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), _
                     ML.Valor("TabINCIDENTES_LOCAISSingular")), ex)

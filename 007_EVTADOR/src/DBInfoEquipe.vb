@@ -165,7 +165,7 @@ Public Class DBInfoEquipe
     ''' <summary>
     ''' Loads the first row for the decision, narrowed by person name and role only when those are
     ''' non-empty. These compare with =, unlike the LIKE filters of MontaFiltros. Without a
-    ''' transaction it always reads the production database. obj is filled in place; it stays
+    ''' transaction it reads the obj.CurrentDB database. obj is filled in place; it stays
     ''' unchanged and False is returned when nothing matches.
     ''' </summary>
     Public Shared Function CarregaAK1(ByVal obj As BOInfoEquipe, _
@@ -182,7 +182,7 @@ Public Class DBInfoEquipe
 
         If Trans Is Nothing Then
             Try
-                conn = DBControl.GetDBConnection(eDatabases.Producao)
+                conn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch oExc As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabINFO_EQUIPESSingular")), oExc)
             End Try

@@ -300,7 +300,7 @@ Public Class DBInfoEquipeEquipamento
 		If Trans Is Nothing Then
 
 			Try
-				_oConn = DBControl.GetDBConnection(eDatabases.Producao)
+				_oConn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException( _
 				   String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabINFO_EQUIPES_EQUIPAMENTOSSingular")), ex)

@@ -218,8 +218,8 @@ ByVal Datahora As Nullable(Of Date), _
         '---------------------------------
         If (Trans Is Nothing) Then
             Try
-                ' This always connects to eDatabases.Producao, whatever obj.CurrentDB holds.
-                cnx = GetDBConnection(eDatabases.Producao)
+                ' This connects to the database that obj.CurrentDB holds.
+                cnx = GetDBConnection(obj.CurrentDB)
 
             Catch exNewConn As Exception
                 Throw New ApplicationException( _

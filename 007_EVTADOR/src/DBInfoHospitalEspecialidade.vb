@@ -170,8 +170,8 @@ Public Class DBInfoHospitalEspecialidade
 		' Tratamento para poder participar de transações
 		If Trans Is Nothing Then
 			Try
-				' This always uses the Producao database, not obj.CurrentDB.
-				oConn = DBControl.GetDBConnection(eDatabases.Producao)
+				' This uses the obj.CurrentDB database, as Carrega does.
+				oConn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabINFO_HOSPITAIS_ESPECIALIDADESingular")), ex)
 			End Try

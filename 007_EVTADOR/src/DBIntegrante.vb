@@ -87,7 +87,7 @@ Partial Public Class DBIntegrante
 		'----- verifica se foi fornecida uma transação -----
 		If Trans Is Nothing Then
 			Try
-				Cnn = DBControl.GetDBConnection(eDatabases.Producao)
+				Cnn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabINTEGRANTESSingular")), ex)
 			End Try

@@ -111,7 +111,7 @@ Public Class DBIntegranteHistorico
 
         If Trans Is Nothing Then
             Try
-                oConn = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), _
                     ML.Valor("TabINTEGRANTES_HISTORICOSingular")), ex)

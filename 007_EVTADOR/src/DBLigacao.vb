@@ -1826,14 +1826,14 @@ Public Class DBLigacao
         ' Reads the current stamp so that a later Salva without Force compares against the
         ' value now in the table. CodLigacao must have a value. If the row no longer exists,
         ' ExecuteScalar returns Nothing and _Tstamp becomes Nothing. Without a transaction it
-        ' always uses Producao.
+        ' uses obj.CurrentDB.
         Dim sb As Text.StringBuilder
         Dim exc As ApplicationException = Nothing
 
         'abre a conexao
         If Trans Is Nothing Then
             Try
-                cn = DBControl.GetDBConnection(eDatabases.Producao)
+                cn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabLIGACOESSingular")), ex)
             End Try

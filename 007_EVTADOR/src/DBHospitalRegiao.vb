@@ -193,7 +193,7 @@ Public Class DBHospitalRegiao
 				If nMaxReg > 0 Then
 					sb.AppendFormat("TOP {0} ", nMaxReg.ToString)
 				End If
-				sb.Append("COD_HOSPTAIL_REGIAO, COD_HOSPITAL + COD_REGIAO ")
+				sb.Append("COD_HOSPTAIL_REGIAO, CAST(COD_HOSPITAL AS VARCHAR(11)) + ' - ' + CAST(COD_REGIAO AS VARCHAR(11)) ")
 				sb.Append("FROM	HOSPITAIS_REGIOES AS P ")
 
 				' Adicionar Filtros

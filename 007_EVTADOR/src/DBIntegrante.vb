@@ -169,7 +169,7 @@ Partial Public Class DBIntegrante
 				SQL.Append(vbTab)
 
 				If nMaxReg > 0 Then SQL.AppendFormat("TOP {0} ", nMaxReg.ToString)
-				SQL.Append("COD_INTEGRANTE, COD_EQUIPE + COD_PESSOA ")
+				SQL.Append("COD_INTEGRANTE, CAST(COD_EQUIPE AS VARCHAR(11)) + ' - ' + CAST(COD_PESSOA AS VARCHAR(11)) ")
 				SQL.Append("FROM")
 				SQL.Append(vbTab)
 				SQL.Append("INTEGRANTES AS P ")

@@ -20,14 +20,15 @@ Public Class DBHospital
         If Cache Is Nothing Then
             Dim BOs As Array = DBHospital.CarregaArray(New FiltroHospital)
 
-            DBHospital.Cache = New Dictionary(Of Integer, BOHospital)
+            Dim oCache As New Dictionary(Of Integer, BOHospital)
 
             ' UBound of an empty array is -1, so with no hospitals the loop is skipped and Cache
             ' stays empty.
             For I As Integer = LBound(BOs) To UBound(BOs)
                 Dim oBO As BOHospital = BOs(I)
-                Cache.Add(oBO.CodHospital, oBO)
+                oCache.Add(oBO.CodHospital, oBO)
             Next
+            DBHospital.Cache = oCache
 
             ' Cache is no longer Nothing, so this call takes the Else branch and does not recurse
             ' again.

@@ -408,7 +408,7 @@ Public Class DBIncidente
 		sb.Append("	,COD_INCIDENTE ")
 		sb.Append("	,NOME ")
 		sb.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
-		sb.Append("FROM	INCIDENTES ")
+		sb.Append("FROM	INCIDENTES AS P ")
 
 		Return sb.ToString
 	End Function

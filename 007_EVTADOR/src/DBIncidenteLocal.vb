@@ -466,7 +466,7 @@ Public Class DBIncidenteLocal
         sbSQL.Append("	,TIPO_CONDUTA ")
         sbSQL.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 
-        sbSQL.Append("FROM	INCIDENTES_LOCAIS ")
+        sbSQL.Append("FROM	INCIDENTES_LOCAIS AS P ")
 
         Return sbSQL.ToString
     End Function

@@ -2091,6 +2091,9 @@ Termina:
                         sb.Append(" AND SUBSTRING (CONVERT (VARCHAR (10), EV.DATAHORA, 103), 4, 7) = SUBSTRING (CONVERT (VARCHAR (10),  GETDATE(), 103), 4, 7) ")
                         sb.Append(" GROUP BY TE.NOME ")
                 End Select
+                If nMaxReg > 0 Then
+                    sb.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
+                End If
 
                 sqlComm.CommandText = sb.ToString()
                 sqlComm.Connection = Conn

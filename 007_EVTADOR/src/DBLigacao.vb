@@ -179,6 +179,7 @@ Public Class DBLigacao
                 oDR = Nothing
             End Using
         Catch ex As Exception
+            DBControl.FechaDataReader(oDR)
             exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCHAMADOSSingular")), ex)
         End Try
 

@@ -758,6 +758,7 @@ Public Class DBEstoque
                     ' connection is finalized.
                     If Opcoes.ExecutaNonQuery(oCmd, SB.ToString) = 0 Then
                         oApplicationException = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                        If Not bExterno Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     Else
                         If bInclusao Then

@@ -276,6 +276,7 @@ Public Class DBEstoqueRemocao
 				' after the Finally runs.
 				If Opcoes.ExecutaNonQuery(oCmd, SB.ToString) = 0 Then
 					e = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+					If Not bExterna Then Opcoes.RollbackTransacao(True)
 					Exit Try
 				End If
             End Using

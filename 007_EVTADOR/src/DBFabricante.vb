@@ -417,6 +417,7 @@ Public Class DBFabricante
                     ' skips the commit.
                     If Opcoes.ExecutaNonQuery(oCmd, sb.ToString) = 0 Then
                         ex = Opcoes.ExceptionInExecuteNonQuery(New System.ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                        If Not bTExterna Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
                 End With

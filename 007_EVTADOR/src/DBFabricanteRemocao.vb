@@ -253,6 +253,7 @@ Public Class DBFabricanteRemocao
                 ' skips the commit; the error is thrown after Finally has run.
                 If Opcoes.ExecutaNonQuery(oCmd, SQL.ToString) = 0 Then
                     MyError = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                    If Not bTExterna Then Opcoes.RollbackTransacao(True)
                     Exit Try
                 End If
             End Using

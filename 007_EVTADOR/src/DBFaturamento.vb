@@ -586,6 +586,7 @@ Public Class DBFaturamento
           ' exception is kept, the commit is skipped and it is thrown after the Finally block.
           If Opcoes.ExecutaNonQuery(oCmd, sbSQL.ToString) = 0 Then
             eLocalException = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+            If Not bTransExt Then Opcoes.RollbackTransacao(True)
             Exit Try
           End If
 

@@ -474,6 +474,7 @@ Public Class DBFechamentoConsumo
                 ' connection, and Excp is thrown at the end of the method.
                 If Opcoes.ExecutaNonQuery(oCmd, sb.ToString) = 0 Then
                     Excp = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                    If Not TE Then Opcoes.RollbackTransacao(True)
                     Exit Try
                 End If
 

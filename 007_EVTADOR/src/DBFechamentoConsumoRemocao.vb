@@ -293,6 +293,7 @@ Public Class DBFechamentoConsumoRemocao
 				' exception is thrown after the connection is finalized.
 				If Opcoes.ExecutaNonQuery(oCmd, strSql.ToString()) = 0 Then
 					Excecao = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+					If Not bTransExterna Then Opcoes.RollbackTransacao(True)
 					Exit Try
 				End If
 			End Using

@@ -781,6 +781,7 @@ Public Class DBHospitalPreferencia
                     ' the saved exception is thrown after it.
                     If Opcoes.ExecutaNonQuery(oCmd, sb.ToString) = 0 Then
                         oException = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                        If Not bExterno Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
                 End With

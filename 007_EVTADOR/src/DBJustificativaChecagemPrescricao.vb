@@ -452,6 +452,7 @@ Public Class DBJustificativaChecagemPrescricao
 					' and skips the commit.
 					If Opcoes.ExecutaNonQuery(oCmd, sSQL.ToString) = 0 Then
 						ex = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+						If Not bTExterna Then Opcoes.RollbackTransacao(True)
 						Exit Try
 					End If
 

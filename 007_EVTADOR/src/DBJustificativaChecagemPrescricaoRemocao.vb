@@ -313,6 +313,7 @@ Public Class DBJustificativaChecagemPrescricaoRemocao
 				' afterwards.
 				If iRet = 0 Then
 					ex = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+					If Not bTExterna Then Opcoes.RollbackTransacao(True)
 					Exit Try
 				End If
 			End Using

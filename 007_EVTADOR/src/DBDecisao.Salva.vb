@@ -454,11 +454,13 @@ Partial Public Class DBDecisao
                     obj._CodDecisao = CInt(cmd.ExecuteScalar)
                 End If
                 ' The stored TSTAMP is read back, so a later Salva on this instance sends the
-                ' current value.
-                cmd.Parameters.Clear()
-                cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM DECISOES WHERE COD_DECISAO = @COD_DECISAO"
-                cmd.Parameters.AddWithValue("@COD_DECISAO", obj._CodDecisao.Value)
-                obj._Tstamp = CInt(cmd.ExecuteScalar)
+                ' current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    cmd.Parameters.Clear()
+                    cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM DECISOES WHERE COD_DECISAO = @COD_DECISAO"
+                    cmd.Parameters.AddWithValue("@COD_DECISAO", obj._CodDecisao.Value)
+                    obj._Tstamp = CInt(cmd.ExecuteScalar)
+                End If
             End Using
             ' A caller's transaction is never committed here. Its outcome stays with the caller.
             If Not ExtTrans Then

@@ -1921,11 +1921,13 @@ Public Class DBLocal
                 End If
 
                 ' The stored TSTAMP is read back, so a later Salva on this instance sends the
-                ' current value.
-                oCmd.Parameters.Clear()
-                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM LOCAIS WHERE COD_LOCAL = @COD_LOCAL"
-                oCmd.Parameters.AddWithValue("@COD_LOCAL", obj._CodLocal.Value)
-                obj._Tstamp = CInt(oCmd.ExecuteScalar())
+                ' current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM LOCAIS WHERE COD_LOCAL = @COD_LOCAL"
+                    oCmd.Parameters.AddWithValue("@COD_LOCAL", obj._CodLocal.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar())
+                End If
             End Using
             ' The commit only happens for a transaction this method started. The GoTo below
             ' skips the Catch blocks, and appEx is Nothing at Saida.

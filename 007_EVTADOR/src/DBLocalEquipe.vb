@@ -834,11 +834,13 @@ Public Class DBLocalEquipe
                 End If
                 'Descarrega o command
                 ' The stored TSTAMP is read back, so a later Salva on this instance sends the
-                ' current value.
-                cm.Parameters.Clear()
-                cm.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM LOCAIS_EQUIPES WHERE COD_LOCAL_EQUIPE = @COD_LOCAL_EQUIPE"
-                cm.Parameters.AddWithValue("@COD_LOCAL_EQUIPE", obj._CodLocalEquipe.Value)
-                obj._Tstamp = CInt(cm.ExecuteScalar())
+                ' current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    cm.Parameters.Clear()
+                    cm.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM LOCAIS_EQUIPES WHERE COD_LOCAL_EQUIPE = @COD_LOCAL_EQUIPE"
+                    cm.Parameters.AddWithValue("@COD_LOCAL_EQUIPE", obj._CodLocalEquipe.Value)
+                    obj._Tstamp = CInt(cm.ExecuteScalar())
+                End If
             End Using
 
             If Not bExternalTrans Then

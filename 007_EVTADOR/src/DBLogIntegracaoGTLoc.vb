@@ -562,11 +562,13 @@ Public Class DBLogIntegracaoGTLoc
                     obj._CodLogIntegracao = CInt(oCmd.ExecuteScalar)
                 End If
                 ' The stored TSTAMP is read back, so a later Salva on this instance sends the
-                ' current value.
-                oCmd.Parameters.Clear()
-                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM LOG_INTEGRACAO_GTLOC WHERE COD_LOG_INTEGRACAO = @COD_LOG_INTEGRACAO"
-                oCmd.Parameters.AddWithValue("@COD_LOG_INTEGRACAO", obj._CodLogIntegracao.Value)
-                obj._Tstamp = CInt(oCmd.ExecuteScalar())
+                ' current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM LOG_INTEGRACAO_GTLOC WHERE COD_LOG_INTEGRACAO = @COD_LOG_INTEGRACAO"
+                    oCmd.Parameters.AddWithValue("@COD_LOG_INTEGRACAO", obj._CodLogIntegracao.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar())
+                End If
             End Using
 
             If Not bAutoCommit Then

@@ -786,11 +786,13 @@ Public Class DBPaciente
                     obj._CodPaciente = CInt(cmd.ExecuteScalar)
                 End If
                 ' The stored TSTAMP is read back, so a later Salva on this instance sends the
-                ' current value.
-                cmd.Parameters.Clear()
-                cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PACIENTES WHERE COD_PACIENTE = @COD_PACIENTE"
-                cmd.Parameters.AddWithValue("@COD_PACIENTE", obj._CodPaciente.Value)
-                obj._Tstamp = CInt(cmd.ExecuteScalar())
+                ' current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    cmd.Parameters.Clear()
+                    cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM PACIENTES WHERE COD_PACIENTE = @COD_PACIENTE"
+                    cmd.Parameters.AddWithValue("@COD_PACIENTE", obj._CodPaciente.Value)
+                    obj._Tstamp = CInt(cmd.ExecuteScalar())
+                End If
             End Using
             If Not bExt Then
                 Trans.Commit()

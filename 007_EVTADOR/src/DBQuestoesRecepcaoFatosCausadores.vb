@@ -783,11 +783,13 @@ Public Class DBQuestoesRecepcaoFatosCausadores
                 End If
 
                 ' The stored TSTAMP is read back, so a later Salva on this instance sends the
-                ' current value.
-                cmd.Parameters.Clear()
-                cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTOES_RECEPCAO_FATOS_CAUSADORES WHERE COD_QUESTAO_RECEPCAO_FATOS_CAUSADORES = @COD_QUESTAO_RECEPCAO_FATOS_CAUSADORES"
-                cmd.Parameters.AddWithValue("@COD_QUESTAO_RECEPCAO_FATOS_CAUSADORES", obj._CodQuestaoRecepcaoFatosCausadores.Value)
-                obj._Tstamp = CType(cmd.ExecuteScalar, Integer)
+                ' current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    cmd.Parameters.Clear()
+                    cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTOES_RECEPCAO_FATOS_CAUSADORES WHERE COD_QUESTAO_RECEPCAO_FATOS_CAUSADORES = @COD_QUESTAO_RECEPCAO_FATOS_CAUSADORES"
+                    cmd.Parameters.AddWithValue("@COD_QUESTAO_RECEPCAO_FATOS_CAUSADORES", obj._CodQuestaoRecepcaoFatosCausadores.Value)
+                    obj._Tstamp = CType(cmd.ExecuteScalar, Integer)
+                End If
 
             End Using
 

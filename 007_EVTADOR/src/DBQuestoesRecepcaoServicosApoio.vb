@@ -545,11 +545,13 @@ Public Class DBQuestoesRecepcaoServicosApoio
                     obj.CodQuestaoRecepcaoServicosApoio = CInt(oCmd.ExecuteScalar)
                 End If
                 ' The stored TSTAMP is read back, so a later Salva on this instance sends the
-                ' current value.
-                oCmd.Parameters.Clear()
-                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTOES_RECEPCAO_SERVICOS_APOIO WHERE COD_QUESTAO_RECEPCAO_SERVICOS_APOIO = @COD_QUESTAO_RECEPCAO_SERVICOS_APOIO"
-                oCmd.Parameters.AddWithValue("@COD_QUESTAO_RECEPCAO_SERVICOS_APOIO", obj._CodQuestaoRecepcaoServicosApoio.Value)
-                obj._Tstamp = CInt(oCmd.ExecuteScalar)
+                ' current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTOES_RECEPCAO_SERVICOS_APOIO WHERE COD_QUESTAO_RECEPCAO_SERVICOS_APOIO = @COD_QUESTAO_RECEPCAO_SERVICOS_APOIO"
+                    oCmd.Parameters.AddWithValue("@COD_QUESTAO_RECEPCAO_SERVICOS_APOIO", obj._CodQuestaoRecepcaoServicosApoio.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar)
+                End If
             End Using
 
             If Not AutoTrans Then

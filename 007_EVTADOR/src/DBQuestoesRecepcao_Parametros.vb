@@ -162,11 +162,13 @@ Partial Public Class DBQuestoesRecepcao
             Exit Try
           End If
           ' The stored TSTAMP is read back, so a later Salva on this instance sends the current
-          ' value.
-          oCmd.Parameters.Clear()
-          oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTOES_RECEPCAO WHERE COD_QUESTAO_RECEPCAO = @COD_QUESTAO_RECEPCAO"
-          oCmd.Parameters.AddWithValue("@COD_QUESTAO_RECEPCAO", obj._CodQuestaoRecepcao.Value)
-          obj._Tstamp = CInt(oCmd.ExecuteScalar())
+          ' value. A SaveAs copy keeps its source's stamp.
+          If Not obj.SaveAs Then
+            oCmd.Parameters.Clear()
+            oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM QUESTOES_RECEPCAO WHERE COD_QUESTAO_RECEPCAO = @COD_QUESTAO_RECEPCAO"
+            oCmd.Parameters.AddWithValue("@COD_QUESTAO_RECEPCAO", obj._CodQuestaoRecepcao.Value)
+            obj._Tstamp = CInt(oCmd.ExecuteScalar())
+          End If
         End If
       End Using
       If Not bUseExternalTransaction Then

@@ -405,11 +405,13 @@ Public Class DBRespostasQuestoesRecepcao
                     obj.CodRespostaQuestaoRecepcao = CInt(oCmd.ExecuteScalar)
                 End If
                 ' The stored TSTAMP is read back, so a later Salva on this instance sends the
-                ' current value.
-                oCmd.Parameters.Clear()
-                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM RESPOSTAS_QUESTOES_RECEPCAO WHERE COD_RESPOSTA_QUESTAO_RECEPCAO = @COD_RESPOSTA_QUESTAO_RECEPCAO"
-                oCmd.Parameters.AddWithValue("@COD_RESPOSTA_QUESTAO_RECEPCAO", obj.CodRespostaQuestaoRecepcao.Value)
-                obj._Tstamp = CInt(oCmd.ExecuteScalar)
+                ' current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM RESPOSTAS_QUESTOES_RECEPCAO WHERE COD_RESPOSTA_QUESTAO_RECEPCAO = @COD_RESPOSTA_QUESTAO_RECEPCAO"
+                    oCmd.Parameters.AddWithValue("@COD_RESPOSTA_QUESTAO_RECEPCAO", obj.CodRespostaQuestaoRecepcao.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar)
+                End If
             End Using
 
             If Not bExternalTrans Then

@@ -675,8 +675,11 @@ Public Class DBTermoAssinatura
                     End If
                     Exit Try
                 End If
-                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TERMOS_ASSINATURAS WHERE COD_TERMO_ASSINATURA = " & If(bInsertedObject, "@@IDENTITY", "@COD_TERMO_ASSINATURA")
-                obj._Tstamp = CInt(oCmd.ExecuteScalar)
+                ' A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TERMOS_ASSINATURAS WHERE COD_TERMO_ASSINATURA = " & If(bInsertedObject, "@@IDENTITY", "@COD_TERMO_ASSINATURA")
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar)
+                End If
                 ' The new code is read on the same connection and transaction, right after the
                 ' INSERT. Parameters are cleared first so the scalar query carries none of the
                 ' insert's parameters.

@@ -717,8 +717,11 @@ Public Class DBTermoPaciente
                         End If
                         Exit Try
                     End If
-                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TERMOS_PACIENTES WHERE COD_TERMO_PACIENTE = " & If(bIsInsert, "@@IDENTITY", "@COD_TERMO_PACIENTE")
-                    obj._Tstamp = CInt(.ExecuteScalar)
+                    ' A SaveAs copy keeps its source's stamp.
+                    If Not obj.SaveAs Then
+                        .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM TERMOS_PACIENTES WHERE COD_TERMO_PACIENTE = " & If(bIsInsert, "@@IDENTITY", "@COD_TERMO_PACIENTE")
+                        obj._Tstamp = CInt(.ExecuteScalar)
+                    End If
                 End With
 
                 ' The identity is read on the same connection and transaction, right after the

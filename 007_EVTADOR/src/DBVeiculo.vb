@@ -759,11 +759,13 @@ Public Class DBVeiculo
                         GoTo SingleExit
                     End If
                     ' The stored TSTAMP is read back, so a later Salva on this instance sends the
-                    ' current value.
-                    oCmd.Parameters.Clear()
-                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM VEICULOS WHERE COD_VEICULO = @COD_VEICULO"
-                    oCmd.Parameters.AddWithValue("@COD_VEICULO", obj._CodVeiculo.Value)
-                    obj._Tstamp = CInt(oCmd.ExecuteScalar)
+                    ' current value. A SaveAs copy keeps its source's stamp.
+                    If Not obj.SaveAs Then
+                        oCmd.Parameters.Clear()
+                        oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM VEICULOS WHERE COD_VEICULO = @COD_VEICULO"
+                        oCmd.Parameters.AddWithValue("@COD_VEICULO", obj._CodVeiculo.Value)
+                        obj._Tstamp = CInt(oCmd.ExecuteScalar)
+                    End If
                 End If
 
             End Using

@@ -1056,11 +1056,13 @@ Public Class DBConversaMensagem
                         End If
                     End If
                     ' The stored TSTAMP is read back, so a later Salva on this instance sends the
-                    ' current value.
-                    .Parameters.Clear()
-                    .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CONVERSAS_MENSAGENS WHERE COD_CONVERSA_MENSAGEM = @COD_CONVERSA_MENSAGEM"
-                    .Parameters.AddWithValue("@COD_CONVERSA_MENSAGEM", obj._CodConversaMensagem.Value)
-                    obj._Tstamp = CInt(.ExecuteScalar)
+                    ' current value. A SaveAs copy keeps its source's stamp.
+                    If Not obj.SaveAs Then
+                        .Parameters.Clear()
+                        .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM CONVERSAS_MENSAGENS WHERE COD_CONVERSA_MENSAGEM = @COD_CONVERSA_MENSAGEM"
+                        .Parameters.AddWithValue("@COD_CONVERSA_MENSAGEM", obj._CodConversaMensagem.Value)
+                        obj._Tstamp = CInt(.ExecuteScalar)
+                    End If
 
                 End With
             End Using

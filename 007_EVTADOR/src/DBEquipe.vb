@@ -3415,8 +3415,9 @@ Public Class DBEquipe
                     objGPSID._CodEquipe = obj._CodEquipe
                 End If
                 ' The stored TSTAMP is read back, so a later Salva on this instance sends the
-                ' current value. The DataWarehouse copy of EQUIPES has no TSTAMP.
-                If Not oConn.Database.ToUpper.Contains("DW") Then
+                ' current value. The DataWarehouse copy of EQUIPES has no TSTAMP, and a SaveAs
+                ' copy keeps its source's stamp.
+                If Not obj.SaveAs AndAlso Not oConn.Database.ToUpper.Contains("DW") Then
                     oCmd.Parameters.Clear()
                     oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM EQUIPES WHERE COD_EQUIPE = @COD_EQUIPE"
                     oCmd.Parameters.AddWithValue("@COD_EQUIPE", obj._CodEquipe.Value)

@@ -710,8 +710,9 @@ Public Class DBRespostasRecepcao
                         Exit Try
                     End If
                     ' The stored TSTAMP is read back, so a later Salva on this instance sends the
-                    ' current value. The DataWarehouse copy has no TSTAMP.
-                    If obj.CurrentDB <> eDatabases.DataWarehouse Then
+                    ' current value. The DataWarehouse copy has no TSTAMP, and a SaveAs copy keeps
+                    ' its source's stamp.
+                    If obj.CurrentDB <> eDatabases.DataWarehouse AndAlso Not obj.SaveAs Then
                         .CommandText = "SELECT CAST([TSTAMP] AS INT) FROM RESPOSTAS_RECEPCAO WHERE COD_RESPOSTA_RECEPCAO = " & If(bInserting, "@@IDENTITY", "@COD_RESPOSTA_RECEPCAO")
                         obj._Tstamp = CInt(.ExecuteScalar)
                     End If

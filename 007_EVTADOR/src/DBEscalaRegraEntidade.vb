@@ -616,6 +616,7 @@ Public Class DBEscalaRegraEntidade
       End If
       Throw oEx
     Finally
+      If bInsert AndAlso oEx IsNot Nothing Then obj._CodEscalasEntidade = Nothing
       ' This runs after the Catch blocks rethrow, so the connection is released whether the save
       ' succeeds or fails.
       If bIsNovo = False Then DBControl.ReleaseDBConnection(oCon)

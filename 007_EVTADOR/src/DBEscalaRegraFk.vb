@@ -266,6 +266,7 @@ Public Class DBEscalaRegraFk
         Dim DBConn As SqlClient.SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim oErr As ApplicationException = Nothing
+        Dim bInsert As Boolean
         Dim bTransExterna As Boolean
 
         'se nao estiver em uma transacao, cria uma transacao local
@@ -291,8 +292,6 @@ Public Class DBEscalaRegraFk
             End If
 
             Using oCmd As New SqlClient.SqlCommand
-                Dim bInsert As Boolean
-
                 'cria objeto command
                 oCmd.Connection = DBConn
                 oCmd.Transaction = CType(Trans, SqlClient.SqlTransaction)
@@ -414,6 +413,7 @@ Public Class DBEscalaRegraFk
             Throw oErr
 
         Finally
+            If bInsert AndAlso oErr IsNot Nothing Then obj._CodEscalasRegrasFk = Nothing
 
             ' Runs on success, on Exit Try and on both error paths, so a local connection is
             ' always returned.

@@ -496,6 +496,7 @@ Public Class DBEspecialidade
       End If
       Throw ex
     Finally
+      If bNovoRegistro AndAlso ex IsNot Nothing Then obj._CodEspecialidade = Nothing
       If bNewTrans Then
         DBControl.ReleaseDBConnection(cn)
       End If

@@ -811,6 +811,7 @@ Public Class DBEspecialidadeSocorro
             End If
             Throw oExcept
         Finally
+            If bInsert AndAlso oExcept IsNot Nothing Then obj._CodEspSocorro = Nothing
             If Not bCallerTrans Then
                 DBControl.ReleaseDBConnection(oDB)
             End If

@@ -968,6 +968,7 @@ Public Class DBEstado
 
             Throw bErrorSalva
         Finally
+            If bFirstIns AndAlso bErrorSalva IsNot Nothing Then obj._CodEstado = Nothing
             If Not bDoCommit Then
                 DBControl.ReleaseDBConnection(ocn)
             End If

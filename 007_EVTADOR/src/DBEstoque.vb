@@ -787,6 +787,7 @@ Public Class DBEstoque
             ' The error is rethrown here, and Finally still finalizes the connection.
             Throw oApplicationException
         Finally
+            If bInclusao AndAlso oApplicationException IsNot Nothing Then obj._CodEstoque = Nothing
             'FECHA CONEXAO
             Opcoes.FinalizaConnection(True)
         End Try

@@ -1508,6 +1508,7 @@ Public Class DBEvento
             End If
             Throw myException
         Finally
+            If newKey AndAlso Not obj.SaveAs AndAlso myException IsNot Nothing Then obj._CodEvento = Nothing
             ' The connection is released only when it was obtained here; a caller's connection
             ' stays open for the rest of its transaction. This block also runs on the GoTo path
             ' above.

@@ -537,6 +537,7 @@ Public Class DBEventoGPS
             Throw Erro
 
         Finally
+            If bInsert AndAlso Erro IsNot Nothing Then obj._CodEventoGPS = Nothing
             If Not bTemTrans Then DBControl.ReleaseDBConnection(cn)
 
         End Try

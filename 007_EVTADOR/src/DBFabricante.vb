@@ -443,6 +443,7 @@ Public Class DBFabricante
             End If
             Throw ex
         Finally
+            If Insert AndAlso ex IsNot Nothing Then obj._CodFabricante = Nothing
             Opcoes.FinalizaConnection(True)
         End Try
         If ex IsNot Nothing Then

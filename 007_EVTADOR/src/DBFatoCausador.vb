@@ -700,6 +700,7 @@ SAIDA:
             End If
             Throw ex
         Finally
+            If bWasNew AndAlso ex IsNot Nothing Then obj._CodFato = Nothing
             If Not bMyTrans Then DBControl.ReleaseDBConnection(dbcn)
         End Try
 

@@ -1132,6 +1132,7 @@ Public Class DBFatura
 			End If
 			Throw oEx
 		Finally
+			If bCmdInsert AndAlso oEx IsNot Nothing Then obj._CodFatura = Nothing
 			If Not bLocalTrans Then
 				DBControl.ReleaseDBConnection(oCn)
 			End If

@@ -372,6 +372,7 @@ Public Class DBFaturamento
 
     Dim sbSQL As StringBuilder
     Dim eLocalException As ApplicationException = Nothing
+    Dim bNew As Boolean
 
     Opcoes.InicializaConnection(ML.Valor("TabFaturamentoSingular"), eGenero.Masculino)
 
@@ -491,8 +492,6 @@ Public Class DBFaturamento
       Using oCmd As New SqlCommand
 
         sbSQL = New StringBuilder
-
-        Dim bNew As Boolean
 
         With oCmd
 
@@ -619,6 +618,7 @@ Public Class DBFaturamento
       Throw eLocalException
 
     Finally
+      If bNew AndAlso Not obj.SaveAs AndAlso eLocalException IsNot Nothing Then obj._CodFaturamento = Nothing
 
       If Not bTransExt Then Opcoes.FinalizaConnection(True)
 

@@ -594,6 +594,7 @@ Public Class DBFechamento
 			End If
 			Throw exception
 		Finally
+			If bIsInsert AndAlso exception IsNot Nothing Then obj._CodFechamento = Nothing
 			If Not bPrimExec Then DBControl.ReleaseDBConnection(cn)
 		End Try
 		If exception IsNot Nothing Then Throw exception

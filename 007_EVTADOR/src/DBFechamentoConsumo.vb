@@ -393,6 +393,7 @@ Public Class DBFechamentoConsumo
     End Sub
     Public Shared Sub Salva(ByRef obj As BOFechamentoConsumo, Optional Opcoes As BOOpcoes = Nothing)
         Dim Excp As ApplicationException = Nothing
+        Dim inserir As Boolean
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT()
         Opcoes.InicializaConnection(ML.Valor("TabFechamentoConsumoSingular"), eGenero.Masculino)
         ' A transaction that already existed before this call belongs to the caller. In that
@@ -401,7 +402,6 @@ Public Class DBFechamentoConsumo
         Dim TE As Boolean = Opcoes.bTExterna
 
         Try
-            Dim inserir As Boolean
             'Inicia transacao
 
             Opcoes.IniciaTransacao()
@@ -498,6 +498,7 @@ Public Class DBFechamentoConsumo
             If Not TE Then Opcoes.RollbackTransacao(True)
             Throw Excp
         Finally
+            If inserir AndAlso Excp IsNot Nothing Then obj._CodFechamentoConsumo = Nothing
             Opcoes.FinalizaConnection(True)
         End Try
         If Not Excp Is Nothing Then Throw Excp

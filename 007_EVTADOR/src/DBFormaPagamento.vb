@@ -541,6 +541,7 @@ Public Class DBFormaPagamento
             End If
             Throw oException
         Finally
+            If bInsert AndAlso oException IsNot Nothing Then obj._CodFP = Nothing
             ' A connection is released only when this method opened it; a caller's transaction
             ' keeps its connection.
             If Not bTransacaoExterna Then

@@ -1408,6 +1408,7 @@ Public Class DBForwardmessage
 			Throw oApplicationException
 
 		Finally
+			If bInsert AndAlso oApplicationException IsNot Nothing Then [obj]._IifwdMsgnumber = Nothing
 			'Libera conexão
 			If bLocalTrans = False Then
 				' Runs on every path out of the Try, including the rethrows in both catch

@@ -509,6 +509,7 @@ Public Class DBGPSComando
 			End If
 			Throw ex
 		Finally
+			If bNew AndAlso ex IsNot Nothing Then obj._CodGC = Nothing
 			If bExternalTrans = False Then
 				DBControl.ReleaseDBConnection(Cn)
 			End If

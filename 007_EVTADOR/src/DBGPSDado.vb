@@ -943,6 +943,7 @@ Public Class DBGPSDado
     'inicializa a conexão
     Dim cn As SqlConnection = Nothing
     Dim ex1 As ApplicationException = Nothing
+    Dim bInclusao As Boolean
     Dim bTransExterno As Boolean
 
     If Trans Is Nothing Then
@@ -969,7 +970,6 @@ Public Class DBGPSDado
 
         'define o comando SQL de update/insert
         Dim sbSQL As New StringBuilder
-        Dim bInclusao As Boolean
         With cmd
           If Not obj._Cod.HasValue Then
             bInclusao = True
@@ -1106,6 +1106,7 @@ Public Class DBGPSDado
 
       Throw ex1
     Finally
+      If bInclusao AndAlso ex1 IsNot Nothing Then obj._Cod = Nothing
       ' This runs even after the Throw in the Catch blocks, so an own connection is always
       ' released.
       If Not bTransExterno Then

@@ -422,6 +422,7 @@ Public Class DBGPSEnviar
 			End If
 			Throw err
 		Finally
+			If bInsert AndAlso err IsNot Nothing Then obj._CodGE = Nothing
 			' This runs on success and on every failure path, but only for a connection opened
 			' here.
 			If Not bTransExt Then DBControl.ReleaseDBConnection(Con)

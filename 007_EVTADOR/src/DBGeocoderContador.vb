@@ -346,6 +346,7 @@ Public Class DBGeocoderContador
       End If
       Throw oExc
     Finally
+      If bNovo AndAlso oExc IsNot Nothing Then obj._CodGC = Nothing
       If Not (bTransLocal) Then
         DBControl.ReleaseDBConnection(oCnn)
       End If

@@ -776,6 +776,7 @@ exeExceptionHandler:
 
             Throw oException
         Finally
+            If bNewObject AndAlso oException IsNot Nothing Then obj._Cod = Nothing
 
             ' --> controle de transacao
             If Not bTransWasNothing Then

@@ -832,6 +832,7 @@ Public Class DBGpsUltLeitura
 			End If
 			Throw oExcept
 		Finally
+			If bInsert AndAlso oExcept IsNot Nothing Then obj._Cod = Nothing
 			' Only a connection opened here is released; one taken from Trans belongs to the
 			' caller.
 			If Not bHasTrans Then DBControl.ReleaseDBConnection(oConn)

@@ -500,6 +500,7 @@ Public Class DBHorarioEspecialidade
 			End If
 			Throw ErroGravacao
 		Finally
+			If bNew AndAlso ErroGravacao IsNot Nothing Then obj._CodHorarioEspec = Nothing
 			If Not ManterTrans Then
 				ReleaseDBConnection(con)
 			End If

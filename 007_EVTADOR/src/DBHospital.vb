@@ -1563,6 +1563,7 @@ Public Class DBHospital
             End If
             Throw ErrApp
         Finally
+            If bInsert AndAlso Not obj.SaveAs AndAlso ErrApp IsNot Nothing Then obj._CodHospital = Nothing
             ' Runs even when a Catch rethrows, so a connection opened here is always released.
             If Not bLocalTransation Then DBControl.ReleaseDBConnection(oConn)
         End Try

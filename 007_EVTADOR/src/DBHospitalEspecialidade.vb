@@ -643,6 +643,7 @@ Public Class DBHospitalEspecialidade
 			End If
 			Throw oExcept
 		Finally
+		    If bIsNew AndAlso oExcept IsNot Nothing Then obj._CodHospEspecialidade = Nothing
 		    If Not (bInTrans) Then
                 DBControl.ReleaseDBConnection(oConn)
             End If

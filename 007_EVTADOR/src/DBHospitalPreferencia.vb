@@ -802,6 +802,7 @@ Public Class DBHospitalPreferencia
             ' after the Try is only reached for the zero-row case.
             Throw oException
         Finally
+            If bIsInsert AndAlso oException IsNot Nothing Then obj._CodHospitalPreferencia = Nothing
             If Not bExterno Then Opcoes.FinalizaConnection(True)
         End Try
         If oException IsNot Nothing Then

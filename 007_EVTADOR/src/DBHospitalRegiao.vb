@@ -593,6 +593,7 @@ Public Class DBHospitalRegiao
 			End If
 			Throw exVB
 		Finally
+			If bNewRecord AndAlso exVB IsNot Nothing Then obj._CodHosptailRegiao = Nothing : obj._Tstamp = Nothing
 			' Libera a conexão com o pool
 			If Not bInterno Then
 				DBControl.ReleaseDBConnection(cn)

@@ -1309,6 +1309,7 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
       End If
       Throw oExcept
     Finally
+      If bDoInsert AndAlso Not obj.SaveAs AndAlso oExcept IsNot Nothing Then obj._CodImpressaoBoletim = Nothing
       If Not bMustCommit Then
         ' Runs on every path, including the throws in both Catch blocks.
         DBControl.ReleaseDBConnection(cn)

@@ -769,6 +769,7 @@ Public Class DBIncidenteLocal
             End If
             Throw oAppEx
         Finally
+            If bInsert AndAlso oAppEx IsNot Nothing Then obj._CodIncidenteLocal = Nothing
             ' Runs even after the catches rethrow. It releases only a connection opened here.
             If Not bIsBatch Then
                 DBControl.ReleaseDBConnection(oDB)

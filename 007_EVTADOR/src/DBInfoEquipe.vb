@@ -867,6 +867,7 @@ Public Class DBInfoEquipe
             End If
             Throw oExcept
         Finally
+            If bNew AndAlso Not obj.SaveAs AndAlso oExcept IsNot Nothing Then obj._CodInfoEquipe = Nothing
             ' The connection is released only when this method acquired it; with an external
             ' transaction it belongs to the caller.
             If bExternalTrans = False Then

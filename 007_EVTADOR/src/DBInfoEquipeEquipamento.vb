@@ -850,6 +850,7 @@ Public Class DBInfoEquipeEquipamento
 			Throw _Excp
 
 		Finally
+			If _Insert AndAlso Not obj.SaveAs AndAlso _Excp IsNot Nothing Then obj._CodInfoEqEquipo = Nothing
 			If _InTrans = False Then
 				DBControl.ReleaseDBConnection(_oConn)
 			End If

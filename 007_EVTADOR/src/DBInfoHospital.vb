@@ -660,6 +660,7 @@ Retorno:
             End If
             Throw oExcep
         Finally
+            If bInsert AndAlso oExcep IsNot Nothing Then obj._CodInfoHospital = Nothing
             If Not bExt Then DBControl.ReleaseDBConnection(oDB)
         End Try
 

@@ -870,6 +870,7 @@ ByVal Datahora As Nullable(Of Date), _
             Throw appException
 
         Finally
+            If bInserting AndAlso appException IsNot Nothing Then obj._CodInfoHospEq = Nothing
             ' A caller's connection is left open. Only a connection obtained here is released.
             If Not bOutsideTransaction Then ReleaseDBConnection(cnx)
         End Try

@@ -848,6 +848,7 @@ Public Class DBInfoHospitalEspecialidade
 			End If
 			Throw oExcept
 		Finally
+			If bInsert AndAlso oExcept IsNot Nothing Then obj._CodInfoHospEspec = Nothing
 			If Not bIsInternalTransaction Then
 				DBControl.ReleaseDBConnection(oConn)
 			End If

@@ -816,6 +816,7 @@ Partial Public Class DBIntegrante
 		Dim Cnn As SqlConnection = Nothing
 		Dim SQL As StringBuilder
 		Dim appException As ApplicationException = Nothing
+		Dim bInserindo As Boolean
 		Dim bInTrans As Boolean
 
 		'===== verifica se foi fornecida uma transação =====
@@ -842,7 +843,6 @@ Partial Public Class DBIntegrante
 				Cmd.Transaction = Trans
 
 				SQL = New StringBuilder
-				Dim bInserindo As Boolean
 				With Cmd
 					' A member without CodIntegrante is new and is inserted; otherwise the row
 					' with that key is updated.
@@ -1001,6 +1001,7 @@ Partial Public Class DBIntegrante
 			End If
 			Throw appException
 		Finally
+			If bInserindo AndAlso appException IsNot Nothing Then obj._CodIntegrante = Nothing
 			' Only a connection opened here is released. The Finally also runs after Exit Try
 			' and after the catch blocks throw.
 			If Not bInTrans Then DBControl.ReleaseDBConnection(Cnn)

@@ -841,6 +841,7 @@ Public Class DBIntegranteHistorico
             End If
             Throw objException
         Finally
+            If bIsInsert AndAlso Not obj.SaveAs AndAlso objException IsNot Nothing Then obj._CodIH = Nothing
             If Not bConnFromPool Then
                 DBControl.ReleaseDBConnection(oConn)
             End If

@@ -308,6 +308,7 @@ Public Class DBItemFatura
 		Dim comando As SqlCommand
 		Dim sb As StringBuilder
 		Dim lAux As ApplicationException = Nothing
+		Dim bInsert As Boolean
 		Dim GerTrans As Boolean
 
 		
@@ -335,7 +336,6 @@ Public Class DBItemFatura
 				comando.Transaction = Trans
 				sb = New StringBuilder
 				With comando
-					Dim bInsert As Boolean
 					' A Nothing key means a new row. Otherwise the row with that key is updated.
 					If obj._CodItFatura Is Nothing Then
 						bInsert = True
@@ -473,6 +473,7 @@ Public Class DBItemFatura
 			End If
 			Throw lAux
 		Finally
+			If bInsert AndAlso lAux IsNot Nothing Then obj._CodItFatura = Nothing
 			If Not GerTrans Then DBControl.ReleaseDBConnection(cn)
 		End Try
 		

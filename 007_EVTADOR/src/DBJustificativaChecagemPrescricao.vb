@@ -481,6 +481,7 @@ Public Class DBJustificativaChecagemPrescricao
 			' Thrown here so the rollback happens first; Finally still finalizes the connection.
 			Throw ex
 		Finally
+			If bInclusao AndAlso ex IsNot Nothing Then obj._CodJcp = Nothing
 			Opcoes.FinalizaConnection(True)
 		End Try
 

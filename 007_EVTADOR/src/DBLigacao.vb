@@ -1277,6 +1277,7 @@ Public Class DBLigacao
             End If
             Throw exc
         Finally
+            If bInsert AndAlso Not obj.SaveAs AndAlso exc IsNot Nothing Then obj._CodLigacao = Nothing
             ' Only a connection opened here is released. A caller's transaction keeps its
             ' connection.
             If Not bExternTrans Then

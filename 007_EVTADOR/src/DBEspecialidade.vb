@@ -466,6 +466,12 @@ Public Class DBEspecialidade
           End If
           Exit Try
         End If
+        ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+        ' current value.
+        cm.Parameters.Clear()
+        cm.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM ESPECIALIDADES WHERE COD_ESPECIALIDADE = @COD_ESPECIALIDADE"
+        cm.Parameters.AddWithValue("@COD_ESPECIALIDADE", obj._CodEspecialidade.Value)
+        obj._Tstamp = CInt(cm.ExecuteScalar())
       End Using
 
       If bNewTrans Then
@@ -496,7 +502,7 @@ Public Class DBEspecialidade
       End If
       Throw ex
     Finally
-      If bNovoRegistro AndAlso ex IsNot Nothing Then obj._CodEspecialidade = Nothing
+      If bNovoRegistro AndAlso ex IsNot Nothing Then obj._CodEspecialidade = Nothing : obj._Tstamp = Nothing
       If bNewTrans Then
         DBControl.ReleaseDBConnection(cn)
       End If

@@ -778,6 +778,12 @@ Public Class DBEspecialidadeSocorro
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodEspSocorro = CInt(oCmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM ESPECIALIDADES_SOCORROS WHERE COD_ESP_SOCORRO = @COD_ESP_SOCORRO"
+                oCmd.Parameters.AddWithValue("@COD_ESP_SOCORRO", obj._CodEspSocorro.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
             ' The commit comes only after the identity read succeeded.
             If Not bCallerTrans Then
@@ -811,7 +817,7 @@ Public Class DBEspecialidadeSocorro
             End If
             Throw oExcept
         Finally
-            If bInsert AndAlso oExcept IsNot Nothing Then obj._CodEspSocorro = Nothing
+            If bInsert AndAlso oExcept IsNot Nothing Then obj._CodEspSocorro = Nothing : obj._Tstamp = Nothing
             If Not bCallerTrans Then
                 DBControl.ReleaseDBConnection(oDB)
             End If

@@ -925,6 +925,12 @@ Public Class DBEstado
                         Exit Try
                     End If
                 End With
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM ESTADOS WHERE COD_ESTADO = @COD_ESTADO"
+                oCmd.Parameters.AddWithValue("@COD_ESTADO", obj._CodEstado.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
             If Not bDoCommit Then
                 Trans.Commit()
@@ -968,7 +974,7 @@ Public Class DBEstado
 
             Throw bErrorSalva
         Finally
-            If bFirstIns AndAlso bErrorSalva IsNot Nothing Then obj._CodEstado = Nothing
+            If bFirstIns AndAlso bErrorSalva IsNot Nothing Then obj._CodEstado = Nothing : obj._Tstamp = Nothing
             If Not bDoCommit Then
                 DBControl.ReleaseDBConnection(ocn)
             End If

@@ -709,8 +709,8 @@ Public Class DBEstoque
                         SB.Append("WHERE	COD_ESTOQUE = @COD_ESTOQUE ")
                         .Parameters.AddWithValue("@COD_ESTOQUE", obj._CodEstoque.Value)
                         ' The update only applies if the row's stamp still matches the one
-                        ' read with obj. The server changes the stamp on every update, so obj
-                        ' must be reloaded before it is saved a second time.
+                        ' read with obj. The server changes the stamp on every update, so it is
+                        ' read back after the save.
                         SB.Append("AND	@TSTAMP = CAST([TSTAMP] AS INT) ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
@@ -772,6 +772,12 @@ Public Class DBEstoque
                     End If
 
                 End With
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM ESTOQUES WHERE COD_ESTOQUE = @COD_ESTOQUE"
+                oCmd.Parameters.AddWithValue("@COD_ESTOQUE", obj._CodEstoque.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             ' Commit is reached only after the statement changed at least one row.
@@ -787,7 +793,7 @@ Public Class DBEstoque
             ' The error is rethrown here, and Finally still finalizes the connection.
             Throw oApplicationException
         Finally
-            If bInclusao AndAlso oApplicationException IsNot Nothing Then obj._CodEstoque = Nothing
+            If bInclusao AndAlso oApplicationException IsNot Nothing Then obj._CodEstoque = Nothing : obj._Tstamp = Nothing
             'FECHA CONEXAO
             Opcoes.FinalizaConnection(True)
         End Try

@@ -1301,8 +1301,8 @@ Public Class DBEvento
                         ' Optimistic concurrency. The UPDATE matches only while TSTAMP is
                         ' unchanged since the object was loaded. _Tstamp holds the INT cast that
                         ' SqlSelect returns, so the column is cast the same way here for the
-                        ' comparison. _Tstamp must therefore come from a previous load of this
-                        ' row.
+                        ' comparison. _Tstamp must therefore come from a previous load or save
+                        ' of this row.
                         sb.Append("AND" & Chr(9) & "CAST([TSTAMP] AS INT) = @TSTAMP ")
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
@@ -1471,6 +1471,14 @@ Public Class DBEvento
                     sqlComm.CommandText = "SELECT @@IDENTITY"
                     obj._CodEvento = CInt(sqlComm.ExecuteScalar())
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    sqlComm.Parameters.Clear()
+                    sqlComm.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM EVENTOS WHERE COD_EVENTO = @COD_EVENTO"
+                    sqlComm.Parameters.AddWithValue("@COD_EVENTO", obj._CodEvento.Value)
+                    obj._Tstamp = CInt(sqlComm.ExecuteScalar())
+                End If
             End Using
 
             ' The commit happens only here, after the new key has been read back. With a caller's
@@ -1508,7 +1516,7 @@ Public Class DBEvento
             End If
             Throw myException
         Finally
-            If newKey AndAlso Not obj.SaveAs AndAlso myException IsNot Nothing Then obj._CodEvento = Nothing
+            If newKey AndAlso Not obj.SaveAs AndAlso myException IsNot Nothing Then obj._CodEvento = Nothing : obj._Tstamp = Nothing
             ' The connection is released only when it was obtained here; a caller's connection
             ' stays open for the rest of its transaction. This block also runs on the GoTo path
             ' above.

@@ -429,6 +429,12 @@ Public Class DBFabricante
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodFabricante = CInt(oCmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM FABRICANTES WHERE COD_FABRICANTE = @COD_FABRICANTE"
+                oCmd.Parameters.AddWithValue("@COD_FABRICANTE", obj._CodFabricante.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             If Not bTExterna Then
@@ -443,7 +449,7 @@ Public Class DBFabricante
             End If
             Throw ex
         Finally
-            If Insert AndAlso ex IsNot Nothing Then obj._CodFabricante = Nothing
+            If Insert AndAlso ex IsNot Nothing Then obj._CodFabricante = Nothing : obj._Tstamp = Nothing
             Opcoes.FinalizaConnection(True)
         End Try
         If ex IsNot Nothing Then

@@ -664,6 +664,12 @@ Public Class DBFatoCausador
                     GoTo SAIDA
                 End If
 
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM FATOS_CAUSADORES WHERE COD_FATO = @COD_FATO"
+                oCmd.Parameters.AddWithValue("@COD_FATO", obj._CodFato.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             Finally
                 oCmd.Dispose()
             End Try
@@ -700,7 +706,7 @@ SAIDA:
             End If
             Throw ex
         Finally
-            If bWasNew AndAlso ex IsNot Nothing Then obj._CodFato = Nothing
+            If bWasNew AndAlso ex IsNot Nothing Then obj._CodFato = Nothing : obj._Tstamp = Nothing
             If Not bMyTrans Then DBControl.ReleaseDBConnection(dbcn)
         End Try
 

@@ -1105,6 +1105,12 @@ Public Class DBFatura
 					oCmd.CommandText = "SELECT @@IDENTITY"
 					obj._CodFatura = CInt(oCmd.ExecuteScalar)
 				End If
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				oCmd.Parameters.Clear()
+				oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM FATURAS WHERE COD_FATURA = @COD_FATURA"
+				oCmd.Parameters.AddWithValue("@COD_FATURA", obj._CodFatura.Value)
+				obj._Tstamp = CInt(oCmd.ExecuteScalar())
 			End Using
 			If Not bLocalTrans Then
 				Trans.Commit()
@@ -1132,7 +1138,7 @@ Public Class DBFatura
 			End If
 			Throw oEx
 		Finally
-			If bCmdInsert AndAlso oEx IsNot Nothing Then obj._CodFatura = Nothing
+			If bCmdInsert AndAlso oEx IsNot Nothing Then obj._CodFatura = Nothing : obj._Tstamp = Nothing
 			If Not bLocalTrans Then
 				DBControl.ReleaseDBConnection(oCn)
 			End If

@@ -605,6 +605,14 @@ Public Class DBFaturamento
           End Try
         End If
 
+        ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+        ' current value. A SaveAs copy keeps its source's stamp.
+        If Not obj.SaveAs And Not obj.CurrentDB = eDatabases.DataWarehouse Then
+          oCmd.Parameters.Clear()
+          oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM FATURAMENTO WHERE COD_FATURAMENTO = @COD_FATURAMENTO"
+          oCmd.Parameters.AddWithValue("@COD_FATURAMENTO", obj._CodFaturamento.Value)
+          obj._Tstamp = CInt(oCmd.ExecuteScalar())
+        End If
       End Using
 
       If Not bTransExt Then
@@ -618,7 +626,7 @@ Public Class DBFaturamento
       Throw eLocalException
 
     Finally
-      If bNew AndAlso Not obj.SaveAs AndAlso eLocalException IsNot Nothing Then obj._CodFaturamento = Nothing
+      If bNew AndAlso Not obj.SaveAs AndAlso eLocalException IsNot Nothing Then obj._CodFaturamento = Nothing : obj._Tstamp = Nothing
 
       If Not bTransExt Then Opcoes.FinalizaConnection(True)
 

@@ -565,6 +565,12 @@ Public Class DBFechamento
 					cmd.CommandText = "SELECT @@IDENTITY"
 					obj._CodFechamento = CInt(cmd.ExecuteScalar)
 				End If
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				cmd.Parameters.Clear()
+				cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM FECHAMENTOS WHERE COD_FECHAMENTO = @COD_FECHAMENTO"
+				cmd.Parameters.AddWithValue("@COD_FECHAMENTO", obj._CodFechamento.Value)
+				obj._Tstamp = CInt(cmd.ExecuteScalar())
 			End Using
 			If Not bPrimExec Then
 				Trans.Commit()
@@ -594,7 +600,7 @@ Public Class DBFechamento
 			End If
 			Throw exception
 		Finally
-			If bIsInsert AndAlso exception IsNot Nothing Then obj._CodFechamento = Nothing
+			If bIsInsert AndAlso exception IsNot Nothing Then obj._CodFechamento = Nothing : obj._Tstamp = Nothing
 			If Not bPrimExec Then DBControl.ReleaseDBConnection(cn)
 		End Try
 		If exception IsNot Nothing Then Throw exception

@@ -487,6 +487,12 @@ Public Class DBFechamentoConsumo
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodFechamentoConsumo = CInt(oCmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM FECHAMENTO_CONSUMO WHERE COD_FECHAMENTO_CONSUMO = @COD_FECHAMENTO_CONSUMO"
+                oCmd.Parameters.AddWithValue("@COD_FECHAMENTO_CONSUMO", obj._CodFechamentoConsumo.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             If Not TE Then Opcoes.CommitTransacao(True)
@@ -498,7 +504,7 @@ Public Class DBFechamentoConsumo
             If Not TE Then Opcoes.RollbackTransacao(True)
             Throw Excp
         Finally
-            If inserir AndAlso Excp IsNot Nothing Then obj._CodFechamentoConsumo = Nothing
+            If inserir AndAlso Excp IsNot Nothing Then obj._CodFechamentoConsumo = Nothing : obj._Tstamp = Nothing
             Opcoes.FinalizaConnection(True)
         End Try
         If Not Excp Is Nothing Then Throw Excp

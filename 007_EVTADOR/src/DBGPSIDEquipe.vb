@@ -726,6 +726,14 @@ Public Class DBGPSIDEquipe
 						Exit Try
 					End If
 				End With
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value. The insert reads no key back, so only an update can.
+				If obj._CodGpsIdEquipe.HasValue Then
+					cmd.Parameters.Clear()
+					cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM GPS_ID_EQUIPES WHERE COD_GPSID_Equipe = @COD_GPSID_Equipe"
+					cmd.Parameters.AddWithValue("@COD_GPSID_Equipe", obj._CodGpsIdEquipe.Value)
+					obj._Tstamp = CInt(cmd.ExecuteScalar())
+				End If
 			End Using
 
 			If Not bInTrans Then

@@ -782,6 +782,14 @@ Public Class DBGPSIDVeiculo
 						Exit Try
 					End If
 				End With
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value. The insert reads no key back, so only an update can.
+				If Not obj._CodGpsIdVeiculo Is Nothing Then
+					oCmd.Parameters.Clear()
+					oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM GPS_ID_VEICULOS WHERE COD_GPSID_VEICULO = @COD_GPSID_VEICULO"
+					oCmd.Parameters.AddWithValue("@COD_GPSID_VEICULO", obj._CodGpsIdVeiculo.Value)
+					obj._Tstamp = CInt(oCmd.ExecuteScalar())
+				End If
 			End Using  'oCmd
 			If bExternalTrans = False Then
 				Trans.Commit()

@@ -317,6 +317,12 @@ Public Class DBGeocoderContador
           oCmd.CommandText = "SELECT @@IDENTITY"
           obj._CodGC = CInt(oCmd.ExecuteScalar)
         End If
+        ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+        ' current value.
+        oCmd.Parameters.Clear()
+        oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM GEOCODER_CONTADOR WHERE COD_GC = @COD_GC"
+        oCmd.Parameters.AddWithValue("@COD_GC", obj._CodGC.Value)
+        obj._Tstamp = CInt(oCmd.ExecuteScalar())
       End Using
       If Not bTransLocal Then
         Trans.Commit()
@@ -346,7 +352,7 @@ Public Class DBGeocoderContador
       End If
       Throw oExc
     Finally
-      If bNovo AndAlso oExc IsNot Nothing Then obj._CodGC = Nothing
+      If bNovo AndAlso oExc IsNot Nothing Then obj._CodGC = Nothing : obj._Tstamp = Nothing
       If Not (bTransLocal) Then
         DBControl.ReleaseDBConnection(oCnn)
       End If

@@ -467,6 +467,12 @@ Public Class DBHorarioEspecialidade
 					obj._CodHorarioEspec = CInt(cmd.ExecuteScalar())
 				End If
 				
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				cmd.Parameters.Clear()
+				cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM HORARIOS_ESPECIALIDADES WHERE COD_HORARIO_ESPEC = @COD_HORARIO_ESPEC"
+				cmd.Parameters.AddWithValue("@COD_HORARIO_ESPEC", obj._CodHorarioEspec.Value)
+				obj._Tstamp = CInt(cmd.ExecuteScalar())
 			End Using
 
 			If Not ManterTrans Then
@@ -500,7 +506,7 @@ Public Class DBHorarioEspecialidade
 			End If
 			Throw ErroGravacao
 		Finally
-			If bNew AndAlso ErroGravacao IsNot Nothing Then obj._CodHorarioEspec = Nothing
+			If bNew AndAlso ErroGravacao IsNot Nothing Then obj._CodHorarioEspec = Nothing : obj._Tstamp = Nothing
 			If Not ManterTrans Then
 				ReleaseDBConnection(con)
 			End If

@@ -1524,6 +1524,14 @@ Public Class DBHospital
                     End If
                     Exit Try
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM HOSPITAIS WHERE COD_HOSPITAL = @COD_HOSPITAL"
+                    oCmd.Parameters.AddWithValue("@COD_HOSPITAL", obj._CodHospital.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar())
+                End If
             End Using
             '----------------------------------------------------------------------------
             '                       FIM DO BLOCO DA TRANSACAO
@@ -1563,7 +1571,7 @@ Public Class DBHospital
             End If
             Throw ErrApp
         Finally
-            If bInsert AndAlso Not obj.SaveAs AndAlso ErrApp IsNot Nothing Then obj._CodHospital = Nothing
+            If bInsert AndAlso Not obj.SaveAs AndAlso ErrApp IsNot Nothing Then obj._CodHospital = Nothing : obj._Tstamp = Nothing
             ' Runs even when a Catch rethrows, so a connection opened here is always released.
             If Not bLocalTransation Then DBControl.ReleaseDBConnection(oConn)
         End Try

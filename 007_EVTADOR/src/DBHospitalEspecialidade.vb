@@ -602,6 +602,12 @@ Public Class DBHospitalEspecialidade
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodHospEspecialidade = CInt(oCmd.ExecuteScalar())
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM HOSPITAIS_ESPECIALIDADES WHERE COD_HOSP_ESPECIALIDADE = @COD_HOSP_ESPECIALIDADE"
+                oCmd.Parameters.AddWithValue("@COD_HOSP_ESPECIALIDADE", obj._CodHospEspecialidade.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             ' Every save, insert or update, deletes all schedule rows of this record in the same
@@ -643,7 +649,7 @@ Public Class DBHospitalEspecialidade
 			End If
 			Throw oExcept
 		Finally
-		    If bIsNew AndAlso oExcept IsNot Nothing Then obj._CodHospEspecialidade = Nothing
+		    If bIsNew AndAlso oExcept IsNot Nothing Then obj._CodHospEspecialidade = Nothing : obj._Tstamp = Nothing
 		    If Not (bInTrans) Then
                 DBControl.ReleaseDBConnection(oConn)
             End If

@@ -793,6 +793,12 @@ Public Class DBHospitalPreferencia
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodHospitalPreferencia = CInt(oCmd.ExecuteScalar)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM HOSPITAIS_PREFERENCIA WHERE COD_HP = @COD_HP"
+                oCmd.Parameters.AddWithValue("@COD_HP", obj._CodHospitalPreferencia.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             If Not bExterno Then Opcoes.CommitTransacao(True)
@@ -802,7 +808,7 @@ Public Class DBHospitalPreferencia
             ' after the Try is only reached for the zero-row case.
             Throw oException
         Finally
-            If bIsInsert AndAlso oException IsNot Nothing Then obj._CodHospitalPreferencia = Nothing
+            If bIsInsert AndAlso oException IsNot Nothing Then obj._CodHospitalPreferencia = Nothing : obj._Tstamp = Nothing
             If Not bExterno Then Opcoes.FinalizaConnection(True)
         End Try
         If oException IsNot Nothing Then

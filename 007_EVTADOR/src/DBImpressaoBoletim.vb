@@ -1266,6 +1266,14 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
             obj._CodImpressaoBoletim = CInt(.ExecuteScalar())
           End With
         End If
+        ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+        ' current value. A SaveAs copy keeps its source's stamp.
+        If Not obj.SaveAs Then
+          cm.Parameters.Clear()
+          cm.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM IMPRESSOES_BOLETINS WHERE COD_IMPRESSAO_BOLETIM = @COD_IMPRESSAO_BOLETIM"
+          cm.Parameters.AddWithValue("@COD_IMPRESSAO_BOLETIM", obj._CodImpressaoBoletim.Value)
+          obj._Tstamp = CInt(cm.ExecuteScalar())
+        End If
       Finally
         If Not cm Is Nothing Then
           cm.Dispose()
@@ -1309,7 +1317,7 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
       End If
       Throw oExcept
     Finally
-      If bDoInsert AndAlso Not obj.SaveAs AndAlso oExcept IsNot Nothing Then obj._CodImpressaoBoletim = Nothing
+      If bDoInsert AndAlso Not obj.SaveAs AndAlso oExcept IsNot Nothing Then obj._CodImpressaoBoletim = Nothing : obj._Tstamp = Nothing
       If Not bMustCommit Then
         ' Runs on every path, including the throws in both Catch blocks.
         DBControl.ReleaseDBConnection(cn)

@@ -675,6 +675,12 @@ Public Class DBIncidente
 					Exit Try
 				End If
 
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				cmd.Parameters.Clear()
+				cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM INCIDENTES WHERE COD_INCIDENTE = @COD_INCIDENTE"
+				cmd.Parameters.AddWithValue("@COD_INCIDENTE", obj._CodIncidente.Value)
+				obj._Tstamp = CInt(cmd.ExecuteScalar())
 			End Using
 
 			' The main and history writes are committed together, so neither persists without the
@@ -696,7 +702,7 @@ Public Class DBIncidente
 			'Desfaz a transação, se houver alguma
 			If bPostgre = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
-				If bInsert Then obj._CodIncidente = Nothing
+				If bInsert Then obj._CodIncidente = Nothing : obj._Tstamp = Nothing
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -710,7 +716,7 @@ Public Class DBIncidente
 			'Desfaz a transação, se houver alguma
 			If bPostgre = False AndAlso Trans IsNot Nothing Then
 				Trans.Rollback()
-				If bInsert Then obj._CodIncidente = Nothing
+				If bInsert Then obj._CodIncidente = Nothing : obj._Tstamp = Nothing
 				Trans.Dispose()
 				Trans = Nothing
 			End If

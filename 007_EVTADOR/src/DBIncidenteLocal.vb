@@ -588,8 +588,8 @@ Public Class DBIncidenteLocal
 
     ''' <summary>
     ''' Inserts when obj has no code; otherwise updates under the rowversion check. Each change is
-    ''' mirrored into the history table within the same transaction. obj._Tstamp is not refreshed
-    ''' here, so a second save of the same object without reloading matches no row.
+    ''' mirrored into the history table within the same transaction. obj._Tstamp is read back
+    ''' afterwards, so the same object can be saved again without reloading.
     ''' </summary>
     Public Shared Sub Salva(ByRef obj As BOIncidenteLocal, _
         Optional ByVal Trans As Object = Nothing)
@@ -732,6 +732,12 @@ Public Class DBIncidenteLocal
                     Exit Try
                 End If
 
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCMD.Parameters.Clear()
+                oCMD.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM INCIDENTES_LOCAIS WHERE COD_INCIDENTE_LOCAL = @COD_INCIDENTE_LOCAL"
+                oCMD.Parameters.AddWithValue("@COD_INCIDENTE_LOCAL", obj._CodIncidenteLocal.Value)
+                obj._Tstamp = CInt(oCMD.ExecuteScalar())
             End Using
 
             If Not bIsBatch Then
@@ -769,7 +775,7 @@ Public Class DBIncidenteLocal
             End If
             Throw oAppEx
         Finally
-            If bInsert AndAlso oAppEx IsNot Nothing Then obj._CodIncidenteLocal = Nothing
+            If bInsert AndAlso oAppEx IsNot Nothing Then obj._CodIncidenteLocal = Nothing : obj._Tstamp = Nothing
             ' Runs even after the catches rethrow. It releases only a connection opened here.
             If Not bIsBatch Then
                 DBControl.ReleaseDBConnection(oDB)

@@ -826,13 +826,20 @@ Public Class DBInfoEquipe
                     obj._CodInfoEquipe = CInt(oCmd.ExecuteScalar())
                 End If
 
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM INFO_EQUIPES WHERE COD_INFO_EQUIPE = @COD_INFO_EQUIPE"
+                    oCmd.Parameters.AddWithValue("@COD_INFO_EQUIPE", obj._CodInfoEquipe.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar())
+                End If
             End Using
 
             ' Commita Transacao
             If bExternalTrans = False Then
                 ' Commits only a transaction opened here; an external one stays open for the
-                ' caller. obj._Tstamp is not refreshed, so a later update through the same object
-                ' compares against the stamp from the last load.
+                ' caller.
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -867,7 +874,7 @@ Public Class DBInfoEquipe
             End If
             Throw oExcept
         Finally
-            If bNew AndAlso Not obj.SaveAs AndAlso oExcept IsNot Nothing Then obj._CodInfoEquipe = Nothing
+            If bNew AndAlso Not obj.SaveAs AndAlso oExcept IsNot Nothing Then obj._CodInfoEquipe = Nothing : obj._Tstamp = Nothing
             ' The connection is released only when this method acquired it; with an external
             ' transaction it belongs to the caller.
             If bExternalTrans = False Then

@@ -806,6 +806,14 @@ Public Class DBInfoEquipeEquipamento
 
 				End If
 
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value. A SaveAs copy keeps its source's stamp.
+				If Not obj.SaveAs Then
+					Cmd.Parameters.Clear()
+					Cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM INFO_EQUIPES_EQUIPAMENTOS WHERE COD_INFO_EQ_EQUIPO = @COD_INFO_EQ_EQUIPO"
+					Cmd.Parameters.AddWithValue("@COD_INFO_EQ_EQUIPO", obj._CodInfoEqEquipo.Value)
+					obj._Tstamp = CInt(Cmd.ExecuteScalar())
+				End If
 			End Using
 
 			If _InTrans = False Then
@@ -850,7 +858,7 @@ Public Class DBInfoEquipeEquipamento
 			Throw _Excp
 
 		Finally
-			If _Insert AndAlso Not obj.SaveAs AndAlso _Excp IsNot Nothing Then obj._CodInfoEqEquipo = Nothing
+			If _Insert AndAlso Not obj.SaveAs AndAlso _Excp IsNot Nothing Then obj._CodInfoEqEquipo = Nothing : obj._Tstamp = Nothing
 			If _InTrans = False Then
 				DBControl.ReleaseDBConnection(_oConn)
 			End If

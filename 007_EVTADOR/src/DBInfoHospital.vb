@@ -630,6 +630,12 @@ Public Class DBInfoHospital
                     oCmd.CommandText = "SELECT @@IDENTITY"
                     obj._CodInfoHospital = CType(oCmd.ExecuteScalar, Integer)
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM INFO_HOSPITAIS WHERE COD_INFO_HOSPITAL = @COD_INFO_HOSPITAL"
+                oCmd.Parameters.AddWithValue("@COD_INFO_HOSPITAL", obj._CodInfoHospital.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
             If Not bExt Then
                 Trans.Commit()
@@ -660,7 +666,7 @@ Retorno:
             End If
             Throw oExcep
         Finally
-            If bInsert AndAlso oExcep IsNot Nothing Then obj._CodInfoHospital = Nothing
+            If bInsert AndAlso oExcep IsNot Nothing Then obj._CodInfoHospital = Nothing : obj._Tstamp = Nothing
             If Not bExt Then DBControl.ReleaseDBConnection(oDB)
         End Try
 

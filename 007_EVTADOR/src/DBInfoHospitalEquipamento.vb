@@ -828,6 +828,12 @@ ByVal Datahora As Nullable(Of Date), _
                     obj._CodInfoHospEq = CInt(oCmd.ExecuteScalar)
                 End If
 
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value.
+                oCmd.Parameters.Clear()
+                oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM INFO_HOSPITAIS_EQUIPAMENTOS WHERE COD_INFO_HOSP_EQ = @COD_INFO_HOSP_EQ"
+                oCmd.Parameters.AddWithValue("@COD_INFO_HOSP_EQ", obj._CodInfoHospEq.Value)
+                obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
             If Not bOutsideTransaction Then
@@ -870,7 +876,7 @@ ByVal Datahora As Nullable(Of Date), _
             Throw appException
 
         Finally
-            If bInserting AndAlso appException IsNot Nothing Then obj._CodInfoHospEq = Nothing
+            If bInserting AndAlso appException IsNot Nothing Then obj._CodInfoHospEq = Nothing : obj._Tstamp = Nothing
             ' A caller's connection is left open. Only a connection obtained here is released.
             If Not bOutsideTransaction Then ReleaseDBConnection(cnx)
         End Try

@@ -814,6 +814,12 @@ Public Class DBInfoHospitalEspecialidade
 					obj._CodInfoHospEspec = CInt(oCmd.ExecuteScalar())
 				End If
 
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				oCmd.Parameters.Clear()
+				oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM INFO_HOSPITAIS_ESPECIALIDADE WHERE COD_INFO_HOSP_ESPEC = @COD_INFO_HOSP_ESPEC"
+				oCmd.Parameters.AddWithValue("@COD_INFO_HOSP_ESPEC", obj._CodInfoHospEspec.Value)
+				obj._Tstamp = CInt(oCmd.ExecuteScalar())
 			End Using
 
 			' Caso tenha criado uma transação, encerra agora
@@ -848,7 +854,7 @@ Public Class DBInfoHospitalEspecialidade
 			End If
 			Throw oExcept
 		Finally
-			If bInsert AndAlso oExcept IsNot Nothing Then obj._CodInfoHospEspec = Nothing
+			If bInsert AndAlso oExcept IsNot Nothing Then obj._CodInfoHospEspec = Nothing : obj._Tstamp = Nothing
 			If Not bIsInternalTransaction Then
 				DBControl.ReleaseDBConnection(oConn)
 			End If

@@ -968,6 +968,12 @@ Partial Public Class DBIntegrante
 					obj._CodIntegrante = CInt(Cmd.ExecuteScalar)
 				End If
 
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				Cmd.Parameters.Clear()
+				Cmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM INTEGRANTES WHERE COD_INTEGRANTE = @COD_INTEGRANTE"
+				Cmd.Parameters.AddWithValue("@COD_INTEGRANTE", obj._CodIntegrante.Value)
+				obj._Tstamp = CInt(Cmd.ExecuteScalar())
 			End Using
 			'===== se não foi fornecida uma transação, confirma a transação local =====
 			If Not bInTrans Then
@@ -1001,7 +1007,7 @@ Partial Public Class DBIntegrante
 			End If
 			Throw appException
 		Finally
-			If bInserindo AndAlso appException IsNot Nothing Then obj._CodIntegrante = Nothing
+			If bInserindo AndAlso appException IsNot Nothing Then obj._CodIntegrante = Nothing : obj._Tstamp = Nothing
 			' Only a connection opened here is released. The Finally also runs after Exit Try
 			' and after the catch blocks throw.
 			If Not bInTrans Then DBControl.ReleaseDBConnection(Cnn)

@@ -799,6 +799,14 @@ Public Class DBIntegranteHistorico
                     obj._CodIH = CInt(oCmd.ExecuteScalar)
                 End If
 
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    oCmd.Parameters.Clear()
+                    oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM INTEGRANTES_HISTORICO WHERE COD_IH = @COD_IH"
+                    oCmd.Parameters.AddWithValue("@COD_IH", obj._CodIH.Value)
+                    obj._Tstamp = CInt(oCmd.ExecuteScalar())
+                End If
             End Using
 
             If bConnFromPool = False Then
@@ -841,7 +849,7 @@ Public Class DBIntegranteHistorico
             End If
             Throw objException
         Finally
-            If bIsInsert AndAlso Not obj.SaveAs AndAlso objException IsNot Nothing Then obj._CodIH = Nothing
+            If bIsInsert AndAlso Not obj.SaveAs AndAlso objException IsNot Nothing Then obj._CodIH = Nothing : obj._Tstamp = Nothing
             If Not bConnFromPool Then
                 DBControl.ReleaseDBConnection(oConn)
             End If

@@ -441,6 +441,12 @@ Public Class DBItemFatura
 						comando.CommandText = "SELECT @@IDENTITY"
 						obj._CodItFatura = CInt(comando.ExecuteScalar())
 					End If
+					' The stored TSTAMP is read back, so a later Salva on this instance sends the
+					' current value.
+					comando.Parameters.Clear()
+					comando.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM ITENS_FATURAS WHERE COD_IT_FATURA = @COD_IT_FATURA"
+					comando.Parameters.AddWithValue("@COD_IT_FATURA", obj._CodItFatura.Value)
+					obj._Tstamp = CInt(comando.ExecuteScalar())
 				End With
 			Finally
 				If comando IsNot Nothing Then comando.Dispose()
@@ -473,7 +479,7 @@ Public Class DBItemFatura
 			End If
 			Throw lAux
 		Finally
-			If bInsert AndAlso lAux IsNot Nothing Then obj._CodItFatura = Nothing
+			If bInsert AndAlso lAux IsNot Nothing Then obj._CodItFatura = Nothing : obj._Tstamp = Nothing
 			If Not GerTrans Then DBControl.ReleaseDBConnection(cn)
 		End Try
 		

@@ -466,6 +466,12 @@ Public Class DBJustificativaChecagemPrescricao
 					oCmd.CommandText = "SELECT @@IDENTITY"
 					obj._CodJcp = CType(oCmd.ExecuteScalar(), Integer)
 				End If
+				' The stored TSTAMP is read back, so a later Salva on this instance sends the
+				' current value.
+				oCmd.Parameters.Clear()
+				oCmd.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM JUSTIFICATIVAS_CHECAGENS_PRESCRICOES WHERE COD_JCP = @COD_JCP"
+				oCmd.Parameters.AddWithValue("@COD_JCP", obj._CodJcp.Value)
+				obj._Tstamp = CInt(oCmd.ExecuteScalar())
 			End Using
 
 			If (Not bTExterna) Then
@@ -481,7 +487,7 @@ Public Class DBJustificativaChecagemPrescricao
 			' Thrown here so the rollback happens first; Finally still finalizes the connection.
 			Throw ex
 		Finally
-			If bInclusao AndAlso ex IsNot Nothing Then obj._CodJcp = Nothing
+			If bInclusao AndAlso ex IsNot Nothing Then obj._CodJcp = Nothing : obj._Tstamp = Nothing
 			Opcoes.FinalizaConnection(True)
 		End Try
 

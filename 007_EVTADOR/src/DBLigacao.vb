@@ -1238,6 +1238,14 @@ Public Class DBLigacao
                     cm.CommandText = "SELECT @@IDENTITY"
                     obj._CodLigacao = CInt(cm.ExecuteScalar())
                 End If
+                ' The stored TSTAMP is read back, so a later Salva on this instance sends the
+                ' current value. A SaveAs copy keeps its source's stamp.
+                If Not obj.SaveAs Then
+                    cm.Parameters.Clear()
+                    cm.CommandText = "SELECT CAST([TSTAMP] AS INT) FROM LIGACOES WHERE COD_LIGACAO = @COD_LIGACAO"
+                    cm.Parameters.AddWithValue("@COD_LIGACAO", obj._CodLigacao.Value)
+                    obj._Tstamp = CInt(cm.ExecuteScalar())
+                End If
             End Using
 
             'commita
@@ -1277,7 +1285,7 @@ Public Class DBLigacao
             End If
             Throw exc
         Finally
-            If bInsert AndAlso Not obj.SaveAs AndAlso exc IsNot Nothing Then obj._CodLigacao = Nothing
+            If bInsert AndAlso Not obj.SaveAs AndAlso exc IsNot Nothing Then obj._CodLigacao = Nothing : obj._Tstamp = Nothing
             ' Only a connection opened here is released. A caller's transaction keeps its
             ' connection.
             If Not bExternTrans Then

@@ -116,7 +116,7 @@ Public Class ImportadorCorreios
   End Function
 
   Private Function ImportarLogradouros(filtro As String) As Integer
-    Dim AccessConnection As New OdbcConnection(CSAccess)
+    Using AccessConnection As New OdbcConnection(CSAccess)
     AccessConnection.Open()
     Dim AccessCommand As New OdbcCommand(SqlAccessLogradouros(filtro), AccessConnection)
     Dim AccessDT As New DataTable
@@ -125,20 +125,22 @@ Public Class ImportadorCorreios
     AccessAdapter.Fill(AccessDT)
     AccessAdapter.Dispose()
 
-    Dim importer As New SqlBulkCopy(DBControl.ConnectionString)
+    Using importer As New SqlBulkCopy(DBControl.ConnectionString)
     importer.DestinationTableName = "CORREIOS_LOGRADOUROS"
     ' Columns are mapped by name, so their order in the SELECT does not matter.
     For Each coluna As String In {"LOG_NU", "UFE_SG", "LOC_NU", "MUN_NU", "BAI_NU", "BAI_NO", "LOG_NO", "TLO_TX"}
       importer.ColumnMappings.Add(coluna, coluna)
     Next
     importer.WriteToServer(AccessDT)
+    End Using
 
     ' This is the number of rows read from Access and handed to the bulk copy.
     Return AccessDT.Rows.Count
+    End Using
   End Function
 
   Private Function ImportarLocalidades(filtro As String) As Integer
-    Dim AccessConnection As New OdbcConnection(CSAccess)
+    Using AccessConnection As New OdbcConnection(CSAccess)
     AccessConnection.Open()
     Dim AccessCommand As New OdbcCommand(SqlAccessLocalidades(filtro), AccessConnection)
     Dim AccessDT As New DataTable
@@ -147,15 +149,17 @@ Public Class ImportadorCorreios
     AccessAdapter.Fill(AccessDT)
     AccessAdapter.Dispose()
 
-    Dim importer As New SqlBulkCopy(DBControl.ConnectionString)
+    Using importer As New SqlBulkCopy(DBControl.ConnectionString)
     importer.DestinationTableName = "CORREIOS_LOCALIDADES"
     ' LOC_NU_SUB sits in a different position than in the SELECT. Name mapping keeps it aligned.
     For Each coluna As String In {"LOC_NU", "UFE_SG", "LOC_NU_SUB", "MUN_NU", "LOC_NO", "LOC_IN_TIPO_LOC"}
       importer.ColumnMappings.Add(coluna, coluna)
     Next
     importer.WriteToServer(AccessDT)
+    End Using
 
     Return AccessDT.Rows.Count
+    End Using
   End Function
 End Class
 End Namespace

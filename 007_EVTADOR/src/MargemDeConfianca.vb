@@ -23,7 +23,7 @@ Public Class MargemDeConfianca
     ''' </summary>
     Overrides ReadOnly Property Display As String
         Get
-            Return String.Format((Me.Value.Replace(int32.MaxValue, "...")).Replace("1-", "0-") + " segundos")
+            Return String.Format(If(Me.Value.StartsWith("1-"), "0" + Me.Value.Substring(1), Me.Value).Replace(int32.MaxValue, "...") + " segundos")
         End Get
     End Property
 

@@ -71,7 +71,7 @@ Public Class Notifier
     ''' </summary>
     Private Sub RegistroEventViewer(EventViewerMsg As String)
         Try
-            BOUtil.EventMsg(EventViewerMsg, EventLogEntryType.Error, BOUtil.eEventID.Indefinido)
+            BOUtil.EventMsg(EventViewerMsg, EventLogEntryType.Information, BOUtil.eEventID.Indefinido)
         Catch ex As Exception
             ' Não Fazemos nada caso a mensagem de log de Erro não seja gravada                
         End Try

@@ -73,7 +73,7 @@ Public Class OLEDBConnectionString
     ''' </summary>
     Public Sub LoadConnectionString(ByVal ConnectionString As String)
         'Usuario
-        Dim UserData As Regex = New Regex("User Id=(?<User>([^/]+?));", RegexOptions.IgnoreCase)
+        Dim UserData As Regex = New Regex("User Id=(?<User>([^;]*?));", RegexOptions.IgnoreCase)
         Dim UserMatch As Match = UserData.Match(ConnectionString)
         If UserMatch.Success Then
             User = UserMatch.Result("${User}")
@@ -82,7 +82,7 @@ Public Class OLEDBConnectionString
         End If
 
         'Senha
-        Dim PwdData As Regex = New Regex("Password=(?<Pwd>([^/]+?));", RegexOptions.IgnoreCase)
+        Dim PwdData As Regex = New Regex("Password=(?<Pwd>([^;]*?));", RegexOptions.IgnoreCase)
         Dim PwdMatch As Match = PwdData.Match(ConnectionString)
         If PwdMatch.Success Then
             Pass = PwdMatch.Result("${Pwd}")
@@ -91,7 +91,7 @@ Public Class OLEDBConnectionString
         End If
 
         'Server/Host/Data Source
-        Dim ServerData As Regex = New Regex("Data Source=(?<Server>[^;\s]+);", RegexOptions.IgnoreCase)
+        Dim ServerData As Regex = New Regex("Data Source=(?<Server>[^;]*);", RegexOptions.IgnoreCase)
         Dim ServerMatch As Match = ServerData.Match(ConnectionString)
         If ServerMatch.Success Then
             Server = ServerMatch.Result("${Server}")
@@ -100,7 +100,7 @@ Public Class OLEDBConnectionString
         End If
 
         'Provider
-        Dim ProviderData As Regex = New Regex("Provider=(?<Provedor>([^/]+?));", RegexOptions.IgnoreCase)
+        Dim ProviderData As Regex = New Regex("Provider=(?<Provedor>([^;]*?));", RegexOptions.IgnoreCase)
         Dim ProviderMatch As Match = ProviderData.Match(ConnectionString)
         If ProviderMatch.Success Then
             Provedor = ProviderMatch.Result("${Provedor}")

@@ -382,7 +382,7 @@ Public Class BOPCRInfoVoluntario
             Return _Conselho
         End Get
         Set(value As String)
-            If value.Length > 30 Then Throw New ApplicationException($"Conselho só pode aceitar valores de até 30 caracteres. O valor '{value}' não é válido.")
+            If value IsNot Nothing AndAlso value.Length > 30 Then Throw New ApplicationException($"Conselho só pode aceitar valores de até 30 caracteres. O valor '{value}' não é válido.")
             _Conselho = value
         End Set
     End Property
@@ -401,7 +401,7 @@ Public Class BOPCRInfoVoluntario
             Return _Email
         End Get
         Set(value As String)
-            If value.Length > 100 Then Throw New ApplicationException($"Email só pode aceitar valores de até 100 caracteres. O valor '{value}' não é válido.")
+            If value IsNot Nothing AndAlso value.Length > 100 Then Throw New ApplicationException($"Email só pode aceitar valores de até 100 caracteres. O valor '{value}' não é válido.")
             _Email = value
         End Set
     End Property
@@ -421,7 +421,7 @@ Public Class BOPCRInfoVoluntario
             Return _NumeroConselho
         End Get
         Set(value As String)
-            If value.Length > 30 Then Throw New ApplicationException($"Número do Conselho só pode aceitar valores de até 30 caracteres. O valor '{value}' não é válido.")
+            If value IsNot Nothing AndAlso value.Length > 30 Then Throw New ApplicationException($"Número do Conselho só pode aceitar valores de até 30 caracteres. O valor '{value}' não é válido.")
             _NumeroConselho = value
         End Set
     End Property

@@ -117,7 +117,7 @@ Public Class BOPCRVoluntario
 			Return Me._Email
 		End Get
 		Set
-			If (Value.Length > 100) Then
+			If (Value IsNot Nothing AndAlso Value.Length > 100) Then
 				Throw New System.ApplicationException(String.Format("Email só pode aceitar valores de até 100 caracteres. O valor '{0}' não é válido.", Value))
 			End If
 
@@ -143,7 +143,7 @@ Public Class BOPCRVoluntario
 			Return Me._NumeroConselho
 		End Get
 		Set
-			If (Value.Length > 30) Then
+			If (Value IsNot Nothing AndAlso Value.Length > 30) Then
 				Throw New System.ApplicationException(String.Format("Número do Conselho só pode aceitar valores de até 30 caracteres. O valor '{0}' não é válido.", Value))
 			End If
 

@@ -7,7 +7,7 @@ Public Class RouterHereV8
     Private Shared _Proxy As IWebProxy
     Private Shared ReadOnly Property Proxy As IWebProxy
         Get
-            If String.IsNullOrWhiteSpace(_ApiKey) Then
+            If _Proxy Is Nothing Then
                 _Proxy = BOUtil.CarregaProxy(My.Computer.Name)
             End If
             Return _Proxy
@@ -61,20 +61,22 @@ Public Class RouterHereV8
     ''' Network errors from the download are not caught here and reach the caller unlogged.
     ''' </summary>
     Public Shared Function CalculaDistancia(LatitudeOrigem As Double, LongitudeOrigem As Double, LatitudeDestino As Double, LongitudeDestino As Double) As RotaResumida
-        Dim Client As New WebClient
-        Client.Encoding = System.Text.Encoding.UTF8
-        Client.Proxy = Proxy
-        Dim Json = Client.DownloadString(URL(LatitudeOrigem, LongitudeOrigem, LatitudeDestino, LongitudeDestino))
-        Return Processa(Json)
+        Using Client As New WebClient
+            Client.Encoding = System.Text.Encoding.UTF8
+            Client.Proxy = Proxy
+            Dim Json = Client.DownloadString(URL(LatitudeOrigem, LongitudeOrigem, LatitudeDestino, LongitudeDestino))
+            Return Processa(Json)
+        End Using
 
     End Function
 
     Public Shared Async Function CalculaDistanciaAsync(LatitudeOrigem As Double, LongitudeOrigem As Double, LatitudeDestino As Double, LongitudeDestino As Double) As Threading.Tasks.Task(Of RotaResumida)
-        Dim Client As New WebClient
-        Client.Encoding = System.Text.Encoding.UTF8
-        Client.Proxy = Proxy
-        Dim Json = Await Client.DownloadStringTaskAsync(URL(LatitudeOrigem, LongitudeOrigem, LatitudeDestino, LongitudeDestino))
-        Return Processa(Json)
+        Using Client As New WebClient
+            Client.Encoding = System.Text.Encoding.UTF8
+            Client.Proxy = Proxy
+            Dim Json = Await Client.DownloadStringTaskAsync(URL(LatitudeOrigem, LongitudeOrigem, LatitudeDestino, LongitudeDestino))
+            Return Processa(Json)
+        End Using
 
     End Function
 

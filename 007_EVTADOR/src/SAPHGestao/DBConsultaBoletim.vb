@@ -98,9 +98,9 @@ Public Class DBConsultaBoletim
 				' AddMonths carries month 12 over to month 1 of the following year.
 				Dim dtInicoMes As New DateTime(Filtro.Mes.Value.Year, Filtro.Mes.Value.Month, 1)
 				Dim dtFimMes As DateTime = dtInicoMes.AddMonths(1)
-				' BETWEEN includes both ends, so a call starting exactly at midnight on the next
-				' month's first day also matches.
-				sbWhere.AppendFormat("	C.HORA_INICIO BETWEEN '{0:0000}-{1:00}-01T00:00:00' AND '{2:0000}-{3:00}-01T00:00:00' ", dtInicoMes.Year, dtInicoMes.Month, dtFimMes.Year, dtFimMes.Month)
+				' The upper end is excluded, so a call starting exactly at midnight on the next
+				' month's first day belongs only to that next month.
+				sbWhere.AppendFormat("	C.HORA_INICIO >= '{0:0000}-{1:00}-01T00:00:00' AND C.HORA_INICIO < '{2:0000}-{3:00}-01T00:00:00' ", dtInicoMes.Year, dtInicoMes.Month, dtFimMes.Year, dtFimMes.Month)
 			End If
 
 			If Not String.IsNullOrWhiteSpace(Filtro.NomePaciente) Then
@@ -157,7 +157,7 @@ Public Class DBConsultaBoletim
 	''' <param name="filtro">Filtros a serem aplicados.</param>
 	Friend Shared Function ConsultaQuantidade(filtro As FiltroConsultaBoletim) As Integer
 
-		' Any exception is swallowed, so a failed query returns 0 instead of raising.
+		' Any exception is wrapped and raised, so a failed query is not reported as 0.
 		Dim iqtd As Integer
 		Dim cn As SqlConnection = Nothing
 		Try
@@ -185,7 +185,7 @@ Public Class DBConsultaBoletim
 			End Using
 
 		Catch ex As Exception
-
+			Throw New ApplicationException("Erro durante a consulta da quantidade de boletins.", ex)
 		Finally
 			' Runs on both success and failure, so the connection is always given back.
 			DBControl.ReleaseDBConnection(cn)

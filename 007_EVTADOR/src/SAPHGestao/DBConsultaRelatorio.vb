@@ -124,7 +124,7 @@ Namespace SAPHGestao
                 Dim dIni As New DateTime(Filtro.Mes.Value.Year, Filtro.Mes.Value.Month, 1)
                 Dim dEnd = dIni.AddMonths(1)
 
-                sb.AppendFormat("	C.HORA_INICIO BETWEEN '{0:0000}-{1:00}-01T00:00:00' AND '{2:0000}-{3:00}-01T00:00:00' ", dIni.Year, dIni.Month, dEnd.Year, dEnd.Month)
+                sb.AppendFormat("	C.HORA_INICIO >= '{0:0000}-{1:00}-01T00:00:00' AND C.HORA_INICIO < '{2:0000}-{3:00}-01T00:00:00' ", dIni.Year, dIni.Month, dEnd.Year, dEnd.Month)
             End If
 
             ' A Nothing or empty array adds no condition, because Nothing > 0 is not True.

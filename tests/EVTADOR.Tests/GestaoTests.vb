@@ -163,4 +163,11 @@ Public Class GestaoTests
         Assert.True(BOSAPHGestao.ModuloSAPHGestaoInstalado)
     End Sub
 
+    <Fact>
+    Public Sub RemocaoDosVinculosDoGestorSemFiltroEhRecusada()
+        Banco.Inicializa()
+        Dim ex = Assert.Throws(Of ApplicationException)(Sub() BOSAPHGestaoUsuarioCidade.Remove(New FiltroSAPHGestaoUsuarioCidade))
+        Assert.Equal("Remoção sem filtro não permitida.", ex.Message)
+    End Sub
+
 End Class

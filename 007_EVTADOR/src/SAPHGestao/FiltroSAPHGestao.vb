@@ -120,7 +120,7 @@ Namespace SAPHGestao
 
         Friend ReadOnly Property EhVazio() As Boolean
             Get
-                Return Not Me.CodUsuario Is Nothing AndAlso Not Me.CodUsuarioCidade Is Nothing AndAlso Not Me.CodCidade Is Nothing
+                Return Me.CodUsuario Is Nothing AndAlso Me.CodUsuarioCidade Is Nothing AndAlso Me.CodCidade Is Nothing
             End Get
         End Property
     End Class
@@ -132,7 +132,7 @@ Namespace SAPHGestao
 
         Friend ReadOnly Property EhVazio() As Boolean
             Get
-                Return Not Me.CodUsuario Is Nothing AndAlso Not Me.CodUsuarioServico Is Nothing AndAlso Not Me.CodServico Is Nothing
+                Return Me.CodUsuario Is Nothing AndAlso Me.CodUsuarioServico Is Nothing AndAlso Me.CodServico Is Nothing
             End Get
         End Property
     End Class
@@ -144,7 +144,7 @@ Namespace SAPHGestao
 
         Friend ReadOnly Property EhVazio() As Boolean
             Get
-                Return Not Me.CodUsuario Is Nothing AndAlso Not Me.CodUsuarioRegiao Is Nothing AndAlso Not Me.CodRegiao Is Nothing
+                Return Me.CodUsuario Is Nothing AndAlso Me.CodUsuarioRegiao Is Nothing AndAlso Me.CodRegiao Is Nothing
             End Get
         End Property
     End Class

@@ -47,8 +47,9 @@ Public Class SFPesquisaExterna
     Private Shared Sub CarregaParametro()
         If _parametro Is Nothing Then
             Try
-                _parametro = New BOParametro
-                _parametro.CarregaAK1(eParametros.SFClientePesquisaExterna, Nothing, Nothing)
+                Dim parametro As New BOParametro
+                parametro.CarregaAK1(eParametros.SFClientePesquisaExterna, Nothing, Nothing)
+                _parametro = parametro
             Catch ex As Exception
                 _parametro = Nothing
                 Throw

@@ -27,6 +27,7 @@ Namespace SOSDaldaren
         ''' </summary>
         Public ReadOnly Property Media As Decimal
             Get
+                If Me.Qtd = 0 Then Return 0D
                 Return System.Math.Round((((1 * Me.V1) + (2 * Me.V2) + (3 * Me.V3) + ( _
                             (4 * Me.V4) + (5 * Me.V5))) / Me.Qtd), 2)
             End Get

@@ -423,9 +423,9 @@ Public Class BOSOSLigacao
     ''' through ToUpper.
     ''' </summary>
     Public Function AtendeFiltro(telefone As String, nome As String, endereco As String) As Boolean
-        ' And evaluates both sides, so Telefone1 and Telefone2 must both be non-Nothing whenever a
-        ' phone filter is given, even if Telefone1 already matches.
-        If Not String.IsNullOrWhiteSpace(telefone) AndAlso (Telefone1.Contains(telefone) = False And Telefone2.Contains(telefone) = False) Then
+        ' AndAlso skips Telefone2 when Telefone1 already matches, and a Telefone2 that is Nothing
+        ' counts as not matching.
+        If Not String.IsNullOrWhiteSpace(telefone) AndAlso (Telefone1.Contains(telefone) = False AndAlso (Telefone2 Is Nothing OrElse Telefone2.Contains(telefone) = False)) Then
             Return False
         End If
 

@@ -130,6 +130,12 @@ Public Class DBSOSConsultaSatisfacaoItem
                 sb.Append("	NOT EXISTS ( SELECT 1 FROM SOS_SATISFACAO_RESPOSTAS R WHERE C.COD_CHAMADO = R.COD_CHAMADO ) ")
             Else
                 'O filtro SemAvaliacao é possível apenas visualizar um lista de chamados com motivo específico
+                ' Sem UtilizarAvaliacao o alias I não está no FROM, então os filtros de item vão numa subconsulta
+                Dim bSubItens As Boolean = Not Filtro.UtilizarAvaliacao AndAlso (Filtro.CodSatisfacaoQuestao.HasValue OrElse (Filtro.Avaliacao IsNot Nothing AndAlso Filtro.Avaliacao.Count > 0))
+                If bSubItens Then
+                    If Not bWhere Then sb.Append(" WHERE ") : bWhere = True Else sb.Append(" AND ")
+                    sb.Append("	EXISTS ( SELECT 1 FROM SOS_SATISFACAO_RESPOSTAS R INNER JOIN SOS_SATISFACAO_RESPOSTAS_ITENS I ON R.COD_SATISFACAO_RESPOSTA = I.COD_SATISFACAO_RESPOSTA WHERE C.COD_CHAMADO = R.COD_CHAMADO ")
+                End If
                 If Filtro.CodSatisfacaoQuestao.HasValue Then
                     If Not bWhere Then sb.Append(" WHERE ") : bWhere = True Else sb.Append(" AND ")
                     sb.Append("	I.COD_SATISFACAO_QUESTAO = @CodSatisfacaoQuestao ")
@@ -141,6 +147,7 @@ Public Class DBSOSConsultaSatisfacaoItem
                     If Not bWhere Then sb.Append(" WHERE ") : bWhere = True Else sb.Append(" AND ")
                     sb.AppendFormat("	I.VALOR IN ({0}) ", String.Join(",", Filtro.Avaliacao.ToArray))
                 End If
+                If bSubItens Then sb.Append(" ) ")
             End If
 
         End If

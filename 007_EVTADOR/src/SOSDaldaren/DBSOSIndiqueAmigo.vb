@@ -259,6 +259,10 @@ Public Class DBSOSIndiqueAmigo
                     .ExecuteNonQuery()
                 End With
             End Using
+
+            'MARCA DATAHORA DA ALTERACAO
+            DBSOSAtualizacao.MarcaAtualizacao(BOSOSAtualizacao.eSOSTipoAtualizacao.IndiqueAmigo, Trans)
+
             If bAchei = False Then
                 Trans.Commit()
                 Trans.Dispose()

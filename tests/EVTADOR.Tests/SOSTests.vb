@@ -35,10 +35,14 @@ Public Class SOSTests
         Dim sIdentificador As String = "sos-membro-" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim sTelefone As String = "819" & New Random().Next(1000, 9999) & "5454"
         Dim oLigacao As BOSOSLigacao = NovaLigacao(sTelefone, sIdentificador)
+        ' The member corrects the address before the call is answered.
+        oLigacao.Numeral = "55"
+        oLigacao.Salva()
 
         ' The operator answers the phone: the latest panic call of its number is taken and completed.
         Dim oMaisRecente As BOSOSLigacao = BOSOSLigacao.CarregaLigacaoMaisRecente(BOSOSUtil.ChaveTelefone(sTelefone))
         Assert.Equal(oLigacao.CodSosLigacao, oMaisRecente.CodSosLigacao)
+        Assert.Equal("55", oMaisRecente.Numeral)
         Dim oCompletada As New BOSOSLigacaoCompletada(oMaisRecente)
         oCompletada.Insere()
         Dim oChamado As New BOChamado With {.CodUsuario = 1, .Descricao = "Chamado SOS", .HoraInicio = Now, .Motivo = 1, .MotivoRegistrado = 1, .Relacao = 1, .Situacao = eSituacaoChamado.Missao}

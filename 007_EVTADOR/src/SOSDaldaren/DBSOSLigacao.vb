@@ -955,6 +955,12 @@ Namespace SOSDaldaren
 							sSql.Append("	,UF = @UF ")
 							sSql.Append("WHERE	COD_SOS_LIGACAO = @COD_SOS_LIGACAO ")
 							.Parameters.AddWithValue("@COD_SOS_LIGACAO", obj._CodSosLigacao.Value)
+							If obj._Datahora IsNot Nothing Then
+								.Parameters.AddWithValue("@DATAHORA", obj._Datahora.Value)
+							Else
+								.Parameters.Add("@DATAHORA", SqlDbType.DateTime)
+								.Parameters("@DATAHORA").Value = DBNull.Value
+							End If
 						Else
 							sSql.Append("INSERT INTO SOS_LIGACOES( ")
 							sSql.Append("	BAIRRO ")

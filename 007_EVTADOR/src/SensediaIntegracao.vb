@@ -220,9 +220,9 @@ Public Class SensediaIntegracao
 
         ' Define as regras de ativação de bandeiras usando expressões lambda
         Dim regras As New List(Of RegraAtivacao) From {
-            New RegraAtivacao(Function() detalhes?.modulos.sos = True, {"sos unimed"}),
-            New RegraAtivacao(Function() detalhes?.modulos.area_protegida = True, {"área protegida"}),
-            New RegraAtivacao(Function() detalhes?.modulos.familiar_medico = True, {"dependente de cooperado"}),
+            New RegraAtivacao(Function() detalhes?.modulos?.sos = True, {"sos unimed"}),
+            New RegraAtivacao(Function() detalhes?.modulos?.area_protegida = True, {"área protegida"}),
+            New RegraAtivacao(Function() detalhes?.modulos?.familiar_medico = True, {"dependente de cooperado"}),
             New RegraAtivacao(Function() If(detalhes?.cooperado?.nr_registro, 0) > 0, {"cooperado"})
         }
 

@@ -182,7 +182,7 @@ Public Class ServicoFilaLogGTLoc
     ''' Executa em thread separada processando a fila continuamente.
     ''' Processamento é feito em lotes com intervalo configurável.
     ''' </summary>
-    Private Async Sub ProcessarFilaContinuamente()
+    Private Async Function ProcessarFilaContinuamente() As Task
         Try
             ' Obtém o intervalo configurado (com fallback de 30 segundos)
             Dim intervalo As Integer = GtLoc.IntervaloProcessamentoLog
@@ -216,6 +216,6 @@ Public Class ServicoFilaLogGTLoc
                          Diagnostics.EventLogEntryType.Error,
                          BOUtil.eEventID.SAPHGtLocApi_LogErro)
         End Try
-    End Sub
+    End Function
 
 End Class

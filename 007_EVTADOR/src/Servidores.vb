@@ -316,8 +316,12 @@ Public Class ServidorListAdapter
 
             If sucesso Then
                 Dim serializer = New System.Xml.Serialization.XmlSerializer(GetType(BindingList(Of Servidor)))
-                Dim servidores As BindingList(Of Servidor) = DirectCast(serializer.Deserialize(stream), BindingList(Of Servidor))
-                stream.Close()
+                Dim servidores As BindingList(Of Servidor)
+                Try
+                    servidores = DirectCast(serializer.Deserialize(stream), BindingList(Of Servidor))
+                Finally
+                    stream.Close()
+                End Try
 
                 Return servidores
             End If
@@ -358,8 +362,12 @@ Public Class ServidorListAdapter
 
             If sucesso Then
                 Dim serializer = New System.Xml.Serialization.XmlSerializer(GetType(List(Of Servidor)))
-                Dim servidores As List(Of Servidor) = DirectCast(serializer.Deserialize(stream), List(Of Servidor))
-                stream.Close()
+                Dim servidores As List(Of Servidor)
+                Try
+                    servidores = DirectCast(serializer.Deserialize(stream), List(Of Servidor))
+                Finally
+                    stream.Close()
+                End Try
 
                 Return servidores
             End If

@@ -1,3 +1,5 @@
+Imports System.Text.RegularExpressions
+
 Public Class SqlBuilder
     Protected Class SqlPart
         Public Name As String
@@ -142,7 +144,7 @@ Public Class SqlBuilder
                             p.Value = p.RawValue
                             For Each curSlot In p.Dependences
                                 If Not CBool(dp(curSlot).IsNull) Then
-                                    p.Value = p.Value.Replace(curSlot, dp(curSlot).Value)
+                                    p.Value = Regex.Replace(p.Value, Regex.Escape(curSlot) & "(?!\d)", New MatchEvaluator(Function(m As Match) CStr(dp(curSlot).Value)))
                                 End If
                             Next
                         Else
@@ -162,7 +164,7 @@ Public Class SqlBuilder
             For Each p In dp
                 If p.Type = "S" Then
                     'Verificação para joga dependencias nulas no sql
-                    sSql = sSql.Replace(p.Name, " " & p.Value & " " & System.Environment.NewLine)
+                    sSql = Regex.Replace(sSql, Regex.Escape(p.Name) & "(?!\d)", New MatchEvaluator(Function(m As Match) " " & p.Value & " " & System.Environment.NewLine))
                 End If
             Next
         End If

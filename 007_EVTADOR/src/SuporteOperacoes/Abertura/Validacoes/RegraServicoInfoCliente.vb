@@ -50,12 +50,13 @@ Namespace SuporteOperacoes.Abertura.Validacoes
                 ' Preenchendo dados do requerente de acordo com dados do cliente.
                 Dim cliente As BOCliente = Nothing
                 ' Both the type and the code are needed to try the external query. If either is
-                ' missing, the local lookup runs instead.
+                ' missing, or the type has no external query, the local lookup runs instead when a
+                ' code is given.
                 If _info.Chamado.TipoCliente.HasValue AndAlso
-                Not String.IsNullOrWhiteSpace(_info.Chamado.CodCliente) Then
+                Not String.IsNullOrWhiteSpace(_info.Chamado.CodCliente) AndAlso
+                BOSAPHInteroperacao.ConsultaExternaBeneficiario(_info.Chamado.TipoCliente.Value) Then
 
                     'Se o Convenio está cadastrado dentro do TW
-                    If BOSAPHInteroperacao.ConsultaExternaBeneficiario(_info.Chamado.TipoCliente.Value) Then
                         ' Verifica se a pesquisa será realizada por CPF ou CodCliente.
                         Dim chaveBusca As String
                         ' The lookup key is chosen by the integration setting. In CPF/CNPJ mode,
@@ -69,15 +70,13 @@ Namespace SuporteOperacoes.Abertura.Validacoes
                         ' Pesquisa informações do paciente via API.
                         Dim resultadoPesquisa = BeneficiariosIntegracao.ObterDetalhesBeneficiario(chaveBusca)
 
-                        ' If the external query is not used for this client type, or finds
-                        ' nothing, cliente stays Nothing. No local lookup is attempted on this
-                        ' branch.
+                        ' If the external query finds nothing, cliente stays Nothing. No local
+                        ' lookup is attempted on this branch.
                         If resultadoPesquisa IsNot Nothing Then
                             ' Carrega informações do retorno caso encontre beneficiário.
                             cliente = resultadoPesquisa.Cliente
                         End If
-                    End If
-                Else
+                ElseIf Not String.IsNullOrWhiteSpace(_info.Chamado.CodCliente) Then
                     ' At most one record is requested, and only the first match is used.
                     Dim clientes = BOCliente.CarregaArray(
                     New FiltroCliente With {.CodCliente = _info.Chamado.CodCliente},

@@ -102,7 +102,7 @@ Namespace SuporteOperacoes.Abertura.Validacoes
 			Else
 				' A destination on any non-transport call is refused, even when none is required.
 				If _info.Chamado.Motivo.GetValueOrDefault(eMotivo.NaoDefinido) <> eMotivo.Transporte Then
-					Return New RegraMensagemValidacao With {.Escopo = "Destino", .Mensagem = $"Chamados de {BOMotivo.Texto2Valor(CStr(_info.Chamado.Motivo.GetValueOrDefault(eMotivo.NaoDefinido)))} não podem ter destino definido na abertura."}
+					Return New RegraMensagemValidacao With {.Escopo = "Destino", .Mensagem = $"Chamados de {BOMotivo.Valor2Texto(_info.Chamado.Motivo.GetValueOrDefault(eMotivo.NaoDefinido))} não podem ter destino definido na abertura."}
 				End If
 			End If
 

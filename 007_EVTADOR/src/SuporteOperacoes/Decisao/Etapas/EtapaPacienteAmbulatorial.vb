@@ -23,7 +23,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
             Return Nothing
          Catch ex As Exception
             Call EventMsg(ex, EventLogEntryType.Error, eEventID.RegistroDecisao)
-            Return {New RegraMensagemValidacao() With {.Escopo = "SalvaCondutas", .Mensagem = ex.Message}}.ToList
+            Return {New RegraMensagemValidacao() With {.Escopo = "PacienteAmbulatorial", .Mensagem = ex.Message}}.ToList
          End Try
       End Function
    End Class

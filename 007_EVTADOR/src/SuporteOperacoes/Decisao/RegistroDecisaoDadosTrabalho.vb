@@ -108,8 +108,8 @@ Namespace SuporteOperacoes.Decisao
 
         ''' <summary>
         ''' Loads in dependency order: the call needs Paciente.CodChamado and the origin needs
-        ''' Chamado.CodOrigem. The returned message comes from the patient load, and a failure there
-        ''' stops the remaining loads.
+        ''' Chamado.CodOrigem. The returned message comes from the first load that fails, and a
+        ''' failure there stops the remaining loads.
         ''' </summary>
         Public Function Inicializa() As RegraMensagemValidacao
             Dim retorno As RegraMensagemValidacao
@@ -118,19 +118,19 @@ Namespace SuporteOperacoes.Decisao
             retorno = CarregaPaciente()
             If retorno Is Nothing Then
                 ' CHAMADO
-                CarregaChamado()
+                retorno = CarregaChamado()
             End If
             If retorno Is Nothing Then
                 ' ORIGEM
-                CarregaOrigem()
+                retorno = CarregaOrigem()
             End If
             If retorno Is Nothing Then
                 ' EQUIPE
-                CarregaEquipe()
+                retorno = CarregaEquipe()
             End If
             If retorno Is Nothing Then
                 ' INCIDENTE LOCAL
-                CarregaIncidenteLocal()
+                retorno = CarregaIncidenteLocal()
             End If
             Return retorno
 
@@ -335,7 +335,7 @@ Namespace SuporteOperacoes.Decisao
                     End If
                 End If
             Catch ex As Exception
-                _origem = Nothing
+                _incidenteLocal = Nothing
                 Return New RegraMensagemValidacao With {.Escopo = "Decisao.CodIncidenteLocal", .Mensagem = "Problema ao recuperar as informações do incidente local!"}
             End Try
             Return Nothing

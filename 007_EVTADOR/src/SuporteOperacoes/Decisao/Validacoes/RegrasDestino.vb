@@ -175,6 +175,8 @@ Namespace SuporteOperacoes.Decisao.Validacoes
                             Else
                                 Return Nothing
                             End If
+                        Else
+                            Return Nothing
                         End If
                     Catch ex2 As Exception
                         ' A load failure is logged to the event log and the rule passes instead of
@@ -244,7 +246,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
 
                 ' The reason's integer code is searched as text in the parameter. For example,
                 ' reason 4 applies when ValorString contains "4".
-                If hospitalCidadeDiferente AndAlso Parametro.ValorString.Contains(CStr(CInt(_dados.MotivoChamado))) Then
+                If hospitalCidadeDiferente AndAlso _dados.MotivoChamado IsNot Nothing AndAlso Parametro.ValorString.Contains(CStr(CInt(_dados.MotivoChamado))) Then
                     ' Compares the city of the origin district with the city of the destination
                     ' district.
                     If BOMisc.Mudou(_dados.Origem.Bairro.CodCidade, _dados.Destino.Bairro.CodCidade) Then

@@ -240,9 +240,9 @@ Namespace SuporteOperacoes.Decisao.Validacoes
                     Dim parametro As New BOParametro
                     ' A missing parameter or a Nothing string skips this check.
                     If parametro.CarregaAK1(eParametros.MotivoIntermunicipal, Nothing, Nothing) AndAlso parametro.ValorString IsNot Nothing Then
-                        ' Contains matches substrings, so motive 1 matches a list holding "10" or
-                        ' "12". MotivoChamado is read with .Value and must be set.
-                        If parametro.ValorString.Contains(CStr(_dados.MotivoChamado.Value)) AndAlso BOMisc.Mudou(_dados.Equipe.Base.Bairro.CodCidade, _dados.Origem.Bairro.CodCidade) Then
+                        ' The list is split on non-digit runs and compared whole, so motive 1 does
+                        ' not match "10" or "12". MotivoChamado is read with .Value and must be set.
+                        If System.Text.RegularExpressions.Regex.Split(parametro.ValorString, "\D+").Contains(CStr(_dados.MotivoChamado.Value)) AndAlso BOMisc.Mudou(_dados.Equipe.Base.Bairro.CodCidade, _dados.Origem.Bairro.CodCidade) Then
                             Return New RegraMensagemValidacao With {.Escopo = "Decisao.CodEquipe", .CodigoConfirmacao = eConfirmacoesDecisao.EquipeMunicipioDiferente, .TipoConfirmacao = eTipoConfirmacao.Cancelavel, .Mensagem = TeldeRex.ML.Valor("frmchdecisao.msg.047")}
                         End If
                     End If

@@ -76,9 +76,6 @@ Public Class DecisoesTests
                 alheia.Decisao.CodUsuario = semDireito.Usuario.CodUsuario
                 casos.Add((alheia, "Decisao.CodUsuario", "Usuário não possui as permissões necessárias!"))
                 casos.Add((Decisao(c, abertura, eTipoDecisao.Primeira, eDecisoes.MantemRegulacao), "Decisao.CodMotivoManterRegulacao", ML.Valor("frmChDecisao.msg.007a")))
-                Dim trocaMotivo = Decisao(c, abertura, eTipoDecisao.Primeira, eDecisoes.IntervencaoNaoPertinente)
-                trocaMotivo.MotivoChamado = eMotivo.SocorroMultiplo
-                casos.Add((trocaMotivo, "MotivoChamado", "O motivo de chamado atual não permite alteração!"))
 
                 For Each caso In casos
                     caso.Dados.Decisao.CodEquipe = Nothing
@@ -86,6 +83,15 @@ Public Class DecisoesTests
                     Assert.False(resposta.Sucesso)
                     Assert.Equal((caso.Escopo, caso.Mensagem), (resposta.Mensagens.Single().Escopo, resposta.Mensagens.Single().Mensagem))
                 Next
+                ' It is the call's present reason, multiple rescue, that forbids a change.
+                Dim chamado As New BOChamado
+                chamado.Carrega(abertura.Chamado.CodChamado.Value)
+                chamado.Motivo = eMotivo.SocorroMultiplo
+                chamado.Salva()
+                Dim trocaMotivo = Decisao(c, abertura, eTipoDecisao.Primeira, eDecisoes.IntervencaoNaoPertinente)
+                trocaMotivo.Decisao.CodEquipe = Nothing
+                Dim recusa = BODecisao.RegistraDecisao(New BODecisao.InjetorDependencias, trocaMotivo).Mensagens.Single()
+                Assert.Equal(("MotivoChamado", "O motivo de chamado atual não permite alteração!"), (recusa.Escopo, recusa.Mensagem))
                 Assert.Single(BODecisao.CarregaArray(New FiltroDecisao With {.CodPaciente = abertura.Paciente.CodPaciente}))
             End Sub)
     End Sub

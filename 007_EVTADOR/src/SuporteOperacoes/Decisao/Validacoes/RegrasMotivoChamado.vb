@@ -34,7 +34,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
             If _dados.MotivoChamado.HasValue Then
                 ' Chamado.Motivo is read with .Value and must be set on the loaded call.
                 If BOMisc.Mudou(_dados.Chamado.Motivo.Value, CInt(_dados.MotivoChamado.Value)) Then
-                    If _dados.MotivoChamado = eMotivo.SocorroMultiplo Then
+                    If _dados.Chamado.Motivo.Value = CInt(eMotivo.SocorroMultiplo) Then
                         Return New RegraMensagemValidacao With {.Escopo = "MotivoChamado", .Mensagem = "O motivo de chamado atual não permite alteração!"}
                     ElseIf BOPaciente.CarregaArray(New FiltroPaciente With {.CodChamado = _dados.Chamado.CodChamado.Value}, 2, _dados.Transacao, eDatabases.Producao).Length > 1 Then
                         Return New RegraMensagemValidacao With {.Escopo = "MotivoChamado", .Mensagem = "Chamados com múltiplos pacientes não podem ter seu motivo alterado!"}

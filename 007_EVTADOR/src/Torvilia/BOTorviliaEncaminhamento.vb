@@ -65,7 +65,7 @@ Public Class BOTorviliaEncaminhamento
         End Get
         Set(value As String)
             ' A length of 7 passes and 8 throws. When it throws, _Cnes keeps its previous value.
-            If value.Length > 7 Then
+            If value IsNot Nothing AndAlso value.Length > 7 Then
                 Throw New ApplicationException(String.Format("CNES só pode aceitar valores de até 7 caracteres. O valor '{0}' não é válido.", value))
             End If
             _Cnes = value
@@ -201,6 +201,7 @@ Public Class BOTorviliaEncaminhamento
         _IdEspecialidade = Nothing
         _IdHabilitacao = Nothing
         _IdHabilitacaoGrupo = Nothing
+        _IdEncaminhamento = Nothing
         _Mensagem = Nothing
 
     End Sub

@@ -683,11 +683,11 @@ Public Class DBTorviliaCid10
                 Trans.Dispose()
                 Trans = Nothing
             End If
+        Finally
+            If Not bTransLocal Then
+                Call DBControl.ReleaseDBConnection(Conn)
+            End If
         End Try
-
-        If Not bTransLocal Then
-            Call DBControl.ReleaseDBConnection(Conn)
-        End If
 
         If eReturn IsNot Nothing Then
             Throw eReturn

@@ -461,12 +461,13 @@ Sair:
 				Trans.Dispose()
 				Trans = Nothing
 			End If
+		Finally
+			If Not bTrans Then
+				ReleaseDBConnection(cn)
+			End If
 		End Try
 
 		' The error is thrown only after a connection opened here has been released.
-		If Not bTrans Then
-			ReleaseDBConnection(cn)
-		End If
 
 		If Not exc Is Nothing Then Throw exc
 

@@ -82,6 +82,15 @@ Public Class TorviliaTests
                                                  New PactuacaoDetalhe With {.Cnes = Cnes102, .IdHabilitacao = Guid.NewGuid()}, Nothing)
             Assert.Null(Encaminhamento(paciente).IdHabilitacao)
 
+            ' A new destination with an establishment of its own moves the referral there.
+            Dim outro = NovoHospital("Torvilia Outro destino")
+            Dim esOutro As New BOTorviliaES With {.CodHospital = outro, .Cnes = Cnes102}
+            esOutro.Salva()
+            chamado.CodDestino = NovoLocal(outro)
+            ControleEncaminhamento.AvaliaDecisao(New BODecisao With {.CodDecisao = 62, .TipoDecisao = eTipoDecisao.Segunda, .Decisao = eDecisoes.RemocaoNecessariaEPossivel}, paciente, chamado, Nothing, Nothing)
+            esOutro.Remove()
+            Assert.Equal(Cnes102, Encaminhamento(paciente).Cnes)
+
             ' A destination whose hospital has no establishment removes the referral, and it stays removed.
             chamado.CodDestino = NovoLocal(semVinculo)
             ControleEncaminhamento.AvaliaDecisao(New BODecisao With {.CodDecisao = 63, .TipoDecisao = eTipoDecisao.Segunda, .Decisao = eDecisoes.RemocaoNecessariaEPossivel}, paciente, chamado, Nothing, Nothing)

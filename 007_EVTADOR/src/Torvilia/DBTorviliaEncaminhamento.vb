@@ -535,6 +535,7 @@ Namespace Torvilia
                             sql.Append("	,COD_DECISAO = @COD_DECISAO ")
                             sql.Append("	,COD_HOSPITAL = @COD_HOSPITAL ")
                             sql.Append("	,COD_PACIENTE = @COD_PACIENTE ")
+                            sql.Append("	,CNES = @CNES ")
                             sql.Append("	,ERROS = @ERROS ")
                             sql.Append("	,ID_ESPECIALIDADE = @ID_ESPECIALIDADE ")
                             sql.Append("	,ID_HABILITACAO = @ID_HABILITACAO ")
@@ -628,7 +629,7 @@ Namespace Torvilia
             If Trans Is Nothing Then
                 flgExecutaCMD = False
                 Try
-                    cn = DBControl.GetDBConnection(CType(CInt(obj.SaveAs), eDatabases))
+                    cn = DBControl.GetDBConnection(obj.CurrentDB)
                 Catch ex As Exception
                     Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTORVILIA_ENCAMINHAMENTOSSingular")), ex)
                 End Try

@@ -220,7 +220,7 @@ Public Class DBTorviliaIncidente
         Catch Exp As Exception
             DBControl.FechaDataReader(oDR)
 
-            oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaArray"), ML.Valor("TabTORVILIA_INCIDENTESingular")), Exp)
+            oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaArray"), ML.Valor("TabTORVILIA_INCIDENTESSingular")), Exp)
         End Try
 
         If Trans Is Nothing Then
@@ -399,7 +399,7 @@ Public Class DBTorviliaIncidente
 			Try
                 oConn = DBControl.GetDBConnection(eDatabases.Producao)
 			Catch exp As Exception
-                Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTORVILIA_INCIDENTESingular")), exp)
+                Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTORVILIA_INCIDENTESSingular")), exp)
 			End Try
 		Else
             bTrans = True

@@ -496,7 +496,7 @@ Namespace Torvilia
                 Finally
                     If (oCmd IsNot Nothing) Then CType(oCmd, IDisposable).Dispose()
                 End Try
-                If Not bInterno Then
+                If Not bInterno AndAlso oErr Is Nothing Then
                     Trans.Commit()
                     Trans.Dispose()
                     Trans = Nothing

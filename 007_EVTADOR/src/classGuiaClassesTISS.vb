@@ -107,6 +107,7 @@ Public Class ct_procedimentosRealizadosProcedimentoRealizado
     <System.Xml.Serialization.XmlElement(ElementName:="horaInicio")> _
     Public Property horaInicioString() As String
         Get
+            If Not Me.horaInicioFieldSpecified Then Return Nothing
             Return FormatadorXML.FormatoHora(horaInicio)
         End Get
         Set(ByVal value As String)
@@ -144,6 +145,7 @@ Public Class ct_procedimentosRealizadosProcedimentoRealizado
     <System.Xml.Serialization.XmlElement(ElementName:="horaFim")> _
     Public Property horaFimString() As String
         Get
+            If Not Me.horaFimFieldSpecified Then Return Nothing
             Return FormatadorXML.FormatoHora(horaFim)
         End Get
         Set(ByVal value As String)

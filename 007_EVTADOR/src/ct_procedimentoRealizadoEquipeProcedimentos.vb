@@ -122,6 +122,7 @@ Partial Public Class ct_procedimentoRealizadoEquipeProcedimentos
         Get
             ' Reading XML calls the empty setter, so a deserialized object never gets its start
             ' time back and horaInicio stays at its default.
+            If Not Me.horaInicioFieldSpecified Then Return Nothing
             Return FormatadorXML.FormatoHora(Me.horaInicio)
         End Get
         Set
@@ -157,6 +158,7 @@ Partial Public Class ct_procedimentoRealizadoEquipeProcedimentos
         Get
             ' As with horaInicioString, the setter discards its input, so horaFim is only ever
             ' written and never read back.
+            If Not Me.horaFimFieldSpecified Then Return Nothing
             Return FormatadorXML.FormatoHora(Me.horaFim)
         End Get
         Set

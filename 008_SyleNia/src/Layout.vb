@@ -199,6 +199,7 @@ Public Class TComboBox
                 Dim pen As New Pen(Color.Black, 1)
                 pen.DashStyle = Drawing2D.DashStyle.Solid
                 Grafico.DrawLine(pen, e.Bounds.Location.X, nYPos, e.Bounds.Location.X + e.Bounds.Width, nYPos)
+                pen.Dispose()
                 nYPos += 1
             End If
 
@@ -210,6 +211,9 @@ Public Class TComboBox
             End If
             ' Item text is read late-bound from sender, so every item must expose a Text member.
             Grafico.DrawString(sender.items(e.Index).Text, e.Font, oBrush, e.Bounds.Left, nYPos + 1)
+            If (e.State And DrawItemState.Selected) <> DrawItemState.Selected Then
+                oBrush.Dispose()
+            End If
         End If
     End Sub
 
@@ -554,9 +558,11 @@ Public Class TListBox
                 End If
             Else
                 ' Outside any item, the tooltip is cleared.
+                sAtual = Nothing
                 oToolTip.SetToolTip(Me, String.Empty)
             End If
         Catch ex As Exception
+            sAtual = Nothing
             oToolTip.SetToolTip(Me, String.Empty)
         End Try
     End Sub

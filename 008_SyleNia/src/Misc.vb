@@ -110,7 +110,7 @@ Public Class TCNPJTextBox
 				Me.ForeColor = Color.Red
 			End If
 		Catch ex As Exception
-			MsgBox(ex)
+			MsgBox(ex.ToString)
 		End Try
 	End Sub
 

@@ -526,11 +526,10 @@ Public Class TCheckedListBox
     Private Sub TCheckedListBox_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
 
         'On MouseMove, grab the item under the moving pointer & display its text
+        ' A Static local, kept per list, holding the text last shown. SetToolTip runs only
+        ' when the text under the pointer changes, not on every mouse move.
+        Static texto As String = String.Empty
         Try
-
-            ' A Static local, kept per list, holding the text last shown. SetToolTip runs only
-            ' when the text under the pointer changes, not on every mouse move.
-            Static texto As String = String.Empty
             Dim mensagem As String = String.Empty
             If Me.bCodigoVisivel Then
                 ' Gives "Porto - 13" for Text "Porto" and Value "13". Off any item, IndexFromPoint
@@ -550,6 +549,7 @@ Public Class TCheckedListBox
 
         Catch ex As Exception
             ' Okay, not a real great catch-all solution, but it works.
+            texto = String.Empty
             oToolTip.SetToolTip(Me, String.Empty)
         End Try
 

@@ -20,7 +20,9 @@ Public Class TListBoxAtivo
             If TypeOf Me.Items(e.Index) Is ListItemAtivo AndAlso Not CType(Me.Items(e.Index), ListItemAtivo).Ativo.GetValueOrDefault(False) Then
                 retCor = Color.Gray
             End If
-            e.Graphics.DrawString(Me.Items(e.Index).ToString, e.Font, New SolidBrush(retCor), e.Bounds.X, e.Bounds.Y)
+            Using corBrush As New SolidBrush(retCor)
+                e.Graphics.DrawString(Me.Items(e.Index).ToString, e.Font, corBrush, e.Bounds.X, e.Bounds.Y)
+            End Using
         End If
         e.DrawFocusRectangle()
     End Sub

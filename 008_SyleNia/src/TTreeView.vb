@@ -60,7 +60,7 @@ Inherits TreeView
     ''' <param name="Nome">Nome procurado</param>
     ''' <returns>TreeNode correspondente ao nome. Nothing se não houver</returns>
     Public Function FindByName(ByVal Nome As String) As TreeNode
-        ' The search starts at the control itself, then walks its nodes.
+        ' The search starts at the control itself, then walks its nodes; only a node can match.
         Return FindByName(Me, Nome)
     End Function
 
@@ -75,7 +75,7 @@ Inherits TreeView
         ' Nodo is late-bound so that both the TreeView and a TreeNode can be passed, since each
         ' has Name and Nodes. The search is depth-first and returns the first match, so with
         ' duplicate names the topmost or earliest one wins.
-        If Nodo.Name = Nome Then
+        If TypeOf Nodo Is TreeNode AndAlso Nodo.Name = Nome Then
             Return Nodo
         Else
             For Each Item As TreeNode In Nodo.Nodes

@@ -244,9 +244,9 @@ Namespace SuporteOperacoes.Decisao.Validacoes
                 ' treats it as False. The parameter is only loaded when a hospital is chosen.
                 Dim hospitalCidadeDiferente = _dados.Destino?.CodHospital.HasValue AndAlso Parametro.CarregaAK1(eParametros.RegraDiversos, Nothing, Nothing) AndAlso Parametro.ValorString IsNot Nothing
 
-                ' The reason's integer code is searched as text in the parameter. For example,
-                ' reason 4 applies when ValorString contains "4".
-                If hospitalCidadeDiferente AndAlso _dados.MotivoChamado IsNot Nothing AndAlso Parametro.ValorString.Contains(CStr(CInt(_dados.MotivoChamado))) Then
+                ' The reason's integer code is searched as a whole number in the parameter. For
+                ' example, reason 4 applies when ValorString lists "4", and reason 1 not for "10".
+                If hospitalCidadeDiferente AndAlso _dados.MotivoChamado IsNot Nothing AndAlso System.Text.RegularExpressions.Regex.Split(Parametro.ValorString, "\D+").Contains(CStr(CInt(_dados.MotivoChamado))) Then
                     ' Compares the city of the origin district with the city of the destination
                     ' district.
                     If BOMisc.Mudou(_dados.Origem.Bairro.CodCidade, _dados.Destino.Bairro.CodCidade) Then

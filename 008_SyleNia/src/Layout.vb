@@ -439,7 +439,7 @@ Public Class THelpButton
             ' user instead of being raised.
             Process.Start(_HTMLFile)
         Catch ex As Exception
-            MsgBox(ex)
+            MsgBox(ex.ToString)
         End Try
     End Sub
 End Class

@@ -324,7 +324,7 @@ Public Class BOConsulta
             If bTransacaoPropria Then CType(Trans, SqlTransaction).Commit()
 
         Catch ex As Exception
-            If bTransacaoPropria Then CType(Trans, SqlTransaction).Rollback()
+            If bTransacaoPropria AndAlso CType(Trans, SqlTransaction).Connection IsNot Nothing Then CType(Trans, SqlTransaction).Rollback()
             Throw ex
         End Try
     End Sub
@@ -356,7 +356,7 @@ Public Class BOConsulta
             If bTransacaoPropria Then CType(Trans, SqlTransaction).Commit()
 
         Catch ex As Exception
-            If bTransacaoPropria Then CType(Trans, SqlTransaction).Rollback()
+            If bTransacaoPropria AndAlso CType(Trans, SqlTransaction).Connection IsNot Nothing Then CType(Trans, SqlTransaction).Rollback()
             Throw ex
         End Try
     End Sub

@@ -135,7 +135,7 @@ Public Class BOOpcoes
         ' Safe to call when no transaction was started; nothing happens then.
         If Trans IsNot Nothing Then
             If Not bTExterna Or FinalizarExterna Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
                 bTExterna = False

@@ -466,7 +466,7 @@ Public Class DBAcesso
 				erro = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
 			End If
 			If bTransExterna = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback
+				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
@@ -474,7 +474,7 @@ Public Class DBAcesso
 		Catch ex As Exception
 			erro = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
 			If bTransExterna = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback
+				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
@@ -538,14 +538,14 @@ Public Class DBAcesso
 				erro = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
 			End If
 			If bTransExterna = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback
+				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			erro = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabACESSOSSingular")), ex)
 			If bTransExterna = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback
+				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If

@@ -488,7 +488,7 @@ Partial Public Class DBAeronave
 			End If
 
 			If Not bTransControl AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -499,7 +499,7 @@ Partial Public Class DBAeronave
 			oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAERONAVESSingular")), ex)
 
 			If Not bTransControl AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -574,14 +574,14 @@ FIM:
 				oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAERONAVESSingular")), ex)
 			End If
 			If Not bTransControl AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				trans = nothing
 			End If
 		Catch ex As Exception
 			oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAERONAVESSingular")), ex)
 			If Not bTransControl AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				trans = nothing
 			End If

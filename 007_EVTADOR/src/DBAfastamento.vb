@@ -695,7 +695,7 @@ Public Class DBAfastamento
             End If
             Catch
                 If Trans IsNot Nothing Then
-                    Trans.Rollback
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback
                     Trans.Dispose
                     Trans = Nothing
                 End If
@@ -853,7 +853,7 @@ Public Class DBAfastamento
             End If
 
             If Not bControlaTransacao AndAlso Trans IsNot Nothing Then
-                Trans.Rollback
+                If Trans.Connection IsNot Nothing Then Trans.Rollback
                 Trans.Dispose
                 Trans = Nothing
             End If
@@ -863,7 +863,7 @@ Public Class DBAfastamento
             oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAFASTAMENTOSSingular")), ex)
 
             If Not bControlaTransacao AndAlso Trans IsNot Nothing Then
-                Trans.Rollback
+                If Trans.Connection IsNot Nothing Then Trans.Rollback
                 Trans.Dispose
                 Trans = Nothing
             End If
@@ -939,7 +939,7 @@ Public Class DBAfastamento
                 oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAFASTAMENTOSSingular")), ex)
             End If
             If Not bControlaTransacao AndAlso Trans IsNot Nothing Then
-                Trans.Rollback
+                If Trans.Connection IsNot Nothing Then Trans.Rollback
                 Trans.Dispose
                 Trans = Nothing
             End If
@@ -948,7 +948,7 @@ Public Class DBAfastamento
             oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAFASTAMENTOSSingular")), ex)
 
             If Not bControlaTransacao AndAlso Trans IsNot Nothing Then
-                Trans.Rollback
+                If Trans.Connection IsNot Nothing Then Trans.Rollback
                 Trans.Dispose
                 Trans = Nothing
             End If

@@ -1089,7 +1089,7 @@ Public Class DBAlertaCerca
                                                               TeldeRex.ML.Valor("TabALERTAS_CERCASingular")), ex)
             End If
             If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1100,7 +1100,7 @@ Public Class DBAlertaCerca
             oExc = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), _
                                                           TeldeRex.ML.Valor("TabALERTAS_CERCASingular")), ex)
             If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1227,14 +1227,14 @@ Public Class DBAlertaCerca
             End If
             ' The error is kept and thrown only after an own connection is released below.
             If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oExc = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabALERTAS_CERCASingular")), ex)
             If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

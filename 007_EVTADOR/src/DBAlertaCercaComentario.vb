@@ -760,7 +760,7 @@ Public Class DBAlertaCercaComentario
                 oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabALERTAS_CERCA_COMENTARIOSSingular")), oExc)
 			End If
 			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -770,7 +770,7 @@ Public Class DBAlertaCercaComentario
 		Catch ex As Exception
             oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabALERTAS_CERCA_COMENTARIOSSingular")), ex)
 			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -841,14 +841,14 @@ Public Class DBAlertaCercaComentario
 			' Errors are not rethrown inside Catch. The connection is released first and the
 			' stored exception is thrown at the end.
 			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
             oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabALERTAS_CERCA_COMENTARIOSSingular")), ex)
 			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

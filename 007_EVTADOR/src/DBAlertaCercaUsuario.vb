@@ -761,7 +761,7 @@ Public Class DBAlertaCercaUsuario
                 errConstraint = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")), ex)
             End If
             If Not nTransLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+                If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
             ' Finally still runs before this exception leaves, so an own connection is always
             ' released.
@@ -769,7 +769,7 @@ Public Class DBAlertaCercaUsuario
         Catch ex As Exception
             errConstraint = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")), ex)
             If Not nTransLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+                If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
             Throw errConstraint
         Finally
@@ -835,12 +835,12 @@ Public Class DBAlertaCercaUsuario
                 errConstraint = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")), ex)
             End If
             If Not nTransLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+                If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
         Catch ex As Exception
             errConstraint = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")), ex)
             If Not nTransLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+                If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
         End Try
         If Not nTransLocal Then

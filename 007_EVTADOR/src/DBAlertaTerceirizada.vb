@@ -498,7 +498,7 @@ Public Class DBAlertaTerceirizada
             End If
 
             If bTransManual = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -507,7 +507,7 @@ Public Class DBAlertaTerceirizada
             exc = New ApplicationException("Erro durante a gravação do chamado terceirizada. ", ex)
 
             If bTransManual = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -575,7 +575,7 @@ Public Class DBAlertaTerceirizada
             End If
 
             If bTransManual = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -584,7 +584,7 @@ Public Class DBAlertaTerceirizada
             exc = New ApplicationException("Erro durante a gravação do chamado terceirizada. ", ex)
 
             If bTransManual = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -659,7 +659,7 @@ Public Class DBAlertaTerceirizada
             End If
 
             If bTransManual = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -667,7 +667,7 @@ Public Class DBAlertaTerceirizada
             exc = New ApplicationException("Erro durante a remoção do chamado terceirizada. ", ex)
 
             If bTransManual = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

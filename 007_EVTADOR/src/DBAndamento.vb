@@ -2204,7 +2204,7 @@ Public Class DBAndamento
             ' Only a transaction started here is rolled back; a caller's transaction is left for
             ' the caller.
             If Not bAuxTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -2213,7 +2213,7 @@ Public Class DBAndamento
             exReturn = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabANDAMENTOSSingular")), ex)
 
             If Not bAuxTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -2295,7 +2295,7 @@ Public Class DBAndamento
             End If
 
             If Not bAuxTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -2303,7 +2303,7 @@ Public Class DBAndamento
             exReturn = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabANDAMENTOSSingular")), ex)
 
             If Not bAuxTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -855,7 +855,7 @@ Public Class DBAnexo
 				appExp = New ApplicationException("Erro durante a gravação do anexo. ", sqlEX)
 			End If
 			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback
+				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
@@ -863,7 +863,7 @@ Public Class DBAnexo
 		Catch ex As Exception
 			appExp = New ApplicationException("Erro durante a gravação do anexo. ", ex)
 			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback
+				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
@@ -924,14 +924,14 @@ Final:
 				appExp = New ApplicationException("Erro durante a remoção do anexo. ", SqlEx)
 			End If
 			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback
+				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			appExp = New ApplicationException("Erro durante a remoção do anexo. ", ex)
 			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback
+				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If

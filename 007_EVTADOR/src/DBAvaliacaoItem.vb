@@ -784,7 +784,7 @@ Public Class DBAvaliacaoItem
             ' Only a transaction opened by this method is rolled back; a caller's transaction
             ' stays open for the caller to handle.
             If (bInTrans = False AndAlso Trans IsNot Nothing) Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -792,7 +792,7 @@ Public Class DBAvaliacaoItem
         Catch ex As Exception
             ae = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabAVALIACOES_ITENSSingular")), ex)
             If (bInTrans = False AndAlso Trans IsNot Nothing) Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -869,14 +869,14 @@ Public Class DBAvaliacaoItem
                 ae = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabAVALIACOES_ITENSSingular")), ex)
             End If
             If bInTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             ae = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabAVALIACOES_ITENSSingular")), ex)
             If bInTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -899,7 +899,7 @@ Public Class DBBandeira
             End If
 
             If Not TransExterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -909,7 +909,7 @@ Public Class DBBandeira
         Catch ex As Exception
             ApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabBANDEIRASSingular")), ex)
             If Not TransExterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1001,14 +1001,14 @@ EndFinally:
             ' Unlike Salva, Remove keeps the exception and throws only after the connection is
             ' released below.
             If Not TransExterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             ApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabBANDEIRASSingular")), ex)
             If Not TransExterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

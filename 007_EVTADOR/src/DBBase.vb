@@ -774,7 +774,7 @@ Public Class DBBase
                                                              ML.Valor("TabBASESSingular")), ex)
             End If
             If Not bConnOpened AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -783,7 +783,7 @@ Public Class DBBase
             oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"),
                                                              ML.Valor("TabBASESSingular")), ex)
             If Not bConnOpened AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -867,7 +867,7 @@ Public Class DBBase
                                                                  ML.Valor("TabBASESSingular")), ex)
             End If
             If Not bConnOpened AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -875,7 +875,7 @@ Public Class DBBase
             oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"),
                                              ML.Valor("TabBASESSingular")), ex)
             If Not bConnOpened AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -933,7 +933,7 @@ Public Class DBBase
                                                                  ML.Valor("TabBASESSingular")), ex)
             End If
             If Not bConnOpened AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -941,7 +941,7 @@ Public Class DBBase
             oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"),
                                              ML.Valor("TabBASESSingular")), ex)
             If Not bConnOpened AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

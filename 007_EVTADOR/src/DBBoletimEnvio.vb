@@ -726,7 +726,7 @@ Public Class DBBoletimEnvio
                 oEx = New ApplicationException("Erro durante a gravação da boletim envio. ", ex)
             End If
             If Not CloseConnection AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -735,7 +735,7 @@ Public Class DBBoletimEnvio
         Catch ex As Exception
             oEx = New ApplicationException("Erro durante a gravação da boletim envio. ", ex)
             If Not CloseConnection AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -809,14 +809,14 @@ Public Class DBBoletimEnvio
                 oEx = New ApplicationException("Erro durante a remoção da boletim envio. ", ex)
             End If
             If Not CloseConnection AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oEx = New ApplicationException("Erro durante a remoção da boletim envio. ", ex)
             If Not CloseConnection AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

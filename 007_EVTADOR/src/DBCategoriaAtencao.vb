@@ -720,7 +720,7 @@ Public Class DBCategoriaAtencao
             End If
 
             If Not bTransLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -733,7 +733,7 @@ Public Class DBCategoriaAtencao
                 String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")), ex)
 
             If Not bTransLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -851,7 +851,7 @@ Public Class DBCategoriaAtencao
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")), err)
             End If
             If Not bTransLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -860,7 +860,7 @@ Public Class DBCategoriaAtencao
 
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")), ex)
             If Not bTransLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -2128,7 +2128,7 @@ Public Class DBChamado
             End If
 
             If Not bNewCon AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -2140,7 +2140,7 @@ Public Class DBChamado
                                 ML.Valor("TabCHAMADOSSingular")), ex)
 
             If Not bNewCon AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -2234,7 +2234,7 @@ Public Class DBChamado
             End If
 
             If Not bNewCon AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -2244,7 +2244,7 @@ Public Class DBChamado
                     ML.Valor("TabCHAMADOSSingular")), ex)
 
             If Not bNewCon AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -2740,7 +2740,7 @@ Public Class DBChamado
             End If
 
             If Not bNewCon AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -2752,7 +2752,7 @@ Public Class DBChamado
                     ML.Valor("TabCHAMADOSSingular")), ex)
 
             If Not bNewCon AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

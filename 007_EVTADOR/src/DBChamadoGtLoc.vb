@@ -535,7 +535,7 @@ Public Class DBChamadoGtLoc
                 Err = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHAMADOSGtLocSingular")), ex)
             End If
             If VemDeFora = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -544,7 +544,7 @@ Public Class DBChamadoGtLoc
             Err = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHAMADOSGtLocSingular")), ex)
 
             If VemDeFora = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -624,7 +624,7 @@ Public Class DBChamadoGtLoc
             ' Unlike Salva, the error is not thrown inside the catch. It is thrown at the end,
             ' after the connection has been released.
             If VemDeFora = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -633,7 +633,7 @@ Public Class DBChamadoGtLoc
             Err = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHAMADOSGtLocSingular")), ex)
 
             If VemDeFora = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -512,7 +512,7 @@ Public Class DBChamadoTerceirizada
                 ex = New ApplicationException("Erro durante a gravação do chamado terceirizada. ", exsql)
             End If
             If Not bExTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -521,7 +521,7 @@ Public Class DBChamadoTerceirizada
         Catch e As Exception
             ex = New ApplicationException("Erro durante a gravação do chamado terceirizada. ", e)
             If Not bExTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -591,14 +591,14 @@ Public Class DBChamadoTerceirizada
                 ex = New ApplicationException("Erro durante a remoção do chamado terceirizada. ", exSql)
             End If
             If Not bExTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch e As Exception
             ex = New ApplicationException("Erro durante a remoção do chamado terceirizada. ", e)
             If Not bExTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -658,7 +658,7 @@ Public Class DBChamadoTicket
 
 
             If bNewTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -673,7 +673,7 @@ Public Class DBChamadoTicket
                                                            ML.Valor("TabCHAMADOS_TICKETSSingular")), ex)
 
             If bNewTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -778,7 +778,7 @@ Public Class DBChamadoTicket
 
 
             If bNewTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -789,7 +789,7 @@ Public Class DBChamadoTicket
                        ML.Valor("TabCHAMADOS_TICKETSSingular")), ex)
 
             If bNewTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

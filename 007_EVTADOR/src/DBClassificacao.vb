@@ -639,7 +639,7 @@ Public Class DBClassificacao
                  String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCLASSIFICACOESSingular")), ex)
             End If
             If Not bNewTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -650,7 +650,7 @@ Public Class DBClassificacao
             oAppEx = New ApplicationException( _
              String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCLASSIFICACOESSingular")), ex)
             If Not bNewTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -759,7 +759,7 @@ Ending:
                  String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCLASSIFICACOESSingular")), ex)
             End If
             If Not bNewTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -768,7 +768,7 @@ Ending:
             oAppEx = New ApplicationException( _
              String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCLASSIFICACOESSingular")), ex)
             If Not bNewTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -503,7 +503,7 @@ Public Class DBClassificacaoChamado
 			excp = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoListaM"), Valor("TabCLASSIFICACOES_CHAMADOSPlural")), ex)
 			' In a single-line If, every statement after Then, joined by colons, runs only when
 			' Trans exists.
-			If Not Trans Is Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+			If Not Trans Is Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
 		Finally
 			ReleaseDBConnection(cn)
 		End Try
@@ -582,7 +582,7 @@ Public Class DBClassificacaoChamado
 			Trans.Commit()
 		Catch ex As Exception
 			excp = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoListaM"), Valor("TabCLASSIFICACOES_CHAMADOSPlural")), ex)
-			If Not Trans Is Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+			If Not Trans Is Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
 		Finally
 			ReleaseDBConnection(cn)
 		End Try
@@ -841,12 +841,12 @@ Public Class DBClassificacaoChamado
 			Else
 				excp = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabCLASSIFICACOES_CHAMADOSSingular")), ex)
 			End If
-			If Not bCommit AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+			If Not bCommit AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
 			' Throwing here still runs Finally, which releases a connection this method opened.
 			Throw excp
 		Catch ex As Exception
 			excp = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabCLASSIFICACOES_CHAMADOSSingular")), ex)
-			If Not bCommit AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+			If Not bCommit AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
 			Throw excp
 		Finally
 			If Not bCommit Then
@@ -899,10 +899,10 @@ Final:
 			Else
 				excp = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCLASSIFICACOES_CHAMADOSSingular")), ex)
 			End If
-			If Not bCommit AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+			If Not bCommit AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
 		Catch ex As Exception
 			excp = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCLASSIFICACOES_CHAMADOSSingular")), ex)
-			If Not bCommit AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+			If Not bCommit AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
 		End Try
 		If Not bCommit Then
 			ReleaseDBConnection(cn)

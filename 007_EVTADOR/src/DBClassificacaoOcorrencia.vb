@@ -405,7 +405,7 @@ Public Class DBClassificacaoOcorrencia
 						oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabCLASSIFICACOES_OCORRENCIASSingular")), ex)
 			End If
 			If Not InTrans AndAlso Trans IsNot Nothing Then
-					Trans.Rollback()
+					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 			End If
@@ -413,7 +413,7 @@ Public Class DBClassificacaoOcorrencia
 		Catch ex As Exception
 			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabCLASSIFICACOES_OCORRENCIASSingular")), ex)
 			If Not InTrans AndAlso Trans IsNot Nothing Then
-					Trans.Rollback()
+					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 			End If
@@ -478,14 +478,14 @@ Public Class DBClassificacaoOcorrencia
 						oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCLASSIFICACOES_OCORRENCIASSingular")), ex)
 			End If
 			If Not InTrans AndAlso Trans IsNot Nothing Then
-					Trans.Rollback()
+					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 			End If
 		Catch ex As Exception
 			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCLASSIFICACOES_OCORRENCIASSingular")), ex)
 			If Not InTrans AndAlso Trans IsNot Nothing Then
-					Trans.Rollback()
+					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 			End If

@@ -2572,7 +2572,7 @@ Public Class DBCliente
       End If
 
       If Not bControlaTrans AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -2584,7 +2584,7 @@ Public Class DBCliente
       eX = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabCLIENTESSingular")), exc)
 
       If Not bControlaTrans AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -2660,7 +2660,7 @@ Public Class DBCliente
       End If
 
       If Not bControlaTrans AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -2669,7 +2669,7 @@ Public Class DBCliente
       eX = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCLIENTESSingular")), exc)
 
       If Not bControlaTrans AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If

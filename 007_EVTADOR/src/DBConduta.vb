@@ -679,7 +679,7 @@ Public Class DBConduta
       End Select
       If Not boTransExterna AndAlso Trans IsNot Nothing Then
         If boNovoRegistro Then obj._CodConduta = Nothing
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -689,7 +689,7 @@ Public Class DBConduta
       oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabCONDUTASSingular")), ex)
       If Not boTransExterna AndAlso Trans IsNot Nothing Then
         If boNovoRegistro Then obj._CodConduta = Nothing
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -773,7 +773,7 @@ Public Class DBConduta
           oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCONDUTASSingular")), excSQL)
       End Select
       If Not boTransExterna AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -781,7 +781,7 @@ Public Class DBConduta
     Catch ex As Exception
       oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCONDUTASSingular")), ex)
       If Not boTransExterna AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If

@@ -669,7 +669,7 @@ Public Class DBCondutaTipoSocorro
 
             'Executa o Rollback
             If Not Trans Is Nothing Then
-                Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+                If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
 
         Finally
@@ -782,7 +782,7 @@ Public Class DBCondutaTipoSocorro
 
             'Executa o Rollback
             If Not Trans Is Nothing Then
-                Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+                If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
 
         Finally
@@ -1092,7 +1092,7 @@ Public Class DBCondutaTipoSocorro
             End If
 
             If Not bNewTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+                If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
             ' Throwing here still runs Finally, which releases a connection this method opened.
             Throw Ex
@@ -1101,7 +1101,7 @@ Public Class DBCondutaTipoSocorro
                 , ML.Valor("TabCONDUTAS_TIPOS_SOCORROSingular")), e)
 
             If Not bNewTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+                If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
             Throw Ex
 
@@ -1175,13 +1175,13 @@ Public Class DBCondutaTipoSocorro
                     , ML.Valor("TabCONDUTAS_TIPOS_SOCORROSingular")), e)
             End If
             If Not bNewTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+                If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
         Catch e As Exception
             Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa") _
                 , ML.Valor("TabCONDUTAS_TIPOS_SOCORROSingular")), e)
             If Not bNewTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+                If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
         End Try
 

@@ -699,7 +699,7 @@ fim:
 				ex = New ApplicationException("Erro durante a gravação da conta. ", e)
 			End If
 			If Not (bTransExt) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -707,7 +707,7 @@ fim:
 		Catch e As Exception
 			ex = New ApplicationException("Erro durante a gravação da conta. ", e)
 			If Not (bTransExt) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -774,14 +774,14 @@ fim:
 				ex = New ApplicationException("Erro durante a remoção da conta. ", e)
 			End If
 			If Not (bTransExt) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch e As Exception
 			ex = New ApplicationException("Erro durante a remoção da conta. ", e)
 			If Not (bTransExt) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

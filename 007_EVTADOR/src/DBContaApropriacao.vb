@@ -546,7 +546,7 @@ Public Class DBContaApropriacao
 				objException = New ApplicationException("Erro durante a gravação da contaapropriacao. ", e)
 			End If
 			If Not bInTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -554,7 +554,7 @@ Public Class DBContaApropriacao
 		Catch e As Exception
 			objException = New ApplicationException("Erro durante a gravação da contaapropriacao. ", e)
 			If Not bInTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -645,14 +645,14 @@ Public Class DBContaApropriacao
 				objException = New ApplicationException("Erro durante a remoção da contaapropriacao. ", Ex)
 			End If
 			If Not bInTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch Ex As Exception
 			objException = New ApplicationException("Erro durante a remoção da contaapropriacao. ", Ex)
 			If Not bInTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

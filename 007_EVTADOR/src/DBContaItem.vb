@@ -794,7 +794,7 @@ Public Class DBContaItem
                 eDB = New ApplicationException("Erro durante a gravação da contaitem. ", eSql)
             End If
             If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -802,7 +802,7 @@ Public Class DBContaItem
         Catch ex As Exception
             eDB = New ApplicationException("Erro durante a gravação da contaitem. ", ex)
             If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -877,14 +877,14 @@ Public Class DBContaItem
                 eDB = New ApplicationException("Erro durante a remoção da contaitem. ", eSql)
             End If
             If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             eDB = New ApplicationException("Erro durante a remoção da contaitem. ", ex)
             If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

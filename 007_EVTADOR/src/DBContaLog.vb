@@ -792,7 +792,7 @@ Public Class DBContaLog
 			End If
 
 			If Not overTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -805,7 +805,7 @@ Public Class DBContaLog
 			ex = New ApplicationException("Erro durante a gravação da contalog. ", exc)
 
 			If Not overTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -884,7 +884,7 @@ Public Class DBContaLog
 			End If
 
 			If Not overTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -894,7 +894,7 @@ Public Class DBContaLog
 			ex = New ApplicationException("Erro durante a remoção da contalog. ", exc)
 
 			If Not overTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -1049,7 +1049,7 @@ Public Class DBContaValor
                 oex = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabCONTASVALORESSingular")), ex)
             End If
             If Not bNewTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1058,7 +1058,7 @@ Public Class DBContaValor
         Catch ex As Exception
             oex = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabCONTASVALORESSingular")), ex)
             If Not bNewTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1135,14 +1135,14 @@ Public Class DBContaValor
                 oex = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCONTASVALORESSingular")), ex)
             End If
             If Not bNewTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oex = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCONTASVALORESSingular")), ex)
             If Not bNewTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

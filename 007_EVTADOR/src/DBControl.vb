@@ -645,7 +645,7 @@ Public Class DBControl
                 Try
                     If Commit Then
                         Trans.Commit()
-                    Else
+                    ElseIf oConn IsNot Nothing Then
                         Trans.Rollback()
                     End If
                 Finally

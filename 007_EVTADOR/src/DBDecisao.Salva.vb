@@ -481,7 +481,7 @@ Partial Public Class DBDecisao
             ' Rolling back here keeps a failed save from leaving partial work in a transaction
             ' this method opened.
             If Not ExtTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -492,7 +492,7 @@ Partial Public Class DBDecisao
         Catch ex2 As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabDECISOESSingular")), ex2)
             If Not ExtTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -414,7 +414,7 @@ Public Class DBDecisaoConduta
       er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabDECISOES_CONDUTASPlural")), exc)
       ' The rollback happens before the Finally releases the connection, and the wrapped error
       ' is thrown only after that release.
-      If Trans Is Nothing = False Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+      If Trans Is Nothing = False AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
     Finally
       DBControl.ReleaseDBConnection(Cn)
     End Try
@@ -479,7 +479,7 @@ Public Class DBDecisaoConduta
       Trans.Commit()
     Catch exc As Exception
       er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabDECISOES_CONDUTASPlural")), exc)
-      If Trans Is Nothing = False Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+      If Trans Is Nothing = False AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
     Finally
       DBControl.ReleaseDBConnection(Cn)
     End Try
@@ -562,13 +562,13 @@ Public Class DBDecisaoConduta
       Else
         er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabDECISOES_CONDUTASSingular")), exc)
       End If
-      If Not bTransExterna AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+      If Not bTransExterna AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
       ' Thrown from inside the Catch so the Finally still releases a connection this method
       ' opened.
       Throw er
     Catch exc As Exception
       er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabDECISOES_CONDUTASPlural")), exc)
-      If Not bTransExterna AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+      If Not bTransExterna AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
       Throw er
     Finally
       If Not bTransExterna Then DBControl.ReleaseDBConnection(Cn)
@@ -721,11 +721,11 @@ Public Class DBDecisaoConduta
       Else
         er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabDECISOES_CONDUTASSingular")), exc)
       End If
-      If bTransExterna = False AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+      If bTransExterna = False AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
       Throw er
     Catch exc As Exception
       er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabDECISOES_CONDUTASSingular")), exc)
-      If bTransExterna = False AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+      If bTransExterna = False AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
       Throw er
     Finally
       If bTransExterna = False Then DBControl.ReleaseDBConnection(Cn)
@@ -775,10 +775,10 @@ Public Class DBDecisaoConduta
       Else
         er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabDECISOES_CONDUTASSingular")), exc)
       End If
-      If bTransExterna = False AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+      If bTransExterna = False AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
     Catch exc As Exception
       er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabDECISOES_CONDUTASSingular")), exc)
-      If bTransExterna = False AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+      If bTransExterna = False AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
     End Try
     If bTransExterna = False Then DBControl.ReleaseDBConnection(Cn)
     If er Is Nothing = False Then Throw er

@@ -626,7 +626,7 @@ Public Class DBDireitoPerfil
                     Ex)
             ' myTrans is Nothing only when BeginTransaction itself failed.
             If Not myTrans Is Nothing Then
-                myTrans.Rollback()
+                If myTrans.Connection IsNot Nothing Then myTrans.Rollback()
                 myTrans.Dispose()
                 myTrans = Nothing
             End If
@@ -770,7 +770,7 @@ Public Class DBDireitoPerfil
                                     ML.Valor("TabDIREITOS_PERFISPlural")), _
                     Ex)
             If Not myTrans Is Nothing Then
-                myTrans.Rollback()
+                If myTrans.Connection IsNot Nothing Then myTrans.Rollback()
                 myTrans.Dispose()
                 myTrans = Nothing
             End If
@@ -1235,7 +1235,7 @@ Public Class DBDireitoPerfil
                             SqlEx)
             End If
             If Not bExterno AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1248,7 +1248,7 @@ Public Class DBDireitoPerfil
                                     ML.Valor("TabDIREITOS_PERFISSingular")), _
                     Ex)
             If Not bExterno AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1345,7 +1345,7 @@ FechaConexaoTrans:
                             sqlex)
             End If
             If Not bExterno AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1356,7 +1356,7 @@ FechaConexaoTrans:
                                     ML.Valor("TabDIREITOS_PERFISSingular")), _
                     Ex)
             If Not bExterno AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -422,7 +422,7 @@ Public Class DBDispositivosSemEquipe
         ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabDISPOSITIVOS_SEM_EQUIPESingular")), oSqlEx)
       End If
       If Not bTemTrans AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -430,7 +430,7 @@ Public Class DBDispositivosSemEquipe
     Catch oEx As Exception
       ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabDISPOSITIVOS_SEM_EQUIPESingular")), oEx)
       If Not bTemTrans AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -504,14 +504,14 @@ Public Class DBDispositivosSemEquipe
         ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabDISPOSITIVOS_SEM_EQUIPESingular")), oEx)
       End If
       If Not bTemTrans AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch oEx As Exception
       ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabDISPOSITIVOS_SEM_EQUIPESingular")), oEx)
       If Not bTemTrans AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If

@@ -1446,7 +1446,7 @@ Public Class DBEncaminhamento
                 ' Only a transaction opened here is rolled back; with a caller's transaction, the
                 ' caller decides. Trans is ByVal, so setting it to Nothing leaves the caller's
                 ' variable alone.
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1454,7 +1454,7 @@ Public Class DBEncaminhamento
         Catch ex As Exception
             retval = New ApplicationException("Erro durante a gravação do encaminhamento. ", ex)
             If Not bInternal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1535,7 +1535,7 @@ Public Class DBEncaminhamento
                 retval = New ApplicationException("Erro durante a gravação do encaminhamento. ", ex)
             End If
             If Not bInternal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1543,7 +1543,7 @@ Public Class DBEncaminhamento
         Catch ex As Exception
             retval = New ApplicationException("Erro durante a gravação do encaminhamento. ", ex)
             If Not bInternal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1608,14 +1608,14 @@ Public Class DBEncaminhamento
             ' Errors are kept in retval rather than thrown from the Catch, so the connection
             ' release after the Try still runs before they surface.
             If bInternal = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             retval = New ApplicationException("Erro durante a remoção do encaminhamento. ", ex)
             If bInternal = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

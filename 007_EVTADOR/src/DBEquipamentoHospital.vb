@@ -555,7 +555,7 @@ Public Class DBEquipamentoHospital
                 exception = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)
             End If
             If (Not bTransactionLess) AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -564,7 +564,7 @@ Public Class DBEquipamentoHospital
         Catch excpt As Exception
             exception = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)
             If (Not bTransactionLess) AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -646,14 +646,14 @@ Public Class DBEquipamentoHospital
                 exception = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)
             End If
             If (Not bTransactionLess) AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch excpt As Exception
             exception = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)
             If (Not bTransactionLess) AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -3574,7 +3574,7 @@ Public Class DBEquipe
             End If
 
             If Not accessLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -3584,7 +3584,7 @@ Public Class DBEquipe
             oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabEQUIPESSingular")), exc)
 
             If Not accessLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -3693,7 +3693,7 @@ Public Class DBEquipe
             ' Unlike Salva, errors here are stored and thrown only after the connection has been
             ' released below.
             If Not accessLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -3702,7 +3702,7 @@ Public Class DBEquipe
             oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabEQUIPESSingular")), eGen)
 
             If Not accessLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -3794,7 +3794,7 @@ Public Class DBEquipe
             End If
 
             If Not bAccessLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -3804,7 +3804,7 @@ Public Class DBEquipe
             oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabEQUIPESSingular")), exc)
 
             If Not bAccessLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -693,7 +693,7 @@ Public Class DBEquipeTerceirizada
             eAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaF"), ML.Valor("TabEQUIPES_TERCEIRIZADASPlural")), ex)
 
             If oTrans IsNot Nothing Then
-                oTrans.Rollback()
+                If oTrans.Connection IsNot Nothing Then oTrans.Rollback()
                 oTrans.Dispose()
                 oTrans = Nothing
             End If
@@ -919,7 +919,7 @@ Public Class DBEquipeTerceirizada
             End If
 
             If bLocalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -930,7 +930,7 @@ Public Class DBEquipeTerceirizada
             eAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabEQUIPES_TERCEIRIZADASingular")), ex)
 
             If bLocalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1015,7 +1015,7 @@ Public Class DBEquipeTerceirizada
 
             End If
             If bLocalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1024,7 +1024,7 @@ Public Class DBEquipeTerceirizada
         Catch ex As Exception
             eAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabEQUIPES_TERCEIRIZADASingular")), ex)
             If bLocalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -900,7 +900,7 @@ Public Class DBEquipeVeiculo
             End If
             'Desfaz a transação local se houver
             If bTransLocal = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -914,7 +914,7 @@ Public Class DBEquipeVeiculo
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabEQUIPES_VEICULOSSingular")), exp)
             'Desfaz a transação local, se houver
             If bTransLocal = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1009,7 +1009,7 @@ Public Class DBEquipeVeiculo
             End If
             'Desfaz a transação local, se houver
             If bTransLocal = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1019,7 +1019,7 @@ Public Class DBEquipeVeiculo
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPES_VEICULOSSingular")), exp)
             'Desfaz a transação local, se houver
             If bTransLocal = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -681,7 +681,7 @@ Public Class DBEscala
 					String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALASSingular")), ex)
 			End If
 			If Not blnTransInterna Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -690,7 +690,7 @@ Public Class DBEscala
 			oError = New ApplicationException( _
 				String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALASSingular")), ex)
 			If Not blnTransInterna Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
             End If
@@ -876,7 +876,7 @@ Public Class DBEscala
 					String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALASSingular")), ex)
 			End If
 			If Not blnTransInterna AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -885,7 +885,7 @@ Public Class DBEscala
 			oError = New ApplicationException( _
 				String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALASSingular")), ex)
 			If Not blnTransInterna AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
             End If
@@ -962,7 +962,7 @@ Public Class DBEscala
 					String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALASSingular")), ex)
 			End If
 			If Not blnTransInterna AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -970,7 +970,7 @@ Public Class DBEscala
 			oError = New ApplicationException( _
 				String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALASSingular")), ex)
 			If Not blnTransInterna AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -1032,7 +1032,7 @@ Public Class DBEscala
 					String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALASSingular")), ex)
 			End If
 			If Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -1040,7 +1040,7 @@ Public Class DBEscala
 		Catch ex As Exception
 			oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALASSingular")), ex)
 			If Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -1097,7 +1097,7 @@ Public Class DBEscala
                     String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALASSingular")), ex)
             End If
             If Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1105,7 +1105,7 @@ Public Class DBEscala
         Catch ex As Exception
             oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALASSingular")), ex)
             If Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -702,7 +702,7 @@ Public Class DBEscalaAbreviatura
 			End If
 
 			If Not local_Trans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -712,7 +712,7 @@ Public Class DBEscalaAbreviatura
 			'se não for transação iniciada externamente, realiza o rollback.
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_ABREVIATURASSingular")), e)
 			If Not local_Trans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -800,7 +800,7 @@ Public Class DBEscalaAbreviatura
 			End If
 			'se não for transação iniciada externamente, realiza o rollback.
 			If Not local_Trans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -809,7 +809,7 @@ Public Class DBEscalaAbreviatura
 			'se não for transação iniciada externamente, realiza o rollback.
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_ABREVIATURASSingular")), e)
 			If Not local_Trans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -503,7 +503,7 @@ Public Class DBEscalaAlocacao
 				eApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_ALOCACAOSingular")), sqle)
 			End If
 			If oTrans IsNot Nothing Then
-				oTrans.Rollback()
+				If oTrans.Connection IsNot Nothing Then oTrans.Rollback()
 				oTrans.Dispose()
 				oTrans = Nothing
 			End If
@@ -511,7 +511,7 @@ Public Class DBEscalaAlocacao
 		Catch e As Exception
 			eApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_ALOCACAOSingular")), e)
 			If oTrans IsNot Nothing Then
-				oTrans.Rollback()
+				If oTrans.Connection IsNot Nothing Then oTrans.Rollback()
 				oTrans.Dispose()
 				oTrans = Nothing
 			End If
@@ -667,7 +667,7 @@ Public Class DBEscalaAlocacao
 				eApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_ALOCACAOSingular")), sqle)
 			End If
 			If bTransImportada = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -675,7 +675,7 @@ Public Class DBEscalaAlocacao
 		Catch e As Exception
 			eApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_ALOCACAOSingular")), e)
 			If bTransImportada = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -759,14 +759,14 @@ Public Class DBEscalaAlocacao
                 eApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_ALOCACAOSingular")), sqle)
 			End If
 			If bTransImportada = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch e As Exception
             eApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_ALOCACAOSingular")), e)
 			If bTransImportada = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

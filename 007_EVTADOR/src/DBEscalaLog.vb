@@ -705,7 +705,7 @@ Public Class DBEscalaLog
                 err = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabESCALAS_LOGSingular")), ex)
             End If
             If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 'Desfaz a transaction.
                 Trans.Dispose()
                 'Libera a transaction.
@@ -715,7 +715,7 @@ Public Class DBEscalaLog
         Catch ex As Exception
             err = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabESCALAS_LOGSingular")), ex)
             If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 'Desfaz a transaction.
                 Trans.Dispose()
                 'Libera a transaction.
@@ -802,7 +802,7 @@ Public Class DBEscalaLog
                 err = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabESCALAS_LOGSingular")), ex)
             End If
             If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 'Desfaz a transaction.
                 Trans.Dispose()
                 'Libera a transaction.
@@ -811,7 +811,7 @@ Public Class DBEscalaLog
         Catch ex As Exception
             err = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabESCALAS_LOGSingular")), ex)
             If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 'Desfaz a transaction.
                 Trans.Dispose()
                 'Libera a transaction.

@@ -602,7 +602,7 @@ Public Class DBEscalaRegraEntidade
         oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular")), ex)
       End If
       If Not bIsNovo AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -610,7 +610,7 @@ Public Class DBEscalaRegraEntidade
     Catch ex As Exception
       oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular")), ex)
       If Not bIsNovo AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -681,14 +681,14 @@ Public Class DBEscalaRegraEntidade
         oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular")), ex)
       End If
       If bIsNovo = False AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch ex As Exception
       oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular")), ex)
       If bIsNovo = False AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If

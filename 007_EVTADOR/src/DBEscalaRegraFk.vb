@@ -392,7 +392,7 @@ Public Class DBEscalaRegraFk
             ' the caller to undo.
             If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 'desfaz transacao
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -405,7 +405,7 @@ Public Class DBEscalaRegraFk
 
             If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 'desfaz transacao
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -504,7 +504,7 @@ Public Class DBEscalaRegraFk
             End If
 
             If Not bTransExterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -514,7 +514,7 @@ Public Class DBEscalaRegraFk
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_REGRAS_FKSingular")), err)
 
             If Not bTransExterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

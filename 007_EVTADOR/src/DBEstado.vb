@@ -954,7 +954,7 @@ Public Class DBEstado
 
             ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
             If Not bDoCommit AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -967,7 +967,7 @@ Public Class DBEstado
 
             ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
             If Not bDoCommit AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1076,7 +1076,7 @@ Public Class DBEstado
 
             ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
             If Not bDoCommit AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1085,7 +1085,7 @@ Public Class DBEstado
 
             ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
             If Not bDoCommit AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

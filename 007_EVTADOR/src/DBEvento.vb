@@ -1501,7 +1501,7 @@ Public Class DBEvento
             ' Only the transaction begun here is rolled back. A caller's transaction stays open,
             ' and the caller must roll it back after catching.
             If Not Local AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1510,7 +1510,7 @@ Public Class DBEvento
             myException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                 ML.Valor("TabEVENTOSSingular")), ex)
             If Not Local AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1594,7 +1594,7 @@ Termina:
             End If
             ' As in Salva, only the transaction begun here is rolled back.
             If Not Local AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1603,7 +1603,7 @@ Termina:
             myException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                 ML.Valor("TabEVENTOSSingular")), ex)
             If Not Local AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -516,7 +516,7 @@ Public Class DBEventoGPS
                 Erro = New ApplicationException("Erro durante a gravação do gps do evento. ", ex)
             End If
             If Not bTemTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -530,7 +530,7 @@ Public Class DBEventoGPS
         Catch ex As Exception
             Erro = New ApplicationException("Erro durante a gravação do gps do evento. ", ex)
             If Not bTemTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -612,7 +612,7 @@ Public Class DBEventoGPS
                 Erro = New ApplicationException("Erro durante a remoção do gps do evento. ", ex)
             End If
             If Not bTemTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -620,7 +620,7 @@ Public Class DBEventoGPS
         Catch ex As Exception
             Erro = New ApplicationException("Erro durante a remoção do gps do evento. ", ex)
             If Not bTemTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -526,7 +526,7 @@ Public Class DBFormaPagamento
                 oException = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabFormaPagamentoSingular")), exSql)
             End If
             If Not bTransacaoExterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -535,7 +535,7 @@ Public Class DBFormaPagamento
         Catch exc As Exception
             oException = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabFormaPagamentoSingular")), exc)
             If Not bTransacaoExterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -640,7 +640,7 @@ Public Class DBFormaPagamento
             End If
 
             If Not bTransacaoExterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -648,7 +648,7 @@ Public Class DBFormaPagamento
             oException = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabFormaPagamentoSingular")), exc)
 
             If Not bTransacaoExterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -1387,7 +1387,7 @@ Public Class DBForwardmessage
 			If bLocalTrans = False AndAlso Trans IsNot Nothing Then
 				' This catch throws directly. Finally below still releases an owned connection
 				' before the exception leaves the method.
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing  'nao deve fazer o Dispose novamente no Finally
 			End If
@@ -1400,7 +1400,7 @@ Public Class DBForwardmessage
 			  ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabForwardMessage_IIFWDSingular")), excp)
 			'Faz o Rollback da transacao
 			If bLocalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing  'nao deve fazer o Dispose novamente no Finally
 			End If
@@ -1502,7 +1502,7 @@ Public Class DBForwardmessage
 
 			'Faz o Rollback da transacao
 			If bLocalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing  'nao deve fazer o Dispose novamente no Finally
 			End If
@@ -1512,7 +1512,7 @@ Public Class DBForwardmessage
 			  ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabForwardMessage_IIFWDSingular")), excp)
 			'Faz o Rollback da transacao
 			If bLocalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing  'nao deve fazer o Dispose novamente no Finally
 			End If

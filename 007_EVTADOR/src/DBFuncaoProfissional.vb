@@ -973,7 +973,7 @@ Public Class DBFuncaoProfissional
                 TException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabFUNCOES_PROFISSIONAISSingular")), ex)
             End If
             If Not bTransExt AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -981,7 +981,7 @@ Public Class DBFuncaoProfissional
         Catch ex As Exception
             TException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabFUNCOES_PROFISSIONAISSingular")), ex)
             If Not bTransExt AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1065,14 +1065,14 @@ Public Class DBFuncaoProfissional
                 TException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabFUNCOES_PROFISSIONAISSingular")), ex)
             End If
             If Not bTransExt AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             TException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabFUNCOES_PROFISSIONAISSingular")), ex)
             If Not bTransExt AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

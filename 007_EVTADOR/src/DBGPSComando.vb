@@ -492,7 +492,7 @@ Public Class DBGPSComando
 			' leaves the method.
 			ex = New ApplicationException("Erro durante a gravação do GPSComando. ", SqlEx)
 			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -503,7 +503,7 @@ Public Class DBGPSComando
 		Catch eErro As Exception
 			ex = New ApplicationException("Erro durante a gravação do GPSComando. ", eErro)
 			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -573,7 +573,7 @@ FimTrans:
 				ex = New ApplicationException("Erro durante a remoção do GPSComando. ", SqlEx)
 			End If
 			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -581,7 +581,7 @@ FimTrans:
 		Catch eErro As Exception
 			ex = New ApplicationException("Erro durante a remoção do GPSComando. ", eErro)
 			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

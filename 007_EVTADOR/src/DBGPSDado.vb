@@ -1087,7 +1087,7 @@ Public Class DBGPSDado
       End If
 
       If Not bTransExterno AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -1099,7 +1099,7 @@ Public Class DBGPSDado
       ex1 = New ApplicationException("Erro durante a gravação do gpsdado. ", ex)
 
       If Not bTransExterno AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -1180,7 +1180,7 @@ Public Class DBGPSDado
       End If
 
       If Not bTransExterno AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -1189,7 +1189,7 @@ Public Class DBGPSDado
       ex1 = New ApplicationException("Erro durante a remoção do gpsdado. ", ex)
 
       If Not bTransExterno AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If

@@ -408,7 +408,7 @@ Public Class DBGPSEnviar
 		Catch ex As SqlClient.SqlException
 			err = New ApplicationException("Erro durante a gravação do gpsenviar. ", ex)
 			If Not bTransExt AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -416,7 +416,7 @@ Public Class DBGPSEnviar
 		Catch ex As System.Exception
 			err = New ApplicationException("Erro durante a gravação do gpsenviar. ", ex)
 			If Not bTransExt AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -488,14 +488,14 @@ Public Class DBGPSEnviar
 				err = New ApplicationException("Erro durante a remoção do gpsenviar. ", ex)
 			End If
 			If Not bTransExt AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As System.Exception
 			err = New ApplicationException("Erro durante a remoção do gpsenviar. ", ex)
 			If Not bTransExt AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -751,7 +751,7 @@ Public Class DBGPSIDEquipe
 				eLast = New ApplicationException("Erro durante a gravação do gpsidEquipes. ", ex)
 			End If
 			If Not bInTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -761,7 +761,7 @@ Public Class DBGPSIDEquipe
 		Catch ex As Exception
 			eLast = New ApplicationException("Erro durante a gravação do gpsidEquipes. ", ex)
 			If Not bInTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -838,7 +838,7 @@ Public Class DBGPSIDEquipe
 				eLast = New ApplicationException("Erro durante a remoção do gpsidEquipes. ", ex)
 			End If
 			If (Not bInTrans) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -846,7 +846,7 @@ Public Class DBGPSIDEquipe
 		Catch ex As Exception
 			eLast = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), "GPS_ID_EQUIPES"), ex)
 			If (Not bInTrans) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -808,7 +808,7 @@ Public Class DBGPSIDVeiculo
 				myError = New ApplicationException("Erro durante a gravação do gpsidveiculos. ", ex)
 			End If
 			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -816,7 +816,7 @@ Public Class DBGPSIDVeiculo
 		Catch ex As Exception
 			myError = New ApplicationException("Erro durante a gravação do gpsidveiculos. ", ex)
 			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -890,14 +890,14 @@ Public Class DBGPSIDVeiculo
 				myError = New ApplicationException("Erro durante a remoção do gpsidveiculos. ", ex)
 			End If
 			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			myError = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), "GPS_ID_VEICULOS"), ex)
 			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -758,7 +758,7 @@ exeExceptionHandler:
 
             ' --> controle de transação
             If Not bTransWasNothing AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -769,7 +769,7 @@ exeExceptionHandler:
 
             ' --> controle de transação
             If Not bTransWasNothing AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -858,7 +858,7 @@ exeExit:
             End If
             ' --> controle de transação
             If Not bTransWasNothing AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -866,7 +866,7 @@ exeExit:
             oException = New ApplicationException("Erro durante a remoção do gpsreferencia. ", ex)
             ' --> controle de transação
             If Not bTransWasNothing AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

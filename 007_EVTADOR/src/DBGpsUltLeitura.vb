@@ -818,7 +818,7 @@ Public Class DBGpsUltLeitura
 				oExcept = New ApplicationException("Erro durante a gravação da gpsultleitura. ", ex)
 			End If
 			If Not bHasTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -826,7 +826,7 @@ Public Class DBGpsUltLeitura
 		Catch ex As Exception
 			oExcept = New ApplicationException("Erro durante a gravação da gpsultleitura. ", ex)
 			If Not bHasTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -902,14 +902,14 @@ Finaliza:
 				oExcept = New ApplicationException("Erro durante a remoção da gpsultleitura. ", ex)
 			End If
 			If Not bHasTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oExcept = New ApplicationException("Erro durante a remoção da gpsultleitura. ", ex)
 			If Not bHasTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -492,7 +492,7 @@ Public Class DBHorarioEspecialidade
 				ErroGravacao = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHORARIOS_ESPECIALIDADESSingular")), dbEx)
 			End If
 			If Not ManterTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -500,7 +500,7 @@ Public Class DBHorarioEspecialidade
 		Catch Ex As Exception
 			ErroGravacao = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHORARIOS_ESPECIALIDADESSingular")), Ex)
 			If Not ManterTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -573,14 +573,14 @@ Public Class DBHorarioEspecialidade
 				ErroGravacao = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHORARIOS_ESPECIALIDADESSingular")), dbEx)
 			End If
 			If Not ManterTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch Ex As Exception
 			ErroGravacao = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHORARIOS_ESPECIALIDADESSingular")), Ex)
 			If Not ManterTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -648,14 +648,14 @@ Public Class DBHorarioEspecialidade
 				ErroGravacao = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHORARIOS_ESPECIALIDADESSingular")), dbEx)
 			End If
 			If Not ManterTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch Ex As Exception
 			ErroGravacao = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHORARIOS_ESPECIALIDADESSingular")), Ex)
 			If Not ManterTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -635,7 +635,7 @@ Public Class DBHospitalEspecialidade
 				oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAIS_ESPECIALIDADESSingular")), ex)
             End If
 			If Not (bInTrans) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -643,7 +643,7 @@ Public Class DBHospitalEspecialidade
 		Catch ex As Exception
 			oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAIS_ESPECIALIDADESSingular")), ex)
 			If Not (bInTrans) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -726,14 +726,14 @@ Public Class DBHospitalEspecialidade
                 oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHOSPITAIS_ESPECIALIDADESSingular")), ex)
 			End If
 			If Not (bInTrans) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHOSPITAIS_ESPECIALIDADESSingular")), ex)
 			If Not (bInTrans) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -1052,7 +1052,7 @@ Public Class DBHospitalEspecialidade
 		Catch ex As Exception
 			oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabHOSPITAIS_ESPECIALIDADESPlural")), ex)
 			If Not (oTrans Is Nothing) Then
-				oTrans.Rollback()
+				If oTrans.Connection IsNot Nothing Then oTrans.Rollback()
 				oTrans.Dispose()
 				oTrans = Nothing
 			End If
@@ -1150,7 +1150,7 @@ Public Class DBHospitalEspecialidade
 		Catch ex As Exception
 			oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabHOSPITAIS_ESPECIALIDADESPlural")), ex)
 			If Not (oTrans Is Nothing) Then
-				oTrans.Rollback()
+				If oTrans.Connection IsNot Nothing Then oTrans.Rollback()
 				oTrans.Dispose()
 				oTrans = Nothing
 			End If

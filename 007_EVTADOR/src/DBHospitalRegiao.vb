@@ -579,7 +579,7 @@ Public Class DBHospitalRegiao
 				exVB = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAIS_REGIOESSingular")), exDB)
 			End If
 			If Not bInterno AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -587,7 +587,7 @@ Public Class DBHospitalRegiao
 		Catch exDB As Exception
 			exVB = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAIS_REGIOESSingular")), exDB)
 			If Not bInterno AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -661,14 +661,14 @@ Public Class DBHospitalRegiao
 		Catch exDB As SqlClient.SqlException When exDB.Number = SQL_POSSUI_DEPENDENCIAS
 			exVB = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabHOSPITAIS_REGIOESSingular")), exDB)
 			If Not bInterno AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch exDB As Exception
 			exVB = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHOSPITAIS_REGIOESSingular")), exDB)
 			If Not bInterno AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -1023,7 +1023,7 @@ Public Class DBHospitalRegiao
 		Catch ex As Exception
 			exVB = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabHOSPITAIS_REGIOESPlural")), ex)
 			If Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -1127,7 +1127,7 @@ Public Class DBHospitalRegiao
 		Catch ex As Exception
 			exVB = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabHOSPITAIS_REGIOESPlural")), ex)
 			If Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

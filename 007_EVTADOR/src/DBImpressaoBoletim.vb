@@ -1301,7 +1301,7 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
         oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabIMPRESSOES_BOLETINSSingular")), e)
       End If
       If Not bMustCommit AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -1311,7 +1311,7 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
     Catch e As Exception
       oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabIMPRESSOES_BOLETINSSingular")), e)
       If Not bMustCommit AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -1408,14 +1408,14 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
         oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabIMPRESSOES_BOLETINSSingular")), e)
       End If
       If Not bMustCommit AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch e As Exception
       oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabIMPRESSOES_BOLETINSSingular")), e)
       If Not bMustCommit AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If

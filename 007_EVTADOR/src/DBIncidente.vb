@@ -701,7 +701,7 @@ Public Class DBIncidente
 			End If
 			'Desfaz a transação, se houver alguma
 			If bPostgre = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				If bInsert Then obj._CodIncidente = Nothing : obj._Tstamp = Nothing
 				Trans.Dispose()
 				Trans = Nothing
@@ -715,7 +715,7 @@ Public Class DBIncidente
 			excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINCIDENTESSingular")), excDB)
 			'Desfaz a transação, se houver alguma
 			If bPostgre = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				If bInsert Then obj._CodIncidente = Nothing : obj._Tstamp = Nothing
 				Trans.Dispose()
 				Trans = Nothing
@@ -822,7 +822,7 @@ Public Class DBIncidente
 			End If
 			'Desfaz a transação, se houver alguma
 			If bPostgre = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -830,7 +830,7 @@ Public Class DBIncidente
 			excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINCIDENTESSingular")), excDB)
 			'Desfaz a transação, se houver alguma
 			If bPostgre = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -760,7 +760,7 @@ Public Class DBIncidenteLocal
                     ML.Valor("TabINCIDENTES_LOCAISSingular")), ex)
             End If
             If Not bIsBatch AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -769,7 +769,7 @@ Public Class DBIncidenteLocal
             oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                 ML.Valor("TabINCIDENTES_LOCAISSingular")), ex)
             If Not bIsBatch AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -873,7 +873,7 @@ Public Class DBIncidenteLocal
             ' Unlike Salva, this catch does not throw right away. The connection is released first
             ' and oAppEx is thrown at the end.
             If Not bIsBatch AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -881,7 +881,7 @@ Public Class DBIncidenteLocal
             oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                 ML.Valor("TabINCIDENTES_LOCAISSingular")), ex)
             If Not bIsBatch AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

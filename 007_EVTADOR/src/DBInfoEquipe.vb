@@ -857,7 +857,7 @@ Public Class DBInfoEquipe
             End If
             'Roolback das atualizacoes
             If bExternalTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -868,7 +868,7 @@ Public Class DBInfoEquipe
             oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_EQUIPESSingular")), ex)
             'Roolback das atualizacoes
             If bExternalTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -965,7 +965,7 @@ Public Class DBInfoEquipe
             End If
             'Roolback das atualizacoes
             If bExternalTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -973,7 +973,7 @@ Public Class DBInfoEquipe
             oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_EQUIPESSingular")), ex)
             'Roolback das atualizacoes
             If bExternalTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

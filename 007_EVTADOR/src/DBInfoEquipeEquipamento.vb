@@ -837,7 +837,7 @@ Public Class DBInfoEquipeEquipamento
 			End If
 
 			If _InTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -850,7 +850,7 @@ Public Class DBInfoEquipeEquipamento
 			  String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_EQUIPES_EQUIPAMENTOSSingular")), ex)
 
 			If _InTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -944,7 +944,7 @@ Public Class DBInfoEquipeEquipamento
 			End If
 
 			If _InTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -955,7 +955,7 @@ Public Class DBInfoEquipeEquipamento
 			  String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_EQUIPES_EQUIPAMENTOSSingular")), ex)
 
 			If _InTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -652,7 +652,7 @@ Retorno:
                 oExcep = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_HOSPITAISSingular")), sqlex)
             End If
             If Not bExt AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -660,7 +660,7 @@ Retorno:
         Catch ex As Exception
             oExcep = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_HOSPITAISSingular")), ex)
             If Not bExt AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -725,14 +725,14 @@ Retorno:
                 oExcep = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_HOSPITAISSingular")), sqlex)
             End If
             If Not bExt AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oExcep = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_HOSPITAISSingular")), ex)
             If Not bExt AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -793,7 +793,7 @@ Retorno:
             ' oTran is still Nothing if BeginTransaction itself failed, so there is nothing to
             ' roll back.
             If oTran IsNot Nothing Then
-                oTran.Rollback()
+                If oTran.Connection IsNot Nothing Then oTran.Rollback()
                 oTran.Dispose()
                 oTran = Nothing
             End If

@@ -856,7 +856,7 @@ ByVal Datahora As Nullable(Of Date), _
                                     exSql)
             End If
             If Not bOutsideTransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -869,7 +869,7 @@ ByVal Datahora As Nullable(Of Date), _
                                 String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_HOSPITAIS_EQUIPAMENTOSSingular")), _
                                 ex)
             If Not bOutsideTransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -960,7 +960,7 @@ ByVal Datahora As Nullable(Of Date), _
                 appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_HOSPITAIS_EQUIPAMENTOSSingular")), exSql)
             End If
             If Not bOutsideTransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -968,7 +968,7 @@ ByVal Datahora As Nullable(Of Date), _
         Catch ex As Exception
             appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_HOSPITAIS_EQUIPAMENTOSSingular")), ex)
             If Not bOutsideTransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

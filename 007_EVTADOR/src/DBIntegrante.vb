@@ -993,7 +993,7 @@ Partial Public Class DBIntegrante
 				appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINTEGRANTESSingular")), ex)
 			End If
 			If Not bInTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -1001,7 +1001,7 @@ Partial Public Class DBIntegrante
 		Catch ex As Exception
 			appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINTEGRANTESSingular")), ex)
 			If Not bInTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -1083,7 +1083,7 @@ Partial Public Class DBIntegrante
 			' In Remove the error is stored rather than thrown, so the connection is released
 			' before the exception leaves.
 			If Not bInTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -1091,7 +1091,7 @@ Partial Public Class DBIntegrante
 		Catch ex As Exception
 			appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINTEGRANTESSingular")), ex)
 			If Not bInTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -831,7 +831,7 @@ Public Class DBIntegranteHistorico
                     ML.Valor("TabINTEGRANTES_HISTORICOSingular")), SqlEx)
             End If
             If bConnFromPool = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -843,7 +843,7 @@ Public Class DBIntegranteHistorico
                 ML.Valor("TabINTEGRANTES_HISTORICOSingular")), ex)
 
             If bConnFromPool = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -925,7 +925,7 @@ Public Class DBIntegranteHistorico
             End If
 
             If Not bConnFromPool AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -935,7 +935,7 @@ Public Class DBIntegranteHistorico
                 ML.Valor("TabINTEGRANTES_HISTORICOSingular")), ex)
 
             If Not bConnFromPool AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -1268,7 +1268,7 @@ Public Class DBLigacao
             End If
             If Not bExternTrans AndAlso Trans IsNot Nothing Then
                 'faz o rolback
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 'descarta a transacao
                 Trans.Dispose()
                 Trans = Nothing
@@ -1278,7 +1278,7 @@ Public Class DBLigacao
             exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabLIGACOESSingular")), ex)
             If Not bExternTrans AndAlso Trans IsNot Nothing Then
                 'faz o rolback
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 'descarta a transacao
                 Trans.Dispose()
                 Trans = Nothing
@@ -1381,7 +1381,7 @@ Public Class DBLigacao
             End If
             If Not bExternTrans AndAlso Trans IsNot Nothing Then
                 'faz o rolback
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 'descarta a transacao
                 Trans.Dispose()
                 Trans = Nothing
@@ -1390,7 +1390,7 @@ Public Class DBLigacao
             exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabLIGACOESSingular")), ex)
             If Not bExternTrans AndAlso Trans IsNot Nothing Then
                 'faz o rolback
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 'descarta a transacao
                 Trans.Dispose()
                 Trans = Nothing

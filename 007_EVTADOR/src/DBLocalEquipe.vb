@@ -863,7 +863,7 @@ Public Class DBLocalEquipe
                               ML.Valor("TabLOCAIS_EQUIPESSingular")), ex)
             End If
             If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -873,7 +873,7 @@ Public Class DBLocalEquipe
                 String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                               ML.Valor("TabLOCAIS_EQUIPESSingular")), ex)
             If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -959,7 +959,7 @@ exit_function:
                                                                       ML.Valor("TabLOCAIS_EQUIPESSingular")), ex)
             End If
             If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -967,7 +967,7 @@ exit_function:
             appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                                                                   ML.Valor("TabLOCAIS_EQUIPESSingular")), ex)
             If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1051,7 +1051,7 @@ exit_function:
                                                                       ML.Valor("TabLOCAIS_EQUIPESSingular")), ex)
             End If
             If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1059,7 +1059,7 @@ exit_function:
             appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                                                                   ML.Valor("TabLOCAIS_EQUIPESSingular")), ex)
             If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -276,7 +276,7 @@ Public Class DBLogCSTA
                 oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabLOGPERFORMANCESingular")), ex)
             End If
             If Not bTransAberta AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -284,7 +284,7 @@ Public Class DBLogCSTA
         Catch ex As Exception
             oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabLOGPERFORMANCESingular")), ex)
             If Not bTransAberta AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -373,7 +373,7 @@ Public Class DBLogImportacao
 				oExption = New ApplicationException("Erro durante a gravação do Log de Importação. ", sqlex)
 			End If
 			If Not bTransBegin AndAlso Trans IsNot Nothing Then
-				Trans.Rollback
+				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
@@ -382,7 +382,7 @@ Public Class DBLogImportacao
 		Catch ex As Exception
 			oExption = New ApplicationException("Erro durante a gravação do Log de Importação. ", ex)
 			If Not bTransBegin AndAlso Trans IsNot Nothing Then
-				Trans.Rollback
+				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
@@ -455,14 +455,14 @@ Public Class DBLogImportacao
 				oExption = New ApplicationException("Erro durante a remoção do Log de Importação. ", sqlex)
 			End If
 			If Not bTransBegin AndAlso Trans IsNot Nothing Then
-				Trans.Rollback
+				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oExption = New ApplicationException("Erro durante a remoção do Log de Importação. ", ex)
 			If Not bTransBegin AndAlso Trans IsNot Nothing Then
-				Trans.Rollback
+				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If

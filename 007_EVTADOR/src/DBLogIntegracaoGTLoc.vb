@@ -587,7 +587,7 @@ Public Class DBLogIntegracaoGTLoc
             ' An owned transaction is rolled back before throwing. Finally still releases the
             ' connection.
             If Not bAutoCommit AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -595,7 +595,7 @@ Public Class DBLogIntegracaoGTLoc
         Catch ex As Exception
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), "Log de Integração"), ex)
             If Not bAutoCommit AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -682,14 +682,14 @@ Public Class DBLogIntegracaoGTLoc
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), "Log de Integração"), ex)
             End If
             If Not bAutoCommit AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), "Log de Integração"), ex)
             If Not bAutoCommit AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -695,7 +695,7 @@ Public Class DBLogOperacao
             ' Only a transaction opened here is rolled back. A caller's transaction is left for
             ' the caller to end.
             If UseExtTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -703,7 +703,7 @@ Public Class DBLogOperacao
         Catch ex As Exception
             eRet = New ApplicationException("Erro durante a gravação do log operação. ", ex)
             If UseExtTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

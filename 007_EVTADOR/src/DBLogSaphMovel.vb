@@ -804,7 +804,7 @@ Public Class DBLogSaphMovel
             End If
 
             If Not bTransLocal AndAlso Trans IsNot Nothing Then
-                Call Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Call Trans.Rollback()
                 Call Trans.Dispose()
                 Trans = Nothing
             End If
@@ -814,7 +814,7 @@ Public Class DBLogSaphMovel
             oApplicationException = New ApplicationException("Erro durante a gravação do logsaphmovel. ", ex)
 
             If Not bTransLocal AndAlso Trans IsNot Nothing Then
-                Call Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Call Trans.Rollback()
                 Call Trans.Dispose()
                 Trans = Nothing
             End If
@@ -896,7 +896,7 @@ Public Class DBLogSaphMovel
             End If
 
             If Not bTransLocal AndAlso Trans IsNot Nothing Then
-                Call Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Call Trans.Rollback()
                 Call Trans.Dispose()
                 Trans = Nothing
             End If
@@ -905,7 +905,7 @@ Public Class DBLogSaphMovel
             oApplicationException = New ApplicationException("Erro durante a remoção do logsaphmovel. ", ex)
 
             If Not bTransLocal AndAlso Trans IsNot Nothing Then
-                Call Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Call Trans.Rollback()
                 Call Trans.Dispose()
                 Trans = Nothing
             End If

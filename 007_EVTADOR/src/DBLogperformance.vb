@@ -152,7 +152,7 @@ Public Class DBLogperformance
             End If
             If Not bInterno Then Trans.Commit()
         Catch ex1 As Exception
-            If Not bInterno Then Trans.Rollback()
+            If Not bInterno AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback()
             Ex = New ApplicationException(String.Format(ML.Valor(MsgErro), ML.Valor("TabLOGPERFORMANCESingular")), ex1)
         Finally
             oCmd.Dispose()

@@ -433,7 +433,7 @@ Public Class DBMaterial
 				exApp = New ApplicationException("Erro durante a gravação do material. ", ex)
 			End If
 			If Not InTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -441,7 +441,7 @@ Public Class DBMaterial
 		Catch ex As Exception
 			exApp = New ApplicationException("Erro durante a gravação do material. ", ex)
 			If Not InTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -502,14 +502,14 @@ Public Class DBMaterial
 				exApp = New ApplicationException("Erro durante a remoção do material. ", ex)
 			End If
 			If Not InTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			exApp = New ApplicationException("Erro durante a remoção do material. ", ex)
 			If Not InTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -508,7 +508,7 @@ Public Class DBMotivoManterRegulacao
 				oApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabMOTIVOS_MANTER_REGULACAOSingular")), ex)
 			End If
 			If Not bTransParam AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -516,7 +516,7 @@ Public Class DBMotivoManterRegulacao
 		Catch ex As Exception
 			oApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabMOTIVOS_MANTER_REGULACAOSingular")), ex)
 			If Not bTransParam AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -594,14 +594,14 @@ Public Class DBMotivoManterRegulacao
 				oApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabMOTIVOS_MANTER_REGULACAOSingular")), ex)
 			End If
 			If Not bTransParam AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabMOTIVOS_MANTER_REGULACAOSingular")), ex)
 			If Not bTransParam AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -573,14 +573,14 @@ Public Class DBMotivoSaida
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabMOTIVOS_SAIDASingular")), sqle)
 			End If
 			If (Not bNoTrans) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose() : Trans = Nothing
 			End If
 			Throw ex
 		Catch e As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabMOTIVOS_SAIDASingular")), e)
 			If (Not bNoTrans) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose() : Trans = Nothing
 			End If
 			Throw ex
@@ -654,13 +654,13 @@ Public Class DBMotivoSaida
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabMOTIVOS_SAIDASingular")), sqle)
 			End If
 			If (Not bNoTrans) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose() : Trans = Nothing
 			End If
 		Catch e As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabMOTIVOS_SAIDASingular")), e)
 			If (Not bNoTrans) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose() : Trans = Nothing
 			End If
 		End Try

@@ -769,7 +769,7 @@ Public Class DBMotivoTransporte
             ' Rollback only when this method began the transaction. With a caller's transaction,
             ' the caller decides whether to roll back.
             If Not bInner AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -777,7 +777,7 @@ Public Class DBMotivoTransporte
         Catch e As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabMOTIVOS_TRANSPORTESingular")), e)
             If Not bInner AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -874,7 +874,7 @@ Public Class DBMotivoTransporte
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabMOTIVOS_TRANSPORTESingular")), dbex)
             End If
             If trPrincipal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -882,7 +882,7 @@ Public Class DBMotivoTransporte
         Catch e As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabMOTIVOS_TRANSPORTESingular")), e)
             If trPrincipal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -477,7 +477,7 @@ Public Class DBNotificacao
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabNotificacaoSSingular")), ex)
             End If
             If Not bTransControl AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 If bInsert Then obj._CodNotificacao = Nothing
                 Trans.Dispose()
                 Trans = Nothing
@@ -486,7 +486,7 @@ Public Class DBNotificacao
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabNotificacaoSSingular")), ex)
             If Not bTransControl AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 If bInsert Then obj._CodNotificacao = Nothing
                 Trans.Dispose()
                 Trans = Nothing
@@ -578,14 +578,14 @@ Public Class DBNotificacao
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabNotificacaoSSingular")), ex)
             End If
             If Not bTransControl AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabNotificacaoSSingular")), ex)
             If Not bTransControl AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -482,7 +482,7 @@ Public Class DBObservacao
 					String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabOBSERVACOESSingular")), excecao)
 			End If
 			If Not iTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -493,7 +493,7 @@ Public Class DBObservacao
 			ExcecaoTratada = New ApplicationException( _
 				String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabOBSERVACOESSingular")), excecao)
 			If Not iTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -582,7 +582,7 @@ Public Class DBObservacao
 					String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabOBSERVACOESSingular")), excecao)
 			End If
 			If Not iTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -590,7 +590,7 @@ Public Class DBObservacao
 			ExcecaoTratada = New ApplicationException( _
 				String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabOBSERVACOESSingular")), excecao)
 			If Not iTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -945,7 +945,7 @@ Public Class DBParametroEstacao
 			' Only a transaction this method began is rolled back. A caller's transaction is left
 			' for the caller to roll back.
 			If Not SQLTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback
+				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
@@ -953,7 +953,7 @@ Public Class DBParametroEstacao
 		Catch ex As Exception
 			AppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROS_ESTACOESSingular")), ex)
 			If Not SQLTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback
+				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
@@ -1023,14 +1023,14 @@ Public Class DBParametroEstacao
 				AppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROS_ESTACOESSingular")), ex)
 			End If
 			If Not SQLTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback
+				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			AppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROS_ESTACOESSingular")), ex)
 			If Not SQLTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback
+				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If

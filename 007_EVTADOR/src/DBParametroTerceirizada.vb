@@ -896,7 +896,7 @@ Public Class DBParametroTerceirizada
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROS_TERCEIRIZADASSingular")), exSQL)
 			End If
 			If Not bCommit AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -905,7 +905,7 @@ Public Class DBParametroTerceirizada
 			' Erro durante a gravação do(a) ParametroTerceirizada
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROS_TERCEIRIZADASSingular")), exSQL)
 			If Not bCommit AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -989,7 +989,7 @@ Public Class DBParametroTerceirizada
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROS_TERCEIRIZADASSingular")), exSQL)
 			End If
 			If Not bCommit AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -998,7 +998,7 @@ Public Class DBParametroTerceirizada
 			' Erro durante a remoção do registro.
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROS_TERCEIRIZADASSingular")), exSQL)
 			If Not bCommit AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

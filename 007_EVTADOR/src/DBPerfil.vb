@@ -503,7 +503,7 @@ Public Class DBPerfil
             End If
             'Voltando às alterações feitas no Banco de Dados
             If bTransBD = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -513,7 +513,7 @@ Public Class DBPerfil
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPERFISSingular")), ex2)
             'Voltando às alterações feitas no Banco de Dados
             If bTransBD = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -601,7 +601,7 @@ Public Class DBPerfil
             End If
             'Voltando às alterações feitas no Banco de Dados
             If bTransBD = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -609,7 +609,7 @@ Public Class DBPerfil
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPERFISSingular")), ex2)
             'Voltando às alterações feitas no Banco de Dados
             If bTransBD = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -1277,11 +1277,11 @@ Public Class DBPessoa
             Else
                 ex1 = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabPESSOASSingular")), sqlex)
             End If
-            If Not bInTrans AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+            If Not bInTrans AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             Throw ex1
         Catch exc As Exception
             ex1 = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabPESSOASSingular")), exc)
-            If Not bInTrans AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+            If Not bInTrans AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             Throw ex1
         Finally
             If Not bInTrans Then ReleaseDBConnection(Conn)
@@ -1524,11 +1524,11 @@ Public Class DBPessoa
             Else
                 ex1 = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabPESSOASSingular")), sqlex)
             End If
-            If Not bInTrans AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+            If Not bInTrans AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             Throw ex1
         Catch exc As Exception
             ex1 = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabPESSOASSingular")), exc)
-            If Not bInTrans AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+            If Not bInTrans AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             Throw ex1
         Finally
             If bInsProfissional AndAlso ex1 IsNot Nothing Then obj._CodPessoa = Nothing : obj._Tstamp = Nothing
@@ -1608,10 +1608,10 @@ Public Class DBPessoa
             Else
                 ex1 = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPESSOASSingular")), sqlex)
             End If
-            If Not bInTrans AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+            If Not bInTrans AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
         Catch exc As Exception
             ex1 = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPESSOASSingular")), exc)
-            If Not bInTrans AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+            If Not bInTrans AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
         End Try
         If Not bInTrans Then ReleaseDBConnection(Conn)
         If ex1 IsNot Nothing Then Throw ex1

@@ -729,7 +729,7 @@ Public Class DBPessoaRegiao
         Catch ex As Exception
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaF"), ML.Valor("TabPESSOAS_REGIOESPlural")), ex)
             If oTrans IsNot Nothing Then
-                oTrans.Rollback()
+                If oTrans.Connection IsNot Nothing Then oTrans.Rollback()
                 oTrans.Dispose()
                 oTrans = Nothing
             End If
@@ -822,7 +822,7 @@ Public Class DBPessoaRegiao
         Catch ex As Exception
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaF"), ML.Valor("TabPESSOAS_REGIOESPlural")), ex)
             If oTrans IsNot Nothing Then
-                oTrans.Rollback()
+                If oTrans.Connection IsNot Nothing Then oTrans.Rollback()
                 oTrans.Dispose()
                 oTrans = Nothing
             End If
@@ -947,7 +947,7 @@ Public Class DBPessoaRegiao
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabPESSOAS_REGIOESSingular")), ex)
             End If
             If Not bTransInterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -957,7 +957,7 @@ Public Class DBPessoaRegiao
         Catch ex As Exception
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabPESSOAS_REGIOESSingular")), ex)
             If Not bTransInterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1032,14 +1032,14 @@ Public Class DBPessoaRegiao
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPESSOAS_REGIOESSingular")), ex)
             End If
             If Not bTransInterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPESSOAS_REGIOESSingular")), ex)
             If Not bTransInterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

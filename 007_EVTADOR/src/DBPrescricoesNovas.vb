@@ -696,7 +696,7 @@ Public Class DBPrescricoesNovas
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabPRESCRICOES_NOVASSingular")), ex)
             End If
             If Not boTransControl AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -705,7 +705,7 @@ Public Class DBPrescricoesNovas
         Catch ex As Exception
             oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabPRESCRICOES_NOVASSingular")), ex)
             If Not boTransControl AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -796,7 +796,7 @@ Public Class DBPrescricoesNovas
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPRESCRICOES_NOVASSingular")), ex)
             End If
             If Not boTransControl AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -804,7 +804,7 @@ Public Class DBPrescricoesNovas
         Catch ex As Exception
             oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPRESCRICOES_NOVASSingular")), ex)
             If Not boTransControl AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -558,7 +558,7 @@ Public Class DBProcedimento
             End If
 
             If bInheredTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -567,7 +567,7 @@ Public Class DBProcedimento
         Catch ex As Exception
             oErro = New ApplicationException("Erro durante a gravação do procedimento. ", ex)
             If bInheredTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -647,14 +647,14 @@ Public Class DBProcedimento
             End If
 
             If bInheredTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oErro = New ApplicationException("Erro durante a remoção do procedimento. ", ex)
             If bInheredTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

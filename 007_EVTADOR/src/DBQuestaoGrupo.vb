@@ -892,7 +892,7 @@ Public Class DBQuestaoGrupo
             ' to the caller.
             If Not bDefTrans AndAlso Trans IsNot Nothing Then
                 'Aborta transacão com o BD
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -907,7 +907,7 @@ Public Class DBQuestaoGrupo
 
             If Not bDefTrans AndAlso Trans IsNot Nothing Then
                 'Aborta transacão com o BD
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1039,7 +1039,7 @@ Public Class DBQuestaoGrupo
             End If
             If Not bDefTrans AndAlso Trans IsNot Nothing Then
                 'Aborta transacão com o BD
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1049,7 +1049,7 @@ Public Class DBQuestaoGrupo
              String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOSSingular")), Ex)
             If Not bDefTrans AndAlso Trans IsNot Nothing Then
                 'Aborta transacão com o BD
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

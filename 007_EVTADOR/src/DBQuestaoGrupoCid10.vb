@@ -621,7 +621,7 @@ Public Class DBQuestaoGrupoCid10
 					ML.Valor("TabQUESTOES_GRUPOS_CID10Singular")), exs)
 			End If
 			If Not bNewTransaction AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -631,7 +631,7 @@ Public Class DBQuestaoGrupoCid10
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), _
 				ML.Valor("TabQUESTOES_GRUPOS_CID10Singular")), exdb)
 			If Not bNewTransaction AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -712,7 +712,7 @@ Public Class DBQuestaoGrupoCid10
 					ML.Valor("TabQUESTOES_GRUPOS_CID10Singular")), exdb)
 			End If
 			If Not bNewTransaction AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -721,7 +721,7 @@ Public Class DBQuestaoGrupoCid10
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), _
                 ML.Valor("TabQUESTOES_GRUPOS_CID10Singular")), Expt)
             If Not bNewTransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -656,7 +656,7 @@ Public Class DBQuestaoGrupoTipoEquipe
                 oExcSave = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular")), oExcSql)
             End If
             If Not bInternTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -666,7 +666,7 @@ Public Class DBQuestaoGrupoTipoEquipe
         Catch oExc As Exception
             oExcSave = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular")), oExc)
             If Not bInternTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -740,14 +740,14 @@ Public Class DBQuestaoGrupoTipoEquipe
                 oExcRem = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular")), oExcSql)
             End If
             If Not bInternTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch oExc As Exception
             oExcRem = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular")), oExc)
             If Not bInternTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

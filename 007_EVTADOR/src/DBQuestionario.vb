@@ -726,7 +726,7 @@ Public Class DBQuestionario
             End If
 
             If Not blnInTransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -735,7 +735,7 @@ Public Class DBQuestionario
         Catch oErr As Exception
             oApplicationException = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabQUESTIONARIOSSingular")), oErr)
             If Not blnInTransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -825,14 +825,14 @@ Public Class DBQuestionario
             End If
 
             If Not blnInTransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch oErr As Exception
             oApplicationException = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabQUESTIONARIOSSingular")), oErr)
             If Not blnInTransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

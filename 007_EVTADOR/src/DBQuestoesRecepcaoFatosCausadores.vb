@@ -811,7 +811,7 @@ Public Class DBQuestoesRecepcaoFatosCausadores
             End If
             ' caso a transação seja criada internamente, executa RollBack
             If Not bTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -822,7 +822,7 @@ Public Class DBQuestoesRecepcaoFatosCausadores
             ex = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDa"), Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), e)
             ' caso a transação seja criada internamente, executa RollBack
             If Not bTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -922,7 +922,7 @@ Public Class DBQuestoesRecepcaoFatosCausadores
             End If
             ' caso a transação seja criada internamente, executa RollBack
             If Not bTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -930,7 +930,7 @@ Public Class DBQuestoesRecepcaoFatosCausadores
             ' caso a transação seja criada internamente, executa RollBack
             ex = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDa"), Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), e)
             If Not bTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1036,7 +1036,7 @@ Public Class DBQuestoesRecepcaoFatosCausadores
             End If
             ' caso a transação seja criada internamente, executa RollBack
             If Not bTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1044,7 +1044,7 @@ Public Class DBQuestoesRecepcaoFatosCausadores
             ' caso a transação seja criada internamente, executa RollBack
             ex = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDa"), Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), e)
             If Not bTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

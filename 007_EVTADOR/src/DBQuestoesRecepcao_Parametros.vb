@@ -185,7 +185,7 @@ Partial Public Class DBQuestoesRecepcao
         appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_RECEPCAOSingular")), SqlExcpt)
       End If
       If Not bUseExternalTransaction AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -193,7 +193,7 @@ Partial Public Class DBQuestoesRecepcao
     Catch Excpt As Exception
       appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_RECEPCAOSingular")), Excpt)
       If Not bUseExternalTransaction AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -282,14 +282,14 @@ Partial Public Class DBQuestoesRecepcao
       ' Not thrown here: the connection is released first and appException is thrown afterwards.
       ' With a caller's transaction, rolling back is left to the caller.
       If Not bUseExternalTransaction AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch Excpt As Exception
       appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_RECEPCAOSingular")), Excpt)
       If Not bUseExternalTransaction AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If

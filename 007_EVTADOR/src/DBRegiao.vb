@@ -248,7 +248,7 @@ Public Class DBRegiao
             End Using
             If Not vemDeTransacao Then trans.Commit()
         Catch exp As Exception
-            If Not vemDeTransacao Then trans.Rollback()
+            If Not vemDeTransacao AndAlso trans.Connection IsNot Nothing Then trans.Rollback()
             Dim exsql As SqlClient.SqlException = TryCast(exp, SqlClient.SqlException)
             If TypeOf exp Is ApplicationException Then
                 ex = CType(exp, ApplicationException)

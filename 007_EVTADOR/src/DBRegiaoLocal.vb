@@ -700,7 +700,7 @@ Public Class DBRegiaoLocal
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabREGIOES_LOCAISSingular")), exsql)
             End If
             If Not vemDeTransacao AndAlso trans IsNot Nothing Then
-                trans.Rollback()
+                If trans.Connection IsNot Nothing Then trans.Rollback()
                 trans.Dispose()
                 trans = Nothing
             End If
@@ -708,7 +708,7 @@ Public Class DBRegiaoLocal
         Catch exp As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabREGIOES_LOCAISSingular")), exp)
             If Not vemDeTransacao AndAlso trans IsNot Nothing Then
-                trans.Rollback()
+                If trans.Connection IsNot Nothing Then trans.Rollback()
                 trans.Dispose()
                 trans = Nothing
             End If
@@ -800,14 +800,14 @@ Public Class DBRegiaoLocal
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabREGIOES_LOCAISSingular")), exsql)
             End If
             If Not vemDeTransacao AndAlso trans IsNot Nothing Then
-                trans.Rollback()
+                If trans.Connection IsNot Nothing Then trans.Rollback()
                 trans.Dispose()
                 trans = Nothing
             End If
         Catch exp As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabREGIOES_LOCAISSingular")), exp)
             If Not vemDeTransacao AndAlso trans IsNot Nothing Then
-                trans.Rollback()
+                If trans.Connection IsNot Nothing Then trans.Rollback()
                 trans.Dispose()
                 trans = Nothing
             End If

@@ -429,7 +429,7 @@ Public Class DBRespostasQuestoesRecepcao
                 er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabRESPOSTAS_QUESTOES_RECEPCAOSingular")), sqlex)
             End If
             If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -438,7 +438,7 @@ Public Class DBRespostasQuestoesRecepcao
         Catch ex As Exception
             er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabRESPOSTAS_QUESTOES_RECEPCAOSingular")), ex)
             If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -519,14 +519,14 @@ Public Class DBRespostasQuestoesRecepcao
                 er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabRESPOSTAS_QUESTOES_RECEPCAOSingular")), sqlex)
             End If
             If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabRESPOSTAS_QUESTOES_RECEPCAOSingular")), ex)
             If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

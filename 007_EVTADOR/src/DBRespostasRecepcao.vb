@@ -821,7 +821,7 @@ Public Class DBRespostasRecepcao
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabRESPOSTAS_RECEPCAOSingular")), sqlex)
             End If
             If Not bIntransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -832,7 +832,7 @@ Public Class DBRespostasRecepcao
             'Verifica se foi setada alguma exceção, caso contrário seta erro de gravação genérico
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabRESPOSTAS_RECEPCAOSingular")), e)
             If Not bIntransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -923,7 +923,7 @@ Public Class DBRespostasRecepcao
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabRESPOSTAS_RECEPCAOSingular")), sqlex)
             End If
             If Not bIntransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -932,7 +932,7 @@ Public Class DBRespostasRecepcao
             'Verifica se foi setada alguma exceção, caso contrário seta erro genérico de remoção
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabRESPOSTAS_RECEPCAOSingular")), e)
             If Not bIntransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

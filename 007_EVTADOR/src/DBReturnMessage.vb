@@ -864,7 +864,7 @@ Public Class DBReturnmessage
 			End If
 
 			If bMyTrans = False AndAlso Trans IsNot Nothing Then
-				Call Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Call Trans.Rollback()
 				Call Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -874,7 +874,7 @@ Public Class DBReturnmessage
 		Catch ex1 As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
 			If bMyTrans = False AndAlso Trans IsNot Nothing Then
-				Call Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Call Trans.Rollback()
 				Call Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -960,7 +960,7 @@ Public Class DBReturnmessage
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
 			End If
 			If bMyTrans = False AndAlso Trans IsNot Nothing Then
-				Call Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Call Trans.Rollback()
 				Call Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -968,7 +968,7 @@ Public Class DBReturnmessage
 		Catch ex1 As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
 			If bMyTrans = False AndAlso Trans IsNot Nothing Then
-				Call Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Call Trans.Rollback()
 				Call Trans.Dispose()
 				Trans = Nothing
 			End If

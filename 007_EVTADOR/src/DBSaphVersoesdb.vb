@@ -505,14 +505,14 @@ Public Class DBSaphVersoesdb
             ' Rolling back only an owned transaction leaves a caller's transaction open, so the
             ' caller decides whether to roll back the whole unit.
             If Not bInTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oAppEx = New ApplicationException("Erro durante a remoção do saphversoesdb. ", ex)
             If Not bInTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -578,7 +578,7 @@ Public Class DBServicoApoioCidade
             End If
 
             If Not (bTransExterna) AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -589,7 +589,7 @@ Public Class DBServicoApoioCidade
         Catch caEx As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSERVICOS_APOIO_CIDADESSingular")), caEx)
             If Not (bTransExterna) AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -677,7 +677,7 @@ Public Class DBServicoApoioCidade
             End If
 
             If Not (bTransExterna) AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -686,7 +686,7 @@ Public Class DBServicoApoioCidade
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabSERVICOS_APOIO_CIDADESSingular")), caEx)
 
             If Not (bTransExterna) AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -347,7 +347,7 @@ Public Class DBSolicitantesTiposClientes
 		Catch ex As Exception
 			e2 = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabDIREITOS_PERFISPlural")), ex)
 			If Not oTrans Is Nothing Then
-				oTrans.Rollback()
+				If oTrans.Connection IsNot Nothing Then oTrans.Rollback()
 				oTrans.Dispose()
 				oTrans = Nothing
 			End If
@@ -514,7 +514,7 @@ Public Class DBSolicitantesTiposClientes
 		Catch ex As Exception
 			e2 = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabDIREITOS_PERFISPlural")), ex)
 			If Not oTrans Is Nothing Then
-				oTrans.Rollback()
+				If oTrans.Connection IsNot Nothing Then oTrans.Rollback()
 				oTrans.Dispose()
 				oTrans = Nothing
 			End If
@@ -773,7 +773,7 @@ Public Class DBSolicitantesTiposClientes
 				e2 = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSOLICITANTESSingular")), ex)
 			End If
 			If Not bTransLink AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -781,7 +781,7 @@ Public Class DBSolicitantesTiposClientes
 		Catch e As Exception
 			e2 = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSOLICITANTESSingular")), e)
 			If Not bTransLink AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -861,14 +861,14 @@ FIM:
 				e2 = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSOLICITANTESSingular")), ex)
 			End If
 			If Not bTransLink AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			e2 = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSOLICITANTESSingular")), ex)
 			If Not bTransLink AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -350,7 +350,7 @@ Public Class DBStatusconnection
             End If
 
             If Not InternTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -361,7 +361,7 @@ Public Class DBStatusconnection
             AppEx = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabStatusConnection_IICONSingular")), ex)
 
             If Not InternTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -438,7 +438,7 @@ Public Class DBStatusconnection
             ' Unlike Salva, the error is kept in AppEx and thrown only after the connection
             ' release below.
             If Not InternTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -446,7 +446,7 @@ Public Class DBStatusconnection
             AppEx = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabStatusConnection_IICONSingular")), ex)
 
             If Not InternTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

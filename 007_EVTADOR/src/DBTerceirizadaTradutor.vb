@@ -447,7 +447,7 @@ ByVal ValorLocal As String,
 				oexcpt = New ApplicationException("Erro durante a gravação do item de tradutor terceirizada. ", ex)
 			End If
 			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -455,7 +455,7 @@ ByVal ValorLocal As String,
 		Catch ex As Exception
 			oexcpt = New ApplicationException("Erro durante a gravação do item de tradutor terceirizada. ", ex)
 			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -525,14 +525,14 @@ ByVal ValorLocal As String,
 				oexcpt = New ApplicationException("Erro durante a remoção do item de tradutor terceirizada. ", ex)
 			End If
 			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oexcpt = New ApplicationException("Erro durante a remoção do item de tradutor terceirizada. ", ex)
 			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -612,14 +612,14 @@ ByVal ValorLocal As String,
 				oexcpt = New ApplicationException("Erro durante a remoção do item de tradutor terceirizada. ", ex)
 			End If
 			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oexcpt = New ApplicationException("Erro durante a remoção do item de tradutor terceirizada. ", ex)
 			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

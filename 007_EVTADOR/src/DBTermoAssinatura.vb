@@ -714,7 +714,7 @@ Public Class DBTermoAssinatura
             End If
 
             If Not bHasInTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -727,7 +727,7 @@ Public Class DBTermoAssinatura
                                                         ML.Valor("TabTERMOS_ASSINATURASSingular")), ex)
 
             If Not bHasInTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -813,7 +813,7 @@ Public Class DBTermoAssinatura
             End If
 
             If Not bInternalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -822,7 +822,7 @@ Public Class DBTermoAssinatura
             e = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                                                        ML.Valor("TabTERMOS_ASSINATURASSingular")), ex)
             If Not bInternalTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -866,7 +866,7 @@ Public Class DBTipoCliente
 			End If
 
 			If (bTransacaoPropria) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -880,7 +880,7 @@ Public Class DBTipoCliente
                                     ex)
 
 			If (bTransacaoPropria) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -992,7 +992,7 @@ Public Class DBTipoCliente
             End If
 
             If (bTransacaoPropria) AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1001,7 +1001,7 @@ Public Class DBTipoCliente
             oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_CLIENTESSingular")), ex)
 
             If (bTransacaoPropria) AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

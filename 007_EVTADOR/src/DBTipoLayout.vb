@@ -1162,7 +1162,7 @@ Public Class DBTipoLayout
                 '
                 ' Se a transação é interna, cancela, libera e apaga a transação
                 '
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1179,7 +1179,7 @@ Public Class DBTipoLayout
                 '
                 ' Se a transação é interna, cancela, libera e apaga a transação
                 '
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1288,7 +1288,7 @@ finalizar:
                 '
                 ' Se a transação é interna, cancela, libera e apaga a transação
                 '
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1302,7 +1302,7 @@ finalizar:
                 '
                 ' Se a transação é interna, cancela, libera e apaga a transação
                 '
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -541,7 +541,7 @@ Public Class DBTipoOrcamento
 
             'rollback
             If bTransExt = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -554,7 +554,7 @@ Public Class DBTipoOrcamento
 
             'rollback
             If bTransExt = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -650,7 +650,7 @@ Public Class DBTipoOrcamento
 
             'rollback
             If bTransExt = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -658,7 +658,7 @@ Public Class DBTipoOrcamento
             errException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTipoOrcamentoSingular")), ex)
             'rollback
             If bTransExt = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

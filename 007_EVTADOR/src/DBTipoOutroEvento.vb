@@ -468,7 +468,7 @@ Public Class DBTipoOutroEvento
             End If
 
             If Not (bLocalTrans) AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -479,7 +479,7 @@ Public Class DBTipoOutroEvento
                 ML.Valor("TabTIPOS_OUTRO_EVENTOSingular")), ex)
 
             If Not (bLocalTrans) AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -570,7 +570,7 @@ Public Class DBTipoOutroEvento
             End If
 
             If Not (bLocalTrans) AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -581,7 +581,7 @@ Public Class DBTipoOutroEvento
                 ML.Valor("TabTIPOS_OUTRO_EVENTOSingular")), ex)
 
             If Not (bLocalTrans) AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

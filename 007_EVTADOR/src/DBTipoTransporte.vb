@@ -575,7 +575,7 @@ Public Class DBTipoTransporte
                exFault = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTIPOS_TRANSPORTESingular")), dbexFault)
            End If
            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-               Trans.Rollback()
+               If Trans.Connection IsNot Nothing Then Trans.Rollback()
                Trans.Dispose()
                Trans = Nothing
            End If
@@ -583,7 +583,7 @@ Public Class DBTipoTransporte
        Catch ex As Exception
            exFault = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTIPOS_TRANSPORTESingular")), ex)
            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-               Trans.Rollback()
+               If Trans.Connection IsNot Nothing Then Trans.Rollback()
                Trans.Dispose()
                Trans = Nothing
            End If
@@ -667,14 +667,14 @@ Public Class DBTipoTransporte
                exFault = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_TRANSPORTESingular")), dbexFault)
            End If
            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-               Trans.Rollback()
+               If Trans.Connection IsNot Nothing Then Trans.Rollback()
                Trans.Dispose()
                Trans = Nothing
            End If
        Catch ex As Exception
            exFault = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_TRANSPORTESingular")), ex)
            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
-               Trans.Rollback()
+               If Trans.Connection IsNot Nothing Then Trans.Rollback()
                Trans.Dispose()
                Trans = Nothing
            End If

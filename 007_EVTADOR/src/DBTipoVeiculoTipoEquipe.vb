@@ -500,7 +500,7 @@ Public Class DBTipoVeiculoTipoEquipe
 		Catch _Ex As Exception
 			_oApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaF"), ML.Valor("TabTIPOS_VEICULOS_TIPOS_EQUIPESPlural")), _Ex)
 			If Not _oTrans Is Nothing Then
-				_oTrans.Rollback()
+				If _oTrans.Connection IsNot Nothing Then _oTrans.Rollback()
 				_oTrans.Dispose()
 				_oTrans = Nothing
 			End If
@@ -584,7 +584,7 @@ Public Class DBTipoVeiculoTipoEquipe
 		Catch _Ex As Exception
 			_oApplicationException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaF"), ML.Valor("TabTIPOS_VEICULOS_TIPOS_EQUIPESPlural")), _Ex)
 			If Not _oTrans Is Nothing Then
-				_oTrans.Rollback()
+				If _oTrans.Connection IsNot Nothing Then _oTrans.Rollback()
 				_oTrans.Dispose()
 				_oTrans = Nothing
 			End If
@@ -833,7 +833,7 @@ Public Class DBTipoVeiculoTipoEquipe
 			' With a caller's transaction nothing is rolled back here, so the caller must roll
 			' back its own transaction after this throw.
 			If Not _bTransExterno AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -841,7 +841,7 @@ Public Class DBTipoVeiculoTipoEquipe
 		Catch _Ex As Exception
 			_oApplicationException = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabTIPOS_VEICULOS_TIPOS_EQUIPESSingular")), _Ex)
 			If Not _bTransExterno AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -912,14 +912,14 @@ Public Class DBTipoVeiculoTipoEquipe
 				_oApplicationException = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTIPOS_VEICULOS_TIPOS_EQUIPESSingular")), _ex)
 			End If
 			If Not _bTransExterno AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch _Ex As Exception
 			_oApplicationException = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTIPOS_VEICULOS_TIPOS_EQUIPESSingular")), _Ex)
 			If Not _bTransExterno AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -596,7 +596,7 @@ Public Class DBTransporteAereo
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTRANSPORTES_AEREOSSingular")), ex_sql)
             End If
             If Not ExisteTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -604,7 +604,7 @@ Public Class DBTransporteAereo
         Catch ex1 As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTRANSPORTES_AEREOSSingular")), ex1)
             If Not ExisteTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -707,7 +707,7 @@ Public Class DBTransporteAereo
             End If
 
             If Not ExisteTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -715,7 +715,7 @@ Public Class DBTransporteAereo
         Catch ex1 As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTRANSPORTES_AEREOSSingular")), ex1)
             If Not ExisteTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -1354,14 +1354,14 @@ Public Class DBTurno
                 MyEX = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTURNOSSingular")), ex)
             End If
             If Not bInTransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose() : Trans = Nothing
             End If
             Throw MyEX
         Catch ex As Exception
             MyEX = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTURNOSSingular")), ex)
             If Not bInTransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose() : Trans = Nothing
             End If
             Throw MyEX
@@ -1470,13 +1470,13 @@ Public Class DBTurno
                 MyEX = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTURNOSSingular")), ex)
             End If
             If Not bInTransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose() : Trans = Nothing
             End If
         Catch ex As Exception
             MyEX = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTURNOSSingular")), ex)
             If Not bInTransaction AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose() : Trans = Nothing
             End If
         End Try

@@ -733,7 +733,7 @@ Public Class DBUnidade
                 oExcept = New ApplicationException("Erro durante a gravação da unidade. ", ex)
             End If
             If Not bMyTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -743,7 +743,7 @@ Public Class DBUnidade
         Catch ex As Exception
             oExcept = New ApplicationException("Erro durante a gravação do unidade. ", ex)
             If Not bMyTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -835,14 +835,14 @@ Public Class DBUnidade
                 oExcept = New ApplicationException("Erro durante a remoção do unidade. ", ex)
             End If
             If Not bMyTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oExcept = New ApplicationException("Erro durante a remoção do unidade. ", ex)
             If Not bMyTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

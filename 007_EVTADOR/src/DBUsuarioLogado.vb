@@ -647,7 +647,7 @@ Public Class DBUsuarioLogado
                             ML.Valor("TabUSUARIOS_LOGADOSSingular")), exSQL)
             End If
             If Not bTransLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -656,7 +656,7 @@ Public Class DBUsuarioLogado
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), _
                         ML.Valor("TabUSUARIOS_LOGADOSSingular")), exDB)
             If Not bTransLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -733,7 +733,7 @@ Public Class DBUsuarioLogado
                             ML.Valor("TabUSUARIOS_LOGADOSSingular")), exSQL)
             End If
             If Not bTransLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -741,7 +741,7 @@ Public Class DBUsuarioLogado
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), _
                         ML.Valor("TabUSUARIOS_LOGADOSSingular")), exDB)
             If Not bTransLocal AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -546,7 +546,7 @@ Public Class DBUsuarioPerfil
                 oAE = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabUSUARIOS_PERFISSingular")), ex)
             End If
             If Not bTransPronta AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -554,7 +554,7 @@ Public Class DBUsuarioPerfil
         Catch ex As Exception
             oAE = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabUSUARIOS_PERFISSingular")), ex)
             If Not bTransPronta AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -639,14 +639,14 @@ Public Class DBUsuarioPerfil
                     ML.Valor("TabUSUARIOS_PERFISSingular")), ex)
             End If
             If Not bTransPronta AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oAE = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabUSUARIOS_PERFISSingular")), ex)
             If Not bTransPronta AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -962,7 +962,7 @@ Public Class DBUsuarioPerfil
         Catch ex As Exception
             oAE = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabUSUARIOS_PERFISPlural")), ex)
             If Not trans Is Nothing Then
-                trans.Rollback()
+                If trans.Connection IsNot Nothing Then trans.Rollback()
                 trans.Dispose()
                 trans = Nothing
             End If
@@ -1054,7 +1054,7 @@ Public Class DBUsuarioPerfil
         Catch ex As Exception
             oAE = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabUSUARIOS_PERFISPlural")), ex)
             If Not trans Is Nothing Then
-                trans.Rollback()
+                If trans.Connection IsNot Nothing Then trans.Rollback()
                 trans.Dispose()
                 trans = Nothing
             End If

@@ -222,7 +222,7 @@ Public MustInherit Class DB_Generico
             End Using
             If Not vemDeTransacao Then Trans.Commit()
         Catch exp As Exception
-            If Not vemDeTransacao Then Trans.Rollback()
+            If Not vemDeTransacao AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback()
             Dim exsql As SqlException = TryCast(exp, SqlException)
             If TypeOf exp Is ApplicationException Then
                 ex = CType(exp, ApplicationException)

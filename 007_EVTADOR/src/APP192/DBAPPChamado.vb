@@ -668,7 +668,7 @@ Namespace APP192
                 End If
 
                 If Not bCtrl AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -677,7 +677,7 @@ Namespace APP192
             Catch ex2 As Exception
                 ex = New ApplicationException("Erro durante a gravação do Appchamado. ", ex2)
                 If Not bCtrl AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -754,14 +754,14 @@ Namespace APP192
                     ex = New ApplicationException("Erro durante a remoção do AppChamado. ", ex2)
                 End If
                 If Not bCtrl AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex2 As Exception
                 ex = New ApplicationException("Erro durante a remoção do AppChamado. ", ex2)
                 If Not bCtrl AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If

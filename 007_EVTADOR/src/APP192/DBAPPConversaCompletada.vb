@@ -672,7 +672,7 @@ Public Class DBAPPConversaCompletada
         Catch ex As SqlException
             excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAPPConversasCompletadasSingular")), ex)
             If Not bOwnTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -680,7 +680,7 @@ Public Class DBAPPConversaCompletada
         Catch ex As Exception
             excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAPPConversasCompletadasSingular")), ex)
             If Not bOwnTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -878,7 +878,7 @@ Public Class DBAPPLigacao
             If Not bUsouTransacaoExterna AndAlso Trans IsNot Nothing Then
                 '[Nao] Não existe transação aberta
                 'Logo, a transação foi aberta nesta camada, e deve ser fechada nessa camada
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -893,7 +893,7 @@ Public Class DBAPPLigacao
             If Not bUsouTransacaoExterna AndAlso Trans IsNot Nothing Then
                 '[Nao] Não existe transação aberta
                 'Logo, a transação foi aberta nesta camada, e deve ser fechada nessa camada
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -668,7 +668,7 @@ Public Class DBAPPLigacaoCompletada
             eException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"),
                 ML.Valor("TabAPPLigacoesCompletadasSingular")), sqlex)
             If Not bUseTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -677,7 +677,7 @@ Public Class DBAPPLigacaoCompletada
             eException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"),
                 ML.Valor("TabAPPLigacoesCompletadasSingular")), exg)
             If Not bUseTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -748,7 +748,7 @@ Public Class DBAPPLigacaoCompletada
                     ML.Valor("TabAPPLigacoesCompletadasSingular")), sqlex)
             End If
             If Not bUseTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -756,7 +756,7 @@ Public Class DBAPPLigacaoCompletada
             eException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"),
                 ML.Valor("TabAPPLigacoesCompletadasSingular")), exg)
             If Not bUseTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

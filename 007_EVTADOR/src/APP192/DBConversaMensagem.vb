@@ -1085,7 +1085,7 @@ Public Class DBConversaMensagem
                     String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), ex)
             End If
             If Not bOwnTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1094,7 +1094,7 @@ Public Class DBConversaMensagem
             ReaderEx = _
                 New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), ex)
             If Not bOwnTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1192,7 +1192,7 @@ THEEND:
                                              ex)
             End If
             If Not bOwnTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1201,7 +1201,7 @@ THEEND:
                 New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), _
                                          ex)
             If Not bOwnTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -560,7 +560,7 @@ Public Class DBChecklistAcao
                 oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_ACOESSingular")), oExSql)
             End If
             If Not bTransBD AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -570,7 +570,7 @@ Public Class DBChecklistAcao
         Catch ex As Exception
             oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_ACOESSingular")), ex)
             If Not bTransBD AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -650,14 +650,14 @@ Public Class DBChecklistAcao
                 oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_ACOESSingular")), oExSql)
             End If
             If Not bTransBD AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_ACOESSingular")), ex)
             If Not bTransBD AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -548,7 +548,7 @@ Public Class DBChecklistArquivo
             End If
 
             If Not bControlaTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -561,7 +561,7 @@ Public Class DBChecklistArquivo
                     ML.Valor("TabCHECKLIST_ARQUIVOSSingular")), ex)
 
             If Not bControlaTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -640,7 +640,7 @@ Public Class DBChecklistArquivo
 
             ' The exception is held and thrown only after an owned connection has been released.
             If Not bControlaTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -650,7 +650,7 @@ Public Class DBChecklistArquivo
                     ML.Valor("TabCHECKLIST_ARQUIVOSSingular")), ex)
 
             If Not bControlaTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

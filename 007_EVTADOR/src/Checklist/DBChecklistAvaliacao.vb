@@ -578,7 +578,7 @@ Public Class DBChecklistAvaliacao
 				_ex = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular")), ex)
 			End If
 			If (Not bLocalTrans) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -588,7 +588,7 @@ Public Class DBChecklistAvaliacao
 		Catch ex As Exception
 			_ex = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular")), ex)
 			If (Not bLocalTrans) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -670,14 +670,14 @@ Public Class DBChecklistAvaliacao
 				_ex = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular")), ex)
 			End If
 			If (Not bLocalTrans) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			_ex = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular")), ex)
 			If (Not bLocalTrans) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

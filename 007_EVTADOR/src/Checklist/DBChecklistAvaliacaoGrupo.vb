@@ -519,7 +519,7 @@ Public Class DBChecklistAvaliacaoGrupo
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular")), db_ex)
       End If
       If Not InternalTrans AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -527,7 +527,7 @@ Public Class DBChecklistAvaliacaoGrupo
     Catch ex As Exception
       oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular")), ex)
       If Not InternalTrans AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
@@ -605,14 +605,14 @@ Public Class DBChecklistAvaliacaoGrupo
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular")), db_ex)
       End If
       If Not InternalTrans AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch ex As Exception
       oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular")), ex)
       If Not InternalTrans AndAlso Trans IsNot Nothing Then
-        Trans.Rollback()
+        If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If

@@ -536,7 +536,7 @@ Public Class DBChecklistCienciaAlerta
                     String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_CIENCIA_ALERTASSingular")), ex)
             End If
             If blnIsTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -544,7 +544,7 @@ Public Class DBChecklistCienciaAlerta
         Catch ex As Exception
             oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_CIENCIA_ALERTASSingular")), ex)
             If blnIsTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -618,14 +618,14 @@ Public Class DBChecklistCienciaAlerta
                 oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_CIENCIA_ALERTASSingular")), ex)
             End If
             If lTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_CIENCIA_ALERTASSingular")), ex)
             If lTrans = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -550,7 +550,7 @@ Public Class DBChecklistGrupo
                 e = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_GRUPOSSingular")), sqlX)
             End If
             If Not bTransExterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -558,7 +558,7 @@ Public Class DBChecklistGrupo
         Catch ex As Exception
             e = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_GRUPOSSingular")), ex)
             If Not bTransExterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -639,7 +639,7 @@ Public Class DBChecklistGrupo
                 e = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_GRUPOSSingular")), sqlX)
             End If
             If Not bTransExterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -647,7 +647,7 @@ Public Class DBChecklistGrupo
         Catch ex As Exception
             e = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_GRUPOSSingular")), ex)
             If Not bTransExterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -726,7 +726,7 @@ Namespace Checklist
                     ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_GRUPOS_TIPOSSingular")), ex1)
                 End If
                 If Not bTransFromOutside AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -737,7 +737,7 @@ Namespace Checklist
                 'erro de outra natureza
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_GRUPOS_TIPOSSingular")), ex1)
                 If Not bTransFromOutside AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -820,14 +820,14 @@ Namespace Checklist
                     ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_GRUPOS_TIPOSSingular")), ex1)
                 End If
                 If Not bTransFromOutside AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex1 As Exception
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_GRUPOS_TIPOSSingular")), ex1)
                 If Not bTransFromOutside AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If

@@ -549,7 +549,7 @@ Public Class DBChecklistPermissao
                 erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabCHECKLIST_PERMISSOESSingular")), ex)
             End If
             If Not bReusaTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -558,7 +558,7 @@ Public Class DBChecklistPermissao
         Catch ex As Exception
             erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_PERMISSOESSingular")), ex)
             If Not bReusaTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -647,7 +647,7 @@ Public Class DBChecklistPermissao
 
             ' Desfaz a transação se ela foi aberta nesta classe
             If Not bReusaTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -658,7 +658,7 @@ Public Class DBChecklistPermissao
 
             ' Desfaz a transação se ela foi aberta nesta classe
             If Not bReusaTrans AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

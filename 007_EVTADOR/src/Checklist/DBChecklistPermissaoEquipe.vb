@@ -536,7 +536,7 @@ Public Class DBChecklistPermissaoEquipe
 				er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")), ex)
 			End If
 			If Not bSemTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -544,7 +544,7 @@ Public Class DBChecklistPermissaoEquipe
 		Catch ex As Exception
 			er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")), ex)
 			If Not bSemTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -620,14 +620,14 @@ Public Class DBChecklistPermissaoEquipe
 				er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")), ex)
 			End If
 			If Not bSemTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")), ex)
 			If Not bSemTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -628,7 +628,7 @@ Namespace Checklist
           bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), expSql)
         End If
         If Not bTransExterna AndAlso Trans IsNot Nothing Then
-          Trans.Rollback()
+          If Trans.Connection IsNot Nothing Then Trans.Rollback()
           Trans.Dispose()
           Trans = Nothing
         End If
@@ -636,7 +636,7 @@ Namespace Checklist
       Catch exp As System.Exception
         bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), exp)
         If Not bTransExterna AndAlso Trans IsNot Nothing Then
-          Trans.Rollback()
+          If Trans.Connection IsNot Nothing Then Trans.Rollback()
           Trans.Dispose()
           Trans = Nothing
         End If
@@ -714,14 +714,14 @@ Namespace Checklist
         ' Errors are not rethrown here. The connection is released first, and bdE is thrown at the
         ' end.
         If Not bTransExterna AndAlso Trans IsNot Nothing Then
-          Trans.Rollback()
+          If Trans.Connection IsNot Nothing Then Trans.Rollback()
           Trans.Dispose()
           Trans = Nothing
         End If
       Catch exp As Exception
         bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), exp)
         If Not bTransExterna AndAlso Trans IsNot Nothing Then
-          Trans.Rollback()
+          If Trans.Connection IsNot Nothing Then Trans.Rollback()
           Trans.Dispose()
           Trans = Nothing
         End If

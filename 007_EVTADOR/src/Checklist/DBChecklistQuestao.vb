@@ -556,7 +556,7 @@ Nome As String, _
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
 			End If
 			If bTransInterno = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -566,7 +566,7 @@ Nome As String, _
 		Catch ex As Exception
 			exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
 			If bTransInterno = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -640,14 +640,14 @@ Nome As String, _
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
 			End If
 			If bTransInterno = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
 			If bTransInterno = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

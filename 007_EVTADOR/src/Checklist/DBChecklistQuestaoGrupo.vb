@@ -914,7 +914,7 @@ Public Class DBChecklistQuestaoGrupo
 				ExcRet = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")), ex)
 			End If
 			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -924,7 +924,7 @@ Public Class DBChecklistQuestaoGrupo
 		Catch ex As Exception
 			ExcRet = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")), ex)
 			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -1021,14 +1021,14 @@ Public Class DBChecklistQuestaoGrupo
 				ExcRet = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")), ex)
 			End If
 			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			ExcRet = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")), ex)
 			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

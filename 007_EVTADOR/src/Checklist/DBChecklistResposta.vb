@@ -650,7 +650,7 @@ Public Class DBChecklistResposta
             End If
 
             If Not bTransExterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -661,7 +661,7 @@ Public Class DBChecklistResposta
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_RESPOSTASSingular")), exSQL)
 
             If Not bTransExterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -754,7 +754,7 @@ Public Class DBChecklistResposta
             End If
 
             If Not bTransExterna AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -763,7 +763,7 @@ Public Class DBChecklistResposta
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_RESPOSTASSingular")), exSQL)
 
 			If Not bTransExterna AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

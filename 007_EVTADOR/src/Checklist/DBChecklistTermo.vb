@@ -443,7 +443,7 @@ Public Class DBChecklistTermo
 			Else : ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TERMOSSingular")), exSql)
 			End If
 			If Not bTransControl AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -451,7 +451,7 @@ Public Class DBChecklistTermo
 		Catch erro As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TERMOSSingular")), erro)
 			If Not bTransControl AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

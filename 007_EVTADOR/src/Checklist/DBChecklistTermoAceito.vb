@@ -623,7 +623,7 @@ Namespace Checklist
 				End If
 
 				If Not bHouveTransacao AndAlso Trans IsNot Nothing Then
-					Trans.Rollback()
+					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 				End If
@@ -634,7 +634,7 @@ Namespace Checklist
 				appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TERMOS_ACEITOSSingular")), exp)
 
 				If Not bHouveTransacao AndAlso Trans IsNot Nothing Then
-					Trans.Rollback()
+					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 				End If
@@ -714,7 +714,7 @@ PontoSaida:
 				End If
 
 				If Not bHouveTransacao AndAlso Trans IsNot Nothing Then
-					Trans.Rollback()
+					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 				End If
@@ -723,7 +723,7 @@ PontoSaida:
 				appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_TERMOS_ACEITOSSingular")), exp)
 
 				If Not bHouveTransacao AndAlso Trans IsNot Nothing Then
-					Trans.Rollback()
+					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 				End If

@@ -565,7 +565,7 @@ Public Shared Sub Salva(ByRef obj As BOChecklistValorIntervalo, Optional ByVal T
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_VALORES_INTERVALOSSingular")), e)
 		End If
 		If Not WithTrans AndAlso Trans IsNot Nothing Then
-			Trans.Rollback()
+			If Trans.Connection IsNot Nothing Then Trans.Rollback()
 			Trans.Dispose()
 			Trans = Nothing
 		End If
@@ -573,7 +573,7 @@ Public Shared Sub Salva(ByRef obj As BOChecklistValorIntervalo, Optional ByVal T
 	Catch e As Exception
 		ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_VALORES_INTERVALOSSingular")), e)
 		If Not WithTrans AndAlso Trans IsNot Nothing Then
-			Trans.Rollback()
+			If Trans.Connection IsNot Nothing Then Trans.Rollback()
 			Trans.Dispose()
 			Trans = Nothing
 		End If

@@ -572,7 +572,7 @@ Namespace PCR
                 End If
 
                 If Not bInTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -580,7 +580,7 @@ Namespace PCR
             Catch ex As Exception
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPCR_DISPOSITIVOSSingular")), ex)
                 If Not bInTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -659,14 +659,14 @@ Namespace PCR
                     oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPCR_DISPOSITIVOSSingular")), ex)
                 End If
                 If Not bInTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex As Exception
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPCR_DISPOSITIVOSSingular")), ex)
                 If Not bInTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If

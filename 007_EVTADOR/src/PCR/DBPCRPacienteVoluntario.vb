@@ -383,7 +383,7 @@ Public Class DBPCRPacienteVoluntario
                 oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPCR_PACIENTES_VOLUNTARIOSSingular")), ex)
             End If
             If Not RecursiveCall AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -391,7 +391,7 @@ Public Class DBPCRPacienteVoluntario
         Catch ex As Exception
             oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPCR_PACIENTES_VOLUNTARIOSSingular")), ex)
             If Not RecursiveCall AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -462,14 +462,14 @@ Public Class DBPCRPacienteVoluntario
                 oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPCR_PACIENTES_VOLUNTARIOSSingular")), ex)
             End If
             If Not RecursiveCall AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oExcp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPCR_PACIENTES_VOLUNTARIOSSingular")), ex)
             If Not RecursiveCall AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -669,7 +669,7 @@ Public Class DBPCRVoluntario
 				ae = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPCR_VOLUNTARIOSSingular")), sqlex)
 			End If
 			If Not (bTransExterna) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -677,7 +677,7 @@ Public Class DBPCRVoluntario
 		Catch ex As Exception
 			ae = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPCR_VOLUNTARIOSSingular")), ex)
 			If Not (bTransExterna) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -763,14 +763,14 @@ Public Class DBPCRVoluntario
 			End If
 			' Errors are held in ae and thrown only after the connection is released below.
 			If Not (bTransExterna) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			ae = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPCR_VOLUNTARIOSSingular")), ex)
 			If Not (bTransExterna) AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

@@ -562,7 +562,7 @@ Public Class DBSAPHGestaoAcesso
         Catch ex As SqlException
             bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
             If Not TransOk AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -570,7 +570,7 @@ Public Class DBSAPHGestaoAcesso
         Catch ex As Exception
             bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
             If Not TransOk AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -650,7 +650,7 @@ Public Class DBSAPHGestaoAcesso
                        "Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", ex)
             End If
             If Not TransOk AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -658,7 +658,7 @@ Public Class DBSAPHGestaoAcesso
             bvException = New ApplicationException( _
                    "Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", ex)
             If Not TransOk AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -740,7 +740,7 @@ Public Class DBSAPHGestaoAcesso
         Catch ex As SqlException
             bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
             If Not TransOk AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -748,7 +748,7 @@ Public Class DBSAPHGestaoAcesso
         Catch ex As Exception
             bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
             If Not TransOk AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -819,7 +819,7 @@ Public Class DBSAPHGestaoAcesso
         Catch ex As SqlException
             bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
             If Not TransOk AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -827,7 +827,7 @@ Public Class DBSAPHGestaoAcesso
         Catch ex As Exception
             bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
             If Not TransOk AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -465,7 +465,7 @@ Public Class DBSAPHGestaoAutorizacao
 		Catch ex As SqlException
 			appEx = New ApplicationException("Erro durante a gravação em SAPHGestaoAutorizacao. ", ex)
 			If Not bMasterTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -473,7 +473,7 @@ Public Class DBSAPHGestaoAutorizacao
 		Catch ex As Exception
 			appEx = New ApplicationException("Erro durante a gravação em SAPHGestaoAutorizacao. ", ex)
 			If Not bMasterTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -537,14 +537,14 @@ Public Class DBSAPHGestaoAutorizacao
 				appEx = New ApplicationException("Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", ex)
 			End If
 			If Not bMasterTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			appEx = New ApplicationException("Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", ex)
 			If Not bMasterTrans AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If

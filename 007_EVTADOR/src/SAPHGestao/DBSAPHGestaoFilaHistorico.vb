@@ -551,7 +551,7 @@ Namespace SAPHGestao
             Catch DbEx As SqlException
                 oException = New ApplicationException("Erro durante a gravação em SAPHGestaoFilaHistorico. ", DbEx)
                 If Not NewTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
 
@@ -562,7 +562,7 @@ Namespace SAPHGestao
             Catch ex As Exception
                 oException = New ApplicationException("Erro durante a gravação em SAPHGestaoFilaHistorico. ", ex)
                 If Not NewTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
 
@@ -636,7 +636,7 @@ Namespace SAPHGestao
                     oException = New ApplicationException("Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", DbEx)
                 End If
                 If Not NewTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
 
@@ -644,7 +644,7 @@ Namespace SAPHGestao
             Catch ex As Exception
                 oException = New ApplicationException("Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", ex)
                 If Not NewTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
 

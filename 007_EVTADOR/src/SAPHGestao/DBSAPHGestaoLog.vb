@@ -548,7 +548,7 @@ Namespace SAPHGestao
             Catch ex As SqlClient.SqlException
                 oException = New System.ApplicationException("Erro durante a gravação em SAPHGestaoLog. ", ex)
                 If (Not bTransControlada) AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -556,7 +556,7 @@ Namespace SAPHGestao
             Catch ex As System.Exception
                 oException = New System.ApplicationException("Erro durante a gravação em SAPHGestaoLog. ", ex)
                 If (Not bTransControlada) AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -649,14 +649,14 @@ Namespace SAPHGestao
                     oException = New ApplicationException("Erro durante a remoção de registro em SAPHGestaoLogs. ", ex)
                 End If
                 If (Not bTransControlada) AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex As System.Exception
                 oException = New ApplicationException("Erro durante a remoção de registro em SAPHGestaoLogs. ", ex)
                 If (Not bTransControlada) AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If

@@ -506,7 +506,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 				oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), Exc)
 			End If
 			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -515,7 +515,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 		Catch Ex As Exception
 			oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), Ex)
 			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -586,7 +586,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 				oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), exSAP)
 			End If
 			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -594,7 +594,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 		Catch ex As Exception
 			oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), ex)
 			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -662,7 +662,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 				oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), exSAP)
 			End If
 			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -670,7 +670,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 		Catch ex As Exception
 			oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), ex)
 			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
-				Trans.Rollback()
+				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
@@ -960,7 +960,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 		Catch ex As Exception
 			oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabGESTAO_USUARIOS_CIDADESPlural")), ex)
 			If oTran IsNot Nothing Then
-				oTran.Rollback()
+				If oTran.Connection IsNot Nothing Then oTran.Rollback()
 				oTran.Dispose()
 				oTran = Nothing
 			End If
@@ -1047,7 +1047,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 		Catch ex As Exception
 			oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabGESTAO_USUARIOS_CIDADESPlural")), ex)
 			If oTran IsNot Nothing Then
-				oTran.Rollback()
+				If oTran.Connection IsNot Nothing Then oTran.Rollback()
 				oTran.Dispose()
 				oTran = Nothing
 			End If

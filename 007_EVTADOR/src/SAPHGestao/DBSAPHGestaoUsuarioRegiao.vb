@@ -467,7 +467,7 @@ Namespace SAPHGestao
                     oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabGESTAO_USUARIOS_REGIOESSingular")), exSQL)
                 End If
                 If (Not bIsInTransaction) AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -475,7 +475,7 @@ Namespace SAPHGestao
             Catch ex As Exception
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabGESTAO_USUARIOS_REGIOESSingular")), ex)
                 If (Not bIsInTransaction) AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -540,14 +540,14 @@ Namespace SAPHGestao
                     oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_REGIOESSingular")), exSQL)
                 End If
                 If Not bIsInTransaction AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex As Exception
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_REGIOESSingular")), ex)
                 If Not bIsInTransaction AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -608,14 +608,14 @@ Namespace SAPHGestao
                     oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_REGIOESSingular")), exSQL)
                 End If
                 If Not bIsInTransaction AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex As Exception
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_REGIOESSingular")), ex)
                 If Not bIsInTransaction AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -913,7 +913,7 @@ Namespace SAPHGestao
             Catch ex As Exception
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabGESTAO_USUARIOS_REGIOESPlural")), ex)
                 If Not (oTransaction Is Nothing) Then
-                    oTransaction.Rollback()
+                    If oTransaction.Connection IsNot Nothing Then oTransaction.Rollback()
                     oTransaction.Dispose()
                     oTransaction = Nothing
                 End If
@@ -1018,7 +1018,7 @@ Namespace SAPHGestao
             Catch ex As Exception
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabGESTAO_USUARIOS_REGIOESPlural")), ex)
                 If Not (oTransaction Is Nothing) Then
-                    oTransaction.Rollback()
+                    If oTransaction.Connection IsNot Nothing Then oTransaction.Rollback()
                     oTransaction.Dispose()
                     oTransaction = Nothing
                 End If

@@ -493,7 +493,7 @@ Namespace SAPHGestao
                         ex)
                 End If
                 If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -503,7 +503,7 @@ Namespace SAPHGestao
                     String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")), _
                     ex)
                 If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -578,7 +578,7 @@ Fim:
                         ex)
                 End If
                 If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -587,7 +587,7 @@ Fim:
                     String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")), _
                     ex)
                 If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -658,7 +658,7 @@ Fim:
                         ex)
                 End If
                 If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -667,7 +667,7 @@ Fim:
                     String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")), _
                     ex)
                 If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -963,7 +963,7 @@ Fim:
                     ex)
                 ' Trans is still Nothing if BeginTransaction itself failed.
                 If Not Trans Is Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -1064,7 +1064,7 @@ Fim:
                     String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoListaM"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSPlural")), _
                     ex)
                 If Not Trans Is Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If

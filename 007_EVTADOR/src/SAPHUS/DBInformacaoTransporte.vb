@@ -86,7 +86,7 @@ Public Class DBInformacaoTransporte
             End If
             'Rollback e erro geral.
             If Not bTransStarted AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -94,7 +94,7 @@ Public Class DBInformacaoTransporte
             OutError = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTRANSPORTES_INFORMACOESSingular")), ex)
             'Rollback e erro geral.
             If Not bTransStarted AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -159,7 +159,7 @@ Public Class DBInformacaoTransporte
                 OutError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTRANSPORTES_INFORMACOESSingular")), ex)
             End If
             If Not bTransStarted AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -167,7 +167,7 @@ Public Class DBInformacaoTransporte
             OutError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTRANSPORTES_INFORMACOESSingular")), ex)
             'Rollback e erro geral.
             If Not bTransStarted AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

@@ -775,7 +775,7 @@ Namespace SOSDaldaren
                 End If
                 If bTransExterna Then
                 ElseIf Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -786,7 +786,7 @@ Namespace SOSDaldaren
                 ex = New ApplicationException("Erro durante a gravação do soschamado. ", exp)
                 If bTransExterna Then
                 ElseIf Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -877,7 +877,7 @@ Namespace SOSDaldaren
                 End If
                 If bTransExterna Then
                 ElseIf Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -887,7 +887,7 @@ Namespace SOSDaldaren
                 ex = New ApplicationException("Erro durante a remoção do soschamado. ", exp)
                 If bTransExterna Then
                 ElseIf Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If

@@ -128,7 +128,7 @@ Friend Class DBSOSFavoritoCidade
                 oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), "Favorito Cidade"), SQLex)
             End If
             If bAchei = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -136,7 +136,7 @@ Friend Class DBSOSFavoritoCidade
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), "Favorito Cidade"), ex)
             If bAchei = False AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

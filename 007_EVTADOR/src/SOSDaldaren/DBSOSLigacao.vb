@@ -1249,7 +1249,7 @@ Namespace SOSDaldaren
 			Catch ex As SqlException
                 oEx = New ApplicationException("Erro durante a gravação em sos ligação. ", ex)
 				If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-					Trans.Rollback()
+					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 				End If
@@ -1259,7 +1259,7 @@ Namespace SOSDaldaren
 			Catch ex As Exception
                 oEx = New ApplicationException("Erro durante a gravação em sos ligação. ", ex)
 				If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-					Trans.Rollback()
+					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 				End If
@@ -1328,14 +1328,14 @@ Namespace SOSDaldaren
 					oEx = New ApplicationException("Erro durante a remoção de registro em sos ligação. ", ex)
 				End If
 				If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-					Trans.Rollback()
+					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 				End If
 			Catch ex As Exception
 				oEx = New ApplicationException("Erro durante a remoção de registro em sos ligação. ", ex)
 				If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-					Trans.Rollback()
+					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 				End If
@@ -1406,14 +1406,14 @@ Namespace SOSDaldaren
                     oEx = New ApplicationException("Erro durante a remoção de registro em sos ligação. ", ex)
                 End If
                 If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex As Exception
                 oEx = New ApplicationException("Erro durante a remoção de registro em sos ligação. ", ex)
                 If Not bLocalTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If

@@ -1076,7 +1076,7 @@ Public Class DBSOSLigacaoCompletada
         Catch e As SqlException
             objErr = New ApplicationException("Erro durante a gravação em sos ligação. ", e)
             If Not bTransControl AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1084,7 +1084,7 @@ Public Class DBSOSLigacaoCompletada
         Catch e As Exception
             objErr = New ApplicationException("Erro durante a gravação em sos ligação. ", e)
             If Not bTransControl AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -1146,14 +1146,14 @@ Public Class DBSOSLigacaoCompletada
                 objErr = New ApplicationException("Erro durante a remoção de registro em sos ligação. ", e)
             End If
             If Not bTransControl AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch e As Exception
             objErr = New ApplicationException("Erro durante a remoção de registro em sos ligação. ", e)
             If Not bTransControl AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

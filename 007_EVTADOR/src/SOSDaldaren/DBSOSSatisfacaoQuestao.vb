@@ -407,7 +407,7 @@ Public Class DBSOSSatisfacaoQuestao
                 erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabSOS_SATISFACAO_QUESTOESSingular")), ex)
             End If
             If Not TransAberta AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -415,7 +415,7 @@ Public Class DBSOSSatisfacaoQuestao
         Catch ex As Exception
             erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabSOS_SATISFACAO_QUESTOESSingular")), ex)
             If Not TransAberta AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
@@ -487,14 +487,14 @@ Public Class DBSOSSatisfacaoQuestao
                 erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabSOS_SATISFACAO_QUESTOESSingular")), ex)
             End If
             If Not TransAberta AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             erro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabSOS_SATISFACAO_QUESTOESSingular")), ex)
             If Not TransAberta AndAlso Trans IsNot Nothing Then
-                Trans.Rollback()
+                If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If

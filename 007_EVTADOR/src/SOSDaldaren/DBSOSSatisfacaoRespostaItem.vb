@@ -718,7 +718,7 @@ Namespace SOSDaldaren
                 End If
                 oEx = New ApplicationException(Msg, ex)
                 If Not bExternTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -728,7 +728,7 @@ Namespace SOSDaldaren
                     String.Format(Valor("WErroDuranteGravacaoDo"), _
                                   Valor("TabSOS_SATISFACAO_RESPOSTAS_ITENSSingular")), ex)
                 If Not bExternTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -810,7 +810,7 @@ Namespace SOSDaldaren
                                       Valor("TabSOS_SATISFACAO_RESPOSTAS_ITENSSingular")), ex)
                 End If
                 If Not bExternTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -819,7 +819,7 @@ Namespace SOSDaldaren
                     String.Format(Valor("WErroDuranteRemocaoDo"), _
                                   Valor("TabSOS_SATISFACAO_RESPOSTAS_ITENSSingular")), ex)
                 If Not bExternTrans AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If

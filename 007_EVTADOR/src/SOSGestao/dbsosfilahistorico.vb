@@ -452,7 +452,7 @@ Namespace SOSGestao
 				' connection.
 				oEx = New ApplicationException("Erro durante a gravação em SOSFilaHistorico. ", ex)
 				If Not (bExternalTrans) AndAlso Trans IsNot Nothing Then
-					Trans.Rollback()
+					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 				End If
@@ -460,7 +460,7 @@ Namespace SOSGestao
 			Catch ex As Exception
 				oEx = New ApplicationException("Erro durante a gravação em SOSFilaHistorico. ", ex)
 				If Not (bExternalTrans) AndAlso Trans IsNot Nothing Then
-					Trans.Rollback()
+					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 				End If
@@ -534,14 +534,14 @@ Namespace SOSGestao
 					oEx = New ApplicationException("Erro durante a remoção de registro em SosFilaHistorico. ", ex)
 				End If
 				If Not (bExternalTrans) AndAlso Trans IsNot Nothing Then
-					Trans.Rollback()
+					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 				End If
 			Catch ex As Exception
 				oEx = New ApplicationException("Erro durante a remoção de registro em SosFilaHistorico. ", ex)
 				If Not (bExternalTrans) AndAlso Trans IsNot Nothing Then
-					Trans.Rollback()
+					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 				End If

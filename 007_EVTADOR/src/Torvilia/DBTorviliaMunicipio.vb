@@ -517,7 +517,7 @@ Namespace Torvilia
                                  ML.Valor("TabTORVILIA_MUNICIPIOSSingular")), ex)
                 End If
                 If Not bInterno AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -527,7 +527,7 @@ Namespace Torvilia
                              String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                              ML.Valor("TabTORVILIA_MUNICIPIOSSingular")), ex)
                 If Not bInterno AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -617,7 +617,7 @@ Namespace Torvilia
                                 ML.Valor("TabTORVILIA_MUNICIPIOSSingular")), ex)
                 End If
                 If Not bInterno AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
@@ -627,7 +627,7 @@ Namespace Torvilia
                             String.Format(ML.Valor("WErroDuranteRemocaoDa"), _
                             ML.Valor("TabTORVILIA_MUNICIPIOSSingular")), ex)
                 If Not bInterno AndAlso Trans IsNot Nothing Then
-                    Trans.Rollback()
+                    If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If

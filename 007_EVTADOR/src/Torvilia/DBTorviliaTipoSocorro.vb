@@ -508,12 +508,12 @@ Public Class DBTorviliaTipoSocorro
             End If
             ' The rollback runs before Throw. Finally then releases the connection, and only after
             ' that does the exception leave the method.
-            If Not bOuterTrans AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+            If Not bOuterTrans AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             Throw oAppEx
         Catch ex As Exception
             oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                         ML.Valor("TabTORVILIA_TIPOS_SOCORROSingular")), ex)
-            If Not bOuterTrans AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+            If Not bOuterTrans AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             Throw oAppEx
         Finally
             If bInsertMode AndAlso oAppEx IsNot Nothing Then obj._CodTorviliaTipoSocorro = Nothing
@@ -571,11 +571,11 @@ Public Class DBTorviliaTipoSocorro
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                             ML.Valor("TabTORVILIA_TIPOS_SOCORROSingular")), sqlEx)
             End If
-            If Not bOuterTrans AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+            If Not bOuterTrans AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
         Catch ex As Exception
             oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), _
                             ML.Valor("TabTORVILIA_TIPOS_SOCORROSingular")), ex)
-            If Not bOuterTrans AndAlso Trans IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+            If Not bOuterTrans AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
         End Try
         If Not bOuterTrans Then DBControl.ReleaseDBConnection(cnx)
         If Not oAppEx Is Nothing Then Throw oAppEx

@@ -465,6 +465,7 @@ Namespace SAPHGestao
                 If Me.Situacao = Situacao Then
                     Throw New ApplicationException("Dispositivo já se encontra na situação desejada!")
                 Else
+                    Dim codAutorizacaoAnterior As Integer? = Me.CodGestaoAutorizacao
                     Try
                         trans = DBControl.CriaTransacao(eDatabases.Producao)
                         Dim Aut As BOSAPHGestaoAutorizacao = Nothing
@@ -502,6 +503,7 @@ Namespace SAPHGestao
                         ' On any failure both saves are rolled back, and the exception is rethrown
                         ' to the caller.
                         If trans IsNot Nothing Then DBControl.FinalizaTransacao(trans, False)
+                        Me.CodGestaoAutorizacao = codAutorizacaoAnterior
                         Throw
                     End Try
                 End If

@@ -127,6 +127,7 @@ Partial Public Class ct_outrasDespesasDespesa
     <System.Xml.Serialization.XmlElementAttribute(ElementName:="horaInicial")>  _
     Public Property horaInicialString() As String
         Get
+            If Not Me.horaInicialFieldSpecified Then Return Nothing
             Return FormatadorXML.FormatoHora(Me.horaInicial)
         End Get
         Set
@@ -156,6 +157,7 @@ Partial Public Class ct_outrasDespesasDespesa
     <System.Xml.Serialization.XmlElementAttribute(ElementName:="horaFinal")>  _
     Public Property horaFinalString() As String
         Get
+            If Not Me.horaFinalFieldSpecified Then Return Nothing
             Return FormatadorXML.FormatoHora(Me.horaFinal)
         End Get
         Set
@@ -551,6 +553,7 @@ Partial Public Class ct_procedimentoRevisaoProcedimentosRevisao
     <System.Xml.Serialization.XmlElementAttribute(ElementName:="horaInicio")>  _
     Public Property horaInicioString() As String
         Get
+            If Not Me.horaInicioFieldSpecified Then Return Nothing
             Return FormatadorXML.FormatoHora(Me.horaInicio)
         End Get
         Set
@@ -580,6 +583,7 @@ Partial Public Class ct_procedimentoRevisaoProcedimentosRevisao
     <System.Xml.Serialization.XmlElementAttribute(ElementName:="horaFim")>  _
     Public Property horaFimString() As String
         Get
+            If Not Me.horaFimFieldSpecified Then Return Nothing
             Return FormatadorXML.FormatoHora(Me.horaFim)
         End Get
         Set

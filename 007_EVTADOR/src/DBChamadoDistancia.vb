@@ -132,7 +132,7 @@ Public Class DBChamadoDistancia
             End Using
         Catch ex As Exception
             FechaDataReader(oDR)
-            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabCHAMADOS_DISTANCIASPlural")), ex)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabCHAMADOS_DISTANCIAPlural")), ex)
         End Try
 
         If (Trans Is Nothing) Then

@@ -287,7 +287,7 @@ Public Class DBLocalEquipe
                 cn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException( _
-                    String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabLOCAISEQUIPESSingular")), ex)
+                    String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabLOCAIS_EQUIPESSingular")), ex)
             End Try
         Else
             cn = CType(Trans.Connection, SqlClient.SqlConnection)
@@ -325,7 +325,7 @@ Public Class DBLocalEquipe
         Catch ex As Exception
             ' There is no reader to close on this path; the error is kept until the connection
             ' is released.
-            appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabLOCAISEQUIPESSingular")), ex)
+            appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabLOCAIS_EQUIPESSingular")), ex)
         End Try
 
         If Trans Is Nothing Then

@@ -242,7 +242,7 @@ Public Class DBParametroTerceirizada
 			Try
 				oConn = DBControl.GetDBConnection(UseDB)
 			Catch exSQL As Exception
-				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPARAMETROS_TERCEIRIZADASingular")), exSQL)
+				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPARAMETROS_TERCEIRIZADASSingular")), exSQL)
 			End Try
 		Else
 			oConn = Trans.Connection

@@ -326,12 +326,12 @@ Public Class BOAPPLigacao
 
     ''' <summary>
     ''' Blank criteria are skipped, and every criterion that is given must match. The phone is
-    ''' matched as a case-sensitive substring of either phone, so both must be non-Nothing. Name and
-    ''' address are matched case-insensitively through ToUpper.
+    ''' matched as a case-sensitive substring of either phone; a Telefone2 that is Nothing counts as
+    ''' not matching. Name and address are matched case-insensitively through ToUpper.
     ''' </summary>
     Public Function AtendeFiltro(telefone As String, nome As String, endereco As String) As Boolean
-        ' And does not short-circuit, so both Contains calls always run.
-        If Not String.IsNullOrWhiteSpace(telefone) AndAlso (Not Telefone1.Contains(telefone) And Not Telefone2.Contains(telefone)) Then
+        ' AndAlso skips Telefone2 when Telefone1 already matches.
+        If Not String.IsNullOrWhiteSpace(telefone) AndAlso (Not Telefone1.Contains(telefone) AndAlso (Telefone2 Is Nothing OrElse Not Telefone2.Contains(telefone))) Then
             Return False
         End If
         If Not String.IsNullOrWhiteSpace(nome) AndAlso Not Me.Nome.ToUpper.Contains(nome.ToUpper) Then

@@ -94,8 +94,7 @@ Public Class DBChecklistRemocao
 
                 'WHERE / JOIN Implementação especifica da customização
 
-                Dim _Filtro As FiltroChecklistRemocao = Filtro
-                MontaFiltros(_Filtro, sb, oCmd, bWhere)
+                MontaFiltros(Filtro, sb, oCmd, bWhere)
 
 
                 dr = Opcoes.ExecutaDataReader(oCmd, sb.ToString)
@@ -151,8 +150,7 @@ Public Class DBChecklistRemocao
                 'WHERE / JOIN Implementação especifica da customização
 
 
-                Dim _Filtro As FiltroChecklistRemocao = Filtro
-                MontaFiltros(_Filtro, sb, oCmd, bWhere)
+                MontaFiltros(Filtro, sb, oCmd, bWhere)
 
 
                 dt = Opcoes.ExecutaDataAdapter(oCmd, sb.ToString)

@@ -493,7 +493,7 @@ Public Class DBTorviliaBairro
 	Private Shared Sub ParametrosSqlCommand(ByRef oCmd As SqlClient.SqlCommand, obj As BOTorviliaBairro)
 		With oCmd
 			If obj._CodTorviliaBairro IsNot Nothing Then
-				.Parameters.AddWithValue("@COD_TORVILIA_BAIRRO", CInt(obj._CodTorviliaBairro.Value))
+				.Parameters.AddWithValue("@COD_TORVILIA_BAIRRO", obj._CodTorviliaBairro.Value)
 			End If
 			If obj._CodBairro IsNot Nothing Then
 				.Parameters.AddWithValue("@COD_BAIRRO", obj._CodBairro)

@@ -1043,7 +1043,7 @@ Public Class BOPessoa
 				
 				' Each team name is listed on its own line after the message. The surrounding
 				' Catch rethrows the exception unchanged.
-				Throw new ApplicationException(String.Format("A função da pessoa não pode ser alterada devido a esta pessoa ser integrante da(s) Equipe:(s) {0}{1}", Environment.NewLine, vsNomeEquipes.ToString ))
+				Throw new ApplicationException(String.Format("A função da pessoa não pode ser alterada devido a esta pessoa ser integrante da(s) Equipe:(s) {0}{1}", Environment.NewLine, vsNomeEquipes ))
 			end If
 		Catch e As Exception
 			throw

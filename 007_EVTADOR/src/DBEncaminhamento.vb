@@ -1172,7 +1172,6 @@ Public Class DBEncaminhamento
             oCmd.Connection = Conn
             oCmd.Transaction = Trans
             sb = New StringBuilder()
-            Dim oCmd1 = oCmd
             ' A missing COD_ENCAMINHAMENTO means a new record, which is inserted and its key read
             ' back. Otherwise every column of the row with that key is updated.
             If obj._CodEncaminhamento Is Nothing Then
@@ -1255,162 +1254,162 @@ Public Class DBEncaminhamento
                 sb.Append("	,EM_VAGA_ZERO = @EM_VAGA_ZERO ")
                 sb.Append("	,COD_SERVICO = @COD_SERVICO ")
                 sb.Append("WHERE	COD_ENCAMINHAMENTO = @COD_ENCAMINHAMENTO ")
-                oCmd1.Parameters.AddWithValue("@COD_ENCAMINHAMENTO", obj._CodEncaminhamento.Value)
+                oCmd.Parameters.AddWithValue("@COD_ENCAMINHAMENTO", obj._CodEncaminhamento.Value)
             End If
             If Not obj._CodChamado Is Nothing Then
-                oCmd1.Parameters.AddWithValue("@COD_CHAMADO", obj._CodChamado.Value)
+                oCmd.Parameters.AddWithValue("@COD_CHAMADO", obj._CodChamado.Value)
             Else
                 ' For a missing value, a typed parameter set to DBNull is added, so every @name in
                 ' the text always has a parameter.
-                oCmd1.Parameters.Add("@COD_CHAMADO", SqlDbType.Int)
-                oCmd1.Parameters("@COD_CHAMADO").Value = DBNull.Value
+                oCmd.Parameters.Add("@COD_CHAMADO", SqlDbType.Int)
+                oCmd.Parameters("@COD_CHAMADO").Value = DBNull.Value
             End If
             If Not obj._CodHospitalDestino Is Nothing Then
-                oCmd1.Parameters.AddWithValue("@COD_HOSPITAL_DESTINO", obj._CodHospitalDestino.Value)
+                oCmd.Parameters.AddWithValue("@COD_HOSPITAL_DESTINO", obj._CodHospitalDestino.Value)
             Else
-                oCmd1.Parameters.Add("@COD_HOSPITAL_DESTINO", SqlDbType.Int)
-                oCmd1.Parameters("@COD_HOSPITAL_DESTINO").Value = DBNull.Value
+                oCmd.Parameters.Add("@COD_HOSPITAL_DESTINO", SqlDbType.Int)
+                oCmd.Parameters("@COD_HOSPITAL_DESTINO").Value = DBNull.Value
             End If
             If Not obj._CodHospitalOrigem Is Nothing Then
-                oCmd1.Parameters.AddWithValue("@COD_HOSPITAL_ORIGEM", obj._CodHospitalOrigem.Value)
+                oCmd.Parameters.AddWithValue("@COD_HOSPITAL_ORIGEM", obj._CodHospitalOrigem.Value)
             Else
-                oCmd1.Parameters.Add("@COD_HOSPITAL_ORIGEM", SqlDbType.Int)
-                oCmd1.Parameters("@COD_HOSPITAL_ORIGEM").Value = DBNull.Value
+                oCmd.Parameters.Add("@COD_HOSPITAL_ORIGEM", SqlDbType.Int)
+                oCmd.Parameters("@COD_HOSPITAL_ORIGEM").Value = DBNull.Value
             End If
             If Not obj._CodPaciente Is Nothing Then
-                oCmd1.Parameters.AddWithValue("@COD_PACIENTE", obj._CodPaciente.Value)
+                oCmd.Parameters.AddWithValue("@COD_PACIENTE", obj._CodPaciente.Value)
             Else
-                oCmd1.Parameters.Add("@COD_PACIENTE", SqlDbType.Int)
-                oCmd1.Parameters("@COD_PACIENTE").Value = DBNull.Value
+                oCmd.Parameters.Add("@COD_PACIENTE", SqlDbType.Int)
+                oCmd.Parameters("@COD_PACIENTE").Value = DBNull.Value
             End If
             ' An empty string is stored as NULL, and CarregaDR reads NULL back as String.Empty, so
             ' empty and NULL text round-trip to the same value.
             If obj._Consciencia <> String.Empty Then
-                oCmd1.Parameters.AddWithValue("@CONSCIENCIA", obj._Consciencia)
+                oCmd.Parameters.AddWithValue("@CONSCIENCIA", obj._Consciencia)
             Else
-                oCmd1.Parameters.Add("@CONSCIENCIA", Data.SqlDbType.VarChar)
-                oCmd1.Parameters("@CONSCIENCIA").Value = DBNull.Value
+                oCmd.Parameters.Add("@CONSCIENCIA", Data.SqlDbType.VarChar)
+                oCmd.Parameters("@CONSCIENCIA").Value = DBNull.Value
             End If
             If Not obj._DatahoraEvento Is Nothing Then
-                oCmd1.Parameters.AddWithValue("@DATAHORA_EVENTO", obj._DatahoraEvento.Value)
+                oCmd.Parameters.AddWithValue("@DATAHORA_EVENTO", obj._DatahoraEvento.Value)
             Else
-                oCmd1.Parameters.Add("@DATAHORA_EVENTO", SqlDbType.DateTime)
-                oCmd1.Parameters("@DATAHORA_EVENTO").Value = DBNull.Value
+                oCmd.Parameters.Add("@DATAHORA_EVENTO", SqlDbType.DateTime)
+                oCmd.Parameters("@DATAHORA_EVENTO").Value = DBNull.Value
             End If
             If Not obj._DatahoraInclusao Is Nothing Then
-                oCmd1.Parameters.AddWithValue("@DATAHORA_INCLUSAO", obj._DatahoraInclusao.Value)
+                oCmd.Parameters.AddWithValue("@DATAHORA_INCLUSAO", obj._DatahoraInclusao.Value)
             Else
-                oCmd1.Parameters.Add("@DATAHORA_INCLUSAO", SqlDbType.DateTime)
-                oCmd1.Parameters("@DATAHORA_INCLUSAO").Value = DBNull.Value
+                oCmd.Parameters.Add("@DATAHORA_INCLUSAO", SqlDbType.DateTime)
+                oCmd.Parameters("@DATAHORA_INCLUSAO").Value = DBNull.Value
             End If
             If obj._Descricao <> String.Empty Then
-                oCmd1.Parameters.AddWithValue("@DESCRICAO", obj._Descricao)
+                oCmd.Parameters.AddWithValue("@DESCRICAO", obj._Descricao)
             Else
-                oCmd1.Parameters.Add("@DESCRICAO", Data.SqlDbType.VarChar)
-                oCmd1.Parameters("@DESCRICAO").Value = DBNull.Value
+                oCmd.Parameters.Add("@DESCRICAO", Data.SqlDbType.VarChar)
+                oCmd.Parameters("@DESCRICAO").Value = DBNull.Value
             End If
             If obj._Equipe <> String.Empty Then
-                oCmd1.Parameters.AddWithValue("@EQUIPE", obj._Equipe)
+                oCmd.Parameters.AddWithValue("@EQUIPE", obj._Equipe)
             Else
-                oCmd1.Parameters.Add("@EQUIPE", Data.SqlDbType.VarChar)
-                oCmd1.Parameters("@EQUIPE").Value = DBNull.Value
+                oCmd.Parameters.Add("@EQUIPE", Data.SqlDbType.VarChar)
+                oCmd.Parameters("@EQUIPE").Value = DBNull.Value
             End If
             If obj._Evento <> String.Empty Then
-                oCmd1.Parameters.AddWithValue("@EVENTO", obj._Evento)
+                oCmd.Parameters.AddWithValue("@EVENTO", obj._Evento)
             Else
-                oCmd1.Parameters.Add("@EVENTO", Data.SqlDbType.VarChar)
-                oCmd1.Parameters("@EVENTO").Value = DBNull.Value
+                oCmd.Parameters.Add("@EVENTO", Data.SqlDbType.VarChar)
+                oCmd.Parameters("@EVENTO").Value = DBNull.Value
             End If
             If obj._Exposicao <> String.Empty Then
-                oCmd1.Parameters.AddWithValue("@EXPOSICAO", obj._Exposicao)
+                oCmd.Parameters.AddWithValue("@EXPOSICAO", obj._Exposicao)
             Else
-                oCmd1.Parameters.Add("@EXPOSICAO", Data.SqlDbType.VarChar)
-                oCmd1.Parameters("@EXPOSICAO").Value = DBNull.Value
+                oCmd.Parameters.Add("@EXPOSICAO", Data.SqlDbType.VarChar)
+                oCmd.Parameters("@EXPOSICAO").Value = DBNull.Value
             End If
             If Not obj._Idade Is Nothing Then
-                oCmd1.Parameters.AddWithValue("@IDADE", obj._Idade.Value)
+                oCmd.Parameters.AddWithValue("@IDADE", obj._Idade.Value)
             Else
-                oCmd1.Parameters.Add("@IDADE", SqlDbType.Int)
-                oCmd1.Parameters("@IDADE").Value = DBNull.Value
+                oCmd.Parameters.Add("@IDADE", SqlDbType.Int)
+                oCmd.Parameters("@IDADE").Value = DBNull.Value
             End If
             If obj._NomeHospitalDestino <> String.Empty Then
-                oCmd1.Parameters.AddWithValue("@NOME_HOSPITAL_DESTINO", obj._NomeHospitalDestino)
+                oCmd.Parameters.AddWithValue("@NOME_HOSPITAL_DESTINO", obj._NomeHospitalDestino)
             Else
-                oCmd1.Parameters.Add("@NOME_HOSPITAL_DESTINO", Data.SqlDbType.VarChar)
-                oCmd1.Parameters("@NOME_HOSPITAL_DESTINO").Value = DBNull.Value
+                oCmd.Parameters.Add("@NOME_HOSPITAL_DESTINO", Data.SqlDbType.VarChar)
+                oCmd.Parameters("@NOME_HOSPITAL_DESTINO").Value = DBNull.Value
             End If
             If obj._NomePaciente <> String.Empty Then
-                oCmd1.Parameters.AddWithValue("@NOME_PACIENTE", obj._NomePaciente)
+                oCmd.Parameters.AddWithValue("@NOME_PACIENTE", obj._NomePaciente)
             Else
-                oCmd1.Parameters.Add("@NOME_PACIENTE", Data.SqlDbType.VarChar)
-                oCmd1.Parameters("@NOME_PACIENTE").Value = DBNull.Value
+                oCmd.Parameters.Add("@NOME_PACIENTE", Data.SqlDbType.VarChar)
+                oCmd.Parameters("@NOME_PACIENTE").Value = DBNull.Value
             End If
             If obj._Pulso <> String.Empty Then
-                oCmd1.Parameters.AddWithValue("@PULSO", obj._Pulso)
+                oCmd.Parameters.AddWithValue("@PULSO", obj._Pulso)
             Else
-                oCmd1.Parameters.Add("@PULSO", Data.SqlDbType.VarChar)
-                oCmd1.Parameters("@PULSO").Value = DBNull.Value
+                oCmd.Parameters.Add("@PULSO", Data.SqlDbType.VarChar)
+                oCmd.Parameters("@PULSO").Value = DBNull.Value
             End If
             If obj._Sexo <> String.Empty Then
-                oCmd1.Parameters.AddWithValue("@SEXO", obj._Sexo)
+                oCmd.Parameters.AddWithValue("@SEXO", obj._Sexo)
             Else
-                oCmd1.Parameters.Add("@SEXO", Data.SqlDbType.Char)
-                oCmd1.Parameters("@SEXO").Value = DBNull.Value
+                oCmd.Parameters.Add("@SEXO", Data.SqlDbType.Char)
+                oCmd.Parameters("@SEXO").Value = DBNull.Value
             End If
             If obj._TipoEquipe <> String.Empty Then
-                oCmd1.Parameters.AddWithValue("@TIPO_EQUIPE", obj._TipoEquipe)
+                oCmd.Parameters.AddWithValue("@TIPO_EQUIPE", obj._TipoEquipe)
             Else
-                oCmd1.Parameters.Add("@TIPO_EQUIPE", Data.SqlDbType.VarChar)
-                oCmd1.Parameters("@TIPO_EQUIPE").Value = DBNull.Value
+                oCmd.Parameters.Add("@TIPO_EQUIPE", Data.SqlDbType.VarChar)
+                oCmd.Parameters("@TIPO_EQUIPE").Value = DBNull.Value
             End If
             If obj._TsDescricao <> String.Empty Then
-                oCmd1.Parameters.AddWithValue("@TS_DESCRICAO", obj._TsDescricao)
+                oCmd.Parameters.AddWithValue("@TS_DESCRICAO", obj._TsDescricao)
             Else
-                oCmd1.Parameters.Add("@TS_DESCRICAO", Data.SqlDbType.VarChar)
-                oCmd1.Parameters("@TS_DESCRICAO").Value = DBNull.Value
+                oCmd.Parameters.Add("@TS_DESCRICAO", Data.SqlDbType.VarChar)
+                oCmd.Parameters("@TS_DESCRICAO").Value = DBNull.Value
             End If
             If obj._ViasAereas <> String.Empty Then
-                oCmd1.Parameters.AddWithValue("@VIAS_AEREAS", obj._ViasAereas)
+                oCmd.Parameters.AddWithValue("@VIAS_AEREAS", obj._ViasAereas)
             Else
-                oCmd1.Parameters.Add("@VIAS_AEREAS", Data.SqlDbType.VarChar)
-                oCmd1.Parameters("@VIAS_AEREAS").Value = DBNull.Value
+                oCmd.Parameters.Add("@VIAS_AEREAS", Data.SqlDbType.VarChar)
+                oCmd.Parameters("@VIAS_AEREAS").Value = DBNull.Value
             End If
             If obj._Gravidade <> String.Empty Then
-                oCmd1.Parameters.AddWithValue("@GRAVIDADE", obj._Gravidade)
+                oCmd.Parameters.AddWithValue("@GRAVIDADE", obj._Gravidade)
             Else
-                oCmd1.Parameters.Add("@GRAVIDADE", Data.SqlDbType.VarChar)
-                oCmd1.Parameters("@GRAVIDADE").Value = DBNull.Value
+                oCmd.Parameters.Add("@GRAVIDADE", Data.SqlDbType.VarChar)
+                oCmd.Parameters("@GRAVIDADE").Value = DBNull.Value
             End If
             If obj._NomeCentral <> String.Empty Then
-                oCmd1.Parameters.AddWithValue("@NOME_CENTRAL", obj._NomeCentral)
+                oCmd.Parameters.AddWithValue("@NOME_CENTRAL", obj._NomeCentral)
             Else
-                oCmd1.Parameters.Add("@NOME_CENTRAL", Data.SqlDbType.VarChar)
-                oCmd1.Parameters("@NOME_CENTRAL").Value = DBNull.Value
+                oCmd.Parameters.Add("@NOME_CENTRAL", Data.SqlDbType.VarChar)
+                oCmd.Parameters("@NOME_CENTRAL").Value = DBNull.Value
             End If
             If obj._Removido <> String.Empty Then
-                oCmd1.Parameters.AddWithValue("@REMOVIDO", obj._Removido)
+                oCmd.Parameters.AddWithValue("@REMOVIDO", obj._Removido)
             Else
-                oCmd1.Parameters.Add("@REMOVIDO", Data.SqlDbType.VarChar)
-                oCmd1.Parameters("@REMOVIDO").Value = DBNull.Value
+                oCmd.Parameters.Add("@REMOVIDO", Data.SqlDbType.VarChar)
+                oCmd.Parameters("@REMOVIDO").Value = DBNull.Value
             End If
             If Not obj._EmVagaZero Is Nothing Then
-                oCmd1.Parameters.AddWithValue("@EM_VAGA_ZERO", obj._EmVagaZero.Value)
+                oCmd.Parameters.AddWithValue("@EM_VAGA_ZERO", obj._EmVagaZero.Value)
             Else
-                oCmd1.Parameters.Add("@EM_VAGA_ZERO", SqlDbType.Bit)
-                oCmd1.Parameters("@EM_VAGA_ZERO").Value = DBNull.Value
+                oCmd.Parameters.Add("@EM_VAGA_ZERO", SqlDbType.Bit)
+                oCmd.Parameters("@EM_VAGA_ZERO").Value = DBNull.Value
             End If
             If Not obj._CodServico Is Nothing Then
-                oCmd1.Parameters.AddWithValue("@COD_SERVICO", obj._CodServico.Value)
+                oCmd.Parameters.AddWithValue("@COD_SERVICO", obj._CodServico.Value)
             Else
-                oCmd1.Parameters.Add("@COD_SERVICO", SqlDbType.Int)
-                oCmd1.Parameters("@COD_SERVICO").Value = DBNull.Value
+                oCmd.Parameters.Add("@COD_SERVICO", SqlDbType.Int)
+                oCmd.Parameters("@COD_SERVICO").Value = DBNull.Value
             End If
-            oCmd1.CommandText = sb.ToString()
+            oCmd.CommandText = sb.ToString()
 
             ' Zero rows affected means no row with this COD_ENCAMINHAMENTO exists for the UPDATE.
             ' The error is kept in retval and Exit Try skips the key read and the commit. It is
             ' thrown after Finally has released the connection.
-            If oCmd1.ExecuteNonQuery() = 0 Then
+            If oCmd.ExecuteNonQuery() = 0 Then
                 ' Nenhum registro foi atualizado/inserido
                 retval = New ApplicationException("Este Encaminhamento foi alterado recentemente por outro usuário. Por favor atualize esta informação e tente novamente.")
                 If Not bInternal Then
@@ -1420,7 +1419,6 @@ Public Class DBEncaminhamento
                 End If
                 Exit Try
             End If
-            oCmd1 = Nothing
             If bInsert Then
                 oCmd.Parameters.Clear()
                 ' @@IDENTITY is read on the same connection and inside the same transaction, right

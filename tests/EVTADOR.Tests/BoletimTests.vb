@@ -16,7 +16,7 @@ Public Class BoletimTests
     Public Sub PedidoDoBoletimMarcaEmailECopiaUmaVezSo()
         Banco.Inicializa()
         Dim oPaciente As BOPaciente = NovoPaciente("Paciente Boletim")
-        ' The team that asked for the report (teams are the job of their own area).
+        ' The team that asked for the report.
         DBControl.ExecuteSQL("INSERT INTO EQUIPES (NOME, SITUACAO) VALUES ('Equipe Boletim " & oPaciente.CodPaciente.Value & "', 3)", eDatabases.Producao)
         Dim nEquipe As Integer = CInt(DBControl.CarregaDT("SELECT COD_EQUIPE FROM EQUIPES WHERE NOME = 'Equipe Boletim " & oPaciente.CodPaciente.Value & "'", Nothing).Rows(0)(0))
         Dim oPedido As New BOImpressaoBoletim With {.CodPaciente = oPaciente.CodPaciente, .CodEquipeSolicitacao = nEquipe, .Assinatura = New Byte() {137, 80, 78, 71},

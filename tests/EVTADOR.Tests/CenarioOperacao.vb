@@ -30,7 +30,7 @@ Public Class CenarioOperacao
         c.Servico = New BOServicoApoio With {.Nome = prefixo & " Serviço", .Ativo = True, .MotivosChPermitidos = "1,1,1,1", .CodBairro = c.Bairro.CodBairro, .Endereco = "Rua do Serviço", .Numeral = "1", .Telefone = "8130000000"}
         c.Servico.Salva()
 
-        ' The person behind the operator (the staff registry and its roster rules are not this area's).
+        ' The person behind the operator.
         Dim codPessoa As Integer
         Using oCmd As New SqlCommand("INSERT INTO PESSOAS (NOME, COD_CENTRAL, ATIVO) VALUES (@NOME, @COD_CENTRAL, 1) SELECT @@IDENTITY", DBControl.GetDBConnection(eDatabases.Producao))
             oCmd.Parameters.AddWithValue("@NOME", prefixo & " Operador")

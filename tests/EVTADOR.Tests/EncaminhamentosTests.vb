@@ -54,7 +54,7 @@ Public Class EncaminhamentosTests
         Assert.Equal("VagaZero Regulação", oVagaZero("SERVICOAPOIO"))
     End Sub
 
-    ''' <summary>Inserts a row of another area's table (calls, patients, decisions) and gives its new code.</summary>
+    ''' <summary>Inserts a row by SQL into a table (calls, patients, decisions) and gives its new code.</summary>
     Friend Shared Function Insere(Tabela As String, Chave As String, Colunas As String, Valores As String) As Integer
         DBControl.ExecuteSQL($"INSERT INTO {Tabela} ({Colunas}) VALUES ({Valores})")
         Return CInt(DBControl.CarregaDT($"SELECT MAX({Chave}) FROM {Tabela}", Nothing).Rows(0)(0))

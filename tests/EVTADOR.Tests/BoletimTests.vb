@@ -20,7 +20,7 @@ Public Class BoletimTests
         DBControl.ExecuteSQL("INSERT INTO EQUIPES (NOME, SITUACAO) VALUES ('Equipe Boletim " & oPaciente.CodPaciente.Value & "', 3)", eDatabases.Producao)
         Dim nEquipe As Integer = CInt(DBControl.CarregaDT("SELECT COD_EQUIPE FROM EQUIPES WHERE NOME = 'Equipe Boletim " & oPaciente.CodPaciente.Value & "'", Nothing).Rows(0)(0))
         Dim oPedido As New BOImpressaoBoletim With {.CodPaciente = oPaciente.CodPaciente, .CodEquipeSolicitacao = nEquipe, .Assinatura = New Byte() {137, 80, 78, 71},
-            .DatahoraSolicitacao = Now, .Documento = "4040", .Responsavel = "Filha Boletim", .TipoPessoa = 2, .SolicitacaoEmail = True, .SolicitacaoCopiaFisica = True,
+            .DatahoraSolicitacao = Now, .Documento = "4040", .Responsavel = "Filha Boletim", .TipoPessoa = SAPHPBO.Enumeradores.BoletimAPH.ImpressaoBoletim.eTipoPessoa.ResponsavelPaciente, .SolicitacaoEmail = True, .SolicitacaoCopiaFisica = True,
             .SolicitacaoDownload = False, .DestinatarioEmail = "familia@boletim.example"}
         oPedido.Salva()
         Dim oLido As New BOImpressaoBoletim

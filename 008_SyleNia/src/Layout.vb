@@ -159,7 +159,7 @@ Public Class TComboBox
     ''' case-sensitively. Otherwise validation is cancelled so focus stays, and the text is cleared
     ''' so the next attempt passes with empty text.
     ''' </summary>
-    Private Sub WComboBox_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Validating
+    Private Sub TComboBox_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Validating
         If Text <> String.Empty Then
             Dim ComboItem As ListItem
 

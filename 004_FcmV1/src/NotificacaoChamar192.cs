@@ -31,7 +31,7 @@ namespace FcmV1
             try
             {
                 // Bundled into one JSON string because FCM data values must be strings.
-                var serializedJson = new { CodConversaMensagem, HorarioRegistro, Mensagem, Tstamp };
+                var conteudo = new { CodConversaMensagem, HorarioRegistro, Mensagem, Tstamp };
 
                 var message = new Message
                 {
@@ -42,7 +42,7 @@ namespace FcmV1
                     },
                     Data = new Dictionary<string, string>
                     { 
-                        { "serializedJson", JsonConvert.SerializeObject(serializedJson) } 
+                        { "serializedJson", JsonConvert.SerializeObject(conteudo) } 
                     },
                     Token = RegistrationId,
                     Android = new AndroidConfig()

@@ -13,8 +13,7 @@ Public Class BOAlertasCercaStatus
         oList.Items.Add(New ListItem(ML.Valor("eAlertasCercaStatus_Aberto"), CType(CInt(eAlertaCercaStatus.Aberto), String)))
         oList.Items.Add(New ListItem(ML.Valor("eAlertasCercaStatus_Finalizado"), CType(CInt(eAlertaCercaStatus.Finalizado), String)))
         oList.Items.Add(New ListItem(ML.Valor("eAlertasCercaStatus_Encerrado"), CType(CInt(eAlertaCercaStatus.Encerrado), String)))
-        ' Unlike the items above, this value is a literal rather than read from the enum.
-        oList.Items.Add(New ListItem(ML.Valor("eAlertasCercaStatus_Anomalia"), CType(99, String)))
+        oList.Items.Add(New ListItem(ML.Valor("eAlertasCercaStatus_Anomalia"), CType(CInt(eAlertaCercaStatus.Anomalia), String)))
 
     End Sub
 

@@ -1411,7 +1411,7 @@ Public Class BODecisao
                                          Nothing,
                                          oDecisao,
                                          oUsuario.CodUsuario.Value,
-                                         CType(1, eOrigensEventos),
+                                         eOrigensEventos.SAPHCliente,
                                          Nothing,
                                          Nothing,
                                          False,

@@ -7,7 +7,7 @@ Namespace APP192
 Public Class BOAPPLigacao
 
     ''' <summary>
-    ''' RemoveLigacoesNaoUtilizadas repeats this 30 as a literal, so change both together.
+    ''' RemoveLigacoesNaoUtilizadas removes the calls inserted longer ago than this.
     ''' </summary>
     Public Const TEMPO_DE_VIDA_MINUTOS As Integer = 30
 
@@ -414,7 +414,7 @@ Public Class BOAPPLigacao
 
     Public Overloads Shared Sub RemoveLigacoesNaoUtilizadas(Optional ByVal Trans As Object = Nothing)
         ' Deletes calls whose insertion time is up to 30 minutes before BOMisc.DataHoraAtual().
-        DBAPPLigacao.Remove(New FiltroAppLigacao With {.DataHoraInsercaoF = BOMisc.DataHoraAtual().AddMinutes(-1 * 30)}, Trans)
+        DBAPPLigacao.Remove(New FiltroAppLigacao With {.DataHoraInsercaoF = BOMisc.DataHoraAtual().AddMinutes(-1 * TEMPO_DE_VIDA_MINUTOS)}, Trans)
     End Sub
 End Class
 End Namespace

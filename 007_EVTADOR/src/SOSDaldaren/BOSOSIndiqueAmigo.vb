@@ -4,7 +4,7 @@ Imports SyleNia.WOUtils
 Namespace SOSDaldaren
 Public Class BOSOSIndiqueAmigo
     ''' <summary>
-    ''' Remove refuses the record whose code is 1, the same value as this constant.
+    ''' Remove refuses the record with this code.
     ''' </summary>
     Public Const COD_UNICO As Integer = 1
 
@@ -105,7 +105,7 @@ Public Class BOSOSIndiqueAmigo
         End If
 
         ' Code 1 is never removable, whatever Trans is passed.
-        If _CodIndiqueAmigo = 1 Then
+        If _CodIndiqueAmigo = COD_UNICO Then
             Throw New ApplicationException("Esta questao não pode ser removida.")
         End If
 

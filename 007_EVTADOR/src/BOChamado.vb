@@ -162,7 +162,7 @@ Public Class BOChamado
             ' Copying is allowed when Motivo is 2, matching the transport wording of the message,
             ' or when Situacao is 5. A missing Motivo counts as 0 and a missing Situacao counts as
             ' 1, so a model with neither value set is refused.
-            If chamadoModelo.Motivo.GetValueOrDefault(0) <> 2 AndAlso chamadoModelo.Situacao.GetValueOrDefault(1) <> 5 Then
+            If chamadoModelo.Motivo.GetValueOrDefault(0) <> eMotivo.Transporte AndAlso chamadoModelo.Situacao.GetValueOrDefault(1) <> eSituacaoChamado.Encerrado Then
                 resposta = New EVTADOR.SuporteOperacoes.Abertura.ChamadoAberturaResposta With {
                     .Sucesso = False,
                     .Mensagens = New List(Of EVTADOR.SuporteOperacoes.RegraMensagemValidacao) From {
@@ -885,7 +885,7 @@ Public Class BOChamado
                 ' was forwarded. The transaction is committed even when the call was not found, in
                 ' which case the result is False.
                 For Each oPaciente As BOPaciente In aPaciente
-                    If oPaciente.Situacao.GetValueOrDefault(0) <> 3 Then
+                    If oPaciente.Situacao.GetValueOrDefault(0) <> eSituacaoPaciente.Finalizado Then
                         If oPaciente.DecisaoEncaminharParaEnfermagem(CodUsuario, Trans) Then
                             bRetorno = True
                         End If
@@ -937,7 +937,7 @@ Public Class BOChamado
                 Dim lstPacientes As New List(Of BOPaciente)(BOPaciente.CarregaArray(oFiltroPaciente, , Trans))
 
                 For Each p As BOPaciente In lstPacientes
-                    If p.Situacao.GetValueOrDefault(0) <> 3 Then
+                    If p.Situacao.GetValueOrDefault(0) <> eSituacaoPaciente.Finalizado Then
                         vPendente = False
                         Exit For
                     End If
@@ -1061,7 +1061,7 @@ Public Class BOChamado
         ' A Motivo of 0 or no Motivo is raised to 1 when a patient is added. The call is reloaded
         ' after the save so this instance takes the stored Motivo and the new Tstamp, keeping a
         ' later Salva on Me in step with the row.
-        If (Me.Motivo.GetValueOrDefault(0) = 0) Then
+        If (Me.Motivo.GetValueOrDefault(0) = eMotivo.Socorro) Then
             Dim cAtualizado As New EVTADOR.BOChamado
 
             cAtualizado.Carrega(CodChamado, trans)
@@ -1108,7 +1108,7 @@ Public Class BOChamado
         ' Motivo must have a value. Only a Motivo 2 call marked Ciclico 2 is swapped back, and it
         ' is then marked Ciclico 1. Both CodOrigem and CodDestino must be set, because they are
         ' converted to Integer.
-        If Me.Motivo.Value = 2 Then
+        If Me.Motivo.Value = eMotivo.Transporte Then
             If Me.Ciclico.HasValue AndAlso Me.Ciclico = 2 Then
                 Dim codOrig As Integer = Me.CodOrigem
                 Dim codDest As Integer = Me.CodDestino
@@ -1336,7 +1336,7 @@ Public Class BOChamado
     Public Sub SinalizaRegulacaoEmAndamento(usuario As BOUsuario)
         ' The regulation step applies only when Situacao is 1 or Motivo is 2. Both must have
         ' values, because .Value is read directly.
-        If (Me.Situacao.Value = 1) Or (Me.Motivo.Value = 2) Then
+        If (Me.Situacao.Value = eSituacaoChamado.Aguardando) Or (Me.Motivo.Value = eMotivo.Transporte) Then
             Dim trans As Object = Nothing
 
             Try
@@ -1345,8 +1345,8 @@ Public Class BOChamado
                 ' Only a Situacao of 1 is moved to 2. The call is then reloaded so the Andamento
                 ' below copies the stored situation. A transport call in any other situation keeps
                 ' its situation, and only its Andamento is refreshed.
-                If (Me.Situacao.GetValueOrDefault(2) = 1) Then
-                    Me.Situacao = 2 ' em missão (no chamado)
+                If (Me.Situacao.GetValueOrDefault(2) = eSituacaoChamado.Aguardando) Then
+                    Me.Situacao = eSituacaoChamado.Regulacao ' em missão (no chamado)
 
                     Me.Salva(trans)
                     Me.Carrega(Me.CodChamado.Value, trans)
@@ -1358,10 +1358,10 @@ Public Class BOChamado
                 andAtual.Situacao = Me.Situacao.Value
                 andAtual.Medico = usuario.Pessoa.Nome
 
-                If (Me.Motivo.Value = 2) Then ' está em ciclico
+                If (Me.Motivo.Value = eMotivo.Transporte) Then ' está em ciclico
                     ' For a cyclic call in situation 8, the progress text is taken from the
                     ' origin's Retornar value instead of the situation name.
-                    If (Me.Situacao.Value = 8) Then
+                    If (Me.Situacao.Value = eSituacaoChamado.FaltandoSegunda) Then
                         andAtual.SituacaoStr = EVTADOR.BOLocalEnumRetorno.Valor2Texto(Integer.Parse(Me.Origem.Retornar.Value))
                     End If
                 End If
@@ -1436,7 +1436,7 @@ Public Class BOChamado
             Try
                 dados.Origem.CodChamado = dados.Chamado.CodChamado
                 If Not dados.Origem.LeitoConfirmado.HasValue Then dados.Origem.LeitoConfirmado = False
-                If Not dados.Origem.Retornar.HasValue Then dados.Origem.Retornar = 0
+                If Not dados.Origem.Retornar.HasValue Then dados.Origem.Retornar = elocalRetorno.SemRetorno
                 If Not dados.Origem.EquipesReservadas.HasValue Then dados.Origem.EquipesReservadas = False
                 If Not dados.Origem.Reagendavel.HasValue Then dados.Origem.Reagendavel = False
                 dados.Origem.Salva(trans, False)
@@ -1453,7 +1453,7 @@ Public Class BOChamado
                 If dados.Destino IsNot Nothing Then
                     dados.Destino.CodChamado = dados.Chamado.CodChamado
                     If Not dados.Destino.LeitoConfirmado.HasValue Then dados.Destino.LeitoConfirmado = False
-                    If Not dados.Destino.Retornar.HasValue Then dados.Destino.Retornar = 0
+                    If Not dados.Destino.Retornar.HasValue Then dados.Destino.Retornar = elocalRetorno.SemRetorno
                     If Not dados.Destino.EquipesReservadas.HasValue Then dados.Destino.EquipesReservadas = False
                     If Not dados.Destino.Reagendavel.HasValue Then dados.Destino.Reagendavel = False
                     dados.Destino.Salva(trans, True)
@@ -1908,7 +1908,7 @@ Public Class BOChamado
                 regLocal.SetInfoGPS(Nothing)
                 regLocal.DatahoraPrevista = Nothing
                 regLocal.Apresentar = Nothing
-                regLocal.Retornar = 0
+                regLocal.Retornar = elocalRetorno.SemRetorno
                 regLocal.CurrentDB = eDatabases.Producao
                 regLocal.CodLocal = Nothing
                 regLocal.CodChamado = Nothing

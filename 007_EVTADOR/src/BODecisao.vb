@@ -1227,13 +1227,13 @@ Public Class BODecisao
                 ' the first decision not having Decisao 10, or from any row whose DECISAO is not
                 ' 10.
                 If oChamado.Carrega(CodChamado, Trans, Nothing) AndAlso
-                    (oChamado.Motivo.Value = 2 Or oChamado.Motivo.Value = 3) Then
+                    (oChamado.Motivo.Value = eMotivo.Transporte Or oChamado.Motivo.Value = eMotivo.OutrosEventos) Then
                     bRet = True
-                ElseIf oDecisao.TipoDecisao.Value = 2 And Not oDecisao.Decisao.Value = 10 Then
+                ElseIf oDecisao.TipoDecisao.Value = eTipoDecisao.Segunda And Not oDecisao.Decisao.Value = eDecisoes.MantemRegulacao Then
                     bRet = True
                 Else
                     For Each row As DataRow In dt.Rows
-                        If CInt(row("DECISAO")) <> 10 Then
+                        If CInt(row("DECISAO")) <> eDecisoes.MantemRegulacao Then
                             bRet = True
                         End If
                     Next
@@ -1241,7 +1241,7 @@ Public Class BODecisao
             Else
                 ' With no such decision, only call Motivo 2 or 3 gives True.
                 If oChamado.Carrega(CodChamado, Trans, Nothing) Then
-                    If oChamado.Motivo.Value = 2 Or oChamado.Motivo.Value = 3 Then
+                    If oChamado.Motivo.Value = eMotivo.Transporte Or oChamado.Motivo.Value = eMotivo.OutrosEventos Then
                         bRet = True
                     End If
                 End If
@@ -1252,15 +1252,15 @@ Public Class BODecisao
             oFiltro.UltimaDecisao = True
             dt = CarregaDT(oFiltro, Trans:=Trans)
             If dt.Rows.Count > 0 AndAlso oDecisao.Carrega(CInt(dt.Rows(0)("cod_decisao")), Trans, Nothing) Then
-                If oDecisao.TipoDecisao.Value = 2 And oDecisao.Decisao.Value = 10 Then
+                If oDecisao.TipoDecisao.Value = eTipoDecisao.Segunda And oDecisao.Decisao.Value = eDecisoes.MantemRegulacao Then
                     ' In that case Motivo 2 makes the incident-local conduct decide: TipoConduta 1
                     ' gives False and anything else gives True. Without an incident local, or when
                     ' it fails to load, the earlier result stands. Any other Motivo gives False.
-                    If oChamado.Carrega(CodChamado, Trans, Nothing) AndAlso oChamado.Motivo.Value = 2 Then
+                    If oChamado.Carrega(CodChamado, Trans, Nothing) AndAlso oChamado.Motivo.Value = eMotivo.Transporte Then
                         If oDecisao.CodIncidenteLocal.HasValue Then
                             Dim oIncidenteLocal As New BOIncidenteLocal
                             If oIncidenteLocal.Carrega(oDecisao.CodIncidenteLocal.Value, Trans) Then
-                                If oIncidenteLocal.TipoConduta.HasValue AndAlso oDecisao.IncidenteLocal.TipoConduta.Value = 1 Then
+                                If oIncidenteLocal.TipoConduta.HasValue AndAlso oDecisao.IncidenteLocal.TipoConduta.Value = eIncidenteLocais.CancelaMissao Then
                                     bRet = False
                                 Else
                                     bRet = True
@@ -1275,10 +1275,10 @@ Public Class BODecisao
 
             ' Last step, overriding everything above: on a Motivo 2 call whose origin local has
             ' Retornar 1 or 2, the result is always False.
-            If oChamado.Carrega(CodChamado, Trans, Nothing) AndAlso oChamado.Motivo.Value = 2 Then
+            If oChamado.Carrega(CodChamado, Trans, Nothing) AndAlso oChamado.Motivo.Value = eMotivo.Transporte Then
                 Dim oLocal As New BOLocal
                 If oLocal.Carrega(oChamado.CodOrigem.Value, Trans, Nothing) Then
-                    If oLocal.Retornar.HasValue AndAlso (oLocal.Retornar.Value = 1 Or oLocal.Retornar.Value = 2) Then
+                    If oLocal.Retornar.HasValue AndAlso (oLocal.Retornar.Value = elocalRetorno.Previsto Or oLocal.Retornar.Value = elocalRetorno.Solicitado) Then
                         bRet = False
                     End If
                 End If
@@ -2280,7 +2280,7 @@ Public Class BODecisao
                                          OndeParametroGenTransporte)
         VerificaRegOuFluxoAutomatica = oRegrasRegAut.CumpriuRegras
         ' Only flow 3 sets CodMotivoManterRegulacao.
-        If oRegrasRegAut.CumpriuRegras AndAlso servicoFluxo = 3 Then
+        If oRegrasRegAut.CumpriuRegras AndAlso servicoFluxo = eServicoFluxo.RegulacaoAutomatica Then
 
             CodMotivoManterRegulacao = oRegrasRegAut.CodMotivoManterReg
             Gravidade = oRegrasRegAut.Gravidade
@@ -2288,7 +2288,7 @@ Public Class BODecisao
             ' For Motivo 0 or 1 the DiagPrimeiraDecisao bit picks TS over CID10. For Motivo 2 the
             ' DiagTransportes bit decides, and the transport fields are also filled. Other Motivo
             ' values only set Gravidade.
-            If motivo = 0 OrElse motivo = 1 Then
+            If motivo = eMotivo.Socorro OrElse motivo = eMotivo.SocorroMultiplo Then
 
 
                 If OndeParametroGenCid10 Then
@@ -2297,7 +2297,7 @@ Public Class BODecisao
                     CodCid10 = oRegrasRegAut.CodCid10
                 End If
 
-            ElseIf motivo = 2 Then
+            ElseIf motivo = eMotivo.Transporte Then
 
                 If OndeParametroGenTransporte Then
                     CodTs = oRegrasRegAut.CodTs
@@ -2310,10 +2310,10 @@ Public Class BODecisao
 
             End If
 
-        ElseIf servicoFluxo = 2 Then
+        ElseIf servicoFluxo = eServicoFluxo.FluxoAutomatico Then
             Gravidade = oRegrasRegAut.Gravidade
 
-            If motivo = 0 OrElse motivo = 1 Then
+            If motivo = eMotivo.Socorro OrElse motivo = eMotivo.SocorroMultiplo Then
 
 
                 If OndeParametroGenCid10 Then
@@ -2322,7 +2322,7 @@ Public Class BODecisao
                     CodCid10 = oRegrasRegAut.CodCid10
                 End If
 
-            ElseIf motivo = 2 Then
+            ElseIf motivo = eMotivo.Transporte Then
 
                 If OndeParametroGenTransporte Then
                     CodTs = oRegrasRegAut.CodTs

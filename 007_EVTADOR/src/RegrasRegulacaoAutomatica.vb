@@ -124,7 +124,7 @@ Public Class RegrasRegulacaoAutomatica
 
         ' Motivo 0 or 1 checks the diagnosis only. With diagnosticoPrimeira set it requires a TS
         ' code, otherwise a CID-10 code, never both.
-        If motivo = 0 Or motivo = 1 Then
+        If motivo = eMotivo.Socorro Or motivo = eMotivo.SocorroMultiplo Then
             If diagnosticoPrimeira Then
                 If fCausador.CodTS.HasValue Then
                     CodTs = fCausador.CodTS
@@ -143,7 +143,7 @@ Public Class RegrasRegulacaoAutomatica
                 End If
             End If
 
-        ElseIf motivo = 2 Then
+        ElseIf motivo = eMotivo.Transporte Then
             If diagnosticoTransporte Then
                 If fCausador.CodTS.HasValue Then
                     CodTs = fCausador.CodTS

@@ -407,10 +407,10 @@ Public Class BOAlertaCerca
         Get
             If Me._Status Is Nothing Then Return True
             Select Case Me._Status
-                Case 0 : Return True
-                Case 1 : Return False
-                Case 2 : Return False
-                Case 99 : Return False
+                Case eAlertaCercaStatus.Aberto : Return True
+                Case eAlertaCercaStatus.Finalizado : Return False
+                Case eAlertaCercaStatus.Encerrado : Return False
+                Case eAlertaCercaStatus.Anomalia : Return False
                 Case Else : Return True
             End Select
         End Get
@@ -498,7 +498,7 @@ Public Class BOAlertaCerca
             Call BOAlertaCercaComentario.CriaComentario(CodAc.Value, CodUsuario.Value, Comentario, eDatabases.Producao, oTrans)
             ' Status 2 makes Ativo return False. It is set before Salva so the save writes it. It
             ' stays 2 in memory even if the save or commit throws.
-            Me.Status = 2
+            Me.Status = eAlertaCercaStatus.Encerrado
             Me.Salva(oTrans)
             oTrans.Commit()
             oTrans.Dispose()

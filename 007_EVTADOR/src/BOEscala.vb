@@ -565,7 +565,7 @@ Public Class BOEscala
     Public Function NumeroAlocacoesSemTreinamento() As Integer
         Dim nRet As Integer = 0
         For Each aloc In Alocacoes
-            If aloc.Value.CodEscalaAbreviatura = -4 Then
+            If aloc.Value.CodEscalaAbreviatura = eAbreviaturas.Treinamento Then
                 Continue For
             End If
             nRet += 1
@@ -597,7 +597,7 @@ Public Class BOEscala
 
         ' Boolean.Parse accepts only "True" or "False", in any case, and throws on any other
         ' text.
-        If theAlocacaoToCheck.Turno.CodEscalaAbreviatura = -2 Then
+        If theAlocacaoToCheck.Turno.CodEscalaAbreviatura = eAbreviaturas.Base Then
             If Boolean.Parse(thePessoa._theDicionario("PERMITE_SUPERVISAO")) = False Then
                 Return ResultadoTesteDeAlocacao.NãoPodeFazerSupervisãoBase
             End If

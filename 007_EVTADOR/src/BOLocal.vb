@@ -1211,7 +1211,7 @@ Public Class BOLocal
             End If
 
             '2. atualiza situação do chamado
-            If Me.Retornar = 4 AndAlso Not Chamado Is Nothing AndAlso Chamado.Situacao = eSituacaoChamado.Encerrado Then
+            If Me.Retornar = elocalRetorno.Cancelado AndAlso Not Chamado Is Nothing AndAlso Chamado.Situacao = eSituacaoChamado.Encerrado Then
 
 
                 '2.3. Verifica decisao Normal antes do fecha chamado

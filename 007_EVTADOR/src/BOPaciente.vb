@@ -795,7 +795,7 @@ Public Class BOPaciente
             Dim origPaciente As BODecisao = Nothing
             ' The newest decision whose Decisao is not 5 supplies Gravidade and CodLocal. Reading
             ' .Value here requires every loaded decision to have Decisao and Datahora set.
-            Dim pac As List(Of BODecisao) = lDecisoes.Where(Function(x) x.Decisao.Value <> 5).OrderByDescending(Function(z) z.Datahora.Value).ToList
+            Dim pac As List(Of BODecisao) = lDecisoes.Where(Function(x) x.Decisao.Value <> eDecisoes.NaoAtribuida).OrderByDescending(Function(z) z.Datahora.Value).ToList
             If pac.Count > 0 Then
                 origPaciente = pac.First
             End If

@@ -336,7 +336,7 @@ Public Class BOUsuario
   End Function
   Friend Shared Function EhUnidadeDeSaude(codUsuario As Integer?) As Boolean
     If codUsuario.HasValue Then
-      If codUsuario = -4 Then Return True
+      If codUsuario = SAPHPBO.Enumeradores.eUsuariosEspeciais.SAPHUSAPI Then Return True
       If BOHospital.CarregaArray(New FiltroHospital With {.CodUsuario = codUsuario}, 1).Count > 0 Then Return True
     End If
     Return False

@@ -132,7 +132,7 @@ Public Class BOContaApropriacao
     Public Sub Remove(ByVal oLog As BOLogInfo, Optional ByVal Trans As Object = Nothing)
         ' Only a period with Situacao 1 can be removed. This check runs before the saved-record
         ' checks, so the state message takes precedence.
-        If Not _Situacao.HasValue OrElse _Situacao.Value <> 1 Then
+        If Not _Situacao.HasValue OrElse _Situacao.Value <> eSituacaoApropriacao.Aberto Then
             Throw New ApplicationException("Esta apropriação ainda não está aberta e portanto não poder ser removida.")
         End If
 

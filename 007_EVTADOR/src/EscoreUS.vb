@@ -76,7 +76,7 @@ Public Class EscoreUS
         ' OrderByDescending reads Datahora.Value, so any loaded assessment without a date throws
         ' InvalidOperationException.
         For Each avaliacao In BOAvaliacao.CarregaArray(New FiltroAvaliacao() With {
-                                                           .Tipo = 3,
+                                                           .Tipo = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.SinaisVitais,
                                                            .CodPaciente = CodPaciente}, Nothing, Nothing, eDatabases.Producao).OrderByDescending(Function(x) x.Datahora.Value)
             ' Each assessment runs its own item query, so the number of queries grows with the
             ' number of assessments.
@@ -109,7 +109,7 @@ Public Class EscoreUS
         ' A second pass adds one row for each assessment that has the description answer. Its
         ' measurement columns stay DBNull.
         For Each avaliacao In BOAvaliacao.CarregaArray(New FiltroAvaliacao() With {
-                                                           .Tipo = 1,
+                                                           .Tipo = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.Inicial,
                                                            .CodPaciente = CodPaciente}, Nothing, Nothing, eDatabases.Producao).OrderByDescending(Function(x) x.Datahora.Value)
             Dim item As BOAvaliacaoItem = New BOAvaliacaoItem
 
@@ -146,7 +146,7 @@ Public Class EscoreUS
         Dim list As List(Of EscoreUS) = New List(Of EscoreUS)
 
         For Each avaliacao In BOAvaliacao.CarregaArray(New FiltroAvaliacao() With {
-                                                           .Tipo = 3,
+                                                           .Tipo = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.SinaisVitais,
                                                            .CodPaciente = CodPaciente}, Nothing, Nothing, eDatabases.Producao).OrderByDescending(Function(x) x.Datahora.Value)
             Dim items As List(Of BOAvaliacaoItem) = BOAvaliacaoItem.CarregaArray(New FiltroAvaliacaoItem() With {
                                                                                      .CodAvaliacao = avaliacao.CodAvaliacao},
@@ -182,7 +182,7 @@ Public Class EscoreUS
         ' Description-only entries are appended after all score entries. Their measurements stay
         ' Nothing.
         For Each avaliacao In BOAvaliacao.CarregaArray(New FiltroAvaliacao() With {
-                                                           .Tipo = 1,
+                                                           .Tipo = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.Inicial,
                                                            .CodPaciente = CodPaciente}, Nothing, Nothing, eDatabases.Producao).OrderByDescending(Function(x) x.Datahora.Value)
             Dim item As BOAvaliacaoItem = New BOAvaliacaoItem
 

@@ -1402,7 +1402,7 @@ Public Class BODecisao
             oDecisao.Medicalizado = False
             oDecisao.CodTs = 7
             oDecisao.Gravidade = eGravidades.Media
-            oDecisao.CodigoAcionamento = 1
+            oDecisao.CodigoAcionamento = eCodigoAcionamento.Codigo1
             oDecisao.Salva(trans)
 
             Dim oFabricaEventos As New BOEvento.FabricaDeEventos

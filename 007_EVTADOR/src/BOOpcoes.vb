@@ -184,7 +184,7 @@ Public Class BOOpcoes
             Select Case CType(ex, SqlException).Number
 
                 ' The message has masculine and feminine forms chosen by GeneroTabela.
-                Case 547
+                Case DBControl.SQL_POSSUI_DEPENDENCIAS
                     '//  Código de erro 547 -- erro de dependência (Foreign Key)
                     If Me.GeneroTabela = eGenero.Masculino Then
                         oEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"),
@@ -196,7 +196,7 @@ Public Class BOOpcoes
 
                 ' SQL Server raises 2601 for a duplicate key in a unique index and 2627 for a
                 ' PRIMARY KEY or UNIQUE constraint violation.
-                Case 2601, 2627
+                Case DBControl.SQL_CHAVE_DUPLICADA, DBControl.SQL_CHAVE_INDICE_DUPLICADA
                     '//  Dupla ou maior da chave primária
 
                     Dim sMsg As String = String.Empty

@@ -46,7 +46,7 @@ Public Class BOChamadoSyncTerceirizada
 
         ' Only users whose code lies between -199 and -100 inclusive may create these calls; for
         ' example -150 passes and -99 is rejected.
-        If Usu Is Nothing OrElse Not (Usu.CodUsuario.Value >= -199 AndAlso Usu.CodUsuario.Value <= -100) Then
+        If Usu Is Nothing OrElse Not (Usu.CodUsuario.Value >= eUsuariosEspeciais.IntegracaoterceirizadasFim AndAlso Usu.CodUsuario.Value <= eUsuariosEspeciais.IntegracaoterceirizadasInicio) Then
             Return ML.Valor("wUsuarioSemPermissao")
         ElseIf info.Pacientes.Count <> 1 Then
             Return ML.Valor("wTerceirizadaRestricaoQtdPacientes")

@@ -411,9 +411,9 @@ Public Class BOContaValor
 	Sub Salva(Optional ByVal Trans As Object = Nothing)
 		If Not _CodTipoCl.HasValue Then Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WCampoObrigatorioNaoPreenchido"), TeldeRex.ML.Valor("frmContasValoresColTipoCliente")))
 		If Not _TipoInsumo.HasValue Then Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WCampoObrigatorioNaoPreenchido"), TeldeRex.ML.Valor("frmContasValoresColTipoInsumo")))
-		If _TipoInsumo.HasValue AndAlso _TipoInsumo.Value = 1 AndAlso Not _CodTipoEquipe.HasValue Then Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WCampoObrigatorioNaoPreenchido"), TeldeRex.ML.Valor("frmContasValoresColTipoEquipe")))
-		If _TipoInsumo.HasValue AndAlso _TipoInsumo.Value = 2 AndAlso Not _CodMaterial.HasValue Then Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WCampoObrigatorioNaoPreenchido"), TeldeRex.ML.Valor("frmContasValoresColMaterial")))
-		If _TipoInsumo.HasValue AndAlso _TipoInsumo.Value = 3 AndAlso Not _CodProcedimento.HasValue Then Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WCampoObrigatorioNaoPreenchido"), TeldeRex.ML.Valor("frmContasValoresColProcedimento")))
+		If _TipoInsumo.HasValue AndAlso _TipoInsumo.Value = eTiposInsumos.APHMovel AndAlso Not _CodTipoEquipe.HasValue Then Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WCampoObrigatorioNaoPreenchido"), TeldeRex.ML.Valor("frmContasValoresColTipoEquipe")))
+		If _TipoInsumo.HasValue AndAlso _TipoInsumo.Value = eTiposInsumos.Materiais AndAlso Not _CodMaterial.HasValue Then Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WCampoObrigatorioNaoPreenchido"), TeldeRex.ML.Valor("frmContasValoresColMaterial")))
+		If _TipoInsumo.HasValue AndAlso _TipoInsumo.Value = eTiposInsumos.Procedimentos AndAlso Not _CodProcedimento.HasValue Then Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WCampoObrigatorioNaoPreenchido"), TeldeRex.ML.Valor("frmContasValoresColProcedimento")))
 		' Guards against a row with no input at all, whatever TipoInsumo holds.
 		If Not _CodTipoEquipe.HasValue AndAlso Not _CodMaterial.HasValue AndAlso Not _CodProcedimento.HasValue Then Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WCampoObrigatorioNaoPreenchido"), TeldeRex.ML.Valor("WSelecioneUmDosInsumos")))
 		If Not _CodCentral.HasValue Then Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WCampoObrigatorioNaoPreenchido"), TeldeRex.ML.Valor("frmContasValoresColCentral")))

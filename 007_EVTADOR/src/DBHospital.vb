@@ -1026,7 +1026,7 @@ Public Class DBHospital
                 ' all.
                 sb.Append(" (")
                 sb.Append("	P.COD_INFO_HOSPITAL IN (SELECT H.COD_INFO_HOSPITAL FROM INFO_HOSPITAIS H WHERE H.COD_INFO_HOSPITAL = P.COD_INFO_HOSPITAL AND H.SITUACAO = @COD_SITUACAO) ")
-                If Filtro.CodSituacao.Value = 0 Then
+                If Filtro.CodSituacao.Value = eSituacaoHospitais.NaoAvaliado Then
                     sb.Append(" or P.COD_INFO_HOSPITAL IS NULL ")
                 End If
                 sb.Append(" ) ")

@@ -145,7 +145,7 @@ Public Class BOQuestoesRecepcaoFatosCausadores
             Return _Exibir.Value
         End Get
         Set(value As Integer)
-            If (value <> 0 AndAlso value <> 1 AndAlso value <> 2) Then
+            If (value <> BOQuestoesRecepcao.eExibirNoChamado.Indefinido AndAlso value <> BOQuestoesRecepcao.eExibirNoChamado.Sim AndAlso value <> BOQuestoesRecepcao.eExibirNoChamado.Obrigatorio) Then
                 Throw New ApplicationException(String.Format(ML.Valor("WTamanhoMaiorQueOSuportado"), ML.Valor("frmRespostasRecepcaoColEXIBIR"), "2", value))
             End If
             _Exibir = value

@@ -165,7 +165,7 @@ Public Class BOPessoa
 				End If
 				For Counter As Integer = 0 To Regras.Length - 1
 					' Rule 28 holds the training type. Only its first parameter key is checked.
-					If Regras(Counter).CodEscalasRegras = 28 Then
+					If Regras(Counter).CodEscalasRegras = BOEscalaRegra.ParticipaTreinamento Then
 						' Tipo de treinamento = 1
 						For Each _Param As Generic.KeyValuePair(Of Integer, BOEscalaRegraFk) In Regras(Counter).Parameters
 							If _Param.Key = "1" Then
@@ -186,7 +186,7 @@ Public Class BOPessoa
 					Return False
 				End If
 				For Counter As Integer = 0 To Regras.Length - 1
-					If Regras(Counter).CodEscalasRegras = 28 Then
+					If Regras(Counter).CodEscalasRegras = BOEscalaRegra.ParticipaTreinamento Then
 						' Tipo de treinamento = 2
 						For Each _Param As Generic.KeyValuePair(Of Integer, BOEscalaRegraFk) In Regras(Counter).Parameters
 							If _Param.Key = "2" Then

@@ -308,16 +308,16 @@ Public Class BOAvaliacaoItem
   Public Shared Function ConverteEscore(escore As EscoreUS) As List(Of BOAvaliacaoItem)
     If Not escore Is Nothing Then
       Return New List(Of BOAvaliacaoItem) From {
-        New BOAvaliacaoItem() With {.CodQuestao = -10, .ValorInt = escore.Etp},
-        New BOAvaliacaoItem() With {.CodQuestao = -9, .ValorDecimal = escore.Etr},
-        New BOAvaliacaoItem() With {.CodQuestao = -3, .ValorInt = escore.Fc},
-        New BOAvaliacaoItem() With {.CodQuestao = -4, .ValorInt = escore.Fr},
-        New BOAvaliacaoItem() With {.CodQuestao = -8, .ValorInt = escore.Glasgow},
-        New BOAvaliacaoItem() With {.CodQuestao = -7, .ValorInt = escore.Hgt},
-        New BOAvaliacaoItem() With {.CodQuestao = -2, .ValorInt = escore.PaDias},
-        New BOAvaliacaoItem() With {.CodQuestao = -1, .ValorInt = escore.PaSist},
-        New BOAvaliacaoItem() With {.CodQuestao = -5, .ValorInt = escore.SatO2},
-        New BOAvaliacaoItem() With {.CodQuestao = -6, .ValorDecimal = escore.Tax}
+        New BOAvaliacaoItem() With {.CodQuestao = SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.ETP_EscoreTraumaPadronizado, .ValorInt = escore.Etp},
+        New BOAvaliacaoItem() With {.CodQuestao = SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.ETR, .ValorDecimal = escore.Etr},
+        New BOAvaliacaoItem() With {.CodQuestao = SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.FC_FrequenciaCardiaca, .ValorInt = escore.Fc},
+        New BOAvaliacaoItem() With {.CodQuestao = SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.FR_FrequenciaRespiratoria, .ValorInt = escore.Fr},
+        New BOAvaliacaoItem() With {.CodQuestao = SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.Glasgow, .ValorInt = escore.Glasgow},
+        New BOAvaliacaoItem() With {.CodQuestao = SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.HGT_Hemoglicoteste, .ValorInt = escore.Hgt},
+        New BOAvaliacaoItem() With {.CodQuestao = SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.PAD_PressaoArterialDiastolica, .ValorInt = escore.PaDias},
+        New BOAvaliacaoItem() With {.CodQuestao = SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.PAS_PressaoArterialSistolica, .ValorInt = escore.PaSist},
+        New BOAvaliacaoItem() With {.CodQuestao = SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.SAT_SaturacaoOximetria, .ValorInt = escore.SatO2},
+        New BOAvaliacaoItem() With {.CodQuestao = SAPHPBO.Enumeradores.BoletimAPH.eQuestoesEspeciais.TAX_TemperaturaAxilar, .ValorDecimal = escore.Tax}
       }
     End If
     

@@ -404,20 +404,20 @@ Public Class BOAvaliacao
     Private Shared Sub ValidaSinaisVitais(avaliacao As BOAvaliacao, questoes As List(Of BOQuestao), respostas As List(Of BOAvaliacaoItem))
         ' Blood-pressure check runs only for Evolução_Pós_Visita.
         If avaliacao.Tipo = Enumeradores.BoletimAPH.eAvaliacaoTipo.SinaisVitais Then
-            Dim itemPas As BOAvaliacaoItem = respostas.Where(Function(x) x.CodQuestao = -2).FirstOrDefault
-            Dim itemPad As BOAvaliacaoItem = respostas.Where(Function(x) x.CodQuestao = -1).FirstOrDefault
+            Dim itemPad As BOAvaliacaoItem = respostas.Where(Function(x) x.CodQuestao = Enumeradores.BoletimAPH.eQuestoesEspeciais.PAD_PressaoArterialDiastolica).FirstOrDefault
+            Dim itemPas As BOAvaliacaoItem = respostas.Where(Function(x) x.CodQuestao = Enumeradores.BoletimAPH.eQuestoesEspeciais.PAS_PressaoArterialSistolica).FirstOrDefault
 
             ' Skipped unless both answers, codes -2 and -1, exist with ValorInt set. It throws
             ' when the -2 value is greater than or equal to the -1 value: 80 and 120 pass, while
             ' 120 and 80, or 90 and 90, throw.
-            If Not itemPas Is Nothing AndAlso Not itemPad Is Nothing AndAlso itemPas.ValorInt IsNot Nothing AndAlso itemPad.ValorInt IsNot Nothing AndAlso itemPas.ValorInt >= itemPad.ValorInt Then
-                Dim quePas As BOQuestao = questoes.Where(Function(x) x.CodQuestao = -2).FirstOrDefault
-                Dim quePad As BOQuestao = questoes.Where(Function(x) x.CodQuestao = -1).FirstOrDefault
+            If Not itemPad Is Nothing AndAlso Not itemPas Is Nothing AndAlso itemPad.ValorInt IsNot Nothing AndAlso itemPas.ValorInt IsNot Nothing AndAlso itemPad.ValorInt >= itemPas.ValorInt Then
+                Dim quePad As BOQuestao = questoes.Where(Function(x) x.CodQuestao = Enumeradores.BoletimAPH.eQuestoesEspeciais.PAD_PressaoArterialDiastolica).FirstOrDefault
+                Dim quePas As BOQuestao = questoes.Where(Function(x) x.CodQuestao = Enumeradores.BoletimAPH.eQuestoesEspeciais.PAS_PressaoArterialSistolica).FirstOrDefault
 
                 ' Question labels are used in the message only when both questions are in the
                 ' list.
-                If Not quePas Is Nothing AndAlso Not quePad Is Nothing Then
-                    Throw New ApplicationException(String.Format("{0} deve ser menor que {1}.", quePas.LabelPergunta, quePad.LabelPergunta))
+                If Not quePad Is Nothing AndAlso Not quePas Is Nothing Then
+                    Throw New ApplicationException(String.Format("{0} deve ser menor que {1}.", quePad.LabelPergunta, quePas.LabelPergunta))
                 Else
                     Throw New ApplicationException("PAD deve ser menor que PAS.")
                 End If

@@ -549,18 +549,18 @@ Public Class DBRegiaoMapa
                 Dim bufferBin As Byte() = New Byte(compressedStream.Length - 1) {}
 
                 compressedStream.Read(bufferBin, 0, bufferBin.Length)
-                ' Despite its name, this buffer holds the compressed bytes plus a 4-byte prefix.
+                ' This buffer holds the compressed bytes plus a 4-byte prefix.
                 ' For example, 120 compressed bytes give a 124-byte array.
-                Dim UncompressedBuffer As Byte() = New Byte(bufferBin.Length + 3) {}
+                Dim Bin As Byte() = New Byte(bufferBin.Length + 3) {}
 
-                Buffer.BlockCopy(bufferBin, 0, UncompressedBuffer, 4, bufferBin.Length)
+                Buffer.BlockCopy(bufferBin, 0, Bin, 4, bufferBin.Length)
 
                 ' The prefix is the uncompressed length, which sizes the read buffer on load.
                 ' BitConverter uses the machine byte order, the same order BitConverter.ToInt32
                 ' reads back in CarregaDR.
-                Buffer.BlockCopy(BitConverter.GetBytes(DataInBytes.Length), 0, UncompressedBuffer, 0, 4)
+                Buffer.BlockCopy(BitConverter.GetBytes(DataInBytes.Length), 0, Bin, 0, 4)
 
-                .Parameters.AddWithValue("@INFO_GPS", UncompressedBuffer)
+                .Parameters.AddWithValue("@INFO_GPS", Bin)
             Else
                 ' Missing GPS data is sent as a DBNull typed as Image.
                 .Parameters.Add("@INFO_GPS", SqlDbType.Image)

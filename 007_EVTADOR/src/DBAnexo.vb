@@ -707,23 +707,23 @@ Public Class DBAnexo
 		Dim bNova As Boolean 
 		Dim sb As StringBuilder
 		Dim appExp As ApplicationException = Nothing
-		' bLocalTrans is True when the caller passed a transaction. In that case this method never
+		' bExternalTrans is True when the caller passed a transaction. In that case this method never
 		' commits, rolls back or releases, and on failure the caller must roll back its own
 		' transaction.
-		Dim bLocalTrans As Boolean 
+		Dim bExternalTrans As Boolean 
 		If Trans Is Nothing Then
-			bLocalTrans = False
+			bExternalTrans = False
 			Try
 				Conn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException("Anexo: Erro durante a conexão com o banco de dados. ", ex)
 			End Try
 		Else
-			bLocalTrans = True
+			bExternalTrans = True
 			Conn = Trans.Connection
 		End If
 		Try
-			If Not bLocalTrans  Then Trans = Conn.BeginTransaction()
+			If Not bExternalTrans  Then Trans = Conn.BeginTransaction()
 
 			Using cmd As New SqlCommand
 				cmd.Connection = Conn
@@ -815,7 +815,7 @@ Public Class DBAnexo
 					' Finally block releases the connection before the jump to Final throws.
 					If .ExecuteNonQuery = 0 Then
 						appExp = new ApplicationException("Este Anexo foi alterado recentemente por outro usuário. Por favor atualize esta informação e tente novamente.")
-						If Not bLocalTrans  Then
+						If Not bExternalTrans  Then
 							Trans.Rollback
 							Trans.Dispose
 							Trans = Nothing
@@ -839,7 +839,7 @@ Public Class DBAnexo
 					End Try
 				End If
 			End Using
-			If Not bLocalTrans  Then
+			If Not bExternalTrans  Then
 				Trans.Commit
 				Trans.Dispose
 				Trans = Nothing
@@ -854,7 +854,7 @@ Public Class DBAnexo
 			Else
 				appExp = New ApplicationException("Erro durante a gravação do anexo. ", sqlEX)
 			End If
-			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
@@ -862,7 +862,7 @@ Public Class DBAnexo
             Throw appExp
 		Catch ex As Exception
 			appExp = New ApplicationException("Erro durante a gravação do anexo. ", ex)
-			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
@@ -871,7 +871,7 @@ Public Class DBAnexo
 		Finally
 			' A failed insert leaves no row behind, so the object goes back to having no code.
 			If bNova AndAlso obj.CurrentDB <> eDatabases.DataWarehouse AndAlso appExp IsNot Nothing Then obj._CodAnexo = Nothing
-			If Not bLocalTrans  Then DBControl.ReleaseDBConnection(Conn)
+			If Not bExternalTrans  Then DBControl.ReleaseDBConnection(Conn)
 		End Try
 Final:
 		If Not appExp Is Nothing Then Throw appExp
@@ -884,20 +884,20 @@ Final:
 		Dim Conn As SqlConnection = Nothing
 		Dim sb As StringBuilder
 		Dim appExp As ApplicationException = Nothing
-		Dim bLocalTrans As Boolean 
+		Dim bExternalTrans As Boolean 
 		If Trans Is Nothing Then
-			bLocalTrans = False
+			bExternalTrans = False
 			Try
 				Conn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException("Anexo: Erro durante a conexão com o banco de dados. ", ex)
 			End Try
 		Else
-			bLocalTrans = True
+			bExternalTrans = True
 			Conn = Trans.Connection
 		End If
 		Try
-			If Not bLocalTrans  Then Trans = Conn.BeginTransaction()
+			If Not bExternalTrans  Then Trans = Conn.BeginTransaction()
 			Using cmd As New SqlCommand
 				cmd.Connection = Conn
 				cmd.Transaction = CType(Trans, SqlTransaction)
@@ -910,7 +910,7 @@ Final:
 					.ExecuteNonQuery()
 				End With
 			End Using
-			If Not bLocalTrans  Then
+			If Not bExternalTrans  Then
 				Trans.Commit
 				Trans.Dispose
 				Trans = Nothing
@@ -923,14 +923,14 @@ Final:
 			Else
 				appExp = New ApplicationException("Erro durante a remoção do anexo. ", SqlEx)
 			End If
-			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			appExp = New ApplicationException("Erro durante a remoção do anexo. ", ex)
-			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback
 				Trans.Dispose
 				Trans = Nothing
@@ -938,7 +938,7 @@ Final:
 		End Try
 		' Errors are held rather than thrown in the Catch blocks, so the method's own connection
 		' is released before the exception leaves.
-		If Not bLocalTrans  Then DBControl.ReleaseDBConnection(Conn)
+		If Not bExternalTrans  Then DBControl.ReleaseDBConnection(Conn)
 		If Not appExp Is Nothing Then Throw appExp
 	End Sub
 End Class

@@ -628,24 +628,24 @@ Public Class DBContaItem
         Dim bInsert As Boolean
         ' True when the transaction came from the caller. Only when it is False does this method
         ' begin, commit or roll back the transaction and release the connection.
-        Dim bLocalTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         '/// grava usando transação própria ou da camada de negócios
         If Trans Is Nothing Then
-            bLocalTrans = False
+            bExternalTrans = False
             Try
                 Connection = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException("ContaItem: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            bLocalTrans = True
+            bExternalTrans = True
             Connection = Trans.Connection
         End If
 
 
         Try
-            If Not bLocalTrans Then
+            If Not bExternalTrans Then
                 Trans = Connection.BeginTransaction
             End If
 
@@ -744,7 +744,7 @@ Public Class DBContaItem
                     If .ExecuteNonQuery() = 0 Then
                         eDB = New ApplicationException("Esta ContaItem foi alterada recentemente por outro usuário." + _
                         " Por favor atualize esta informação e tente novamente.")
-                        If Not bLocalTrans Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -778,7 +778,7 @@ Public Class DBContaItem
             ' The log is written inside the same transaction, so the change and its log entry
             ' commit or roll back together.
             Call obj.SalvaLog(oLog, False, Trans)
-            If Not bLocalTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -793,7 +793,7 @@ Public Class DBContaItem
             Else
                 eDB = New ApplicationException("Erro durante a gravação da contaitem. ", eSql)
             End If
-            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -801,7 +801,7 @@ Public Class DBContaItem
             Throw eDB
         Catch ex As Exception
             eDB = New ApplicationException("Erro durante a gravação da contaitem. ", ex)
-            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -809,7 +809,7 @@ Public Class DBContaItem
             Throw eDB
         Finally
             If bInsert AndAlso eDB IsNot Nothing Then obj._CodContaItem = Nothing
-            If Not bLocalTrans Then
+            If Not bExternalTrans Then
                 Call DBControl.ReleaseDBConnection(Connection)
             End If
         End Try
@@ -825,23 +825,23 @@ Public Class DBContaItem
         Dim Connection As SqlConnection = Nothing
         Dim eDB As ApplicationException = Nothing
         Dim sb As StringBuilder
-        Dim bLocalTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         '/// grava usando transação própria ou da camada de negócios
         If Trans Is Nothing Then
-            bLocalTrans = False
+            bExternalTrans = False
             Try
                 Connection = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException("ContaItem: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            bLocalTrans = True
+            bExternalTrans = True
             Connection = Trans.Connection
         End If
 
         Try
-            If Not bLocalTrans Then
+            If Not bExternalTrans Then
                 Trans = Connection.BeginTransaction
             End If
 
@@ -863,7 +863,7 @@ Public Class DBContaItem
 
             End Using 'oCmd
             Call obj.SalvaLog(oLog, True, Trans)
-            If Not bLocalTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -876,20 +876,20 @@ Public Class DBContaItem
             Else
                 eDB = New ApplicationException("Erro durante a remoção da contaitem. ", eSql)
             End If
-            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             eDB = New ApplicationException("Erro durante a remoção da contaitem. ", ex)
-            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
-        If Not bLocalTrans Then
+        If Not bExternalTrans Then
             Call DBControl.ReleaseDBConnection(Connection)
         End If
         If Not eDB Is Nothing Then Throw eDB

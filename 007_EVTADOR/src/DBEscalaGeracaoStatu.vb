@@ -254,13 +254,13 @@ Public Class DBEscalaGeracaoStatu
     ''' <remarks></remarks>
     Public Shared Sub Salva(ByRef obj As BOEscalaGeracaoStatu, Optional ByVal Trans As Object = Nothing)
 
-        Dim bLocalTrans As Boolean
+        Dim bExternalTrans As Boolean
         Dim oCon As SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim appException As ApplicationException = Nothing
 
         If Trans Is Nothing Then
-            bLocalTrans = False
+            bExternalTrans = False
             Try
                 oCon = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
@@ -269,12 +269,12 @@ Public Class DBEscalaGeracaoStatu
         Else
             ' True here means the caller owns the transaction and its connection, so this method
             ' never commits, rolls back or releases them.
-            bLocalTrans = True
+            bExternalTrans = True
             oCon = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
-            If Not bLocalTrans Then
+            If Not bExternalTrans Then
                 Trans = oCon.BeginTransaction
             End If
 
@@ -314,7 +314,7 @@ Public Class DBEscalaGeracaoStatu
                     ' rolled back here; the caller decides.
                     If .ExecuteNonQuery = 0 Then
                         appException = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabESCALAS_GERACAO_STATUSSingular")))
-                        If Not bLocalTrans Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -324,7 +324,7 @@ Public Class DBEscalaGeracaoStatu
                 End With
             End Using
 
-            If Not bLocalTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -337,7 +337,7 @@ Public Class DBEscalaGeracaoStatu
             Else
                 appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_GERACAO_STATUSSingular")), ex)
             End If
-            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -347,14 +347,14 @@ Public Class DBEscalaGeracaoStatu
             Throw appException
         Catch ex As Exception
             appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_GERACAO_STATUSSingular")), ex)
-            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
             Throw appException
         Finally
-            If Not bLocalTrans Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(oCon)
             End If
         End Try
@@ -371,25 +371,25 @@ Public Class DBEscalaGeracaoStatu
     ''' <remarks></remarks>
     Public Shared Sub Remove(ByRef obj As BOEscalaGeracaoStatu, Optional ByVal Trans As Object = Nothing)
 
-        Dim bLocalTrans As Boolean
+        Dim bExternalTrans As Boolean
         Dim oCon As SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim appException As ApplicationException = Nothing
 
         If Trans Is Nothing Then
-            bLocalTrans = False
+            bExternalTrans = False
             Try
                 oCon = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabESCALAS_GERACAO_STATUSSingular")), ex)
             End Try
         Else
-            bLocalTrans = True
+            bExternalTrans = True
             oCon = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
-            If Not bLocalTrans Then
+            If Not bExternalTrans Then
                 Trans = oCon.BeginTransaction
             End If
 
@@ -410,7 +410,7 @@ Public Class DBEscalaGeracaoStatu
                 End With
             End Using
 
-            If Not bLocalTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -424,14 +424,14 @@ Public Class DBEscalaGeracaoStatu
             Else
                 appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_GERACAO_STATUSSingular")), ex)
             End If
-            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             appException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_GERACAO_STATUSSingular")), ex)
-            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -440,7 +440,7 @@ Public Class DBEscalaGeracaoStatu
 
         ' The Catch blocks do not rethrow, so this release is reached on failure as well. The
         ' exception is raised only after the connection is returned.
-        If Not bLocalTrans Then
+        If Not bExternalTrans Then
             DBControl.ReleaseDBConnection(oCon)
         End If
 

@@ -532,10 +532,10 @@ Public Class DBEscalaLog
         Dim sb As StringBuilder
         Dim err As ApplicationException = Nothing
         Dim bNew As Boolean
-        Dim bLocalTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            bLocalTrans = False
+            bExternalTrans = False
             Try
                 cn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
@@ -545,13 +545,13 @@ Public Class DBEscalaLog
             ' The flag is True when the caller passed a transaction. In that case this method
             ' never begins, commits or rolls back a transaction and never releases the
             ' connection, so all of that stays with the caller.
-            bLocalTrans = True
+            bExternalTrans = True
             cn = Trans.Connection
         End If
         Try
             ' Without a caller's transaction one is begun here. This makes the INSERT and the
             ' identity query commit or roll back together.
-            If Not bLocalTrans Then Trans = cn.BeginTransaction
+            If Not bExternalTrans Then Trans = cn.BeginTransaction
             'Declarar uma transaction, caso a mesma já não tenha sido instanciada.
             Using cmd As New SqlCommand
                 cmd.Connection = cn
@@ -658,7 +658,7 @@ Public Class DBEscalaLog
                         'Executa o comando SQL no Banco de Dados.
                         err = New ApplicationException(String.Format(TeldeRex.ML.Valor("WDadoAlteradoF"), TeldeRex.ML.Valor("TabESCALAS_LOGSingular")))
                         'Caso o comando SQL não tenha afetado nenhum registro, o dado foi alterado por outro usuário, e a alteração será desfeita.
-                        If Not bLocalTrans Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             'Desfaz a transaction.
                             Trans.Dispose()
@@ -686,7 +686,7 @@ Public Class DBEscalaLog
 
             ' Committed only after the identity has been read, so a failure while reading it
             ' rolls back the INSERT as well.
-            If Not bLocalTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 'Efetiva a transaction.
                 Trans.Dispose()
@@ -704,7 +704,7 @@ Public Class DBEscalaLog
             Else
                 err = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabESCALAS_LOGSingular")), ex)
             End If
-            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 'Desfaz a transaction.
                 Trans.Dispose()
@@ -714,7 +714,7 @@ Public Class DBEscalaLog
             Throw err
         Catch ex As Exception
             err = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabESCALAS_LOGSingular")), ex)
-            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 'Desfaz a transaction.
                 Trans.Dispose()
@@ -723,7 +723,7 @@ Public Class DBEscalaLog
             End If
             Throw err
         Finally
-            If Not bLocalTrans Then DBControl.ReleaseDBConnection(cn)
+            If Not bExternalTrans Then DBControl.ReleaseDBConnection(cn)
             'Libera a conexão.
         End Try
         ' Reached only through the Exit Try path above, because both Catch blocks throw on
@@ -740,23 +740,23 @@ Public Class DBEscalaLog
         Dim cn As SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim err As ApplicationException = Nothing
-        Dim bLocalTrans As Boolean
+        Dim bExternalTrans As Boolean
         If Trans Is Nothing Then
-            bLocalTrans = False
+            bExternalTrans = False
             Try
                 cn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabESCALAS_LOGSingular")), ex)
             End Try
         Else
-            bLocalTrans = True
+            bExternalTrans = True
             cn = Trans.Connection
         End If
 
         Try
             ' Begun before the command is built, so the DELETE always runs inside a
             ' transaction.
-            If Not bLocalTrans Then Trans = cn.BeginTransaction
+            If Not bExternalTrans Then Trans = cn.BeginTransaction
 
             ' The affected row count is not checked, so removing a key that no longer exists
             ' finishes without error. An object with no key makes Value throw; the generic
@@ -784,7 +784,7 @@ Public Class DBEscalaLog
                 End With
 
             End Using
-            If Not bLocalTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 'Efetiva a transaction.
                 Trans.Dispose()
@@ -801,7 +801,7 @@ Public Class DBEscalaLog
             Else
                 err = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabESCALAS_LOGSingular")), ex)
             End If
-            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 'Desfaz a transaction.
                 Trans.Dispose()
@@ -810,7 +810,7 @@ Public Class DBEscalaLog
             End If
         Catch ex As Exception
             err = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabESCALAS_LOGSingular")), ex)
-            If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 'Desfaz a transaction.
                 Trans.Dispose()
@@ -820,7 +820,7 @@ Public Class DBEscalaLog
         End Try
         ' Runs on every path, so an own connection is released before any error is thrown.
         ' Unlike Salva, no Catch here throws directly.
-        If Not bLocalTrans Then DBControl.ReleaseDBConnection(cn)
+        If Not bExternalTrans Then DBControl.ReleaseDBConnection(cn)
         'Libera a conexão com o Banco de Dados.
         If Not err Is Nothing Then Throw err
     End Sub

@@ -813,20 +813,20 @@ Public Class DBFatura
 		Dim sbSQL As StringBuilder
 		Dim oEx As ApplicationException = Nothing
 		Dim bCmdInsert As Boolean
-		Dim bLocalTrans As Boolean
+		Dim bExternalTrans As Boolean
 		If Trans Is Nothing Then
-			bLocalTrans = False
+			bExternalTrans = False
 			Try
 				oCn = DBControl.GetDBConnection
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabFATURASSingular")), ex)
 			End Try
 		Else
-			bLocalTrans = True
+			bExternalTrans = True
 			oCn = Trans.Connection
 		End If
 		Try
-			If Not bLocalTrans Then
+			If Not bExternalTrans Then
 				Trans = oCn.BeginTransaction
 			End If
 			Using oCmd As New SqlClient.SqlCommand
@@ -1092,7 +1092,7 @@ Public Class DBFatura
 					.CommandText = sbSQL.ToString
 					If .ExecuteNonQuery = 0 Then
 						oEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabFATURASSingular")))
-						If Not bLocalTrans Then
+						If Not bExternalTrans Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -1112,7 +1112,7 @@ Public Class DBFatura
 				oCmd.Parameters.AddWithValue("@COD_FATURA", obj._CodFatura.Value)
 				obj._Tstamp = CInt(oCmd.ExecuteScalar())
 			End Using
-			If Not bLocalTrans Then
+			If Not bExternalTrans Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -1123,7 +1123,7 @@ Public Class DBFatura
 			Else
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabFATURASSingular")), ex)
 			End If
-			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -1131,7 +1131,7 @@ Public Class DBFatura
 			Throw oEx
 		Catch ex As Exception
 			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabFATURASSingular")), ex)
-			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -1139,7 +1139,7 @@ Public Class DBFatura
 			Throw oEx
 		Finally
 			If bCmdInsert AndAlso oEx IsNot Nothing Then obj._CodFatura = Nothing : obj._Tstamp = Nothing
-			If Not bLocalTrans Then
+			If Not bExternalTrans Then
 				DBControl.ReleaseDBConnection(oCn)
 			End If
 		End Try
@@ -1158,20 +1158,20 @@ Public Class DBFatura
 		Dim oCn As SqlClient.SqlConnection = Nothing
 		Dim sbSQL As StringBuilder
 		Dim oEx As ApplicationException = Nothing
-		Dim bLocalTrans As Boolean
+		Dim bExternalTrans As Boolean
 		If Trans Is Nothing Then
-			bLocalTrans = False
+			bExternalTrans = False
 			Try
 				oCn = DBControl.GetDBConnection
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabFATURASSingular")), ex)
 			End Try
 		Else
-			bLocalTrans = True
+			bExternalTrans = True
 			oCn = Trans.Connection
 		End If
 		Try
-			If Not bLocalTrans Then
+			If Not bExternalTrans Then
 				Trans = oCn.BeginTransaction
 			End If
 			Using oCmd As New SqlClient.SqlCommand
@@ -1186,7 +1186,7 @@ Public Class DBFatura
 					.ExecuteNonQuery()
 				End With
 			End Using
-			If Not bLocalTrans Then
+			If Not bExternalTrans Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -1197,20 +1197,20 @@ Public Class DBFatura
 			Else
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabFATURASSingular")), ex)
 			End If
-			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabFATURASSingular")), ex)
-			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		End Try
-		If Not bLocalTrans Then
+		If Not bExternalTrans Then
 			DBControl.ReleaseDBConnection(oCn)
 		End If
 		If Not oEx Is Nothing Then

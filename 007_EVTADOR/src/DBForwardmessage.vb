@@ -1043,15 +1043,15 @@ Public Class DBForwardmessage
 		Dim objCn As SqlClient.SqlConnection = Nothing
 		Dim sb As StringBuilder
 		Dim oApplicationException As ApplicationException = Nothing
-		' True when the caller passed a transaction, despite the name. In that case this
+		' True when the caller passed a transaction. In that case this
 		' method never commits, rolls back or releases the connection. False means the method
 		' starts, ends and disposes its own transaction and releases its own connection.
-		Dim bLocalTrans As Boolean
+		Dim bExternalTrans As Boolean
 		Dim bInsert As Boolean
 
 		'Obtém conexão
 		If Trans Is Nothing Then
-			bLocalTrans = False
+			bExternalTrans = False
 			Try
 				objCn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch excp As Exception
@@ -1059,14 +1059,14 @@ Public Class DBForwardmessage
 				 String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabForwardMessage_IIFWDSingular")), excp)
 			End Try
 		Else
-			bLocalTrans = True
+			bExternalTrans = True
 			objCn = CType(Trans.Connection, SqlClient.SqlConnection)
 		End If
 
 		'Salva objeto
 		Try
 			'Inicia a transacao
-			If bLocalTrans = False Then
+			If bExternalTrans = False Then
 				Trans = objCn.BeginTransaction()
 			End If
 
@@ -1332,7 +1332,7 @@ Public Class DBForwardmessage
 						oApplicationException = New ApplicationException(String.Format( _
 						ML.Valor("WDadoAlteradoM"), ML.Valor("TabForwardMessage_IIFWDSingular")))
 						'Faz o Rollback da transacao
-						If bLocalTrans = False Then
+						If bExternalTrans = False Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing  'nao deve fazer o Dispose novamente no Finally
@@ -1362,7 +1362,7 @@ Public Class DBForwardmessage
 
 
 			'Faz o Commit da transacao
-			If bLocalTrans = False Then
+			If bExternalTrans = False Then
 				' Commit happens only after the identity has been read, so a failure there
 				' still rolls back the inserted row.
 				Trans.Commit()
@@ -1384,7 +1384,7 @@ Public Class DBForwardmessage
 				  ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabForwardMessage_IIFWDSingular")), excp)
 			End If
 			'Faz o Rollback da transacao
-			If bLocalTrans = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				' This catch throws directly. Finally below still releases an owned connection
 				' before the exception leaves the method.
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
@@ -1399,7 +1399,7 @@ Public Class DBForwardmessage
 			oApplicationException = New ApplicationException(String.Format( _
 			  ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabForwardMessage_IIFWDSingular")), excp)
 			'Faz o Rollback da transacao
-			If bLocalTrans = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing  'nao deve fazer o Dispose novamente no Finally
@@ -1410,7 +1410,7 @@ Public Class DBForwardmessage
 		Finally
 			If bInsert AndAlso oApplicationException IsNot Nothing Then [obj]._IifwdMsgnumber = Nothing
 			'Libera conexão
-			If bLocalTrans = False Then
+			If bExternalTrans = False Then
 				' Runs on every path out of the Try, including the rethrows in both catch
 				' blocks and Exit Try. A connection owned by this call is therefore always
 				' handed back.
@@ -1439,11 +1439,11 @@ Public Class DBForwardmessage
 		Dim objCn As SqlClient.SqlConnection = Nothing
 		Dim sb As StringBuilder
 		Dim oApplicationException As ApplicationException = Nothing
-		Dim bLocalTrans As Boolean
+		Dim bExternalTrans As Boolean
 
 		'Obtém conexão
 		If Trans Is Nothing Then
-			bLocalTrans = False
+			bExternalTrans = False
 			Try
 				objCn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch excp As Exception
@@ -1451,14 +1451,14 @@ Public Class DBForwardmessage
 				 String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabForwardMessage_IIFWDSingular")), excp)
 			End Try
 		Else
-			bLocalTrans = True
+			bExternalTrans = True
 			objCn = CType(Trans.Connection, SqlClient.SqlConnection)
 		End If
 
 		'Remove objeto
 		Try
 			'Inicia a transacao
-			If bLocalTrans = False Then
+			If bExternalTrans = False Then
 				Trans = objCn.BeginTransaction()
 			End If
 
@@ -1482,7 +1482,7 @@ Public Class DBForwardmessage
 			End Using 'aqui fecha com ultima instrucao using
 
 			'Faz o Commit da transacao
-			If bLocalTrans = False Then
+			If bExternalTrans = False Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing  'nao deve fazer o Dispose novamente no Finally
@@ -1501,7 +1501,7 @@ Public Class DBForwardmessage
 			End If
 
 			'Faz o Rollback da transacao
-			If bLocalTrans = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing  'nao deve fazer o Dispose novamente no Finally
@@ -1511,7 +1511,7 @@ Public Class DBForwardmessage
 			oApplicationException = New ApplicationException(String.Format( _
 			  ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabForwardMessage_IIFWDSingular")), excp)
 			'Faz o Rollback da transacao
-			If bLocalTrans = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing  'nao deve fazer o Dispose novamente no Finally
@@ -1519,7 +1519,7 @@ Public Class DBForwardmessage
 		End Try
 
 		'Libera conexão
-		If bLocalTrans = False Then
+		If bExternalTrans = False Then
 			' Both catch blocks only store the exception, so an owned connection is released
 			' before anything is thrown.
 			DBControl.ReleaseDBConnection(objCn)

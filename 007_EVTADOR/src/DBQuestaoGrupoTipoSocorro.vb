@@ -483,24 +483,24 @@ Public Class DBQuestaoGrupoTipoSocorro
         Dim dbConn As SqlConnection = Nothing
         Dim sql As StringBuilder
         Dim ex As ApplicationException = Nothing
-        Dim bLocalTrans As Boolean
+        Dim bExternalTrans As Boolean
         Dim bInsert As Boolean
         If Trans Is Nothing Then
-            bLocalTrans = False
+            bExternalTrans = False
             Try
                 dbConn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch e As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_SOCORROSingular")), e)
             End Try
         Else
-            ' Here bLocalTrans is True when the caller passed Trans. The caller then owns commit,
+            ' Here bExternalTrans is True when the caller passed Trans. The caller then owns commit,
             ' rollback and the connection, and this method touches none of them. When it is False,
             ' the method opens its own transaction and connection and must end both.
-            bLocalTrans = True
+            bExternalTrans = True
             dbConn = Trans.Connection
         End If
         Try
-            If bLocalTrans = False Then Trans = dbConn.BeginTransaction()
+            If bExternalTrans = False Then Trans = dbConn.BeginTransaction()
             Using dbCmd As New SqlCommand()
                 dbCmd.Connection = dbConn
                 dbCmd.Transaction = Trans
@@ -560,7 +560,7 @@ Public Class DBQuestaoGrupoTipoSocorro
                     ' thrown after the Try.
                     If .ExecuteNonQuery = 0 Then
                         ex = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_SOCORROSingular")))
-                        If bLocalTrans = False Then
+                        If bExternalTrans = False Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -583,7 +583,7 @@ Public Class DBQuestaoGrupoTipoSocorro
                 dbCmd.Parameters.AddWithValue("@COD_QUESTAO_GRUPO_TIPO_SOCORRO", obj._CodQuestaoGrupoTipoSocorro.Value)
                 obj._Tstamp = CInt(dbCmd.ExecuteScalar())
             End Using
-            If bLocalTrans = False Then
+            If bExternalTrans = False Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -596,7 +596,7 @@ Public Class DBQuestaoGrupoTipoSocorro
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_SOCORROSingular")), es)
             End If
-            If bLocalTrans = False AndAlso Trans IsNot Nothing Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -604,7 +604,7 @@ Public Class DBQuestaoGrupoTipoSocorro
             Throw ex
         Catch e As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_SOCORROSingular")), e)
-            If bLocalTrans = False AndAlso Trans IsNot Nothing Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -612,7 +612,7 @@ Public Class DBQuestaoGrupoTipoSocorro
             Throw ex
         Finally
             If bInsert AndAlso ex IsNot Nothing Then obj._CodQuestaoGrupoTipoSocorro = Nothing
-            If bLocalTrans = False Then DBControl.ReleaseDBConnection(dbConn)
+            If bExternalTrans = False Then DBControl.ReleaseDBConnection(dbConn)
         End Try
         If Not ex Is Nothing Then Throw ex
     End Sub
@@ -624,20 +624,20 @@ Public Class DBQuestaoGrupoTipoSocorro
         Dim dbConn As SqlConnection = Nothing
         Dim sql As StringBuilder
         Dim ex As ApplicationException = Nothing
-        Dim bLocalTrans As Boolean
+        Dim bExternalTrans As Boolean
         If Trans Is Nothing Then
-            bLocalTrans = False
+            bExternalTrans = False
             Try
                 dbConn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch e As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_SOCORROSingular")), e)
             End Try
         Else
-            bLocalTrans = True
+            bExternalTrans = True
             dbConn = Trans.Connection
         End If
         Try
-            If bLocalTrans = False Then Trans = dbConn.BeginTransaction()
+            If bExternalTrans = False Then Trans = dbConn.BeginTransaction()
             Using dbCmd As New SqlCommand()
                 dbCmd.Connection = dbConn
                 dbCmd.Transaction = Trans
@@ -653,7 +653,7 @@ Public Class DBQuestaoGrupoTipoSocorro
                     .ExecuteNonQuery()
                 End With
             End Using
-            If bLocalTrans = False Then
+            If bExternalTrans = False Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -667,20 +667,20 @@ Public Class DBQuestaoGrupoTipoSocorro
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_SOCORROSingular")), es)
             End If
-            If bLocalTrans = False AndAlso Trans IsNot Nothing Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch e As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_SOCORROSingular")), e)
-            If bLocalTrans = False AndAlso Trans IsNot Nothing Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
-        If bLocalTrans = False Then DBControl.ReleaseDBConnection(dbConn)
+        If bExternalTrans = False Then DBControl.ReleaseDBConnection(dbConn)
         If Not ex Is Nothing Then Throw ex
     End Sub
     

@@ -325,25 +325,25 @@ Public Class DBTipoOutroEvento
         Dim Cn As SqlConnection = Nothing
         Dim Sb As StringBuilder
         Dim oEx As ApplicationException = Nothing
-        Dim bLocalTrans As Boolean
+        Dim bExternalTrans As Boolean
         Dim bInsert As Boolean
 
         If Trans Is Nothing Then
-            bLocalTrans = False
+            bExternalTrans = False
             Try
                 Cn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTIPOS_OUTRO_EVENTOSingular")), ex)
             End Try
         Else
-            bLocalTrans = True
+            bExternalTrans = True
             Cn = Trans.Connection
         End If
 
         Try
-            ' bLocalTrans is True when the caller passed a transaction. Begin, commit,
+            ' bExternalTrans is True when the caller passed a transaction. Begin, commit,
             ' rollback and connection release happen in this method only when it is False.
-            If Not (bLocalTrans) Then Trans = Cn.BeginTransaction
+            If Not (bExternalTrans) Then Trans = Cn.BeginTransaction
 
             Using Cm = New SqlCommand()
                 Cm.Connection = Cn
@@ -385,7 +385,7 @@ Public Class DBTipoOutroEvento
                     ' transaction the rollback is left to the caller.
                     If .ExecuteNonQuery() = 0 Then
                         oEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabTIPOS_OUTRO_EVENTOSingular")))
-                        If Not (bLocalTrans) Then
+                        If Not (bExternalTrans) Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -438,7 +438,7 @@ Public Class DBTipoOutroEvento
                 Cm.CommandText = Sb.ToString()
                 If Cm.ExecuteNonQuery() = 0 Then
                     oEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabTIPOS_OUTRO_EVENTOSingular")))
-                    If Not (bLocalTrans) Then
+                    If Not (bExternalTrans) Then
                         Trans.Rollback()
                         Trans.Dispose()
                         Trans = Nothing
@@ -449,7 +449,7 @@ Public Class DBTipoOutroEvento
 
             End Using
 
-            If Not (bLocalTrans) Then
+            If Not (bExternalTrans) Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -467,7 +467,7 @@ Public Class DBTipoOutroEvento
                     ML.Valor("TabTIPOS_OUTRO_EVENTOSingular")), ex)
             End If
 
-            If Not (bLocalTrans) AndAlso Trans IsNot Nothing Then
+            If Not (bExternalTrans) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -478,7 +478,7 @@ Public Class DBTipoOutroEvento
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                 ML.Valor("TabTIPOS_OUTRO_EVENTOSingular")), ex)
 
-            If Not (bLocalTrans) AndAlso Trans IsNot Nothing Then
+            If Not (bExternalTrans) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -487,7 +487,7 @@ Public Class DBTipoOutroEvento
 
         Finally
             If bInsert AndAlso oEx IsNot Nothing Then obj._CodTpoe = Nothing
-            If Not (bLocalTrans) Then
+            If Not (bExternalTrans) Then
                 DBControl.ReleaseDBConnection(Cn)
             End If
 
@@ -500,23 +500,23 @@ Public Class DBTipoOutroEvento
         Dim Cn As SqlConnection = Nothing
         Dim Sb As StringBuilder
         Dim oEx As ApplicationException = Nothing
-        Dim bLocalTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            bLocalTrans = False
+            bExternalTrans = False
             Try
                 Cn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTIPOS_OUTRO_EVENTOSingular")), ex)
             End Try
         Else
-            bLocalTrans = True
+            bExternalTrans = True
             Cn = Trans.Connection
         End If
 
         Try
 
-            If Not (bLocalTrans) Then Trans = Cn.BeginTransaction
+            If Not (bExternalTrans) Then Trans = Cn.BeginTransaction
 
             Using Cm = New SqlCommand()
                 Cm.Connection = Cn
@@ -552,7 +552,7 @@ Public Class DBTipoOutroEvento
                 End With
             End Using
 
-            If Not (bLocalTrans) Then
+            If Not (bExternalTrans) Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -569,7 +569,7 @@ Public Class DBTipoOutroEvento
                     ML.Valor("TabTIPOS_OUTRO_EVENTOSingular")), ex)
             End If
 
-            If Not (bLocalTrans) AndAlso Trans IsNot Nothing Then
+            If Not (bExternalTrans) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -580,7 +580,7 @@ Public Class DBTipoOutroEvento
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                 ML.Valor("TabTIPOS_OUTRO_EVENTOSingular")), ex)
 
-            If Not (bLocalTrans) AndAlso Trans IsNot Nothing Then
+            If Not (bExternalTrans) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -588,7 +588,7 @@ Public Class DBTipoOutroEvento
 
         End Try
 
-        If Not (bLocalTrans) Then DBControl.ReleaseDBConnection(Cn)
+        If Not (bExternalTrans) Then DBControl.ReleaseDBConnection(Cn)
 
         If oEx IsNot Nothing Then Throw oEx
     End Sub 

@@ -460,11 +460,11 @@ Public Class DBChecklistAvaliacao
 	Public Shared Sub Salva(ByRef obj As BOChecklistAvaliacao, Optional ByVal Trans As Object = Nothing)
 		Dim _cn As SqlConnection = Nothing
 		Dim _ex As ApplicationException = Nothing
-		Dim bLocalTrans As Boolean
+		Dim bExternalTrans As Boolean
 		Dim flgInsert As Boolean
 
 		If (Trans Is Nothing) Then
-			bLocalTrans = False
+			bExternalTrans = False
 			Try
 				_cn = DBControl.GetDBConnection(eDatabases.CHK)
 			Catch ex As Exception
@@ -473,14 +473,14 @@ Public Class DBChecklistAvaliacao
 		Else
 			' True here means the transaction belongs to the caller. This method then never
 			' commits, rolls back, disposes or releases that connection.
-			bLocalTrans = True
+			bExternalTrans = True
 			_cn = CType(Trans.Connection, SqlConnection)
 		End If
 
         Try
 			' Without a caller transaction, a local one is opened. The write and the identity read
 			' then share it and are committed or rolled back together.
-			If (Not bLocalTrans) Then
+			If (Not bExternalTrans) Then
 				Trans = _cn.BeginTransaction
 			End If
 
@@ -534,7 +534,7 @@ Public Class DBChecklistAvaliacao
 					' transaction is rolled back here, because Exit Try skips the commit.
 					If (.ExecuteNonQuery() = 0) Then
 						_ex = New ApplicationException(String.Format(TeldeRex.ML.Valor("WDadoAlteradoM"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular")))
-						If (Not bLocalTrans) Then
+						If (Not bExternalTrans) Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -563,7 +563,7 @@ Public Class DBChecklistAvaliacao
 
 			End Using
 
-			If (Not bLocalTrans) Then
+			If (Not bExternalTrans) Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -577,7 +577,7 @@ Public Class DBChecklistAvaliacao
 			Else
 				_ex = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular")), ex)
 			End If
-			If (Not bLocalTrans) AndAlso Trans IsNot Nothing Then
+			If (Not bExternalTrans) AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -587,7 +587,7 @@ Public Class DBChecklistAvaliacao
 			Throw _ex
 		Catch ex As Exception
 			_ex = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular")), ex)
-			If (Not bLocalTrans) AndAlso Trans IsNot Nothing Then
+			If (Not bExternalTrans) AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -600,7 +600,7 @@ Public Class DBChecklistAvaliacao
 				obj._CodChecklistAvaliacao = Nothing
 				obj._Tstamp = Nothing
 			End If
-			If (Not bLocalTrans) Then
+			If (Not bExternalTrans) Then
 				DBControl.ReleaseDBConnection(_cn)
 			End If
 		End Try
@@ -620,22 +620,22 @@ Public Class DBChecklistAvaliacao
 	Public Shared Sub Remove(ByRef obj As BOChecklistAvaliacao, Optional ByVal Trans As Object = Nothing)
 		Dim _cn As SqlConnection = Nothing
 		Dim _ex As ApplicationException = Nothing
-		Dim bLocalTrans As Boolean
+		Dim bExternalTrans As Boolean
 
 		If (Trans Is Nothing) Then
-			bLocalTrans = False
+			bExternalTrans = False
 			Try
 				_cn = DBControl.GetDBConnection(eDatabases.CHK)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular")), ex)
 			End Try
 		Else
-			bLocalTrans = True
+			bExternalTrans = True
 			_cn = CType(Trans.Connection, SqlConnection)
 		End If
 
 		Try
-			If (Not bLocalTrans) Then Trans = _cn.BeginTransaction
+			If (Not bExternalTrans) Then Trans = _cn.BeginTransaction
 
 			Using _cmd As New SqlCommand
 				_cmd.Connection = _cn
@@ -655,7 +655,7 @@ Public Class DBChecklistAvaliacao
 				End With
 			End Using
 
-			If (Not bLocalTrans) Then
+			If (Not bExternalTrans) Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -669,14 +669,14 @@ Public Class DBChecklistAvaliacao
 			Else
 				_ex = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular")), ex)
 			End If
-			If (Not bLocalTrans) AndAlso Trans IsNot Nothing Then
+			If (Not bExternalTrans) AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			_ex = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabCHECKLIST_AVALIACOESSingular")), ex)
-			If (Not bLocalTrans) AndAlso Trans IsNot Nothing Then
+			If (Not bExternalTrans) AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -684,7 +684,7 @@ Public Class DBChecklistAvaliacao
 		End Try
 		' The connection is released only when it was opened here. Errors were already captured in
 		' _ex, so release always comes before the throw.
-		If (Not bLocalTrans) Then DBControl.ReleaseDBConnection(_cn)
+		If (Not bExternalTrans) Then DBControl.ReleaseDBConnection(_cn)
 
         If Not _ex Is Nothing Then Throw _ex
     End Sub

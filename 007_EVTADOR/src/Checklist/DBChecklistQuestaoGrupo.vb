@@ -794,11 +794,11 @@ Public Class DBChecklistQuestaoGrupo
 		' Excessao
 		Dim ExcRet As ApplicationException = Nothing
 		' Transação local
-		Dim bLocalTrans As Boolean
+		Dim bExternalTrans As Boolean
 
 		' Usa conexao da transacao, se houver
 		If Trans Is Nothing Then
-			bLocalTrans = False
+			bExternalTrans = False
 			' Conexao
 			Try
 				cn = DBControl.GetDBConnection(eDatabases.CHK)
@@ -806,16 +806,16 @@ Public Class DBChecklistQuestaoGrupo
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")), ex)
 			End Try
 		Else
-			' bLocalTrans is True when the caller passed Trans. The caller then owns commit,
+			' bExternalTrans is True when the caller passed Trans. The caller then owns commit,
 			' rollback and the connection, and this method only uses them.
-			bLocalTrans = True
+			bExternalTrans = True
 			cn = Trans.Connection
 		End If
 
 		Try
 
 			' Trans?
-			If Not bLocalTrans Then
+			If Not bExternalTrans Then
 				' Inicia transacao
 				Trans = cn.BeginTransaction()
 			End If
@@ -867,7 +867,7 @@ Public Class DBChecklistQuestaoGrupo
 					If .ExecuteNonQuery() = 0 Then
 						' Erro
 						ExcRet = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")))
-						If Not bLocalTrans Then
+						If Not bExternalTrans Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -897,7 +897,7 @@ Public Class DBChecklistQuestaoGrupo
 			End Using
 
 			' Faz o commit
-			If Not bLocalTrans Then
+			If Not bExternalTrans Then
 				' Commits only a transaction begun in this method.
 				Trans.Commit()
 				Trans.Dispose()
@@ -913,7 +913,7 @@ Public Class DBChecklistQuestaoGrupo
 			Else
 				ExcRet = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")), ex)
 			End If
-			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -923,7 +923,7 @@ Public Class DBChecklistQuestaoGrupo
 			Throw ExcRet
 		Catch ex As Exception
 			ExcRet = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")), ex)
-			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -933,7 +933,7 @@ Public Class DBChecklistQuestaoGrupo
 			' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
 			If bInsert AndAlso ExcRet IsNot Nothing Then obj._CodChecklistQuestaoGrupo = Nothing : obj._Tstamp = Nothing
 			' Libera conexao
-			If Not bLocalTrans Then
+			If Not bExternalTrans Then
 				DBControl.ReleaseDBConnection(cn)
 			End If
 		End Try
@@ -962,11 +962,11 @@ Public Class DBChecklistQuestaoGrupo
 		' Excessao
 		Dim ExcRet As ApplicationException = Nothing
 		' Transação local
-		Dim bLocalTrans As Boolean
+		Dim bExternalTrans As Boolean
 
 		' Usa conexao da transacao, se houver
 		If Trans Is Nothing Then
-			bLocalTrans = False
+			bExternalTrans = False
 			' Conexao
 			Try
 				cn = DBControl.GetDBConnection(eDatabases.CHK)
@@ -974,14 +974,14 @@ Public Class DBChecklistQuestaoGrupo
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")), ex)
 			End Try
 		Else
-			bLocalTrans = True
+			bExternalTrans = True
 			cn = Trans.Connection
 		End If
 
 		Try
 
 			' Trans?
-			If Not bLocalTrans Then
+			If Not bExternalTrans Then
 				' Inicia transacao
 				Trans = cn.BeginTransaction()
 			End If
@@ -1006,7 +1006,7 @@ Public Class DBChecklistQuestaoGrupo
 			End Using
 
 			' Faz o commit
-			If Not bLocalTrans Then
+			If Not bExternalTrans Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -1020,14 +1020,14 @@ Public Class DBChecklistQuestaoGrupo
 			Else
 				ExcRet = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")), ex)
 			End If
-			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			ExcRet = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_QUESTOES_GRUPOSSingular")), ex)
-			If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -1035,7 +1035,7 @@ Public Class DBChecklistQuestaoGrupo
 		End Try
 
 		' Libera conexao
-		If Not bLocalTrans Then
+		If Not bExternalTrans Then
 			DBControl.ReleaseDBConnection(cn)
 		End If
 		' Gera excessao, se tiver

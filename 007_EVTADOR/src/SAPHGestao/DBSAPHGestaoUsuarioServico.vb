@@ -382,10 +382,10 @@ Namespace SAPHGestao
             Dim sm As StringBuilder
             Dim oEx As ApplicationException = Nothing
             Dim bNew As Boolean
-            Dim bLocalTrans As Boolean
+            Dim bExternalTrans As Boolean
 
             If Trans Is Nothing Then
-                bLocalTrans = False
+                bExternalTrans = False
                 Try
                     oConn = DBControl.GetDBConnection(eDatabases.Producao)
                 Catch ex As Exception
@@ -394,16 +394,16 @@ Namespace SAPHGestao
                         ex)
                 End Try
             Else
-                ' bLocalTrans is True when the caller passed Trans. In that case this method never
+                ' bExternalTrans is True when the caller passed Trans. In that case this method never
                 ' commits, rolls back or releases the connection, and the caller owns all three.
-                bLocalTrans = True
+                bExternalTrans = True
                 oConn = Trans.Connection
             End If
 
             Try
                 ' With no caller transaction, the insert and the identity read below run in one
                 ' transaction of their own.
-                If Not bLocalTrans Then Trans = oConn.BeginTransaction
+                If Not bExternalTrans Then Trans = oConn.BeginTransaction
                 oCmd = New SqlCommand
                 Try
                     oCmd.Connection = oConn
@@ -450,7 +450,7 @@ Namespace SAPHGestao
                         If .ExecuteNonQuery = 0 Then
                             oEx = New ApplicationException( _
                                 String.Format(TeldeRex.ML.Valor("WDadoAlteradoM"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")))
-                            If Not bLocalTrans Then
+                            If Not bExternalTrans Then
                                 Trans.Rollback()
                                 Trans.Dispose()
                                 Trans = Nothing
@@ -474,7 +474,7 @@ Namespace SAPHGestao
                 Finally
                     If Not oCmd Is Nothing Then oCmd.Dispose()
                 End Try
-                If Not bLocalTrans Then
+                If Not bExternalTrans Then
                     Trans.Commit()
                     Trans.Dispose()
                     Trans = Nothing
@@ -492,7 +492,7 @@ Namespace SAPHGestao
                         String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")), _
                         ex)
                 End If
-                If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+                If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -502,7 +502,7 @@ Namespace SAPHGestao
                 oEx = New ApplicationException( _
                     String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")), _
                     ex)
-                If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+                If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -510,7 +510,7 @@ Namespace SAPHGestao
                 Throw oEx
             Finally
                 If bNew AndAlso oEx IsNot Nothing Then obj._CodUsuarioServico = Nothing
-                If Not bLocalTrans Then DBControl.ReleaseDBConnection(oConn)
+                If Not bExternalTrans Then DBControl.ReleaseDBConnection(oConn)
             End Try
 
 Fim:
@@ -526,10 +526,10 @@ Fim:
             Dim oCmd As SqlCommand
             Dim sm As StringBuilder
             Dim oEx As ApplicationException = Nothing
-            Dim bLocalTrans As Boolean
+            Dim bExternalTrans As Boolean
 
             If Trans Is Nothing Then
-                bLocalTrans = False
+                bExternalTrans = False
                 Try
                     oConn = DBControl.GetDBConnection(eDatabases.Producao)
                 Catch ex As Exception
@@ -538,12 +538,12 @@ Fim:
                         ex)
                 End Try
             Else
-                bLocalTrans = True
+                bExternalTrans = True
                 oConn = Trans.Connection
             End If
 
             Try
-                If Not bLocalTrans Then Trans = oConn.BeginTransaction
+                If Not bExternalTrans Then Trans = oConn.BeginTransaction
                 oCmd = New SqlCommand
                 Try
                     oCmd.Connection = oConn
@@ -560,7 +560,7 @@ Fim:
                 Finally
                     If Not oCmd Is Nothing Then oCmd.Dispose()
                 End Try
-                If Not bLocalTrans Then
+                If Not bExternalTrans Then
                     Trans.Commit()
                     Trans.Dispose()
                     Trans = Nothing
@@ -577,7 +577,7 @@ Fim:
                         String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")), _
                         ex)
                 End If
-                If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+                If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -586,7 +586,7 @@ Fim:
                 oEx = New ApplicationException( _
                     String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")), _
                     ex)
-                If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+                If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -595,7 +595,7 @@ Fim:
 
             ' The catches above handle every Exception, so this release is always reached before
             ' the wrapped error is rethrown.
-            If Not bLocalTrans Then DBControl.ReleaseDBConnection(oConn)
+            If Not bExternalTrans Then DBControl.ReleaseDBConnection(oConn)
             If Not oEx Is Nothing Then Throw oEx
         End Sub
 
@@ -608,10 +608,10 @@ Fim:
             Dim oCmd As SqlCommand
             Dim sm As StringBuilder
             Dim oEx As ApplicationException = Nothing
-            Dim bLocalTrans As Boolean
+            Dim bExternalTrans As Boolean
 
             If Trans Is Nothing Then
-                bLocalTrans = False
+                bExternalTrans = False
                 Try
                     oConn = DBControl.GetDBConnection(eDatabases.Producao)
                 Catch ex As Exception
@@ -620,12 +620,12 @@ Fim:
                         ex)
                 End Try
             Else
-                bLocalTrans = True
+                bExternalTrans = True
                 oConn = Trans.Connection
             End If
 
             Try
-                If Not bLocalTrans Then Trans = oConn.BeginTransaction
+                If Not bExternalTrans Then Trans = oConn.BeginTransaction
                 oCmd = New SqlCommand
                 Try
                     Dim bWhere As Boolean = False
@@ -642,7 +642,7 @@ Fim:
                 Finally
                     If Not oCmd Is Nothing Then oCmd.Dispose()
                 End Try
-                If Not bLocalTrans Then
+                If Not bExternalTrans Then
                     Trans.Commit()
                     Trans.Dispose()
                     Trans = Nothing
@@ -657,7 +657,7 @@ Fim:
                         String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")), _
                         ex)
                 End If
-                If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+                If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -666,14 +666,14 @@ Fim:
                 oEx = New ApplicationException( _
                     String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabGESTAO_USUARIOS_SERVICOSSingular")), _
                     ex)
-                If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+                If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             End Try
 
-            If Not bLocalTrans Then DBControl.ReleaseDBConnection(oConn)
+            If Not bExternalTrans Then DBControl.ReleaseDBConnection(oConn)
             If Not oEx Is Nothing Then Throw oEx
         End Sub
 

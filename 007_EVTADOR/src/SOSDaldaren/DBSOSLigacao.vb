@@ -891,26 +891,26 @@ Namespace SOSDaldaren
 		''' </summary>
 		Public Shared Sub Salva(ByRef obj As BOSOSLigacao, Optional Trans As Object = Nothing)
 			Dim oConn As SqlConnection = Nothing, oCmd As SqlCommand, sSql As StringBuilder
-			Dim oEx As ApplicationException = Nothing, bLocalTrans As Boolean
+			Dim oEx As ApplicationException = Nothing, bExternalTrans As Boolean
 
 			If Trans Is Nothing Then
-				bLocalTrans = False
+				bExternalTrans = False
 				Try
 					oConn = DBControl.GetDBConnection(obj.CurrentDB)
 				Catch ex As Exception
 					Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabAPPLigacoesCompletadasSingular")), ex)
 				End Try
 			Else
-				bLocalTrans = True
+				bExternalTrans = True
 				oConn = Trans.Connection
 			End If
  
 			Dim bInsere As Boolean = Not obj._CodSosLigacao.HasValue
 			Try
-				' bLocalTrans is True when the caller passed Trans, so "Not bLocalTrans" marks the
+				' bExternalTrans is True when the caller passed Trans, so "Not bExternalTrans" marks the
 				' case where this method opened the transaction and must commit or roll it back
 				' itself.
-				If Not bLocalTrans Then
+				If Not bExternalTrans Then
 					Trans = oConn.BeginTransaction
 				End If
 				oCmd = New SqlCommand
@@ -1215,7 +1215,7 @@ Namespace SOSDaldaren
                             oEx = New ApplicationException("SOSLigação:" & "Este registro foi alterado recentemente por outro usuário. Por favor atualize esta informação e tente novamente.")
                             ' Only a transaction begun here is rolled back. A caller's transaction
                             ' is left open for the caller to roll back.
-                            If Not bLocalTrans Then
+                            If Not bExternalTrans Then
                                 Trans.Rollback()
                                 Trans.Dispose()
                                 Trans = Nothing
@@ -1241,14 +1241,14 @@ Namespace SOSDaldaren
 				End Using
 				' The commit happens only after the row count check and the identity read, so a
 				' failure in either leaves nothing committed.
-				If Not bLocalTrans Then
+				If Not bExternalTrans Then
 					Trans.Commit()
 					Trans.Dispose()
 					Trans = Nothing
 				End If
 			Catch ex As SqlException
                 oEx = New ApplicationException("Erro durante a gravação em sos ligação. ", ex)
-				If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+				If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
@@ -1258,7 +1258,7 @@ Namespace SOSDaldaren
                 Throw oEx
 			Catch ex As Exception
                 oEx = New ApplicationException("Erro durante a gravação em sos ligação. ", ex)
-				If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+				If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
@@ -1266,7 +1266,7 @@ Namespace SOSDaldaren
                 Throw oEx
 			Finally
 				If bInsere AndAlso oEx IsNot Nothing Then obj._CodSosLigacao = Nothing
-				If Not bLocalTrans Then
+				If Not bExternalTrans Then
 					DBControl.ReleaseDBConnection(oConn)
 				End If
 			End Try
@@ -1284,22 +1284,22 @@ Namespace SOSDaldaren
 		''' </summary>
 		Public Shared Sub Remove(ByRef obj As BOSOSLigacao, Optional Trans As Object = Nothing)
 			Dim oConn As SqlConnection = Nothing, oCmd As SqlCommand, sSql As StringBuilder
-			Dim oEx As ApplicationException = Nothing, bLocalTrans As Boolean
+			Dim oEx As ApplicationException = Nothing, bExternalTrans As Boolean
 
 			If Trans Is Nothing Then
-				bLocalTrans = False
+				bExternalTrans = False
 				Try
 					oConn = DBControl.GetDBConnection(obj.CurrentDB)
 				Catch ex As Exception
 					Throw New ApplicationException("SOSLigação: Erro durante a conexão com o banco de dados. ", ex)
 				End Try
 			Else
-				bLocalTrans = True
+				bExternalTrans = True
 				oConn = Trans.Connection
 			End If
 
 			Try
-				If Not bLocalTrans Then
+				If Not bExternalTrans Then
 					Trans = oConn.BeginTransaction
 				End If
 				oCmd = New SqlCommand
@@ -1313,7 +1313,7 @@ Namespace SOSDaldaren
 					oCmd.CommandText = sSql.ToString()
 					oCmd.ExecuteNonQuery()
 				End Using
-				If Not bLocalTrans Then
+				If Not bExternalTrans Then
 					Trans.Commit()
 					Trans.Dispose()
 					Trans = Nothing
@@ -1327,14 +1327,14 @@ Namespace SOSDaldaren
 				Else
 					oEx = New ApplicationException("Erro durante a remoção de registro em sos ligação. ", ex)
 				End If
-				If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+				If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
 				End If
 			Catch ex As Exception
 				oEx = New ApplicationException("Erro durante a remoção de registro em sos ligação. ", ex)
-				If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+				If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 					If Trans.Connection IsNot Nothing Then Trans.Rollback()
 					Trans.Dispose()
 					Trans = Nothing
@@ -1342,7 +1342,7 @@ Namespace SOSDaldaren
 			End Try
 			' The connection is released before the stored error is thrown, so a failed delete
 			' does not keep it.
-			If Not bLocalTrans Then
+			If Not bExternalTrans Then
 				DBControl.ReleaseDBConnection(oConn)
             End If
             If oEx IsNot Nothing Then
@@ -1356,22 +1356,22 @@ Namespace SOSDaldaren
         ''' </summary>
         Public Shared Sub Remove(ByVal filtro As FiltroSOSLigacao, Optional Trans As Object = Nothing)
             Dim oConn As SqlConnection = Nothing, oCmd As SqlCommand, sSql As StringBuilder
-            Dim oEx As ApplicationException = Nothing, bLocalTrans As Boolean
+            Dim oEx As ApplicationException = Nothing, bExternalTrans As Boolean
 
             If Trans Is Nothing Then
-                bLocalTrans = False
+                bExternalTrans = False
                 Try
                     oConn = DBControl.GetDBConnection(eDatabases.Producao)
                 Catch ex As Exception
                     Throw New ApplicationException("SOSLigação: Erro durante a conexão com o banco de dados. ", ex)
                 End Try
             Else
-                bLocalTrans = True
+                bExternalTrans = True
                 oConn = Trans.Connection
             End If
 
             Try
-                If Not bLocalTrans Then
+                If Not bExternalTrans Then
                     Trans = oConn.BeginTransaction
                 End If
                 oCmd = New SqlCommand
@@ -1391,7 +1391,7 @@ Namespace SOSDaldaren
                     oCmd.CommandText = sSql.ToString()
                     oCmd.ExecuteNonQuery()
                 End Using
-                If Not bLocalTrans Then
+                If Not bExternalTrans Then
                     Trans.Commit()
                     Trans.Dispose()
                     Trans = Nothing
@@ -1405,20 +1405,20 @@ Namespace SOSDaldaren
                 Else
                     oEx = New ApplicationException("Erro durante a remoção de registro em sos ligação. ", ex)
                 End If
-                If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+                If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex As Exception
                 oEx = New ApplicationException("Erro durante a remoção de registro em sos ligação. ", ex)
-                If Not bLocalTrans AndAlso Trans IsNot Nothing Then
+                If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             End Try
-            If Not bLocalTrans Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(oConn)
             End If
             If oEx IsNot Nothing Then

@@ -401,24 +401,24 @@ Public Class DBSAPHGestaoUsuarioCidade
 		Dim myConn As SqlConnection = Nothing
 		' True when the caller passed Trans. In that case commit, rollback and release are left to
 		' the caller.
-		Dim bInLocalTrans As Boolean
+		Dim bExternalTrans As Boolean
 		Dim oAppException As ApplicationException = Nothing
 
 		If Trans Is Nothing Then
-			bInLocalTrans = False
+			bExternalTrans = False
 			Try
 				myConn = GetDBConnection(eDatabases.Producao)
 			Catch Ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), Ex)
 			End Try
 		Else
-			bInLocalTrans = True
+			bExternalTrans = True
 			myConn = Trans.Connection
 		End If
 
 		Dim bInsert As Boolean
 		Try
-			If bInLocalTrans = False Then
+			If bExternalTrans = False Then
 				Trans = myConn.BeginTransaction
 			End If
 
@@ -467,7 +467,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 					' rolled back here.
 					If .ExecuteNonQuery = 0 Then
 						oAppException = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")))
-						If bInLocalTrans = False Then
+						If bExternalTrans = False Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -491,7 +491,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 
 			End Using
 
-			If bInLocalTrans = False Then
+			If bExternalTrans = False Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -505,7 +505,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 			Else
 				oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), Exc)
 			End If
-			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -514,7 +514,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 			Throw oAppException
 		Catch Ex As Exception
 			oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), Ex)
-			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -525,7 +525,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 			If bInsert AndAlso oAppException IsNot Nothing Then obj._CodUsuarioCidade = Nothing
 			' Also runs after the Throw in either Catch, so the connection is released before the
 			' exception leaves.
-			If bInLocalTrans = False Then
+			If bExternalTrans = False Then
 				ReleaseDBConnection(myConn)
 			End If
 		End Try
@@ -537,23 +537,23 @@ Public Class DBSAPHGestaoUsuarioCidade
 	Public Shared Sub Remove(ByRef obj As BOSAPHGestaoUsuarioCidade, Optional ByVal Trans As Object = Nothing)
 
 		Dim myConn As SqlConnection = Nothing
-		Dim bInLocalTrans As Boolean
+		Dim bExternalTrans As Boolean
 		Dim oAppException As ApplicationException = Nothing
 
 		If Trans Is Nothing Then
-			bInLocalTrans = False
+			bExternalTrans = False
 			Try
 				myConn = GetDBConnection(eDatabases.Producao)
 			Catch Ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), Ex)
 			End Try
 		Else
-			bInLocalTrans = True
+			bExternalTrans = True
 			myConn = Trans.Connection
 		End If
 
 		Try
-			If bInLocalTrans = False Then
+			If bExternalTrans = False Then
 				Trans = myConn.BeginTransaction
 			End If
 
@@ -573,7 +573,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 				End With
 			End Using
 
-			If bInLocalTrans = False Then
+			If bExternalTrans = False Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -585,7 +585,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 			Else
 				oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), exSAP)
 			End If
-			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -593,7 +593,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 
 		Catch ex As Exception
 			oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), ex)
-			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -601,7 +601,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 
 		End Try
 
-		If bInLocalTrans = False Then
+		If bExternalTrans = False Then
 			ReleaseDBConnection(myConn)
 		End If
 		If oAppException IsNot Nothing Then Throw oAppException
@@ -615,23 +615,23 @@ Public Class DBSAPHGestaoUsuarioCidade
 	Public Shared Sub Remove(filtro As FiltroSAPHGestaoUsuarioCidade, Optional ByVal Trans As Object = Nothing)
 
 		Dim myConn As SqlConnection = Nothing
-		Dim bInLocalTrans As Boolean
+		Dim bExternalTrans As Boolean
 		Dim oAppException As ApplicationException = Nothing
 
 		If Trans Is Nothing Then
-			bInLocalTrans = False
+			bExternalTrans = False
 			Try
 				myConn = GetDBConnection(eDatabases.Producao)
 			Catch Ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), Ex)
 			End Try
 		Else
-			bInLocalTrans = True
+			bExternalTrans = True
 			myConn = Trans.Connection
 		End If
 
 		Try
-			If bInLocalTrans = False Then
+			If bExternalTrans = False Then
 				Trans = myConn.BeginTransaction
 			End If
 
@@ -649,7 +649,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 				End With
 			End Using
 
-			If bInLocalTrans = False Then
+			If bExternalTrans = False Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -661,7 +661,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 			Else
 				oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), exSAP)
 			End If
-			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -669,7 +669,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 
 		Catch ex As Exception
 			oAppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGESTAO_USUARIOS_CIDADESSingular")), ex)
-			If bInLocalTrans = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -677,7 +677,7 @@ Public Class DBSAPHGestaoUsuarioCidade
 
 		End Try
 
-		If bInLocalTrans = False Then
+		If bExternalTrans = False Then
 			ReleaseDBConnection(myConn)
 		End If
 		If oAppException IsNot Nothing Then Throw oAppException

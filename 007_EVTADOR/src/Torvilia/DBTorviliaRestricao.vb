@@ -522,26 +522,26 @@ Namespace Torvilia
             Dim oCn As SqlConnection = Nothing
             Dim sb As StringBuilder
             Dim oE As ApplicationException = Nothing
-            ' bLocalTran is True when the caller passed a transaction. In that case the caller
+            ' bExternalTrans is True when the caller passed a transaction. In that case the caller
             ' owns commit, rollback and the connection, and this method only enlists its command.
-            Dim bLocalTran As Boolean
+            Dim bExternalTrans As Boolean
 
             If Trans Is Nothing Then
-                bLocalTran = False
+                bExternalTrans = False
                 Try
                     oCn = DBControl.GetDBConnection(obj.CurrentDB)
                 Catch ex As Exception
                     Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTORVILIA_RESTRICOESSingular")), ex)
                 End Try
             Else
-                bLocalTran = True
+                bExternalTrans = True
                 oCn = DirectCast(Trans.Connection, SqlConnection)
             End If
 
             Dim bNewRecord As Boolean
             Try
 
-                If Not bLocalTran Then
+                If Not bExternalTrans Then
                     Trans = oCn.BeginTransaction()
                 End If
 
@@ -610,7 +610,7 @@ Namespace Torvilia
                         ' connection, and oE is thrown after the Try.
                         If .ExecuteNonQuery() = 0 Then
                             oE = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabTORVILIA_RESTRICOESSingular")))
-                            If Not bLocalTran Then
+                            If Not bExternalTrans Then
                                 Trans.Rollback()
                                 Trans.Dispose()
                                 Trans = Nothing
@@ -633,7 +633,7 @@ Namespace Torvilia
 
                 End Using
 
-                If Not bLocalTran Then
+                If Not bExternalTrans Then
                     Trans.Commit()
                     Trans.Dispose()
                     Trans = Nothing
@@ -648,7 +648,7 @@ Namespace Torvilia
                 Else
                     oE = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_RESTRICOESSingular")), sqlEx)
                 End If
-                If Not bLocalTran AndAlso Trans IsNot Nothing Then
+                If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -656,7 +656,7 @@ Namespace Torvilia
                 Throw oE
             Catch ex As Exception
                 oE = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_RESTRICOESSingular")), ex)
-                If Not bLocalTran AndAlso Trans IsNot Nothing Then
+                If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -666,7 +666,7 @@ Namespace Torvilia
                 If bNewRecord AndAlso Not obj.SaveAs AndAlso oE IsNot Nothing Then obj._CodTorviliaRestricao = Nothing
                 ' This runs on both the throw paths and the Exit Try path. A connection is
                 ' released only if it was opened here; a caller's connection is left open.
-                If Not bLocalTran Then DBControl.ReleaseDBConnection(oCn)
+                If Not bExternalTrans Then DBControl.ReleaseDBConnection(oCn)
             End Try
 
             If oE IsNot Nothing Then
@@ -683,23 +683,23 @@ Namespace Torvilia
             Dim oCn As SqlConnection = Nothing
             Dim sb As StringBuilder
             Dim oE As ApplicationException = Nothing
-            Dim bLocalTran As Boolean
+            Dim bExternalTrans As Boolean
 
             If Trans Is Nothing Then
-                bLocalTran = False
+                bExternalTrans = False
                 Try
                     oCn = DBControl.GetDBConnection(obj.CurrentDB)
                 Catch ex As Exception
                     Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTORVILIA_RESTRICOESSingular")), ex)
                 End Try
             Else
-                bLocalTran = True
+                bExternalTrans = True
                 oCn = DirectCast(Trans.Connection, SqlConnection)
             End If
 
             Try
 
-                If Not bLocalTran Then
+                If Not bExternalTrans Then
                     Trans = oCn.BeginTransaction()
                 End If
 
@@ -723,7 +723,7 @@ Namespace Torvilia
 
                 End Using
 
-                If Not bLocalTran Then
+                If Not bExternalTrans Then
                     Trans.Commit()
                     Trans.Dispose()
                     Trans = Nothing
@@ -737,14 +737,14 @@ Namespace Torvilia
                 Else
                     oE = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_RESTRICOESSingular")), sqlEx)
                 End If
-                If Not bLocalTran AndAlso Trans IsNot Nothing Then
+                If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex As Exception
                 oE = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTORVILIA_RESTRICOESSingular")), ex)
-                If Not bLocalTran AndAlso Trans IsNot Nothing Then
+                If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -753,7 +753,7 @@ Namespace Torvilia
 
             ' Unlike Salva, the catches here do not rethrow. The connection is released first and
             ' the stored error is thrown afterwards.
-            If Not bLocalTran Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(oCn)
             End If
 

@@ -753,12 +753,12 @@ Public Class DBTermoAssinatura
         Dim oConn As SqlConnection = Nothing
         Dim sbSql As StringBuilder
         Dim e As ApplicationException = Nothing
-        ' bInternalTrans ends up True when the caller passed Trans. It is False when this
+        ' bExternalTrans ends up True when the caller passed Trans. It is False when this
         ' method begins and ends its own transaction.
-        Dim bInternalTrans As Boolean = True
+        Dim bExternalTrans As Boolean = True
 
         If Trans Is Nothing Then
-            bInternalTrans = False
+            bExternalTrans = False
             Try
                 ' The connection comes from obj.CurrentDB.
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
@@ -767,12 +767,12 @@ Public Class DBTermoAssinatura
                                                              ML.Valor("TabTERMOS_ASSINATURASSingular")), ex)
             End Try
         Else
-            bInternalTrans = True
+            bExternalTrans = True
             oConn = Trans.Connection
         End If
 
         Try
-            If Not bInternalTrans Then
+            If Not bExternalTrans Then
                 Trans = oConn.BeginTransaction()
             End If
 
@@ -795,7 +795,7 @@ Public Class DBTermoAssinatura
                 End With
             End Using
 
-            If Not bInternalTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -812,7 +812,7 @@ Public Class DBTermoAssinatura
                                                            ML.Valor("TabTERMOS_ASSINATURASSingular")), ex)
             End If
 
-            If Not bInternalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -821,14 +821,14 @@ Public Class DBTermoAssinatura
         Catch ex As Exception
             e = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                                                        ML.Valor("TabTERMOS_ASSINATURASSingular")), ex)
-            If Not bInternalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
 
-        If Not bInternalTrans Then
+        If Not bExternalTrans Then
             DBControl.ReleaseDBConnection(oConn)
         End If
 

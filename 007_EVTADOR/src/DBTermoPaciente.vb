@@ -639,21 +639,21 @@ Public Class DBTermoPaciente
         Dim oCn As SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim oEx As ApplicationException = Nothing
-        Dim bInternalTrans As Boolean
+        Dim bExternalTrans As Boolean
         If Trans Is Nothing Then
-            bInternalTrans = False
+            bExternalTrans = False
             Try
                 oCn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTERMOS_PACIENTESSingular")), ex)
             End Try
         Else
-            bInternalTrans = True
+            bExternalTrans = True
             oCn = Trans.Connection
         End If
 
         Try
-            If Not bInternalTrans Then
+            If Not bExternalTrans Then
                 Trans = oCn.BeginTransaction()
             End If
             Using cmd As New SqlClient.SqlCommand()
@@ -707,10 +707,10 @@ Public Class DBTermoPaciente
                     ' released the connection.
                     If .ExecuteNonQuery() = 0 Then
                         oEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabTERMOS_PACIENTESSingular")))
-                        ' bInternalTrans is True when the caller passed Trans. Only a
+                        ' bExternalTrans is True when the caller passed Trans. Only a
                         ' transaction opened here is rolled back, committed or disposed; the
                         ' caller's transaction is left for the caller to end.
-                        If Not bInternalTrans Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -734,7 +734,7 @@ Public Class DBTermoPaciente
                 End If
             End Using
 
-            If Not bInternalTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -748,7 +748,7 @@ Public Class DBTermoPaciente
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTERMOS_PACIENTESSingular")), sqlex)
             End If
-            If Not bInternalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -756,7 +756,7 @@ Public Class DBTermoPaciente
             Throw oEx
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTERMOS_PACIENTESSingular")), ex)
-            If Not bInternalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -764,7 +764,7 @@ Public Class DBTermoPaciente
             Throw oEx
         Finally
             If bIsInsert AndAlso oEx IsNot Nothing Then obj._CodTermoPaciente = Nothing
-            If Not bInternalTrans Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(oCn)
             End If
         End Try
@@ -779,10 +779,10 @@ Public Class DBTermoPaciente
         Dim oCn As SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim oEx As ApplicationException = Nothing
-        Dim bInternalTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            bInternalTrans = False
+            bExternalTrans = False
             Try
                 ' This uses obj.CurrentDB, as Salva and Carrega do.
                 oCn = DBControl.GetDBConnection(obj.CurrentDB)
@@ -790,12 +790,12 @@ Public Class DBTermoPaciente
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTERMOS_PACIENTESSingular")), ex)
             End Try
         Else
-            bInternalTrans = True
+            bExternalTrans = True
             oCn = Trans.Connection
         End If
 
         Try
-            If Not bInternalTrans Then
+            If Not bExternalTrans Then
                 Trans = oCn.BeginTransaction()
             End If
 
@@ -815,7 +815,7 @@ Public Class DBTermoPaciente
                 End With
             End Using
 
-            If Not bInternalTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -828,21 +828,21 @@ Public Class DBTermoPaciente
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTERMOS_PACIENTESSingular")), sqlex)
             End If
-            If Not bInternalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTERMOS_PACIENTESSingular")), ex)
-            If Not bInternalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
 
-        If Not bInternalTrans Then
+        If Not bExternalTrans Then
             DBControl.ReleaseDBConnection(oCn)
         End If
 

@@ -511,7 +511,7 @@ Public Class DBFatoCausador
 
     ''' <summary>
     ''' Inserts obj when _CodFato is Nothing and updates it otherwise, then writes the same change
-    ''' to the history table in the same transaction. bMyTrans is True when the caller passed the
+    ''' to the history table in the same transaction. bExternalTrans is True when the caller passed the
     ''' transaction. In that case the caller commits or rolls back, and Salva only throws. When
     ''' Salva opens its own transaction, any failure rolls back both tables.
     ''' </summary>
@@ -521,24 +521,24 @@ Public Class DBFatoCausador
         Dim sbSql As System.Text.StringBuilder
         Dim ex As ApplicationException = Nothing
         Dim bWasNew As Boolean
-        Dim bMyTrans As Boolean
+        Dim bExternalTrans As Boolean
         Dim SQLTable As String
 
         If Trans Is Nothing Then
-            bMyTrans = False
+            bExternalTrans = False
             Try
                 dbcn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ee As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabFATOS_CAUSADORESSingular")), ee)
             End Try
         Else
-            bMyTrans = True
+            bExternalTrans = True
             dbcn = CType(Trans.Connection, SqlClient.SqlConnection)
         End If
 
         Try
             'Controle de transação e chave
-            If Not bMyTrans Then Trans = dbcn.BeginTransaction
+            If Not bExternalTrans Then Trans = dbcn.BeginTransaction
 
             oCmd = New SqlClient.SqlCommand
             Try
@@ -597,7 +597,7 @@ Public Class DBFatoCausador
                 ' thrown after the connection is released.
                 If oCmd.ExecuteNonQuery = 0 Then
                     ex = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabFATOS_CAUSADORESSingular")))
-                    If Not bMyTrans Then
+                    If Not bExternalTrans Then
                         Trans.Rollback()
                         Trans.Dispose()
                         Trans = Nothing
@@ -656,7 +656,7 @@ Public Class DBFatoCausador
                 oCmd.CommandText = sbSql.ToString
                 If oCmd.ExecuteNonQuery = 0 Then
                     ex = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabFATOS_CAUSADORESSingular")))
-                    If Not bMyTrans Then
+                    If Not bExternalTrans Then
                         Trans.Rollback()
                         Trans.Dispose()
                         Trans = Nothing
@@ -673,7 +673,7 @@ Public Class DBFatoCausador
             Finally
                 oCmd.Dispose()
             End Try
-            If Not bMyTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -690,7 +690,7 @@ SAIDA:
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabFATOS_CAUSADORESSingular")), sqle)
             End If
-            If Not bMyTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -699,7 +699,7 @@ SAIDA:
             Throw ex
         Catch ee As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabFATOS_CAUSADORESSingular")), ee)
-            If Not bMyTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -707,7 +707,7 @@ SAIDA:
             Throw ex
         Finally
             If bWasNew AndAlso ex IsNot Nothing Then obj._CodFato = Nothing : obj._Tstamp = Nothing
-            If Not bMyTrans Then DBControl.ReleaseDBConnection(dbcn)
+            If Not bExternalTrans Then DBControl.ReleaseDBConnection(dbcn)
         End Try
 
         ' Only reached on the zero-row path, where ex was set without being thrown.
@@ -726,22 +726,22 @@ SAIDA:
         Dim dbcn As SqlClient.SqlConnection = Nothing
         Dim sbSql As System.Text.StringBuilder
         Dim ex As ApplicationException = Nothing
-        Dim bMyTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            bMyTrans = False
+            bExternalTrans = False
             Try
                 dbcn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ee As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabFATOS_CAUSADORESSingular")), ee)
             End Try
         Else
-            bMyTrans = True
+            bExternalTrans = True
             dbcn = CType(Trans.Connection, SqlClient.SqlConnection)
         End If
 
         Try
-            If Not bMyTrans Then Trans = dbcn.BeginTransaction
+            If Not bExternalTrans Then Trans = dbcn.BeginTransaction
 
             oCmd = New SqlClient.SqlCommand
             Try
@@ -774,7 +774,7 @@ SAIDA:
             Finally
                 oCmd.Dispose()
             End Try
-            If Not bMyTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -787,14 +787,14 @@ SAIDA:
             Else
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabFATOS_CAUSADORESSingular")), sqle)
             End If
-            If Not bMyTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ee As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabFATOS_CAUSADORESSingular")), ee)
-            If Not bMyTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -803,7 +803,7 @@ SAIDA:
 
         ' Unlike Salva, errors here are collected in ex and thrown only after the connection is
         ' given back.
-        If Not bMyTrans Then DBControl.ReleaseDBConnection(dbcn)
+        If Not bExternalTrans Then DBControl.ReleaseDBConnection(dbcn)
         If ex IsNot Nothing Then Throw ex
     End Sub
 

@@ -627,17 +627,17 @@ Public Class DBReturnmessage
 		Dim ex As ApplicationException = Nothing
 		' True when the caller supplied the transaction. In that case this method never commits,
 		' rolls back or releases the connection, and leaves all three to the caller.
-		Dim bMyTrans As Boolean
+		Dim bExternalTrans As Boolean
 
 		If Trans Is Nothing Then
-			bMyTrans = False
+			bExternalTrans = False
 			Try
 				cn = GetDBConnection(obj.CurrentDB)
 			Catch ex1 As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
 			End Try
 		Else
-			bMyTrans = True
+			bExternalTrans = True
 			cn = Trans.Connection
 		End If
 
@@ -645,7 +645,7 @@ Public Class DBReturnmessage
 
 			' With no caller transaction the statement runs in a transaction opened here, which is
 			' committed only after the statement succeeds.
-			If bMyTrans = False Then
+			If bExternalTrans = False Then
 				Trans = cn.BeginTransaction
 			End If
 			Using oCmd As New SqlCommand
@@ -834,7 +834,7 @@ Public Class DBReturnmessage
 					' transaction opened here is rolled back.
 					If .ExecuteNonQuery = 0 Then
 						ex = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabReturnMessage_IIRTNSingular")))
-						If bMyTrans = False Then
+						If bExternalTrans = False Then
 							Call Trans.Rollback()
 							Call Trans.Dispose()
 							Trans = Nothing
@@ -848,7 +848,7 @@ Public Class DBReturnmessage
 
 			End Using
 
-			If bMyTrans = False Then
+			If bExternalTrans = False Then
 				Call Trans.Commit()
 				Call Trans.Dispose()
 				Trans = Nothing
@@ -863,7 +863,7 @@ Public Class DBReturnmessage
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
 			End If
 
-			If bMyTrans = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Call Trans.Rollback()
 				Call Trans.Dispose()
 				Trans = Nothing
@@ -873,7 +873,7 @@ Public Class DBReturnmessage
 
 		Catch ex1 As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
-			If bMyTrans = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Call Trans.Rollback()
 				Call Trans.Dispose()
 				Trans = Nothing
@@ -885,7 +885,7 @@ Public Class DBReturnmessage
 
 			' Runs on every path, including the rethrows in the Catch blocks, so a connection
 			' opened here is handed to ReleaseDBConnection even on failure.
-			If bMyTrans = False Then
+			If bExternalTrans = False Then
 				Call ReleaseDBConnection(cn)
 			End If
 
@@ -904,17 +904,17 @@ Public Class DBReturnmessage
 		Dim cn As SqlConnection = Nothing
 		Dim sb As StringBuilder
 		Dim ex As ApplicationException = Nothing
-		Dim bMyTrans As Boolean
+		Dim bExternalTrans As Boolean
 
 		If Trans Is Nothing Then
-			bMyTrans = False
+			bExternalTrans = False
 			Try
 				cn = GetDBConnection(obj.CurrentDB)
 			Catch ex1 As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
 			End Try
 		Else
-			bMyTrans = True
+			bExternalTrans = True
 			cn = Trans.Connection
 		End If
 
@@ -922,7 +922,7 @@ Public Class DBReturnmessage
 
 			' With no caller transaction the delete runs in a transaction opened here, which is
 			' committed only if the delete succeeds.
-			If bMyTrans = False Then
+			If bExternalTrans = False Then
 				Trans = cn.BeginTransaction
 			End If
 
@@ -945,7 +945,7 @@ Public Class DBReturnmessage
 				End With
 			End Using
 
-			If bMyTrans = False Then
+			If bExternalTrans = False Then
 				Call Trans.Commit()
 				Call Trans.Dispose()
 				Trans = Nothing
@@ -959,7 +959,7 @@ Public Class DBReturnmessage
 			Else
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
 			End If
-			If bMyTrans = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Call Trans.Rollback()
 				Call Trans.Dispose()
 				Trans = Nothing
@@ -967,7 +967,7 @@ Public Class DBReturnmessage
 
 		Catch ex1 As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
-			If bMyTrans = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Call Trans.Rollback()
 				Call Trans.Dispose()
 				Trans = Nothing
@@ -975,7 +975,7 @@ Public Class DBReturnmessage
 
 		End Try
 
-		If bMyTrans = False Then
+		If bExternalTrans = False Then
 			Call ReleaseDBConnection(cn)
 		End If
 
@@ -1065,18 +1065,18 @@ Public Class DBReturnmessage
 		Dim cn As SqlConnection = Nothing
 		Dim sb As StringBuilder
 		Dim ex As ApplicationException = Nothing
-		Dim bMyTrans As Boolean
+		Dim bExternalTrans As Boolean
 		Dim oData As Object
 
 		If Trans Is Nothing Then
-			bMyTrans = False
+			bExternalTrans = False
 			Try
 				cn = GetDBConnection(eDatabases.AutotrackIntegra)
 			Catch ex1 As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabReturnMessage_IIRTNSingular")), ex1)
 			End Try
 		Else
-			bMyTrans = True
+			bExternalTrans = True
 			cn = Trans.Connection
 		End If
 
@@ -1123,7 +1123,7 @@ Public Class DBReturnmessage
 
 		Finally
 
-			If bMyTrans = False Then
+			If bExternalTrans = False Then
 				Call ReleaseDBConnection(cn)
 			End If
 

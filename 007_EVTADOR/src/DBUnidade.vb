@@ -569,24 +569,24 @@ Public Class DBUnidade
         Dim fInsert As Boolean
         ' True when the caller passed a transaction. Then nothing is begun, committed, rolled back
         ' or released here, and the caller owns the outcome.
-        Dim bMyTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            bMyTrans = False
+            bExternalTrans = False
             Try
                 oConn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException("Unidade: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            bMyTrans = True
+            bExternalTrans = True
             oConn = Trans.Connection
         End If
 
         Try
             ' Without a caller's transaction, one is begun here so the main write and the history
             ' write commit or roll back together.
-            If Not bMyTrans Then
+            If Not bExternalTrans Then
                 Trans = oConn.BeginTransaction
             End If
 
@@ -643,7 +643,7 @@ Public Class DBUnidade
                     ' connection.
                     If .ExecuteNonQuery = 0 Then
                         oExcept = New ApplicationException("Esta Unidade foi alterado recentemente por outro usuário. Por favor atualize esta informação e tente novamente.")
-                        If Not bMyTrans Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -701,7 +701,7 @@ Public Class DBUnidade
                     ' in step.
                     If .ExecuteNonQuery = 0 Then
                         oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WDadoAlteradoM"), TeldeRex.ML.Valor("TabTIPOS_TRANSPORTESingular")))
-                        If Not bMyTrans Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -717,7 +717,7 @@ Public Class DBUnidade
                 obj._Tstamp = CInt(oCmd.ExecuteScalar)
             End Using
 
-            If Not bMyTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -732,7 +732,7 @@ Public Class DBUnidade
             Else
                 oExcept = New ApplicationException("Erro durante a gravação da unidade. ", ex)
             End If
-            If Not bMyTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -742,7 +742,7 @@ Public Class DBUnidade
             Throw oExcept
         Catch ex As Exception
             oExcept = New ApplicationException("Erro durante a gravação do unidade. ", ex)
-            If Not bMyTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -751,7 +751,7 @@ Public Class DBUnidade
         Finally
             ' A failed insert leaves no row behind, so the object goes back to having no code.
             If fInsert AndAlso oExcept IsNot Nothing Then obj._Cod = Nothing : obj._Tstamp = Nothing
-            If Not bMyTrans Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(oConn)
             End If
         End Try
@@ -770,22 +770,22 @@ Public Class DBUnidade
         Dim oSql As System.Text.StringBuilder
         Dim oExcept As ApplicationException = Nothing
 
-        Dim bMyTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            bMyTrans = False
+            bExternalTrans = False
             Try
                 oConn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException("Unidade: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            bMyTrans = True
+            bExternalTrans = True
             oConn = Trans.Connection
         End If
 
         Try
-            If Not bMyTrans Then
+            If Not bExternalTrans Then
                 Trans = oConn.BeginTransaction
             End If
 
@@ -820,7 +820,7 @@ Public Class DBUnidade
                 End With
             End Using
 
-            If Not bMyTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -834,21 +834,21 @@ Public Class DBUnidade
             Else
                 oExcept = New ApplicationException("Erro durante a remoção do unidade. ", ex)
             End If
-            If Not bMyTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oExcept = New ApplicationException("Erro durante a remoção do unidade. ", ex)
-            If Not bMyTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
 
-        If Not bMyTrans Then
+        If Not bExternalTrans Then
             DBControl.ReleaseDBConnection(oConn)
         Else ' se está em uma transação não commita nem fecha a conexão 
         End If

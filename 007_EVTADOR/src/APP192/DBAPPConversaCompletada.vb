@@ -386,24 +386,24 @@ Public Class DBAPPConversaCompletada
     ''' </summary>
     Public Shared Sub Insere(ByRef obj As BOAPPConversaCompletada, Optional ByVal Trans As Object = Nothing)
         Dim dbConn As SqlConnection = Nothing
-        Dim bOwnTrans As Boolean
+        Dim bExternalTrans As Boolean
         If Trans Is Nothing Then
-            bOwnTrans = False
+            bExternalTrans = False
             Try
                 dbConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabAPPConversasCompletadasSingular")), ex)
             End Try
         Else
-            ' bOwnTrans is True when the caller supplied Trans. In that case commit, rollback and
-            ' releasing the connection are left to the caller, and every "If Not bOwnTrans" block
+            ' bExternalTrans is True when the caller supplied Trans. In that case commit, rollback and
+            ' releasing the connection are left to the caller, and every "If Not bExternalTrans" block
             ' below runs only for the transaction opened here.
-            bOwnTrans = True
+            bExternalTrans = True
             dbConn = Trans.Connection
         End If
         Dim excThrow As ApplicationException
         Try
-            If (Not bOwnTrans) Then
+            If (Not bExternalTrans) Then
                 Trans = dbConn.BeginTransaction
             End If
             Using dbCmd As SqlCommand = New SqlCommand()
@@ -645,7 +645,7 @@ Public Class DBAPPConversaCompletada
                     ' With a caller's transaction nothing is rolled back here.
                     If .ExecuteNonQuery() = 0 Then
                         excThrow = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabAPPConversasCompletadasSingular")))
-                        If Not bOwnTrans Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -664,14 +664,14 @@ Public Class DBAPPConversaCompletada
                     obj._CodAPPConversaCompletada = CInt(dbCmd.ExecuteScalar())
                 End If
             End Using
-            If Not bOwnTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As SqlException
             excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAPPConversasCompletadasSingular")), ex)
-            If Not bOwnTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -679,7 +679,7 @@ Public Class DBAPPConversaCompletada
             Throw excThrow
         Catch ex As Exception
             excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAPPConversasCompletadasSingular")), ex)
-            If Not bOwnTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -687,7 +687,7 @@ Public Class DBAPPConversaCompletada
             Throw excThrow
         Finally
             ' Libera a Conexão
-            If Not bOwnTrans Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(dbConn) 'devolve a conexao
             End If
         End Try
@@ -696,21 +696,21 @@ Public Class DBAPPConversaCompletada
 
     Public Shared Sub Remove(ByRef obj As BOAPPConversaCompletada, Optional ByVal Trans As Object = Nothing)
         Dim dbConn As SqlConnection = Nothing
-        Dim bOwnTrans As Boolean
+        Dim bExternalTrans As Boolean
         If Trans Is Nothing Then
-            bOwnTrans = False
+            bExternalTrans = False
             Try
                 dbConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabAPPConversasCompletadasSingular")), ex)
             End Try
         Else
-            bOwnTrans = True
+            bExternalTrans = True
             dbConn = Trans.Connection
         End If
         Dim excThrow As ApplicationException
         Try
-            If (Not bOwnTrans) Then
+            If (Not bExternalTrans) Then
                 ' The delete runs in its own transaction only when the caller did not supply one.
                 Trans = dbConn.BeginTransaction
             End If
@@ -731,7 +731,7 @@ Public Class DBAPPConversaCompletada
                     .ExecuteNonQuery()
                 End With
             End Using
-            If Not bOwnTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -745,7 +745,7 @@ Public Class DBAPPConversaCompletada
             Else
                 excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAPPConversasCompletadasSingular")), ex)
             End If
-            If Not bOwnTrans Then
+            If Not bExternalTrans Then
                 Try
                     Trans.Rollback()
                     Trans.Dispose()
@@ -755,7 +755,7 @@ Public Class DBAPPConversaCompletada
             End If
         Catch ex As Exception
             excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAPPConversasCompletadasSingular")), ex)
-            If Not bOwnTrans Then
+            If Not bExternalTrans Then
                 Try
                     Trans.Rollback()
                     Trans.Dispose()
@@ -766,7 +766,7 @@ Public Class DBAPPConversaCompletada
         End Try
         ' Unlike Insere, Remove stores the exception in the catch blocks. The connection is always
         ' released before the stored exception is thrown.
-        If Not bOwnTrans Then
+        If Not bExternalTrans Then
             ' Libera a Conexão
             DBControl.ReleaseDBConnection(dbConn) 'devolve a conexao
         End If

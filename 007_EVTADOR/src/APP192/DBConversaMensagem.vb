@@ -827,28 +827,28 @@ Public Class DBConversaMensagem
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim oSB As StringBuilder
         Dim ReaderEx As ApplicationException = Nothing
-        Dim bOwnTrans As Boolean
+        Dim bExternalTrans As Boolean
         Dim bInsert As Boolean
         Dim bNovo As Boolean = Not obj._CodConversaMensagem.HasValue
 
         If Trans Is Nothing Then
-            bOwnTrans = False
+            bExternalTrans = False
             Try
                 oConn = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCONVERSAMENSAGEMSingular")), ex)
             End Try
         Else
-            ' The name reads backwards: bOwnTrans is True when the caller passed a transaction.
+            ' bExternalTrans is True when the caller passed a transaction.
             ' Only when it is False does this method begin, commit, roll back and dispose the
             ' transaction and release the connection. A caller's transaction is left open for the
             ' caller to commit or roll back, even after an error.
-            bOwnTrans = True
+            bExternalTrans = True
             oConn = Trans.Connection
         End If
 
         Try
-            If Not bOwnTrans Then
+            If Not bExternalTrans Then
                 ' The transaction is begun here so that a failed statement can be rolled back as a
                 ' whole.
                 Trans = oConn.BeginTransaction
@@ -1047,7 +1047,7 @@ Public Class DBConversaMensagem
                         If .ExecuteNonQuery = 0 Then
                             ReaderEx = New ApplicationException( _
                                 String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabCONVERSAMENSAGEMSingular")))
-                            If Not bOwnTrans Then
+                            If Not bExternalTrans Then
                                 Trans.Rollback()
                                 Trans.Dispose()
                                 Trans = Nothing
@@ -1067,7 +1067,7 @@ Public Class DBConversaMensagem
                 End With
             End Using
 
-            If Not bOwnTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1084,7 +1084,7 @@ Public Class DBConversaMensagem
                 ReaderEx = New ApplicationException( _
                     String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), ex)
             End If
-            If Not bOwnTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1093,7 +1093,7 @@ Public Class DBConversaMensagem
         Catch ex As Exception
             ReaderEx = _
                 New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), ex)
-            If Not bOwnTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1105,7 +1105,7 @@ Public Class DBConversaMensagem
                 obj._CodConversaMensagem = Nothing
                 obj._Tstamp = Nothing
             End If
-            If Not bOwnTrans Then
+            If Not bExternalTrans Then
                 ReleaseDBConnection(oConn)
             End If
         End Try
@@ -1130,23 +1130,23 @@ THEEND:
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim oSB As StringBuilder
         Dim ReaderEx As ApplicationException = Nothing
-        Dim bOwnTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         'Acerta as transacoes
         If Trans Is Nothing Then
-            bOwnTrans = False
+            bExternalTrans = False
             Try
                 oConn = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCONVERSAMENSAGEMSingular")), ex)
             End Try
         Else
-            bOwnTrans = True
+            bExternalTrans = True
             oConn = Trans.Connection
         End If
 
         Try
-            If Not bOwnTrans Then
+            If Not bExternalTrans Then
                 Trans = oConn.BeginTransaction
             End If
             Using oCmd As New SqlClient.SqlCommand
@@ -1171,7 +1171,7 @@ THEEND:
 
             End Using
 
-            If Not bOwnTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1191,7 +1191,7 @@ THEEND:
                     New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), _
                                              ex)
             End If
-            If Not bOwnTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1200,14 +1200,14 @@ THEEND:
             ReaderEx = _
                 New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), _
                                          ex)
-            If Not bOwnTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
 
-        If Not bOwnTrans Then
+        If Not bExternalTrans Then
             ReleaseDBConnection(oConn)
         End If
 

@@ -503,14 +503,14 @@ Public Class DBChamadoTicket
         Dim sb As StringBuilder
         Dim oError As ApplicationException = Nothing
         Dim bIsNew As Boolean
-        Dim bNewTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         ' Se a Transação for nula então, pegamos uma conexão e abrimos uma nova transação
         ' Senão, usamos a conexão da transação
         If Trans Is Nothing Then
-            ' bNewTrans is False when no transaction was passed. This method then begins, commits
+            ' bExternalTrans is False when no transaction was passed. This method then begins, commits
             ' or rolls back its own transaction and releases its own connection.
-            bNewTrans = False
+            bExternalTrans = False
             Try
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
 
@@ -519,16 +519,16 @@ Public Class DBChamadoTicket
                 ML.Valor("TabCHAMADOS_TICKETSSingular")), ex)
             End Try
         Else
-            ' bNewTrans is True when the caller's transaction is used. It is neither committed,
+            ' bExternalTrans is True when the caller's transaction is used. It is neither committed,
             ' rolled back nor disposed here, and the connection stays with the caller.
-            bNewTrans = True
+            bExternalTrans = True
             oConn = CType(Trans.Connection, SqlConnection)
         End If
 
 
         Try
 
-            If bNewTrans = False Then
+            If bExternalTrans = False Then
                 Trans = oConn.BeginTransaction()
             End If
 
@@ -609,7 +609,7 @@ Public Class DBChamadoTicket
                     If .ExecuteNonQuery() = 0 Then
                         oError = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabCHAMADOS_TICKETSSingular")))
 
-                        If bNewTrans = False Then
+                        If bExternalTrans = False Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -636,7 +636,7 @@ Public Class DBChamadoTicket
 
             End Using
 
-            If bNewTrans = False Then
+            If bExternalTrans = False Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -657,7 +657,7 @@ Public Class DBChamadoTicket
             End If
 
 
-            If bNewTrans = False AndAlso Trans IsNot Nothing Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -672,7 +672,7 @@ Public Class DBChamadoTicket
             oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                                                            ML.Valor("TabCHAMADOS_TICKETSSingular")), ex)
 
-            If bNewTrans = False AndAlso Trans IsNot Nothing Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -684,7 +684,7 @@ Public Class DBChamadoTicket
             ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
             If bIsNew AndAlso oError IsNot Nothing Then obj._CodCt = Nothing : obj._Tstamp = Nothing
             ' This runs on every exit path, including the zero-row branch and both catches.
-            If bNewTrans = False Then
+            If bExternalTrans = False Then
                 DBControl.ReleaseDBConnection(oConn)
             End If
 
@@ -709,12 +709,12 @@ Public Class DBChamadoTicket
         Dim oConn As SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim oError As ApplicationException = Nothing
-        Dim bNewTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         ' Se a Transação for nula então, pegamos uma conexão e abrimos uma nova transação
         ' Senão, usamos a conexão da transação
         If Trans Is Nothing Then
-            bNewTrans = False
+            bExternalTrans = False
             Try
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
@@ -722,14 +722,14 @@ Public Class DBChamadoTicket
                 ML.Valor("TabCHAMADOS_TICKETSSingular")), ex)
             End Try
         Else
-            bNewTrans = True
+            bExternalTrans = True
             oConn = CType(Trans.Connection, SqlConnection)
         End If
 
 
         Try
 
-            If bNewTrans = False Then
+            If bExternalTrans = False Then
                 Trans = oConn.BeginTransaction()
             End If
 
@@ -759,7 +759,7 @@ Public Class DBChamadoTicket
 
             End Using
 
-            If bNewTrans = False Then
+            If bExternalTrans = False Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -777,7 +777,7 @@ Public Class DBChamadoTicket
             End If
 
 
-            If bNewTrans = False AndAlso Trans IsNot Nothing Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -788,14 +788,14 @@ Public Class DBChamadoTicket
             oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                        ML.Valor("TabCHAMADOS_TICKETSSingular")), ex)
 
-            If bNewTrans = False AndAlso Trans IsNot Nothing Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
 
         Finally
-            If bNewTrans = False Then
+            If bExternalTrans = False Then
                 DBControl.ReleaseDBConnection(oConn)
             End If
 

@@ -484,22 +484,22 @@ Public Class DBClassificacao
         Dim DB As SqlClient.SqlConnection = Nothing
         Dim sSql As StringBuilder
         Dim oAppEx As ApplicationException = Nothing
-        Dim bNewTrans As Boolean
+        Dim bExternalTrans As Boolean
         Dim bIsInsert As Boolean
 
         If Trans Is Nothing Then
             Try
-                bNewTrans = False
+                bExternalTrans = False
                 DB = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException( _
                  String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCLASSIFICACOESSingular")), ex)
             End Try
         Else
-            ' bNewTrans True means the caller's transaction is used. This method then never
+            ' bExternalTrans True means the caller's transaction is used. This method then never
             ' commits, rolls back or releases it. False means this method owns the transaction and
             ' the connection.
-            bNewTrans = True
+            bExternalTrans = True
             DB = Trans.Connection
         End If
 
@@ -553,7 +553,7 @@ Public Class DBClassificacao
                     If .ExecuteNonQuery() = 0 Then
                         oAppEx = New ApplicationException( _
                          String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabCLASSIFICACOESSingular")))
-                        If Not bNewTrans Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -606,7 +606,7 @@ Public Class DBClassificacao
                 If oCmd.ExecuteNonQuery() = 0 Then
                     oAppEx = New ApplicationException( _
                      String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabCLASSIFICACOESSingular")))
-                    If Not bNewTrans Then
+                    If Not bExternalTrans Then
                         Trans.Rollback()
                         Trans.Dispose()
                         Trans = Nothing
@@ -621,7 +621,7 @@ Public Class DBClassificacao
                 obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
-            If Not bNewTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -638,7 +638,7 @@ Public Class DBClassificacao
                 oAppEx = New ApplicationException( _
                  String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCLASSIFICACOESSingular")), ex)
             End If
-            If Not bNewTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -649,7 +649,7 @@ Public Class DBClassificacao
         Catch ex As Exception
             oAppEx = New ApplicationException( _
              String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCLASSIFICACOESSingular")), ex)
-            If Not bNewTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -662,7 +662,7 @@ Public Class DBClassificacao
             If bIsInsert AndAlso oAppEx IsNot Nothing Then obj._CodClassificacao = Nothing : obj._Tstamp = Nothing
             ' Runs on every exit, including the GoTo and the rethrows above, so an owned
             ' connection is always released.
-            If Not bNewTrans Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(DB)
             End If
         End Try
@@ -686,23 +686,23 @@ Ending:
         Dim DB As SqlClient.SqlConnection = Nothing
         Dim sSql As StringBuilder
         Dim oAppEx As ApplicationException = Nothing
-        Dim bNewTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
             Try
-                bNewTrans = False
+                bExternalTrans = False
                 DB = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException( _
                  String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCLASSIFICACOESSingular")), ex)
             End Try
         Else
-            bNewTrans = True
+            bExternalTrans = True
             DB = Trans.Connection
         End If
 
         Try
-            ' Same ownership rule as Salva: bNewTrans False means this method commits or rolls
+            ' Same ownership rule as Salva: bExternalTrans False means this method commits or rolls
             ' back and releases the connection.
             If Trans Is Nothing Then Trans = DB.BeginTransaction
 
@@ -743,7 +743,7 @@ Ending:
                 End With
             End Using
 
-            If Not bNewTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -758,7 +758,7 @@ Ending:
                 oAppEx = New ApplicationException( _
                  String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCLASSIFICACOESSingular")), ex)
             End If
-            If Not bNewTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -767,7 +767,7 @@ Ending:
         Catch ex As Exception
             oAppEx = New ApplicationException( _
              String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCLASSIFICACOESSingular")), ex)
-            If Not bNewTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -777,7 +777,7 @@ Ending:
 
         ' Unlike Salva, errors here are all held until the connection is released, and then
         ' thrown.
-        If Not bNewTrans Then
+        If Not bExternalTrans Then
             DBControl.ReleaseDBConnection(DB)
         End If
 

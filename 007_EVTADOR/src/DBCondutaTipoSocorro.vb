@@ -989,10 +989,10 @@ Public Class DBCondutaTipoSocorro
         Dim SqlConn As SqlConnection = Nothing
         Dim sqlString As StringBuilder
         Dim Ex As ApplicationException = Nothing
-        Dim bNewTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         If System.Object.Equals(Trans, Nothing) Then
-            bNewTrans = False
+            bExternalTrans = False
             Try
                 SqlConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch e As Exception
@@ -1000,17 +1000,17 @@ Public Class DBCondutaTipoSocorro
                     , ML.Valor("TabCONDUTAS_TIPOS_SOCORROSingular")), e)
             End Try
         Else
-            ' bNewTrans is True when the caller passed a transaction. In that case this method
+            ' bExternalTrans is True when the caller passed a transaction. In that case this method
             ' neither commits, rolls back nor releases the connection, so the caller must roll
             ' back on error.
-            bNewTrans = True
+            bExternalTrans = True
             SqlConn = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
             ' Without a caller's transaction, the write runs in its own transaction, so the insert
             ' and the key read commit together.
-            If Not bNewTrans Then Trans = SqlConn.BeginTransaction
+            If Not bExternalTrans Then Trans = SqlConn.BeginTransaction
 
             Using SqlCmd As New SqlCommand
                 SqlCmd.Connection = SqlConn
@@ -1059,7 +1059,7 @@ Public Class DBCondutaTipoSocorro
                     If (.ExecuteNonQuery = 0) Then
                         Ex = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF") _
                             , ML.Valor("TabCONDUTAS_TIPOS_SOCORROSingular")))
-                        If Not bNewTrans Then
+                        If Not bExternalTrans Then
                             Trans.Rollback() : Trans.Dispose() : Trans = Nothing
                         End If
                         Exit Try
@@ -1075,7 +1075,7 @@ Public Class DBCondutaTipoSocorro
                 End If
             End Using
 
-            If Not bNewTrans Then Trans.Commit() : Trans.Dispose() : Trans = Nothing
+            If Not bExternalTrans Then Trans.Commit() : Trans.Dispose() : Trans = Nothing
 
 
         Catch e As SqlClient.SqlException
@@ -1091,7 +1091,7 @@ Public Class DBCondutaTipoSocorro
                     , ML.Valor("TabCONDUTAS_TIPOS_SOCORROSingular")), e)
             End If
 
-            If Not bNewTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
             ' Throwing here still runs Finally, which releases a connection this method opened.
@@ -1100,13 +1100,13 @@ Public Class DBCondutaTipoSocorro
             Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa") _
                 , ML.Valor("TabCONDUTAS_TIPOS_SOCORROSingular")), e)
 
-            If Not bNewTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
             Throw Ex
 
         Finally
-            If Not bNewTrans Then DBControl.ReleaseDBConnection(SqlConn)
+            If Not bExternalTrans Then DBControl.ReleaseDBConnection(SqlConn)
         End Try
 
         If Not Ex Is Nothing Then Throw Ex
@@ -1129,10 +1129,10 @@ Public Class DBCondutaTipoSocorro
         Dim SqlConn As SqlConnection = Nothing
         Dim sqlString As StringBuilder
         Dim Ex As ApplicationException = Nothing
-        Dim bNewTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         If System.Object.Equals(Trans, Nothing) Then
-            bNewTrans = False
+            bExternalTrans = False
             Try
                 SqlConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch e As Exception
@@ -1140,13 +1140,13 @@ Public Class DBCondutaTipoSocorro
                     , ML.Valor("TabCONDUTAS_TIPOS_SOCORROSingular")), e)
             End Try
         Else
-            bNewTrans = True
+            bExternalTrans = True
             SqlConn = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
             ' As in Salva, a transaction is opened here only when the caller gave none.
-            If Not bNewTrans Then Trans = SqlConn.BeginTransaction
+            If Not bExternalTrans Then Trans = SqlConn.BeginTransaction
 
             Using SqlCmd As New SqlCommand
                 SqlCmd.Connection = SqlConn
@@ -1164,7 +1164,7 @@ Public Class DBCondutaTipoSocorro
                     .ExecuteNonQuery()
                 End With
             End Using
-            If Not bNewTrans Then Trans.Commit() : Trans.Dispose() : Trans = Nothing
+            If Not bExternalTrans Then Trans.Commit() : Trans.Dispose() : Trans = Nothing
 
         Catch e As SqlClient.SqlException
             If e.Number = SQL_POSSUI_DEPENDENCIAS Then 'Violação de integridade referencial
@@ -1174,19 +1174,19 @@ Public Class DBCondutaTipoSocorro
                 Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa") _
                     , ML.Valor("TabCONDUTAS_TIPOS_SOCORROSingular")), e)
             End If
-            If Not bNewTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
         Catch e As Exception
             Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa") _
                 , ML.Valor("TabCONDUTAS_TIPOS_SOCORROSingular")), e)
-            If Not bNewTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
         End Try
 
         ' Both handlers only record the error, so this release runs on success and failure alike.
-        If Not bNewTrans Then DBControl.ReleaseDBConnection(SqlConn)
+        If Not bExternalTrans Then DBControl.ReleaseDBConnection(SqlConn)
 
         If Not Ex Is Nothing Then Throw Ex
 

@@ -837,16 +837,16 @@ Public Class DBContaValor
     Public Shared Sub Salva(ByRef obj As BOContaValor, Optional Trans As Object = Nothing)
 
         Dim bInsert As Boolean
-        ' bNewTrans is False when Trans was not passed, and this method then opens, commits or
+        ' bExternalTrans is False when Trans was not passed, and this method then opens, commits or
         ' rolls back and releases its own transaction and connection. It is True when the
         ' caller supplied Trans, and the caller keeps ownership of both.
-        Dim bNewTrans As Boolean
+        Dim bExternalTrans As Boolean
         Dim cn As SqlClient.SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim oex As ApplicationException = Nothing
 
         If Trans Is Nothing Then
-            bNewTrans = False
+            bExternalTrans = False
             Try
                 cn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
@@ -854,14 +854,14 @@ Public Class DBContaValor
                 Throw New ApplicationException(String.Format(Valor("WErroDeConexaoBD"), Valor("TabCONTASVALORESSingular")), ex)
             End Try
         Else
-            bNewTrans = True
+            bExternalTrans = True
             cn = Trans.Connection
         End If
 
         Try
             ' The save runs in a transaction even without a caller. This lets the zero-row
             ' check and the identity read share one unit of work with the write.
-            If Not bNewTrans Then Trans = cn.BeginTransaction
+            If Not bExternalTrans Then Trans = cn.BeginTransaction
 
             Using cm As New SqlClient.SqlCommand()
                 cm.Connection = cn
@@ -1005,7 +1005,7 @@ Public Class DBContaValor
                     ' the method.
                     If (.ExecuteNonQuery() = 0) Then
                         oex = New ApplicationException(String.Format(Valor("WDadoAlteradoM"), Valor("TabCONTASVALORESSingular")))
-                        If Not bNewTrans Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -1033,7 +1033,7 @@ Public Class DBContaValor
                 obj._Tstamp = CType(cm.ExecuteScalar, Integer)
             End Using
 
-            If Not bNewTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1048,7 +1048,7 @@ Public Class DBContaValor
             Else
                 oex = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabCONTASVALORESSingular")), ex)
             End If
-            If Not bNewTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1057,7 +1057,7 @@ Public Class DBContaValor
             Throw oex
         Catch ex As Exception
             oex = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabCONTASVALORESSingular")), ex)
-            If Not bNewTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1067,7 +1067,7 @@ Public Class DBContaValor
         Finally
             ' Runs on every exit, including Exit Try and the throws in the catch blocks. A
             ' connection from a caller's transaction is never released here.
-            If Not bNewTrans Then DBControl.ReleaseDBConnection(cn)
+            If Not bExternalTrans Then DBControl.ReleaseDBConnection(cn)
         End Try
 
         ' Only reached on the zero-row path. Both catch blocks throw directly after the
@@ -1082,13 +1082,13 @@ Public Class DBContaValor
     ''' </summary>
     Public Shared Sub Remove(ByRef obj As BOContaValor, Optional Trans As Object = Nothing)
 
-        Dim bNewTrans As Boolean
+        Dim bExternalTrans As Boolean
         Dim cn As SqlClient.SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim oex As ApplicationException = Nothing
 
         If Trans Is Nothing Then
-            bNewTrans = False
+            bExternalTrans = False
             Try
                 cn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
@@ -1096,12 +1096,12 @@ Public Class DBContaValor
                 Throw New ApplicationException(String.Format(Valor("WErroDeConexaoBD"), Valor("TabCONTASVALORESSingular")), ex)
             End Try
         Else
-            bNewTrans = True
+            bExternalTrans = True
             cn = Trans.Connection
         End If
 
         Try
-            If Not bNewTrans Then Trans = cn.BeginTransaction
+            If Not bExternalTrans Then Trans = cn.BeginTransaction
 
             Using cm As New SqlClient.SqlCommand()
                 cm.Connection = cn
@@ -1121,7 +1121,7 @@ Public Class DBContaValor
                 End With
             End Using
 
-            If Not bNewTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1134,14 +1134,14 @@ Public Class DBContaValor
             Else
                 oex = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCONTASVALORESSingular")), ex)
             End If
-            If Not bNewTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oex = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCONTASVALORESSingular")), ex)
-            If Not bNewTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1150,7 +1150,7 @@ Public Class DBContaValor
 
         ' Reached after either catch block has rolled back, so the connection is released
         ' before the wrapped error is thrown.
-        If Not bNewTrans Then DBControl.ReleaseDBConnection(cn)
+        If Not bExternalTrans Then DBControl.ReleaseDBConnection(cn)
 
         If Not oex Is Nothing Then Throw oex
 

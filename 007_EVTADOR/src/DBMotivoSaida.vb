@@ -451,7 +451,7 @@ Public Class DBMotivoSaida
 
 	#Region "Métodos de Alteração - Salva, Remove"
 	''' <summary>
-	''' Inserts when _CodMs has no value, otherwise updates. bNoTrans is True when the caller
+	''' Inserts when _CodMs has no value, otherwise updates. bExternalTrans is True when the caller
 	''' supplied Trans. In that case this method never commits, rolls back or releases the
 	''' connection.
 	''' </summary>
@@ -461,23 +461,23 @@ Public Class DBMotivoSaida
 		Dim strSQL As System.Text.StringBuilder
 		Dim ex As ApplicationException = Nothing
 		Dim bInc As Boolean
-		Dim bNoTrans As Boolean
+		Dim bExternalTrans As Boolean
 
 		If (Trans Is Nothing) Then
-			bNoTrans = False
+			bExternalTrans = False
 			Try
 				cn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch e As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabMOTIVOS_SAIDASingular")), e)
 			End Try
 		Else
-			bNoTrans = True
+			bExternalTrans = True
 			cn = CType(Trans.Connection, SqlClient.SqlConnection)
 		End If
 
 
 		Try
-			If (Not bNoTrans) Then
+			If (Not bExternalTrans) Then
 				' The INSERT and the identity read share this transaction, so a failure undoes
 				' both.
 				Trans = cn.BeginTransaction
@@ -536,7 +536,7 @@ Public Class DBMotivoSaida
 				' Finally has run.
 				If (comando.ExecuteNonQuery = 0) Then
 					ex = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabMOTIVOS_SAIDASingular")))
-					If (Not bNoTrans) Then
+					If (Not bExternalTrans) Then
 						Trans.Rollback()
 						Trans.Dispose() : Trans = Nothing
 					End If
@@ -559,7 +559,7 @@ Public Class DBMotivoSaida
 				obj._Tstamp = CInt(comando.ExecuteScalar())
 			End Using
 
-			If (Not bNoTrans) Then
+			If (Not bExternalTrans) Then
 				Trans.Commit()
 				Trans.Dispose() : Trans = Nothing
 			End If
@@ -572,14 +572,14 @@ Public Class DBMotivoSaida
 			Else
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabMOTIVOS_SAIDASingular")), sqle)
 			End If
-			If (Not bNoTrans) AndAlso Trans IsNot Nothing Then
+			If (Not bExternalTrans) AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose() : Trans = Nothing
 			End If
 			Throw ex
 		Catch e As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabMOTIVOS_SAIDASingular")), e)
-			If (Not bNoTrans) AndAlso Trans IsNot Nothing Then
+			If (Not bExternalTrans) AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose() : Trans = Nothing
 			End If
@@ -587,7 +587,7 @@ Public Class DBMotivoSaida
 		Finally
 			If bInc AndAlso ex IsNot Nothing Then obj._CodMs = Nothing
 			' Runs on every exit, including Exit Try and the rethrows above.
-			If (Not bNoTrans) Then
+			If (Not bExternalTrans) Then
 				DBControl.ReleaseDBConnection(cn)
 			End If
 		End Try
@@ -605,22 +605,22 @@ Public Class DBMotivoSaida
 		Dim cn As SqlClient.SqlConnection = Nothing
 		Dim strSQL As System.Text.StringBuilder
 		Dim ex As ApplicationException = Nothing
-		Dim bNoTrans As Boolean
+		Dim bExternalTrans As Boolean
 
 		If (Trans Is Nothing) Then
-			bNoTrans = False
+			bExternalTrans = False
 			Try
 				cn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch e As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabMOTIVOS_SAIDASingular")), e)
 			End Try
 		Else
-			bNoTrans = True
+			bExternalTrans = True
 			cn = CType(Trans.Connection, SqlClient.SqlConnection)
 		End If
 
 		Try
-			If (Not bNoTrans) Then
+			If (Not bExternalTrans) Then
 				Trans = cn.BeginTransaction
 			End If
 
@@ -640,7 +640,7 @@ Public Class DBMotivoSaida
 
 				End With
 			End Using
-			If (Not bNoTrans) Then
+			If (Not bExternalTrans) Then
 				Trans.Commit()
 				Trans.Dispose() : Trans = Nothing
 			End If
@@ -653,19 +653,19 @@ Public Class DBMotivoSaida
 			Else
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabMOTIVOS_SAIDASingular")), sqle)
 			End If
-			If (Not bNoTrans) AndAlso Trans IsNot Nothing Then
+			If (Not bExternalTrans) AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose() : Trans = Nothing
 			End If
 		Catch e As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabMOTIVOS_SAIDASingular")), e)
-			If (Not bNoTrans) AndAlso Trans IsNot Nothing Then
+			If (Not bExternalTrans) AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose() : Trans = Nothing
 			End If
 		End Try
 
-		If (Not bNoTrans) Then DBControl.ReleaseDBConnection(cn)
+		If (Not bExternalTrans) Then DBControl.ReleaseDBConnection(cn)
 
 		If Not ex Is Nothing Then Throw ex
 

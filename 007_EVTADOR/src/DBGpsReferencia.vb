@@ -607,15 +607,15 @@ Public Class DBGpsReferencia
         Dim con As SqlConnection = Nothing
         Dim cmdSQL As StringBuilder
         Dim oException As ApplicationException = Nothing
-        Dim bTransWasNothing As Boolean
+        Dim bExternalTrans As Boolean
         Dim bNewObject As Boolean
 
         ' --> controle de transação
         If Trans Is Nothing Then
-            ' bTransWasNothing is set False when no transaction was passed in and True when
-            ' one was. Every "Not bTransWasNothing" branch below is the path where this method
+            ' bExternalTrans is set False when no transaction was passed in and True when
+            ' one was. Every "Not bExternalTrans" branch below is the path where this method
             ' owns both the connection and the transaction it begins.
-            bTransWasNothing = False
+            bExternalTrans = False
             Try
                 con = DBControl.GetDBConnection(eDatabases.GPS)
             Catch ex As Exception
@@ -623,14 +623,14 @@ Public Class DBGpsReferencia
                 Throw New ApplicationException("GPSReferencia: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            bTransWasNothing = True
+            bExternalTrans = True
             con = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
 
             ' --> controle de transacao
-            If Not bTransWasNothing Then Trans = con.BeginTransaction
+            If Not bExternalTrans Then Trans = con.BeginTransaction
 
             Using cmd As New SqlCommand
                 cmd.Connection = con
@@ -710,7 +710,7 @@ Public Class DBGpsReferencia
                         oException = New ApplicationException("Esta referência foi alterada recentemente por outro usuário. Por favor atualize esta informação e tente novamente.")
 
                         ' --> controle de transação
-                        If Not bTransWasNothing Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -735,7 +735,7 @@ Public Class DBGpsReferencia
             End Using
 
             ' --> controle de transação
-            If Not bTransWasNothing Then
+            If Not bExternalTrans Then
                 ' Commits only a transaction this method began. A caller's transaction stays
                 ' open for the caller to commit.
                 Trans.Commit()
@@ -757,7 +757,7 @@ exeExceptionHandler:
             End If
 
             ' --> controle de transação
-            If Not bTransWasNothing AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -768,7 +768,7 @@ exeExceptionHandler:
             oException = New ApplicationException("Erro durante a gravação do gpsreferencia. ", ex) ' rethrow
 
             ' --> controle de transação
-            If Not bTransWasNothing AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -779,7 +779,7 @@ exeExceptionHandler:
             If bNewObject AndAlso oException IsNot Nothing Then obj._Cod = Nothing
 
             ' --> controle de transacao
-            If Not bTransWasNothing Then
+            If Not bExternalTrans Then
                 ' Releases only an owned connection. This runs on success, after the jump and
                 ' when an exception is thrown.
                 DBControl.ReleaseDBConnection(con)
@@ -801,11 +801,11 @@ exeExit:
         Dim con As SqlConnection = Nothing
         Dim cmdSQL As StringBuilder
         Dim oException As ApplicationException = Nothing
-        Dim bTransWasNothing As Boolean
+        Dim bExternalTrans As Boolean
 
         ' --> controle de transação
         If Trans Is Nothing Then
-            bTransWasNothing = False
+            bExternalTrans = False
             Try
                 con = DBControl.GetDBConnection(eDatabases.GPS)
             Catch ex As Exception
@@ -813,13 +813,13 @@ exeExit:
                 Throw New ApplicationException("GPSReferencia: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            bTransWasNothing = True
+            bExternalTrans = True
             con = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
             ' --> controle de transacao
-            If Not bTransWasNothing Then Trans = con.BeginTransaction
+            If Not bExternalTrans Then Trans = con.BeginTransaction
 
             Using cmd As New SqlCommand
                 cmd.Connection = con
@@ -842,7 +842,7 @@ exeExit:
             End Using
 
             ' --> controle de transação
-            If Not bTransWasNothing Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -857,7 +857,7 @@ exeExit:
                 oException = New ApplicationException("Erro durante a remoção do gpsreferencia. ", sqlex) ' rethrow
             End If
             ' --> controle de transação
-            If Not bTransWasNothing AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -865,7 +865,7 @@ exeExit:
         Catch ex As Exception
             oException = New ApplicationException("Erro durante a remoção do gpsreferencia. ", ex)
             ' --> controle de transação
-            If Not bTransWasNothing AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -873,7 +873,7 @@ exeExit:
         End Try
 
         ' --> controle de transação
-        If Not bTransWasNothing Then
+        If Not bExternalTrans Then
             DBControl.ReleaseDBConnection(con)
         End If
 

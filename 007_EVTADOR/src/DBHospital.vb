@@ -1301,26 +1301,26 @@ Public Class DBHospital
         Dim oConn As SqlConnection = Nothing
         Dim sSQL As Text.StringBuilder
         Dim ErrApp As ApplicationException = Nothing
-        Dim bLocalTransation, bInsert As Boolean
+        Dim bExternalTransaction, bInsert As Boolean
 
         If Trans Is Nothing Then
-            bLocalTransation = False
+            bExternalTransaction = False
             Try
                 oConn = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabHOSPITAISSingular")), ex)
             End Try
         Else
-            ' bLocalTransation is True when the transaction came from the caller. In that case
+            ' bExternalTransaction is True when the transaction came from the caller. In that case
             ' this method never commits, rolls back or releases the connection.
-            bLocalTransation = True
+            bExternalTransaction = True
             oConn = Trans.Connection
         End If
 
         Try
             ' Opening a transaction here makes the main table write and the history write commit
             ' or roll back together.
-            If Not bLocalTransation Then Trans = oConn.BeginTransaction
+            If Not bExternalTransaction Then Trans = oConn.BeginTransaction
 
             '----------------------------------------------------------------------------
             '                      INICIO DO BLOCO DA TRANSACAO
@@ -1437,7 +1437,7 @@ Public Class DBHospital
                     ' transaction, rolling back is left to the caller.
                     If .ExecuteNonQuery = 0 Then
                         ErrApp = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabHOSPITAISSingular")))
-                        If Not bLocalTransation Then
+                        If Not bExternalTransaction Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -1517,7 +1517,7 @@ Public Class DBHospital
                 ' is owned here, the main table change is rolled back with it.
                 If oCmd.ExecuteNonQuery = 0 Then
                     ErrApp = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabHOSPITAISSingular")))
-                    If Not bLocalTransation Then
+                    If Not bExternalTransaction Then
                         Trans.Rollback()
                         Trans.Dispose()
                         Trans = Nothing
@@ -1537,7 +1537,7 @@ Public Class DBHospital
             '                       FIM DO BLOCO DA TRANSACAO
             '----------------------------------------------------------------------------
 
-            If Not bLocalTransation Then
+            If Not bExternalTransaction Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1556,7 +1556,7 @@ Public Class DBHospital
             Else
                 ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAISSingular")), ex)
             End If
-            If Not bLocalTransation AndAlso Trans IsNot Nothing Then
+            If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1564,7 +1564,7 @@ Public Class DBHospital
             Throw ErrApp
         Catch ex As Exception
             ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAISSingular")), ex)
-            If Not bLocalTransation AndAlso Trans IsNot Nothing Then
+            If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1573,7 +1573,7 @@ Public Class DBHospital
         Finally
             If bInsert AndAlso Not obj.SaveAs AndAlso ErrApp IsNot Nothing Then obj._CodHospital = Nothing : obj._Tstamp = Nothing
             ' Runs even when a Catch rethrows, so a connection opened here is always released.
-            If Not bLocalTransation Then DBControl.ReleaseDBConnection(oConn)
+            If Not bExternalTransaction Then DBControl.ReleaseDBConnection(oConn)
         End Try
 
         If Not ErrApp Is Nothing Then Throw ErrApp
@@ -1587,22 +1587,22 @@ Public Class DBHospital
         Dim oConn As SqlConnection = Nothing
         Dim sSQL As Text.StringBuilder
         Dim ErrApp As ApplicationException = Nothing
-        Dim bLocalTransation As Boolean
+        Dim bExternalTransaction As Boolean
 
         If Trans Is Nothing Then
-            bLocalTransation = False
+            bExternalTransaction = False
             Try
                 oConn = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabHOSPITAISSingular")), ex)
             End Try
         Else
-            bLocalTransation = True
+            bExternalTransaction = True
             oConn = Trans.Connection
         End If
 
         Try
-            If Not bLocalTransation Then Trans = oConn.BeginTransaction
+            If Not bExternalTransaction Then Trans = oConn.BeginTransaction
 
             '----------------------------------------------------------------------------
             '                      INICIO DO BLOCO DA TRANSACAO
@@ -1645,7 +1645,7 @@ Public Class DBHospital
             '                       FIM DO BLOCO DA TRANSACAO
             '----------------------------------------------------------------------------
 
-            If Not bLocalTransation Then
+            If Not bExternalTransaction Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1659,14 +1659,14 @@ Public Class DBHospital
             Else
                 ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHOSPITAISSingular")), ex)
             End If
-            If Not bLocalTransation AndAlso Trans IsNot Nothing Then
+            If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHOSPITAISSingular")), ex)
-            If Not bLocalTransation AndAlso Trans IsNot Nothing Then
+            If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1675,7 +1675,7 @@ Public Class DBHospital
 
         ' The Catch blocks do not rethrow, so releasing here, after the Try, still runs on every
         ' path.
-        If Not bLocalTransation Then DBControl.ReleaseDBConnection(oConn)
+        If Not bExternalTransaction Then DBControl.ReleaseDBConnection(oConn)
         If Not ErrApp Is Nothing Then Throw ErrApp
     End Sub
 
@@ -1687,22 +1687,22 @@ Public Class DBHospital
         Dim oConn As SqlConnection = Nothing
         Dim sSQL As Text.StringBuilder
         Dim ErrApp As ApplicationException = Nothing
-        Dim bLocalTransation As Boolean
+        Dim bExternalTransaction As Boolean
 
         If Trans Is Nothing Then
-            bLocalTransation = False
+            bExternalTransaction = False
             Try
                 oConn = GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabHOSPITAISSingular")), ex)
             End Try
         Else
-            bLocalTransation = True
+            bExternalTransaction = True
             oConn = Trans.Connection
         End If
 
         Try
-            If Not bLocalTransation Then Trans = oConn.BeginTransaction
+            If Not bExternalTransaction Then Trans = oConn.BeginTransaction
 
             Using oCmd As SqlCommand = New SqlCommand
                 oCmd.Connection = oConn
@@ -1723,7 +1723,7 @@ Public Class DBHospital
                     ' an object loaded before it will fail the check in Salva.
                     If .ExecuteNonQuery = 0 Then
                         ErrApp = New ApplicationException(String.Format(ML.Valor("WNaoEncontrado"), ML.Valor("TabHOSPITAISSingular")), Nothing)
-                        If Not bLocalTransation Then
+                        If Not bExternalTransaction Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -1736,14 +1736,14 @@ Public Class DBHospital
             '                       FIM DO BLOCO DA TRANSACAO
             '----------------------------------------------------------------------------
 
-            If Not bLocalTransation Then
+            If Not bExternalTransaction Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As SqlException
             ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAISSingular")), ex)
-            If Not bLocalTransation AndAlso Trans IsNot Nothing Then
+            If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1751,14 +1751,14 @@ Public Class DBHospital
             Throw ErrApp
         Catch ex As Exception
             ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAISSingular")), ex)
-            If Not bLocalTransation AndAlso Trans IsNot Nothing Then
+            If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
             Throw ErrApp
         Finally
-            If Not bLocalTransation Then DBControl.ReleaseDBConnection(oConn)
+            If Not bExternalTransaction Then DBControl.ReleaseDBConnection(oConn)
         End Try
 
         If Not ErrApp Is Nothing Then Throw ErrApp
@@ -1773,21 +1773,21 @@ Public Class DBHospital
         Dim sSQL As Text.StringBuilder
         Dim ErrApp As ApplicationException = Nothing
 
-        Dim bLocalTransation As Boolean
+        Dim bExternalTransaction As Boolean
         If Trans Is Nothing Then
-            bLocalTransation = False
+            bExternalTransaction = False
             Try
                 oConn = GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabLOCAISSingular")), ex)
             End Try
         Else
-            bLocalTransation = True
+            bExternalTransaction = True
             oConn = Trans.Connection
         End If
 
         Try
-            If Not bLocalTransation Then Trans = oConn.BeginTransaction
+            If Not bExternalTransaction Then Trans = oConn.BeginTransaction
 
             '----------------------------------------------------------------------------
             '                      INICIO DO BLOCO DA TRANSACAO
@@ -1810,7 +1810,7 @@ Public Class DBHospital
             '                       FIM DO BLOCO DA TRANSACAO
             '----------------------------------------------------------------------------
 
-            If Not bLocalTransation Then
+            If Not bExternalTransaction Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1821,21 +1821,21 @@ Public Class DBHospital
             Else
                 ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabLOCAISSingular")), ex)
             End If
-            If Not bLocalTransation AndAlso Trans IsNot Nothing Then
+            If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             ErrApp = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabLOCAISSingular")), ex)
-            If Not bLocalTransation AndAlso Trans IsNot Nothing Then
+            If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
 
-        If Not bLocalTransation Then DBControl.ReleaseDBConnection(oConn)
+        If Not bExternalTransaction Then DBControl.ReleaseDBConnection(oConn)
         If Not ErrApp Is Nothing Then Throw ErrApp
     End Sub
 

@@ -488,10 +488,10 @@ Public Class DBQuestaoGrupoCid10
 		Dim dbcnn As SqlClient.SqlConnection = Nothing
 		Dim sb As StringBuilder
 		Dim ex As ApplicationException = Nothing
-		Dim bNewTransaction, bNewRecord As Boolean
+		Dim bExternalTransaction, bNewRecord As Boolean
 
 		If Trans Is Nothing Then
-			bNewTransaction = False
+			bExternalTransaction = False
 			Try
 				dbcnn = DBControl.GetDBConnection(eDatabases.Producao)
 			Catch ExConn As Exception
@@ -499,9 +499,9 @@ Public Class DBQuestaoGrupoCid10
 				ML.Valor("TabQUESTOES_GRUPOS_CID10Singular")), ExConn)
 			End Try
         Else
-            ' bNewTransaction is True when the caller supplied Trans. In that case this method
+            ' bExternalTransaction is True when the caller supplied Trans. In that case this method
             ' never commits, rolls back or releases the connection; the caller owns all three.
-            bNewTransaction = True
+            bExternalTransaction = True
             dbcnn = Trans.Connection
         End If
 
@@ -509,7 +509,7 @@ Public Class DBQuestaoGrupoCid10
 
             ' When no transaction is supplied, one is opened here so the INSERT and the identity
             ' read happen inside it.
-            If Not bNewTransaction Then Trans = dbcnn.BeginTransaction()
+            If Not bExternalTransaction Then Trans = dbcnn.BeginTransaction()
 
             Using dbcmd As New SqlClient.SqlCommand
                 dbcmd.Connection = dbcnn
@@ -574,7 +574,7 @@ Public Class DBQuestaoGrupoCid10
 					If .ExecuteNonQuery() = 0 Then
 						ex = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), _
 							ML.Valor("TabQUESTOES_GRUPOS_CID10Singular")))
-						If Not bNewTransaction Then
+						If Not bExternalTransaction Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -599,7 +599,7 @@ Public Class DBQuestaoGrupoCid10
                 obj._Tstamp = CInt(dbcmd.ExecuteScalar)
 			End Using
 
-			If Not bNewTransaction Then
+			If Not bExternalTransaction Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -620,7 +620,7 @@ Public Class DBQuestaoGrupoCid10
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), _
 					ML.Valor("TabQUESTOES_GRUPOS_CID10Singular")), exs)
 			End If
-			If Not bNewTransaction AndAlso Trans IsNot Nothing Then
+			If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -630,7 +630,7 @@ Public Class DBQuestaoGrupoCid10
 		Catch exdb As Exception
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), _
 				ML.Valor("TabQUESTOES_GRUPOS_CID10Singular")), exdb)
-			If Not bNewTransaction AndAlso Trans IsNot Nothing Then
+			If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -641,7 +641,7 @@ Public Class DBQuestaoGrupoCid10
 			If bNewRecord AndAlso ex IsNot Nothing Then obj._CodQuestaoGrupoCid10 = Nothing
 			' This runs on every path, including Exit Try and the rethrows, but only for a
 			' connection this method opened.
-			If Not bNewTransaction Then DBControl.ReleaseDBConnection(dbcnn)
+			If Not bExternalTransaction Then DBControl.ReleaseDBConnection(dbcnn)
 		End Try
 
 		' This is reached only by the concurrency failure, after the rollback and the connection
@@ -660,10 +660,10 @@ Public Class DBQuestaoGrupoCid10
 		Dim dbcnn As SqlClient.SqlConnection = Nothing
 		Dim sb As StringBuilder
 		Dim ex As ApplicationException = Nothing
-		Dim bNewTransaction As Boolean
+		Dim bExternalTransaction As Boolean
 
 		If Trans Is Nothing Then
-			bNewTransaction = False
+			bExternalTransaction = False
 			Try
 				dbcnn = DBControl.GetDBConnection(eDatabases.Producao)
 			Catch ExConn As Exception
@@ -671,7 +671,7 @@ Public Class DBQuestaoGrupoCid10
 				ML.Valor("TabQUESTOES_GRUPOS_CID10Singular")), ExConn)
 			End Try
         Else
-            bNewTransaction = True
+            bExternalTransaction = True
             dbcnn = Trans.Connection
         End If
 
@@ -679,7 +679,7 @@ Public Class DBQuestaoGrupoCid10
 
             ' When no transaction is supplied, the delete runs in its own transaction, committed
             ' here or rolled back in the handlers.
-            If Not bNewTransaction Then Trans = dbcnn.BeginTransaction()
+            If Not bExternalTransaction Then Trans = dbcnn.BeginTransaction()
 
             Using dbcmd As New SqlClient.SqlCommand
                 dbcmd.Connection = dbcnn
@@ -695,7 +695,7 @@ Public Class DBQuestaoGrupoCid10
                 End With
             End Using
 
-			If Not bNewTransaction Then
+			If Not bExternalTransaction Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -711,7 +711,7 @@ Public Class DBQuestaoGrupoCid10
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), _
 					ML.Valor("TabQUESTOES_GRUPOS_CID10Singular")), exdb)
 			End If
-			If Not bNewTransaction AndAlso Trans IsNot Nothing Then
+			If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -720,13 +720,13 @@ Public Class DBQuestaoGrupoCid10
         Catch Expt As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), _
                 ML.Valor("TabQUESTOES_GRUPOS_CID10Singular")), Expt)
-            If Not bNewTransaction AndAlso Trans IsNot Nothing Then
+            If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
-        If Not bNewTransaction Then DBControl.ReleaseDBConnection(dbcnn)
+        If Not bExternalTransaction Then DBControl.ReleaseDBConnection(dbcnn)
         If Not ex Is Nothing Then Throw ex
     End Sub
 #End Region

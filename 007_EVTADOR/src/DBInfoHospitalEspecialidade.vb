@@ -678,11 +678,11 @@ Public Class DBInfoHospitalEspecialidade
 		Dim oExcept As ApplicationException = Nothing
 		' The flag is True when the caller supplied Trans. In that case this method neither
 		' begins, commits nor rolls back a transaction, and it does not release the connection.
-		Dim bIsInternalTransaction As Boolean
+		Dim bExternalTransaction As Boolean
 		Dim bInsert As Boolean
 
 		If Trans Is Nothing Then
-			bIsInternalTransaction = False
+			bExternalTransaction = False
 
 			' Neste caso, comanda sua própria transação
 			Try
@@ -691,13 +691,13 @@ Public Class DBInfoHospitalEspecialidade
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabINFO_HOSPITAIS_ESPECIALIDADESingular")), ex)
 			End Try
 		Else
-			bIsInternalTransaction = True
+			bExternalTransaction = True
 			oConn = CType(Trans.Connection, System.Data.SqlClient.SqlConnection)
 		End If
 
 		Try
 			' Inicia transação somente no caso de não existir previamente
-			If Not bIsInternalTransaction Then
+			If Not bExternalTransaction Then
 				' A transaction is opened here only when the caller did not supply one, so the
 				' write and the identity read commit or roll back together.
 				Trans = oConn.BeginTransaction()
@@ -797,7 +797,7 @@ Public Class DBInfoHospitalEspecialidade
 					' Nenhum registro alterado, registro não existe mais, alterado por outro usuário
 					oExcept = New ApplicationException( _
 					  String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabINFO_HOSPITAIS_ESPECIALIDADESingular")))
-					If Not bIsInternalTransaction Then
+					If Not bExternalTransaction Then
 						Trans.Rollback()
 						Trans.Dispose()
 						Trans = Nothing
@@ -823,7 +823,7 @@ Public Class DBInfoHospitalEspecialidade
 			End Using
 
 			' Caso tenha criado uma transação, encerra agora
-			If Not bIsInternalTransaction Then
+			If Not bExternalTransaction Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -839,7 +839,7 @@ Public Class DBInfoHospitalEspecialidade
 			Else
 				oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_HOSPITAIS_ESPECIALIDADESingular")), ex)
 			End If
-			If Not bIsInternalTransaction AndAlso Trans IsNot Nothing Then
+			If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -847,7 +847,7 @@ Public Class DBInfoHospitalEspecialidade
 			Throw oExcept
 		Catch ex As Exception
 			oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINFO_HOSPITAIS_ESPECIALIDADESingular")), ex)
-			If Not bIsInternalTransaction AndAlso Trans IsNot Nothing Then
+			If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -855,7 +855,7 @@ Public Class DBInfoHospitalEspecialidade
 			Throw oExcept
 		Finally
 			If bInsert AndAlso oExcept IsNot Nothing Then obj._CodInfoHospEspec = Nothing : obj._Tstamp = Nothing
-			If Not bIsInternalTransaction Then
+			If Not bExternalTransaction Then
 				DBControl.ReleaseDBConnection(oConn)
 			End If
 		End Try
@@ -875,10 +875,10 @@ Public Class DBInfoHospitalEspecialidade
 		Dim oConn As System.Data.SqlClient.SqlConnection = Nothing
 		Dim sSQL As StringBuilder
 		Dim oExcept As ApplicationException = Nothing
-		Dim bIsInternalTransaction As Boolean
+		Dim bExternalTransaction As Boolean
 
 		If Trans Is Nothing Then
-			bIsInternalTransaction = False
+			bExternalTransaction = False
 
 			' Neste caso, comanda sua própria transação
 			Try
@@ -887,14 +887,14 @@ Public Class DBInfoHospitalEspecialidade
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabINFO_HOSPITAIS_ESPECIALIDADESingular")), ex)
 			End Try
 		Else
-			bIsInternalTransaction = True
+			bExternalTransaction = True
 			oConn = CType(Trans.Connection, System.Data.SqlClient.SqlConnection)
 		End If
 
 		Try
 			' A transaction is opened only when none was supplied; it is committed or rolled back
 			' below.
-			If Not bIsInternalTransaction Then
+			If Not bExternalTransaction Then
 				Trans = oConn.BeginTransaction()
 			End If
 
@@ -918,7 +918,7 @@ Public Class DBInfoHospitalEspecialidade
 
 			End Using
 
-			If Not bIsInternalTransaction Then
+			If Not bExternalTransaction Then
 				' Caso tenha criado uma transação, encerra agora
 				Trans.Commit()
 				Trans.Dispose()
@@ -933,21 +933,21 @@ Public Class DBInfoHospitalEspecialidade
 			Else
 				oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_HOSPITAIS_ESPECIALIDADESingular")), ex)
 			End If
-			If Not bIsInternalTransaction AndAlso Trans IsNot Nothing Then
+			If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oExcept = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINFO_HOSPITAIS_ESPECIALIDADESingular")), ex)
-			If Not bIsInternalTransaction AndAlso Trans IsNot Nothing Then
+			If Not bExternalTransaction AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		End Try
 
-		If Not bIsInternalTransaction Then
+		If Not bExternalTransaction Then
 			DBControl.ReleaseDBConnection(oConn)
 		End If
 

@@ -411,26 +411,26 @@ Public Class DBEquipamentoHospital
 
     Public Shared Sub Salva(ByRef obj As BOEquipamentoHospital, Optional ByVal Trans As Object = Nothing)
         Dim oConn As SqlClient.SqlConnection = Nothing
-        ' bTransactionLess is True when the caller passed Trans. In that case this method never
+        ' bExternalTransaction is True when the caller passed Trans. In that case this method never
         ' commits, rolls back or releases the connection; the caller owns all of that.
-        Dim bTransactionLess As Boolean
+        Dim bExternalTransaction As Boolean
         Dim sbSQL As System.Text.StringBuilder
         Dim exception As ApplicationException = Nothing
         Dim bInsert As Boolean
 
         If (Trans Is Nothing) Then
-            bTransactionLess = False
+            bExternalTransaction = False
             Try
                 oConn = GetDBConnection(obj.CurrentDB)
             Catch excpt As Exception
                 Throw New System.ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)
             End Try
         Else
-            bTransactionLess = True
+            bExternalTransaction = True
             oConn = Trans.Connection
         End If
         Try
-            If Not bTransactionLess Then
+            If Not bExternalTransaction Then
                 Trans = oConn.BeginTransaction
             End If
             Using oCmd As New SqlClient.SqlCommand
@@ -474,7 +474,7 @@ Public Class DBEquipamentoHospital
                     If (.ExecuteNonQuery = 0) Then
                         'Se não alterou nenhum registro gera excessão
                         exception = New System.ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")))
-                        If (Not bTransactionLess) Then
+                        If (Not bExternalTransaction) Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -527,7 +527,7 @@ Public Class DBEquipamentoHospital
                 If (oCmd.ExecuteNonQuery() = 0) Then
                     ' Se não alterou nenhum registro gera excessão
                     exception = New System.ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")))
-                    If (Not bTransactionLess) Then
+                    If (Not bExternalTransaction) Then
                         Trans.Rollback()
                         Trans.Dispose()
                         Trans = Nothing
@@ -541,7 +541,7 @@ Public Class DBEquipamentoHospital
                 oCmd.Parameters.AddWithValue("@COD_EQ_HOSP", obj._CodEqHosp.Value)
                 obj._Tstamp = CInt(oCmd.ExecuteScalar)
             End Using
-            If Not bTransactionLess Then
+            If Not bExternalTransaction Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -554,7 +554,7 @@ Public Class DBEquipamentoHospital
             Else
                 exception = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)
             End If
-            If (Not bTransactionLess) AndAlso Trans IsNot Nothing Then
+            If (Not bExternalTransaction) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -563,7 +563,7 @@ Public Class DBEquipamentoHospital
             Throw exception
         Catch excpt As Exception
             exception = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)
-            If (Not bTransactionLess) AndAlso Trans IsNot Nothing Then
+            If (Not bExternalTransaction) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -571,7 +571,7 @@ Public Class DBEquipamentoHospital
             Throw exception
         Finally
             If bInsert AndAlso exception IsNot Nothing Then obj._CodEqHosp = Nothing
-            If (Not bTransactionLess) Then
+            If (Not bExternalTransaction) Then
                 ReleaseDBConnection(oConn)
             End If
         End Try
@@ -582,23 +582,23 @@ Public Class DBEquipamentoHospital
 
     Public Shared Sub Remove(ByRef obj As BOEquipamentoHospital, Optional ByVal Trans As Object = Nothing)
         Dim oConn As SqlClient.SqlConnection = Nothing
-        Dim bTransactionLess As Boolean
+        Dim bExternalTransaction As Boolean
         Dim sbSQL As System.Text.StringBuilder
         Dim exception As ApplicationException = Nothing
 
         If (Trans Is Nothing) Then
-            bTransactionLess = False
+            bExternalTransaction = False
             Try
                 oConn = GetDBConnection(obj.CurrentDB)
             Catch excpt As Exception
                 Throw New System.ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)
             End Try
         Else
-            bTransactionLess = True
+            bExternalTransaction = True
             oConn = Trans.Connection
         End If
         Try
-            If Not bTransactionLess Then
+            If Not bExternalTransaction Then
                 Trans = oConn.BeginTransaction
             End If
             Using oCmd As New SqlClient.SqlCommand
@@ -633,7 +633,7 @@ Public Class DBEquipamentoHospital
 
                 End With
             End Using
-            If Not bTransactionLess Then
+            If Not bExternalTransaction Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -645,20 +645,20 @@ Public Class DBEquipamentoHospital
             Else
                 exception = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)
             End If
-            If (Not bTransactionLess) AndAlso Trans IsNot Nothing Then
+            If (Not bExternalTransaction) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch excpt As Exception
             exception = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPAMENTOS_HOSPITAISSingular")), excpt)
-            If (Not bTransactionLess) AndAlso Trans IsNot Nothing Then
+            If (Not bExternalTransaction) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
-        If (Not bTransactionLess) Then
+        If (Not bExternalTransaction) Then
             ReleaseDBConnection(oConn)
         End If
         If Not exception Is Nothing Then

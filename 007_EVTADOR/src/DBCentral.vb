@@ -732,31 +732,31 @@ Public Class DBCentral
     ''' <summary>
     ''' Inserts when obj has no CodCentral, and otherwise updates under the TSTAMP check. Either
     ''' way, the same row is then written to the history CENTRAIS table in the same transaction.
-    ''' bInternTrans is True when the caller supplied Trans.
+    ''' bExternTrans is True when the caller supplied Trans.
     ''' </summary>
     Public Shared Sub Salva(ByRef obj As BOCentral, Optional ByVal Trans As Object = Nothing)
         Dim oConn As SqlConnection = Nothing
         Dim bInsert As Boolean
         Dim sSQL As StringBuilder
         Dim objException As ApplicationException = Nothing
-        Dim bInternTrans As Boolean
+        Dim bExternTrans As Boolean
 
         'Obtem objeto de conexao
         If Trans Is Nothing Then
-            bInternTrans = False
+            bExternTrans = False
             Try
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCENTRAISSingular")), ex)
             End Try
         Else
-            bInternTrans = True
+            bExternTrans = True
             oConn = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
             ' A transaction is started here only when the caller did not supply one.
-            If Not bInternTrans Then Trans = oConn.BeginTransaction
+            If Not bExternTrans Then Trans = oConn.BeginTransaction
 
             Using oCmd As New SqlCommand
 
@@ -836,7 +836,7 @@ Public Class DBCentral
                 ' the connection.
                 If oCmd.ExecuteNonQuery = 0 Then
                     objException = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabCENTRAISSingular")))
-                    If Not bInternTrans Then
+                    If Not bExternTrans Then
                         Trans.Rollback()
                         Trans.Dispose()
                         Trans = Nothing
@@ -911,7 +911,7 @@ Public Class DBCentral
                 oCmd.CommandText = sSQL.ToString
                 If oCmd.ExecuteNonQuery = 0 Then
                     objException = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabCENTRAISSingular")))
-                    If Not bInternTrans Then
+                    If Not bExternTrans Then
                         Trans.Rollback()
                         Trans.Dispose()
                         Trans = Nothing
@@ -927,7 +927,7 @@ Public Class DBCentral
             End Using
 
             ' Only a transaction started here is committed. A caller's transaction is left open.
-            If Not bInternTrans Then
+            If Not bExternTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -942,7 +942,7 @@ Public Class DBCentral
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCENTRAISSingular")), ex)
             End If
-            If Not bInternTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -950,7 +950,7 @@ Public Class DBCentral
             Throw objException
         Catch ex As Exception
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCENTRAISSingular")), ex)
-            If Not bInternTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -960,7 +960,7 @@ Public Class DBCentral
             ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
             If bInsert AndAlso objException IsNot Nothing Then obj._CodCentral = Nothing : obj._Tstamp = Nothing
             ' Runs on every path, including Exit Try and the rethrows above.
-            If Not bInternTrans Then DBControl.ReleaseDBConnection(oConn)
+            If Not bExternTrans Then DBControl.ReleaseDBConnection(oConn)
         End Try
         ' This is reached with an error only when a statement affected zero rows.
         If Not objException Is Nothing Then Throw objException
@@ -1080,23 +1080,23 @@ Public Class DBCentral
         Dim oConn As SqlConnection = Nothing
         Dim sSQL As StringBuilder
         Dim objException As ApplicationException = Nothing
-        Dim bInternTrans As Boolean
+        Dim bExternTrans As Boolean
 
         'Obtem objeto de conexao
         If Trans Is Nothing Then
-            bInternTrans = False
+            bExternTrans = False
             Try
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCENTRAISSingular")), ex)
             End Try
         Else
-            bInternTrans = True
+            bExternTrans = True
             oConn = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
-            If Not bInternTrans Then Trans = oConn.BeginTransaction
+            If Not bExternTrans Then Trans = oConn.BeginTransaction
 
             Using oCmd As New SqlCommand
                 oCmd.Connection = oConn
@@ -1133,7 +1133,7 @@ Public Class DBCentral
                 End With
             End Using
 
-            If Not bInternTrans Then
+            If Not bExternTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1148,14 +1148,14 @@ Public Class DBCentral
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCENTRAISSingular")), FKExc)
             End If
-            If Not bInternTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch Exc As Exception
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCENTRAISSingular")), Exc)
-            If Not bInternTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1164,7 +1164,7 @@ Public Class DBCentral
 
         ' The catches above do not rethrow, so this release runs on every path before the stored
         ' error is thrown.
-        If Not bInternTrans Then DBControl.ReleaseDBConnection(oConn)
+        If Not bExternTrans Then DBControl.ReleaseDBConnection(oConn)
         If Not objException Is Nothing Then Throw objException
     End Sub
 #End Region

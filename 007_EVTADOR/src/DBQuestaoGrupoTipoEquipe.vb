@@ -529,30 +529,30 @@ Public Class DBQuestaoGrupoTipoEquipe
     ''' </summary>
     Public Shared Sub Salva(ByRef obj As BOQuestaoGrupoTipoEquipe, Optional ByVal Trans As Object = Nothing)
         Dim bIncluiu As Boolean
-        Dim bInternTrans As Boolean
+        Dim bExternTrans As Boolean
         Dim oDB As SqlConnection = Nothing
         Dim sbSQL As StringBuilder
         Dim oExcSave As ApplicationException = Nothing
 
         ' Se não foi passada uma transação, cria uma, e dispara uma exceção se algo falhar
         If Trans Is Nothing Then
-            bInternTrans = False
+            bExternTrans = False
             Try
                 oDB = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular")), ex)
             End Try
         Else
-            ' bInternTrans is True when the caller passed the transaction. In that case this
+            ' bExternTrans is True when the caller passed the transaction. In that case this
             ' method never commits, rolls back or releases the connection; all of that belongs to
             ' the caller.
-            bInternTrans = True
+            bExternTrans = True
             oDB = Trans.Connection
         End If
 
         Try
             ' A transaction is started only when the caller did not supply one.
-            If Not bInternTrans Then Trans = oDB.BeginTransaction()
+            If Not bExternTrans Then Trans = oDB.BeginTransaction()
 
             Using oCmd As New SqlCommand
                 ' Instancia um DbCommand
@@ -611,7 +611,7 @@ Public Class DBQuestaoGrupoTipoEquipe
                         ' is rolled back now, and Exit Try skips the commit. With a caller's
                         ' transaction, rolling back is left to the caller.
                         oExcSave = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular")))
-                        If Not bInternTrans Then
+                        If Not bExternTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -637,7 +637,7 @@ Public Class DBQuestaoGrupoTipoEquipe
                 obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
             ' Efetiva a transação
-            If Not bInternTrans Then
+            If Not bExternTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -655,7 +655,7 @@ Public Class DBQuestaoGrupoTipoEquipe
             Else
                 oExcSave = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular")), oExcSql)
             End If
-            If Not bInternTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -665,7 +665,7 @@ Public Class DBQuestaoGrupoTipoEquipe
             Throw oExcSave
         Catch oExc As Exception
             oExcSave = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular")), oExc)
-            If Not bInternTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -673,7 +673,7 @@ Public Class DBQuestaoGrupoTipoEquipe
             Throw oExcSave
         Finally
             If bIncluiu AndAlso oExcSave IsNot Nothing Then obj._CodQuestaoGrupoTipoEquipe = Nothing
-            If Not bInternTrans Then DBControl.ReleaseDBConnection(oDB)
+            If Not bExternTrans Then DBControl.ReleaseDBConnection(oDB)
         End Try
 
         ' Se ocorreu erro dispara a exceçao
@@ -685,26 +685,26 @@ Public Class DBQuestaoGrupoTipoEquipe
     ''' on error before the wrapped exception is thrown.
     ''' </summary>
     Public Shared Sub Remove(ByRef obj As BOQuestaoGrupoTipoEquipe, Optional ByVal Trans As Object = Nothing)
-        Dim bInternTrans As Boolean
+        Dim bExternTrans As Boolean
         Dim oDB As SqlConnection = Nothing
         Dim sbSQL As StringBuilder
         Dim oExcRem As ApplicationException = Nothing
 
         ' Se não foi passada uma transação, cria uma, e dispara uma exceção se algo falhar
         If Trans Is Nothing Then
-            bInternTrans = False
+            bExternTrans = False
             Try
                 oDB = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular")), ex)
             End Try
         Else
-            bInternTrans = True
+            bExternTrans = True
             oDB = Trans.Connection
         End If
 
         Try
-            If Not bInternTrans Then Trans = oDB.BeginTransaction()
+            If Not bExternTrans Then Trans = oDB.BeginTransaction()
 
             Using oCmd As New SqlCommand
                 oCmd.Connection = oDB
@@ -725,7 +725,7 @@ Public Class DBQuestaoGrupoTipoEquipe
             End Using
 
             ' Efetiva a exclusão
-            If Not bInternTrans Then
+            If Not bExternTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -739,14 +739,14 @@ Public Class DBQuestaoGrupoTipoEquipe
             Else
                 oExcRem = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular")), oExcSql)
             End If
-            If Not bInternTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch oExc As Exception
             oExcRem = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOS_TIPOS_EQUIPESSingular")), oExc)
-            If Not bInternTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -754,7 +754,7 @@ Public Class DBQuestaoGrupoTipoEquipe
         End Try
 
         ' Libera a conexao do pool
-        If Not bInternTrans Then DBControl.ReleaseDBConnection(oDB)
+        If Not bExternTrans Then DBControl.ReleaseDBConnection(oDB)
         If Not oExcRem Is Nothing Then Throw oExcRem
 
     End Sub

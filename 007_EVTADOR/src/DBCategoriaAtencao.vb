@@ -540,28 +540,28 @@ Public Class DBCategoriaAtencao
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim objException As ApplicationException = Nothing
-        ' bTransLocal is True when the caller passed Trans. In that case this method never
+        ' bTransExterna is True when the caller passed Trans. In that case this method never
         ' begins, commits, rolls back or disposes the transaction, and never releases the
         ' connection. On failure the caller must roll back, because statements already run
         ' here stay in its transaction.
-        Dim bTransLocal As Boolean
+        Dim bTransExterna As Boolean
         Dim bInsert As Boolean
 
         ' Checando Transação
         If Trans Is Nothing Then
-            bTransLocal = False
+            bTransExterna = False
             Try
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")), ex)
             End Try
         Else
-            bTransLocal = True
+            bTransExterna = True
             oConn = Trans.Connection
         End If
 
         Try
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Trans = oConn.BeginTransaction
             End If
 
@@ -621,7 +621,7 @@ Public Class DBCategoriaAtencao
                     ' Nenhum registro foi alterado: dispara exceção
                     objException = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")))
                     ' Rollback da transação local
-                    If Not bTransLocal Then
+                    If Not bTransExterna Then
                         Trans.Rollback()
                         Trans.Dispose()
                         Trans = Nothing
@@ -684,7 +684,7 @@ Public Class DBCategoriaAtencao
                     ' Nenhum registro foi alterado: dispara exceção
                     objException = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")))
                     ' Rollback da transação local
-                    If Not bTransLocal Then
+                    If Not bTransExterna Then
                         Trans.Rollback()
                         Trans.Dispose()
                         Trans = Nothing
@@ -700,7 +700,7 @@ Public Class DBCategoriaAtencao
 
             End Using
 
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -719,7 +719,7 @@ Public Class DBCategoriaAtencao
                     String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")), err)
             End If
 
-            If Not bTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -732,7 +732,7 @@ Public Class DBCategoriaAtencao
             objException = New Global.System.ApplicationException( _
                 String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")), ex)
 
-            If Not bTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -743,7 +743,7 @@ Public Class DBCategoriaAtencao
         Finally
             ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
             If bInsert AndAlso objException IsNot Nothing Then obj._CodCA = Nothing : obj._Tstamp = Nothing
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 DBControl.ReleaseDBConnection(oConn)
             End If
         End Try
@@ -767,23 +767,23 @@ Public Class DBCategoriaAtencao
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim objException As ApplicationException = Nothing
-        Dim bTransLocal As Boolean
+        Dim bTransExterna As Boolean
 
         ' Checando Transação
         If Trans Is Nothing Then
-            bTransLocal = False
+            bTransExterna = False
             Try
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")), ex)
             End Try
         Else
-            bTransLocal = True
+            bTransExterna = True
             oConn = Trans.Connection
         End If
 
         Try
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Trans = oConn.BeginTransaction
             End If
 
@@ -834,7 +834,7 @@ Public Class DBCategoriaAtencao
 
             End Using
 
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -850,7 +850,7 @@ Public Class DBCategoriaAtencao
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")), err)
             End If
-            If Not bTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -859,7 +859,7 @@ Public Class DBCategoriaAtencao
         Catch ex As Exception
 
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCATEGORIAS_ATENCAOSSingular")), ex)
-            If Not bTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -867,7 +867,7 @@ Public Class DBCategoriaAtencao
 
         End Try
 
-        If Not bTransLocal Then
+        If Not bTransExterna Then
             DBControl.ReleaseDBConnection(oConn)
         End If
 

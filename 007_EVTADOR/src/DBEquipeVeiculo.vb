@@ -713,14 +713,14 @@ Public Class DBEquipeVeiculo
         Dim ex As ApplicationException = Nothing
         'Para tratamento de erro no comando
         Dim IsInsert As Boolean
-        Dim bTransLocal As Boolean
+        Dim bTransExterna As Boolean
 
 
-        ' bTransLocal is False when no transaction was passed in. This method then owns the
+        ' bTransExterna is False when no transaction was passed in. This method then owns the
         ' transaction: it begins it, commits or rolls it back, and releases the connection. When
         ' True, the caller's transaction and connection are used and left open.
         If Trans Is Nothing Then
-            bTransLocal = False
+            bTransExterna = False
             Try
                 'Criar e abrir a conexão com o banco de dados
                 cn = DBControl.GetDBConnection(obj.CurrentDB)
@@ -728,14 +728,14 @@ Public Class DBEquipeVeiculo
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabEQUIPES_VEICULOSSingular")), ex2)
             End Try
         Else
-            bTransLocal = True
+            bTransExterna = True
             'Atribuir a conexao recebida como parametro a conexão com o banco
             'Igual a conexao com o banco ao command via transacao
             cn = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
-            If bTransLocal = False Then
+            If bTransExterna = False Then
                 'Se não existe transacao, cria uma transacao para a função ou procedimento
                 Trans = cn.BeginTransaction
             End If
@@ -861,7 +861,7 @@ Public Class DBEquipeVeiculo
                         'Falha de concorrência. Alguem alterou o registro.
 
                         ex = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabEQUIPES_VEICULOSSingular")))
-                        If bTransLocal = False Then
+                        If bTransExterna = False Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -885,7 +885,7 @@ Public Class DBEquipeVeiculo
                 End If
             End Using
 
-            If bTransLocal = False Then
+            If bTransExterna = False Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -899,7 +899,7 @@ Public Class DBEquipeVeiculo
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabEQUIPES_VEICULOSSingular")), e)
             End If
             'Desfaz a transação local se houver
-            If bTransLocal = False AndAlso Trans IsNot Nothing Then
+            If bTransExterna = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -913,7 +913,7 @@ Public Class DBEquipeVeiculo
             'Tratamento de erro padrão
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabEQUIPES_VEICULOSSingular")), exp)
             'Desfaz a transação local, se houver
-            If bTransLocal = False AndAlso Trans IsNot Nothing Then
+            If bTransExterna = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -922,7 +922,7 @@ Public Class DBEquipeVeiculo
 
         Finally
             'Libera conexao com o banco de dados
-            If bTransLocal = False Then
+            If bTransExterna = False Then
                 DBControl.ReleaseDBConnection(cn)
             End If
         End Try
@@ -945,10 +945,10 @@ Public Class DBEquipeVeiculo
         'Para montagem da string
         Dim ex As ApplicationException = Nothing
         'Para tratamento de erro no comando
-        Dim bTransLocal As Boolean
+        Dim bTransExterna As Boolean
 
         If Trans Is Nothing Then
-            bTransLocal = False
+            bTransExterna = False
             Try
                 'Criar e abrir a conexão com o banco de dados
                 cn = DBControl.GetDBConnection(obj.CurrentDB)
@@ -956,7 +956,7 @@ Public Class DBEquipeVeiculo
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabEQUIPES_VEICULOSSingular")), ex2)
             End Try
         Else
-            bTransLocal = True
+            bTransExterna = True
             'Atribuir a conexao recebida como parametro a conexão com o banco
             'Igual a conexao com o banco ao command via transacao
             cn = CType(Trans.Connection, SqlConnection)
@@ -964,7 +964,7 @@ Public Class DBEquipeVeiculo
         End If
 
         Try
-            If bTransLocal = False Then
+            If bTransExterna = False Then
                 'Como é Remove e não tem Transacao, cria uma transacao para remover
                 Trans = cn.BeginTransaction
             End If
@@ -991,7 +991,7 @@ Public Class DBEquipeVeiculo
                 End With
             End Using
 
-            If bTransLocal = False Then
+            If bTransExterna = False Then
                 'Se não havia transacao, foi criada, então....
                 'Comita a Transacao local
                 Trans.Commit()
@@ -1008,7 +1008,7 @@ Public Class DBEquipeVeiculo
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPES_VEICULOSSingular")), e)
             End If
             'Desfaz a transação local, se houver
-            If bTransLocal = False AndAlso Trans IsNot Nothing Then
+            If bTransExterna = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1018,7 +1018,7 @@ Public Class DBEquipeVeiculo
             'Tratamento de erro padrão
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPES_VEICULOSSingular")), exp)
             'Desfaz a transação local, se houver
-            If bTransLocal = False AndAlso Trans IsNot Nothing Then
+            If bTransExterna = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1028,7 +1028,7 @@ Public Class DBEquipeVeiculo
 
         ' The connection is released after the Try on success and failure alike; any error is
         ' thrown only afterwards.
-        If bTransLocal = False Then
+        If bTransExterna = False Then
             'Libera conexao com o banco de dados
             DBControl.ReleaseDBConnection(cn)
         End If

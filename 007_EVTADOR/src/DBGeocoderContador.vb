@@ -223,10 +223,10 @@ Public Class DBGeocoderContador
     Dim sb As StringBuilder
     Dim oExc As ApplicationException = Nothing
 
-    Dim bTransLocal As Boolean
+    Dim bTransExterna As Boolean
 
     If (Trans Is Nothing) Then
-      bTransLocal = False
+      bTransExterna = False
       Try
         oCnn = DBControl.GetDBConnection(eDatabases.Producao)
       Catch ex As Exception
@@ -235,12 +235,12 @@ Public Class DBGeocoderContador
     Else
       ' True when the caller passed Trans. The caller then owns commit, rollback and the
       ' connection, and this method touches none of them.
-      bTransLocal = True
+      bTransExterna = True
       oCnn = Trans.Connection
     End If
 
     Try
-      If Not bTransLocal Then
+      If Not bTransExterna Then
         Trans = oCnn.BeginTransaction
       End If
 
@@ -301,7 +301,7 @@ Public Class DBGeocoderContador
           ' Finally has released the connection.
           If .ExecuteNonQuery = 0 Then
             oExc = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabGEOCODER_CONTADORSingular")))
-            If Not bTransLocal Then
+            If Not bTransExterna Then
               Trans.Rollback()
               Trans.Dispose()
               Trans = Nothing
@@ -324,7 +324,7 @@ Public Class DBGeocoderContador
         oCmd.Parameters.AddWithValue("@COD_GC", obj._CodGC.Value)
         obj._Tstamp = CInt(oCmd.ExecuteScalar())
       End Using
-      If Not bTransLocal Then
+      If Not bTransExterna Then
         Trans.Commit()
         Trans.Dispose()
         Trans = Nothing
@@ -337,7 +337,7 @@ Public Class DBGeocoderContador
       Else
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabGEOCODER_CONTADORSingular")), ex)
       End If
-      If Not bTransLocal AndAlso Trans IsNot Nothing Then
+      If Not bTransExterna AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -345,7 +345,7 @@ Public Class DBGeocoderContador
       Throw oExc
     Catch ex As Exception
       oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabGEOCODER_CONTADORSingular")), ex)
-      If Not bTransLocal AndAlso Trans IsNot Nothing Then
+      If Not bTransExterna AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -353,7 +353,7 @@ Public Class DBGeocoderContador
       Throw oExc
     Finally
       If bNovo AndAlso oExc IsNot Nothing Then obj._CodGC = Nothing : obj._Tstamp = Nothing
-      If Not (bTransLocal) Then
+      If Not (bTransExterna) Then
         DBControl.ReleaseDBConnection(oCnn)
       End If
     End Try
@@ -367,22 +367,22 @@ Final:
     Dim oCnn As SqlConnection = Nothing
     Dim sb As StringBuilder
     Dim oExc As ApplicationException = Nothing
-    Dim bTransLocal As Boolean
+    Dim bTransExterna As Boolean
 
     If Trans Is Nothing Then
-      bTransLocal = False
+      bTransExterna = False
       Try
         oCnn = DBControl.GetDBConnection(eDatabases.Producao)
       Catch ex As Exception
         Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabGEOCODER_CONTADORSingular")), ex)
       End Try
     Else
-      bTransLocal = True
+      bTransExterna = True
       oCnn = Trans.Connection
     End If
 
     Try
-      If Not bTransLocal Then
+      If Not bTransExterna Then
         Trans = oCnn.BeginTransaction
       End If
       Using oCmd As New SqlClient.SqlCommand
@@ -401,7 +401,7 @@ Final:
           .ExecuteNonQuery()
         End With
       End Using
-      If Not bTransLocal Then
+      If Not bTransExterna Then
         Trans.Commit()
         Trans.Dispose()
         Trans = Nothing
@@ -414,20 +414,20 @@ Final:
       Else
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGEOCODER_CONTADORSingular")), ex)
       End If
-      If Not bTransLocal AndAlso Trans IsNot Nothing Then
+      If Not bTransExterna AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch ex As Exception
       oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabGEOCODER_CONTADORSingular")), ex)
-      If Not bTransLocal AndAlso Trans IsNot Nothing Then
+      If Not bTransExterna AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     End Try
-    If Not bTransLocal Then
+    If Not bTransExterna Then
       DBControl.ReleaseDBConnection(oCnn)
     End If
     If Not oExc Is Nothing Then

@@ -614,21 +614,21 @@ Public Class DBLogSaphMovel
         Dim oConn As SqlConnection = Nothing
         Dim sSQL As StringBuilder
         Dim oApplicationException As ApplicationException = Nothing
-        Dim bTransLocal As Boolean
+        Dim bTransExterna As Boolean
         Dim bInsert As Boolean
 
         If Trans Is Nothing Then
-            bTransLocal = False
+            bTransExterna = False
             Try
                 oConn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException("LogSaphMovel: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            ' bTransLocal is True when the caller passed a transaction. In that case the commands
+            ' bTransExterna is True when the caller passed a transaction. In that case the commands
             ' run inside it, but this method never commits, rolls back or releases the connection;
             ' that is left to the caller.
-            bTransLocal = True
+            bTransExterna = True
             oConn = Trans.Connection
         End If
 
@@ -636,7 +636,7 @@ Public Class DBLogSaphMovel
 
             ' Without a caller transaction, the statement and the identity query share one local
             ' transaction. It is committed only when both succeed.
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Trans = oConn.BeginTransaction
             End If
 
@@ -760,7 +760,7 @@ Public Class DBLogSaphMovel
 
                     If nRetorno = 0 Then
                         oApplicationException = New ApplicationException("Este LogSaphMovel foi alterado recentemente por outro usuário. Por favor atualize esta informação e tente novamente.")
-                        If Not bTransLocal Then
+                        If Not bTransExterna Then
                             Call Trans.Rollback()
                             Call Trans.Dispose()
                             Trans = Nothing
@@ -787,7 +787,7 @@ Public Class DBLogSaphMovel
 
             End Using 'oCmd
 
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Call Trans.Commit()
                 Call Trans.Dispose()
                 Trans = Nothing
@@ -803,7 +803,7 @@ Public Class DBLogSaphMovel
                 oApplicationException = New ApplicationException("Erro durante a gravação do logsaphmovel. ", exSql)
             End If
 
-            If Not bTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Call Trans.Rollback()
                 Call Trans.Dispose()
                 Trans = Nothing
@@ -813,7 +813,7 @@ Public Class DBLogSaphMovel
         Catch ex As Exception
             oApplicationException = New ApplicationException("Erro durante a gravação do logsaphmovel. ", ex)
 
-            If Not bTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Call Trans.Rollback()
                 Call Trans.Dispose()
                 Trans = Nothing
@@ -824,7 +824,7 @@ Public Class DBLogSaphMovel
             If bInsert AndAlso oApplicationException IsNot Nothing Then obj._Cod = Nothing
             ' This runs on every path, including the rethrows in the Catch blocks above. With a
             ' caller transaction the connection is left open.
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Call DBControl.ReleaseDBConnection(oConn)
             End If
         End Try
@@ -844,10 +844,10 @@ Public Class DBLogSaphMovel
         Dim oConn As SqlConnection = Nothing
         Dim sSQL As StringBuilder
         Dim oApplicationException As ApplicationException = Nothing
-        Dim bTransLocal As Boolean
+        Dim bTransExterna As Boolean
 
         If Trans Is Nothing Then
-            bTransLocal = False
+            bTransExterna = False
             Try
                 oConn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
@@ -855,13 +855,13 @@ Public Class DBLogSaphMovel
             End Try
 
         Else
-            bTransLocal = True
+            bTransExterna = True
             oConn = Trans.Connection
 
         End If
 
         Try
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Trans = oConn.BeginTransaction
             End If
 
@@ -880,7 +880,7 @@ Public Class DBLogSaphMovel
                 End With
             End Using
 
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Call Trans.Commit()
                 Call Trans.Dispose()
                 Trans = Nothing
@@ -895,7 +895,7 @@ Public Class DBLogSaphMovel
                 oApplicationException = New ApplicationException("Erro durante a remoção do logsaphmovel. ", exSql)
             End If
 
-            If Not bTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Call Trans.Rollback()
                 Call Trans.Dispose()
                 Trans = Nothing
@@ -904,7 +904,7 @@ Public Class DBLogSaphMovel
         Catch ex As Exception
             oApplicationException = New ApplicationException("Erro durante a remoção do logsaphmovel. ", ex)
 
-            If Not bTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Call Trans.Rollback()
                 Call Trans.Dispose()
                 Trans = Nothing
@@ -915,7 +915,7 @@ Public Class DBLogSaphMovel
         ' Errors are stored rather than thrown so that the connection is released first. With a
         ' caller transaction, neither the transaction nor the connection is touched, even on
         ' failure.
-        If Not bTransLocal Then
+        If Not bTransExterna Then
             Call DBControl.ReleaseDBConnection(oConn)
         End If
 

@@ -475,27 +475,27 @@ Public Class DBTipoEquipe
 		Dim oCon As SqlConnection = Nothing,
 		sSQL As StringBuilder,
 		oException As ApplicationException = Nothing,
-		bTransLocal As Boolean,
+		bTransExterna As Boolean,
 		bInsert As Boolean
 
 		If Trans Is Nothing Then
-			bTransLocal = False
+			bTransExterna = False
 			Try
 				oCon = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTIPOS_EQUIPESSingular")), ex)
 			End Try
 		Else
-			' bTransLocal is True when the caller supplied the transaction. In that case this
+			' bTransExterna is True when the caller supplied the transaction. In that case this
 			' method never begins, commits, rolls back or releases anything; the caller owns all
 			' of that.
-			bTransLocal = True
+			bTransExterna = True
 			oCon = Trans.Connection
 		End If
 
 		Try
 
-			If Not bTransLocal Then
+			If Not bTransExterna Then
 				Trans = oCon.BeginTransaction
 			End If
 
@@ -554,7 +554,7 @@ Public Class DBTipoEquipe
 					' exception is thrown after the Try.
 					If .ExecuteNonQuery = 0 Then
 						oException = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabTIPOS_EQUIPESSingular")))
-						If Not bTransLocal Then
+						If Not bTransExterna Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -624,7 +624,7 @@ Public Class DBTipoEquipe
 				' and the caller decides.
 				If oCmd.ExecuteNonQuery = 0 Then
 					oException = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabTIPOS_EQUIPESSingular")))
-					If Not bTransLocal Then
+					If Not bTransExterna Then
 						Trans.Rollback()
 						Trans.Dispose()
 						Trans = Nothing
@@ -634,7 +634,7 @@ Public Class DBTipoEquipe
 
 			End Using
 
-			If Not bTransLocal Then
+			If Not bTransExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -648,7 +648,7 @@ Public Class DBTipoEquipe
 			Else
 				oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTIPOS_EQUIPESSingular")), ex)
 			End If
-			If Not bTransLocal AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -658,7 +658,7 @@ Public Class DBTipoEquipe
 
 		Catch ex As Exception
 			oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTIPOS_EQUIPESSingular")), ex)
-			If Not bTransLocal AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -670,7 +670,7 @@ Public Class DBTipoEquipe
 			If bInsert AndAlso oException IsNot Nothing Then obj._CodTipoEquipe = Nothing
 
 			' Runs on every exit, including the rethrows in the Catch blocks and Exit Try.
-			If Not bTransLocal Then DBControl.ReleaseDBConnection(oCon)
+			If Not bTransExterna Then DBControl.ReleaseDBConnection(oCon)
 
 		End Try
 
@@ -684,23 +684,23 @@ Public Class DBTipoEquipe
 		Dim oCon As SqlConnection = Nothing,
 		sSQL As StringBuilder,
 		oException As ApplicationException = Nothing,
-		bTransLocal As Boolean
+		bTransExterna As Boolean
 
 		If Trans Is Nothing Then
-			bTransLocal = False
+			bTransExterna = False
 			Try
 				oCon = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTIPOS_EQUIPESSingular")), ex)
 			End Try
 		Else
-			bTransLocal = True
+			bTransExterna = True
 			oCon = Trans.Connection
 		End If
 
 		Try
 
-			If Not bTransLocal Then
+			If Not bTransExterna Then
 				Trans = oCon.BeginTransaction
 			End If
 
@@ -740,7 +740,7 @@ Public Class DBTipoEquipe
 
 			End Using
 
-			If Not bTransLocal Then
+			If Not bTransExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -753,20 +753,20 @@ Public Class DBTipoEquipe
 			Else
 				oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_EQUIPESSingular")), ex)
 			End If
-			If Not bTransLocal AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTIPOS_EQUIPESSingular")), ex)
-			If Not bTransLocal AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		End Try
-		If Not bTransLocal Then
+		If Not bTransExterna Then
 			DBControl.ReleaseDBConnection(oCon)
 		End If
 		If Not oException Is Nothing Then

@@ -535,14 +535,14 @@ Public Class DBUsuarioLogado
     ''' ATENÇÃO: é alterado o valor da propriedade CODUSUARIOLOGADO do objeto obj.
     ''' </remarks>
     Public Shared Sub Salva(ByRef obj As BOUsuarioLogado, Optional ByVal Trans As Object = Nothing)
-        Dim bTransLocal As Boolean
+        Dim bTransExterna As Boolean
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sql As System.Text.StringBuilder
         Dim ex As ApplicationException = Nothing
         Dim bInsert As Boolean
 
         If Trans Is Nothing Then
-            bTransLocal = False
+            bTransExterna = False
             Try
                 ' Without a caller transaction this always connects to eDatabases.Producao;
                 ' obj.CurrentDB is not consulted.
@@ -551,14 +551,14 @@ Public Class DBUsuarioLogado
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabUSUARIOS_LOGADOSSingular")), exConn)
             End Try
         Else
-            ' bTransLocal is True when the caller supplied Trans. In that case this method never
+            ' bTransExterna is True when the caller supplied Trans. In that case this method never
             ' commits, rolls back or releases the connection; the caller owns all three.
-            bTransLocal = True
+            bTransExterna = True
             oConn = CType(Trans.Connection, SqlClient.SqlConnection)
         End If
 
         Try
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 ' Without a caller transaction, the write and the key fetch run in one transaction
                 ' of this method's own.
                 Trans = oConn.BeginTransaction
@@ -611,7 +611,7 @@ Public Class DBUsuarioLogado
                     If .ExecuteNonQuery = 0 Then
                         ex = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), _
                                 ML.Valor("TabUSUARIOS_LOGADOSSingular")))
-                        If Not bTransLocal Then
+                        If Not bTransExterna Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -630,7 +630,7 @@ Public Class DBUsuarioLogado
                     obj._CodUsuarioLogado = CInt(oCmd.ExecuteScalar)
                 End If
             End Using
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -646,7 +646,7 @@ Public Class DBUsuarioLogado
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), _
                             ML.Valor("TabUSUARIOS_LOGADOSSingular")), exSQL)
             End If
-            If Not bTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -655,7 +655,7 @@ Public Class DBUsuarioLogado
         Catch exDB As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), _
                         ML.Valor("TabUSUARIOS_LOGADOSSingular")), exDB)
-            If Not bTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -665,7 +665,7 @@ Public Class DBUsuarioLogado
             If bInsert AndAlso ex IsNot Nothing Then obj._CodUsuarioLogado = Nothing
             ' Runs before the exception thrown in either Catch leaves the method, so an owned
             ' connection is released on every path.
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 DBControl.ReleaseDBConnection(oConn)
             End If
         End Try
@@ -681,25 +681,25 @@ Public Class DBUsuarioLogado
     ''' <param name="obj">Instância de BOUsuarioLogado que será removida.</param>
     ''' <param name="Trans">Transação que será usada se fornecida.</param>
     Public Shared Sub Remove(ByRef obj As BOUsuarioLogado, Optional ByVal Trans As Object = Nothing)
-        Dim bTransLocal As Boolean
+        Dim bTransExterna As Boolean
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sql As System.Text.StringBuilder
         Dim ex As ApplicationException = Nothing
 
         If Trans Is Nothing Then
-            bTransLocal = False
+            bTransExterna = False
             Try
                 oConn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch exConn As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabUSUARIOS_LOGADOSSingular")), exConn)
             End Try
         Else
-            bTransLocal = True
+            bTransExterna = True
             oConn = CType(Trans.Connection, SqlClient.SqlConnection)
         End If
 
         Try
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Trans = oConn.BeginTransaction
             End If
             Using oCmd As New SqlClient.SqlCommand
@@ -717,7 +717,7 @@ Public Class DBUsuarioLogado
                     .ExecuteNonQuery()
                 End With
             End Using
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -732,7 +732,7 @@ Public Class DBUsuarioLogado
                 ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), _
                             ML.Valor("TabUSUARIOS_LOGADOSSingular")), exSQL)
             End If
-            If Not bTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -740,7 +740,7 @@ Public Class DBUsuarioLogado
         Catch exDB As Exception
             ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), _
                         ML.Valor("TabUSUARIOS_LOGADOSSingular")), exDB)
-            If Not bTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -748,7 +748,7 @@ Public Class DBUsuarioLogado
         End Try
         ' Unlike Salva, the error is kept in ex and thrown only after an owned connection is
         ' released.
-        If Not bTransLocal Then
+        If Not bTransExterna Then
             DBControl.ReleaseDBConnection(oConn)
         End If
         If ex IsNot Nothing Then

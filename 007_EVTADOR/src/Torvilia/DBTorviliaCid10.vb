@@ -485,26 +485,26 @@ Public Class DBTorviliaCid10
         Dim Conn As SqlConnection = Nothing
         Dim sSql As StringBuilder
         Dim eReturn As ApplicationException = Nothing
-        Dim bTransLocal As Boolean
+        Dim bTransExterna As Boolean
 
         If Trans Is Nothing Then
-            bTransLocal = False
+            bTransExterna = False
             Try
                 Conn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTORVILIA_CID10Singular")), ex)
             End Try
         Else
-            ' bTransLocal is True when the caller supplied the transaction. In that case this
+            ' bTransExterna is True when the caller supplied the transaction. In that case this
             ' method never commits, rolls back or releases the connection; the caller owns all
             ' three.
-            bTransLocal = True
+            bTransExterna = True
             Conn = Trans.Connection
         End If
 
         Dim bInsert As Boolean
         Try
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Trans = Conn.BeginTransaction
             End If
 
@@ -547,7 +547,7 @@ Public Class DBTorviliaCid10
                     ' A caller-supplied transaction is left for the caller to roll back.
                     If .ExecuteNonQuery = 0 Then
                         eReturn = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabTORVILIA_CID10Singular")))
-                        If Not bTransLocal Then
+                        If Not bTransExterna Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -566,7 +566,7 @@ Public Class DBTorviliaCid10
                 End With
             End Using
 
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -580,7 +580,7 @@ Public Class DBTorviliaCid10
             Else
                 eReturn = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_CID10Singular")), ex)
             End If
-            If Not bTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -591,7 +591,7 @@ Public Class DBTorviliaCid10
             Throw eReturn
         Catch ex As Exception
             eReturn = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_CID10Singular")), ex)
-            If Not bTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -600,7 +600,7 @@ Public Class DBTorviliaCid10
             Throw eReturn
         Finally
             If bInsert AndAlso eReturn IsNot Nothing Then obj._CodTorviliaCid10 = Nothing
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Call DBControl.ReleaseDBConnection(Conn)
             End If
         End Try
@@ -621,22 +621,22 @@ Public Class DBTorviliaCid10
         Dim Conn As SqlConnection = Nothing
         Dim sSql As StringBuilder
         Dim eReturn As ApplicationException = Nothing
-        Dim bTransLocal As Boolean
+        Dim bTransExterna As Boolean
 
         If Trans Is Nothing Then
-            bTransLocal = False
+            bTransExterna = False
             Try
                 Conn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTORVILIA_CID10Singular")), ex)
             End Try
         Else
-            bTransLocal = True
+            bTransExterna = True
             Conn = Trans.Connection
         End If
 
         Try
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Trans = Conn.BeginTransaction
             End If
 
@@ -657,7 +657,7 @@ Public Class DBTorviliaCid10
                 End With
             End Using
 
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -671,20 +671,20 @@ Public Class DBTorviliaCid10
             Else
                 eReturn = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_CID10Singular")), ex)
             End If
-            If Not bTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             eReturn = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTORVILIA_CID10Singular")), ex)
-            If Not bTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Finally
-            If Not bTransLocal Then
+            If Not bTransExterna Then
                 Call DBControl.ReleaseDBConnection(Conn)
             End If
         End Try

@@ -837,30 +837,30 @@ Public Class DBPessoaRegiao
 
     ''' <summary>
     ''' Inserts when _CodPessoaRegiao is Nothing and stores the new key back into obj; otherwise
-    ''' it updates that row. bTransInterna is True when the caller passed Trans. In that case
+    ''' it updates that row. bTransExterna is True when the caller passed Trans. In that case
     ''' this method never commits, rolls back or releases the connection.
     ''' </summary>
     Public Shared Sub Salva(ByRef obj As BOPessoaRegiao, Optional ByVal Trans As Object = Nothing)
         Dim oConn As SqlConnection = Nothing
         Dim sql As StringBuilder
         Dim objException As ApplicationException = Nothing
-        Dim bTransInterna As Boolean
+        Dim bTransExterna As Boolean
         Dim bCampoChave As Boolean
 
         If Trans Is Nothing Then
-            bTransInterna = False
+            bTransExterna = False
             Try
                 oConn = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPESSOAS_REGIOESSingular")), ex)
             End Try
         Else
-            bTransInterna = True
+            bTransExterna = True
             oConn = Trans.Connection
         End If
 
         Try
-            If Not bTransInterna Then
+            If Not bTransExterna Then
                 Trans = oConn.BeginTransaction()
             End If
 
@@ -909,7 +909,7 @@ Public Class DBPessoaRegiao
                     ' happens here and the caller decides.
                     If .ExecuteNonQuery = 0 Then
                         objException = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabPESSOAS_REGIOESSingular")))
-                        If Not bTransInterna Then
+                        If Not bTransExterna Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -928,7 +928,7 @@ Public Class DBPessoaRegiao
                     obj._CodPessoaRegiao = CInt(oCmd.ExecuteScalar())
                 End If
             End Using
-            If Not bTransInterna Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -946,7 +946,7 @@ Public Class DBPessoaRegiao
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabPESSOAS_REGIOESSingular")), ex)
             End If
-            If Not bTransInterna AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -956,7 +956,7 @@ Public Class DBPessoaRegiao
             Throw objException
         Catch ex As Exception
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabPESSOAS_REGIOESSingular")), ex)
-            If Not bTransInterna AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -964,7 +964,7 @@ Public Class DBPessoaRegiao
             Throw objException
         Finally
             If bCampoChave AndAlso objException IsNot Nothing Then obj._CodPessoaRegiao = Nothing
-            If Not bTransInterna Then
+            If Not bTransExterna Then
                 ReleaseDBConnection(oConn)
             End If
         End Try
@@ -985,22 +985,22 @@ Public Class DBPessoaRegiao
         Dim oConn As SqlConnection = Nothing
         Dim sql As StringBuilder
         Dim objException As ApplicationException = Nothing
-        Dim bTransInterna As Boolean
+        Dim bTransExterna As Boolean
 
         If Trans Is Nothing Then
-            bTransInterna = False
+            bTransExterna = False
             Try
                 oConn = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPESSOAS_REGIOESSingular")), ex)
             End Try
         Else
-            bTransInterna = True
+            bTransExterna = True
             oConn = Trans.Connection
         End If
 
         Try
-            If Not bTransInterna Then
+            If Not bTransExterna Then
                 Trans = oConn.BeginTransaction()
             End If
 
@@ -1019,7 +1019,7 @@ Public Class DBPessoaRegiao
                     .ExecuteNonQuery()
                 End With
             End Using
-            If Not bTransInterna Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1031,20 +1031,20 @@ Public Class DBPessoaRegiao
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPESSOAS_REGIOESSingular")), ex)
             End If
-            If Not bTransInterna AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabPESSOAS_REGIOESSingular")), ex)
-            If Not bTransInterna AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
-        If Not bTransInterna Then
+        If Not bTransExterna Then
             ReleaseDBConnection(oConn)
         End If
 

@@ -639,7 +639,7 @@ Public Class DBPrescricao
         Dim oExce As ApplicationException = Nothing
         Dim sSQL As StringBuilder
         Dim bInsert As Boolean
-        Dim bTransInterna As Boolean
+        Dim bTransExterna As Boolean
 
         If Opcoes Is Nothing Then
             Opcoes = BOOpcoes.InicializaMAT
@@ -649,7 +649,7 @@ Public Class DBPrescricao
 
         ' When bTExterna is set, this method neither commits nor rolls back; whoever started the
         ' outer transaction owns that decision. IniciaTransacao is still called in both cases.
-        bTransInterna = Opcoes.bTExterna
+        bTransExterna = Opcoes.bTExterna
 
         Try
             Opcoes.IniciaTransacao()
@@ -776,7 +776,7 @@ Public Class DBPrescricao
                     ' method.
                     If Opcoes.ExecutaNonQuery(oCmd, sSQL.ToString) = 0 Then
                         oExce = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
-                        If Not bTransInterna Then Opcoes.RollbackTransacao(True)
+                        If Not bTransExterna Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
                 End With
@@ -797,13 +797,13 @@ Public Class DBPrescricao
             End Using
 
             ' Commits only the transaction this method owns; see bTExterna above.
-            If Not bTransInterna Then Opcoes.CommitTransacao(True)
+            If Not bTransExterna Then Opcoes.CommitTransacao(True)
 
         Catch ex As Exception
             ' The exception is converted, the internal transaction is rolled back, and the result
             ' is thrown at once. Finally still finalizes the connection.
             oExce = Opcoes.ExceptionInSalva(ex, eMetodoDaException.Manutencao, "frmPrescricoesColCOD_PRESCRICAO")
-            If Not bTransInterna Then Opcoes.RollbackTransacao(True)
+            If Not bTransExterna Then Opcoes.RollbackTransacao(True)
             Throw oExce
         Finally
             If bInsert AndAlso oExce IsNot Nothing Then obj._CodPrescricao = Nothing
@@ -821,7 +821,7 @@ Public Class DBPrescricao
     Public Shared Sub Remove(ByRef obj As BOPrescricao, Optional ByVal Opcoes As BOOpcoes = Nothing)
         Dim oExce As ApplicationException = Nothing
         Dim sSQL As StringBuilder
-        Dim bTransInterna As Boolean
+        Dim bTransExterna As Boolean
 
         If Opcoes Is Nothing Then
             Opcoes = BOOpcoes.InicializaMAT
@@ -829,7 +829,7 @@ Public Class DBPrescricao
 
         Opcoes.InicializaConnection(ML.Valor("TabPrescricoesSingular"), eGenero.Feminino)
 
-        bTransInterna = Opcoes.bTExterna
+        bTransExterna = Opcoes.bTExterna
 
         Try
             Opcoes.IniciaTransacao()
@@ -851,11 +851,11 @@ Public Class DBPrescricao
                 Opcoes.ExecutaNonQuery(oCmd, sSQL.ToString)
             End Using
 
-            If Not bTransInterna Then Opcoes.CommitTransacao(True)
+            If Not bTransExterna Then Opcoes.CommitTransacao(True)
 
         Catch ex As Exception
             oExce = Opcoes.ExceptionInExclusao(ex, eMetodoDaException.Exclusao)
-            If Not bTransInterna Then Opcoes.RollbackTransacao(True)
+            If Not bTransExterna Then Opcoes.RollbackTransacao(True)
         Finally
             Opcoes.FinalizaConnection(True)
         End Try

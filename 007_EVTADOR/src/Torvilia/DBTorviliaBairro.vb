@@ -296,11 +296,11 @@ Public Class DBTorviliaBairro
 		Dim oDB As SqlClient.SqlConnection = Nothing
 		Dim sb As StringBuilder
 		Dim exc As ApplicationException = Nothing
-		Dim bCriouTrans As Boolean
+		Dim bTransExterna As Boolean
 
 		'Estamos no meio da transação, ou só em um salva?
 		If Trans Is Nothing Then
-			bCriouTrans = False
+			bTransExterna = False
 			Try
 				oDB = DBControl.GetDBConnection(eDatabases.Producao)
 			Catch ex As Exception
@@ -309,12 +309,12 @@ Public Class DBTorviliaBairro
 		Else
 			' True when the caller passed a transaction. Then this method never begins, commits,
 			' rolls back or disposes it, and never releases the connection.
-			bCriouTrans = True
+			bTransExterna = True
 			oDB = Trans.Connection
 		End If
 
 		Try
-			If Not bCriouTrans Then Trans = oDB.BeginTransaction
+			If Not bTransExterna Then Trans = oDB.BeginTransaction
 			Using oCmd = New SqlClient.SqlCommand
 				oCmd.Connection = oDB
 				oCmd.Transaction = CType(Trans, SqlClient.SqlTransaction)
@@ -355,7 +355,7 @@ Public Class DBTorviliaBairro
 					' caller's transaction nothing is rolled back here; the caller decides.
 					If .ExecuteNonQuery = 0 Then
 						exc = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabTORVILIA_BAIRROSSingular")))
-						If Not bCriouTrans Then
+						If Not bTransExterna Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -374,7 +374,7 @@ Public Class DBTorviliaBairro
 				End With
 			End Using
 
-			If Not bCriouTrans Then
+			If Not bTransExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -388,7 +388,7 @@ Public Class DBTorviliaBairro
 			Else
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_BAIRROSSingular")), ex)
 			End If
-			If Not bCriouTrans AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -397,7 +397,7 @@ Public Class DBTorviliaBairro
 			Throw exc
 		Catch ex As Exception
 			exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_BAIRROSSingular")), ex)
-			If Not bCriouTrans AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -405,7 +405,7 @@ Public Class DBTorviliaBairro
 			Throw exc
 		Finally
 			If IsInsert AndAlso exc IsNot Nothing Then obj._CodTorviliaBairro = Nothing
-			If (Not bCriouTrans) Then DBControl.ReleaseDBConnection(oDB)
+			If (Not bTransExterna) Then DBControl.ReleaseDBConnection(oDB)
 		End Try
 
 		If exc IsNot Nothing Then Throw exc
@@ -416,23 +416,23 @@ Public Class DBTorviliaBairro
 		Dim oDB As SqlClient.SqlConnection = Nothing
 		Dim sb As StringBuilder
 		Dim exc As ApplicationException = Nothing
-		Dim bCriouTrans As Boolean
+		Dim bTransExterna As Boolean
 
 		'Estamos no meio da transação, ou só em um save?
 		If Trans Is Nothing Then
-			bCriouTrans = False
+			bTransExterna = False
 			Try
 				oDB = DBControl.GetDBConnection(eDatabases.Producao)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTORVILIA_BAIRROSSingular")), ex)
 			End Try
 		Else
-			bCriouTrans = True
+			bTransExterna = True
 			oDB = Trans.Connection
 		End If
 
 		Try
-			If Not bCriouTrans Then Trans = oDB.BeginTransaction
+			If Not bTransExterna Then Trans = oDB.BeginTransaction
 			Using oCmd = New SqlClient.SqlCommand
 				oCmd.Connection = oDB
 				oCmd.Transaction = CType(Trans, SqlClient.SqlTransaction)
@@ -451,7 +451,7 @@ Public Class DBTorviliaBairro
 				End With
 			End Using
 
-			If Not bCriouTrans Then
+			If Not bTransExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -465,14 +465,14 @@ Public Class DBTorviliaBairro
 			Else
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_BAIRROSSingular")), ex)
 			End If
-			If Not bCriouTrans AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTORVILIA_BAIRROSSingular")), ex)
-			If Not bCriouTrans AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -481,7 +481,7 @@ Public Class DBTorviliaBairro
 
 		' There is no Finally here. Both handlers only store exc, so execution always reaches this
 		' release before the throw.
-		If Not bCriouTrans Then DBControl.ReleaseDBConnection(oDB)
+		If Not bTransExterna Then DBControl.ReleaseDBConnection(oDB)
 
 		If exc IsNot Nothing Then Throw exc
 	End Sub

@@ -321,24 +321,24 @@ Public Class DBEscalaObservacao
         Dim Sql As System.Text.StringBuilder
         Dim oAplEx As ApplicationException = Nothing
         Dim bInclusao As Boolean
-        Dim bSemTrans As Boolean
+        Dim bTransExterna As Boolean
 
-        ' bSemTrans is True when the caller passed a transaction. In that case this method never
+        ' bTransExterna is True when the caller passed a transaction. In that case this method never
         ' commits, rolls back or releases the connection; all of that stays with the caller.
         If Trans Is Nothing Then
-            bSemTrans = False
+            bTransExterna = False
             Try
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabESCALAS_OBSERVACOESSingular")), ex)
             End Try
         Else
-            bSemTrans = True
+            bTransExterna = True
             oConn = Trans.Connection
         End If
 
         Try
-            If bSemTrans = False Then
+            If bTransExterna = False Then
                 Trans = oConn.BeginTransaction
             End If
 
@@ -412,7 +412,7 @@ Public Class DBEscalaObservacao
                     If .ExecuteNonQuery = 0 Then
                         'Violação de integridade otimista. Registro já foi alterado.
                         oAplEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WDadoAlteradoF"), TeldeRex.ML.Valor("TabESCALAS_OBSERVACOESSingular")))
-                        If bSemTrans = False Then
+                        If bTransExterna = False Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -433,7 +433,7 @@ Public Class DBEscalaObservacao
 
             End Using
 
-            If bSemTrans = False Then
+            If bTransExterna = False Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -446,7 +446,7 @@ Public Class DBEscalaObservacao
             Else
                 oAplEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabESCALAS_OBSERVACOESSingular")), ex)
             End If
-            If bSemTrans = False AndAlso Trans IsNot Nothing Then
+            If bTransExterna = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -456,14 +456,14 @@ Public Class DBEscalaObservacao
             Throw oAplEx
         Catch ex As Exception
             oAplEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabESCALAS_OBSERVACOESSingular")), ex)
-            If bSemTrans = False AndAlso Trans IsNot Nothing Then
+            If bTransExterna = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
             Throw oAplEx
         Finally
-            If bSemTrans = False Then
+            If bTransExterna = False Then
                 DBControl.ReleaseDBConnection(oConn)
             End If
         End Try
@@ -476,22 +476,22 @@ Public Class DBEscalaObservacao
 		Dim oConn As System.Data.SqlClient.SqlConnection = Nothing
 		Dim Sql As System.Text.StringBuilder
 		Dim oAplEx As ApplicationException = Nothing
-		Dim bSemTrans As Boolean
+		Dim bTransExterna As Boolean
 
 		If Trans Is Nothing Then
-			bSemTrans = False
+			bTransExterna = False
 			Try
 				oConn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(string.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabESCALAS_OBSERVACOESSingular")), ex)
 			End Try
 		Else
-			bSemTrans = True
+			bTransExterna = True
 			oConn = Trans.Connection
 		End If
 
 		Try
-			If bSemTrans = False Then
+			If bTransExterna = False Then
 				Trans = oConn.BeginTransaction
 			End If
 
@@ -525,7 +525,7 @@ Public Class DBEscalaObservacao
 
 			End Using
 
-			If bSemTrans = False Then
+			If bTransExterna = False Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -537,14 +537,14 @@ Public Class DBEscalaObservacao
 			Else
 				oAplEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabESCALAS_OBSERVACOESSingular")), ex)
 			End If
-			If bSemTrans = False AndAlso Trans IsNot Nothing Then
+			If bTransExterna = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oAplEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabESCALAS_OBSERVACOESSingular")), ex)
-			If bSemTrans = False AndAlso Trans IsNot Nothing Then
+			If bTransExterna = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -553,7 +553,7 @@ Public Class DBEscalaObservacao
 
 		' The connection is released before the stored error is rethrown, so it is returned on
 		' both the success and failure paths.
-		If bSemTrans = False Then DBControl.ReleaseDBConnection(oConn)
+		If bTransExterna = False Then DBControl.ReleaseDBConnection(oConn)
 		If oAplEx Is Nothing = False Then Throw oAplEx
 	End Sub
 #End Region

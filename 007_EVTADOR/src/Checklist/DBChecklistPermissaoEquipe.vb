@@ -432,27 +432,27 @@ Public Class DBChecklistPermissaoEquipe
 		Dim cn As SqlClient.SqlConnection = Nothing
 		Dim sb As StringBuilder
 		Dim er As ApplicationException = Nothing
-		Dim bSemTrans As Boolean
+		Dim bTransExterna As Boolean
 		Dim bInclusao As Boolean
 
 		'Abre a conexão com o banco de dados
 		If Trans Is Nothing Then
-			bSemTrans = False
+			bTransExterna = False
 			Try
 				cn = DBControl.GetDBConnection(eDatabases.CHK)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")), ex)
 			End Try
 		Else
-			bSemTrans = True
+			bTransExterna = True
 			cn = CType(Trans.Connection, SqlClient.SqlConnection)
 		End If
 
 		Try
 
-			' bSemTrans is True when the caller passed a transaction. The caller then owns it, and
+			' bTransExterna is True when the caller passed a transaction. The caller then owns it, and
 			' this method never commits, rolls back, disposes it or releases its connection.
-			If Not bSemTrans Then Trans = cn.BeginTransaction()
+			If Not bTransExterna Then Trans = cn.BeginTransaction()
 
 			Using cm As New SqlClient.SqlCommand
 				cm.Connection = cn
@@ -494,7 +494,7 @@ Public Class DBChecklistPermissaoEquipe
 					' still releases the connection, and the error is thrown at the end.
 					If .ExecuteNonQuery = 0 Then
 						er = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")))
-						If Not bSemTrans Then
+						If Not bTransExterna Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -520,7 +520,7 @@ Public Class DBChecklistPermissaoEquipe
 				End With
 			End Using
 
-			If Not bSemTrans Then
+			If Not bTransExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -535,7 +535,7 @@ Public Class DBChecklistPermissaoEquipe
 			Else
 				er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")), ex)
 			End If
-			If Not bSemTrans AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -543,7 +543,7 @@ Public Class DBChecklistPermissaoEquipe
 			Throw er
 		Catch ex As Exception
 			er = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")), ex)
-			If Not bSemTrans AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -554,7 +554,7 @@ Public Class DBChecklistPermissaoEquipe
 			If bInclusao AndAlso er IsNot Nothing Then obj._CodChecklistPermissaoEquipe = Nothing : obj._Tstamp = Nothing
 			' This runs on success, on the conflict exit and on every catch, so a connection this
 			' method opened is always released.
-			If Not bSemTrans Then DBControl.ReleaseDBConnection(cn)
+			If Not bTransExterna Then DBControl.ReleaseDBConnection(cn)
 		End Try
 
 		'Dispara a excecao
@@ -571,18 +571,18 @@ Public Class DBChecklistPermissaoEquipe
 		Dim cn As SqlClient.SqlConnection = Nothing
 		Dim sb As StringBuilder
 		Dim er As ApplicationException = Nothing
-		Dim bSemTrans As Boolean
+		Dim bTransExterna As Boolean
 
 		'Abre a conexão com o banco de dados
 		If Trans Is Nothing Then
-			bSemTrans = False
+			bTransExterna = False
 			Try
 				cn = DBControl.GetDBConnection(eDatabases.CHK)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")), ex)
 			End Try
 		Else
-			bSemTrans = True
+			bTransExterna = True
 			cn = CType(Trans.Connection, SqlClient.SqlConnection)
 		End If
 
@@ -590,7 +590,7 @@ Public Class DBChecklistPermissaoEquipe
 
 			' The transaction wraps the single delete so an own transaction can be rolled back on
 			' failure.
-			If Not bSemTrans Then Trans = cn.BeginTransaction()
+			If Not bTransExterna Then Trans = cn.BeginTransaction()
 
 			Using cm As New SqlClient.SqlCommand
 				cm.Connection = cn
@@ -605,7 +605,7 @@ Public Class DBChecklistPermissaoEquipe
 				End With
 			End Using
 
-			If Not bSemTrans Then
+			If Not bTransExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -619,14 +619,14 @@ Public Class DBChecklistPermissaoEquipe
 			Else
 				er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")), ex)
 			End If
-			If Not bSemTrans AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			er = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_PERMISSOES_EQUIPESSingular")), ex)
-			If Not bSemTrans AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -634,7 +634,7 @@ Public Class DBChecklistPermissaoEquipe
 		End Try
 
 		'Fecha a conexao com o banco
-		If Not bSemTrans Then DBControl.ReleaseDBConnection(cn)
+		If Not bTransExterna Then DBControl.ReleaseDBConnection(cn)
 
 		'Dispara a excecao
 		If er IsNot Nothing Then Throw er

@@ -2300,13 +2300,13 @@ Public Class DBCliente
   ''' </summary>
   Public Shared Sub Salva(ByRef obj As BOCliente, Optional ByVal Trans As Object = Nothing)
     Dim oCon As SqlClient.SqlConnection = Nothing
-    Dim bControlaTrans As Boolean = False
+    Dim bTransExterna As Boolean = False
     Dim sSQL As StringBuilder
     Dim eX As ApplicationException = Nothing
     Dim bInc As Boolean
 
     If Trans Is Nothing Then
-      bControlaTrans = False
+      bTransExterna = False
       Try
         oCon = DBControl.GetDBConnection(eDatabases.Producao)
       Catch exc As Exception
@@ -2314,7 +2314,7 @@ Public Class DBCliente
       End Try
     Else
       ' True means the transaction belongs to the caller.
-      bControlaTrans = True
+      bTransExterna = True
       oCon = CType(Trans.Connection, SqlClient.SqlConnection)
     End If
 
@@ -2322,7 +2322,7 @@ Public Class DBCliente
 
       ' The method's own transaction makes the write and the identity read one unit, so a failure
       ' rolls back both.
-      If Not bControlaTrans Then Trans = oCon.BeginTransaction()
+      If Not bTransExterna Then Trans = oCon.BeginTransaction()
       Using oCmd As New SqlClient.SqlCommand()
 
         oCmd.Connection = oCon
@@ -2532,7 +2532,7 @@ Public Class DBCliente
           ' transaction, nothing is rolled back here.
           If .ExecuteNonQuery() = 0 Then
             eX = New ApplicationException(String.Format(Valor("WDadoAlteradoM"), Valor("TabCLIENTESSingular")))
-            If Not bControlaTrans Then
+            If Not bTransExterna Then
               Trans.Rollback()
               Trans.Dispose()
               Trans = Nothing
@@ -2556,7 +2556,7 @@ Public Class DBCliente
 
       End Using
 
-      If Not bControlaTrans Then
+      If Not bTransExterna Then
         Trans.Commit()
         Trans.Dispose()
         Trans = Nothing
@@ -2571,7 +2571,7 @@ Public Class DBCliente
         eX = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabCLIENTESSingular")), SqlEx)
       End If
 
-      If Not bControlaTrans AndAlso Trans IsNot Nothing Then
+      If Not bTransExterna AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -2583,7 +2583,7 @@ Public Class DBCliente
     Catch exc As Exception
       eX = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabCLIENTESSingular")), exc)
 
-      If Not bControlaTrans AndAlso Trans IsNot Nothing Then
+      If Not bTransExterna AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -2592,7 +2592,7 @@ Public Class DBCliente
       Throw eX
     Finally
       ' Only a connection obtained here is released. A caller's connection stays open.
-      If Not bControlaTrans Then DBControl.ReleaseDBConnection(oCon)
+      If Not bTransExterna Then DBControl.ReleaseDBConnection(oCon)
     End Try
 
     ' Reached only through Exit Try after a zero-row update.
@@ -2609,23 +2609,23 @@ Public Class DBCliente
   Public Shared Sub Remove(ByRef obj As BOCliente, Optional ByVal Trans As Object = Nothing)
 
     Dim oCon As SqlClient.SqlConnection = Nothing
-    Dim bControlaTrans As Boolean = False
+    Dim bTransExterna As Boolean = False
     Dim sSQL As StringBuilder
     Dim eX As ApplicationException = Nothing
 
     If Trans Is Nothing Then
-      bControlaTrans = False
+      bTransExterna = False
       Try
         oCon = DBControl.GetDBConnection(eDatabases.Producao)
       Catch exc As Exception
         Throw New ApplicationException(String.Format(Valor("WErroDeConexaoBD"), Valor("TabCLIENTESSingular")), exc)
       End Try
     Else
-      bControlaTrans = True
+      bTransExterna = True
       oCon = CType(Trans.Connection, SqlClient.SqlConnection)
     End If
     Try
-      If Not bControlaTrans Then Trans = oCon.BeginTransaction()
+      If Not bTransExterna Then Trans = oCon.BeginTransaction()
 
       Using oCmd As New SqlClient.SqlCommand()
         oCmd.Connection = oCon
@@ -2644,7 +2644,7 @@ Public Class DBCliente
 
       End Using
 
-      If Not bControlaTrans Then
+      If Not bTransExterna Then
         Trans.Commit()
         Trans.Dispose()
         Trans = Nothing
@@ -2659,7 +2659,7 @@ Public Class DBCliente
         eX = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCLIENTESSingular")), SqlEx)
       End If
 
-      If Not bControlaTrans AndAlso Trans IsNot Nothing Then
+      If Not bTransExterna AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -2668,7 +2668,7 @@ Public Class DBCliente
     Catch exc As Exception
       eX = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCLIENTESSingular")), exc)
 
-      If Not bControlaTrans AndAlso Trans IsNot Nothing Then
+      If Not bTransExterna AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -2677,7 +2677,7 @@ Public Class DBCliente
     End Try
 
     ' Runs on every path, because both Catch blocks only store the error.
-    If Not bControlaTrans Then DBControl.ReleaseDBConnection(oCon)
+    If Not bTransExterna Then DBControl.ReleaseDBConnection(oCon)
 
     If Not eX Is Nothing Then
       Throw eX

@@ -429,10 +429,10 @@ Public Class DBChecklistArquivo
 #Region "Salva"
     Public Shared Sub Salva(ByRef obj As BOChecklistArquivo, Optional Trans As Object = Nothing)
         Dim cn As SqlConnection = Nothing, sb As StringBuilder, MyExcept As ApplicationException = Nothing
-        Dim bControlaTrans As Boolean, bIsInsert As Boolean
+        Dim bTransExterna As Boolean, bIsInsert As Boolean
 
         If (Trans Is Nothing) Then
-            bControlaTrans = False
+            bTransExterna = False
             Try
                 cn = DBControl.GetDBConnection(eDatabases.CHK)
             Catch ex As Exception
@@ -443,7 +443,7 @@ Public Class DBChecklistArquivo
         Else
             ' The caller supplied the transaction, so nothing in this method commits, rolls back
             ' or releases it.
-            bControlaTrans = True
+            bTransExterna = True
             cn = Trans.Connection
         End If
 
@@ -451,7 +451,7 @@ Public Class DBChecklistArquivo
             ' With no transaction passed in, this method owns one. It begins it here, commits or
             ' rolls it back, and releases the connection. A transaction passed in is left for the
             ' caller to commit or roll back, and its connection stays open.
-            If Not bControlaTrans Then Trans = cn.BeginTransaction
+            If Not bTransExterna Then Trans = cn.BeginTransaction
 
             Using cm As New System.Data.SqlClient.SqlCommand
                 cm.Connection = cn
@@ -501,7 +501,7 @@ Public Class DBChecklistArquivo
                         MyExcept = New ApplicationException( _
                                 String.Format(ML.Valor("WDadoAlteradoM"),
                                 ML.Valor("TabCHECKLIST_ARQUIVOSSingular")))
-                        If Not bControlaTrans Then
+                        If Not bTransExterna Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -527,7 +527,7 @@ Public Class DBChecklistArquivo
                 obj._Tstamp = CInt(cm.ExecuteScalar)
             End Using
 
-            If Not bControlaTrans Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -547,7 +547,7 @@ Public Class DBChecklistArquivo
                         ML.Valor("TabCHECKLIST_ARQUIVOSSingular")), ex)
             End If
 
-            If Not bControlaTrans AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -560,7 +560,7 @@ Public Class DBChecklistArquivo
                     String.Format(ML.Valor("WErroDuranteGravacaoDo"),
                     ML.Valor("TabCHECKLIST_ARQUIVOSSingular")), ex)
 
-            If Not bControlaTrans AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -572,7 +572,7 @@ Public Class DBChecklistArquivo
                 obj._CodChecklistArquivo = Nothing
                 obj._Tstamp = Nothing
             End If
-            If Not bControlaTrans Then _
+            If Not bTransExterna Then _
                 DBControl.ReleaseDBConnection(cn)
         End Try
         If Not MyExcept Is Nothing Then Throw MyExcept
@@ -583,10 +583,10 @@ Public Class DBChecklistArquivo
 #Region "Exclui"
     Public Shared Sub Remove(ByRef obj As BOChecklistArquivo, Optional Trans As Object = Nothing)
         Dim cn As SqlConnection = Nothing, sb As StringBuilder, MyExcept As ApplicationException = Nothing
-        Dim bControlaTrans As Boolean
+        Dim bTransExterna As Boolean
 
         If (Trans Is Nothing) Then
-            bControlaTrans = False
+            bTransExterna = False
             Try
                 cn = DBControl.GetDBConnection(eDatabases.CHK)
             Catch ex As Exception
@@ -595,12 +595,12 @@ Public Class DBChecklistArquivo
                         ML.Valor("TabCHECKLIST_ARQUIVOSSingular")), ex)
             End Try
         Else
-            bControlaTrans = True
+            bTransExterna = True
             cn = Trans.Connection
         End If
 
         Try
-            If Not bControlaTrans Then Trans = cn.BeginTransaction
+            If Not bTransExterna Then Trans = cn.BeginTransaction
 
             Using cm As New System.Data.SqlClient.SqlCommand
                 cm.Connection = cn
@@ -619,7 +619,7 @@ Public Class DBChecklistArquivo
                 End With 'cm
             End Using
 
-            If Not bControlaTrans Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -639,7 +639,7 @@ Public Class DBChecklistArquivo
             End If
 
             ' The exception is held and thrown only after an owned connection has been released.
-            If Not bControlaTrans AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -649,14 +649,14 @@ Public Class DBChecklistArquivo
                     String.Format(ML.Valor("WErroDuranteRemocaoDa"),
                     ML.Valor("TabCHECKLIST_ARQUIVOSSingular")), ex)
 
-            If Not bControlaTrans AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
 
-        If Not bControlaTrans Then _
+        If Not bTransExterna Then _
             DBControl.ReleaseDBConnection(cn)
 
         If Not MyExcept Is Nothing Then Throw MyExcept

@@ -436,24 +436,24 @@ Nome As String, _
 		Dim sConn As SqlClient.SqlConnection = Nothing
 		Dim sSQL As StringBuilder
 		Dim exc As ApplicationException = Nothing
-		Dim bTransInterno As Boolean
+		Dim bTransExterno As Boolean
 		Dim bInsert As Boolean
 
 		If Trans Is Nothing Then
-			bTransInterno = False
+			bTransExterno = False
 			Try
 				sConn = DBControl.GetDBConnection(eDatabases.CHK)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
 			End Try
 		Else
-			bTransInterno = True
+			bTransExterno = True
 			sConn = Trans.Connection
 		End If
 		Try
 			' Without a caller transaction, the statement and the identity read run in a
 			' transaction that this method commits or rolls back.
-			If bTransInterno = False Then
+			If bTransExterno = False Then
 				Trans = sConn.BeginTransaction
 			End If
 
@@ -516,10 +516,10 @@ Nome As String, _
 					' releases the connection, and exc is thrown at the end.
 					If .ExecuteNonQuery = 0 Then
 						exc = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabCHECKLIST_QUESTOESSingular")))
-						' When the caller supplied Trans, bTransInterno is True and this method
+						' When the caller supplied Trans, bTransExterno is True and this method
 						' never commits, rolls back or releases. The caller owns the transaction
 						' and must roll it back after the exception.
-						If bTransInterno = False Then
+						If bTransExterno = False Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -542,7 +542,7 @@ Nome As String, _
 				obj._Tstamp = CInt(oCmd.ExecuteScalar)
 			End Using
 
-			If bTransInterno = False Then
+			If bTransExterno = False Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -555,7 +555,7 @@ Nome As String, _
 			Else
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
 			End If
-			If bTransInterno = False AndAlso Trans IsNot Nothing Then
+			If bTransExterno = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -565,7 +565,7 @@ Nome As String, _
 			Throw exc
 		Catch ex As Exception
 			exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
-			If bTransInterno = False AndAlso Trans IsNot Nothing Then
+			If bTransExterno = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -574,7 +574,7 @@ Nome As String, _
 		Finally
 			' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
 			If bInsert AndAlso exc IsNot Nothing Then obj._CodChecklistQuestao = Nothing : obj._Tstamp = Nothing
-			If bTransInterno = False Then
+			If bTransExterno = False Then
 				DBControl.ReleaseDBConnection(sConn)
 			End If
 		End Try
@@ -588,21 +588,21 @@ Nome As String, _
 		Dim sConn As SqlClient.SqlConnection = Nothing
 		Dim sSQL As StringBuilder
 		Dim exc As ApplicationException = Nothing
-		Dim bTransInterno As Boolean
+		Dim bTransExterno As Boolean
 
 		If Trans Is Nothing Then
-			bTransInterno = False
+			bTransExterno = False
 			Try
 				sConn = DBControl.GetDBConnection(eDatabases.CHK)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
 			End Try
 		Else
-			bTransInterno = True
+			bTransExterno = True
 			sConn = Trans.Connection
 		End If
 		Try
-			If bTransInterno = False Then
+			If bTransExterno = False Then
 				Trans = sConn.BeginTransaction
 			End If
 
@@ -625,7 +625,7 @@ Nome As String, _
 				End With
 			End Using
 
-			If bTransInterno = False Then
+			If bTransExterno = False Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -639,21 +639,21 @@ Nome As String, _
 			Else
 				exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
 			End If
-			If bTransInterno = False AndAlso Trans IsNot Nothing Then
+			If bTransExterno = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			exc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
-			If bTransInterno = False AndAlso Trans IsNot Nothing Then
+			If bTransExterno = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		End Try
 
-		If bTransInterno = False Then
+		If bTransExterno = False Then
 			DBControl.ReleaseDBConnection(sConn)
 		End If
 

@@ -539,11 +539,11 @@ Public Class DBAvaliacaoNova
 		Dim sql As StringBuilder
 		Dim oEx As ApplicationException = Nothing
 		Dim Conn As SqlConnection = Nothing
-		Dim bTransacLocal As Boolean
+		Dim bTransacaoExterna As Boolean
 		Dim bInsert As Boolean
 
 		If Trans Is Nothing Then
-			bTransacLocal = False
+			bTransacaoExterna = False
 			Try
 				Conn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
@@ -552,13 +552,13 @@ Public Class DBAvaliacaoNova
 		Else
 			' True here means the transaction belongs to the caller. This method then never
 			' commits, rolls back or releases the connection.
-			bTransacLocal = True
+			bTransacaoExterna = True
 			Conn = Trans.Connection
 		End If
 
 		Try
 
-			If Not bTransacLocal Then Trans = Conn.BeginTransaction()
+			If Not bTransacaoExterna Then Trans = Conn.BeginTransaction()
 
 			Using oCmd As SqlCommand = New SqlCommand()
 				oCmd.Connection = Conn
@@ -633,7 +633,7 @@ Public Class DBAvaliacaoNova
 					' the end. With a caller's transaction, nothing is rolled back here.
 					If .ExecuteNonQuery() = 0 Then
 						oEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabAVALIACOES_NOVASSingular")))
-						If Not bTransacLocal Then
+						If Not bTransacaoExterna Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -657,7 +657,7 @@ Public Class DBAvaliacaoNova
 				obj._Tstamp = CInt(oCmd.ExecuteScalar())
 			End Using
 
-			If Not bTransacLocal Then
+			If Not bTransacaoExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -671,7 +671,7 @@ Public Class DBAvaliacaoNova
 			Else
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabAVALIACOES_NOVASSingular")), ex)
 			End If
-			If Not bTransacLocal AndAlso Trans IsNot Nothing Then
+			If Not bTransacaoExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -680,7 +680,7 @@ Public Class DBAvaliacaoNova
 			Throw oEx
 		Catch ex As Exception
 			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabAVALIACOES_NOVASSingular")), ex)
-			If Not bTransacLocal AndAlso Trans IsNot Nothing Then
+			If Not bTransacaoExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -689,7 +689,7 @@ Public Class DBAvaliacaoNova
 		Finally
 			' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
 			If bInsert AndAlso oEx IsNot Nothing Then obj._CodAvaliacaoNova = Nothing : obj._Tstamp = Nothing
-			If Not bTransacLocal Then
+			If Not bTransacaoExterna Then
 				DBControl.ReleaseDBConnection(Conn)
 			End If
 		End Try
@@ -705,23 +705,23 @@ Public Class DBAvaliacaoNova
 		Dim sql As StringBuilder
 		Dim oEx As ApplicationException = Nothing
 		Dim Conn As SqlConnection = Nothing
-		Dim bTransacLocal As Boolean
+		Dim bTransacaoExterna As Boolean
 
 		If Trans Is Nothing Then
-			bTransacLocal = False
+			bTransacaoExterna = False
 			Try
 				Conn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabAVALIACOES_NOVASSingular")), ex)
 			End Try
 		Else
-			bTransacLocal = True
+			bTransacaoExterna = True
 			Conn = Trans.Connection
 		End If
 
 		Try
 
-			If Not bTransacLocal Then Trans = Conn.BeginTransaction
+			If Not bTransacaoExterna Then Trans = Conn.BeginTransaction
 			Using oCmd As SqlCommand = New SqlCommand()
 				oCmd.Connection = Conn
 				oCmd.Transaction = Trans
@@ -740,7 +740,7 @@ Public Class DBAvaliacaoNova
 				End With
 			End Using
 
-			If Not bTransacLocal Then
+			If Not bTransacaoExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -754,14 +754,14 @@ Public Class DBAvaliacaoNova
 			Else
 				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabAVALIACOES_NOVASSingular")), ex)
 			End If
-			If Not bTransacLocal AndAlso Trans IsNot Nothing Then
+			If Not bTransacaoExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabAVALIACOES_NOVASSingular")), ex)
-			If Not bTransacLocal AndAlso Trans IsNot Nothing Then
+			If Not bTransacaoExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -769,7 +769,7 @@ Public Class DBAvaliacaoNova
 		End Try
 
 		' Released after the Try, so it runs on success and after either Catch.
-		If Not bTransacLocal Then
+		If Not bTransacaoExterna Then
 			DBControl.ReleaseDBConnection(Conn)
 		End If
 

@@ -219,7 +219,7 @@ Public Class DBMaterialInsumoRemocao
     Opcoes.InicializaConnection(ML.Valor("TabMateriaisInsumosRemocoesSingular"), eGenero.Masculino)
     ' When bTExterna is True, this method neither commits nor rolls back, and that is left to the
     ' owner of the transaction.
-    Dim bTransacaoLocal As Boolean = Opcoes.bTExterna
+    Dim bTransacaoExterna As Boolean = Opcoes.bTExterna
     Try
       Opcoes.IniciaTransacao()
 
@@ -246,17 +246,17 @@ Public Class DBMaterialInsumoRemocao
         ' the exception is thrown only after Finally has closed the connection.
         If Opcoes.ExecutaNonQuery(oCmd, sb.ToString) = 0 Then
           oAppException = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
-          If Not bTransacaoLocal Then Opcoes.RollbackTransacao(True)
+          If Not bTransacaoExterna Then Opcoes.RollbackTransacao(True)
           Exit Try
         End If
 
       End Using
 
-      If Not bTransacaoLocal Then Opcoes.CommitTransacao(True)
+      If Not bTransacaoExterna Then Opcoes.CommitTransacao(True)
 
     Catch ex As Exception
       oAppException = Opcoes.ExceptionInSalva(ex, eMetodoDaException.Manutencao, "frmMateriaisInsumosRemocoesColCOD_MI")
-      If Not bTransacaoLocal Then Opcoes.RollbackTransacao(True)
+      If Not bTransacaoExterna Then Opcoes.RollbackTransacao(True)
       Throw oAppException
     Finally
       Opcoes.FinalizaConnection(True)
@@ -272,7 +272,7 @@ Public Class DBMaterialInsumoRemocao
     If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT
 
     Opcoes.InicializaConnection(ML.Valor("TabMateriaisInsumosRemocoesSingular"), eGenero.Masculino)
-    Dim bTransacaoLocal As Boolean = Opcoes.bTExterna
+    Dim bTransacaoExterna As Boolean = Opcoes.bTExterna
     Try
       Opcoes.IniciaTransacao()
 
@@ -293,11 +293,11 @@ Public Class DBMaterialInsumoRemocao
 
       End Using
 
-      If Not bTransacaoLocal Then Opcoes.CommitTransacao(True)
+      If Not bTransacaoExterna Then Opcoes.CommitTransacao(True)
 
     Catch ex As Exception
       oAppException = Opcoes.ExceptionInExclusao(ex, eMetodoDaException.Exclusao)
-      If Not bTransacaoLocal Then Opcoes.RollbackTransacao(True)
+      If Not bTransacaoExterna Then Opcoes.RollbackTransacao(True)
     Finally
       Opcoes.FinalizaConnection(True)
     End Try
@@ -310,7 +310,7 @@ Public Class DBMaterialInsumoRemocao
     If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT
 
     Opcoes.InicializaConnection(ML.Valor("TabMateriaisInsumosRemocoesSingular"), eGenero.Masculino)
-    Dim bTransacaoLocal As Boolean = Opcoes.bTExterna
+    Dim bTransacaoExterna As Boolean = Opcoes.bTExterna
     Try
       Opcoes.IniciaTransacao()
 
@@ -327,11 +327,11 @@ Public Class DBMaterialInsumoRemocao
 
       End Using
 
-      If Not bTransacaoLocal Then Opcoes.CommitTransacao(True)
+      If Not bTransacaoExterna Then Opcoes.CommitTransacao(True)
 
     Catch ex As Exception
       oAppException = Opcoes.ExceptionInExclusao(ex, eMetodoDaException.Exclusao)
-      If Not bTransacaoLocal Then Opcoes.RollbackTransacao(True)
+      If Not bTransacaoExterna Then Opcoes.RollbackTransacao(True)
     Finally
       Opcoes.FinalizaConnection(True)
     End Try

@@ -508,14 +508,14 @@ Public Class DBMaterialTipoPrimario
         Dim sb As System.Text.StringBuilder
         Dim oBO As ApplicationException = Nothing
         Dim bInsert As Boolean
-        Dim bIniciouTransacao As Boolean
+        Dim bTransacaoExterna As Boolean
 
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT()
         Opcoes.InicializaConnection(ML.Valor("TabMaterialTipoPrimarioSingular"), eGenero.Masculino)
 
         ' This must be read before IniciaTransacao. When bTExterna is already set, the caller
         ' owns the transaction, so this method neither commits nor rolls back.
-        bIniciouTransacao = Opcoes.bTExterna
+        bTransacaoExterna = Opcoes.bTExterna
 
         Try
             Opcoes.IniciaTransacao()
@@ -605,7 +605,7 @@ Public Class DBMaterialTipoPrimario
                     ' connection.
                     If Opcoes.ExecutaNonQuery(oCmd, sb.ToString()) = 0 Then
                         oBO = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
-                        If Not bIniciouTransacao Then Opcoes.RollbackTransacao(True)
+                        If Not bTransacaoExterna Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
 
@@ -626,10 +626,10 @@ Public Class DBMaterialTipoPrimario
                     obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
-            If Not bIniciouTransacao Then Opcoes.CommitTransacao(True)
+            If Not bTransacaoExterna Then Opcoes.CommitTransacao(True)
         Catch ex As SqlClient.SqlException
             oBO = Opcoes.ExceptionInSalva(ex, eMetodoDaException.Manutencao, "frmMateriaisTiposPrimariosColNome")
-            If Not bIniciouTransacao Then Opcoes.RollbackTransacao(True)
+            If Not bTransacaoExterna Then Opcoes.RollbackTransacao(True)
             Throw oBO
         Finally
             If bInsert AndAlso oBO IsNot Nothing Then obj._CodMtp = Nothing
@@ -646,12 +646,12 @@ Public Class DBMaterialTipoPrimario
     Public Shared Sub Remove(ByRef obj As BOMaterialTipoPrimario, Optional ByVal Opcoes As BOOpcoes = Nothing)
         Dim sb As System.Text.StringBuilder
         Dim oBO As ApplicationException = Nothing
-        Dim bIniciouTransacao As Boolean
+        Dim bTransacaoExterna As Boolean
 
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT()
         Opcoes.InicializaConnection(ML.Valor("TabMaterialTipoPrimarioSingular"), eGenero.Masculino)
 
-        bIniciouTransacao = Opcoes.bTExterna
+        bTransacaoExterna = Opcoes.bTExterna
 
         Try
             Opcoes.IniciaTransacao()
@@ -676,10 +676,10 @@ Public Class DBMaterialTipoPrimario
                 Opcoes.ExecutaNonQuery(oCmd, sb.ToString())
             End Using
 
-            If Not bIniciouTransacao Then Opcoes.CommitTransacao(True)
+            If Not bTransacaoExterna Then Opcoes.CommitTransacao(True)
         Catch ex As Exception
             oBO = Opcoes.ExceptionInExclusao(ex, eMetodoDaException.Exclusao)
-            If Not bIniciouTransacao Then Opcoes.RollbackTransacao(True)
+            If Not bTransacaoExterna Then Opcoes.RollbackTransacao(True)
         Finally
             Opcoes.FinalizaConnection(True)
         End Try

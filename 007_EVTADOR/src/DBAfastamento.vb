@@ -716,10 +716,10 @@ Public Class DBAfastamento
 
         ' This is True when the caller passed a transaction. In that case commit, rollback and
         ' release of the connection are all left to the caller.
-        Dim bControlaTransacao As Boolean
+        Dim bTransacaoExterna As Boolean
 
         If Trans Is Nothing Then
-            bControlaTransacao = False
+            bTransacaoExterna = False
             Try
                 oDBConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
@@ -727,13 +727,13 @@ Public Class DBAfastamento
             End Try
 
         Else
-            bControlaTransacao = True
+            bTransacaoExterna = True
             oDBConn = Trans.Connection
         End If
 
         Try
 
-            If Not bControlaTransacao Then
+            If Not bTransacaoExterna Then
                 Trans = oDBConn.BeginTransaction
             End If
 
@@ -812,7 +812,7 @@ Public Class DBAfastamento
                         oError = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabAFASTAMENTOSSingular")))
                         ' When the caller passed a transaction, nothing is rolled back here and
                         ' the caller decides what to do.
-                        If Not bControlaTransacao Then
+                        If Not bTransacaoExterna Then
                             Trans.Rollback
                             Trans.Dispose
                             Trans = Nothing
@@ -832,7 +832,7 @@ Public Class DBAfastamento
                 End With
             End Using
 
-            If Not bControlaTransacao Then
+            If Not bTransacaoExterna Then
                 Trans.Commit
                 Trans.Dispose
                 Trans = Nothing
@@ -852,7 +852,7 @@ Public Class DBAfastamento
                 oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAFASTAMENTOSSingular")), ex)
             End If
 
-            If Not bControlaTransacao AndAlso Trans IsNot Nothing Then
+            If Not bTransacaoExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback
                 Trans.Dispose
                 Trans = Nothing
@@ -862,7 +862,7 @@ Public Class DBAfastamento
         Catch ex As Exception
             oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAFASTAMENTOSSingular")), ex)
 
-            If Not bControlaTransacao AndAlso Trans IsNot Nothing Then
+            If Not bTransacaoExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback
                 Trans.Dispose
                 Trans = Nothing
@@ -873,7 +873,7 @@ Public Class DBAfastamento
             ' A failed insert leaves no row behind, so the object goes back to having no code.
             If bIsInsert AndAlso oError IsNot Nothing Then obj._CodAfastamento = Nothing
             ' The connection is released only when this method opened it.
-            If Not bControlaTransacao Then DBControl.ReleaseDBConnection(oDBConn)
+            If Not bTransacaoExterna Then DBControl.ReleaseDBConnection(oDBConn)
         End Try
 
         If oError IsNot Nothing Then Throw oError
@@ -886,24 +886,24 @@ Public Class DBAfastamento
         Dim oDBConn As SqlClient.SqlConnection = Nothing
         Dim sSQL As System.Text.StringBuilder
         Dim oError As ApplicationException = Nothing
-        Dim bControlaTransacao As Boolean
+        Dim bTransacaoExterna As Boolean
 
         If Trans Is Nothing Then
-            bControlaTransacao = False
+            bTransacaoExterna = False
             Try
                 oDBConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabAFASTAMENTOSSingular")), ex)
             End Try
         Else
-            bControlaTransacao = True
+            bTransacaoExterna = True
             oDBConn = Trans.Connection
         End If
 
 
         Try
 
-            If Not bControlaTransacao Then
+            If Not bTransacaoExterna Then
                 Trans = oDBConn.BeginTransaction
             End If
 
@@ -924,7 +924,7 @@ Public Class DBAfastamento
                 End With
             End Using
 
-            If Not bControlaTransacao Then
+            If Not bTransacaoExterna Then
                 Trans.Commit
                 Trans.Dispose
                 Trans = Nothing
@@ -938,7 +938,7 @@ Public Class DBAfastamento
             Else
                 oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAFASTAMENTOSSingular")), ex)
             End If
-            If Not bControlaTransacao AndAlso Trans IsNot Nothing Then
+            If Not bTransacaoExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback
                 Trans.Dispose
                 Trans = Nothing
@@ -947,14 +947,14 @@ Public Class DBAfastamento
         Catch ex As Exception
             oError = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAFASTAMENTOSSingular")), ex)
 
-            If Not bControlaTransacao AndAlso Trans IsNot Nothing Then
+            If Not bTransacaoExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback
                 Trans.Dispose
                 Trans = Nothing
             End If
         End Try
 
-        If Not bControlaTransacao Then DBControl.ReleaseDBConnection(oDBConn)
+        If Not bTransacaoExterna Then DBControl.ReleaseDBConnection(oDBConn)
 
         If oError IsNot Nothing Then Throw oError
     End Sub

@@ -544,9 +544,9 @@ Public Class DBEscala
     ''' and commits nothing. A Nothing array fails in LBound and is reported as a save error.
     ''' </summary>
     Public Shared Sub BulkSave(ByVal theEscalasToSave() As BOEscala, ByVal CodEscalaGeracao As Integer)
-		' blnTransInterna is never assigned in this method, so it stays False and every rollback
+		' blnTransExterna is never assigned in this method, so it stays False and every rollback
 		' branch runs; the transaction is always this method's own.
-		Dim blnTransInterna As Boolean
+		Dim blnTransExterna As Boolean
 		Dim DBConn As SqlConnection = Nothing
 		Dim sbSql As System.Text.StringBuilder
 		Dim oError As ApplicationException
@@ -680,7 +680,7 @@ Public Class DBEscala
 				oError = New ApplicationException( _
 					String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALASSingular")), ex)
 			End If
-			If Not blnTransInterna Then
+			If Not blnTransExterna Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -689,7 +689,7 @@ Public Class DBEscala
 		Catch ex As Exception
 			oError = New ApplicationException( _
 				String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALASSingular")), ex)
-			If Not blnTransInterna Then
+			If Not blnTransExterna Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -708,18 +708,18 @@ Public Class DBEscala
 #Region "Salva..."
 	''' <summary>
 	''' Inserts when _CodEscalas is Nothing and then stores the new key in it; otherwise updates the
-	''' row with that key. blnTransInterna is True when the transaction came from the caller, and
+	''' row with that key. blnTransExterna is True when the transaction came from the caller, and
 	''' only then are commit, rollback and connection release left undone.
 	''' </summary>
 	Public Shared Sub Salva(ByRef obj As BOEscala, Optional ByVal Trans As Object = Nothing)
-		Dim blnTransInterna As Boolean
+		Dim blnTransExterna As Boolean
 		Dim bInsert As Boolean
 		Dim DBConn As SqlConnection = Nothing
 		Dim sbSql As System.Text.StringBuilder
 		Dim oError As ApplicationException
 
 		If Trans Is Nothing Then
-			blnTransInterna = False
+			blnTransExterna = False
 			Try
 				DBConn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
@@ -727,12 +727,12 @@ Public Class DBEscala
 					String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabESCALASSingular")), ex)
 			End Try
 		Else
-			blnTransInterna = True
+			blnTransExterna = True
 			DBConn = CType(Trans.Connection, SqlConnection)
 		End If
 
 		Try
-			If Not blnTransInterna Then
+			If Not blnTransExterna Then
 				Trans = DBConn.BeginTransaction
 			End If
 
@@ -845,7 +845,7 @@ Public Class DBEscala
 					If .ExecuteNonQuery = 0 Then
 						oError = New ApplicationException( _
 							String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabESCALASSingular")))
-						If Not blnTransInterna Then
+						If Not blnTransExterna Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -862,7 +862,7 @@ Public Class DBEscala
 					obj._CodEscalas = CType(DBCmd.ExecuteScalar, Integer)
 				End If
 			End Using
-			If Not blnTransInterna Then
+			If Not blnTransExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -875,7 +875,7 @@ Public Class DBEscala
 				oError = New ApplicationException( _
 					String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALASSingular")), ex)
 			End If
-			If Not blnTransInterna AndAlso Trans IsNot Nothing Then
+			If Not blnTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -884,14 +884,14 @@ Public Class DBEscala
 		Catch ex As Exception
 			oError = New ApplicationException( _
 				String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALASSingular")), ex)
-			If Not blnTransInterna AndAlso Trans IsNot Nothing Then
+			If Not blnTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
             End If
             Throw oError
         Finally
-            If Not blnTransInterna Then
+            If Not blnTransExterna Then
                 DBControl.ReleaseDBConnection(DBConn)
             End If
         End Try
@@ -909,13 +909,13 @@ Public Class DBEscala
 	''' and is reported as a removal error.
 	''' </summary>
 	Public Shared Sub Remove(ByRef obj As BOEscala, Optional ByVal Trans As Object = Nothing)
-		Dim blnTransInterna As Boolean
+		Dim blnTransExterna As Boolean
 		Dim DBConn As SqlConnection = Nothing
 		Dim sbSql As System.Text.StringBuilder
 		Dim oError As ApplicationException
 
 		If Trans Is Nothing Then
-			blnTransInterna = False
+			blnTransExterna = False
 			Try
 				DBConn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
@@ -923,12 +923,12 @@ Public Class DBEscala
 					String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabESCALASSingular")), ex)
 			End Try
 		Else
-			blnTransInterna = True
+			blnTransExterna = True
 			DBConn = CType(Trans.Connection, SqlConnection)
 		End If
 
 		Try
-			If Not blnTransInterna Then
+			If Not blnTransExterna Then
 				Trans = DBConn.BeginTransaction
 			End If
 
@@ -946,7 +946,7 @@ Public Class DBEscala
 					.ExecuteNonQuery()
 				End With
 			End Using
-			If Not blnTransInterna Then
+			If Not blnTransExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -961,7 +961,7 @@ Public Class DBEscala
 				oError = New ApplicationException( _
 					String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALASSingular")), ex)
 			End If
-			If Not blnTransInterna AndAlso Trans IsNot Nothing Then
+			If Not blnTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -969,7 +969,7 @@ Public Class DBEscala
 		Catch ex As Exception
 			oError = New ApplicationException( _
 				String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALASSingular")), ex)
-			If Not blnTransInterna AndAlso Trans IsNot Nothing Then
+			If Not blnTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -978,7 +978,7 @@ Public Class DBEscala
 
 		' There is no Finally here, so the release sits after the handlers, which store the error
 		' instead of throwing it. The error is thrown only once the connection has been released.
-		If Not blnTransInterna Then
+		If Not blnTransExterna Then
 			DBControl.ReleaseDBConnection(DBConn)
 		End If
 		If Not oError Is Nothing Then

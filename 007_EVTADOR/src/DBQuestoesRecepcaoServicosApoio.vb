@@ -465,22 +465,22 @@ Public Class DBQuestoesRecepcaoServicosApoio
         Dim oCn As SqlClient.SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim oErr As ApplicationException = Nothing
-        Dim AutoTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            AutoTrans = False
+            bExternalTrans = False
             Try
                 oCn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabQUESTOES_RECEPCAO_SERVICOS_APOIOSingular")), ex)
             End Try
         Else
-            AutoTrans = True
+            bExternalTrans = True
             oCn = Trans.Connection
         End If
 
         Try
-            If Not AutoTrans Then Trans = oCn.BeginTransaction()
+            If Not bExternalTrans Then Trans = oCn.BeginTransaction()
 
             Using oCmd As New SqlClient.SqlCommand
                 oCmd.Connection = oCn
@@ -528,7 +528,7 @@ Public Class DBQuestoesRecepcaoServicosApoio
                     ' transaction nothing is rolled back here.
                     If .ExecuteNonQuery() = 0 Then
                         oErr = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabQUESTOES_RECEPCAO_SERVICOS_APOIOSingular")))
-                        If Not AutoTrans Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -554,7 +554,7 @@ Public Class DBQuestoesRecepcaoServicosApoio
                 End If
             End Using
 
-            If Not AutoTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -568,7 +568,7 @@ Public Class DBQuestoesRecepcaoServicosApoio
             Else
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_RECEPCAO_SERVICOS_APOIOSingular")), ex)
             End If
-            If Not AutoTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -576,7 +576,7 @@ Public Class DBQuestoesRecepcaoServicosApoio
             Throw oErr
         Catch ex As Exception
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOES_RECEPCAO_SERVICOS_APOIOSingular")), ex)
-            If Not AutoTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -586,7 +586,7 @@ Public Class DBQuestoesRecepcaoServicosApoio
             If bInsert AndAlso oErr IsNot Nothing Then obj.CodQuestaoRecepcaoServicosApoio = Nothing
             ' Runs on success and on every rethrow, releasing only a connection this method
             ' opened.
-            If Not AutoTrans Then DBControl.ReleaseDBConnection(oCn)
+            If Not bExternalTrans Then DBControl.ReleaseDBConnection(oCn)
         End Try
 
         If oErr IsNot Nothing Then Throw oErr
@@ -601,22 +601,22 @@ Public Class DBQuestoesRecepcaoServicosApoio
         Dim oCn As SqlClient.SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim oErr As ApplicationException = Nothing
-        Dim AutoTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            AutoTrans = False
+            bExternalTrans = False
             Try
                 oCn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabQUESTOES_RECEPCAO_SERVICOS_APOIOSingular")), ex)
             End Try
         Else
-            AutoTrans = True
+            bExternalTrans = True
             oCn = Trans.Connection
         End If
 
         Try
-            If Not AutoTrans Then Trans = oCn.BeginTransaction()
+            If Not bExternalTrans Then Trans = oCn.BeginTransaction()
 
             Using oCmd As New SqlClient.SqlCommand
                 oCmd.Connection = oCn
@@ -636,7 +636,7 @@ Public Class DBQuestoesRecepcaoServicosApoio
                 End With
             End Using
 
-            If Not AutoTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -650,21 +650,21 @@ Public Class DBQuestoesRecepcaoServicosApoio
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_RECEPCAO_SERVICOS_APOIOSingular")), ex)
             End If
 
-            If Not AutoTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_RECEPCAO_SERVICOS_APOIOSingular")), ex)
-            If Not AutoTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
 
-        If Not AutoTrans Then DBControl.ReleaseDBConnection(oCn)
+        If Not bExternalTrans Then DBControl.ReleaseDBConnection(oCn)
         If oErr IsNot Nothing Then Throw oErr
     End Sub
 
@@ -676,25 +676,25 @@ Public Class DBQuestoesRecepcaoServicosApoio
         Dim oCn As SqlClient.SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim oErr As ApplicationException = Nothing
-        Dim AutoTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         ' This check runs before any connection is opened, so nothing needs releasing.
         If Filtro Is Nothing Then Throw New ApplicationException("Remoção sem filtro não permitida.")
 
         If Trans Is Nothing Then
-            AutoTrans = False
+            bExternalTrans = False
             Try
                 oCn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), ex)
             End Try
         Else
-            AutoTrans = True
+            bExternalTrans = True
             oCn = Trans.Connection
         End If
 
         Try
-            If Not AutoTrans Then Trans = oCn.BeginTransaction()
+            If Not bExternalTrans Then Trans = oCn.BeginTransaction()
 
             Using oCmd As New SqlClient.SqlCommand
                 oCmd.Connection = oCn
@@ -721,7 +721,7 @@ Public Class DBQuestoesRecepcaoServicosApoio
                 End With
             End Using
 
-            If Not AutoTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -732,21 +732,21 @@ Public Class DBQuestoesRecepcaoServicosApoio
             Else
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), ex)
             End If
-            If Not AutoTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_RECEPCAO_FATOS_CAUSADORESSingular")), ex)
-            If Not AutoTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
 
-        If Not AutoTrans Then DBControl.ReleaseDBConnection(oCn)
+        If Not bExternalTrans Then DBControl.ReleaseDBConnection(oCn)
         If oErr IsNot Nothing Then Throw oErr
     End Sub
 

@@ -514,15 +514,15 @@ Public Class DBBoletimEnvio
     Public Shared Sub Salva(ByRef obj As BOBoletimEnvio, Optional ByVal Trans As Object = Nothing)
         Dim sSql As StringBuilder
         Dim oConn As SqlClient.SqlConnection = Nothing
-        ' CloseConnection is True when the caller passed a transaction. In that case this method
+        ' bExternalTrans is True when the caller passed a transaction. In that case this method
         ' never begins, commits, rolls back or disposes it, and never releases the caller's
         ' connection.
-        Dim CloseConnection As Boolean
+        Dim bExternalTrans As Boolean
         Dim oEx As ApplicationException = Nothing
         Dim bNovo As Boolean = Not obj._CodBoletimEnvio.HasValue
 
         If Trans Is Nothing Then
-            CloseConnection = False
+            bExternalTrans = False
             'Conexão com o banco de dados
             Try
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
@@ -530,7 +530,7 @@ Public Class DBBoletimEnvio
                 Throw New ApplicationException("BoletimEnvio: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            CloseConnection = True
+            bExternalTrans = True
             oConn = Trans.Connection
         End If
 
@@ -538,7 +538,7 @@ Public Class DBBoletimEnvio
         Try
             ' Without a caller transaction, one is opened here so that the save and the identity
             ' read run as one unit.
-            If Not CloseConnection Then Trans = oConn.BeginTransaction
+            If Not bExternalTrans Then Trans = oConn.BeginTransaction
 
             Using oCmd As New SqlCommand
                 oCmd.Connection = oConn ' Attribute the connection to the command object
@@ -678,7 +678,7 @@ Public Class DBBoletimEnvio
                     If .ExecuteNonQuery = 0 Then
                         oEx = New ApplicationException("Esta BoletimEnvio foi alterada recentemente por outro usuário. Por favor atualize esta informação e tente novamente.")
 
-                        If Not CloseConnection Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -710,7 +710,7 @@ Public Class DBBoletimEnvio
 
             End Using
 
-            If Not CloseConnection Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -725,7 +725,7 @@ Public Class DBBoletimEnvio
             Else
                 oEx = New ApplicationException("Erro durante a gravação da boletim envio. ", ex)
             End If
-            If Not CloseConnection AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -734,7 +734,7 @@ Public Class DBBoletimEnvio
             Throw oEx
         Catch ex As Exception
             oEx = New ApplicationException("Erro durante a gravação da boletim envio. ", ex)
-            If Not CloseConnection AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -743,7 +743,7 @@ Public Class DBBoletimEnvio
         Finally
             ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
             If bNovo AndAlso oEx IsNot Nothing Then obj._CodBoletimEnvio = Nothing : obj._Tstamp = Nothing
-            If Not CloseConnection Then DBControl.ReleaseDBConnection(oConn)
+            If Not bExternalTrans Then DBControl.ReleaseDBConnection(oConn)
         End Try
 
         If Not oEx Is Nothing Then
@@ -754,11 +754,11 @@ Public Class DBBoletimEnvio
     Public Shared Sub Remove(ByRef obj As BOBoletimEnvio, Optional ByVal Trans As Object = Nothing)
         Dim sSql As StringBuilder
         Dim oConn As SqlClient.SqlConnection = Nothing
-        Dim CloseConnection As Boolean
+        Dim bExternalTrans As Boolean
         Dim oEx As ApplicationException = Nothing
 
         If Trans Is Nothing Then
-            CloseConnection = False
+            bExternalTrans = False
             'Conexão com o banco de dados
             Try
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
@@ -766,13 +766,13 @@ Public Class DBBoletimEnvio
                 Throw New ApplicationException("BoletimEnvio: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            CloseConnection = True
+            bExternalTrans = True
             oConn = Trans.Connection
         End If
 
         '---------------------------------------------
         Try
-            If Not CloseConnection Then Trans = oConn.BeginTransaction
+            If Not bExternalTrans Then Trans = oConn.BeginTransaction
 
             Using oCmd As New SqlCommand
                 oCmd.Connection = oConn ' Attribute the connection to the command object
@@ -793,7 +793,7 @@ Public Class DBBoletimEnvio
 
             End Using
 
-            If Not CloseConnection Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -808,14 +808,14 @@ Public Class DBBoletimEnvio
             Else
                 oEx = New ApplicationException("Erro durante a remoção da boletim envio. ", ex)
             End If
-            If Not CloseConnection AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oEx = New ApplicationException("Erro durante a remoção da boletim envio. ", ex)
-            If Not CloseConnection AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -824,7 +824,7 @@ Public Class DBBoletimEnvio
 
         ' The connection is released only after the commit or rollback above. Any captured error
         ' is rethrown after release.
-        If Not CloseConnection Then DBControl.ReleaseDBConnection(oConn)
+        If Not bExternalTrans Then DBControl.ReleaseDBConnection(oConn)
 
         If Not oEx Is Nothing Then
             Throw oEx

@@ -374,25 +374,25 @@ Public Class DBTurnoHorario
         Dim cn As SqlClient.SqlConnection = Nothing
         Dim sb As Text.StringBuilder
         Dim ExceptionSalva As ApplicationException = Nothing
-        Dim Commited As Boolean
+        Dim bExternalTrans As Boolean
         Dim bInsert As Boolean
         If Trans Is Nothing Then
-            Commited = False
+            bExternalTrans = False
             Try
                 cn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch exConn As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTURNOS_HORARIOSSingular")), exConn)
             End Try
         Else
-            ' Commited = True means the caller owns the transaction. This method then never
+            ' bExternalTrans = True means the caller owns the transaction. This method then never
             ' commits, rolls back or releases the connection.
-            Commited = True
+            bExternalTrans = True
             cn = Trans.Connection
         End If
 
         Try
             ' The transaction is opened here only when the caller did not supply one.
-            If Not Commited Then Trans = cn.BeginTransaction
+            If Not bExternalTrans Then Trans = cn.BeginTransaction
 
             Using cmd As New SqlClient.SqlCommand
                 cmd.Connection = cn
@@ -468,7 +468,7 @@ Public Class DBTurnoHorario
                     ' when it was opened here.
                     If .ExecuteNonQuery = 0 Then
                         ExceptionSalva = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabTURNOS_HORARIOSSingular")))
-                        If Not Commited Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -487,7 +487,7 @@ Public Class DBTurnoHorario
                     obj._CodTurnoHorarios = CInt(cmd.ExecuteScalar)
                 End If
             End Using
-            If Not Commited Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -502,7 +502,7 @@ Public Class DBTurnoHorario
             Else
                 ExceptionSalva = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTURNOS_HORARIOSSingular")), dbex)
             End If
-            If Not Commited AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -510,7 +510,7 @@ Public Class DBTurnoHorario
             Throw ExceptionSalva
         Catch ex As Exception
             ExceptionSalva = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTURNOS_HORARIOSSingular")), ex)
-            If Not Commited AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -520,7 +520,7 @@ Public Class DBTurnoHorario
             ' A failed insert leaves no row behind, so the object goes back to having no code.
             If bInsert AndAlso ExceptionSalva IsNot Nothing Then obj._CodTurnoHorarios = Nothing
             ' Runs on success and on every error path, including when the Catch blocks rethrow.
-            If Not Commited Then DBControl.ReleaseDBConnection(cn)
+            If Not bExternalTrans Then DBControl.ReleaseDBConnection(cn)
         End Try
 
         If ExceptionSalva IsNot Nothing Then Throw ExceptionSalva
@@ -532,21 +532,21 @@ Public Class DBTurnoHorario
         Dim cn As SqlClient.SqlConnection = Nothing
         Dim sb As Text.StringBuilder
         Dim ExceptionRemove As ApplicationException = Nothing
-        Dim Commited As Boolean
+        Dim bExternalTrans As Boolean
         If Trans Is Nothing Then
-            Commited = False
+            bExternalTrans = False
             Try
                 cn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch exConn As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTURNOS_HORARIOSSingular")), exConn)
             End Try
         Else
-            Commited = True
+            bExternalTrans = True
             cn = Trans.Connection
         End If
 
         Try
-            If Not Commited Then Trans = cn.BeginTransaction
+            If Not bExternalTrans Then Trans = cn.BeginTransaction
 
             Using cmd As New SqlClient.SqlCommand
                 cmd.Connection = cn
@@ -565,7 +565,7 @@ Public Class DBTurnoHorario
                 End With
             End Using
 
-            If Not Commited Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -580,14 +580,14 @@ Public Class DBTurnoHorario
             Else
                 ExceptionRemove = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTURNOS_HORARIOSSingular")), dbex)
             End If
-            If Not Commited AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             ExceptionRemove = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTURNOS_HORARIOSSingular")), ex)
-            If Not Commited AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -595,7 +595,7 @@ Public Class DBTurnoHorario
         End Try
 
         ' A connection opened here is released before any stored error is thrown.
-        If Not Commited Then DBControl.ReleaseDBConnection(cn)
+        If Not bExternalTrans Then DBControl.ReleaseDBConnection(cn)
 
         If ExceptionRemove IsNot Nothing Then Throw ExceptionRemove
     End Sub

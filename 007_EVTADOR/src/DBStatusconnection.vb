@@ -244,9 +244,9 @@ Public Class DBStatusconnection
         Dim DBConnection As System.Data.SqlClient.SqlConnection = Nothing
         Dim Cmd As System.Text.StringBuilder
         Dim AppEx As System.ApplicationException = Nothing
-        Dim InternTrans As Boolean
+        Dim bExternalTrans As Boolean
         If Trans Is Nothing Then
-            InternTrans = False
+            bExternalTrans = False
 
             Try
                 DBConnection = DBControl.GetDBConnection(obj.CurrentDB)
@@ -254,15 +254,15 @@ Public Class DBStatusconnection
                 Throw New System.ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabStatusConnection_IICONSingular")), ex1)
             End Try
         Else
-            InternTrans = True
+            bExternalTrans = True
             DBConnection = DirectCast(Trans.Connection, System.Data.SqlClient.SqlConnection)
         End If
 
         Try
-            ' InternTrans is True when the caller passed a transaction. Only a transaction begun
+            ' bExternalTrans is True when the caller passed a transaction. Only a transaction begun
             ' here is committed, rolled back or disposed; the caller's transaction is left for the
             ' caller to finish.
-            If Not InternTrans Then
+            If Not bExternalTrans Then
                 Trans = DBConnection.BeginTransaction()
             End If
 
@@ -321,7 +321,7 @@ Public Class DBStatusconnection
                     ' AppEx is thrown at the end of the method.
                     If .ExecuteNonQuery = 0 Then
                         AppEx = New System.ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabStatusConnection_IICONSingular")))
-                        If Not InternTrans Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -332,7 +332,7 @@ Public Class DBStatusconnection
                 End With
             End Using
 
-            If Not InternTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -349,7 +349,7 @@ Public Class DBStatusconnection
                 AppEx = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabStatusConnection_IICONSingular")), ex)
             End If
 
-            If Not InternTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -360,7 +360,7 @@ Public Class DBStatusconnection
         Catch ex As System.Exception
             AppEx = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabStatusConnection_IICONSingular")), ex)
 
-            If Not InternTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -370,7 +370,7 @@ Public Class DBStatusconnection
         Finally
             ' The connection is released only when it was opened here. A caller's connection stays
             ' open for the rest of its transaction.
-            If Not InternTrans Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(DBConnection)
             End If
         End Try
@@ -382,9 +382,9 @@ Public Class DBStatusconnection
         Dim DBConnection As System.Data.SqlClient.SqlConnection = Nothing
         Dim Cmd As System.Text.StringBuilder
         Dim AppEx As System.ApplicationException = Nothing
-        Dim InternTrans As Boolean
+        Dim bExternalTrans As Boolean
         If Trans Is Nothing Then
-            InternTrans = False
+            bExternalTrans = False
 
             Try
                 DBConnection = DBControl.GetDBConnection(obj.CurrentDB)
@@ -392,12 +392,12 @@ Public Class DBStatusconnection
                 Throw New System.ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabStatusConnection_IICONSingular")), ex1)
             End Try
         Else
-            InternTrans = True
+            bExternalTrans = True
             DBConnection = DirectCast(Trans.Connection, System.Data.SqlClient.SqlConnection)
         End If
 
         Try
-            If Not InternTrans Then
+            If Not bExternalTrans Then
                 Trans = DBConnection.BeginTransaction()
             End If
 
@@ -422,7 +422,7 @@ Public Class DBStatusconnection
                 End With
             End Using
 
-            If Not InternTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -437,7 +437,7 @@ Public Class DBStatusconnection
 
             ' Unlike Salva, the error is kept in AppEx and thrown only after the connection
             ' release below.
-            If Not InternTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -445,13 +445,13 @@ Public Class DBStatusconnection
         Catch ex As System.Exception
             AppEx = New System.ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabStatusConnection_IICONSingular")), ex)
 
-            If Not InternTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Finally
-            If Not InternTrans Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(DBConnection)
             End If
         End Try

@@ -414,10 +414,10 @@ Public Class DBChecklistAvaliacaoGrupo
     Dim oConn As SqlConnection = Nothing
     Dim sql As StringBuilder
     Dim oExc As ApplicationException = Nothing
-    Dim InternalTrans As Boolean
+    Dim bExternalTrans As Boolean
     '//Recebe conexão por parâmetro ou cria uma nova
     If Trans Is Nothing Then
-      InternalTrans = False
+      bExternalTrans = False
       Try
         oConn = DBControl.GetDBConnection(eDatabases.CHK)
       Catch ex As Exception
@@ -425,13 +425,13 @@ Public Class DBChecklistAvaliacaoGrupo
       End Try
     Else
       ' With a caller transaction, commit, rollback and connection release are left to the caller.
-      InternalTrans = True
+      bExternalTrans = True
       oConn = Trans.Connection
     End If
 
     Try
 
-      If Not InternalTrans Then
+      If Not bExternalTrans Then
         Trans = oConn.BeginTransaction()
       End If
 
@@ -478,9 +478,9 @@ Public Class DBChecklistAvaliacaoGrupo
         ' The error is raised after the Try, once Finally has released the connection.
         If oCmd.ExecuteNonQuery() = 0 Then 'Registro foi alterado por outro usuário.
           oExc = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular")))
-          ' InternalTrans is True when the caller passed a transaction. Only when it is False does
+          ' bExternalTrans is True when the caller passed a transaction. Only when it is False does
           ' this method begin, commit or roll back, and release the connection.
-          If Not InternalTrans Then
+          If Not bExternalTrans Then
             Trans.Rollback()
             Trans.Dispose()
             Trans = Nothing
@@ -504,7 +504,7 @@ Public Class DBChecklistAvaliacaoGrupo
         obj._Tstamp = CInt(oCmd.ExecuteScalar)
       End Using
 
-      If Not InternalTrans Then
+      If Not bExternalTrans Then
         Trans.Commit()
         Trans.Dispose()
         Trans = Nothing
@@ -518,7 +518,7 @@ Public Class DBChecklistAvaliacaoGrupo
       Else
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular")), db_ex)
       End If
-      If Not InternalTrans AndAlso Trans IsNot Nothing Then
+      If Not bExternalTrans AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -526,7 +526,7 @@ Public Class DBChecklistAvaliacaoGrupo
       Throw oExc
     Catch ex As Exception
       oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular")), ex)
-      If Not InternalTrans AndAlso Trans IsNot Nothing Then
+      If Not bExternalTrans AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -539,7 +539,7 @@ Public Class DBChecklistAvaliacaoGrupo
         obj._Tstamp = Nothing
       End If
       '//Encerra conexão criada
-      If Not InternalTrans Then
+      If Not bExternalTrans Then
         DBControl.ReleaseDBConnection(oConn)
       End If
     End Try
@@ -557,22 +557,22 @@ Public Class DBChecklistAvaliacaoGrupo
     Dim oConn As SqlConnection = Nothing
     Dim sql As StringBuilder
     Dim oExc As ApplicationException = Nothing
-    Dim InternalTrans As Boolean
+    Dim bExternalTrans As Boolean
     '//Recebe conexão por parâmetro ou cria uma nova
     If Trans Is Nothing Then
-      InternalTrans = False
+      bExternalTrans = False
       Try
         oConn = DBControl.GetDBConnection(eDatabases.CHK)
       Catch ex As Exception
         Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular")), ex)
       End Try
     Else
-      InternalTrans = True
+      bExternalTrans = True
       oConn = Trans.Connection
     End If
 
     Try
-      If Not InternalTrans Then
+      If Not bExternalTrans Then
         Trans = oConn.BeginTransaction()
       End If
 
@@ -591,7 +591,7 @@ Public Class DBChecklistAvaliacaoGrupo
         End With
       End Using
 
-      If Not InternalTrans Then
+      If Not bExternalTrans Then
         Trans.Commit()
         Trans.Dispose()
         Trans = Nothing
@@ -604,14 +604,14 @@ Public Class DBChecklistAvaliacaoGrupo
       Else
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular")), db_ex)
       End If
-      If Not InternalTrans AndAlso Trans IsNot Nothing Then
+      If Not bExternalTrans AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch ex As Exception
       oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_AVALIACOES_GRUPOSSingular")), ex)
-      If Not InternalTrans AndAlso Trans IsNot Nothing Then
+      If Not bExternalTrans AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -620,7 +620,7 @@ Public Class DBChecklistAvaliacaoGrupo
 
 
     ' The connection is released before any stored error is thrown, whichever branch ran.
-    If Not InternalTrans Then
+    If Not bExternalTrans Then
       DBControl.ReleaseDBConnection(oConn)
     End If
 

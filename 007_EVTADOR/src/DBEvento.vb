@@ -1188,13 +1188,13 @@ Public Class DBEvento
         Dim Conn As SqlClient.SqlConnection = Nothing
         Dim sb As System.Text.StringBuilder
         Dim myException As ApplicationException = Nothing
-        Dim Local As Boolean
+        Dim bExternalTrans As Boolean
 
-        ' Local is True when the caller supplied Trans. In that case Salva begins, commits, rolls
+        ' bExternalTrans is True when the caller supplied Trans. In that case Salva begins, commits, rolls
         ' back and releases nothing. Trans is ByVal, so setting it to Nothing below does not touch
         ' the caller's variable.
         If Trans Is Nothing Then
-            Local = False
+            bExternalTrans = False
             Try
                 Conn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
@@ -1203,14 +1203,14 @@ Public Class DBEvento
                     ML.Valor("TabEVENTOSSingular")), ex)
             End Try
         Else
-            Local = True
+            bExternalTrans = True
             Conn = Trans.Connection
         End If
 
         Try
             ' Without a caller's transaction the write runs in a transaction of its own. A failure
             ' after the insert, including during the identity read, rolls the insert back.
-            If Not Local Then
+            If Not bExternalTrans Then
                 Trans = Conn.BeginTransaction
             End If
 
@@ -1449,7 +1449,7 @@ Public Class DBEvento
                         myException = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), _
                             ML.Valor("TabEVENTOSSingular")))
 
-                        If Not Local Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -1483,7 +1483,7 @@ Public Class DBEvento
 
             ' The commit happens only here, after the new key has been read back. With a caller's
             ' transaction the commit is left to the caller.
-            If Not Local Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1500,7 +1500,7 @@ Public Class DBEvento
             End If
             ' Only the transaction begun here is rolled back. A caller's transaction stays open,
             ' and the caller must roll it back after catching.
-            If Not Local AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1509,7 +1509,7 @@ Public Class DBEvento
         Catch ex As Exception
             myException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                 ML.Valor("TabEVENTOSSingular")), ex)
-            If Not Local AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1520,7 +1520,7 @@ Public Class DBEvento
             ' The connection is released only when it was obtained here; a caller's connection
             ' stays open for the rest of its transaction. This block also runs on the GoTo path
             ' above.
-            If Not Local Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(Conn)
             End If
         End Try
@@ -1541,10 +1541,10 @@ Termina:
         Dim Conn As SqlClient.SqlConnection = Nothing
         Dim sb As System.Text.StringBuilder
         Dim myException As ApplicationException = Nothing
-        Dim Local As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            Local = False
+            bExternalTrans = False
             Try
                 Conn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
@@ -1552,12 +1552,12 @@ Termina:
                     ML.Valor("TabEVENTOSSingular")), ex)
             End Try
         Else
-            Local = True
+            bExternalTrans = True
             Conn = Trans.Connection
         End If
 
         Try
-            If Not Local Then
+            If Not bExternalTrans Then
                 Trans = Conn.BeginTransaction
             End If
             Using sqlComm As New SqlClient.SqlCommand
@@ -1578,7 +1578,7 @@ Termina:
                 End With
             End Using
 
-            If Not Local Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1593,7 +1593,7 @@ Termina:
                     ML.Valor("TabEVENTOSSingular")), ex)
             End If
             ' As in Salva, only the transaction begun here is rolled back.
-            If Not Local AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1602,7 +1602,7 @@ Termina:
         Catch ex As Exception
             myException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                 ML.Valor("TabEVENTOSSingular")), ex)
-            If Not Local AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1610,7 +1610,7 @@ Termina:
         End Try
 
         ' The connection is released before rethrowing, and only when it was obtained here.
-        If Not Local Then
+        If Not bExternalTrans Then
             DBControl.ReleaseDBConnection(Conn)
         End If
         If Not myException Is Nothing Then Throw myException

@@ -1412,23 +1412,23 @@ Public Class DBLocal
         Dim Con As SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim appEx As ApplicationException = Nothing
-        ' LocalTrans is True when the caller passed Trans. In that case this method never
+        ' bExternalTrans is True when the caller passed Trans. In that case this method never
         ' commits, rolls back or releases the connection; the caller owns all three.
-        Dim LocalTrans As Boolean = False
+        Dim bExternalTrans As Boolean = False
         Dim Incluso As Boolean
         If Trans Is Nothing Then
-            LocalTrans = False
+            bExternalTrans = False
             Try
                 Con = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabLOCAISSingular")), ex)
             End Try
         Else
-            LocalTrans = True
+            bExternalTrans = True
             Con = Trans.Connection
         End If
         Try
-            If Not LocalTrans Then
+            If Not bExternalTrans Then
                 ' Reassigning the ByVal Trans only affects this call. Whenever the caller
                 ' passed no transaction, it starts a private one here, which is committed or
                 ' rolled back before the method returns.
@@ -1891,7 +1891,7 @@ Public Class DBLocal
                     ' The rollback only happens when this method owns the transaction.
                     If (.ExecuteNonQuery = 0) Then
                         appEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabLOCAISSingular")))
-                        If Not LocalTrans Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -1931,7 +1931,7 @@ Public Class DBLocal
             End Using
             ' The commit only happens for a transaction this method started. The GoTo below
             ' skips the Catch blocks, and appEx is Nothing at Saida.
-            If Not LocalTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1947,7 +1947,7 @@ Public Class DBLocal
             Else
                 appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabLOCAISSingular")), ex)
             End If
-            If Not LocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1955,7 +1955,7 @@ Public Class DBLocal
             Throw appEx
         Catch ex As Exception
             appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabLOCAISSingular")), ex)
-            If Not LocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1965,7 +1965,7 @@ Public Class DBLocal
             If Incluso AndAlso appEx IsNot Nothing Then obj._CodLocal = Nothing
             ' Finally also runs on the GoTo and Throw paths. A connection this method opened
             ' is therefore released whether the save succeeds, finds a changed row or fails.
-            If Not LocalTrans Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(Con)
             End If
         End Try
@@ -1985,21 +1985,21 @@ Saida:
         Dim Con As SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim appEx As ApplicationException = Nothing
-        Dim LocalTrans As Boolean = False
+        Dim bExternalTrans As Boolean = False
 
         If Trans Is Nothing Then
-            LocalTrans = False
+            bExternalTrans = False
             Try
                 Con = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabLOCAISSingular")), ex)
             End Try
         Else
-            LocalTrans = True
+            bExternalTrans = True
             Con = Trans.Connection
         End If
         Try
-            If Not LocalTrans Then
+            If Not bExternalTrans Then
                 Trans = Con.BeginTransaction
             End If
             Using oCmd As New SqlCommand
@@ -2016,7 +2016,7 @@ Saida:
                     .ExecuteNonQuery()
                 End With
             End Using
-            If Not LocalTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2030,14 +2030,14 @@ Saida:
                 appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabLOCAISSingular")), ex)
             End If
 
-            If Not LocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabLOCAISSingular")), ex)
-            If Not LocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2045,7 +2045,7 @@ Saida:
         End Try
         ' The connection is released and the error thrown after the rollback, so a failed
         ' delete neither keeps the connection nor leaves the private transaction open.
-        If Not LocalTrans Then
+        If Not bExternalTrans Then
             DBControl.ReleaseDBConnection(Con)
         End If
         If appEx IsNot Nothing Then

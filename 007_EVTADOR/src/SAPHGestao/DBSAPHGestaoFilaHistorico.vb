@@ -422,25 +422,25 @@ Namespace SAPHGestao
             Dim DB As SqlConnection = Nothing
             Dim sb As StringBuilder
             Dim oException As ApplicationException = Nothing
-            ' NewTrans is True when the caller supplied Trans. In that case this method never
+            ' bExternalTrans is True when the caller supplied Trans. In that case this method never
             ' commits, rolls back or releases the connection; the caller owns them.
-            Dim NewTrans As Boolean
+            Dim bExternalTrans As Boolean
 
             If Trans Is Nothing Then
-                NewTrans = False
+                bExternalTrans = False
                 Try
                     DB = DBControl.GetDBConnection(obj.CurrentDB)
                 Catch ex As Exception
                     Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabSAPHGestaoFilasHistoricoSingular")), ex)
                 End Try
             Else
-                NewTrans = True
+                bExternalTrans = True
                 DB = Trans.Connection
             End If
 
             Dim bInsere As Boolean = Not obj._CodSaphGestaoFilaHistorico.HasValue
             Try
-                If Not NewTrans Then Trans = DB.BeginTransaction()
+                If Not bExternalTrans Then Trans = DB.BeginTransaction()
                 Using oCmd As New SqlCommand
                     oCmd.Connection = DB
                     oCmd.Transaction = Trans
@@ -516,7 +516,7 @@ Namespace SAPHGestao
                         If (.ExecuteNonQuery() = 0) Then
 
                             oException = New ApplicationException("SAPHGestaoFilaHistorico:Este registro foi alterado recentemente por outro usuário. Por favor atualize esta informação e tente novamente.")
-                            If Not NewTrans Then
+                            If Not bExternalTrans Then
                                 Trans.Rollback()
                                 Trans.Dispose()
                                 Trans = Nothing
@@ -540,7 +540,7 @@ Namespace SAPHGestao
 
                 End Using
 
-                If Not NewTrans Then
+                If Not bExternalTrans Then
                     Trans.Commit()
                     Trans.Dispose()
                     Trans = Nothing
@@ -550,7 +550,7 @@ Namespace SAPHGestao
 
             Catch DbEx As SqlException
                 oException = New ApplicationException("Erro durante a gravação em SAPHGestaoFilaHistorico. ", DbEx)
-                If Not NewTrans AndAlso Trans IsNot Nothing Then
+                If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -561,7 +561,7 @@ Namespace SAPHGestao
                 Throw oException
             Catch ex As Exception
                 oException = New ApplicationException("Erro durante a gravação em SAPHGestaoFilaHistorico. ", ex)
-                If Not NewTrans AndAlso Trans IsNot Nothing Then
+                If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -570,7 +570,7 @@ Namespace SAPHGestao
                 Throw oException
             Finally
                 If bInsere AndAlso oException IsNot Nothing Then obj._CodSaphGestaoFilaHistorico = Nothing
-                If Not NewTrans Then DBControl.ReleaseDBConnection(DB)
+                If Not bExternalTrans Then DBControl.ReleaseDBConnection(DB)
             End Try
 
             If (oException IsNot Nothing) Then Throw oException
@@ -587,22 +587,22 @@ Namespace SAPHGestao
             Dim DB As SqlConnection = Nothing
             Dim sb As StringBuilder
             Dim oException As ApplicationException = Nothing
-            Dim NewTrans As Boolean
+            Dim bExternalTrans As Boolean
 
             If Trans Is Nothing Then
-                NewTrans = False
+                bExternalTrans = False
                 Try
                     DB = DBControl.GetDBConnection(obj.CurrentDB)
                 Catch ex As Exception
                     Throw New ApplicationException("SAPHGestaoFilaHistorico: Erro durante a conexão com o banco de dados. ", ex)
                 End Try
             Else
-                NewTrans = True
+                bExternalTrans = True
                 DB = Trans.Connection
             End If
 
             Try
-                If Not NewTrans Then Trans = DB.BeginTransaction()
+                If Not bExternalTrans Then Trans = DB.BeginTransaction()
                 Using oCmd As New SqlCommand
                     oCmd.Connection = DB
                     oCmd.Transaction = Trans
@@ -620,7 +620,7 @@ Namespace SAPHGestao
                     End With
                 End Using
 
-                If Not NewTrans Then
+                If Not bExternalTrans Then
                     Trans.Commit()
                     Trans.Dispose()
                     Trans = Nothing
@@ -635,7 +635,7 @@ Namespace SAPHGestao
                 Else
                     oException = New ApplicationException("Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", DbEx)
                 End If
-                If Not NewTrans AndAlso Trans IsNot Nothing Then
+                If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -643,7 +643,7 @@ Namespace SAPHGestao
                 End If
             Catch ex As Exception
                 oException = New ApplicationException("Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", ex)
-                If Not NewTrans AndAlso Trans IsNot Nothing Then
+                If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -653,7 +653,7 @@ Namespace SAPHGestao
 
             ' Every exception is caught above, so this release is reached before the stored
             ' exception is thrown.
-            If Not NewTrans Then DBControl.ReleaseDBConnection(DB)
+            If Not bExternalTrans Then DBControl.ReleaseDBConnection(DB)
             If (oException IsNot Nothing) Then Throw oException
 
 

@@ -758,26 +758,26 @@ Public Class DBQuestao
     Dim cn As SqlConnection = Nothing
     Dim sql As StringBuilder
     Dim oExc As ApplicationException = Nothing
-    Dim TransIsNull As Boolean
+    Dim bExternalTrans As Boolean
     Dim Inserindo As Boolean
 
     If (Trans Is Nothing) Then
-      ' TransIsNull is True when the caller supplied Trans. In that case this method never begins,
+      ' bExternalTrans is True when the caller supplied Trans. In that case this method never begins,
       ' commits or rolls back a transaction, and never releases the connection; the caller owns
       ' all of that and must roll back after an exception.
-      TransIsNull = False
+      bExternalTrans = False
       Try
         cn = GetDBConnection(eDatabases.Producao)
       Catch Exc As Exception
         Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabQUESTOESSingular")), Exc)
       End Try
     Else
-      TransIsNull = True
+      bExternalTrans = True
       cn = Trans.Connection
     End If
 
     Try
-      If (Not TransIsNull) Then
+      If (Not bExternalTrans) Then
         ' The transaction is opened on this method's own connection and is committed or rolled
         ' back here.
         Trans = cn.BeginTransaction
@@ -867,7 +867,7 @@ Public Class DBQuestao
           If (.ExecuteNonQuery() = 0) Then
             oExc = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabQUESTOESSingular")))
 
-            If Not TransIsNull Then
+            If Not bExternalTrans Then
               Trans.Rollback()
               Trans.Dispose()
               Trans = Nothing
@@ -961,7 +961,7 @@ Public Class DBQuestao
           If (cmd.ExecuteNonQuery() = 0) Then
             oExc = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabQUESTOESSingular")))
 
-            If Not TransIsNull Then
+            If Not bExternalTrans Then
               Trans.Rollback()
               Trans.Dispose()
               Trans = Nothing
@@ -982,7 +982,7 @@ Public Class DBQuestao
       End Using
 
       ' Only a transaction begun here is committed; the caller commits its own.
-      If (Not TransIsNull) Then
+      If (Not bExternalTrans) Then
         Trans.Commit()
         Trans.Dispose()
         Trans = Nothing
@@ -997,7 +997,7 @@ Public Class DBQuestao
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOESSingular")), SqlExc)
       End If
 
-      If (Not TransIsNull) AndAlso Trans IsNot Nothing Then
+      If (Not bExternalTrans) AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -1006,7 +1006,7 @@ Public Class DBQuestao
       Throw oExc
     Catch Exc As Exception
       oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabQUESTOESSingular")), Exc)
-      If (Not TransIsNull) AndAlso Trans IsNot Nothing Then
+      If (Not bExternalTrans) AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -1014,7 +1014,7 @@ Public Class DBQuestao
       Throw oExc
     Finally
       If Inserindo AndAlso oExc IsNot Nothing Then obj._CodQuestao = Nothing
-      If (Not TransIsNull) Then
+      If (Not bExternalTrans) Then
         ReleaseDBConnection(cn)
       End If
     End Try
@@ -1039,22 +1039,22 @@ Public Class DBQuestao
     Dim cn As SqlConnection = Nothing
     Dim sql As StringBuilder
     Dim oExc As ApplicationException = Nothing
-    Dim TransIsNull As Boolean
+    Dim bExternalTrans As Boolean
 
     If (Trans Is Nothing) Then
-      TransIsNull = False
+      bExternalTrans = False
       Try
         cn = GetDBConnection(eDatabases.Producao)
       Catch Exc As Exception
         Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabQUESTOESSingular")), Exc)
       End Try
     Else
-      TransIsNull = True
+      bExternalTrans = True
       cn = Trans.Connection
     End If
 
     Try
-      If (Not TransIsNull) Then
+      If (Not bExternalTrans) Then
         Trans = cn.BeginTransaction()
       End If
       Using cmd As New SqlCommand()
@@ -1093,7 +1093,7 @@ Public Class DBQuestao
         End With
       End Using
 
-      If (Not TransIsNull) Then
+      If (Not bExternalTrans) Then
         Trans.Commit()
         Trans.Dispose()
         Trans = Nothing
@@ -1106,14 +1106,14 @@ Public Class DBQuestao
       Else
         oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOESSingular")), SqlExc)
       End If
-      If (Not TransIsNull) AndAlso Trans IsNot Nothing Then
+      If (Not bExternalTrans) AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch Exc As Exception
       oExc = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOESSingular")), Exc)
-      If (Not TransIsNull) AndAlso Trans IsNot Nothing Then
+      If (Not bExternalTrans) AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -1122,7 +1122,7 @@ Public Class DBQuestao
 
     ' The caller's connection stays open for its transaction; errors are thrown only after this
     ' release.
-    If (Not TransIsNull) Then
+    If (Not bExternalTrans) Then
       ReleaseDBConnection(cn)
     End If
 

@@ -98,9 +98,9 @@ Namespace Torvilia
                 Throw New ApplicationException(String.Format("{0}: Campo obrigatório não preenchido.", ML.Valor("frmTorviliaBairrosColSinonimo")))
             End If
 
-            ' TransLocal is True when the caller passed a transaction. Only a transaction opened
+            ' bTransExterna is True when the caller passed a transaction. Only a transaction opened
             ' here is committed or rolled back here.
-            Dim TransLocal As Boolean = (Trans IsNot Nothing)
+            Dim bTransExterna As Boolean = (Trans IsNot Nothing)
 
             Try
                 ' Caso não tenha sido passada uma transação aberta, abre uma transação 
@@ -133,11 +133,11 @@ Namespace Torvilia
 
                 ' A caller-supplied transaction stays open. The caller decides whether to commit
                 ' it.
-                If Not TransLocal Then
+                If Not bTransExterna Then
                     DBControl.FinalizaTransacao(Trans, True)
                 End If
             Catch ex As Exception
-                If Not TransLocal Then
+                If Not bTransExterna Then
                     DBControl.FinalizaTransacao(Trans, False)
                 End If
                 Throw
@@ -150,7 +150,7 @@ Namespace Torvilia
                 Throw New ApplicationException(String.Format("Este {0} ainda não foi salvo no banco de dados para poder ser removido.", ML.Valor("TabTORVILIA_BAIRROSingular")))
             End If
 
-            Dim TransLocal As Boolean = (Trans IsNot Nothing)
+            Dim bTransExterna As Boolean = (Trans IsNot Nothing)
 
             Try
                 ' Caso não tenha sido passada uma transação aberta, abre uma transação 
@@ -176,11 +176,11 @@ Namespace Torvilia
                     End If
                 End If
 
-                If Not TransLocal Then
+                If Not bTransExterna Then
                     DBControl.FinalizaTransacao(Trans, True)
                 End If
             Catch ex As Exception
-                If Not TransLocal Then
+                If Not bTransExterna Then
                     DBControl.FinalizaTransacao(Trans, False)
                 End If
                 Throw

@@ -365,7 +365,7 @@ Public Class DBEquipe
                                 ByVal GPSId As String, _
                                 Optional ByVal Trans As Object = Nothing)
 
-        Dim accessLocal As Boolean = Not Trans Is Nothing
+        Dim bExternalTrans As Boolean = Not Trans Is Nothing
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sql As System.Text.StringBuilder
         Dim oException As ApplicationException = Nothing
@@ -1384,7 +1384,7 @@ Public Class DBEquipe
             ByVal Nome As String, _
             Optional ByVal Trans As Object = Nothing)
 
-        Dim accessLocal As Boolean = Not Trans Is Nothing
+        Dim bExternalTrans As Boolean = Not Trans Is Nothing
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sql As System.Text.StringBuilder
         Dim oException As ApplicationException = Nothing
@@ -3241,7 +3241,7 @@ Public Class DBEquipe
                         ByVal oLog As BOLogInfo, _
                         Optional ByVal Trans As Object = Nothing)
 
-        Dim accessLocal As Boolean
+        Dim bExternalTrans As Boolean
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sql As System.Text.StringBuilder
         Dim oException As ApplicationException = Nothing
@@ -3249,20 +3249,20 @@ Public Class DBEquipe
         Dim objGPSID As New BOEquipe
 
         If Trans Is Nothing Then
-            accessLocal = False
+            bExternalTrans = False
             Try
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch eConn As Exception
                 Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabEQUIPESSingular")), eConn)
             End Try
         Else
-            accessLocal = True
+            bExternalTrans = True
             oConn = Trans.Connection
         End If
 
         Try
 
-            If Not accessLocal Then
+            If Not bExternalTrans Then
                 ' Trans is passed ByVal, so the transaction begun here stays local and the
                 ' caller's variable is unchanged.
                 Trans = oConn.BeginTransaction
@@ -3394,7 +3394,7 @@ Public Class DBEquipe
                     If .ExecuteNonQuery = 0 Then
                         oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WDadoAlteradoF"), TeldeRex.ML.Valor("TabEQUIPESSingular")))
 
-                        If Not accessLocal Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -3515,7 +3515,7 @@ Public Class DBEquipe
                         If .ExecuteNonQuery = 0 Then
                             oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WDadoAlteradoF"), TeldeRex.ML.Valor("TabEQUIPESSingular")))
 
-                            If Not accessLocal Then
+                            If Not bExternalTrans Then
                                 Trans.Rollback()
                                 Trans.Dispose()
                                 Trans = Nothing
@@ -3550,7 +3550,7 @@ Public Class DBEquipe
 
             DBEquipe.GPSIDEquipeSalva(objGPSID, Trans)
 
-            If Not accessLocal Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -3573,7 +3573,7 @@ Public Class DBEquipe
                 oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabEQUIPESSingular")), eSqlI)
             End If
 
-            If Not accessLocal AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -3583,7 +3583,7 @@ Public Class DBEquipe
         Catch exc As Exception
             oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDa"), TeldeRex.ML.Valor("TabEQUIPESSingular")), exc)
 
-            If Not accessLocal AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -3594,7 +3594,7 @@ Public Class DBEquipe
             If bNovo AndAlso oException IsNot Nothing Then obj._CodEquipe = Nothing
             ' Only a connection taken by this method is released. A caller's connection stays
             ' open.
-            If Not accessLocal Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(oConn)
             End If
         End Try
@@ -3614,26 +3614,26 @@ Public Class DBEquipe
     Public Shared Sub Remove(ByRef obj As BOEquipe, _
                             Optional ByVal Trans As Object = Nothing)
 
-        Dim accessLocal As Boolean
+        Dim bExternalTrans As Boolean
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sql As System.Text.StringBuilder
         Dim oException As ApplicationException = Nothing
 
         If Trans Is Nothing Then
-            accessLocal = False
+            bExternalTrans = False
             Try
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch eConn As Exception
                 Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabEQUIPESSingular")), eConn)
             End Try
         Else
-            accessLocal = True
+            bExternalTrans = True
             oConn = Trans.Connection
         End If
 
         Try
 
-            If Not accessLocal Then
+            If Not bExternalTrans Then
                 Trans = oConn.BeginTransaction
             End If
 
@@ -3674,7 +3674,7 @@ Public Class DBEquipe
                 End With
             End Using
 
-            If Not accessLocal Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -3692,7 +3692,7 @@ Public Class DBEquipe
 
             ' Unlike Salva, errors here are stored and thrown only after the connection has been
             ' released below.
-            If Not accessLocal AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -3701,7 +3701,7 @@ Public Class DBEquipe
         Catch eGen As Exception
             oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabEQUIPESSingular")), eGen)
 
-            If Not accessLocal AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -3709,7 +3709,7 @@ Public Class DBEquipe
 
         End Try
 
-        If Not accessLocal Then
+        If Not bExternalTrans Then
             DBControl.ReleaseDBConnection(oConn)
         End If
 
@@ -3727,24 +3727,24 @@ Public Class DBEquipe
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sql As System.Text.StringBuilder
         Dim oException As ApplicationException = Nothing
-        Dim bAccessLocal As Boolean
+        Dim bExternalTrans As Boolean
         Dim bRet As Boolean = False
 
         If Trans Is Nothing Then
-            bAccessLocal = False
+            bExternalTrans = False
             Try
                 oConn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch eConn As Exception
                 Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabEQUIPESSingular")), eConn)
             End Try
         Else
-            bAccessLocal = True
+            bExternalTrans = True
             oConn = Trans.Connection
         End If
 
         Try
 
-            If Not bAccessLocal Then
+            If Not bExternalTrans Then
                 Trans = oConn.BeginTransaction
             End If
 
@@ -3766,7 +3766,7 @@ Public Class DBEquipe
                     If .ExecuteNonQuery = 0 Then
                         oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WDadoAlteradoM"), TeldeRex.ML.Valor("TabEQUIPESSingular")))
 
-                        If Not bAccessLocal Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -3780,7 +3780,7 @@ Public Class DBEquipe
                 End With
             End Using
 
-            If Not bAccessLocal Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -3793,7 +3793,7 @@ Public Class DBEquipe
                 oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabEQUIPESSingular")), eSqlI)
             End If
 
-            If Not bAccessLocal AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -3803,7 +3803,7 @@ Public Class DBEquipe
         Catch exc As Exception
             oException = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabEQUIPESSingular")), exc)
 
-            If Not bAccessLocal AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -3811,7 +3811,7 @@ Public Class DBEquipe
 
             Throw oException
         Finally
-            If Not bAccessLocal Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(oConn)
             End If
         End Try
@@ -4135,7 +4135,7 @@ Public Class DBEquipe
     ''' </summary>
     Public Shared Function VerificaEquipePossuiMedico(ByVal CodEquipe As Integer, Optional Trans As Object = Nothing) As Boolean
 
-        Dim accessLocal As Boolean = Not Trans Is Nothing
+        Dim bExternalTrans As Boolean = Not Trans Is Nothing
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sql As System.Text.StringBuilder
         Dim oException As ApplicationException = Nothing
@@ -4234,7 +4234,7 @@ Public Class DBEquipe
     ''' </summary>
     Public Shared Function VerificaEquipeSemMedico(Funcao As Integer?, Optional Trans As Object = Nothing) As List(Of Integer)
 
-        Dim accessLocal As Boolean = Not Trans Is Nothing
+        Dim bExternalTrans As Boolean = Not Trans Is Nothing
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sql As System.Text.StringBuilder
         Dim oException As ApplicationException = Nothing

@@ -318,29 +318,29 @@ Public Class DBLogIntegracaoGTLoc
     ''' Salva os dados do Log de Integração GTLoc.
     ''' </summary>
     Public Shared Sub Salva(ByRef obj As BOLogIntegracaoGTLoc, Optional ByVal Trans As Object = Nothing)
-        ' As used here, bAutoCommit True means the caller supplied Trans. In that case this method
+        ' bExternalTrans True means the caller supplied Trans. In that case this method
         ' neither commits, rolls back nor releases the connection. When it is False, the method
         ' opens and owns its own transaction.
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim oErr As ApplicationException = Nothing
         Dim blnInsert As Boolean
-        Dim bAutoCommit As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            bAutoCommit = False
+            bExternalTrans = False
             Try
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), "Log de Integração"), ex)
             End Try
         Else
-            bAutoCommit = True
+            bExternalTrans = True
             oConn = Trans.Connection
         End If
 
         Try
-            If Not bAutoCommit Then
+            If Not bExternalTrans Then
                 ' The write and the identity read run in one transaction, so a failure in either
                 ' leaves no row behind.
                 Trans = oConn.BeginTransaction
@@ -543,7 +543,7 @@ Public Class DBLogIntegracaoGTLoc
                     ' end of the method. A caller transaction is left for the caller to roll back.
                     If .ExecuteNonQuery = 0 Then
                         oErr = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), "Log de Integração"))
-                        If Not bAutoCommit Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -571,7 +571,7 @@ Public Class DBLogIntegracaoGTLoc
                 End If
             End Using
 
-            If Not bAutoCommit Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -586,7 +586,7 @@ Public Class DBLogIntegracaoGTLoc
             End If
             ' An owned transaction is rolled back before throwing. Finally still releases the
             ' connection.
-            If Not bAutoCommit AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -594,7 +594,7 @@ Public Class DBLogIntegracaoGTLoc
             Throw oErr
         Catch ex As Exception
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), "Log de Integração"), ex)
-            If Not bAutoCommit AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -602,7 +602,7 @@ Public Class DBLogIntegracaoGTLoc
             Throw oErr
         Finally
             If blnInsert AndAlso oErr IsNot Nothing Then obj._CodLogIntegracao = Nothing
-            If Not bAutoCommit Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(oConn)
             End If
         End Try
@@ -626,24 +626,24 @@ Public Class DBLogIntegracaoGTLoc
         Dim oCmd As SqlClient.SqlCommand
         Dim sb As StringBuilder
         Dim oErr As ApplicationException = Nothing
-        Dim bAutoCommit As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            bAutoCommit = False
+            bExternalTrans = False
             Try
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), "Log de Integração"), ex)
             End Try
         Else
-            bAutoCommit = True
+            bExternalTrans = True
             oConn = Trans.Connection
         End If
 
         Try
             ' With its own transaction, the delete is committed only after it succeeds and is
             ' rolled back on any error.
-            If Not bAutoCommit Then
+            If Not bExternalTrans Then
                 Trans = oConn.BeginTransaction
             End If
 
@@ -668,7 +668,7 @@ Public Class DBLogIntegracaoGTLoc
                 End If
             End Try
 
-            If Not bAutoCommit Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -681,14 +681,14 @@ Public Class DBLogIntegracaoGTLoc
             Else
                 oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), "Log de Integração"), ex)
             End If
-            If Not bAutoCommit AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), "Log de Integração"), ex)
-            If Not bAutoCommit AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -696,7 +696,7 @@ Public Class DBLogIntegracaoGTLoc
         End Try
 
         ' Errors are held until the connection has been released, then thrown.
-        If Not bAutoCommit Then
+        If Not bExternalTrans Then
             DBControl.ReleaseDBConnection(oConn)
         End If
 

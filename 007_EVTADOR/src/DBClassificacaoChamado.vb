@@ -747,20 +747,20 @@ Public Class DBClassificacaoChamado
 	''' <remarks></remarks>
 	Public Shared Sub Salva(ByRef obj As BOClassificacaoChamado, Optional ByVal Trans As Object = Nothing)
 
-		' bCommit is True when the caller passed a transaction. Then this method neither commits,
+		' bExternalTrans is True when the caller passed a transaction. Then this method neither commits,
 		' rolls back nor releases the connection; the caller owns all three.
-		Dim cn As SqlConnection = Nothing, sql As StringBuilder, excp As ApplicationException = Nothing, bCommit As Boolean
+		Dim cn As SqlConnection = Nothing, sql As StringBuilder, excp As ApplicationException = Nothing, bExternalTrans As Boolean
 		If Trans Is Nothing Then
-			bCommit = False
+			bExternalTrans = False
 			Try : cn = GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception : Throw New ApplicationException(String.Format(Valor("WErroDeConexaoBD"), Valor("TabCLASSIFICACOES_CHAMADOSSingular")), ex)
 			End Try
 		Else
-			bCommit = True
+			bExternalTrans = True
 			cn = Trans.Connection
 		End If
 		Try
-			If Not bCommit Then Trans = cn.BeginTransaction
+			If Not bExternalTrans Then Trans = cn.BeginTransaction
 			Using oCmd As New SqlCommand
 				oCmd.Connection = cn
 				oCmd.Transaction = CType(Trans, SqlTransaction)
@@ -819,7 +819,7 @@ Public Class DBClassificacaoChamado
 				' as data changed elsewhere.
 				If oCmd.ExecuteNonQuery = 0 Then
 					excp = New ApplicationException(String.Format(Valor("WDadoAlteradoM"), Valor("TabCLASSIFICACOES_CHAMADOSSingular")))
-					If Not bCommit Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+					If Not bExternalTrans Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
 					' Leaving the Try with GoTo still runs Finally, so the connection is released
 					' before the exception is thrown at Final.
 					GoTo Final
@@ -832,7 +832,7 @@ Public Class DBClassificacaoChamado
 					obj._CodClassChamado = CInt(oCmd.ExecuteScalar)
 				End If
 			End Using
-			If Not bCommit Then Trans.Commit() : Trans.Dispose() : Trans = Nothing
+			If Not bExternalTrans Then Trans.Commit() : Trans.Dispose() : Trans = Nothing
 		Catch ex As SqlException
 			' 2601 and 2627 are SQL Server duplicate-key errors. They are reported as a repeated
 			' call and classification pair.
@@ -841,15 +841,15 @@ Public Class DBClassificacaoChamado
 			Else
 				excp = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabCLASSIFICACOES_CHAMADOSSingular")), ex)
 			End If
-			If Not bCommit AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+			If Not bExternalTrans AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
 			' Throwing here still runs Finally, which releases a connection this method opened.
 			Throw excp
 		Catch ex As Exception
 			excp = New ApplicationException(String.Format(Valor("WErroDuranteGravacaoDo"), Valor("TabCLASSIFICACOES_CHAMADOSSingular")), ex)
-			If Not bCommit AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+			If Not bExternalTrans AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
 			Throw excp
 		Finally
-			If Not bCommit Then
+			If Not bExternalTrans Then
 				ReleaseDBConnection(cn)
 			End If
 		End Try
@@ -866,18 +866,18 @@ Final:
 
 		' Deletes by COD_CLASS_CHAMADO. An object without a key throws on .Value and is reported
 		' as a removal error.
-		Dim cn As SqlConnection = Nothing, sql As StringBuilder, excp As ApplicationException = Nothing, bCommit As Boolean
+		Dim cn As SqlConnection = Nothing, sql As StringBuilder, excp As ApplicationException = Nothing, bExternalTrans As Boolean
 		If Trans Is Nothing Then
-			bCommit = False
+			bExternalTrans = False
 			Try : cn = GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception : Throw New ApplicationException(String.Format(Valor("WErroDeConexaoBD"), Valor("TabCLASSIFICACOES_CHAMADOSSingular")), ex)
 			End Try
 		Else
-			bCommit = True
+			bExternalTrans = True
 			cn = Trans.Connection
 		End If
 		Try
-			If Not bCommit Then Trans = cn.BeginTransaction
+			If Not bExternalTrans Then Trans = cn.BeginTransaction
 			Using oCmd As New SqlCommand
 				oCmd.Connection = cn
 				oCmd.Transaction = CType(Trans, SqlTransaction)
@@ -890,7 +890,7 @@ Final:
 				' gives no error.
 				oCmd.ExecuteNonQuery()
 			End Using
-			If Not bCommit Then Trans.Commit() : Trans.Dispose() : Trans = Nothing
+			If Not bExternalTrans Then Trans.Commit() : Trans.Dispose() : Trans = Nothing
 		Catch ex As SqlException
 			' 547 is the SQL Server constraint-conflict error. It is reported as a dependency that
 			' blocks the removal.
@@ -899,12 +899,12 @@ Final:
 			Else
 				excp = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCLASSIFICACOES_CHAMADOSSingular")), ex)
 			End If
-			If Not bCommit AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+			If Not bExternalTrans AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
 		Catch ex As Exception
 			excp = New ApplicationException(String.Format(Valor("WErroDuranteRemocaoDo"), Valor("TabCLASSIFICACOES_CHAMADOSSingular")), ex)
-			If Not bCommit AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
+			If Not bExternalTrans AndAlso Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
 		End Try
-		If Not bCommit Then
+		If Not bExternalTrans Then
 			ReleaseDBConnection(cn)
 		End If
 		If Not excp Is Nothing Then Throw excp

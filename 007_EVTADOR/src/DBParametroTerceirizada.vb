@@ -692,13 +692,13 @@ Public Class DBParametroTerceirizada
 		Dim sbSQL As Text.StringBuilder
 		Dim ex As ApplicationException = Nothing
 		Dim bIsInsert As Boolean
-		Dim bCommit As Boolean
+		Dim bExternalTrans As Boolean
 
-		' bCommit is True when the caller passed a transaction. The caller then owns the commit,
+		' bExternalTrans is True when the caller passed a transaction. The caller then owns the commit,
 		' rollback and connection. When it is False, this method opens, commits and releases them
 		' itself.
 		If Trans Is Nothing Then
-			bCommit = False
+			bExternalTrans = False
 			Try
 				oConn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch exSQL As Exception
@@ -707,13 +707,13 @@ Public Class DBParametroTerceirizada
 		Else
 			' The caller's transaction is used as given. This method never commits or rolls it
 			' back.
-			bCommit = True
+			bExternalTrans = True
 			oConn = Trans.Connection
 		End If
 		'2601 - Violação de índice
 		'2627 - Violação de chave única
 		Try
-			If Not bCommit Then
+			If Not bExternalTrans Then
 				' Inserts and updates run inside a transaction owned by this call, unless the
 				' caller supplied one.
 				Trans = oConn.BeginTransaction
@@ -853,7 +853,7 @@ Public Class DBParametroTerceirizada
 						ex = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabPARAMETROS_TERCEIRIZADASSingular")))
 						' With a caller's transaction nothing is rolled back here. The caller
 						' decides what to do with the rest of its work.
-						If Not bCommit Then
+						If Not bExternalTrans Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -878,7 +878,7 @@ Public Class DBParametroTerceirizada
 				obj._Tstamp = CInt(oCmd.ExecuteScalar())
 			End Using
 
-			If Not bCommit Then
+			If Not bExternalTrans Then
 				' The commit comes after the identity read, so the new COD_PT and the insert
 				' succeed or fail together.
 				Trans.Commit()
@@ -895,7 +895,7 @@ Public Class DBParametroTerceirizada
 				' Erro durante a gravação do registro
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROS_TERCEIRIZADASSingular")), exSQL)
 			End If
-			If Not bCommit AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -904,7 +904,7 @@ Public Class DBParametroTerceirizada
 		Catch exSQL As Exception
 			' Erro durante a gravação do(a) ParametroTerceirizada
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPARAMETROS_TERCEIRIZADASSingular")), exSQL)
-			If Not bCommit AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -914,7 +914,7 @@ Public Class DBParametroTerceirizada
 			If bIsInsert AndAlso ex IsNot Nothing Then obj._CodPT = Nothing
 			' This runs on every exit, including the rethrows above. Only a connection this method
 			' opened is released.
-			If Not bCommit Then
+			If Not bExternalTrans Then
 				DBControl.ReleaseDBConnection(oConn)
 			End If
 		End Try
@@ -937,22 +937,22 @@ Public Class DBParametroTerceirizada
 		Dim oConn As SqlClient.SqlConnection = Nothing
 		Dim sbSQL As Text.StringBuilder
 		Dim ex As ApplicationException = Nothing
-		Dim bCommit As Boolean
+		Dim bExternalTrans As Boolean
 
 		If Trans Is Nothing Then
-			bCommit = False
+			bExternalTrans = False
 			Try
 				oConn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch exSQL As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPARAMETROS_TERCEIRIZADASSingular")), exSQL)
 			End Try
 		Else
-			bCommit = True
+			bExternalTrans = True
 			oConn = Trans.Connection
 		End If
 
 		Try
-			If Not bCommit Then
+			If Not bExternalTrans Then
 				Trans = oConn.BeginTransaction
 			End If
 			Using oCmd As New SqlClient.SqlCommand
@@ -973,7 +973,7 @@ Public Class DBParametroTerceirizada
 				End With
 			End Using
 
-			If Not bCommit Then
+			If Not bExternalTrans Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -988,7 +988,7 @@ Public Class DBParametroTerceirizada
 				' Erro durante a remoção do registro.
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROS_TERCEIRIZADASSingular")), exSQL)
 			End If
-			If Not bCommit AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -997,13 +997,13 @@ Public Class DBParametroTerceirizada
 		Catch exSQL As Exception
 			' Erro durante a remoção do registro.
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPARAMETROS_TERCEIRIZADASSingular")), exSQL)
-			If Not bCommit AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		End Try
-		If Not bCommit Then
+		If Not bExternalTrans Then
 			DBControl.ReleaseDBConnection(oConn)
 		End If
 		If ex IsNot Nothing Then

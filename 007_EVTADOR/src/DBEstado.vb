@@ -768,12 +768,12 @@ Public Class DBEstado
     Public Shared Sub Salva(ByRef obj As BOEstado, Optional ByVal Trans As Object = Nothing)
         Dim ocn As SqlClient.SqlConnection = Nothing
         Dim sSql As System.Text.StringBuilder
-        Dim bDoCommit, bFirstIns As Boolean
+        Dim bExternalTrans, bFirstIns As Boolean
         Dim bErrorSalva As ApplicationException = Nothing
 
         ' Cria uma transação
         If Trans Is Nothing Then
-            bDoCommit = False
+            bExternalTrans = False
 
             Try
                 ocn = DBControl.GetDBConnection(obj.CurrentDB)
@@ -781,15 +781,15 @@ Public Class DBEstado
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabESTADOSSingular")), excdb)
             End Try
         Else
-            ' bDoCommit is True when the caller passed a transaction. Then this method never
+            ' bExternalTrans is True when the caller passed a transaction. Then this method never
             ' commits, rolls back or releases the connection; all three stay with the caller,
             ' including after a failure.
-            bDoCommit = True
+            bExternalTrans = True
             ocn = Trans.Connection
         End If
 
         Try
-            If Not bDoCommit Then
+            If Not bExternalTrans Then
                 ' With its own transaction, the ESTADOS change and its history mirror commit or
                 ' roll back together.
                 Trans = ocn.BeginTransaction()
@@ -855,7 +855,7 @@ Public Class DBEstado
                         bErrorSalva = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabESTADOSSingular")))
 
                         ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
-                        If Not bDoCommit Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -917,7 +917,7 @@ Public Class DBEstado
                         bErrorSalva = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabESTADOSSingular")))
 
                         ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
-                        If Not bDoCommit Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -932,7 +932,7 @@ Public Class DBEstado
                 oCmd.Parameters.AddWithValue("@COD_ESTADO", obj._CodEstado.Value)
                 obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
-            If Not bDoCommit Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -953,7 +953,7 @@ Public Class DBEstado
             End If
 
             ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
-            If Not bDoCommit AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -966,7 +966,7 @@ Public Class DBEstado
             bErrorSalva = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabESTADOSSingular")), exc0)
 
             ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
-            If Not bDoCommit AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -975,7 +975,7 @@ Public Class DBEstado
             Throw bErrorSalva
         Finally
             If bFirstIns AndAlso bErrorSalva IsNot Nothing Then obj._CodEstado = Nothing : obj._Tstamp = Nothing
-            If Not bDoCommit Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(ocn)
             End If
         End Try
@@ -996,12 +996,12 @@ Public Class DBEstado
     Public Shared Sub Remove(ByRef obj As BOEstado, Optional ByVal Trans As Object = Nothing)
         Dim ocn As SqlClient.SqlConnection = Nothing
         Dim sSql As System.Text.StringBuilder
-        Dim bDoCommit As Boolean
+        Dim bExternalTrans As Boolean
         Dim bErrorRemove As ApplicationException = Nothing
 
         ' Cria uma transação
         If Trans Is Nothing Then
-            bDoCommit = False
+            bExternalTrans = False
 
             Try
                 ocn = DBControl.GetDBConnection(obj.CurrentDB)
@@ -1011,12 +1011,12 @@ Public Class DBEstado
         Else
             ' As in Salva, True means the caller owns the transaction, and commit, rollback and
             ' connection release are left to it.
-            bDoCommit = True
+            bExternalTrans = True
             ocn = Trans.Connection
         End If
 
         Try
-            If Not bDoCommit Then
+            If Not bExternalTrans Then
                 Trans = ocn.BeginTransaction()
             End If
 
@@ -1060,7 +1060,7 @@ Public Class DBEstado
 
             End Using
 
-            If Not bDoCommit Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1075,7 +1075,7 @@ Public Class DBEstado
             End If
 
             ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
-            If Not bDoCommit AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1084,7 +1084,7 @@ Public Class DBEstado
             bErrorRemove = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabESTADOSSingular")), exc0)
 
             ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
-            If Not bDoCommit AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1093,7 +1093,7 @@ Public Class DBEstado
 
         ' The connection is released before the stored error is thrown, so it is freed on failure
         ' too.
-        If Not bDoCommit Then
+        If Not bExternalTrans Then
             DBControl.ReleaseDBConnection(ocn)
         End If
 

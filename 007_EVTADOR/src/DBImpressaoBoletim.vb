@@ -988,15 +988,15 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
     ' Inserts or updates obj and, after an identity insert, writes the new key back into it.
     Dim cm As SqlCommand
     Dim sb As System.Text.StringBuilder
-    ' bMustCommit is True when the caller passed a transaction. In that case this method never
+    ' bExternalTrans is True when the caller passed a transaction. In that case this method never
     ' commits, rolls back or releases the connection; those steps stay with the caller. When it is
     ' False, the method opens its own connection and transaction and ends both.
-    Dim bMustCommit, bDoInsert As Boolean
+    Dim bExternalTrans, bDoInsert As Boolean
     Dim oExcept As ApplicationException = Nothing
 
     ' Verificar se já temos transação
     If Trans Is Nothing Then
-      bMustCommit = False
+      bExternalTrans = False
       Try
         ' Nao? ok, abrir conexao
         cn = DBControl.GetDBConnection(obj.CurrentDB)
@@ -1005,13 +1005,13 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
       End Try
     Else
       ' sim, nao precisamos fazer nada
-      bMustCommit = True
+      bExternalTrans = True
       cn = Trans.Connection
     End If
 
     Try
       ' vai gravar o BO.. comecar transacao
-      If Not bMustCommit Then
+      If Not bExternalTrans Then
         ' The INSERT and the identity read run in this one transaction, so a failure in either
         ' rolls back both.
         Trans = cn.BeginTransaction()
@@ -1246,7 +1246,7 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
             ' a transaction begun here is rolled back. A caller's transaction is left open for the
             ' caller to undo. Exit Try leaves the inner block, so the Finally still disposes cm.
             oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WDadoAlteradoM"), TeldeRex.ML.Valor("TabIMPRESSOES_BOLETINSSingular")))
-            If Not bMustCommit Then
+            If Not bExternalTrans Then
               Trans.Rollback()
               Trans.Dispose()
               Trans = Nothing
@@ -1287,7 +1287,7 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
         Exit Try
       End If
 
-      If Not bMustCommit Then
+      If Not bExternalTrans Then
         Trans.Commit()
         Trans.Dispose()
         Trans = Nothing
@@ -1300,7 +1300,7 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
       Else
         oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabIMPRESSOES_BOLETINSSingular")), e)
       End If
-      If Not bMustCommit AndAlso Trans IsNot Nothing Then
+      If Not bExternalTrans AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -1310,7 +1310,7 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
       Throw oExcept
     Catch e As Exception
       oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabIMPRESSOES_BOLETINSSingular")), e)
-      If Not bMustCommit AndAlso Trans IsNot Nothing Then
+      If Not bExternalTrans AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -1318,7 +1318,7 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
       Throw oExcept
     Finally
       If bDoInsert AndAlso Not obj.SaveAs AndAlso oExcept IsNot Nothing Then obj._CodImpressaoBoletim = Nothing : obj._Tstamp = Nothing
-      If Not bMustCommit Then
+      If Not bExternalTrans Then
         ' Runs on every path, including the throws in both Catch blocks.
         DBControl.ReleaseDBConnection(cn)
       End If
@@ -1337,12 +1337,12 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
     ' Deletes obj's row by key only. Unlike Salva, no stamp is checked.
     Dim cm As SqlCommand
     Dim sb As System.Text.StringBuilder
-    Dim bMustCommit As Boolean
+    Dim bExternalTrans As Boolean
     Dim oExcept As ApplicationException = Nothing
 
     ' Verificar se já temos transação
     If Trans Is Nothing Then
-      bMustCommit = False
+      bExternalTrans = False
       Try
         ' Nao? ok, abrir conexao
         cn = DBControl.GetDBConnection(obj.CurrentDB)
@@ -1351,13 +1351,13 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
       End Try
     Else
       ' sim, nao precisamos fazer nada
-      bMustCommit = True
+      bExternalTrans = True
       cn = Trans.Connection
     End If
 
     Try
       ' vai remover o BO.. comecar transacao
-      If Not bMustCommit Then
+      If Not bExternalTrans Then
         ' A transaction begun here is committed right after the DELETE. With a caller's
         ' transaction, the caller decides.
         Trans = cn.BeginTransaction()
@@ -1394,7 +1394,7 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
         End If
       End Try
 
-      If Not bMustCommit Then
+      If Not bExternalTrans Then
         Trans.Commit()
         Trans.Dispose()
         Trans = Nothing
@@ -1407,14 +1407,14 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
       Else
         oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabIMPRESSOES_BOLETINSSingular")), e)
       End If
-      If Not bMustCommit AndAlso Trans IsNot Nothing Then
+      If Not bExternalTrans AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch e As Exception
       oExcept = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabIMPRESSOES_BOLETINSSingular")), e)
-      If Not bMustCommit AndAlso Trans IsNot Nothing Then
+      If Not bExternalTrans AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -1422,7 +1422,7 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
     End Try
 
     ' Libera a conexão com o Banco de Dados
-    If Not bMustCommit Then
+    If Not bExternalTrans Then
       DBControl.ReleaseDBConnection(cn)
     End If
 

@@ -656,12 +656,12 @@ Public Class DBIntegranteHistorico
 		Dim oConn As SqlConnection = Nothing
 		Dim sql As System.Text.StringBuilder 'Utilizado para guardar o comando SQL
 		Dim objException As ApplicationException = Nothing
-		Dim bConnFromPool As Boolean
+		Dim bExternalTrans As Boolean
 
-        ' bConnFromPool is True only when the caller supplied the transaction. In that case this
+        ' bExternalTrans is True only when the caller supplied the transaction. In that case this
         ' method never commits, rolls back or releases the connection.
         If Trans Is Nothing Then
-            bConnFromPool = False
+            bExternalTrans = False
             Try
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
@@ -670,13 +670,13 @@ Public Class DBIntegranteHistorico
                     ex)
             End Try
         Else
-            bConnFromPool = True
+            bExternalTrans = True
             oConn = Trans.Connection
         End If
 
         Try
 
-            If bConnFromPool = False Then
+            If bExternalTrans = False Then
                 ' Without a caller's transaction a local one is opened. The write and the key
                 ' read-back then commit or roll back together.
                 Trans = oConn.BeginTransaction
@@ -782,7 +782,7 @@ Public Class DBIntegranteHistorico
                     If .ExecuteNonQuery() = 0 Then
                         objException = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), _
                             ML.Valor("TabINTEGRANTES_HISTORICOSingular")))
-                        If Not bConnFromPool Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -809,7 +809,7 @@ Public Class DBIntegranteHistorico
                 End If
             End Using
 
-            If bConnFromPool = False Then
+            If bExternalTrans = False Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -830,7 +830,7 @@ Public Class DBIntegranteHistorico
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                     ML.Valor("TabINTEGRANTES_HISTORICOSingular")), SqlEx)
             End If
-            If bConnFromPool = False AndAlso Trans IsNot Nothing Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -842,7 +842,7 @@ Public Class DBIntegranteHistorico
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                 ML.Valor("TabINTEGRANTES_HISTORICOSingular")), ex)
 
-            If bConnFromPool = False AndAlso Trans IsNot Nothing Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -850,7 +850,7 @@ Public Class DBIntegranteHistorico
             Throw objException
         Finally
             If bIsInsert AndAlso Not obj.SaveAs AndAlso objException IsNot Nothing Then obj._CodIH = Nothing : obj._Tstamp = Nothing
-            If Not bConnFromPool Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(oConn)
             End If
         End Try
@@ -870,10 +870,10 @@ Public Class DBIntegranteHistorico
 		Dim oConn As SqlConnection = Nothing
 		Dim sql As System.Text.StringBuilder 'Utilizado para guardar o comando SQL
 		Dim objException As ApplicationException = Nothing
-		Dim bConnFromPool As Boolean
+		Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            bConnFromPool = False
+            bExternalTrans = False
             Try
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
@@ -882,12 +882,12 @@ Public Class DBIntegranteHistorico
                     ex)
             End Try
         Else
-            bConnFromPool = True
+            bExternalTrans = True
             oConn = Trans.Connection
         End If
 
         Try
-            If bConnFromPool = False Then
+            If bExternalTrans = False Then
                 Trans = oConn.BeginTransaction
             End If
 
@@ -907,7 +907,7 @@ Public Class DBIntegranteHistorico
                     .ExecuteNonQuery()
                 End With
             End Using
-            If bConnFromPool = False Then
+            If bExternalTrans = False Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -924,7 +924,7 @@ Public Class DBIntegranteHistorico
                     ML.Valor("TabINTEGRANTES_HISTORICOSingular")), SqlEx)
             End If
 
-            If Not bConnFromPool AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -934,7 +934,7 @@ Public Class DBIntegranteHistorico
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                 ML.Valor("TabINTEGRANTES_HISTORICOSingular")), ex)
 
-            If Not bConnFromPool AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -942,7 +942,7 @@ Public Class DBIntegranteHistorico
 
         End Try
 
-        If Not bConnFromPool Then
+        If Not bExternalTrans Then
             DBControl.ReleaseDBConnection(oConn)
         End If
 

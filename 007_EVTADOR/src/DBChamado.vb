@@ -1697,28 +1697,28 @@ Public Class DBChamado
         Dim Conn As SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim Excecao As ApplicationException = Nothing
-        Dim bNewCon As Boolean
+        Dim bExternalTrans As Boolean
         Dim bInsert As Boolean
 
         If Trans Is Nothing Then
-            bNewCon = False
+            bExternalTrans = False
             Try
                 Conn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As System.Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHAMADOSSingular")), ex)
             End Try
         Else
-            ' bNewCon is True when the caller passed a transaction. The method then uses that
+            ' bExternalTrans is True when the caller passed a transaction. The method then uses that
             ' transaction's connection and never begins, commits, rolls back or releases anything.
             ' When False, the method owns both the connection and a transaction it starts itself.
-            bNewCon = True
+            bExternalTrans = True
             Conn = Trans.Connection
         End If
 
         Try
             ' An owned save always runs in its own transaction, so the INSERT and the identity
             ' read commit together or not at all.
-            If Not bNewCon Then Trans = Conn.BeginTransaction
+            If Not bExternalTrans Then Trans = Conn.BeginTransaction
 
             Using oCmd As New SqlCommand
                 oCmd.Connection = Conn
@@ -2079,7 +2079,7 @@ Public Class DBChamado
                         Excecao = New ApplicationException( _
                             String.Format(ML.Valor("WDadoAlteradoM"), _
                                 ML.Valor("TabCHAMADOSSingular")))
-                        If Not bNewCon Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -2106,7 +2106,7 @@ Public Class DBChamado
                 End If
             End Using
 
-            If Not bNewCon Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2127,7 +2127,7 @@ Public Class DBChamado
                                     ML.Valor("TabCHAMADOSSingular")), ex)
             End If
 
-            If Not bNewCon AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2139,7 +2139,7 @@ Public Class DBChamado
                 String.Format(ML.Valor("WErroDuranteGravacaoDo"),
                                 ML.Valor("TabCHAMADOSSingular")), ex)
 
-            If Not bNewCon AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2148,7 +2148,7 @@ Public Class DBChamado
         Finally
             ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
             If bInsert AndAlso Excecao IsNot Nothing Then obj._CodChamado = Nothing : obj._Tstamp = Nothing
-            If Not bNewCon Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(Conn)
             End If
         End Try
@@ -2179,22 +2179,22 @@ Public Class DBChamado
         Dim Conn As SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim Excecao As ApplicationException = Nothing
-        Dim bNewCon As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            bNewCon = False
+            bExternalTrans = False
             Try
                 Conn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As System.Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHAMADOSSingular")), ex)
             End Try
         Else
-            bNewCon = True
+            bExternalTrans = True
             Conn = Trans.Connection
         End If
 
         Try
-            If Not bNewCon Then Trans = Conn.BeginTransaction
+            If Not bExternalTrans Then Trans = Conn.BeginTransaction
 
             Using oCmd As New SqlCommand
                 oCmd.Connection = Conn
@@ -2214,7 +2214,7 @@ Public Class DBChamado
                 End With
             End Using
 
-            If Not bNewCon Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2233,7 +2233,7 @@ Public Class DBChamado
                         ML.Valor("TabCHAMADOSSingular")), ex)
             End If
 
-            If Not bNewCon AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2243,7 +2243,7 @@ Public Class DBChamado
                 String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                     ML.Valor("TabCHAMADOSSingular")), ex)
 
-            If Not bNewCon AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2252,7 +2252,7 @@ Public Class DBChamado
 
         ' The release comes before the rethrow, which is why the error is held in Excecao rather
         ' than thrown from the catch.
-        If Not bNewCon Then
+        If Not bExternalTrans Then
             DBControl.ReleaseDBConnection(Conn)
         End If
 
@@ -2666,10 +2666,10 @@ Public Class DBChamado
         Dim sb As StringBuilder
         Dim Excecao As ApplicationException = Nothing
         Dim bRetorno As Boolean = False
-        Dim bNewCon As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            bNewCon = False
+            bExternalTrans = False
             Try
                 ' Always runs against Producao.
                 Conn = DBControl.GetDBConnection(eDatabases.Producao)
@@ -2677,13 +2677,13 @@ Public Class DBChamado
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHAMADOSSingular")), ex)
             End Try
         Else
-            bNewCon = True
+            bExternalTrans = True
             Conn = Trans.Connection
         End If
 
         Try
 
-            If Not bNewCon Then Trans = Conn.BeginTransaction
+            If Not bExternalTrans Then Trans = Conn.BeginTransaction
 
             Using oCmd As New SqlCommand
                 oCmd.Connection = Conn
@@ -2708,7 +2708,7 @@ Public Class DBChamado
                         Excecao = New ApplicationException( _
                             String.Format(ML.Valor("WDadoAlteradoM"), _
                                 ML.Valor("TabCHAMADOSSingular")))
-                        If Not bNewCon Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -2721,7 +2721,7 @@ Public Class DBChamado
                 End With
             End Using
 
-            If Not bNewCon Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2739,7 +2739,7 @@ Public Class DBChamado
                         ML.Valor("TabCHAMADOSSingular")), ex)
             End If
 
-            If Not bNewCon AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2751,7 +2751,7 @@ Public Class DBChamado
                 String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                     ML.Valor("TabCHAMADOSSingular")), ex)
 
-            If Not bNewCon AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2759,7 +2759,7 @@ Public Class DBChamado
 
             Throw Excecao
         Finally
-            If Not bNewCon Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(Conn)
             End If
         End Try

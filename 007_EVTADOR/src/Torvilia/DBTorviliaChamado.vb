@@ -184,28 +184,28 @@ Public Class DBTorviliaChamado
     'Método para gravar o objeto no banco de dados.
     Public Shared Sub Insere(ByRef obj As BOTorviliaChamado, Optional ByVal Trans As Object = Nothing)
         Dim cn As SqlClient.SqlConnection = Nothing
-        Dim bIndependente As Boolean = False
+        Dim bTransExterna As Boolean = False
         Dim AppException As ApplicationException = Nothing
         Dim sb As StringBuilder
         Dim sSql As String
 
         'Configuração da Transação.
         If Trans Is Nothing Then
-            ' bIndependente False means this method owns the transaction: it begins it, commits or
+            ' bTransExterna False means this method owns the transaction: it begins it, commits or
             ' rolls it back, and releases the connection. True leaves all three to the caller.
-            bIndependente = False
+            bTransExterna = False
             Try
                 cn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTORVILIA_CHAMADOSSingular")), ex)
             End Try
         Else
-            bIndependente = True
+            bTransExterna = True
             cn = Trans.Connection
         End If
 
         Try
-            If Not bIndependente Then
+            If Not bTransExterna Then
                 Trans = cn.BeginTransaction
             End If
             Using sqlCmd As New SqlCommand
@@ -232,7 +232,7 @@ Public Class DBTorviliaChamado
                     ' transaction is rolled back only when this method owns it.
                     If .ExecuteNonQuery = 0 Then
                         AppException = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabTORVILIA_CHAMADOSSingular")))
-                        If Not bIndependente Then
+                        If Not bTransExterna Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -245,7 +245,7 @@ Public Class DBTorviliaChamado
             End Using
 
             'Gravação OK
-            If Not bIndependente Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -262,7 +262,7 @@ Public Class DBTorviliaChamado
                 AppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_CHAMADOSSingular")), ex)
             End If
 
-            If Not bIndependente AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -271,7 +271,7 @@ Public Class DBTorviliaChamado
             Throw AppException
         Catch ex As Exception
             AppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTORVILIA_CHAMADOSSingular")), ex)
-            If Not bIndependente AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -280,7 +280,7 @@ Public Class DBTorviliaChamado
         Finally
             ' Only the owner releases the connection, so a caller's transaction keeps its
             ' connection open.
-            If Not bIndependente Then
+            If Not bTransExterna Then
                 'Fechando a conexão.
                 DBControl.ReleaseDBConnection(cn)
             End If
@@ -295,25 +295,25 @@ Public Class DBTorviliaChamado
     'Método para remover o objeto do banco de dados.
     Public Shared Sub Remove(ByRef obj As BOTorviliaChamado, Optional ByVal Trans As Object = Nothing)
         Dim cn As SqlClient.SqlConnection = Nothing
-        Dim bIndependente As Boolean = False
+        Dim bTransExterna As Boolean = False
         Dim AppException As ApplicationException = Nothing
         Dim sb As StringBuilder
 
         'Configuração da Transação.
         If Trans Is Nothing Then
-            bIndependente = False
+            bTransExterna = False
             Try
                 cn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTORVILIA_CHAMADOSSingular")), ex)
             End Try
         Else
-            bIndependente = True
+            bTransExterna = True
             cn = Trans.Connection
         End If
 
         Try
-            If Not bIndependente Then
+            If Not bTransExterna Then
                 Trans = cn.BeginTransaction
             End If
             Using sqlCmd As New SqlCommand
@@ -334,7 +334,7 @@ Public Class DBTorviliaChamado
             End Using
 
             'Remoção OK
-            If Not bIndependente Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -348,14 +348,14 @@ Public Class DBTorviliaChamado
             Else
                 AppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTORVILIA_CHAMADOSSingular")), ex)
             End If
-            If Not bIndependente AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             AppException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabTORVILIA_CHAMADOSSingular")), ex)
-            If Not bIndependente AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -363,7 +363,7 @@ Public Class DBTorviliaChamado
         End Try
         ' Here the errors are stored rather than thrown in the Catch. They are thrown only after
         ' an owned connection is released.
-        If Not bIndependente Then
+        If Not bTransExterna Then
             'Fechando a conexão.
             DBControl.ReleaseDBConnection(cn)
         End If

@@ -464,20 +464,20 @@ Inherits Object
 		Dim oConn As SqlClient.SqlConnection = Nothing
 		Dim sSQL As System.Text.StringBuilder
 		Dim appEx As ApplicationException = Nothing
-		Dim bPrivate As Boolean
+		Dim bExternalTrans As Boolean
 		If Trans Is Nothing Then
-			bPrivate = False
+			bExternalTrans = False
 			Try
 				oConn = GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabEQUIPAMENTOS_EQUIPESSingular")), ex)
 			End Try
 		Else
-			bPrivate = True
+			bExternalTrans = True
 			oConn = Trans.Connection
 		End If
 		Try
-			If bPrivate = False Then
+			If bExternalTrans = False Then
 				Trans = oConn.BeginTransaction
 			End If
 			Using oCmd As New SqlClient.SqlCommand()
@@ -524,7 +524,7 @@ Inherits Object
 						appEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabEQUIPAMENTOS_EQUIPESSingular")))
 						' A caller's transaction is never rolled back here. The caller gets
 						' the exception and decides.
-						If bPrivate = False Then
+						If bExternalTrans = False Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -569,7 +569,7 @@ Inherits Object
 				' a concurrency conflict, and the main-table change is rolled back with it.
 				If oCmd.ExecuteNonQuery = 0 Then
 					appEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabEQUIPAMENTOS_EQUIPESSingular")))
-					If bPrivate = False Then
+					If bExternalTrans = False Then
 						Trans.Rollback()
 						Trans.Dispose()
 						Trans = Nothing
@@ -583,7 +583,7 @@ Inherits Object
 				oCmd.Parameters.AddWithValue("@COD_EQ_EQ", obj._CodEqEq.Value)
 				obj._Tstamp = CInt(oCmd.ExecuteScalar())
 			End Using
-			If bPrivate = False Then
+			If bExternalTrans = False Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -600,7 +600,7 @@ Sai:
 			Else
 				appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabEQUIPAMENTOS_EQUIPESSingular")), ex)
 			End If
-			If bPrivate = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -608,7 +608,7 @@ Sai:
 			Throw appEx
 		Catch ex As Exception
 			appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabEQUIPAMENTOS_EQUIPESSingular")), ex)
-			If bPrivate = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -616,7 +616,7 @@ Sai:
 			Throw appEx
 		Finally
 			If bInclusao AndAlso appEx IsNot Nothing Then obj._CodEqEq = Nothing
-			If bPrivate = False Then
+			If bExternalTrans = False Then
 				ReleaseDBConnection(oConn)
 			End If
 		End Try
@@ -634,20 +634,20 @@ Sai:
 		Dim oConn As SqlClient.SqlConnection = Nothing
 		Dim sSQL As System.Text.StringBuilder
 		Dim appEx As ApplicationException = Nothing
-		Dim bPrivate As Boolean
+		Dim bExternalTrans As Boolean
 		If Trans Is Nothing Then
-			bPrivate = False
+			bExternalTrans = False
 			Try
 				oConn = GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabEQUIPAMENTOS_EQUIPESSingular")), ex)
 			End Try
 		Else
-			bPrivate = True
+			bExternalTrans = True
 			oConn = Trans.Connection
 		End If
 		Try
-			If bPrivate = False Then
+			If bExternalTrans = False Then
 				Trans = oConn.BeginTransaction
 			End If
 			Using oCmd As New SqlClient.SqlCommand()
@@ -674,7 +674,7 @@ Sai:
 					.ExecuteNonQuery()
 				End With
 			End Using
-			If bPrivate = False Then
+			If bExternalTrans = False Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -687,20 +687,20 @@ Sai:
 			Else
 				appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPAMENTOS_EQUIPESSingular")), ex)
 			End If
-			If bPrivate = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			appEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabEQUIPAMENTOS_EQUIPESSingular")), ex)
-			If bPrivate = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		End Try
-		If bPrivate = False Then
+		If bExternalTrans = False Then
 			ReleaseDBConnection(oConn)
 		End If
 		If Not appEx Is Nothing Then

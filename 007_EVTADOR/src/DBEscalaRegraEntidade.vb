@@ -433,13 +433,13 @@ Public Class DBEscalaRegraEntidade
 
   ''' <summary>
   ''' Inserts when _CodEscalasEntidade is Nothing and updates otherwise. After an insert, obj holds
-  ''' the new key. bIsNovo is True when the caller's transaction is used.
+  ''' the new key. bExternalTrans is True when the caller's transaction is used.
   ''' </summary>
   Public Shared Sub Salva(ByRef obj As BOEscalaRegraEntidade, Optional ByVal Trans As Object = Nothing)
     Dim oCon As SqlConnection = Nothing
-    Dim bIsNovo As Boolean
+    Dim bExternalTrans As Boolean
     If Trans Is Nothing Then
-      bIsNovo = False
+      bExternalTrans = False
       Try
         oCon = DBControl.GetDBConnection(obj.CurrentDB)
       Catch ex As Exception
@@ -448,7 +448,7 @@ Public Class DBEscalaRegraEntidade
     Else
       ' With a caller's transaction, this method never commits, rolls back or releases the
       ' connection.
-      bIsNovo = True
+      bExternalTrans = True
       oCon = Trans.Connection
     End If
 
@@ -457,7 +457,7 @@ Public Class DBEscalaRegraEntidade
     Dim bInsert As Boolean
 
     Try
-      If bIsNovo = False Then
+      If bExternalTrans = False Then
         Trans = oCon.BeginTransaction
       End If
 
@@ -568,7 +568,7 @@ Public Class DBEscalaRegraEntidade
           ' error is thrown at the end of the method.
           If .ExecuteNonQuery = 0 Then
             oEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular")))
-            If Not bIsNovo Then
+            If Not bExternalTrans Then
               Trans.Rollback()
               Trans.Dispose()
               Trans = Nothing
@@ -587,7 +587,7 @@ Public Class DBEscalaRegraEntidade
         End If
       End Using
 
-      If Not bIsNovo Then
+      If Not bExternalTrans Then
         Trans.Commit()
         Trans.Dispose()
         Trans = Nothing
@@ -601,7 +601,7 @@ Public Class DBEscalaRegraEntidade
       Else
         oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular")), ex)
       End If
-      If Not bIsNovo AndAlso Trans IsNot Nothing Then
+      If Not bExternalTrans AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -609,7 +609,7 @@ Public Class DBEscalaRegraEntidade
       Throw oEx
     Catch ex As Exception
       oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular")), ex)
-      If Not bIsNovo AndAlso Trans IsNot Nothing Then
+      If Not bExternalTrans AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -619,7 +619,7 @@ Public Class DBEscalaRegraEntidade
       If bInsert AndAlso oEx IsNot Nothing Then obj._CodEscalasEntidade = Nothing
       ' This runs after the Catch blocks rethrow, so the connection is released whether the save
       ' succeeds or fails.
-      If bIsNovo = False Then DBControl.ReleaseDBConnection(oCon)
+      If bExternalTrans = False Then DBControl.ReleaseDBConnection(oCon)
     End Try
 
     If oEx IsNot Nothing Then Throw oEx
@@ -632,16 +632,16 @@ Public Class DBEscalaRegraEntidade
   ''' </summary>
   Public Shared Sub Remove(ByRef obj As BOEscalaRegraEntidade, Optional ByVal Trans As Object = Nothing)
     Dim oCon As SqlConnection = Nothing
-    Dim bIsNovo As Boolean
+    Dim bExternalTrans As Boolean
     If Trans Is Nothing Then
-      bIsNovo = False
+      bExternalTrans = False
       Try
         oCon = DBControl.GetDBConnection(obj.CurrentDB)
       Catch ex As Exception
         Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular")), ex)
       End Try
     Else
-      bIsNovo = True
+      bExternalTrans = True
       oCon = Trans.Connection
     End If
 
@@ -649,7 +649,7 @@ Public Class DBEscalaRegraEntidade
     Dim oEx As ApplicationException = Nothing
 
     Try
-      If bIsNovo = False Then
+      If bExternalTrans = False Then
         Trans = oCon.BeginTransaction
       End If
 
@@ -667,7 +667,7 @@ Public Class DBEscalaRegraEntidade
         End With
       End Using
 
-      If bIsNovo = False Then
+      If bExternalTrans = False Then
         Trans.Commit()
         Trans.Dispose()
         Trans = Nothing
@@ -680,14 +680,14 @@ Public Class DBEscalaRegraEntidade
       Else
         oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular")), ex)
       End If
-      If bIsNovo = False AndAlso Trans IsNot Nothing Then
+      If bExternalTrans = False AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
       End If
     Catch ex As Exception
       oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_REGRAS_ENTIDADESingular")), ex)
-      If bIsNovo = False AndAlso Trans IsNot Nothing Then
+      If bExternalTrans = False AndAlso Trans IsNot Nothing Then
         If Trans.Connection IsNot Nothing Then Trans.Rollback()
         Trans.Dispose()
         Trans = Nothing
@@ -695,7 +695,7 @@ Public Class DBEscalaRegraEntidade
     End Try
 
     ' The error is held until the connection has been released, then thrown.
-    If bIsNovo = False Then DBControl.ReleaseDBConnection(oCon)
+    If bExternalTrans = False Then DBControl.ReleaseDBConnection(oCon)
 
     If oEx IsNot Nothing Then Throw oEx
   End Sub

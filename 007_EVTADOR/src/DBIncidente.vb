@@ -532,12 +532,12 @@ Public Class DBIncidente
 		Dim Cn As SqlClient.SqlConnection = Nothing
 		Dim sb As StringBuilder
 		Dim excThrow As ApplicationException = Nothing
-		Dim bPostgre As Boolean
+		Dim bExternalTrans As Boolean
 		Dim bInsert As Boolean
 		Dim sTabHistorico As String
 
 		If Trans Is Nothing Then
-			bPostgre = False
+			bExternalTrans = False
 			Try
 				'Obtem uma conexão
 				Cn = DBControl.GetDBConnection(obj.CurrentDB)
@@ -546,14 +546,14 @@ Public Class DBIncidente
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabINCIDENTESSingular")), excDB)
 			End Try
 		Else
-			' bPostgre is True only when the caller passed a transaction. The caller then owns
+			' bExternalTrans is True only when the caller passed a transaction. The caller then owns
 			' begin, commit, rollback and connection release, and this method never touches them.
-			bPostgre = True
+			bExternalTrans = True
 			Cn = Trans.Connection
 		End If
 
 		Try
-			If Not bPostgre Then
+			If Not bExternalTrans Then
 				'TRANSAÇÃO iniciada somente se nenhuma foi informada
 				Trans = Cn.BeginTransaction
 			End If
@@ -611,7 +611,7 @@ Public Class DBIncidente
 						'Insert naõ foi executado, erro de concorrencia de dados
 						excThrow = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabINCIDENTESSingular")))
 						'Desfaz a transação, se houver alguma
-						If bPostgre = False Then
+						If bExternalTrans = False Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -666,7 +666,7 @@ Public Class DBIncidente
 					'Insert naõ foi executado, erro de concorrencia de dados
 					excThrow = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabINCIDENTESSingular")))
 					'Desfaz a transação, se houver alguma
-					If bPostgre = False Then
+					If bExternalTrans = False Then
 						Trans.Rollback()
 						If bInsert Then obj._CodIncidente = Nothing
 						Trans.Dispose()
@@ -685,7 +685,7 @@ Public Class DBIncidente
 
 			' The main and history writes are committed together, so neither persists without the
 			' other.
-			If bPostgre = False Then
+			If bExternalTrans = False Then
 				'TRANSAÇÃO commit somente se estiver rodando local
 				Trans.Commit()
 				Trans.Dispose()
@@ -700,7 +700,7 @@ Public Class DBIncidente
 				excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINCIDENTESSingular")), excSql)
 			End If
 			'Desfaz a transação, se houver alguma
-			If bPostgre = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				If bInsert Then obj._CodIncidente = Nothing : obj._Tstamp = Nothing
 				Trans.Dispose()
@@ -714,7 +714,7 @@ Public Class DBIncidente
 			'erro durante carga dos dados
 			excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabINCIDENTESSingular")), excDB)
 			'Desfaz a transação, se houver alguma
-			If bPostgre = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				If bInsert Then obj._CodIncidente = Nothing : obj._Tstamp = Nothing
 				Trans.Dispose()
@@ -724,7 +724,7 @@ Public Class DBIncidente
 
 		Finally
 			'Libera a conexao com o BD
-			If Not bPostgre Then
+			If Not bExternalTrans Then
 				DBControl.ReleaseDBConnection(Cn)
 			End If
 
@@ -744,10 +744,10 @@ Public Class DBIncidente
 		Dim Cn As SqlClient.SqlConnection = Nothing
 		Dim sb As StringBuilder
 		Dim excThrow As ApplicationException = Nothing
-		Dim bPostgre As Boolean
+		Dim bExternalTrans As Boolean
 
 		If Trans Is Nothing Then
-			bPostgre = False
+			bExternalTrans = False
 			Try
 				'Obtem uma conexão
 				Cn = DBControl.GetDBConnection(obj.CurrentDB)
@@ -756,12 +756,12 @@ Public Class DBIncidente
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabINCIDENTESSingular")), excDB)
 			End Try
 		Else
-			bPostgre = True
+			bExternalTrans = True
 			Cn = Trans.Connection
 		End If
 
 		Try
-			If Not bPostgre Then
+			If Not bExternalTrans Then
 				'TRANSAÇÃO iniciada somente se nenhuma foi informada
 				Trans = Cn.BeginTransaction
 			End If
@@ -805,7 +805,7 @@ Public Class DBIncidente
 				End With
 			End Using
 
-			If Not bPostgre Then
+			If Not bExternalTrans Then
 				'Commits if no error and local running
 				Trans.Commit()
 				Trans.Dispose()
@@ -821,7 +821,7 @@ Public Class DBIncidente
 				excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINCIDENTESSingular")), sqlEx)
 			End If
 			'Desfaz a transação, se houver alguma
-			If bPostgre = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -829,14 +829,14 @@ Public Class DBIncidente
 		Catch excDB As Exception
 			excThrow = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabINCIDENTESSingular")), excDB)
 			'Desfaz a transação, se houver alguma
-			If bPostgre = False AndAlso Trans IsNot Nothing Then
+			If bExternalTrans = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		End Try
 
-		If Not bPostgre Then
+		If Not bExternalTrans Then
 			'Libera a conexao com o BD
 			DBControl.ReleaseDBConnection(Cn)
 		End If

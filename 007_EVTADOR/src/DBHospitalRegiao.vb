@@ -447,13 +447,13 @@ Public Class DBHospitalRegiao
 		Dim cn As SqlClient.SqlConnection = Nothing
 		Dim sb As StringBuilder
 		Dim exVB As ApplicationException = Nothing
-		Dim bInterno As Boolean
+		Dim bTransExterna As Boolean
 		Dim bNewRecord As Boolean
 
 		' obter conexão 
 		If Trans Is Nothing Then
 			' Sem transação
-			bInterno = False
+			bTransExterna = False
 			Try
 				cn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch exConnect As Exception
@@ -461,12 +461,12 @@ Public Class DBHospitalRegiao
 			End Try
 		Else
 			' Transação externa, não commitar nem abortar por aqui
-			bInterno = True
+			bTransExterna = True
 			cn = Trans.Connection
 		End If
 
 		Try
-			If Not bInterno Then
+			If Not bTransExterna Then
 				' A transaction is opened here only when the caller gave none. With a caller's
 				' transaction, commit and rollback stay with the caller.
 				Trans = cn.BeginTransaction()
@@ -535,7 +535,7 @@ Public Class DBHospitalRegiao
 					If .ExecuteNonQuery() = 0 Then
 						exVB = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabHOSPITAIS_REGIOESSingular")))
 						' Não gravou 
-						If Not bInterno Then
+						If Not bTransExterna Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -564,7 +564,7 @@ Public Class DBHospitalRegiao
 			End Using
 
 			' Commit da Transação
-			If Not bInterno Then
+			If Not bTransExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -578,7 +578,7 @@ Public Class DBHospitalRegiao
 			Else
 				exVB = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAIS_REGIOESSingular")), exDB)
 			End If
-			If Not bInterno AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -586,7 +586,7 @@ Public Class DBHospitalRegiao
 			Throw exVB
 		Catch exDB As Exception
 			exVB = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabHOSPITAIS_REGIOESSingular")), exDB)
-			If Not bInterno AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -595,7 +595,7 @@ Public Class DBHospitalRegiao
 		Finally
 			If bNewRecord AndAlso exVB IsNot Nothing Then obj._CodHosptailRegiao = Nothing : obj._Tstamp = Nothing
 			' Libera a conexão com o pool
-			If Not bInterno Then
+			If Not bTransExterna Then
 				DBControl.ReleaseDBConnection(cn)
 			End If
 		End Try
@@ -617,12 +617,12 @@ Public Class DBHospitalRegiao
 		Dim cn As SqlClient.SqlConnection = Nothing
 		Dim sb As StringBuilder
 		Dim exVB As ApplicationException = Nothing
-		Dim bInterno As Boolean
+		Dim bTransExterna As Boolean
 
 		' obter conexão 
 		If Trans Is Nothing Then
 			' Sem transação
-			bInterno = False
+			bTransExterna = False
 			Try
 				cn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch exConnect As Exception
@@ -630,12 +630,12 @@ Public Class DBHospitalRegiao
 			End Try
 		Else
 			' Transação externa, não commitar nem abortar por aqui
-			bInterno = True
+			bTransExterna = True
 			cn = Trans.Connection
 		End If
 
 		Try
-			If Not bInterno Then
+			If Not bTransExterna Then
 				Trans = cn.BeginTransaction()
 			End If
 			Using cmd As New SqlClient.SqlCommand
@@ -653,21 +653,21 @@ Public Class DBHospitalRegiao
 					.ExecuteNonQuery()
 				End With
 			End Using
-			If Not bInterno Then
+			If Not bTransExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch exDB As SqlClient.SqlException When exDB.Number = SQL_POSSUI_DEPENDENCIAS
 			exVB = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabHOSPITAIS_REGIOESSingular")), exDB)
-			If Not bInterno AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch exDB As Exception
 			exVB = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabHOSPITAIS_REGIOESSingular")), exDB)
-			If Not bInterno AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -675,7 +675,7 @@ Public Class DBHospitalRegiao
 		End Try
 
 		' Libera a conexão com o pool
-		If Not bInterno Then
+		If Not bTransExterna Then
 			DBControl.ReleaseDBConnection(cn)
 		End If
 

@@ -129,9 +129,9 @@ Public Class DBLogperformance
     Private Shared Function Grava(ByVal oCmd As SqlCommand, ByVal Trans As Object, ByVal Database As eDatabases, ByVal bNovo As Boolean, ByVal MsgErro As String) As Object
         Dim Conn As SqlConnection = Nothing
         Dim Ex As ApplicationException = Nothing
-        Dim bInterno As Boolean = Trans IsNot Nothing
+        Dim bTransExterna As Boolean = Trans IsNot Nothing
         Dim Retorno As Object = Nothing
-        If bInterno Then
+        If bTransExterna Then
             Conn = Trans.Connection
         Else
             Try
@@ -150,14 +150,14 @@ Public Class DBLogperformance
                 oCmd.CommandText = "SELECT @@IDENTITY"
                 Retorno = oCmd.ExecuteScalar
             End If
-            If Not bInterno Then Trans.Commit()
+            If Not bTransExterna Then Trans.Commit()
         Catch ex1 As Exception
-            If Not bInterno AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback()
+            If Not bTransExterna AndAlso Trans.Connection IsNot Nothing Then Trans.Rollback()
             Ex = New ApplicationException(String.Format(ML.Valor(MsgErro), ML.Valor("TabLOGPERFORMANCESingular")), ex1)
         Finally
             oCmd.Dispose()
         End Try
-        If Not bInterno Then DBControl.ReleaseDBConnection(Conn)
+        If Not bTransExterna Then DBControl.ReleaseDBConnection(Conn)
         If Not Ex Is Nothing Then Throw Ex
         Return Retorno
     End Function

@@ -276,22 +276,22 @@ Public Class DBProcesso
         Dim Conn As SqlClient.SqlConnection = Nothing
         Dim Sql As System.Text.StringBuilder
         Dim Ex As ApplicationException = Nothing
-        Dim bInterno As Boolean
+        Dim bTransExterna As Boolean
         If Trans Is Nothing Then
-            bInterno = False
+            bTransExterna = False
             Try
                 Conn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch exConexao As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPROCESSOSSingular")), exConexao)
             End Try
         Else
-            bInterno = True
+            bTransExterna = True
             Conn = Trans.Connection
         End If
         Try
             ' The transaction is started only when the caller supplied none. The write and the
             ' identity read both run inside it.
-            If Not bInterno Then Trans = Conn.BeginTransaction
+            If Not bTransExterna Then Trans = Conn.BeginTransaction
 
             Using CMD As New SqlClient.SqlCommand
                 CMD.Connection = Conn
@@ -349,7 +349,7 @@ Public Class DBProcesso
                     ' caller is left for the caller to roll back.
                     If .ExecuteNonQuery = 0 Then
                         Ex = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabPROCESSOSSingular")))
-                        If Not bInterno Then
+                        If Not bTransExterna Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -371,7 +371,7 @@ Public Class DBProcesso
                 End If
 
             End Using
-            If Not bInterno Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -385,7 +385,7 @@ Public Class DBProcesso
             Else
                 Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPROCESSOSSingular")), ex1)
             End If
-            If Not bInterno AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -393,7 +393,7 @@ Public Class DBProcesso
             Throw Ex
         Catch ex2 As Exception
             Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPROCESSOSSingular")), ex2)
-            If Not bInterno AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -403,7 +403,7 @@ Public Class DBProcesso
             If bNovo AndAlso Ex IsNot Nothing Then obj._Cod = Nothing
             ' Runs on every path: commit, the GoTo and both rethrows. The connection is released
             ' only when this method acquired it.
-            If Not bInterno Then
+            If Not bTransExterna Then
                 DBControl.ReleaseDBConnection(Conn)
             End If
         End Try
@@ -421,20 +421,20 @@ T:
         Dim Conn As SqlClient.SqlConnection = Nothing
         Dim Sql As System.Text.StringBuilder
         Dim Ex As ApplicationException = Nothing
-        Dim bInterno As Boolean
+        Dim bTransExterna As Boolean
         If Trans Is Nothing Then
-            bInterno = False
+            bTransExterna = False
             Try
                 Conn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch exConexao As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPROCESSOSSingular")), exConexao)
             End Try
         Else
-            bInterno = True
+            bTransExterna = True
             Conn = Trans.Connection
         End If
         Try
-            If Not bInterno Then Trans = Conn.BeginTransaction
+            If Not bTransExterna Then Trans = Conn.BeginTransaction
 
             Using CMD As New SqlClient.SqlCommand
                 CMD.Connection = Conn
@@ -451,7 +451,7 @@ T:
 
             End Using
 
-            If Not bInterno Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -465,21 +465,21 @@ T:
                 Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPROCESSOSSingular")), Ex1)
             End If
 
-            If Not bInterno AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch Ex2 As Exception
             Ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPROCESSOSSingular")), Ex2)
-            If Not bInterno AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
 
-        If Not bInterno Then
+        If Not bTransExterna Then
             DBControl.ReleaseDBConnection(Conn)
         End If
         If Not Ex Is Nothing Then

@@ -412,10 +412,10 @@ Namespace Torvilia
             Dim oCmd As SqlCommand
             Dim sSQL As StringBuilder
             Dim oErr As ApplicationException = Nothing
-            Dim bInterno As Boolean
+            Dim bTransExterna As Boolean
             Dim bInclusao As Boolean
             If Trans Is Nothing Then
-                bInterno = False
+                bTransExterna = False
                 Try
                     oCon = DBControl.GetDBConnection(eDatabases.Producao)
                 Catch ex As Exception
@@ -424,7 +424,7 @@ Namespace Torvilia
                           ML.Valor("TabTORVILIA_MUNICIPIOSSingular")), ex)
                 End Try
             Else
-                bInterno = True
+                bTransExterna = True
                 oCon = Trans.Connection()
             End If
 
@@ -432,7 +432,7 @@ Namespace Torvilia
 
                 ' When the caller passes no transaction, this method opens, commits and rolls back
                 ' its own. With a caller's transaction, both outcomes are left to the caller.
-                If Not bInterno Then Trans = oCon.BeginTransaction
+                If Not bTransExterna Then Trans = oCon.BeginTransaction
 
                 oCmd = New SqlCommand
                 Try
@@ -473,7 +473,7 @@ Namespace Torvilia
                     If oCmd.ExecuteNonQuery = 0 Then
                         oErr = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), _
                                                                     ML.Valor("TabTORVILIA_MUNICIPIOSSingular")))
-                        If Not bInterno Then
+                        If Not bTransExterna Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -496,7 +496,7 @@ Namespace Torvilia
                 Finally
                     If (oCmd IsNot Nothing) Then CType(oCmd, IDisposable).Dispose()
                 End Try
-                If Not bInterno AndAlso oErr Is Nothing Then
+                If Not bTransExterna AndAlso oErr Is Nothing Then
                     Trans.Commit()
                     Trans.Dispose()
                     Trans = Nothing
@@ -516,7 +516,7 @@ Namespace Torvilia
                                  String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                                  ML.Valor("TabTORVILIA_MUNICIPIOSSingular")), ex)
                 End If
-                If Not bInterno AndAlso Trans IsNot Nothing Then
+                If Not bTransExterna AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -526,7 +526,7 @@ Namespace Torvilia
                 oErr = New ApplicationException( _
                              String.Format(ML.Valor("WErroDuranteGravacaoDo"), _
                              ML.Valor("TabTORVILIA_MUNICIPIOSSingular")), ex)
-                If Not bInterno AndAlso Trans IsNot Nothing Then
+                If Not bTransExterna AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -536,7 +536,7 @@ Namespace Torvilia
                 If bInclusao AndAlso oErr IsNot Nothing Then obj._CodTorviliaMunicipio = Nothing
                 ' The connection is released only when it was taken here. A connection reached
                 ' through the caller's transaction stays open for the caller.
-                If Not bInterno Then
+                If Not bTransExterna Then
                     DBControl.ReleaseDBConnection(oCon)
                 End If
             End Try
@@ -548,9 +548,9 @@ Namespace Torvilia
             Dim oCmd As SqlCommand
             Dim sSQL As StringBuilder
             Dim oErr As ApplicationException = Nothing
-            Dim bInterno As Boolean
+            Dim bTransExterna As Boolean
             If Trans Is Nothing Then
-                bInterno = False
+                bTransExterna = False
                 Try
                     oCon = DBControl.GetDBConnection(eDatabases.Producao)
                 Catch ex As Exception
@@ -559,13 +559,13 @@ Namespace Torvilia
                           ML.Valor("TabTORVILIA_MUNICIPIOSSingular")), ex)
                 End Try
             Else
-                bInterno = True
+                bTransExterna = True
                 oCon = Trans.Connection()
             End If
 
             Try
 
-                If Not bInterno Then Trans = oCon.BeginTransaction
+                If Not bTransExterna Then Trans = oCon.BeginTransaction
 
                 oCmd = New SqlCommand
                 Try
@@ -598,7 +598,7 @@ Namespace Torvilia
                     If (oCmd IsNot Nothing) Then CType(oCmd, IDisposable).Dispose()
                 End Try
 
-                If Not bInterno Then
+                If Not bTransExterna Then
                     Trans.Commit()
                     Trans.Dispose()
                     Trans = Nothing
@@ -616,7 +616,7 @@ Namespace Torvilia
                                 String.Format(ML.Valor("WErroDuranteRemocaoDo"), _
                                 ML.Valor("TabTORVILIA_MUNICIPIOSSingular")), ex)
                 End If
-                If Not bInterno AndAlso Trans IsNot Nothing Then
+                If Not bTransExterna AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -626,13 +626,13 @@ Namespace Torvilia
                 oErr = New ApplicationException( _
                             String.Format(ML.Valor("WErroDuranteRemocaoDa"), _
                             ML.Valor("TabTORVILIA_MUNICIPIOSSingular")), ex)
-                If Not bInterno AndAlso Trans IsNot Nothing Then
+                If Not bTransExterna AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             End Try
-            If Not bInterno Then
+            If Not bTransExterna Then
                 DBControl.ReleaseDBConnection(oCon)
             End If
             ' Errors are held in oErr until the connection taken here has been released, so a

@@ -1149,17 +1149,17 @@ Public Class DBEncaminhamento
         Dim sb As StringBuilder
         Dim retval As ApplicationException = Nothing
         Dim bInsert As Boolean
-        Dim bInternal As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            bInternal = False
+            bExternalTrans = False
             Try
                 Conn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException("Encaminhamento: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            bInternal = True
+            bExternalTrans = True
             Conn = Trans.Connection
         End If
 
@@ -1167,7 +1167,7 @@ Public Class DBEncaminhamento
             ' With no caller transaction, the command runs in a transaction owned by this method
             ' and committed below. With one, the caller commits or rolls back, and the connection
             ' is not released here.
-            If bInternal = False Then Trans = Conn.BeginTransaction()
+            If bExternalTrans = False Then Trans = Conn.BeginTransaction()
             oCmd = New SqlCommand()
             oCmd.Connection = Conn
             oCmd.Transaction = Trans
@@ -1412,7 +1412,7 @@ Public Class DBEncaminhamento
             If oCmd.ExecuteNonQuery() = 0 Then
                 ' Nenhum registro foi atualizado/inserido
                 retval = New ApplicationException("Este Encaminhamento foi alterado recentemente por outro usuário. Por favor atualize esta informação e tente novamente.")
-                If Not bInternal Then
+                If Not bExternalTrans Then
                     Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -1427,7 +1427,7 @@ Public Class DBEncaminhamento
                 oCmd.CommandText = "SELECT @@IDENTITY"
                 obj._CodEncaminhamento = CInt(oCmd.ExecuteScalar())
             End If
-            If bInternal = False Then
+            If bExternalTrans = False Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1440,7 +1440,7 @@ Public Class DBEncaminhamento
             Else
                 retval = New ApplicationException("Erro durante a gravação do encaminhamento. ", ex)
             End If
-            If Not bInternal AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 ' Only a transaction opened here is rolled back; with a caller's transaction, the
                 ' caller decides. Trans is ByVal, so setting it to Nothing leaves the caller's
                 ' variable alone.
@@ -1451,7 +1451,7 @@ Public Class DBEncaminhamento
             Throw retval
         Catch ex As Exception
             retval = New ApplicationException("Erro durante a gravação do encaminhamento. ", ex)
-            If Not bInternal AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1461,7 +1461,7 @@ Public Class DBEncaminhamento
             ' Runs even when a Catch rethrows, so the command is disposed and an own connection is
             ' released on every path.
             If Not oCmd Is Nothing Then CType(oCmd, IDisposable).Dispose()
-            If bInternal = False Then DBControl.ReleaseDBConnection(Conn)
+            If bExternalTrans = False Then DBControl.ReleaseDBConnection(Conn)
         End Try
 
         If Not (retval Is Nothing) Then Throw retval
@@ -1477,22 +1477,22 @@ Public Class DBEncaminhamento
         Dim oCmd As SqlCommand
         Dim sb As StringBuilder
         Dim retval As ApplicationException = Nothing
-        Dim bInternal As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            bInternal = False
+            bExternalTrans = False
             Try
                 Conn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException("Encaminhamento: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            bInternal = True
+            bExternalTrans = True
             Conn = Trans.Connection
         End If
 
         Try
-            If bInternal = False Then Trans = Conn.BeginTransaction()
+            If bExternalTrans = False Then Trans = Conn.BeginTransaction()
             oCmd = New SqlCommand()
             oCmd.Connection = Conn
             oCmd.Transaction = Trans
@@ -1513,7 +1513,7 @@ Public Class DBEncaminhamento
                 If .ExecuteNonQuery() = 0 Then
                     ' Nenhum registro foi atualizado/inserido
                     retval = New ApplicationException("Este Encaminhamento foi alterado recentemente por outro usuário. Por favor atualize esta informação e tente novamente.")
-                    If Not bInternal Then
+                    If Not bExternalTrans Then
                         Trans.Rollback()
                         Trans.Dispose()
                         Trans = Nothing
@@ -1521,7 +1521,7 @@ Public Class DBEncaminhamento
                     Exit Try
                 End If
             End With
-            If bInternal = False Then
+            If bExternalTrans = False Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1532,7 +1532,7 @@ Public Class DBEncaminhamento
             Else
                 retval = New ApplicationException("Erro durante a gravação do encaminhamento. ", ex)
             End If
-            If Not bInternal AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1540,7 +1540,7 @@ Public Class DBEncaminhamento
             Throw retval
         Catch ex As Exception
             retval = New ApplicationException("Erro durante a gravação do encaminhamento. ", ex)
-            If Not bInternal AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1548,7 +1548,7 @@ Public Class DBEncaminhamento
             Throw retval
         Finally
             If Not oCmd Is Nothing Then CType(oCmd, IDisposable).Dispose()
-            If bInternal = False Then DBControl.ReleaseDBConnection(Conn)
+            If bExternalTrans = False Then DBControl.ReleaseDBConnection(Conn)
         End Try
         If Not (retval Is Nothing) Then Throw retval
     End Sub
@@ -1562,22 +1562,22 @@ Public Class DBEncaminhamento
         Dim oCmd As SqlCommand
         Dim sb As StringBuilder
         Dim retval As ApplicationException = Nothing
-        Dim bInternal As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            bInternal = False
+            bExternalTrans = False
             Try
                 Conn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException("Encaminhamento: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            bInternal = True
+            bExternalTrans = True
             Conn = Trans.Connection
         End If
 
         Try
-            If bInternal = False Then Trans = Conn.BeginTransaction()
+            If bExternalTrans = False Then Trans = Conn.BeginTransaction()
             oCmd = New SqlCommand()
             oCmd.Connection = Conn
             oCmd.Transaction = Trans
@@ -1590,7 +1590,7 @@ Public Class DBEncaminhamento
                 .ExecuteNonQuery()
             End With
             oCmd.Dispose()
-            If bInternal = False Then
+            If bExternalTrans = False Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1605,21 +1605,21 @@ Public Class DBEncaminhamento
             End If
             ' Errors are kept in retval rather than thrown from the Catch, so the connection
             ' release after the Try still runs before they surface.
-            If bInternal = False AndAlso Trans IsNot Nothing Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             retval = New ApplicationException("Erro durante a remoção do encaminhamento. ", ex)
-            If bInternal = False AndAlso Trans IsNot Nothing Then
+            If bExternalTrans = False AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
 
-        If bInternal = False Then DBControl.ReleaseDBConnection(Conn)
+        If bExternalTrans = False Then DBControl.ReleaseDBConnection(Conn)
         If Not (retval Is Nothing) Then Throw retval
     End Sub
 

@@ -556,15 +556,15 @@ Public Class DBEscalaAbreviatura
 		Dim cn As SqlClient.SqlConnection = Nothing
 		Dim sql As Text.StringBuilder
 		Dim ex As ApplicationException = Nothing
-		' local_Trans is True when the caller passed Trans. Only when it is False does this
+		' bExternalTrans is True when the caller passed Trans. Only when it is False does this
 		' method begin, commit or roll back its own transaction and release the connection.
-		Dim local_Trans As Boolean
+		Dim bExternalTrans As Boolean
 		Dim Insert As Boolean
 
 
 		'Verifica se existe transacao valida
 		If Trans Is Nothing Then
-			local_Trans = False
+			bExternalTrans = False
 
 			'Abre uma conexão com o banco de dados.
 			Try
@@ -573,13 +573,13 @@ Public Class DBEscalaAbreviatura
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabESCALAS_ABREVIATURASSingular")), e)
 			End Try
 		Else
-			local_Trans = True
+			bExternalTrans = True
 			cn = Trans.Connection
 		End If
 
 		Try
 			'se não for transação iniciada externamente, inicia localmente.
-			If Not local_Trans Then Trans = cn.BeginTransaction
+			If Not bExternalTrans Then Trans = cn.BeginTransaction
 
 			'cria o comando 
 			Using cmd As New SqlClient.SqlCommand
@@ -650,7 +650,7 @@ Public Class DBEscalaAbreviatura
 					' change is rolled back and reported as altered by someone else.
 					If .ExecuteNonQuery = 0 Then
 						ex = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabESCALAS_ABREVIATURASSingular")))
-						If Not local_Trans Then
+						If Not bExternalTrans Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -680,7 +680,7 @@ Public Class DBEscalaAbreviatura
 				obj._Tstamp = CInt(cmd.ExecuteScalar)
 			End Using
 
-			If Not local_Trans Then
+			If Not bExternalTrans Then
 				' The commit comes only after the identity is read, so a failure there rolls
 				' the insert back.
 				Trans.Commit()
@@ -701,7 +701,7 @@ Public Class DBEscalaAbreviatura
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_ABREVIATURASSingular")), s)
 			End If
 
-			If Not local_Trans AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -711,7 +711,7 @@ Public Class DBEscalaAbreviatura
 		Catch e As Exception
 			'se não for transação iniciada externamente, realiza o rollback.
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_ABREVIATURASSingular")), e)
-			If Not local_Trans AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -719,7 +719,7 @@ Public Class DBEscalaAbreviatura
 			Throw ex
 		Finally
 			'se a trasação for local, libera a conexão.
-			If Not local_Trans Then
+			If Not bExternalTrans Then
 				DBControl.ReleaseDBConnection(cn)
 			End If
 		End Try
@@ -742,11 +742,11 @@ Public Class DBEscalaAbreviatura
 		Dim cn As SqlClient.SqlConnection = Nothing
 		Dim sql As Text.StringBuilder
 		Dim ex As ApplicationException = Nothing
-		Dim local_Trans As Boolean
+		Dim bExternalTrans As Boolean
 
 		'Verifica se existe transacao valida
 		If Trans Is Nothing Then
-			local_Trans = False
+			bExternalTrans = False
 			'Abre uma conexão com o banco de dados.
 			Try
 				cn = DBControl.GetDBConnection(obj.CurrentDB)
@@ -754,13 +754,13 @@ Public Class DBEscalaAbreviatura
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabESCALAS_ABREVIATURASSingular")), e)
 			End Try
 		Else
-			local_Trans = True
+			bExternalTrans = True
 			cn = Trans.Connection
 		End If
 
 		Try
 			'se não for transação iniciada externamente, inicia localmente.
-			If Not local_Trans Then Trans = cn.BeginTransaction
+			If Not bExternalTrans Then Trans = cn.BeginTransaction
 
 			'cria o comando 
 			Using cmd As New SqlClient.SqlCommand
@@ -783,7 +783,7 @@ Public Class DBEscalaAbreviatura
 				End With
 			End Using
 
-			If Not local_Trans Then
+			If Not bExternalTrans Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -799,7 +799,7 @@ Public Class DBEscalaAbreviatura
 				ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_ABREVIATURASSingular")), s)
 			End If
 			'se não for transação iniciada externamente, realiza o rollback.
-			If Not local_Trans AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -808,7 +808,7 @@ Public Class DBEscalaAbreviatura
 		Catch e As Exception
 			'se não for transação iniciada externamente, realiza o rollback.
 			ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_ABREVIATURASSingular")), e)
-			If Not local_Trans AndAlso Trans IsNot Nothing Then
+			If Not bExternalTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -817,7 +817,7 @@ Public Class DBEscalaAbreviatura
 
 		' Unlike Salva, the catches here do not throw. The connection is released first and ex
 		' is thrown after.
-		If Not local_Trans Then
+		If Not bExternalTrans Then
 			'libera a conexão.
 			DBControl.ReleaseDBConnection(cn)
 		End If

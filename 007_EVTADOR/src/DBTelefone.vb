@@ -925,7 +925,7 @@ Public Class DBTelefone
 
     ''' <summary>
     ''' Inserts when obj._CodFone is Nothing; otherwise updates the row with that code. After an
-    ''' insert, the new identity is written into obj._CodFone. fLocalTrans is True when the caller
+    ''' insert, the new identity is written into obj._CodFone. fExternalTrans is True when the caller
     ''' passed Trans. In that case this method never commits, rolls back or releases anything.
     ''' Without Trans, a transaction is begun here and ends before the method returns.
     ''' </summary>
@@ -935,24 +935,24 @@ Public Class DBTelefone
         Dim sb As StringBuilder
         Dim exProd As ApplicationException = Nothing
         Dim bInsert As Boolean
-        Dim fLocalTrans As Boolean
+        Dim fExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            fLocalTrans = False
+            fExternalTrans = False
             Try
                 dbConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTELEFONESSingular")), ex)
             End Try
         Else
-            fLocalTrans = True
+            fExternalTrans = True
             dbConn = Trans.Connection
         End If
 
         Try
             ' With its own transaction, the INSERT and the identity read form one unit, and a
             ' failure in either rolls back both.
-            If (fLocalTrans = False) Then Trans = dbConn.BeginTransaction
+            If (fExternalTrans = False) Then Trans = dbConn.BeginTransaction
 
             Using oCmd As New SqlCommand
                 oCmd.Connection = dbConn
@@ -1101,7 +1101,7 @@ Public Class DBTelefone
                     ' rolled back here.
                     If .ExecuteNonQuery() = 0 Then
                         exProd = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabTELEFONESSingular")))
-                        If fLocalTrans = False Then
+                        If fExternalTrans = False Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -1120,7 +1120,7 @@ Public Class DBTelefone
                     obj._CodFone = CInt(oCmd.ExecuteScalar())
                 End If
             End Using
-            If (fLocalTrans = False) Then
+            If (fExternalTrans = False) Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1134,7 +1134,7 @@ Public Class DBTelefone
             Else
                 exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTELEFONESSingular")), sqlex)
             End If
-            If (fLocalTrans = False) AndAlso Trans IsNot Nothing Then
+            If (fExternalTrans = False) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1144,7 +1144,7 @@ Public Class DBTelefone
             Throw exProd
         Catch ex As Exception
             exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabTELEFONESSingular")), ex)
-            If (fLocalTrans = False) AndAlso Trans IsNot Nothing Then
+            If (fExternalTrans = False) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1152,7 +1152,7 @@ Public Class DBTelefone
             Throw exProd
         Finally
             If bInsert AndAlso exProd IsNot Nothing Then obj._CodFone = Nothing
-            If fLocalTrans = False Then DBControl.ReleaseDBConnection(dbConn)
+            If fExternalTrans = False Then DBControl.ReleaseDBConnection(dbConn)
         End Try
         If exProd IsNot Nothing Then
             Throw exProd
@@ -1170,23 +1170,23 @@ Public Class DBTelefone
         Dim dbConn As SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim exProd As ApplicationException = Nothing
-        Dim fLocalTrans As Boolean
+        Dim fExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            fLocalTrans = False
+            fExternalTrans = False
             Try
                 dbConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTELEFONESSingular")), ex)
             End Try
         Else
-            fLocalTrans = True
+            fExternalTrans = True
             dbConn = Trans.Connection
         End If
 
         Try
 
-            If (fLocalTrans = False) Then Trans = dbConn.BeginTransaction
+            If (fExternalTrans = False) Then Trans = dbConn.BeginTransaction
 
             Using oCmd As New SqlCommand
                 oCmd.Connection = dbConn
@@ -1201,7 +1201,7 @@ Public Class DBTelefone
                     .ExecuteNonQuery()
                 End With
             End Using
-            If (fLocalTrans = False) Then
+            If (fExternalTrans = False) Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1214,14 +1214,14 @@ Public Class DBTelefone
             Else
                 exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTELEFONESSingular")), sqlex)
             End If
-            If (fLocalTrans = False) AndAlso Trans IsNot Nothing Then
+            If (fExternalTrans = False) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTELEFONESSingular")), ex)
-            If (fLocalTrans = False) AndAlso Trans IsNot Nothing Then
+            If (fExternalTrans = False) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1229,7 +1229,7 @@ Public Class DBTelefone
         End Try
         ' Errors are held until after the release, so the connection is returned before the
         ' exception leaves.
-        If fLocalTrans = False Then DBControl.ReleaseDBConnection(dbConn)
+        If fExternalTrans = False Then DBControl.ReleaseDBConnection(dbConn)
         If exProd IsNot Nothing Then Throw exProd
 
     End Sub
@@ -1243,23 +1243,23 @@ Public Class DBTelefone
         Dim dbConn As SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim exProd As ApplicationException = Nothing
-        Dim fLocalTrans As Boolean
+        Dim fExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            fLocalTrans = False
+            fExternalTrans = False
             Try
                 dbConn = DBControl.GetDBConnection(UseDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTELEFONESSingular")), ex)
             End Try
         Else
-            fLocalTrans = True
+            fExternalTrans = True
             dbConn = Trans.Connection
         End If
 
         Try
 
-            If (fLocalTrans = False) Then Trans = dbConn.BeginTransaction
+            If (fExternalTrans = False) Then Trans = dbConn.BeginTransaction
 
             Using oCmd As New SqlCommand
                 oCmd.Connection = dbConn
@@ -1274,7 +1274,7 @@ Public Class DBTelefone
                     .ExecuteNonQuery()
                 End With
             End Using
-            If (fLocalTrans = False) Then
+            If (fExternalTrans = False) Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1285,20 +1285,20 @@ Public Class DBTelefone
             Else
                 exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTELEFONESSingular")), sqlex)
             End If
-            If (fLocalTrans = False) AndAlso Trans IsNot Nothing Then
+            If (fExternalTrans = False) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTELEFONESSingular")), ex)
-            If (fLocalTrans = False) AndAlso Trans IsNot Nothing Then
+            If (fExternalTrans = False) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
-        If fLocalTrans = False Then DBControl.ReleaseDBConnection(dbConn)
+        If fExternalTrans = False Then DBControl.ReleaseDBConnection(dbConn)
         If exProd IsNot Nothing Then Throw exProd
 
     End Sub
@@ -1312,24 +1312,24 @@ Public Class DBTelefone
         Dim dbConn As SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim exProd As ApplicationException = Nothing
-        Dim fLocalTrans As Boolean
+        Dim fExternalTrans As Boolean
         Dim nRet As Integer = 0
 
         If Trans Is Nothing Then
-            fLocalTrans = False
+            fExternalTrans = False
             Try
                 dbConn = DBControl.GetDBConnection(UseDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTELEFONESSingular")), ex)
             End Try
         Else
-            fLocalTrans = True
+            fExternalTrans = True
             dbConn = Trans.Connection
         End If
 
         Try
 
-            If (fLocalTrans = False) Then Trans = dbConn.BeginTransaction
+            If (fExternalTrans = False) Then Trans = dbConn.BeginTransaction
 
             Using oCmd As New SqlCommand
                 oCmd.Connection = dbConn
@@ -1344,7 +1344,7 @@ Public Class DBTelefone
                     nRet = .ExecuteNonQuery()
                 End With
             End Using
-            If (fLocalTrans = False) Then
+            If (fExternalTrans = False) Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -1355,20 +1355,20 @@ Public Class DBTelefone
             Else
                 exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTELEFONESSingular")), sqlex)
             End If
-            If (fLocalTrans = False) AndAlso Trans IsNot Nothing Then
+            If (fExternalTrans = False) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             exProd = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabTELEFONESSingular")), ex)
-            If (fLocalTrans = False) AndAlso Trans IsNot Nothing Then
+            If (fExternalTrans = False) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
-        If fLocalTrans = False Then DBControl.ReleaseDBConnection(dbConn)
+        If fExternalTrans = False Then DBControl.ReleaseDBConnection(dbConn)
         If exProd IsNot Nothing Then Throw exProd
         Return nRet
 

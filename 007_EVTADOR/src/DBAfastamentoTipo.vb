@@ -505,26 +505,26 @@ Public Class DBAfastamentoTipo
     Public Shared Sub Salva(ByRef obj As BOAfastamentoTipo, Optional ByVal Trans As Object = Nothing)
 
         Dim Conn As SqlConnection = Nothing, sql As StringBuilder, oAppEx As ApplicationException = Nothing
-        Dim oLocalTrans As Boolean, bInsert As Boolean
+        Dim bExternalTrans As Boolean, bInsert As Boolean
 
         If Trans Is Nothing Then
-            oLocalTrans = False
+            bExternalTrans = False
             Try
                 Conn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabAFASTAMENTO_TIPOSSingular")), ex)
             End Try
         Else
-            ' oLocalTrans is True when the caller supplied the transaction. The caller then owns
+            ' bExternalTrans is True when the caller supplied the transaction. The caller then owns
             ' commit, rollback and the connection; this method only begins, commits and rolls back
             ' a transaction it opened itself.
-            oLocalTrans = True
+            bExternalTrans = True
             Conn = Trans.Connection
         End If
 
         Try
 
-            If Not oLocalTrans Then
+            If Not bExternalTrans Then
                 Trans = Conn.BeginTransaction
             End If
             Using oCmd As New SqlCommand
@@ -597,7 +597,7 @@ Public Class DBAfastamentoTipo
                     ' Finally has released the connection.
                     If .ExecuteNonQuery = 0 Then
                         oAppEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabAFASTAMENTO_TIPOSSingular")))
-                        If Not oLocalTrans Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -622,7 +622,7 @@ Public Class DBAfastamentoTipo
                 obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
-            If Not oLocalTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -639,7 +639,7 @@ RELEASE_OBJECTS:
             Else
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAFASTAMENTO_TIPOSSingular")), oSQLEx)
             End If
-            If Not oLocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -647,7 +647,7 @@ RELEASE_OBJECTS:
             Throw oAppEx
         Catch ex As Exception
             oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabAFASTAMENTO_TIPOSSingular")), ex)
-            If Not oLocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -656,7 +656,7 @@ RELEASE_OBJECTS:
         Finally
             ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
             If bInsert AndAlso oAppEx IsNot Nothing Then obj._CodAfastamentoTipo = Nothing : obj._Tstamp = Nothing
-            If Not oLocalTrans Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(Conn)
             End If
         End Try
@@ -674,24 +674,24 @@ RELEASE_OBJECTS:
     Public Shared Sub Remove(ByRef obj As BOAfastamentoTipo, Optional ByVal Trans As Object = Nothing)
 
         Dim Conn As SqlConnection = Nothing, sql As StringBuilder, oAppEx As ApplicationException = Nothing
-        Dim oLocalTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            oLocalTrans = False
+            bExternalTrans = False
             Try
                 Conn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabAFASTAMENTO_TIPOSSingular")), ex)
             End Try
         Else
-            oLocalTrans = True
+            bExternalTrans = True
             Conn = Trans.Connection
         End If
 
 
         Try
 
-            If Not oLocalTrans Then
+            If Not bExternalTrans Then
                 Trans = Conn.BeginTransaction
             End If
             Using oCmd As New SqlCommand
@@ -709,7 +709,7 @@ RELEASE_OBJECTS:
                 End With
             End Using
 
-            If Not oLocalTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -724,21 +724,21 @@ RELEASE_OBJECTS:
             Else
                 oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAFASTAMENTO_TIPOSSingular")), sqlEx)
             End If
-            If Not oLocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oAppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabAFASTAMENTO_TIPOSSingular")), ex)
-            If Not oLocalTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
 
-        If Not oLocalTrans Then
+        If Not bExternalTrans Then
             DBControl.ReleaseDBConnection(Conn)
         End If
 

@@ -608,26 +608,26 @@ Public Class DBAlertaCercaUsuario
     Public Overloads Shared Sub Salva(ByRef obj As BOAlertaCercaUsuario, Optional ByVal Trans As Object = Nothing)
         Dim dbconn As SqlConnection = Nothing
         Dim Insert As Boolean
-        Dim nTransLocal As Boolean
+        Dim bTransExterna As Boolean
         Dim sb As StringBuilder
         Dim errConstraint As ApplicationException = Nothing
         If Trans Is Nothing Then
-            nTransLocal = False
+            bTransExterna = False
             Try
                 dbconn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")), ex)
             End Try
         Else
-            ' When a transaction is passed in, nTransLocal is True. The caller then owns commit,
+            ' When a transaction is passed in, bTransExterna is True. The caller then owns commit,
             ' rollback and the connection, and this method neither begins nor ends a transaction.
-            nTransLocal = True
+            bTransExterna = True
             dbconn = Trans.Connection
         End If
         Try
             ' The insert or update and the identity read run inside one transaction, so a failure
             ' in either leaves no partial row.
-            If Not nTransLocal Then
+            If Not bTransExterna Then
                 Trans = dbconn.BeginTransaction()
             End If
             Using Gravacmd As New SqlClient.SqlCommand()
@@ -726,7 +726,7 @@ Public Class DBAlertaCercaUsuario
                     ' connection.
                     If .ExecuteNonQuery() = 0 Then
                         errConstraint = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")))
-                        If Not nTransLocal Then
+                        If Not bTransExterna Then
                             Trans.Rollback() : Trans.Dispose() : Trans = Nothing
                         End If
                         Exit Try
@@ -749,7 +749,7 @@ Public Class DBAlertaCercaUsuario
                     obj._Tstamp = CInt(Gravacmd.ExecuteScalar())
                 End If
             End Using
-            If Not nTransLocal Then
+            If Not bTransExterna Then
                 Trans.Commit() : Trans.Dispose() : Trans = Nothing
             End If
         Catch ex As SqlException
@@ -760,7 +760,7 @@ Public Class DBAlertaCercaUsuario
             Else
                 errConstraint = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")), ex)
             End If
-            If Not nTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
             ' Finally still runs before this exception leaves, so an own connection is always
@@ -768,14 +768,14 @@ Public Class DBAlertaCercaUsuario
             Throw errConstraint
         Catch ex As Exception
             errConstraint = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")), ex)
-            If Not nTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
             Throw errConstraint
         Finally
             ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
             If Insert AndAlso errConstraint IsNot Nothing Then obj._CodAcu = Nothing : obj._Tstamp = Nothing
-            If Not nTransLocal Then
+            If Not bTransExterna Then
                 DBControl.ReleaseDBConnection(dbconn)
             End If
         End Try
@@ -789,20 +789,20 @@ Public Class DBAlertaCercaUsuario
         Dim dbconn As SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim errConstraint As ApplicationException = Nothing
-        Dim nTransLocal As Boolean
+        Dim bTransExterna As Boolean
         If Trans Is Nothing Then
-            nTransLocal = False
+            bTransExterna = False
             Try
                 dbconn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")), ex)
             End Try
         Else
-            nTransLocal = True
+            bTransExterna = True
             dbconn = Trans.Connection
         End If
         Try
-            If Not nTransLocal Then
+            If Not bTransExterna Then
                 Trans = dbconn.BeginTransaction()
             End If
             Using Gravacmd As New SqlClient.SqlCommand()
@@ -823,7 +823,7 @@ Public Class DBAlertaCercaUsuario
                     .ExecuteNonQuery()
                 End With
             End Using
-            If Not nTransLocal Then
+            If Not bTransExterna Then
                 Trans.Commit() : Trans.Dispose() : Trans = Nothing
             End If
         Catch ex As SqlException
@@ -834,16 +834,16 @@ Public Class DBAlertaCercaUsuario
             Else
                 errConstraint = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")), ex)
             End If
-            If Not nTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
         Catch ex As Exception
             errConstraint = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabALERTAS_CERCA_USUARIOSSingular")), ex)
-            If Not nTransLocal AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback() : Trans.Dispose() : Trans = Nothing
             End If
         End Try
-        If Not nTransLocal Then
+        If Not bTransExterna Then
             DBControl.ReleaseDBConnection(dbconn)
         End If
         If errConstraint IsNot Nothing Then

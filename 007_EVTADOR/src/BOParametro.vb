@@ -354,7 +354,7 @@ Public Class BOParametro
 #Region "Metodos do Objeto"
 
     Public Sub Salva(Optional ByVal Trans As Object = Nothing)
-        Dim TransCriada As Boolean = True
+        Dim bTransExterna As Boolean = True
 
         'Validações
         If Not _Especifico.HasValue Then
@@ -415,11 +415,11 @@ Public Class BOParametro
 
 
         Try
-            ' TransCriada is True when the caller passed a transaction. False means this
+            ' bTransExterna is True when the caller passed a transaction. False means this
             ' method opened it and must commit or roll back. The transaction opened here
             ' always targets Producao, not CurrentDB.
             If Trans Is Nothing Then
-                TransCriada = False
+                bTransExterna = False
                 Trans = DBControl.CriaTransacao(eDatabases.Producao)
             End If
             DBParametro.Salva(Me, Trans)
@@ -430,14 +430,14 @@ Public Class BOParametro
                 DBSOSAtualizacao.MarcaAtualizacao(BOSOSAtualizacao.eSOSTipoAtualizacao.Parametros, Trans)
             End If
 
-            If Not (TransCriada) Then
+            If Not (bTransExterna) Then
                 DBControl.FinalizaTransacao(Trans, True)
             End If
         Catch ex As Exception
             ' A rollback failure is only logged, so the Throw below still raises the original
             ' exception.
             Try
-                If Not (TransCriada) Then
+                If Not (bTransExterna) Then
                     DBControl.FinalizaTransacao(Trans, False)
                 End If
             Catch exFatal As Exception

@@ -735,7 +735,7 @@ Public Class DBFuncaoProfissional
         Dim SQLConn As SqlClient.SqlConnection = Nothing
         Dim sqlSB As Text.StringBuilder
         Dim TException As ApplicationException = Nothing
-        Dim bFound As Boolean = False
+        Dim bInsert As Boolean = False
         Dim bTransExt As Boolean = False
         Dim oldCodFp As System.Nullable(Of Int32) = obj._CodFp
         Dim oldTstamp As System.Nullable(Of Int32) = obj._Tstamp
@@ -775,10 +775,10 @@ Public Class DBFuncaoProfissional
                     End If
 
                     sqlSB = New Text.StringBuilder
-                    ' A role with no code is new, so it is inserted. bFound marks the insert path
+                    ' A role with no code is new, so it is inserted. bInsert marks the insert path
                     ' for the history step below.
                     If Not obj._CodFp.HasValue Then
-                        bFound = True
+                        bInsert = True
                         sqlSB.Append("INSERT INTO FUNCOES_PROFISSIONAIS( ")
                         sqlSB.Append("	 INTEGRANTE ")
                         sqlSB.Append("	,NOME ")
@@ -862,7 +862,7 @@ Public Class DBFuncaoProfissional
 
                 'Montando o comando de gravacao finamente criado
                 sqlSB = New Text.StringBuilder
-                If bFound Then
+                If bInsert Then
                     With sqlCmd
                         ' Cleared because the history statement reuses the same parameter names,
                         ' and adding them again would fail.

@@ -428,7 +428,7 @@ Public Class DBTransporteAereo
     ''' history table. Any failure rolls back both writes when this method opened the transaction.
     ''' </summary>
     Public Shared Sub Salva(ByRef obj As BOTransporteAereo, Optional ByVal Trans As Object = Nothing)
-        Dim InsertSQL As Boolean
+        Dim bInsert As Boolean
         Dim DB As SqlConnection = Nothing
 
         Dim sb As StringBuilder
@@ -472,7 +472,7 @@ Public Class DBTransporteAereo
                     ' No code means the row is new. The database assigns the code, and Salva
                     ' writes it back into obj.
                     If Not obj._CodTranspAereo.HasValue Then
-                        InsertSQL = True
+                        bInsert = True
                         sb.Append("INSERT INTO TRANSPORTES_AEREOS( ")
                         sb.Append("	ATIVO ")
                         sb.Append("	,NOME ")
@@ -530,7 +530,7 @@ Public Class DBTransporteAereo
                 End If
 
                 sb = New StringBuilder()
-                If InsertSQL Then
+                If bInsert Then
                     ' The parameters are cleared because ParametrosSqlCommand adds the same names
                     ' again. Duplicates would make the command fail.
                     cmd.Parameters.Clear()
@@ -611,7 +611,7 @@ Public Class DBTransporteAereo
             Throw ex
         Finally
             ' A failed insert leaves no row behind, so the object goes back to having no code.
-            If InsertSQL AndAlso ex IsNot Nothing Then obj._CodTranspAereo = Nothing : obj._Tstamp = Nothing
+            If bInsert AndAlso ex IsNot Nothing Then obj._CodTranspAereo = Nothing : obj._Tstamp = Nothing
             If Not ExisteTrans Then
                 ReleaseDBConnection(DB)
             End If

@@ -499,7 +499,7 @@ Public Class DBSOSSatisfacaoResposta
             cn = Trans.Connection
         End If
 
-        Dim cmdInsert As Boolean
+        Dim bInsert As Boolean
         Try
             ' A transaction of its own is opened so that a failed or zero-row save can be rolled
             ' back.
@@ -515,7 +515,7 @@ Public Class DBSOSSatisfacaoResposta
                 With cmd
                     If Not obj._CodSatisfacaoResposta.HasValue Then
                         ' é insert
-                        cmdInsert = True
+                        bInsert = True
                         sb.Append("INSERT INTO SOS_SATISFACAO_RESPOSTAS( ")
                         sb.Append(vbTab & "COD_CHAMADO ")
                         sb.Append(vbTab & ",COMENTARIO ")
@@ -586,7 +586,7 @@ Public Class DBSOSSatisfacaoResposta
                     obj._Tstamp = CInt(.ExecuteScalar)
                 End With
 
-                If cmdInsert Then
+                If bInsert Then
                     cmd.Parameters.Clear()
                     ' This reads the new key through the same command, connection and transaction,
                     ' right after the INSERT. It must stay directly after the INSERT so no other
@@ -630,7 +630,7 @@ Public Class DBSOSSatisfacaoResposta
             Throw objException
 
         Finally
-            If cmdInsert AndAlso objException IsNot Nothing Then obj._CodSatisfacaoResposta = Nothing
+            If bInsert AndAlso objException IsNot Nothing Then obj._CodSatisfacaoResposta = Nothing
             ' The connection is released only when it was opened here, on every exit path.
             If Not bExternalTrans Then DBControl.ReleaseDBConnection(cn)
 

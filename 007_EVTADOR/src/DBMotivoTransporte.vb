@@ -20,7 +20,7 @@ Public Class DBMotivoTransporte
         Dim sql As System.Text.StringBuilder
         Dim ex As ApplicationException = Nothing
         Dim dr As SqlClient.SqlDataReader = Nothing
-        Dim headerLoaded As Boolean = False
+        Dim bAchou As Boolean = False
 
         ' Without Trans, a connection is opened from obj.CurrentDB. With Trans, the method reuses
         ' Trans.Connection and leaves it open.
@@ -51,7 +51,7 @@ Public Class DBMotivoTransporte
                 dr = comm.ExecuteReader
 
                 If dr.Read Then
-                    headerLoaded = True
+                    bAchou = True
                     CarregaDR(dr, obj)
                 End If
 
@@ -75,7 +75,7 @@ Public Class DBMotivoTransporte
             Throw ex
         End If
 
-        Carrega = headerLoaded
+        Carrega = bAchou
     End Function
     '------------------------------------------------------------------------------------
     Public Shared Function CarregaAK1(ByRef obj As BOMotivoTransporte, ByVal Nome As String, Optional ByVal Trans As Object = Nothing)
@@ -85,7 +85,7 @@ Public Class DBMotivoTransporte
         Dim sql As System.Text.StringBuilder
         Dim ex As ApplicationException = Nothing
         Dim dr As SqlClient.SqlDataReader = Nothing
-        Dim headerLoaded As Boolean = False
+        Dim bAchou As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -118,7 +118,7 @@ Public Class DBMotivoTransporte
                 dr = comm.ExecuteReader
 
                 If dr.Read Then
-                    headerLoaded = True
+                    bAchou = True
                     CarregaDR(dr, obj)
                 End If
 
@@ -138,7 +138,7 @@ Public Class DBMotivoTransporte
             Throw ex
         End If
 
-        CarregaAK1 = headerLoaded
+        CarregaAK1 = bAchou
     End Function
 
     '------------------------------------------------------------------------------------
@@ -149,7 +149,7 @@ Public Class DBMotivoTransporte
         Dim sql As System.Text.StringBuilder
         Dim ex As ApplicationException = Nothing
         Dim dr As SqlClient.SqlDataReader = Nothing
-        Dim headerLoaded As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -175,15 +175,15 @@ Public Class DBMotivoTransporte
                 sql.Append("COD_MOTRAN, NOME ")
                 sql.Append("FROM	MOTIVOS_TRANSPORTE AS P ")
 
-                ' The filters must come first, because headerLoaded tells the exclusion clause
+                ' The filters must come first, because bWhere tells the exclusion clause
                 ' below whether to start with WHERE or AND.
-                MontaFiltros(Filtro, sql, comm, headerLoaded)
+                MontaFiltros(Filtro, sql, comm, bWhere)
 
                 ' Monta clausula where para excluir itens existentes
                 If Not oExceptionList Is Nothing AndAlso oExceptionList.Items.Count > 0 Then
-                    If Not headerLoaded Then
+                    If Not bWhere Then
                         sql.Append(" WHERE ")
-                        headerLoaded = True
+                        bWhere = True
                     Else
                         sql.Append(" AND ")
                     End If
@@ -258,7 +258,7 @@ Public Class DBMotivoTransporte
         Dim sql As System.Text.StringBuilder
         Dim ex As ApplicationException = Nothing
         Dim dr As SqlClient.SqlDataReader = Nothing
-        Dim headerLoaded As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -284,13 +284,13 @@ Public Class DBMotivoTransporte
                 sql.Append("COD_MOTRAN, 'Transporte motivo: ' + NOME ")
                 sql.Append("FROM	MOTIVOS_TRANSPORTE AS P ")
 
-                MontaFiltros(Filtro, sql, comm, headerLoaded)
+                MontaFiltros(Filtro, sql, comm, bWhere)
 
                 ' Monta clausula where para excluir itens existentes
                 If Not oExceptionList Is Nothing AndAlso oExceptionList.Items.Count > 0 Then
-                    If Not headerLoaded Then
+                    If Not bWhere Then
                         sql.Append(" WHERE ")
-                        headerLoaded = True
+                        bWhere = True
                     Else
                         sql.Append(" AND ")
                     End If
@@ -357,7 +357,7 @@ Public Class DBMotivoTransporte
         Dim sql As System.Text.StringBuilder
         Dim ex As ApplicationException = Nothing
         Dim dr As SqlClient.SqlDataReader = Nothing
-        Dim headerLoaded As Boolean = False
+        Dim bWhere As Boolean = False
         Dim listLoaded As New ArrayList
         Dim newObj As BOMotivoTransporte
 
@@ -383,7 +383,7 @@ Public Class DBMotivoTransporte
                     sql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                 End If
 
-                MontaFiltros(Filtro, sql, comm, headerLoaded)
+                MontaFiltros(Filtro, sql, comm, bWhere)
 
                 comm.CommandText = sql.ToString
                 comm.Connection = conn
@@ -426,7 +426,7 @@ Public Class DBMotivoTransporte
         Dim sql As System.Text.StringBuilder
         Dim ex As ApplicationException = Nothing
         Dim dr As SqlClient.SqlDataReader = Nothing
-        Dim headerLoaded As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -449,7 +449,7 @@ Public Class DBMotivoTransporte
                 sql.Append("CAST(MAX( P.[TSTAMP]) AS INT ) MAX_TS ")
                 sql.Append("FROM	MOTIVOS_TRANSPORTE AS P ")
 
-                MontaFiltros(oFiltro, sql, comm, headerLoaded)
+                MontaFiltros(oFiltro, sql, comm, bWhere)
 
                 comm.CommandText = sql.ToString
                 comm.Connection = conn

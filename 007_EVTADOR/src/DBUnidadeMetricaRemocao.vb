@@ -18,7 +18,7 @@ Public Class DBUnidadeMetricaRemocao
         Dim sSql As Text.StringBuilder
         Dim ApplicationException As ApplicationException = Nothing
         Dim DR As SqlClient.SqlDataReader = Nothing
-        Dim newRegistro As Boolean = False
+        Dim bAchou As Boolean = False
 
         If Opcoes Is Nothing Then
             Opcoes = BOOpcoes.InicializaMAT
@@ -40,7 +40,7 @@ Public Class DBUnidadeMetricaRemocao
                 ' COD_UM is the only condition, so at most the first matching row is read into
                 ' obj.
                 If DR.Read Then
-                    newRegistro = True
+                    bAchou = True
                     CarregaDR(DR, obj)
                 End If
 
@@ -60,7 +60,7 @@ Public Class DBUnidadeMetricaRemocao
             Throw ApplicationException
         End If
 
-        Return newRegistro
+        Return bAchou
     End Function
 #End Region
 
@@ -73,7 +73,7 @@ Public Class DBUnidadeMetricaRemocao
         Dim sSql As Text.StringBuilder
         Dim ApplicationException As ApplicationException = Nothing
         Dim DR As SqlClient.SqlDataReader = Nothing
-        Dim newRegistro As Boolean = False
+        Dim bWhere As Boolean = False
         Dim obj As BOUnidadeMetricaRemocao
         Dim ListaObj As New System.Collections.ArrayList
 
@@ -92,9 +92,9 @@ Public Class DBUnidadeMetricaRemocao
                 If MaxReg > 0 Then
                     sSql.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString))
                 End If
-                ' newRegistro starts False, so the first filter written opens with WHERE and the
+                ' bWhere starts False, so the first filter written opens with WHERE and the
                 ' later ones with AND.
-                MontaFiltros(Filtro, sSql, oCmd, newRegistro)
+                MontaFiltros(Filtro, sSql, oCmd, bWhere)
 
                 DR = Opcoes.ExecutaDataReader(oCmd, sSql.ToString)
 
@@ -130,7 +130,7 @@ Public Class DBUnidadeMetricaRemocao
     Public Shared Function CarregaDT(ByVal Filtro As FiltroUnidadeMetricaRemocao, Optional Opcoes As BOOpcoes = Nothing, Optional MaxReg As Integer = 0) As DataTable
         Dim sSql As Text.StringBuilder
         Dim ApplicationException As ApplicationException = Nothing
-        Dim newRegistro As Boolean = False
+        Dim bWhere As Boolean = False
         Dim dt As New DataTable
 
         If Opcoes Is Nothing Then
@@ -145,7 +145,7 @@ Public Class DBUnidadeMetricaRemocao
                 If MaxReg > 0 Then
                     sSql.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString))
                 End If
-                MontaFiltros(Filtro, sSql, oCmd, newRegistro)
+                MontaFiltros(Filtro, sSql, oCmd, bWhere)
 
                 ' No reader is open here, so the Catch has nothing to close.
                 dt = Opcoes.ExecutaDataAdapter(oCmd, sSql.ToString)

@@ -24,7 +24,7 @@ Public Class DBForwardmessage
 		Dim objCn As SqlClient.SqlConnection = Nothing
 		Dim sb As StringBuilder
 		Dim oApplicationException As ApplicationException = Nothing
-		Dim rs As Boolean = False
+		Dim bAchou As Boolean = False
 		Dim oDR As SqlClient.SqlDataReader = Nothing
 
 		'Obtém conexão
@@ -61,7 +61,7 @@ Public Class DBForwardmessage
 				' Only the first row is read. With no matching row, obj keeps its previous
 				' values and the function returns False.
 				If oDR.Read Then
-					rs = True
+					bAchou = True
 					CarregaDR(oDR, obj)
 				End If
 				oDR.Close()
@@ -85,7 +85,7 @@ Public Class DBForwardmessage
 			Throw oApplicationException
 		End If
 
-		Return rs
+		Return bAchou
 
 	End Function
 

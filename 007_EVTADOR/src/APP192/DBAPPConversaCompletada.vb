@@ -159,7 +159,7 @@ Public Class DBAPPConversaCompletada
         Else
             dbConn = Trans.Connection
         End If
-        Dim LeituraOK As Boolean = False
+        Dim bWhere As Boolean = False
         Dim excThrow As ApplicationException = Nothing
         Dim dbDR As SqlDataReader = Nothing
         Dim oLista As ArrayList = New ArrayList
@@ -177,9 +177,9 @@ Public Class DBAPPConversaCompletada
                     sSQL.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                 End If
 
-                ' LeituraOK starts False here and only serves as the WHERE flag for MontaFiltros.
+                ' bWhere starts False here and is the WHERE flag for MontaFiltros.
                 ' It is never read as a read result.
-                MontaFiltros(Filtro, sSQL, cmd, LeituraOK)
+                MontaFiltros(Filtro, sSQL, cmd, bWhere)
                 cmd.CommandText = sSQL.ToString
                 cmd.Connection = dbConn
                 If Trans IsNot Nothing Then

@@ -80,7 +80,7 @@ Namespace SAPHGestao
             Dim sb As StringBuilder
             Dim oException As ApplicationException = Nothing
             Dim dr As SqlDataReader = Nothing
-            Dim ObjExiste As Boolean = False
+            Dim bWhere As Boolean = False
             Dim alRet As New ArrayList
             Dim obj As BOSAPHGestaoFilaHistorico
 
@@ -102,9 +102,9 @@ Namespace SAPHGestao
                     ' gets TOP. For example, nMaxReg = 50 gives "SELECT TOP 50". Zero or a
                     ' negative value means no limit. This runs before filters are appended.
                     If nMaxReg > 0 Then sb.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
-                    ' ObjExiste starts False, so the first filter writes WHERE and the rest write
+                    ' bWhere starts False, so the first filter writes WHERE and the rest write
                     ' AND.
-                    MontaFiltros(Filtro, sb, oCmd, ObjExiste)
+                    MontaFiltros(Filtro, sb, oCmd, bWhere)
 
                     oCmd.CommandText = sb.ToString()
                     oCmd.Connection = DB
@@ -152,7 +152,7 @@ Namespace SAPHGestao
             Dim sb As StringBuilder
             Dim oException As ApplicationException = Nothing
             Dim dr As SqlDataReader = Nothing
-            Dim ObjExiste As Boolean = False
+            Dim bWhere As Boolean = False
             Dim Ret As Date? = Nothing
 
             If Trans Is Nothing Then
@@ -171,7 +171,7 @@ Namespace SAPHGestao
                     sb.Append("SELECT MAX(P.DATAHORA) ")
                     sb.Append("FROM SAPH_GESTAO_FILAS_HISTORICO P ")
 
-                    MontaFiltros(Filtro, sb, oCmd, ObjExiste)
+                    MontaFiltros(Filtro, sb, oCmd, bWhere)
 
                     oCmd.CommandText = sb.ToString()
                     oCmd.Connection = DB

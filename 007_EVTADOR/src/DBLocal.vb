@@ -81,7 +81,7 @@ Public Class DBLocal
         Dim sb As StringBuilder
         Dim appEx As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim RegCarregado As Boolean = False
+        Dim bWhere As Boolean = False
         Dim Locais As New ArrayList
         If Trans Is Nothing Then
             Try
@@ -96,9 +96,9 @@ Public Class DBLocal
             Using oCmd As New SqlCommand
                 sb = New StringBuilder
                 sb.Append(SqlSelect)
-                ' SqlSelect ends at "FROM LOCAIS P", so the False in RegCarregado tells
+                ' SqlSelect ends at "FROM LOCAIS P", so the False in bWhere tells
                 ' MontaFiltros that no WHERE has been written yet.
-                MontaFiltros(Filtro, sb, oCmd, RegCarregado)
+                MontaFiltros(Filtro, sb, oCmd, bWhere)
                 oCmd.CommandText = sb.ToString
                 oCmd.Connection = Con
                 If Trans IsNot Nothing Then
@@ -133,7 +133,7 @@ Public Class DBLocal
         Dim Con As SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim appEx As ApplicationException = Nothing
-        Dim RegCarregado As Boolean = False
+        Dim bWhere As Boolean = False
         Dim Locais As New DataTable
 
         If Trans Is Nothing Then
@@ -159,7 +159,7 @@ Public Class DBLocal
                 sb.Append("P.COD_HOSPITAL ")
 
                 sb.Append("FROM	LOCAIS P ")
-                MontaFiltros(Filtro, sb, oCmd, RegCarregado)
+                MontaFiltros(Filtro, sb, oCmd, bWhere)
                 ' ORDER BY uses column positions 3 and 2, which are COD_HOSPITAL and then
                 ' COD_CHAMADO. Reordering the select list changes the sort. This must stay
                 ' after MontaFiltros, since the conditions have to come before ORDER BY.

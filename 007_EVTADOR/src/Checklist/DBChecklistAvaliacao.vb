@@ -147,7 +147,7 @@ Public Class DBChecklistAvaliacao
 		Dim _sql As StringBuilder
 
 		Dim _dr As SqlDataReader = Nothing
-		Dim _achei As Boolean = False
+		Dim bWhere As Boolean = False
 		Try
 			Using _cmd As New SqlCommand()
 				_sql = New StringBuilder()
@@ -158,13 +158,13 @@ Public Class DBChecklistAvaliacao
 				_sql.Append("COD_CHECKLIST_AVALIACAO, CAST(COD_CHECKLIST_TIPO AS VARCHAR(11)) + ' - ' + CAST(COD_USUARIO AS VARCHAR(11)) + ' - ' + CONVERT(VARCHAR(19), DATAHORA, 120) ")
 				_sql.Append("FROM" & vbTab & "CHECKLIST_AVALIACOES AS P ")
 
-				MontaFiltros(Filtro, _sql, _cmd, _achei)
+				MontaFiltros(Filtro, _sql, _cmd, bWhere)
 				' Each excluded code gets its own parameter, @Exc0, @Exc1 and so on. An empty
 				' exception list adds no NOT IN clause, because an empty IN list is not valid SQL.
 				If oExceptionList IsNot Nothing AndAlso oExceptionList.Items.Count > 0 Then
-					If (Not _achei) Then
+					If (Not bWhere) Then
 						_sql.Append(" WHERE ")
-						_achei = True
+						bWhere = True
 					Else
 						_sql.Append(" AND ")
 					End If
@@ -227,7 +227,7 @@ Public Class DBChecklistAvaliacao
 		Dim _sql As StringBuilder
 
 		Dim _dr As SqlDataReader = Nothing
-		Dim _achei As Boolean = False
+		Dim bWhere As Boolean = False
 		Dim _a As New ArrayList
 		Dim _obj As BOChecklistAvaliacao
 		Try
@@ -241,7 +241,7 @@ Public Class DBChecklistAvaliacao
 					_sql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString()))
 				End If
 
-				MontaFiltros(Filtro, _sql, _cmd, _achei)
+				MontaFiltros(Filtro, _sql, _cmd, bWhere)
 
 				_cmd.CommandText = _sql.ToString()
 				_cmd.Connection = _cn

@@ -129,7 +129,7 @@ Public Class DBTipoVeiculoTipoEquipe
 		Dim _sSQL As StringBuilder
 		Dim _oApplicationException As ApplicationException = Nothing
 		Dim _oDR As SqlDataReader = Nothing
-		Dim _bFound As Boolean = False
+		Dim bWhere As Boolean = False
 		Dim _alArray As New ArrayList
 		Dim _obj As BOTipoVeiculoTipoEquipe
 		_oConn = Nothing
@@ -151,7 +151,7 @@ Public Class DBTipoVeiculoTipoEquipe
 				If nMaxReg > 0 Then
 					_sSQL.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
 				End If
-				MontaFiltros(Filtro, _sSQL, _oCmd, _bFound)
+				MontaFiltros(Filtro, _sSQL, _oCmd, bWhere)
 				_oCmd.CommandText = _sSQL.ToString
 				_oCmd.Connection = _oConn
 				If Not Trans Is Nothing Then
@@ -187,7 +187,7 @@ Public Class DBTipoVeiculoTipoEquipe
 		Dim _sSQL As StringBuilder
 		Dim _oApplicationException As ApplicationException = Nothing
 		Dim _oDR As SqlDataReader = Nothing
-		Dim _bFound As Boolean = False
+		Dim bWhere As Boolean = False
 		_oConn = Nothing
 		If Trans Is Nothing Then
 			Try
@@ -205,16 +205,16 @@ Public Class DBTipoVeiculoTipoEquipe
 				If nMaxReg > 0 Then _sSQL.AppendFormat("TOP {0} ", nMaxReg.ToString)
 				_sSQL.Append("COD_TVTE, CAST(COD_TIPO_VEICULO AS VARCHAR(10)) + ', ' + CAST(COD_TIPO_EQUIPE AS VARCHAR(10)) ")
 				_sSQL.Append("FROM" & vbTab & "TIPOS_VEICULOS_TIPOS_EQUIPES AS P ")
-				' MontaFiltros sets _bFound when it writes WHERE, so the exclusion below knows
+				' MontaFiltros sets bWhere when it writes WHERE, so the exclusion below knows
 				' whether to start with WHERE or AND.
-				MontaFiltros(Filtro, _sSQL, _oCmd, _bFound)
+				MontaFiltros(Filtro, _sSQL, _oCmd, bWhere)
 				' NOT IN is added only for a non-empty list, since an empty NOT IN ( ) is
 				' invalid SQL. Each item becomes its own parameter, @EXC0, @EXC1 and so on,
 				' compared against COD_TVTE.
 				If Not oExceptionList Is Nothing AndAlso oExceptionList.Items.Count > 0 Then
-					If Not _bFound Then
+					If Not bWhere Then
 						_sSQL.Append(" WHERE ")
-						_bFound = True
+						bWhere = True
 					Else
 						_sSQL.Append(" AND ")
 					End If
@@ -268,7 +268,7 @@ Public Class DBTipoVeiculoTipoEquipe
 		Dim _sSQL As StringBuilder
 		Dim _oApplicationException As ApplicationException = Nothing
 		Dim _oDR As SqlDataReader = Nothing
-		Dim _bFound As Boolean = False
+		Dim bWhere As Boolean = False
 		_oConn = Nothing
 		If Trans Is Nothing Then
 			Try
@@ -290,7 +290,7 @@ Public Class DBTipoVeiculoTipoEquipe
 					_sSQL.Append(" INNER JOIN TIPOS_VEICULOS_TIPOS_EQUIPES F " & _
 						"   ON P.COD_TIPO_EQUIPE = F.COD_TIPO_EQUIPE ")
 				Else
-					' In the excluded case the WHERE is written before the filters and _bFound
+					' In the excluded case the WHERE is written before the filters and bWhere
 					' is set, so MontaFiltros joins its conditions with AND.
 					_sSQL.Append(" WHERE   P.COD_TIPO_EQUIPE NOT IN ( ")
 					_sSQL.Append("     SELECT  COD_TIPO_EQUIPE ")
@@ -298,15 +298,15 @@ Public Class DBTipoVeiculoTipoEquipe
 					_sSQL.Append("     WHERE   COD_TIPO_VEICULO = @CodTipoVeiculo ")
 					_sSQL.Append(" ) ")
 					_oCmd.Parameters.AddWithValue("@CodTipoVeiculo", CodTipoVeiculo)
-					_bFound = True
+					bWhere = True
 				End If
-				MontaFiltros(Filtro, _sSQL, _oCmd, _bFound)
+				MontaFiltros(Filtro, _sSQL, _oCmd, bWhere)
 				' In the included case the filters come first, and the join key condition is
 				' appended after them with WHERE or AND.
 				If Dentro Then
-					If Not _bFound Then
+					If Not bWhere Then
 						_sSQL.Append(" WHERE ")
-						_bFound = True
+						bWhere = True
 					Else
 						_sSQL.Append(" AND ")
 					End If
@@ -345,7 +345,7 @@ Public Class DBTipoVeiculoTipoEquipe
 		Dim _sSQL As StringBuilder
 		Dim _oApplicationException As ApplicationException = Nothing
 		Dim _oDR As SqlDataReader = Nothing
-		Dim _bFound As Boolean = False
+		Dim bWhere As Boolean = False
 		_oConn = Nothing
 		If Trans Is Nothing Then
 			Try
@@ -373,13 +373,13 @@ Public Class DBTipoVeiculoTipoEquipe
 					_sSQL.Append("     WHERE   COD_TIPO_EQUIPE = @CodTipoEquipe ")
 					_sSQL.Append(" ) ")
 					_oCmd.Parameters.AddWithValue("@CodTipoEquipe", CodTipoEquipe)
-					_bFound = True
+					bWhere = True
 				End If
-				MontaFiltros(Filtro, _sSQL, _oCmd, _bFound)
+				MontaFiltros(Filtro, _sSQL, _oCmd, bWhere)
 				If Dentro Then
-					If Not _bFound Then
+					If Not bWhere Then
 						_sSQL.Append(" WHERE ")
-						_bFound = True
+						bWhere = True
 					Else
 						_sSQL.Append(" AND ")
 					End If

@@ -113,7 +113,7 @@ Public Class DBInfoEquipeEquipamento
 		Dim _Excp As ApplicationException = Nothing
 		Dim _dr As SqlDataReader = Nothing
 
-		Dim _ret As Boolean = False
+		Dim bWhere As Boolean = False
 
 		Dim _ArrList As New ArrayList
 
@@ -139,7 +139,7 @@ Public Class DBInfoEquipeEquipamento
 					sbSQL.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
 				End If
 
-				MontaFiltros(Filtro, sbSQL, Cmd, _ret)
+				MontaFiltros(Filtro, sbSQL, Cmd, bWhere)
 
 				Cmd.CommandText = sbSQL.ToString
 				Cmd.Connection = _oConn
@@ -200,7 +200,7 @@ Public Class DBInfoEquipeEquipamento
 		Dim _Excp As ApplicationException = Nothing
 		Dim _dt As New DataTable
 
-		Dim _ret As Boolean = False
+		Dim bWhere As Boolean = False
 
 
 		If Trans Is Nothing Then
@@ -235,7 +235,7 @@ Public Class DBInfoEquipeEquipamento
 				sbSQL.Append("	,CAST([TSTAMP] AS INT) AS [TSTAMP] ")
 				sbSQL.Append("FROM	INFO_EQUIPES_EQUIPAMENTOS P WITH(NOLOCK) ")
 
-				MontaFiltros(Filtro, sbSQL, Cmd, _ret)
+				MontaFiltros(Filtro, sbSQL, Cmd, bWhere)
 
 				' Sorts by COD_INFO_EQ_EQUIPO, the second selected column.
 				sbSQL.Append("ORDER BY 2 ")
@@ -382,7 +382,7 @@ Public Class DBInfoEquipeEquipamento
 		Dim _Excp As ApplicationException = Nothing
 		Dim _dr As SqlDataReader = Nothing
 
-		Dim _ret As Boolean = False
+		Dim bWhere As Boolean = False
 
 
 		If Trans Is Nothing Then
@@ -410,15 +410,15 @@ Public Class DBInfoEquipeEquipamento
 				' ORDER BY 2 sorts by this second, computed column.
 				sbSQL.Append("COD_INFO_EQ_EQUIPO, CAST(COD_DECISAO AS VARCHAR(12)) + NOME ")
 				sbSQL.Append("FROM	INFO_EQUIPES_EQUIPAMENTOS AS P ")
-				MontaFiltros(Filtro, sbSQL, Cmd, _ret)
+				MontaFiltros(Filtro, sbSQL, Cmd, bWhere)
 
 				' A Nothing or empty exception list adds no clause. Otherwise each value gets its
-				' own parameter; three items give "NOT IN ( @EXCECAO0,@EXCECAO1,@EXCECAO2 )". _ret
+				' own parameter; three items give "NOT IN ( @EXCECAO0,@EXCECAO1,@EXCECAO2 )". bWhere
 				' continues from MontaFiltros, so the clause starts with WHERE or AND as needed.
 				If Not oExceptionList Is Nothing AndAlso oExceptionList.Items.Count > 0 Then
-					If _ret = False Then
+					If bWhere = False Then
 						sbSQL.Append(" WHERE ")
-						_ret = True
+						bWhere = True
 					Else
 						sbSQL.Append(" AND ")
 					End If

@@ -131,7 +131,7 @@ Public Class DBTorviliaComplexidadeGravidade
         Dim exc As ApplicationException = Nothing
 
         Dim dr As SqlClient.SqlDataReader = Nothing
-        Dim _retorno As Boolean = False
+        Dim bWhere As Boolean = False
 
         Dim ArrList As New ArrayList
         Dim objArrayItem As BOTorviliaComplexidadeGravidade
@@ -158,9 +158,9 @@ Public Class DBTorviliaComplexidadeGravidade
 						sql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
 					End If
 
-					' _retorno is still False and SqlSelect has no WHERE, so the first filter
+					' bWhere is still False and SqlSelect has no WHERE, so the first filter
 					' opens the WHERE.
-					MontaFiltros(Filtro, sql, cmd, _retorno)
+					MontaFiltros(Filtro, sql, cmd, bWhere)
 					.CommandText = sql.ToString
 					.Connection = cn
 					If Not Trans Is Nothing Then .Transaction = Trans

@@ -58,7 +58,7 @@ Public Class DBChecklist
            Dim sb As StringBuilder
            Dim oExc As ApplicationException = Nothing
            Dim oDR As SqlDataReader = Nothing
-           Dim bAchou As Boolean = False
+           Dim bWhere As Boolean = False
            Dim al As New ArrayList
            If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT
            Opcoes.InicializaConnection(Valor("TabChecklistsSingular"), eGenero.Masculino)
@@ -71,7 +71,7 @@ Public Class DBChecklist
                        sb.Replace("SELECT", "SELECT TOP " & MaxReg.ToString)
                    End If
 
-                   MontaFiltros(Filtro, sb, oCmd, bAchou)
+                   MontaFiltros(Filtro, sb, oCmd, bWhere)
 
                    oDR = Opcoes.ExecutaDataReader(oCmd, sb.ToString)
                    While oDR.Read
@@ -101,7 +101,7 @@ Public Class DBChecklist
 
            Dim sb As StringBuilder
            Dim oExc As ApplicationException = Nothing
-           Dim bAchou As Boolean = False
+           Dim bWhere As Boolean = False
            Dim ds As New DataTable
            If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT
            Opcoes.InicializaConnection(Valor("TabChecklistsSingular"), eGenero.Masculino)
@@ -113,7 +113,7 @@ Public Class DBChecklist
                        sb.Replace("SELECT", "SELECT TOP " & MaxReg.ToString)
                    End If
 
-                   MontaFiltros(Filtro, sb, oCmd, bAchou)
+                   MontaFiltros(Filtro, sb, oCmd, bWhere)
 
                    ds = Opcoes.ExecutaDataAdapter(oCmd, sb.ToString)
                End Using

@@ -162,7 +162,7 @@ Public Class DBCid10
         Dim owhatHappened As ApplicationException = Nothing
         Dim sbQuery As System.Text.StringBuilder
         Dim dtr As SqlDataReader = Nothing
-        Dim bAchou As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -189,15 +189,15 @@ Public Class DBCid10
                 ' the node gets the expand placeholder.
                 sbQuery.Append(" (SELECT COUNT(*) FROM CID10 WHERE COD_PAI = P.COD_CID10) AS FILHOS ")
                 sbQuery.Append("FROM	CID10 AS P ")
-                MontaFiltros(Filtro, sbQuery, oCmdX, bAchou)
+                MontaFiltros(Filtro, sbQuery, oCmdX, bWhere)
 
                 ' Verifica se uma coleção de exceção foi passada.
                 If oExceptionList IsNot Nothing AndAlso oExceptionList.Items.Count > 0 Then
                     ' Computa a coleção de filtros
-                    If Not bAchou Then
-                        ' bAchou is True here only if MontaFiltros already wrote WHERE, so it
+                    If Not bWhere Then
+                        ' bWhere is True here only if MontaFiltros already wrote WHERE, so it
                         ' decides between WHERE and AND.
-                        sbQuery.Append(" WHERE ") : bAchou = True
+                        sbQuery.Append(" WHERE ") : bWhere = True
                     Else
                         sbQuery.Append(" AND ")
                     End If
@@ -281,7 +281,7 @@ Public Class DBCid10
         Dim owhatHappened As ApplicationException = Nothing
         Dim sbQuery As System.Text.StringBuilder
         Dim dtr As SqlDataReader = Nothing
-        Dim bAchou As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -302,12 +302,12 @@ Public Class DBCid10
                 sbQuery.Append(" COD_CID10, ")
                 sbQuery.Append(" DESCRICAO ")
                 sbQuery.Append("FROM	CID10 AS P ")
-                MontaFiltros(Filtro, sbQuery, oCmdX, bAchou)
+                MontaFiltros(Filtro, sbQuery, oCmdX, bWhere)
                 ' Verifica se uma coleção de exceção foi passada.
                 If oExceptionList IsNot Nothing AndAlso oExceptionList.Items.Count > 0 Then
                     ' Computa a coleção de filtros
-                    If Not bAchou Then
-                        sbQuery.Append(" WHERE ") : bAchou = True
+                    If Not bWhere Then
+                        sbQuery.Append(" WHERE ") : bWhere = True
                     Else
                         sbQuery.Append(" AND ")
                     End If
@@ -378,7 +378,7 @@ Public Class DBCid10
         Dim owhatHappened As ApplicationException = Nothing
         Dim sbQuery As System.Text.StringBuilder
         Dim dtr As SqlDataReader = Nothing
-        Dim bAchou As Boolean = False
+        Dim bWhere As Boolean = False
         Dim ListBD As New ArrayList
         Dim oBD As BOCid10
 
@@ -398,7 +398,7 @@ Public Class DBCid10
                 If nMaxReg > 0 Then
                     sbQuery.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                 End If
-                MontaFiltros(Filtro, sbQuery, oCmdX, bAchou)
+                MontaFiltros(Filtro, sbQuery, oCmdX, bWhere)
 
                 oCmdX.CommandText = sbQuery.ToString
                 oCmdX.Connection = oCnnX
@@ -528,7 +528,7 @@ Public Class DBCid10
         Dim oCnnX As SqlConnection = Nothing
         Dim owhatHappened As ApplicationException = Nothing
         Dim sbQuery As System.Text.StringBuilder
-        Dim bAchou As Boolean = False
+        Dim bWhere As Boolean = False
         Dim OutDT As DataTable = New DataTable
 
         If Trans Is Nothing Then
@@ -547,7 +547,7 @@ Public Class DBCid10
                 If nMaxReg > 0 Then
                     sbQuery.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                 End If
-                MontaFiltros(Filtro, sbQuery, oCmdX, bAchou)
+                MontaFiltros(Filtro, sbQuery, oCmdX, bWhere)
                 ' These positions follow the SqlSelect column list: 3 is CODIGO and 2 is COD_PAI.
                 sbQuery.Append("ORDER BY 3,2 ")
 

@@ -90,7 +90,7 @@ Public Class DBLogSaphMovel
         Dim sSQL As StringBuilder
         Dim oApplicationException As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim bAchou As Boolean = False
+        Dim bWhere As Boolean = False
 
         Dim oArray As New ArrayList
         Dim obj As BOLogSaphMovel
@@ -121,7 +121,7 @@ Public Class DBLogSaphMovel
                 End If
 
                 'aplica o filtro
-                Call MontaFiltros(Filtro, sSQL, oCmd, bAchou)
+                Call MontaFiltros(Filtro, sSQL, oCmd, bWhere)
 
                 oCmd.CommandText = sSQL.ToString
                 oCmd.Connection = oConn
@@ -170,7 +170,7 @@ Public Class DBLogSaphMovel
         Dim sSQL As StringBuilder
         Dim oApplicationException As ApplicationException = Nothing
         Dim oDataTable As New DataTable
-        Dim bAchou As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -194,7 +194,7 @@ Public Class DBLogSaphMovel
                 End If
 
                 'aplica o filtro
-                Call MontaFiltros(Filtro, sSQL, oCmd, bAchou)
+                Call MontaFiltros(Filtro, sSQL, oCmd, bWhere)
 
                 oCmd.CommandText = sSQL.ToString
                 oCmd.Connection = oConn
@@ -982,7 +982,7 @@ Public Class DBLogSaphMovel
         Dim oConn As SqlConnection = Nothing
         Dim sSQL As StringBuilder
         Dim oApplicationException As ApplicationException = Nothing
-        Dim bAchou As Boolean = False
+        Dim bWhere As Boolean = False
         Dim nRetorno As Integer
 
         Try
@@ -1001,7 +1001,7 @@ Public Class DBLogSaphMovel
                 sSQL.Append("SELECT COUNT(*) FROM LOG_SAPH_MOVEL P ")
 
                 'aplica o filtro
-                Call MontaFiltros(Filtro, sSQL, oCmd, bAchou)
+                Call MontaFiltros(Filtro, sSQL, oCmd, bWhere)
 
                 oCmd.CommandText = sSQL.ToString
                 oCmd.Connection = oConn
@@ -1035,7 +1035,7 @@ Public Class DBLogSaphMovel
         Dim oConn As SqlConnection = Nothing
         Dim sSQL As StringBuilder
         Dim oApplicationException As ApplicationException = Nothing
-        Dim bAchou As Boolean = False
+        Dim bWhere As Boolean = False
         Dim nRetorno As Integer
 
         Try
@@ -1057,7 +1057,7 @@ Public Class DBLogSaphMovel
                 sSQL.Append("DELETE FROM LOG_SAPH_MOVEL FROM LOG_SAPH_MOVEL AS P ")
 
                 'aplica o filtro
-                Call MontaFiltros(Filtro, sSQL, oCmd, bAchou)
+                Call MontaFiltros(Filtro, sSQL, oCmd, bWhere)
 
                 oCmd.CommandText = sSQL.ToString
                 oCmd.Connection = oConn

@@ -398,7 +398,7 @@ Public Class DBPaciente
         Dim sSQL As StringBuilder
         Dim excp As ApplicationException = Nothing
         Dim oDR As SqlClient.SqlDataReader = Nothing
-        Dim bAchou As Boolean = False
+        Dim bWhere As Boolean = False
         Dim alObjs As New ArrayList
         Dim obj As BOPaciente
 
@@ -423,8 +423,8 @@ Public Class DBPaciente
                     ' outer query only.
                     sSQL.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                 End If
-                ' bAchou serves here only as the WHERE flag, starting False.
-                MontaFiltros(Filtro, sSQL, oCmd, bAchou)
+                ' bWhere is the WHERE flag, starting False.
+                MontaFiltros(Filtro, sSQL, oCmd, bWhere)
                 If Filtro.OrderbyAsc.HasValue AndAlso Filtro.OrderbyAsc.Value Then
                     ' Without this, row order is up to the server, and with TOP the rows kept are
                     ' then arbitrary as well.

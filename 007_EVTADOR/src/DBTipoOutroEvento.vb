@@ -140,7 +140,7 @@ Public Class DBTipoOutroEvento
         Dim Sb As StringBuilder
         Dim oEx As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim bAchou As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -161,16 +161,16 @@ Public Class DBTipoOutroEvento
                 If nMaxReg > 0 Then Sb.AppendFormat("TOP {0} ", nMaxReg.ToString)
                 Sb.Append("COD_TPOE, NOME ")
                 Sb.Append("FROM	TIPOS_OUTRO_EVENTO AS P ")
-                ' From here bAchou means a WHERE has already been written, so the exclusion
+                ' From here bWhere means a WHERE has already been written, so the exclusion
                 ' clause knows whether to start with WHERE or AND.
-                MontaFiltros(Filtro, Sb, Cm, bAchou)
+                MontaFiltros(Filtro, Sb, Cm, bWhere)
 
                 ' An empty exception list adds no clause, since NOT IN ( ) would be invalid
                 ' SQL.
                 If oExceptionList IsNot Nothing AndAlso oExceptionList.Items.Count > 0 Then
-                    If Not bAchou Then
+                    If Not bWhere Then
                         Sb.Append(" WHERE ")
-                        bAchou = True
+                        bWhere = True
                     Else
                         Sb.Append(" AND ")
                     End If

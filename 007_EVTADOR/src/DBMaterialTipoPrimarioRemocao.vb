@@ -87,7 +87,7 @@ Public Class DBMaterialTipoPrimarioRemocao
         Dim oDR As SqlClient.SqlDataReader = Nothing   'objeto que receberá o resultado da consulta
         ' Used here only as MontaFiltros' WHERE flag. Starting False makes the first filter open
         ' the WHERE clause.
-        Dim bCarregou As Boolean = False   'variável que indica se algum objeto foi carregado
+        Dim bWhere As Boolean = False   'variável que indica se já foi incluído WHERE na query
         Dim alObjetos As New ArrayList         'arraylist utilizado para retorno do método
         '
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT()
@@ -111,7 +111,7 @@ Public Class DBMaterialTipoPrimarioRemocao
                         strSQL.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString))
                     End If
                     '-----------------
-                    MontaFiltros(Filtro, strSQL, oCmd, bCarregou)
+                    MontaFiltros(Filtro, strSQL, oCmd, bWhere)
                     '
                     oDR = Opcoes.ExecutaDataReader(oCmd, strSQL.ToString)
                     '
@@ -151,7 +151,7 @@ Public Class DBMaterialTipoPrimarioRemocao
         Dim strSQL As System.Text.StringBuilder
         Dim Excecao As ApplicationException = Nothing  'objeto de exceção a ser utilizado
         ' Only serves as MontaFiltros' WHERE flag, starting False.
-        Dim bCarregou As Boolean = False   'variável que indica se algum objeto foi carregado
+        Dim bWhere As Boolean = False   'variável que indica se já foi incluído WHERE na query
         Dim dt As New DataTable
         '
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT()
@@ -171,7 +171,7 @@ Public Class DBMaterialTipoPrimarioRemocao
                         strSQL.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString))
                     End If
                     '-----------------
-                    MontaFiltros(Filtro, strSQL, oCmd, bCarregou)
+                    MontaFiltros(Filtro, strSQL, oCmd, bWhere)
                     '
                     dt = Opcoes.ExecutaDataAdapter(oCmd, strSQL.ToString)
                     '

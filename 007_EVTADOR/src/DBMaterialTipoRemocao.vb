@@ -86,7 +86,7 @@ Public Class DBMaterialTipoRemocao
         Dim Excecao As ApplicationException = Nothing  'objeto de exceção a ser utilizado
         Dim oDR As SqlClient.SqlDataReader = Nothing   'objeto que receberá o resultado da consulta
         ' Acts only as MontaFiltros' WHERE flag. False lets the first filter write WHERE.
-        Dim bCarregou As Boolean = False   'variável que indica se algum objeto foi carregado
+        Dim bWhere As Boolean = False   'variável que indica se já foi incluído WHERE na query
         Dim alObjetos As New ArrayList         'arraylist utilizado para retorno do método
         '
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT()
@@ -109,7 +109,7 @@ Public Class DBMaterialTipoRemocao
                         strSQL.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString))
                     End If
                     '-----------------
-                    MontaFiltros(Filtro, strSQL, oCmd, bCarregou)
+                    MontaFiltros(Filtro, strSQL, oCmd, bWhere)
                     '
                     oDR = Opcoes.ExecutaDataReader(oCmd, strSQL.ToString)
                     '
@@ -149,7 +149,7 @@ Public Class DBMaterialTipoRemocao
         Dim strSQL As System.Text.StringBuilder
         Dim Excecao As ApplicationException = Nothing  'objeto de exceção a ser utilizado
         ' Only the WHERE flag for MontaFiltros, starting False.
-        Dim bCarregou As Boolean = False   'variável que indica se algum objeto foi carregado
+        Dim bWhere As Boolean = False   'variável que indica se já foi incluído WHERE na query
         Dim dt As New DataTable
         '
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT()
@@ -169,7 +169,7 @@ Public Class DBMaterialTipoRemocao
                         strSQL.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString))
                     End If
                     '-----------------
-                    MontaFiltros(Filtro, strSQL, oCmd, bCarregou)
+                    MontaFiltros(Filtro, strSQL, oCmd, bWhere)
                     '
                     dt = Opcoes.ExecutaDataAdapter(oCmd, strSQL.ToString)
                     '

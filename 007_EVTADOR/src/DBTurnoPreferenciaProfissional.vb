@@ -92,7 +92,7 @@ Public Class DBTurnoPreferenciaProfissional
         Dim ex As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
         Dim excludeAssociations As Boolean = False
-        Dim bCarregou As Boolean = False
+        Dim bWhere As Boolean = False
         Dim l As New ArrayList
         Dim item As BOTurnoPreferenciaProfissional
         Dim oFiltro As New FiltroTurnoPreferenciaProfissional
@@ -114,8 +114,8 @@ Public Class DBTurnoPreferenciaProfissional
                 ' unknown person gives an empty list, not an error.
                 oFiltro.CodPessoa = CodPessoa
 
-                ' bCarregou starts False, so MontaFiltros opens the WHERE clause itself.
-                MontaFiltros(oFiltro, sql, cmd, bCarregou)
+                ' bWhere starts False, so MontaFiltros opens the WHERE clause itself.
+                MontaFiltros(oFiltro, sql, cmd, bWhere)
 
                 cmd.CommandText = sql.ToString
                 cmd.Connection = cn
@@ -155,7 +155,7 @@ Public Class DBTurnoPreferenciaProfissional
         Dim ex As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
         Dim excludeAssociations As Boolean = False
-        Dim bCarregou As Boolean = False
+        Dim bWhere As Boolean = False
         Dim l As New ArrayList
         Dim item As BOTurnoPreferenciaProfissional
 
@@ -182,7 +182,7 @@ Public Class DBTurnoPreferenciaProfissional
                 ' added, so which rows TOP keeps is up to the server.
                 If nMaxReg > 0 Then sql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
 
-                MontaFiltros(Filtro, sql, cmd, bCarregou)
+                MontaFiltros(Filtro, sql, cmd, bWhere)
 
                 cmd.CommandText = sql.ToString
                 cmd.Connection = cn
@@ -286,7 +286,7 @@ Public Class DBTurnoPreferenciaProfissional
         Dim ex As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
         Dim excludeAssociations As Boolean = False
-        Dim bCarregou As Boolean = False
+        Dim bWhere As Boolean = False
         If Trans Is Nothing Then
             Try
                 cn = DBControl.GetDBConnection(UseDB)
@@ -308,13 +308,13 @@ Public Class DBTurnoPreferenciaProfissional
                 ' reader below reads them by position, so this order must stay.
                 sql.Append("COD_TPP, CAST(COD_PESSOA AS VARCHAR(12)) + ' - ' + CAST(COD_TURNO AS VARCHAR(12)) ")
                 sql.Append("FROM" & vbTab & "TURNOS_PREFERENCIA_PROFISSIONAIS AS P ")
-                ' After MontaFiltros, bCarregou tells whether a WHERE was already written, so the
+                ' After MontaFiltros, bWhere tells whether a WHERE was already written, so the
                 ' exclusion clause below picks WHERE or AND correctly.
-                MontaFiltros(Filtro, sql, cmd, bCarregou)
+                MontaFiltros(Filtro, sql, cmd, bWhere)
                 ' Nothing or an empty exception list adds no condition. An empty NOT IN ( ) would
                 ' be invalid SQL.
                 If oExceptionList IsNot Nothing AndAlso oExceptionList.Items.Count > 0 Then
-                    If Not bCarregou Then sql.Append(" WHERE ") : bCarregou = True Else sql.Append(" AND ")
+                    If Not bWhere Then sql.Append(" WHERE ") : bWhere = True Else sql.Append(" AND ")
                     sql.Append(" COD_TPP NOT IN ( ")
                     Dim values As New StringBuilder
                     Dim nExc As Integer = 0

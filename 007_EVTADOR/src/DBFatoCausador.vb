@@ -222,7 +222,7 @@ Public Class DBFatoCausador
         Dim oDR As SqlClient.SqlDataReader = Nothing
         Dim sbSql As System.Text.StringBuilder
         Dim ex As ApplicationException = Nothing
-        Dim bExist As Boolean = False
+        Dim bWhere As Boolean = False
         Dim obj As BOFatoCausador
         Dim collection As New List(Of BOFatoCausador)
 
@@ -244,8 +244,7 @@ Public Class DBFatoCausador
                 ' only the head of the query changes. For example, maxReg = 50 gives "SELECT TOP
                 ' 50<tab>COD_FATO ...".
                 If maxReg > 0 Then sbSql.Replace("SELECT", String.Format("SELECT TOP {0}", maxReg.ToString))
-                ' bExist only serves as the WHERE flag here.
-                MontaFiltros(filtro, sbSql, oCmd, bExist)
+                MontaFiltros(filtro, sbSql, oCmd, bWhere)
                 oCmd.CommandText = sbSql.ToString
                 oCmd.Connection = dbcn
                 If trans IsNot Nothing Then oCmd.Transaction = trans

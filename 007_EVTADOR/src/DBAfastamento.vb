@@ -78,7 +78,7 @@ Public Class DBAfastamento
         Dim sSQL As System.Text.StringBuilder
         Dim oError As ApplicationException = Nothing
         Dim oDR As SqlClient.SqlDataReader = Nothing
-        Dim bExiste As Boolean = False
+        Dim bWhere As Boolean = False
         Dim objArray As New ArrayList
         Dim obj As BOAfastamento
 
@@ -106,9 +106,9 @@ Public Class DBAfastamento
                     ' P.COD_AFASTAMENTO ...".
                     sSQL.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                 End If
-                ' bExiste starts as False because SqlSelect has no WHERE. The first filter opens
+                ' bWhere starts as False because SqlSelect has no WHERE. The first filter opens
                 ' the WHERE and the rest join with AND.
-                MontaFiltros(Filtro, sSQL, oCmd, bExiste)
+                MontaFiltros(Filtro, sSQL, oCmd, bWhere)
                 oCmd.CommandText = sSQL.ToString
                 oCmd.Connection = oDBConn
                 If Trans IsNot Nothing Then oCmd.Transaction = DirectCast(Trans, SqlClient.SqlTransaction)
@@ -201,7 +201,7 @@ Public Class DBAfastamento
         Dim sSQL As System.Text.StringBuilder
         Dim oError As ApplicationException = Nothing
         Dim oDR As SqlClient.SqlDataReader = Nothing
-        Dim bExiste As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -226,13 +226,13 @@ Public Class DBAfastamento
                 sSQL.Append("     INNER JOIN PESSOAS X ON X.COD_PESSOA = P.COD_PESSOA ")
                 sSQL.Append("     INNER JOIN AFASTAMENTO_TIPOS C ON C.COD_AFASTAMENTO_TIPO = P.COD_AFASTAMENTO_TIPO ")
 
-                Call MontaFiltros(Filtro, sSQL, oCmd, bExiste)
+                Call MontaFiltros(Filtro, sSQL, oCmd, bWhere)
 
                 ' A list that is Nothing or empty adds no exclusion.
                 If oExceptionList IsNot Nothing AndAlso oExceptionList.Items.Count > 0 Then 
-                    If bExiste = False Then
+                    If bWhere = False Then
                         sSQL.Append(" WHERE ")
-                        bExiste = True
+                        bWhere = True
                     Else
                         sSQL.Append(" AND ")
                     End If

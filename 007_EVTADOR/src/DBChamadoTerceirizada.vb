@@ -157,7 +157,7 @@ Public Class DBChamadoTerceirizada
         Dim sql As StringBuilder
         Dim ex As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
-        Dim bFound As Boolean = False
+        Dim bWhere As Boolean = False
         Dim alItens As New ArrayList()
 
         Try
@@ -172,8 +172,8 @@ Public Class DBChamadoTerceirizada
                 ' COD_CHAMADO".
                 If nMaxReg > 0 Then sql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString()))
 
-                ' bFound starts False, so the first condition written opens the WHERE clause.
-                MontaFiltros(Filtro, sql, oCmd, bFound)
+                ' bWhere starts False, so the first condition written opens the WHERE clause.
+                MontaFiltros(Filtro, sql, oCmd, bWhere)
 
                 oCmd.CommandText = sql.ToString()
                 oCmd.Connection = oConn
@@ -217,7 +217,7 @@ Public Class DBChamadoTerceirizada
         Dim sql As StringBuilder
         Dim ex As ApplicationException = Nothing
         Dim dt As New DataTable
-        Dim bFound As Boolean = False
+        Dim bWhere As Boolean = False
 
         Try
 
@@ -227,7 +227,7 @@ Public Class DBChamadoTerceirizada
                 sql.Append(SqlSelect)
                 If nMaxReg > 0 Then sql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString()))
 
-                MontaFiltros(Filtro, sql, oCmd, bFound)
+                MontaFiltros(Filtro, sql, oCmd, bWhere)
 
                 oCmd.CommandText = sql.ToString()
                 oCmd.Connection = oConn

@@ -124,7 +124,7 @@ Public Class DBEquipamentoHospital
         Dim sbSQL As System.Text.StringBuilder
         Dim exception As ApplicationException = Nothing
         Dim dr As SqlClient.SqlDataReader = Nothing
-        Dim bFound As Boolean = False
+        Dim bWhere As Boolean = False
 
         If (Trans Is Nothing) Then
             Try
@@ -171,13 +171,13 @@ Public Class DBEquipamentoHospital
                     End If
 
                 End If
-                ' bFound records whether WHERE has been written yet, so the exclusion clause knows
+                ' bWhere records whether WHERE has been written yet, so the exclusion clause knows
                 ' whether to open with WHERE or AND.
-                MontaFiltros(Filtro, sbSQL, oCmd, bFound)
+                MontaFiltros(Filtro, sbSQL, oCmd, bWhere)
                 If (Not oExceptionList Is Nothing AndAlso oExceptionList.Items.Count > 0) Then
-                    If (Not bFound) Then
+                    If (Not bWhere) Then
                         sbSQL.Append(" WHERE ")
-                        bFound = True
+                        bWhere = True
                     Else
                         sbSQL.Append(" AND ")
                     End If

@@ -254,7 +254,7 @@ Public Class DBTipoCliente
         Dim sSQL As StringBuilder
         Dim oAppEx As ApplicationException = Nothing
         Dim oDr As SqlClient.SqlDataReader = Nothing
-        Dim bFound As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -278,15 +278,15 @@ Public Class DBTipoCliente
                 sSQL.Append("FROM	TIPOS_CLIENTES AS P ")
 
                 'Adicionar os filtros.
-                MontaFiltros(Filtro, sSQL, oCmd, bFound)
+                MontaFiltros(Filtro, sSQL, oCmd, bWhere)
 
                 ' Each excluded item gets its own parameter. For example, three items give
                 ' "COD_TIPO_CL NOT IN ( @Excecao0,@Excecao1,@Excecao2 )". A Nothing or empty list
                 ' adds no clause.
                 If Not (oExceptionList Is Nothing) AndAlso (oExceptionList.Items.Count > 0) Then
-                    If Not (bFound) Then
+                    If Not (bWhere) Then
                         sSQL.Append(" WHERE ")
-                        bFound = True
+                        bWhere = True
                     Else
                         sSQL.Append(" AND ")
                     End If

@@ -139,7 +139,7 @@ Public Class DBTurno
         Dim sql As System.Text.StringBuilder
         Dim MyEX As System.ApplicationException = Nothing
         Dim dr As SqlClient.SqlDataReader = Nothing
-        Dim bFound As Boolean = False
+        Dim bWhere As Boolean = False
 
         Dim oList As ArrayList = New ArrayList
 
@@ -169,9 +169,9 @@ Public Class DBTurno
                     sql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                 End If
 
-                ' bFound is False at this point, so the first filter opens the WHERE clause.
+                ' bWhere is False at this point, so the first filter opens the WHERE clause.
                 ' MontaFiltros sets it to True through ByRef.
-                MontaFiltros(Filtro, sql, Cmd, bFound)
+                MontaFiltros(Filtro, sql, Cmd, bWhere)
 
                 Cmd.CommandText = sql.ToString
                 Cmd.Connection = cn

@@ -141,7 +141,7 @@ Public Class DBChecklistTipo
         Dim sb As StringBuilder
         Dim objT As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim bFound As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -166,17 +166,17 @@ Public Class DBChecklistTipo
                 sb.Append("COD_CHECKLIST_TIPO, NOME ")
                 ' MontaFiltros writes its conditions against alias P, so the alias must stay.
                 sb.Append("FROM	CHECKLIST_TIPOS AS P ")
-                ' bFound tells the exception clause below whether MontaFiltros already wrote a
+                ' bWhere tells the exception clause below whether MontaFiltros already wrote a
                 ' WHERE.
-                MontaFiltros(Filtro, sb, oCmd, bFound)
+                MontaFiltros(Filtro, sb, oCmd, bWhere)
 
                 ' Each excluded code becomes its own parameter. Two items give "COD_CHECKLIST_TIPO
                 ' NOT IN ( @Excecao0,@Excecao1 )"; a Nothing or empty exception list adds no
                 ' clause.
                 If oExceptionList IsNot Nothing AndAlso oExceptionList.Items.Count > 0 Then
-                    If Not bFound Then
+                    If Not bWhere Then
                         sb.Append(" WHERE ")
-                        bFound = True
+                        bWhere = True
                     Else
                         sb.Append(" AND ")
                     End If

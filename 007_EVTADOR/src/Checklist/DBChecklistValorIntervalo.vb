@@ -157,7 +157,7 @@ Public Shared Sub CarregaListaAK1Excecao(ByVal oList As Object, ByVal Filtro As 
 	Dim sb As Text.StringBuilder
 	Dim ex As ApplicationException = Nothing
 	Dim iDR As SqlClient.SqlDataReader = Nothing
-	Dim bFound As Boolean = False
+	Dim bWhere As Boolean = False
 
 	If Trans Is Nothing Then
 		Try
@@ -182,11 +182,11 @@ Public Shared Sub CarregaListaAK1Excecao(ByVal oList As Object, ByVal Filtro As 
 				' TOP 50 CONFORME ...".
 				sb.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString()))
 			End If
-			MontaFiltros(Filtro, sb, cm, bFound)
+			MontaFiltros(Filtro, sb, cm, bWhere)
 			If Not oExceptionList Is Nothing AndAlso oExceptionList.Items.Count > 0 Then
-				If Not bFound Then
+				If Not bWhere Then
 					sb.Append(" WHERE ")
-					bFound = True
+					bWhere = True
 				Else
 					sb.Append(" AND ")
 				End If
@@ -254,7 +254,7 @@ Public Shared Function CarregaArray(ByVal Filtro As FiltroChecklistValorInterval
 	Dim sb As Text.StringBuilder
 	Dim ex As ApplicationException = Nothing
 	Dim iDR As SqlClient.SqlDataReader = Nothing
-	Dim bFound As Boolean = False
+	Dim bWhere As Boolean = False
 	Dim al As New ArrayList
 	Dim Item As BOChecklistValorIntervalo
 
@@ -276,7 +276,7 @@ Public Shared Function CarregaArray(ByVal Filtro As FiltroChecklistValorInterval
 			If nMaxReg > 0 Then
 				sb.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString()))
 			End If
-			MontaFiltros(Filtro, sb, cm, bFound)
+			MontaFiltros(Filtro, sb, cm, bWhere)
 			sb.Append("ORDER BY (select min(i) from (values (P.MENOR_ABERTO), (P.MENOR_FECHADO), (P.MAIOR_ABERTO), (P.MAIOR_FECHADO)) AS T(i) WHERE I is not null), " & _
 				" P.MENOR_ABERTO, " & _
 				" P.MENOR_FECHADO, P.MAIOR_ABERTO, P.MAIOR_FECHADO ")

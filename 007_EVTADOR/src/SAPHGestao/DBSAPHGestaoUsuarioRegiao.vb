@@ -137,7 +137,7 @@ Namespace SAPHGestao
             Dim sb As StringBuilder
             Dim oException As ApplicationException = Nothing
             Dim oDR As SqlDataReader = Nothing
-            Dim bIsOk As Boolean = False
+            Dim bWhere As Boolean = False
 
             If (Trans Is Nothing) Then
                 Try
@@ -156,17 +156,17 @@ Namespace SAPHGestao
                     ' The second column is the sort key for ORDER BY 2.
                     sb.Append("COD_USUARIO_REGIAO, CAST(COD_USUARIO AS VARCHAR(11)) + ' - ' + CAST(COD_REGIAO AS VARCHAR(11)) ")
                     sb.Append("FROM	GESTAO_USUARIOS_REGIOES AS P ")
-                    ' bIsOk comes back True when MontaFiltros wrote a WHERE, so the exclusion
+                    ' bWhere comes back True when MontaFiltros wrote a WHERE, so the exclusion
                     ' clause knows whether to open with WHERE or AND.
-                    MontaFiltros(Filtro, sb, oCmd, bIsOk)
+                    MontaFiltros(Filtro, sb, oCmd, bWhere)
                     'se existir ExceptionList, montar um NOT IN com os valores selecionados
                     If Not (oExceptionList Is Nothing) Then
                         ' An empty exception list adds no clause at all, avoiding an empty NOT IN
                         ' ( ), which SQL rejects.
                         If oExceptionList.Items.Count > 0 Then
-                            If Not bIsOk Then
+                            If Not bWhere Then
                                 sb.Append(" WHERE ")
-                                bIsOk = True
+                                bWhere = True
                             Else
                                 sb.Append(" AND ")
                             End If
@@ -222,7 +222,7 @@ Namespace SAPHGestao
             Dim sb As StringBuilder
             Dim oException As ApplicationException = Nothing
             Dim oDR As SqlDataReader = Nothing
-            Dim bIsOk As Boolean = False
+            Dim bWhere As Boolean = False
             Dim ArrayList As New List(Of BOSAPHGestaoUsuarioRegiao)
 
             If (Trans Is Nothing) Then
@@ -244,7 +244,7 @@ Namespace SAPHGestao
                         ' ...". Any change to the start of SqlSelect must keep that offset.
                         sb.Insert(7, String.Format("TOP {0} ", nMaxReg.ToString))
                     End If
-                    MontaFiltros(Filtro, sb, oCmd, bIsOk)
+                    MontaFiltros(Filtro, sb, oCmd, bWhere)
 
                     oCmd.CommandText = sb.ToString
                     oCmd.Connection = oConnection
@@ -634,7 +634,7 @@ Namespace SAPHGestao
             Dim sb As StringBuilder
             Dim oException As ApplicationException = Nothing
             Dim oDR As SqlDataReader = Nothing
-            Dim bIsOk As Boolean = False
+            Dim bWhere As Boolean = False
 
             If (Trans Is Nothing) Then
                 Try
@@ -654,7 +654,7 @@ Namespace SAPHGestao
                     sb.Append("P.COD_REGIAO, P.NOME ")
                     sb.Append("FROM	REGIOES P ")
                     ' The linked case joins now and adds its user condition after the filters. The
-                    ' unlinked case writes its WHERE up front and sets bIsOk, so MontaFiltros
+                    ' unlinked case writes its WHERE up front and sets bWhere, so MontaFiltros
                     ' continues with AND.
                     If Dentro Then
                         'busca somente itens dentro do N:N (itens associados)
@@ -669,17 +669,17 @@ Namespace SAPHGestao
                         sb.Append("     WHERE   COD_USUARIO = @CodUsuario ")
                         sb.Append(" ) ")
                         oCmd.Parameters.AddWithValue("@CodUsuario", CodUsuario)
-                        bIsOk = True
+                        bWhere = True
                     End If
                     'filter
-                    MontaFiltros(Filtro, sb, oCmd, bIsOk)
+                    MontaFiltros(Filtro, sb, oCmd, bWhere)
                     ' Added after MontaFiltros so it uses AND when the filter has already opened
                     ' the WHERE.
                     If Dentro Then
                         'busca somente itens dentro do N:N (itens associados)
-                        If Not bIsOk Then
+                        If Not bWhere Then
                             sb.Append(" WHERE ")
-                            bIsOk = True
+                            bWhere = True
                         Else
                             sb.Append(" AND ")
                         End If
@@ -722,7 +722,7 @@ Namespace SAPHGestao
             Dim sb As StringBuilder
             Dim oException As ApplicationException = Nothing
             Dim oDR As SqlDataReader = Nothing
-            Dim bIsOk As Boolean = False
+            Dim bWhere As Boolean = False
 
             If (Trans Is Nothing) Then
                 Try
@@ -754,15 +754,15 @@ Namespace SAPHGestao
                         sb.Append("     WHERE   COD_REGIAO = @CodRegiao ")
                         sb.Append(" ) ")
                         oCmd.Parameters.AddWithValue("@CodRegiao", CodRegiao)
-                        bIsOk = True
+                        bWhere = True
                     End If
                     'filter
-                    MontaFiltros(Filtro, sb, oCmd, bIsOk)
+                    MontaFiltros(Filtro, sb, oCmd, bWhere)
                     If Dentro Then
                         'busca somente itens dentro do N:N (itens associados)
-                        If Not bIsOk Then
+                        If Not bWhere Then
                             sb.Append(" WHERE ")
-                            bIsOk = True
+                            bWhere = True
                         Else
                             sb.Append(" AND ")
                         End If

@@ -109,7 +109,7 @@ Public Class DBMaterialEstoque
     Public Shared Sub CarregaListaAK1Excecao(ByVal oList As Object, ByVal Filtro As FiltroMaterialEstoque, ByVal oExceptionList As Object, Optional ByVal Opcoes As BOOpcoes = Nothing, Optional ByVal MaxReg As Integer = 0)
         Dim oExcept As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim bLoad As Boolean = False
+        Dim bWhere As Boolean = False
         Dim sql As StringBuilder
 
         If (Opcoes Is Nothing) Then
@@ -137,13 +137,13 @@ Public Class DBMaterialEstoque
                 End If
                 sql.Append("FROM	MATERIAIS_ESTOQUES AS P ")
 
-                ' bLoad is reused here as the flag that records whether WHERE has already been
+                ' bWhere is the flag that records whether WHERE has already been
                 ' written. Nothing in this method loads an object through it.
-                MontaFiltros(Filtro, sql, cmd, bLoad)
+                MontaFiltros(Filtro, sql, cmd, bWhere)
                 If oExceptionList IsNot Nothing AndAlso oExceptionList.Items.Count > 0 Then
-                    If bLoad = False Then
+                    If bWhere = False Then
                         sql.Append(" WHERE ")
-                        bLoad = True
+                        bWhere = True
                     Else
                         sql.Append(" AND ")
                     End If

@@ -75,7 +75,7 @@ Public Class DBGPSComando
 		Dim SQL As StringBuilder
 		Dim ex As ApplicationException = Nothing
 		Dim DR As SqlClient.SqlDataReader = Nothing
-		Dim bOK As Boolean = False
+		Dim bWhere As Boolean = False
 		Dim ArrayList As New ArrayList
 		Dim obj As BOGPSComando
 
@@ -97,7 +97,7 @@ Public Class DBGPSComando
 				' filter is added. For example, nMaxReg = 50 gives "SELECT TOP 50" followed by
 				' the column list. Zero or a negative value means no limit.
 				If nMaxReg > 0 Then SQL.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
-				MontaFiltros(Filtro, SQL, Cmd, bOK)
+				MontaFiltros(Filtro, SQL, Cmd, bWhere)
 
 				Cmd.CommandText = SQL.ToString()
 				Cmd.Connection = Cn
@@ -135,7 +135,7 @@ Public Class DBGPSComando
 		Dim SQL As StringBuilder
 		Dim ex As ApplicationException = Nothing
 		Dim DT As New DataTable
-		Dim bOK As Boolean = False
+		Dim bWhere As Boolean = False
 
 		If Trans Is Nothing Then
 			Try
@@ -152,7 +152,7 @@ Public Class DBGPSComando
 				SQL = New StringBuilder
 				SQL.Append(SqlSelect)
 				If nMaxReg > 0 Then SQL.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
-				MontaFiltros(Filtro, SQL, Cmd, bOK)
+				MontaFiltros(Filtro, SQL, Cmd, bWhere)
 
 				Cmd.CommandText = SQL.ToString()
 				Cmd.Connection = Cn

@@ -128,7 +128,7 @@ Public Class DBTipoTransporte
        Dim sql As StringBuilder
        Dim exFault As ApplicationException = Nothing
        Dim DR As SqlClient.SqlDataReader = Nothing
-       Dim bOK As Boolean = False
+       Dim bWhere As Boolean = False
 
        If Trans Is Nothing Then
            'Conecta com o BD
@@ -153,14 +153,14 @@ Public Class DBTipoTransporte
                sql.Append("FROM	TIPOS_TRANSPORTE AS P ")
 
                'Monta filtros
-               MontaFiltros(Filtro, sql, oCmd, bOK)
+               MontaFiltros(Filtro, sql, oCmd, bWhere)
 
                'Monta Exceptions
                If oExceptionList IsNot Nothing AndAlso  oExceptionList.Items.count>0 then
-                   ' bOK comes back from MontaFiltros set to True if a WHERE was already written.
-                   If Not bOK Then
+                   ' bWhere comes back from MontaFiltros set to True if a WHERE was already written.
+                   If Not bWhere Then
                        sql.Append(" WHERE ")
-                       bOK = True
+                       bWhere = True
                    Else
                        sql.Append(" AND ")
                    End If
@@ -217,7 +217,7 @@ Public Class DBTipoTransporte
        Dim sql As StringBuilder
        Dim exFault As ApplicationException = Nothing
        Dim DR As SqlClient.SqlDataReader = Nothing
-       Dim bOK As Boolean = False
+       Dim bWhere As Boolean = False
        Dim ListReturn As New ArrayList
 
        If Trans Is Nothing Then
@@ -242,7 +242,7 @@ Public Class DBTipoTransporte
                End If
 
                'Monta filtros
-               MontaFiltros(Filtro, sql, oCmd, bOK)
+               MontaFiltros(Filtro, sql, oCmd, bWhere)
 
                oCmd.CommandText = sql.ToString
                oCmd.Connection = DBConn
@@ -278,7 +278,7 @@ Public Class DBTipoTransporte
        Dim sql As StringBuilder
        Dim exFault As ApplicationException = Nothing
        Dim DR As SqlClient.SqlDataReader = Nothing
-       Dim bOK As Boolean = False
+       Dim bWhere As Boolean = False
 
        If Trans Is Nothing Then
            'Conecta com o BD
@@ -302,7 +302,7 @@ Public Class DBTipoTransporte
                sql.Append("FROM	TIPOS_TRANSPORTE AS P ")
 
                'Monta filtros
-               MontaFiltros(oFiltro, sql, oCmd, bOK)
+               MontaFiltros(oFiltro, sql, oCmd, bWhere)
 
                oCmd.CommandText = sql.ToString
                oCmd.Connection = DBConn

@@ -90,7 +90,7 @@ Public Class DBProcedimentoTipo
         Dim msEr As ApplicationException = Nothing
         Dim oDR As SqlClient.SqlDataReader = Nothing
         Dim sb As System.Text.StringBuilder
-        Dim bR As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT
         Opcoes.InicializaConnection(ML.Valor("TabProcedimentosTiposSingular"), eGenero.Masculino)
@@ -102,14 +102,14 @@ Public Class DBProcedimentoTipo
                 If MaxReg > 0 Then sb.AppendFormat("TOP {0} ", MaxReg.ToString)
                 sb.Append("COD_PROCEDIMENTO_TIPO, NOME ")
                 sb.Append("FROM	PROCEDIMENTOS_TIPOS AS P ")
-                Call MontaFiltros(Filtro, sb, oCmd, bR)
+                Call MontaFiltros(Filtro, sb, oCmd, bWhere)
 
                 ' A Nothing or empty exception list adds no clause. MontaFiltros has already
-                ' run, so bR tells whether WHERE or AND comes next.
+                ' run, so bWhere tells whether WHERE or AND comes next.
                 If oExceptionList IsNot Nothing AndAlso (oExceptionList.Items.Count > 0) Then
-                    If Not bR Then
+                    If Not bWhere Then
                         sb.Append(" WHERE ")
-                        bR = True
+                        bWhere = True
                     Else
                         sb.Append(" AND ")
                     End If
@@ -156,7 +156,7 @@ Public Class DBProcedimentoTipo
         Dim msEr As ApplicationException = Nothing
         Dim oDR As SqlClient.SqlDataReader = Nothing
         Dim sb As System.Text.StringBuilder
-        Dim bR As Boolean = False
+        Dim bWhere As Boolean = False
         Dim oAL As New ArrayList
 
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT
@@ -169,7 +169,7 @@ Public Class DBProcedimentoTipo
                 ' Replace touches every "SELECT" in the text, and SqlSelect holds one. MaxReg
                 ' 50 gives "SELECT TOP 50 ATIVO ..."; 0 or less means no limit.
                 If MaxReg > 0 Then sb.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString))
-                Call MontaFiltros(Filtro, sb, oCmd, bR)
+                Call MontaFiltros(Filtro, sb, oCmd, bWhere)
                 oDR = Opcoes.ExecutaDataReader(oCmd, sb.ToString)
                 Do While oDR.Read
                     obj = New BOProcedimentoTipo
@@ -191,7 +191,7 @@ Public Class DBProcedimentoTipo
     Public Shared Function CarregaDT(ByVal Filtro As FiltroProcedimentoTipo, Optional ByVal Opcoes As BOOpcoes = Nothing, Optional ByVal MaxReg As Integer = 0) As DataTable
         Dim msEr As ApplicationException = Nothing
         Dim sb As System.Text.StringBuilder
-        Dim bR As Boolean = False
+        Dim bWhere As Boolean = False
         Dim dt As New DataTable
 
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT
@@ -201,7 +201,7 @@ Public Class DBProcedimentoTipo
                 sb = New System.Text.StringBuilder
                 sb.Append(SqlSelect)
                 If MaxReg > 0 Then sb.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString))
-                Call MontaFiltros(Filtro, sb, oCmd, bR)
+                Call MontaFiltros(Filtro, sb, oCmd, bWhere)
                 ' The result is read in full into a DataTable, so there is no reader to close
                 ' on failure.
                 dt = Opcoes.ExecutaDataAdapter(oCmd, sb.ToString)

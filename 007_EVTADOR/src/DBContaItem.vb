@@ -139,7 +139,7 @@ Public Class DBContaItem
         Dim eDB As ApplicationException = Nothing
         Dim sb As StringBuilder
         Dim oDR As SqlDataReader = Nothing
-        Dim bResult As Boolean = False
+        Dim bWhere As Boolean = False
 
         '/// grava usando transação própria ou da camada de negócios
         If Trans Is Nothing Then
@@ -167,17 +167,17 @@ Public Class DBContaItem
 
                 sb.Append("COD_CONTA_ITEM, CAST(COD_CONTA_ITEM AS VARCHAR(11)) + ' - ' + CAST(COD_CONTA AS VARCHAR(11)) ")
                 sb.Append("FROM" & vbTab & "CONTAS_ITENS AS P ")
-                ' bResult comes back True if a WHERE was written, so the exception clause below
+                ' bWhere comes back True if a WHERE was written, so the exception clause below
                 ' knows whether to start with WHERE or AND.
-                Call MontaFiltros(Filtro, sb, oCmd, bResult)
+                Call MontaFiltros(Filtro, sb, oCmd, bWhere)
 
                 ' An empty or missing exception list adds no NOT IN clause, since NOT IN () is not
                 ' valid SQL.
                 If Not (oExceptionList Is Nothing) AndAlso oExceptionList.Items.Count > 0 Then
 
-                    If Not bResult Then
+                    If Not bWhere Then
                         sb.Append(" WHERE ")
-                        bResult = True
+                        bWhere = True
                     Else
                         sb.Append(" AND ")
                     End If
@@ -238,7 +238,7 @@ Public Class DBContaItem
         Dim eDB As ApplicationException = Nothing
         Dim sb As StringBuilder
         Dim oDR As SqlDataReader = Nothing
-        Dim bResult As Boolean = False
+        Dim bWhere As Boolean = False
         Dim oColl As New ArrayList
         Dim obj As BOContaItem
 
@@ -264,7 +264,7 @@ Public Class DBContaItem
                     ' nMaxReg 50 the query starts "SELECT TOP 50".
                     sb.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString()))
                 End If
-                Call MontaFiltros(Filtro, sb, oCmd, bResult)
+                Call MontaFiltros(Filtro, sb, oCmd, bWhere)
                 oCmd.CommandText = sb.ToString
                 oCmd.Connection = Connection
 
@@ -303,7 +303,7 @@ Public Class DBContaItem
         Dim eDB As ApplicationException = Nothing
         Dim sb As StringBuilder
         Dim dt As New DataTable
-        Dim bResult As Boolean = False
+        Dim bWhere As Boolean = False
 
         '/// grava usando transação própria ou da camada de negócios
         If Trans Is Nothing Then
@@ -326,7 +326,7 @@ Public Class DBContaItem
                     sb.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString()))
                 End If
 
-                Call MontaFiltros(Filtro, sb, oCmd, bResult)
+                Call MontaFiltros(Filtro, sb, oCmd, bWhere)
                 oCmd.CommandText = sb.ToString
                 oCmd.Connection = Connection
 

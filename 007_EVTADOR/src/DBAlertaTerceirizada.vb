@@ -135,7 +135,7 @@ Public Class DBAlertaTerceirizada
         Dim sblSql As StringBuilder
         Dim exc As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim bRet As Boolean = False
+        Dim bWhere As Boolean = False
         Dim ocol As New ArrayList()
         Dim obj As BOAlertaTerceirizada
 
@@ -156,9 +156,9 @@ Public Class DBAlertaTerceirizada
                 If (nMaxReg > 0) Then
                     sblSql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString()))
                 End If
-                ' bRet is still False here, so the first condition added opens the WHERE;
+                ' bWhere is still False here, so the first condition added opens the WHERE;
                 ' SqlSelect ends without one.
-                MontaFiltros(Filtro, sblSql, oCmd, bRet)
+                MontaFiltros(Filtro, sblSql, oCmd, bWhere)
 
                 oCmd.CommandText = sblSql.ToString()
                 oCmd.Connection = oConn

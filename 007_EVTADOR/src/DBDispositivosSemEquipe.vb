@@ -137,7 +137,7 @@ Public Class DBDispositivosSemEquipe
     Dim oCmd As SqlCommand
     Dim sb As StringBuilder
     Dim oDR As SqlDataReader = Nothing
-    Dim bRet As Boolean = False
+    Dim bWhere As Boolean = False
     Dim ex As ApplicationException = Nothing
     Dim oArrayList As New ArrayList
     Dim obj As BODispositivosSemEquipe
@@ -163,9 +163,9 @@ Public Class DBDispositivosSemEquipe
           ' place. Zero or a negative value means no limit.
           sb.Replace("SELECT", "SELECT TOP " & nMaxReg.ToString)
         End If
-        ' bRet is still False here, so the first active filter writes WHERE and the later ones
+        ' bWhere is still False here, so the first active filter writes WHERE and the later ones
         ' write AND.
-        MontaFiltros(Filtro, sb, oCmd, bRet)
+        MontaFiltros(Filtro, sb, oCmd, bWhere)
 
         oCmd.CommandText = sb.ToString
         oCmd.Connection = oCn

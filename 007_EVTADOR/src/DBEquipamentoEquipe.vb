@@ -131,7 +131,7 @@ Inherits Object
 		Dim sSQL As System.Text.StringBuilder
 		Dim appEx As ApplicationException = Nothing
 		Dim dr As SqlClient.SqlDataReader = Nothing
-		Dim bRet As Boolean = False
+		Dim bWhere As Boolean = False
 		If Trans Is Nothing Then
 			Try
 				oConn = GetDBConnection(eDatabases.Producao)
@@ -160,14 +160,14 @@ Inherits Object
 					sSQL.Append("FROM	EQUIPAMENTOS_EQUIPES AS P ")
 					sSQL.Append(" LEFT OUTER JOIN EQUIPES E    ON P.COD_EQUIPE = E.COD_EQUIPE ")
 				End If
-				MontaFiltros(Filtro, sSQL, oCmd, bRet)
+				MontaFiltros(Filtro, sSQL, oCmd, bWhere)
 				' An empty or missing exclusion list adds no clause, which avoids the invalid
 				' "NOT IN ( )". Each excluded value gets its own parameter: with 3 items this
 				' appends "COD_EQ_EQ NOT IN ( @Exc0,@Exc1,@Exc2 )".
 				If (Not oExceptionList Is Nothing) AndAlso (oExceptionList.Items.Count > 0) Then
-					If Not bRet Then
+					If Not bWhere Then
 						sSQL.Append(" WHERE ")
-						bRet = True
+						bWhere = True
 					Else
 						sSQL.Append(" AND ")
 					End If
@@ -220,7 +220,7 @@ Inherits Object
 		Dim sSQL As System.Text.StringBuilder
 		Dim appEx As ApplicationException = Nothing
 		Dim dr As SqlClient.SqlDataReader = Nothing
-		Dim bRet As Boolean = False
+		Dim bWhere As Boolean = False
 		Dim ArrayList As New ArrayList
 		Dim obj As BOEquipamentoEquipe
 		If Trans Is Nothing Then
@@ -237,7 +237,7 @@ Inherits Object
 				sSQL = New StringBuilder
 				sSQL.Append(SqlSelect)
 				If nMaxReg > 0 Then sSQL.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
-				MontaFiltros(Filtro, sSQL, oCmd, bRet)
+				MontaFiltros(Filtro, sSQL, oCmd, bWhere)
 				oCmd.CommandText = sSQL.ToString
 				oCmd.Connection = oConn
 				If Not Trans Is Nothing Then

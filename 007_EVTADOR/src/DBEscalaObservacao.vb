@@ -63,7 +63,7 @@ Public Class DBEscalaObservacao
 		Dim Sql As System.Text.StringBuilder
 		Dim oAplEx As ApplicationException = Nothing
 		Dim oDR As System.Data.SqlClient.SqlDataReader = Nothing
-		Dim bRet As Boolean = False
+		Dim bWhere As Boolean = False
 		Dim alRet As System.Collections.ArrayList = New System.Collections.ArrayList
 		Dim obj As BOEscalaObservacao
 
@@ -86,9 +86,9 @@ Public Class DBEscalaObservacao
 				If nMaxReg > 0 Then
 					Sql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
 				End If
-				' bRet starts False, so the first active filter opens with WHERE and each later
+				' bWhere starts False, so the first active filter opens with WHERE and each later
 				' one adds AND.
-				MontaFiltros(Filtro, Sql, oCmd, bRet)
+				MontaFiltros(Filtro, Sql, oCmd, bWhere)
 				oCmd.CommandText = Sql.ToString
 				oCmd.Connection = oConn
 				If Trans Is Nothing = False Then oCmd.Transaction = Trans

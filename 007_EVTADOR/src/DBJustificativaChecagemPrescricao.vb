@@ -101,7 +101,7 @@ Public Class DBJustificativaChecagemPrescricao
 		Dim ex As ApplicationException = Nothing
 		Dim sSQL As System.Text.StringBuilder
 		Dim oDR As SqlDataReader = Nothing
-		Dim bRet As Boolean = False
+		Dim bWhere As Boolean = False
 
 		If Opcoes Is Nothing Then
 			Opcoes = BOOpcoes.InicializaMAT()
@@ -119,15 +119,15 @@ Public Class DBJustificativaChecagemPrescricao
 				sSQL.Append("COD_JCP, NOME ")
 				sSQL.Append("FROM" & vbTab & "JUSTIFICATIVAS_CHECAGENS_PRESCRICOES AS P ")
 
-				MontaFiltros(Filtro, sSQL, oCmd, bRet)
+				MontaFiltros(Filtro, sSQL, oCmd, bWhere)
 
 				' With no exception list or an empty one, no NOT IN clause is added.
 				If (Not (oExceptionList Is Nothing)) AndAlso (oExceptionList.Items.Count > 0) Then
-					' bRet was set by MontaFiltros when it already wrote WHERE, so the exclusion
+					' bWhere was set by MontaFiltros when it already wrote WHERE, so the exclusion
 					' goes in with AND.
-					If (Not bRet) Then
+					If (Not bWhere) Then
 						sSQL.Append(" WHERE ")
-						bRet = True
+						bWhere = True
 					Else
 						sSQL.Append(" AND ")
 					End If
@@ -182,7 +182,7 @@ Public Class DBJustificativaChecagemPrescricao
 		Dim ex As ApplicationException = Nothing
 		Dim sSQL As System.Text.StringBuilder
 		Dim oDR As SqlDataReader = Nothing
-		Dim bRet As Boolean = False
+		Dim bWhere As Boolean = False
 
 		Dim Lista As New ArrayList
 		If Opcoes Is Nothing Then
@@ -205,7 +205,7 @@ Public Class DBJustificativaChecagemPrescricao
 
 
 				' FILTROS 
-				MontaFiltros(Filtro, sSQL, oCmd, bRet)
+				MontaFiltros(Filtro, sSQL, oCmd, bWhere)
 
 				oDR = Opcoes.ExecutaDataReader(oCmd, sSQL.ToString)
 				While (oDR.Read)
@@ -233,7 +233,7 @@ Public Class DBJustificativaChecagemPrescricao
 	Public Shared Function CarregaDT(Filtro As FiltroJustificativaChecagemPrescricao, Optional ByVal Opcoes As BOOpcoes = Nothing, Optional ByVal MaxReg As Integer = 0) As Data.DataTable
 		Dim ex As ApplicationException = Nothing
 		Dim sSQL As System.Text.StringBuilder
-		Dim bRet As Boolean = False
+		Dim bWhere As Boolean = False
 
 		Dim lista As New DataTable
 		If Opcoes Is Nothing Then
@@ -253,7 +253,7 @@ Public Class DBJustificativaChecagemPrescricao
 					sSQL.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString))
 				End If
 
-				MontaFiltros(Filtro, sSQL, oCmd, bRet)
+				MontaFiltros(Filtro, sSQL, oCmd, bWhere)
 
 				lista = Opcoes.ExecutaDataAdapter(oCmd, sSQL.ToString)
 			End Using

@@ -135,7 +135,7 @@ Public Class DBLogradouro
         Dim sb As Text.StringBuilder
         Dim oAppException As ApplicationException = Nothing
         Dim DR As SqlDataReader = Nothing
-        Dim bRet As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -160,17 +160,17 @@ Public Class DBLogradouro
                 ' Nome "Augusta" give "Rua  Augusta" with two spaces.
                 sb.Append("COD_LOGRA, ISNULL(Tipo, '') +' '+ ISNULL(Titulos, '') +' '+ Nome ")
                 sb.Append("FROM	LOGRADOUROS AS P ")
-                ' bRet here only records whether WHERE was already written; MontaFiltros sets it
+                ' bWhere records whether WHERE was already written; MontaFiltros sets it
                 ' when it adds a condition.
-                MontaFiltros(Filtro, sb, Cmd, bRet)
+                MontaFiltros(Filtro, sb, Cmd, bWhere)
 
                 ' An exclusion list that is Nothing or empty adds no condition, since NOT IN with
                 ' an empty list is not valid SQL.
                 If oExceptionList IsNot Nothing Then
                     If oExceptionList.Items.Count > 0 Then
-                        If Not bRet Then
+                        If Not bWhere Then
                             sb.Append(" WHERE ")
-                            bRet = True
+                            bWhere = True
                         Else
                             sb.Append(" AND ")
                         End If

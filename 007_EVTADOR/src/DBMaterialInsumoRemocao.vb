@@ -53,7 +53,7 @@ Public Class DBMaterialInsumoRemocao
     Dim sb As Text.StringBuilder
     Dim oAppException As ApplicationException = Nothing
     Dim oDR As SqlClient.SqlDataReader = Nothing
-    Dim bRet As Boolean = False
+    Dim bWhere As Boolean = False
     Dim alRet As New ArrayList
     If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT
 
@@ -72,7 +72,7 @@ Public Class DBMaterialInsumoRemocao
         ' COD_MI ...", and zero or less keeps all rows.
         If MaxReg > 0 Then sb.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString))
 
-        MontaFiltros(Filtro, sb, oCmd, bRet)
+        MontaFiltros(Filtro, sb, oCmd, bWhere)
 
         oDR = Opcoes.ExecutaDataReader(oCmd, sb.ToString)
         Do While oDR.Read
@@ -98,7 +98,7 @@ Public Class DBMaterialInsumoRemocao
   Public Shared Function CarregaDT(ByVal Filtro As FiltroMaterialInsumoRemocao, Optional ByVal Opcoes As BOOpcoes = Nothing, Optional ByVal MaxReg As Integer = 0) As DataTable
 
     Dim oAppException As ApplicationException = Nothing
-    Dim bRet As Boolean = False
+    Dim bWhere As Boolean = False
     Dim DtRet As New DataTable
     Dim sb As Text.StringBuilder
 
@@ -113,7 +113,7 @@ Public Class DBMaterialInsumoRemocao
         sb.Append(SqlSelect())
         If MaxReg > 0 Then sb.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString))
 
-        MontaFiltros(Filtro, sb, oCmd, bRet)
+        MontaFiltros(Filtro, sb, oCmd, bWhere)
 
         DtRet = Opcoes.ExecutaDataAdapter(oCmd, sb.ToString)
 

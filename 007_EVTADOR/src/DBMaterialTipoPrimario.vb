@@ -99,7 +99,7 @@ Public Class DBMaterialTipoPrimario
         Dim oDR As SqlClient.SqlDataReader = Nothing
         Dim sb As System.Text.StringBuilder
         Dim oBO As ApplicationException = Nothing
-        Dim bRet As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT()
         Opcoes.InicializaConnection(ML.Valor("TabMaterialTipoPrimarioSingular"), eGenero.Masculino)
@@ -114,16 +114,16 @@ Public Class DBMaterialTipoPrimario
                 sb.Append("COD_MTP, NOME ")
                 sb.Append("FROM	MATERIAIS_TIPOS_PRIMARIOS AS P ")
 
-                ' bRet is the bWhere flag here, so the exclusion clause below knows whether
+                ' bWhere is the WHERE flag here, so the exclusion clause below knows whether
                 ' MontaFiltros already opened a WHERE.
-                MontaFiltros(Filtro, sb, oCmd, bRet)
+                MontaFiltros(Filtro, sb, oCmd, bWhere)
 
                 ' oExceptionList is late-bound, so any object with an Items collection works.
                 ' A Nothing or empty list excludes nothing.
                 If oExceptionList IsNot Nothing AndAlso oExceptionList.Items.Count > 0 Then
-                    If Not bRet Then
+                    If Not bWhere Then
                         sb.Append(" WHERE ")
-                        bRet = True
+                        bWhere = True
                     Else
                         sb.Append(" AND ")
                     End If
@@ -173,7 +173,7 @@ Public Class DBMaterialTipoPrimario
         Dim oDR As SqlClient.SqlDataReader = Nothing
         Dim sb As System.Text.StringBuilder
         Dim oBO As ApplicationException = Nothing
-        Dim bRet As Boolean = False
+        Dim bWhere As Boolean = False
         Dim aObj As New System.Collections.ArrayList()
 
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT()
@@ -186,7 +186,7 @@ Public Class DBMaterialTipoPrimario
 
                 If MaxReg > 0 Then sb.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString()))
 
-                MontaFiltros(Filtro, sb, oCmd, bRet)
+                MontaFiltros(Filtro, sb, oCmd, bWhere)
 
                 oDR = Opcoes.ExecutaDataReader(oCmd, sb.ToString())
 
@@ -215,7 +215,7 @@ Public Class DBMaterialTipoPrimario
     Public Shared Function CarregaDT(ByVal Filtro As FiltroMaterialTipoPrimario, Optional ByVal Opcoes As BOOpcoes = Nothing, Optional ByVal MaxReg As Integer = 0) As System.Data.DataTable
         Dim sb As System.Text.StringBuilder
         Dim oBO As ApplicationException = Nothing
-        Dim bRet As Boolean = False
+        Dim bWhere As Boolean = False
         Dim dt As New System.Data.DataTable()
 
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT()
@@ -228,7 +228,7 @@ Public Class DBMaterialTipoPrimario
 
                 If MaxReg > 0 Then sb.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString()))
 
-                MontaFiltros(Filtro, sb, oCmd, bRet)
+                MontaFiltros(Filtro, sb, oCmd, bWhere)
 
                 dt = Opcoes.ExecutaDataAdapter(oCmd, sb.ToString())
             End Using

@@ -149,7 +149,7 @@ Public Class DBPessoaRegiao
         Dim sql As StringBuilder
         Dim objException As ApplicationException = Nothing
         Dim odr As SqlDataReader = Nothing
-        Dim bRet As Boolean = False
+        Dim bWhere As Boolean = False
         Dim alItens As New ArrayList
         Dim obj As BOPessoaRegiao
 
@@ -174,8 +174,8 @@ Public Class DBPessoaRegiao
                     sql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                 End If
 
-                ' bRet starts False here, so the first filter writes WHERE.
-                MontaFiltros(Filtro, sql, oCmd, bRet)
+                ' bWhere starts False here, so the first filter writes WHERE.
+                MontaFiltros(Filtro, sql, oCmd, bWhere)
 
                 oCmd.CommandText = sql.ToString
                 oCmd.Connection = oConn
@@ -218,7 +218,7 @@ Public Class DBPessoaRegiao
         Dim sql As StringBuilder
         Dim objException As ApplicationException = Nothing
         Dim odr As SqlDataReader = Nothing
-        Dim bRet As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -240,13 +240,13 @@ Public Class DBPessoaRegiao
                 sql.Append("COD_PESSOA_REGIAO, CAST(COD_PESSOA AS VARCHAR(11)) + ' - ' + CAST(COD_REGIAO AS VARCHAR(11)) ")
                 sql.Append("FROM" & vbTab & "PESSOAS_REGIOES AS P ")
 
-                MontaFiltros(Filtro, sql, oCmd, bRet)
+                MontaFiltros(Filtro, sql, oCmd, bWhere)
                 ' When the list is empty no NOT IN clause is written, because SQL Server
                 ' rejects an empty IN list.
                 If oExceptionList IsNot Nothing AndAlso oExceptionList.Items.Count > 0 Then
-                    If Not bRet Then
+                    If Not bWhere Then
                         sql.Append(" WHERE ")
-                        bRet = True
+                        bWhere = True
                     Else
                         sql.Append(" AND ")
                     End If
@@ -307,7 +307,7 @@ Public Class DBPessoaRegiao
         Dim sql As StringBuilder
         Dim objException As ApplicationException = Nothing
         Dim odr As SqlDataReader = Nothing
-        Dim bRet As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -344,16 +344,16 @@ Public Class DBPessoaRegiao
                     oCmd.Parameters.AddWithValue("@CodPessoa", CodPessoa)
                     ' The NOT IN subquery already wrote WHERE, so the filters must continue
                     ' with AND.
-                    bRet = True
+                    bWhere = True
                 End If
 
-                MontaFiltros(Filtro, sql, oCmd, bRet)
-                ' The join condition on the person is appended after the filters. bRet decides
+                MontaFiltros(Filtro, sql, oCmd, bWhere)
+                ' The join condition on the person is appended after the filters. bWhere decides
                 ' whether it opens the WHERE or extends it.
                 If Dentro Then
-                    If Not bRet Then
+                    If Not bWhere Then
                         sql.Append(" WHERE ")
-                        bRet = True
+                        bWhere = True
                     Else
                         sql.Append(" AND ")
                     End If
@@ -395,7 +395,7 @@ Public Class DBPessoaRegiao
         Dim sql As StringBuilder
         Dim objException As ApplicationException = Nothing
         Dim odr As SqlDataReader = Nothing
-        Dim bRet As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -428,14 +428,14 @@ Public Class DBPessoaRegiao
                     sql.Append("     WHERE   COD_REGIAO = @CodRegiao ")
                     sql.Append(" ) ")
                     oCmd.Parameters.AddWithValue("@CodRegiao", CodRegiao)
-                    bRet = True
+                    bWhere = True
                 End If
 
-                MontaFiltros(Filtro, sql, oCmd, bRet)
+                MontaFiltros(Filtro, sql, oCmd, bWhere)
                 If Dentro Then
-                    If Not bRet Then
+                    If Not bWhere Then
                         sql.Append(" WHERE ")
-                        bRet = True
+                        bWhere = True
                     Else
                         sql.Append(" AND ")
                     End If

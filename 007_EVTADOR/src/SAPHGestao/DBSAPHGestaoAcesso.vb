@@ -151,7 +151,7 @@ Public Class DBSAPHGestaoAcesso
         Dim sql As StringBuilder
         Dim bvException As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
-        Dim bRet As Boolean = False
+        Dim bWhere As Boolean = False
         Dim al As New ArrayList
         Dim obj As BOSAPHGestaoAcesso
 
@@ -178,9 +178,9 @@ Public Class DBSAPHGestaoAcesso
                     sql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                 End If
 
-                ' bRet is still False here because SqlSelect has no WHERE. MontaFiltros sets it
+                ' bWhere is still False here because SqlSelect has no WHERE. MontaFiltros sets it
                 ' when it adds the first condition.
-                MontaFiltros(Filtro, sql, cmd, bRet)
+                MontaFiltros(Filtro, sql, cmd, bWhere)
 
                 cmd.CommandText = sql.ToString
                 cmd.Connection = cn

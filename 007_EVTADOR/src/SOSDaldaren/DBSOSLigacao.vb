@@ -81,7 +81,7 @@ Namespace SOSDaldaren
 		''' </summary>
 		Public Shared Function CarregaArray(ByVal Filtro As FiltroSOSLigacao, Optional ByVal nMaxReg As Integer = 0, Optional ByVal UseDB As eDatabases = eDatabases.Producao, Optional Trans As Object = Nothing) As BOSOSLigacao()
 			Dim oConn As SqlConnection = Nothing, oCmd As SqlCommand, sSql As StringBuilder
-			Dim oEx As ApplicationException = Nothing, oDR As SqlDataReader = Nothing, bRet As Boolean = False
+			Dim oEx As ApplicationException = Nothing, oDR As SqlDataReader = Nothing, bWhere As Boolean = False
 			Dim aRet As New ArrayList, oItem As BOSOSLigacao
 
 			If Trans Is Nothing Then
@@ -108,9 +108,9 @@ Namespace SOSDaldaren
 						sSql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
 					End If
 
-					' bRet is False here and stands in as bWhere, because the base query has no
+					' bWhere is False here, because the base query has no
 					' WHERE and the first filter must add one.
-					MontaFiltros(Filtro, sSql, oCmd, bRet)
+					MontaFiltros(Filtro, sSql, oCmd, bWhere)
 					oCmd.CommandText = sSql.ToString()
 					oCmd.Connection = oConn
 

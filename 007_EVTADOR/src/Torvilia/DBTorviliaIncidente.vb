@@ -174,7 +174,7 @@ Public Class DBTorviliaIncidente
         Dim sql As StringBuilder
         Dim oErr As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim bRet As Boolean = False
+        Dim bWhere As Boolean = False
         Dim al As New ArrayList
         Dim obj As BOTorviliaIncidente
         If Trans Is Nothing Then
@@ -198,9 +198,9 @@ Public Class DBTorviliaIncidente
                     sql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                 End If
 
-                ' bRet is False here and serves as the "WHERE already written" flag, because
+                ' bWhere is False here and is the "WHERE already written" flag, because
                 ' SqlSelect ends at FROM. The first active filter opens the WHERE clause.
-                MontaFiltros(Filtro, sql, oCmd, bRet)
+                MontaFiltros(Filtro, sql, oCmd, bWhere)
 
                 oCmd.CommandText = sql.ToString
                 oCmd.Connection = Conn

@@ -85,7 +85,7 @@ Public Class DBChamadoDistancia
         Dim sCmd As StringBuilder
         Dim oEx As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim bRetorno As Boolean = False
+        Dim bWhere As Boolean = False
         Dim oList As New List(Of BOChamadoDistancia)
 
         If Trans Is Nothing Then
@@ -109,10 +109,10 @@ Public Class DBChamadoDistancia
                     ' negative means no limit.
                     sCmd.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                 End If
-                ' bRetorno is still False here and stands in for bWhere, because SqlSelect has
+                ' bWhere is still False here, because SqlSelect has
                 ' no WHERE. MontaFiltros sets it to True once it writes " WHERE ". The value
                 ' is not used after this call.
-                MontaFiltros(Filtro, sCmd, oCmd, bRetorno)
+                MontaFiltros(Filtro, sCmd, oCmd, bWhere)
                 ' Every fragment ends with a space, so ORDER BY can follow either the FROM
                 ' clause or the last filter.
                 sCmd.Append("ORDER BY P.HORARIO ")

@@ -94,7 +94,7 @@ Public Class DBEscalaGeracaoStatu
         Dim sb As StringBuilder
         Dim appException As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim bRetorno As Boolean = False
+        Dim bWhere As Boolean = False
         Dim alRetorno As New ArrayList
         Dim oObjs As BOEscalaGeracaoStatu
 
@@ -119,10 +119,10 @@ Public Class DBEscalaGeracaoStatu
                     sb.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                 End If
 
-                ' bRetorno starts False, so the first active filter opens the WHERE and each later
+                ' bWhere starts False, so the first active filter opens the WHERE and each later
                 ' one is joined with AND. CodStatusGeracaoI and CodStatusGeracaoF form an
                 ' inclusive range.
-                MontaFiltros(Filtro, sb, oCmd, bRetorno)
+                MontaFiltros(Filtro, sb, oCmd, bWhere)
                 oCmd.CommandText = sb.ToString
                 oCmd.Connection = oCon
                 If Not (Trans Is Nothing) Then

@@ -82,7 +82,7 @@ Public Class DBEscalaRegraFk
         Dim sb As StringBuilder
         Dim oErr As ApplicationException = Nothing
         Dim oDR As SqlClient.SqlDataReader = Nothing
-        Dim bRetorno As Boolean = False
+        Dim bWhere As Boolean = False
         Dim AL As New ArrayList
         Dim obj As BOEscalaRegraFk
 
@@ -109,9 +109,9 @@ Public Class DBEscalaRegraFk
 
                 'filtros
                 If nMaxReg > 0 Then sb.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
-                ' bRetorno is still False and SqlSelect has no WHERE, so the first active filter
+                ' bWhere is still False and SqlSelect has no WHERE, so the first active filter
                 ' opens the WHERE and each later one joins with AND.
-                MontaFiltros(Filtro, sb, oCmd, bRetorno)
+                MontaFiltros(Filtro, sb, oCmd, bWhere)
 
                 'informa instrucao e conexao ao command
                 oCmd.CommandText = sb.ToString

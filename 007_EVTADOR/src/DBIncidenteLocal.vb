@@ -154,7 +154,7 @@ Public Class DBIncidenteLocal
         Dim sbSQL As StringBuilder
         Dim oAppEx As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim bRetorno As Boolean = False
+        Dim bWhere As Boolean = False
 
         'Conecta com o Banco de Dados
         If Trans Is Nothing Then
@@ -183,18 +183,18 @@ Public Class DBIncidenteLocal
                 sbSQL.Append("COD_INCIDENTE_LOCAL, NOME ")
                 sbSQL.Append("FROM	INCIDENTES_LOCAIS AS P ")
 
-                ' bRetorno serves here as the "WHERE already written" flag. It tells the exclusion
+                ' bWhere is the "WHERE already written" flag. It tells the exclusion
                 ' clause below whether to open with WHERE or AND.
-                MontaFiltros(Filtro, sbSQL, oCMD, bRetorno)
+                MontaFiltros(Filtro, sbSQL, oCMD, bWhere)
 
                 'se o objeto oExceptionList veio preenchido, monta uma clausula WHERE com os
                 'itens a serem excluidos do retorno
                 If Not oExceptionList Is Nothing Then
                     If oExceptionList.Items.Count > 0 Then
 
-                        If Not bRetorno Then
+                        If Not bWhere Then
                             sbSQL.Append(" WHERE ")
-                            bRetorno = True
+                            bWhere = True
                         Else
                             sbSQL.Append(" AND ")
                         End If
@@ -270,7 +270,7 @@ Public Class DBIncidenteLocal
         Dim sbSQL As StringBuilder
         Dim oAppEx As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim bRetorno As Boolean = False
+        Dim bWhere As Boolean = False
 
         'Conecta com o Banco de Dados
         If Trans Is Nothing Then
@@ -300,7 +300,7 @@ Public Class DBIncidenteLocal
                 sbSQL.Append("FROM	INCIDENTES_LOCAIS AS P ")
 
                 'filtra o retorno
-                MontaFiltros(oFiltro, sbSQL, oCMD, bRetorno)
+                MontaFiltros(oFiltro, sbSQL, oCMD, bWhere)
 
                 oCMD.CommandText = sbSQL.ToString
                 oCMD.Connection = oDB

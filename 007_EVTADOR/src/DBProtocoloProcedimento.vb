@@ -51,7 +51,7 @@ Public Class DBProtocoloProcedimento
         Dim sbSQL As StringBuilder
         Dim oExc As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim bRetorno As Boolean = False
+        Dim bWhere As Boolean = False
 
         If (Opcoes Is Nothing) Then Opcoes = BOOpcoes.InicializaMAT()
         Opcoes.InicializaConnection(TeldeRex.ML.Valor("TabProtocoloProcedimentoSingular"), eGenero.Masculino)
@@ -65,15 +65,15 @@ Public Class DBProtocoloProcedimento
                 sbSQL.Append(" COD_PROTOCOLO_PROCEDIMENTO, COD_CONDUTA, (SELECT PT.NOME FROM PROCEDIMENTOS_TIPOS PT WHERE PT.COD_PROCEDIMENTO_TIPO = P.COD_PROCEDIMENTO_TIPO) AS PROCEDIMENTO_TIPO ")
                 sbSQL.Append("FROM	PROTOCOLOS_PROCEDIMENTOS AS P ")
 
-                ' After this call bRetorno means a WHERE has already been written, so the
+                ' After this call bWhere means a WHERE has already been written, so the
                 ' exclusion clause knows whether to start with WHERE or AND.
-                MontaFiltros(Filtro, sbSQL, oCmd, bRetorno)
+                MontaFiltros(Filtro, sbSQL, oCmd, bWhere)
                 ' Each excluded value gets its own parameter. Three items give "NOT IN
                 ' (@Excecao0,@Excecao1,@Excecao2)". An empty or missing list adds no clause.
                 If (oExceptionList IsNot Nothing) AndAlso (oExceptionList.Items.Count > 0) Then
-                    If Not bRetorno Then
+                    If Not bWhere Then
                         sbSQL.Append(" WHERE ")
-                        bRetorno = True
+                        bWhere = True
                     Else
                         sbSQL.Append(" AND ")
                     End If
@@ -135,7 +135,7 @@ Public Class DBProtocoloProcedimento
         Dim sbSQL As StringBuilder
         Dim oExc As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim bRetorno As Boolean = False
+        Dim bWhere As Boolean = False
         Dim aRetorno As New ArrayList
 
         If (Opcoes Is Nothing) Then Opcoes = BOOpcoes.InicializaMAT()
@@ -150,7 +150,7 @@ Public Class DBProtocoloProcedimento
                 ' at the start. A subquery added to SqlSelect would also get TOP.
                 If (MaxReg > 0) Then sbSQL.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString))
 
-                MontaFiltros(Filtro, sbSQL, oCmd, bRetorno)
+                MontaFiltros(Filtro, sbSQL, oCmd, bWhere)
                 oDR = Opcoes.ExecutaDataReader(oCmd, sbSQL.ToString)
                 While oDR.Read
                     obj = New BOProtocoloProcedimento
@@ -176,7 +176,7 @@ Public Class DBProtocoloProcedimento
 
         Dim sbSQL As StringBuilder
         Dim oExc As ApplicationException = Nothing
-        Dim bRetorno As Boolean = False
+        Dim bWhere As Boolean = False
         Dim DTRetorno As New DataTable
 
         If (Opcoes Is Nothing) Then Opcoes = BOOpcoes.InicializaMAT()
@@ -188,7 +188,7 @@ Public Class DBProtocoloProcedimento
                 sbSQL.Append(SqlSelect)
                 If (MaxReg > 0) Then sbSQL.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString))
 
-                MontaFiltros(Filtro, sbSQL, oCmd, bRetorno)
+                MontaFiltros(Filtro, sbSQL, oCmd, bWhere)
                 DTRetorno = Opcoes.ExecutaDataAdapter(oCmd, sbSQL.ToString)
             End Using
         Catch ex As Exception

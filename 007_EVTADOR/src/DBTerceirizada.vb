@@ -123,7 +123,7 @@ Public Class DBTerceirizada
         Dim strSQL As Text.StringBuilder
         Dim ApplicationException As System.ApplicationException = Nothing
         Dim oDR As SqlClient.SqlDataReader = Nothing
-        Dim bRetorno As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -147,15 +147,15 @@ Public Class DBTerceirizada
                 strSQL.Append("COD_TERCEIRIZADA, NOME ")
                 strSQL.Append("FROM" & vbTab & "TERCEIRIZADAS AS P ")
 
-                ' Here bRetorno only tracks whether WHERE was already written. MontaFiltros sets
+                ' bWhere tracks whether WHERE was already written. MontaFiltros sets
                 ' it so the exclusion clause knows to use AND.
-                MontaFiltros(Filtro, strSQL, oCmd, bRetorno)
+                MontaFiltros(Filtro, strSQL, oCmd, bWhere)
 
                 'Exceções da lista
                 If oExceptionList IsNot Nothing AndAlso oExceptionList.Items.Count > 0 Then
-                    If Not bRetorno Then
+                    If Not bWhere Then
                         strSQL.Append(" WHERE ")
-                        bRetorno = True
+                        bWhere = True
                     Else
                         strSQL.Append(" AND ")
                     End If
@@ -213,7 +213,7 @@ Public Class DBTerceirizada
         Dim strSQL As Text.StringBuilder
         Dim ApplicationException As System.ApplicationException = Nothing
         Dim oDR As SqlClient.SqlDataReader = Nothing
-        Dim bRetorno As Boolean = False
+        Dim bWhere As Boolean = False
         Dim oArList As ArrayList = New ArrayList
 
         If Trans Is Nothing Then
@@ -239,7 +239,7 @@ Public Class DBTerceirizada
                 ' example, 50 gives "SELECT TOP 50" followed by the columns.
                 If nMaxReg > 0 Then strSQL.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
 
-                MontaFiltros(Filtro, strSQL, oCmd, bRetorno)
+                MontaFiltros(Filtro, strSQL, oCmd, bWhere)
 
                 oCmd.CommandText = strSQL.ToString
                 oCmd.Connection = oCmn

@@ -175,7 +175,7 @@ Public Class DBGpsReferencia
         Dim cmdSQL As StringBuilder
         Dim oException As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
-        Dim bSuccess As Boolean = False
+        Dim bWhere As Boolean = False
 
         ' --> controle de transação
         If Trans Is Nothing Then
@@ -202,14 +202,14 @@ Public Class DBGpsReferencia
                 cmdSQL.Append("FROM" & vbTab & "GPS_REFERENCIAS AS P ")
 
                 ' --> monta filtros
-                MontaFiltros(Filtro, cmdSQL, cmd, bSuccess)
+                MontaFiltros(Filtro, cmdSQL, cmd, bWhere)
 
                 ' --> trata a lista de excecao 
                 If Not oExceptionList Is Nothing AndAlso oExceptionList.Items.Count > 0 Then
 
-                    If Not bSuccess Then
+                    If Not bWhere Then
                         cmdSQL.Append(" WHERE ")
-                        bSuccess = True
+                        bWhere = True
                     Else
                         cmdSQL.Append(" AND ")
                     End If
@@ -288,7 +288,7 @@ Public Class DBGpsReferencia
         Dim cmdSQL As StringBuilder
         Dim oException As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
-        Dim bSuccess As Boolean = False
+        Dim bWhere As Boolean = False
         Dim arr As New ArrayList()
         Dim obj As BOGpsReferencia
 
@@ -320,7 +320,7 @@ Public Class DBGpsReferencia
                 End If
 
                 ' --> monta filtros
-                MontaFiltros(Filtro, cmdSQL, cmd, bSuccess)
+                MontaFiltros(Filtro, cmdSQL, cmd, bWhere)
 
                 ' --> prepara comando
                 cmd.CommandText = cmdSQL.ToString
@@ -370,7 +370,7 @@ Public Class DBGpsReferencia
         Dim cmdSQL As StringBuilder
         Dim oException As ApplicationException = Nothing
         Dim dt As DataTable = New DataTable
-        Dim bSuccess As Boolean = False
+        Dim bWhere As Boolean = False
 
         ' --> controle de transação
         If Trans Is Nothing Then
@@ -396,7 +396,7 @@ Public Class DBGpsReferencia
                 End If
 
                 ' --> monta filtros
-                MontaFiltros(Filtro, cmdSQL, cmd, bSuccess)
+                MontaFiltros(Filtro, cmdSQL, cmd, bWhere)
 
                 ' --> prepara comando
                 cmd.CommandText = cmdSQL.ToString

@@ -200,7 +200,7 @@ Public Class DBEquipeVeiculo
         'Para montagem da string
         Dim ex As ApplicationException = Nothing
         'Para tratamento de erro no comando
-        Dim bexiste As Boolean = False
+        Dim bWhere As Boolean = False
         'Se o registro foi encontrado
         Dim dt As New DataTable
         'para armazenar os dados a serem carregados
@@ -233,7 +233,7 @@ Public Class DBEquipeVeiculo
                 End If
 
                 'Verificar a necessidade de montar filtragem
-                MontaFiltros(Filtro, sqlTXT, cm, bexiste)
+                MontaFiltros(Filtro, sqlTXT, cm, bWhere)
 
                 'preencher o command com o SQL text a ser executado
                 cm.CommandText = sqlTXT.ToString
@@ -288,7 +288,7 @@ Public Class DBEquipeVeiculo
         'Para tratamento de erro no comando
         Dim dr As SqlClient.SqlDataReader = Nothing
         'Para execução da query
-        Dim bexiste As Boolean = False
+        Dim bWhere As Boolean = False
         'Se o registro foi encontrado
         Dim AL As New ArrayList
         'Para armazenar os objetos carregados
@@ -319,7 +319,7 @@ Public Class DBEquipeVeiculo
                 End If
 
                 'Verificar a necessidade de montar filtragem
-                MontaFiltros(Filtro, sqlTXT, cm, bexiste)
+                MontaFiltros(Filtro, sqlTXT, cm, bWhere)
 
                 'preencher o command com o SQL text a ser executado
                 cm.CommandText = sqlTXT.ToString

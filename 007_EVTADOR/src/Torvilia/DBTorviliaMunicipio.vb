@@ -197,7 +197,7 @@ Namespace Torvilia
             Dim sSQL As StringBuilder
             Dim oErr As ApplicationException = Nothing
             Dim odr As SqlDataReader = Nothing
-            Dim lRet As Boolean = False
+            Dim bWhere As Boolean = False
             Dim arr As New ArrayList
             Dim obj As BOTorviliaMunicipio
             If Trans Is Nothing Then
@@ -228,9 +228,9 @@ Namespace Torvilia
                         sSQL.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                     End If
 
-                    ' lRet is still False here and SqlSelect has no WHERE, so the first filter
+                    ' bWhere is still False here and SqlSelect has no WHERE, so the first filter
                     ' given opens the WHERE clause.
-                    MontaFiltros(Filtro, sSQL, oCmd, lRet)
+                    MontaFiltros(Filtro, sSQL, oCmd, bWhere)
                     oCmd.CommandText = sSQL.ToString
 
                     oCmd.Connection = oCon

@@ -169,7 +169,7 @@ Public Class DBContaLog
 		End If
 
 
-		Dim ok As Boolean = False
+		Dim bWhere As Boolean = False
 		Dim oDR As SqlDataReader = Nothing
 
 		Dim sb As StringBuilder
@@ -189,16 +189,16 @@ Public Class DBContaLog
 
 				'*******************************
 				'inserindo os filtros
-				MontaFiltros(Filtro, sb, cmd, ok)
+				MontaFiltros(Filtro, sb, cmd, bWhere)
 
-				' ok tells whether MontaFiltros already wrote WHERE. Each excluded value gets its
+				' bWhere tells whether MontaFiltros already wrote WHERE. Each excluded value gets its
 				' own parameter, so three items produce "COD_CONTA_LOG NOT IN ( @EXC0,@EXC1,@EXC2
 				' )". A Nothing or empty list adds no clause.
 				If Not oExceptionList Is Nothing AndAlso oExceptionList.Items.Count > 0 Then
 
-					If Not ok Then
+					If Not bWhere Then
 						sb.Append(" WHERE ")
-						ok = True
+						bWhere = True
 					Else
 						sb.Append(" AND ")
 					End If
@@ -277,7 +277,7 @@ Public Class DBContaLog
 			cn = Trans.Connection
 		End If
 
-		Dim ok As Boolean = False
+		Dim bWhere As Boolean = False
 		Dim oDR As SqlDataReader = Nothing
 		Dim coll As New ArrayList
 		Dim sb As StringBuilder
@@ -293,7 +293,7 @@ Public Class DBContaLog
 
 				'*******************************
 				'inserindo os filtros
-				MontaFiltros(Filtro, sb, cmd, ok)
+				MontaFiltros(Filtro, sb, cmd, bWhere)
 
 				'FIM DOS FILTROS
 				'*******************************
@@ -352,7 +352,7 @@ Public Class DBContaLog
 		Dim sb As StringBuilder
 		Dim ex2 As ApplicationException = Nothing
 		Dim ret As New DataTable
-		Dim ok As Boolean = False
+		Dim bWhere As Boolean = False
 
 		Try
 			'MONTANDO O SELECT
@@ -364,7 +364,7 @@ Public Class DBContaLog
 
 				'*******************************
 				'inserindo os filtros
-				MontaFiltros(Filtro, sb, cmd, ok)
+				MontaFiltros(Filtro, sb, cmd, bWhere)
 
 				'FIM DOS FILTROS
 				'*******************************

@@ -71,7 +71,7 @@ Public Class DBLogOperacao
         Dim sql As StringBuilder
         Dim eRet As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim r As Boolean = False
+        Dim bWhere As Boolean = False
         Dim a As New ArrayList
         Dim o As BOLogOperacao
         If Trans Is Nothing Then
@@ -94,8 +94,8 @@ Public Class DBLogOperacao
                     ' text is touched. No ORDER BY is added here.
                     sql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                 End If
-                ' r starts False, so the first filter written opens the WHERE.
-                MontaFiltros(Filtro, sql, oCmd, r)
+                ' bWhere starts False, so the first filter written opens the WHERE.
+                MontaFiltros(Filtro, sql, oCmd, bWhere)
                 oCmd.CommandText = sql.ToString
                 oCmd.Connection = oCon
                 If Trans IsNot Nothing Then
@@ -132,7 +132,7 @@ Public Class DBLogOperacao
         Dim sql As StringBuilder
         Dim eRet As ApplicationException = Nothing
         Dim odt As New DataTable
-        Dim r As Boolean = False
+        Dim bWhere As Boolean = False
         If Trans Is Nothing Then
             Try
                 oCon = DBControl.GetDBConnection(eDatabases.DataWarehouse)
@@ -151,7 +151,7 @@ Public Class DBLogOperacao
                     ' nMaxReg is zero or less.
                     sql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                 End If
-                MontaFiltros(Filtro, sql, oCmd, r)
+                MontaFiltros(Filtro, sql, oCmd, bWhere)
                 oCmd.CommandText = sql.ToString
                 oCmd.Connection = oCon
                 If Trans IsNot Nothing Then
@@ -804,7 +804,7 @@ Public Class DBLogOperacao
         Dim sql As StringBuilder
         Dim eRet As ApplicationException = Nothing
         Dim odt As New DataTable
-        Dim r As Boolean = False
+        Dim bWhere As Boolean = False
         If Trans Is Nothing Then
             Try
                 oCon = DBControl.GetDBConnection(eDatabases.DataWarehouse)
@@ -839,7 +839,7 @@ Public Class DBLogOperacao
                 sql.Append("     LEFT OUTER JOIN  USUARIOS U  ON P.COD_USUARIO = U.COD_USUARIO ")
 
 
-                MontaFiltros(Filtro, sql, oCmd, r)
+                MontaFiltros(Filtro, sql, oCmd, bWhere)
                 ' ORDER BY must follow the WHERE built above. COD_LO orders entries that share the
                 ' same HORARIO. With nMaxReg, TOP keeps the earliest entries in this order.
                 sql.Append(" ORDER BY P.HORARIO, P.COD_LO ")

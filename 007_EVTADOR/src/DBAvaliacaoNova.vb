@@ -130,7 +130,7 @@ Public Class DBAvaliacaoNova
 		Dim Conn As SqlConnection = Nothing
 		Dim dr As SqlDataReader = Nothing
 		Dim oLi As ListItem
-		Dim success As Boolean = False
+		Dim bWhere As Boolean = False
 		
 		If Trans Is Nothing Then
 			Try
@@ -149,16 +149,16 @@ Public Class DBAvaliacaoNova
 				If nMaxReg > 0 Then sql.AppendFormat("TOP {0} ",nMaxReg.ToString())
 				sql.Append("COD_AVALIACAO_NOVA, COD_PACIENTE ")
 				sql.Append("FROM	AVALIACOES_NOVAS AS P ")
-				' MontaFiltros sets success to True when it writes WHERE, so the exclusion
+				' MontaFiltros sets bWhere to True when it writes WHERE, so the exclusion
 				' clause below knows whether to start with WHERE or AND.
-				MontaFiltros(Filtro, sql, oCmd, success)
+				MontaFiltros(Filtro, sql, oCmd, bWhere)
 				If Not oExceptionList Is Nothing Then
 					' An empty exclusion list adds no clause, because NOT IN ( ) would be
 					' invalid SQL.
 					If oExceptionList.Items.Count > 0 Then
-						If Not success Then
+						If Not bWhere Then
 							sql.Append(" WHERE ")
-							success = True
+							bWhere = True
 						Else
 							sql.Append(" AND ")
 						End If
@@ -219,7 +219,7 @@ Public Class DBAvaliacaoNova
 		Dim dr As SqlDataReader = Nothing
 		Dim obj As BOAvaliacaoNova
 		Dim Lista As ArrayList = New ArrayList()
-		Dim success As Boolean = False
+		Dim bWhere As Boolean = False
 		
 		If Trans Is Nothing Then
 			Try
@@ -239,7 +239,7 @@ Public Class DBAvaliacaoNova
 				' TOP lands only at the head. A column name holding that word would also be
 				' changed.
 				If nMaxReg > 0 Then sql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString()))
-				MontaFiltros(Filtro, sql, oCmd, success)
+				MontaFiltros(Filtro, sql, oCmd, bWhere)
 				oCmd.CommandText = sql.ToString()
 				oCmd.Connection = Conn
 				If Not Trans Is Nothing Then oCmd.Transaction = Trans
@@ -280,7 +280,7 @@ Public Class DBAvaliacaoNova
 		Dim Conn As SqlConnection = Nothing
 		Dim da As SqlDataAdapter
 		Dim oDT As DataTable = New DataTable()
-		Dim success As Boolean = False
+		Dim bWhere As Boolean = False
 		
 		If Trans Is Nothing Then
 			Try
@@ -297,7 +297,7 @@ Public Class DBAvaliacaoNova
 				sql = New StringBuilder()
 				sql.Append(SqlSelect())
 				If nMaxReg > 0 Then sql.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString()))
-				MontaFiltros(Filtro, sql, oCmd, success)
+				MontaFiltros(Filtro, sql, oCmd, bWhere)
 				oCmd.CommandText = sql.ToString()
 				oCmd.Connection = Conn
 				If Not Trans Is Nothing Then oCmd.Transaction = Trans

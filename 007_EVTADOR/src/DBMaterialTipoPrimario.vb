@@ -16,7 +16,7 @@ Public Class DBMaterialTipoPrimario
     Public Shared Function Carrega(ByRef obj As BOMaterialTipoPrimario, ByVal CodMtp As Integer, Optional ByVal Opcoes As BOOpcoes = Nothing) As Boolean
         Dim oDR As SqlClient.SqlDataReader = Nothing
         Dim sb As System.Text.StringBuilder
-        Dim oBO As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim bRet As Boolean = False
 
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT()
@@ -43,11 +43,11 @@ Public Class DBMaterialTipoPrimario
             End Using
         Catch ex As Exception
             DBControl.FechaDataReader(oDR)
-            oBO = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
+            oEx = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
         End Try
 
         Opcoes.FinalizaConnection(False)
-        If oBO IsNot Nothing Then Throw oBO
+        If oEx IsNot Nothing Then Throw oEx
         Return bRet
     End Function
 
@@ -57,7 +57,7 @@ Public Class DBMaterialTipoPrimario
     Public Shared Function CarregaAK1(ByRef obj As BOMaterialTipoPrimario, ByVal Nome As String, Optional ByVal Opcoes As BOOpcoes = Nothing) As Boolean
         Dim oDR As SqlClient.SqlDataReader = Nothing
         Dim sb As System.Text.StringBuilder
-        Dim oBO As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim bRet As Boolean = False
 
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT()
@@ -83,11 +83,11 @@ Public Class DBMaterialTipoPrimario
             End Using
         Catch ex As Exception
             DBControl.FechaDataReader(oDR)
-            oBO = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
+            oEx = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
         End Try
 
         Opcoes.FinalizaConnection(False)
-        If oBO IsNot Nothing Then Throw oBO
+        If oEx IsNot Nothing Then Throw oEx
         Return bRet
     End Function
 
@@ -98,7 +98,7 @@ Public Class DBMaterialTipoPrimario
     Public Shared Sub CarregaListaAK1Excecao(ByVal oList As Object, ByVal Filtro As FiltroMaterialTipoPrimario, ByVal oExceptionList As Object, Optional ByVal Opcoes As BOOpcoes = Nothing, Optional ByVal MaxReg As Integer = 0)
         Dim oDR As SqlClient.SqlDataReader = Nothing
         Dim sb As System.Text.StringBuilder
-        Dim oBO As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim bWhere As Boolean = False
 
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT()
@@ -159,11 +159,11 @@ Public Class DBMaterialTipoPrimario
             End Using
         Catch ex As Exception
             DBControl.FechaDataReader(oDR)
-            oBO = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
+            oEx = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
         End Try
 
         Opcoes.FinalizaConnection(False)
-        If oBO IsNot Nothing Then Throw oBO
+        If oEx IsNot Nothing Then Throw oEx
     End Sub
 
     ''' <summary>
@@ -172,7 +172,7 @@ Public Class DBMaterialTipoPrimario
     Public Shared Function CarregaArray(ByVal Filtro As FiltroMaterialTipoPrimario, Optional ByVal Opcoes As BOOpcoes = Nothing, Optional ByVal MaxReg As Integer = 0) As BOMaterialTipoPrimario()
         Dim oDR As SqlClient.SqlDataReader = Nothing
         Dim sb As System.Text.StringBuilder
-        Dim oBO As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim bWhere As Boolean = False
         Dim aObj As New System.Collections.ArrayList()
 
@@ -201,11 +201,11 @@ Public Class DBMaterialTipoPrimario
             End Using
         Catch ex As Exception
             DBControl.FechaDataReader(oDR)
-            oBO = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
+            oEx = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
         End Try
 
         Opcoes.FinalizaConnection(False)
-        If oBO IsNot Nothing Then Throw oBO
+        If oEx IsNot Nothing Then Throw oEx
         Return CType(aObj.ToArray(GetType(BOMaterialTipoPrimario)), BOMaterialTipoPrimario())
     End Function
 
@@ -214,7 +214,7 @@ Public Class DBMaterialTipoPrimario
     ''' </summary>
     Public Shared Function CarregaDT(ByVal Filtro As FiltroMaterialTipoPrimario, Optional ByVal Opcoes As BOOpcoes = Nothing, Optional ByVal MaxReg As Integer = 0) As System.Data.DataTable
         Dim sb As System.Text.StringBuilder
-        Dim oBO As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim bWhere As Boolean = False
         Dim dt As New System.Data.DataTable()
 
@@ -233,11 +233,11 @@ Public Class DBMaterialTipoPrimario
                 dt = Opcoes.ExecutaDataAdapter(oCmd, sb.ToString())
             End Using
         Catch ex As Exception
-            oBO = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
+            oEx = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
         End Try
 
         Opcoes.FinalizaConnection(False)
-        If oBO IsNot Nothing Then Throw oBO
+        If oEx IsNot Nothing Then Throw oEx
         Return dt
     End Function
 
@@ -506,7 +506,7 @@ Public Class DBMaterialTipoPrimario
     ''' </summary>
     Public Shared Sub Salva(ByRef obj As BOMaterialTipoPrimario, Optional ByVal Opcoes As BOOpcoes = Nothing)
         Dim sb As System.Text.StringBuilder
-        Dim oBO As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim bInsert As Boolean
         Dim bTransacaoExterna As Boolean
 
@@ -604,7 +604,7 @@ Public Class DBMaterialTipoPrimario
                     ' after the Try, the commit is skipped, and Finally still closes the
                     ' connection.
                     If Opcoes.ExecutaNonQuery(oCmd, sb.ToString()) = 0 Then
-                        oBO = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                        oEx = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
                         If Not bTransacaoExterna Then Opcoes.RollbackTransacao(True)
                         Exit Try
                     End If
@@ -628,15 +628,15 @@ Public Class DBMaterialTipoPrimario
 
             If Not bTransacaoExterna Then Opcoes.CommitTransacao(True)
         Catch ex As SqlClient.SqlException
-            oBO = Opcoes.ExceptionInSalva(ex, eMetodoDaException.Manutencao, "frmMateriaisTiposPrimariosColNome")
+            oEx = Opcoes.ExceptionInSalva(ex, eMetodoDaException.Manutencao, "frmMateriaisTiposPrimariosColNome")
             If Not bTransacaoExterna Then Opcoes.RollbackTransacao(True)
-            Throw oBO
+            Throw oEx
         Finally
-            If bInsert AndAlso oBO IsNot Nothing Then obj._CodMtp = Nothing
+            If bInsert AndAlso oEx IsNot Nothing Then obj._CodMtp = Nothing
             Opcoes.FinalizaConnection(True)
         End Try
 
-        If oBO IsNot Nothing Then Throw oBO
+        If oEx IsNot Nothing Then Throw oEx
     End Sub
 
     ''' <summary>
@@ -645,7 +645,7 @@ Public Class DBMaterialTipoPrimario
     ''' </summary>
     Public Shared Sub Remove(ByRef obj As BOMaterialTipoPrimario, Optional ByVal Opcoes As BOOpcoes = Nothing)
         Dim sb As System.Text.StringBuilder
-        Dim oBO As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim bTransacaoExterna As Boolean
 
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT()
@@ -678,13 +678,13 @@ Public Class DBMaterialTipoPrimario
 
             If Not bTransacaoExterna Then Opcoes.CommitTransacao(True)
         Catch ex As Exception
-            oBO = Opcoes.ExceptionInExclusao(ex, eMetodoDaException.Exclusao)
+            oEx = Opcoes.ExceptionInExclusao(ex, eMetodoDaException.Exclusao)
             If Not bTransacaoExterna Then Opcoes.RollbackTransacao(True)
         Finally
             Opcoes.FinalizaConnection(True)
         End Try
 
-        If oBO IsNot Nothing Then Throw oBO
+        If oEx IsNot Nothing Then Throw oEx
     End Sub
 
     ''' <summary>
@@ -694,7 +694,7 @@ Public Class DBMaterialTipoPrimario
     Public Shared Sub CarregaFilhos(ByVal oList As Object, ByVal CodPadrao As Integer?, Optional ByVal Opcoes As BOOpcoes = Nothing, Optional ByVal MaxReg As Integer = 0)
         Dim oDR As SqlClient.SqlDataReader = Nothing
         Dim sb As System.Text.StringBuilder
-        Dim oBO As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
 
         If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT()
         Opcoes.InicializaConnection(ML.Valor("TabMaterialTipoPrimarioSingular"), eGenero.Masculino)
@@ -727,11 +727,11 @@ Public Class DBMaterialTipoPrimario
             End Using
         Catch ex As Exception
             DBControl.FechaDataReader(oDR)
-            oBO = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
+            oEx = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
         End Try
 
         Opcoes.FinalizaConnection(False)
-        If oBO IsNot Nothing Then Throw oBO
+        If oEx IsNot Nothing Then Throw oEx
     End Sub
 
 End Class

@@ -10,7 +10,7 @@ Public Class DBChecklistTipo
 
         Dim conn As SqlConnection = Nothing
         Dim sb As StringBuilder
-        Dim objT As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
         Dim bExist As Boolean = False
 
@@ -49,7 +49,7 @@ Public Class DBChecklistTipo
         Catch ex As Exception
             Call DBControl.FechaDataReader(oDR)
 
-            objT = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
         End Try
 
         ' The connection is released before the stored exception is thrown, so a failure does not
@@ -58,8 +58,8 @@ Public Class DBChecklistTipo
             Call DBControl.ReleaseDBConnection(conn)
         End If
 
-        If objT IsNot Nothing Then
-            Throw objT
+        If oEx IsNot Nothing Then
+            Throw oEx
         End If
 
         Return bExist
@@ -74,7 +74,7 @@ Public Class DBChecklistTipo
 
         Dim conn As SqlConnection = Nothing
         Dim sb As StringBuilder
-        Dim objT As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
         Dim bExist As Boolean = False
 
@@ -116,15 +116,15 @@ Public Class DBChecklistTipo
         Catch ex As Exception
             Call DBControl.FechaDataReader(oDR)
 
-            objT = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
         End Try
 
         If Trans Is Nothing Then
             Call DBControl.ReleaseDBConnection(conn)
         End If
 
-        If objT IsNot Nothing Then
-            Throw objT
+        If oEx IsNot Nothing Then
+            Throw oEx
         End If
 
         Return bExist
@@ -139,7 +139,7 @@ Public Class DBChecklistTipo
 
         Dim conn As SqlConnection = Nothing
         Dim sb As StringBuilder
-        Dim objT As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
         Dim bWhere As Boolean = False
 
@@ -219,15 +219,15 @@ Public Class DBChecklistTipo
         Catch ex As Exception
             Call DBControl.FechaDataReader(oDR)
 
-            objT = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
         End Try
 
         If Trans Is Nothing Then
             Call DBControl.ReleaseDBConnection(conn)
         End If
 
-        If objT IsNot Nothing Then
-            Throw objT
+        If oEx IsNot Nothing Then
+            Throw oEx
         End If
 
     End Sub
@@ -240,7 +240,7 @@ Public Class DBChecklistTipo
 
         Dim conn As SqlConnection = Nothing
         Dim sb As StringBuilder
-        Dim objT As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
         Dim bWhere As Boolean = False
         Dim ArrayList As New ArrayList
@@ -287,15 +287,15 @@ Public Class DBChecklistTipo
         Catch ex As Exception
             Call DBControl.FechaDataReader(oDR)
 
-            objT = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaArray"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaArray"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
         End Try
 
         If Trans Is Nothing Then
             Call DBControl.ReleaseDBConnection(conn)
         End If
 
-        If objT IsNot Nothing Then
-            Throw objT
+        If oEx IsNot Nothing Then
+            Throw oEx
         End If
 
         ' No matching rows give a zero-length array, not Nothing.
@@ -447,7 +447,7 @@ Public Class DBChecklistTipo
         Dim conn As SqlConnection = Nothing
         Dim bTransBlock As Boolean
         Dim sb As StringBuilder
-        Dim objT As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim bInsert As Boolean
 
         ' Without a caller's transaction, a local one is begun below and committed or rolled back
@@ -510,7 +510,7 @@ Public Class DBChecklistTipo
                     ' longer matches the loaded one; this is reported as changed data rather than
                     ' as an error.
                     If .ExecuteNonQuery = 0 Then
-                        objT = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabCHECKLIST_TIPOSSingular")))
+                        oEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabCHECKLIST_TIPOSSingular")))
                         ' A caller's transaction is never rolled back here; the caller decides
                         ' what to do with it after the exception.
                         If Not bTransBlock Then
@@ -550,34 +550,34 @@ Public Class DBChecklistTipo
             ' 2601 and 2627 are SQL Server's duplicate-key errors for unique indexes and unique
             ' constraints; the message names NOME as the column that must not repeat.
             If objSQLE.Number = SQL_CHAVE_DUPLICADA Or objSQLE.Number = SQL_CHAVE_INDICE_DUPLICADA Then
-                objT = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHECKLIST_TIPOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmChecklistTiposColNOME"))), objSQLE)
+                oEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCHECKLIST_TIPOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmChecklistTiposColNOME"))), objSQLE)
             Else
-                objT = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), objSQLE)
+                oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), objSQLE)
             End If
             If Not bTransBlock AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
-            Throw objT
+            Throw oEx
         Catch ex As Exception
-            objT = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
             If Not bTransBlock AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
-            Throw objT
+            Throw oEx
         Finally
             ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
-            If bInsert AndAlso objT IsNot Nothing Then obj._CodChecklistTipo = Nothing : obj._Tstamp = Nothing
+            If bInsert AndAlso oEx IsNot Nothing Then obj._CodChecklistTipo = Nothing : obj._Tstamp = Nothing
             If Not bTransBlock Then
                 Call DBControl.ReleaseDBConnection(conn)
             End If
         End Try
 
-        If objT IsNot Nothing Then
-            Throw objT
+        If oEx IsNot Nothing Then
+            Throw oEx
         End If
 
     End Sub
@@ -595,7 +595,7 @@ Public Class DBChecklistTipo
         Dim conn As SqlConnection = Nothing
         Dim bTransBlock As Boolean
         Dim sb As StringBuilder
-        Dim objT As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
 
         If Trans Is Nothing Then
             bTransBlock = False
@@ -642,9 +642,9 @@ Public Class DBChecklistTipo
             ' 547 is SQL Server's constraint-conflict error, raised here when other rows still
             ' reference this type.
             If objSQLE.Number = SQL_POSSUI_DEPENDENCIAS Then
-                objT = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_TIPOSSingular")), objSQLE)
+                oEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCHECKLIST_TIPOSSingular")), objSQLE)
             Else
-                objT = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), objSQLE)
+                oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), objSQLE)
             End If
             If Not bTransBlock AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
@@ -652,7 +652,7 @@ Public Class DBChecklistTipo
                 Trans = Nothing
             End If
         Catch ex As Exception
-            objT = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
             If Not bTransBlock AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
@@ -664,8 +664,8 @@ Public Class DBChecklistTipo
             Call DBControl.ReleaseDBConnection(conn)
         End If
 
-        If objT IsNot Nothing Then
-            Throw objT
+        If oEx IsNot Nothing Then
+            Throw oEx
         End If
 
     End Sub
@@ -740,7 +740,7 @@ Public Class DBChecklistTipo
 
         Dim conn As SqlConnection = Nothing
         Dim sb As StringBuilder
-        Dim objT As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim result As Boolean = False
 
         If Trans Is Nothing Then
@@ -773,15 +773,15 @@ Public Class DBChecklistTipo
             End Using
 
         Catch ex As Exception
-            objT = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
         End Try
 
         If Trans Is Nothing Then
             Call DBControl.ReleaseDBConnection(conn)
         End If
 
-        If objT IsNot Nothing Then
-            Throw objT
+        If oEx IsNot Nothing Then
+            Throw oEx
         End If
 
         Return result
@@ -792,7 +792,7 @@ Public Class DBChecklistTipo
 
         Dim conn As SqlConnection = Nothing
         Dim sb As StringBuilder
-        Dim objT As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
         Dim result As New List(Of BOChecklistTipo)
         Dim obj As BOChecklistTipo
@@ -837,15 +837,15 @@ Public Class DBChecklistTipo
         Catch ex As Exception
             Call DBControl.FechaDataReader(oDR)
 
-            objT = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaArray"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaArray"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
         End Try
 
         If Trans Is Nothing Then
             Call DBControl.ReleaseDBConnection(conn)
         End If
 
-        If objT IsNot Nothing Then
-            Throw objT
+        If oEx IsNot Nothing Then
+            Throw oEx
         End If
 
         Return result

@@ -570,7 +570,7 @@ Public Class DBConversaMensagem
     ) As Boolean
 
         Dim oSB As StringBuilder
-        Dim ReaderEx As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim oDR As SqlClient.SqlDataReader = Nothing
         Dim achou As Boolean = False
         Dim oConn As SqlClient.SqlConnection
@@ -611,7 +611,7 @@ Public Class DBConversaMensagem
             ' The reader is closed and the connection is released before the wrapped exception is
             ' thrown.
             FechaDataReader(oDR)
-            ReaderEx = _
+            oEx = _
                 New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), ex)
         End Try
 
@@ -619,8 +619,8 @@ Public Class DBConversaMensagem
             ReleaseDBConnection(oConn)
         End If
 
-        If ReaderEx IsNot Nothing Then
-            Throw ReaderEx
+        If oEx IsNot Nothing Then
+            Throw oEx
         End If
 
         Carrega = achou
@@ -642,7 +642,7 @@ Public Class DBConversaMensagem
     ) As List(Of BOConversaMensagem)
 
         Dim oSB As StringBuilder
-        Dim boTela As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim bWhere As Boolean = False
         Dim aRet As New ArrayList()
         Dim oConn As SqlClient.SqlConnection
@@ -712,15 +712,15 @@ Public Class DBConversaMensagem
                 oDR = Nothing
             End Using
         Catch ex As Exception
-            boTela = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), ex)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), ex)
         End Try
 
         If Trans Is Nothing Then
             ReleaseDBConnection(oConn)
         End If
 
-        If boTela IsNot Nothing Then
-            Throw boTela
+        If oEx IsNot Nothing Then
+            Throw oEx
         End If
 
         Return aRet.Cast(Of BOConversaMensagem).ToList()
@@ -740,7 +740,7 @@ Public Class DBConversaMensagem
         Optional ByVal UseDB As eDatabases = eDatabases.Producao _
     ) As DataTable
         Dim oSB As StringBuilder
-        Dim boTela As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim bWhere As Boolean = False
         Dim aRet As New DataTable
         Dim oConn As SqlClient.SqlConnection
@@ -795,7 +795,7 @@ Public Class DBConversaMensagem
 
             End Using
         Catch ex As Exception
-            boTela = New ApplicationException( _
+            oEx = New ApplicationException( _
                 String.Format(ML.Valor("WErroDuranteCargaDa"), ML.Valor("TabCONVERSAMENSAGEMSingular")), ex)
         End Try
 
@@ -803,8 +803,8 @@ Public Class DBConversaMensagem
             ReleaseDBConnection(oConn)
         End If
 
-        If boTela IsNot Nothing Then
-            Throw boTela
+        If oEx IsNot Nothing Then
+            Throw oEx
         End If
 
         Return aRet
@@ -826,7 +826,7 @@ Public Class DBConversaMensagem
 
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim oSB As StringBuilder
-        Dim ReaderEx As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim bExternalTrans As Boolean
         Dim bInsert As Boolean
         Dim bNovo As Boolean = Not obj._CodConversaMensagem.HasValue
@@ -1045,7 +1045,7 @@ Public Class DBConversaMensagem
                         ' still runs the Finally, so the connection is released before the
                         ' exception is thrown.
                         If .ExecuteNonQuery = 0 Then
-                            ReaderEx = New ApplicationException( _
+                            oEx = New ApplicationException( _
                                 String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabCONVERSAMENSAGEMSingular")))
                             If Not bExternalTrans Then
                                 Trans.Rollback()
@@ -1078,10 +1078,10 @@ Public Class DBConversaMensagem
             ' unique or primary key constraint. They are reported as already registered rather
             ' than as a generic save failure.
             If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
-                ReaderEx = New ApplicationException( _
+                oEx = New ApplicationException( _
                     String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabCONVERSAMENSAGEMSingular"), String.Empty), ex)
             Else
-                ReaderEx = New ApplicationException( _
+                oEx = New ApplicationException( _
                     String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), ex)
             End If
             If Not bExternalTrans AndAlso Trans IsNot Nothing Then
@@ -1089,19 +1089,19 @@ Public Class DBConversaMensagem
                 Trans.Dispose()
                 Trans = Nothing
             End If
-            Throw ReaderEx
+            Throw oEx
         Catch ex As Exception
-            ReaderEx = _
+            oEx = _
                 New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), ex)
             If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
-            Throw ReaderEx
+            Throw oEx
         Finally
             ' A failed insert does not keep the id and stamp read before the failure.
-            If bNovo AndAlso ReaderEx IsNot Nothing Then
+            If bNovo AndAlso oEx IsNot Nothing Then
                 obj._CodConversaMensagem = Nothing
                 obj._Tstamp = Nothing
             End If
@@ -1112,8 +1112,8 @@ Public Class DBConversaMensagem
 
 THEEND:
 
-        If ReaderEx IsNot Nothing Then
-            Throw ReaderEx
+        If oEx IsNot Nothing Then
+            Throw oEx
         End If
 
     End Sub
@@ -1129,7 +1129,7 @@ THEEND:
 
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim oSB As StringBuilder
-        Dim ReaderEx As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim bExternalTrans As Boolean
 
         'Acerta as transacoes
@@ -1183,11 +1183,11 @@ THEEND:
             ' is not thrown from the Catch; execution falls through so the connection is released
             ' first.
             If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
-                ReaderEx = _
+                oEx = _
                     New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabCONVERSAMENSAGEMSingular")), _
                                              ex)
             Else
-                ReaderEx = _
+                oEx = _
                     New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), _
                                              ex)
             End If
@@ -1197,7 +1197,7 @@ THEEND:
                 Trans = Nothing
             End If
         Catch ex As Exception
-            ReaderEx = _
+            oEx = _
                 New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCONVERSAMENSAGEMSingular")), _
                                          ex)
             If Not bExternalTrans AndAlso Trans IsNot Nothing Then
@@ -1211,8 +1211,8 @@ THEEND:
             ReleaseDBConnection(oConn)
         End If
 
-        If ReaderEx IsNot Nothing Then
-            Throw ReaderEx
+        If oEx IsNot Nothing Then
+            Throw oEx
         End If
     End Sub
 
@@ -1224,7 +1224,7 @@ THEEND:
                                   Optional ByVal Trans As Object = Nothing _
     )
         Dim oSB As StringBuilder
-        Dim ReaderEx As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim oConn As SqlClient.SqlConnection
 
         If Trans Is Nothing Then
@@ -1256,7 +1256,7 @@ THEEND:
             End Using
 
         Catch ex As Exception
-            ReaderEx = _
+            oEx = _
                 New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDa"), ML.Valor("TabCONVERSAMENSAGEMSingular")), ex)
         End Try
 
@@ -1264,8 +1264,8 @@ THEEND:
             ReleaseDBConnection(oConn)
         End If
 
-        If ReaderEx IsNot Nothing Then
-            Throw ReaderEx
+        If oEx IsNot Nothing Then
+            Throw oEx
         End If
     End Sub
 

@@ -20,7 +20,7 @@ Public Class DBSAPHGestaoAcesso
 
         Dim cn As SqlConnection = Nothing
         Dim sql As StringBuilder
-        Dim bvException As ApplicationException = Nothing
+        Dim oException As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
         Dim bRet As Boolean = False
 
@@ -62,7 +62,7 @@ Public Class DBSAPHGestaoAcesso
             ' The reader is closed before the connection is released below. The exception is
             ' raised only after that, so the connection is freed even when the read fails.
             DBControl.FechaDataReader(dr)
-            bvException = New ApplicationException("Erro durante a carga do SAPHGestaoAcesso. ", ex)
+            oException = New ApplicationException("Erro durante a carga do SAPHGestaoAcesso. ", ex)
         End Try
         'Libera a conexao com o banco
         If Trans Is Nothing Then
@@ -70,8 +70,8 @@ Public Class DBSAPHGestaoAcesso
         End If
         'Caso necessario, lanca a excecaopara o nivel 
         'de tratamento superior.
-        If bvException IsNot Nothing Then
-            Throw bvException
+        If oException IsNot Nothing Then
+            Throw oException
         End If
         Return (bRet)
     End Function
@@ -87,7 +87,7 @@ Public Class DBSAPHGestaoAcesso
 
         Dim cn As SqlConnection = Nothing
         Dim sql As StringBuilder
-        Dim bvException As ApplicationException = Nothing
+        Dim oException As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
         Dim bRet As Boolean = False
 
@@ -126,7 +126,7 @@ Public Class DBSAPHGestaoAcesso
 
         Catch ex As Exception
             DBControl.FechaDataReader(dr)
-            bvException = New ApplicationException("Erro durante a carga do SAPHGestaoAcesso. ", ex)
+            oException = New ApplicationException("Erro durante a carga do SAPHGestaoAcesso. ", ex)
         End Try
         'Libera a conexao com o banco
         If Trans Is Nothing Then
@@ -134,8 +134,8 @@ Public Class DBSAPHGestaoAcesso
         End If
         'Caso necessario, lanca a excecaopara o nivel 
         'de tratamento superior.
-        If bvException IsNot Nothing Then
-            Throw bvException
+        If oException IsNot Nothing Then
+            Throw oException
         End If
         Return (bRet)
     End Function
@@ -149,7 +149,7 @@ Public Class DBSAPHGestaoAcesso
                                         Optional ByVal Trans As Object = Nothing) As BOSAPHGestaoAcesso()
         Dim cn As SqlConnection = Nothing
         Dim sql As StringBuilder
-        Dim bvException As ApplicationException = Nothing
+        Dim oException As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
         Dim bWhere As Boolean = False
         Dim al As New ArrayList
@@ -205,7 +205,7 @@ Public Class DBSAPHGestaoAcesso
             Catch
                 'ignore
             End Try
-            bvException = New ApplicationException("Erro durante a carga do array de SAPHGestaoAcesso. ", ex)
+            oException = New ApplicationException("Erro durante a carga do array de SAPHGestaoAcesso. ", ex)
         End Try
 
         'Libera a conexao com o banco
@@ -213,8 +213,8 @@ Public Class DBSAPHGestaoAcesso
             DBControl.ReleaseDBConnection(cn)
         End If
         'Caso necessario, lanca a excecaopara o nivel tratamento superior.
-        If bvException IsNot Nothing Then
-            Throw bvException
+        If oException IsNot Nothing Then
+            Throw oException
         End If
         Return (DirectCast(al.ToArray(GetType(BOSAPHGestaoAcesso)), BOSAPHGestaoAcesso()))
 
@@ -441,7 +441,7 @@ Public Class DBSAPHGestaoAcesso
                           Optional ByVal Trans As Object = Nothing)
         Dim cn As SqlConnection = Nothing
         Dim sql As StringBuilder
-        Dim bvException As ApplicationException = Nothing
+        Dim oException As ApplicationException = Nothing
         Dim TransOk As Boolean
 
         If Trans Is Nothing Then
@@ -523,7 +523,7 @@ Public Class DBSAPHGestaoAcesso
                     ' raised below. A transaction owned by the caller is left for the caller to
                     ' roll back.
                     If .ExecuteNonQuery = 0 Then
-                        bvException = New ApplicationException( _
+                        oException = New ApplicationException( _
                                     "SAPHGestaoAcesso:Este registro foi alterado recentemente por outro usuário. " & _
                                     "Por favor atualize esta informação e tente novamente.")
 
@@ -560,23 +560,23 @@ Public Class DBSAPHGestaoAcesso
                 Trans = Nothing
             End If
         Catch ex As SqlException
-            bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
+            oException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
             If Not TransOk AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
-            Throw bvException
+            Throw oException
         Catch ex As Exception
-            bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
+            oException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
             If Not TransOk AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
-            Throw bvException
+            Throw oException
         Finally
-            If bInsere AndAlso bvException IsNot Nothing Then obj._CodGestaoAcesso = Nothing
+            If bInsere AndAlso oException IsNot Nothing Then obj._CodGestaoAcesso = Nothing
             'rastreia e libera a conexao
             If Not TransOk Then
                 DBControl.ReleaseDBConnection(cn)
@@ -584,8 +584,8 @@ Public Class DBSAPHGestaoAcesso
         End Try
         ' Only the zero-rows case reaches this point with an exception, because the Catch blocks
         ' throw on their own.
-        If bvException IsNot Nothing Then
-            Throw bvException
+        If oException IsNot Nothing Then
+            Throw oException
         End If
     End Sub
 
@@ -598,7 +598,7 @@ Public Class DBSAPHGestaoAcesso
                           Optional ByVal Trans As Object = Nothing)
         Dim cn As SqlConnection = Nothing
         Dim sql As StringBuilder
-        Dim bvException As ApplicationException = Nothing
+        Dim oException As ApplicationException = Nothing
         Dim TransOk As Boolean
 
         If Trans Is Nothing Then
@@ -642,11 +642,11 @@ Public Class DBSAPHGestaoAcesso
             ' 547 is the SQL Server constraint-conflict error, raised when other rows still
             ' reference this one.
             If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
-                bvException = New ApplicationException( _
+                oException = New ApplicationException( _
                        "Este registro de SAPHGestaoFilasHistorico não pode ser removido " & _
                        "porque outros objetos dependem dele.", ex)
             Else
-                bvException = New ApplicationException( _
+                oException = New ApplicationException( _
                        "Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", ex)
             End If
             If Not TransOk AndAlso Trans IsNot Nothing Then
@@ -655,7 +655,7 @@ Public Class DBSAPHGestaoAcesso
                 Trans = Nothing
             End If
         Catch ex As Exception
-            bvException = New ApplicationException( _
+            oException = New ApplicationException( _
                    "Erro durante a remoção de registro em SAPHGestaoFilasHistorico. ", ex)
             If Not TransOk AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
@@ -670,8 +670,8 @@ Public Class DBSAPHGestaoAcesso
         'testa se encontrou alguma excecao ao tentar excluir,
         'caso positivo, passa ela para cima para o tratamento
         'adequado
-        If bvException IsNot Nothing Then
-            Throw bvException
+        If oException IsNot Nothing Then
+            Throw oException
         End If
 
     End Sub
@@ -688,7 +688,7 @@ Public Class DBSAPHGestaoAcesso
 
         Dim cn As SqlConnection = Nothing
         Dim sql As StringBuilder
-        Dim bvException As ApplicationException = Nothing
+        Dim oException As ApplicationException = Nothing
         Dim TransOk As Boolean
 
         If Trans Is Nothing Then
@@ -738,29 +738,29 @@ Public Class DBSAPHGestaoAcesso
                 Trans = Nothing
             End If
         Catch ex As SqlException
-            bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
+            oException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
             If Not TransOk AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
-            Throw bvException
+            Throw oException
         Catch ex As Exception
-            bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
+            oException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
             If Not TransOk AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
-            Throw bvException
+            Throw oException
         Finally
             'rastreia e libera a conexao
             If Not TransOk Then
                 DBControl.ReleaseDBConnection(cn)
             End If
         End Try
-        If bvException IsNot Nothing Then
-            Throw bvException
+        If oException IsNot Nothing Then
+            Throw oException
         End If
 
 
@@ -773,7 +773,7 @@ Public Class DBSAPHGestaoAcesso
                                 Optional ByVal Trans As Object = Nothing)
         Dim cn As SqlConnection = Nothing
         Dim sql As StringBuilder
-        Dim bvException As ApplicationException = Nothing
+        Dim oException As ApplicationException = Nothing
         Dim TransOk As Boolean
 
         If Trans Is Nothing Then
@@ -817,29 +817,29 @@ Public Class DBSAPHGestaoAcesso
                 Trans = Nothing
             End If
         Catch ex As SqlException
-            bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
+            oException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
             If Not TransOk AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
-            Throw bvException
+            Throw oException
         Catch ex As Exception
-            bvException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
+            oException = New ApplicationException("Erro durante a gravação em SAPHGestaoAcesso. ", ex)
             If Not TransOk AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
-            Throw bvException
+            Throw oException
         Finally
             'rastreia e libera a conexao
             If Not TransOk Then
                 DBControl.ReleaseDBConnection(cn)
             End If
         End Try
-        If bvException IsNot Nothing Then
-            Throw bvException
+        If oException IsNot Nothing Then
+            Throw oException
         End If
 
 

@@ -17,7 +17,7 @@ Public Class DBEstado
         Dim bExecutado As Boolean = False
         Dim ocn As SqlClient.SqlConnection = Nothing
         Dim sSql As System.Text.StringBuilder
-        Dim bErrorCarga As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
 
         ' Cria uma transação
@@ -58,7 +58,7 @@ Public Class DBEstado
             FechaDataReader(dr)
             ' The error is held instead of thrown so the connection is released first. The
             ' original exception stays as InnerException.
-            bErrorCarga = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabESTADOSSingular")), exc0)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabESTADOSSingular")), exc0)
         End Try
 
         ' Only a connection opened here is released; a connection taken from the caller's
@@ -67,8 +67,8 @@ Public Class DBEstado
             DBControl.ReleaseDBConnection(ocn)
         End If
 
-        If Not bErrorCarga Is Nothing Then
-            Throw bErrorCarga
+        If Not oEx Is Nothing Then
+            Throw oEx
         End If
 
         Carrega = bExecutado
@@ -82,7 +82,7 @@ Public Class DBEstado
         Dim bExecutado As Boolean = False
         Dim ocn As SqlClient.SqlConnection = Nothing
         Dim sSql As System.Text.StringBuilder
-        Dim bErrorCarga As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
 
         ' Cria uma transação
@@ -122,15 +122,15 @@ Public Class DBEstado
 
         Catch exc0 As Exception
             FechaDataReader(dr)
-            bErrorCarga = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabESTADOSSingular")), exc0)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabESTADOSSingular")), exc0)
         End Try
 
         If Trans Is Nothing Then
             DBControl.ReleaseDBConnection(ocn)
         End If
 
-        If Not bErrorCarga Is Nothing Then
-            Throw bErrorCarga
+        If Not oEx Is Nothing Then
+            Throw oEx
         End If
 
         CarregaAK1 = bExecutado
@@ -142,7 +142,7 @@ Public Class DBEstado
         Dim bExecutado As Boolean = False
         Dim ocn As SqlClient.SqlConnection = Nothing
         Dim sSql As System.Text.StringBuilder
-        Dim bErrorCarga As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
 
         ' Cria uma transação
@@ -182,15 +182,15 @@ Public Class DBEstado
 
         Catch exc0 As Exception
             FechaDataReader(dr)
-            bErrorCarga = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabESTADOSSingular")), exc0)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabESTADOSSingular")), exc0)
         End Try
 
         If Trans Is Nothing Then
             DBControl.ReleaseDBConnection(ocn)
         End If
 
-        If Not bErrorCarga Is Nothing Then
-            Throw bErrorCarga
+        If Not oEx Is Nothing Then
+            Throw oEx
         End If
 
         CarregaAK2 = bExecutado
@@ -208,7 +208,7 @@ Public Class DBEstado
         ' given.
         Dim ocn As SqlClient.SqlConnection = Nothing
         Dim sSql As System.Text.StringBuilder
-        Dim bErrorCarga As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
         Dim bJaFoiWhere As Boolean = False
 
@@ -307,15 +307,15 @@ Public Class DBEstado
 
         Catch exc0 As Exception
             FechaDataReader(dr)
-            bErrorCarga = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabESTADOSPlural")), exc0)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabESTADOSPlural")), exc0)
         End Try
 
         If Trans Is Nothing Then
             DBControl.ReleaseDBConnection(ocn)
         End If
 
-        If Not bErrorCarga Is Nothing Then
-            Throw bErrorCarga
+        If Not oEx Is Nothing Then
+            Throw oEx
         End If
     End Sub
     ''' <summary>
@@ -327,7 +327,7 @@ Public Class DBEstado
 
         Dim ocn As SqlClient.SqlConnection = Nothing
         Dim sSql As System.Text.StringBuilder
-        Dim bErrorCarga As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
         Dim bJaFoiWhere As Boolean = False
 
@@ -414,15 +414,15 @@ Public Class DBEstado
 
         Catch exc0 As Exception
             FechaDataReader(dr)
-            bErrorCarga = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabESTADOSPlural")), exc0)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabESTADOSPlural")), exc0)
         End Try
 
         If Trans Is Nothing Then
             DBControl.ReleaseDBConnection(ocn)
         End If
 
-        If Not bErrorCarga Is Nothing Then
-            Throw bErrorCarga
+        If Not oEx Is Nothing Then
+            Throw oEx
         End If
     End Sub
 
@@ -433,7 +433,7 @@ Public Class DBEstado
     Public Shared Sub CarregaListaUF(ByVal oList As Object)
         Dim ocn As SqlClient.SqlConnection = Nothing
         Dim sSql As System.Text.StringBuilder
-        Dim bErrorCarga As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
 
         Try
@@ -465,13 +465,13 @@ Public Class DBEstado
 
         Catch exc0 As Exception
             FechaDataReader(dr)
-            bErrorCarga = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabESTADOSPlural")), exc0)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabESTADOSPlural")), exc0)
         End Try
 
         DBControl.ReleaseDBConnection(ocn)
 
-        If Not bErrorCarga Is Nothing Then
-            Throw bErrorCarga
+        If Not oEx Is Nothing Then
+            Throw oEx
         End If
     End Sub
 
@@ -482,7 +482,7 @@ Public Class DBEstado
     Public Shared Function CarregaArray(ByVal Filtro As FiltroEstado, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing) As BOEstado()
         Dim ocn As SqlClient.SqlConnection = Nothing
         Dim sSql As System.Text.StringBuilder
-        Dim bErrorCarga As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
         Dim bFistWhere As Boolean = False
         Dim collArray As New ArrayList
@@ -530,15 +530,15 @@ Public Class DBEstado
 
         Catch exc0 As Exception
             FechaDataReader(dr)
-            bErrorCarga = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaF"), ML.Valor("TabESTADOSPlural")), exc0)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaF"), ML.Valor("TabESTADOSPlural")), exc0)
         End Try
 
         If Trans Is Nothing Then
             DBControl.ReleaseDBConnection(ocn)
         End If
 
-        If Not bErrorCarga Is Nothing Then
-            Throw bErrorCarga
+        If Not oEx Is Nothing Then
+            Throw oEx
         End If
         CarregaArray = CType(collArray.ToArray(GetType(BOEstado)), BOEstado())
     End Function
@@ -769,7 +769,7 @@ Public Class DBEstado
         Dim ocn As SqlClient.SqlConnection = Nothing
         Dim sSql As System.Text.StringBuilder
         Dim bExternalTrans, bFirstIns As Boolean
-        Dim bErrorSalva As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
 
         ' Cria uma transação
         If Trans Is Nothing Then
@@ -852,7 +852,7 @@ Public Class DBEstado
 
                     ' Executa a instrução SQL
                     If .ExecuteNonQuery() = 0 Then
-                        bErrorSalva = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabESTADOSSingular")))
+                        oEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabESTADOSSingular")))
 
                         ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
                         If Not bExternalTrans Then
@@ -914,7 +914,7 @@ Public Class DBEstado
                     ' raises the same changed-data error and, with an own transaction, also undoes
                     ' the main update.
                     If .ExecuteNonQuery() = 0 Then
-                        bErrorSalva = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabESTADOSSingular")))
+                        oEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabESTADOSSingular")))
 
                         ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
                         If Not bExternalTrans Then
@@ -944,12 +944,12 @@ Public Class DBEstado
             ' repeated UF.
             If SqlExc.Number = SQL_CHAVE_DUPLICADA Or SqlExc.Number = SQL_CHAVE_INDICE_DUPLICADA Then
                 If SqlExc.Message.Contains("ESTADOS_AK1") Then
-                    bErrorSalva = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabESTADOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmEstadosColNOME"))), SqlExc)
+                    oEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabESTADOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmEstadosColNOME"))), SqlExc)
                 Else
-                    bErrorSalva = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabESTADOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmEstadosColUF"))), SqlExc)
+                    oEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabESTADOSSingular"), String.Format("{0} {1}.", ML.Valor("WNaoPodeHaverRepeticaoEntre"), ML.Valor("frmEstadosColUF"))), SqlExc)
                 End If
             Else
-                bErrorSalva = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabESTADOSSingular")), SqlExc)
+                oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabESTADOSSingular")), SqlExc)
             End If
 
             ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
@@ -961,9 +961,9 @@ Public Class DBEstado
 
             ' Throwing here still runs the Finally, so an own connection is released before the
             ' error reaches the caller.
-            Throw bErrorSalva
+            Throw oEx
         Catch exc0 As Exception
-            bErrorSalva = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabESTADOSSingular")), exc0)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabESTADOSSingular")), exc0)
 
             ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
             If Not bExternalTrans AndAlso Trans IsNot Nothing Then
@@ -972,9 +972,9 @@ Public Class DBEstado
                 Trans = Nothing
             End If
 
-            Throw bErrorSalva
+            Throw oEx
         Finally
-            If bFirstIns AndAlso bErrorSalva IsNot Nothing Then obj._CodEstado = Nothing : obj._Tstamp = Nothing
+            If bFirstIns AndAlso oEx IsNot Nothing Then obj._CodEstado = Nothing : obj._Tstamp = Nothing
             If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(ocn)
             End If
@@ -982,8 +982,8 @@ Public Class DBEstado
 
         ' Reached with an error only through Exit Try, after an affected-row check failed; the
         ' catches throw on their own.
-        If Not bErrorSalva Is Nothing Then
-            Throw bErrorSalva
+        If Not oEx Is Nothing Then
+            Throw oEx
         End If
     End Sub
 #End Region
@@ -997,7 +997,7 @@ Public Class DBEstado
         Dim ocn As SqlClient.SqlConnection = Nothing
         Dim sSql As System.Text.StringBuilder
         Dim bExternalTrans As Boolean
-        Dim bErrorRemove As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
 
         ' Cria uma transação
         If Trans Is Nothing Then
@@ -1069,9 +1069,9 @@ Public Class DBEstado
             ' Error 547 is a constraint conflict; on a DELETE it means other rows still reference
             ' this state.
             If SqlExc.Number = SQL_POSSUI_DEPENDENCIAS Then
-                bErrorRemove = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabESTADOSSingular")), SqlExc)
+                oEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabESTADOSSingular")), SqlExc)
             Else
-                bErrorRemove = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabESTADOSSingular")), SqlExc)
+                oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabESTADOSSingular")), SqlExc)
             End If
 
             ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
@@ -1081,7 +1081,7 @@ Public Class DBEstado
                 Trans = Nothing
             End If
         Catch exc0 As Exception
-            bErrorRemove = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabESTADOSSingular")), exc0)
+            oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabESTADOSSingular")), exc0)
 
             ' Caso esteja utilizando uma trasação pelo lado de fora, não desfaz
             If Not bExternalTrans AndAlso Trans IsNot Nothing Then
@@ -1097,8 +1097,8 @@ Public Class DBEstado
             DBControl.ReleaseDBConnection(ocn)
         End If
 
-        If Not bErrorRemove Is Nothing Then
-            Throw bErrorRemove
+        If Not oEx Is Nothing Then
+            Throw oEx
         End If
     End Sub
 #End Region

@@ -14,12 +14,12 @@ Namespace Checklist
 
     ''' <summary>
     ''' Loads one record by its key into obj. Returns False and leaves obj unchanged when no row
-    ''' matches. A query error is held in bdE until the connection is released, then thrown.
+    ''' matches. A query error is held in oEx until the connection is released, then thrown.
     ''' </summary>
     Public Shared Function Carrega(ByRef obj As BOChecklistPermissaoUsuario, ByVal CodChecklistPermissaoUsuario As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
       Dim Connection As SqlClient.SqlConnection = Nothing
       Dim sbSQL As StringBuilder
-      Dim bdE As ApplicationException = Nothing
+      Dim oEx As ApplicationException = Nothing
       Dim dr As SQLClient.SqlDataReader = Nothing
       Dim bExist As Boolean = False
 
@@ -50,7 +50,7 @@ Namespace Checklist
         End Using
       Catch oExcept As Exception
         DBControl.FechaDataReader(dr)
-        bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteCargaDo"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), oExcept)
+        oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteCargaDo"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), oExcept)
       End Try
 
       ' Only a connection opened here is released. The caller owns the connection of an outer
@@ -59,8 +59,8 @@ Namespace Checklist
         DBControl.ReleaseDBConnection(Connection)
       End If
 
-      If Not bdE Is Nothing Then
-        Throw bdE
+      If Not oEx Is Nothing Then
+        Throw oEx
       End If
 
       Return bExist
@@ -79,7 +79,7 @@ Namespace Checklist
                                       Optional ByVal Trans As Object = Nothing)
       Dim Connection As SqlClient.SqlConnection = Nothing
       Dim sbSQL As StringBuilder
-      Dim bdE As ApplicationException = Nothing
+      Dim oEx As ApplicationException = Nothing
       Dim dr As SQLClient.SqlDataReader = Nothing
       Dim bExist As Boolean = False
 
@@ -134,15 +134,15 @@ Namespace Checklist
         End Using
       Catch oExcept As Exception
         DBControl.FechaDataReader(dr)
-        bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteCargaDo"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), oExcept)
+        oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteCargaDo"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), oExcept)
       End Try
 
       If Trans Is Nothing Then
         DBControl.ReleaseDBConnection(Connection)
       End If
 
-      If Not bdE Is Nothing Then
-        Throw bdE
+      If Not oEx Is Nothing Then
+        Throw oEx
       End If
 
       Return bExist
@@ -165,7 +165,7 @@ Namespace Checklist
 
       Dim Connection As SqlClient.SqlConnection = Nothing
       Dim sbSQL As StringBuilder
-      Dim bdE As ApplicationException = Nothing
+      Dim oEx As ApplicationException = Nothing
       Dim dr As SQLClient.SqlDataReader = Nothing
       Dim bWhere As Boolean = False
 
@@ -236,15 +236,15 @@ Namespace Checklist
         End Using
       Catch oExcept As Exception
         DBControl.FechaDataReader(dr)
-        bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteCargaListaM"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), oExcept)
+        oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteCargaListaM"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), oExcept)
       End Try
 
       If Trans Is Nothing Then
         DBControl.ReleaseDBConnection(Connection)
       End If
 
-      If Not bdE Is Nothing Then
-        Throw bdE
+      If Not oEx Is Nothing Then
+        Throw oEx
       End If
 
     End Sub
@@ -258,7 +258,7 @@ Namespace Checklist
                                         Optional ByVal Trans As Object = Nothing) As BOChecklistPermissaoUsuario()
       Dim Connection As SqlClient.SqlConnection = Nothing
       Dim sbSQL As StringBuilder
-      Dim bdE As ApplicationException = Nothing
+      Dim oEx As ApplicationException = Nothing
       Dim dr As SQLClient.SqlDataReader = Nothing
       Dim bWhere As Boolean = False
       Dim Alist As ArrayList = New ArrayList()
@@ -302,15 +302,15 @@ Namespace Checklist
 
       Catch oExcept As Exception
         DBControl.FechaDataReader(dr)
-        bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteCargaArray"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), oExcept)
+        oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteCargaArray"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), oExcept)
       End Try
 
       If Trans Is Nothing Then
         DBControl.ReleaseDBConnection(Connection)
       End If
 
-      If Not bdE Is Nothing Then
-        Throw bdE
+      If Not oEx Is Nothing Then
+        Throw oEx
       End If
 
       Return DirectCast(Alist.ToArray(GetType(BOChecklistPermissaoUsuario)), BOChecklistPermissaoUsuario())
@@ -530,7 +530,7 @@ Namespace Checklist
       Dim bTransExterna As Boolean
       Dim Connection As SqlClient.SqlConnection = Nothing
       Dim sbSQL As StringBuilder
-      Dim bdE As ApplicationException = Nothing
+      Dim oEx As ApplicationException = Nothing
 
       If Trans Is Nothing Then
         bTransExterna = False
@@ -589,13 +589,13 @@ Namespace Checklist
             ' Zero rows affected is reported as changed data. Only a transaction opened here is
             ' rolled back. With an outer transaction, the caller decides what to do.
             If .ExecuteNonQuery = 0 Then
-              bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WDadoAlteradoM"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")))
+              oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WDadoAlteradoM"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")))
               If Not bTransExterna Then
                 Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
               End If
-              ' Exit Try still runs Finally, so the connection is released before bdE is thrown at
+              ' Exit Try still runs Finally, so the connection is released before oEx is thrown at
               ' the end.
               Exit Try
             End If
@@ -623,34 +623,34 @@ Namespace Checklist
         ' SQL Server errors 2601 and 2627 are duplicate-key violations. The message lists the
         ' columns that must not repeat together.
         If expSql.Number = SQL_CHAVE_DUPLICADA Or expSql.Number = SQL_CHAVE_INDICE_DUPLICADA Then
-          bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroJaCadastradoM"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular"), String.Format("{0} {1},{2},{3},{4} e {5}.", TeldeRex.ML.Valor("WNaoPodeHaverRepeticaoEntre"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOESSingular"), TeldeRex.ML.Valor("TabUSUARIOSSingular"), TeldeRex.ML.Valor("TabCIDADESSingular"), TeldeRex.ML.Valor("TabREGIOESSingular"), TeldeRex.ML.Valor("frmChecklistPermissaoUsuariosColIntegrante"))), expSql)
+          oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroJaCadastradoM"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular"), String.Format("{0} {1},{2},{3},{4} e {5}.", TeldeRex.ML.Valor("WNaoPodeHaverRepeticaoEntre"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOESSingular"), TeldeRex.ML.Valor("TabUSUARIOSSingular"), TeldeRex.ML.Valor("TabCIDADESSingular"), TeldeRex.ML.Valor("TabREGIOESSingular"), TeldeRex.ML.Valor("frmChecklistPermissaoUsuariosColIntegrante"))), expSql)
         Else
-          bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), expSql)
+          oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), expSql)
         End If
         If Not bTransExterna AndAlso Trans IsNot Nothing Then
           If Trans.Connection IsNot Nothing Then Trans.Rollback()
           Trans.Dispose()
           Trans = Nothing
         End If
-        Throw bdE
+        Throw oEx
       Catch exp As System.Exception
-        bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), exp)
+        oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), exp)
         If Not bTransExterna AndAlso Trans IsNot Nothing Then
           If Trans.Connection IsNot Nothing Then Trans.Rollback()
           Trans.Dispose()
           Trans = Nothing
         End If
-        Throw bdE
+        Throw oEx
       Finally
         ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
-        If bInsert AndAlso bdE IsNot Nothing Then obj._CodChecklistPermissaoUsuario = Nothing : obj._Tstamp = Nothing
+        If bInsert AndAlso oEx IsNot Nothing Then obj._CodChecklistPermissaoUsuario = Nothing : obj._Tstamp = Nothing
         If Not bTransExterna Then
           DBControl.ReleaseDBConnection(Connection)
         End If
       End Try
 
-      If Not bdE Is Nothing Then
-        Throw bdE
+      If Not oEx Is Nothing Then
+        Throw oEx
       End If
 
     End Sub
@@ -664,7 +664,7 @@ Namespace Checklist
       Dim bTransExterna As Boolean
       Dim Connection As SqlClient.SqlConnection = Nothing
       Dim sbSQL As StringBuilder
-      Dim bdE As ApplicationException = Nothing
+      Dim oEx As ApplicationException = Nothing
 
       If Trans Is Nothing Then
         bTransExterna = False
@@ -707,11 +707,11 @@ Namespace Checklist
         ' SQL Server error 547 is a constraint conflict, such as other rows still referencing this
         ' record.
         If expSql.Number = SQL_POSSUI_DEPENDENCIAS Then
-          bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDependenciaM"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), expSql)
+          oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDependenciaM"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), expSql)
         Else
-          bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), expSql)
+          oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), expSql)
         End If
-        ' Errors are not rethrown here. The connection is released first, and bdE is thrown at the
+        ' Errors are not rethrown here. The connection is released first, and oEx is thrown at the
         ' end.
         If Not bTransExterna AndAlso Trans IsNot Nothing Then
           If Trans.Connection IsNot Nothing Then Trans.Rollback()
@@ -719,7 +719,7 @@ Namespace Checklist
           Trans = Nothing
         End If
       Catch exp As Exception
-        bdE = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), exp)
+        oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDa"), TeldeRex.ML.Valor("TabCHECKLIST_PERMISSOES_USUARIOSSingular")), exp)
         If Not bTransExterna AndAlso Trans IsNot Nothing Then
           If Trans.Connection IsNot Nothing Then Trans.Rollback()
           Trans.Dispose()
@@ -731,8 +731,8 @@ Namespace Checklist
         DBControl.ReleaseDBConnection(Connection)
       End If
 
-      If Not bdE Is Nothing Then
-        Throw bdE
+      If Not oEx Is Nothing Then
+        Throw oEx
       End If
 
     End Sub

@@ -14,7 +14,7 @@ Public Class DBPrescricaoProcedimento
        ''' <remarks>***ATENCAO*** objeto nao criado no BO</remarks>
        Public Shared Function Carrega(ByRef obj As BOPrescricaoProcedimento, ByVal CodPrescricaoProcedimento As Integer, Optional Opcoes As BOOpcoes = Nothing) As Boolean
            Dim sSQL As StringBuilder
-           Dim BApp As ApplicationException = Nothing
+           Dim oEx As ApplicationException = Nothing
            Dim aDR As SqlDataReader = Nothing
            Dim bAchou As Boolean = False
            ' Without options from the caller, a default set is created. It is then used for the
@@ -47,12 +47,12 @@ Public Class DBPrescricaoProcedimento
                ' The reader is closed before the error is converted, so the connection can then
                ' be finalized.
                DBControl.FechaDataReader(aDR)
-               BApp = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
+               oEx = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
            End Try
            ' The connection is finalized before any error is rethrown, so a failed query still
            ' releases it.
            Opcoes.FinalizaConnection(False)
-           If BApp Is Nothing = False Then Throw BApp
+           If oEx Is Nothing = False Then Throw oEx
 
            Return bAchou
        End Function
@@ -65,7 +65,7 @@ Public Class DBPrescricaoProcedimento
        ''' <remarks>True se achou</remarks>
        Public Shared Function Existe(ByVal Filtro As FiltroPrescricaoProcedimento, Optional Opcoes As BOOpcoes = Nothing) As Boolean
            Dim sSQL As StringBuilder
-           Dim BApp As ApplicationException = Nothing
+           Dim oEx As ApplicationException = Nothing
            Dim aDR As SqlDataReader = Nothing
            Dim bWhere As Boolean = False
            Dim bAchou As Boolean = False
@@ -96,10 +96,10 @@ Public Class DBPrescricaoProcedimento
                End Using
            Catch ex As Exception
                DBControl.FechaDataReader(aDR)
-               BApp = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
+               oEx = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
            End Try
            Opcoes.FinalizaConnection(False)
-           If BApp Is Nothing = False Then Throw BApp
+           If oEx Is Nothing = False Then Throw oEx
 
            Return bAchou
        End Function
@@ -112,7 +112,7 @@ Public Class DBPrescricaoProcedimento
        ''' <returns>Um Array de objetos BOPrescricaoProcedimento</returns>
        Public Shared Function CarregaArray(ByVal Filtro As FiltroPrescricaoProcedimento, Optional Opcoes As BOOpcoes = Nothing, Optional ByVal MaxReg As Integer = 0) As BOPrescricaoProcedimento()
            Dim sSQL As StringBuilder
-           Dim BApp As ApplicationException = Nothing
+           Dim oEx As ApplicationException = Nothing
            Dim aDR As SqlDataReader = Nothing
            Dim bWhere As Boolean = False
            Dim _array As New ArrayList
@@ -142,10 +142,10 @@ Public Class DBPrescricaoProcedimento
                End Using
            Catch ex As Exception
                DBControl.FechaDataReader(aDR)
-               BApp = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
+               oEx = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
            End Try
            Opcoes.FinalizaConnection(False)
-           If BApp Is Nothing = False Then Throw BApp
+           If oEx Is Nothing = False Then Throw oEx
            ' With no matching rows, this returns an empty array, not Nothing.
            Return DirectCast(_array.ToArray(GetType(BOPrescricaoProcedimento)), BOPrescricaoProcedimento())
        End Function
@@ -158,7 +158,7 @@ Public Class DBPrescricaoProcedimento
        ''' <returns>Uma DataTable com os registros encontrados</returns>
        Public Shared Function CarregaDT(ByVal Filtro As FiltroPrescricaoProcedimento, Optional Opcoes As BOOpcoes = Nothing, Optional ByVal MaxReg As Integer = 0) As DataTable
            Dim sSQL As StringBuilder
-           Dim BApp As ApplicationException = Nothing
+           Dim oEx As ApplicationException = Nothing
            Dim bWhere As Boolean = False
            Dim Tabela As New DataTable
            If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT
@@ -180,10 +180,10 @@ Public Class DBPrescricaoProcedimento
 
                End Using
            Catch ex As Exception
-               BApp = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
+               oEx = Opcoes.ExceptionInConsulta(ex, eMetodoDaException.Consulta)
            End Try
            Opcoes.FinalizaConnection(False)
-           If BApp Is Nothing = False Then Throw BApp
+           If oEx Is Nothing = False Then Throw oEx
            Return Tabela
        End Function
 
@@ -542,7 +542,7 @@ Public Class DBPrescricaoProcedimento
        ''' </summary>
        Public Shared Sub UpdateLido(ByRef obj As BOPrescricaoProcedimento, Optional Opcoes As BOOpcoes = Nothing)
            Dim sSQL As StringBuilder
-           Dim BApp As ApplicationException = Nothing
+           Dim oEx As ApplicationException = Nothing
 
            If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT
            Opcoes.InicializaConnection(TeldeRex.ML.Valor("TabPrescricoesProcedimentosSingular"), eGenero.Feminino)
@@ -571,7 +571,7 @@ Public Class DBPrescricaoProcedimento
                            .Parameters("@LIDO").Value = DBNull.Value
                        End If
                        If Opcoes.ExecutaNonQuery(sCmd, sSQL.ToString) = 0 Then
-                           BApp = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                           oEx = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
                            If bTExterna = False Then Opcoes.RollbackTransacao(True)
                            Exit Try
                        End If
@@ -581,14 +581,14 @@ Public Class DBPrescricaoProcedimento
                ' committed by its owner.
                If bTExterna = False Then Opcoes.CommitTransacao(True)
            Catch ex As Exception
-               BApp = Opcoes.ExceptionInSalva(ex, eMetodoDaException.Manutencao, "frmPrescricaoProcedimentoColCOD_PRESCRICAO_PROCEDIMENTO")
+               oEx = Opcoes.ExceptionInSalva(ex, eMetodoDaException.Manutencao, "frmPrescricaoProcedimentoColCOD_PRESCRICAO_PROCEDIMENTO")
                If bTExterna = False Then Opcoes.RollbackTransacao(True)
-               Throw BApp
+               Throw oEx
            Finally
                Opcoes.FinalizaConnection(True)
            End Try
 
-           If BApp Is Nothing = False Then Throw BApp
+           If oEx Is Nothing = False Then Throw oEx
        End Sub
 
        ''' <summary>
@@ -599,7 +599,7 @@ Public Class DBPrescricaoProcedimento
        ''' <remarks>***ATENCAO*** objeto nao criado no BO</remarks>
        Public Shared Sub Salva(ByRef obj As BOPrescricaoProcedimento, Optional Opcoes As BOOpcoes = Nothing)
            Dim sSQL As StringBuilder
-           Dim BApp As ApplicationException = Nothing
+           Dim oEx As ApplicationException = Nothing
            Dim bInclusao As Boolean
 
            If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT
@@ -706,9 +706,9 @@ Public Class DBPrescricaoProcedimento
                        ' A zero row count covers two cases on update: no row with this code, or a
                        ' changed timestamp. A transaction of this method is rolled back, and Exit Try
                        ' then skips the commit and the identity read. The Finally still finalizes
-                       ' the connection, and BApp is thrown after the Try.
+                       ' the connection, and oEx is thrown after the Try.
                        If Opcoes.ExecutaNonQuery(sCmd, sSQL.ToString) = 0 Then
-                           BApp = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
+                           oEx = Opcoes.ExceptionInExecuteNonQuery(New ApplicationException(""), eMetodoDaException.ExecuteNonQuery)
                            If bTExterna = False Then Opcoes.RollbackTransacao(True)
                            Exit Try
                        End If
@@ -733,15 +733,15 @@ Public Class DBPrescricaoProcedimento
                End Using
                If bTExterna = False Then Opcoes.CommitTransacao(True)
            Catch ex As Exception
-               BApp = Opcoes.ExceptionInSalva(ex, eMetodoDaException.Manutencao, "frmPrescricaoProcedimentoColCOD_PRESCRICAO_PROCEDIMENTO")
+               oEx = Opcoes.ExceptionInSalva(ex, eMetodoDaException.Manutencao, "frmPrescricaoProcedimentoColCOD_PRESCRICAO_PROCEDIMENTO")
                If bTExterna = False Then Opcoes.RollbackTransacao(True)
-               Throw BApp
+               Throw oEx
            Finally
-               If bInclusao AndAlso BApp IsNot Nothing Then obj._CodPrescricaoProcedimento = Nothing
+               If bInclusao AndAlso oEx IsNot Nothing Then obj._CodPrescricaoProcedimento = Nothing
                Opcoes.FinalizaConnection(True)
            End Try
 
-           If BApp Is Nothing = False Then Throw BApp
+           If oEx Is Nothing = False Then Throw oEx
        End Sub
 
        ''' <summary>
@@ -752,7 +752,7 @@ Public Class DBPrescricaoProcedimento
        ''' <remarks>***ATENCAO*** objeto nao criado no BO</remarks>
        Public Shared Sub Remove(ByRef obj As BOPrescricaoProcedimento, Optional Opcoes As BOOpcoes = Nothing)
            Dim sSQL As StringBuilder
-           Dim BApp As ApplicationException = Nothing
+           Dim oEx As ApplicationException = Nothing
 
            If Opcoes Is Nothing Then Opcoes = BOOpcoes.InicializaMAT
            Opcoes.InicializaConnection(TeldeRex.ML.Valor("TabPrescricoesProcedimentosSingular"), eGenero.Feminino)
@@ -785,13 +785,13 @@ Public Class DBPrescricaoProcedimento
                ' transaction is local.
                If bTExterna = False Then Opcoes.CommitTransacao(True)
            Catch ex As Exception
-               BApp = Opcoes.ExceptionInExclusao(ex, eMetodoDaException.Exclusao)
+               oEx = Opcoes.ExceptionInExclusao(ex, eMetodoDaException.Exclusao)
                If bTExterna = False Then Opcoes.RollbackTransacao(True)
            Finally
                Opcoes.FinalizaConnection(True)
            End Try
 
-           If BApp Is Nothing = False Then Throw BApp
+           If oEx Is Nothing = False Then Throw oEx
        End Sub
 
    End Class

@@ -41,7 +41,7 @@ Public Class DBQuery
         Dim oConn As SqlConnection = Nothing
         Dim oSQL As StringBuilder
 
-        Dim nErro As ApplicationException = Nothing
+        Dim oErro As ApplicationException = Nothing
         Dim bExistTrans As Boolean
         Dim bInsert As Boolean = False
 
@@ -130,7 +130,7 @@ Public Class DBQuery
 
                     'Verifica erro
                     If (.ExecuteNonQuery = 0) Then
-                        nErro = New ApplicationException("Esta Query foi alterada recentemente por outro usuário. Por favor atualize esta informação e tente novamente.")
+                        oErro = New ApplicationException("Esta Query foi alterada recentemente por outro usuário. Por favor atualize esta informação e tente novamente.")
                         If (Not bExistTrans) Then
                             Trans.Rollback()
                             Trans.Dispose()
@@ -170,11 +170,11 @@ Public Class DBQuery
             If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
 
                 ' Violação do indice UK_ACESSOS (Item duplicado).
-                nErro = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabACESSOSSingular"), String.Empty), ex)
+                oErro = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabACESSOSSingular"), String.Empty), ex)
 
             Else
 
-                nErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabACESSOSSingular")), ex)
+                oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabACESSOSSingular")), ex)
 
             End If
 
@@ -184,21 +184,21 @@ Public Class DBQuery
                 Trans = Nothing
             End If
 
-            Throw nErro
+            Throw oErro
 
         Catch ex As Exception
 
-            nErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabACESSOSSingular")), ex)
+            oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabACESSOSSingular")), ex)
             If Not bExistTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
 
-            Throw nErro
+            Throw oErro
 
         Finally
-            If bInsert AndAlso nErro IsNot Nothing Then obj.CodQuery = Nothing
+            If bInsert AndAlso oErro IsNot Nothing Then obj.CodQuery = Nothing
 
             ' Only a connection opened by this method is released; a caller's connection stays
             ' open with its transaction.
@@ -209,8 +209,8 @@ Public Class DBQuery
         End Try
 
         'Lança uma eventual exceção
-        If Not (nErro Is Nothing) Then
-            Throw nErro
+        If Not (oErro Is Nothing) Then
+            Throw oErro
         End If
 
     End Sub
@@ -226,7 +226,7 @@ Public Class DBQuery
 
         Dim oConn As SqlConnection = Nothing
 
-        Dim nErro As ApplicationException = Nothing
+        Dim oErro As ApplicationException = Nothing
         Dim bExistTrans As Boolean
 
         'Abre banco de dados
@@ -286,9 +286,9 @@ Public Class DBQuery
             ' referencing this one. That case is reported as a dependency error instead of a
             ' generic removal failure.
             If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
-                nErro = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabACESSOSSingular")), ex)
+                oErro = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabACESSOSSingular")), ex)
             Else
-                nErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabACESSOSSingular")), ex)
+                oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabACESSOSSingular")), ex)
             End If
             If (Not bExistTrans) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
@@ -296,7 +296,7 @@ Public Class DBQuery
                 Trans = Nothing
             End If
         Catch ex As Exception
-            nErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabACESSOSSingular")), ex)
+            oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabACESSOSSingular")), ex)
             If (Not bExistTrans) AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
@@ -310,8 +310,8 @@ Public Class DBQuery
         End If
 
         'Lança uma eventual Excessão
-        If Not (nErro Is Nothing) Then
-            Throw nErro
+        If Not (oErro Is Nothing) Then
+            Throw oErro
         End If
 
     End Sub
@@ -350,7 +350,7 @@ Public Class DBQuery
         Dim oConn As SqlConnection = Nothing
         Dim oSQL As StringBuilder
 
-        Dim nErro As ApplicationException = Nothing
+        Dim oErro As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
         Dim MaxId As Integer = 0
         'Abre banco de dados
@@ -385,14 +385,14 @@ Public Class DBQuery
 
         Catch ex As Exception
             DBControl.FechaDataReader(oDR)
-            nErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabACESSOSSingular")), ex)
+            oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabACESSOSSingular")), ex)
         End Try
 
         If Trans Is Nothing Then DBControl.ReleaseDBConnection(oConn)
 
         'Lança uma eventual exceção
-        If Not (nErro Is Nothing) Then
-            Throw nErro
+        If Not (oErro Is Nothing) Then
+            Throw oErro
         End If
 
         Return MaxId
@@ -408,7 +408,7 @@ Public Class DBQuery
         Dim oConn As SqlConnection = Nothing
         Dim oSQL As StringBuilder
 
-        Dim nErro As ApplicationException = Nothing
+        Dim oErro As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
         Dim bRegEncontrado As Boolean = False
 
@@ -452,14 +452,14 @@ Public Class DBQuery
 
         Catch ex As Exception
             DBControl.FechaDataReader(oDR)
-            nErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabACESSOSSingular")), ex)
+            oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabACESSOSSingular")), ex)
         End Try
 
         If Trans Is Nothing Then DBControl.ReleaseDBConnection(oConn)
 
         'Lança uma eventual exceção
-        If Not (nErro Is Nothing) Then
-            Throw nErro
+        If Not (oErro Is Nothing) Then
+            Throw oErro
         End If
 
         Return bRegEncontrado
@@ -478,7 +478,7 @@ Public Class DBQuery
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim oSQL As System.Text.StringBuilder
 
-        Dim nErro As ApplicationException = Nothing
+        Dim oErro As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
         Dim bRegEncontrado As Boolean = False
 
@@ -525,14 +525,14 @@ Public Class DBQuery
 
         Catch ex As Exception
             DBControl.FechaDataReader(oDR)
-            nErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabACESSOSSingular")), ex)
+            oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabACESSOSSingular")), ex)
         End Try
 
         If Trans Is Nothing Then DBControl.ReleaseDBConnection(oConn)
 
         'Lança uma eventual exceção
-        If Not (nErro Is Nothing) Then
-            Throw nErro
+        If Not (oErro Is Nothing) Then
+            Throw oErro
         End If
 
         Return bRegEncontrado
@@ -547,7 +547,7 @@ Public Class DBQuery
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim oSQL As System.Text.StringBuilder
 
-        Dim nErro As ApplicationException = Nothing
+        Dim oErro As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
         Dim bRegEncotrado As Boolean = False
 
@@ -588,14 +588,14 @@ Public Class DBQuery
 
         Catch ex As Exception
             DBControl.FechaDataReader(oDR)
-            nErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCENTRAISSingular")), ex)
+            oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCENTRAISSingular")), ex)
         End Try
 
         If Trans Is Nothing Then DBControl.ReleaseDBConnection(oConn)
 
         ' Lança uma eventual exceção
-        If Not (nErro Is Nothing) Then
-            Throw nErro
+        If Not (oErro Is Nothing) Then
+            Throw oErro
         End If
 
         Return bRegEncotrado
@@ -608,7 +608,7 @@ Public Class DBQuery
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim oSQL As System.Text.StringBuilder
 
-        Dim nErro As ApplicationException = Nothing
+        Dim oErro As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
         Dim bWhere As Boolean = False
 
@@ -675,14 +675,14 @@ Public Class DBQuery
 
         Catch ex As Exception
             DBControl.FechaDataReader(oDR)
-            nErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabTIPOS_CLIENTESPlural")), ex)
+            oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabTIPOS_CLIENTESPlural")), ex)
         End Try
 
         If Trans Is Nothing Then DBControl.ReleaseDBConnection(oConn)
 
         ' Lança uma eventual exceção
-        If Not (nErro Is Nothing) Then
-            Throw nErro
+        If Not (oErro Is Nothing) Then
+            Throw oErro
         End If
 
     End Sub
@@ -699,7 +699,7 @@ Public Class DBQuery
         Dim oConn As SqlConnection = Nothing
         Dim oSQL As System.Text.StringBuilder
 
-        Dim nErro As ApplicationException = Nothing
+        Dim oErro As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
 
         'Abre o banco de dados
@@ -747,14 +747,14 @@ Public Class DBQuery
 
         Catch ex As Exception
             DBControl.FechaDataReader(oDR)
-            nErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabTIPOS_CLIENTESPlural")), ex)
+            oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabTIPOS_CLIENTESPlural")), ex)
         End Try
 
         If Trans Is Nothing Then DBControl.ReleaseDBConnection(oConn)
 
         'Lança uma eventual exceção
-        If Not (nErro Is Nothing) Then
-            Throw nErro
+        If Not (oErro Is Nothing) Then
+            Throw oErro
         End If
 
     End Sub
@@ -768,7 +768,7 @@ Public Class DBQuery
         Dim oConn As SqlConnection = Nothing
         Dim oSQL As System.Text.StringBuilder
 
-        Dim nErro As ApplicationException = Nothing
+        Dim oErro As ApplicationException = Nothing
         Dim Lista As List(Of BOQuery) = New List(Of BOQuery)
 
         'Abre o banco de dados
@@ -817,15 +817,15 @@ Public Class DBQuery
 
         Catch ex As Exception
 
-            nErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabPARAMETROSSingular")), ex)
+            oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabPARAMETROSSingular")), ex)
 
         End Try
 
         DBControl.ReleaseDBConnection(oConn)
 
         'Lança uma eventual exceção
-        If Not (nErro Is Nothing) Then
-            Throw nErro
+        If Not (oErro Is Nothing) Then
+            Throw oErro
         End If
 
         Return Lista
@@ -841,7 +841,7 @@ Public Class DBQuery
         Dim oConn As SqlConnection = Nothing
         Dim oSQL As System.Text.StringBuilder
 
-        Dim nErro As ApplicationException = Nothing
+        Dim oErro As ApplicationException = Nothing
         Dim DtPercentual As DataTable = New DataTable
 
         'Abre o banco de dados
@@ -877,15 +877,15 @@ Public Class DBQuery
             End Using
 
         Catch ex As Exception
-            nErro = New ApplicationException("Erro ao carregar a Query", ex)
+            oErro = New ApplicationException("Erro ao carregar a Query", ex)
 
         End Try
 
         DBControl.ReleaseDBConnection(oConn)
 
         'Lança uma eventual exceção
-        If Not (nErro Is Nothing) Then
-            Throw nErro
+        If Not (oErro Is Nothing) Then
+            Throw oErro
         End If
 
         Return DtPercentual
@@ -904,7 +904,7 @@ Public Class DBQuery
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim oSQL As System.Text.StringBuilder
 
-        Dim nErro As ApplicationException = Nothing
+        Dim oErro As ApplicationException = Nothing
         Dim DtPercentual As New DataTable
         'Abre o banco de dados
         If (Trans Is Nothing) Then
@@ -945,14 +945,14 @@ Public Class DBQuery
             End Using
 
         Catch ex As Exception
-            nErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabPARAMETROSSingular")), ex)
+            oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabPARAMETROSSingular")), ex)
         End Try
 
         If Trans Is Nothing Then DBControl.ReleaseDBConnection(oConn)
 
         ' Lança uma eventual exceção
-        If Not (nErro Is Nothing) Then
-            Throw nErro
+        If Not (oErro Is Nothing) Then
+            Throw oErro
         End If
 
         Return DtPercentual
@@ -970,7 +970,7 @@ Public Class DBQuery
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim oSQL As System.Text.StringBuilder
 
-        Dim nErro As ApplicationException = Nothing
+        Dim oErro As ApplicationException = Nothing
         Dim DtPercentual As New DataTable
         Dim ds As New DataSet
         'Abre o banco de dados
@@ -1017,14 +1017,14 @@ Public Class DBQuery
             End Using
 
         Catch ex As Exception
-            nErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabPARAMETROSSingular")), ex)
+            oErro = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabPARAMETROSSingular")), ex)
         End Try
 
         If Trans Is Nothing Then DBControl.ReleaseDBConnection(oConn)
 
         ' Lança uma eventual exceção
-        If Not (nErro Is Nothing) Then
-            Throw nErro
+        If Not (oErro Is Nothing) Then
+            Throw oErro
         End If
 
         Return ds

@@ -917,22 +917,22 @@ Public Class BOCliente
             ' client that already has CodCl but an empty CodCliente is not given one and fails the
             ' required-field check further down.
             If Not _CodCl.HasValue AndAlso _CodCliente = String.Empty Then
-                Dim COALESCE As New Text.StringBuilder()
+                Dim sb As New Text.StringBuilder()
                 ' The next code is the highest purely numeric COD_CLIENTE plus one. Codes of 10 or
                 ' more characters count as 0, so a long value cannot overflow the int cast. For
                 ' example, codes "7", "12", "ABC" and "12345678901" give MAX = 12, so the next
                 ' code is 13. With no rows, ISNULL gives 0 + 1 = 1.
-                COALESCE.AppendLine("SELECT ISNULL(MAX( ")
-                COALESCE.AppendLine("		CASE WHEN LEN(COD_CLIENTE) < 10 THEN ")
-                COALESCE.AppendLine("			CASE WHEN ISNUMERIC(COD_CLIENTE) = 1 AND COD_CLIENTE NOT LIKE '%[^0-9]%' THEN CAST(CAST(COD_CLIENTE AS DECIMAL) AS int) ELSE 0 END ")
-                COALESCE.AppendLine("			ELSE 0 END ")
-                COALESCE.AppendLine("		),0)+1 ")
+                sb.AppendLine("SELECT ISNULL(MAX( ")
+                sb.AppendLine("		CASE WHEN LEN(COD_CLIENTE) < 10 THEN ")
+                sb.AppendLine("			CASE WHEN ISNUMERIC(COD_CLIENTE) = 1 AND COD_CLIENTE NOT LIKE '%[^0-9]%' THEN CAST(CAST(COD_CLIENTE AS DECIMAL) AS int) ELSE 0 END ")
+                sb.AppendLine("			ELSE 0 END ")
+                sb.AppendLine("		),0)+1 ")
                 ' READPAST skips rows locked by other transactions, so the query does not wait on
                 ' them. Codes in skipped rows are not counted in the MAX, which is why the loop
                 ' below checks each candidate.
-                COALESCE.AppendLine("FROM CLIENTES WITH (READPAST) ")
+                sb.AppendLine("FROM CLIENTES WITH (READPAST) ")
                 ' This always runs against Producao and outside Trans, whatever CurrentDB holds.
-                Dim CodCliente As Integer = CInt(DBControl.ExecuteScalarData(COALESCE.ToString, eDatabases.Producao))
+                Dim CodCliente As Integer = CInt(DBControl.ExecuteScalarData(sb.ToString, eDatabases.Producao))
                 Dim oVerificaCliFinal As New BOCliente
                 oVerificaCliFinal.CurrentDB = eDatabases.Producao
                 ' Moves forward one code at a time until no client with that code loads. This

@@ -514,16 +514,16 @@ Public Class DBRespostasRecepcao
     ''' stored in Tstamp. Salva compares it in that form.
     ''' </summary>
     Protected Shared Function SqlSelect() As String
-        Dim AS_SLQ As New Text.StringBuilder
-        AS_SLQ.Append("SELECT	P.COD_RESPOSTA_RECEPCAO ")
-        AS_SLQ.Append("	,P.COD_QUESTAO_RECEPCAO ")
-        AS_SLQ.Append("	,P.NOME ")
-        AS_SLQ.Append("	,P.ORDEM ")
-        AS_SLQ.Append("	,P.PESO ")
-        AS_SLQ.Append("	,P.ATIVO ")
-        AS_SLQ.Append("	,CAST(P.TSTAMP AS INT) AS [TSTAMP] ")
-        AS_SLQ.Append("FROM	RESPOSTAS_RECEPCAO P ")
-        Return AS_SLQ.ToString
+        Dim sb As New Text.StringBuilder
+        sb.Append("SELECT	P.COD_RESPOSTA_RECEPCAO ")
+        sb.Append("	,P.COD_QUESTAO_RECEPCAO ")
+        sb.Append("	,P.NOME ")
+        sb.Append("	,P.ORDEM ")
+        sb.Append("	,P.PESO ")
+        sb.Append("	,P.ATIVO ")
+        sb.Append("	,CAST(P.TSTAMP AS INT) AS [TSTAMP] ")
+        sb.Append("FROM	RESPOSTAS_RECEPCAO P ")
+        Return sb.ToString
     End Function
 
     Protected Shared Sub CarregaDR(ByVal oDR As SqlClient.SqlDataReader, ByRef obj As BORespostasRecepcao)

@@ -11,7 +11,7 @@ Public Class DBProcedimento
     ''' Loads one procedure by its code into obj and returns True when a row was found.
     ''' </summary>
     Public Shared Function Carrega(ByRef obj As BOProcedimento, ByVal CodProcedimento As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
-        Dim insTrans As SqlConnection = Nothing
+        Dim oConn As SqlConnection = Nothing
         Dim sql As StringBuilder
         Dim oErro As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
@@ -22,12 +22,12 @@ Public Class DBProcedimento
         ' connection is released below.
         If Trans Is Nothing Then
             Try
-                insTrans = DBControl.GetDBConnection(obj.CurrentDB)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException("Procedimento: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            insTrans = Trans.Connection
+            oConn = Trans.Connection
         End If
 
         Try
@@ -35,7 +35,7 @@ Public Class DBProcedimento
             sql.Append(SqlSelect())
             sql.Append("WHERE  COD_PROCEDIMENTO = @COD_PROCEDIMENTO ")
 
-            Using oCmd As SqlCommand = New SqlCommand(sql.ToString(), insTrans)
+            Using oCmd As SqlCommand = New SqlCommand(sql.ToString(), oConn)
                 oCmd.Parameters.AddWithValue("@COD_PROCEDIMENTO", CodProcedimento)
                 If Not (Trans Is Nothing) Then
                     oCmd.Transaction = Trans
@@ -55,7 +55,7 @@ Public Class DBProcedimento
         Finally
         End Try
 
-        If (Trans Is Nothing) Then DBControl.ReleaseDBConnection(insTrans)
+        If (Trans Is Nothing) Then DBControl.ReleaseDBConnection(oConn)
 
         If Not (oErro Is Nothing) Then
             Throw oErro
@@ -72,7 +72,7 @@ Public Class DBProcedimento
     ''' No return type is declared, so the Boolean found or not found result comes back as Object.
     ''' </summary>
     Public Shared Function CarregaAK1(ByRef obj As BOProcedimento, ByVal Descricao As String, Optional ByVal Trans As Object = Nothing)
-        Dim insTrans As SqlConnection = Nothing
+        Dim oConn As SqlConnection = Nothing
         Dim sql As StringBuilder
         Dim oErro As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
@@ -80,12 +80,12 @@ Public Class DBProcedimento
 
         If Trans Is Nothing Then
             Try
-                insTrans = DBControl.GetDBConnection(obj.CurrentDB)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException("Procedimento: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            insTrans = Trans.Connection
+            oConn = Trans.Connection
         End If
 
         Try
@@ -97,7 +97,7 @@ Public Class DBProcedimento
                 sql.Append("WHERE  DESCRICAO = @DESCRICAO ")
                 oCmd.Parameters.AddWithValue("@DESCRICAO", Descricao)
                 oCmd.CommandText = sql.ToString
-                oCmd.Connection = insTrans
+                oCmd.Connection = oConn
                 If Not (Trans Is Nothing) Then
                     oCmd.Transaction = Trans
                 End If
@@ -115,7 +115,7 @@ Public Class DBProcedimento
         Finally
         End Try
 
-        If (Trans Is Nothing) Then DBControl.ReleaseDBConnection(insTrans)
+        If (Trans Is Nothing) Then DBControl.ReleaseDBConnection(oConn)
 
         If Not (oErro Is Nothing) Then
             Throw oErro
@@ -139,7 +139,7 @@ Public Class DBProcedimento
                                               ByVal oExceptionList As Object, _
                                               Optional ByVal nMaxReg As Integer = 0, _
                                               Optional ByVal Trans As Object = Nothing)
-        Dim insTrans As SqlConnection = Nothing
+        Dim oConn As SqlConnection = Nothing
         Dim sql As StringBuilder
         Dim oErro As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
@@ -149,12 +149,12 @@ Public Class DBProcedimento
             Try
                 ' Lists always read from the DataWarehouse database, whatever database the objects
                 ' would use.
-                insTrans = DBControl.GetDBConnection(eDatabases.DataWarehouse)
+                oConn = DBControl.GetDBConnection(eDatabases.DataWarehouse)
             Catch ex As Exception
                 Throw New ApplicationException("Procedimento: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            insTrans = Trans.Connection
+            oConn = Trans.Connection
         End If
 
         Try
@@ -195,7 +195,7 @@ Public Class DBProcedimento
                 sql.Append("ORDER BY 2 ")
 
                 oCmd.CommandText = sql.ToString
-                oCmd.Connection = insTrans
+                oCmd.Connection = oConn
                 If Not Trans Is Nothing Then
                     oCmd.Transaction = Trans
                 End If
@@ -219,7 +219,7 @@ Public Class DBProcedimento
         Finally
         End Try
 
-        If Trans Is Nothing Then DBControl.ReleaseDBConnection(insTrans)
+        If Trans Is Nothing Then DBControl.ReleaseDBConnection(oConn)
 
         If Not (oErro Is Nothing) Then
             Throw oErro
@@ -237,7 +237,7 @@ Public Class DBProcedimento
     Public Shared Function CarregaArray(ByVal Filtro As FiltroProcedimento, _
                                             Optional ByVal nMaxReg As Integer = 0, _
                                             Optional ByVal Trans As Object = Nothing) As BOProcedimento()
-        Dim insTrans As SqlConnection = Nothing
+        Dim oConn As SqlConnection = Nothing
         Dim sql As StringBuilder
         Dim oErro As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
@@ -247,12 +247,12 @@ Public Class DBProcedimento
 
         If Trans Is Nothing Then
             Try
-                insTrans = DBControl.GetDBConnection(eDatabases.DataWarehouse)
+                oConn = DBControl.GetDBConnection(eDatabases.DataWarehouse)
             Catch ex As Exception
                 Throw New ApplicationException("Procedimento: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            insTrans = Trans.Connection
+            oConn = Trans.Connection
         End If
 
         Try
@@ -268,7 +268,7 @@ Public Class DBProcedimento
                 MontaFiltros(Filtro, sql, oCmd, bWhere)
 
                 oCmd.CommandText = sql.ToString
-                oCmd.Connection = insTrans
+                oCmd.Connection = oConn
                 If Not Trans Is Nothing Then
                     oCmd.Transaction = Trans
                 End If
@@ -287,7 +287,7 @@ Public Class DBProcedimento
         Finally
         End Try
 
-        If Trans Is Nothing Then DBControl.ReleaseDBConnection(insTrans)
+        If Trans Is Nothing Then DBControl.ReleaseDBConnection(oConn)
 
         If Not (oErro Is Nothing) Then
             Throw oErro
@@ -299,7 +299,7 @@ Public Class DBProcedimento
     Public Shared Function CarregaDT(ByVal Filtro As FiltroProcedimento, _
                                             Optional ByVal nMaxReg As Integer = 0, _
                                             Optional ByVal Trans As Object = Nothing) As DataTable
-        Dim insTrans As SqlConnection = Nothing
+        Dim oConn As SqlConnection = Nothing
         Dim sql As StringBuilder
         Dim oErro As ApplicationException = Nothing
         Dim dt As New DataTable
@@ -307,12 +307,12 @@ Public Class DBProcedimento
 
         If Trans Is Nothing Then
             Try
-                insTrans = DBControl.GetDBConnection(eDatabases.DataWarehouse)
+                oConn = DBControl.GetDBConnection(eDatabases.DataWarehouse)
             Catch ex As Exception
                 Throw New ApplicationException("Procedimento: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            insTrans = Trans.Connection
+            oConn = Trans.Connection
         End If
 
         Try
@@ -327,7 +327,7 @@ Public Class DBProcedimento
                 MontaFiltros(Filtro, sql, oCmd, bWhere)
 
                 oCmd.CommandText = sql.ToString
-                oCmd.Connection = insTrans
+                oCmd.Connection = oConn
                 If Not Trans Is Nothing Then
                     oCmd.Transaction = Trans
                 End If
@@ -341,7 +341,7 @@ Public Class DBProcedimento
         Finally
         End Try
 
-        If Trans Is Nothing Then DBControl.ReleaseDBConnection(insTrans)
+        If Trans Is Nothing Then DBControl.ReleaseDBConnection(oConn)
 
         If Not (oErro Is Nothing) Then
             Throw oErro
@@ -447,7 +447,7 @@ Public Class DBProcedimento
     ''' </summary>
     Public Shared Sub Salva(ByRef obj As BOProcedimento, Optional ByVal Trans As Object = Nothing)
         Dim bInsert As Boolean
-        Dim insTrans As SqlConnection = Nothing
+        Dim oConn As SqlConnection = Nothing
         Dim sql As StringBuilder
         Dim oErro As ApplicationException = Nothing
         Dim bInheredTrans As Boolean
@@ -455,21 +455,21 @@ Public Class DBProcedimento
         If Trans Is Nothing Then
             bInheredTrans = False
             Try
-                insTrans = DBControl.GetDBConnection(obj.CurrentDB)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException("Procedimento: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
             bInheredTrans = True
-            insTrans = Trans.Connection
+            oConn = Trans.Connection
         End If
 
         Try
             ' A transaction is opened only when the caller supplied none. A caller's transaction
             ' is never committed or rolled back by this method.
-            If bInheredTrans = False Then Trans = insTrans.BeginTransaction
+            If bInheredTrans = False Then Trans = oConn.BeginTransaction
             Using oCmd As SqlCommand = New SqlCommand
-                oCmd.Connection = insTrans
+                oCmd.Connection = oConn
                 oCmd.Transaction = Trans
                 sql = New StringBuilder
 
@@ -575,7 +575,7 @@ Public Class DBProcedimento
             Throw oErro
         Finally
             If bInsert AndAlso oErro IsNot Nothing Then obj._CodProcedimento = Nothing
-            If bInheredTrans = False Then DBControl.ReleaseDBConnection(insTrans)
+            If bInheredTrans = False Then DBControl.ReleaseDBConnection(oConn)
         End Try
 
         If Not (oErro Is Nothing) Then
@@ -592,7 +592,7 @@ Public Class DBProcedimento
     ''' supplies one.
     ''' </summary>
     Public Shared Sub Remove(ByRef obj As BOProcedimento, Optional ByVal Trans As Object = Nothing)
-        Dim insTrans As SqlConnection = Nothing
+        Dim oConn As SqlConnection = Nothing
         Dim sql As StringBuilder
         Dim oErro As ApplicationException = Nothing
         Dim bInheredTrans As Boolean
@@ -600,20 +600,20 @@ Public Class DBProcedimento
         If Trans Is Nothing Then
             bInheredTrans = False
             Try
-                insTrans = DBControl.GetDBConnection(obj.CurrentDB)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException("Procedimento: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
             bInheredTrans = True
-            insTrans = Trans.Connection
+            oConn = Trans.Connection
         End If
 
         Try
-            If bInheredTrans = False Then Trans = insTrans.BeginTransaction
+            If bInheredTrans = False Then Trans = oConn.BeginTransaction
 
             Using oCmd As SqlCommand = New SqlCommand
-                oCmd.Connection = insTrans
+                oCmd.Connection = oConn
                 oCmd.Transaction = Trans
                 With oCmd
                     sql = New StringBuilder
@@ -661,7 +661,7 @@ Public Class DBProcedimento
         End Try
         ' The connection is released only when this method opened it. This runs after both
         ' handlers, so it happens before the stored error is thrown.
-        If bInheredTrans = False Then DBControl.ReleaseDBConnection(insTrans)
+        If bInheredTrans = False Then DBControl.ReleaseDBConnection(oConn)
 
         If Not (oErro Is Nothing) Then
             Throw oErro

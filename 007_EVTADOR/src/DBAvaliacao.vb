@@ -15,7 +15,7 @@ Public Class DBAvaliacao
     Public Shared Function Carrega(ByRef obj As BOAvaliacao, _
           ByVal CodAvaliacao As Integer, _
           Optional ByVal Trans As Object = Nothing) As Boolean
-        Dim sCon As SqlConnection = Nothing
+        Dim oConn As SqlConnection = Nothing
         Dim SQLstring As StringBuilder
         Dim Ex As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
@@ -27,7 +27,7 @@ Public Class DBAvaliacao
             Try
                 ' obj must not be Nothing, since its CurrentDB chooses the database. Salva and
                 ' Remove always use Producao.
-                sCon = DBControl.GetDBConnection(obj.CurrentDB)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch exp As Exception
                 ' A connection failure is thrown at once, because nothing has been opened yet that
                 ' would need releasing.
@@ -36,7 +36,7 @@ Public Class DBAvaliacao
         Else
             ' With a caller's transaction, its connection is used, and the caller keeps ownership.
             ' This method never releases it.
-            sCon = Trans.Connection
+            oConn = Trans.Connection
         End If
         '
         '-- select
@@ -45,7 +45,7 @@ Public Class DBAvaliacao
             SQLstring.Append(SqlSelect)
             SQLstring.Append("WHERE  COD_AVALIACAO = @COD_AVALIACAO ")
             '
-            Using oCmd As New SqlCommand(SQLstring.ToString, sCon)
+            Using oCmd As New SqlCommand(SQLstring.ToString, oConn)
                 oCmd.Parameters.AddWithValue("@COD_AVALIACAO", CodAvaliacao)
                 If Not (Trans Is Nothing) Then
                     oCmd.Transaction = Trans
@@ -72,7 +72,7 @@ Public Class DBAvaliacao
         '-- fecha conexao
         If Trans Is Nothing Then
             ' Only a connection opened by this method is released.
-            DBControl.ReleaseDBConnection(sCon)
+            DBControl.ReleaseDBConnection(oConn)
         End If
         '
         '-- se existe erro, dispara uma Exception
@@ -90,7 +90,7 @@ Public Class DBAvaliacao
           ByVal Tipo As Integer?, _
           ByVal Datahora As DateTime?, _
           Optional ByVal Trans As Object = Nothing)
-        Dim sCon As SqlConnection = Nothing
+        Dim oConn As SqlConnection = Nothing
         Dim SQLstring As StringBuilder
         Dim Ex As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
@@ -99,12 +99,12 @@ Public Class DBAvaliacao
         '-- testa transação e cria conexão
         If Trans Is Nothing Then
             Try
-                sCon = DBControl.GetDBConnection(obj.CurrentDB)
+                oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch exp As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabAVALIACOESSingular")), exp)
             End Try
         Else
-            sCon = Trans.Connection
+            oConn = Trans.Connection
         End If
         '
         '-- select
@@ -123,7 +123,7 @@ Public Class DBAvaliacao
                 oCmd.Parameters.AddWithValue("@TIPO", Tipo.Value)
                 '
                 oCmd.CommandText = SQLstring.ToString
-                oCmd.Connection = sCon
+                oCmd.Connection = oConn
                 If Not (Trans Is Nothing) Then
                     oCmd.Transaction = Trans
                 End If
@@ -144,7 +144,7 @@ Public Class DBAvaliacao
         '
         '-- fecha conexao
         If Trans Is Nothing Then
-            DBControl.ReleaseDBConnection(sCon)
+            DBControl.ReleaseDBConnection(oConn)
         End If
         '
         '-- se existe erro, dispara uma Exception
@@ -159,7 +159,7 @@ Public Class DBAvaliacao
               Optional ByVal nMaxReg As Integer = 0, _
               Optional ByVal Trans As Object = Nothing, _
               Optional ByVal UseDB As eDatabases = eDatabases.Producao)
-        Dim sCon As SqlConnection = Nothing
+        Dim oConn As SqlConnection = Nothing
         Dim SQLstring As StringBuilder
         Dim Ex As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
@@ -168,12 +168,12 @@ Public Class DBAvaliacao
         '-- testa transação e cria conexao
         If Trans Is Nothing Then
             Try
-                sCon = DBControl.GetDBConnection(UseDB)
+                oConn = DBControl.GetDBConnection(UseDB)
             Catch exp As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabAVALIACOESSingular")), exp)
             End Try
         Else
-            sCon = Trans.Connection
+            oConn = Trans.Connection
         End If
         '
         '-- select
@@ -215,7 +215,7 @@ Public Class DBAvaliacao
                 SQLstring.Append("ORDER BY 2 ")
                 '
                 oCmd.CommandText = SQLstring.ToString
-                oCmd.Connection = sCon
+                oCmd.Connection = oConn
                 If Not (Trans Is Nothing) Then
                     oCmd.Transaction = Trans
                 End If
@@ -238,7 +238,7 @@ Public Class DBAvaliacao
         '
         '-- fecha conexao
         If Trans Is Nothing Then
-            DBControl.ReleaseDBConnection(sCon)
+            DBControl.ReleaseDBConnection(oConn)
         End If
         '
         '-- se existe erro, dispara uma Exception
@@ -255,7 +255,7 @@ Public Class DBAvaliacao
                 Optional ByVal nMaxReg As Integer = 0, _
                 Optional ByVal Trans As Object = Nothing, _
                  Optional ByVal UseDB As eDatabases = eDatabases.Producao) As BOAvaliacao()
-        Dim sCon As SqlConnection = Nothing
+        Dim oConn As SqlConnection = Nothing
         Dim SQLstring As StringBuilder
         Dim Ex As ApplicationException = Nothing
         Dim dr As SqlDataReader = Nothing
@@ -268,12 +268,12 @@ Public Class DBAvaliacao
         '-- testa transação e cria conexão
         If Trans Is Nothing Then
             Try
-                sCon = DBControl.GetDBConnection(UseDB)
+                oConn = DBControl.GetDBConnection(UseDB)
             Catch exp As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabAVALIACOESSingular")), exp)
             End Try
         Else
-            sCon = Trans.Connection
+            oConn = Trans.Connection
         End If
         '
         '-- select
@@ -289,7 +289,7 @@ Public Class DBAvaliacao
                 MontaFiltros(Filtro, SQLstring, oCmd, bWhere)
                 '
                 oCmd.CommandText = SQLstring.ToString
-                oCmd.Connection = sCon
+                oCmd.Connection = oConn
                 If Not (Trans Is Nothing) Then
                     oCmd.Transaction = Trans
                 End If
@@ -314,7 +314,7 @@ Public Class DBAvaliacao
         '
         '-- fecha conexao
         If Trans Is Nothing Then
-            DBControl.ReleaseDBConnection(sCon)
+            DBControl.ReleaseDBConnection(oConn)
         End If
         '
         '-- se existe erro, dispara uma Exception
@@ -333,7 +333,7 @@ Public Class DBAvaliacao
                 Optional ByVal nMaxReg As Integer = 0, _
                 Optional ByVal Trans As Object = Nothing, _
                  Optional ByVal UseDB As eDatabases = eDatabases.Producao) As DataTable
-        Dim sCon As SqlConnection = Nothing
+        Dim oConn As SqlConnection = Nothing
         Dim SQLstring As StringBuilder
         Dim Ex As ApplicationException = Nothing
         Dim tb As New DataTable
@@ -342,12 +342,12 @@ Public Class DBAvaliacao
         '-- testa transação e cria conexão
         If Trans Is Nothing Then
             Try
-                sCon = DBControl.GetDBConnection(UseDB)
+                oConn = DBControl.GetDBConnection(UseDB)
             Catch exp As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabAVALIACOESSingular")), exp)
             End Try
         Else
-            sCon = Trans.Connection
+            oConn = Trans.Connection
         End If
         '
         '-- select
@@ -365,7 +365,7 @@ Public Class DBAvaliacao
                 MontaFiltros(Filtro, SQLstring, oCmd, bWhere)
                 '
                 oCmd.CommandText = SQLstring.ToString
-                oCmd.Connection = sCon
+                oCmd.Connection = oConn
                 If Not (Trans Is Nothing) Then
                     oCmd.Transaction = Trans
                 End If
@@ -382,7 +382,7 @@ Public Class DBAvaliacao
         '
         '-- fecha conexao
         If Trans Is Nothing Then
-            DBControl.ReleaseDBConnection(sCon)
+            DBControl.ReleaseDBConnection(oConn)
         End If
         '
         '-- se existe erro, dispara uma Exception
@@ -686,7 +686,7 @@ Public Class DBAvaliacao
     '''Salva objeto de acordo com sua chamada SaveAs ou Save
     '''</summary>
     Public Shared Sub Salva(ByRef obj As BOAvaliacao, Optional ByVal Trans As Object = Nothing)
-        Dim sCon As SqlConnection = Nothing
+        Dim oConn As SqlConnection = Nothing
         Dim SQLstring As StringBuilder
         Dim Ex As ApplicationException = Nothing
         Dim bTransInScope As Boolean
@@ -696,13 +696,13 @@ Public Class DBAvaliacao
         If Trans Is Nothing Then
             bTransInScope = False
             Try
-                sCon = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch exp As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabAVALIACOESSingular")), exp)
             End Try
         Else
             bTransInScope = True
-            sCon = Trans.Connection
+            oConn = Trans.Connection
         End If
         '
         '-- dispara transação
@@ -710,11 +710,11 @@ Public Class DBAvaliacao
             If Not bTransInScope Then
                 ' A transaction begun here belongs to this method, which commits or rolls it back.
                 ' Trans is ByVal, so assigning to it never reaches the caller.
-                Trans = sCon.BeginTransaction
+                Trans = oConn.BeginTransaction
             End If
             '
             Using oCmd As New SqlCommand
-                oCmd.Connection = sCon
+                oCmd.Connection = oConn
                 oCmd.Transaction = Trans
                 '
                 SQLstring = New StringBuilder
@@ -855,7 +855,7 @@ Public Class DBAvaliacao
             If bInsert AndAlso Ex IsNot Nothing Then obj._CodAvaliacao = Nothing : obj._Tstamp = Nothing
             '-- fecha conexao
             If Not bTransInScope Then
-                DBControl.ReleaseDBConnection(sCon)
+                DBControl.ReleaseDBConnection(oConn)
             End If
         End Try
         '
@@ -868,7 +868,7 @@ Public Class DBAvaliacao
     '''Remove objeto da tabela
     '''</summary>
     Public Shared Sub Remove(ByRef obj As BOAvaliacao, Optional ByVal Trans As Object = Nothing)
-        Dim sCon As SqlConnection = Nothing
+        Dim oConn As SqlConnection = Nothing
         Dim SQLstring As StringBuilder
         Dim Ex As ApplicationException = Nothing
         Dim bTransInScope As Boolean
@@ -877,24 +877,24 @@ Public Class DBAvaliacao
         If Trans Is Nothing Then
             bTransInScope = False
             Try
-                sCon = DBControl.GetDBConnection(eDatabases.Producao)
+                oConn = DBControl.GetDBConnection(eDatabases.Producao)
             Catch exp As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabAVALIACOESSingular")), exp)
             End Try
         Else
             bTransInScope = True
-            sCon = Trans.Connection
+            oConn = Trans.Connection
         End If
         '
         '-- dispara transação
         Try
             If Not bTransInScope Then
                 ' As in Salva, a transaction begun here is owned and ended by this method.
-                Trans = sCon.BeginTransaction
+                Trans = oConn.BeginTransaction
             End If
             '
             Using oCmd As New SqlCommand
-                oCmd.Connection = sCon
+                oCmd.Connection = oConn
                 oCmd.Transaction = Trans
                 With oCmd
                     '
@@ -944,7 +944,7 @@ Public Class DBAvaliacao
         '-- fecha conexao
         If Not bTransInScope Then
             ' The connection is released before the held error is thrown.
-            DBControl.ReleaseDBConnection(sCon)
+            DBControl.ReleaseDBConnection(oConn)
         End If
         '
         '-- se existe erro, dispara uma Exception

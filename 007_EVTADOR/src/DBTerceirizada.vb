@@ -8,7 +8,7 @@ Public Class DBTerceirizada
 
     Public Shared Function Carrega(ByRef obj As BOTerceirizada, ByVal CodTerceirizada As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
 
-        Dim oCmn As SqlClient.SqlConnection = Nothing
+        Dim oConn As SqlClient.SqlConnection = Nothing
         Dim strSQL As Text.StringBuilder
         Dim ApplicationException As System.ApplicationException = Nothing
         Dim oDR As SqlClient.SqlDataReader = Nothing
@@ -17,12 +17,12 @@ Public Class DBTerceirizada
         ' With a transaction, its connection is used and is not released here.
         If Trans Is Nothing Then
             Try
-                oCmn = GetDBConnection(obj.CurrentDB)
+                oConn = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTERCEIRIZADASSingular")), ex)
             End Try
         Else
-            oCmn = CType(Trans.Connection, SqlClient.SqlConnection)
+            oConn = CType(Trans.Connection, SqlClient.SqlConnection)
         End If
 
         Try
@@ -32,7 +32,7 @@ Public Class DBTerceirizada
 
             strSQL.Append("WHERE  COD_TERCEIRIZADA = @COD_TERCEIRIZADA ")
 
-            Using oCmd As New SqlClient.SqlCommand(strSQL.ToString, oCmn)
+            Using oCmd As New SqlClient.SqlCommand(strSQL.ToString, oConn)
                 oCmd.Parameters.AddWithValue("@COD_TERCEIRIZADA", CodTerceirizada)
                 If Trans IsNot Nothing Then oCmd.Transaction = CType(Trans, System.Data.SqlClient.SqlTransaction)
                 oDR = oCmd.ExecuteReader
@@ -51,7 +51,7 @@ Public Class DBTerceirizada
         End Try
 
         If Trans Is Nothing Then
-            ReleaseDBConnection(oCmn)
+            ReleaseDBConnection(oConn)
         End If
 
         If ApplicationException IsNot Nothing Then
@@ -63,7 +63,7 @@ Public Class DBTerceirizada
 
     Public Shared Function CarregaAK1(ByRef obj As BOTerceirizada, ByVal Nome As String, Optional ByVal Trans As Object = Nothing)
 
-        Dim oCmn As SqlClient.SqlConnection = Nothing
+        Dim oConn As SqlClient.SqlConnection = Nothing
         Dim strSQL As Text.StringBuilder
         Dim ApplicationException As System.ApplicationException = Nothing
         Dim oDR As SqlClient.SqlDataReader = Nothing
@@ -71,12 +71,12 @@ Public Class DBTerceirizada
 
         If Trans Is Nothing Then
             Try
-                oCmn = GetDBConnection(obj.CurrentDB)
+                oConn = GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTERCEIRIZADASSingular")), ex)
             End Try
         Else
-            oCmn = CType(Trans.Connection, SqlClient.SqlConnection)
+            oConn = CType(Trans.Connection, SqlClient.SqlConnection)
         End If
 
         Try
@@ -90,7 +90,7 @@ Public Class DBTerceirizada
                 oCmd.Parameters.AddWithValue("@NOME", Nome)
 
                 oCmd.CommandText = strSQL.ToString
-                oCmd.Connection = oCmn
+                oCmd.Connection = oConn
                 If Trans IsNot Nothing Then oCmd.Transaction = CType(Trans, System.Data.SqlClient.SqlTransaction)
                 oDR = oCmd.ExecuteReader
                 ' Only the first row with this NOME is loaded. With none, obj is unchanged.
@@ -107,7 +107,7 @@ Public Class DBTerceirizada
         End Try
 
         If Trans Is Nothing Then
-            ReleaseDBConnection(oCmn)
+            ReleaseDBConnection(oConn)
         End If
 
         If ApplicationException IsNot Nothing Then
@@ -119,7 +119,7 @@ Public Class DBTerceirizada
 
     Public Shared Sub CarregaListaAK1Excecao(ByVal oList As Object, ByVal Filtro As FiltroTerceirizada, ByVal oExceptionList As Object, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao)
 
-        Dim oCmn As SqlClient.SqlConnection = Nothing
+        Dim oConn As SqlClient.SqlConnection = Nothing
         Dim strSQL As Text.StringBuilder
         Dim ApplicationException As System.ApplicationException = Nothing
         Dim oDR As SqlClient.SqlDataReader = Nothing
@@ -127,12 +127,12 @@ Public Class DBTerceirizada
 
         If Trans Is Nothing Then
             Try
-                oCmn = GetDBConnection(UseDB)
+                oConn = GetDBConnection(UseDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTERCEIRIZADASSingular")), ex)
             End Try
         Else
-            oCmn = CType(Trans.Connection, SqlClient.SqlConnection)
+            oConn = CType(Trans.Connection, SqlClient.SqlConnection)
         End If
 
         Try
@@ -180,7 +180,7 @@ Public Class DBTerceirizada
                 strSQL.Append("ORDER BY 2 ")
 
                 oCmd.CommandText = strSQL.ToString
-                oCmd.Connection = oCmn
+                oCmd.Connection = oConn
                 If Trans IsNot Nothing Then oCmd.Transaction = CType(Trans, System.Data.SqlClient.SqlTransaction)
                 oDR = oCmd.ExecuteReader
                 ' The list is cleared only after the query has run, so a failed query leaves the
@@ -199,7 +199,7 @@ Public Class DBTerceirizada
         End Try
 
         If Trans Is Nothing Then
-            ReleaseDBConnection(oCmn)
+            ReleaseDBConnection(oConn)
         End If
 
         If ApplicationException IsNot Nothing Then
@@ -209,7 +209,7 @@ Public Class DBTerceirizada
     End Sub
 
     Public Shared Function CarregaArray(ByVal Filtro As FiltroTerceirizada, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As BOTerceirizada()
-        Dim oCmn As SqlClient.SqlConnection = Nothing
+        Dim oConn As SqlClient.SqlConnection = Nothing
         Dim strSQL As Text.StringBuilder
         Dim ApplicationException As System.ApplicationException = Nothing
         Dim oDR As SqlClient.SqlDataReader = Nothing
@@ -218,12 +218,12 @@ Public Class DBTerceirizada
 
         If Trans Is Nothing Then
             Try
-                oCmn = GetDBConnection(UseDB)
+                oConn = GetDBConnection(UseDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTERCEIRIZADASSingular")), ex)
             End Try
         Else
-            oCmn = CType(Trans.Connection, SqlClient.SqlConnection)
+            oConn = CType(Trans.Connection, SqlClient.SqlConnection)
         End If
 
         Try
@@ -242,7 +242,7 @@ Public Class DBTerceirizada
                 MontaFiltros(Filtro, strSQL, oCmd, bWhere)
 
                 oCmd.CommandText = strSQL.ToString
-                oCmd.Connection = oCmn
+                oCmd.Connection = oConn
                 If Trans IsNot Nothing Then oCmd.Transaction = CType(Trans, System.Data.SqlClient.SqlTransaction)
                 oDR = oCmd.ExecuteReader
                 While oDR.Read
@@ -262,7 +262,7 @@ Public Class DBTerceirizada
         End Try
 
         If Trans Is Nothing Then
-            ReleaseDBConnection(oCmn)
+            ReleaseDBConnection(oConn)
         End If
 
         If ApplicationException IsNot Nothing Then
@@ -364,7 +364,7 @@ Public Class DBTerceirizada
 #Region "Salva/Remove Objeto..."
 
     Public Shared Sub Salva(ByRef obj As BOTerceirizada, Optional ByVal Trans As Object = Nothing)
-        Dim oCmn As SqlClient.SqlConnection = Nothing
+        Dim oConn As SqlClient.SqlConnection = Nothing
         Dim strSQL As Text.StringBuilder
         Dim ApplicationException As System.ApplicationException = Nothing
         Dim bNovo As Boolean
@@ -375,30 +375,30 @@ Public Class DBTerceirizada
             exTrans = False
             Try
                 ' Saves always go to the production database, whatever obj.CurrentDB holds.
-                oCmn = GetDBConnection(eDatabases.Producao)
+                oConn = GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTERCEIRIZADASSingular")), ex)
             End Try
         Else
             exTrans = True
-            oCmn = CType(Trans.Connection, SqlClient.SqlConnection)
+            oConn = CType(Trans.Connection, SqlClient.SqlConnection)
         End If
 
         Try
             ' exTrans records who owns the transaction. Only the owner commits, rolls back and
             ' releases the connection. A caller's transaction stays open.
             If Not exTrans Then
-                Trans = oCmn.BeginTransaction()
+                Trans = oConn.BeginTransaction()
             End If
 
             Using oCmd As New SqlClient.SqlCommand
-                oCmd.Connection = oCmn
+                oCmd.Connection = oConn
                 oCmd.Transaction = Trans
 
                 ' XACT_ABORT ON makes SQL Server roll back the whole transaction on any runtime
                 ' error, so the main write and the linked-server history write fail together. It
                 ' is not set when the database name contains DW.
-                If UtilizarLinkServer AndAlso Not oCmn.Database.ToUpper.Contains("DW") Then
+                If UtilizarLinkServer AndAlso Not oConn.Database.ToUpper.Contains("DW") Then
                     oCmd.CommandText = "SET XACT_ABORT ON"
                     oCmd.ExecuteNonQuery()
                 End If
@@ -448,7 +448,7 @@ Public Class DBTerceirizada
 
                 ' History is mirrored only when the current database name does not contain DW. The
                 ' name is upper-cased first, so "dw" also counts.
-                If Not oCmn.Database.ToUpper.Contains("DW") Then
+                If Not oConn.Database.ToUpper.Contains("DW") Then
                     Dim sTable As String
                     If UtilizarLinkServer Then
                         ' With the linked server the history table gets a four-part name through
@@ -540,7 +540,7 @@ Public Class DBTerceirizada
         Finally
             If bNovo AndAlso ApplicationException IsNot Nothing Then obj._CodTerceirizada = Nothing
             If Not exTrans Then
-                ReleaseDBConnection(oCmn)
+                ReleaseDBConnection(oConn)
             End If
         End Try
 
@@ -550,7 +550,7 @@ Public Class DBTerceirizada
     End Sub
 
     Public Shared Sub Remove(ByRef obj As BOTerceirizada, Optional ByVal Trans As Object = Nothing)
-        Dim oCmn As SqlClient.SqlConnection = Nothing
+        Dim oConn As SqlClient.SqlConnection = Nothing
         Dim strSQL As Text.StringBuilder
         Dim ApplicationException As System.ApplicationException = Nothing
 
@@ -559,22 +559,22 @@ Public Class DBTerceirizada
         If Trans Is Nothing Then
             exTrans = False
             Try
-                oCmn = GetDBConnection(eDatabases.Producao)
+                oConn = GetDBConnection(eDatabases.Producao)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabTERCEIRIZADASSingular")), ex)
             End Try
         Else
             exTrans = True
-            oCmn = CType(Trans.Connection, SqlClient.SqlConnection)
+            oConn = CType(Trans.Connection, SqlClient.SqlConnection)
         End If
 
         Try
             If Not exTrans Then
-                Trans = oCmn.BeginTransaction()
+                Trans = oConn.BeginTransaction()
             End If
 
             Using oCmd As New SqlClient.SqlCommand
-                oCmd.Connection = oCmn
+                oCmd.Connection = oConn
                 oCmd.Transaction = Trans
                 With oCmd
 
@@ -640,7 +640,7 @@ Public Class DBTerceirizada
         End Try
 
         If Not exTrans Then
-            ReleaseDBConnection(oCmn)
+            ReleaseDBConnection(oConn)
         End If
 
         If ApplicationException IsNot Nothing Then

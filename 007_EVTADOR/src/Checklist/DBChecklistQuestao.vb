@@ -9,7 +9,7 @@ Public Class DBChecklistQuestao
 	''' unchanged otherwise.
 	''' </summary>
 	Public Shared Function Carrega(ByRef obj As BOChecklistQuestao, ByVal CodChecklistQuestao As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
-		Dim sConn As SqlClient.SqlConnection = Nothing
+		Dim oConn As SqlClient.SqlConnection = Nothing
 		Dim sSQL As StringBuilder
 		Dim exc As ApplicationException = Nothing
 		Dim dr As SqlClient.SqlDataReader = Nothing
@@ -20,21 +20,21 @@ Public Class DBChecklistQuestao
 		' release happens before any wrapped error is thrown, so the connection is never leaked.
 		If Trans Is Nothing Then
 			Try
-				sConn = DBControl.GetDBConnection(eDatabases.CHK)
+				oConn = DBControl.GetDBConnection(eDatabases.CHK)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
 			End Try
 		Else
 			' Trans is late-bound. It must expose Connection and be usable as
 			' SqlCommand.Transaction.
-			sConn = Trans.Connection
+			oConn = Trans.Connection
 		End If
 		Try
 			sSQL = New StringBuilder
 			sSQL.Append(SqlSelect)
 			sSQL.Append("WHERE  COD_CHECKLIST_QUESTAO = @COD_CHECKLIST_QUESTAO ")
 
-			Using oCmd As New SqlClient.SqlCommand(sSQL.ToString, sConn)
+			Using oCmd As New SqlClient.SqlCommand(sSQL.ToString, oConn)
 				oCmd.Parameters.AddWithValue("@COD_CHECKLIST_QUESTAO", CodChecklistQuestao)
 				If Trans IsNot Nothing Then
 					oCmd.Transaction = Trans
@@ -53,7 +53,7 @@ Public Class DBChecklistQuestao
 		End Try
 
 		If Trans Is Nothing Then
-			DBControl.ReleaseDBConnection(sConn)
+			DBControl.ReleaseDBConnection(oConn)
 		End If
 		If exc IsNot Nothing Then
 			Throw exc
@@ -69,7 +69,7 @@ Public Class DBChecklistQuestao
 	Public Shared Function CarregaAK1(ByRef obj As BOChecklistQuestao, _
 Nome As String, _
  Optional ByVal Trans As Object = Nothing) As Object
-		Dim sConn As SqlClient.SqlConnection = Nothing
+		Dim oConn As SqlClient.SqlConnection = Nothing
 		Dim sSQL As StringBuilder
 		Dim exc As ApplicationException = Nothing
 		Dim dr As SqlClient.SqlDataReader = Nothing
@@ -78,12 +78,12 @@ Nome As String, _
 
 		If Trans Is Nothing Then
 			Try
-				sConn = DBControl.GetDBConnection(eDatabases.CHK)
+				oConn = DBControl.GetDBConnection(eDatabases.CHK)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
 			End Try
 		Else
-			sConn = Trans.Connection
+			oConn = Trans.Connection
 		End If
 		Try
 			Using oCmd As New SqlClient.SqlCommand()
@@ -93,7 +93,7 @@ Nome As String, _
 				oCmd.Parameters.AddWithValue("@NOME", Nome)
 
 				oCmd.CommandText = sSQL.ToString
-				oCmd.Connection = sConn
+				oCmd.Connection = oConn
 				If Trans IsNot Nothing Then
 					oCmd.Transaction = Trans
 				End If
@@ -113,7 +113,7 @@ Nome As String, _
 		End Try
 
 		If Trans Is Nothing Then
-			DBControl.ReleaseDBConnection(sConn)
+			DBControl.ReleaseDBConnection(oConn)
 		End If
 		If exc IsNot Nothing Then
 			Throw exc
@@ -124,7 +124,7 @@ Nome As String, _
 
 
 	Public Shared Sub CarregaListaAK1Excecao(ByVal oList As Object, ByVal Filtro As FiltroChecklistQuestao, ByVal oExceptionList As Object, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing)
-		Dim sConn As SqlClient.SqlConnection = Nothing
+		Dim oConn As SqlClient.SqlConnection = Nothing
 		Dim sSQL As StringBuilder
 		Dim exc As ApplicationException = Nothing
 		Dim dr As SqlClient.SqlDataReader = Nothing
@@ -132,12 +132,12 @@ Nome As String, _
 
 		If Trans Is Nothing Then
 			Try
-				sConn = DBControl.GetDBConnection(eDatabases.CHK)
+				oConn = DBControl.GetDBConnection(eDatabases.CHK)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
 			End Try
 		Else
-			sConn = Trans.Connection
+			oConn = Trans.Connection
 		End If
 		Try
 			Using oCmd As New SqlClient.SqlCommand()
@@ -179,7 +179,7 @@ Nome As String, _
 				sSQL.Append("ORDER BY NOME ")
 
 				oCmd.CommandText = sSQL.ToString
-				oCmd.Connection = sConn
+				oCmd.Connection = oConn
 				If Trans IsNot Nothing Then
 					oCmd.Transaction = Trans
 				End If
@@ -204,7 +204,7 @@ Nome As String, _
 		End Try
 
 		If Trans Is Nothing Then
-			DBControl.ReleaseDBConnection(sConn)
+			DBControl.ReleaseDBConnection(oConn)
 		End If
 		If exc IsNot Nothing Then
 			Throw exc
@@ -216,7 +216,7 @@ Nome As String, _
 	''' Returns an empty array, never Nothing, when no row matches.
 	''' </summary>
 	Public Shared Function CarregaArray(ByVal Filtro As FiltroChecklistQuestao, Optional ByVal nMaxReg As Integer = 0, Optional ByVal Trans As Object = Nothing) As BOChecklistQuestao()
-		Dim sConn As SqlClient.SqlConnection = Nothing
+		Dim oConn As SqlClient.SqlConnection = Nothing
 		Dim sSQL As StringBuilder
 		Dim exc As ApplicationException = Nothing
 		Dim dr As SqlClient.SqlDataReader = Nothing
@@ -226,12 +226,12 @@ Nome As String, _
 
 		If Trans Is Nothing Then
 			Try
-				sConn = DBControl.GetDBConnection(eDatabases.CHK)
+				oConn = DBControl.GetDBConnection(eDatabases.CHK)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
 			End Try
 		Else
-			sConn = Trans.Connection
+			oConn = Trans.Connection
 		End If
 		Try
 			Using oCmd As New SqlClient.SqlCommand()
@@ -247,7 +247,7 @@ Nome As String, _
 				MontaFiltros(Filtro, sSQL, oCmd, bWhere)
 
 				oCmd.CommandText = sSQL.ToString
-				oCmd.Connection = sConn
+				oCmd.Connection = oConn
 				If Trans IsNot Nothing Then
 					oCmd.Transaction = Trans
 				End If
@@ -267,7 +267,7 @@ Nome As String, _
 		End Try
 
 		If Trans Is Nothing Then
-			DBControl.ReleaseDBConnection(sConn)
+			DBControl.ReleaseDBConnection(oConn)
 		End If
 		If exc IsNot Nothing Then
 			Throw exc
@@ -433,7 +433,7 @@ Nome As String, _
 	''' write, so a later Salva of the same object compares against the value just saved.
 	''' </summary>
 	Public Shared Sub Salva(ByRef obj As BOChecklistQuestao, Optional ByVal Trans As Object = Nothing)
-		Dim sConn As SqlClient.SqlConnection = Nothing
+		Dim oConn As SqlClient.SqlConnection = Nothing
 		Dim sSQL As StringBuilder
 		Dim exc As ApplicationException = Nothing
 		Dim bTransExterno As Boolean
@@ -442,23 +442,23 @@ Nome As String, _
 		If Trans Is Nothing Then
 			bTransExterno = False
 			Try
-				sConn = DBControl.GetDBConnection(eDatabases.CHK)
+				oConn = DBControl.GetDBConnection(eDatabases.CHK)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
 			End Try
 		Else
 			bTransExterno = True
-			sConn = Trans.Connection
+			oConn = Trans.Connection
 		End If
 		Try
 			' Without a caller transaction, the statement and the identity read run in a
 			' transaction that this method commits or rolls back.
 			If bTransExterno = False Then
-				Trans = sConn.BeginTransaction
+				Trans = oConn.BeginTransaction
 			End If
 
 			Using oCmd As New SqlClient.SqlCommand()
-				oCmd.Connection = sConn
+				oCmd.Connection = oConn
 				oCmd.Transaction = Trans
 
 				sSQL = New StringBuilder
@@ -575,7 +575,7 @@ Nome As String, _
 			' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
 			If bInsert AndAlso exc IsNot Nothing Then obj._CodChecklistQuestao = Nothing : obj._Tstamp = Nothing
 			If bTransExterno = False Then
-				DBControl.ReleaseDBConnection(sConn)
+				DBControl.ReleaseDBConnection(oConn)
 			End If
 		End Try
 		If exc IsNot Nothing Then
@@ -585,7 +585,7 @@ Nome As String, _
 
 
 	Public Shared Sub Remove(ByRef obj As BOChecklistQuestao, Optional ByVal Trans As Object = Nothing)
-		Dim sConn As SqlClient.SqlConnection = Nothing
+		Dim oConn As SqlClient.SqlConnection = Nothing
 		Dim sSQL As StringBuilder
 		Dim exc As ApplicationException = Nothing
 		Dim bTransExterno As Boolean
@@ -593,21 +593,21 @@ Nome As String, _
 		If Trans Is Nothing Then
 			bTransExterno = False
 			Try
-				sConn = DBControl.GetDBConnection(eDatabases.CHK)
+				oConn = DBControl.GetDBConnection(eDatabases.CHK)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_QUESTOESSingular")), ex)
 			End Try
 		Else
 			bTransExterno = True
-			sConn = Trans.Connection
+			oConn = Trans.Connection
 		End If
 		Try
 			If bTransExterno = False Then
-				Trans = sConn.BeginTransaction
+				Trans = oConn.BeginTransaction
 			End If
 
 			Using oCmd As New SqlClient.SqlCommand()
-				oCmd.Connection = sConn
+				oCmd.Connection = oConn
 				oCmd.Transaction = Trans
 
 				With oCmd
@@ -654,7 +654,7 @@ Nome As String, _
 		End Try
 
 		If bTransExterno = False Then
-			DBControl.ReleaseDBConnection(sConn)
+			DBControl.ReleaseDBConnection(oConn)
 		End If
 
 		If exc IsNot Nothing Then

@@ -14,7 +14,7 @@ Public Class DBChecklistResposta
 	Public Shared Function Carrega(ByRef obj As BOChecklistResposta, _
 		ByVal CodChecklistResposta As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
 
-		Dim bConn As SqlClient.SqlConnection = Nothing
+		Dim oConn As SqlClient.SqlConnection = Nothing
 		Dim sb As System.Text.StringBuilder
 		Dim ex As ApplicationException = Nothing
 		Dim dr As SqlClient.SqlDataReader = Nothing
@@ -24,21 +24,21 @@ Public Class DBChecklistResposta
 		If Trans Is Nothing Then
 			' INICIA CONEXÃO COM BASE DE DADOS
 			Try
-				bConn = DBControl.GetDBConnection(eDatabases.CHK)
+				oConn = DBControl.GetDBConnection(eDatabases.CHK)
 			Catch exSQL As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_RESPOSTASSingular")), exSQL)
 			End Try
 			' SE FOI INICIADA TRANSAÇÃO...
 		Else
 			' RECUPERA A CONEXÃO DA TRANSAÇÃO
-			bConn = Trans.Connection
+			oConn = Trans.Connection
 		End If
 
 		Try
 			sb = New System.Text.StringBuilder
 			sb.Append(SqlSelect())
 			sb.Append("WHERE  COD_CHECKLIST_RESPOSTA = @COD_CHECKLIST_RESPOSTA ")
-			Using oCmd As New SqlClient.SqlCommand(sb.ToString, bConn)
+			Using oCmd As New SqlClient.SqlCommand(sb.ToString, oConn)
 				oCmd.Parameters.AddWithValue("@COD_CHECKLIST_RESPOSTA", CodChecklistResposta)
 				If Trans IsNot Nothing Then
 					oCmd.Transaction = CType(Trans, SqlClient.SqlTransaction)
@@ -60,7 +60,7 @@ Public Class DBChecklistResposta
 
 		' CASO NÃO TENHA SIDO FORNECIDA UMA TRANSAÇÃO, LIBERA A CONEXÃO...
 		If Trans Is Nothing Then
-			DBControl.ReleaseDBConnection(bConn)
+			DBControl.ReleaseDBConnection(oConn)
 		End If
 
 		' The error is thrown only after the connection has been released, so a failed query does
@@ -82,7 +82,7 @@ Public Class DBChecklistResposta
     ByVal CodChecklistQuestao As Integer, _
    Optional ByVal Trans As Object = Nothing)
 
-        Dim bConn As SqlClient.SqlConnection = Nothing
+        Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sb As System.Text.StringBuilder
         Dim ex As ApplicationException = Nothing
         Dim dr As SqlClient.SqlDataReader = Nothing
@@ -92,14 +92,14 @@ Public Class DBChecklistResposta
         If Trans Is Nothing Then
             ' INICIA CONEXÃO COM BASE DE DADOS
             Try
-                bConn = DBControl.GetDBConnection(eDatabases.CHK)
+                oConn = DBControl.GetDBConnection(eDatabases.CHK)
             Catch exSQL As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_RESPOSTASSingular")), exSQL)
             End Try
             ' SE FOI INICIADA TRANSAÇÃO...
         Else
             ' RECUPERA A CONEXÃO DA TRANSAÇÃO
-            bConn = Trans.Connection
+            oConn = Trans.Connection
         End If
 
         Try
@@ -111,7 +111,7 @@ Public Class DBChecklistResposta
                 sb.Append("AND  COD_CHECKLIST_AVALIACAO_GRUPO = @CodChecklistAvaliacaoGrupo ")
                 oCmd.Parameters.AddWithValue("@CodChecklistAvaliacaoGrupo", CodChecklistAvaliacaoGrupo)
                 oCmd.CommandText = sb.ToString
-                oCmd.Connection = bConn
+                oCmd.Connection = oConn
                 If Trans IsNot Nothing Then
                     oCmd.Transaction = CType(Trans, SqlClient.SqlTransaction)
                 End If
@@ -132,7 +132,7 @@ Public Class DBChecklistResposta
 
         ' CASO NÃO TENHA SIDO FORNECIDA UMA TRANSAÇÃO, LIBERA A CONEXÃO...
         If Trans Is Nothing Then
-            DBControl.ReleaseDBConnection(bConn)
+            DBControl.ReleaseDBConnection(oConn)
         End If
 
         If ex IsNot Nothing Then
@@ -152,7 +152,7 @@ Public Class DBChecklistResposta
    Optional ByVal nMaxReg As Integer = 0, _
    Optional ByVal Trans As Object = Nothing)
 
-        Dim bConn As SqlClient.SqlConnection = Nothing
+        Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sb As System.Text.StringBuilder
         Dim ex As ApplicationException = Nothing
         Dim dr As SqlClient.SqlDataReader = Nothing
@@ -162,14 +162,14 @@ Public Class DBChecklistResposta
         If Trans Is Nothing Then
             ' INICIA CONEXÃO COM BASE DE DADOS
             Try
-                bConn = DBControl.GetDBConnection(eDatabases.CHK)
+                oConn = DBControl.GetDBConnection(eDatabases.CHK)
             Catch exSQL As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_RESPOSTASSingular")), exSQL)
             End Try
             ' SE FOI INICIADA TRANSAÇÃO...
         Else
             ' RECUPERA A CONEXÃO DA TRANSAÇÃO
-            bConn = Trans.Connection
+            oConn = Trans.Connection
         End If
 
         Try
@@ -212,7 +212,7 @@ Public Class DBChecklistResposta
                 End If
                 sb.Append("ORDER BY COD_CHECKLIST_QUESTAO, COD_CHECKLIST_AVALIACAO_GRUPO ")
                 oCmd.CommandText = sb.ToString
-                oCmd.Connection = bConn
+                oCmd.Connection = oConn
 
                 If Trans IsNot Nothing Then
                     oCmd.Transaction = CType(Trans, SqlClient.SqlTransaction)
@@ -241,7 +241,7 @@ Public Class DBChecklistResposta
 
         ' CASO NÃO TENHA SIDO FORNECIDA UMA TRANSAÇÃO, LIBERA A CONEXÃO...
         If Trans Is Nothing Then
-            DBControl.ReleaseDBConnection(bConn)
+            DBControl.ReleaseDBConnection(oConn)
         End If
 
         If ex IsNot Nothing Then
@@ -256,7 +256,7 @@ Public Class DBChecklistResposta
                                Optional ByVal nMaxReg As Integer = 0, _
                                Optional ByVal Trans As Object = Nothing) As BOChecklistResposta()
 
-        Dim bConn As SqlClient.SqlConnection = Nothing
+        Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sb As System.Text.StringBuilder
         Dim ex As ApplicationException = Nothing
         Dim dr As SqlClient.SqlDataReader = Nothing
@@ -268,14 +268,14 @@ Public Class DBChecklistResposta
         If Trans Is Nothing Then
             ' INICIA CONEXÃO COM BASE DE DADOS
             Try
-                bConn = DBControl.GetDBConnection(eDatabases.CHK)
+                oConn = DBControl.GetDBConnection(eDatabases.CHK)
             Catch exSQL As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_RESPOSTASSingular")), exSQL)
             End Try
             ' SE FOI INICIADA TRANSAÇÃO...
         Else
             ' RECUPERA A CONEXÃO DA TRANSAÇÃO
-            bConn = Trans.Connection
+            oConn = Trans.Connection
         End If
 
         Try
@@ -293,7 +293,7 @@ Public Class DBChecklistResposta
                 MontaFiltros(Filtro, sb, oCmd, bWhere)
 
                 oCmd.CommandText = sb.ToString
-                oCmd.Connection = bConn
+                oCmd.Connection = oConn
 
                 If Trans IsNot Nothing Then
                     oCmd.Transaction = CType(Trans, SqlClient.SqlTransaction)
@@ -319,7 +319,7 @@ Public Class DBChecklistResposta
         End Try
         ' CASO NÃO TENHA SIDO FORNECIDA UMA TRANSAÇÃO, LIBERA A CONEXÃO...
         If Trans Is Nothing Then
-            DBControl.ReleaseDBConnection(bConn)
+            DBControl.ReleaseDBConnection(oConn)
         End If
         If ex IsNot Nothing Then
             Throw ex
@@ -512,7 +512,7 @@ Public Class DBChecklistResposta
     Public Shared Sub Salva(ByRef obj As BOChecklistResposta, _
     Optional ByVal Trans As Object = Nothing)
 
-        Dim bConn As SqlClient.SqlConnection = Nothing
+        Dim oConn As SqlClient.SqlConnection = Nothing
         Dim bInsert As Boolean
         Dim sb As System.Text.StringBuilder
         Dim ex As ApplicationException = Nothing
@@ -525,7 +525,7 @@ Public Class DBChecklistResposta
 
             ' INICIA CONEXÃO COM BASE DE DADOS
             Try
-                bConn = DBControl.GetDBConnection(eDatabases.CHK)
+                oConn = DBControl.GetDBConnection(eDatabases.CHK)
             Catch exSQL As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_RESPOSTASSingular")), exSQL)
             End Try
@@ -536,7 +536,7 @@ Public Class DBChecklistResposta
             bTransExterna = True
 
             ' RECUPERA A CONEXÃO DA TRANSAÇÃO
-            bConn = Trans.Connection
+            oConn = Trans.Connection
 
         End If
 
@@ -544,11 +544,11 @@ Public Class DBChecklistResposta
             If bTransExterna = False Then
                 ' The local transaction starts inside the Try, so any failure after this point
                 ' reaches a catch that rolls it back.
-                Trans = bConn.BeginTransaction()
+                Trans = oConn.BeginTransaction()
             End If
 
             Using oCmd As New SqlClient.SqlCommand
-                oCmd.Connection = bConn
+                oCmd.Connection = oConn
                 oCmd.Transaction = CType(Trans, SqlClient.SqlTransaction)
                 sb = New System.Text.StringBuilder
                 With oCmd
@@ -674,7 +674,7 @@ Public Class DBChecklistResposta
             ' The connection is released only when this method opened it. A caller's connection
             ' stays open for its transaction.
             If Not bTransExterna Then
-                DBControl.ReleaseDBConnection(bConn)
+                DBControl.ReleaseDBConnection(oConn)
             End If
         End Try
 
@@ -691,7 +691,7 @@ Public Class DBChecklistResposta
     Public Shared Sub Remove(ByRef obj As BOChecklistResposta, _
    Optional ByVal Trans As Object = Nothing)
 
-        Dim bConn As SqlClient.SqlConnection = Nothing
+        Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sb As System.Text.StringBuilder
         Dim ex As ApplicationException = Nothing
         Dim bTransExterna As Boolean
@@ -703,7 +703,7 @@ Public Class DBChecklistResposta
 
             ' INICIA CONEXÃO COM BASE DE DADOS
             Try
-				bConn = DBControl.GetDBConnection(eDatabases.CHK)
+				oConn = DBControl.GetDBConnection(eDatabases.CHK)
 			Catch exSQL As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_RESPOSTASSingular")), exSQL)
 			End Try
@@ -714,17 +714,17 @@ Public Class DBChecklistResposta
             bTransExterna = True
 
             ' RECUPERA A CONEXÃO DA TRANSAÇÃO
-            bConn = Trans.Connection
+            oConn = Trans.Connection
 
         End If
 
         Try
             If bTransExterna = False Then
-                Trans = bConn.BeginTransaction()
+                Trans = oConn.BeginTransaction()
             End If
 
             Using oCmd As New SqlClient.SqlCommand
-                oCmd.Connection = bConn
+                oCmd.Connection = oConn
                 oCmd.Transaction = CType(Trans, SqlClient.SqlTransaction)
                 With oCmd
                     sb = New System.Text.StringBuilder
@@ -773,7 +773,7 @@ Public Class DBChecklistResposta
 		' The connection is released after the rollback, so it is never returned while a local
 		' transaction is still open.
 		If Not bTransExterna Then
-			DBControl.ReleaseDBConnection(bConn)
+			DBControl.ReleaseDBConnection(oConn)
 		End If
 
 		If ex IsNot Nothing Then
@@ -874,7 +874,7 @@ Public Class DBChecklistResposta
             ByVal codVeiculo As Integer?,
             Optional ByVal Trans As Object = Nothing) As Boolean
 
-        Dim bConn As SqlClient.SqlConnection = Nothing
+        Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sb As System.Text.StringBuilder
         Dim ex As ApplicationException = Nothing
         Dim dr As SqlClient.SqlDataReader = Nothing
@@ -884,14 +884,14 @@ Public Class DBChecklistResposta
         If Trans Is Nothing Then
             ' INICIA CONEXÃO COM BASE DE DADOS
             Try
-                bConn = DBControl.GetDBConnection(eDatabases.CHK)
+                oConn = DBControl.GetDBConnection(eDatabases.CHK)
             Catch exSQL As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_RESPOSTASSingular")), exSQL)
             End Try
             ' SE FOI INICIADA TRANSAÇÃO...
         Else
             ' RECUPERA A CONEXÃO DA TRANSAÇÃO
-            bConn = Trans.Connection
+            oConn = Trans.Connection
         End If
 
         Try
@@ -913,7 +913,7 @@ Public Class DBChecklistResposta
                 sb.AppendLine("AND   A.COD_VEICULO = @CodVeiculo")
             End If
             sb.AppendLine("ORDER BY A.DATAHORA DESC")
-            Using oCmd As New SqlClient.SqlCommand(sb.ToString, bConn)
+            Using oCmd As New SqlClient.SqlCommand(sb.ToString, oConn)
                 oCmd.Parameters.AddWithValue("@CodChecklistQuestao", codChecklistQuestao)
                 If tipoObjeto = eChecklistTipoObjeto.Equipe Then
                     oCmd.Parameters.AddWithValue("@CodEquipe", codEquipe)
@@ -940,7 +940,7 @@ Public Class DBChecklistResposta
 
         ' CASO NÃO TENHA SIDO FORNECIDA UMA TRANSAÇÃO, LIBERA A CONEXÃO...
         If Trans Is Nothing Then
-            DBControl.ReleaseDBConnection(bConn)
+            DBControl.ReleaseDBConnection(oConn)
         End If
 
         If ex IsNot Nothing Then

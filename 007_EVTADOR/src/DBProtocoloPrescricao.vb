@@ -138,7 +138,7 @@ Public Class DBProtocoloPrescricao
 		Dim exRetorno As ApplicationException = Nothing
 		Dim oDR As SqlDataReader = Nothing
 		Dim bWhere As Boolean = False
-		Dim bRetorno As New ArrayList  'Lista que será retornada.
+		Dim alRetorno As New ArrayList  'Lista que será retornada.
 
 		If (Opcoes Is Nothing) Then
 			Opcoes = BOOpcoes.InicializaMAT
@@ -166,7 +166,7 @@ Public Class DBProtocoloPrescricao
 				While oDR.Read
 					obj = New BOProtocoloPrescricao
 					Call CarregaDR(oDR, obj)
-					bRetorno.Add(obj)
+					alRetorno.Add(obj)
 				End While
 				oDR.Close()
 				oDR = Nothing
@@ -185,7 +185,7 @@ Public Class DBProtocoloPrescricao
 
 		' ToArray with the element type gives a typed array that converts to
 		' BOProtocoloPrescricao().
-		Return bRetorno.ToArray(GetType(BOProtocoloPrescricao))
+		Return alRetorno.ToArray(GetType(BOProtocoloPrescricao))
 	End Function
 
 	Public Shared Function CarregaDT(ByVal Filtro As FiltroProtocoloPrescricao, _

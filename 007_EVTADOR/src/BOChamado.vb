@@ -246,26 +246,26 @@ Public Class BOChamado
     ''' </summary>
     Public ReadOnly Property Bairro() As EVTADOR.BOBairro
         Get
-            Dim bTudoOk As Boolean = False
+            Dim bCarrega As Boolean = False
 
             If _refCodBairro Is Nothing Then
                 _refCodBairro = New EVTADOR.BOBairro
                 _refCodBairro.CurrentDB = _DefaultDB
-                bTudoOk = True
+                bCarrega = True
             End If
-            If Not bTudoOk And Not _CodBairro.HasValue Then
-                bTudoOk = True
+            If Not bCarrega And Not _CodBairro.HasValue Then
+                bCarrega = True
             End If
-            If Not bTudoOk And Not _refCodBairro.CodBairro.HasValue Then
-                bTudoOk = True
+            If Not bCarrega And Not _refCodBairro.CodBairro.HasValue Then
+                bCarrega = True
             End If
-            If Not bTudoOk Then
+            If Not bCarrega Then
                 If _refCodBairro.CodBairro.Value <> _CodBairro.Value Then
-                    bTudoOk = True
+                    bCarrega = True
                 End If
             End If
 
-            If bTudoOk Then
+            If bCarrega Then
                 If Not _CodBairro.HasValue Then
                     _refCodBairro = New EVTADOR.BOBairro
                     _refCodBairro.CurrentDB = _DefaultDB
@@ -314,26 +314,26 @@ Public Class BOChamado
     ''' </summary>
     Public ReadOnly Property Destino() As EVTADOR.BOLocal
         Get
-            Dim bTudoOk As Boolean = False
+            Dim bCarrega As Boolean = False
 
             If _refCodDestino Is Nothing Then
                 _refCodDestino = New EVTADOR.BOLocal
                 _refCodDestino.CurrentDB = _DefaultDB
-                bTudoOk = True
+                bCarrega = True
             End If
-            If Not bTudoOk And Not _CodDestino.HasValue Then
-                bTudoOk = True
+            If Not bCarrega And Not _CodDestino.HasValue Then
+                bCarrega = True
             End If
-            If Not bTudoOk And Not _refCodDestino.CodLocal.HasValue Then
-                bTudoOk = True
+            If Not bCarrega And Not _refCodDestino.CodLocal.HasValue Then
+                bCarrega = True
             End If
-            If Not bTudoOk Then
+            If Not bCarrega Then
                 If _refCodDestino.CodLocal.Value <> _CodDestino.Value Then
-                    bTudoOk = True
+                    bCarrega = True
                 End If
             End If
 
-            If bTudoOk Then
+            If bCarrega Then
                 If Not _CodDestino.HasValue Then
                     _refCodDestino = New EVTADOR.BOLocal
                     _refCodDestino.CurrentDB = _DefaultDB
@@ -359,26 +359,26 @@ Public Class BOChamado
     ''' </summary>
     Public ReadOnly Property Origem() As EVTADOR.BOLocal
         Get
-            Dim bTudoOk As Boolean = False
+            Dim bCarrega As Boolean = False
 
             If _refCodOrigem Is Nothing Then
                 _refCodOrigem = New EVTADOR.BOLocal
                 _refCodOrigem.CurrentDB = _DefaultDB
-                bTudoOk = True
+                bCarrega = True
             End If
-            If Not bTudoOk And Not _CodOrigem.HasValue Then
-                bTudoOk = True
+            If Not bCarrega And Not _CodOrigem.HasValue Then
+                bCarrega = True
             End If
-            If Not bTudoOk And Not _refCodOrigem.CodLocal.HasValue Then
-                bTudoOk = True
+            If Not bCarrega And Not _refCodOrigem.CodLocal.HasValue Then
+                bCarrega = True
             End If
-            If Not bTudoOk Then
+            If Not bCarrega Then
                 If _refCodOrigem.CodLocal.Value <> _CodOrigem.Value Then
-                    bTudoOk = True
+                    bCarrega = True
                 End If
             End If
 
-            If bTudoOk Then
+            If bCarrega Then
                 If Not _CodOrigem.HasValue Then
                     _refCodOrigem = New EVTADOR.BOLocal
                     _refCodOrigem.CurrentDB = _DefaultDB
@@ -404,26 +404,26 @@ Public Class BOChamado
     ''' </summary>
     Public ReadOnly Property Solicitante() As EVTADOR.BOSolicitante
         Get
-            Dim bTudoOk As Boolean = False
+            Dim bCarrega As Boolean = False
 
             If _refCodSolicitante Is Nothing Then
                 _refCodSolicitante = New EVTADOR.BOSolicitante
                 _refCodSolicitante.CurrentDB = _DefaultDB
-                bTudoOk = True
+                bCarrega = True
             End If
-            If Not bTudoOk And Not _CodSolicitante.HasValue Then
-                bTudoOk = True
+            If Not bCarrega And Not _CodSolicitante.HasValue Then
+                bCarrega = True
             End If
-            If Not bTudoOk And Not _refCodSolicitante.CodSolicitante.HasValue Then
-                bTudoOk = True
+            If Not bCarrega And Not _refCodSolicitante.CodSolicitante.HasValue Then
+                bCarrega = True
             End If
-            If Not bTudoOk Then
+            If Not bCarrega Then
                 If _refCodSolicitante.CodSolicitante.Value <> _CodSolicitante.Value Then
-                    bTudoOk = True
+                    bCarrega = True
                 End If
             End If
 
-            If bTudoOk Then
+            If bCarrega Then
                 If Not _CodSolicitante.HasValue Then
                     _refCodSolicitante = New EVTADOR.BOSolicitante
                     _refCodSolicitante.CurrentDB = _DefaultDB
@@ -449,26 +449,26 @@ Public Class BOChamado
     ''' </summary>
     Public ReadOnly Property TipoOutroEvento() As EVTADOR.BOTipoOutroEvento
         Get
-            Dim bTudoOk As Boolean = False
+            Dim bCarrega As Boolean = False
 
             If _refCodTpoe Is Nothing Then
                 _refCodTpoe = New EVTADOR.BOTipoOutroEvento
                 _refCodTpoe.CurrentDB = _DefaultDB
-                bTudoOk = True
+                bCarrega = True
             End If
-            If Not bTudoOk And Not _CodTpoe.HasValue Then
-                bTudoOk = True
+            If Not bCarrega And Not _CodTpoe.HasValue Then
+                bCarrega = True
             End If
-            If Not bTudoOk And Not _refCodTpoe.CodTpoe.HasValue Then
-                bTudoOk = True
+            If Not bCarrega And Not _refCodTpoe.CodTpoe.HasValue Then
+                bCarrega = True
             End If
-            If Not bTudoOk Then
+            If Not bCarrega Then
                 If _refCodTpoe.CodTpoe.Value <> _CodTpoe.Value Then
-                    bTudoOk = True
+                    bCarrega = True
                 End If
             End If
 
-            If bTudoOk Then
+            If bCarrega Then
                 If Not _CodTpoe.HasValue Then
                     _refCodTpoe = New EVTADOR.BOTipoOutroEvento
                     _refCodTpoe.CurrentDB = _DefaultDB
@@ -494,26 +494,26 @@ Public Class BOChamado
     ''' </summary>
     Public ReadOnly Property Usuario() As EVTADOR.BOUsuario
         Get
-            Dim bTudoOk As Boolean = False
+            Dim bCarrega As Boolean = False
 
             If _refCodUsuario Is Nothing Then
                 _refCodUsuario = New EVTADOR.BOUsuario
                 _refCodUsuario.CurrentDB = _DefaultDB
-                bTudoOk = True
+                bCarrega = True
             End If
-            If Not bTudoOk And Not _CodUsuario.HasValue Then
-                bTudoOk = True
+            If Not bCarrega And Not _CodUsuario.HasValue Then
+                bCarrega = True
             End If
-            If Not bTudoOk And Not _refCodUsuario.CodUsuario.HasValue Then
-                bTudoOk = True
+            If Not bCarrega And Not _refCodUsuario.CodUsuario.HasValue Then
+                bCarrega = True
             End If
-            If Not bTudoOk Then
+            If Not bCarrega Then
                 If _refCodUsuario.CodUsuario.Value <> _CodUsuario.Value Then
-                    bTudoOk = True
+                    bCarrega = True
                 End If
             End If
 
-            If bTudoOk Then
+            If bCarrega Then
                 If Not _CodUsuario.HasValue Then
                     _refCodUsuario = New EVTADOR.BOUsuario
                     _refCodUsuario.CurrentDB = _DefaultDB
@@ -744,26 +744,26 @@ Public Class BOChamado
     ''' </summary>
     Public ReadOnly Property Servico() As EVTADOR.BOServicoApoio
         Get
-            Dim bTudoOk As Boolean = False
+            Dim bCarrega As Boolean = False
 
             If _refCodServico Is Nothing Then
                 _refCodServico = New EVTADOR.BOServicoApoio
                 _refCodServico.CurrentDB = _DefaultDB
-                bTudoOk = True
+                bCarrega = True
             End If
-            If Not bTudoOk And Not _CodServico.HasValue Then
-                bTudoOk = True
+            If Not bCarrega And Not _CodServico.HasValue Then
+                bCarrega = True
             End If
-            If Not bTudoOk And Not _refCodServico.CodServico.HasValue Then
-                bTudoOk = True
+            If Not bCarrega And Not _refCodServico.CodServico.HasValue Then
+                bCarrega = True
             End If
-            If Not bTudoOk Then
+            If Not bCarrega Then
                 If _refCodServico.CodServico.Value <> _CodServico.Value Then
-                    bTudoOk = True
+                    bCarrega = True
                 End If
             End If
 
-            If bTudoOk Then
+            If bCarrega Then
                 If Not _CodServico.HasValue Then
                     _refCodServico = New EVTADOR.BOServicoApoio
                     _refCodServico.CurrentDB = _DefaultDB

@@ -48,19 +48,19 @@ Public Class BOChamadoTicket
     ''' </summary>
     Public ReadOnly Property Chamado() As BOChamado
         Get
-            Dim bCarregado As Boolean = False
+            Dim bCarrega As Boolean = False
             If _refCodChamado Is Nothing Then
                 Me._refCodChamado = New BOChamado
                 Me._refCodChamado.CurrentDB = Me._DefaultDB
-                bCarregado = True
+                bCarrega = True
             End If
-            If Not bCarregado And Not (Me._CodChamado.HasValue) Then bCarregado = True
-            If Not bCarregado And Not (Me._refCodChamado.CodChamado.HasValue) Then bCarregado = True
-            If Not bCarregado AndAlso Me._refCodChamado.CodChamado.Value <> Me._CodChamado.Value Then
-                bCarregado = True
+            If Not bCarrega And Not (Me._CodChamado.HasValue) Then bCarrega = True
+            If Not bCarrega And Not (Me._refCodChamado.CodChamado.HasValue) Then bCarrega = True
+            If Not bCarrega AndAlso Me._refCodChamado.CodChamado.Value <> Me._CodChamado.Value Then
+                bCarrega = True
             End If
 
-            If bCarregado Then
+            If bCarrega Then
                 If Not _CodChamado.HasValue Then
                     _refCodChamado = New BOChamado
                     Me._refCodChamado.CurrentDB = Me._DefaultDB
@@ -120,19 +120,19 @@ Public Class BOChamadoTicket
     ''' </summary>
     Public ReadOnly Property Usuario() As BOUsuario
         Get
-            Dim bCarregado As Boolean = False
+            Dim bCarrega As Boolean = False
             If _refCodUsuario Is Nothing Then
                 Me._refCodUsuario = New BOUsuario
                 Me._refCodUsuario.CurrentDB = Me._DefaultDB
-                bCarregado = True
+                bCarrega = True
             End If
-            If Not bCarregado And Not (Me._CodUsuario.HasValue) Then bCarregado = True
-            If Not bCarregado And Not (Me._refCodUsuario.CodUsuario.HasValue) Then bCarregado = True
-            If Not bCarregado AndAlso Me._refCodUsuario.CodUsuario.Value <> Me._CodUsuario.Value Then
-                bCarregado = True
+            If Not bCarrega And Not (Me._CodUsuario.HasValue) Then bCarrega = True
+            If Not bCarrega And Not (Me._refCodUsuario.CodUsuario.HasValue) Then bCarrega = True
+            If Not bCarrega AndAlso Me._refCodUsuario.CodUsuario.Value <> Me._CodUsuario.Value Then
+                bCarrega = True
             End If
 
-            If bCarregado Then
+            If bCarrega Then
                 If Not _CodUsuario.HasValue Then
                     _refCodUsuario = New BOUsuario
                     Me._refCodUsuario.CurrentDB = Me._DefaultDB

@@ -52,24 +52,24 @@ Public Class BOContaValor
 	''' </summary>
 	Public ReadOnly Property Central() As BOCentral
 		Get
-			Dim nFlag As Boolean = False
+			Dim bCarrega As Boolean = False
 			If _refCodCentral Is Nothing Then
 				_refCodCentral = New BOCentral
-				nFlag = True
+				bCarrega = True
 			End If
-			If Not nFlag And Not _CodCentral.HasValue Then
-				nFlag = True
+			If Not bCarrega And Not _CodCentral.HasValue Then
+				bCarrega = True
 			End If
-			If Not nFlag And Not _refCodCentral.CodCentral.HasValue Then
-				nFlag = True
+			If Not bCarrega And Not _refCodCentral.CodCentral.HasValue Then
+				bCarrega = True
 			End If
-			If Not nFlag Then
+			If Not bCarrega Then
 				' Both sides are known to have values here, so .Value cannot throw.
 				If _refCodCentral.CodCentral.Value <> _CodCentral.Value Then
-					nFlag = True
+					bCarrega = True
 				End If
 			End If
-			If nFlag Then
+			If bCarrega Then
 				If Not _CodCentral.HasValue Then
 					_refCodCentral = New BOCentral
 				Else
@@ -92,23 +92,23 @@ Public Class BOContaValor
 	End Property
 	Public ReadOnly Property Material() As BOMaterial
 		Get
-			Dim nFlag As Boolean = False
+			Dim bCarrega As Boolean = False
 			If _refCodMaterial Is Nothing Then
 				_refCodMaterial = New BOMaterial
-				nFlag = True
+				bCarrega = True
 			End If
-			If Not nFlag And Not _CodMaterial.HasValue Then
-				nFlag = True
+			If Not bCarrega And Not _CodMaterial.HasValue Then
+				bCarrega = True
 			End If
-			If Not nFlag And Not _refCodMaterial.CodMaterial.HasValue Then
-				nFlag = True
+			If Not bCarrega And Not _refCodMaterial.CodMaterial.HasValue Then
+				bCarrega = True
 			End If
-			If Not nFlag Then
+			If Not bCarrega Then
 				If _refCodMaterial.CodMaterial.Value <> _CodMaterial.Value Then
-					nFlag = True
+					bCarrega = True
 				End If
 			End If
-			If nFlag Then
+			If bCarrega Then
 				If Not _CodMaterial.HasValue Then
 					_refCodMaterial = New BOMaterial
 				Else
@@ -129,23 +129,23 @@ Public Class BOContaValor
 	End Property
 	Public ReadOnly Property Procedimento() As BOProcedimento
 		Get
-			Dim nFlag As Boolean = False
+			Dim bCarrega As Boolean = False
 			If _refCodProcedimento Is Nothing Then
 				_refCodProcedimento = New BOProcedimento
-				nFlag = True
+				bCarrega = True
 			End If
-			If Not nFlag And Not _CodProcedimento.HasValue Then
-				nFlag = True
+			If Not bCarrega And Not _CodProcedimento.HasValue Then
+				bCarrega = True
 			End If
-			If Not nFlag And Not _refCodProcedimento.CodProcedimento.HasValue Then
-				nFlag = True
+			If Not bCarrega And Not _refCodProcedimento.CodProcedimento.HasValue Then
+				bCarrega = True
 			End If
-			If Not nFlag Then
+			If Not bCarrega Then
 				If _refCodProcedimento.CodProcedimento.Value <> _CodProcedimento.Value Then
-					nFlag = True
+					bCarrega = True
 				End If
 			End If
-			If nFlag Then
+			If bCarrega Then
 				If Not _CodProcedimento.HasValue Then
 					_refCodProcedimento = New BOProcedimento
 				Else
@@ -166,23 +166,23 @@ Public Class BOContaValor
 	End Property
 	Public ReadOnly Property TipoCliente() As BOTipoCliente
 		Get
-			Dim nFlag As Boolean = False
+			Dim bCarrega As Boolean = False
 			If _refCodTipoCl Is Nothing Then
 				_refCodTipoCl = New BOTipoCliente
-				nFlag = True
+				bCarrega = True
 			End If
-			If Not nFlag And Not _CodTipoCl.HasValue Then
-				nFlag = True
+			If Not bCarrega And Not _CodTipoCl.HasValue Then
+				bCarrega = True
 			End If
-			If Not nFlag And Not _refCodTipoCl.CodTipoCl.HasValue Then
-				nFlag = True
+			If Not bCarrega And Not _refCodTipoCl.CodTipoCl.HasValue Then
+				bCarrega = True
 			End If
-			If Not nFlag Then
+			If Not bCarrega Then
 				If _refCodTipoCl.CodTipoCl.Value <> _CodTipoCl.Value Then
-					nFlag = True
+					bCarrega = True
 				End If
 			End If
-			If nFlag Then
+			If bCarrega Then
 				If Not _CodTipoCl.HasValue Then
 					_refCodTipoCl = New BOTipoCliente
 				Else
@@ -203,23 +203,23 @@ Public Class BOContaValor
 	End Property
 	Public ReadOnly Property TipoEquipe() As BOTipoEquipe
 		Get
-			Dim nFlag As Boolean = False
+			Dim bCarrega As Boolean = False
 			If _refCodTipoEquipe Is Nothing Then
 				_refCodTipoEquipe = New BOTipoEquipe
-				nFlag = True
+				bCarrega = True
 			End If
-			If Not nFlag And Not _CodTipoEquipe.HasValue Then
-				nFlag = True
+			If Not bCarrega And Not _CodTipoEquipe.HasValue Then
+				bCarrega = True
 			End If
-			If Not nFlag And Not _refCodTipoEquipe.CodTipoEquipe.HasValue Then
-				nFlag = True
+			If Not bCarrega And Not _refCodTipoEquipe.CodTipoEquipe.HasValue Then
+				bCarrega = True
 			End If
-			If Not nFlag Then
+			If Not bCarrega Then
 				If _refCodTipoEquipe.CodTipoEquipe.Value <> _CodTipoEquipe.Value Then
-					nFlag = True
+					bCarrega = True
 				End If
 			End If
-			If nFlag Then
+			If bCarrega Then
 				If Not _CodTipoEquipe.HasValue Then
 					_refCodTipoEquipe = New BOTipoEquipe
 				Else
@@ -240,23 +240,23 @@ Public Class BOContaValor
 	End Property
 	Public ReadOnly Property Usuario() As BOUsuario
 		Get
-			Dim nFlag As Boolean = False
+			Dim bCarrega As Boolean = False
 			If _refCodUsuario Is Nothing Then
 				_refCodUsuario = New BOUsuario
-				nFlag = True
+				bCarrega = True
 			End If
-			If Not nFlag And Not _CodUsuario.HasValue Then
-				nFlag = True
+			If Not bCarrega And Not _CodUsuario.HasValue Then
+				bCarrega = True
 			End If
-			If Not nFlag And Not _refCodUsuario.CodUsuario.HasValue Then
-				nFlag = True
+			If Not bCarrega And Not _refCodUsuario.CodUsuario.HasValue Then
+				bCarrega = True
 			End If
-			If Not nFlag Then
+			If Not bCarrega Then
 				If _refCodUsuario.CodUsuario.Value <> _CodUsuario.Value Then
-					nFlag = True
+					bCarrega = True
 				End If
 			End If
-			If nFlag Then
+			If bCarrega Then
 				If Not _CodUsuario.HasValue Then
 					_refCodUsuario = New BOUsuario
 				Else

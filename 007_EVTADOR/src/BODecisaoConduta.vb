@@ -35,24 +35,24 @@ Public Class BODecisaoConduta
 	''' </summary>
 	Public ReadOnly Property Conduta() As BOConduta
 		Get
-			Dim nFlag As Boolean = False
+			Dim bCarrega As Boolean = False
 			If _refCodConduta Is Nothing Then
 				_refCodConduta = New BOConduta
 				_refCodConduta.CurrentDB = _DefaultDB
-				nFlag = True
+				bCarrega = True
 			End If
-			If Not nFlag And Not _CodConduta.HasValue Then
-				nFlag = True
+			If Not bCarrega And Not _CodConduta.HasValue Then
+				bCarrega = True
 			End If
-			If Not nFlag And Not _refCodConduta.CodConduta.HasValue Then
-				nFlag = True
+			If Not bCarrega And Not _refCodConduta.CodConduta.HasValue Then
+				bCarrega = True
 			End If
-			If Not nFlag Then
+			If Not bCarrega Then
 				If _refCodConduta.CodConduta.Value <> _CodConduta.Value Then
-					nFlag = True
+					bCarrega = True
 				End If
 			End If
-			If nFlag Then
+			If bCarrega Then
 				If Not _CodConduta.HasValue Then
 					_refCodConduta = New BOConduta
 					_refCodConduta.CurrentDB = _DefaultDB
@@ -87,24 +87,24 @@ Public Class BODecisaoConduta
 	End Property
 	Public ReadOnly Property Decisao() As BODecisao
 		Get
-			Dim nFlag As Boolean = False
+			Dim bCarrega As Boolean = False
 			If _refCodDecisao Is Nothing Then
 				_refCodDecisao = New BODecisao
 				_refCodDecisao.CurrentDB = _DefaultDB
-				nFlag = True
+				bCarrega = True
 			End If
-			If Not nFlag And Not _CodDecisao.HasValue Then
-				nFlag = True
+			If Not bCarrega And Not _CodDecisao.HasValue Then
+				bCarrega = True
 			End If
-			If Not nFlag And Not _refCodDecisao.CodDecisao.HasValue Then
-				nFlag = True
+			If Not bCarrega And Not _refCodDecisao.CodDecisao.HasValue Then
+				bCarrega = True
 			End If
-			If Not nFlag Then
+			If Not bCarrega Then
 				If _refCodDecisao.CodDecisao.Value <> _CodDecisao.Value Then
-					nFlag = True
+					bCarrega = True
 				End If
 			End If
-			If nFlag Then
+			If bCarrega Then
 				If Not _CodDecisao.HasValue Then
 					_refCodDecisao = New BODecisao
 					_refCodDecisao.CurrentDB = _DefaultDB

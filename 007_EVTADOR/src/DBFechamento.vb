@@ -450,24 +450,24 @@ Public Class DBFechamento
 		Dim cn As SqlClient.SqlConnection = Nothing
 		Dim sql As StringBuilder
 		Dim exception As ApplicationException = Nothing
-		Dim bPrimExec As Boolean
+		Dim bTransExterna As Boolean
 		Dim bIsInsert As Boolean
 		If Trans Is Nothing Then
-			bPrimExec = False
+			bTransExterna = False
 			Try
 				cn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabFECHAMENTOSSingular")), ex)
 			End Try
 		Else
-			bPrimExec = True
+			bTransExterna = True
 			cn = CType(Trans.Connection, SqlClient.SqlConnection)
 		End If
 		Try
 
 			' When the caller passes Trans, it owns the transaction: nothing here begins, commits
 			' or rolls it back, and the connection is not released.
-			If Not bPrimExec Then
+			If Not bTransExterna Then
 				Trans = cn.BeginTransaction
 			End If
 
@@ -550,7 +550,7 @@ Public Class DBFechamento
 					' error is held and thrown after Finally has released the connection.
 					If .ExecuteNonQuery = 0 Then
 						exception = New ApplicationException(String.Format(TeldeRex.ML.Valor("WDadoAlteradoM"), TeldeRex.ML.Valor("TabFECHAMENTOSSingular")))
-						If Not bPrimExec Then
+						If Not bTransExterna Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -572,7 +572,7 @@ Public Class DBFechamento
 				cmd.Parameters.AddWithValue("@COD_FECHAMENTO", obj._CodFechamento.Value)
 				obj._Tstamp = CInt(cmd.ExecuteScalar())
 			End Using
-			If Not bPrimExec Then
+			If Not bTransExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -585,7 +585,7 @@ Public Class DBFechamento
 			Else
 				exception = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabFECHAMENTOSSingular")), ex)
 			End If
-			If Not bPrimExec AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -593,7 +593,7 @@ Public Class DBFechamento
 			Throw exception
 		Catch ex As Exception
 			exception = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabFECHAMENTOSSingular")), ex)
-			If Not bPrimExec AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -601,7 +601,7 @@ Public Class DBFechamento
 			Throw exception
 		Finally
 			If bIsInsert AndAlso exception IsNot Nothing Then obj._CodFechamento = Nothing : obj._Tstamp = Nothing
-			If Not bPrimExec Then DBControl.ReleaseDBConnection(cn)
+			If Not bTransExterna Then DBControl.ReleaseDBConnection(cn)
 		End Try
 		If exception IsNot Nothing Then Throw exception
 	End Sub
@@ -614,21 +614,21 @@ Public Class DBFechamento
 		Dim cn As SqlClient.SqlConnection = Nothing
 		Dim sql As StringBuilder
 		Dim exception As ApplicationException = Nothing
-		Dim bPrimExec As Boolean
+		Dim bTransExterna As Boolean
 
 		If Trans Is Nothing Then
-			bPrimExec = False
+			bTransExterna = False
 			Try
 				cn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabFECHAMENTOSSingular")), ex)
 			End Try
 		Else
-			bPrimExec = True
+			bTransExterna = True
 			cn = CType(Trans.Connection, SqlClient.SqlConnection)
 		End If
 		Try
-			If Not bPrimExec Then
+			If Not bTransExterna Then
 				Trans = cn.BeginTransaction
 			End If
 
@@ -645,7 +645,7 @@ Public Class DBFechamento
 					.ExecuteNonQuery()
 				End With
 			End Using
-			If Not bPrimExec Then
+			If Not bTransExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -658,20 +658,20 @@ Public Class DBFechamento
 			Else
 				exception = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabFECHAMENTOSSingular")), ex)
 			End If
-			If Not bPrimExec AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			exception = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabFECHAMENTOSSingular")), ex)
-			If Not bPrimExec AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		End Try
-		If Not bPrimExec Then DBControl.ReleaseDBConnection(cn)
+		If Not bTransExterna Then DBControl.ReleaseDBConnection(cn)
 		If exception IsNot Nothing Then Throw exception
 	End Sub
 

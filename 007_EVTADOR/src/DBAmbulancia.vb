@@ -399,9 +399,9 @@ Public Class DBAmbulancia
 		Dim oConnection As SqlClient.SqlConnection = Nothing
 		Dim oSB As Text.StringBuilder
 		Dim AppEx As ApplicationException = Nothing
-		Dim bTransPaternize As Boolean
+		Dim bTransExterna As Boolean
 		If Trans Is Nothing Then
-			bTransPaternize = False
+			bTransExterna = False
 			Try
 				oConnection = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
@@ -409,13 +409,13 @@ Public Class DBAmbulancia
 			End Try
 		Else
 			' Caller owns the transaction: no begin, commit, rollback or release is done here.
-			bTransPaternize = True
+			bTransExterna = True
 			oConnection = Trans.Connection
 		End If
 
 		Try
 			'Se não foi passada uma transação, iniciar uma.
-			If bTransPaternize = False Then Trans = oConnection.BeginTransaction
+			If bTransExterna = False Then Trans = oConnection.BeginTransaction
 
 			Using oCmd As New SqlClient.SqlCommand
 				oCmd.Connection = oConnection
@@ -466,7 +466,7 @@ Public Class DBAmbulancia
 				' throws AppEx.
 				If oCmd.ExecuteNonQuery = 0 Then
 					AppEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabAMBULANCIASSingular")))
-					If bTransPaternize = False Then
+					If bTransExterna = False Then
 						Trans.Rollback()
 						Trans.Dispose()
 						Trans = Nothing
@@ -521,7 +521,7 @@ Public Class DBAmbulancia
 				' opened here is rolled back, so the main table change is undone as well.
 				If oCmd.ExecuteNonQuery = 0 Then
 					AppEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabAMBULANCIASSingular")))
-					If bTransPaternize = False Then
+					If bTransExterna = False Then
 						Trans.Rollback()
 						Trans.Dispose()
 						Trans = Nothing
@@ -540,7 +540,7 @@ Public Class DBAmbulancia
 
 
 			'Se não foi passada uma transação, commitar a transação.
-			If bTransPaternize = False Then
+			If bTransExterna = False Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -554,7 +554,7 @@ Public Class DBAmbulancia
 			Else
 				AppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabAMBULANCIASSingular")), ex2)
 			End If
-			If bTransPaternize = False AndAlso Trans IsNot Nothing Then
+			If bTransExterna = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -562,7 +562,7 @@ Public Class DBAmbulancia
 			Throw AppEx
 		Catch ex As Exception
 			AppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabAMBULANCIASSingular")), ex)
-			If bTransPaternize = False AndAlso Trans IsNot Nothing Then
+			If bTransExterna = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -573,7 +573,7 @@ Public Class DBAmbulancia
 			If bInsert AndAlso AppEx IsNot Nothing Then obj._CodAmb = Nothing : obj._Tstamp = Nothing
 			' Only a connection obtained here is released. The catch blocks rethrow, so the check
 			' after the Try is reached only through Exit Try.
-			If bTransPaternize = False Then DBControl.ReleaseDBConnection(oConnection)
+			If bTransExterna = False Then DBControl.ReleaseDBConnection(oConnection)
 		End Try
 		If AppEx IsNot Nothing Then Throw AppEx
 	End Sub
@@ -589,21 +589,21 @@ Public Class DBAmbulancia
 		Dim oConnection As SqlClient.SqlConnection = Nothing
 		Dim oSB As Text.StringBuilder
 		Dim AppEx As ApplicationException = Nothing
-		Dim bTransPaternize As Boolean
+		Dim bTransExterna As Boolean
 		If Trans Is Nothing Then
-			bTransPaternize = False
+			bTransExterna = False
 			Try
 				oConnection = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabAMBULANCIASSingular")), ex)
 			End Try
 		Else
-			bTransPaternize = True
+			bTransExterna = True
 			oConnection = Trans.Connection
 		End If
 		Try
 			'Se não for passada uma transação, é criada uma. 
-			If bTransPaternize = False Then Trans = oConnection.BeginTransaction
+			If bTransExterna = False Then Trans = oConnection.BeginTransaction
 			Using oCmd As New SqlClient.SqlCommand
 				oCmd.Connection = oConnection
 				oCmd.Transaction = Trans
@@ -641,7 +641,7 @@ Public Class DBAmbulancia
 				End With
 			End Using
 			'Se não foi passada uma transação, comitar
-			If bTransPaternize = False Then
+			If bTransExterna = False Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -655,14 +655,14 @@ Public Class DBAmbulancia
 			Else
 				AppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabAMBULANCIASSingular")), ex2)
 			End If
-			If bTransPaternize = False AndAlso Trans IsNot Nothing Then
+			If bTransExterna = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			AppEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabAMBULANCIASSingular")), ex)
-			If bTransPaternize = False AndAlso Trans IsNot Nothing Then
+			If bTransExterna = False AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -670,7 +670,7 @@ Public Class DBAmbulancia
 		End Try
 		' Catch blocks do not rethrow, so the connection is released before the wrapped error is
 		' thrown.
-		If bTransPaternize = False Then DBControl.ReleaseDBConnection(oConnection)
+		If bTransExterna = False Then DBControl.ReleaseDBConnection(oConnection)
 		If AppEx IsNot Nothing Then Throw AppEx
 	End Sub
 

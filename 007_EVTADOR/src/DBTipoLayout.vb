@@ -959,7 +959,7 @@ Public Class DBTipoLayout
     ''' </summary>
     Public Shared Sub Salva(ByRef obj As BOTipoLayout, Optional ByVal Trans As Object = Nothing)
         Dim bIncluindo As Boolean
-        Dim bPrimitiva As Boolean
+        Dim bTransExterna As Boolean
         Dim oCon As SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim oEx As ApplicationException = Nothing
@@ -969,7 +969,7 @@ Public Class DBTipoLayout
             '
             ' A transação é interna. Este método deve abrí-la e fechá-la antes do retorno.
             '
-            bPrimitiva = False
+            bTransExterna = False
             '
             ' Conecta no BD
             '
@@ -987,14 +987,14 @@ Public Class DBTipoLayout
             ' A Transação é externa. A transação e a conexão são resposabilidades do chamador.
             ' Assume a conexão da transação como a conexão deste commando e não se envolve no fechamento da conexão
             '
-            bPrimitiva = True
+            bTransExterna = True
             oCon = Trans.Connection
         End If
 
         Try
             Dim oFld As SqlCommand
 
-            If Not bPrimitiva Then
+            If Not bTransExterna Then
                 '
                 ' Assumimos responsabilidade de iniciar e finalizar a transação
                 '
@@ -1094,7 +1094,7 @@ Public Class DBTipoLayout
                     '
                     ' Se a transação é interna, cancela, libera e apaga a transação
                     '
-                    If Not bPrimitiva Then
+                    If Not bTransExterna Then
                         ' Only a transaction begun here is rolled back. With an external
                         ' transaction the caller must roll back.
                         Trans.Rollback()
@@ -1129,7 +1129,7 @@ Public Class DBTipoLayout
             End Using
             ' _Cod and _Tstamp are written back to obj. _UltimaAlteracao keeps the value read
             ' before the save.
-            If Not bPrimitiva Then
+            If Not bTransExterna Then
                 '
                 ' Se a transação é interna, termina, libera e apaga a transação
                 '
@@ -1158,7 +1158,7 @@ Public Class DBTipoLayout
             ' SQL errors 2601 (duplicate key in a unique index) and 2627 (unique or primary key
             ' constraint) are reported as an already registered Nome. The internal transaction is
             ' rolled back in either case, and an external one is left to the caller.
-            If Not bPrimitiva AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 '
                 ' Se a transação é interna, cancela, libera e apaga a transação
                 '
@@ -1175,7 +1175,7 @@ Public Class DBTipoLayout
             '
             oEx = New ApplicationException( _
                 "Erro durante a gravação do Layout. ", ex)
-            If Not bPrimitiva AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 '
                 ' Se a transação é interna, cancela, libera e apaga a transação
                 '
@@ -1189,7 +1189,7 @@ Public Class DBTipoLayout
             '
             ' Libera conexão, caso tenha sido aberta nesta rotina
             '
-            If Not bPrimitiva Then
+            If Not bTransExterna Then
                 '
                 ' Libera conexão com o BD
                 '
@@ -1212,13 +1212,13 @@ finalizar:
     ''' reported as a removal error.
     ''' </summary>
     Public Shared Sub Remove(ByRef obj As BOTipoLayout, Optional ByVal Trans As Object = Nothing)
-        Dim bPrimitiva As Boolean
+        Dim bTransExterna As Boolean
         Dim oCon As SqlConnection = Nothing
         Dim sb As StringBuilder
         Dim oEx As ApplicationException = Nothing
 
         If Trans Is Nothing Then
-            bPrimitiva = False
+            bTransExterna = False
             '
             ' Conecta no BD
             '
@@ -1232,12 +1232,12 @@ finalizar:
                 Throw New ApplicationException("Layout: Erro durante a conexão com o banco de dados. ", ex)
             End Try
         Else
-            bPrimitiva = True
+            bTransExterna = True
             oCon = Trans.Connection
         End If
 
         Try
-            If Not bPrimitiva Then
+            If Not bTransExterna Then
                 Trans = oCon.BeginTransaction()
             End If
             Using oCmd As New SqlClient.SqlCommand
@@ -1254,7 +1254,7 @@ finalizar:
                 oCmd.ExecuteNonQuery()
             End Using
 
-            If Not bPrimitiva Then
+            If Not bTransExterna Then
                 '
                 ' Se a transação é interna, termina, libera e apaga a transação
                 '
@@ -1284,7 +1284,7 @@ finalizar:
             ' SQL error 547 is the error for a statement that conflicts with a constraint, which
             ' covers FOREIGN KEY and CHECK constraints. It is reported as the layout still being
             ' referenced.
-            If Not bPrimitiva AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 '
                 ' Se a transação é interna, cancela, libera e apaga a transação
                 '
@@ -1298,7 +1298,7 @@ finalizar:
             '
             oEx = New ApplicationException( _
                 "Erro durante a remoção do Layout. ", ex)
-            If Not bPrimitiva AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 '
                 ' Se a transação é interna, cancela, libera e apaga a transação
                 '
@@ -1310,7 +1310,7 @@ finalizar:
 
         ' Both Catch blocks store the error instead of throwing, so an internal connection is
         ' released here before oEx is rethrown.
-        If Not bPrimitiva Then
+        If Not bTransExterna Then
             '
             ' Libera conexão com o BD
             '

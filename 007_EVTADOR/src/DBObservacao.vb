@@ -324,13 +324,13 @@ Public Class DBObservacao
 	Public Overloads Shared Sub Salva(ByRef obj As BOObservacao, Optional ByVal Trans As Object = Nothing)
 
 		Dim conn As SqlConnection = Nothing
-		Dim iTrans As Boolean
+		Dim bTransExterna As Boolean
 		Dim sql As StringBuilder
 		Dim ExcecaoTratada As ApplicationException = Nothing
 		Dim bInclusao As Boolean
 
 		If Trans Is Nothing Then
-			iTrans = False
+			bTransExterna = False
 			Try
 				conn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch excecao As Exception
@@ -338,7 +338,7 @@ Public Class DBObservacao
 					String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabOBSERVACOESSingular")), excecao)
 			End Try
 		Else
-			iTrans = True
+			bTransExterna = True
 			conn = Trans.Connection
 		End If
 
@@ -346,7 +346,7 @@ Public Class DBObservacao
 			' A local transaction is opened only when the caller passed none. It must exist before
 			' the command runs, because SQL Server rejects commands without it on a connection
 			' that has a pending transaction.
-			If Not iTrans Then Trans = conn.BeginTransaction()
+			If Not bTransExterna Then Trans = conn.BeginTransaction()
 			Using oCmd As New SqlCommand()
 				oCmd.Connection = conn
 				oCmd.Transaction = Trans
@@ -432,7 +432,7 @@ Public Class DBObservacao
 						' Only a transaction begun here is rolled back. A caller's transaction is
 						' left for the caller to decide. Exit Try skips the commit, and the
 						' exception is thrown after the Finally releases the connection.
-						If Not iTrans Then
+						If Not bTransExterna Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -465,7 +465,7 @@ Public Class DBObservacao
 				End If
 			End Using
 
-			If Not iTrans Then
+			If Not bTransExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -481,7 +481,7 @@ Public Class DBObservacao
 				ExcecaoTratada = New ApplicationException( _
 					String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabOBSERVACOESSingular")), excecao)
 			End If
-			If Not iTrans AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -492,14 +492,14 @@ Public Class DBObservacao
 		Catch excecao As Exception
 			ExcecaoTratada = New ApplicationException( _
 				String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabOBSERVACOESSingular")), excecao)
-			If Not iTrans AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 			Throw ExcecaoTratada
 		Finally
-			If Not iTrans Then
+			If Not bTransExterna Then
 				DBControl.ReleaseDBConnection(conn)
 			End If
 		End Try
@@ -528,12 +528,12 @@ Public Class DBObservacao
 	Public Overloads Shared Sub Remove(ByRef obj As BOObservacao, Optional ByVal Trans As Object = Nothing)
 
 		Dim conn As SqlConnection = Nothing
-		Dim iTrans As Boolean
+		Dim bTransExterna As Boolean
 		Dim sql As StringBuilder
 		Dim ExcecaoTratada As ApplicationException = Nothing
 
 		If Trans Is Nothing Then
-			iTrans = False
+			bTransExterna = False
 			Try
 				conn = DBControl.GetDBConnection(obj.CurrentDB)
 			Catch excecao As Exception
@@ -542,12 +542,12 @@ Public Class DBObservacao
 
 			End Try
 		Else
-			iTrans = True
+			bTransExterna = True
 			conn = Trans.Connection
 		End If
 
 		Try
-			If Not iTrans Then Trans = conn.BeginTransaction()
+			If Not bTransExterna Then Trans = conn.BeginTransaction()
 			Using oCmd As New SqlCommand()
 				oCmd.Connection = conn
 				oCmd.Transaction = Trans
@@ -566,7 +566,7 @@ Public Class DBObservacao
 				End With
 			End Using
 
-			If Not iTrans Then
+			If Not bTransExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -581,7 +581,7 @@ Public Class DBObservacao
 				ExcecaoTratada = New ApplicationException( _
 					String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabOBSERVACOESSingular")), excecao)
 			End If
-			If Not iTrans AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -589,14 +589,14 @@ Public Class DBObservacao
 		Catch excecao As Exception
 			ExcecaoTratada = New ApplicationException( _
 				String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabOBSERVACOESSingular")), excecao)
-			If Not iTrans AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		End Try
 
-		If Not iTrans Then
+		If Not bTransExterna Then
 			DBControl.ReleaseDBConnection(conn)
 		End If
 

@@ -1756,23 +1756,23 @@ Public Class DBAndamento
         Dim oCn As SqlConnection = Nothing
         Dim sbSQL As System.Text.StringBuilder
         Dim exReturn As ApplicationException = Nothing
-        Dim bAuxTrans As Boolean
+        Dim bExternalTrans As Boolean
         Dim bIsInsert As Boolean
 
         If Trans Is Nothing Then
-            bAuxTrans = False
+            bExternalTrans = False
             Try
                 oCn = GetDBConnection(obj.CurrentDB)
             Catch ex As System.Exception
                 Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabANDAMENTOSSingular")), ex)
             End Try
         Else
-            bAuxTrans = True
+            bExternalTrans = True
             oCn = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
-            If Not bAuxTrans Then
+            If Not bExternalTrans Then
                 Trans = oCn.BeginTransaction
             End If
 
@@ -2159,7 +2159,7 @@ Public Class DBAndamento
                 ' here, and Finally still releases the connection.
                 If oCmd.ExecuteNonQuery = 0 Then
                     exReturn = New ApplicationException(String.Format(TeldeRex.ML.Valor("WDadoAlteradoM"), TeldeRex.ML.Valor("TabANDAMENTOSSingular")))
-                    If Not bAuxTrans Then
+                    If Not bExternalTrans Then
                         Trans.Rollback()
                         Trans.Dispose()
                         Trans = Nothing
@@ -2186,7 +2186,7 @@ Public Class DBAndamento
                 obj._Tstamp = CInt(oCmd.ExecuteScalar())
             End Using
 
-            If Not bAuxTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2203,7 +2203,7 @@ Public Class DBAndamento
 
             ' Only a transaction started here is rolled back; a caller's transaction is left for
             ' the caller.
-            If Not bAuxTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2212,7 +2212,7 @@ Public Class DBAndamento
         Catch ex As System.Exception
             exReturn = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteGravacaoDo"), TeldeRex.ML.Valor("TabANDAMENTOSSingular")), ex)
 
-            If Not bAuxTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2223,7 +2223,7 @@ Public Class DBAndamento
             If bIsInsert AndAlso exReturn IsNot Nothing Then obj._CodAndamento = Nothing : obj._Tstamp = Nothing
             ' Finally runs for the zero-rows exit and for the rethrowing catches alike, so an
             ' owned connection is always released.
-            If Not bAuxTrans Then
+            If Not bExternalTrans Then
                 ReleaseDBConnection(oCn)
             End If
         End Try
@@ -2244,22 +2244,22 @@ Public Class DBAndamento
         Dim oCn As SqlConnection = Nothing
         Dim sbSQL As System.Text.StringBuilder
         Dim exReturn As ApplicationException = Nothing
-        Dim bAuxTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         If Trans Is Nothing Then
-            bAuxTrans = False
+            bExternalTrans = False
             Try
                 oCn = GetDBConnection(obj.CurrentDB)
             Catch ex As System.Exception
                 Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabANDAMENTOSSingular")), ex)
             End Try
         Else
-            bAuxTrans = True
+            bExternalTrans = True
             oCn = CType(Trans.Connection, SqlConnection)
         End If
 
         Try
-            If Not bAuxTrans Then
+            If Not bExternalTrans Then
                 Trans = oCn.BeginTransaction
             End If
 
@@ -2279,7 +2279,7 @@ Public Class DBAndamento
                 End With
             End Using
 
-            If Not bAuxTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2294,7 +2294,7 @@ Public Class DBAndamento
                 exReturn = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabANDAMENTOSSingular")), ex)
             End If
 
-            If Not bAuxTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2302,7 +2302,7 @@ Public Class DBAndamento
         Catch ex As System.Exception
             exReturn = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteRemocaoDo"), TeldeRex.ML.Valor("TabANDAMENTOSSingular")), ex)
 
-            If Not bAuxTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -2311,7 +2311,7 @@ Public Class DBAndamento
 
         ' Unlike in Salva, these catches do not rethrow, so the release runs before the stored
         ' error is thrown.
-        If Not bAuxTrans Then
+        If Not bExternalTrans Then
             ReleaseDBConnection(oCn)
         End If
 

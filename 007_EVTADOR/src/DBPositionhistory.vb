@@ -399,22 +399,22 @@ Public Class DBPositionhistory
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sSQL As System.Text.StringBuilder
         Dim objException As ApplicationException = Nothing
-        Dim bTransAux As Boolean
+        Dim bTransExterna As Boolean
         Dim bInsert As Boolean
         If Trans Is Nothing Then
-            bTransAux = False
+            bTransExterna = False
             Try
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPositionHistory_IIPOSSingular")), ex)
             End Try
         Else
-            bTransAux = True
+            bTransExterna = True
             oConn = Trans.Connection
         End If
         Try
             ' The local transaction covers the write and, on insert, the identity read.
-            If Not bTransAux Then Trans = oConn.BeginTransaction()
+            If Not bTransExterna Then Trans = oConn.BeginTransaction()
             Using oCmd As New SqlClient.SqlCommand()
                 oCmd.Connection = oConn
                 oCmd.Transaction = Trans
@@ -506,7 +506,7 @@ Public Class DBPositionhistory
                     ' transaction is left for the caller to end.
                     If .ExecuteNonQuery = 0 Then
                         objException = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabPositionHistory_IIPOSSingular")))
-                        If Not bTransAux Then
+                        If Not bTransExterna Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -526,7 +526,7 @@ Public Class DBPositionhistory
                     obj._IiposId = CInt(oCmd.ExecuteScalar)
                 End If
             End Using
-            If Not bTransAux Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -540,7 +540,7 @@ Public Class DBPositionhistory
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPositionHistory_IIPOSSingular")), ex)
             End If
-            If Not bTransAux AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -548,7 +548,7 @@ Public Class DBPositionhistory
             Throw objException
         Catch ex As Exception
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabPositionHistory_IIPOSSingular")), ex)
-            If Not bTransAux AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -558,7 +558,7 @@ Public Class DBPositionhistory
             If bInsert AndAlso objException IsNot Nothing Then obj._IiposId = Nothing
             ' Only a connection opened here is released; this runs before any exception leaves the
             ' method.
-            If Not bTransAux Then
+            If Not bTransExterna Then
                 Call DBControl.ReleaseDBConnection(oConn)
             End If
         End Try
@@ -576,22 +576,22 @@ TrataExit:
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sSQL As System.Text.StringBuilder
         Dim objException As ApplicationException = Nothing
-        Dim bTransAux As Boolean
+        Dim bTransExterna As Boolean
         If Trans Is Nothing Then
-            bTransAux = False
+            bTransExterna = False
             Try
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabPositionHistory_IIPOSSingular")), ex)
             End Try
         Else
-            bTransAux = True
+            bTransExterna = True
             oConn = Trans.Connection
         End If
 
         Try
             ' The DELETE runs in a local transaction when the caller gives none.
-            If Not bTransAux Then Trans = oConn.BeginTransaction()
+            If Not bTransExterna Then Trans = oConn.BeginTransaction()
             Using oCmd As New SqlClient.SqlCommand()
                 oCmd.Connection = oConn
                 oCmd.Transaction = Trans
@@ -608,7 +608,7 @@ TrataExit:
                     .ExecuteNonQuery()
                 End With
             End Using
-            If Not bTransAux Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -621,14 +621,14 @@ TrataExit:
             Else
                 objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPositionHistory_IIPOSSingular")), ex)
             End If
-            If Not bTransAux AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             objException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabPositionHistory_IIPOSSingular")), ex)
-            If Not bTransAux AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -636,7 +636,7 @@ TrataExit:
         End Try
         ' The release happens before the stored exception is thrown, so a failed delete does not
         ' keep the connection.
-        If Not bTransAux Then
+        If Not bTransExterna Then
             Call DBControl.ReleaseDBConnection(oConn)
         End If
         If Not objException Is Nothing Then

@@ -646,7 +646,7 @@ Public Class DBQuestaoGrupo
         ' databases the same change goes to the history table in the same transaction. With no
         ' Trans it opens its own connection and transaction on production and commits or rolls
         ' back itself. With Trans it never commits or rolls back.
-        Dim bDefTrans As Boolean
+        Dim bExternalTrans As Boolean
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sSQL As StringBuilder
         Dim oAE As ApplicationException = Nothing
@@ -655,7 +655,7 @@ Public Class DBQuestaoGrupo
 
         'Caso não esteja sendo passado uma transação
         If Trans Is Nothing Then
-            bDefTrans = False
+            bExternalTrans = False
 
             'Abre Conexão com o Banco de Dados
             Try
@@ -665,12 +665,12 @@ Public Class DBQuestaoGrupo
                  String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabQUESTOES_GRUPOSSingular")), ex)
             End Try
         Else
-            bDefTrans = True
+            bExternalTrans = True
             oConn = Trans.Connection
         End If
 
         Try
-            If Not bDefTrans Then
+            If Not bExternalTrans Then
                 'Abre transação com o BD
                 Trans = oConn.BeginTransaction()
             End If
@@ -760,7 +760,7 @@ Public Class DBQuestaoGrupo
                          String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabQUESTOES_GRUPOSSingular")))
                         ' With a caller's transaction nothing is rolled back here; the caller gets
                         ' the exception and decides.
-                        If Not bDefTrans Then
+                        If Not bExternalTrans Then
                             'Aborta transacão com o BD
                             Trans.Rollback()
                             Trans.Dispose()
@@ -845,7 +845,7 @@ Public Class DBQuestaoGrupo
                         ' check.
                         oAE = New ApplicationException( _
                          String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabQUESTOES_GRUPOSSingular")))
-                        If Not bDefTrans Then
+                        If Not bExternalTrans Then
                             'Aborta transacão com o BD
                             Trans.Rollback()
                             Trans.Dispose()
@@ -865,7 +865,7 @@ Public Class DBQuestaoGrupo
 
             ' Reached only when the production write and, where it applies, the history write both
             ' succeeded.
-            If Not bDefTrans Then
+            If Not bExternalTrans Then
                 'Comita transacão com o BD
                 Trans.Commit()
                 Trans.Dispose()
@@ -890,7 +890,7 @@ Public Class DBQuestaoGrupo
 
             ' Only a transaction this method opened is rolled back; a caller's transaction is left
             ' to the caller.
-            If Not bDefTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 'Aborta transacão com o BD
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
@@ -905,7 +905,7 @@ Public Class DBQuestaoGrupo
              String.Format(ML.Valor("WErroDuranteGravacaoDa"), _
               ML.Valor("TabQUESTOES_GRUPOSSingular")), Ex)
 
-            If Not bDefTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 'Aborta transacão com o BD
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
@@ -922,7 +922,7 @@ Public Class DBQuestaoGrupo
 
             ' Runs on success and after the rethrows in the Catch blocks, so a connection this
             ' method opened is always released.
-            If Not bDefTrans Then
+            If Not bExternalTrans Then
                 'Fecha conexão com o BD
                 DBControl.ReleaseDBConnection(oConn)
             End If
@@ -943,13 +943,13 @@ Public Class DBQuestaoGrupo
         ' transaction. obj must have a key; without one, .Value raises and the call fails as a
         ' removal error. Errors are kept and thrown only after the connection is released.
         Dim oConn As SqlClient.SqlConnection = Nothing
-        Dim bDefTrans As Boolean
+        Dim bExternalTrans As Boolean
         Dim sSQL As StringBuilder
         Dim oAE As ApplicationException = Nothing
 
         'Caso não esteja sendo passado uma transação
         If Trans Is Nothing Then
-            bDefTrans = False
+            bExternalTrans = False
 
             'Abre Conexão com o Banco de Dados
             Try
@@ -959,13 +959,13 @@ Public Class DBQuestaoGrupo
                   String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabQUESTOES_GRUPOSSingular")), ex)
             End Try
         Else
-            bDefTrans = True
+            bExternalTrans = True
             oConn = Trans.Connection
         End If
 
         Try
 
-            If Not bDefTrans Then
+            If Not bExternalTrans Then
                 'Abre transação com o BD
                 Trans = oConn.BeginTransaction()
             End If
@@ -1019,7 +1019,7 @@ Public Class DBQuestaoGrupo
 
             End Using
 
-            If Not bDefTrans Then
+            If Not bExternalTrans Then
                 'Comita transacão com o BD
                 Trans.Commit()
                 Trans.Dispose()
@@ -1037,7 +1037,7 @@ Public Class DBQuestaoGrupo
                 oAE = New ApplicationException(
                  String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOSSingular")), SqlEx)
             End If
-            If Not bDefTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 'Aborta transacão com o BD
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
@@ -1047,7 +1047,7 @@ Public Class DBQuestaoGrupo
             'Condição de Erro
             oAE = New ApplicationException(
              String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabQUESTOES_GRUPOSSingular")), Ex)
-            If Not bDefTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 'Aborta transacão com o BD
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
@@ -1055,7 +1055,7 @@ Public Class DBQuestaoGrupo
             End If
         End Try
 
-        If Not bDefTrans Then
+        If Not bExternalTrans Then
             'Fecha conexão com o BD
             DBControl.ReleaseDBConnection(oConn)
         End If

@@ -388,19 +388,19 @@ Public Class BOTelefone
 	''' </summary>
 	Public Shared Sub SalvaListaTelefones(ByVal TipoPai As BOTelefone.TipoNumero, ByVal CodPai As Integer, ByRef lTelefones As System.Collections.Generic.List(Of BOTelefone), Optional ByVal Trans As Object = Nothing)
 		Dim ltels() As BOTelefone
-		Dim ltr As Boolean
+		Dim bTransExterna As Boolean
 		Try
 			' A transaction opened here is committed or rolled back here. A transaction passed in
 			' by the caller is left open for the caller to finish.
 			If Trans Is Nothing Then
-				ltr = False
+				bTransExterna = False
 				Try
 					Trans = DBControl.CriaTransacao(eDatabases.Producao)
 				Catch ex As Exception
 					Throw New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDeConexaoBD"), TeldeRex.ML.Valor("TabTELEFONESSingular")), ex)
 				End Try
 			Else
-				ltr = True
+				bTransExterna = True
 			End If
 			' Only Hospitais and Equipes are accepted. The other TipoNumero values throw before
 			' anything is removed.
@@ -422,11 +422,11 @@ Public Class BOTelefone
 			For Each tel As BOTelefone In lTelefones
 				tel.Salva(Trans)
 			Next
-			If Not ltr Then
+			If Not bTransExterna Then
 				DBControl.FinalizaTransacao(Trans, True)
 			End If
 		Catch ex As Exception
-			If Not ltr Then
+			If Not bTransExterna Then
 				DBControl.FinalizaTransacao(Trans, False)
 			End If
 			Throw

@@ -668,23 +668,23 @@ Public Class DBSolicitantesTiposClientes
 		Dim sb As StringBuilder
 		Dim e2 As ApplicationException = Nothing
 		Dim bNew As Boolean
-		Dim bTransLink As Boolean
+		Dim bTransExterna As Boolean
 		If Trans Is Nothing Then
-			bTransLink = False
+			bTransExterna = False
 			Try
 				oCn = GetDBConnection(obj.CurrentDB)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabSOLICITANTESSingular")), ex)
 			End Try
 		Else
-			bTransLink = True
+			bTransExterna = True
 			oCn = Trans.Connection
 		End If
 		Try
 			' With no caller transaction this method opens, commits or rolls back, and releases
 			' its own. A caller's transaction is only enlisted and is left for the caller to
 			' finish.
-			If Not bTransLink Then
+			If Not bTransExterna Then
 				Trans = oCn.BeginTransaction
 			End If
 			oCmd = New SqlCommand
@@ -738,7 +738,7 @@ Public Class DBSolicitantesTiposClientes
 					' released.
 					If .ExecuteNonQuery() = 0 Then
 						e2 = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabSOLICITANTESSingular")))
-						If Not bTransLink Then
+						If Not bTransExterna Then
 							Trans.Rollback()
 							Trans.Dispose()
 							Trans = Nothing
@@ -759,7 +759,7 @@ Public Class DBSolicitantesTiposClientes
 					oCmd.Dispose()
 				End If
 			End Try
-			If Not bTransLink Then
+			If Not bTransExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -772,7 +772,7 @@ Public Class DBSolicitantesTiposClientes
 			Else
 				e2 = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSOLICITANTESSingular")), ex)
 			End If
-			If Not bTransLink AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -780,7 +780,7 @@ Public Class DBSolicitantesTiposClientes
 			Throw e2
 		Catch e As Exception
 			e2 = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabSOLICITANTESSingular")), e)
-			If Not bTransLink AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -788,7 +788,7 @@ Public Class DBSolicitantesTiposClientes
 			Throw e2
 		Finally
 			If bNew AndAlso e2 IsNot Nothing Then obj.CodStc = Nothing
-			If Not bTransLink Then
+			If Not bTransExterna Then
 				ReleaseDBConnection(oCn)
 			End If
 		End Try
@@ -805,20 +805,20 @@ FIM:
 		Dim oCmd As SqlCommand
 		Dim sb As StringBuilder
 		Dim e2 As ApplicationException = Nothing
-		Dim bTransLink As Boolean
+		Dim bTransExterna As Boolean
 		If Trans Is Nothing Then
-			bTransLink = False
+			bTransExterna = False
 			Try
 				oCn = GetDBConnection(eDatabases.Producao)
 			Catch ex As Exception
 				Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabSOLICITANTESSingular")), ex)
 			End Try
 		Else
-			bTransLink = True
+			bTransExterna = True
 			oCn = Trans.Connection
 		End If
 		Try
-			If Not bTransLink Then
+			If Not bTransExterna Then
 				Trans = oCn.BeginTransaction
 			End If
 			oCmd = New SqlCommand
@@ -845,7 +845,7 @@ FIM:
 					oCmd.Dispose()
 				End If
 			End Try
-			If Not bTransLink Then
+			If Not bTransExterna Then
 				Trans.Commit()
 				Trans.Dispose()
 				Trans = Nothing
@@ -860,14 +860,14 @@ FIM:
 			Else
 				e2 = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSOLICITANTESSingular")), ex)
 			End If
-			If Not bTransLink AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
 		Catch ex As Exception
 			e2 = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabSOLICITANTESSingular")), ex)
-			If Not bTransLink AndAlso Trans IsNot Nothing Then
+			If Not bTransExterna AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
@@ -875,7 +875,7 @@ FIM:
 		End Try
 		' Errors from both catches are held in e2 and thrown only after an owned connection is
 		' released.
-		If Not bTransLink Then
+		If Not bTransExterna Then
 			ReleaseDBConnection(oCn)
 		End If
 		If Not e2 Is Nothing Then

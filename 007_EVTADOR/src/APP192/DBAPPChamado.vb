@@ -498,30 +498,30 @@ Namespace APP192
 #Region "Método de manipulação Salva(...) (INSERT ou UPDATE)"
         ''' <summary>
         ''' Inserts or updates obj. With no transaction passed in, the method opens its own
-        ''' transaction and commits or rolls it back itself. With a caller's transaction (bCtrl =
+        ''' transaction and commits or rolls it back itself. With a caller's transaction (bTransExterna =
         ''' True), it never commits or rolls back, and the caller decides the outcome.
         ''' </summary>
         Public Shared Sub Salva(ByRef obj As BOAPPChamado, Optional ByVal Trans As Object = Nothing)
             Dim oCn As SqlConnection = Nothing
             Dim sSql As StringBuilder
             Dim ex As ApplicationException = Nothing
-            Dim bCtrl As Boolean
+            Dim bTransExterna As Boolean
             Dim bNovo As Boolean = obj._CodAppChamado Is Nothing
 
             If Trans Is Nothing Then
-                bCtrl = False
+                bTransExterna = False
                 Try
                     oCn = DBControl.GetDBConnection(obj.CurrentDB)
                 Catch ex2 As Exception
                     Throw New ApplicationException("APPChamado: Erro durante a conexão com o banco de dados. ", ex2)
                 End Try
             Else
-                bCtrl = True
+                bTransExterna = True
                 oCn = Trans.Connection
             End If
 
             Try
-                If Not bCtrl Then
+                If Not bTransExterna Then
                     ' Its own transaction keeps the write and the identity read together: both are
                     ' committed, or both are rolled back.
                     Trans = oCn.BeginTransaction
@@ -630,7 +630,7 @@ Namespace APP192
                         ' thrown at the end of the method.
                         If .ExecuteNonQuery() = 0 Then
                             ex = New ApplicationException("Este APPChamado foi alterado recentemente por outro usuário. Por favor atualize esta informação e tente novamente.")
-                            If Not bCtrl Then
+                            If Not bTransExterna Then
                                 Trans.Rollback()
                                 Trans.Dispose()
                                 Trans = Nothing
@@ -651,7 +651,7 @@ Namespace APP192
 
                 End Using
 
-                If Not bCtrl Then
+                If Not bTransExterna Then
                     Trans.Commit()
                     Trans.Dispose()
                     Trans = Nothing
@@ -667,7 +667,7 @@ Namespace APP192
                     ex = New ApplicationException("Erro durante a gravação do Appchamado. ", ex2)
                 End If
 
-                If Not bCtrl AndAlso Trans IsNot Nothing Then
+                If Not bTransExterna AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -676,7 +676,7 @@ Namespace APP192
                 Throw ex
             Catch ex2 As Exception
                 ex = New ApplicationException("Erro durante a gravação do Appchamado. ", ex2)
-                If Not bCtrl AndAlso Trans IsNot Nothing Then
+                If Not bTransExterna AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -688,7 +688,7 @@ Namespace APP192
                 If bNovo AndAlso ex IsNot Nothing Then obj._CodAppChamado = Nothing
                 ' The Finally block releases a connection this method opened, on every path,
                 ' including the errors rethrown from the Catch blocks.
-                If Not bCtrl Then
+                If Not bTransExterna Then
                     DBControl.ReleaseDBConnection(oCn)
                 End If
             End Try
@@ -709,22 +709,22 @@ Namespace APP192
             Dim oCn As SqlConnection = Nothing
             Dim sSql As StringBuilder
             Dim ex As ApplicationException = Nothing
-            Dim bCtrl As Boolean
+            Dim bTransExterna As Boolean
 
             If Trans Is Nothing Then
-                bCtrl = False
+                bTransExterna = False
                 Try
                     oCn = DBControl.GetDBConnection(eDatabases.Producao)
                 Catch ex2 As Exception
                     Throw New ApplicationException("APPChamado: Erro durante a conexão com o banco de dados. ", ex2)
                 End Try
             Else
-                bCtrl = True
+                bTransExterna = True
                 oCn = Trans.Connection
             End If
 
             Try
-                If Not bCtrl Then
+                If Not bTransExterna Then
                     Trans = oCn.BeginTransaction
                 End If
                 Using oCmd As New SqlCommand
@@ -740,7 +740,7 @@ Namespace APP192
                     End With
                 End Using
 
-                If Not bCtrl Then
+                If Not bTransExterna Then
                     Trans.Commit()
                     Trans.Dispose()
                     Trans = Nothing
@@ -753,14 +753,14 @@ Namespace APP192
                 Else
                     ex = New ApplicationException("Erro durante a remoção do AppChamado. ", ex2)
                 End If
-                If Not bCtrl AndAlso Trans IsNot Nothing Then
+                If Not bTransExterna AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
                 End If
             Catch ex2 As Exception
                 ex = New ApplicationException("Erro durante a remoção do AppChamado. ", ex2)
-                If Not bCtrl AndAlso Trans IsNot Nothing Then
+                If Not bTransExterna AndAlso Trans IsNot Nothing Then
                     If Trans.Connection IsNot Nothing Then Trans.Rollback()
                     Trans.Dispose()
                     Trans = Nothing
@@ -769,7 +769,7 @@ Namespace APP192
 
             ' The connection is released after the Catch blocks have rolled back, and before any
             ' stored error is thrown.
-            If Not bCtrl Then
+            If Not bTransExterna Then
                 DBControl.ReleaseDBConnection(oCn)
             End If
 

@@ -445,7 +445,7 @@ Public Class DBChecklistTipo
     Public Overloads Shared Sub Salva(ByRef obj As BOChecklistTipo, Optional ByVal Trans As Object = Nothing)
 
         Dim conn As SqlConnection = Nothing
-        Dim bTransBlock As Boolean
+        Dim bTransExterna As Boolean
         Dim sb As StringBuilder
         Dim oEx As ApplicationException = Nothing
         Dim bInsert As Boolean
@@ -453,19 +453,19 @@ Public Class DBChecklistTipo
         ' Without a caller's transaction, a local one is begun below and committed or rolled back
         ' here; with one, commit and rollback are left to the caller.
         If Trans Is Nothing Then
-            bTransBlock = False
+            bTransExterna = False
             Try
                 conn = DBControl.GetDBConnection(eDatabases.CHK)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
             End Try
         Else
-            bTransBlock = True
+            bTransExterna = True
             conn = Trans.Connection
         End If
 
         Try
-            If Not bTransBlock Then
+            If Not bTransExterna Then
                 Trans = conn.BeginTransaction
             End If
 
@@ -513,7 +513,7 @@ Public Class DBChecklistTipo
                         oEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabCHECKLIST_TIPOSSingular")))
                         ' A caller's transaction is never rolled back here; the caller decides
                         ' what to do with it after the exception.
-                        If Not bTransBlock Then
+                        If Not bTransExterna Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -540,7 +540,7 @@ Public Class DBChecklistTipo
 
             End Using
 
-            If Not bTransBlock Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -554,7 +554,7 @@ Public Class DBChecklistTipo
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), objSQLE)
             End If
-            If Not bTransBlock AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -562,7 +562,7 @@ Public Class DBChecklistTipo
             Throw oEx
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
-            If Not bTransBlock AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -571,7 +571,7 @@ Public Class DBChecklistTipo
         Finally
             ' A failed insert leaves no row behind, so the object goes back to having no code and stamp.
             If bInsert AndAlso oEx IsNot Nothing Then obj._CodChecklistTipo = Nothing : obj._Tstamp = Nothing
-            If Not bTransBlock Then
+            If Not bTransExterna Then
                 Call DBControl.ReleaseDBConnection(conn)
             End If
         End Try
@@ -593,24 +593,24 @@ Public Class DBChecklistTipo
     Public Overloads Shared Sub Remove(ByRef obj As BOChecklistTipo, Optional ByVal Trans As Object = Nothing)
 
         Dim conn As SqlConnection = Nothing
-        Dim bTransBlock As Boolean
+        Dim bTransExterna As Boolean
         Dim sb As StringBuilder
         Dim oEx As ApplicationException = Nothing
 
         If Trans Is Nothing Then
-            bTransBlock = False
+            bTransExterna = False
             Try
                 conn = DBControl.GetDBConnection(eDatabases.CHK)
             Catch ex As Exception
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
             End Try
         Else
-            bTransBlock = True
+            bTransExterna = True
             conn = Trans.Connection
         End If
 
         Try
-            If Not bTransBlock Then
+            If Not bTransExterna Then
                 Trans = conn.BeginTransaction
             End If
 
@@ -632,7 +632,7 @@ Public Class DBChecklistTipo
                 End With
             End Using
 
-            If Not bTransBlock Then
+            If Not bTransExterna Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -646,21 +646,21 @@ Public Class DBChecklistTipo
             Else
                 oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabCHECKLIST_TIPOSSingular")), objSQLE)
             End If
-            If Not bTransBlock AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         Catch ex As Exception
             oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabCHECKLIST_TIPOSSingular")), ex)
-            If Not bTransBlock AndAlso Trans IsNot Nothing Then
+            If Not bTransExterna AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
 
-        If Not bTransBlock Then
+        If Not bTransExterna Then
             Call DBControl.ReleaseDBConnection(conn)
         End If
 

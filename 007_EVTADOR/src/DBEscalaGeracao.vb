@@ -482,11 +482,11 @@ Public Class DBEscalaGeracao
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim sb As Text.StringBuilder
         Dim oException As ApplicationException = Nothing
-        Dim bNeedTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         ' Define uma UOWTransaction como sendo a transação global ou cria uma transação para o contexto local do método
         If Trans Is Nothing Then
-            bNeedTrans = False
+            bExternalTrans = False
             Try
                 ' Pega a conexão com o currentBD
                 oConn = DBControl.GetDBConnection(obj.CurrentDB)
@@ -494,15 +494,15 @@ Public Class DBEscalaGeracao
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabESCALAS_GERACAOSingular")), ex)
             End Try
         Else
-            ' bNeedTrans is True when the caller passed Trans. In that case this method never
+            ' bExternalTrans is True when the caller passed Trans. In that case this method never
             ' commits, rolls back or releases the connection; the caller owns all three.
-            bNeedTrans = True
+            bExternalTrans = True
             oConn = CType(Trans.Connection, SqlClient.SqlConnection)
         End If
 
         Try
             ' Cria uma nova transação caso esta não tenha sido definida previamente
-            If Not bNeedTrans Then
+            If Not bExternalTrans Then
                 ' A local transaction makes the INSERT and the identity read, or the UPDATE,
                 ' commit or roll back together.
                 Trans = oConn.BeginTransaction()
@@ -606,7 +606,7 @@ Public Class DBEscalaGeracao
                     ' for the caller to roll back.
                     If .ExecuteNonQuery = 0 Then
                         oException = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoF"), ML.Valor("TabESCALAS_GERACAOSingular")))
-                        If Not bNeedTrans Then
+                        If Not bExternalTrans Then
                             Trans.Rollback()
                             Trans.Dispose()
                             Trans = Nothing
@@ -628,7 +628,7 @@ Public Class DBEscalaGeracao
 
             End Using
 
-            If Not bNeedTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -643,7 +643,7 @@ Public Class DBEscalaGeracao
             Else
                 oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_GERACAOSingular")), ex)
             End If
-            If Not bNeedTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -651,14 +651,14 @@ Public Class DBEscalaGeracao
             Throw oException
         Catch dbex As Exception
             oException = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDa"), ML.Valor("TabESCALAS_GERACAOSingular")), dbex)
-            If Not bNeedTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
             Throw oException
         Finally
-            If Not bNeedTrans Then
+            If Not bExternalTrans Then
                 DBControl.ReleaseDBConnection(oConn)
             End If
         End Try
@@ -676,11 +676,11 @@ Public Class DBEscalaGeracao
         Dim theConn As SqlClient.SqlConnection = Nothing
         Dim sb As Text.StringBuilder
         Dim theException As ApplicationException = Nothing
-        Dim bNeedTrans As Boolean
+        Dim bExternalTrans As Boolean
 
         ' Define uma UOWTransaction como sendo a transação global ou cria uma transação para o contexto local do método
         If Trans Is Nothing Then
-            bNeedTrans = False
+            bExternalTrans = False
             Try
                 ' Pega a conexão com o currentBD
                 theConn = DBControl.GetDBConnection(obj.CurrentDB)
@@ -688,7 +688,7 @@ Public Class DBEscalaGeracao
                 Throw New ApplicationException(String.Format(ML.Valor("WErroDeConexaoBD"), ML.Valor("TabESCALAS_GERACAOSingular")), ex)
             End Try
         Else
-            bNeedTrans = True
+            bExternalTrans = True
             theConn = CType(Trans.Connection, SqlClient.SqlConnection)
         End If
 
@@ -697,7 +697,7 @@ Public Class DBEscalaGeracao
         ' deletes nothing and still succeeds.
         Try
             ' Cria uma nova transação caso esta não tenha sido definida previamente
-            If Not bNeedTrans Then
+            If Not bExternalTrans Then
                 Trans = theConn.BeginTransaction()
             End If
 
@@ -751,7 +751,7 @@ Public Class DBEscalaGeracao
                 End With
             End Using
 
-            If Not bNeedTrans Then
+            If Not bExternalTrans Then
                 Trans.Commit()
                 Trans.Dispose()
                 Trans = Nothing
@@ -765,7 +765,7 @@ Public Class DBEscalaGeracao
             Else
                 theException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_GERACAOSingular")), ex)
             End If
-            If Not bNeedTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
@@ -773,14 +773,14 @@ Public Class DBEscalaGeracao
         Catch ex As Exception
             theException = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDa"), ML.Valor("TabESCALAS_GERACAOSingular")), ex)
 
-            If Not bNeedTrans AndAlso Trans IsNot Nothing Then
+            If Not bExternalTrans AndAlso Trans IsNot Nothing Then
                 If Trans.Connection IsNot Nothing Then Trans.Rollback()
                 Trans.Dispose()
                 Trans = Nothing
             End If
         End Try
 
-        If Not bNeedTrans Then
+        If Not bExternalTrans Then
             DBControl.ReleaseDBConnection(theConn)
         End If
 

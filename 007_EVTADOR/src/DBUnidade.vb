@@ -21,7 +21,7 @@ Public Class DBUnidade
         Dim sqlCmd As System.Text.StringBuilder
         Dim oExcept As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim fFirst As Boolean = False
+        Dim bAchou As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -44,7 +44,7 @@ Public Class DBUnidade
                 End If
                 oDR = oCmd.ExecuteReader
                 If oDR.Read Then
-                    fFirst = True
+                    bAchou = True
                     CarregaDR(oDR, obj)
                 End If
                 oDR.Close()
@@ -65,7 +65,7 @@ Public Class DBUnidade
             Throw oExcept
         End If
 
-        Return fFirst
+        Return bAchou
     End Function
 
     ''' <summary>
@@ -77,7 +77,7 @@ Public Class DBUnidade
         Dim sqlCmd As System.Text.StringBuilder
         Dim oExcept As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim fFirst As Boolean = False
+        Dim bAchou As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -101,7 +101,7 @@ Public Class DBUnidade
                 End If
                 oDR = oCmd.ExecuteReader
                 If oDR.Read Then
-                    fFirst = True
+                    bAchou = True
                     CarregaDR(oDR, obj)
                 End If
                 oDR.Close()
@@ -121,7 +121,7 @@ Public Class DBUnidade
             Throw oExcept
         End If
 
-        Return fFirst
+        Return bAchou
     End Function
 
     ''' <summary>
@@ -134,7 +134,7 @@ Public Class DBUnidade
         Dim sqlCmd As System.Text.StringBuilder
         Dim oExcept As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim fFirst As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -154,22 +154,22 @@ Public Class DBUnidade
                 ' MontaFiltros prefixes its columns with P, so this alias has to stay.
                 sqlCmd.Append("FROM	UNIDADES AS P ")
 
-                ' fFirst comes back True if MontaFiltros wrote WHERE, so the clauses below then
+                ' bWhere comes back True if MontaFiltros wrote WHERE, so the clauses below then
                 ' start with AND instead.
-                MontaFiltros(Filtro, sqlCmd, oCmd, fFirst)
+                MontaFiltros(Filtro, sqlCmd, oCmd, bWhere)
 
                 If Ativo Then
-                    If Not fFirst Then
+                    If Not bWhere Then
                         sqlCmd.Append(" WHERE ")
-                        fFirst = True
+                        bWhere = True
                     Else : sqlCmd.Append(" AND ")
                     End If
                     sqlCmd.Append(" ATIVO = 1 ")
                 End If
                 If Not oExceptionList Is Nothing AndAlso oExceptionList.Items.Count > 0 Then
-                    If Not fFirst Then
+                    If Not bWhere Then
                         sqlCmd.Append(" WHERE ")
-                        fFirst = True
+                        bWhere = True
                     Else : sqlCmd.Append(" AND ")
                     End If
                     sqlCmd.Append(" COD NOT IN ( ")
@@ -231,7 +231,7 @@ Public Class DBUnidade
         Dim sqlCmd As System.Text.StringBuilder
         Dim oExcept As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim fFirst As Boolean = False
+        Dim bWhere As Boolean = False
         Dim ArrUnidade As New ArrayList
 
         If Trans Is Nothing Then
@@ -254,7 +254,7 @@ Public Class DBUnidade
                     sqlCmd.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                 End If
 
-                MontaFiltros(Filtro, sqlCmd, oCmd, fFirst)
+                MontaFiltros(Filtro, sqlCmd, oCmd, bWhere)
 
                 sqlCmd.Append(" order by COD_UNIDADE")
 
@@ -300,7 +300,7 @@ Public Class DBUnidade
         Dim sqlCmd As System.Text.StringBuilder
         Dim oExcept As ApplicationException = Nothing
         Dim oDT As New DataTable
-        Dim fFirst As Boolean = False
+        Dim bWhere As Boolean = False
 
         If Trans Is Nothing Then
             Try
@@ -320,7 +320,7 @@ Public Class DBUnidade
                     sqlCmd.Replace("SELECT", String.Format("SELECT TOP {0}", nMaxReg.ToString))
                 End If
 
-                MontaFiltros(Filtro, sqlCmd, oCmd, fFirst)
+                MontaFiltros(Filtro, sqlCmd, oCmd, bWhere)
 
                 oCmd.CommandText = sqlCmd.ToString
                 oCmd.Connection = Conn

@@ -14,7 +14,7 @@ Public Class DBEstado
     ''' connection on obj.CurrentDB.
     ''' </summary>
     Public Shared Function Carrega(ByRef obj As BOEstado, ByVal CodEstado As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
-        Dim bExecutado As Boolean = False
+        Dim bAchou As Boolean = False
         Dim ocn As SqlClient.SqlConnection = Nothing
         Dim sSql As System.Text.StringBuilder
         Dim oEx As ApplicationException = Nothing
@@ -48,7 +48,7 @@ Public Class DBEstado
 
                 dr = oCmd.ExecuteReader()
                 If dr.Read Then
-                    bExecutado = True
+                    bAchou = True
                     CarregaDR(dr, obj)
                 End If
                 dr.Close()
@@ -71,7 +71,7 @@ Public Class DBEstado
             Throw oEx
         End If
 
-        Carrega = bExecutado
+        Carrega = bAchou
     End Function
 
     ''' <summary>
@@ -79,7 +79,7 @@ Public Class DBEstado
     ''' Carrega does. If several rows match, only the first one read is loaded.
     ''' </summary>
     Public Shared Function CarregaAK1(ByRef obj As BOEstado, ByVal Nome As String, Optional ByVal Trans As Object = Nothing)
-        Dim bExecutado As Boolean = False
+        Dim bAchou As Boolean = False
         Dim ocn As SqlClient.SqlConnection = Nothing
         Dim sSql As System.Text.StringBuilder
         Dim oEx As ApplicationException = Nothing
@@ -113,7 +113,7 @@ Public Class DBEstado
 
                 dr = oCmd.ExecuteReader()
                 If dr.Read Then
-                    bExecutado = True
+                    bAchou = True
                     CarregaDR(dr, obj)
                 End If
                 dr.Close()
@@ -133,13 +133,13 @@ Public Class DBEstado
             Throw oEx
         End If
 
-        CarregaAK1 = bExecutado
+        CarregaAK1 = bAchou
     End Function
     ''' <summary>
     ''' Same as CarregaAK1 but matches UF exactly. Only the first matching row is loaded.
     ''' </summary>
     Public Shared Function CarregaAK2(ByRef obj As BOEstado, ByVal UF As String, Optional ByVal Trans As Object = Nothing)
-        Dim bExecutado As Boolean = False
+        Dim bAchou As Boolean = False
         Dim ocn As SqlClient.SqlConnection = Nothing
         Dim sSql As System.Text.StringBuilder
         Dim oEx As ApplicationException = Nothing
@@ -173,7 +173,7 @@ Public Class DBEstado
 
                 dr = oCmd.ExecuteReader()
                 If dr.Read Then
-                    bExecutado = True
+                    bAchou = True
                     CarregaDR(dr, obj)
                 End If
                 dr.Close()
@@ -193,7 +193,7 @@ Public Class DBEstado
             Throw oEx
         End If
 
-        CarregaAK2 = bExecutado
+        CarregaAK2 = bAchou
     End Function
 
     '-----------------------------------------------------------------------------------

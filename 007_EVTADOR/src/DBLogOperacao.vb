@@ -21,7 +21,7 @@ Public Class DBLogOperacao
         Dim sql As StringBuilder
         Dim eRet As ApplicationException = Nothing
         Dim oDR As SqlDataReader = Nothing
-        Dim r As Boolean = False
+        Dim bAchou As Boolean = False
         If Trans Is Nothing Then
             Try
                 oCon = DBControl.GetDBConnection(eDatabases.DataWarehouse)
@@ -44,7 +44,7 @@ Public Class DBLogOperacao
                 End If
                 oDR = oCmd.ExecuteReader
                 If oDR.Read Then
-                    r = True
+                    bAchou = True
                     CarregaDR(oDR, obj)
                 End If
                 oDR.Close()
@@ -57,7 +57,7 @@ Public Class DBLogOperacao
         ' exception is thrown.
         If Trans Is Nothing Then DBControl.ReleaseDBConnection(oCon)
         If eRet IsNot Nothing Then Throw eRet
-        Return r
+        Return bAchou
     End Function
 #End Region
 

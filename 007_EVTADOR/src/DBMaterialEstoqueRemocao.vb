@@ -22,7 +22,7 @@ Public Class DBMaterialEstoqueRemocao
 		dim oE as ApplicationException = Nothing
 		dim oDR as SqlClient.sqlDataReader = Nothing
 		dim sb as StringBuilder
-		dim b as Boolean = False
+		dim bAchou as Boolean = False
 		
 		If Opcoes is Nothing Then
 			Opcoes = BOOpcoes.InicializaMAT
@@ -42,7 +42,7 @@ Public Class DBMaterialEstoqueRemocao
 				' Only the first matching row is read. When none exists, the result is False and
 				' obj is left unchanged.
 				If oDR.Read() Then
-					b = True
+					bAchou = True
 					CarregaDR(oDR, obj)
 				End If
 				oDR.Close()
@@ -59,7 +59,7 @@ Public Class DBMaterialEstoqueRemocao
 		If not oE is Nothing then
 			throw oE
 		End If
-        Return (b)
+        Return (bAchou)
 	End Function
 
     ''' <summary>
@@ -76,7 +76,7 @@ Public Class DBMaterialEstoqueRemocao
 		Dim oObj as BOMaterialEstoqueRemocao
 		Dim oDR as SqlClient.sqlDataReader = Nothing
 		dim sb as System.text.StringBuilder
-		Dim b as Boolean = False
+		Dim bWhere as Boolean = False
 		
 		If Opcoes is Nothing Then
 			Opcoes = BOOpcoes.InicializaMAT
@@ -90,7 +90,7 @@ Public Class DBMaterialEstoqueRemocao
 				If MaxReg > 0 Then
 					sb.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString()))
 				End If
-				MontaFiltros(Filtro, sb, oCmd, b)
+				MontaFiltros(Filtro, sb, oCmd, bWhere)
 				
 				oDR = Opcoes.ExecutaDataReader(oCmd, sb.ToString)
 				While oDR.Read()
@@ -124,7 +124,7 @@ Public Class DBMaterialEstoqueRemocao
 	Public Shared Function CarregaDT(ByVal Filtro As FiltroMaterialEstoqueRemocao, Optional byval Opcoes as BOOpcoes = Nothing, Optional byVal MaxReg as Integer = 0) as DataTable
 		Dim oE as ApplicationException = Nothing
 		dim sb as System.text.StringBuilder
-		Dim b as Boolean = False
+		Dim bWhere as Boolean = False
 		Dim dt As DataTable = new DataTable()
 
 		If Opcoes is Nothing Then
@@ -139,7 +139,7 @@ Public Class DBMaterialEstoqueRemocao
 				If MaxReg > 0 Then
 					sb.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString()))
 				End If
-				MontaFiltros(Filtro,sb, oCmd, b)
+				MontaFiltros(Filtro,sb, oCmd, bWhere)
 				
 				' The adapter's table replaces the empty one created above. On failure the wrapped
 				' exception is thrown instead.

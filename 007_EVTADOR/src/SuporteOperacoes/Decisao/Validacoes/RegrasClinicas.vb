@@ -90,14 +90,14 @@ Public Class RegrasIncidenteLocal
 
     Private Function AvaliaObrigatoriedade() As RegraMensagemValidacao
         Dim result As RegraMensagemValidacao
-        Dim inconsistente, ehPermanecerParado, faltaPreencher As Boolean?
+        Dim inconsistente, ehSocorro, ehPermanecerParado As Boolean?
 
-        ' Whatever the names say, the local incident is required when the type is Solicitar and
-        ' the decision is PermanecerParado.
-        ehPermanecerParado = _dados.Decisao.TipoDecisao = eTipoDecisao.Primeira
-        faltaPreencher = _dados.Decisao.Decisao = eDecisoes.PermanecerParado
+        ' The local incident is required when the type is Solicitar and the decision is
+        ' PermanecerParado.
+        ehSocorro = _dados.Decisao.TipoDecisao = eTipoDecisao.Primeira
+        ehPermanecerParado = _dados.Decisao.Decisao = eDecisoes.PermanecerParado
 
-        inconsistente = ehPermanecerParado AndAlso faltaPreencher
+        inconsistente = ehSocorro AndAlso ehPermanecerParado
 
         If (inconsistente Is Nothing OrElse inconsistente) Then
             If _dados.Decisao.CodIncidenteLocal Is Nothing AndAlso inconsistente IsNot Nothing Then '=True
@@ -112,18 +112,17 @@ Public Class RegrasIncidenteLocal
     End Function
 
     Private Function AvaliaCancelamento() As RegraMensagemValidacao
-        Dim naosolicitarMissao, temLOcalDeIncidente, baseDeConduta, naoLiberado, foiEnviado As Boolean?
+        Dim ehSocorro, temLOcalDeIncidente, baseDeConduta, naoLiberado, foiEnviado As Boolean?
         Dim result As RegraMensagemValidacao
 
         ' Once the cancellation prompt has been answered, it is not raised again on the next
         ' validation pass.
         If Not _dados.Respondido(eConfirmacoesDecisao.CancelamentoDeMissao) Then
             ' Each step below is combined with AndAlso on the previous one, so a False step skips
-            ' the reads on its right of IncidenteLocal, Paciente and Equipe. This variable is True
-            ' when the type is Solicitar.
-            naosolicitarMissao = _dados.Decisao.TipoDecisao = eTipoDecisao.Primeira
+            ' the reads on its right of IncidenteLocal, Paciente and Equipe.
+            ehSocorro = _dados.Decisao.TipoDecisao = eTipoDecisao.Primeira
             'Se existir local de incidente cadastrado
-            temLOcalDeIncidente = naosolicitarMissao AndAlso _dados.Decisao.CodIncidenteLocal IsNot Nothing
+            temLOcalDeIncidente = ehSocorro AndAlso _dados.Decisao.CodIncidenteLocal IsNot Nothing
             'Se a conduta do local de incidente for de Base
             baseDeConduta = temLOcalDeIncidente AndAlso _dados.IncidenteLocal.TipoConduta = eIncidenteLocais.Base
             'Se o status do paciente não for Liberado
@@ -256,7 +255,7 @@ Public Class RegrasOrigem
 
     Private Function AvaliaOrigem() As RegraMensagemValidacao
         Dim result As RegraMensagemValidacao
-        Dim enderecoOuReferencia, ehTransporte, temHospital, pedidoSocorro, partindoDeLocal As Boolean?
+        Dim semEnderecoNemReferencia, ehTransporte, temHospital, pedidoSocorro, partindoDeLocal As Boolean?
 
         ehTransporte = _dados.MotivoChamado = eMotivo.Transporte
         pedidoSocorro = _dados.Decisao.Decisao = eDecisoes.Solicitar
@@ -271,11 +270,10 @@ Public Class RegrasOrigem
             Else
 
                 ' Origem is read only once CodOrigem is set. It passes with a hospital, or with a
-                ' non-blank address or reference; enderecoOuReferencia is True when both are
-                ' blank.
+                ' non-blank address or reference.
                 temHospital = _dados.Origem.CodHospital IsNot Nothing
-                enderecoOuReferencia = String.IsNullOrWhiteSpace(_dados.Origem.Endereco) AndAlso String.IsNullOrWhiteSpace(_dados.Origem.Referencia)
-                partindoDeLocal = Not temHospital AndAlso enderecoOuReferencia
+                semEnderecoNemReferencia = String.IsNullOrWhiteSpace(_dados.Origem.Endereco) AndAlso String.IsNullOrWhiteSpace(_dados.Origem.Referencia)
+                partindoDeLocal = Not temHospital AndAlso semEnderecoNemReferencia
 
                 If partindoDeLocal Then
                     result = New RegraMensagemValidacao With {

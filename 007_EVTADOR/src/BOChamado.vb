@@ -1018,12 +1018,12 @@ Public Class BOChamado
     End Function
 
     Public Function AdicionaPaciente(ByVal codUsuario As Integer, ByVal paciente As BOPaciente, Optional ByVal trans As Object = Nothing) As EVTADOR.BOPaciente
-        ' ok is True when the caller passed no transaction. Only then does this method open,
+        ' bTransacaoPropria is True when the caller passed no transaction. Only then does this method open,
         ' commit and roll back its own transaction; otherwise the caller owns it.
-        Dim ok As Boolean = (trans Is Nothing)
+        Dim bTransacaoPropria As Boolean = (trans Is Nothing)
 
         Try
-            If (ok) Then trans = DBControl.CriaTransacao(eDatabases.Producao)
+            If (bTransacaoPropria) Then trans = DBControl.CriaTransacao(eDatabases.Producao)
 
             Dim c As New BOChamado
 
@@ -1047,11 +1047,11 @@ Public Class BOChamado
 
             BOAndamento.AjustaAndamentoChamadoNovoPaciente(Me, paciente, trans)
 
-            If (ok) Then DBControl.FinalizaTransacao(trans, True)
+            If (bTransacaoPropria) Then DBControl.FinalizaTransacao(trans, True)
 
             Return paciente
         Catch
-            If (ok) Then DBControl.FinalizaTransacao(trans, False)
+            If (bTransacaoPropria) Then DBControl.FinalizaTransacao(trans, False)
 
             Throw
         End Try

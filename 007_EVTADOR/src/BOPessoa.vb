@@ -783,14 +783,14 @@ Public Class BOPessoa
 		''' <returns>True ou False</returns>
 		''' <remarks></remarks>
 		Public Function Carrega(CodPessoa As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
-			Dim nRet As Boolean = DBPessoa.Carrega(Me, CodPessoa, Trans)
+			Dim bRet As Boolean = DBPessoa.Carrega(Me, CodPessoa, Trans)
 			
 			' Only the three lookup references are reset. Regras, Afastamentos, Treinamentos,
 			' preferences and allocations keep whatever they already loaded.
 			_refCodBairro = Nothing 
 			_refCodCentral = Nothing 
 			_refCodFP = Nothing 
-			Return nRet
+			Return bRet
 
 		End Function
 
@@ -803,12 +803,12 @@ Public Class BOPessoa
 		''' <returns>True ou False</returns>
 		''' <remarks></remarks>
 		Public Function CarregaAK1(Funcao as Nullable(Of Integer), FiltroNome as String, Optional ByVal Trans As Object = Nothing) As Boolean
-			Dim nRet As Boolean = DBPessoa.CarregaAK1(Me, Funcao, FiltroNome, Trans)
+			Dim bRet As Boolean = DBPessoa.CarregaAK1(Me, Funcao, FiltroNome, Trans)
 			
 			_refCodBairro = Nothing
 			_refCodCentral = Nothing
 			_refCodFP = Nothing
-			Return nRet
+			Return bRet
 		End Function
 		
 		''' <summary>

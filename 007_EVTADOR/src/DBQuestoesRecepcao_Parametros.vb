@@ -14,7 +14,7 @@ Partial Public Class DBQuestoesRecepcao
     Dim oConn As SqlClient.SqlConnection = Nothing
     Dim sqlSAVE As Text.StringBuilder
     Dim appException As ApplicationException = Nothing
-    Dim bSaveDW As Boolean
+    Dim bInsert As Boolean
     Dim bUseExternalTransaction As Boolean
 
     If Trans Is Nothing Then
@@ -48,7 +48,7 @@ Partial Public Class DBQuestoesRecepcao
 
         ' And binds tighter than Or, so this reads (no code) Or (SaveAs And has code).
         If Not (obj._CodQuestaoRecepcao.HasValue) Or obj.SaveAs And obj._CodQuestaoRecepcao.HasValue Then
-          bSaveDW = True
+          bInsert = True
           sqlSAVE.Append("INSERT INTO QUESTOES_RECEPCAO( ")
           sqlSAVE.Append(vbTab & "NOME ")
           sqlSAVE.Append(vbTab & ",ORDEM ")
@@ -64,7 +64,7 @@ Partial Public Class DBQuestoesRecepcao
           ' SaveAs keeps obj's own code. No identity is read back, and the history copy takes the
           ' UPDATE branch.
           If obj.SaveAs Then
-            bSaveDW = False
+            bInsert = False
             sqlSAVE.Replace(vbTab & "NOME ", vbTab & "NOME , COD_QUESTAO_RECEPCAO ")
             sqlSAVE.Replace("@NOME", "@NOME , @COD_QUESTAO_RECEPCAO ")
           End If
@@ -116,7 +116,7 @@ Partial Public Class DBQuestoesRecepcao
           With oCmd
           sqlSAVE = New Text.StringBuilder
 
-          If bSaveDW Then
+          If bInsert Then
             ' Cleared because the history statement reuses the same names and drops @TSTAMP.
             ' ParametrosSqlCommand refills them below, now including the code.
             .Parameters.Clear()
@@ -199,7 +199,7 @@ Partial Public Class DBQuestoesRecepcao
       End If
       Throw appException
     Finally
-      If bSaveDW AndAlso appException IsNot Nothing Then obj._CodQuestaoRecepcao = Nothing
+      If bInsert AndAlso appException IsNot Nothing Then obj._CodQuestaoRecepcao = Nothing
       If Not bUseExternalTransaction Then ReleaseDBConnection(oConn)
     End Try
 

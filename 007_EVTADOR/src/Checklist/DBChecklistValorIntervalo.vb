@@ -10,7 +10,7 @@ Public Shared Function Carrega(ByRef obj As BOChecklistValorIntervalo, ByVal Cod
 	Dim cn As SqlClient.SqlConnection = Nothing
 	Dim sb As Text.StringBuilder
 	Dim ex As ApplicationException = Nothing
-	Dim iDR As SqlClient.SqlDataReader = Nothing
+	Dim oDR As SqlClient.SqlDataReader = Nothing
 	Dim bFound As Boolean = False
 
 	If Trans Is Nothing Then
@@ -37,17 +37,17 @@ Public Shared Function Carrega(ByRef obj As BOChecklistValorIntervalo, ByVal Cod
 				cm.Transaction = CType(Trans, SqlClient.SqlTransaction)
 			End If
 
-			iDR = cm.ExecuteReader
+			oDR = cm.ExecuteReader
 
-			If iDR.Read Then
+			If oDR.Read Then
 				bFound = True
-				CarregaDR(iDR, obj)
+				CarregaDR(oDR, obj)
 			End If
 
-			iDR.Close()
+			oDR.Close()
 		End Using
 	Catch e As Exception
-		DBControl.FechaDataReader(iDR)
+		DBControl.FechaDataReader(oDR)
 		ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCHECKLIST_VALORES_INTERVALOSSingular")), e)
 	End Try
 
@@ -67,7 +67,7 @@ Public Shared Function CarregaAK1(ByRef obj As BOChecklistValorIntervalo, ByVal 
 	Dim cn As SqlClient.SqlConnection = Nothing
 	Dim sb As Text.StringBuilder
 	Dim ex As ApplicationException = Nothing
-	Dim iDR As SqlClient.SqlDataReader = Nothing
+	Dim oDR As SqlClient.SqlDataReader = Nothing
 	Dim bFound As Boolean = False
 
 	If Trans Is Nothing Then
@@ -121,20 +121,20 @@ Public Shared Function CarregaAK1(ByRef obj As BOChecklistValorIntervalo, ByVal 
 			End If
 
 			' Execute query
-			iDR = cm.ExecuteReader
+			oDR = cm.ExecuteReader
 
 			' If several rows match, only the first fills obj. If none matches, obj is left
 			' untouched.
-			If iDR.Read Then
+			If oDR.Read Then
 				bFound = True
-				CarregaDR(iDR, obj)
+				CarregaDR(oDR, obj)
 			End If
 
-			iDR.Close()
-			iDR = Nothing
+			oDR.Close()
+			oDR = Nothing
 		End Using
 	Catch e As Exception
-		DBControl.FechaDataReader(iDR)
+		DBControl.FechaDataReader(oDR)
 		ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabCHECKLIST_VALORES_INTERVALOSSingular")), e)
 	End Try
 
@@ -156,7 +156,7 @@ Public Shared Sub CarregaListaAK1Excecao(ByVal oList As Object, ByVal Filtro As 
 	Dim cn As SqlClient.SqlConnection = Nothing
 	Dim sb As Text.StringBuilder
 	Dim ex As ApplicationException = Nothing
-	Dim iDR As SqlClient.SqlDataReader = Nothing
+	Dim oDR As SqlClient.SqlDataReader = Nothing
 	Dim bWhere As Boolean = False
 
 	If Trans Is Nothing Then
@@ -220,23 +220,23 @@ Public Shared Sub CarregaListaAK1Excecao(ByVal oList As Object, ByVal Filtro As 
 			End If
 
 			' Execute query
-			iDR = cm.ExecuteReader()
+			oDR = cm.ExecuteReader()
 			' Items are cleared only after the query has run, so a failure while building or
 			' executing it leaves the previous items in place.
 			oList.Items.Clear()
-			Do While iDR.Read
+			Do While oDR.Read
 				Dim obj As New BOChecklistValorIntervalo
-				CarregaDR(iDR, obj)
+				CarregaDR(oDR, obj)
 				' Value is the key as a string, the same form that is read back from
 				' oExceptionList items.
 				oList.Items.Add(New SyleNia.ListItem(obj.Intervalo, CStr(obj.CodChecklistValorIntervalo.Value)))
 			Loop
 
-			iDR.Close()
-			iDR = Nothing
+			oDR.Close()
+			oDR = Nothing
 		End Using
 	Catch e As Exception
-		DBControl.FechaDataReader(iDR)
+		DBControl.FechaDataReader(oDR)
 		ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaListaM"), ML.Valor("TabCHECKLIST_VALORES_INTERVALOSSingular")), e)
 	End Try
 
@@ -253,7 +253,7 @@ Public Shared Function CarregaArray(ByVal Filtro As FiltroChecklistValorInterval
 	Dim cn As SqlClient.SqlConnection = Nothing
 	Dim sb As Text.StringBuilder
 	Dim ex As ApplicationException = Nothing
-	Dim iDR As SqlClient.SqlDataReader = Nothing
+	Dim oDR As SqlClient.SqlDataReader = Nothing
 	Dim bWhere As Boolean = False
 	Dim al As New ArrayList
 	Dim Item As BOChecklistValorIntervalo
@@ -287,18 +287,18 @@ Public Shared Function CarregaArray(ByVal Filtro As FiltroChecklistValorInterval
 			End If
 
 			' Execute query
-			iDR = cm.ExecuteReader()
-			Do While iDR.Read()
+			oDR = cm.ExecuteReader()
+			Do While oDR.Read()
 				Item = New BOChecklistValorIntervalo
-				CarregaDR(iDR, Item)
+				CarregaDR(oDR, Item)
 				al.Add(Item)
 			Loop
 
-			iDR.Close()
-			iDR = Nothing
+			oDR.Close()
+			oDR = Nothing
 		End Using
 	Catch e As Exception
-		DBControl.FechaDataReader(iDR)
+		DBControl.FechaDataReader(oDR)
 		ex = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaArray"), ML.Valor("TabCHECKLIST_VALORES_INTERVALOSSingular")), e)
 	End Try
 

@@ -11,7 +11,7 @@ Public Class DBItemFatura
 	Public Shared Function Carrega(ByRef obj As BOItemFatura, ByVal CodItFatura As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
 		Dim cn As SqlConnection = Nothing
 		Dim sb As StringBuilder
-		Dim lAux As ApplicationException = Nothing
+		Dim oEx As ApplicationException = Nothing
 		Dim dr As SqlDataReader = Nothing
 		Dim lResult As Boolean = False
 		
@@ -46,12 +46,12 @@ Public Class DBItemFatura
 			' The reader is closed before the connection is released. The exception is held until
 			' after release so the connection is not leaked.
 			DBControl.FechaDataReader(dr)
-			lAux = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabITENS_FATURASSingular")), ex)
+			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabITENS_FATURASSingular")), ex)
 		End Try
 				
 		If Trans Is Nothing Then DBControl.ReleaseDBConnection(cn)
 		
-		If lAux IsNot Nothing Then Throw lAux
+		If oEx IsNot Nothing Then Throw oEx
 		
 		Return lResult
 	End Function
@@ -307,7 +307,7 @@ Public Class DBItemFatura
 		Dim cn As SqlConnection = Nothing
 		Dim comando As SqlCommand
 		Dim sb As StringBuilder
-		Dim lAux As ApplicationException = Nothing
+		Dim oEx As ApplicationException = Nothing
 		Dim bInsert As Boolean
 		Dim GerTrans As Boolean
 
@@ -422,7 +422,7 @@ Public Class DBItemFatura
 					' row was changed or deleted after it was read, so the save is refused with
 					' WDadoAlteradoM.
 					If .ExecuteNonQuery = 0 Then
-						lAux = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabITENS_FATURASSingular")))
+						oEx = New ApplicationException(String.Format(ML.Valor("WDadoAlteradoM"), ML.Valor("TabITENS_FATURASSingular")))
 						If Not GerTrans Then
 							Trans.Rollback()
 							Trans.Dispose()
@@ -460,38 +460,38 @@ Public Class DBItemFatura
 			' SQL Server error numbers 2601 and 2627 are duplicate-key violations of a unique
 			' index or primary key. They are reported as "already registered".
 			If ex.Number = SQL_CHAVE_DUPLICADA Or ex.Number = SQL_CHAVE_INDICE_DUPLICADA Then
-				lAux = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabITENS_FATURASSingular"), String.Empty), ex)
+				oEx = New ApplicationException(String.Format(ML.Valor("WErroJaCadastradoM"), ML.Valor("TabITENS_FATURASSingular"), String.Empty), ex)
 			Else
-				lAux = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabITENS_FATURASSingular")), ex)
+				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabITENS_FATURASSingular")), ex)
 			End If
 			If Not GerTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
-			Throw lAux
+			Throw oEx
 		Catch ex As Exception
-			lAux = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabITENS_FATURASSingular")), ex)
+			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoDo"), ML.Valor("TabITENS_FATURASSingular")), ex)
 			If Not GerTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
 				Trans = Nothing
 			End If
-			Throw lAux
+			Throw oEx
 		Finally
-			If bInsert AndAlso lAux IsNot Nothing Then obj._CodItFatura = Nothing : obj._Tstamp = Nothing
+			If bInsert AndAlso oEx IsNot Nothing Then obj._CodItFatura = Nothing : obj._Tstamp = Nothing
 			If Not GerTrans Then DBControl.ReleaseDBConnection(cn)
 		End Try
 		
 Fim:
-		If lAux IsNot Nothing Then Throw lAux
+		If oEx IsNot Nothing Then Throw oEx
 	End Sub
 
 	Public Shared Sub Remove(ByRef obj As BOItemFatura, Optional ByVal Trans As Object = Nothing)
 		Dim cn As SqlConnection = Nothing
 		Dim comando As SqlCommand
 		Dim sb As StringBuilder
-		Dim lAux As ApplicationException = Nothing
+		Dim oEx As ApplicationException = Nothing
 		Dim GerTrans As Boolean
 		
 		If Trans Is Nothing Then
@@ -535,9 +535,9 @@ Fim:
 			' SQL Server error 547 is a constraint conflict, such as rows in another table that
 			' still reference this item.
 			If ex.Number = SQL_POSSUI_DEPENDENCIAS Then
-				lAux = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabITENS_FATURASSingular")), ex)
+				oEx = New ApplicationException(String.Format(ML.Valor("WErroDependenciaM"), ML.Valor("TabITENS_FATURASSingular")), ex)
 			Else
-				lAux = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabITENS_FATURASSingular")), ex)
+				oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabITENS_FATURASSingular")), ex)
 			End If
 			If Not GerTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
@@ -545,7 +545,7 @@ Fim:
 				Trans = Nothing
 			End If
 		Catch ex As Exception
-			lAux = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabITENS_FATURASSingular")), ex)
+			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteRemocaoDo"), ML.Valor("TabITENS_FATURASSingular")), ex)
 			If Not GerTrans AndAlso Trans IsNot Nothing Then
 				If Trans.Connection IsNot Nothing Then Trans.Rollback()
 				Trans.Dispose()
@@ -555,7 +555,7 @@ Fim:
 		' Release happens after the catches, and the error is thrown afterwards, so the connection
 		' is released on both paths.
 		If Not GerTrans Then DBControl.ReleaseDBConnection(cn)
-		If lAux IsNot Nothing Then Throw lAux
+		If oEx IsNot Nothing Then Throw oEx
 	End Sub
 	''' <summary>
 	''' Returns rows matching Filtro. An nMaxReg of zero or less returns every match.
@@ -564,7 +564,7 @@ Fim:
 		Dim cn As SqlConnection = Nothing
 		Dim comando As SqlCommand
 		Dim sb As StringBuilder
-		Dim lAux As ApplicationException = Nothing
+		Dim oEx As ApplicationException = Nothing
 		Dim bWhere As Boolean = False
 		Dim dt As New DataTable
 			
@@ -616,12 +616,12 @@ Fim:
 				If comando IsNot Nothing Then comando.Dispose()
 			End Try
 		Catch ex As Exception
-			lAux = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabITENS_FATURASSingular")), ex)
+			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaDo"), ML.Valor("TabITENS_FATURASSingular")), ex)
 		End Try
 			
 		If Trans Is Nothing Then DBControl.ReleaseDBConnection(cn)
 			
-		If lAux IsNot Nothing Then Throw lAux
+		If oEx IsNot Nothing Then Throw oEx
 		Return dt
 	End Function
 	

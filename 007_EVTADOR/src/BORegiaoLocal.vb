@@ -155,7 +155,7 @@ Public Class BORegiaoLocal
 	Public Shared Sub SalvaListaCodBairro(listaRegioes As List(Of Integer), codBairro As Integer)
 		Dim bRegiaoLocal As BORegiaoLocal
 		Dim listaAtual As List(Of Integer), I As Integer
-		Dim msgErr As ApplicationException = Nothing
+		Dim oEx As ApplicationException = Nothing
 		Dim trans As Object = Nothing
 		If listaRegioes Is Nothing Then listaRegioes = New List(Of Integer)
 		Try
@@ -181,13 +181,13 @@ Public Class BORegiaoLocal
 			Next
 			DBControl.FinalizaTransacao(trans, True)
 		Catch ex As Exception
-			msgErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabREGIOES_LOCAISPlural")), ex)
+			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabREGIOES_LOCAISPlural")), ex)
 			' Any failure rolls back every insert and removal made so far. The wrapped error is
 			' thrown only after the transaction is closed.
 			DBControl.FinalizaTransacao(trans, False)
 		End Try
-		If Not msgErr Is Nothing Then
-			Throw msgErr
+		If Not oEx Is Nothing Then
+			Throw oEx
 		End If
 	End Sub
 	''' <summary>
@@ -198,7 +198,7 @@ Public Class BORegiaoLocal
 	Public Shared Sub SalvaListaCodRegiao(listaBairros As List(Of Integer), codRegiao As Integer, Optional listaRegioesLocais As List(Of BORegiaoLocal) = Nothing)
 		Dim bRegiaoLocal As BORegiaoLocal
 		Dim listaAtual As List(Of Integer), I As Integer
-		Dim msgErr As ApplicationException = Nothing
+		Dim oEx As ApplicationException = Nothing
 		Dim trans As System.Data.SqlClient.SqlTransaction = Nothing
 		If listaBairros Is Nothing Then listaBairros = New List(Of Integer)
 		Try
@@ -228,11 +228,11 @@ Public Class BORegiaoLocal
 			Next
 			DBControl.FinalizaTransacao(trans, True)
 		Catch ex As Exception
-			msgErr = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabREGIOES_LOCAISPlural")), ex)
+			oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteGravacaoListaM"), ML.Valor("TabREGIOES_LOCAISPlural")), ex)
 			DBControl.FinalizaTransacao(trans, False)
 		End Try
-		If Not msgErr Is Nothing Then
-			Throw msgErr
+		If Not oEx Is Nothing Then
+			Throw oEx
 		End If
 	End Sub
 	Public Sub Salva(Optional ByVal trans As Object = Nothing)

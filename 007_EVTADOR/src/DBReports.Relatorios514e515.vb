@@ -15,7 +15,7 @@ Partial Public Class DBReports
 
         Dim Conn As SqlClient.SqlConnection = Nothing
         Dim SQL As System.Text.StringBuilder
-        Dim mensagem As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim PrimeiroFiltro As Boolean = False
         Dim oDT As New DataTable
         Dim dadoScalar As String = String.Empty
@@ -107,14 +107,14 @@ Partial Public Class DBReports
             End Using
 
         Catch ex As Exception
-            mensagem = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteCargaDo"), TeldeRex.ML.Valor("TabDECISOESSingular")), ex)
+            oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteCargaDo"), TeldeRex.ML.Valor("TabDECISOESSingular")), ex)
         End Try
 
         ' Runs before the stored error is rethrown, so the connection is released whether or not
         ' the query failed. A failure to connect is thrown earlier, when there is no connection to
         ' release.
         DBControl.ReleaseDBConnection(Conn)
-        If mensagem IsNot Nothing Then Throw mensagem
+        If oEx IsNot Nothing Then Throw oEx
 
         Return oDT
 
@@ -127,7 +127,7 @@ Partial Public Class DBReports
         ' form builds its own SELECT and FROM instead of the shared clauses.
         Dim Conn As SqlClient.SqlConnection = Nothing
         Dim SQL As System.Text.StringBuilder
-        Dim mensagem As ApplicationException = Nothing
+        Dim oEx As ApplicationException = Nothing
         Dim PrimeiroFiltro As Boolean = False
         Dim oDT As New DataTable
         Dim dadoScalar As String = String.Empty
@@ -329,11 +329,11 @@ Partial Public Class DBReports
             End Using
 
         Catch ex As Exception
-            mensagem = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteCargaDo"), TeldeRex.ML.Valor("TabDECISOESSingular")), ex)
+            oEx = New ApplicationException(String.Format(TeldeRex.ML.Valor("WErroDuranteCargaDo"), TeldeRex.ML.Valor("TabDECISOESSingular")), ex)
         End Try
 
         DBControl.ReleaseDBConnection(Conn)
-        If mensagem IsNot Nothing Then Throw mensagem
+        If oEx IsNot Nothing Then Throw oEx
 
         Return oDT
 

@@ -65,7 +65,7 @@ Namespace Checklist
 
             Dim cnSapHdb As SqlClient.SqlConnection = Nothing
             Dim strSQL As StringBuilder
-            Dim Msg As ApplicationException = Nothing
+            Dim oEx As ApplicationException = Nothing
             Dim dr As SqlClient.SqlDataReader = Nothing
             Dim booWhere As Boolean = False
             Dim arr As New ArrayList
@@ -113,15 +113,15 @@ Namespace Checklist
                 End Using
             Catch ex As Exception
                 DBControl.FechaDataReader(dr)
-                Msg = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaArray"), ML.Valor("TabCHECKLIST_TERMOS_ACEITOSSingular")), ex)
+                oEx = New ApplicationException(String.Format(ML.Valor("WErroDuranteCargaArray"), ML.Valor("TabCHECKLIST_TERMOS_ACEITOSSingular")), ex)
             End Try
             ' A connection taken from the caller's transaction stays open; only a connection
             ' opened here is released, and that happens before any error is rethrown.
             If Trans Is Nothing Then
                 DBControl.ReleaseDBConnection(cnSapHdb)
             End If
-            If Msg IsNot Nothing Then
-                Throw Msg
+            If oEx IsNot Nothing Then
+                Throw oEx
             End If
             ' No matching rows yields an empty array, not Nothing.
             Return arr.ToArray(GetType(BOChecklistConsultaTermoAceito))

@@ -640,7 +640,7 @@ Public Class BOIntegrante
             Dim oFiltro As FiltroIntegrante = New FiltroIntegrante()
             oFiltro.CodPessoa = usuario.CodPessoa
             oFiltro.Configuracao = "*"
-            '-- 28/12/2020 - Ticket 617 - Inclusão de tolerância - buscando sempre o registro mais recente
+            '-- 28/12/2020 - Inclusão de tolerância - buscando sempre o registro mais recente
             Dim oParToleranciaIntergante As New BOParametro()
             ' If the parameter is missing, or its value is zero or less, no time bound is applied.
             If oParToleranciaIntergante.CarregaAK1(eParametros.ParToleranciaIntegrante, Nothing, Nothing) Then

@@ -1640,7 +1640,7 @@ Public Class DBCliente
             Else 'modifica aqui e deixe as outras classes usando a proc
               'else se campo5 = true e cliente por bandeira = true
               sb.Append(" (( P.BANDEIRAS_VIGENCIA IS NULL AND ((P.DATA_EXCLUSAO IS NULL OR P.DATA_EXCLUSAO > GETDATE()) ")
-              sb.Append("OR (P.CAMPO5 IS NULL OR P.CAMPO5 > GETDATE()))) ") 'Chamado 95337
+              sb.Append("OR (P.CAMPO5 IS NULL OR P.CAMPO5 > GETDATE()))) ")
             End If
             ' The outer parenthesis opened by the record-level part above is still open at this
             ' point and is closed by the last three parentheses after the loop. That keeps this OR
@@ -1672,7 +1672,7 @@ Public Class DBCliente
             ' exclusion date, and when CAMPO5 is in use both end dates must be closed. As above,
             ' the group opened here stays open until the closing parentheses after the loop.
             If bCamp5 = False Then
-              sb.Append(" ( P.BANDEIRAS_VIGENCIA IS NULL AND (P.DATA_EXCLUSAO IS NOT NULL AND P.DATA_EXCLUSAO <  GETDATE()) ") 'chamado 381852
+              sb.Append(" ( P.BANDEIRAS_VIGENCIA IS NULL AND (P.DATA_EXCLUSAO IS NOT NULL AND P.DATA_EXCLUSAO <  GETDATE()) ")
             Else
               sb.Append("	( P.BANDEIRAS_VIGENCIA IS NULL AND (P.DATA_EXCLUSAO IS NOT NULL AND P.DATA_EXCLUSAO <= GETDATE()) AND (P.CAMPO5 IS NOT NULL AND P.CAMPO5 <= GETDATE()) ")
             End If
@@ -1745,7 +1745,6 @@ Public Class DBCliente
         sb.Append("	TC.PJ = @PJ ")
         oCmd.Parameters.AddWithValue("@PJ", Filtro.PJ.Value)
       End If
-      'Chamado 66947
       If Not String.IsNullOrEmpty(Filtro.sListaCodSingular) Then
         If Not bWhere Then
           sb.Append(" WHERE ")
@@ -1769,7 +1768,6 @@ Public Class DBCliente
         sb.AppendFormat(" P.COD_SINGULAR IN ({0}) ", sbListaCod.ToString())
       End If
       'Final
-      'Chamado 69276
       If Filtro.PesquisaPeloDiaNascimento.HasValue AndAlso Filtro.PesquisaPeloDiaNascimento.Value AndAlso Filtro.DataNasc.HasValue Then
         If Not bWhere Then
           sb.Append(" WHERE ")
@@ -1805,7 +1803,6 @@ Public Class DBCliente
         sb.AppendFormat(" YEAR(P.DATA_NASC) = {0} ", Filtro.DataNasc.Value.Year)
       End If
       'Final
-      'chamado 74936
       If Filtro.FESCAtivoTransportePeriodo.HasValue Then
         ' The parameters are read again here, not reused from the Ativos block, because that block
         ' only runs when Ativos has a value. The two filters can be combined, and their conditions
@@ -3039,7 +3036,6 @@ Public Class DBCliente
     Return nConta
   End Function
 
-  'Chamado 47946
   Public Shared Function PesquisaContadores(Filtro As FiltroCliente, Optional ByVal Trans As Object = Nothing, Optional ByVal dTable As DataTable = Nothing) As DataTable
     ' Runs a fixed set of count queries and returns one row per label, with the columns nome and
     ' conta. Filtro plays no part in the query.
@@ -3564,7 +3560,6 @@ Public Class DBCliente
 
     End With
   End Sub
-  'TICKET 414513
   Public Shared Function CarregaTabelaPrecos(periodo As String, CodSingular As Integer) As DataTable
     ' Lists the clients of one singular that are active for transport in the given month, ordered
     ' by CAMPO9, which the import export labels as the price table. It always opens its own

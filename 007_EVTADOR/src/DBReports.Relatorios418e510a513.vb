@@ -192,7 +192,6 @@ Partial Public Class DBReports
     ''' <param name="Filtro">Filtro informado na tela de relatórios</param>
     ''' <param name="oRelatorio">Tipo de rerlatório selecionado</param>
     ''' <returns></returns>
-    ''' <remarks>Implementado Redmine #25383</remarks>
     Public Shared Function CarregaDTReport510(ByVal Filtro As FiltroReports, ByVal oRelatorio As Relatorio) As DataTable
         Dim oCn As SqlConnection = Nothing
         Dim Sql As StringBuilder
@@ -307,7 +306,6 @@ Partial Public Class DBReports
     ''' <param name="Filtro">Filtro informado na tela de relatórios</param>
     ''' <param name="oRelatorio">Tipo de rerlatório selecionado</param>
     ''' <returns></returns>
-    ''' <remarks>Implementado Redmine #25383</remarks>
     Public Shared Function CarregaDTReport511(ByVal Filtro As FiltroReports, ByVal oRelatorio As Relatorio) As DataTable
         Dim oCn As SqlConnection = Nothing
         Dim Sql As StringBuilder
@@ -409,7 +407,6 @@ Partial Public Class DBReports
     ''' <param name="Filtro">Filtro informado na tela de relatórios</param>
     ''' <param name="oRelatorio">Tipo de rerlatório selecionado</param>
     ''' <returns></returns>
-    ''' <remarks>Implementado Redmine #25383</remarks>
     Public Shared Function CarregaDTReport512(ByVal Filtro As FiltroReports, ByVal oRelatorio As Relatorio) As DataTable
         Dim oCn As SqlConnection = Nothing
         Dim Sql As StringBuilder
@@ -511,7 +508,6 @@ Partial Public Class DBReports
     ''' <param name="Filtro">Filtro informado na tela de relatórios</param>
     ''' <param name="oRelatorio">Tipo de rerlatório selecionado</param>
     ''' <returns></returns>
-    ''' <remarks>Implementado Redmine #25383</remarks>
     Public Shared Function CarregaDTReport513(ByVal Filtro As FiltroReports, ByVal oRelatorio As Relatorio) As DataTable
         Dim oCn As SqlConnection = Nothing
         Dim Sql As StringBuilder

@@ -381,7 +381,6 @@ Public Enum eDireitos
     'SAPH TELEFONES
     TelefoniaCapturarLigacaoFilaEntrada = 1900
 
-    'FASE 2
     'SOSUnimed Questões
     SOSUnimedQuestoesLeitura = 2010
     SOSUnimedQuestoesEscrita = 2011

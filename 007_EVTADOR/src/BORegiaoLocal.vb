@@ -153,7 +153,7 @@ Public Class BORegiaoLocal
 	''' <param name="listaRegioes">Uma Lista de códigos de Regioes</param>
 	''' <param name="codBairro">O Código do bairro RegiaoBairro a gravar a lista</param>
 	Public Shared Sub SalvaListaCodBairro(listaRegioes As List(Of Integer), codBairro As Integer)
-		Dim bRegiaoLocal As BORegiaoLocal
+		Dim oRegiaoLocal As BORegiaoLocal
 		Dim listaAtual As List(Of Integer), I As Integer
 		Dim oEx As ApplicationException = Nothing
 		Dim trans As Object = Nothing
@@ -168,15 +168,15 @@ Public Class BORegiaoLocal
 			' data the writes will change.
 			listaAtual = CarregaListaFKCodBairro(codBairro, True, Nothing, 0, trans, eDatabases.Producao).Select(Function(x) CInt(x.Value)).ToList
 			For Each I In listaRegioes.Where(Function(x) Not listaAtual.Contains(x))
-				bRegiaoLocal = New BORegiaoLocal With {.CodBairro = codBairro, .CodRegiao = I}
-				bRegiaoLocal.Salva(trans)
+				oRegiaoLocal = New BORegiaoLocal With {.CodBairro = codBairro, .CodRegiao = I}
+				oRegiaoLocal.Salva(trans)
 			Next
 			For Each I In listaAtual.Where(Function(x) Not listaRegioes.Contains(x))
-				bRegiaoLocal = New BORegiaoLocal
+				oRegiaoLocal = New BORegiaoLocal
 				' A link that no longer loads by its alternate key is skipped rather than failing
 				' the whole save.
-				If bRegiaoLocal.CarregaAK1(codBairro, I, trans) Then
-					bRegiaoLocal.Remove(trans)
+				If oRegiaoLocal.CarregaAK1(codBairro, I, trans) Then
+					oRegiaoLocal.Remove(trans)
 				End If
 			Next
 			DBControl.FinalizaTransacao(trans, True)
@@ -196,7 +196,7 @@ Public Class BORegiaoLocal
 	''' <param name="listaBairros">Uma Lista de códigos de Bairros a gravar</param>
 	''' <param name="codRegiao">O Código da regiao a gravar a lista</param>
 	Public Shared Sub SalvaListaCodRegiao(listaBairros As List(Of Integer), codRegiao As Integer, Optional listaRegioesLocais As List(Of BORegiaoLocal) = Nothing)
-		Dim bRegiaoLocal As BORegiaoLocal
+		Dim oRegiaoLocal As BORegiaoLocal
 		Dim listaAtual As List(Of Integer), I As Integer
 		Dim oEx As ApplicationException = Nothing
 		Dim trans As System.Data.SqlClient.SqlTransaction = Nothing
@@ -217,13 +217,13 @@ Public Class BORegiaoLocal
 			End If
 			listaAtual = CarregaListaFKCodRegiao(codRegiao, True, Nothing, 0, trans).Select(Function(x) CInt(x.Value)).ToList
 			For Each I In listaBairros.Where(Function(x) Not listaAtual.Contains(x))
-				bRegiaoLocal = New BORegiaoLocal With {.CodBairro = I, .CodRegiao = codRegiao}
-				bRegiaoLocal.Salva(trans)
+				oRegiaoLocal = New BORegiaoLocal With {.CodBairro = I, .CodRegiao = codRegiao}
+				oRegiaoLocal.Salva(trans)
 			Next
 			For Each I In listaAtual.Where(Function(x) Not listaBairros.Contains(x))
-				bRegiaoLocal = New BORegiaoLocal
-				If bRegiaoLocal.CarregaAK1(I, codRegiao, trans) Then
-					bRegiaoLocal.Remove(trans)
+				oRegiaoLocal = New BORegiaoLocal
+				If oRegiaoLocal.CarregaAK1(I, codRegiao, trans) Then
+					oRegiaoLocal.Remove(trans)
 				End If
 			Next
 			DBControl.FinalizaTransacao(trans, True)

@@ -658,13 +658,13 @@ Public lTelefones As List(Of BOTelefone)
         ' Runs only when the geocoder reports no error and a latitude; otherwise nothing is
         ' written and no error is raised.
         If String.IsNullOrWhiteSpace(geocode.Erro) And geocode.Latitude.HasValue Then
-            Dim nfoGPS As New BOInfoGPS
+            Dim oInfoGPS As New BOInfoGPS
 
-            nfoGPS.Marcador = New BOGPSCoordenada(geocode.Latitude, geocode.Longitude)
+            oInfoGPS.Marcador = New BOGPSCoordenada(geocode.Latitude, geocode.Longitude)
             ' The radius is derived from the geocode quality.
-            nfoGPS.raio = Geocoder.Raio(geocode.Qualidade)
+            oInfoGPS.raio = Geocoder.Raio(geocode.Qualidade)
 
-            DBHospital.UpdateGPS(CodHospital, nfoGPS, Trans)
+            DBHospital.UpdateGPS(CodHospital, oInfoGPS, Trans)
         End If
 
     End Sub

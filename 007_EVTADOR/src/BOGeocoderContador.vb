@@ -146,7 +146,7 @@ Public Class BOGeocoderContador
 
     Private Shared Sub _RegistraPesquisa(Optional ByVal DW As Boolean = False, Optional ByVal Pesquisas As Nullable(Of Integer) = Nothing, Optional ByVal Trans As Object = Nothing)
         ' Declared outside the Try so the Catch can tell whether this call owns the transaction.
-        Dim LastTransParameter As Boolean = Not (Trans Is Nothing)
+        Dim bTransExterna As Boolean = Not (Trans Is Nothing)
         Try
             Dim ContadorAtual As New BOGeocoderContador
             Dim DataHoraBanco As DateTime = BOMisc.DataHoraAtual(Nothing, Nothing)
@@ -155,10 +155,10 @@ Public Class BOGeocoderContador
             ' Otherwise one is opened on Producao and ended here. Trans is ByVal, so the caller's
             ' variable stays Nothing.
             If (Trans Is Nothing) Then
-                LastTransParameter = False
+                bTransExterna = False
                 Trans = DBControl.CriaTransacao(eDatabases.Producao)
             Else
-                LastTransParameter = True
+                bTransExterna = True
             End If
 
             ' If no row exists yet for today, a new one starts at zero for both counts.
@@ -181,14 +181,14 @@ Public Class BOGeocoderContador
             If (DW) Then ContadorAtual.PesquisasDW = ContadorAtual.PesquisasDW + 1
             ContadorAtual.Salva(Trans)
 
-            If Not (LastTransParameter) Then
+            If Not (bTransExterna) Then
                 DBControl.FinalizaTransacao(Trans, True)
             End If
 
         Catch ex As Exception
             ' If the failure happened before a transaction was created, Trans is still Nothing and
             ' there is nothing to roll back.
-            If Not (LastTransParameter) And Not (Trans Is Nothing) Then
+            If Not (bTransExterna) And Not (Trans Is Nothing) Then
                 DBControl.FinalizaTransacao(Trans, False)
             End If
             ' The original error is kept as the inner exception.

@@ -978,13 +978,13 @@ Public Class BOLocal
     ''' </summary>
     Public Shared Sub UpdateGPS(ByVal Cod As Integer, ByVal GPSSituacao As Integer, ByVal geocode As GeocoderResposta, Optional ByVal Trans As Object = Nothing, _
                                 Optional ByVal UseDB As eDatabases = eDatabases.Producao)
-        Dim IsTrans As Boolean = False
+        Dim bTransExterna As Boolean = False
         Try
 
             If Trans Is Nothing Then
                 Trans = DBControl.CriaTransacao(UseDB)
             Else
-                IsTrans = True
+                bTransExterna = True
             End If
             Dim BO As New BOLocal
 
@@ -1030,11 +1030,11 @@ Public Class BOLocal
                 End If
             End If
 
-            If Not IsTrans Then
+            If Not bTransExterna Then
                 DBControl.FinalizaTransacao(Trans, True)
             End If
         Catch ex As Exception
-            If Not Trans Is Nothing AndAlso Not IsTrans Then
+            If Not Trans Is Nothing AndAlso Not bTransExterna Then
                 DBControl.FinalizaTransacao(Trans, False)
             End If
             Throw
@@ -1050,13 +1050,13 @@ Public Class BOLocal
     ''' </summary>
     Public Shared Sub UpdateGPS(ByVal CodLocal As Integer, ByVal Latitude As Double?, ByVal Longitude As Double?, ByVal GPSSituacao As eGPSSituacao, ByVal Qualidade As eGPSQualidade, Optional ByVal Trans As Object = Nothing, _
                                 Optional ByVal UseDB As eDatabases = eDatabases.Producao)
-        Dim IsTrans As Boolean = False
+        Dim bTransExterna As Boolean = False
         Try
 
             If Trans Is Nothing Then
                 Trans = DBControl.CriaTransacao(UseDB)
             Else
-                IsTrans = True
+                bTransExterna = True
             End If
             Dim BO As New BOLocal
 
@@ -1093,11 +1093,11 @@ Public Class BOLocal
                 End If
             End If
 
-            If Not IsTrans Then
+            If Not bTransExterna Then
                 DBControl.FinalizaTransacao(Trans, True)
             End If
         Catch ex As Exception
-            If Not Trans Is Nothing AndAlso Not IsTrans Then
+            If Not Trans Is Nothing AndAlso Not bTransExterna Then
                 DBControl.FinalizaTransacao(Trans, False)
             End If
             Throw

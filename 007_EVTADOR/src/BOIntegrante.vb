@@ -385,9 +385,9 @@ Public Class BOIntegrante
         If Not _CodEquipe.HasValue Then Throw New ApplicationException(String.Format(Valor("WCampoObrigatorioNaoPreenchido"), Valor("frmIntegrantesColCOD_EQUIPE")))
         If Not _CodPessoa.HasValue Then Throw New ApplicationException(String.Format(Valor("WCampoObrigatorioNaoPreenchido"), Valor("frmIntegrantesColCOD_PESSOA")))
 
-        Dim secaoPessoa As New BOPessoa
-        secaoPessoa.Carrega(_CodPessoa.Value, Trans)
-        If Not EhFuncaoValidaParaIntegrante(secaoPessoa.CodFP) Then
+        Dim oPessoa As New BOPessoa
+        oPessoa.Carrega(_CodPessoa.Value, Trans)
+        If Not EhFuncaoValidaParaIntegrante(oPessoa.CodFP) Then
             Throw New ApplicationException(String.Format(Valor("WFuncaoPessoaNaoLiberada"), Valor("TabINTEGRANTESSingular")))
         End If
 

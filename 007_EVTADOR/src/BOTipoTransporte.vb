@@ -120,7 +120,7 @@ Imports TeldeRex
 
         ' Precisamos manter um lista de cache PARA CADA BANCO
         ' Se não sempre que trocar de banco no UseDB, ele retornará o dado do último banco carregado anteriormente
-        Static nMaxTSPorBanco As System.Collections.Generic.Dictionary(Of eDatabases, System.Collections.Generic.List(Of CacheListItemInfo)) = New Generic.Dictionary(Of eDatabases, System.Collections.Generic.List(Of CacheListItemInfo))
+        Static dicCache As System.Collections.Generic.Dictionary(Of eDatabases, System.Collections.Generic.List(Of CacheListItemInfo)) = New Generic.Dictionary(Of eDatabases, System.Collections.Generic.List(Of CacheListItemInfo))
         ' Sincroniza o acesso
         Static oAlocaEstrutSync As New Object
 
@@ -129,18 +129,18 @@ Imports TeldeRex
             SyncLock oAlocaEstrutSync
 
                 Dim oInfo As CacheInfoDados
-                Dim nTSBanco As System.DateTime
+                Dim dtAgora As System.DateTime
                 Dim oItem As CacheListItemInfo = Nothing
 
                 ' Se aqui já trazemos a data atual do banco para evitar 2 round-trips na base de dados
-                nTSBanco = BOMisc.DataHoraAtual(Nothing, Nothing)
+                dtAgora = BOMisc.DataHoraAtual(Nothing, Nothing)
 
                 ' Verifica se precisamos atualizar a lista 
                 Dim nIndex As Integer = 0
                 Dim listItens As List(Of CacheListItemInfo)
 
-                If nMaxTSPorBanco.ContainsKey(UseDB) Then
-                    listItens = nMaxTSPorBanco(UseDB)
+                If dicCache.ContainsKey(UseDB) Then
+                    listItens = dicCache(UseDB)
                 Else
                     ' A list for a new database is stored only at the end. If loading fails,
                     ' it is discarded and nothing is cached for that database.
@@ -171,11 +171,11 @@ Imports TeldeRex
 
                 ' Example: last check at 10:00:00, now 10:15:01, 901 s > 900, so the database
                 ' is checked again. At exactly 900 s it is not.
-                If oItem.oaItems Is Nothing OrElse nTSBanco.Subtract(oItem.dtUltimaChecagem).TotalSeconds > cCacheListaTempoMinimoRefresh Then
+                If oItem.oaItems Is Nothing OrElse dtAgora.Subtract(oItem.dtUltimaChecagem).TotalSeconds > cCacheListaTempoMinimoRefresh Then
 
                     ' This is stamped before querying. If the query throws while items are
                     ' already cached, the old items are served until the next window.
-                    oItem.dtUltimaChecagem = nTSBanco
+                    oItem.dtUltimaChecagem = dtAgora
 
                     ' Obtendo a informação da base de dados
                     DBTipoTransporte.InfoDados(oInfo, Filtro, Nothing, UseDB)
@@ -197,7 +197,7 @@ Imports TeldeRex
 
                         oItem.oaItems = DirectCast(aListaItens.ToArray(GetType(SyleNia.ListItem)), SyleNia.ListItem())
                         oItem.nMaxTS = oInfo.nMaxTS
-                        oItem.dtUltimaChecagem = nTSBanco
+                        oItem.dtUltimaChecagem = dtAgora
 
                     End If
 
@@ -207,7 +207,7 @@ Imports TeldeRex
                 oList.Items.Clear()
                 oList.Items.AddRange(oItem.oaItems)
 
-                If Not nMaxTSPorBanco.ContainsKey(UseDB) Then nMaxTSPorBanco.Add(UseDB, listItens)
+                If Not dicCache.ContainsKey(UseDB) Then dicCache.Add(UseDB, listItens)
 
             End SyncLock
 

@@ -496,8 +496,8 @@ Public Class BOMaterialTipo
         ' Defaults are written into this object, not only into the saved row. After Salva, an
         ' unset CodUm or CodUmPrescricao reads -1, and an unset Qtd or FatorPrescricaoApresentacao
         ' reads 1.
-        If Not _CodUm.HasValue Then _CodUm = -1
-        If Not _CodUmPrescricao.HasValue Then _CodUmPrescricao = -1
+        If Not _CodUm.HasValue Then _CodUm = BOUnidadeMetrica.eUnidadesMetricas.Unidade
+        If Not _CodUmPrescricao.HasValue Then _CodUmPrescricao = BOUnidadeMetrica.eUnidadesMetricas.Unidade
         If Not _Qtd.HasValue Then _Qtd = 1
         If Not _FatorPrescricaoApresentacao.HasValue Then _FatorPrescricaoApresentacao = 1
 

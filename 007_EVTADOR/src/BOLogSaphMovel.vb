@@ -255,7 +255,7 @@ Public Class BOLogSaphMovel
          
          Call DBLogSaphMovel.MenorMaior(Menor, Maior)
          
-         Dim dtFim As Date = BOMisc.DataHoraAtual.AddDays( CInt( -DiasMantidos))
+         Dim dtFim As Date = BOMisc.DataHoraAtual.AddDays( -DiasMantidos)
          
          If Menor.HasValue Then
             Dim CodMarca As Integer? 

@@ -370,7 +370,7 @@ Public Class BOUtil
     Public Shared Sub SendMail(sFrom As String, sTo As String, sCC As String, sBCC As String, sTitulo As String, sBody As String, IsHTML As Boolean, saFiles As String(), Optional anexos() As BOUtil.ArquivoAnexo = Nothing, Optional returnMessage As Boolean = False)
         'Envia e-mail do grupo de suporte para o usuário
         Dim sAux As String
-        Dim sMail As System.Net.Mail.MailMessage = Nothing
+        Dim oMail As System.Net.Mail.MailMessage = Nothing
         Dim smtp As System.Net.Mail.SmtpClient = Nothing
 
         Try
@@ -383,8 +383,8 @@ Public Class BOUtil
 
             ' sTo goes to MailMessage unchanged; the ';' to ',' rewrite below applies only to CC
             ' and BCC.
-            sMail = New System.Net.Mail.MailMessage(sFrom, sTo)
-            sMail.Subject = sTitulo
+            oMail = New System.Net.Mail.MailMessage(sFrom, sTo)
+            oMail.Subject = sTitulo
 
             ' Replacing ';' with ',' lets both separators work. The empty entries left by "a;;b"
             ' or a trailing separator are skipped below.
@@ -394,7 +394,7 @@ Public Class BOUtil
             If sCC IsNot Nothing AndAlso sCC.Length > 0 Then
                 For Each sEmail As String In sCC.Split(",")
                     If Not String.IsNullOrEmpty(sEmail) Then
-                        sMail.CC.Add(sEmail)
+                        oMail.CC.Add(sEmail)
                     End If
                 Next
             End If
@@ -402,7 +402,7 @@ Public Class BOUtil
             If sBCC IsNot Nothing AndAlso sBCC.Length > 0 Then
                 For Each sEmail As String In sBCC.Split(",")
                     If Not String.IsNullOrEmpty(sEmail) Then
-                        sMail.Bcc.Add(sEmail)
+                        oMail.Bcc.Add(sEmail)
                     End If
                 Next
             End If
@@ -417,14 +417,14 @@ Public Class BOUtil
                 End If
             End If
 
-            sMail.Body = sBody
-            sMail.IsBodyHtml = IsHTML
+            oMail.Body = sBody
+            oMail.IsBodyHtml = IsHTML
 
             If saFiles IsNot Nothing Then
                 For Each sAux In saFiles
                     ' In VB, Nothing = "" is True, so both null and empty paths are skipped; the
                     ' single-file overload with an empty sFile sends no attachment.
-                    If sAux <> "" Then sMail.Attachments.Add(New System.Net.Mail.Attachment(sAux))
+                    If sAux <> "" Then oMail.Attachments.Add(New System.Net.Mail.Attachment(sAux))
                 Next
             End If
 
@@ -432,7 +432,7 @@ Public Class BOUtil
                 For Each anexo As BOUtil.ArquivoAnexo In anexos
                     ' Each attachment is read from memory under anexo.Nome. A null anexo or a null
                     ' Conteudo throws and stops the send.
-                    sMail.Attachments.Add(New System.Net.Mail.Attachment(New System.IO.MemoryStream(anexo.Conteudo), anexo.Nome))
+                    oMail.Attachments.Add(New System.Net.Mail.Attachment(New System.IO.MemoryStream(anexo.Conteudo), anexo.Nome))
                 Next
             End If
 
@@ -442,7 +442,7 @@ Public Class BOUtil
             ' Credentials are always set from the shared fields, even when MailUser is empty.
             smtp.Credentials = New System.Net.NetworkCredential(MailUser, MailPassword, MailDomain)
             smtp.Port = MailSMTPPort
-            smtp.Send(sMail)
+            smtp.Send(oMail)
         Catch ex As Exception
             ' This logs under id 35, which has no named member in eEventID.
             EventMsg(String.Format("SendMail Erro: {0}", ex.Message), EventLogEntryType.Error, CType(35, eEventID))
@@ -452,7 +452,7 @@ Public Class BOUtil
                 Throw ex
             End If
         Finally
-            If sMail IsNot Nothing Then sMail.Dispose()
+            If oMail IsNot Nothing Then oMail.Dispose()
             If smtp IsNot Nothing Then smtp.Dispose()
         End Try
     End Sub

@@ -320,9 +320,9 @@ Public Class BOPessoa
 				Else
 					Nome = _Nome
 					If Nome.Split("/").Length > 1 Then
-						NomeParaGrid = CStr(Nome.Split("/")(0))
+						NomeParaGrid = Nome.Split("/")(0)
 					ElseIf Nome.Split(" ").Length > 1 Then
-						NomeParaGrid = CStr(Nome.Split(" ")(0))
+						NomeParaGrid = Nome.Split(" ")(0)
 					Else
 						NomeParaGrid = Nome
 					End If

@@ -1012,14 +1012,14 @@ Public Class BOPessoa
 			return false
 		end If
 		
-		Dim FuncaoOriginal As new BOPessoa 
+		Dim PessoaOriginal As new BOPessoa 
 		' A separate instance is loaded so the stored role can be compared without overwriting the
 		' unsaved values on this object.
-		FuncaoOriginal.Carrega(_CodPessoa)
+		PessoaOriginal.Carrega(_CodPessoa)
 		
 		' If the stored CodFp is null, the comparison yields Nothing, which If treats as False, so
 		' no change is reported.
-		If FuncaoOriginal.FuncaoProfissional.CodFp <> _CodFP.Value then
+		If PessoaOriginal.FuncaoProfissional.CodFp <> _CodFP.Value then
 			Return True
 		End If
 

@@ -534,7 +534,7 @@ Public Class BOTelefone
 				End If
 
 				If Filtro IsNot Nothing Then
-					ltls = ExisteTelefone(Filtro.CodCliente, CacheItems)
+					ltls = TelefonesDoCliente(Filtro.CodCliente, CacheItems)
 				End If
 
 				Return ltls
@@ -550,7 +550,7 @@ Public Class BOTelefone
 	''' <summary>
 	''' Exact, case-sensitive match on the client code, by a linear scan of the whole cache.
 	''' </summary>
-	Private Shared Function ExisteTelefone(ByVal CodCliente As String, ByRef lTelefones As List(Of BOTelefone)) As List(Of BOTelefone)
+	Private Shared Function TelefonesDoCliente(ByVal CodCliente As String, ByRef lTelefones As List(Of BOTelefone)) As List(Of BOTelefone)
 		Dim Tls As New List(Of BOTelefone)
 		For Each Tel As BOTelefone In lTelefones
 			If Tel.CodCliente = CodCliente Then

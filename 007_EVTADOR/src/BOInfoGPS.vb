@@ -107,9 +107,9 @@ Public Class BOInfoGPS
         Get
             ' Because Marcador falls back to the first point, a single point with raio > 0 is
             ' already valid.
-            Dim b = Me.Marcador IsNot Nothing And Me.raio > 0
-            Dim d = Me.pontos.Count > 2
-            Return b Or d
+            Dim bCirculo = Me.Marcador IsNot Nothing And Me.raio > 0
+            Dim bPoligono = Me.pontos.Count > 2
+            Return bCirculo Or bPoligono
         End Get
     End Property
 

@@ -23,8 +23,8 @@ Public Class BOParametro_ConsultaCustomizada
         ' member shows up here with no other change.
         For Each eTipoParam As Integer In [Enum].GetValues(GetType(BOParametro_ConsultaCustomizada.eTipoParametro))
             Dim tipoParam As BOParametro_ConsultaCustomizada.eTipoParametro = eTipoParam
-            Dim unidAtend As New SyleNia.ListItem(tipoParam.ToString, eTipoParam)
-            oList.Items.add(unidAtend)
+            Dim oItem As New SyleNia.ListItem(tipoParam.ToString, eTipoParam)
+            oList.Items.add(oItem)
         Next
     End Sub
 
@@ -66,8 +66,8 @@ Public Class BOParametro_ConsultaCustomizada
         oList.Items.Clear()
         For Each eFormaParam As Integer In [Enum].GetValues(GetType(BOParametro_ConsultaCustomizada.eFormaParametro))
             Dim FormaParam As BOParametro_ConsultaCustomizada.eFormaParametro = eFormaParam
-            Dim unidAtend As New SyleNia.ListItem(FormaParam.ToString, eFormaParam)
-            oList.Items.add(unidAtend)
+            Dim oItem As New SyleNia.ListItem(FormaParam.ToString, eFormaParam)
+            oList.Items.add(oItem)
         Next
     End Sub
 

@@ -118,7 +118,7 @@ Public Class AudioKhomp
             Dim sglValor As Int16
             Dim intPos As Integer
             Dim lstValor As New List(Of Integer)
-            Dim bAchouValorDiferente As Boolean = True
+            Dim bSilencio As Boolean = True
 
             ' Lê as informações do cabeçalho do arquivo WAV
             intPos = 0
@@ -146,7 +146,7 @@ Public Class AudioKhomp
                     ' file whose data has 25 or fewer distinct values, zero included, is reported
                     ' silent.
                     If (lstValor.Count > 25) Then
-                        bAchouValorDiferente = False
+                        bSilencio = False
                         Exit Do
                     End If
                 End If
@@ -159,7 +159,7 @@ Public Class AudioKhomp
             fs.Dispose()
             fs = Nothing
 
-            Return bAchouValorDiferente
+            Return bSilencio
         Catch ex As Exception
             Try
                 If br IsNot Nothing Then

@@ -313,12 +313,12 @@ Public Class ArquivoGravacao
     ''' <param name="PathArquivo">Caminho completo do arquivo</param>
     Public Sub New(ByVal PathArquivo As String)
 
-        Dim RegExGrabVehiclePlate As New System.Text.RegularExpressions.Regex("Placa=(?<Placa>([^/]*?))[_.-]", System.Text.RegularExpressions.RegexOptions.IgnoreCase) ' Select everything UP TO '_', '.' or '-'
+        Dim RegExGrabBoard As New System.Text.RegularExpressions.Regex("Placa=(?<Placa>([^/]*?))[_.-]", System.Text.RegularExpressions.RegexOptions.IgnoreCase) ' Select everything UP TO '_', '.' or '-'
         Dim Substituido As String
         Dim m As System.Text.RegularExpressions.Match
 
         '' Procura nome da placa
-        m = RegExGrabVehiclePlate.Match(PathArquivo)
+        m = RegExGrabBoard.Match(PathArquivo)
         If m.Success Then
             Substituido = m.Result("${Placa}")
             If BOMisc.SomenteDigitos(Substituido) = Substituido Then

@@ -475,16 +475,16 @@ Public Class BOEvento
     ''' </summary>
     Public Sub ConfirmaEvento()
         Dim Trans As Object = Nothing
-        Dim eEquipe As New BOEquipe
+        Dim oEquipe As New BOEquipe
         Try
             Trans = DBControl.CriaTransacao(eDatabases.Producao)
             Me.Salva(Trans)
 
-            If eEquipe.Carrega(Me.CodEquipe, Trans) Then
+            If oEquipe.Carrega(Me.CodEquipe, Trans) Then
                 'só atualizamos a última resposta se este for o mesmo, pois pode ter acontecido no mesmo segundo que outro
-                If eEquipe.CodEvento.Value = Me.CodEvento.Value Then
-                    eEquipe.CodEvento = Me.CodEvento
-                    eEquipe.Salva(Trans)
+                If oEquipe.CodEvento.Value = Me.CodEvento.Value Then
+                    oEquipe.CodEvento = Me.CodEvento
+                    oEquipe.Salva(Trans)
                     _refCodEquipe = Nothing
                 End If
             End If

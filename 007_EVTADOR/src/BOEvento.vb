@@ -553,16 +553,16 @@ Public Class BOEvento
             Dim lEventosDoPaciente As List(Of BOEvento) = CarregaArray(f2, 0, Trans, eDatabases.Producao).ToList
             ' Starts at 0, so the first event's team is always examined. After that, consecutive
             ' events of the same team are skipped.
-            Dim oEquipeUltima As Integer
+            Dim iCodEquipeUltima As Integer
             For Each evento As BOEvento In lEventosDoPaciente
                 ' Another team with an unfinished mission on this patient keeps the call ACAMINHO
                 ' and stops the closing.
-                If evento.CodEquipe <> Me.CodEquipe.Value AndAlso evento.CodEquipe <> oEquipeUltima AndAlso Not MissaoFinalizada(lEventosDoPaciente, evento.CodEquipe) Then
+                If evento.CodEquipe <> Me.CodEquipe.Value AndAlso evento.CodEquipe <> iCodEquipeUltima AndAlso Not MissaoFinalizada(lEventosDoPaciente, evento.CodEquipe) Then
                     oChamado.Situacao = eSituacaoChamado.Missao
                     oChamado.Salva(Trans)
                     Exit Sub 'não faz mais nada
                 End If
-                oEquipeUltima = evento.CodEquipe
+                iCodEquipeUltima = evento.CodEquipe
             Next
 
             'Verifica se o chamado ainda está em Cortesia. Caso esteja, outras equipes podem estar envolvidas.

@@ -1415,9 +1415,9 @@ Public Class BOEvento
                 Try
                     oTrans = DBControl.CriaTransacao(eDatabases.Producao)
                 Catch exc As Exception
-                    Dim ex As String = String.Format("{0}", ML.Valor("WErroDeConexaoBD"))
-                    rf.msg = ex
-                    Throw New Exception(ex, exc)
+                    Dim msg As String = String.Format("{0}", ML.Valor("WErroDeConexaoBD"))
+                    rf.msg = msg
+                    Throw New Exception(msg, exc)
                 End Try
             Else
                 bTExterna = True

@@ -1466,21 +1466,21 @@ Public Class BOEvento
                     oChamado.Carrega(oLocal.CodChamado.Value, oTrans, Nothing)
                     If oChamado.Motivo = eMotivo.MudancaDestino Then
 
-                        Dim BOPrestarServico As Boolean = False
+                        Dim bPrestarServico As Boolean = False
                         ' For MudancaDestino calls the event's local switches. Compareceu,
                         ' Transportando, Devolvendo, Indisponivel and RemoverPaciente use the
                         ' call's destination. Comunicado uses the origin only for BO_Aprovado
                         ' decisions. Every other event uses the origin.
                         Select Case NovoEvento
                             Case eEventos.Comunicado
-                                BOPrestarServico = (oDecisao.TipoDecisao = eTipoDecisao.BO_Aprovado)
+                                bPrestarServico = (oDecisao.TipoDecisao = eTipoDecisao.BO_Aprovado)
                             Case eEventos.NoLocal, eEventos.Removendo, eEventos.NoDestino, eEventos.Indisponivel, eEventos.RemoverPaciente
-                                BOPrestarServico = False
+                                bPrestarServico = False
                             Case Else
-                                BOPrestarServico = True
+                                bPrestarServico = True
                         End Select
 
-                        If BOPrestarServico Then
+                        If bPrestarServico Then
                             If oChamado.CodOrigem.HasValue Then
                                 oLocal.Carrega(oChamado.CodOrigem.Value, oTrans, Nothing)
                             End If

@@ -1665,7 +1665,7 @@ Public Class BOEvento
                         If oVeiculo.Odometro.HasValue Then
 
                             'aqui simplesmente atualiza
-                            Dim odometroVeiculo As Integer = Integer.Parse(CStr(oVeiculo.Odometro.Value))
+                            Dim odometroVeiculo As Integer = oVeiculo.Odometro.Value
                             If odometro < odometroVeiculo Then
                                 msgErro = String.Format("{0} placa: {1}", ML.Valor("frmControleTrafego.msg.006"), Equipe.Veiculo.Placa)
                                 erro = True

@@ -919,7 +919,7 @@ Public Class BOChamado
     End Function
     Public Function EncerraChamado(Optional ByVal Trans As Object = Nothing, Optional ByVal Force As Boolean = False) As Boolean
         Dim oFiltroPaciente As New FiltroPaciente
-        Dim vPendente As Object = True
+        Dim vSemPendencia As Object = True
         Dim oAndamento As New BOAndamento
 
         If Me.CodChamado.HasValue Then
@@ -932,18 +932,18 @@ Public Class BOChamado
 
                 oFiltroPaciente.CodChamado = Me.CodChamado.Value
                 ' Patient Situacao 3 is treated as closed. One patient in any other situation
-                ' blocks the close. An empty patient list leaves vPendente True, so a call with no
+                ' blocks the close. An empty patient list leaves vSemPendencia True, so a call with no
                 ' patients closes.
                 Dim lstPacientes As New List(Of BOPaciente)(BOPaciente.CarregaArray(oFiltroPaciente, , Trans))
 
                 For Each p As BOPaciente In lstPacientes
                     If p.Situacao.GetValueOrDefault(0) <> eSituacaoPaciente.Finalizado Then
-                        vPendente = False
+                        vSemPendencia = False
                         Exit For
                     End If
                 Next p
 
-                If vPendente Then
+                If vSemPendencia Then
                     ' desde que todos os pacientes ligados a esse chamado estejam com a situação 
                     ' igual a encerrado é que podemos fechar o chamado.
 
@@ -977,7 +977,7 @@ Public Class BOChamado
 
                 ' True means every patient was closed and the call was marked closed. False means
                 ' at least one patient is still open.
-                Return vPendente
+                Return vSemPendencia
             End If
         End If
     End Function

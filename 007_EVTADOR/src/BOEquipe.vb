@@ -1098,10 +1098,10 @@ retry:
        ''' Any vehicle carrying this GPS ID other than the team's own vehicle blocks the save.
        ''' </summary>
        Private Sub ExistsGPSIVeiculos(ByVal Trans As Object)
-           Dim Eqs = BOVeiculo.CarregaArray(New FiltroVeiculo With {.GPSId = Me._GPSId}, Int32.MaxValue, Trans)
-           If Eqs.Length > 0 Then
+           Dim Veiculos = BOVeiculo.CarregaArray(New FiltroVeiculo With {.GPSId = Me._GPSId}, Int32.MaxValue, Trans)
+           If Veiculos.Length > 0 Then
                Dim qy As New List(Of BOVeiculo)
-               qy.AddRange(Eqs)
+               qy.AddRange(Veiculos)
                For Each e In qy
                    If e.CodVeiculo.Value <> Me._CodVeiculo.Value Then
                        Throw New System.ApplicationException($"GPS ID está associado no veículo {e.Placa}.")

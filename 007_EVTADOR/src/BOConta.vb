@@ -399,9 +399,9 @@ Public Class BOConta
         Dim CTV As BOContaValor
         Dim NewCV As BOContaValor
         Dim oBOTipoCliente As BOTipoCliente = Nothing
-        Dim BOTipoEquipe As BOTipoEquipe
-        Dim BOProcedimento As BOProcedimento
-        Dim BOMaterial As BOMaterial
+        Dim oBOTipoEquipe As BOTipoEquipe
+        Dim oBOProcedimento As BOProcedimento
+        Dim oBOMaterial As BOMaterial
         Dim oLogInfo As New BOLogInfo(CodUsuario, eOperacoes.ApropriacaoTrocarTipoCliente)
         Dim CodTipoClAnterior As Int32? = CodTipoCl
 
@@ -470,9 +470,9 @@ Public Class BOConta
                                 oBOTipoCliente.Carrega(NovoCodTipoCL, oDtTrans)
                             End If
                             ' procura a equipe nesta tabela para incluir a descrição que estamos procurando
-                            BOTipoEquipe = New BOTipoEquipe
-                            BOTipoEquipe.Carrega(CTV.CodTipoEquipe.Value, oDtTrans)
-                            Resultado.AppendFormat("Não há valor cadastrado para o Tipo de Cliente: {0}-{1} e Tipo de Equipe: {2}-{3}{4}", NovoCodTipoCL, oBOTipoCliente.Nome, CTV.CodTipoEquipe.Value, BOTipoEquipe.Nome, vbCrLf)
+                            oBOTipoEquipe = New BOTipoEquipe
+                            oBOTipoEquipe.Carrega(CTV.CodTipoEquipe.Value, oDtTrans)
+                            Resultado.AppendFormat("Não há valor cadastrado para o Tipo de Cliente: {0}-{1} e Tipo de Equipe: {2}-{3}{4}", NovoCodTipoCL, oBOTipoCliente.Nome, CTV.CodTipoEquipe.Value, oBOTipoEquipe.Nome, vbCrLf)
                         End If
                     ElseIf CTV.CodProcedimento.HasValue Then
                         ' procurar o valor equivalente para a tabela correta
@@ -482,9 +482,9 @@ Public Class BOConta
                                 oBOTipoCliente.Carrega(NovoCodTipoCL, oDtTrans)
                             End If
                             ' procura o procedimento nesta tabela para incluir a descrição que estamos procurando
-                            BOProcedimento = New BOProcedimento
-                            BOProcedimento.Carrega(CTV.CodProcedimento.Value, oDtTrans)
-                            Resultado.AppendFormat("Não há valor cadastrado para o Tipo de Cliente: {0}-{1} e Procedimento: {2}-{3}{4}", NovoCodTipoCL, oBOTipoCliente.Nome, CTV.CodProcedimento.Value, BOProcedimento.Descricao, vbCrLf)
+                            oBOProcedimento = New BOProcedimento
+                            oBOProcedimento.Carrega(CTV.CodProcedimento.Value, oDtTrans)
+                            Resultado.AppendFormat("Não há valor cadastrado para o Tipo de Cliente: {0}-{1} e Procedimento: {2}-{3}{4}", NovoCodTipoCL, oBOTipoCliente.Nome, CTV.CodProcedimento.Value, oBOProcedimento.Descricao, vbCrLf)
                         End If
                     ElseIf CTV.CodMaterial.HasValue Then
                         ' procurar o valor equivalente para a tabela correta
@@ -494,9 +494,9 @@ Public Class BOConta
                                 oBOTipoCliente.Carrega(NovoCodTipoCL, oDtTrans)
                             End If
                             ' procura o material nesta tabela para incluir a descrição que estamos procurando
-                            BOMaterial = New BOMaterial
-                            BOMaterial.Carrega(CTV.CodMaterial.Value, oDtTrans)
-                            Resultado.AppendFormat("Não há valor cadastrado para o Tipo de Cliente: {0}-{1} e Material: {2}-{3}{4}", NovoCodTipoCL, oBOTipoCliente.Nome, CTV.CodMaterial.Value, BOMaterial.Descricao, vbCrLf)
+                            oBOMaterial = New BOMaterial
+                            oBOMaterial.Carrega(CTV.CodMaterial.Value, oDtTrans)
+                            Resultado.AppendFormat("Não há valor cadastrado para o Tipo de Cliente: {0}-{1} e Material: {2}-{3}{4}", NovoCodTipoCL, oBOTipoCliente.Nome, CTV.CodMaterial.Value, oBOMaterial.Descricao, vbCrLf)
                         End If
                     End If
 

@@ -2217,8 +2217,8 @@ Public Class BODecisao
                                                  codFatoCausador As Integer,
                                                  servicoFluxo As Integer) As Boolean
 
-        Dim OndeParametroGenCid10 As Boolean
-        Dim OndeParametroGenTransporte As Boolean
+        Dim diagnosticoPrimeira As Boolean
+        Dim diagnosticoTransporte As Boolean
 
         Dim parametroCid10 As New BOParametro
         Dim parametroTS As New BOParametro
@@ -2228,10 +2228,10 @@ Public Class BODecisao
         parametroCid10.CarregaAK1(eParametros.DiagPrimeiraDecisao, Nothing, Nothing)
         ' The DiagPrimeiraDecisao and DiagTransportes parameters must exist with ValorBit set, or
         ' reading .Value throws.
-        OndeParametroGenCid10 = parametroCid10.ValorBit.Value
+        diagnosticoPrimeira = parametroCid10.ValorBit.Value
 
         parametroTS.CarregaAK1(eParametros.DiagTransportes, Nothing, Nothing)
-        OndeParametroGenTransporte = parametroTS.ValorBit.Value
+        diagnosticoTransporte = parametroTS.ValorBit.Value
 
         fatoCausador.Carrega(codFatoCausador, Nothing)
 
@@ -2276,8 +2276,8 @@ Public Class BODecisao
                                          codCid10Regra,
                                          Nothing,
                                          motivo,
-                                         OndeParametroGenCid10,
-                                         OndeParametroGenTransporte)
+                                         diagnosticoPrimeira,
+                                         diagnosticoTransporte)
         VerificaRegOuFluxoAutomatica = oRegrasRegAut.CumpriuRegras
         ' Only flow 3 sets CodMotivoManterRegulacao.
         If oRegrasRegAut.CumpriuRegras AndAlso servicoFluxo = eServicoFluxo.RegulacaoAutomatica Then
@@ -2291,7 +2291,7 @@ Public Class BODecisao
             If motivo = eMotivo.Socorro OrElse motivo = eMotivo.SocorroMultiplo Then
 
 
-                If OndeParametroGenCid10 Then
+                If diagnosticoPrimeira Then
                     CodTs = oRegrasRegAut.CodTs
                 Else
                     CodCid10 = oRegrasRegAut.CodCid10
@@ -2299,7 +2299,7 @@ Public Class BODecisao
 
             ElseIf motivo = eMotivo.Transporte Then
 
-                If OndeParametroGenTransporte Then
+                If diagnosticoTransporte Then
                     CodTs = oRegrasRegAut.CodTs
                 Else
                     CodCid10 = oRegrasRegAut.CodCid10
@@ -2316,7 +2316,7 @@ Public Class BODecisao
             If motivo = eMotivo.Socorro OrElse motivo = eMotivo.SocorroMultiplo Then
 
 
-                If OndeParametroGenCid10 Then
+                If diagnosticoPrimeira Then
                     CodTs = oRegrasRegAut.CodTs
                 Else
                     CodCid10 = oRegrasRegAut.CodCid10
@@ -2324,7 +2324,7 @@ Public Class BODecisao
 
             ElseIf motivo = eMotivo.Transporte Then
 
-                If OndeParametroGenTransporte Then
+                If diagnosticoTransporte Then
                     CodTs = oRegrasRegAut.CodTs
                 Else
                     CodCid10 = oRegrasRegAut.CodCid10

@@ -306,10 +306,10 @@ Public Class BOAvaliacao
                 Throw New ApplicationException("Tipo de avaliação não informado!")
             End If
 
-            Dim blnIdPaciente As Boolean? = If(avaliacao.Tipo Is Nothing, New Boolean?, avaliacao.Tipo <> Enumeradores.BoletimAPH.eAvaliacaoTipo.Identificacao)
+            Dim blnNaoIdPaciente As Boolean? = If(avaliacao.Tipo Is Nothing, New Boolean?, avaliacao.Tipo <> Enumeradores.BoletimAPH.eAvaliacaoTipo.Identificacao)
 
             ' Patient data is accepted only with the Identificação type.
-            If (If(paciente Is Nothing, False, blnIdPaciente)) Then
+            If (If(paciente Is Nothing, False, blnNaoIdPaciente)) Then
                 Throw New ApplicationException("Informações do paciente somente são salvas na avaliação de tipo Identificação do Paciente!")
             End If
 

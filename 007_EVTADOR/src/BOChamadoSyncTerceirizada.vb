@@ -192,7 +192,7 @@ Public Class BOChamadoSyncTerceirizada
 
             Dim andamento As New BOAndamento
             With andamento
-                Dim regioes = If(info.Origem IsNot Nothing, BORegiao.RetornaPrimeiraRegiao(info.Origem.CodBairro.Value), Nothing)
+                Dim regiao = If(info.Origem IsNot Nothing, BORegiao.RetornaPrimeiraRegiao(info.Origem.CodBairro.Value), Nothing)
                 If info.Origem IsNot Nothing Then .Bairro = info.Origem.Bairro.Nome
                 If info.Origem IsNot Nothing Then .Cidade = info.Origem.Bairro.Cidade.Nome
                 .CodChamado = info.Chamado.CodChamado
@@ -200,9 +200,9 @@ Public Class BOChamadoSyncTerceirizada
                 .CodDestino = info.Chamado.CodDestino
                 .CodOrigem = info.Chamado.CodOrigem
                 ' When no region is found, the region fields stay unset.
-                If regioes IsNot Nothing Then
-                    .CodRegiao = regioes.CodRegiao
-                    .NomeRegiao = regioes.Nome
+                If regiao IsNot Nothing Then
+                    .CodRegiao = regiao.CodRegiao
+                    .NomeRegiao = regiao.Nome
                 End If
                 If info.Origem IsNot Nothing Then .DatahoraPrevista = info.Origem.DatahoraPrevista
                 .DecisaoStr = BODecisoes.Valor2Texto(objDecisao.Decisao)

@@ -265,59 +265,59 @@ Public Class BOEscalaRegra
     ''' that throws partway leaves partly filled caches.
     ''' </summary>
     Private Shared Sub CarregaCacheRegras()
-        Dim filtroRegrasFuncao As New FiltroEscalaRegraEntidade
-
-        Dim Regras As BOEscalaRegraEntidade()
-        Dim RegrasFuncao As BOEscalaRegraEntidade()
         Dim filtroRegrasPessoa As New FiltroEscalaRegraEntidade
+
+        Dim RegrasFuncao As BOEscalaRegraEntidade()
+        Dim RegrasPessoa As BOEscalaRegraEntidade()
+        Dim filtroRegrasFuncao As New FiltroEscalaRegraEntidade
 
         theCacheRegrasPessoaTemp = New Generic.Dictionary(Of Integer, ArrayList)
         theCacheRegrasFuncaoTemp = New Generic.Dictionary(Of Integer, ArrayList)
         theCacheRegrasPessoa = New Generic.Dictionary(Of Integer, BOEscalaRegraEntidade())
         theCacheRegrasFuncao = New Generic.Dictionary(Of Integer, BOEscalaRegraEntidade())
 
-        RegrasFuncao = BOEscalaRegraEntidade.CarregaArray(filtroRegrasFuncao)
+        RegrasPessoa = BOEscalaRegraEntidade.CarregaArray(filtroRegrasPessoa)
 
         Dim i As Integer
         ' An empty array has UBound -1, so the loop body is skipped.
-        For i = LBound(RegrasFuncao) To UBound(RegrasFuncao)
+        For i = LBound(RegrasPessoa) To UBound(RegrasPessoa)
             ' Entries without CodPessoa are skipped, because a Nothing key could not be converted
             ' to the Integer dictionary key.
-            If RegrasFuncao(i).CodPessoa IsNot Nothing Then
-                If Not theCacheRegrasPessoaTemp.ContainsKey(RegrasFuncao(i).CodPessoa) Then
-                    theCacheRegrasPessoaTemp.Add(RegrasFuncao(i).CodPessoa, New ArrayList)
+            If RegrasPessoa(i).CodPessoa IsNot Nothing Then
+                If Not theCacheRegrasPessoaTemp.ContainsKey(RegrasPessoa(i).CodPessoa) Then
+                    theCacheRegrasPessoaTemp.Add(RegrasPessoa(i).CodPessoa, New ArrayList)
                 End If
 
-                theCacheRegrasPessoaTemp(RegrasFuncao(i).CodPessoa).Add(RegrasFuncao(i))
+                theCacheRegrasPessoaTemp(RegrasPessoa(i).CodPessoa).Add(RegrasPessoa(i))
             End If
         Next
 
-        Regras = BOEscalaRegraEntidade.CarregaArray(filtroRegrasPessoa)
+        RegrasFuncao = BOEscalaRegraEntidade.CarregaArray(filtroRegrasFuncao)
 
-        For i = LBound(Regras) To UBound(Regras)
-            If Regras(i).CodFp IsNot Nothing Then
-                If Not theCacheRegrasFuncaoTemp.ContainsKey(Regras(i).CodFp) Then
-                    theCacheRegrasFuncaoTemp.Add(Regras(i).CodFp, New ArrayList)
+        For i = LBound(RegrasFuncao) To UBound(RegrasFuncao)
+            If RegrasFuncao(i).CodFp IsNot Nothing Then
+                If Not theCacheRegrasFuncaoTemp.ContainsKey(RegrasFuncao(i).CodFp) Then
+                    theCacheRegrasFuncaoTemp.Add(RegrasFuncao(i).CodFp, New ArrayList)
                 End If
 
-                theCacheRegrasFuncaoTemp(Regras(i).CodFp).Add(Regras(i))
+                theCacheRegrasFuncaoTemp(RegrasFuncao(i).CodFp).Add(RegrasFuncao(i))
+            End If
+        Next
+
+        For i = LBound(RegrasPessoa) To UBound(RegrasPessoa)
+            If RegrasPessoa(i).CodPessoa IsNot Nothing Then
+                If Not theCacheRegrasPessoa.ContainsKey(RegrasPessoa(i).CodPessoa) Then
+                    ' The ContainsKey test makes the array be built once per person, even when
+                    ' that person has several entries.
+                    theCacheRegrasPessoa.Add(RegrasPessoa(i).CodPessoa, CType(theCacheRegrasPessoaTemp(RegrasPessoa(i).CodPessoa).ToArray(GetType(BOEscalaRegraEntidade)), BOEscalaRegraEntidade()))
+                End If
             End If
         Next
 
         For i = LBound(RegrasFuncao) To UBound(RegrasFuncao)
-            If RegrasFuncao(i).CodPessoa IsNot Nothing Then
-                If Not theCacheRegrasPessoa.ContainsKey(RegrasFuncao(i).CodPessoa) Then
-                    ' The ContainsKey test makes the array be built once per person, even when
-                    ' that person has several entries.
-                    theCacheRegrasPessoa.Add(RegrasFuncao(i).CodPessoa, CType(theCacheRegrasPessoaTemp(RegrasFuncao(i).CodPessoa).ToArray(GetType(BOEscalaRegraEntidade)), BOEscalaRegraEntidade()))
-                End If
-            End If
-        Next
-
-        For i = LBound(Regras) To UBound(Regras)
-            If Regras(i).CodFp IsNot Nothing Then
-                If Not theCacheRegrasFuncao.ContainsKey(Regras(i).CodFp) Then
-                    theCacheRegrasFuncao.Add(Regras(i).CodFp, CType(theCacheRegrasFuncaoTemp(Regras(i).CodFp).ToArray(GetType(BOEscalaRegraEntidade)), BOEscalaRegraEntidade()))
+            If RegrasFuncao(i).CodFp IsNot Nothing Then
+                If Not theCacheRegrasFuncao.ContainsKey(RegrasFuncao(i).CodFp) Then
+                    theCacheRegrasFuncao.Add(RegrasFuncao(i).CodFp, CType(theCacheRegrasFuncaoTemp(RegrasFuncao(i).CodFp).ToArray(GetType(BOEscalaRegraEntidade)), BOEscalaRegraEntidade()))
                 End If
             End If
         Next

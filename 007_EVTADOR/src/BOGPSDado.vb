@@ -208,8 +208,8 @@ Public Class BOGPSDado
     Public Shared Function CarregaListaHistoricoVeiculoGPSIDs(ByVal CodVeiculo As Integer, ByVal dtInicio As Date?, ByVal dtFim As Date?, Optional ByVal Trans As Object = Nothing) As List(Of BOGPSDado)
         Dim retorno As New List(Of BOGPSDado)
         Dim listinha As List(Of BOGPSIDVeiculo) = BOGPSIDVeiculo.CarregaArray(New FiltroGPSIDVeiculo With {.CodVeiculo = CodVeiculo}).ToList
-        For Each gpsIDEquipe As BOGPSIDVeiculo In listinha
-            Dim aGPSs As BOGPSDado() = CarregaArray(New FiltroGPSDado With {.GpsId = gpsIDEquipe.GPSId, .GpsDhI = Compara3DatasMaior(dtInicio, gpsIDEquipe.DataInicio, Nothing), .GpsDhF = Compara3DatasMenor(dtFim, gpsIDEquipe.DataFim, Nothing)})
+        For Each gpsIDVeiculo As BOGPSIDVeiculo In listinha
+            Dim aGPSs As BOGPSDado() = CarregaArray(New FiltroGPSDado With {.GpsId = gpsIDVeiculo.GPSId, .GpsDhI = Compara3DatasMaior(dtInicio, gpsIDVeiculo.DataInicio, Nothing), .GpsDhF = Compara3DatasMenor(dtFim, gpsIDVeiculo.DataFim, Nothing)})
             retorno.AddRange(aGPSs)
         Next
         retorno.Sort()

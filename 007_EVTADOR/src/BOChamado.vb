@@ -1243,17 +1243,17 @@ Public Class BOChamado
         Dim eventos As Integer = BOEvento.CarregaArray(New FiltroEvento With {.CodChamado = _equipe.Evento.Decisao.Paciente.CodChamado,
                                                                         .CodEquipe = codEquipe, .Evento = SAPHPBO.Enumeradores.eEventos.Alocar_Equipe}).Count
         If eventos = 0 Then Return retorno
-        Dim aprovados As List(Of BOAvaliacao) = BOAvaliacao.CarregaArray(New FiltroAvaliacao With {.CodPaciente = _equipe.Evento.Decisao.CodPaciente}).ToList
-        If Not aprovados.Exists(Function(x) x.Tipo.GetValueOrDefault(0) = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.Identificacao) Then
+        Dim avaliacoes As List(Of BOAvaliacao) = BOAvaliacao.CarregaArray(New FiltroAvaliacao With {.CodPaciente = _equipe.Evento.Decisao.CodPaciente}).ToList
+        If Not avaliacoes.Exists(Function(x) x.Tipo.GetValueOrDefault(0) = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.Identificacao) Then
             retorno = String.Format("{0} {1} {2}", retorno, vbCrLf, "Identificação")
         End If
-        If Not aprovados.Exists(Function(x) x.Tipo.GetValueOrDefault(0) = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.SinaisVitais) Then
+        If Not avaliacoes.Exists(Function(x) x.Tipo.GetValueOrDefault(0) = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.SinaisVitais) Then
             retorno = String.Format("{0} {1} {2}", retorno, vbCrLf, "Sinais Vitais")
         End If
         ' Initial assessment is required only for Socorro and SocorroMultiplo calls.
         Select Case CType(_equipe.Evento.Decisao.Paciente.Chamado.Motivo.GetValueOrDefault(0), eMotivo)
             Case eMotivo.Socorro, eMotivo.SocorroMultiplo
-                If Not aprovados.Exists(Function(x) x.Tipo.GetValueOrDefault(0) = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.Inicial) Then
+                If Not avaliacoes.Exists(Function(x) x.Tipo.GetValueOrDefault(0) = SAPHPBO.Enumeradores.BoletimAPH.eAvaliacaoTipo.Inicial) Then
                     retorno = String.Format("{0} {1} {2}", retorno, vbCrLf, "Avaliação Inicial")
                 End If
         End Select

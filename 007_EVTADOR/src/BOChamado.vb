@@ -1362,7 +1362,7 @@ Public Class BOChamado
                     ' For a cyclic call in situation 8, the progress text is taken from the
                     ' origin's Retornar value instead of the situation name.
                     If (Me.Situacao.Value = eSituacaoChamado.FaltandoSegunda) Then
-                        andAtual.SituacaoStr = EVTADOR.BOLocalEnumRetorno.Valor2Texto(Integer.Parse(Me.Origem.Retornar.Value))
+                        andAtual.SituacaoStr = EVTADOR.BOLocalEnumRetorno.Valor2Texto(Me.Origem.Retornar.Value)
                     End If
                 End If
 
@@ -1626,7 +1626,7 @@ Public Class BOChamado
                         .Motivo = dados.Chamado.Motivo
                         .Situacao = dados.Chamado.Situacao
                         If .Motivo = eMotivo.Ciclico Then
-                            .SituacaoStr = BOLocalEnumRetorno.Valor2Texto(Integer.Parse(dados.Origem.Retornar.Value))
+                            .SituacaoStr = BOLocalEnumRetorno.Valor2Texto(dados.Origem.Retornar.Value)
                         Else
                             .SituacaoStr = BOSituacaoChamado.Valor2Texto(dados.Chamado.Situacao.Value)
                         End If

@@ -1388,7 +1388,7 @@ Public Class BOEvento
                     fabrica.CriaOcorrencia(Solicitante, oEquipe, iCodUsuario, eOrigensEventos.SAPHMovel, msgerro)
 
                     'se antigo android, retorna erro
-                    If oEquipe.SaphMovelSistema = 0 Then
+                    If oEquipe.SaphMovelSistema = eSaphMovelSistema.Antigo Then
                         Throw ex
                     End If
                 Else

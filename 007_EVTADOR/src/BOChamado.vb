@@ -1830,9 +1830,9 @@ Public Class BOChamado
                     ' AvaliaSituacao return NoLocal. The two checks must stay in step, or the
                     ' stored situation will disagree with the events created.
                     If dados.Decisao.CodUsuario = SAPHPBO.Enumeradores.eUsuariosEspeciais.SAPHMovel Then
-                        Dim paramentro As New BOParametroEquipe
-                        If paramentro.CarregaAK1(BOParametroEquipe.eParametrosEquipe.EquipeUtlizaoTimeOutRegulacao, oEquipe.CodEquipe) Then
-                            If paramentro.ValorBit Then
+                        Dim parametro As New BOParametroEquipe
+                        If parametro.CarregaAK1(BOParametroEquipe.eParametrosEquipe.EquipeUtlizaoTimeOutRegulacao, oEquipe.CodEquipe) Then
+                            If parametro.ValorBit Then
                                 fde.Cria(dados.Chamado, oEquipe, dados.Decisao.CodUsuario, eOrigem, SAPHPBO.Enumeradores.eEventos.Alocar_Equipe, "", "", "", Date.MinValue, False, 0, 0, Nothing, trans, Nothing)
                             End If
                         End If

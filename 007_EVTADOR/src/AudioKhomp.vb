@@ -1153,9 +1153,9 @@ Public Class AudioKhomp
                 ' the file without write sharing, and that failure is what marks a file as not yet
                 ' finished. Nothing is written. Any failure, including a missing file, yields
                 ' False.
-                Dim lngArquivo As Integer = FreeFile()
-                FileOpen(lngArquivo, sFileName, OpenMode.Append, OpenAccess.ReadWrite)
-                FileClose(lngArquivo)
+                Dim intArquivo As Integer = FreeFile()
+                FileOpen(intArquivo, sFileName, OpenMode.Append, OpenAccess.ReadWrite)
+                FileClose(intArquivo)
                 Return True
             Else
                 Return False

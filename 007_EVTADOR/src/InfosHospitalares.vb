@@ -51,27 +51,27 @@ Public Class BOInfoHospital
     ''' </summary>
     Public ReadOnly Property Hospital As BOHospital
         Get
-            Dim bRet As Boolean = False
+            Dim bCarrega As Boolean = False
             If Me._refCodHospital Is Nothing Then
                 Me._refCodHospital = New BOHospital
                 Me._refCodHospital.CurrentDB = Me._DefaultDB
-                bRet = True
+                bCarrega = True
             End If
             ' And does not short-circuit, so both operands are always evaluated. The reference is
             ' never Nothing here because the block above created it.
-            If Not bRet And Not Me._CodHospital.HasValue Then
-                bRet = True
+            If Not bCarrega And Not Me._CodHospital.HasValue Then
+                bCarrega = True
             End If
-            If Not bRet And Not Me._refCodHospital.CodHospital.HasValue Then
-                bRet = True
+            If Not bCarrega And Not Me._refCodHospital.CodHospital.HasValue Then
+                bCarrega = True
             End If
-            If Not bRet Then
+            If Not bCarrega Then
                 ' Reached only when both keys have values, so reading .Value cannot fail.
                 If Not Me._refCodHospital.CodHospital.Value = Me._CodHospital.Value Then
-                    bRet = True
+                    bCarrega = True
                 End If
             End If
-            If bRet Then
+            If bCarrega Then
                 If Not Me._CodHospital.HasValue Then
                     Me._refCodHospital = New BOHospital
                     Me._refCodHospital.CurrentDB = Me._DefaultDB
@@ -104,24 +104,24 @@ Public Class BOInfoHospital
     ''' </summary>
     Public ReadOnly Property Usuario As BOUsuario
         Get
-            Dim bRet As Boolean = False
+            Dim bCarrega As Boolean = False
             If Me._refCodResponsavel Is Nothing Then
                 Me._refCodResponsavel = New BOUsuario
                 Me._refCodResponsavel.CurrentDB = Me._DefaultDB
-                bRet = True
+                bCarrega = True
             End If
-            If Not bRet And Not Me._CodResponsavel.HasValue Then
-                bRet = True
+            If Not bCarrega And Not Me._CodResponsavel.HasValue Then
+                bCarrega = True
             End If
-            If Not bRet And Not Me._refCodResponsavel.CodUsuario.HasValue Then
-                bRet = True
+            If Not bCarrega And Not Me._refCodResponsavel.CodUsuario.HasValue Then
+                bCarrega = True
             End If
-            If Not bRet Then
+            If Not bCarrega Then
                 If Not Me._refCodResponsavel.CodUsuario.Value = Me._CodResponsavel.Value Then
-                    bRet = True
+                    bCarrega = True
                 End If
             End If
-            If bRet Then
+            If bCarrega Then
                 If Not Me._CodResponsavel.HasValue Then
                     Me._refCodResponsavel = New BOUsuario
                     Me._refCodResponsavel.CurrentDB = Me._DefaultDB
@@ -364,24 +364,24 @@ Public Class BOInfoHospitalEquipamento
     ''' </summary>
     Public ReadOnly Property EquipamentoHospital As BOEquipamentoHospital
         Get
-            Dim bRet As Boolean = False
+            Dim bCarrega As Boolean = False
             If Me._refCodEqHosp Is Nothing Then
                 Me._refCodEqHosp = New BOEquipamentoHospital
                 Me._refCodEqHosp.CurrentDB = Me._DefaultDB
-                bRet = True
+                bCarrega = True
             End If
-            If Not bRet And Not Me._CodEqHosp.HasValue Then
-                bRet = True
+            If Not bCarrega And Not Me._CodEqHosp.HasValue Then
+                bCarrega = True
             End If
-            If Not bRet And Not Me._refCodEqHosp.CodEqHosp.HasValue Then
-                bRet = True
+            If Not bCarrega And Not Me._refCodEqHosp.CodEqHosp.HasValue Then
+                bCarrega = True
             End If
-            If Not bRet Then
+            If Not bCarrega Then
                 If Not Me._refCodEqHosp.CodEqHosp.Value = Me._CodEqHosp.Value Then
-                    bRet = True
+                    bCarrega = True
                 End If
             End If
-            If bRet Then
+            If bCarrega Then
                 If Not Me._CodEqHosp.HasValue Then
                     Me._refCodEqHosp = New BOEquipamentoHospital
                     Me._refCodEqHosp.CurrentDB = Me._DefaultDB
@@ -414,24 +414,24 @@ Public Class BOInfoHospitalEquipamento
     ''' </summary>
     Public ReadOnly Property Responsavel As BOUsuario
         Get
-            Dim bRet As Boolean = False
+            Dim bCarrega As Boolean = False
             If Me._refCodResponsavel Is Nothing Then
                 Me._refCodResponsavel = New BOUsuario
                 Me._refCodResponsavel.CurrentDB = Me._DefaultDB
-                bRet = True
+                bCarrega = True
             End If
-            If Not bRet And Not Me._CodResponsavel.HasValue Then
-                bRet = True
+            If Not bCarrega And Not Me._CodResponsavel.HasValue Then
+                bCarrega = True
             End If
-            If Not bRet And Not Me._refCodResponsavel.CodUsuario.HasValue Then
-                bRet = True
+            If Not bCarrega And Not Me._refCodResponsavel.CodUsuario.HasValue Then
+                bCarrega = True
             End If
-            If Not bRet Then
+            If Not bCarrega Then
                 If Not Me._refCodResponsavel.CodUsuario.Value = Me._CodResponsavel.Value Then
-                    bRet = True
+                    bCarrega = True
                 End If
             End If
-            If bRet Then
+            If bCarrega Then
                 If Not Me._CodResponsavel.HasValue Then
                     Me._refCodResponsavel = New BOUsuario
                     Me._refCodResponsavel.CurrentDB = Me._DefaultDB
@@ -599,24 +599,24 @@ Public Class BOInfoHospitalEspecialidade
     ''' </summary>
     Public ReadOnly Property HospitalEspecialidade As BOHospitalEspecialidade
         Get
-            Dim bRet As Boolean = False
+            Dim bCarrega As Boolean = False
             If Me._refCodHospEspecialidade Is Nothing Then
                 Me._refCodHospEspecialidade = New BOHospitalEspecialidade
                 Me._refCodHospEspecialidade.CurrentDB = Me._DefaultDB
-                bRet = True
+                bCarrega = True
             End If
-            If Not bRet And Not Me._CodHospEspecialidade.HasValue Then
-                bRet = True
+            If Not bCarrega And Not Me._CodHospEspecialidade.HasValue Then
+                bCarrega = True
             End If
-            If Not bRet And Not Me._refCodHospEspecialidade.CodHospEspecialidade.HasValue Then
-                bRet = True
+            If Not bCarrega And Not Me._refCodHospEspecialidade.CodHospEspecialidade.HasValue Then
+                bCarrega = True
             End If
-            If Not bRet Then
+            If Not bCarrega Then
                 If Not Me._refCodHospEspecialidade.CodHospEspecialidade.Value = Me._CodHospEspecialidade.Value Then
-                    bRet = True
+                    bCarrega = True
                 End If
             End If
-            If bRet Then
+            If bCarrega Then
                 If Not Me._CodHospEspecialidade.HasValue Then
                     Me._refCodHospEspecialidade = New BOHospitalEspecialidade
                     Me._refCodHospEspecialidade.CurrentDB = Me._DefaultDB
@@ -649,24 +649,24 @@ Public Class BOInfoHospitalEspecialidade
     ''' </summary>
     Public ReadOnly Property Responsavel As BOUsuario
         Get
-            Dim bRet As Boolean = False
+            Dim bCarrega As Boolean = False
             If Me._refCodResponsavel Is Nothing Then
                 Me._refCodResponsavel = New BOUsuario
                 Me._refCodResponsavel.CurrentDB = Me._DefaultDB
-                bRet = True
+                bCarrega = True
             End If
-            If Not bRet And Not Me._CodResponsavel.HasValue Then
-                bRet = True
+            If Not bCarrega And Not Me._CodResponsavel.HasValue Then
+                bCarrega = True
             End If
-            If Not bRet And Not Me._refCodResponsavel.CodUsuario.HasValue Then
-                bRet = True
+            If Not bCarrega And Not Me._refCodResponsavel.CodUsuario.HasValue Then
+                bCarrega = True
             End If
-            If Not bRet Then
+            If Not bCarrega Then
                 If Not Me._refCodResponsavel.CodUsuario.Value = Me._CodResponsavel.Value Then
-                    bRet = True
+                    bCarrega = True
                 End If
             End If
-            If bRet Then
+            If bCarrega Then
                 If Not Me._CodResponsavel.HasValue Then
                     Me._refCodResponsavel = New BOUsuario
                     Me._refCodResponsavel.CurrentDB = Me._DefaultDB

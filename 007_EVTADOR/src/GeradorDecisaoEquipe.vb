@@ -320,7 +320,7 @@ Public Class GeradorDecisaoEquipe
   ''' </summary>
   Public Sub AdicionaPaciente(ByVal equipe As BOEquipe, ByVal codChamado As Integer)
     Dim ParametroPaciente As New BOParametroEquipe
-    Dim CodDecisao As eDecisoes?
+    Dim DecisaoAutomatica As eDecisoes?
 
     If Not ParametroPaciente.CarregaAK1(BOParametroEquipe.eParametrosEquipe.SAPHMovelAdicionarPaciente, equipe.CodEquipe, Nothing) OrElse Not ParametroPaciente.ValorBit.GetValueOrDefault(False) Then
       Throw New ApplicationException(ML.Valor("GDE_AdPacienteEquipeNaoPodeAdicionarPacientes"))
@@ -382,7 +382,7 @@ Public Class GeradorDecisaoEquipe
 
         ' Kept so a later failure can report that this decision exists. It is saved outside the
         ' transaction below and is not rolled back with it.
-        CodDecisao = decisao.Decisao
+        DecisaoAutomatica = decisao.Decisao
 
       Catch ex As Exception
         Throw New ApplicationException(ML.Valor("") & ex.Message, ex)
@@ -422,8 +422,8 @@ Public Class GeradorDecisaoEquipe
 
       ' When a closing decision was already saved, the message says so. Otherwise the original
       ' exception is rethrown unchanged.
-      If CodDecisao.HasValue Then
-        Throw New ApplicationException(String.Format("Não foi possível adicionar o paciente, porém uma decisão automática de {0} foi criada para o paciente atual. {1}", BODecisoes.Valor2Texto(CodDecisao.Value), ex.Message), ex)
+      If DecisaoAutomatica.HasValue Then
+        Throw New ApplicationException(String.Format("Não foi possível adicionar o paciente, porém uma decisão automática de {0} foi criada para o paciente atual. {1}", BODecisoes.Valor2Texto(DecisaoAutomatica.Value), ex.Message), ex)
       Else
         Throw
       End If

@@ -217,15 +217,15 @@ Namespace SuporteOperacoes.Decisao
         ''' seen. Stays Nothing when the decision has no team, and transfers are skipped.
         ''' </summary>
         Public Function DecisaoAnteriorPaciente() As BODecisao
-            Static primeiraVez As Boolean = False
+            Static jaCalculado As Boolean = False
             Static decisaoPaciente As BODecisao = Nothing
 
-            If Not primeiraVez Then
+            If Not jaCalculado Then
                 If _Decisao.CodEquipe.HasValue Then
                     decisaoPaciente = Decisoes.Where(Function(x) x.CodPaciente = Decisao.CodPaciente AndAlso x.Decisao <> SAPHPBO.Enumeradores.eDecisoes.TrasnferidoApoioRegulacao).OrderByDescending(Function(x) x.Datahora).FirstOrDefault
                 End If
 
-                primeiraVez = True
+                jaCalculado = True
             End If
 
             Return decisaoPaciente
@@ -236,10 +236,10 @@ Namespace SuporteOperacoes.Decisao
         ''' same patient and team with TipoDecisao 2.
         ''' </summary>
         Public Function DecisaoTipo2Anterior() As BODecisao
-            Static primeiraVez As Boolean = False
+            Static jaCalculado As Boolean = False
             Static decisaoTipo2 As BODecisao = Nothing
 
-            If Not primeiraVez Then
+            If Not jaCalculado Then
                 If _Decisao.CodEquipe.HasValue Then
                     decisaoTipo2 = Decisoes _
                         .Where(Function(x) x.CodPaciente = Decisao.CodPaciente AndAlso
@@ -248,7 +248,7 @@ Namespace SuporteOperacoes.Decisao
                                     x.TipoDecisao = eTipoDecisao.Segunda).OrderByDescending(Function(x) x.Datahora).FirstOrDefault
                 End If
 
-                primeiraVez = True
+                jaCalculado = True
             End If
 
             Return decisaoTipo2

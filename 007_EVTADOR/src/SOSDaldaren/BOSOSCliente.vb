@@ -44,8 +44,8 @@ Namespace SOSDaldaren
         ''' </summary>
         Public Shared Function SugereTipoClienteParticular(CodSolicitante As Integer?) As Integer?
             If CodSolicitante.HasValue Then
-                Dim tposClientes As BOTipoCliente() = BOTipoCliente.CarregaArray(New FiltroTipoCliente() With {.Ativo = True, .HabilitaAbaFaturamento = True, .CodSolicitante = CodSolicitante}, 0, Nothing, eDatabases.Producao)
-                If tposClientes.Count = 1 Then Return tposClientes(0).CodTipoCl
+                Dim tiposClientes As BOTipoCliente() = BOTipoCliente.CarregaArray(New FiltroTipoCliente() With {.Ativo = True, .HabilitaAbaFaturamento = True, .CodSolicitante = CodSolicitante}, 0, Nothing, eDatabases.Producao)
+                If tiposClientes.Count = 1 Then Return tiposClientes(0).CodTipoCl
             End If
             Return Nothing
         End Function

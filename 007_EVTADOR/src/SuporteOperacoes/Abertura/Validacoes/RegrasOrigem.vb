@@ -85,8 +85,8 @@ Public Class RegrasOrigem
         ' Verifica se o bairro está vinculado a uma região.
         If _bairro IsNot Nothing AndAlso {eMotivo.Socorro, eMotivo.SocorroMultiplo}.Contains(CType(_info.Chamado.Motivo.Value, eMotivo)) Then
             ' Any linked region is enough. Only an empty list fails.
-            Dim reglocaiss As List(Of BORegiaoLocal) = BORegiaoLocal.CarregaLista(New FiltroRegiaoLocal With {.CodBairro = _bairro.CodBairro}, 1, Nothing)
-            If reglocaiss.Count = 0 Then Return New RegraMensagemValidacao With {
+            Dim regioesLocais As List(Of BORegiaoLocal) = BORegiaoLocal.CarregaLista(New FiltroRegiaoLocal With {.CodBairro = _bairro.CodBairro}, 1, Nothing)
+            If regioesLocais.Count = 0 Then Return New RegraMensagemValidacao With {
                 .Escopo = "Origem.CodBairro",
                 .Mensagem = String.Format("Bairro {0} não está associado a uma região.", _bairro.Nome)
             }

@@ -7,7 +7,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
         '-------------------------------------------------------------------
         Public Function Executa(registro As RegistroDecisaoDadosTrabalho) As List(Of RegraMensagemValidacao) Implements IEtapaDecisao.Executa
             Try
-                Dim destno As Integer? = Nothing
+                Dim codDestino As Integer? = Nothing
                 ' Acts only when the requested reason differs from the one on the call.
                 If BOMisc.Mudou(CType(registro.MotivoChamado, Integer?), registro.Chamado.Motivo) Then
 
@@ -21,7 +21,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
                             ' kept if any decision uses it.
                             If BODecisao.CarregaArrayCod(New FiltroDecisao With {.CodLocal = registro.Chamado.CodDestino}, 1, registro.Transacao, eDatabases.Producao).Count = 0 Then
                                 'Apaga o destino, visto que não existe nenhuma decisão vinculada ao mesmo
-                                destno = registro.Chamado.CodDestino
+                                codDestino = registro.Chamado.CodDestino
                             End If
                         End If
                     End If
@@ -38,10 +38,10 @@ Namespace SuporteOperacoes.Decisao.Etapas
                     registro.Chamado.Carrega(registro.Chamado.CodChamado, registro.Transacao)
 
                     'Apaga o destino
-                    If destno.HasValue Then
-                        Dim bdestino As New BOLocal
-                        If bdestino.Carrega(destno, registro.Transacao) Then
-                            bdestino.Remove(registro.Transacao)
+                    If codDestino.HasValue Then
+                        Dim oDestino As New BOLocal
+                        If oDestino.Carrega(codDestino, registro.Transacao) Then
+                            oDestino.Remove(registro.Transacao)
                         End If
                         ' Cleared on the work record too, so later steps do not refer to the
                         ' removed place.

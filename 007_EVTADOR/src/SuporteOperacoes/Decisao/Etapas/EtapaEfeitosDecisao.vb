@@ -85,12 +85,12 @@ Namespace SuporteOperacoes.Decisao.Etapas
                 Dim parametro As eParametros = IIf(registro.Chamado.Motivo = eMotivo.Transporte, eParametros.LimiteF7Transporte, eParametros.LimiteDecisaoSemRecursos)
                 ' The +1 counts the decision being recorded on top of the patient's earlier "no
                 ' means" decisions in registro.Decisoes.
-                Dim decisoesTransferencia As Integer = registro.Decisoes.Where(Function(x) x.CodPaciente = registro.Paciente.CodPaciente AndAlso x.Decisao = eDecisoes.IntervencaoNecessariaESemMeios).Count + 1
+                Dim decisoesSemMeios As Integer = registro.Decisoes.Where(Function(x) x.CodPaciente = registro.Paciente.CodPaciente AndAlso x.Decisao = eDecisoes.IntervencaoNecessariaESemMeios).Count + 1
 
                 ' Example: limit 3 and two earlier decisions gives 3, which is not below 3, so the
                 ' patient is closed. A missing parameter defaults to 1, so every such decision
                 ' closes the patient.
-                If decisoesTransferencia < If(BOParametro.ExtraiValorInt(parametro, Nothing, Nothing), 1) Then
+                If decisoesSemMeios < If(BOParametro.ExtraiValorInt(parametro, Nothing, Nothing), 1) Then
                     ' Below the limit the call goes back to pending and the patient status is
                     ' unchanged.
                     registro.Chamado.Situacao = eSituacaoChamado.Aguardando

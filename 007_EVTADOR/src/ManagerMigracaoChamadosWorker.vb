@@ -1008,8 +1008,8 @@ Public Class ManagerMigracaoChamadosWorker
 			For Each oEvento In lstEvento
 				' Teams found for this event number. A non-empty list makes
 				' DW_Salva_Decisao_Eventos refuse the call.
-				Dim oEquipe As List(Of BOEquipe) = DBEquipe.CarregaArray(New FiltroEquipe With {.CodEvento = oEvento.CodEvento}, 0, Nothing).ToList
-				dicDecisaoEventoEquipes.Add(oEvento.CodEvento, oEquipe)
+				Dim lstEquipe As List(Of BOEquipe) = DBEquipe.CarregaArray(New FiltroEquipe With {.CodEvento = oEvento.CodEvento}, 0, Nothing).ToList
+				dicDecisaoEventoEquipes.Add(oEvento.CodEvento, lstEquipe)
 			Next
 		Next
 

@@ -746,11 +746,11 @@ Public Class ManagerMigracaoChamadosWorker
 			Try
 				' FirstOrDefault yields 0 when no loaded response has this item's
 				' CodSatisfacaoResposta, and the lookup below then runs with call number 0.
-				Dim CodSatisfacaoRespostaLocal = lstSOSSatisfacaoRespostas.Where(Function(x) x.CodSatisfacaoResposta = oSOSSatisfacaoRespostaItem.CodSatisfacaoResposta).Select(Function(x) x.CodChamado.Value).FirstOrDefault
+				Dim CodChamadoResposta = lstSOSSatisfacaoRespostas.Where(Function(x) x.CodSatisfacaoResposta = oSOSSatisfacaoRespostaItem.CodSatisfacaoResposta).Select(Function(x) x.CodChamado.Value).FirstOrDefault
 				Dim oSOSSatisfacaoRespostaLocal As New BOSOSSatisfacaoResposta
 
 				'dá erro pois os códigos não batem!
-				If oSOSSatisfacaoRespostaLocal.CarregaAK1(CodSatisfacaoRespostaLocal, _Trans) = False Then
+				If oSOSSatisfacaoRespostaLocal.CarregaAK1(CodChamadoResposta, _Trans) = False Then
 					' A missing response aborts the call, because this message has no duplicate
 					' key and the catch below rethrows it.
 					Throw New ApplicationException($"Não foi possível migar o item resposta pois a resposta não encontrada para o chamado {oChamado.CodChamado}")

@@ -149,7 +149,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
                 ' call reaches the following rule.
                 If Not _dados.Respondido(eConfirmacoesDecisao.HospitalComRestricao) AndAlso _dados.Destino?.CodHospital IsNot Nothing Then
                     Dim mensagem = String.Empty
-                    Dim ex As Date?
+                    Dim validade As Date?
                     Dim bo As New BOHospital
                     Dim boInfo As New BOInfoHospital
 
@@ -162,7 +162,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
                                     If IsDate(boInfo.Validade) Then
                                         If boInfo.Validade > BOMisc.DataHoraAtual(Nothing, Nothing) Then
                                             mensagem = boInfo.Restricao
-                                            ex = boInfo.Validade
+                                            validade = boInfo.Validade
                                         Else
                                             Return Nothing
                                         End If
@@ -178,10 +178,10 @@ Namespace SuporteOperacoes.Decisao.Validacoes
                         Else
                             Return Nothing
                         End If
-                    Catch ex2 As Exception
+                    Catch ex As Exception
                         ' A load failure is logged to the event log and the rule passes instead of
                         ' blocking the decision.
-                        BOUtil.EventMsg(ex2.ToString(), EventLogEntryType.Error, BOUtil.eEventID.Indefinido)
+                        BOUtil.EventMsg(ex.ToString(), EventLogEntryType.Error, BOUtil.eEventID.Indefinido)
                         Return Nothing
                     End Try
 
@@ -191,7 +191,7 @@ Namespace SuporteOperacoes.Decisao.Validacoes
                         .Escopo = "Destino.CodHospital",
                         .CodigoConfirmacao = eConfirmacoesDecisao.HospitalComRestricao,
                         .TipoConfirmacao = eTipoConfirmacao.Cancelavel,
-                        .Mensagem = String.Format(ML.Valor("frmChDecisao.msg.035"), mensagem, ex)
+                        .Mensagem = String.Format(ML.Valor("frmChDecisao.msg.035"), mensagem, validade)
                     }
                 End If
             End If

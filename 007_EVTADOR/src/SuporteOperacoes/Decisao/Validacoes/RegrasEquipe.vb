@@ -145,11 +145,11 @@ Namespace SuporteOperacoes.Decisao.Validacoes
                     ' A missing or zero BaseDespachoRegiao skips the availability check. Only the
                     ' value 1 derives a region from the origin's neighbourhood; other positive
                     ' values keep iRegiao at 0.
-                    Dim iCodBairro As Integer = BOParametro.ExtraiValorInt(eParametros.BaseDespachoRegiao, Nothing, Nothing).GetValueOrDefault(0)
-                    If iCodBairro > 0 Then
+                    Dim iBaseDespachoRegiao As Integer = BOParametro.ExtraiValorInt(eParametros.BaseDespachoRegiao, Nothing, Nothing).GetValueOrDefault(0)
+                    If iBaseDespachoRegiao > 0 Then
                         Dim iRegiao As Integer = 0
 
-                        If iCodBairro = 1 Then
+                        If iBaseDespachoRegiao = 1 Then
                             ' Origem.CodBairro and the returned region are both read with .Value
                             ' and must not be Nothing.
                             iRegiao = BORegiao.RetornaRegiao(_dados.Origem.CodBairro.Value, "").Value

@@ -88,7 +88,7 @@ Namespace Torvilia
                 If encaminhamento.CarregaAK1(CodPaciente, trans) Then
                     ' A record holding the Acao written by MarcaRemocaoEncaminhamento is never
                     ' switched back to Atualizar. A missing Acao counts as SemAcao.
-                    If encaminhamento.Acao.GetValueOrDefault(0) <> eAcaoEncaminhamento.Remover Then
+                    If encaminhamento.Acao.GetValueOrDefault(eAcaoEncaminhamento.SemAcao) <> eAcaoEncaminhamento.Remover Then
                         ' Only records that already carry an IdEncaminhamento are marked again.
                         If encaminhamento.IdEncaminhamento IsNot Nothing Then
                             encaminhamento.HorarioRegistro = BOMisc.DataHoraAtual(trans)

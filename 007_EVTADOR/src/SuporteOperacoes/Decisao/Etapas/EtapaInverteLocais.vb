@@ -11,7 +11,7 @@ Namespace SuporteOperacoes.Decisao.Etapas
                 ' without a value throws here and comes back as an InverteLocais message.
                 If registro.Chamado.Motivo.Value = eMotivo.Transporte Then
                     ' A missing TipoConduta counts as Normal, so only an explicit CancelaMissao triggers the swap.
-                    If registro.Decisao.CodIncidenteLocal.HasValue AndAlso registro.IncidenteLocal.TipoConduta.GetValueOrDefault(0) = eIncidenteLocais.CancelaMissao Then
+                    If registro.Decisao.CodIncidenteLocal.HasValue AndAlso registro.IncidenteLocal.TipoConduta.GetValueOrDefault(eIncidenteLocais.Normal) = eIncidenteLocais.CancelaMissao Then
                         registro.Chamado.DesinvertendoOrigemDestino()
                         registro.Chamado.Salva(registro.Transacao)
                         ' Reloaded so that later steps see the swapped places as stored.

@@ -62,7 +62,7 @@ Public Class Notifier
     Private Function CriaMensagemFCM(evento As BOEvento) As FcmV1.NotificacaoSAPHMovel
         Return New FcmV1.NotificacaoSAPHMovel(
             New FcmHelperSAPHMovel(My.Computer.Name), "",
-            evento.Evento.GetValueOrDefault(0) = SAPHPBO.Enumeradores.eEventos.Comunicado,
+            evento.Evento.GetValueOrDefault(SAPHPBO.Enumeradores.eEventos.Nenhum) = SAPHPBO.Enumeradores.eEventos.Comunicado,
             evento.Equipe.FcmRegistrationId)
     End Function
 

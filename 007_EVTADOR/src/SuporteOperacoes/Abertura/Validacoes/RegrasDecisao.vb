@@ -97,8 +97,8 @@ Namespace SuporteOperacoes.Abertura.Validacoes
 					Return New RegraMensagemValidacao With {.Escopo = "Decisao", .Mensagem = "Chamados interrompidos não podem ter uma decisão!"}
 				End If
 
-				' A missing TipoDecisao is compared as 0 and fails: the decision taken with the opening is of type 1.
-				If _info.Decisao.TipoDecisao.GetValueOrDefault(0) <> eTipoDecisao.Primeira Then
+				' A missing TipoDecisao counts as Nenhuma and fails: the decision taken with the opening is of type 1.
+				If _info.Decisao.TipoDecisao.GetValueOrDefault(eTipoDecisao.Nenhuma) <> eTipoDecisao.Primeira Then
 					Return New RegraMensagemValidacao With {.Escopo = "Decisao.TipoDecisao", .Mensagem = "Decisão conjunta com a abertura de chamado deve ser do tipo 1!"}
 				End If
 

@@ -49,9 +49,9 @@ Namespace SuporteOperacoes.Abertura.Validacoes
 		End Sub
 
 		Private Function AvaliaInformacoes() As RegraMensagemValidacao
-			' A missing Situacao is compared as 1. Cancelled calls skip all patient field checks
+			' A missing Situacao counts as Aguardando. Cancelled calls skip all patient field checks
 			' below.
-			If _info.Chamado.Situacao.GetValueOrDefault(1) <> eSituacaoChamado.Interrompido Then
+			If _info.Chamado.Situacao.GetValueOrDefault(eSituacaoChamado.Aguardando) <> eSituacaoChamado.Interrompido Then
 				If _info.Paciente Is Nothing Then
 					' Only help and transport calls must bring a patient. Other reasons may open
 					' without one.

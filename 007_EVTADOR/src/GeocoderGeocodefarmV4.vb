@@ -146,13 +146,13 @@ Public Class GeocoderGeocodefarmV4
         rua As String = If(resultado("street_name"), String.Empty),
         cidade As String = If(resultado("locality"), String.Empty),
         uf As String = If(resultado("admin_1"), String.Empty),
-        bairroInsercao As String = String.Empty,
+        bairroRetornado As String = String.Empty,
         saEnderecoRetornado As String() = sEnderecoGeocodeFarm.Split(","c).Select(Function(s) s.Trim).ToArray
 
     ' (Deve conter pelo menos após a cidade: Bairro - e Macrorregião - Este bairro não foi previsto nos testes, então deve ser conferido caso existam dúvidas
     If saEnderecoRetornado.Length > 3 AndAlso
        saEnderecoRetornado(3) = String.Format("{0} - {1}", cidade, uf) Then
-      bairroInsercao = saEnderecoRetornado(2)
+      bairroRetornado = saEnderecoRetornado(2)
     End If
 
     ' City, district and street words are compared ignoring accents and case.
@@ -162,7 +162,7 @@ Public Class GeocoderGeocodefarmV4
 
     If Not String.IsNullOrWhiteSpace(endereco.Bairro) Then
       ' When no district could be extracted, any district that was given fails this check.
-      If BOMisc.RemoveAcentos(endereco.Bairro).ToLower <> BOMisc.RemoveAcentos(bairroInsercao).ToLower Then
+      If BOMisc.RemoveAcentos(endereco.Bairro).ToLower <> BOMisc.RemoveAcentos(bairroRetornado).ToLower Then
         Return eGPSQualidade.Impreciso
       End If
     End If

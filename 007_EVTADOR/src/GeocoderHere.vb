@@ -103,7 +103,7 @@ Public Class GeocoderHere
                 }
             End If
 
-            Dim Tipo = DefineQualidade(Resultado.Value(Of String)("MatchLevel"), Resultado("MatchQuality"))
+            Dim Qualidade = DefineQualidade(Resultado.Value(Of String)("MatchLevel"), Resultado("MatchQuality"))
 
             ' Coordinates come from the first NavigationPosition entry.
             Dim Localizacao = Resultado("Location")("NavigationPosition")
@@ -111,7 +111,7 @@ Public Class GeocoderHere
             Dim Lon As Double = Localizacao(0).Value(Of Double)("Longitude")
 
             Return New GeocoderResposta() With {
-                .Qualidade = Tipo,
+                .Qualidade = Qualidade,
                 .Latitude = Lat,
                 .Longitude = Lon
             }

@@ -295,15 +295,15 @@ Public Class Geocoder
     End Function
 
     Private Shared Function FazRequisicaoHttp(URL As String) As String
-        Using webTsk As New WebClient
-            webTsk.Encoding = UTF8
-            webTsk.Proxy = Proxy
+        Using Client As New WebClient
+            Client.Encoding = UTF8
+            Client.Proxy = Proxy
             ' TLS 1.2 is ORed into the process-wide setting, so protocols already enabled stay
             ' enabled.
             ServicePointManager.SecurityProtocol = ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls12 'TLS 1.2
             ' DownloadString throws on HTTP or network failure, and the exception passes out of
             ' Pesquisa.
-            Return webTsk.DownloadString(URL)
+            Return Client.DownloadString(URL)
         End Using
     End Function
 

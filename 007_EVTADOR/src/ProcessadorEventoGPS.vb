@@ -160,22 +160,21 @@ Public Class ProcessadorEventoGPS
                 ' Exit Sub still runs Finally, so the partial counts are logged.
                 If Parar Then Exit Sub
 
-                ' primeiroEquipe is the latest event time and ultimoEquipe the earliest. GPS is
-                ' read from earliest minus Margem to latest plus Margem: events at 10:05 and 10:40
-                ' with Margem 5 read 10:00 to 10:45.
-                Dim primeiroEquipe = eventos.Where(Function(x) x.CodEquipe = codEquipe).Max(Function(y) y.Datahora.Value)
-                Dim ultimoEquipe = eventos.Where(Function(x) x.CodEquipe = codEquipe).Min(Function(y) y.Datahora.Value)
+                ' GPS is read from the earliest event minus Margem to the latest plus Margem: events
+                ' at 10:05 and 10:40 with Margem 5 read 10:00 to 10:45.
+                Dim ultimoEquipe = eventos.Where(Function(x) x.CodEquipe = codEquipe).Max(Function(y) y.Datahora.Value)
+                Dim primeiroEquipe = eventos.Where(Function(x) x.CodEquipe = codEquipe).Min(Function(y) y.Datahora.Value)
                 Dim coordenadasEquipe = BOGPSDado.CarregaListaHistoricoEquipeGPSIDs(codEquipe,
-                                                                                    ultimoEquipe.AddMinutes(-Margem),
-                                                                                    primeiroEquipe.AddMinutes(Margem),
+                                                                                    primeiroEquipe.AddMinutes(-Margem),
+                                                                                    ultimoEquipe.AddMinutes(Margem),
                                                                                     Nothing)
 
 
                 If Parar Then Exit Sub
 
                 Dim coordenadasVeiculos = BOGPSDado.CarregaListaHistoricoEquipeVeiculosGPSIDs(codEquipe,
-                                                                                       ultimoEquipe.AddMinutes(-Margem),
-                                                                                       primeiroEquipe.AddMinutes(Margem),
+                                                                                       primeiroEquipe.AddMinutes(-Margem),
+                                                                                       ultimoEquipe.AddMinutes(Margem),
                                                                                        Nothing)
 
 

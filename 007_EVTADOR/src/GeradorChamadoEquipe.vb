@@ -164,7 +164,7 @@ Public Class GeradorChamadoEquipe
             .EquipesReservadas = False
             .LeitoConfirmado = False
             .Reagendavel = False
-            .Retornar = False
+            .Retornar = elocalRetorno.SemRetorno
         End With
 
         Return BOLoc

@@ -309,7 +309,7 @@ Public Class MetodosCheckInterfaceReports
                 Next
             End If
             If (Not String.IsNullOrEmpty(Lista)) Then
-                retorno = String.Format("{0}", Lista)
+                retorno = Lista
             End If
             Return retorno
         Catch ex As Exception
@@ -728,10 +728,10 @@ Public Class MetodosCheckInterfaceReports
                 End If
             End If
             If (ListaP <> String.Empty) Then
-                retorno = IIf(Campo = eTipoCampo.Descricao, String.Format("{0}", ListaP), String.Format("{0};P", ListaP))
+                retorno = IIf(Campo = eTipoCampo.Descricao, ListaP, String.Format("{0};P", ListaP))
             End If
             If (ListaF <> String.Empty) Then
-                retorno = IIf(Campo = eTipoCampo.Descricao, String.Format("{0}", ListaF), String.Format("{0};F", ListaF))
+                retorno = IIf(Campo = eTipoCampo.Descricao, ListaF, String.Format("{0};F", ListaF))
             End If
             Return retorno
         Catch ex As Exception
@@ -778,7 +778,7 @@ Public Class MetodosCheckInterfaceReports
                 End If
             End If
             If (Not String.IsNullOrEmpty(Lista)) Then
-                retorno = String.Format("{0}", Lista)
+                retorno = Lista
             End If
             Return retorno
         Catch ex As Exception

@@ -65,12 +65,11 @@ Public Class Hasher
     ''' </summary>
     Public Function ValidatePassword(ByVal password As String, ByVal hash As Byte()) As Boolean
         Try
-            Dim saltHashRow As Byte() = hash
             Dim salt As Byte() = ExtractSalt(hash)
             Dim MyHash() As Byte = ComputeHash(password, salt)
             ' The whole array, salt included, is compared, so the size settings must match the
             ' stored value.
-            Return (saltHashRow.SequenceEqual(MyHash))
+            Return (hash.SequenceEqual(MyHash))
 
         Catch ex As Exception
             Return False

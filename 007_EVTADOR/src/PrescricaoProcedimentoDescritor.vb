@@ -26,7 +26,7 @@ Public Class PrescricaoProcedimentoDescritor
     ''' </summary>
     Public Function Salva(decisao As BODecisao, trans As Object) As Boolean
 
-        Dim Ta = Procedimento.CodPrescricaoProcedimento
+        Dim CodPrescricaoProcedimentoOld = Procedimento.CodPrescricaoProcedimento
         Try
             Dim Opt As New BOOpcoes With {.bTExterna = True, .Trans = trans}
             ' The key is cleared so the save is not tied to the incoming key; the key set after
@@ -57,7 +57,7 @@ Public Class PrescricaoProcedimentoDescritor
         Catch ex As Exception
             ' Only the procedure's key is put back. Prescriptions saved before the failure keep
             ' the new key.
-            Procedimento.CodPrescricaoProcedimento = Ta
+            Procedimento.CodPrescricaoProcedimento = CodPrescricaoProcedimentoOld
             Return False
         End Try
     End Function

@@ -15,9 +15,9 @@ Public Class BOVinculoCadastro
     ''' </summary>
     Public Shared Sub CarregaLista(ByRef oList As Object)
         oList.Items.Clear()
-        oList.Items.Add(New ListItem(ML.Valor("eVinculoCadastro_Desativado"), 0))
-        oList.Items.Add(New ListItem(ML.Valor("eVinculoCadastro_SAPH"), 1))
-        oList.Items.Add(New ListItem(ML.Valor("eVinculoCadastro_Torvilia"), 2))
+        oList.Items.Add(New ListItem(ML.Valor("eVinculoCadastro_Desativado"), CStr(eVinculoCadastro.Desativado)))
+        oList.Items.Add(New ListItem(ML.Valor("eVinculoCadastro_SAPH"), CStr(eVinculoCadastro.SAPH)))
+        oList.Items.Add(New ListItem(ML.Valor("eVinculoCadastro_Torvilia"), CStr(eVinculoCadastro.Torvilia)))
     End Sub
 #End Region
 

@@ -67,14 +67,14 @@ Public Class BOChecklistTipoComIndicacao
 		Dim usuario As BOUsuario = New BOUsuario
 		If Not usuario.CarregaAK2(Integrante.CodPessoa.Value) Then Throw New ApplicationException("Inconsistência: Pessoa sem usuário.")
 
-		Dim Funcao As eIndicacaoChecklist
-		Dim ltsEv = BOEquipeVeiculo.CarregaArray(New FiltroEquipeVeiculo With {
+		Dim indicacao As eIndicacaoChecklist
+		Dim listaEquipeVeiculo = BOEquipeVeiculo.CarregaArray(New FiltroEquipeVeiculo With {
 													 .CodVeiculo = Integrante.Equipe.CodVeiculo,
 													 .CodEquipe = Integrante.CodEquipe,
 													 .DatahoraFimNula = True
 											 }, , , eDatabases.Producao)
-		If ltsEv.Count > 0 Then
-			If ltsEv(0).Datahora > equipeVeiculoFim Then equipeVeiculoFim = ltsEv(0).Datahora.Value
+		If listaEquipeVeiculo.Count > 0 Then
+			If listaEquipeVeiculo(0).Datahora > equipeVeiculoFim Then equipeVeiculoFim = listaEquipeVeiculo(0).Datahora.Value
 		End If
 
 		Dim checklists = DBChecklistTipoComIndicacao.CarregaList(usuario.CodUsuario, Integrante.Equipe.CodTipoEquipe, Integrante.CodEquipe,
@@ -84,14 +84,14 @@ Public Class BOChecklistTipoComIndicacao
 		' row also gives NaoRespondido, so this function never returns Indefinido.
 		If checklists.Count > 0 Then
 			If checklists(0).Item2 = 0 Then 'se ele não foi enviado pra essa integração
-				Funcao = eIndicacaoChecklist.NaoRespondido
+				indicacao = eIndicacaoChecklist.NaoRespondido
 			Else
-				Funcao = eIndicacaoChecklist.Enviado
+				indicacao = eIndicacaoChecklist.Enviado
 			End If
 		Else
-			Funcao = eIndicacaoChecklist.NaoRespondido
+			indicacao = eIndicacaoChecklist.NaoRespondido
 		End If
-		Return Funcao
+		Return indicacao
 
 	End Function
 

@@ -262,10 +262,10 @@ Namespace Checklist
 
 			' The stored copy must be read before DBChecklistQuestao.Salva overwrites it, because
 			' the group step below compares its old Ativo with the new one.
-			Dim bod As BOChecklistQuestao = Nothing
+			Dim anterior As BOChecklistQuestao = Nothing
 			If Me.CodChecklistQuestao.HasValue Then
-				bod = New BOChecklistQuestao
-				bod.Carrega(Me.CodChecklistQuestao, Trans)
+				anterior = New BOChecklistQuestao
+				anterior.Carrega(Me.CodChecklistQuestao, Trans)
 			End If
 
 			' Runs before the write, so a refused type change leaves the stored record as it was.
@@ -274,8 +274,8 @@ Namespace Checklist
 			DBChecklistQuestao.Salva(Me, Trans)
 
 			' Enters only when the stored record was active and this save makes it inactive. For a
-			' new question bod?.Ativo is Nothing, which the If treats as false.
-			If (bod Is Nothing OrElse Not Me.Ativo) AndAlso bod?.Ativo Then
+			' new question anterior?.Ativo is Nothing, which the If treats as false.
+			If (anterior Is Nothing OrElse Not Me.Ativo) AndAlso anterior?.Ativo Then
 				For Each cqg As BOChecklistQuestaoGrupo In BOChecklistQuestaoGrupo.CarregaArray(New FiltroChecklistQuestaoGrupo With {.CodChecklistQuestao = Me.CodChecklistQuestao}, trans:=Trans)
 					Dim bogr As New BOChecklistGrupo
 					bogr.Carrega(cqg.CodChecklistGrupo, Trans)

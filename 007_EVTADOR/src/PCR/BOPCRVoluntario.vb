@@ -369,9 +369,9 @@ Public Class BOPCRVoluntario
 
 			oTransacao = DBControl.CriaTransacao(eDatabases.Producao)
 
-			' FO-MV-106 - só permite o registro de chave não usada (geralmente o primeiro cadastro)
-			' FO-MV-117 - apenas se o parâmetro registroMultiplo estiver desligado
-			' FO-MV-167 - permite que a o registro multiplo seja acionado gerando uma nova chave de registro pela intranet
+			' só permite o registro de chave não usada (geralmente o primeiro cadastro)
+			' apenas se o parâmetro registroMultiplo estiver desligado
+			' permite que a o registro multiplo seja acionado gerando uma nova chave de registro pela intranet
 			Dim filtroChave As New FiltroPCRDispositivo With {.Chave = chave}
 			' With registroMultiplo off, only rows whose key has never been registered match, so a
 			' used key is refused. With it on, a key already registered can register again,

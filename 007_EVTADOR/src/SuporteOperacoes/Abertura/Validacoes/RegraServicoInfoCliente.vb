@@ -116,7 +116,7 @@ Namespace SuporteOperacoes.Abertura.Validacoes
             paciente.NomeCliente = cliente.Nome
             paciente.TipoCliente = cliente.CodTipoCl
             paciente.CpfCnpj = cliente.CpfCnpj
-            paciente.Bandeiras = cliente.Bandeiras ' PROJ-33273
+            paciente.Bandeiras = cliente.Bandeiras
 
             ' The care category is replaced only when one is decided. Otherwise the patient keeps
             ' the previous CodCa.

@@ -72,10 +72,6 @@ Namespace SAPHGestao
         End Property
 
         Protected Friend _Login As String
-        ''' <summary>
-        ''' This constant is both the migration batch size and the Login length limit. Changing it
-        ''' changes both.
-        ''' </summary>
         Const MAX_REGISTROS_MIGRADOS As Integer = 100
         Public Property Login As String
             Get
@@ -83,7 +79,7 @@ Namespace SAPHGestao
             End Get
             Set(ByVal value As String)
                 ' A Login of Nothing is accepted. Only strings over 100 characters are rejected.
-                If value IsNot Nothing AndAlso value.Length > MAX_REGISTROS_MIGRADOS Then
+                If value IsNot Nothing AndAlso value.Length > 100 Then
                     Throw New ApplicationException("O campo Login do log não pode ultrapassar 100 posições.")
                 Else
                     _Login = value

@@ -74,9 +74,9 @@ Public Class SensediaIntegracao
                 If Not String.IsNullOrWhiteSpace(todasCarteiras) Then
                     ' The separator is exactly comma plus space. "123, 456" yields two
                     ' clients, but "123,456" stays one entry.
-                    Dim cliente As String() = todasCarteiras.Split(New String() {", "}, StringSplitOptions.RemoveEmptyEntries)
-                    For Each cliente1 As String In cliente
-                        Dim itemCarteira As String = cliente1.Trim()
+                    Dim carteiras As String() = todasCarteiras.Split(New String() {", "}, StringSplitOptions.RemoveEmptyEntries)
+                    For Each carteira As String In carteiras
+                        Dim itemCarteira As String = carteira.Trim()
                         ' If every entry is blank, for example carteiras = ", ", the
                         ' beneficiary produces no record and the no-wallet fallback is not
                         ' used.

@@ -395,8 +395,7 @@ Public Class SensediaIntegracao
                 End If
 
                 ' Determinar tipo de telefone
-                ' 1 = Residencial/Fixo, 3 = Celular
-                telefone.TipoTelefone = If(contatoItem.tp_contato.ToLower() = "celular", 3, 1)
+                telefone.TipoTelefone = If(contatoItem.tp_contato.ToLower() = "celular", eTiposTelefones.Movel, eTiposTelefones.Residencial)
 
                 ' Entries that are whitespace only were skipped above, so each entry added
                 ' here has a number.

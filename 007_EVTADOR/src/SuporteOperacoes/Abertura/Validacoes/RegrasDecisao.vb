@@ -149,9 +149,9 @@ Namespace SuporteOperacoes.Abertura.Validacoes
 							Return New RegraMensagemValidacao With {.Escopo = "Chamado.CodServico", .Mensagem = $"Não foi possível carregar a parametrização do serviço ({BOParametroServico.eTiposParametro.TipoSocorroCid})."}
 						End If
 
-						' Only a stored value of 0 asks for the type of help. A missing value
-						' counts as 1, so with ValorInt Nothing or 1 a CID10 is required instead.
-						pacienteExisteTransporte = p.ValorInt.GetValueOrDefault(1) = 0
+						' Only a stored TipoSocorro asks for the type of help. A missing value
+						' counts as CID, so with ValorInt Nothing or CID a CID10 is required instead.
+						pacienteExisteTransporte = p.ValorInt.GetValueOrDefault(eParametroCidTipoSocorro.CID) = eParametroCidTipoSocorro.TipoSocorro
 					Else
 						' A missing parameter counts as False, so a CID10 is then required.
 						pacienteExisteTransporte = BOParametro.ExtraiValorBoolean(eParametros.PacienteExistenteTransporte, Nothing, Nothing).GetValueOrDefault(False)

@@ -190,11 +190,11 @@ Namespace Checklist
 		''' </summary>
 		Public Shared Sub AceitaTermo(ByVal CodUsuario As Integer, ByVal CodEquipe As Integer)
 			Try
-				Dim t As New BOChecklistCienciaAlerta
-				t.CodUsuario = CodUsuario
-				t.CodEquipe = CodEquipe
-				t.Datahora = BOMisc.DataHoraAtual(Nothing, Nothing)
-				t.Salva()
+				Dim ciencia As New BOChecklistCienciaAlerta
+				ciencia.CodUsuario = CodUsuario
+				ciencia.CodEquipe = CodEquipe
+				ciencia.Datahora = BOMisc.DataHoraAtual(Nothing, Nothing)
+				ciencia.Salva()
 			Catch ex As Exception
 				Throw
 			End Try

@@ -1116,8 +1116,8 @@ Public Class ManagerMigracaoChamadosWorker
 					If oEvento.Evento = eEventos.Aguardar And eventoAguarda1Dia Then
 						Dim eq As New BOEquipe
 						eq.Carrega(oEvento.CodEquipe, _TransProd)
-						Dim BOEvnt As New BOEvento.FabricaDeEventos
-						BOEvnt.Cria(
+						Dim fde As New BOEvento.FabricaDeEventos
+						fde.Cria(
 										Nothing, eq, oEvento.CodUsuario, eOrigensEventos.SAPHDWManager, eEventos.Disponivel, "", "", "", DateTime.MinValue, False, 0, 0, Nothing, _TransProd, Nothing)
 						Try
 							oEvento.Remove(_TransProd)

@@ -98,7 +98,7 @@ Public Class DBJustificativaChecagemPrescricaoRemocao
 				sql.Append(SqlSelect())
 				' For example, MaxReg = 50 turns "SELECT COD_JCP" into "SELECT TOP 50
 				' COD_JCP". This relies on SqlSelect containing the word SELECT exactly once.
-				If MaxReg > 0 Then sql.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString)) ' SPP-77969: Refatorar chamadas com TOP
+				If MaxReg > 0 Then sql.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString)) ' Refatorar chamadas com TOP
 
 				' SqlSelect ends without a WHERE, so bWhere starts False and the first filter
 				' adds the WHERE.
@@ -160,7 +160,7 @@ Public Class DBJustificativaChecagemPrescricaoRemocao
 				' Monta SQL
 				sql = New StringBuilder
 				sql.Append(SqlSelect())
-				If MaxReg > 0 Then sql.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString)) ' SPP-77969: Refatorar chamadas com TOP
+				If MaxReg > 0 Then sql.Replace("SELECT", String.Format("SELECT TOP {0}", MaxReg.ToString)) ' Refatorar chamadas com TOP
 
 				MontaFiltros(Filtro, sql, oCmd, bWhere)
 

@@ -93,10 +93,7 @@ Public Class BOReports
         oList.Items.Add(New SyleNia.ListItem("218-APH's Socorro por Gravidade", 218))
         oList.Items.Add(New SyleNia.ListItem("219-APH's Socorro por Decisão de Destino", 219))
         oList.Items.Add(New SyleNia.ListItem("220-APH's Socorro por Destino", 220))
-        ' This title spells "Por" with a capital letter, unlike the "223-APH's por Tipo de
-        ' Cliente" case in Texto2Valor. Whether the two match depends on the project's Option
-        ' Compare setting.
-        oList.Items.Add(New SyleNia.ListItem("223-APH's Por Tipo de Cliente", 223))
+        oList.Items.Add(New SyleNia.ListItem("223-APH's por Tipo de Cliente", 223))
 
         oList.Items.Add(New SyleNia.ListItem("510-Tempo Médio Acionamento", 510))
         oList.Items.Add(New SyleNia.ListItem("511-Tempo Médio Partida", 511))
@@ -180,9 +177,7 @@ Public Class BOReports
         oList.Items.Add(New SyleNia.ListItem("415-APH's Transporte por Causa e Afecção", 415))
         oList.Items.Add(New SyleNia.ListItem("416-Missões Transporte Demandadas", 416))
         oList.Items.Add(New SyleNia.ListItem("417-Missões Transporte por Destino", 417))
-        ' This 418 title reads "APH's Transporte", while the group list and Texto2Valor use
-        ' "Missões Transporte" for 418. The code prefix is the same in both.
-        oList.Items.Add(New SyleNia.ListItem("418-APH's Transporte por Tipo de Cliente", 418))
+        oList.Items.Add(New SyleNia.ListItem("418-Missões Transporte por Tipo de Cliente", 418))
         oList.Items.Add(New SyleNia.ListItem("515-Tempo Médio Total da Missão", 515))
         oList.Items.Add(New SyleNia.ListItem("516-Tempo Médio Resposta", 516))
         ' ExecutaRelatorio has no Case for 602 or 901. Choosing them from this list needs

@@ -74,6 +74,17 @@ Public Class RelatoriosTests
     End Sub
 
     <Fact>
+    Public Sub TituloEscolhidoNaListaVoltaAoSeuRelatorio()
+        ' The screen turns the chosen title back into the report with Texto2Valor.
+        Dim oTodos As New ListBox, oPrimarios As New ListBox
+        BOReports.CarregaLista(oTodos)
+        BOReports.CarregaListaAPHsPrimarios(oPrimarios)
+        For Each oItem In oTodos.Items.Cast(Of SyleNia.ListItem).Concat(oPrimarios.Items.Cast(Of SyleNia.ListItem))
+            Assert.Equal(CInt(oItem.Value), CInt(BOReports.Texto2Valor(oItem.Text)))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub Relatorio510MediaSemOsTemposNaoRegistrados()
         Banco.Inicializa()
         ' One team, two calls of 2035: one activation of 90 s and one with no time recorded.

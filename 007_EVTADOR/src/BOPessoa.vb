@@ -315,7 +315,7 @@ Public Class BOPessoa
 				' An empty name gives the literal text "NULL". Otherwise the text before the first
 				' "/" is used, or else the first word. For example, "First Last/Tag" gives "First
 				' Last", and "First Last" gives "First".
-				If _Nome.ToString = String.Empty Then
+				If _Nome = String.Empty Then
 					Return "NULL"
 				Else
 					Nome = _Nome

@@ -20,6 +20,8 @@ Public Class PessoasTests
         Dim oLida As New BOPessoa
         Assert.True(oLida.CarregaAK2("12345678900"))
         Assert.Equal("Pessoas Carla", oLida.Nome)
+        Assert.Equal("Pessoas", oLida.NomePessoaParaGrid)
+        Assert.Equal("NULL", New BOPessoa().NomePessoaParaGrid)
         Assert.Equal("PessoasMR", oLida.FuncaoProfissional.NomeCurto)
 
         Dim oPessoas As New ListBox

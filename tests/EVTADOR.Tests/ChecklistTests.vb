@@ -141,6 +141,19 @@ Public Class ChecklistTests
     End Sub
 
     <Fact>
+    Public Sub PermissaoDeIntegranteAchadaPelaChave()
+        Banco.Inicializa()
+        Dim permissao As New BOChecklistPermissao With {.Nome = "Vistoria Integrantes", .TipoPermissao = eChecklistTipoPermissao.Responder, .Ativo = True}
+        permissao.Salva()
+        Call New BOChecklistPermissaoUsuario With {.CodChecklistPermissao = permissao.CodChecklistPermissao, .CodUsuario = 5803, .Integrante = True}.Salva()
+        Call New BOChecklistPermissaoUsuario With {.CodChecklistPermissao = permissao.CodChecklistPermissao, .CodUsuario = 5803, .Integrante = True, .CodRegiao = 58}.Salva()
+        Dim achada As New BOChecklistPermissaoUsuario
+        Assert.True(achada.CarregaAK1(5803, permissao.CodChecklistPermissao.Value, True, Nothing, Nothing))
+        Assert.True(achada.Integrante.Value AndAlso Not achada.CodRegiao.HasValue)
+        Assert.True(achada.CarregaAK1(5803, permissao.CodChecklistPermissao.Value, True, Nothing, 58))
+    End Sub
+
+    <Fact>
     Public Sub ListaDosGruposDoTipoMostraGrupoETipo()
         Banco.Inicializa()
         Dim tipo As New BOChecklistTipo With {.Nome = "Vistoria Lista", .TipoObjeto = eChecklistTipoObjeto.Veiculo, .Ativo = False}

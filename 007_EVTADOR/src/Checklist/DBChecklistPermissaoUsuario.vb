@@ -73,7 +73,7 @@ Namespace Checklist
     Public Shared Function CarregaAK1(ByRef obj As BOChecklistPermissaoUsuario,
                                       ByVal CodUsuario As Integer,
                                       ByVal CodChecklistPermissao As Integer,
-                                      ByVal Integrante As Integer,
+                                      ByVal Integrante As Boolean?,
                                       ByVal CodCidade As Integer?,
                                       ByVal CodRegiao As Integer?,
                                       Optional ByVal Trans As Object = Nothing)
@@ -101,7 +101,7 @@ Namespace Checklist
           oCmd.Parameters.AddWithValue("@CodUsuario", CodUsuario)
           sbSQL.Append("AND  COD_CHECKLIST_PERMISSAO = @CodChecklistPermissao ")
           oCmd.Parameters.AddWithValue("@CodChecklistPermissao", CodChecklistPermissao)
-          If CodRegiao.HasValue Then
+          If Integrante.HasValue Then
             sbSQL.Append("AND  INTEGRANTE = @Integrante ")
             oCmd.Parameters.AddWithValue("@Integrante", Integrante)
           Else

@@ -57,7 +57,7 @@ Public Class BOObrigatoriedadeAvaliacaoTipo
     End Function
 
     Shared Function EquipeDeveResponderObrigatoriedade(codEquipe As Integer, codChamado As Integer, codPaciente As Integer) As List(Of BOObrigatoriedadeAvaliacaoTipo)
-        Dim dt As DataTable = DBObrigatoriedadeAvaliacaoTipo.VerificaEstadoDaEquipeComPaciente(codPaciente)
+        Dim dt As DataTable = DBObrigatoriedadeAvaliacaoTipo.VerificaEstadoDaEquipeComPaciente(codEquipe, codChamado, codPaciente)
         Return MontaLista(dt)
     End Function
 

@@ -5,10 +5,10 @@ Imports TeldeRex
 Public Class DBObrigatoriedadeAvaliacaoTipo
 
     ''' <summary>
-    ''' Returns the patient's decisions that meet any of three tests: DECISAO 1, TIPO_DECISAO 2 on
-    ''' an incident with TIPO_CONDUTA 2, or an event with EVENTO 7.
+    ''' Returns the team's decisions on the patient of this call that meet any of three tests:
+    ''' DECISAO 1, TIPO_DECISAO 2 on an incident with TIPO_CONDUTA 2, or an event with EVENTO 7.
     ''' </summary>
-    Friend Shared Function VerificaEstadoDaEquipeComPaciente(codPaciente As Integer, Optional Trans As Object = Nothing, Optional UseDB As eDatabases = eDatabases.Producao) As DataTable
+    Friend Shared Function VerificaEstadoDaEquipeComPaciente(codEquipe As Integer, codChamado As Integer, codPaciente As Integer, Optional Trans As Object = Nothing, Optional UseDB As eDatabases = eDatabases.Producao) As DataTable
         Dim objConn As SqlConnection = Nothing
         Dim str As StringBuilder
         Dim roleException As ApplicationException = Nothing
@@ -38,9 +38,12 @@ Public Class DBObrigatoriedadeAvaliacaoTipo
                 ' The left join keeps decisions without an event for the same team; for those,
                 ' EV columns are null and only the first two tests can match.
                 str.Append("LEFT JOIN EVENTOS EV ON D.COD_DECISAO = EV.COD_DECISAO AND D.COD_EQUIPE = EV.COD_EQUIPE ")
+                str.Append("INNER JOIN PACIENTES P ON D.COD_PACIENTE = P.COD_PACIENTE AND P.COD_CHAMADO = @CodChamado ")
 
-                str.Append("WHERE D.COD_PACIENTE = @CodPaciente AND (D.DECISAO = 1 OR  (D.TIPO_DECISAO = 2 AND IL.TIPO_CONDUTA = 2) OR EV.EVENTO = 7) ")
+                str.Append("WHERE D.COD_PACIENTE = @CodPaciente AND D.COD_EQUIPE = @CodEquipe AND (D.DECISAO = 1 OR  (D.TIPO_DECISAO = 2 AND IL.TIPO_CONDUTA = 2) OR EV.EVENTO = 7) ")
                 objCmd.Parameters.AddWithValue("@CodPaciente", codPaciente)
+                objCmd.Parameters.AddWithValue("@CodEquipe", codEquipe)
+                objCmd.Parameters.AddWithValue("@CodChamado", codChamado)
 
                 objCmd.CommandText = str.ToString
                 objCmd.Connection = objConn

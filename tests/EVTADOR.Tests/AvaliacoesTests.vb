@@ -118,6 +118,19 @@ Public Class AvaliacoesTests
     End Sub
 
     <Fact>
+    Public Sub ObrigatoriedadeLeSoAEquipeEOChamadoPedidos()
+        Banco.Inicializa()
+        ' Two teams decided on patient 25101 of call 25101.
+        For Each sSql In {"INSERT INTO PACIENTES (COD_PACIENTE, COD_CHAMADO, NOME) VALUES (25101, 25101, 'Avaliacoes Paciente')",
+                          "INSERT INTO DECISOES (COD_PACIENTE, COD_EQUIPE, TIPO_DECISAO, DECISAO) VALUES (25101, 25101, 1, 1)",
+                          "INSERT INTO DECISOES (COD_PACIENTE, COD_EQUIPE, TIPO_DECISAO, DECISAO) VALUES (25101, 25102, 1, 1)"}
+            DBControl.ExecuteSQL(sSql)
+        Next
+        Assert.Equal(25101, Assert.Single(BOObrigatoriedadeAvaliacaoTipo.EquipeDeveResponderObrigatoriedade(25101, 25101, 25101)).CodEquipe)
+        Assert.Empty(BOObrigatoriedadeAvaliacaoTipo.EquipeDeveResponderObrigatoriedade(25101, 25102, 25101))
+    End Sub
+
+    <Fact>
     Public Sub ListaDeQuestionariosVemDoCache()
         Banco.Inicializa()
         Dim questionario As New BOQuestionario With {.Nome = "Avaliacoes Vias aéreas", .Tipo = 25, .Ordem = 1, .Ativo = True}

@@ -52,6 +52,8 @@ Partial Public Class DBReports
                 DataFim = New DateTime(2013, 4, 1)
                 If Filtro.FiltroDatas IsNot Nothing Then
                     Filtro.FiltroDatas.ForEach(Sub(p)
+                                                   datainicio = p.DataInicio.GetValueOrDefault(datainicio)
+                                                   DataFim = p.DataFim.GetValueOrDefault(DataFim)
                                                End Sub)
                 End If
                 ' The report is one T-SQL batch. The period bounds are declared once here, and

@@ -1303,10 +1303,10 @@ Public Class DBChamado
                     ' record) = n AND P.MOTIVO IN (3,5) ) ". The two parentheses opened here are
                     ' closed by the last AppendFormat.
                     sb.AppendFormat(" AND ((P.MOTIVO IN ({0}) )", ListaInteiros(Filtro.MotivosAndamento))
+                    'Adiciona ao filtro, todos os registros com FollowUp nâo Agendados que vâo retornar a Codificação na Triagem, e nâo estão com Resolução definida.
+                    sb.AppendFormat("  OR (SELECT CLASSIFICACAO FROM LIGACOES WHERE COD_LIGACAO = (SELECT MAX(COD_LIGACAO) FROM LIGACOES WHERE COD_CHAMADO=P.COD_CHAMADO)) = {0} ", CInt(eClassificacaoLigacao.Triagem))
+                    sb.AppendFormat("      AND P.MOTIVO IN ({0}) ) ", ListaInteiros(Filtro.MotivosAndamento))
                 End If
-                'Adiciona ao filtro, todos os registros com FollowUp nâo Agendados que vâo retornar a Codificação na Triagem, e nâo estão com Resolução definida.
-                sb.AppendFormat("  OR (SELECT CLASSIFICACAO FROM LIGACOES WHERE COD_LIGACAO = (SELECT MAX(COD_LIGACAO) FROM LIGACOES WHERE COD_CHAMADO=P.COD_CHAMADO)) = {0} ", CInt(eClassificacaoLigacao.Triagem))
-                sb.AppendFormat("      AND P.MOTIVO IN ({0}) ) ", ListaInteiros(Filtro.MotivosAndamento))
                 ' The incremental mode is complete at this point, and nothing below applies to it.
                 Exit Sub
             Else

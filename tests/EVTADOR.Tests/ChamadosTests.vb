@@ -70,6 +70,33 @@ Public Class ChamadosTests
         Assert.Equal(codigo, CInt(quadro.Rows.Cast(Of DataRow).Single()("COD_CHAMADO")))
     End Sub
 
+    ''' <summary>The board's refresh after a stamp, with no reason chosen, reads the open calls changed since then.</summary>
+    <Fact>
+    Public Sub AtualizacaoDoQuadroSemMotivoLeOsChamadosAlterados()
+        Banco.Inicializa()
+        Dim c = CenarioOperacao.Novo("Atualizacao", eDireitos.AberturaChamadoSocorro)
+        Dim codigo = BOChamado.AbreChamado(c.DadosSocorro("Rui Atualizacao", "Falta de ar")).CodChamado.Value
+        Dim sb As New Text.StringBuilder("SELECT P.COD_CHAMADO FROM CHAMADOS P LEFT JOIN REGIOES R ON 1 = 0 ")
+        Using conexao = DBControl.GetDBConnection(eDatabases.Producao), oCmd As New SqlCommand(String.Empty, conexao)
+            FiltroDoQuadro.Monta(New FiltroChamado With {.Timestamp = 0, .MotivosAndamento = ""}, sb, oCmd)
+            oCmd.CommandText = sb.ToString
+            Dim codigos As New List(Of Integer)
+            Using oDR = oCmd.ExecuteReader()
+                While oDR.Read()
+                    codigos.Add(oDR.GetInt32(0))
+                End While
+            End Using
+            Assert.Contains(codigo, codigos)
+        End Using
+    End Sub
+
+    Private Class FiltroDoQuadro
+        Inherits DBChamado
+        Shared Sub Monta(Filtro As FiltroChamado, sb As Text.StringBuilder, oCmd As SqlCommand)
+            MontaFiltrosAndamento(Filtro, sb, oCmd, False)
+        End Sub
+    End Class
+
     <Fact>
     Public Sub RegraRecusadaDevolveSucessoFalsoComSuaMensagem()
         Banco.Inicializa()

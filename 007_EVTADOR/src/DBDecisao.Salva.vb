@@ -96,9 +96,9 @@ Partial Public Class DBDecisao
                         SQL.Append("	,TIPO_DECISAO ")
                         SQL.Append("	,ATIVAR_SAPH_PCR ")
                         SQL.Append("	,EM_VAGA_ZERO ")
-                        ' With SaveAs the row is inserted under the code already held in
-                        ' _CodDecisao, so no identity is read back afterwards.
-                        If obj.SaveAs Then
+                        ' With SaveAs and a code already held in _CodDecisao, the row is inserted
+                        ' under that code, so no identity is read back afterwards.
+                        If obj.SaveAs AndAlso obj._CodDecisao IsNot Nothing Then
                             bSelectIdentity = False
                             SQL.Append(" ,COD_DECISAO ")
                         End If
@@ -139,7 +139,7 @@ Partial Public Class DBDecisao
                         SQL.Append("	,@TIPO_DECISAO ")
                         SQL.Append("	,@ATIVAR_SAPH_PCR ")
                         SQL.Append("	,@EM_VAGA_ZERO ")
-                        If obj.SaveAs Then
+                        If obj.SaveAs AndAlso obj._CodDecisao IsNot Nothing Then
                             SQL.Append(",@COD_DECISAO ")
                         End If
                         SQL.Append(") ")

@@ -126,4 +126,20 @@ Public Class DecisoesTests
             End Sub)
     End Sub
 
+    ''' <summary>A decision copied with SaveAs before it has a code is inserted under a new code.</summary>
+    <Fact>
+    Public Sub DecisaoCopiadaSemCodigoGanhaCodigoNovo()
+        Banco.Inicializa()
+        ComChamadoEnviado("Copia",
+            Sub(c, equipe, abertura)
+                Dim copia As New BODecisao
+                Assert.True(copia.Carrega(abertura.Decisao.CodDecisao.Value))
+                copia.CodDecisao = Nothing
+                copia.SaveAs = True
+                copia.Salva()
+                Assert.NotEqual(abertura.Decisao.CodDecisao, copia.CodDecisao)
+                Assert.Equal(2, BODecisao.CarregaArray(New FiltroDecisao With {.CodPaciente = abertura.Paciente.CodPaciente}).Length)
+            End Sub)
+    End Sub
+
 End Class

@@ -624,11 +624,12 @@ Public Class DBVeiculo
                         sb.Append("	,@LIMITE_ODOMETRO ")
                         sb.Append(") ")
 
-                        ' SaveAs inserts with an explicit COD_VEICULO, spliced in after
-                        ' COD_CENTRAL in both the column list and the value list. The Replace
+                        ' SaveAs with a set code inserts with an explicit COD_VEICULO, spliced in
+                        ' after COD_CENTRAL in both the column list and the value list. The Replace
                         ' search strings must match the appended text exactly. With bIsInsert
                         ' False, no identity is read and the history step takes the UPDATE path.
-                        If obj.SaveAs Then                 'Caso de um INSERT via SaveAs
+                        ' This branch holds no code, so a SaveAs here stays a plain insert.
+                        If obj.SaveAs AndAlso obj._CodVeiculo IsNot Nothing Then                 'Caso de um INSERT via SaveAs
                             bIsInsert = False                   'muda a flag para false
                             sb.Replace(",COD_CENTRAL", ",COD_CENTRAL ,COD_VEICULO ")        'acrescenta o código no script
                             sb.Replace(",@COD_CENTRAL", ",@COD_CENTRAL ,@COD_VEICULO ")     'acrescenta o código no script

@@ -93,4 +93,14 @@ Public Class VeiculosTests
         Assert.Equal("Mercedes", oVeiculo.Marca)
     End Sub
 
+    <Fact>
+    Public Sub VeiculoNovoSalvoComoCopiaGanhaCodigo()
+        Banco.Inicializa()
+        Dim oVeiculo As New BOVeiculo With {.Placa = "VEICC001", .CodCentral = 1, .Tipo = "USA", .Ativo = True, .SaveAs = True}
+        oVeiculo.Salva()
+        Dim oLido As New BOVeiculo
+        Assert.True(oLido.CarregaAK1("VEICC001"))
+        Assert.Equal(oLido.CodVeiculo, oVeiculo.CodVeiculo)
+    End Sub
+
 End Class

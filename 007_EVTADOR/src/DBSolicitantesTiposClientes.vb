@@ -712,10 +712,10 @@ Public Class DBSolicitantesTiposClientes
 						sb.Append(") ")
 					Else
 						sb.Append("UPDATE SOLICITANTES_TIPOS_CLIENTES SET ")
-						sb.Append("	COD_SOLICITANTE_TIPO_CL = @COD_SOLICITANTE_TIPO_CL ")
-						sb.Append("	,COD_SOLICITANTE = @COD_SOLICITANTE ")
+						sb.Append("	COD_SOLICITANTE = @COD_SOLICITANTE ")
 						sb.Append("	,COD_TIPO_CL = @COD_TIPO_CL ")
 						sb.Append("WHERE COD_STC = @COD_STC ")
+						.Parameters.AddWithValue("@COD_STC", obj._cod_stc.Value)
 					End If
 
 					If obj.CodSolicitante.HasValue Then

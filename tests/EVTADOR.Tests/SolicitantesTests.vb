@@ -70,6 +70,21 @@ Public Class SolicitantesTests
     End Sub
 
     <Fact>
+    Public Sub LigacaoSalvaPodeTrocarDeSolicitante()
+        Banco.Inicializa()
+        Dim oTipo As New BOTipoCliente With {.Nome = "Solicitantes Empresa", .Ativo = True}
+        oTipo.Salva()
+        Dim s1 = NovoSolicitante("Solicitantes Clínica A"), s2 = NovoSolicitante("Solicitantes Clínica B")
+        Dim oLigacao As New BOSolicitantesTiposClientes With {.CodSolicitante = s1.CodSolicitante, .CodTipoCl = oTipo.CodTipoCl}
+        oLigacao.Salva()
+        oLigacao.CodSolicitante = s2.CodSolicitante
+        oLigacao.Salva()
+        Dim oLista As New ListBox
+        BOSolicitantesTiposClientes.CarregaListaFKCodSolicitantes(oLista, oTipo.CodTipoCl, True, Nothing)
+        Assert.Equal({"Solicitantes Clínica B"}, Textos(oLista))
+    End Sub
+
+    <Fact>
     Public Sub SolicitanteSalvoPodeSerAlteradoESalvoDeNovo()
         Banco.Inicializa()
         ' The same instance is edited and saved twice without reloading it.

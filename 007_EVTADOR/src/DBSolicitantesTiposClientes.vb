@@ -29,7 +29,7 @@ Public Class DBSolicitantesTiposClientes
 		Try
 			sb = New StringBuilder
 			sb.Append(SqlSelect)
-			sb.Append("WHERE  COD_SOLICITANTE_TIPO_CL = @COD_SOLICITANTE_TIPO_CL ")
+			sb.Append("WHERE  COD_STC = @COD_SOLICITANTE_TIPO_CL ")
 			Using oCmd As New SqlCommand(sb.ToString, oCn)
 				oCmd.Parameters.AddWithValue("@COD_SOLICITANTE_TIPO_CL", CodSolicitanteTipoCl)
 				If Not Trans Is Nothing Then

@@ -70,7 +70,7 @@ Public Class SolicitantesTests
     End Sub
 
     <Fact>
-    Public Sub LigacaoSalvaPodeTrocarDeSolicitante()
+    Public Sub LigacaoSalvaPodeTrocarDeSolicitanteESerRelidaPelaChave()
         Banco.Inicializa()
         Dim oTipo As New BOTipoCliente With {.Nome = "Solicitantes Empresa", .Ativo = True}
         oTipo.Salva()
@@ -82,6 +82,10 @@ Public Class SolicitantesTests
         Dim oLista As New ListBox
         BOSolicitantesTiposClientes.CarregaListaFKCodSolicitantes(oLista, oTipo.CodTipoCl, True, Nothing)
         Assert.Equal({"Solicitantes Clínica B"}, Textos(oLista))
+        ' The link is found again by its own key.
+        Dim oLida As New BOSolicitantesTiposClientes
+        Assert.True(oLida.Carrega(oLigacao.CodStc.Value))
+        Assert.Equal(s2.CodSolicitante, oLida.CodSolicitante)
     End Sub
 
     <Fact>

@@ -1799,10 +1799,10 @@ Public Class DBChamado
                         sb.Append("	,@COD_SERVICO ")
                         sb.Append("	,@GRAVIDADE ")
                         sb.Append(") ")
-                        If obj.SaveAs Then
-                            ' With SaveAs the code comes from the caller. The @@IDENTITY read
-                            ' after the insert must therefore be skipped, and obj._CodChamado
-                            ' keeps the value it already has.
+                        If obj.SaveAs AndAlso obj._CodChamado.HasValue Then
+                            ' With SaveAs and a code, the code comes from the caller. The
+                            ' @@IDENTITY read after the insert must therefore be skipped, and
+                            ' obj._CodChamado keeps the value it already has.
                             bInsert = False 'senao da erro no @@identity
                             ' Puts COD_CHAMADO right after COD_BAIRRO in the column list, and the
                             ' next Replace puts @COD_CHAMADO at the same spot in VALUES, so

@@ -210,4 +210,22 @@ Public Class ChamadosTests
         Assert.Equal("Tontura e queda", oLido.Descricao)
     End Sub
 
+    ''' <summary>A call copied with SaveAs before it has a code is inserted under a new code.</summary>
+    <Fact>
+    Public Sub ChamadoCopiadoSemCodigoGanhaCodigoNovo()
+        Banco.Inicializa()
+        Dim c = CenarioOperacao.Novo("ChamadoCopia", eDireitos.AberturaChamadoSocorro)
+        Dim resposta = BOChamado.AbreChamado(c.DadosSocorro("Caio Chamado", "Tontura"))
+        Assert.True(resposta.Sucesso, CenarioOperacao.Texto(resposta.Mensagens))
+        Dim oCopia As New BOChamado
+        Assert.True(oCopia.Carrega(resposta.CodChamado))
+        oCopia.CodChamado = Nothing
+        oCopia.SaveAs = True
+        oCopia.Salva()
+        Assert.NotEqual(resposta.CodChamado, oCopia.CodChamado)
+        Dim oLido As New BOChamado
+        Assert.True(oLido.Carrega(oCopia.CodChamado))
+        Assert.Equal("Tontura", oLido.Descricao)
+    End Sub
+
 End Class

@@ -3336,11 +3336,12 @@ Public Class DBEquipe
                         sql.Append("	,@SAPHMOVEL_SISTEMA ")
                         sql.Append(") ")
 
-                        If obj.SaveAs Then
+                        If obj.SaveAs AndAlso obj._CodEquipe IsNot Nothing Then
                             bNovo = False
-                            ' SaveAs inserts with an explicit COD_EQUIPE, placed right after
-                            ' COD_BASE in both the column list and the value list so positions
-                            ' stay aligned. Clearing bNovo keeps @@IDENTITY from being read.
+                            ' SaveAs with a set code inserts with an explicit COD_EQUIPE, placed
+                            ' right after COD_BASE in both the column list and the value list so
+                            ' positions stay aligned. Clearing bNovo keeps @@IDENTITY from being
+                            ' read. This branch holds no code, so a SaveAs here stays a plain insert.
                             sql.Replace(",COD_BASE", ",COD_BASE ,COD_EQUIPE ")
                             sql.Replace(",@COD_BASE", ",@COD_BASE ,@COD_EQUIPE ")
                         End If

@@ -146,4 +146,14 @@ Public Class EquipesTests
         Assert.Equal("Equipes Duas Vezes B", oLida.Nome)
     End Sub
 
+    <Fact>
+    Public Sub EquipeNovaSalvaComoCopiaGanhaCodigo()
+        Banco.Inicializa()
+        Dim oEquipe As New BOEquipe With {.Nome = "Equipes Copia", .CodTipoEquipe = 1, .CodCentral = 1, .CodBase = 1, .Situacao = eSituacaoEquipe.Inativa, .SaveAs = True}
+        oEquipe.Salva()
+        Dim oLida As New BOEquipe
+        Assert.True(oLida.Carrega(oEquipe.CodEquipe.Value))
+        Assert.Equal("Equipes Copia", oLida.Nome)
+    End Sub
+
 End Class

@@ -138,8 +138,8 @@ Public Class ManagerMigracaoChamadosWorker
 	Private Shared Sub DW_Salva_Locais_LocaisEquipes(ByVal oLocal As BOLocal, Optional ByVal _Trans As Object = Nothing)
 		For Each oLocalEquipe In dicLocaisEquipes(oLocal.CodLocal)
 			Try
-				Dim oLocalCorrente As New BOLocal
-				If oLocalCorrente.Carrega(oLocalEquipe.CodLocal, _Trans, Nothing) = False Then
+				Dim oLocalEquipeCorrente As New BOLocalEquipe
+				If oLocalEquipeCorrente.Carrega(oLocalEquipe.CodLocalEquipe.Value, _Trans) = False Then
 					oLocalEquipe.Salva(_Trans)
 				End If
 			Catch ex As ApplicationException

@@ -55,6 +55,25 @@ Public Class MigracaoTests
     End Sub
 
     <Fact>
+    Public Sub EquipeDoLocalVaiParaODataWarehouse()
+        Banco.Inicializa()
+        Dim nCod As Integer = NovoChamado("Chamado Migracao com equipe").CodChamado.Value
+        Dim oLocal As New BOLocal With {.CodChamado = nCod, .CodBairro = 1, .Endereco = "Rua Migracao Equipe", .EquipesReservadas = False, .LeitoConfirmado = False, .Reagendavel = False, .Retornar = False}
+        oLocal.Salva()
+        Dim oLocalEquipe As New BOLocalEquipe With {.CodLocal = oLocal.CodLocal, .CodEquipe = EquipesTests.NovaEquipe("Migracao Local").CodEquipe, .EquipeRestrita = False}
+        oLocalEquipe.Salva()
+
+        Dim oLogs As New List(Of Tuple(Of String, EventLogEntryType))
+        Dim dHora As DateTime, nQtd As Integer = 0, nMax As Integer = 1
+        Assert.True(ManagerMigracaoChamadosWorker.Executa(nCod, False, eSituacaoChamado.Encerrado, oLogs, dHora, nQtd, nMax), String.Join(vbCrLf, oLogs.Select(Function(l) l.Item1)))
+        ' The place's team row leaves production only with its copy in the warehouse.
+        Assert.False(New BOLocalEquipe().Carrega(oLocalEquipe.CodLocalEquipe.Value))
+        Dim oCopia As New BOLocalEquipe With {.CurrentDB = eDatabases.DataWarehouse}
+        Assert.True(oCopia.Carrega(oLocalEquipe.CodLocalEquipe.Value))
+        Assert.Equal(oLocalEquipe.CodEquipe, oCopia.CodEquipe)
+    End Sub
+
+    <Fact>
     Public Sub ChamadoQueNaoCarregaFicaNoLogEOMaximoContaSoSucessos()
         Banco.Inicializa()
         Dim oLogs As New List(Of Tuple(Of String, EventLogEntryType))

@@ -733,14 +733,14 @@ Public Class BOEncaminhamento
             End If
 
             ' A referral marked "1" is deleted from the table instead of being updated with
-            ' the incoming data.
+            ' the incoming data, and only when bAtivarLimpeza is set; otherwise it stays as it is.
             If oEncaminhamento.Removido = "1" Then
-                If nDiasManterConcluidos > 0 Then
+                If bAtivarLimpeza AndAlso nDiasManterConcluidos > 0 Then
                     Dim dtAux As Date = BOMisc.DataHoraAtual
                     If dtAux.Subtract(oEncaminhamento.DatahoraEvento.Value).TotalDays >= nDiasManterConcluidos Then
                         oEncaminhamento.Remove(Trans)
                     End If
-                Else
+                ElseIf bAtivarLimpeza Then
                     oEncaminhamento.Remove(Trans)
                 End If
             Else

@@ -90,4 +90,24 @@ Public Class EncaminhamentosTests
         Assert.Equal("SEVERA", oEncaminhamento.Gravidade)
     End Sub
 
+    <Fact>
+    Public Sub EncaminhamentoRemovidoSoSaiComALimpezaLigada()
+        Banco.Inicializa()
+        Dim CodHospital = NovoHospital("Limpeza Hospital")
+        Dim oEquipe = EquipesTests.NovaEquipe("Limpeza Equipe")
+        Dim CodLocal = Insere("LOCAIS", "COD_LOCAL", "COD_HOSPITAL", "NULL")
+        Dim CodChamado = Insere("CHAMADOS", "COD_CHAMADO", "COD_ORIGEM, MOTIVO", $"{CodLocal}, 1")
+        Dim CodPaciente = Insere("PACIENTES", "COD_PACIENTE", "COD_CHAMADO, NOME, SEXO, IDADE", $"{CodChamado}, 'Limpeza Paciente', 'F', 50")
+        Insere("DECISOES", "COD_DECISAO", "COD_PACIENTE, COD_EQUIPE, COD_HOSPITAL_DESTINO, DATAHORA, GRAVIDADE", $"{CodPaciente}, {oEquipe.CodEquipe}, {CodHospital}, GETDATE(), 4")
+        Insere("ANDAMENTOS", "COD_ANDAMENTO", "COD_CHAMADO, SITUACAO, MOTIVO", $"{CodChamado}, 1, 1")
+        BOEncaminhamento.AtualizaEncaminhamentos(New FiltroEncaminhamento With {.CodChamado = CodChamado}, True)
+        DBControl.ExecuteSQL($"UPDATE ENCAMINHAMENTOS SET REMOVIDO = '1' WHERE COD_CHAMADO = {CodChamado}")
+
+        ' With the cleanup off the removed referral stays; with it on it is deleted.
+        BOEncaminhamento.AtualizaEncaminhamentos(New FiltroEncaminhamento With {.CodChamado = CodChamado}, False)
+        Assert.True(New BOEncaminhamento().CarregaAK1(CodChamado, CodPaciente))
+        BOEncaminhamento.AtualizaEncaminhamentos(New FiltroEncaminhamento With {.CodChamado = CodChamado}, True)
+        Assert.False(New BOEncaminhamento().CarregaAK1(CodChamado, CodPaciente))
+    End Sub
+
 End Class

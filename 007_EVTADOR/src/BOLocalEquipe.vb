@@ -225,9 +225,9 @@ Public Class BOLocalEquipe
         End If
         DBLocalEquipe.Salva(Me, Trans)
         ' The reservation event is created only for a restricted team and only when a transaction
-        ' is passed. The row is already saved at this point, so a failure below throws inside the
-        ' caller's transaction.
-        If Trans IsNot Nothing AndAlso _EquipeRestrita.Value Then
+        ' is passed, and not for a SaveAs copy of a row whose event already exists. The row is
+        ' already saved at this point, so a failure below throws inside the caller's transaction.
+        If Trans IsNot Nothing AndAlso _EquipeRestrita.Value AndAlso Not SaveAs Then
             Dim oLocal As New BOLocal
             Dim oChamado As New BOChamado
             Dim oEquipe As New BOEquipe

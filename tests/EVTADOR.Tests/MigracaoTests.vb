@@ -60,7 +60,7 @@ Public Class MigracaoTests
         Dim nCod As Integer = NovoChamado("Chamado Migracao com equipe").CodChamado.Value
         Dim oLocal As New BOLocal With {.CodChamado = nCod, .CodBairro = 1, .Endereco = "Rua Migracao Equipe", .EquipesReservadas = False, .LeitoConfirmado = False, .Reagendavel = False, .Retornar = False}
         oLocal.Salva()
-        Dim oLocalEquipe As New BOLocalEquipe With {.CodLocal = oLocal.CodLocal, .CodEquipe = EquipesTests.NovaEquipe("Migracao Local").CodEquipe, .EquipeRestrita = False}
+        Dim oLocalEquipe As New BOLocalEquipe With {.CodLocal = oLocal.CodLocal, .CodEquipe = EquipesTests.NovaEquipe("Migracao Local").CodEquipe, .EquipeRestrita = True}
         oLocalEquipe.Salva()
 
         Dim oLogs As New List(Of Tuple(Of String, EventLogEntryType))

@@ -1050,10 +1050,10 @@ Public Class DBLigacao
                         sb.Append(") ")
 
                         'para o caso de um SaveAs
-                        If obj.SaveAs Then
-                            ' A SaveAs insert supplies its own key. The identity read after
-                            ' the insert is therefore skipped, and obj._CodLigacao keeps the
-                            ' given value.
+                        If obj.SaveAs AndAlso obj._CodLigacao.HasValue Then
+                            ' A SaveAs insert with a key supplies that key. The identity read
+                            ' after the insert is therefore skipped, and obj._CodLigacao keeps
+                            ' the given value. A SaveAs with no key stays a plain insert.
                             bInsert = False
                             ' The key column and its parameter are spliced in right after
                             ' CLASSIFICACAO in both lists, so column and value keep the same

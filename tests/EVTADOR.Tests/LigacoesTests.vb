@@ -61,4 +61,14 @@ Public Class LigacoesTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub LigacaoNovaSalvaComoCopiaGanhaCodigo()
+        Banco.Inicializa()
+        Dim oLigacao As New BOLigacao With {.Classificacao = 1, .HoraInicio = Now, .Ramal = "2001", .Sentido = 1, .Telefone = "8133336666", .PrvCnn = "333000111", .SaveAs = True}
+        oLigacao.Salva()
+        Dim oLida As New BOLigacao
+        Assert.True(oLida.CarregaPrvCNN(333000111))
+        Assert.Equal(oLida.CodLigacao, oLigacao.CodLigacao)
+    End Sub
+
 End Class

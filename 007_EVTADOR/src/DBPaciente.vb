@@ -617,11 +617,12 @@ Public Class DBPaciente
                         sSQL.Append(Chr(9) & ",@CPF_CNPJ ")
                         sSQL.Append(") ")
 
-                        ' SaveAs inserts the caller's own COD_PACIENTE by splicing it in after
-                        ' COD_CHAMADO in both lists. ",COD_CHAMADO" does not match
+                        ' SaveAs with a code inserts the caller's own COD_PACIENTE by splicing it
+                        ' in after COD_CHAMADO in both lists. ",COD_CHAMADO" does not match
                         ' ",@COD_CHAMADO", so each Replace hits one place only. bInsert is cleared
-                        ' so the supplied code is kept and no generated key is read back.
-                        If obj.SaveAs Then
+                        ' so the supplied code is kept and no generated key is read back. A SaveAs
+                        ' with no code stays a plain insert.
+                        If obj.SaveAs AndAlso obj._CodPaciente IsNot Nothing Then
                             bInsert = False
                             sSQL.Replace(",COD_CHAMADO", ",COD_CHAMADO ,COD_PACIENTE ")
                             sSQL.Replace(",@COD_CHAMADO", ",@COD_CHAMADO ,@COD_PACIENTE ")

@@ -54,4 +54,14 @@ Public Class PacientesTests
         Assert.Equal(oOutro.CodOrigem, oEncaminhada.CodLocal)
     End Sub
 
+    <Fact>
+    Public Sub PacienteNovoSalvoComoCopiaGanhaCodigo()
+        Banco.Inicializa()
+        Dim oPaciente As New BOPaciente With {.CodChamado = 17003, .Nome = "Pacientes Copia", .IdentIgnorada = False, .Ordem = 1, .Sexo = "F", .Situacao = 1, .TipoCliente = 1, .SaveAs = True}
+        oPaciente.Salva()
+        Dim oLido As New BOPaciente
+        Assert.True(oLido.Carrega(oPaciente.CodPaciente.Value))
+        Assert.Equal("Pacientes Copia", oLido.Nome)
+    End Sub
+
 End Class

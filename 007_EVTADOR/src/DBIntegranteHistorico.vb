@@ -706,10 +706,11 @@ Public Class DBIntegranteHistorico
                         sql.Append(") ")
 
                         'Verifica se possui SaveAs, caso tenha, não será dejado o AutoNum
-                        If obj.SaveAs Then
+                        If obj.SaveAs AndAlso obj._CodIH IsNot Nothing Then
                             bIsInsert = False
-                            ' For SaveAs the caller's COD_IH is inserted explicitly, so it is
-                            ' spliced in after DATAHORA. The Replace only works while the INSERT
+                            ' For SaveAs with a code the caller's COD_IH is inserted explicitly, so
+                            ' it is spliced in after DATAHORA; with no code SaveAs stays a plain
+                            ' insert. The Replace only works while the INSERT
                             ' text above contains ",DATAHORA" and ",@DATAHORA" exactly as written.
                             ' bIsInsert is cleared because the key is already known and must not
                             ' be read back.

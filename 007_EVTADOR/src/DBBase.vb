@@ -638,10 +638,11 @@ Public Class DBBase
                         sql.Append("	,@INFO_GPS ")
                         sql.Append("	,@ATIVO ")
                         sql.Append(") ")
-                        If obj.SaveAs Then
+                        If obj.SaveAs AndAlso obj._CodBase IsNot Nothing Then
                             bInsert = False
-                            ' With SaveAs the row is inserted under the caller's existing
-                            ' COD_BASE. bInsert goes back to False, so the history step below
+                            ' With SaveAs and a code the row is inserted under the caller's
+                            ' existing COD_BASE (with no code it stays a plain insert).
+                            ' bInsert goes back to False, so the history step below
                             ' never reads @@IDENTITY and inserts its row under that code.
                             ' Replacing ",COD_REGIAO" changes only the
                             ' column list, and ",@COD_REGIAO" changes only the values list.

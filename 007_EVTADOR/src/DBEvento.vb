@@ -1265,9 +1265,10 @@ Public Class DBEvento
                         sb.Append(Chr(9) & ",@SITUACAO_EQUIPE ")
                         sb.Append(") ")
 
-                        If obj.SaveAs Then
-                            ' With SaveAs the key comes from the object, so no identity value is
-                            ' read back after the insert.
+                        If obj.SaveAs AndAlso obj._CodEvento IsNot Nothing Then
+                            ' With SaveAs and a key the key comes from the object, so no identity
+                            ' value is read back after the insert. With no key SaveAs stays a
+                            ' plain insert.
                             newKey = False
                             ' These Replace calls depend on the exact text ",COD_EQUIPE" and
                             ' ",@COD_EQUIPE" appended above. The first one does not match
@@ -1307,9 +1308,9 @@ Public Class DBEvento
                         .Parameters.AddWithValue("@TSTAMP", obj._Tstamp)
                     End If
 
-                    ' Only an explicit-key INSERT gets here with SaveAs True, since SaveAs never
-                    ' takes the UPDATE branch. SaveAs therefore requires _CodEvento to be set,
-                    ' because the column list above already names @COD_EVENTO.
+                    ' Only an explicit-key INSERT names @COD_EVENTO with SaveAs True, since
+                    ' SaveAs never takes the UPDATE branch and splices the key in only when
+                    ' _CodEvento is set.
                     If obj.SaveAs Then
                         If obj._CodEvento IsNot Nothing Then
                             .Parameters.AddWithValue("@COD_EVENTO", obj._CodEvento.Value)

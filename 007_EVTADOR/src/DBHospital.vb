@@ -1386,10 +1386,11 @@ Public Class DBHospital
                         sSQL.Append("	,@CNES ")
                         sSQL.Append("	,@INFO_GPS ")
                         sSQL.Append(") ")
-                        ' bInsert is set back to False so the code already in obj is kept and
-                        ' @@IDENTITY is not read. The history step below then takes its UPDATE
-                        ' branch.
-                        If obj.SaveAs Then
+                        ' With SaveAs and a code, bInsert is set back to False so the code
+                        ' already in obj is kept and @@IDENTITY is not read. The history step
+                        ' below then takes its UPDATE branch. With no code SaveAs stays a plain
+                        ' insert.
+                        If obj.SaveAs AndAlso obj._CodHospital.HasValue Then
                             bInsert = False
                             ' ",COD_INFO_HOSPITAL" does not match inside ",@COD_INFO_HOSPITAL"
                             ' because of the @. So the first Replace touches only the column list

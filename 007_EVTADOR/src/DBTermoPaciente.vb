@@ -675,10 +675,10 @@ Public Class DBTermoPaciente
                         sb.Append("	,@COD_TERMO_BOLETIM ")
                         sb.Append("	,@DATAHORA ")
                         sb.Append(") ")
-                        ' With SaveAs the key the caller supplied is written into the INSERT.
-                        ' bIsInsert is cleared so the identity read below is skipped and that
-                        ' key stays on obj.
-                        If obj.SaveAs Then
+                        ' With SaveAs and a key, the key the caller supplied is written into the
+                        ' INSERT. bIsInsert is cleared so the identity read below is skipped and
+                        ' that key stays on obj. With no key SaveAs stays a plain insert.
+                        If obj.SaveAs AndAlso obj._CodTermoPaciente.HasValue Then
                             bIsInsert = False
                             ' This matches only the column list, because the values list has
                             ' an "@" after the comma. The next Replace handles the values

@@ -632,11 +632,11 @@ Public Class DBTermoAssinatura
                     sbSql.Append("	,@TIPO_PESSOA ")
                     sbSql.Append(") ")
 
-                    ' For SaveAs, the two Replace calls add COD_TERMO_ASSINATURA to the column
-                    ' list and the value list. bInsertedObject is cleared so the code is not
-                    ' read back afterwards. The first pattern has no "@", so it never matches
-                    ' inside the VALUES list.
-                    If obj.SaveAs Then
+                    ' For SaveAs with a code, the two Replace calls add COD_TERMO_ASSINATURA to
+                    ' the column list and the value list. bInsertedObject is cleared so the code
+                    ' is not read back afterwards. The first pattern has no "@", so it never
+                    ' matches inside the VALUES list. With no code SaveAs stays a plain insert.
+                    If obj.SaveAs AndAlso obj._CodTermoAssinatura.HasValue Then
                         bInsertedObject = False
                         sbSql.Replace(",COD_TERMO_PACIENTE", ",COD_TERMO_ASSINATURA ,COD_TERMO_PACIENTE ")
                         sbSql.Replace(",@COD_TERMO_PACIENTE", ",@COD_TERMO_ASSINATURA ,@COD_TERMO_PACIENTE ")

@@ -654,9 +654,10 @@ Public Class DBAlertaCercaUsuario
                         sb.Append("	,@DATAHORA_EXIBICAO ")
                         sb.Append("	,@NAO_PERTURBAR ")
                         sb.Append(") ")
-                        ' With SaveAs, the row is inserted with the object's own COD_ACU. Insert
-                        ' is cleared so no identity value is read back over it.
-                        If obj.SaveAs Then
+                        ' With SaveAs and a COD_ACU, the row is inserted with the object's own
+                        ' COD_ACU. Insert is cleared so no identity value is read back over it.
+                        ' With no COD_ACU SaveAs stays a plain insert.
+                        If obj.SaveAs AndAlso obj._CodAcu.HasValue Then
                             Insert = False
                             ' ",NAO_PERTURBAR" does not match ",@NAO_PERTURBAR", so each Replace
                             ' touches only its own list. This adds COD_ACU as the last column and

@@ -738,9 +738,9 @@ Public Class DBAvaliacao
                         SQLstring.Append(") ")
 
 
-                        If obj.SaveAs Then
-                            ' With SaveAs the code is already known, so the identity lookup below
-                            ' is skipped.
+                        If obj.SaveAs AndAlso obj._CodAvaliacao.HasValue Then
+                            ' With SaveAs and a code the code is already known, so the identity
+                            ' lookup below is skipped. With no code SaveAs stays a plain insert.
                             bInsert = False
 
                             ' SaveAs keeps the object's own code, so COD_AVALIACAO is added to

@@ -703,9 +703,9 @@ Public Class DBAvaliacaoItem
                         sb.Append("	,@VALOR_INT ")
                         sb.Append("	,@VALOR_TEXTO ")
                         sb.Append(") ")
-                        If (obj.SaveAs) Then
-                            ' With SaveAs the key is already known, so the identity read after
-                            ' the insert is skipped.
+                        If (obj.SaveAs AndAlso obj._CodAvaliacaoItem IsNot Nothing) Then
+                            ' With SaveAs and a key the key is already known, so the identity read
+                            ' after the insert is skipped. With no key SaveAs stays a plain insert.
                             bNewItem = False
                             ' These Replace calls depend on COD_AVALIACAO being the only
                             ' column written as ",COD_AVALIACAO" and ",@COD_AVALIACAO".

@@ -777,9 +777,9 @@ Public Class DBClassificacaoChamado
 					sql.Append("	,@COD_CLASSIFICACAO ")
 					sql.Append(") ")
 					'### Clonagem
-					If obj.SaveAs Then
-						' A clone inserts with its existing COD_CLASS_CHAMADO, so the identity is
-						' not read back afterwards.
+					If obj.SaveAs AndAlso obj._CodClassChamado.HasValue Then
+						' A clone with a code inserts with its existing COD_CLASS_CHAMADO, so the
+						' identity is not read back afterwards. With no code it stays a plain insert.
 						bInsert = False
 						' ",COD_CLASSIFICACAO" does not occur inside ",@COD_CLASSIFICACAO" because
 						' of the @. Each Replace therefore changes only its own list.

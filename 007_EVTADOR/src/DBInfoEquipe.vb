@@ -684,12 +684,13 @@ Public Class DBInfoEquipe
                         sb.Append("	,GETDATE() ")
                     End If
                     sb.Append(") ")
-                    ' SaveAs inserts under the existing COD_INFO_EQUIPE. Both column lists are
+                    ' SaveAs with a key inserts under the existing COD_INFO_EQUIPE (with no key
+                    ' it stays a plain insert). Both column lists are
                     ' patched to add it right after COD_DECISAO, and bNew is cleared so no
                     ' identity is read back. The Replace calls depend on ",COD_DECISAO" and
                     ' ",@COD_DECISAO" each appearing once, in the column list and the values list,
                     ' so they must run after both lists are complete.
-                    If obj.SaveAs Then
+                    If obj.SaveAs AndAlso obj._CodInfoEquipe IsNot Nothing Then
                         bNew = False
                         sb.Replace(",COD_DECISAO", ",COD_DECISAO ,COD_INFO_EQUIPE ")
                         sb.Replace(",@COD_DECISAO", ",@COD_DECISAO ,@COD_INFO_EQUIPE ")

@@ -730,7 +730,8 @@ Public Class DBInfoEquipeEquipamento
 						sbSQL.Append(") ")
 
 						'Grava  CodInfoEqEquipo para gravar chave
-						If obj.SaveAs = True Then
+						' Only a SaveAs with a key splices it in; with no key it stays a plain insert.
+						If obj.SaveAs = True AndAlso obj._CodInfoEqEquipo IsNot Nothing Then
 							_Insert = False
 							sbSQL.Replace(",NOME", ",NOME ,COD_INFO_EQ_EQUIPO ")
 							sbSQL.Replace(",@NOME", ",@NOME ,@COD_INFO_EQ_EQUIPO ")

@@ -992,7 +992,7 @@ Public Class DBAlertaCerca
                     sb.Append(") ")
                     '
                     '   Verifica se o registro deverá ser inserido com uma nova chave
-                    If obj.SaveAs Then
+                    If obj.SaveAs AndAlso obj._CodAc.HasValue Then
                         bInsert = False
                         '
                         '   Inclui CodAc na montagem do SQL

@@ -358,14 +358,15 @@ Public Class DBAcesso
 						sb.Append("	,@OBS ")
 						sb.Append("	,@OPERACAO ")
 						sb.Append(") ")
-						If obj.SaveAs Then
+						If obj.SaveAs AndAlso obj._CodAcesso IsNot Nothing Then
 							' lteminsert is reset so the key just inserted is not overwritten by
 							' the identity query below.
 							lteminsert = False
-							' SaveAs keeps the caller's key, so COD_ACESSO goes into the column
-							' list right after DATA_HORA. The first Replace cannot touch the
+							' SaveAs with a key keeps the caller's key, so COD_ACESSO goes into the
+							' column list right after DATA_HORA. The first Replace cannot touch the
 							' VALUES list because there the text reads ",@DATA_HORA"; the second
-							' adds the matching value in the same position.
+							' adds the matching value in the same position. With no key SaveAs stays
+							' a plain insert.
 							sb.Replace(",DATA_HORA", ",DATA_HORA ,COD_ACESSO ")
 							sb.Replace(",@DATA_HORA", ",@DATA_HORA ,@COD_ACESSO ")
 						End If

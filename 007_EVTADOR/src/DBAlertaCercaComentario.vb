@@ -642,12 +642,12 @@ Public Class DBAlertaCercaComentario
 					    sSql.Append("	,@DATAHORA ")
 					    sSql.Append(") ")
 					
-					    If obj.SaveAs Then   ' Se for para salvar como outro...
+					    If obj.SaveAs AndAlso obj._CodAcc.HasValue Then   ' Se for para salvar como outro...
 						    bInclusao = False ' Nao eh para obter novo id...
-						    ' SaveAs keeps the caller's COD_ACC, so the id joins both the column
-						    ' list and the VALUES list. ",DATAHORA" cannot match ",@DATAHORA", so
-						    ' each Replace touches one list only. bInclusao is False here, so no
-						    ' identity is read back.
+						    ' SaveAs with a COD_ACC keeps the caller's COD_ACC, so the id joins both
+						    ' the column list and the VALUES list. ",DATAHORA" cannot match ",@DATAHORA",
+						    ' so each Replace touches one list only. bInclusao is False here, so no
+						    ' identity is read back. With no COD_ACC SaveAs stays a plain insert.
 						    sSql.Replace(",DATAHORA", ",DATAHORA ,COD_ACC ")
 						    sSql.Replace(",@DATAHORA", ",@DATAHORA ,@COD_ACC ")
 					    End If

@@ -547,13 +547,13 @@ Public Class DBBoletimEnvio
                 sSql = New StringBuilder
                 With oCmd
                     ' A record with no id is inserted. SaveAs also inserts, keeping the id already
-                    ' set on obj. For SaveAs, _CodBoletimEnvio must have a value, or .Value fails
-                    ' before any SQL runs.
+                    ' set on obj. A SaveAs with no id stays a plain insert and reads its new id
+                    ' back.
                     If obj._CodBoletimEnvio.HasValue = False Or obj.SaveAs Then
                         'Inclusão
                         sSql.Append("INSERT INTO BOLETINS_ENVIOS( ")
                         sSql.Append("	COD_EVENTO ")
-                        If obj.SaveAs Then
+                        If obj.SaveAs AndAlso obj._CodBoletimEnvio.HasValue Then
                             sSql.Append(", COD_BOLETIM_ENVIO ")
                         End If
                         sSql.Append("	,COD_HOSPITAL ")
@@ -568,7 +568,7 @@ Public Class DBBoletimEnvio
                         sSql.Append(") VALUES ( ")
                         sSql.Append("	@COD_EVENTO ")
 
-                        If obj.SaveAs Then
+                        If obj.SaveAs AndAlso obj._CodBoletimEnvio.HasValue Then
                             sSql.Append(", @COD_BOLETIM_ENVIO ")
                             .Parameters.AddWithValue("@COD_BOLETIM_ENVIO", obj._CodBoletimEnvio.Value)
                         End If
@@ -689,9 +689,9 @@ Public Class DBBoletimEnvio
 
                 End With
 
-                ' Only a plain insert lacks an id. SaveAs and updates skip this step because the
-                ' id is already known. The query runs on the same connection and transaction as
-                ' the INSERT.
+                ' Only a plain insert lacks an id. A SaveAs with an id and updates skip this step
+                ' because the id is already known. The query runs on the same connection and
+                ' transaction as the INSERT.
                 If Not obj._CodBoletimEnvio.HasValue Then
                     ' Read the inserted ID to return it 
                     oCmd.Parameters.Clear()

@@ -760,7 +760,7 @@ Public Class DBEquipeVeiculo
                         sqlTXT.Append("	,COD_VEICULO ")
                         sqlTXT.Append("	,DATAHORA ")
                         sqlTXT.Append("	,DATAHORA_REGISTRO ")
-                        If obj.SaveAs Then
+                        If obj.SaveAs AndAlso obj._CodEv IsNot Nothing Then
                             sqlTXT.Append("	,COD_EV ")
                         End If
                         sqlTXT.Append(") VALUES ( ")
@@ -775,7 +775,7 @@ Public Class DBEquipeVeiculo
                         sqlTXT.Append("	,GETDATE() ")
                         ' COD_EV and its value are both appended last, so the column list and the
                         ' VALUES list stay aligned.
-                        If obj.SaveAs Then
+                        If obj.SaveAs AndAlso obj._CodEv IsNot Nothing Then
                             sqlTXT.Append("	, @COD_EV ")
                         End If
                         sqlTXT.Append(") ")
@@ -796,9 +796,9 @@ Public Class DBEquipeVeiculo
                         End If
                         sqlTXT.Append("WHERE	COD_EV = @COD_EV ")
                     End If
-                    ' SaveAs requires _CodEv to have a value. .Value on an empty one throws, and
-                    ' the save is rolled back and reported as a generic save error.
-                    If IsInsert = False Or obj.SaveAs Then
+                    ' @COD_EV is bound for the UPDATE and for a SaveAs with a _CodEv, the only
+                    ' INSERT that names it. A SaveAs with no _CodEv stays a plain insert.
+                    If IsInsert = False Or (obj.SaveAs AndAlso obj._CodEv IsNot Nothing) Then
                         'COD_EV INT      
                         .Parameters.AddWithValue("@COD_EV", obj._CodEv.Value)
                     End If
@@ -871,13 +871,13 @@ Public Class DBEquipeVeiculo
                     End If
                 End With
                 'Salvou.
-                If IsInsert = True And (Not obj.SaveAs) Then
+                If IsInsert = True And Not (obj.SaveAs AndAlso obj._CodEv IsNot Nothing) Then
                     'Se INSERT, carregar os CAMPOS IDENTY -----------------
                     cm.Parameters.Clear()
                     ' @@IDENTITY is the last identity value generated in this session, including
                     ' one produced by a trigger. It must run on the same connection and
-                    ' transaction, right after the INSERT. SaveAs inserts supply COD_EV themselves
-                    ' and skip this.
+                    ' transaction, right after the INSERT. SaveAs inserts with a COD_EV supply it
+                    ' themselves and skip this.
                     cm.CommandText = "SELECT @@IDENTITY"
                     'Usar a sub que também carrega a PROPRIEDADE DO OBJETO
                     obj._CodEv = CInt(cm.ExecuteScalar)

@@ -1076,10 +1076,11 @@ Friend BOImpressaoBoletim as Object ' Biblioteca de Objetos de Impresão Boletim
             sb.Append(") ")
 
             ' Verifica se é necessário colocar a coluna PK no comando de INSERT (SaveAs)
-            If obj.SaveAs Then
-              ' No identity is read back for SaveAs because the key is supplied explicitly.
+            If obj.SaveAs AndAlso obj._CodImpressaoBoletim.HasValue Then
+              ' No identity is read back for a SaveAs with a key because the key is supplied
+              ' explicitly. With no key SaveAs stays a plain insert.
               bDoInsert = False
-              ' SaveAs inserts with the key the object already holds, so the key column and its
+              ' With a key, SaveAs inserts with the key the object holds, so the key column and its
               ' parameter are spliced in just before COD_CLIENTE in both lists. Both replacements
               ' anchor on ",COD_CLIENTE" and ",@COD_CLIENTE", so those entries must keep that
               ' exact spelling and the same position in both lists.

@@ -1535,7 +1535,7 @@ Public Class DBLocal
                          & "	,@SENHA_LEITO_DESTINO " _
                          & "	,@INFO_GPS " _
                          & ") ")
-                        If obj.SaveAs Then
+                        If obj.SaveAs AndAlso obj._CodLocal.HasValue Then
                             ' With SaveAs and a key, the row is inserted under the existing
                             ' COD_LOCAL. No identity value is read back afterwards, so the
                             ' object keeps its key.

@@ -715,9 +715,10 @@ Public Class DBQuestoesRecepcaoFatosCausadores
                         sb.Append("	,@EXIBIR ")
                         sb.Append(") ")
 
-                        ' bInsert is turned off so the identity read below is skipped and the key
-                        ' already on obj is kept.
-                        If obj.SaveAs Then
+                        ' With SaveAs and a key, bInsert is turned off so the identity read below is
+                        ' skipped and the key already on obj is kept. With no key SaveAs stays a plain
+                        ' insert.
+                        If obj.SaveAs AndAlso obj._CodQuestaoRecepcaoFatosCausadores.HasValue Then
                             ' o SaveAs é utilizado quando é necessário gravar
                             ' um novo registro, com uma chave já informada,
                             ' e um registro com a mesma chave já existe.

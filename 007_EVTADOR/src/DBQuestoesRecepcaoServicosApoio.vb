@@ -500,9 +500,10 @@ Public Class DBQuestoesRecepcaoServicosApoio
                         sb.Append("	,@COD_SERVICO ")
                         sb.Append("	,@EXIBIR ")
                         sb.Append(") ")
-                        ' With SaveAs the key is written explicitly, so bInsert is cleared to skip
-                        ' reading back a generated identity.
-                        If obj.SaveAs Then
+                        ' With SaveAs and a key the key is written explicitly, so bInsert is cleared
+                        ' to skip reading back a generated identity. With no key SaveAs stays a plain
+                        ' insert.
+                        If obj.SaveAs AndAlso obj._CodQuestaoRecepcaoServicosApoio.HasValue Then
                             bInsert = False
                             sb.Replace(vbTab & "COD_QUESTAO_RECEPCAO ", vbTab & "COD_QUESTAO_RECEPCAO_SERVICOS_APOIO , COD_QUESTAO_RECEPCAO ")
                             sb.Replace(vbTab & "@COD_QUESTAO_RECEPCAO ", vbTab & "@COD_QUESTAO_RECEPCAO_SERVICOS_APOIO , @COD_QUESTAO_RECEPCAO ")

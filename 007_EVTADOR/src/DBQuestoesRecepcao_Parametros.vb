@@ -61,9 +61,9 @@ Partial Public Class DBQuestoesRecepcao
           sqlSAVE.Append(vbTab & ",@MOTIVOS_CH_EXIBIR ")
           sqlSAVE.Append(") ")
 
-          ' SaveAs keeps obj's own code. No identity is read back, and the history copy takes the
-          ' UPDATE branch.
-          If obj.SaveAs Then
+          ' SaveAs with a code keeps obj's own code. No identity is read back, and the history copy
+          ' takes the UPDATE branch. With no code SaveAs stays a plain insert.
+          If obj.SaveAs AndAlso obj._CodQuestaoRecepcao.HasValue Then
             bInsert = False
             sqlSAVE.Replace(vbTab & "NOME ", vbTab & "NOME , COD_QUESTAO_RECEPCAO ")
             sqlSAVE.Replace("@NOME", "@NOME , @COD_QUESTAO_RECEPCAO ")

@@ -341,15 +341,15 @@ Public Class DBRespostasQuestoesRecepcao
 
                 With oCmd
                     ' This is an insert when there is no key yet, or when SaveAs is set on an
-                    ' object that has one. With SaveAs the caller's key is written into
+                    ' object that has one. With SaveAs and a key the caller's key is written into
                     ' COD_RESPOSTA_QUESTAO_RECEPCAO. bInclusao is then cleared, so no generated
-                    ' key is read back.
+                    ' key is read back. With no key SaveAs stays a plain insert.
                     If Not obj._CodRespostaQuestaoRecepcao.HasValue Or (obj.SaveAs And obj._CodRespostaQuestaoRecepcao.HasValue) Then
                         bInclusao = True
 
                         sb.Append("INSERT INTO RESPOSTAS_QUESTOES_RECEPCAO( ")
                         sb.Append("	COD_RESPOSTA_RECEPCAO ")
-                        If obj.SaveAs Then
+                        If obj.SaveAs AndAlso obj._CodRespostaQuestaoRecepcao.HasValue Then
                             bInclusao = False
                             sb.Append(", COD_RESPOSTA_QUESTAO_RECEPCAO ")
                         End If
@@ -357,7 +357,7 @@ Public Class DBRespostasQuestoesRecepcao
                         sb.Append("	,COD_CHAMADO ")
                         sb.Append(") VALUES ( ")
                         sb.Append("	@COD_RESPOSTA_RECEPCAO ")
-                        If obj.SaveAs Then
+                        If obj.SaveAs AndAlso obj._CodRespostaQuestaoRecepcao.HasValue Then
                             sb.Append(", @COD_RESPOSTA_QUESTAO_RECEPCAO ")
                         End If
                         sb.Append("	,@COD_QUESTAO_RECEPCAO ")

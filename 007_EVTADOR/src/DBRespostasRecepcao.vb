@@ -668,7 +668,7 @@ Public Class DBRespostasRecepcao
                         ' A SaveAs with an existing code inserts that code explicitly. bInserting
                         ' is cleared so that the history step below takes the UPDATE branch. It
                         ' then keeps obj's code instead of reading @@IDENTITY.
-                        If obj.SaveAs = True Then
+                        If obj.SaveAs = True AndAlso obj._CodRespostaRecepcao.HasValue Then
                             bInserting = False
                             sql.Replace(vbTab & "COD_QUESTAO_RECEPCAO", vbTab & "COD_QUESTAO_RECEPCAO , COD_RESPOSTA_RECEPCAO ")
                             sql.Replace("@COD_QUESTAO_RECEPCAO", "@COD_QUESTAO_RECEPCAO , @COD_RESPOSTA_RECEPCAO ")

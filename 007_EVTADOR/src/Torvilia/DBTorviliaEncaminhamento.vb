@@ -488,10 +488,9 @@ Namespace Torvilia
                     sql = New StringBuilder
                     With cmd
                         ' A record without a key, or any record flagged SaveAs, is inserted.
-                        ' SaveAs inserts the key already held by the object, so
-                        ' _CodTorviliaEncaminhamento must have a value in that case. Otherwise the
-                        ' @COD_TORVILIA_ENCAMINHAMENTO parameter is never added and the INSERT
-                        ' fails.
+                        ' SaveAs inserts the key already held by the object when
+                        ' _CodTorviliaEncaminhamento has a value. With no value, SaveAs stays a
+                        ' plain insert and reads its new key back.
                         If (Not obj._CodTorviliaEncaminhamento.HasValue) Or obj.SaveAs Then
                             flgNovo = True
                             sql.Append("INSERT INTO TORVILIA_ENCAMINHAMENTOS( ")
@@ -508,7 +507,7 @@ Namespace Torvilia
                             sql.Append("	,HORARIO_REGISTRO ")
                             sql.Append("	,HORARIO_SINCRONISMO ")
                             sql.Append("	,MENSAGEM ")
-                            If obj.SaveAs Then
+                            If obj.SaveAs AndAlso obj._CodTorviliaEncaminhamento.HasValue Then
                                 sql.Append("	,COD_TORVILIA_ENCAMINHAMENTO ")
                             End If
                             sql.Append(") VALUES ( ")
@@ -525,7 +524,7 @@ Namespace Torvilia
                             sql.Append("	,@HORARIO_REGISTRO ")
                             sql.Append("	,@HORARIO_SINCRONISMO ")
                             sql.Append("	,@MENSAGEM ")
-                            If obj.SaveAs Then
+                            If obj.SaveAs AndAlso obj._CodTorviliaEncaminhamento.HasValue Then
                                 sql.Append("	,@COD_TORVILIA_ENCAMINHAMENTO ")
                             End If
                             sql.Append(") ")
@@ -564,14 +563,14 @@ Namespace Torvilia
                             End If
                             Exit Try
                         End If
-                        If (flgNovo) And Not obj.SaveAs Then
+                        If (flgNovo) And Not (obj.SaveAs AndAlso obj._CodTorviliaEncaminhamento.HasValue) Then
                             'Pegando o Novo ID
                             .Parameters.Clear()
                             ' This runs on the same connection and transaction right after the
                             ' INSERT. @@IDENTITY is the last identity value generated on this
                             ' connection in any scope, so it is read before anything else runs on
-                            ' the connection. It is skipped for SaveAs, because the key was
-                            ' supplied.
+                            ' the connection. It is skipped for a SaveAs with a key, because the key
+                            ' was supplied.
                             .CommandText = "SELECT @@IDENTITY"
                             obj._CodTorviliaEncaminhamento = CInt(.ExecuteScalar)
                         End If

@@ -554,8 +554,9 @@ Namespace Torvilia
                     With oCmd
 
                         ' A missing key or SaveAs forces an INSERT, and anything else is an UPDATE
-                        ' by key. SaveAs requires _CodTorviliaRestricao to have a value, because
-                        ' ParametrosSqlCommand adds @COD_TORVILIA_RESTRICAO only when it does.
+                        ' by key. SaveAs names COD_TORVILIA_RESTRICAO only when _CodTorviliaRestricao
+                        ' has a value, because ParametrosSqlCommand adds @COD_TORVILIA_RESTRICAO only
+                        ' when it does. With no value, SaveAs stays a plain insert.
                         If (Not obj._CodTorviliaRestricao.HasValue) OrElse (obj.SaveAs) Then
                             bNewRecord = True
 
@@ -569,7 +570,7 @@ Namespace Torvilia
                             sb.Append("	,HORARIO_REGISTRO ")
                             sb.Append("	,HORARIO_SINCRONISMO ")
                             sb.Append("	,MENSAGEM ")
-                            If obj.SaveAs Then
+                            If obj.SaveAs AndAlso obj._CodTorviliaRestricao.HasValue Then
                                 sb.Append("	,COD_TORVILIA_RESTRICAO ")
                             End If
                             sb.Append(") VALUES ( ")
@@ -582,7 +583,7 @@ Namespace Torvilia
                             sb.Append("	,@HORARIO_REGISTRO ")
                             sb.Append("	,@HORARIO_SINCRONISMO ")
                             sb.Append("	,@MENSAGEM ")
-                            If obj.SaveAs Then
+                            If obj.SaveAs AndAlso obj._CodTorviliaRestricao.HasValue Then
                                 sb.Append("	,@COD_TORVILIA_RESTRICAO ")
                             End If
                             sb.Append(") ")
@@ -619,9 +620,9 @@ Namespace Torvilia
                             Exit Try
                         End If
 
-                        ' Only a plain insert needs the generated key read back. With SaveAs the
-                        ' key was written explicitly from the object.
-                        If (bNewRecord And Not obj.SaveAs) Then
+                        ' Only a plain insert needs the generated key read back. With SaveAs and a
+                        ' key the key was written explicitly from the object.
+                        If (bNewRecord And Not (obj.SaveAs AndAlso obj._CodTorviliaRestricao.HasValue)) Then
                             oCmd.Parameters.Clear()
                             ' @@IDENTITY is per session, so this must run on the same connection
                             ' and transaction, right after the INSERT. The parameters are cleared

@@ -240,9 +240,9 @@ Public Class DBAcesso
 				Else
 					sb.Append(" AND ")
 				End If
-				' The text searched is the query built so far. When it already names PESSOAS P1,
-				' as the CarregaDT join does, the name is matched through a subquery.
-				If sb.ToString.ToUpper.Contains("PESSOAS P1") Or sb.ToString.ToUpper.Contains("PESSOAS AS P1") Then
+				' The text searched is the query built so far. When it does not name PESSOAS P1,
+				' as the CarregaArray select does not, the name is matched through a subquery.
+				If Not (sb.ToString.ToUpper.Contains("PESSOAS P1") Or sb.ToString.ToUpper.Contains("PESSOAS AS P1")) Then
 					sb.Append(" P.COD_USUARIO IN ( ")
 					sb.Append("    SELECT   U.COD_USUARIO ")
 					sb.Append("    FROM     USUARIOS U ")

@@ -49,6 +49,21 @@ Public Class UsuariosTests
     End Sub
 
     <Fact>
+    Public Sub AcessosSaoFiltradosPeloNomeDaPessoaDoUsuario()
+        Banco.Inicializa()
+        DBControl.ExecuteSQL("INSERT INTO PESSOAS (NOME, ATIVO) VALUES ('Usuarios Pessoa Acesso', 1)")
+        Dim nCodPessoa As Integer = CInt(DBControl.CarregaDT("SELECT COD_PESSOA FROM PESSOAS WHERE NOME = 'Usuarios Pessoa Acesso'", Nothing).Rows(0)(0))
+        Dim oUsuario As New BOUsuario With {.Ativo = True, .CodPessoa = nCodPessoa, .Login = "Usuarios.Nome", .Senha = "usuarios-segredo"}
+        oUsuario.Salva()
+        BOAcesso.RegistraAcesso(oUsuario.CodUsuario.Value, Now, "Usuarios-NOME", "Login", eOperacaoAcesso.Login, Nothing, Nothing)
+
+        ' The array reads ACESSOS alone and the table joins the person; both find the entry by the name.
+        Dim oAcessos = BOAcesso.CarregaArray(New FiltroAcesso With {.NomeUsuario = "Usuarios Pessoa%"})
+        Assert.Equal(oUsuario.CodUsuario, oAcessos.Single().CodUsuario)
+        Assert.Equal(1, BOAcesso.CarregaDT(New FiltroAcesso With {.NomeUsuario = "Usuarios Pessoa%"}).Rows.Count)
+    End Sub
+
+    <Fact>
     Public Sub WebServiceRecusaSenhaErradaSenhaPadraoInativoESemDireito()
         Banco.Inicializa()
         NovoUsuario("Usuarios.Padrao", "123456", eDireitos.ConsultaChamadosViaWebService)

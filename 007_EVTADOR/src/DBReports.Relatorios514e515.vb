@@ -39,18 +39,20 @@ Partial Public Class DBReports
                     SQL.Append(" SELECT CODIGO as ""Código"", TIPO_EQUIPE AS ""Descrição"",  ")
                     ' DATEDIFF yields INT, so the sum is made decimal before dividing and ROUND
                     ' rounds the average: totals of 100 and 51 seconds over 2 missions give 76.
-                    SQL.Append("  CAST(  ROUND(   (SUM(TOTAL) * 1.0 / COUNT(CODIGO))  , 0) AS INT) AS Valor ")
+                    ' SUM and COUNT(TOTAL) skip a NULL total, so a mission without times is left
+                    ' out of the average, and a group of such missions only gives NULL.
+                    SQL.Append("  CAST(  ROUND(   (SUM(TOTAL) * 1.0 / NULLIF(COUNT(TOTAL), 0))  , 0) AS INT) AS Valor ")
                     SQL.Append("  , COUNT(CODIGO) AS ""Missões"" ")
                     SQL.Append(" FROM ( ")
 
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         SQL.Append("         SELECT TE.COD_TIPO_EQUIPE AS CODIGO, TE.NOME AS TIPO_EQUIPE, CH.COD_CHAMADO AS CHAMADO ")
-                        ' A missing start or arrival time counts as 0 seconds but still counts as
-                        ' a mission, pulling the average down: 600 and 0 over 2 missions give 300.
-                        SQL.Append("         ,SUM(ISNULL(DATEDIFF(S, D1.DATAHORA, EV2.DATAHORA), '0')) AS TOTAL ")
+                        ' A missing start or arrival time gives a NULL total, which the average
+                        ' leaves out: 600 and a missing time give 600.
+                        SQL.Append("         ,SUM(DATEDIFF(S, D1.DATAHORA, EV2.DATAHORA)) AS TOTAL ")
                     Else
                         SQL.Append("         SELECT E.COD_EQUIPE AS CODIGO, E.NOME AS TIPO_EQUIPE, CH.COD_CHAMADO AS CHAMADO ")
-                        SQL.Append("         ,ISNULL(DATEDIFF(S, D1.DATAHORA, EV2.DATAHORA), '0') AS TOTAL ")
+                        SQL.Append("         ,DATEDIFF(S, D1.DATAHORA, EV2.DATAHORA) AS TOTAL ")
                     End If
 
                 Else
@@ -148,16 +150,16 @@ Partial Public Class DBReports
                 If Filtro.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados Then
 
                     SQL.Append(" SELECT CODIGO as ""Código"", TIPO_EQUIPE AS ""Descrição"",  ")
-                    SQL.Append("  CAST(  ROUND(   (SUM(TOTAL) * 1.0 / COUNT(CODIGO))  , 0) AS INT) AS Valor ")
+                    SQL.Append("  CAST(  ROUND(   (SUM(TOTAL) * 1.0 / NULLIF(COUNT(TOTAL), 0))  , 0) AS INT) AS Valor ")
                     SQL.Append("  , COUNT(CODIGO) AS ""Missões"" ")
                     SQL.Append(" FROM ( ")
 
                     If oRelatorio.ConsultaPorFiltroTipoEquipe Then
                         SQL.Append("         SELECT TE.COD_TIPO_EQUIPE AS CODIGO, TE.NOME AS TIPO_EQUIPE, CH.COD_CHAMADO AS CHAMADO ")
-                        SQL.Append("         ,SUM(ISNULL(DATEDIFF(S, D1.DATAHORA, EV2.DATAHORA), '0')) AS TOTAL ")
+                        SQL.Append("         ,SUM(DATEDIFF(S, D1.DATAHORA, EV2.DATAHORA)) AS TOTAL ")
                     Else
                         SQL.Append("         SELECT E.COD_EQUIPE AS CODIGO, E.NOME AS TIPO_EQUIPE, CH.COD_CHAMADO AS CHAMADO ")
-                        SQL.Append("         ,SUM(ISNULL(DATEDIFF(S, D1.DATAHORA, EV2.DATAHORA), '0')) AS TOTAL ")
+                        SQL.Append("         ,SUM(DATEDIFF(S, D1.DATAHORA, EV2.DATAHORA)) AS TOTAL ")
                     End If
 
                 Else

@@ -158,4 +158,25 @@ Public Class RelatoriosTests
         Assert.Equal({2}, dt.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("Missões"))))
     End Sub
 
+    <Fact>
+    Public Sub Relatorio514MediaSemAsMissoesSemChegada()
+        Banco.Inicializa()
+        ' One team, two calls of 2036: arrival (event 7) 600 s after the decision, and one with no arrival recorded.
+        DBControl.ExecuteSQL("INSERT INTO TIPOS_EQUIPES (COD_TIPO_EQUIPE, NOME) VALUES (364001, 'Rel514 Tipo')", eDatabases.Producao)
+        DBControl.ExecuteSQL("INSERT INTO EQUIPES (COD_EQUIPE, NOME, COD_TIPO_EQUIPE) VALUES (364001, 'Rel514 Equipe', 364001)", eDatabases.Producao)
+        DBControl.ExecuteSQL("INSERT INTO LOCAIS (COD_LOCAL, ENDERECO) VALUES (364001, 'Rua Rel514')", eDatabases.Producao)
+        For Each nCod In {364001, 364002}
+            For Each sSQL In {"INSERT INTO CHAMADOS (COD_CHAMADO, HORA_INICIO, MOTIVO, COD_ORIGEM) VALUES ({0}, '2036-06-01 09:00', 1, 364001)",
+                              "INSERT INTO PACIENTES (COD_PACIENTE, COD_CHAMADO, NOME) VALUES ({0}, {0}, 'Rel514 Paciente')",
+                              "INSERT INTO DECISOES (COD_DECISAO, COD_PACIENTE, COD_EQUIPE, TIPO_DECISAO, DECISAO, DATAHORA) VALUES ({0}, {0}, 364001, 1, 1, '2036-06-01 10:00:00')"}
+                DBControl.ExecuteSQL(String.Format(sSQL, nCod), eDatabases.Producao)
+            Next
+        Next
+        DBControl.ExecuteSQL("INSERT INTO EVENTOS (COD_EVENTO, COD_DECISAO, COD_EQUIPE, EVENTO, DATAHORA) VALUES (364001, 364001, 364001, 7, '2036-06-01 10:10:00')", eDatabases.Producao)
+        Dim oDias = MetodosCheckInterfaceReports.CheckFiltroPorDatas(New List(Of TreeNode) From {New TreeNode With {.Tag = "2036/06/01"}})
+        Dim dt = BOReports.ExecutaRelatorio(New FiltroReports With {.TipoDadosConsulta = eTipoDadosConsultaSaphReports.Dados, .FiltroDatas = oDias, .UseDB = eDatabases.Producao},
+                                            RelatorioAPHPrimario.GeraListaRelatorios().Single(Function(r) r.Tipo = 514))
+        Assert.Equal({600}, dt.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("Valor"))))
+    End Sub
+
 End Class

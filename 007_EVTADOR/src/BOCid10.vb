@@ -341,7 +341,7 @@ Public Class BOCid10
 		End If
 		If Not String.IsNullOrEmpty(Filtro.Codigo) Then
 			If Filtro.Codigo.Contains("%") Or Filtro.Codigo.Contains("_") Then
-				DvSb.AppendFormat("AND CODIGO LIKE '{0}' ", Me.PadronizaTexto(Filtro.Codigo).Replace("'", "''"))
+				DvSb.AppendFormat("AND CODIGO LIKE '{0}' ", System.Text.RegularExpressions.Regex.Replace(Me.PadronizaTexto(Filtro.Codigo), "(?<=.)[%*](?=.)", "[$0]").Replace("'", "''"))
 			Else
 				DvSb.AppendFormat("AND CODIGO = '{0}' ", Me.PadronizaTexto(Filtro.Codigo).Replace("'", "''"))
 			End If
@@ -356,17 +356,19 @@ Public Class BOCid10
 		End If
 		If Not String.IsNullOrEmpty(Filtro.Descricao) Then
 			If Filtro.Descricao.Contains("%") Or Filtro.Descricao.Contains("_") Then
-				DvSb.AppendFormat("AND DESCRICAO_LIMPA LIKE '{0}' ", Me.PadronizaTexto(Filtro.Descricao).Replace("'", "''"))
+				DvSb.AppendFormat("AND DESCRICAO_LIMPA LIKE '{0}' ", System.Text.RegularExpressions.Regex.Replace(Me.PadronizaTexto(Filtro.Descricao), "(?<=.)[%*](?=.)", "[$0]").Replace("'", "''"))
 			Else
 				DvSb.AppendFormat("AND DESCRICAO_LIMPA = '{0}' ", Me.PadronizaTexto(Filtro.Descricao).Replace("'", "''"))
 			End If
 		End If
 		' The term is normalized the same way as the cached columns, so accents and case do not
 		' affect the match. A % or _ in it switches from equality to LIKE, and single quotes are
-		' doubled for the expression literal.
+		' doubled for the expression literal. Select takes % or * as a wildcard only at the start
+		' or the end, so one between them is bracketed and matched as typed: "%19% DA%" gives
+		' '%19[%] DA%'.
 		If Not String.IsNullOrEmpty(Filtro.DescricaoOuCodigo) Then
 			If Filtro.DescricaoOuCodigo.Contains("%") Or Filtro.DescricaoOuCodigo.Contains("_") Then
-				DvSb.AppendFormat("AND ( CODIGO_LIMPO LIKE '{0}' OR DESCRICAO_LIMPA LIKE '{0}' ) ", Me.PadronizaTexto(Filtro.DescricaoOuCodigo).Replace("'", "''"))
+				DvSb.AppendFormat("AND ( CODIGO_LIMPO LIKE '{0}' OR DESCRICAO_LIMPA LIKE '{0}' ) ", System.Text.RegularExpressions.Regex.Replace(Me.PadronizaTexto(Filtro.DescricaoOuCodigo), "(?<=.)[%*](?=.)", "[$0]").Replace("'", "''"))
 			Else
 				DvSb.AppendFormat("AND ( CODIGO_LIMPO = '{0}' OR DESCRICAO_LIMPA = '{0}' ) ", Me.PadronizaTexto(Filtro.DescricaoOuCodigo).Replace("'", "''"))
 			End If

@@ -165,4 +165,18 @@ Public Class CodificacaoClinicaTests
         Assert.Equal({aDecisoes(0), aDecisoes(1)}, ligacoes.Select(Function(l) l.CodDecisao.Value).OrderBy(Function(n) n))
     End Sub
 
+    <Fact>
+    Public Sub BuscaCidComPercentualNoMeioDoTexto()
+        Banco.Inicializa()
+        Dim oQueimadura = NovoCid("T31.1E10", "Queimaduras envolvendo de 10 a 19% da superfície corporal", Nothing)
+        Dim oCid As New BOCid10
+        ' The term typed with its percent sign, between the search's own wildcards.
+        oCid.AtualizaCache("%10 a 19% da%")
+        Using oArvore As New TreeView
+            Dim oRaiz = oArvore.Nodes.Add("CID-10")
+            oCid.CarregaNodoAK1Cache(oRaiz, New FiltroCid10 With {.CodPaiNull = 1})
+            Assert.Equal(oQueimadura.CodCid10, Assert.Single(oRaiz.Nodes.Cast(Of TreeNode)()).Tag)
+        End Using
+    End Sub
+
 End Class

@@ -152,4 +152,20 @@ Public Class App192Tests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ChatSemBairroNemNomeLevaAsObservacoesAoChamado()
+        Banco.Inicializa()
+        Dim oDesfaz = DefineParametro(eParametros.APP192ChamadoModelo, eTiposValorParametro.TextoLongo, "{""Descricao"":""Modelo App192"",""Telefone"":""0000""}")
+        Try
+            ' No neighbourhood and no name: the typed address and the note on the patient's name go with the call.
+            Dim oConversa As New BOAPPConversaCompletada With {.Telefone1 = "81944445353", .UF = "PE", .Cidade = "Recife", .Logradouro = "Rua da Aurora"}
+            Dim oDados = MontadorChamadoChat.GeraDadosAbertura(oConversa, New BOUsuario With {.CodUsuario = 1})
+
+            Assert.Equal(2, oDados.Observacoes.Count)
+            Assert.Contains("Rua da Aurora", oDados.Observacoes(0).Obs)
+        Finally
+            oDesfaz()
+        End Try
+    End Sub
+
 End Class

@@ -108,7 +108,7 @@ Public Class MontadorChamadoChat
   ''' Neighbourhood fallback order is exact match, then "centro", then the first active one. With no
   ''' city match, the template's CodBairro stays.
   ''' </summary>
-  Private Shared Function DadosOrigem(conversa As BOAPPConversaCompletada, usuario As BOUsuario) As BOLocal
+  Private Shared Function DadosOrigem(conversa As BOAPPConversaCompletada, usuario As BOUsuario, observacoes As List(Of BOObservacao)) As BOLocal
     Dim origem = New BOLocal
     Dim localRastreado As Boolean = False
     Dim bairroRastreado As Boolean = False
@@ -152,16 +152,16 @@ Public Class MontadorChamadoChat
       bairroRastreado = False
     End If
 
-    ' An observation is built from the full address as typed in the app.
+    ' An observation with the full address as typed in the app goes with the call.
     If Not bairroRastreado Then
-      AdicionaObservacao(String.Format("{0} {1}",
+      observacoes.Add(AdicionaObservacao(String.Format("{0} {1}",
                                        ML.Valor("App192ObservacaoEndereco"),
                                        String.Join(" ", conversa.Logradouro,
                                                    conversa.Numeral,
                                                    conversa.Bairro,
                                                    conversa.Cidade,
                                                    conversa.UF,
-                                                   conversa.Referencia)), usuario.CodUsuario.Value)
+                                                   conversa.Referencia)), usuario.CodUsuario.Value))
     End If
 
     ' Number is cut to 10 characters and reference to 500; one the app left empty becomes empty text.
@@ -191,7 +191,7 @@ Public Class MontadorChamadoChat
   ''' When the chat is about someone else, an unidentified patient is used and IdentIgnorada mirrors
   ''' that flag.
   ''' </summary>
-  Private Shared Function DadosPaciente(conversa As BOAPPConversaCompletada, usuario As BOUsuario) As BOPaciente
+  Private Shared Function DadosPaciente(conversa As BOAPPConversaCompletada, usuario As BOUsuario, observacoes As List(Of BOObservacao)) As BOPaciente
     Dim paciente As BOPaciente
     If conversa.OutraPessoa.GetValueOrDefault(False) = True Then
       paciente = BOPaciente.InicializaNaoIdentificado
@@ -202,7 +202,7 @@ Public Class MontadorChamadoChat
         paciente.Nome = conversa.Nome.Substring(0, Math.Min(100, conversa.Nome.Length))
       Else
         paciente.Nome = ChamadoPadraoChat.Paciente
-        AdicionaObservacao(ML.Valor("App192ObservacaoNomePaciente"), usuario.CodUsuario.Value)
+        observacoes.Add(AdicionaObservacao(ML.Valor("App192ObservacaoNomePaciente"), usuario.CodUsuario.Value))
       End If
       If Not String.IsNullOrWhiteSpace(conversa.Sexo) Then
         paciente.Sexo = conversa.Sexo
@@ -233,12 +233,13 @@ Public Class MontadorChamadoChat
   End Function
 
   ''' <summary>
-  ''' Only builds an observation of type 0 for the user. Nothing here persists it.
+  ''' Only builds an observation of type 0 for the user, its text cut to the 255 characters the
+  ''' OBS column holds. Nothing here persists it.
   ''' </summary>
   Private Shared Function AdicionaObservacao(mensagem As String, codUsuario As Integer) As BOObservacao
     Dim observacao = New BOObservacao
     observacao.CodUsuario = codUsuario
-    observacao.Obs = mensagem
+    observacao.Obs = mensagem.Substring(0, Math.Min(255, mensagem.Length))
     observacao.TipoObservacao = eTipoObservacao.Normal
     Return observacao
   End Function
@@ -251,8 +252,9 @@ Public Class MontadorChamadoChat
     Dim dados = New ChamadoAberturaDados
     dados.DadosApp = conversa
     dados.Chamado = DadosChamado(conversa, usuario)
-    dados.Origem = DadosOrigem(conversa, usuario)
-    dados.Paciente = DadosPaciente(conversa, usuario)
+    dados.Observacoes = New List(Of BOObservacao)
+    dados.Origem = DadosOrigem(conversa, usuario, dados.Observacoes)
+    dados.Paciente = DadosPaciente(conversa, usuario, dados.Observacoes)
     dados.TransfereDadosChamado()
     AjustaServico(dados)
     Return dados

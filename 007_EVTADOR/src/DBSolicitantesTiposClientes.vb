@@ -141,14 +141,17 @@ Public Class DBSolicitantesTiposClientes
 			oCmd = New SqlCommand
 			Try
 				sb = New StringBuilder
-				sb.Append("SELECT")
+				' DISTINCT lists once a requester whose several links match the filters.
+				sb.Append("SELECT DISTINCT")
 				sb.Append(vbTab)
 				' Zero or a negative value means no row limit.
 				If nMaxReg > 0 Then
 					sb.AppendFormat("TOP {0} ", nMaxReg.ToString)
 				End If
-				sb.Append("COD_SOLICITANTE, NOME ")
+				sb.Append("P.COD_SOLICITANTE, P.NOME ")
 				sb.Append("FROM	SOLICITANTES AS P ")
+				' The filters name the link table; the left join keeps requesters without links.
+				sb.Append("LEFT JOIN SOLICITANTES_TIPOS_CLIENTES ON SOLICITANTES_TIPOS_CLIENTES.COD_SOLICITANTE = P.COD_SOLICITANTE ")
 				MontaFiltros(Filtro, sb, oCmd, bWhere)
 				' oExceptionList is late-bound and must expose Items holding ListItem. Nothing or
 				' an empty list adds no clause, because NOT IN () would not parse. Each code gets
@@ -160,7 +163,7 @@ Public Class DBSolicitantesTiposClientes
 					Else
 						sb.Append(" AND ")
 					End If
-					sb.Append(" COD_SOLICITANTE NOT IN ( ")
+					sb.Append(" P.COD_SOLICITANTE NOT IN ( ")
 					Dim sExceptions As StringBuilder
 					sExceptions = New StringBuilder
 					Dim nExc As Integer = 0

@@ -70,6 +70,27 @@ Public Class SolicitantesTests
     End Sub
 
     <Fact>
+    Public Sub ListaDeExcecaoFiltraPelasLigacoesESemOsJaEscolhidos()
+        Banco.Inicializa()
+        Dim oTipo As New BOTipoCliente With {.Nome = "Solicitantes Filantrópico", .Ativo = True}
+        oTipo.Salva()
+        Dim oOutro As New BOTipoCliente With {.Nome = "Solicitantes Municipal", .Ativo = True}
+        oOutro.Salva()
+        Dim s1 = NovoSolicitante("Solicitantes Maternidade A"), s2 = NovoSolicitante("Solicitantes Maternidade B")
+        NovoSolicitante("Solicitantes Maternidade C")
+        BOSolicitantesTiposClientes.SalvaListaCodSolicitante(Lista(New With {.Nome = s1.Nome, .Codigo = s1.CodSolicitante}, New With {.Nome = s2.Nome, .Codigo = s2.CodSolicitante}), oTipo.CodTipoCl)
+        BOSolicitantesTiposClientes.SalvaListaCodSolicitante(Lista(New With {.Nome = s2.Nome, .Codigo = s2.CodSolicitante}), oOutro.CodTipoCl)
+
+        ' The requesters linked to the type, less the one already chosen; C has no link.
+        Dim oLista As New ListBox
+        DBSolicitantesTiposClientes.CarregaListaAK1Excecao(oLista, New FiltroSolicitantesTiposClientes With {.codTipoCL = oTipo.CodTipoCl}, Lista(New With {.Nome = s1.Nome, .Codigo = s1.CodSolicitante}))
+        Assert.Equal({"Solicitantes Maternidade B"}, Textos(oLista))
+        ' B, linked to two types, is listed once.
+        DBSolicitantesTiposClientes.CarregaListaAK1Excecao(oLista, New FiltroSolicitantesTiposClientes With {.CodSolicitante = s2.CodSolicitante}, Nothing)
+        Assert.Equal({"Solicitantes Maternidade B"}, Textos(oLista))
+    End Sub
+
+    <Fact>
     Public Sub LigacaoSalvaPodeTrocarDeSolicitanteESerRelidaPelaChave()
         Banco.Inicializa()
         Dim oTipo As New BOTipoCliente With {.Nome = "Solicitantes Empresa", .Ativo = True}

@@ -443,8 +443,9 @@ Imports System.Windows.Forms
 			If Filtro.Descricao.Contains("%") Or Filtro.Descricao.Contains("_") Then
 				' A % or _ in the text switches to LIKE. Without them the match is exact, and both
 				' sides are normalised so accents and case are ignored. Single quotes are doubled
-				' for the Select expression.
-				sb.AppendFormat("AND DESCRICAO_LIMPA LIKE '{0}' ", PadronizaTexto(Filtro.Descricao).Replace("'", "''"))
+				' for the Select expression. Select takes % or * as a wildcard only at the start or the
+				' end, so one between them is bracketed and matched as typed.
+				sb.AppendFormat("AND DESCRICAO_LIMPA LIKE '{0}' ", System.Text.RegularExpressions.Regex.Replace(PadronizaTexto(Filtro.Descricao), "(?<=.)[%*](?=.)", "[$0]").Replace("'", "''"))
 			Else
 				sb.AppendFormat("AND DESCRICAO_LIMPA = '{0}' ", PadronizaTexto(Filtro.Descricao).Replace("'", "''"))
 			End If

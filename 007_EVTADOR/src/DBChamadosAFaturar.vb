@@ -77,12 +77,13 @@ Public Class DBChamadosAFaturar
                         oCmd.Parameters.Clear()
                         sb = New Text.StringBuilder
                         ' The invoice data for each warehouse call is read from production. This
-                        ' query has no C alias, so the call filters stay off and only the invoiced
-                        ' filter on P applies.
+                        ' query has no C alias, so the call filters stay off, and the invoiced
+                        ' filter is applied below: a call with invoice rows is invoiced.
                         sb.Append(ConsultaChamadosAFaturarDW(oChamado.CodChamado.Value, oConfigConsulta.nMaxReg, eDatabases.Producao))
-                        Dim ChamFatDW As New ChamadosAFaturar(sb, Filtro, oCmd, True, eDatabases.Producao, False, True)
+                        Dim ChamFatDW As New ChamadosAFaturar(sb, Filtro, oCmd, True, eDatabases.Producao, False, False)
                         MontaFiltrosChamadosAFaturar(ChamFatDW)
                         Dim oListChamadosDW2 = ExecutaConsulta(ChamFatDW, cnProducao, Nothing)
+                        If Filtro.Faturado.HasValue AndAlso Filtro.Faturado.Value = (oListChamadosDW2 Is Nothing) Then Continue For
 
                         If Not oListChamadosDW2 Is Nothing Then
 

@@ -77,6 +77,27 @@ Public Class FaturamentoTests
     End Sub
 
     <Fact>
+    Public Sub ChamadosDoHistoricoFiltradosPorFaturado()
+        Banco.Inicializa()
+        For Each nCod In {370004, 370005}
+            NovoChamado(nCod, 5, "2031-04-10 10:00", eDatabases.DataWarehouse)
+            ' Left open in production, so only the history lists the call as closed.
+            NovoChamado(nCod, 3, "2031-04-10 10:00", eDatabases.Producao)
+        Next
+        Dim oFatura As New BOFatura With {.Nf = "Faturamento-NF5", .Data = #4/30/2031#, .CodUsuario = 37, .BaseIss = 1.0F, .Iss = 1.0F, .ValorIss = 1.0F, .ValorTotal = 1.0F}
+        oFatura.Salva()
+        Call New BOItemFatura With {.CodFatura = oFatura.CodFatura, .CodChamado = 370004, .Datahora = #4/30/2031#, .Valor = 1.0F}.Salva()
+
+        ' Read from the history, the invoiced call is listed only as invoiced and the other only as not invoiced.
+        Dim oConfig As New BOConfigConsulta With {.UseDB = eDatabases.DataWarehouse}
+        Dim oFaturado = BOChamadosAFaturar.CarregaChamadoFaturar(New FiltroFatura With {.DataChamadoI = #4/1/2031#, .DataChamadoF = #4/30/2031#, .Faturado = True}, oConfig).Single()
+        Assert.Equal(370004, oFaturado.CodChamado.Value)
+        Assert.Equal("Faturamento-NF5", oFaturado.NotaFiscal)
+        Dim oNaoFaturado = BOChamadosAFaturar.CarregaChamadoFaturar(New FiltroFatura With {.DataChamadoI = #4/1/2031#, .DataChamadoF = #4/30/2031#, .Faturado = False}, oConfig).Single()
+        Assert.Equal(370005, oNaoFaturado.CodChamado.Value)
+    End Sub
+
+    <Fact>
     Public Sub FaturasFiltradasPorFaturado()
         Banco.Inicializa()
         Dim oFatura As New BOFatura With {.Nf = "Faturamento-NF4", .Data = #3/31/2031#, .CodUsuario = 37, .BaseIss = 1.0F, .Iss = 1.0F, .ValorIss = 1.0F, .ValorTotal = 1.0F}

@@ -219,7 +219,8 @@ Public Class DBChamadosAFaturar
         sb.Append(String.Format("     LEFT OUTER JOIN {0}MOTIVOS_TRANSPORTE MT WITH (NOLOCK) ON MT.COD_MOTRAN  = D.COD_MOTIVO_TRANSPORTE ", BaseDW))
         sb.Append(String.Format("     LEFT OUTER JOIN {0}TIPOS_SOCORRO TS2 ON TS2.COD_TS = D2.COD_TS ", BaseDW))
         sb.Append(String.Format("     LEFT OUTER JOIN {0}TIPOS_SOCORRO TS3 ON TS3.COD_TS = D.COD_TS ", BaseDW))
-        sb.Append(String.Format("     LEFT OUTER JOIN {0}EQUIPES EQ ON EQ.COD_EQUIPE = D2.COD_EQUIPE OR EQ.COD_EQUIPE = D.COD_EQUIPE ", BaseDW))
+        ' One team per row: the type-2 decision's, else the type-1 decision's.
+        sb.Append(String.Format("     LEFT OUTER JOIN {0}EQUIPES EQ ON EQ.COD_EQUIPE = ISNULL(D2.COD_EQUIPE, D.COD_EQUIPE) ", BaseDW))
         sb.Append(String.Format("     LEFT OUTER JOIN {0}TIPOS_EQUIPES TE ON TE.COD_TIPO_EQUIPE = EQ.COD_TIPO_EQUIPE ", BaseDW))
 
         ' Only calls with SITUACAO 5 are read. Every filter added later is joined to this with

@@ -98,6 +98,24 @@ Public Class FaturamentoTests
     End Sub
 
     <Fact>
+    Public Sub ChamadoComEquipesDiferentesNasDecisoesApareceUmaVez()
+        Banco.Inicializa()
+        NovoChamado(370006, 5, "2031-05-10 10:00", eDatabases.Producao)
+        ' With no client type, the call stays out of the other tests' lists.
+        For Each sSql In {"UPDATE PACIENTES SET TIPO_CLIENTE = NULL WHERE COD_PACIENTE = 370006",
+                          "INSERT INTO TIPOS_EQUIPES (COD_TIPO_EQUIPE, NOME) VALUES (370001, 'Faturamento Básica'), (370002, 'Faturamento Avançada')",
+                          "INSERT INTO EQUIPES (COD_EQUIPE, NOME, COD_TIPO_EQUIPE) VALUES (370001, 'Faturamento Equipe 1', 370001), (370002, 'Faturamento Equipe 2', 370002)",
+                          "INSERT INTO DECISOES (COD_PACIENTE, COD_EQUIPE, TIPO_DECISAO, DECISAO) VALUES (370006, 370001, 1, 1)",
+                          "INSERT INTO DECISOES (COD_PACIENTE, COD_EQUIPE, TIPO_DECISAO, DECISAO) VALUES (370006, 370002, 2, 1)"}
+            DBControl.ExecuteSQL(sSql, eDatabases.Producao)
+        Next
+
+        ' The type 2 decision's team gives the team type.
+        Dim oChamado = BOChamadosAFaturar.CarregaChamadoFaturar(New FiltroFatura With {.CodChamado = 370006}, New BOConfigConsulta).Single()
+        Assert.Equal("Faturamento Avançada", oChamado.TipoEquipe)
+    End Sub
+
+    <Fact>
     Public Sub FaturasFiltradasPorFaturado()
         Banco.Inicializa()
         Dim oFatura As New BOFatura With {.Nf = "Faturamento-NF4", .Data = #3/31/2031#, .CodUsuario = 37, .BaseIss = 1.0F, .Iss = 1.0F, .ValorIss = 1.0F, .ValorTotal = 1.0F}

@@ -124,7 +124,7 @@ Public Class BOQuery
 
     Public Function CarregaAK1(ByVal ConsultaId As Integer, ByVal Number As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
 
-        Return DBQuery.CarregaAK1(ConsultaId, Number, Trans)
+        Return DBQuery.CarregaAK1(Me, ConsultaId, Number, Trans)
 
     End Function
 

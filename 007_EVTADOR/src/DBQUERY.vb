@@ -539,10 +539,10 @@ Public Class DBQuery
     End Function
 
     ''' <summary>
-    ''' Existence check for a report and number pair. It returns True when a row matches but does
-    ''' not fill any object.
+    ''' Loads the query of a report and number pair into obj. Returns False and leaves obj untouched
+    ''' when nothing matches.
     ''' </summary>
-    Public Shared Function CarregaAK1(ByVal Cod_Consulta_Customizada_BD As Integer, ByVal Numero As Integer, Optional ByVal Trans As Object = Nothing)
+    Public Shared Function CarregaAK1(ByRef obj As BOQuery, ByVal Cod_Consulta_Customizada_BD As Integer, ByVal Numero As Integer, Optional ByVal Trans As Object = Nothing)
 
         Dim oConn As SqlClient.SqlConnection = Nothing
         Dim oSQL As System.Text.StringBuilder
@@ -581,6 +581,7 @@ Public Class DBQuery
                 oDR = oCmd.ExecuteReader
                 If oDR.Read Then
                     bRegEncotrado = True
+                    CarregaDR(oDR, obj)
                 End If
                 oDR.Close()
                 oDR = Nothing

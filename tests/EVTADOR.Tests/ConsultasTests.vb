@@ -117,4 +117,15 @@ Public Class ConsultasTests
         Assert.Equal("SELECT * FROM X WHERE 1=1 AND A='O''7' ", Text.RegularExpressions.Regex.Replace(sSql, "\s+", " "))
     End Sub
 
+    <Fact>
+    Public Sub QueryCarregadaPelaConsultaENumeroVemPreenchida()
+        Banco.Inicializa()
+        Dim oQuery As New BOQuery With {.Cod_Consulta_Customizada_BD = 36, .numero = 2, .sql = "SELECT 1"}
+        oQuery.Salva()
+        Dim oLida As New BOQuery
+        Assert.True(oLida.CarregaAK1(36, 2))
+        Assert.Equal(oQuery.CodQuery, oLida.CodQuery)
+        Assert.Equal("SELECT 1", oLida.sql)
+    End Sub
+
 End Class

@@ -726,7 +726,7 @@ Public Class DBQuery
                 oSQL = New StringBuilder
                 oSQL.Append("SELECT	")
                 oSQL.Append(" COD_QUERY ")
-                oSQL.Append(", NUMBER ")
+                oSQL.Append(", NUMERO ")
                 oSQL.Append("FROM	QUERY AS P ")
                 oSQL.Append("WHERE P.Cod_Consulta_Customizada_BD = @Cod_Consulta_Customizada_BD")
 

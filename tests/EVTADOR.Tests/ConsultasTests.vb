@@ -128,4 +128,15 @@ Public Class ConsultasTests
         Assert.Equal("SELECT 1", oLida.sql)
     End Sub
 
+    <Fact>
+    Public Sub QueriesDaConsultaEntramNaListaPeloNumero()
+        Banco.Inicializa()
+        Dim oQuery As New BOQuery With {.Cod_Consulta_Customizada_BD = 37, .numero = 3, .sql = "SELECT 1"}
+        oQuery.Salva()
+        Dim oLista As New ListBox
+        BOQuery.CarregaLista(oLista, 37)
+        Assert.Equal("3", CType(oLista.Items.Cast(Of Object).Single(), SyleNia.ListItem).Text)
+        Assert.Equal(oQuery.CodQuery.ToString, CType(oLista.Items(0), SyleNia.ListItem).Value)
+    End Sub
+
 End Class

@@ -631,7 +631,7 @@ Public Class DBQuery
                 ' nMaxReg defaults to 0, and any value of 0 or less means no TOP limit. Being an
                 ' Integer, only its digits enter the SQL text.
                 If nMaxReg > 0 Then oSQL.AppendFormat("TOP {0} ", nMaxReg.ToString)
-                oSQL.Append("QUERY_ID, NOME ")
+                oSQL.Append("COD_QUERY, NUMERO ")
                 oSQL.Append("FROM	QUERY AS Q ")
 
                 'EXCEÇÃO

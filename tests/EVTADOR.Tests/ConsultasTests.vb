@@ -139,4 +139,15 @@ Public Class ConsultasTests
         Assert.Equal(oQuery.CodQuery.ToString, CType(oLista.Items(0), SyleNia.ListItem).Value)
     End Sub
 
+    <Fact>
+    Public Sub TodasAsQueriesEntramNaListaPeloNumero()
+        Banco.Inicializa()
+        Dim oQuery As New BOQuery With {.Cod_Consulta_Customizada_BD = 38, .numero = 4, .sql = "SELECT 1"}
+        oQuery.Salva()
+        Dim oLista As New ListBox
+        BOQuery.CarregaListaAK1(oLista)
+        Dim oItem = oLista.Items.Cast(Of SyleNia.ListItem).Single(Function(i) i.Value.ToString = oQuery.CodQuery.ToString)
+        Assert.Equal("4", oItem.Text)
+    End Sub
+
 End Class

@@ -166,7 +166,7 @@ Public Class SQLConnectionString
         If m.Success Then
             Timeout = CInt(m.Result("${Time}"))
         Else
-            Timeout = Nothing
+            Timeout = 30
         End If
 
     End Sub

@@ -99,4 +99,11 @@ Public Class SegurancaTests
         Assert.Equal("user id=u;password=;data source=a;Failover Partner=b;Initial Catalog=SAPH;Connect Timeout=30;Pooling=True", oCS.ToString())
     End Sub
 
+    <Fact>
+    Public Sub StringDeConexaoSemTimeoutFicaCom30()
+        Dim oCS As New SQLConnectionString
+        oCS.LoadConnectionString("User Id=u;Password=p;Data Source=db1;")
+        Assert.Equal(30, oCS.ConnectionTimeOut)
+    End Sub
+
 End Class

@@ -127,6 +127,7 @@ Public Class BOEscalaAbreviatura
         Return DBEscalaAbreviatura.Carrega(Me, CodEab, Trans)
     End Function
     Public Function CarregaAK1(ByVal FiltroAbreviatura As String, ByVal FiltroNome As String, Optional ByVal Trans As Object = Nothing, Optional ByVal UseDB As eDatabases = eDatabases.Producao) As Boolean
+        _DefaultDB = UseDB
         Return DBEscalaAbreviatura.CarregaAK1(Me, FiltroAbreviatura, FiltroNome, Trans)
     End Function
 

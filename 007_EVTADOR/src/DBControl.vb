@@ -83,7 +83,7 @@ Public Class DBControl
     ''' Joins the bytes as hex, most significant first, and parses the result as a number. Bytes
     ''' {&amp;H01, &amp;H0A} give "&amp;H010A", which is 266.
     ''' </summary>
-    Public Shared Function SqlTStamp(ByVal ts As Byte()) As Integer
+    Public Shared Function SqlTStamp(ByVal ts As Byte()) As Long
 
         Dim sRetorno As String = String.Empty
 

@@ -42,4 +42,9 @@ Public Class InicioTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub TStampAlemDe32BitsViraNumero()
+        Assert.Equal(4294967296L, DBControl.SqlTStamp(New Byte() {0, 0, 0, 1, 0, 0, 0, 0}))
+    End Sub
+
 End Class

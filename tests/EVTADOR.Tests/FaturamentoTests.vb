@@ -80,9 +80,8 @@ Public Class FaturamentoTests
     Public Sub ChamadosDoHistoricoFiltradosPorFaturado()
         Banco.Inicializa()
         For Each nCod In {370004, 370005}
+            ' Migrated: the call and its patient are only in the history, the invoice in production.
             NovoChamado(nCod, 5, "2031-04-10 10:00", eDatabases.DataWarehouse)
-            ' Left open in production, so only the history lists the call as closed.
-            NovoChamado(nCod, 3, "2031-04-10 10:00", eDatabases.Producao)
         Next
         Dim oFatura As New BOFatura With {.Nf = "Faturamento-NF5", .Data = #4/30/2031#, .CodUsuario = 37, .BaseIss = 1.0F, .Iss = 1.0F, .ValorIss = 1.0F, .ValorTotal = 1.0F}
         oFatura.Salva()

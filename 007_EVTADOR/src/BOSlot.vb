@@ -107,7 +107,7 @@ Public Class BOSlot
     End Sub
 
     Public Function CarregaAK1(ByVal QueryId As Integer, ByVal Number As Integer, Optional ByVal Trans As Object = Nothing) As Boolean
-        Return DBSlot.CarregaAK1(QueryId, Number, Trans)
+        Return DBSlot.CarregaAK1(Me, QueryId, Number, Trans)
     End Function 'Carrega
 
     Public Shared Function CarregaDT(ByVal queryID As Integer) As DataTable

@@ -451,10 +451,10 @@ Public Class DBSlot
     End Function
 
     ''' <summary>
-    ''' Existence test for a (Cod_Query, Numero) pair. Returns True, boxed as Object, when at least
-    ''' one slot matches; no object is filled.
+    ''' Loads the slot of a (Cod_Query, Numero) pair into obj. Returns True, boxed as Object, when
+    ''' one matches; otherwise obj is left untouched.
     ''' </summary>
-    Public Shared Function CarregaAK1(ByVal Cod_Query As Integer, ByVal Numero As Integer, Optional Trans As Object = Nothing) As Object
+    Public Shared Function CarregaAK1(ByRef obj As BOSlot, ByVal Cod_Query As Integer, ByVal Numero As Integer, Optional Trans As Object = Nothing) As Object
 
         Dim SQL As StringBuilder
         Dim oExcept As ApplicationException = Nothing
@@ -492,6 +492,7 @@ Public Class DBSlot
 
                     If oDR.Read Then
                         Carregou = True
+                        CarregaDR(oDR, obj)
                     End If
 
                     oDR.Close()

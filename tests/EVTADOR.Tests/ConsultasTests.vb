@@ -126,6 +126,11 @@ Public Class ConsultasTests
         Assert.True(oLida.CarregaAK1(36, 2))
         Assert.Equal(oQuery.CodQuery, oLida.CodQuery)
         Assert.Equal("SELECT 1", oLida.sql)
+        ' A slot is loaded the same way, by its query and number.
+        Call New BOSlot With {.codquery = oQuery.CodQuery, .numero = 1, .depends = "TP1", .sqlpart = "AND A=1"}.Salva()
+        Dim oSlot As New BOSlot
+        Assert.True(oSlot.CarregaAK1(oQuery.CodQuery.Value, 1))
+        Assert.Equal("AND A=1", oSlot.sqlpart)
     End Sub
 
     <Fact>

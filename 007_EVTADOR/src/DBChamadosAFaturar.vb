@@ -266,8 +266,7 @@ Public Class DBChamadosAFaturar
         sb.Append(" NULL AS REMOCAO ")
         sb.Append(String.Format("FROM	{0}ITENS_FATURAS ITF ", BaseDW))
         ' A migrated call's patients are only in the warehouse, so PACIENTES is read there.
-        Dim BaseHistorico As String = If(DBControl.UtilizarLinkServer, String.Format("SAPH_Historico.{0}.dbo.", DBControl.UserDW), String.Format("{0}.dbo.", DBControl.UserDW))
-        sb.Append(String.Format("     INNER JOIN {0}PACIENTES PC ON ITF.COD_CHAMADO = PC.COD_CHAMADO ", BaseHistorico))
+        sb.Append(String.Format("     INNER JOIN {0}.dbo.PACIENTES PC ON ITF.COD_CHAMADO = PC.COD_CHAMADO ", DBControl.DatabaseFrom))
         sb.Append(String.Format("     LEFT OUTER JOIN {0}FATURAS P ON ITF.COD_FATURA = P.COD_FATURA ", BaseDW))
         sb.Append(String.Format("     LEFT OUTER JOIN {0}CLIENTES CL ON CL.COD_CLIENTE = PC.COD_CLIENTE ", BaseDW))
         sb.Append(String.Format("     LEFT OUTER JOIN {0}TIPOS_CLIENTES TC ON PC.TIPO_CLIENTE = TC.COD_TIPO_CL ", BaseDW))

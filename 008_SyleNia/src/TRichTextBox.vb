@@ -102,10 +102,10 @@ Public Class TRichTextBox
                 Select Case nFormato
                     Case eFormat.Dinheiro
                         Try
-                            ' The currency symbol is removed first because Double.Parse with
-                            ' default styles does not accept it. Example in pt-BR: "R$ 1.234,567"
+                            ' The currency style takes the symbol and the negative form, so
+                            ' "-R$ 12,50" parses again. Example in pt-BR: "R$ 1.234,567"
                             ' parses as 1234.567 and is shown as "R$ 1.234,57".
-                            ValorDouble = Double.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""))
+                            ValorDouble = Double.Parse(Me.Text, Globalization.NumberStyles.Currency)
                             ' Math.Round sends midpoint values to the even digit by default.
                             ValorDouble = Math.Round(ValorDouble, 2)
                             Me.Text = ValorDouble.ToString("c") 'c exibe já com o R$ do Culture
@@ -138,9 +138,9 @@ Public Class TRichTextBox
                 Select Case nFormato
                     Case eFormat.Dinheiro
                         Try
-                            ' Integer.Parse accepts no thousands or decimal separator. "R$ 1.000"
-                            ' is therefore rejected once the symbol is removed.
-                            ValorInteger = Integer.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""), Globalization.NumberStyles.Currency)
+                            ' The currency style accepts thousands separators and a zero decimal
+                            ' part, so "R$ 1.000" gives 1000; "R$ 1,5" is rejected.
+                            ValorInteger = Integer.Parse(Me.Text, Globalization.NumberStyles.Currency)
                             Me.Text = ValorInteger.ToString("c") 'c exibe já com o R$ do Culture
                         Catch ex As Exception
                             e.Cancel = True
@@ -170,7 +170,7 @@ Public Class TRichTextBox
                 Select Case nFormato
                     Case eFormat.Dinheiro
                         Try
-                            ValorLong = Long.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""), Globalization.NumberStyles.Currency)
+                            ValorLong = Long.Parse(Me.Text, Globalization.NumberStyles.Currency)
                             Me.Text = ValorLong.ToString("c") 'c exibe já com o R$ do Culture
                         Catch ex As Exception
                             e.Cancel = True
@@ -200,7 +200,7 @@ Public Class TRichTextBox
                         Try
                             ' Unlike the Double case, Single money values are not rounded here.
                             ' Format "c" still shows only the culture's currency decimals.
-                            ValorFloat = Single.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""))
+                            ValorFloat = Single.Parse(Me.Text, Globalization.NumberStyles.Currency)
                             Me.Text = ValorFloat.ToString("c") 'c exibe já com o R$ do Culture
                         Catch ex As Exception
                             e.Cancel = True
@@ -281,7 +281,7 @@ Public Class TRichTextBox
                     Select Case Me.nFormato
                         Case eFormat.Dinheiro
                             Try
-                                Return Math.Round(Double.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, "")), 2)
+                                Return Math.Round(Double.Parse(Me.Text, Globalization.NumberStyles.Currency), 2)
                             Catch ex As Exception
                                 If ExibirErro Then MsgBox(String.Format(ML.Valor("TTextBox003"), NomeCampo), MsgBoxStyle.OkOnly)
                             End Try
@@ -304,7 +304,7 @@ Public Class TRichTextBox
                             Try
                                 ' Returns an Integer. A decimal part in the text makes the parse
                                 ' fail, which ends in Nothing.
-                                Return Integer.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""), Globalization.NumberStyles.Currency)
+                                Return Integer.Parse(Me.Text, Globalization.NumberStyles.Currency)
                             Catch ex As Exception
                                 If ExibirErro Then MsgBox(String.Format(ML.Valor("TTextBox003"), NomeCampo), MsgBoxStyle.OkOnly)
                             End Try
@@ -325,7 +325,7 @@ Public Class TRichTextBox
                     Select Case Me.nFormato
                         Case eFormat.Dinheiro
                             Try
-                                Return Long.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""), Globalization.NumberStyles.Currency)
+                                Return Long.Parse(Me.Text, Globalization.NumberStyles.Currency)
                             Catch ex As Exception
                                 If ExibirErro Then MsgBox(String.Format(ML.Valor("TTextBox003"), NomeCampo), MsgBoxStyle.OkOnly)
                             End Try
@@ -346,7 +346,7 @@ Public Class TRichTextBox
                     Select Case Me.nFormato
                         Case eFormat.Dinheiro
                             Try
-                                Return Single.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""))
+                                Return Single.Parse(Me.Text, Globalization.NumberStyles.Currency)
                             Catch ex As Exception
                                 If ExibirErro Then MsgBox(String.Format(ML.Valor("TTextBox003"), NomeCampo), MsgBoxStyle.OkOnly)
                             End Try

@@ -106,11 +106,11 @@ Public Class TTextBox
                     Select Case nFormato
                         Case eFormat.Dinheiro
                             Try
-                                ' The current culture's currency symbol is stripped because
-                                ' Double.Parse with its default style rejects it, while thousands
-                                ' separators are accepted. In en-US, "$1,234.567" parses to
-                                ' 1234.567, rounds to 1234.57 and shows as "$1,234.57".
-                                nDouble = Double.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""))
+                                ' The currency style takes the culture's symbol, thousands
+                                ' separators and its negative form ("-R$ 12,50", "($12.50)"), so
+                                ' the text written below parses again. In en-US, "$1,234.567"
+                                ' parses to 1234.567, rounds to 1234.57 and shows as "$1,234.57".
+                                nDouble = Double.Parse(Me.Text, Globalization.NumberStyles.Currency)
                                 nDouble = Math.Round(nDouble, 2)
                                 Me.Text = nDouble.ToString("c")
                             Catch ex As Exception
@@ -147,7 +147,7 @@ Public Class TTextBox
                     Select Case nFormato
                         Case eFormat.Dinheiro
                             Try
-                                nInt = Integer.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""), Globalization.NumberStyles.Currency)
+                                nInt = Integer.Parse(Me.Text, Globalization.NumberStyles.Currency)
                                 Me.Text = nInt.ToString("c")
                             Catch ex As Exception
                                 e.Cancel = True
@@ -181,7 +181,7 @@ Public Class TTextBox
                     Select Case nFormato
                         Case eFormat.Dinheiro
                             Try
-                                nLong = Long.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""), Globalization.NumberStyles.Currency)
+                                nLong = Long.Parse(Me.Text, Globalization.NumberStyles.Currency)
                                 Me.Text = nLong.ToString("c")
                             Catch ex As Exception
                                 e.Cancel = True
@@ -215,7 +215,7 @@ Public Class TTextBox
                     Select Case nFormato
                         Case eFormat.Dinheiro
                             Try
-                                nSingle = Single.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""))
+                                nSingle = Single.Parse(Me.Text, Globalization.NumberStyles.Currency)
                                 Me.Text = nSingle.ToString("c")
                             Catch ex As Exception
                                 e.Cancel = True
@@ -313,7 +313,7 @@ Public Class TTextBox
                             Try
                                 ' This is rounded to two places as in Validating, so the value
                                 ' matches the currency text shown.
-                                PegaValor = Math.Round(Double.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, "")), 2)
+                                PegaValor = Math.Round(Double.Parse(Me.Text, Globalization.NumberStyles.Currency), 2)
                             Catch ex As Exception
                                 If ExibirErro Then
                                     MsgBox(String.Format(ML.Valor("TTextBox003"), NomeCampo))
@@ -345,7 +345,7 @@ Public Class TTextBox
                     Select Case nFormato
                         Case eFormat.Dinheiro
                             Try
-                                PegaValor = Integer.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""), Globalization.NumberStyles.Currency)
+                                PegaValor = Integer.Parse(Me.Text, Globalization.NumberStyles.Currency)
                             Catch ex As Exception
                                 If ExibirErro Then
                                     MsgBox(String.Format(ML.Valor("TTextBox003"), NomeCampo))
@@ -376,7 +376,7 @@ Public Class TTextBox
                     Select Case nFormato
                         Case eFormat.Dinheiro
                             Try
-                                PegaValor = Long.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""), Globalization.NumberStyles.Currency)
+                                PegaValor = Long.Parse(Me.Text, Globalization.NumberStyles.Currency)
                             Catch ex As Exception
                                 If ExibirErro Then
                                     MsgBox(String.Format(ML.Valor("TTextBox003"), NomeCampo))
@@ -406,7 +406,7 @@ Public Class TTextBox
                     Select Case nFormato
                         Case eFormat.Dinheiro
                             Try
-                                PegaValor = Single.Parse(Me.Text.Replace(My.Application.Culture.NumberFormat.CurrencySymbol, ""))
+                                PegaValor = Single.Parse(Me.Text, Globalization.NumberStyles.Currency)
                             Catch ex As Exception
                                 If ExibirErro Then
                                     MsgBox(String.Format(ML.Valor("TTextBox003"), NomeCampo))

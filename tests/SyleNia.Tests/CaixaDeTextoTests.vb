@@ -47,6 +47,23 @@ Public Class CaixaDeTextoTests
     <Theory>
     <InlineData(GetType(TTextBox))>
     <InlineData(GetType(TRichTextBox))>
+    Public Sub Validacao_ValorNegativoEmDinheiro_ValidaDeNovoEPegaValorDevolveONegativo(tipo As Type)
+        Dim dinheiro As Object = Caixa(tipo, eDataType.DTDouble, eFormat.Dinheiro, "-12,5")
+        Dim inteiroDinheiro As Object = Caixa(tipo, eDataType.DTInteger, eFormat.Dinheiro, "-1234")
+        Janela.Executa(
+            Sub(form)
+                Assert.True(form.ValidateChildren())
+                Assert.Equal("-R$ 12,50", dinheiro.Text)
+                Assert.Equal("-R$ 1.234,00", inteiroDinheiro.Text)
+                Assert.True(form.ValidateChildren())
+                Assert.Equal(-12.5, dinheiro.PegaValor("Valor", False))
+                Assert.Equal(-1234, inteiroDinheiro.PegaValor("Valor", False))
+            End Sub, dinheiro, inteiroDinheiro)
+    End Sub
+
+    <Theory>
+    <InlineData(GetType(TTextBox))>
+    <InlineData(GetType(TRichTextBox))>
     Public Sub Validacao_TextoInvalido_CancelaComMensagemEPegaValorDevolveNothing(tipo As Type)
         Dim data As Object = Caixa(tipo, eDataType.DTDate, eFormat.Data, "abc")
         Janela.Executa(

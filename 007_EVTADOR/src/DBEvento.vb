@@ -2086,8 +2086,17 @@ Termina:
                 ' prepara a consulta
                 sb = New System.Text.StringBuilder
 
-                ' Only Status 1 builds a query.
+                ' Status 0 keeps the events of the server's current day, Status 1 those of its current month.
                 Select Case Status
+                    Case 0
+                        sb.Append(" SELECT  TE.NOME AS TIPO,  COUNT(*) AS EQUIPES ")
+                        sb.Append(" FROM EVENTOS EV ")
+                        sb.Append(" INNER JOIN EQUIPES EQ ON EQ.COD_EQUIPE = EV.COD_EQUIPE ")
+                        sb.Append(" INNER JOIN TIPOS_EQUIPES TE ON TE.COD_TIPO_EQUIPE = EQ.COD_TIPO_EQUIPE  ")
+                        sb.Append(" WHERE(EV.EVENTO = 4) ")
+                        ' Style 103 gives dd/mm/yyyy: this keeps events of the server's current day.
+                        sb.Append(" AND CONVERT (VARCHAR (10), EV.DATAHORA, 103) = CONVERT (VARCHAR (10),  GETDATE(), 103) ")
+                        sb.Append(" GROUP BY TE.NOME ")
                     Case 1
                         sb.Append(" SELECT  TE.NOME AS TIPO,  COUNT(*) AS EQUIPES ")
                         sb.Append(" FROM EVENTOS EV ")

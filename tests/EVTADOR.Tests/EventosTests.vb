@@ -104,4 +104,16 @@ Public Class EventosTests
         Assert.Equal({97301}, BOEvento.CarregaArrayCodDecisao(New FiltroEvento With {.CodEquipe = equipe.CodEquipe}))
     End Sub
 
+    <Fact>
+    Public Sub IndicadoresDeHojeContamOsEventosDoDiaPorTipoDeEquipe()
+        Banco.Inicializa()
+        DBControl.ExecuteSQL("INSERT INTO TIPOS_EQUIPES (COD_TIPO_EQUIPE, NOME) VALUES (974001, 'Indicadores USB')", eDatabases.DataWarehouse)
+        DBControl.ExecuteSQL("INSERT INTO EQUIPES (COD_EQUIPE, COD_TIPO_EQUIPE, NOME) VALUES (974001, 974001, 'Indicadores Equipe')", eDatabases.DataWarehouse)
+        DBControl.ExecuteSQL("INSERT INTO EVENTOS (COD_EVENTO, COD_EQUIPE, DATAHORA, EVENTO) VALUES (974001, 974001, GETDATE(), 4)", eDatabases.DataWarehouse)
+        DBControl.ExecuteSQL("INSERT INTO EVENTOS (COD_EVENTO, COD_EQUIPE, DATAHORA, EVENTO) VALUES (974002, 974001, DATEADD(day, -1, GETDATE()), 4)", eDatabases.DataWarehouse)
+        ' Status 0 is today: yesterday's event stays out.
+        Dim dt = BOEvento.ConsultaIndicadores(0, New FiltroEquipe)
+        Assert.Equal(1, dt.Select("TIPO = 'Indicadores USB'").Single()("EQUIPES"))
+    End Sub
+
 End Class

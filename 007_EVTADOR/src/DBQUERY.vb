@@ -808,8 +808,8 @@ Public Class DBQuery
 
                     obj.mark = False
                     obj.Cod_Consulta_Customizada_BD = oDR("Cod_Consulta_Customizada_BD")
-                    obj.numero = oDR("numero")
-                    obj.sql = oDR("sql")
+                    If (oDR("numero") IsNot System.DBNull.Value) Then obj.numero = oDR("numero")
+                    If (oDR("sql") IsNot System.DBNull.Value) Then obj.sql = oDR("sql")
                     Lista.Add(obj)
 
                 Loop

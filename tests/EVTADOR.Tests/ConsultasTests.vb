@@ -155,4 +155,14 @@ Public Class ConsultasTests
         Assert.Equal("4", oItem.Text)
     End Sub
 
+    <Fact>
+    Public Sub GradeDaConsultaTrazAQuerySemNumeroNemTexto()
+        Banco.Inicializa()
+        ' DBQuery.Salva stores a missing number and text as NULL.
+        DBQuery.Salva(New BOQuery With {.Cod_Consulta_Customizada_BD = 39})
+        Dim oLida = CType(New BOQuery().CarregaGrid(39), List(Of BOQuery)).Single()
+        Assert.Null(oLida.numero)
+        Assert.Null(oLida.sql)
+    End Sub
+
 End Class

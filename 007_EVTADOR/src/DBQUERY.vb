@@ -667,7 +667,7 @@ Public Class DBQuery
                 oList.Items.Clear()
                 Do While oDR.Read()
                     ' Item text is the second column and item value the first.
-                    oList.Items.Add(New SyleNia.ListItem(oDR(1), oDR(0)))
+                    oList.Items.Add(New SyleNia.ListItem(oDR(1).ToString, oDR(0)))
                 Loop
 
                 oDR.Close()
@@ -739,7 +739,7 @@ Public Class DBQuery
                 ' Recupera os valores
                 oList.Items.Clear()
                 Do While oDR.Read
-                    oList.Items.Add(New SyleNia.ListItem(oDR(1), oDR(0)))
+                    oList.Items.Add(New SyleNia.ListItem(oDR(1).ToString, oDR(0)))
                 Loop
 
                 oDR.Close()

@@ -163,6 +163,12 @@ Public Class ConsultasTests
         Dim oLida = CType(New BOQuery().CarregaGrid(39), List(Of BOQuery)).Single()
         Assert.Null(oLida.numero)
         Assert.Null(oLida.sql)
+        ' The lists of queries show it with no number.
+        Dim oLista As New ListBox
+        BOQuery.CarregaLista(oLista, 39)
+        Assert.Equal("", CType(oLista.Items.Cast(Of Object).Single(), SyleNia.ListItem).Text)
+        BOQuery.CarregaListaAK1(oLista)
+        Assert.Contains(oLista.Items.Cast(Of SyleNia.ListItem), Function(i) i.Text = "")
     End Sub
 
 End Class

@@ -756,9 +756,8 @@ Public Class DBGPSDado
         sb.AppendFormat("	P.GPS_ID IN ( {0} ) ", sbLista.ToString())
       End If
 
-      ' Each entry adds one parenthesised group, joined with OR to whatever comes before it. SQL
-      ' applies AND before OR, so a group is an alternative to the conditions added before it, not
-      ' an extra restriction on them.
+      ' Each entry adds one parenthesised group; the groups are joined with OR to each other and
+      ' enclosed together, so they form one extra restriction on the conditions added before them.
       If Not Filtro.ListaclsGPSID Is Nothing AndAlso Filtro.ListaclsGPSID.Count > 0 Then
         Dim idx As Integer = 1
         Dim strParam As String = String.Empty
@@ -766,8 +765,10 @@ Public Class DBGPSDado
         ' uses @GpsId2, @GpsDhI2 and @GpsDhF2.
         For Each cls As FiltroGPSDado.clsFiltroGPS In Filtro.ListaclsGPSID
           If Not bWhere Then
-            sb.Append(" WHERE ")
+            sb.Append(" WHERE ( ")
             bWhere = True
+          ElseIf idx = 1 Then
+            sb.Append(" AND ( ")
           Else
             sb.Append(" OR ")
           End If
@@ -806,10 +807,9 @@ Public Class DBGPSDado
           sb.Append(" ) ")
           idx += 1
         Next
+        sb.Append(" ) ")
       End If
 
-      ' This is appended after the OR groups, so when groups are present it pairs only with the
-      ' last group.
       If Filtro.CodMaiorQue.HasValue Then
         If Not bWhere Then
           sb.Append(" WHERE ")

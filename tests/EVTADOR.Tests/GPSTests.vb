@@ -35,6 +35,19 @@ Public Class GPSTests
     End Sub
 
     <Fact>
+    Public Sub GruposDeRastreadorRestringemOPeriodoDoFiltro()
+        Banco.Inicializa()
+        Dim T = Today.AddDays(-2)
+        Leitura("Grupo-GPS-A", T)
+        Leitura("Grupo-GPS-A", T.AddHours(5))
+        Leitura("Grupo-GPS-B", T.AddHours(6))
+        ' The period keeps the first three hours; the groups keep tracker A, and tracker B from hour 4 on.
+        Dim oFiltro As New FiltroGPSDado With {.GpsDhI = T.AddMinutes(-1), .GpsDhF = T.AddHours(3), .ListaclsGPSID = New List(Of FiltroGPSDado.clsFiltroGPS) From {
+            New FiltroGPSDado.clsFiltroGPS With {.GpsId = "Grupo-GPS-A"}, New FiltroGPSDado.clsFiltroGPS With {.GpsId = "Grupo-GPS-B", .GpsInicio = T.AddHours(4)}}}
+        Assert.Equal({T}, BOGPSDado.CarregaArray(oFiltro).Select(Function(d) d.GpsDh.Value).ToArray)
+    End Sub
+
+    <Fact>
     Public Sub ComandosMensagensERespostasDoTerminalNasTabelasDoFornecedor()
         Banco.Inicializa()
         Dim oComando As New BOGPSComando With {.GpsId = "Rastreio-GPS-C", .Comando = "POSICAO", .Horario = Now}

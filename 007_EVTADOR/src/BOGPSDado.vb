@@ -284,8 +284,9 @@ Public Class BOGPSDado
             Dim UltimaLeituraGPSDado As BOGPSDado
             ' The last reading is loaded before this row is saved, so the comparison below
             ' sees the previous newest reading, not this one.
-            If UltimaLeituraGPS.CarregaAK1(_GpsId) Then
-                UltimaLeituraGPSDado = UltimaLeituraGPS.GpsDado
+            If UltimaLeituraGPS.CarregaAK1(_GpsId, Trans) Then
+                UltimaLeituraGPSDado = New BOGPSDado
+                UltimaLeituraGPSDado.Carrega(UltimaLeituraGPS.GpsDadosCod.Value, Trans)
             Else
                 UltimaLeituraGPSDado = Nothing
                 UltimaLeituraGPS = Nothing
@@ -302,7 +303,7 @@ Public Class BOGPSDado
             DBGPSDado.Salva(Me, Trans)
             If Me._Cod.HasValue Then
                 If _Cod.Value > 0 AndAlso UltimaLeituraGPS IsNot Nothing Then
-                    ' GpsDado returns an empty object when the pointer has no code, so GpsDh
+                    ' The reading stays empty when the pointer's reading is not found, so GpsDh
                     ' may be Nothing. In that case the pointer is left unchanged.
                     If UltimaLeituraGPSDado.GpsDh IsNot Nothing Then
                         ' The pointer only moves forward in time. An older reading that

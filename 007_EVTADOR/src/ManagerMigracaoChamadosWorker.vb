@@ -1046,7 +1046,7 @@ Public Class ManagerMigracaoChamadosWorker
 			lstAlertaCerca.AddRange(AlertasNaoRepetidos(oFiltroAlertaCerca))
 			For Each oEvento In dicDecisaoEventos(oDecisao.CodDecisao)
 				oFiltroAlertaCerca = New FiltroAlertaCerca
-				oFiltroAlertaCerca.CodLocal = oEvento.CodEvento
+				oFiltroAlertaCerca.CodEvento = oEvento.CodEvento
 				lstAlertaCerca.AddRange(AlertasNaoRepetidos(oFiltroAlertaCerca))
 			Next
 		Next

@@ -74,6 +74,31 @@ Public Class MigracaoTests
     End Sub
 
     <Fact>
+    Public Sub AlertaDeOutroLocalComONumeroDoEventoFicaNaProducao()
+        Banco.Inicializa()
+        Dim nCod As Integer = NovoChamado("Chamado Migracao com evento").CodChamado.Value
+        Dim oLocal As New BOLocal With {.CodChamado = nCod, .CodBairro = 1, .Endereco = "Rua Migracao Evento", .EquipesReservadas = False, .LeitoConfirmado = False, .Reagendavel = False, .Retornar = False}
+        oLocal.Salva()
+        Dim oDecisao As New BODecisao With {.CodLocal = oLocal.CodLocal, .CodUsuario = 1, .Datahora = Now, .Decisao = SAPHPBO.Enumeradores.eDecisoes.Transportar, .Medicalizado = False}
+        oDecisao.Salva()
+        Dim nEquipe As Integer? = EquipesTests.NovaEquipe("Migracao Evento").CodEquipe, oEvento As BOEvento
+        Do ' until the event's number is not this call's own place number
+            oEvento = New BOEvento With {.CodEquipe = nEquipe, .CodDecisao = oDecisao.CodDecisao, .CodUsuario = 1, .Datahora = Now, .Evento = SAPHPBO.Enumeradores.eEventos.NoLocal}
+            oEvento.Salva()
+        Loop While oEvento.CodEvento = oLocal.CodLocal
+        ' An alert of another call's place whose number is the event's number.
+        Dim oAlerta As New BOAlertaCerca With {.CodChamado = NovoChamado("Chamado Migracao outro local").CodChamado, .CodLocal = oEvento.CodEvento, .TipoAlerta = eAlertasCerca.EquipeNoLocal,
+                                               .Status = eAlertaCercaStatus.Aberto, .Datahora = Now, .Descricao = "Cerca outro local"}
+        oAlerta.Salva()
+
+        Dim oLogs As New List(Of Tuple(Of String, EventLogEntryType))
+        Dim dHora As DateTime, nQtd As Integer = 0, nMax As Integer = 1
+        Assert.True(ManagerMigracaoChamadosWorker.Executa(nCod, False, eSituacaoChamado.Encerrado, oLogs, dHora, nQtd, nMax), String.Join(vbCrLf, oLogs.Select(Function(l) l.Item1)))
+        Assert.True(New BOAlertaCerca().Carrega(oAlerta.CodAc.Value))
+        oAlerta.Remove() ' its place number may be a later test's place
+    End Sub
+
+    <Fact>
     Public Sub ChamadoQueNaoCarregaFicaNoLogEOMaximoContaSoSucessos()
         Banco.Inicializa()
         Dim oLogs As New List(Of Tuple(Of String, EventLogEntryType))

@@ -447,7 +447,7 @@ Public Class ManagerMigracaoChamadosWorker
 		DW_Salva_Terceirizadas(_Trans)
 		DW_Salva_AlertasTerceirizadas(_Trans)
 		DW_Salva_AlertasCerca(_Trans)
-		' Built only for calls with patients, so they may be Nothing.
+		' Filled only for calls with patients, so they may be empty.
 		If lstAvaliacoes IsNot Nothing AndAlso lstAvaliacoes.Count > 0 Then DW_Salva_Avaliacoes(_Trans)
 		If lstAvaliacoesItens IsNot Nothing AndAlso lstAvaliacoesItens.Count > 0 Then DW_Salva_AvaliacoesItens(_Trans)
 		If lstTermosPacientes IsNot Nothing AndAlso lstTermosPacientes.Count > 0 Then DW_Salva_TermosPacientes(_Trans)
@@ -827,18 +827,17 @@ Public Class ManagerMigracaoChamadosWorker
 		lstPacientes.ForEach(Sub(l) l.SaveAs = True)
 		lstPrescricoesNovas = BOPrescricoesNovas.CarregaArray(New FiltroPrescricaoNova With {.CodChamado = oChamado.CodChamado}, 0, Nothing, eDatabases.Producao).ToList
 
-		' These lists are rebuilt only when the call has patients. DW_Salva and Prod_Salva check
-		' each of them for Nothing and for emptiness.
+		' These lists are rebuilt for every call and filled only when the call has patients.
+		' DW_Salva and Prod_Salva check each of them for Nothing and for emptiness.
+		lstAvaliacoes = New List(Of BOAvaliacao)
+		lstAvaliacoesItens = New List(Of BOAvaliacaoItem)
+		lstAvaliacoesNovas = New List(Of BOAvaliacaoNova)
+		lstTermosPacientes = New List(Of BOTermoPaciente)
+		lstTermosAssinaturas = New List(Of BOTermoAssinatura)
+		lstImpressoesBoletins = New List(Of BOImpressaoBoletim)
+		lstVoluntarios = New List(Of BOPCRPacienteVoluntario)
+		lstInfoVoluntarios = New List(Of BOPCRInfoVoluntario)
 		If lstPacientes IsNot Nothing AndAlso lstPacientes.Count > 0 Then
-
-			lstAvaliacoes = New List(Of BOAvaliacao)
-			lstAvaliacoesItens = New List(Of BOAvaliacaoItem)
-			lstAvaliacoesNovas = New List(Of BOAvaliacaoNova)
-			lstTermosPacientes = New List(Of BOTermoPaciente)
-			lstTermosAssinaturas = New List(Of BOTermoAssinatura)
-			lstImpressoesBoletins = New List(Of BOImpressaoBoletim)
-			lstVoluntarios = New List(Of BOPCRPacienteVoluntario)
-			lstInfoVoluntarios = New List(Of BOPCRInfoVoluntario)
 
 			lstPacientes.ForEach(Sub(x)
 
@@ -1167,7 +1166,7 @@ Public Class ManagerMigracaoChamadosWorker
 										  l.Remove(_TransProd)
 									  End Sub)
 
-		' Volunteers are loaded only for calls with patients, so the list may be Nothing.
+		' Volunteers are loaded only for calls with patients, so the list may be empty.
 		If lstVoluntarios IsNot Nothing Then lstVoluntarios.ForEach(Sub(l) l.Remove(_TransProd))
 		lstPacientes.ForEach(Sub(l) l.Remove(_TransProd))
 		lstLocais.ForEach(Sub(l) l.Remove(_TransProd))

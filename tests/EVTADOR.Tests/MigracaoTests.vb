@@ -99,6 +99,36 @@ Public Class MigracaoTests
     End Sub
 
     <Fact>
+    Public Sub ChamadoSemPacienteNaoLevaOTermoDoChamadoRecusadoAntes()
+        Banco.Inicializa()
+        ' A call with a patient's term, refused because its event is still its team's current event.
+        Dim nRecusado As Integer = NovoChamado("Chamado Migracao recusado").CodChamado.Value
+        Dim oLocal As New BOLocal With {.CodChamado = nRecusado, .CodBairro = 1, .Endereco = "Rua Migracao Recusada", .EquipesReservadas = False, .LeitoConfirmado = False, .Reagendavel = False, .Retornar = False}
+        oLocal.Salva()
+        Dim oPaciente As New BOPaciente With {.CodChamado = nRecusado, .Nome = "Paciente Migracao recusado", .IdentIgnorada = False, .Ordem = 1, .Sexo = "F", .Situacao = 1, .TipoCliente = 1}
+        oPaciente.Salva()
+        Dim oTermo As New BOTermoPaciente With {.CodPaciente = oPaciente.CodPaciente, .CodTermoBoletim = 1, .Datahora = Now}
+        oTermo.Salva()
+        Dim oDecisao As New BODecisao With {.CodLocal = oLocal.CodLocal, .CodPaciente = oPaciente.CodPaciente, .CodUsuario = 1, .Datahora = Now, .Decisao = SAPHPBO.Enumeradores.eDecisoes.Transportar, .Medicalizado = False}
+        oDecisao.Salva()
+        Dim oEquipe As BOEquipe = EquipesTests.NovaEquipe("Migracao Recusada")
+        Dim oEvento As New BOEvento With {.CodEquipe = oEquipe.CodEquipe, .CodDecisao = oDecisao.CodDecisao, .CodUsuario = 1, .Datahora = Now, .Evento = SAPHPBO.Enumeradores.eEventos.NoLocal}
+        oEvento.Salva()
+        oEquipe.CodEvento = oEvento.CodEvento
+        oEquipe.Salva()
+
+        Dim oLogs As New List(Of Tuple(Of String, EventLogEntryType))
+        Dim dHora As DateTime, nQtd As Integer = 0, nMax As Integer = 1
+        Assert.False(ManagerMigracaoChamadosWorker.Executa(nRecusado, False, eSituacaoChamado.Encerrado, oLogs, dHora, nQtd, nMax))
+        Assert.Contains("não pode ser migrado", oLogs.Single().Item1)
+        ' The next call, with no patients, moves only its own rows.
+        oLogs.Clear()
+        Dim nCod As Integer = NovoChamado("Chamado Migracao sem paciente").CodChamado.Value
+        Assert.True(ManagerMigracaoChamadosWorker.Executa(nCod, False, eSituacaoChamado.Encerrado, oLogs, dHora, nQtd, nMax), String.Join(vbCrLf, oLogs.Select(Function(l) l.Item1)))
+        Assert.True(New BOTermoPaciente().Carrega(oTermo.CodTermoPaciente.Value))
+    End Sub
+
+    <Fact>
     Public Sub ChamadoQueNaoCarregaFicaNoLogEOMaximoContaSoSucessos()
         Banco.Inicializa()
         Dim oLogs As New List(Of Tuple(Of String, EventLogEntryType))

@@ -2088,26 +2088,21 @@ Termina:
 
                 ' Status 0 keeps the events of the server's current day, Status 1 those of its current month.
                 Select Case Status
-                    Case 0
+                    Case 0, 1
                         sb.Append(" SELECT  TE.NOME AS TIPO,  COUNT(*) AS EQUIPES ")
                         sb.Append(" FROM EVENTOS EV ")
                         sb.Append(" INNER JOIN EQUIPES EQ ON EQ.COD_EQUIPE = EV.COD_EQUIPE ")
                         sb.Append(" INNER JOIN TIPOS_EQUIPES TE ON TE.COD_TIPO_EQUIPE = EQ.COD_TIPO_EQUIPE  ")
                         sb.Append(" WHERE(EV.EVENTO = 4) ")
-                        ' Style 103 gives dd/mm/yyyy: this keeps events of the server's current day.
-                        sb.Append(" AND CONVERT (VARCHAR (10), EV.DATAHORA, 103) = CONVERT (VARCHAR (10),  GETDATE(), 103) ")
-                        sb.Append(" GROUP BY TE.NOME ")
-                    Case 1
-                        sb.Append(" SELECT  TE.NOME AS TIPO,  COUNT(*) AS EQUIPES ")
-                        sb.Append(" FROM EVENTOS EV ")
-                        sb.Append(" INNER JOIN EQUIPES EQ ON EQ.COD_EQUIPE = EV.COD_EQUIPE ")
-                        sb.Append(" INNER JOIN TIPOS_EQUIPES TE ON TE.COD_TIPO_EQUIPE = EQ.COD_TIPO_EQUIPE  ")
-                        sb.Append(" WHERE(EV.EVENTO = 4) ")
-                        ' Style 103 formats a date as dd/mm/yyyy, and characters 4 to 10 are
-                        ' mm/yyyy. This keeps events in the server's current month and year.
-                        ' COUNT(*) counts event rows per team type name, so a team with several
-                        ' such events adds several to its type.
-                        sb.Append(" AND SUBSTRING (CONVERT (VARCHAR (10), EV.DATAHORA, 103), 4, 7) = SUBSTRING (CONVERT (VARCHAR (10),  GETDATE(), 103), 4, 7) ")
+                        ' Style 103 formats a date as dd/mm/yyyy. Status 0 keeps the events of the server's current day.
+                        If Status = 0 Then
+                            sb.Append(" AND CONVERT (VARCHAR (10), EV.DATAHORA, 103) = CONVERT (VARCHAR (10),  GETDATE(), 103) ")
+                        Else
+                            ' Characters 4 to 10 are mm/yyyy. This keeps events in the server's current month and year.
+                            ' COUNT(*) counts event rows per team type name, so a team with several
+                            ' such events adds several to its type.
+                            sb.Append(" AND SUBSTRING (CONVERT (VARCHAR (10), EV.DATAHORA, 103), 4, 7) = SUBSTRING (CONVERT (VARCHAR (10),  GETDATE(), 103), 4, 7) ")
+                        End If
                         sb.Append(" GROUP BY TE.NOME ")
                 End Select
                 If nMaxReg > 0 Then
